@@ -1,0 +1,5 @@
+''' <summary>
+''' Declares no members and, unlike most types here, does not inherit DTO.
+''' </summary>
+Public Class BloodBankDTO
+End Class

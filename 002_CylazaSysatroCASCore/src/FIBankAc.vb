@@ -1,0 +1,36 @@
+''' <summary>
+''' Same shape as FICashAc: PostingType and ModuleCode start as "", and Nacccode starts at 0. No
+''' setter checks its value, so Nothing can still be assigned.
+''' </summary>
+Public NotInheritable Class FIBankAc : Inherits DTO
+
+    Private _PostingType As String = ""
+    Private _ModuleCode As String = ""
+    Private _Nacccode As Integer
+
+    Public Property PostingType() As String
+        Get
+            Return _PostingType
+        End Get
+        Set(ByVal Value As String)
+            _PostingType = Value
+        End Set
+    End Property
+    Public Property ModuleCode() As String
+        Get
+            Return _ModuleCode
+        End Get
+        Set(ByVal Value As String)
+            _ModuleCode = Value
+        End Set
+    End Property
+    Public Property Nacccode() As Integer
+        Get
+            Return _Nacccode
+        End Get
+        Set(ByVal Value As Integer)
+            _Nacccode = Value
+        End Set
+    End Property
+
+End Class

@@ -1,0 +1,35 @@
+''' <summary>
+''' One mapping from a PostingType and ModuleCode pair to Nacccode. Both strings start as "", so
+''' an unset instance returns "" rather than Nothing, and Nacccode returns 0.
+''' </summary>
+Public NotInheritable Class FICashAc : Inherits DTO
+
+    Private _PostingType As String = ""
+    Private _ModuleCode As String = ""
+    Private _Nacccode As Integer
+
+    Public Property PostingType() As String
+        Get
+            Return _PostingType
+        End Get
+        Set(ByVal Value As String)
+            _PostingType = Value
+        End Set
+    End Property
+    Public Property ModuleCode() As String
+        Get
+            Return _ModuleCode
+        End Get
+        Set(ByVal Value As String)
+            _ModuleCode = Value
+        End Set
+    End Property
+    Public Property Nacccode() As Integer
+        Get
+            Return _Nacccode
+        End Get
+        Set(ByVal Value As Integer)
+            _Nacccode = Value
+        End Set
+    End Property
+End Class

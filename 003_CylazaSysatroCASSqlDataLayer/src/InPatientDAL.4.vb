@@ -1,0 +1,199 @@
+Imports System.Data.OleDb
+Imports Cylaza.Sysatro.CAS.Core
+Imports System.Web
+
+
+Partial Public Class InPatientDAL
+
+    Public Function AllocateBedForPatient(ByVal _BedAlloctaionDto As Cylaza.Sysatro.CAS.Core.BedAllocationDto, ByVal _ExistBeddata As Cylaza.Sysatro.CAS.Core.BedAllocationDto, ByVal _ExistPntsLst As DataTable, Optional ByVal _MultiOccup As String = "", Optional ByVal AllocatePatientBedtoBystander As Boolean = True) As String
+        Dim status As String
+        Dim newSerl As String
+        Dim record As Integer
+        Dim myAppSetings As New AppSettings
+        Dim sql As String = ""
+        Dim cmd As New OleDbCommand()
+        Dim conn As New OleDbConnection
+        Dim tran As OleDbTransaction
+        Dim release_dt As String
+        newSerl = ""
+        record = 0
+        Try
+            conn.ConnectionString = myAppSetings.GetConnectionString()
+            conn.Open()
+            cmd.Connection = conn
+            tran = conn.BeginTransaction()
+            cmd.Transaction = tran
+            Dim currdt As Date = _BedAlloctaionDto.OccupyDate
+            release_dt = currdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
+            sql = "select max(rmn_no)+1 from rmall where IP_NO='" + _BedAlloctaionDto.IpNo + "'"
+            cmd.CommandText = sql
+            Dim RmNo As String = cmd.ExecuteScalar().ToString
+            Dim ADate As DateTime = DateTime.Now
+            sql = "UPDATE RMALL SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_UPDATEDFROM='A',RMC_RELESETYPE='A',RMC_RLNO='" + _BedAlloctaionDto.Slno + "', "
+            sql += " RMC_MACHINE='" + myAppSetings.GetClientIPAddress + "',RMC_OSUSER='" + Environment.UserName + "',RMC_UPDMODULE='" + _BedAlloctaionDto.UPDMODULE + "'"
+
+            sql += " WHERE RM_SLNO='" + _ExistBeddata.Slno + "' AND IP_NO='" + _BedAlloctaionDto.IpNo + "'AND RMC_OCCUPBY='" + _BedAlloctaionDto.AllocationType + "'"
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+            With _BedAlloctaionDto
+                If .pkCode <> "" Then
+                    sql = "select PackageBedAvail('" & .pkCode & "','" & .BedNo & "','" & .IpNo & "')  from dual"
+                    cmd.CommandText = sql
+                    Dim Pkinc As Integer = IIf(Not IsDBNull(cmd.ExecuteScalar), cmd.ExecuteScalar, 0)
+                    If Pkinc <= 0 Then
+                        .pkCode = ""
+                    End If
+                End If
+                sql = " INSERT INTO RMALL( "
+                sql += "   RM_SLNO, IP_NO, BD_CODE,  "
+                sql += " RMD_OCCUPDATE,"
+                sql += " RMC_OCCUPTYPE, "
+                sql += "   RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE,"
+                sql += "  RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR,PK_CODE) VALUES ( "
+                sql += "'" + .Slno + "' ,"
+                sql += "'" + .IpNo + "',"
+                sql += "'" + .BedNo + "',"
+
+                sql += " to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'), "
+                sql += "'A', "
+                sql += "'', "
+                sql += "'', "
+                sql += "'P', "
+                sql += "'', "
+                sql += "'" + .UserCode + "', "
+                sql += "'" & RmNo & "','" & .MultiHospitalCode & "','A','" + .RoomCategory + "','" & .RoomType & "', "
+                sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0',"
+                If .pkCode <> "" Then
+                    sql += " '" & .pkCode & "')"
+                Else
+                    sql += "'') "
+                End If
+                cmd.CommandText = sql
+                record = cmd.ExecuteNonQuery()
+                If AllocatePatientBedtoBystander Then
+                    sql = " INSERT INTO RMALL( "
+                    sql += "   RM_SLNO, IP_NO, BD_CODE,  "
+                    sql += " RMD_OCCUPDATE,"
+                    sql += " RMC_OCCUPTYPE, "
+                    sql += "   RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE, "
+                    sql += " RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR) VALUES ( "
+                    sql += "'" + .Slno + "' ,"
+                    sql += "'" + .IpNo + "',"
+                    sql += "'" & _ExistBeddata.BedNo & "',"
+
+                    sql += " to_date('" & release_dt & "','dd/MM/yyyy hh:mi:ss am'), "
+                    sql += "'C', "
+                    sql += "'', "
+                    sql += "'', "
+                    sql += "'B', "
+                    sql += "'', "
+                    sql += "'" & .UserCode & "', "
+                    sql += "'" & RmNo & "','" & .MultiHospitalCode & "','A','" & _ExistBeddata.RoomCategory & "','" & _ExistBeddata.RoomType & "',"
+                    sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0')"
+                    cmd.CommandText = sql
+                    record = cmd.ExecuteNonQuery()
+                End If
+                If _MultiOccup = "Y" Then
+                    If _ExistPntsLst.Rows.Count > 0 Then
+                        For Each blis In _ExistPntsLst.Rows
+                            If blis("IP_NO").ToString <> _BedAlloctaionDto.IpNo Then
+                                Dim RLNO As String = _ExistPntsLst.Rows.Count + 1
+                                sql = " INSERT INTO RMALL( "
+                                sql += " RM_SLNO, IP_NO, BD_CODE,  "
+                                sql += "    RMD_OCCUPDATE,"
+                                sql += " RMC_OCCUPTYPE, "
+                                sql += " RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE, "
+                                sql += " RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR,PK_CODE) VALUES ( "
+                                sql += "'" + .Slno + "' ,"
+                                sql = sql & "'" & blis("IP_NO") & "',"
+                                sql = sql & "'" & blis("BD_CODE") & "',"
+                                sql += " to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'), "
+                                sql += "'T', "
+                                sql += "'', "
+                                sql += "'', "
+                                sql = sql & "'" & blis("RMC_OCCUPBY") & "', "
+                                sql += "'', "
+                                sql += "'" + .UserCode + "', "
+                                sql = sql & "'" & RLNO & "','" & .MultiHospitalCode & "','A','" & blis("RMC_RCCODE") & "','" & blis("RMC_RTCODE") & "', "
+                                sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0',"
+                                If Not IsDBNull(blis("PK_CODE")) Then
+                                    sql = sql & " '" & blis("PK_CODE") & "')"
+                                Else
+                                    sql += " '') "
+                                End If
+                                cmd.CommandText = sql
+                                record = cmd.ExecuteNonQuery()
+                                sql = "UPDATE RMALL "
+                                sql += " SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_RELESETYPE='T',RMC_RLNO='" & .Slno & "',"
+                                sql += " RMC_UPDATEDFROM='A',"
+                                sql += " RMC_MACHINE='" + myAppSetings.GetClientIPAddress + "',RMC_OSUSER='" + Environment.UserName + "',RMC_UPDMODULE='" + .UPDMODULE + "'"
+                                sql = sql & " WHERE RM_SLNO='" & blis("RM_SLNO") & "' AND IP_NO='" & blis("IP_NO") & "'" & " AND RMC_OCCUPBY='" & blis("RMC_OCCUPBY") & "' AND RMC_MHCODE='" & .MultiHospitalCode & "'"
+                                cmd.CommandText = sql
+                                cmd.ExecuteNonQuery()
+                            End If
+                        Next
+                    End If
+                End If
+            End With
+
+
+            tran.Commit()
+            conn.Close()
+            status = "True"
+        Catch ex As Exception
+            tran.Rollback()
+            myAppSetings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            status = "False"
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
+        End Try
+        Return status
+    End Function
+
+ 
+    Public Function GetBedDetailsOfPatientByIpNo(ByVal Ip_No As String) As DataTable
+        Dim dt As New DataTable
+        Dim myAppSettings As New AppSettings
+
+        Dim cmd As New OleDbCommand
+        Dim conn As New OleDbConnection
+        Dim sql As String = ""
+
+        Try
+            conn.ConnectionString = myAppSettings.GetConnectionString()
+            conn.Open()
+            cmd.Connection = conn
+            sql = "  SELECT ROW_NUMBER()OVER (ORDER BY RMD_OCCUPDATE DESC)AS SL_N0, RMALL.BD_CODE,    "
+            sql += "         RMALL.RMC_OCCUPBY,    "
+            sql += "         RMALL.RMD_OCCUPDATE ,   "
+            sql += "         RMALL.RM_SLNO,(SELECT BDC_NO FROM BED WHERE BD_CODE=RMALL.BD_CODE) AS BED_NO ,ROOMTYPE.RT_CODE AS RT_CODE, ROOMTYPE.RTC_DESC AS Room_Type,"
+            sql += " ROOMTYPE.RTC_ALIAS AS Room_TypeAlias,NURSTATION.NSC_ALIAS AS Ward, NURSTATION.NS_CODE AS NS_CODE, NURSTATION.NSC_DESC AS Nur_Station,"
+            sql += " ROOMCATEGORY.RC_CODE AS Room_CategoryCode,ROOMCATEGORY.RCC_DESC AS Room_Categoryname, ROOMMASTER.RMC_DESC AS RMC_DESC, BED.BDC_SHAREDBED,RMALL.PK_CODE , "
+            sql += " NVL(USC_REALNAME,USC_NAME) UserName "
+            sql += "    FROM RMALL, NURSTATION, ROOMTYPE, BED, roommaster, ROOMCATEGORY,USERS "
+            sql += "    WHERE RMC_RELESETYPE  IS NULL "
+            sql += "                AND RMD_RELESEDATE IS NULL "
+            sql += "              AND IP_NO=? "
+            sql += " AND (RMALL.BD_CODE = BED.BD_CODE) "
+            sql += " AND  (BED.NS_CODE = NURSTATION.NS_CODE) "
+            sql += " AND (RMALL.RMC_RTCODE = ROOMTYPE.RT_CODE) "
+            sql += " AND (ROOMMASTER.RM_CODE(+) = BED.RM_CODE)  "
+            sql += " AND (RMALL.us_code = USERS.us_code(+))  "
+            sql += " AND (NVL(RMALL.RMC_RCCODE,ROOMTYPE.RC_CODE) = ROOMCATEGORY.RC_CODE)"
+            cmd.CommandText = sql
+            cmd.Parameters.AddWithValue("?", If(Ip_No, ""))
+            Using rdr As OleDbDataReader = cmd.ExecuteReader()
+                dt.Load(rdr)
+            End Using
+            Return dt
+        Catch ex As Exception
+            myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
+        End Try
+    End Function
+
+End Class

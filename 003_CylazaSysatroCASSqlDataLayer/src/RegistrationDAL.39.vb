@@ -1,0 +1,496 @@
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+Imports System.Configuration.ConfigurationManager
+Imports Cylaza.Sysatro.CAS.Core
+
+Partial Public Class RegistrationDAL
+
+    Public Function SaveRevisitList(ByVal _visiMastertDto As VisitDto, ByVal _ListVisitBilling As List(Of VisitDto)) As Boolean
+
+        Dim oTransaction As OleDb.OleDbTransaction
+        Dim oAppSettings As New AppSettings
+        Dim objdboperation As New ClassDbFunctions
+        Dim objSettingDAL As New SettingsDAL
+        Dim oAppointmentdto As New AppointmentDto
+        Dim patientNo As String
+        Dim InsuranceNo As String
+        Dim IsTransactionSuccess As Boolean
+        Dim cn As New OleDbConnection
+        Dim cmd As New OleDbCommand
+        Dim visitKeySQL As String = ""
+        Dim receiptCacr As String
+        Dim VisitSlNo As String = ""
+        Dim visitNo As String = ""
+        Dim VisitVSC_SLNOUNIQ As String = ""
+        Dim VisitStatus As String = ""
+        Dim VisitVSC_ERD As String = ""
+        Dim sex As String
+        Dim sOldPtNo As String
+        Dim token As Integer = 0
+        Dim advSessionCode As String = ""
+        Dim hosSettings As New HospitalSettingsDto
+        Dim slotintervel As Integer
+        Dim slotstarttime As String
+        Dim slotnextstart As String
+        Dim oAdvanceDAL As New OPAdvanceDAL
+        Dim oAdvancedto As New OPAdvanceDto
+        Dim AdvLog As Boolean = False
+        Dim IsError As Boolean = False
+        Dim strSql As String = ""
+        Dim ErrorTyperr As String = ""
+        Dim dtToken As New DataTable
+
+        Try
+            cn.ConnectionString = oAppSettings.GetConnectionString()
+            cn.Open()
+            sClinicalUser = oAppSettings.GetClinicalUser()
+
+            cmd.Connection = cn
+            hosSettings = objSettingDAL.GetHospitalSettings("")
+            For Each visitdto As VisitDto In _ListVisitBilling
+1:
+                Try
+                    oTransaction = cn.BeginTransaction
+                    cmd.Transaction = oTransaction
+                    If visitdto.InsuranceNo <> "" Then
+                        InsuranceNo = visitdto.InsuranceNo
+                    End If
+
+                    If IsError Then
+                        If ErrorTyperr = "PR_VSNO" Then 'voucher no
+                            VisitSlNo = VisitSlNo.Remove(0, 4)
+                            Dim nextNo As Integer = Convert.ToInt32(VisitSlNo) + 1
+                            VisitSlNo = nextNo.ToString().PadLeft(10, "0"c)
+                            VisitSlNo = VisitSlNo.Remove(0, 4).Insert(0, Date.Now.ToString("yy"))
+                            VisitSlNo = VisitSlNo.Insert(0, visitdto.HospitalCode)
+                        End If
+                        If ErrorTyperr = "VISITKEY_PK" Then 'visitkey
+                            VisitVSC_SLNOUNIQ = VisitVSC_SLNOUNIQ.Remove(0, 4)
+                            Dim nextNo As Integer = Convert.ToInt32(VisitVSC_SLNOUNIQ) + 1
+                            VisitVSC_SLNOUNIQ = nextNo.ToString().PadLeft(10, "0"c)
+                            VisitVSC_SLNOUNIQ = VisitVSC_SLNOUNIQ.Remove(0, 4).Insert(0, Date.Now.ToString("yy"))
+                            VisitVSC_SLNOUNIQ = VisitVSC_SLNOUNIQ.Insert(0, visitdto.HospitalCode)
+                        End If
+                        If ErrorTyperr = "CON_VSUNIQUE" Then
+                            Dim nextNo As Integer = Convert.ToInt32(visitNo) + 1
+                            visitNo = nextNo.ToString().PadLeft(6, "0"c)
+                        End If
+                    Else
+
+                        visitKeySQL = " Select  GEN_VSCSLNO(" & Date.Today.Year & ",'" & visitdto.HospitalCode & "') from dual "
+                        cmd.CommandText = visitKeySQL
+                        Dim vNo As String = cmd.ExecuteScalar & ""
+
+
+                        VisitSlNo = (visitdto.HospitalCode & vNo.Substring(2))
+                        If VisitSlNo = "" Then
+                            VisitSlNo = Date.Today.Year & "000001"
+                        End If
+                        visitKeySQL = " Select  gen_visitkey(to_date('" & objdboperation.GetDateString(Date.Today, "dd/MM/yyyy") & "','dd/MM/yyyy'),'" & visitdto.HospitalCode & "') from dual "
+                        cmd.CommandText = visitKeySQL
+                        VisitVSC_SLNOUNIQ = cmd.ExecuteScalar & ""
+                        VisitVSC_SLNOUNIQ = (visitdto.HospitalCode & VisitVSC_SLNOUNIQ.Substring(2))
+                        If VisitVSC_SLNOUNIQ = "" Then
+                            VisitVSC_SLNOUNIQ = Date.Today.Year.ToString.Substring(2) & "000001"
+                        End If
+
+                        visitKeySQL = " Select  GEN_VSNO('N','" & visitdto.HospitalCode & "') from dual "
+                        cmd.CommandText = visitKeySQL
+                        visitNo = cmd.ExecuteScalar
+
+                        If visitNo = "" Then
+                            visitNo = "000001"
+                        End If
+                        If visitdto.VisitSlNoUnique <> "" Then
+                            VisitVSC_SLNOUNIQ = visitdto.VisitSlNoUnique
+                        End If
+                        AdvLog = True
+                    End If
+                    Dim dtReceipt As DataTable = OPReceiptDetail(visitdto.rpc_sLno, "", "")
+
+                    If Not dtReceipt Is Nothing AndAlso dtReceipt.Rows.Count > 0 Then
+                        visitdto.rpc_Cacr = dtReceipt.Rows(0)("RPC_CACR")
+                    End If
+
+                    visitKeySQL = " select chk_patvisitstatus('" & visitdto.DoctorCode & "','" & visitdto.PatientNo & "','" & VisitSlNo & "',0,'" & visitdto.HospitalCode & "') VisitStatus from dual "
+                    cmd.CommandText = visitKeySQL
+                    VisitStatus = cmd.ExecuteScalar
+                    If VisitStatus <> "Y" Then
+                        VisitVSC_ERD = "R"
+                    Else
+                        VisitVSC_ERD = "F"
+                    End If
+
+                    visitdto.PTC_OLDMRDSERNO = visitdto.PTC_MRDSERNO
+                    If visitdto.VisitKeyGeneration = "Y" Then
+9:
+                        visitKeySQL = " INSERT INTO VISITKEY ( VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED,VSC_FROM,VSC_MHCODE,VSC_PKCODE,VSC_TAXREQ)  "
+                        visitKeySQL += " VALUES ( '" & VisitVSC_SLNOUNIQ & "',"
+                        visitKeySQL += " to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), "
+                        visitKeySQL += " '" & visitdto.pt_No & "', 'N', "
+
+                        visitKeySQL += " 'V' "
+                        visitKeySQL += ",'" & visitdto.HospitalCode & "',NULL,'" & visitdto.VSC_TAXREQ & "') "
+                        cmd.CommandText = visitKeySQL
+                        cmd.ExecuteNonQuery()
+                    End If
+
+                    Dim ConvertToOpExist As String = ""
+                    Dim ConvertToOpVisitDoc As Integer = 0
+                    cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.Old_Docode & "'"
+                    ConvertToOpVisitDoc = cmd.ExecuteScalar
+
+                    If IsDBNull(ConvertToOpVisitDoc) Or ConvertToOpVisitDoc = 0 Then
+                        cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.DoctorCode & "'"
+                        ConvertToOpVisitDoc = cmd.ExecuteScalar
+
+                        If IsDBNull(ConvertToOpVisitDoc) Or ConvertToOpVisitDoc = 0 Then
+10:
+                            If visitdto.isseparatebill <> "0" Then
+                                With visitdto
+                                    visitKeySQL = "INSERT INTO VISIT_DOCTORS( "
+                                    visitKeySQL += " VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, OPC_SLNOCASH, OPC_SLNOCEDIT, CLOSED_US_CODE,"
+                                    visitKeySQL += " CLOSED_DATE, VSC_INSPENDAPPROVAL, VSC_REOPENED, DOC_MHCODE) "
+                                    visitKeySQL += "VALUES (  "
+                                    visitKeySQL += "'" & VisitVSC_SLNOUNIQ & "',  "
+                                    visitKeySQL += "'" & .DoctorCode & "',  "
+                                    visitKeySQL += " 'N',  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += " NULL,  "
+                                    visitKeySQL += "'" & .HospitalCode & "' ) "
+                                    cmd.CommandText = visitKeySQL
+                                    cmd.ExecuteNonQuery()
+                                End With
+                            End If
+                        End If
+                    Else
+                        cmd.CommandText = "Update Visit_Doctors Set Do_Code = '" & visitdto.DoctorCode & "' Where  Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.Old_Docode & "'"
+                        cmd.ExecuteNonQuery()
+                    End If
+
+                    Dim visitDocExist As Integer = 0
+                    visitKeySQL = " select count(VSC_SLNOUNIQ)counts from VISIT_DOCTORS where do_code ='" & visitdto.DoctorCode & "' and VSC_SLNOUNIQ ='" & VisitVSC_SLNOUNIQ & "' "
+                    cmd.CommandText = visitKeySQL
+                    visitDocExist = cmd.ExecuteScalar
+                    Dim CACRcount As String = ""
+                    visitKeySQL = "SELECT NVL(MAX(RPC_CNT),0)+1   FROM RECEIPTDETL WHERE RPC_SLNO='" & visitdto.rpc_sLno & "'"
+                    cmd.CommandText = visitKeySQL
+                    CACRcount = CStr(cmd.ExecuteScalar)
+                    visitdto.Rpc_Cnt = CACRcount.PadLeft(3, "0"c)
+                    visitdto.VisitNo = visitNo
+                    visitdto.VisitSlNo = VisitSlNo
+                    With visitdto
+11:
+                        visitKeySQL = " INSERT INTO VISITMAST ( PT_NO, VSC_TYPE, VS_NO, VSD_DATE, VSC_SLNO, "
+                        visitKeySQL += " VSC_CANCEL, VSC_ENT, US_CODE, "
+                        visitKeySQL += " VSC_PATIENT, CN_CODE, VSC_FINYEAR, VSC_OLDPT, INS_SLNO, SC_CODE, VSC_SLNOUNIQ, VSC_MLC,"
+                        visitKeySQL += " EMERGENCY_VISIT,VISIT_FROM_CLINICAL,VSD_EDDATE,MH_CODE,RPC_SLNO,VSC_MODULE,VSC_MACHINE,"
+                        visitKeySQL += "VSC_OSUSER,VSC_INHOUSE,PTC_MRDSERNO,PTC_OLDMRDSERNO,VSC_MLCODE,VSC_USERREMARKS ) "
+                        visitKeySQL += "  VALUES ( "
+                        visitKeySQL += "        '" & .PatientNo & "',  "
+                        visitKeySQL += "        '" & .vsc_Type & "', "
+                        visitKeySQL += "        '" & visitNo & "', "
+                        visitKeySQL += "       to_date('" & .VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), "
+                        visitKeySQL += "        '" & VisitSlNo & "', "
+                        visitKeySQL += "       '" & .vsc_Cancel & "', "
+                        visitKeySQL += "        'V',  "
+                        visitKeySQL += "        '" & .UserCode & "' ,"
+                        visitKeySQL += "        'N' , "
+                        visitKeySQL += "        '" & .cn_Code & "',  "
+                        visitKeySQL += "        '" & objSettingDAL.GetFinancialYear(.VisitDate) & "',  "
+                        visitKeySQL += "        NULL,  "
+                        visitKeySQL += "        '" & InsuranceNo & "', "
+                        visitKeySQL += "        '" & .SchemeCode & "',  "
+                        visitKeySQL += "        '" & VisitVSC_SLNOUNIQ & "',  "
+                        visitKeySQL += "        '" & IIf(.MLC, "Y", "N") & "',  "
+                        visitKeySQL += "        '" & IIf(.EmergencyVisit, "Y", "N") & "',  "
+                        visitKeySQL += "        'WO',  "
+                        visitKeySQL += "        sysdate,  "
+                        visitKeySQL += "        '" & .HospitalCode & "',  "
+                        visitKeySQL += "        '" & .rpc_sLno & "', "
+                        visitKeySQL += "        'OP',  "
+                        visitKeySQL += "        '" & .vsc_Machine & "', "
+                        visitKeySQL += "        '" & .vsc_OsUser & "', "
+                        visitKeySQL += "        '" & .vsc_InHouse & "' ,"
+                        visitKeySQL += "        '" & .PTC_MRDSERNO & "', "
+                        visitKeySQL += "        '" & .PTC_OLDMRDSERNO & "', "
+                        visitKeySQL += "        '" & .Vsc_Mlcode & "','" & .userRemarks.Replace("'", "''") & "' "
+                        visitKeySQL += "    ) "
+
+                        cmd.CommandText = visitKeySQL
+                        cmd.ExecuteNonQuery()
+                    End With
+                    Dim visitdtlSql As String = ""
+                    Dim qDate As DateTime
+                    Dim qName As String
+                    Dim intRoominTime As String
+                    Dim qFollowUp As String
+                    Dim dt As New DataTable
+                    Dim receipt As New ReceiptDTO
+12:
+                    If Not IsError Then
+                        If visitdto.App_BkSlno > 0 Then
+                            Dim csCriteria As New Criteria
+                            Dim objAppoDAL As New AppointmentDAL
+                            csCriteria.Add("ApBk_SLNO", "=", visitdto.App_BkSlno, "")
+                            oAppointmentdto = objAppoDAL.GetAppointment(csCriteria, "")(0)
+                            token = oAppointmentdto.ApBk_AppToken
+                            advSessionCode = oAppointmentdto.ApBk_SessionCode
+                            receipt.sessioncode = oAppointmentdto.ApBk_SessionCode
+                            receipt.tokenno = token
+                        End If
+                    Else
+                        If ErrorTyperr = "CON_VDTOKEN" Then
+13:
+                            token = receipt.tokenno
+                            token = token + 1
+                            receipt.tokenno = token
+                        End If
+                    End If
+
+14:
+                    visitKeySQL = " select count(DON_TOKEN) tokenCnt from advbookblck where DO_CODE='" & visitdto.DoctorCode & "' and CS_CODE='" & receipt.sessioncode & "' "
+                    visitKeySQL += " and PTD_DATE=to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+                    visitKeySQL += " AND DON_TOKEN=" & receipt.tokenno & " and BK_SLNO<> "
+                    visitKeySQL += "" & visitdto.App_BkSlno & " and nvl(ADC_CANCEL,'N')='N' and LH_CODE='" & visitdto.HospitalCode & "'"
+                    cmd.CommandText = visitKeySQL
+                    Dim tokenCnt As Integer = cmd.ExecuteScalar
+                    If tokenCnt > 0 Then
+                        Throw New Exception("DuplicateToken", New Exception("DuplicateToken"))
+                    End If
+                    visitKeySQL = " SELECT  count(APN_FROMTOKEN) cnt "
+                    visitKeySQL += "  FROM AppBlock "
+                    visitKeySQL += "  where DO_CODE ='" & visitdto.DoctorCode & "' and APD_DATE between to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                    visitKeySQL += "  and to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  And APC_CANCELED = 'N'"
+                    visitKeySQL += "  and MH_CODE='" & visitdto.HospitalCode & "'  AND CS_CODE = '" & receipt.sessioncode & "' and "
+                    visitKeySQL += " " & receipt.tokenno & " >=  APN_FROMTOKEN and "
+                    visitKeySQL += " " & receipt.tokenno & " <= APN_TOTOKEN "
+                    cmd.CommandText = visitKeySQL
+                    tokenCnt = cmd.ExecuteScalar
+                    If tokenCnt > 0 Then
+                        Throw New Exception("BlockedToken", New Exception("BlockedToken"))
+                    End If
+                    With visitdto
+                        visitKeySQL = " INSERT INTO VISITDETL (MH_CODE, DO_CODE, CS_CODE, VSN_TOKEN, VS_NO, VSD_DATE, VSC_SLNO, PT_NO, VSC_FEES,  "
+                        visitKeySQL += "   VSC_ENT, RPC_CNT, VSC_PATIENT, DOC_CONTYPE, CN_CODE, US_CODE,  VSC_IND, VSN_ORDER,  "
+                        visitKeySQL += "   VSC_ADVBKFEE, VSC_ENTRY, VSC_FIRST, PRIORITY, RPC_CACR, VSC_INSCLAME, VSC_REFDOCTOR, VSC_REFDOCODE,  "
+                        visitKeySQL += "   VSC_REFHOSNAME, VSC_CONFEE_RENEWED, VSD_CONFEE_RENEWDT, VSC_STATUS, VSD_VISTFOLLOWUPDT, VSC_DRCOMMENTS,VSC_FOLLOWUP,VSD_EDDATE,BK_SLNO ,VSC_ROOMCODE, "
+                        visitKeySQL += "    VSD_CHARTOUTDATE,VSD_LASTFEEDT,VSC_OPDCODE,VSD_APPTIME,VSD_TOAPPTIME,VSC_REGRENFEES,VSC_REFREQDOCODE,VSC_REFREQHOCODE, VSC_CANCEL,VSC_ECCODE,"
+                        visitKeySQL += "VSC_ECCODE_START,CCC_SLNO,VSC_TAXREQ,vsc_teleconsult,VSN_SERIALNO,PTC_STANDBY,vsc_actslno,VSC_REFDOCNAME) "
+                        visitKeySQL += "    VALUES (  "
+                        visitKeySQL += "    '" & visitdto.HospitalCode & "',  " 'MH_CODE
+                        visitKeySQL += "    '" & visitdto.DoctorCode & "',  " 'DO_CODE
+                        visitKeySQL += "    '" & receipt.sessioncode & "',  " 'CS_CODE
+                        visitKeySQL += "    " & receipt.tokenno & ",  " 'VSN_TOKEN
+                        visitKeySQL += "    '" & visitdto.VisitNo & "',  " 'VS_NO
+                        visitKeySQL += "  to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                        visitKeySQL += "    '" & visitdto.VisitSlNo & "',  " 'VSC_SLNO
+                        visitKeySQL += "    '" & visitdto.PatientNo & "',  " 'PT_NO
+                        visitKeySQL += "    'Y',  " 'VSC_FEES
+                        visitKeySQL += "    'V',  " 'VSC_ENT
+                        visitKeySQL += "    '" & visitdto.Rpc_Cnt & "',  " ' RPC_CNT
+                        visitKeySQL += "    'N',  " ' VSC_PATIENT
+                        visitKeySQL += "    'N',  " ' DOC_CONTYPE
+                        visitKeySQL += "        '" & visitdto.cn_Code & "',  " 'CN_CODE
+                        visitKeySQL += "    '" & receipt.UserCode & "',  " ' US_CODE
+                        visitKeySQL += "    'N',  " ' VSC_IND
+                        visitKeySQL += "    '0',  " ' VSN_ORDER
+                        visitKeySQL += "    'N',  " ' VSC_ADVBKFEE
+                        visitKeySQL += "    'V',  " ' VSC_ENRY
+                        visitKeySQL += "    '" & VisitVSC_ERD & "',  " & "" 'VSC_FIRST
+                        visitKeySQL += "    'N',  " ' PRIORITY
+                        visitKeySQL += "     '" & visitdto.rpc_Cacr & "',  " ' RPC_CACR
+                        visitKeySQL += "    '', " ' VSC_INSCLAME
+                        visitKeySQL += "    '" & visitdto.DO_NAME & "'," 'VSC_REFDOCOTOR
+                        visitKeySQL += "    '" & visitdto.DO_CODE & "',"
+                        visitKeySQL += "    NULL, " ' VSC_REFHOSNAME
+                        visitKeySQL += "     '" & visitdto.vsc_confeeRenewd & "',  " ' VSC_CONFEE_RENEWED
+                        visitKeySQL += "    '',  " ' VSD_CONFEE_RENEWDT
+                        If dt.Rows.Count > 0 Then
+                            visitKeySQL += "'" & intRoominTime & "', " ' VSC_STATUS
+                        Else
+                            visitKeySQL += "NULL,  " ' VSC_STATUS
+                        End If
+                        If dt.Rows.Count > 0 Then
+                            If qDate <> Nothing Then
+                                visitKeySQL += "to_date('" & objdboperation.GetDateString(qDate, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
+                            Else
+                                visitKeySQL += "NULL,  " ' VSD_VISTFOLLOWUPDT
+                            End If
+                        Else
+                            visitKeySQL += "NULL,  " ' VSD_VISTFOLLOWUPDT
+                        End If
+                        If dt.Rows.Count > 0 Then
+                            visitKeySQL += "'" & qName & "', " ' VSC_DRCOMMENTS
+                        Else
+                            visitKeySQL += "NULL,  " ' VSC_DRCOMMENTS
+                        End If
+                        If dt.Rows.Count > 0 Then
+                            visitKeySQL += "'" & qFollowUp & "', " 'VSC_FOLLOWUP
+                        Else
+                            visitKeySQL += "NULL,  " 'VSC_FOLLOWUP
+                        End If
+                        visitKeySQL += "    sysdate , "
+                        visitKeySQL += IIf(.App_BkSlno = 0, "NULL", "'" & CStr(.App_BkSlno) & "'") & ","
+                        visitKeySQL += "     '" & If(.vsc_RoomCode.Trim.Length > 0, .vsc_RoomCode, receipt.roomcode) & "', "
+                        visitKeySQL += "       NULL, "
+                        visitKeySQL += "        to_date('" & objdboperation.GetDateString(Date.Now, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
+                        visitKeySQL += "     '" & .vsc_OpdCode & "', "
+                        If receipt.VSD_APPTIME <> Nothing Then
+                            visitKeySQL += "     to_date('" & receipt.VSD_APPTIME.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/YYYY hh12:mi:ss AM') ,"
+                        Else
+                            visitKeySQL += "NULL ,"
+                        End If
+                        If receipt.VSD_TOAPPTIME <> Nothing Then
+                            visitKeySQL += "     to_date('" & receipt.VSD_TOAPPTIME.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "' ,'dd/mm/YYYY hh12:mi:ss AM'),"
+                        Else
+                            visitKeySQL += "NULL, "
+                        End If
+                        visitKeySQL += " 'Y','" & .VSC_REFREQDOCODE & "','" & .VSC_REFREQHOCODE & "','" & .vsc_Cancel & "','" & .VSC_ECCODE & "','" & .VSC_ECCODE_START & "',"
+                        visitKeySQL += "NULL, "
+                        visitKeySQL += "'" & .VSC_TAXREQ & "','" & .telecons.Trim & "','" & .vsn_SerialNo & "','" & .ptc_StandBy & "','" & .vsc_ActSlNo & "','') "
+                        cmd.CommandText = visitKeySQL
+                        cmd.ExecuteNonQuery()
+                    End With
+
+15:
+                    With visitdto
+                        If .rpc_sLno <> "" Then
+                            visitKeySQL = "UPDATE RECEIPTMAST SET VSC_SLNO='" & VisitVSC_SLNOUNIQ & "' WHERE RPC_SLNO='" & .rpc_sLno & "'"
+                            cmd.CommandText = visitKeySQL
+                            cmd.ExecuteNonQuery()
+                        End If
+                    End With
+
+                    Dim auditTrail As String = ""
+                    auditTrail += " INSERT INTO APPLOG ( APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION,APC_AFTER,PT_NO,US_CODE, APC_REASON,    "
+                    auditTrail += "  CREATED_US_CODE, APC_MHCODE, apc_machine, apc_osuser, apc_modulefrom) "
+                    auditTrail += "VALUES (  "
+                    auditTrail += " 'OP',  "
+                    auditTrail += " to_date('" & objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
+                    auditTrail += " '',  "
+                    auditTrail += " to_date('" & objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
+                    auditTrail += " '',  "
+                    auditTrail += " '',  "
+                    auditTrail += " '',  "
+                    auditTrail += " 'Visit conversion from appointment list',  "
+                    auditTrail += " '" & visitdto.pt_No & "',"
+                    auditTrail += " '" & visitdto.UserCode & "',"
+                    auditTrail += " '',"
+                    auditTrail += " '" & visitdto.UserCode & "',"
+                    auditTrail += " '" & visitdto.HospitalCode & "',"
+                    auditTrail += " '" & visitdto.vsc_Machine & "',"
+                    auditTrail += " '" & visitdto.vsc_OsUser & "',"
+                    auditTrail += " 'OP' ) "
+                    cmd.CommandText = auditTrail
+                    cmd.ExecuteNonQuery()
+
+                    If Not visitdto.App_BkSlno = 0 Or Not visitdto.App_BkSlno.ToString = "" Then
+                        visitKeySQL = " update advbookblck set ADVBOOKBLCK.PTC_MARK ='Y'  "
+                        visitKeySQL += "where ADVBOOKBLCK.BK_SLNO ='" & visitdto.App_BkSlno & "' and ADVBOOKBLCK.LH_CODE='" & System.Web.HttpContext.Current.Session("HoCode") & "'"
+                        cmd.CommandText = visitKeySQL
+                        cmd.ExecuteNonQuery()
+                    End If
+16:
+                    oTransaction.Commit()
+
+                Catch ex As Exception
+                    oTransaction.Rollback()
+                    oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
+
+                    If ex.Message.Contains("VISITKEY_PK") Or ex.Message.Contains("CON_RPUNIKEY") Or ex.Message.Contains("PR_RPCSLNO") Or ex.Message.Contains("PK_INSSLNO") Or ex.Message.Contains("SYS_C00510215") _
+                        Or ex.Message.Contains("PR_VSNO") Or ex.Message.Contains("PR_VSRPCSLNO") Or ex.Message.Contains("CON_VSUNIQUE") _
+                        Or ex.Message.Contains("UK_VISITMAST") Or ex.Message.Contains("PR_PTNO") Or ex.Message.Contains("CON_PRVISITDETL") Or ex.Message.Contains("CON_VDTOKEN") Then '---Primary Key Violation
+
+                        If ex.Message.Contains("VISITKEY_PK") Then
+                            ErrorTyperr = "VISITKEY_PK"
+                        ElseIf ex.Message.Contains("CON_RPUNIKEY") Then
+                            ErrorTyperr = "CON_RPUNIKEY"
+                        ElseIf ex.Message.Contains("PR_RPCSLNO") Then
+                            ErrorTyperr = "PR_RPCSLNO"
+                        ElseIf ex.Message.Contains("PK_INSSLNO") Then
+                            ErrorTyperr = "PK_INSSLNO"
+                        ElseIf ex.Message.Contains("SYS_C00510215") Then
+                            ErrorTyperr = "SYS_C00510215"
+                        ElseIf ex.Message.Contains("PR_VSNO") Then
+                            ErrorTyperr = "PR_VSNO"
+                        ElseIf ex.Message.Contains("PR_VSRPCSLNO") Then
+                            ErrorTyperr = "PR_VSRPCSLNO"
+                        ElseIf ex.Message.Contains("CON_VSUNIQUE") Then
+                            ErrorTyperr = "CON_VSUNIQUE"
+                        ElseIf ex.Message.Contains("UK_VISITMAST") Then
+                            ErrorTyperr = "UK_VISITMAST"
+                        ElseIf ex.Message.Contains("PR_PTNO") Then
+                            ErrorTyperr = "PR_PTNO"
+                        ElseIf ex.Message.Contains("CON_PRVISITDETL") Then
+                            ErrorTyperr = "CON_PRVISITDETL"
+                        ElseIf ex.Message.Contains("CON_VDTOKEN") Then
+                            ErrorTyperr = "CON_VDTOKEN"
+                        End If
+17:
+                        IsError = True
+                        GoTo 1
+                    Else
+                        IsTransactionSuccess = False
+                        Return IsTransactionSuccess
+                    End If
+
+                End Try
+            Next
+            cn.Close()
+            IsTransactionSuccess = True
+            Return IsTransactionSuccess
+        Catch ex As Exception
+            If oTransaction IsNot Nothing Then
+                oTransaction.Rollback()
+            End If
+            oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
+
+            If ex.Message.Contains("VISITKEY_PK") Or ex.Message.Contains("CON_RPUNIKEY") Or ex.Message.Contains("PR_RPCSLNO") Or ex.Message.Contains("PK_INSSLNO") Or ex.Message.Contains("SYS_C00510215") _
+                Or ex.Message.Contains("PR_VSNO") Or ex.Message.Contains("PR_VSRPCSLNO") Or ex.Message.Contains("CON_VSUNIQUE") _
+                Or ex.Message.Contains("UK_VISITMAST") Or ex.Message.Contains("PR_PTNO") Or ex.Message.Contains("CON_PRVISITDETL") Or ex.Message.Contains("CON_VDTOKEN") Then '---Primary Key Violation
+
+                If ex.Message.Contains("VISITKEY_PK") Then
+                    ErrorTyperr = "VISITKEY_PK"
+                ElseIf ex.Message.Contains("CON_RPUNIKEY") Then
+                    ErrorTyperr = "CON_RPUNIKEY"
+                ElseIf ex.Message.Contains("PR_RPCSLNO") Then
+                    ErrorTyperr = "PR_RPCSLNO"
+                ElseIf ex.Message.Contains("PK_INSSLNO") Then
+                    ErrorTyperr = "PK_INSSLNO"
+                ElseIf ex.Message.Contains("SYS_C00510215") Then
+                    ErrorTyperr = "SYS_C00510215"
+                ElseIf ex.Message.Contains("PR_VSNO") Then
+                    ErrorTyperr = "PR_VSNO"
+                ElseIf ex.Message.Contains("PR_VSRPCSLNO") Then
+                    ErrorTyperr = "PR_VSRPCSLNO"
+                ElseIf ex.Message.Contains("CON_VSUNIQUE") Then
+                    ErrorTyperr = "CON_VSUNIQUE"
+                ElseIf ex.Message.Contains("UK_VISITMAST") Then
+                    ErrorTyperr = "UK_VISITMAST"
+                ElseIf ex.Message.Contains("PR_PTNO") Then
+                    ErrorTyperr = "PR_PTNO"
+                ElseIf ex.Message.Contains("CON_PRVISITDETL") Then
+                    ErrorTyperr = "CON_PRVISITDETL"
+                ElseIf ex.Message.Contains("CON_VDTOKEN") Then
+                    ErrorTyperr = "CON_VDTOKEN"
+                End If
+18:
+                IsError = True
+            Else
+                Throw New Exception("Failed to Save Visit", ex)
+
+            End If
+
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
+        End Try
+        Return IsTransactionSuccess
+    End Function
+
+End Class
