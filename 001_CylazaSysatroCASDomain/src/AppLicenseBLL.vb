@@ -6,7 +6,7 @@ Public Class AppLicenseBLL
 
     Public Function GetLicenseInfo(ByVal ServerUID As String) As AppLicenseDto
         Dim appLicenseDAL As New SqlDataLayer.AppLicenseDAL
-        Dim dt As New DataTable, GenFun As New Sysatro.Security.GenFunction
+        Dim dt As New DataTable, GenFun As New SqlDataLayer.ClassDbFunctions
         Dim pAppLicDTO As New AppLicenseDto, strData As String = ""
         Dim datValue() As String
         Try

@@ -13,18 +13,18 @@ Public Class BillingMediwareSessionLockBLL
     ''' Whatever the data layer returns, including an empty table, reaches the caller as is.
     ''' </summary>
     Public Function case1fetchdata(ByVal mhcode As String) As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.case1fetchdata(mhcode)
 
     End Function
     Public Function case5fetchdata(ByVal mhcode As String) As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.case5fetchdata(mhcode)
 
     End Function
 
     Public Function case6fetchdata(ByVal mhcode As String) As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.case6fetchdata(mhcode)
 
     End Function
@@ -33,7 +33,7 @@ Public Class BillingMediwareSessionLockBLL
     ''' at a call site still compiles.
     ''' </summary>
     Public Function KillSession(ByVal selectcase As String, ByVal trcslno As String, ByVal docode As String, ByVal orasid As String, ByVal oraserial As String, ByVal trcscrn As String) As Boolean
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.KillSession(selectcase, trcslno, docode, orasid, oraserial, trcscrn)
     End Function
     ''' <summary>
@@ -41,16 +41,16 @@ Public Class BillingMediwareSessionLockBLL
     ''' added on 27-DEC-2012
     ''' </summary>
     Public Function getVSesion() As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.getVSesion()
     End Function
     Public Function case12fetchdata(ByVal mhcode As String) As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.case12fetchdata(mhcode)
 
     End Function
     Public Function case13fetchdata(ByVal mhcode As String) As DataTable
-        Dim objBillingMediwareSessionLockDAL As New BillingMediwareSessionLockDAL
+        Dim objBillingMediwareSessionLockDAL As New BillingSysatroSessionLockDAL
         Return objBillingMediwareSessionLockDAL.case13fetchdata(mhcode)
 
     End Function

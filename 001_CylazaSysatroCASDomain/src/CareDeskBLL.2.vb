@@ -348,10 +348,10 @@ Partial Public Class CareDeskBLL
 
             Return sbHtml
         Catch ex As Exception
-            Dim objLogging As New Cylaza.Sysatro.Security.GenFunction
+            Dim objLogging As New AppSettings
             ' Only this fixed message is logged. The exception's message and stack trace are
             ' not recorded.
-            objLogging.AddToLogFile("AjaxReques: Failed to Load Nurse Assessment Clob Data", "", "")
+            objLogging.SaveTextToFile("AjaxReques: Failed to Load Nurse Assessment Clob Data")
         End Try
         ' This line is reached only after an exception, because the normal path returns at the
         ' end of the Try block.

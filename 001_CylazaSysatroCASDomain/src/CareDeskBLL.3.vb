@@ -44,7 +44,7 @@ Partial Public Class CareDeskBLL
         Dim sType As String
         Dim SectionCount As Integer
         Dim j As Integer
-        Dim goFunctions As GenFunction
+        Dim goFunctions As AppSettings
 
 
         Try
@@ -240,8 +240,8 @@ Partial Public Class CareDeskBLL
         Catch ex As Exception
             ' Only the method name, message and source are logged. Because sHTMLContent is never
             ' assigned on this path, the return value is Nothing.
-            goFunctions = New GenFunction
-            goFunctions.AddToLogFile("Method Name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + ex.Message + " Exception Source : " + ex.Source, "", "")
+            goFunctions = New AppSettings
+            goFunctions.SaveTextToFile("Method Name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + ex.Message + " Exception Source : " + ex.Source)
         End Try
         Return sHTMLContent
     End Function

@@ -480,13 +480,13 @@ Public Class DialysisBLL
     End Function
 
     Public Function SaveMedicineRequestForCommonPackage(ByVal IpMedReqMast As IPMedicineRequestDto, ByVal IpMedReqDetList As List(Of IPMedicineRequestDto)) As Boolean
-        Dim DialysisDal As New DialysisDAL
-        Return DialysisDal.SaveMedicineRequestForCommonPackage(IpMedReqMast, IpMedReqDetList)
+        Dim DialysisDal As New IPMedicineRequestDAL
+        Return DialysisDal.SaveMedicineRequestForCommonPackage(IpMedReqMast, IpMedReqDetList) <> "False"
     End Function
 
     Public Function SaveMedicineRequest(ByVal _IpMedReqMast As IPMedicineRequestDto, ByVal _IpMedReqDetList As List(Of IPMedicineRequestDto)) As Boolean
-        Dim ConsDal As New DialysisDAL
-        Return ConsDal.SaveMedicineRequest(_IpMedReqMast, _IpMedReqDetList)
+        Dim ConsDal As New IPMedicineRequestDAL
+        Return ConsDal.SaveMedicineRequestForCommonPackage(_IpMedReqMast, _IpMedReqDetList) <> "False"
     End Function
 
     Public Function GetMedReqMasterDetailsFromDialysis(ByVal Pt_NO As String, ByVal MH_CODE As String) As DataTable

@@ -18,7 +18,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
     ''' table and an empty Discription.
     ''' </summary>
     Public Function LoadHTMLForDynamicPagePrint(ByVal _EMRIPDynDto As EMRIPDynamicPageGenerationDto, Optional ByVal _dtPriorControls As DataTable = Nothing, Optional ByVal GetLastEntry As Boolean = True, Optional ByVal Discription As String = "") As String
-        Dim genFunction As New GenFunction
+        Dim genFunction As New AppSettings
         Try
             Dim stb As New StringBuilder
             Dim objectReturn As String
@@ -749,7 +749,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
             strDiscriptor = objectReturn
             Return strDiscriptor
         Catch ex As Exception
-            genFunction.AddToLogFile("LoadHTMLForDynamicPagePrint:" + ex.Message, "", "")
+            genFunction.SaveTextToFile("LoadHTMLForDynamicPagePrint:" + ex.Message)
             Dim strDiscriptor As String = ""
             Return strDiscriptor
         End Try

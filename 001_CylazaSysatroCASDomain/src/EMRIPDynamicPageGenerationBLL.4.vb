@@ -10,9 +10,9 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
 
 #Region "Read Converted Data Of All  IP Functioanlity"
     Public Function getCovertedDataIP(ByVal _sdata As String, ByVal _dtPatDetails As DataTable, ByVal _Cmodule As String, ByVal _AdmitDate As String, ByVal _Ipno As String, ByVal _DoCode As String, ByVal _Ptno As String, ByVal _VisitNo As String, ByVal _FromDate As String, ByVal _ToDate As String) As String
-        Dim objGenfunc As New GenFunction
+        Dim objGenfunc As New SqlDataLayer.ClassDbFunctions
         Dim _FrmDate As Date
-        Dim objGen As New GenFunction
+        Dim objGen As New SqlDataLayer.ClassDbFunctions
         Dim objEMRItemBLL As New EMRItemBLL
         Dim _dtSettings As New DataTable
 

@@ -10,7 +10,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
     ''' Output  :string
     ''' </summary>
     Public Function getCovertedData(ByVal _sdata As String, ByVal _dtPatDetails As DataTable, ByVal _Ptno As String, ByVal _VisitNo As String, ByVal _DoCode As String) As String
-        Dim objGenFun As New Cylaza.Sysatro.Security.GenFunction
+        Dim objGenFun As New ClassDbFunctions
         Dim obiDiag As New DiagnosisBLL
         Dim objOpConsultDto As New OpConsultDto
         Dim objOpConsult As New OpConsultBLL
@@ -32,7 +32,6 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
         Dim Dosage As Double = 0
         Try
             Dim VisitKey As Long
-            Dim _PtNo As String = _Ptno
             Dim strPatAge As String
             objOpConsultDto = objOpConsult.GetOpConsultation(_VisitNo, _PtNo, _DoCode, "N")
             VisitKey = objOpConsultDto.OpnKey

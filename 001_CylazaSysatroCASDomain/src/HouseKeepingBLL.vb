@@ -253,7 +253,7 @@ Public Class HouseKeepingBLL
     End Function
 
     Public Function GetHospitals() As DataTable
-        Dim _HKMasterDAL As New HouseKeepingDAL
+        Dim _HKMasterDAL As New TheaterDAL
         Return _HKMasterDAL.GetHospitals()
     End Function
 
@@ -285,7 +285,7 @@ Public Class HouseKeepingBLL
     End Function
     Public Function GetNursingStationHK(Optional ByVal _filter As String = "", Optional ByVal fromHK As String = "") As System.Data.DataTable
         Dim _CleaningReqDAL As New HouseKeepingDAL
-        Return _CleaningReqDAL.GetNursingStationHK(_filter, fromHK)
+        Return _CleaningReqDAL.GetNursingStationOnBed(_filter)
     End Function
 
     Public Function updateHoldRequest(ByVal _cleaningReqDTO As CleaningRequestDto) As Boolean

@@ -24,11 +24,13 @@ Public Class IPMedicineRequestBLL
     End Function
     ''' <summary>
     ''' The fourth DAL argument is always False on this path, and the two other save methods here
-    ''' fix it the same way. The DAL's string result is returned as is.
+    ''' fix it the same way. The DAL's string result is returned as is. The save is the DAL's
+    ''' SaveMedicineRequestForCommonPackage, which takes the hospital from the DTOs, so sHoCode is
+    ''' not used.
     ''' </summary>
     Public Function SaveMedicineRequest(ByVal _IpMedReqMast As IPMedicineRequestDto, ByVal _IpMedReqDetList As List(Of IPMedicineRequestDto), Optional ByVal EntryFrom As String = "", Optional ByVal sHoCode As String = "") As String
         Dim _IPMedReqdal As New IPMedicineRequestDAL
-        Return _IPMedReqdal.SaveMedicineRequest(_IpMedReqMast, _IpMedReqDetList, EntryFrom, False, sHoCode)
+        Return _IPMedReqdal.SaveMedicineRequestForCommonPackage(_IpMedReqMast, _IpMedReqDetList, EntryFrom, False)
     End Function
     Public Function GetMedReqMasterDetailsByPntNoandVscSlNo(ByVal PntNo As String, ByVal vsc_slNo As String, Optional ByVal EntryFrom As String = "") As DataTable
         Dim _IPMedReqdal As New IPMedicineRequestDAL

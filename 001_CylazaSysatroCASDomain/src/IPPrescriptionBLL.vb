@@ -111,14 +111,14 @@ Public Class IPPrescriptionBLL
     End Function
 
     ''' <summary>
-    ''' Takes the same arguments as Save but has no Mode, and goes to SavePrescriptionFromNS
-    ''' instead.
+    ''' Takes the same arguments as Save but has no Mode. The nurse station's save is the same
+    ''' DAL Save.
     ''' </summary>
     Public Function SaveFromNS(ByVal _prescrDto As IPPrescriptionDto, ByVal _ipConsultDto As IPConsultDto,
                                Optional ByVal PageFrom As String = "", Optional VonSlno As Long = 0,
                                Optional ByVal _IpverbalDto As IPVerbalOrderDto = Nothing) As Boolean
         Dim _OPPresdal As New IPPrescriptionDAL
-        Return _OPPresdal.SavePrescriptionFromNS(_prescrDto, _ipConsultDto, PageFrom, VonSlno, _IpverbalDto)
+        Return _OPPresdal.Save(_prescrDto, _ipConsultDto, PageFrom, VonSlno, _IpverbalDto)
     End Function
 
 

@@ -7,12 +7,12 @@ Public Class IPProcRequestBLL
 
 #Region "Insertion"
     ''' <summary>
-    ''' ServiceNo is ByRef and is handed on to the DAL. If the DAL's parameter is also ByRef, any
-    ''' number it assigns comes back to the caller. sCurstatus defaults to an empty string.
+    ''' The save is BloodBankDAL.SaveProcedureRequest, the inpatient procedure request save. It
+    ''' returns no number, so ServiceNo comes back unchanged; sCurstatus is not used.
     ''' </summary>
     Public Function SaveProcedureRequest(ByVal _patreqdto As ProcedureRequestDto, ByVal _ListProcedure As List(Of ProcedureRequestDto), Optional ByVal EntryFrom As String = "", Optional ByRef ServiceNo As String = "", Optional ByVal sCurstatus As String = "") As Boolean
-        Dim _OPProcReqdal As New IPProceRequestDAL
-        Return _OPProcReqdal.SaveProcedureRequest(_patreqdto, _ListProcedure, EntryFrom, ServiceNo, sCurstatus)
+        Dim _OPProcReqdal As New BloodBankDAL
+        Return _OPProcReqdal.SaveProcedureRequest(_patreqdto, _ListProcedure, EntryFrom)
     End Function
 #End Region
 

@@ -235,7 +235,7 @@ Public Class InPatDietBookingBLL
     Public Function ChangeDiet(ByVal _dietBookedDto As InPatDietBookingDto) As Boolean
 
         Dim dtDietToChange As New DataTable
-        Dim genFunction As New GenFunction
+        Dim genFunction As New ClassDbFunctions
         Dim dietDAL As New InPatDietBookingDAL
         Dim lstDietToStop As List(Of InPatDietBookingDto)
         Try

@@ -966,7 +966,7 @@ Public Class IndentBLL
 
     Public Function InsertConsumption(ConsumptionDto As ReagentConsumptionDto)
         Dim _Db As New IndentDAL
-        Return _Db.InsertConsumption(ConsumptionDto)
+        Return _Db.InsertReagentItemConsumption(ConsumptionDto)
     End Function
     Public Function DeleteConsumption(decSlno As String)
         Dim _Db As New IndentDAL

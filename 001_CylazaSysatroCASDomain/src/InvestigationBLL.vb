@@ -220,7 +220,7 @@ Public Class InvestigationBLL
 
     Public Function ChangeViewStatus(ByVal Billno As String, ByVal BillCount As String, ByVal MainCode As String, ByVal SubCode As String, ByVal DoCode As String) As Boolean
         Dim InvestigationDal As New InvestigationDAL
-        Return InvestigationDal.ChangeViewStatus(Billno, BillCount, MainCode, SubCode, DoCode)
+        Return InvestigationDal.SaveLabRemarks(Billno, BillCount, MainCode, SubCode, True, ViewedDoCode:=DoCode)
     End Function
 
     ''' <summary>

@@ -4,24 +4,24 @@
 ''' </summary>
 Public Class MediwareSessionLockBLL
     Public Function case4fetchdata(ByVal mhcode As String) As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.case4fetchdata(mhcode)
     End Function
 
     Public Function case1fetchdata(ByVal mhcode As String) As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.case1fetchdata(mhcode)
     End Function
     Public Function case2fetchdata(ByVal mhcode As String) As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.case2fetchdata(mhcode)
     End Function
     Public Function case3fetchdata(ByVal mhcode As String) As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.case3fetchdata(mhcode)
     End Function
     Public Function case5fetchdata(ByVal mhcode As String) As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.case5fetchdata(mhcode)
     End Function
     ''' <summary>
@@ -34,12 +34,12 @@ Public Class MediwareSessionLockBLL
                                 ByVal orasid As String,
                                 ByVal oraserial As String,
                                 ByVal docode As String, Optional ByVal websessionid As String = "") As Boolean
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.KillSession(selectcase, trcscrn, trcslno, orasid, oraserial, docode, websessionid)
 
     End Function
     Public Function getVSesion() As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.getVSesion()
     End Function
 
@@ -48,7 +48,7 @@ Public Class MediwareSessionLockBLL
     ''' parameters with the same defaults.
     ''' </summary>
     Public Function casedissummary(ByVal mhcode As String, Optional ByVal PatientID As String = "", Optional ByVal ipno As String = "") As DataTable
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.casedissummary(mhcode, PatientID, ipno)
     End Function
 
@@ -60,11 +60,11 @@ Public Class MediwareSessionLockBLL
                                 ByVal uscode As String,
                                 ByVal cvslno As String) As Boolean
 
-        Dim obj As New SqlDataLayer.MediwareSessionLockDAL
+        Dim obj As New SqlDataLayer.SysatroSessionLockDAL
         Return obj.DissummaryKillSession(ptno, ipno, uscode, cvslno)
     End Function
 
     Public Function CheckUserSession(ByVal mhcode As String, Optional ByVal PatientID As String = "", Optional ByVal ipno As String = "") As DataTable
-        Return (New SqlDataLayer.MediwareSessionLockDAL()).CheckUserSession(mhcode, PatientID, ipno)
+        Return (New SqlDataLayer.SysatroSessionLockDAL()).CheckUserSession(mhcode, PatientID, ipno)
     End Function
 End Class

@@ -12,7 +12,7 @@ Partial Public Class OnlinePaymentBLL
     Private Function ConfirmOnlineAppointment(ByVal _dt As DataTable, ByVal _pgInfo As PGInfo, ByVal _PaymentResponseInfo As PaymentResponseInfo) As Boolean
         Dim _Settings As New AppSettings
         Try
-            Dim _genfunction As New Cylaza.Sysatro.Security.GenFunction
+            Dim _genfunction As New ClassDbFunctions
             Dim objappdto As New AppointmentDto()
             Dim _PortalBL As New PortalUserBLL()
             Dim _PortalDAL As New OnlinePaymentDAL()

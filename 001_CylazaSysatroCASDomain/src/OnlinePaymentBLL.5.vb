@@ -25,7 +25,7 @@ Partial Public Class OnlinePaymentBLL         'Online payment Class
         Dim lerror As New AppSettings
         Dim IsSaveSuccess As Boolean
         Try
-            Dim gnFun As New Security.GenFunction
+            Dim gnFun As New ClassDbFunctions
             Dim PotalUserBL As New PortalUserBLL
             Dim mPortalGatewaysData As DataTable
             Dim Opi As New OnlinePaymentDAL

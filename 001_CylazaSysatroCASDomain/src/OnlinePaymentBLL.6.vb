@@ -29,7 +29,7 @@ Partial Public Class OnlinePaymentBLL
         ' Created outside the Try so the Catch block can use it to write the log.
         Dim AppSettings As New AppSettings
         Try
-            Dim obj As New GenFunction
+            Dim obj As New ClassDbFunctions
             Dim BL As New PortalUserBLL
 
             Dim DA As New OnlinePaymentDAL

@@ -73,7 +73,7 @@ Partial Public Class OpConsultBLL
                            Optional ByRef UserName As String = "") As String
         Dim oER As New PrescriptionBLL
         Dim sHtml As String = ""
-        Dim General As New GenFunction
+        Dim General As New ClassDbFunctions
         If nOpnKey > 0 Then
             Dim tblER As New DataTable
             tblER = oER.LoadERMedications(nOpnKey)
@@ -195,7 +195,7 @@ Partial Public Class OpConsultBLL
                            Optional ByRef UserName As String = "") As String
         Dim oER As New PrescriptionBLL
         Dim sHtml As String = ""
-        Dim General As New GenFunction
+        Dim General As New ClassDbFunctions
         If nOpnKey > 0 Then
             Dim tblER As New DataTable
             tblER = oER.LoadERInfusions(nOpnKey)

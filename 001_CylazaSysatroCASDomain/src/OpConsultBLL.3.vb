@@ -20,7 +20,7 @@ Partial Public Class OpConsultBLL
     ''' </summary>
     Public Function EMRVitalswithPanicDataColorIndication(dtRow As DataRow, Optional callFrom As String = "") As String
         ' This is created before the Try so the catch block can log with it.
-        Dim genFunction As New GenFunction
+        Dim genFunction As New AppSettings
         ' Each row is added with AppendLine, so rows are separated by line breaks in the
         ' result.
         Dim sbPrint As New StringBuilder  ''To made the code faster sbPrint set.
@@ -293,7 +293,7 @@ Partial Public Class OpConsultBLL
             ' Any exception, including one from a missing column, ends here. The caller then
             ' gets an empty string and cannot tell a failure from a row with no readings. The
             ' log entry takes the request URL from HttpContext.Current.
-            genFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, "", "")
+            genFunction.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl)
 
             Return ""
         End Try

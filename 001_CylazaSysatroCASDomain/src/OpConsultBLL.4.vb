@@ -18,7 +18,7 @@ Partial Public Class OpConsultBLL
     ''' step throws, so a caller never gets a partial row.
     ''' </summary>
     Private Function EMRIPVitalswithPanicDataColorIndication(ByVal dtRow As System.Data.DataRow, Optional callFrom As String = "") As String
-        Dim gen As New GenFunction
+        Dim gen As New AppSettings
         Dim objStrbldr As New System.Text.StringBuilder
 
         Try
@@ -263,7 +263,7 @@ Partial Public Class OpConsultBLL
             ' HttpContext.Current must be set here, because the log message reads the
             ' request's RawUrl; outside a request this line itself throws from inside the
             ' Catch.
-            gen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, "", "")
+            gen.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl)
             ' Anything already appended is discarded, so the result is all cells or nothing.
             Return ""
         End Try

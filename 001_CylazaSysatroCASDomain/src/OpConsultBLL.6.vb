@@ -355,8 +355,8 @@ Partial Public Class OpConsultBLL
 
             Return _strHtml
         Catch ex As Exception
-            Dim objGenFunction As New Security.GenFunction
-            objGenFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, "", "")
+            Dim objGenFunction As New AppSettings
+            objGenFunction.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl)
             Return _strHtml
         End Try
     End Function

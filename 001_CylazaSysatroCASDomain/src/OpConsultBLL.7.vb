@@ -15,15 +15,15 @@ Partial Public Class OpConsultBLL
         Dim objAntenatal As AntenatalBLL = New AntenatalBLL()
         Dim dt As DataTable
         Dim dtNotes As DataTable
-        Dim objGenFunc As New Security.GenFunction
+        Dim objGenFunc As New ClassDbFunctions
         dt = New DataTable
         Dim strBuilder As New System.Text.StringBuilder
-        Dim objGenFunction As New Security.GenFunction
+        Dim objGenFunction As New AppSettings
         dtNotes = New DataTable
         Dim strHideType As String = ""
         strBuilder.Append("")
         Try
-            dt = objAntenatal.LoadPrevPregnancyDetails(OPNKey, PatientNo, "SUMMARY", DateTime.MinValue, DateTime.MinValue)
+            dt = objAntenatal.LoadPrevPregnancyDetails(OPNKey, PatientNo, "SUMMARY")
             If Type <> Nothing Then
                 strHideType = Type
             End If
@@ -1567,7 +1567,7 @@ Partial Public Class OpConsultBLL
             strSummary = strBuilder.ToString()
             Return strSummary
         Catch ex As Exception
-            objGenFunc.AddToLogFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, "", "")
+            objGenFunction.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl)
 
             Return ""
         End Try

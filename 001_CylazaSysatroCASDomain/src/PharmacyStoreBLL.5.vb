@@ -351,11 +351,11 @@ Partial Public Class PharmacyStoreBLL
         ' It absorbs small rounding differences between the header and the item lines.
         Itemsum = 1D
         ' A return is rejected only when the header amount plus tax exceeds the sum of the line
-        ' POIssueng values by more than Itemsum. For example, 100 + 12 - 111.50 = 0.50 passes, but
+        ' Amount values by more than Itemsum. For example, 100 + 12 - 111.50 = 0.50 passes, but
         ' 100 + 12 - 110 = 2 throws. Lines that add up to more than the header are not rejected by
         ' this check. With no lines the sum is 0, so any header total above 1 throws. A Nothing
         ' detail list makes Sum throw ArgumentNullException before the data layer is reached.
-        If CDbl(PurchaseReturnDto.PrnAmount) + CDbl(PurchaseReturnDto.prnTax) - CDbl(PurchaseReturnDto.PurchaseRetDetl.Sum(Function(r) r.POIssueng)) > CDbl(Itemsum) Then
+        If CDbl(PurchaseReturnDto.PrnAmount) + CDbl(PurchaseReturnDto.prnTax) - CDbl(PurchaseReturnDto.PurchaseRetDetl.Sum(Function(r) r.Amount)) > CDbl(Itemsum) Then
             Throw New Exception("Mismatch between Total amount and itemwise amount")
 
         End If

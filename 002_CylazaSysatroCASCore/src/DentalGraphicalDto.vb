@@ -237,4 +237,13 @@ Public Class DentalGraphicalDto
             _PdnOrder = value
         End Set
     End Property
+    Private _ResultSlno As String
+    Public Property ResultSlno() As String
+        Get
+            Return _ResultSlno
+        End Get
+        Set(value As String)
+            _ResultSlno = value
+        End Set
+    End Property
 End Class

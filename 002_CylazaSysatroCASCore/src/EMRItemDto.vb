@@ -52,6 +52,12 @@ Public NotInheritable Class EMRItemDto
         Week = 3
         Month = 4
         Year = 5
+        ' The plural names the data and domain layers use for the same values.
+        Hours = Hour
+        Days = Day
+        Weeks = Week
+        Months = Month
+        Years = Year
     End Enum
 
     Public Property SerialNo() As String

@@ -292,6 +292,18 @@ Public Class GraphicalRadiologyDto
         End Get
     End Property
 
+    ''' <summary>
+    ''' The ordered quantity; the same value as pRN_QTY.
+    ''' </summary>
+    Public Property Quantity() As Double
+        Set(value As Double)
+            _pRN_QTY = value
+        End Set
+        Get
+            Return _pRN_QTY
+        End Get
+    End Property
+
     Public Property ProcedureName() As String
         Set(value As String)
             _ProcedureName = value

@@ -13,6 +13,24 @@ Public NotInheritable Class HospitalSettingsDto
         TimeBased = 0
         TokenBased = 1
 
+        ' The names the data and domain layers use for the same two modes. OPC_TOKEN_CHK 'T'
+        ' (the default) books by slot time and derives the session from the time; any other
+        ' value books by token within a session code.
+        Time = TimeBased
+        DisplayTime = TimeBased
+        Slot = TimeBased
+        Session = TimeBased
+        SlidingScale = TimeBased
+        Provision = TimeBased
+        TimeWiseAppointment = TimeBased
+        Token = TokenBased
+        DisplaySlot = TokenBased
+        General = TokenBased
+        DoctorTokenAllocation = TokenBased
+        WithoutAppointmentSchedule = TokenBased
+        NoRestriction = TokenBased
+        ModeTwo = TokenBased
+
     End Enum
     Public Property HospitalCode As String = ""
     Public Property FtpImagePath As String = ""

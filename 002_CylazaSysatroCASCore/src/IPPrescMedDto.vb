@@ -716,6 +716,12 @@ Public NotInheritable Class IPPrescMedDto
             _VonSlno = Value
         End Set
     End Property
+    ''' <summary>
+    ''' Real Booleans like Billed: whether this medicine goes to the pharmacy as a request, and
+    ''' whether a pharmacy request for it already exists.
+    ''' </summary>
+    Public Property RequestToPharmacy As Boolean
+    Public Property IsPharMedExists As Boolean
 End Class
 
 ''' <summary>

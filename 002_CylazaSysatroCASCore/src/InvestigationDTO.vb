@@ -569,5 +569,12 @@ Public NotInheritable Class InvestigationDto
         TreatmentProcedure = 4
         All = 0
         Template = 7
+        ' Names the data and domain layers use for the same values; None ([Nothing]) is no type.
+        Lab = Laboratory
+        Radio = Radiology
+        Procedure = InvestigativeProcedure
+        Treatment = TreatmentProcedure
+        None = -1
+        [Nothing] = None
     End Enum
 End Class

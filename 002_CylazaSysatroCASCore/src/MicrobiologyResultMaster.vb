@@ -27,10 +27,20 @@ Public Class MicrobiologyResultMaster
 
     Private _LabTechnician As String
     ''' <summary>
-    ''' The value is kept in _LabTechnician. This property is the only member that reads or writes
-    ''' that field.
+    ''' The value is kept in _LabTechnician, shared with LabTechnician.
     ''' </summary>
     Public Property EntryDone As String
+        Get
+            Return _LabTechnician
+        End Get
+        Set(value As String)
+            _LabTechnician = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The lab technician code (MRC_DONE); the same value as EntryDone.
+    ''' </summary>
+    Public Property LabTechnician As String
         Get
             Return _LabTechnician
         End Get
@@ -43,9 +53,20 @@ Public Class MicrobiologyResultMaster
 
     Private _OutLet As String
     ''' <summary>
-    ''' Stored in _OutLet, which no other member touches.
+    ''' Stored in _OutLet, shared with OutLet.
     ''' </summary>
     Public Property OuCode As String
+        Get
+            Return _OutLet
+        End Get
+        Set(value As String)
+            _OutLet = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The outlet code; the same value as OuCode.
+    ''' </summary>
+    Public Property OutLet As String
         Get
             Return _OutLet
         End Get
@@ -56,10 +77,9 @@ Public Class MicrobiologyResultMaster
 
     Private _BillBookNo As String
     ''' <summary>
-    ''' Private, so only code inside this class can get or set it. It is stored in _BillBookNo, not
-    ''' _BillNo.
+    ''' The bill serial (BMC_SLNO), stored in _BillBookNo.
     ''' </summary>
-    Private Property BillNo As String
+    Public Property BillBookNo As String
         Get
             Return _BillBookNo
         End Get
@@ -78,9 +98,31 @@ Public Class MicrobiologyResultMaster
             _TestGroup = value
         End Set
     End Property
+    ''' <summary>
+    ''' The test group (PD_CODE); the same value as PdCode.
+    ''' </summary>
+    Public Property TestGroup As String
+        Get
+            Return _TestGroup
+        End Get
+        Set(value As String)
+            _TestGroup = value
+        End Set
+    End Property
 
     Private _TestName As String
     Public Property PdSubCode As String
+        Get
+            Return _TestName
+        End Get
+        Set(value As String)
+            _TestName = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The test (TSC_PDCODESUB); the same value as PdSubCode.
+    ''' </summary>
+    Public Property TestName As String
         Get
             Return _TestName
         End Get
@@ -98,10 +140,20 @@ Public Class MicrobiologyResultMaster
 
     Private _BillNo As String
     ''' <summary>
-    ''' Stored in _BillNo, which belongs to this property rather than to BillNo despite the field's
-    ''' name.
+    ''' Stored in _BillNo, shared with BillNo.
     ''' </summary>
     Public Property BmcCnt As String
+        Get
+            Return _BillNo
+        End Get
+        Set(value As String)
+            _BillNo = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' The bill count (BMC_CNT); the same value as BmcCnt.
+    ''' </summary>
+    Public Property BillNo As String
         Get
             Return _BillNo
         End Get

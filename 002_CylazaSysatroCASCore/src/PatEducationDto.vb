@@ -11,6 +11,9 @@ Public NotInheritable Class PatEducationDto
         MyDepartment = 2
         CurrentClinic = 3
         [public] = 4
+        ' The short names the data layer uses for the same values.
+        MyDept = MyDepartment
+        CurClinic = CurrentClinic
     End Enum
 
 

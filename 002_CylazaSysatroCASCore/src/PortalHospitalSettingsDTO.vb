@@ -35,4 +35,16 @@ Public Class PortalHospitalSettingsDTO
             _DefaultSetting = Value
         End Set
     End Property
+
+    ''' <summary>
+    ''' "Y" marks the default hospital; the same value as DefaultSetting.
+    ''' </summary>
+    Public Property DefaultHospital() As String
+        Get
+            Return _DefaultSetting
+        End Get
+        Set(Value As String)
+            _DefaultSetting = Value
+        End Set
+    End Property
 End Class

@@ -39,5 +39,23 @@ Public NotInheritable Class SampleCollectionDto
     ''' Starts as "N", so a new instance reads "N" rather than an empty string.
     ''' </summary>
     Public Property SampCollRequired As String = "N"
+    Public Property DisCode As String = ""
+    Public Property OUCode As String = ""
+    Public Property PdGrpCode As String = ""
+    Public Property PdCode As String = ""
+    Public Property SampleType As String = ""
+    Public Property OutSideTestDestinationOutlet As String = ""
+    Public Property billLabOutLet As String = ""
+    ''' <summary>
+    ''' The original outlet; the same value as OriginalOuCode, so it starts as Nothing.
+    ''' </summary>
+    Public Property OriginalOutLet As String
+        Get
+            Return OriginalOuCode
+        End Get
+        Set(value As String)
+            OriginalOuCode = value
+        End Set
+    End Property
 
 End Class

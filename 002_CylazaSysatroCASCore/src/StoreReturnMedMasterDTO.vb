@@ -206,12 +206,12 @@ Public NotInheritable Class StoreReturnMedMasterDTO
     ''' <summary>
     ''' None of the three lists is created here; each stays Nothing until assigned.
     ''' </summary>
-    Private _StoreRetDetl As List(Of StoreReturnDetlDTO)
-    Public Property StoreRetDetl() As List(Of StoreReturnDetlDTO)
+    Private _StoreRetDetl As List(Of StoreReturnDetMEDDTO)
+    Public Property StoreRetDetl() As List(Of StoreReturnDetMEDDTO)
         Get
             Return _StoreRetDetl
         End Get
-        Set(ByVal value As List(Of StoreReturnDetlDTO))
+        Set(ByVal value As List(Of StoreReturnDetMEDDTO))
             _StoreRetDetl = value
         End Set
     End Property

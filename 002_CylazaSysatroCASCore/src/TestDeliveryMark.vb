@@ -214,6 +214,26 @@ Public Class TestDeliveryMark
             _UsCode = value
         End Set
     End Property
+
+    Private _smc_slno As String
+    Property smc_slno() As String
+        Get
+            Return _smc_slno
+        End Get
+        Set(ByVal value As String)
+            _smc_slno = value
+        End Set
+    End Property
+
+    Private _serialNo As String
+    Property serialNo() As String
+        Get
+            Return _serialNo
+        End Get
+        Set(ByVal value As String)
+            _serialNo = value
+        End Set
+    End Property
 End Class
 
 ''' <summary>

@@ -317,7 +317,7 @@ Public Class AccidentRegWoundCertificateDAL
             If isDataExist Then
                 strSQL = "UPDATE " & sClinicalUser & " ACCIDENTREG SET  "
                 With _AccRegDto
-                    strSQL = strSQL & "AR_DATE=to_date('" & .DTExam.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                    strSQL = strSQL & "AR_DATE=to_date('" & .DTExam.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                     strSQL = strSQL & "AR_WCNO=?,"
                     cmd.Parameters.AddWithValue("?", Trim(.WCNo))
                     strSQL = strSQL & "ACC_MHCODE='" & System.Web.HttpContext.Current.Session.Item("hoCode") & "',"
@@ -353,16 +353,16 @@ Public Class AccidentRegWoundCertificateDAL
                     strSQL = strSQL & "US_CODE='" & System.Web.HttpContext.Current.Session.Item("UserCode") & "',"
                     If .OPIP = "IP" Then
                         If .AdmDate <> Nothing Then
-                            strSQL = strSQL & "Adm_Date = to_date('" & .AdmDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
+                            strSQL = strSQL & "Adm_Date = to_date('" & .AdmDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
                         End If
                         If .DisDate <> Nothing Then
-                            strSQL = strSQL & "Dis_Date = to_date('" & .DisDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
+                            strSQL = strSQL & "Dis_Date = to_date('" & .DisDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
                         End If
                     End If
                     strSQL = strSQL & "AR_STATION='" & Replace(Trim(.station), "'", "''") & "',"
                     strSQL = strSQL & "AR_EDDATE=sysdate,"
                     strSQL = strSQL & "AR_PAGENO=" & Val(.Sheets) & ","
-                    strSQL = strSQL & "IssueDate=to_date('" & .DOI.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
+                    strSQL = strSQL & "IssueDate=to_date('" & .DOI.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
                     strSQL = strSQL & "PAT_TYPE="
                     If .OPIP = "OP" Then
                         strSQL = strSQL & "'O',"
@@ -372,8 +372,8 @@ Public Class AccidentRegWoundCertificateDAL
                     strSQL = strSQL & "ARC_POLICEINFORMED="
                     If .police = True Then
                         strSQL = strSQL & "'Y',"
-                        strSQL = strSQL & "ARD_INFORMEDDATE=to_date('" & .InfoDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), "
-                        strSQL = strSQL & "ARC_INFORMEDTIME='" & .InfoDate.ToString("hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "',"
+                        strSQL = strSQL & "ARD_INFORMEDDATE=to_date('" & .InfoDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), "
+                        strSQL = strSQL & "ARC_INFORMEDTIME='" & .InfoDate.ToString("hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "',"
                     Else
                         strSQL = strSQL & "'N',"
                         strSQL = strSQL & "ARD_INFORMEDDATE='',"
@@ -404,7 +404,7 @@ Public Class AccidentRegWoundCertificateDAL
                 With _AccRegDto
                     strSQL = strSQL & "" & Slno & ",'" & Replace(Trim(.PtNo), "'", "''") & "','" & Replace(Trim(.VscIpNo), "'", "''") & "','" & Replace(Trim(.DoCode), "'", "''") & "',"
                     If .AdmDate <> Nothing Then
-                        strSQL = strSQL & "to_date('" & .AdmDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
+                        strSQL = strSQL & "to_date('" & .AdmDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
 
                     Else
 
@@ -412,11 +412,11 @@ Public Class AccidentRegWoundCertificateDAL
 
                     End If
                     If .DisDate <> Nothing Then
-                        strSQL = strSQL & "to_date('" & .DisDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
+                        strSQL = strSQL & "to_date('" & .DisDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') ,"
                     Else
                         strSQL = strSQL & "null,"
                     End If
-                    strSQL = strSQL & "to_date('" & .DTExam.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                    strSQL = strSQL & "to_date('" & .DTExam.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                     strSQL = strSQL & "?,'" & Replace(Trim(.Idf1), "'", "''") & "','" & Replace(Trim(.Idf2), "'", "''") & "',"
                     cmd.Parameters.AddWithValue("?", Trim(.WCNo))
                     strSQL = strSQL & "'" & Replace(Trim(.WhomBRT), "'", "''") & "',"
@@ -448,12 +448,12 @@ Public Class AccidentRegWoundCertificateDAL
                         strSQL = strSQL & "'I'"
                     End If
 
-                    strSQL = strSQL & ",to_date('" & .DOI.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),'" & System.Web.HttpContext.Current.Session.Item("hoCode") & "',"
+                    strSQL = strSQL & ",to_date('" & .DOI.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),'" & System.Web.HttpContext.Current.Session.Item("hoCode") & "',"
 
                     If .police = True Then
                         strSQL = strSQL & "'Y',"
-                        strSQL = strSQL & "to_date('" & .InfoDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), "
-                        strSQL = strSQL & "'" & .InfoDate.ToString("hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "', "
+                        strSQL = strSQL & "to_date('" & .InfoDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), "
+                        strSQL = strSQL & "'" & .InfoDate.ToString("hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', "
                     Else
                         strSQL = strSQL & "'N',"
                         strSQL = strSQL & "'',"
@@ -541,7 +541,7 @@ Public Class AccidentRegWoundCertificateDAL
                 strSQL = " UPDATE " & sClinicalUser & "ACCIDENTREG "
                 strSQL = strSQL & "   SET PI_REFNO = " & Val(.PIrefno) & ", "
                 strSQL = strSQL & "       PI_To = '" & Trim(Replace(.PIto, "'", "''")) & "', "
-                strSQL = strSQL & "       PI_DATE=to_date('" & .PIdate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                strSQL = strSQL & "       PI_DATE=to_date('" & .PIdate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                 strSQL = strSQL & "       PI_OPTION = '" & Replace(.PIoption, "'", "''") & "', "
                 strSQL = strSQL & "       PI_DATA1 = '" & Replace(.PIdata1, "'", "''") & "', "
                 strSQL = strSQL & "       PI_DATA2 = '" & Replace(.PIdata2, "'", "''") & "', "

@@ -267,7 +267,7 @@ etx:
             cnSQL.Dispose()
         End Try
     End Function
-    Public Function GetSavedAminities(ByVal BkSlno As String, ByVal MhCode) As DataTable
+    Public Function GetSavedAminities(ByVal BkSlno As String, ByVal MhCode As String) As DataTable
         Dim GenSettings As New AppSettings
         Dim cnSQL As New OleDbConnection
         Dim cmdSQL As New OleDbCommand

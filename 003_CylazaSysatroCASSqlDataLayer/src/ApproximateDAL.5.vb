@@ -10,7 +10,7 @@ Partial Public Class ApproximateDAL
     ''' empty table when nothing matches, and Nothing after logging on any error, including a
     ''' Nothing ipno, which fails at Trim.
     ''' </summary>
-    Public Function GetInpatientPatOtherSurgeryDetails(ByVal ipno As String, ByVal MhCode) As DataTable
+    Public Function GetInpatientPatOtherSurgeryDetails(ByVal ipno As String, ByVal MhCode As String) As DataTable
         Dim obj_AppSettings As New AppSettings
         Dim lsSQLQuery As String = ""
         Dim objOleDbConnection As New OleDbConnection()
@@ -56,7 +56,7 @@ Partial Public Class ApproximateDAL
             objOleDbConnection.Dispose()
         End Try
     End Function
-    Public Function GetInpatientPatSurgeryDetails(ByVal ipno As String, ByVal MhCode) As DataTable
+    Public Function GetInpatientPatSurgeryDetails(ByVal ipno As String, ByVal MhCode As String) As DataTable
         Dim obj_AppSettings As New AppSettings
         Dim lsSQLQuery As String = ""
         Dim objOleDbConnection As New OleDbConnection()
@@ -96,7 +96,7 @@ Partial Public Class ApproximateDAL
             objOleDbConnection.Dispose()
         End Try
     End Function
-    Public Function GetInpatientRoomRentDetails(ByVal ipno As String, ByVal MhCode) As DataTable
+    Public Function GetInpatientRoomRentDetails(ByVal ipno As String, ByVal MhCode As String) As DataTable
         Dim obj_AppSettings As New AppSettings
         Dim lsSQLQuery As String = ""
         Dim objOleDbConnection As New OleDbConnection()
@@ -135,7 +135,7 @@ Partial Public Class ApproximateDAL
             objOleDbConnection.Dispose()
         End Try
     End Function
-    Public Function GetInpatientRMalltDetails(ByVal ipno As String, ByVal MhCode) As DataTable
+    Public Function GetInpatientRMalltDetails(ByVal ipno As String, ByVal MhCode As String) As DataTable
         Dim obj_AppSettings As New AppSettings
         Dim lsSQLQuery As String = ""
         Dim objOleDbConnection As New OleDbConnection()

@@ -4,7 +4,7 @@ Imports System.Reflection.MethodBase
 
 Imports System.Web
 
-Partial Public Class ApproximateDAL : Inherits Approximate
+Partial Public Class ApproximateDAL
 
 #Region "Get Main Surgery Details for Approximate Bill"
     ''' <summary>
@@ -12,7 +12,7 @@ Partial Public Class ApproximateDAL : Inherits Approximate
     ''' description. Returns Nothing on any error, unlike an empty table, which only means no
     ''' surgeries.
     ''' </summary>
-    Public Overrides Function GetMainSurgeryDetails(ByVal ipno As String, ByVal mhcode As String, ByVal fromdate As Date, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
+    Public Function GetMainSurgeryDetails(ByVal ipno As String, ByVal mhcode As String, ByVal fromdate As Date, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
         Dim obj As AppSettings = New AppSettings
         Dim Cn As OleDbConnection = New OleDbConnection
         Dim Cm As OleDbCommand = New OleDbCommand
@@ -165,7 +165,7 @@ Partial Public Class ApproximateDAL : Inherits Approximate
     ''' Returns the procedure-category lines of one surgery serial number. Both date bounds are
     ''' optional here, and an omitted bound means no limit on that side.
     ''' </summary>
-    Public Overrides Function GetSurgeryProcedureDetails(ByVal ipno As String, ByVal mhcode As String, ByVal srslno As String, Optional ByVal fromdate As Date = Nothing, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
+    Public Function GetSurgeryProcedureDetails(ByVal ipno As String, ByVal mhcode As String, ByVal srslno As String, Optional ByVal fromdate As Date = Nothing, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
         Dim obj As AppSettings = New AppSettings
         Dim Cn As OleDbConnection = New OleDbConnection
         Dim Cm As OleDbCommand = New OleDbCommand
@@ -222,7 +222,7 @@ Partial Public Class ApproximateDAL : Inherits Approximate
     ''' <summary>
     ''' Returns the other-item lines of one surgery serial number, summed per item code.
     ''' </summary>
-    Public Overrides Function GetOtherSurgery(ByVal ipno As String, ByVal mhcode As String, ByVal srslno As String, Optional ByVal fromdate As Date = Nothing, Optional ByVal Approxfromdate As Date = Nothing) As System.Data.DataTable
+    Public Function GetOtherSurgery(ByVal ipno As String, ByVal mhcode As String, ByVal srslno As String, Optional ByVal fromdate As Date = Nothing, Optional ByVal Approxfromdate As Date = Nothing) As System.Data.DataTable
         Dim obj As AppSettings = New AppSettings
         Dim Cn As OleDbConnection = New OleDbConnection
         Dim Cm As OleDbCommand = New OleDbCommand
@@ -272,7 +272,7 @@ Partial Public Class ApproximateDAL : Inherits Approximate
     ''' Returns the doctor visit lines for the IP number and window, oldest first. Visits whose
     ''' doctor is not active ('Y') or whose visit type has no VISITYPE row are left out.
     ''' </summary>
-    Public Overrides Function GetIPVisitDetails(ByVal ipno As String, ByVal mhcode As String, ByVal fromdate As Date, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
+    Public Function GetIPVisitDetails(ByVal ipno As String, ByVal mhcode As String, ByVal fromdate As Date, Optional ByVal ApproxStartDate As Date = Nothing) As System.Data.DataTable
         Dim obj As AppSettings = New AppSettings
         Dim Cn As OleDbConnection = New OleDbConnection
         Dim Cm As OleDbCommand = New OleDbCommand
@@ -353,7 +353,7 @@ Partial Public Class ApproximateDAL : Inherits Approximate
     ''' Returns the room rent from Fn_Getroomrentamount as text with decimalCount decimals. It
     ''' returns Nothing on error.
     ''' </summary>
-    Public Overrides Function GetPatientRommRentAmount(ByVal rmslno As String, ByVal occcupby As String, ByVal ipno As String, ByVal mhcode As String, Optional ByVal decimalCount As Integer = 2, Optional ByVal dStartDate As Date = Nothing, Optional ByVal dEndDate As Date = Nothing) As String
+    Public Function GetPatientRommRentAmount(ByVal rmslno As String, ByVal occcupby As String, ByVal ipno As String, ByVal mhcode As String, Optional ByVal decimalCount As Integer = 2, Optional ByVal dStartDate As Date = Nothing, Optional ByVal dEndDate As Date = Nothing) As String
         Dim Amt As String
         Dim obj As AppSettings = New AppSettings
         Dim Cn As OleDbConnection = New OleDbConnection

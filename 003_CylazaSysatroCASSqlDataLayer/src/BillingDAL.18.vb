@@ -86,9 +86,9 @@ Partial Public Class BillingDAL
             Conn.ConnectionString = objAppSettings.GetConnectionString
             Conn.Open()
             sqlCommand.Connection = Conn
-            ' AddInListParameters adds its parameters as it builds the marker list, so it must run
+            ' AddCommaListParameters adds its parameters as it builds the marker list, so it must run
             ' before mhcode and oucode are added. Otherwise the values bind to the wrong markers.
-            tmpStr = " SELECT  BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddInListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
+            tmpStr = " SELECT  BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddCommaListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
             sqlCommand.CommandText = tmpStr
             sqlCommand.Parameters.AddWithValue("?", mhcode & "")
             sqlCommand.Parameters.AddWithValue("?", oucode & "")
@@ -114,7 +114,7 @@ Partial Public Class BillingDAL
     ''' returns "?,?". Nothing or "" yields one empty parameter, which matches no row. Duplicate
     ''' items only repeat a value inside IN.
     ''' </summary>
-    Private Shared Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
+    Private Shared Function AddCommaListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
         Dim marks As String = ""
         For Each item As String In (values & "").Split(","c)
             cmd.Parameters.AddWithValue("?", item.Trim().Trim("'"c).Trim())
@@ -136,7 +136,7 @@ Partial Public Class BillingDAL
             Conn.Open()
             sqlCommand.Connection = Conn
             ' A NULL BMC_CANCEL is reported as 'N', so callers see only 'N' or the stored flag.
-            tmpStr = " SELECT nvl(BMC_CANCEL,'N')BMC_CANCEL , BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddInListParameters(sqlCommand, bmcslno) & ") and  MH_CODE = ? and  OU_CODE = ?  "
+            tmpStr = " SELECT nvl(BMC_CANCEL,'N')BMC_CANCEL , BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddCommaListParameters(sqlCommand, bmcslno) & ") and  MH_CODE = ? and  OU_CODE = ?  "
             sqlCommand.CommandText = tmpStr
             sqlCommand.Parameters.AddWithValue("?", mhcode & "")
             sqlCommand.Parameters.AddWithValue("?", oucode & "")
@@ -184,9 +184,9 @@ Partial Public Class BillingDAL
                 sqlCommand.Parameters.AddWithValue("?", bmcslno & "")
                 sqlCommand.Parameters.AddWithValue("?", mhcode & "")
             Else
-                ' The in-list markers come first, so AddInListParameters must run before mhcode
+                ' The in-list markers come first, so AddCommaListParameters must run before mhcode
                 ' and oucode are added.
-                tmpStr = " SELECT  BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddInListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
+                tmpStr = " SELECT  BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddCommaListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
                 sqlCommand.CommandText = tmpStr
                 sqlCommand.Parameters.AddWithValue("?", mhcode & "")
                 sqlCommand.Parameters.AddWithValue("?", oucode & "")
@@ -219,7 +219,7 @@ Partial Public Class BillingDAL
             Conn.ConnectionString = objAppSettings.GetConnectionString
             Conn.Open()
             sqlCommand.Connection = Conn
-            tmpStr = " SELECT nvl(BMC_CANCEL,'N')BMC_CANCEL , BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddInListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
+            tmpStr = " SELECT nvl(BMC_CANCEL,'N')BMC_CANCEL , BMN_OUTCOLL ,BMN_NETAMT FROM billmast WHERE BMC_SLNO in (" & AddCommaListParameters(sqlCommand, bmcslno) & ")  and  MH_CODE = ? and  OU_CODE = ?  "
             sqlCommand.CommandText = tmpStr
             sqlCommand.Parameters.AddWithValue("?", mhcode & "")
             sqlCommand.Parameters.AddWithValue("?", oucode & "")
@@ -353,7 +353,7 @@ Partial Public Class BillingDAL
     End Function
     ''' <summary>
     ''' Rows are bill items for one or more bill serial numbers; the list is parsed by
-    ''' AddInListParameters. There is no hospital (MH_CODE) filter; only the outlet narrows the
+    ''' AddCommaListParameters. There is no hospital (MH_CODE) filter; only the outlet narrows the
     ''' result.
     ''' </summary>
     Public Function GetBillItem(ByVal bmcslno As String, ByVal oucode As String) As DataTable
@@ -406,7 +406,7 @@ Partial Public Class BillingDAL
             tmpStr += "and  billdetl.bmc_slno=billmast.bmc_slno  "
             ' The in-list markers precede the ou_code marker, so oucode must be added after this
             ' call.
-            tmpStr = tmpStr & "and billdetl.bmc_slno in (" & AddInListParameters(sqlCommand, bmcslno) & ") "
+            tmpStr = tmpStr & "and billdetl.bmc_slno in (" & AddCommaListParameters(sqlCommand, bmcslno) & ") "
             tmpStr = tmpStr & "and billdetl.ou_code=?   "
 
             sqlCommand.CommandText = tmpStr

@@ -8,7 +8,6 @@ Partial Public Class BillingDAL
     Public Function GetPkCode(ByVal bmcslno As String) As DataTable
         Dim dataSetReference As DataSet
         Dim dt As Data.DataTable
-        Dim dataReader As OleDbDataReader
         Dim strSql As String
         Dim cmd As OleDbCommand
         Dim cn As OleDbConnection
@@ -79,7 +78,6 @@ Partial Public Class BillingDAL
     Public Function GetProcedureDeposit(ByVal pdcode As String) As DataTable
         Dim dataSetReference As DataSet
         Dim dt As Data.DataTable
-        Dim dataReader As OleDbDataReader
         Dim strSql As String
         Dim cmd As OleDbCommand
         Dim cn As OleDbConnection
@@ -264,7 +262,6 @@ Partial Public Class BillingDAL
             cn.ConnectionString = appSettingObject.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            Dim dataReader As OleDbDataReader
             Dim dt As New DataTable
 
             sQuery += " SELECT NVL(SUM(RPN_RTPTPAYABLE),0) PATIENTREFUNDABLEAMT,NVL(SUM(BMN_RTCREDIT),0) CREDITREFUNDABLEAMT,  "
@@ -295,7 +292,6 @@ Partial Public Class BillingDAL
             cn.ConnectionString = appSettingObject.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            Dim dataReader As OleDbDataReader
             Dim dt As New DataTable
 
             sQuery = "   select BMN_NETAMT,BDN_REFUNDAMT, "
@@ -342,7 +338,6 @@ Partial Public Class BillingDAL
             cn.ConnectionString = appSettingObject.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            Dim dataReader As OleDbDataReader
             Dim dt As New DataTable
 
             sQuery = " select sum(RFN_REQQTY) RFN_REQQTY,SUM(RFN_REQQTY * RFN_RATE) RFN_RATE,Min(Rrc_Refmode) Rrc_Refmode   "
@@ -384,7 +379,6 @@ Partial Public Class BillingDAL
             cn.ConnectionString = appSettingObject.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            Dim dataReader As OleDbDataReader
             Dim dt As New DataTable
 
             sQuery = " select sum(RFN_REQQTY) RFN_REQQTY,SUM(RFN_REQQTY * RFN_RATE) RFN_RATE,Nvl(Rrc_Refmode,'C') Rrc_Refmode  "
@@ -419,7 +413,6 @@ Partial Public Class BillingDAL
     Public Function GetOutletNameAndCode(ByVal mhCode As String, ByVal sString As String) As DataTable
         Dim dt As New DataTable
         Dim dbFunctionObject As New ClassDbFunctions
-        Dim dataReader As OleDbDataReader
         Dim sQuery As String = ""
         Dim appSettingObject As New AppSettings
         Dim cmd As OleDbCommand

@@ -354,7 +354,7 @@ Partial Public Class BillingDAL
 
             Dim strCenter As String
             ' A missing "Multi" setting behaves as "N".
-            strCenter = Configuration.ConfigurationManager.AppSettings("Multi")
+            strCenter = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(strCenter) Then
                 strCenter = "N"
 

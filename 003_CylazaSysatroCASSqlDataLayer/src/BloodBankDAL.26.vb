@@ -19,7 +19,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -69,7 +68,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -111,7 +109,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -184,7 +181,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -303,7 +299,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -349,7 +344,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As OleDbConnection
         Dim cmd As New OleDbCommand
         sqlConnection1 = New OleDbConnection
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim dtProcess As New DataTable
 
@@ -470,7 +464,6 @@ Partial Public Class BloodBankDAL
         Dim sqlConnection1 As New OleDbConnection
         cmd = New OleDbCommand
         Dim dt As New DataTable
-        Dim reader As OleDbDataReader
         Dim _errorMsg As String = ""
         Dim sqlString As String = ""
 

@@ -40,7 +40,7 @@ Partial Public Class BloodBankDAL
 
                     ' The year is formatted with the invariant culture, so the serial function
                     ' always gets a four-digit Gregorian year whatever the thread culture is.
-                    strSql = "select  " & "f_BLCRSMATCHRESERVATION_slno(" & Date.Now.Date.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",?) from " & "dual"
+                    strSql = "select  " & "f_BLCRSMATCHRESERVATION_slno(" & Date.Now.Date.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",?) from " & "dual"
                     cmdSave.CommandText = strSql
                     cmdSave.Parameters.Clear()
                     cmdSave.Parameters.AddWithValue("", If(HttpContext.Current.Session("HoCode"), ""))

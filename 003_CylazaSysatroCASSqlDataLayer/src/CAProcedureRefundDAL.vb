@@ -54,8 +54,8 @@ Public Class CAProcedureRefundDAL
             ' The date is formatted with the invariant culture so the text always matches the
             ' 'dd/MM/yyyy hh24:mi:ss' mask. The two bounds span the whole calendar day, from
             ' 00:00:00 to 23:59:59.
-            sSQL += "       AND receiptmast.rpd_date between TO_DATE ('" & BillDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
-            sSQL += "       AND TO_DATE ('" & BillDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+            sSQL += "       AND receiptmast.rpd_date between TO_DATE ('" & BillDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
+            sSQL += "       AND TO_DATE ('" & BillDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             ' The (+) outer joins keep a receipt even when it has no patient, salutation or doctor
             ' row; those columns then come back null.
             sSQL += "       AND receiptmast.pt_no = patient.pt_no(+) "
@@ -230,7 +230,7 @@ Public Class CAProcedureRefundDAL
             ' 'HH:MI:SS AM' expects, since HH in Oracle is 12-hour. Switching the .NET side to
             ' 24-hour "HH" would need the mask changed to HH24 as well. The invariant culture
             ' keeps tt as AM or PM on any server.
-            sSQL += "            TO_DATE ('" & _ProcedureRefundDto.RFD_DATE.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'),"
+            sSQL += "            TO_DATE ('" & _ProcedureRefundDto.RFD_DATE.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'),"
             sSQL += "             ?, "
             AddTextParameter(OleDbComm, _ProcedureRefundDto.RFC_COLLPRINT)
             sSQL += "             '" & _ProcedureRefundDto.RPN_RTTOTDEDUCT & "', "
@@ -285,7 +285,7 @@ Public Class CAProcedureRefundDAL
                 sSQL += "                                 MH_CODE) "
                 sSQL += "     VALUES ('" & oDLBill.RPN_GROAMT & "', "
                 ' Same 12-hour format and mask pairing as the master's RFD_DATE.
-                sSQL += "             TO_DATE ('" & oDLBill.RFD_DATE.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'),"
+                sSQL += "             TO_DATE ('" & oDLBill.RFD_DATE.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'),"
                 sSQL += "             ?, "
                 AddTextParameter(OleDbComm, oDLBill.RFC_SLNO)
                 sSQL += "             ?, "
@@ -335,7 +335,7 @@ Public Class CAProcedureRefundDAL
                 sSQL += "  begin"
                 ' The date argument is today's date on the web server at midnight, not the refund
                 ' date RFD_DATE.
-                sSQL += "  result := DISC_CHECK(?,'" & _ProcedureRefundDto.RFN_DISAMT & "',0,to_date('" & DateTime.Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
+                sSQL += "  result := DISC_CHECK(?,'" & _ProcedureRefundDto.RFN_DISAMT & "',0,to_date('" & DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
                 AddTextParameter(OleDbComm, crdLmtPntNo)
                 sSQL += "  end;"
                 OleDbComm.CommandText = sSQL
@@ -496,8 +496,8 @@ Public Class CAProcedureRefundDAL
             End If
             ' The date range uses literals, not markers, so placing it after the optional filters
             ' adds nothing to the parameter order.
-            sSQL += "       AND REFUNDreceiptMAST.RfD_DATE  between  to_date('" & RFDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            sSQL += "       and to_date('" & RFDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') order by  REFUNDreceiptMAST.RF_NO desc"
+            sSQL += "       AND REFUNDreceiptMAST.RfD_DATE  between  to_date('" & RFDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            sSQL += "       and to_date('" & RFDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') order by  REFUNDreceiptMAST.RF_NO desc"
             OleCmdSelect.CommandText = sSQL
             Using DataReader As OleDb.OleDbDataReader = OleCmdSelect.ExecuteReader()
                 _dt.Load(DataReader)

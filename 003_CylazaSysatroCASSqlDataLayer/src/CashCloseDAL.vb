@@ -306,7 +306,7 @@ Public Class CashCloseDAL
                 _Cmd.CommandText = _SqlString
                 _Cmd.Parameters.Clear()
                 _Cmd.Parameters.AddWithValue("?", item.DenominationSerial)
-                _Cmd.Parameters.AddWithValue("?", If(item.DenominatioType, ""))
+                _Cmd.Parameters.AddWithValue("?", CStr(item.DenominatioType))
                 _Cmd.Parameters.AddWithValue("?", item.DenominationValue)
                 _Cmd.Parameters.AddWithValue("?", item.NoOfCurrency)
                 _Cmd.Parameters.AddWithValue("?", item.NoOfCoin)
@@ -1214,7 +1214,7 @@ Public Class CashCloseDAL
                 _Cmd.Parameters.Clear()
                 _Cmd.Parameters.AddWithValue("?", If(cmcSlno, ""))
                 _Cmd.Parameters.AddWithValue("?", item.DenominationSerial)
-                _Cmd.Parameters.AddWithValue("?", If(item.DenominatioType, ""))
+                _Cmd.Parameters.AddWithValue("?", CStr(item.DenominatioType))
                 _Cmd.Parameters.AddWithValue("?", item.DenominationValue)
                 _Cmd.Parameters.AddWithValue("?", item.NoOfCurrency)
                 _Cmd.Parameters.AddWithValue("?", item.NoOfCoin)

@@ -55,7 +55,7 @@ Partial Public Class CssdDAL
                     sqlInsertCmd = sqlInsertCmd + "?,?,?, "
                     cmdSQL.Parameters.AddWithValue("?", If(.Mobile, ""))
                     cmdSQL.Parameters.AddWithValue("?", If(.Email, ""))
-                    cmdSQL.Parameters.AddWithValue("?", If(.Gender, ""))
+                    cmdSQL.Parameters.AddWithValue("?", CStr(.Gender))
                     sqlInsertCmd = sqlInsertCmd + "?,TO_DATE('" & .DOB.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & .DayAge & ", "
                     cmdSQL.Parameters.AddWithValue("?", If(.Salutation, ""))
                     sqlInsertCmd = sqlInsertCmd + "" & .MonthAge & "," & .YearAge & ",?, "
@@ -72,7 +72,7 @@ Partial Public Class CssdDAL
                     cmdSQL.Parameters.AddWithValue("?", If(.OutletCode, ""))
                     sqlInsertCmd = sqlInsertCmd + "'N',?,?,?,'N', "
                     cmdSQL.Parameters.AddWithValue("?", If(.Reference, ""))
-                    cmdSQL.Parameters.AddWithValue("?", If(.PTC_CONFIRM, ""))
+                    cmdSQL.Parameters.AddWithValue("?", CStr(.PTC_CONFIRM))
                     cmdSQL.Parameters.AddWithValue("?", If(.ConfirmationRemarks, ""))
                     sqlInsertCmd = sqlInsertCmd + "?,?," & .OralChanrge & "," & .IVCharge & ", "
                     cmdSQL.Parameters.AddWithValue("?", If(.SalutationCode, ""))
@@ -101,7 +101,7 @@ Partial Public Class CssdDAL
                     sqlInsertCmd = sqlInsertCmd + " PTC_EMAIL = ?,"
                     cmdSQL.Parameters.AddWithValue("?", If(.Email, ""))
                     sqlInsertCmd = sqlInsertCmd + " PTC_SEX = ?,"
-                    cmdSQL.Parameters.AddWithValue("?", If(.Gender, ""))
+                    cmdSQL.Parameters.AddWithValue("?", CStr(.Gender))
                     sqlInsertCmd = sqlInsertCmd + " PTC_DOB=TO_DATE('" & .DOB.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
 
                     sqlInsertCmd = sqlInsertCmd + " PTN_DAYAGE = " & .DayAge & ","
@@ -113,7 +113,7 @@ Partial Public Class CssdDAL
                     sqlInsertCmd = sqlInsertCmd + " BOOK_FRMTIME=TO_DATE('" & .FromTime.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     sqlInsertCmd = sqlInsertCmd + " BOOK_TOTIME=TO_DATE('" & .ToTime.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     sqlInsertCmd = sqlInsertCmd + " PTC_CONFIRM=?,"
-                    cmdSQL.Parameters.AddWithValue("?", If(.PTC_CONFIRM, ""))
+                    cmdSQL.Parameters.AddWithValue("?", CStr(.PTC_CONFIRM))
 
                     sqlInsertCmd = sqlInsertCmd + " PD_CODE=?,"
                     cmdSQL.Parameters.AddWithValue("?", If(.ProcCode, ""))

@@ -104,7 +104,7 @@ Public Class DamageDAL
             ' The date is sent as invariant dd/MM/yyyy text and parsed by to_date with the
             ' same mask, so the server's date settings do not affect it.
             Temp += "to_date(?,' dd/MM/yyyy ') ,"
-            AddParameter(_dbCommand, _damageDto.DMD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
+            AddParameter(_dbCommand, _damageDto.DMD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
             Temp += "?,"
             AddParameter(_dbCommand, CStr(_damageDto.DMN_AMOUNT))
             Temp += "?,"
@@ -155,11 +155,11 @@ Public Class DamageDAL
                 Temp += "?,"
                 AddParameter(_dbCommand, _damageDto.DMC_SLNO.Trim)
                 Temp += "to_date(?,' dd/MM/yyyy ') ,"
-                AddParameter(_dbCommand, _damageItemDto.DMD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
+                AddParameter(_dbCommand, _damageItemDto.DMD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 Temp += "?,"
                 AddParameter(_dbCommand, _damageItemDto.ITC_DOCNO.Trim)
                 Temp += "to_date(?,' dd/MM/yyyy ') ,"
-                AddParameter(_dbCommand, _damageItemDto.ITD_DOCDT.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
+                AddParameter(_dbCommand, _damageItemDto.ITD_DOCDT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 Temp += "?,"
                 AddParameter(_dbCommand, _damageItemDto.ITC_DOCTYPE.Trim)
                 Temp += "?,"
@@ -181,7 +181,7 @@ Public Class DamageDAL
                 Temp += "?,"
                 AddParameter(_dbCommand, _damageItemDto.MCC_BATCHRQD.Trim)
                 Temp += "to_date(?,' dd/MM/yyyy ') ,"
-                AddParameter(_dbCommand, _damageItemDto.ITD_EXPDATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
+                AddParameter(_dbCommand, _damageItemDto.ITD_EXPDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 Temp += "?,"
                 AddParameter(_dbCommand, _damageItemDto.DAN_QOH.Trim)
                 Temp += "?,"

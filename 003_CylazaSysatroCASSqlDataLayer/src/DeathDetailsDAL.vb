@@ -133,15 +133,15 @@ Public Class DeathDetailsDAL
                     ' Dates are embedded as text formatted with the invariant culture, so they
                     ' match the to_date mask under any thread culture. HH gives 24-hour time to
                     ' match hh24, and DrdDate keeps only the day.
-                    strSqlQry = strSqlQry & " VALUES(?,?,to_date('" & .DrdDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy'),"
+                    strSqlQry = strSqlQry & " VALUES(?,?,to_date('" & .DrdDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy'),"
                     strSqlQry = strSqlQry & "?,?,?,?,"
                     strSqlQry = strSqlQry & "?,?,?,?,"
                     ' Ages are written into the text rather than bound, so the 23 ? marks and the
                     ' 23 parameters below must stay in the same order. A new column needs both
                     ' added in step.
                     strSqlQry = strSqlQry & "" & .DayAge & "," & .MonthAge & "," & .YearAge & ",?,"
-                    strSqlQry = strSqlQry & "?,to_date('" & .DRDAdmitDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
-                    strSqlQry = strSqlQry & "to_date('" & .DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                    strSqlQry = strSqlQry & "?,to_date('" & .DRDAdmitDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                    strSqlQry = strSqlQry & "to_date('" & .DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
                     strSqlQry = strSqlQry & " ?,?,?,?,"
                     strSqlQry = strSqlQry & " ?,?,?,"
                     strSqlQry = strSqlQry & " ?,?,?,?)"
@@ -180,8 +180,8 @@ Public Class DeathDetailsDAL
                 strSqlQry = "INSERT INTO APPLOG(APC_MODULE, APD_DATE, APC_DOCNO, "
                 strSqlQry = strSqlQry & "    APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_AFTER,"
                 strSqlQry = strSqlQry & "PT_NO,US_CODE, APC_REASON) "
-                strSqlQry = strSqlQry & "values('WE',to_date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
-                strSqlQry = strSqlQry & "?,to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),'DEATH ENTERY',"
+                strSqlQry = strSqlQry & "values('WE',to_date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "?,to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),'DEATH ENTERY',"
                 strSqlQry = strSqlQry & "'Death Reason Changed','Death Reason Changed',?,"
                 strSqlQry = strSqlQry & "?,'DEATH ENTRY FROM WEBEMR'"
                 strSqlQry = strSqlQry & ")"
@@ -213,7 +213,7 @@ Public Class DeathDetailsDAL
                 With DeathDetaildto
                     strSqlQry = "UPDATE deathregmast SET "
                     strSqlQry = strSqlQry & "DRC_DECDOCODE=?,"
-                    strSqlQry = strSqlQry & "DRD_DEATH=to_date('" & .DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                    strSqlQry = strSqlQry & "DRD_DEATH=to_date('" & .DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
                     strSqlQry = strSqlQry & "DRC_Antecedent_cause=?,DRC_Underlying_cause=?,"
                     strSqlQry = strSqlQry & "DRC_TYPE=? "
                     strSqlQry = strSqlQry & "WHERE PT_NO=? AND IP_NO=?"
@@ -231,8 +231,8 @@ Public Class DeathDetailsDAL
                 strSqlQry = "INSERT INTO APPLOG(APC_MODULE, APD_DATE, APC_DOCNO, "
                 strSqlQry = strSqlQry & "    APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_AFTER,"
                 strSqlQry = strSqlQry & "PT_NO,US_CODE, APC_REASON) "
-                strSqlQry = strSqlQry & "values('WE',to_date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
-                strSqlQry = strSqlQry & "?,to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),'DEATH ENTERY EDITTED',"
+                strSqlQry = strSqlQry & "values('WE',to_date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "?,to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),'DEATH ENTERY EDITTED',"
                 strSqlQry = strSqlQry & "'Death Reason Changed','Death Reason Changed',?,"
                 strSqlQry = strSqlQry & "?,'DEATH ENTRY FROM WEBEMR'"
                 strSqlQry = strSqlQry & ")"
@@ -271,7 +271,7 @@ Public Class DeathDetailsDAL
 
             ' Runs after both paths, so the discharge summary carries the same death time as the
             ' registration. A missing summary row affects nothing and raises no error.
-            strSqlQry = "Update " & ClinicalUser & "dischargesummary set DEATHDATE=to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss') "
+            strSqlQry = "Update " & ClinicalUser & "dischargesummary set DEATHDATE=to_date('" & DeathDetaildto.DRDDeathDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss') "
             strSqlQry = strSqlQry & " where ip_no=? and pt_no=?"
             myCmd.CommandText = strSqlQry
             myCmd.Parameters.Clear()
@@ -347,8 +347,8 @@ Public Class DeathDetailsDAL
                 strSqlQry = "Insert Into Applog(Apc_Module, Apd_Date, Apc_Docno, "
                 strSqlQry = strSqlQry & "Apd_Docdate, Apc_Type, Apc_Before, Apc_After,"
                 strSqlQry = strSqlQry & "Pt_No,Us_Code, Apc_Reason) "
-                strSqlQry = strSqlQry & "Values('We',To_Date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
-                strSqlQry = strSqlQry & "?,To_Date('" & DeathDAte.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "Values('We',To_Date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "?,To_Date('" & DeathDAte.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
                 ' Apc_Type records which branch ran: 'Death Entry Deleted' here, 'Death Entry
                 ' Modification' in the other. The module is written 'We' here but 'WE' by
                 ' SaveDeath, and Oracle compares these as different strings.
@@ -375,8 +375,8 @@ Public Class DeathDetailsDAL
                 strSqlQry = "Insert Into Applog(Apc_Module, Apd_Date, Apc_Docno, "
                 strSqlQry = strSqlQry & "Apd_Docdate, Apc_Type, Apc_Before, Apc_After,"
                 strSqlQry = strSqlQry & "Pt_No,Us_Code, Apc_Reason) "
-                strSqlQry = strSqlQry & "Values('We',To_Date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
-                strSqlQry = strSqlQry & "?,To_Date('" & DeathDAte.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "Values('We',To_Date('" & ServeDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
+                strSqlQry = strSqlQry & "?,To_Date('" & DeathDAte.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh24:mi:ss'),"
                 strSqlQry = strSqlQry & "'Death Entry Modification','Death Reason Changed','Death Reason Changed',?,"
                 strSqlQry = strSqlQry & "?,'Death Entry From Webemr'"
                 strSqlQry = strSqlQry & ")"

@@ -89,7 +89,7 @@ Partial Public Class DentalOrderingDAL
                 strQuery = strQuery & "    EDIT_DATE) "
                 strQuery = strQuery & " VALUES("
                 strQuery = strQuery & "  " & cntvalue & "," & _opConsultDto.OpnKey & ",'" & _opConsultDto.PatientNo & "','" & _opConsultDto.VisitSlNo & "','" & _opConsultDto.DoctorCode & "',"
-                strQuery = strQuery & " TO_DATE(" & "" & _opConsultDto.VisitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "" & ",'dd/MM/yyyy'),"
+                strQuery = strQuery & " TO_DATE(" & "" & _opConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "" & ",'dd/MM/yyyy'),"
 
                 strQuery = strQuery & " '" & HttpContext.Current.Session("USERCODE") & "',SYSDATE,SYSDATE)"
 

@@ -5,7 +5,6 @@ Imports System.Web
 Imports System.Web.UI.WebControls
 
 Partial Public Class DiagnoLinkDAL
-    Inherits DatabaseAccess
 
     ''' <summary>
     ''' Stamps one bill or receipt as passed for the review stage named by Page ("FirstReview",

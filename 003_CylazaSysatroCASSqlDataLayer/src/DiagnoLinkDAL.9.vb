@@ -173,7 +173,7 @@ Partial Public Class DiagnoLinkDAL
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("APC_MODULE", Convert.ToString(.APC_MODULE))
                     cmd.Parameters.AddWithValue("APC_DOCNO", Convert.ToString(.APC_DOCNO))
-                    cmd.Parameters.AddWithValue("APD_DOCDATE", .APD_DOCDATE.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture))
+                    cmd.Parameters.AddWithValue("APD_DOCDATE", .APD_DOCDATE.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
                     cmd.Parameters.AddWithValue("APC_TYPE", Convert.ToString(.APC_TYPE))
                     cmd.Parameters.AddWithValue("APC_BEFORE", Convert.ToString(.APC_BEFORE))
                     cmd.Parameters.AddWithValue("APC_ACTION", Convert.ToString(.APC_ACTION))

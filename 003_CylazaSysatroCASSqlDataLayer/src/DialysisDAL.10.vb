@@ -222,7 +222,7 @@ Partial Public Class DialysisDAL
 
             CmdToExecute.CommandText = _Sql
 
-            If Not IsNothing(Configuration.ConfigurationManager.AppSettings.Item("QueryFlag")) AndAlso Configuration.ConfigurationManager.AppSettings.Item("QueryFlag") = "1" Then
+            If Not IsNothing(System.Configuration.ConfigurationManager.AppSettings.Item("QueryFlag")) AndAlso System.Configuration.ConfigurationManager.AppSettings.Item("QueryFlag") = "1" Then
                 _AppSettings.SaveTextToFile("Sql:" + _Sql, Nothing, "", "")
             End If
 

@@ -31,8 +31,8 @@ Partial Public Class DialysisDAL
             ' InvariantCulture keeps "/" as the separator, so the text always fits the
             ' 'dd/MM/yyyy' mask whatever the server culture is. The two bounds span the whole
             ' calendar day, from 00:00:00 to 23:59:59.
-            strSql &= " DBD_BOOKDATE between To_date('" & AppDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            strSql &= " and To_date('" & AppDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            strSql &= " DBD_BOOKDATE between To_date('" & AppDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            strSql &= " and To_date('" & AppDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             strSql &= " and EQUIPMENTS.EQC_MHCODE=?"
 
             cmd.CommandText = strSql
@@ -213,8 +213,8 @@ Partial Public Class DialysisDAL
             strSql &= "Where Pt_No = ? "
             ' Both bounds are midnight of selDate, so only visits whose Dvd_Date is exactly
             ' that midnight are counted.
-            strSql &= "And Dvd_Date >= To_Date('" & selDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
-            strSql &= "And Dvd_Date <= To_Date('" & selDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
+            strSql &= "And Dvd_Date >= To_Date('" & selDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
+            strSql &= "And Dvd_Date <= To_Date('" & selDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
             strSql &= "And Nvl(Dvc_Status,'N') = 'N' "
             cmd.CommandText = strSql
             cmd.Parameters.AddWithValue("?", If(ptNo, ""))

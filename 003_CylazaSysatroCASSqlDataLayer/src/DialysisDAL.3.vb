@@ -125,7 +125,7 @@ Partial Public Class DialysisDAL
                 Dim ptno As String
                 If Not _plan.LstCommorbidities Is Nothing AndAlso _plan.LstCommorbidities.Count > 0 Then
                     ptno = (From item In _plan.LstCommorbidities
-                            Select item.PatientNo).Distinct(0).ToString
+                            Select item.PatientNo).Distinct()(0).ToString
 
                     sqlQuery = "SELECT COUNT(*) FROM PATIENTCOMMORBIDITIES WHERE PT_NO ='" & Replace(ptno, "'", "''") & "'"
                     Dim col As Integer
@@ -309,7 +309,7 @@ Partial Public Class DialysisDAL
                 Dim ptno As String
                 If Not _plan.LstCommorbidities Is Nothing AndAlso _plan.LstCommorbidities.Count > 0 Then
                     ptno = (From item In _plan.LstCommorbidities
-                            Select item.PatientNo).Distinct(0).ToString
+                            Select item.PatientNo).Distinct()(0).ToString
 
                     sqlQuery = "SELECT COUNT(*) FROM PATIENTCOMMORBIDITIES WHERE PT_NO ='" & Replace(ptno, "'", "''") & "'"
                     Dim col As Integer

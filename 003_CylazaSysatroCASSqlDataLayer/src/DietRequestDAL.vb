@@ -43,7 +43,7 @@ Public Class DietRequestDAL
                 ' FN_DIETREQUEST_SLNO to obtain the new request's serial.
                 sqlQry = "select FN_DIETREQUEST_SLNO (" & Date.Today.Year & ",?) from dual"
                 cmd.CommandText = sqlQry
-                cmd.Parameters.AddWithValue("?", DbValue(HttpContext.Current.Session("hoCode")))
+                cmd.Parameters.AddWithValue("?", DbValue(System.Web.HttpContext.Current.Session("hoCode")))
                 ' A DBNull result leaves the serial empty, and Save then returns False without
                 ' inserting anything.
                 strslno = IIf(IsDBNull(cmd.ExecuteScalar()), "", cmd.ExecuteScalar())
@@ -82,7 +82,7 @@ Public Class DietRequestDAL
                         cmd.Parameters.AddWithValue("?", DbValue(.DRC_REQREMARK))
                         ' The site code stored on the request is the same session hoCode used to
                         ' obtain the serial.
-                        cmd.Parameters.AddWithValue("?", DbValue(HttpContext.Current.Session("hoCode")))
+                        cmd.Parameters.AddWithValue("?", DbValue(System.Web.HttpContext.Current.Session("hoCode")))
                         cmd.Parameters.AddWithValue("?", DbValue(.REQ_USCODE))
                         cmd.ExecuteNonQuery()
                     End With
@@ -103,7 +103,7 @@ Public Class DietRequestDAL
             End If
             ' The log entry records the class, the method, the message and the request URL, then
             ' the caller gets False.
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             cmd.Dispose()
@@ -169,7 +169,7 @@ Public Class DietRequestDAL
                 Return dt
             End With
         Catch ex As Exception
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
             cmd.Dispose()
@@ -223,7 +223,7 @@ Public Class DietRequestDAL
             If transact IsNot Nothing Then
                 transact.Rollback()
             End If
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             cmd.Dispose()
@@ -262,7 +262,7 @@ Public Class DietRequestDAL
             If transact IsNot Nothing Then
                 transact.Rollback()
             End If
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             cmd.Dispose()
@@ -354,7 +354,7 @@ Public Class DietRequestDAL
                 Return dt
             End With
         Catch ex As Exception
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
             cmd.Dispose()

@@ -87,8 +87,8 @@ Partial Public Class DischargeSummaryDAL
                 sSql = sSql & "values( '" & slno & "', "
                 ' Invariant culture forces the English AM/PM designator, which the Oracle mask
                 ' hh12:mi:ss AM expects. For example, 14:05:09 is sent as "02:05:09 PM".
-                sSql = sSql & "to_date('" & admdt.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'), "
-                sSql = sSql & "to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'), "
+                sSql = sSql & "to_date('" & admdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'), "
+                sSql = sSql & "to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'), "
                 sSql = sSql & " '" & Replace(IpDet.Rows(0)("ip_no").ToString, "'", "''") & "', "
                 sSql = sSql & " '" & Replace(IpDet.Rows(0)("PT_NO").ToString, "'", "''") & "', "
                 sSql = sSql & " '" & Replace(do_code, "'", "''") & "',"
@@ -191,7 +191,7 @@ Partial Public Class DischargeSummaryDAL
                                     Dim dateval As DateTime = Convert.ToDateTime(.DischargeText.ToString)
                                     ' A date-mode text must parse as a date; otherwise
                                     ' Convert.ToDateTime throws and the save is rolled back.
-                                    sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(datas.ColumnName) & "= to_date('" & dateval.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM')" & _
+                                    sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(datas.ColumnName) & "= to_date('" & dateval.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM')" & _
                                                 " where DS_SLNO='" & slno & "' "
                                 Else
                                     sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(datas.ColumnName) & "='" & Replace(datas.DischargeText, "'", "''") & "'" & _
@@ -324,7 +324,7 @@ Partial Public Class DischargeSummaryDAL
                     ' Only a summary stored as rows ('N') gets its discharge date, edit time and
                     ' user refreshed here.
                     sSql = " update " & sClinicalUser & "dischargesummary set "
-                    sSql = sSql & "IPD_DISC = to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'),"
+                    sSql = sSql & "IPD_DISC = to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'),"
                     sSql = sSql & "EDT_DATE=sysdate,"
                     sSql = sSql & "US_CODE='" & Replace(HttpContext.Current.Session("UserCode"), "'", "''") & "' "
                     sSql = sSql & " where IP_NO='" & Replace(ip_no, "'", "''") & "' and ds_slno='" & Dsslno & "' and nvl(DSC_ENTMODE,'O')='N'"
@@ -338,7 +338,7 @@ Partial Public Class DischargeSummaryDAL
                         With dr4
                             If .textmode = "D" Then
                                 Dim dateval As DateTime = Convert.ToDateTime(.DischargeText.ToString)
-                                sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(dr4.ColumnName) & "= to_date('" & dateval.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM')"
+                                sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(dr4.ColumnName) & "= to_date('" & dateval.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM')"
                                 ' Date-mode updates match on ds_slno only and leave IPD_DISC,
                                 ' EDT_DATE and US_CODE as they were.
                                 sSql = sSql & "where ds_slno='" & Dsslno & "' and nvl(DSC_ENTMODE,'O')='O'"
@@ -346,7 +346,7 @@ Partial Public Class DischargeSummaryDAL
                                 ' Text-mode updates also refresh the discharge date, edit time and
                                 ' user on every item.
                                 sSql = " update " & sClinicalUser & "dischargesummary set " & SummaryColumnName(dr4.ColumnName) & "='" & Replace(dr4.DischargeText, "'", "''") & "' , "
-                                sSql = sSql & "IPD_DISC = to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'),"
+                                sSql = sSql & "IPD_DISC = to_date('" & disdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ','dd/MM/yyyy hh12:mi:ss AM'),"
                                 sSql = sSql & "EDT_DATE=sysdate,"
                                 sSql = sSql & "US_CODE='" & Replace(HttpContext.Current.Session("UserCode"), "'", "''") & "' "
                                 sSql = sSql & " where IP_NO='" & Replace(ip_no, "'", "''") & "' and ds_slno='" & Dsslno & "' and nvl(DSC_ENTMODE,'O')='O'"

@@ -10,8 +10,6 @@ Imports System.Globalization
 
 Public Class DischargeSummaryDAL
 
-    Private sClinicalUser As String
-
     Private Shared Sub AddParameter(ByVal cmd As OleDbCommand, ByVal value As Object)
         If value Is Nothing Then
             cmd.Parameters.AddWithValue("?", DBNull.Value)

@@ -5,11 +5,6 @@ Imports Cylaza.Sysatro.CAS.Core
 
 Partial Public Class DischargeSummaryDAL
     ''' <summary>
-    ''' Set from settings at the start of each query, before any SQL that uses it.
-    ''' </summary>
-    Private sClinicalUser As String
-
-    ''' <summary>
     ''' Searches admissions of one hospital, optionally adding transfers and cross visits.
     ''' Returns Nothing after logging if anything fails, so callers must check for it.
     ''' </summary>

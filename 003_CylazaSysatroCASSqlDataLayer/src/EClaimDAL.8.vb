@@ -24,7 +24,6 @@ Partial Public Class EClaimDAL
         Dim _OleDbCommand As New OleDbCommand
         Dim _ClassDbFunctions As ClassDbFunctions
         Dim _AppSettings As AppSettings
-        Dim _dataAccess As DataAccess
         Dim _OleDbTrans As OleDbTransaction
         _AppSettings = New AppSettings
         Dim _FileName As String = ""
@@ -290,7 +289,6 @@ Partial Public Class EClaimDAL
     ''' </summary>
     Public Function LoadResponse(Optional ByVal SubNo As String = "") As DataTable
         Dim _AppSettings As New AppSettings
-        Dim _dataAccess As DataAccess
         Dim _OleDbCommand As OleDbCommand
         Dim _OleDbCommandUpdate As OleDbCommand
         Dim _OleDbConnection As OleDbConnection
@@ -505,8 +503,6 @@ Partial Public Class EClaimDAL
         Dim _sQuery As String = ""
 
         Dim _dt As New DataTable
-        Dim _ClaimIssueDto As ClaimSubDto
-        Dim _ClaimIssueitemDto As ClaimSubItemDto
         Dim inscode As String = ""
         Dim InName As String = ""
         Try

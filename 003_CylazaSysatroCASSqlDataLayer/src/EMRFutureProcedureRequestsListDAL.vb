@@ -43,8 +43,8 @@ Public Class EMRFutureProcedureRequestsListDAL
                 strSQL = strSQL & " AND A.FUTURE_DATE BETWEEN "
                 ' Both ends are inclusive whole days: 01/03/2024 to 05/03/2024 covers 01/03
                 ' 00:00:00 through 05/03 23:59:59.
-                strSQL = strSQL & " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                strSQL = strSQL & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                strSQL = strSQL & " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
+                strSQL = strSQL & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
             strSQL = strSQL & "   and C.MH_CODE=?" & "  and A.DO_CODE =?  "
             ' OLE DB matches placeholders by position, not by name, so these two values must

@@ -118,7 +118,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -147,11 +147,11 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "', "
-                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
+                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -189,7 +189,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -215,12 +215,12 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "', "
                     strSql = strSql & "'" & HttpContext.Current.Session("HoCode") & "', "
-                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
+                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -329,7 +329,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                         strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                         strSql = strSql & entry.EdnSlno & ","
                         strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -361,11 +361,11 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "',"
-                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
+                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -432,7 +432,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                         strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                         strSql = strSql & entry.EdnSlno & ","
                         strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -460,12 +460,12 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "', "
                     strSql = strSql & "'" & HttpContext.Current.Session("HoCode") & "', "
-                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
+                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -522,7 +522,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = " Insert into " & ClinicalUser & "DYNFORMDATAMAST (DFC_SLNO, DFD_DATE, DFC_FORMTYPE, DO_CODE, VSC_SLNO,  PT_NO, IP_NO, "
                 strSql = strSql & " DFN_OPNKEY,DFN_IPOPNKEY, EDN_TYPE, DFD_EDDATE, US_CODE, DFC_MHCODE,PD_CODE) "
                 strSql = strSql & " values('" & _EMRIPdynDto.DFC_SLNO & "', "
-                strSql = strSql & " to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                strSql = strSql & " to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                 strSql = strSql & " '" & _EMRIPdynDto.FormAction & "', "
                 strSql = strSql & " '" & _EMRIPdynDto.DoctorCode & "', "
                 strSql = strSql & " '" & _EMRIPdynDto.VisitSlNo & "', "
@@ -598,8 +598,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                             strSql = strSql & " PT_NO,  VSD_DATE,"
                             strSql = strSql & "US_CODE,ENT_DATE,NAC_MHCODE, EDT_DATE) "
                             strSql = strSql & " VALUES ('" & NaSlno & "'," & NaCode & ",'" & _EMRIPdynDto.VisitSlNo & "','" & _EMRIPdynDto.DoctorCode & "',"
-                            strSql = strSql & "'" & _EMRIPdynDto.PtNo & "',to_date('" & _EMRIPdynDto.DynVisitDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
-                            strSql = strSql & "'" & _EMRIPdynDto.UserCode & "',sysdate,'" & _EMRIPdynDto.MultiHospitalCode & "',to_date('" & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'))"
+                            strSql = strSql & "'" & _EMRIPdynDto.PtNo & "',to_date('" & _EMRIPdynDto.DynVisitDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                            strSql = strSql & "'" & _EMRIPdynDto.UserCode & "',sysdate,'" & _EMRIPdynDto.MultiHospitalCode & "',to_date('" & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'))"
 
                             cmd.CommandText = strSql
                             cmd.ExecuteNonQuery()
@@ -754,7 +754,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                         strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                         strSql = strSql & entry.EdnSlno & ","
                         strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -785,11 +785,11 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "',"
-                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
+                    strSql = strSql & "to_date('" & logTime.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am')) "
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -856,7 +856,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                         strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                        strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                         strSql = strSql & entry.EdnSlno & ","
                         strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                         strSql = strSql & "'" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "') "
@@ -885,12 +885,12 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & "'" & _EMRIPdynDto.DoctorCode & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.TransSlNo & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.CVSlNo & "', "
-                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
+                    strSql = strSql & "to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                     strSql = strSql & entry.EdnSlno & ","
                     strSql = strSql & "'" & entry.IccData.Replace("'", " ") & "', "
                     strSql = strSql & "'" & _EMRIPdynDto.UserCode & "', "
                     strSql = strSql & "'" & HttpContext.Current.Session("HoCode") & "', "
-                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
+                    strSql = strSql & " TO_DATE('" & logTime.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss AM'))"
                     cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
@@ -1088,8 +1088,8 @@ Public Class EMRIPDynamicPageGenerationDAL
             End If
             If Not IsNothing(_EMRIPdynDto.EntDate) Then
                 If _EMRIPdynDto.EntDate.Ticks > 0 Then
-                    strSql = strSql & " AND A.DFD_DATE between TO_DATE('" & _EMRIPdynDto.EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                    strSql = strSql & " AND TO_DATE('" & _EMRIPdynDto.EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                    strSql = strSql & " AND A.DFD_DATE between TO_DATE('" & _EMRIPdynDto.EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                    strSql = strSql & " AND TO_DATE('" & _EMRIPdynDto.EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 End If
             End If
             strSql = strSql & " order by  A.DFC_SLNO Asc"
@@ -1797,8 +1797,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
-                        strSql = strSql & " AND DFD_DATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND DFD_DATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                     End If
                 End If
                 strSql = strSql & "  AND D.EDN_TYPE=E.EDN_TYPE AND U.US_CODE=D.US_CODE ORDER BY E.EDC_REPKEY, D.DFD_DATE DESC  "
@@ -1828,8 +1828,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
-                        strSql = strSql & " AND DFD_DATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND DFD_DATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                     End If
                 End If
                 strSql = strSql & "  AND D.EDN_TYPE=E.EDN_TYPE AND U.US_CODE=D.US_CODE ORDER BY E.EDC_REPKEY, D.DFD_DATE DESC  "
@@ -1855,8 +1855,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
-                        strSql = strSql & " AND I.ICD_ENTDATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND I.ICD_ENTDATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                     End If
                 End If
                 strSql = strSql & " ORDER BY I.ICD_ENTDATE DESC "
@@ -1898,8 +1898,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
-                        strSql = strSql & " AND I.ICD_ENTDATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND I.ICD_ENTDATE between TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                        strSql = strSql & " AND TO_DATE('" & _EntDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                     End If
                 End If
                 strSql = strSql & " ORDER BY I.ICD_ENTDATE DESC "

@@ -28,7 +28,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim Ac As New AppSettings
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim sSql As String
         Dim sCentral As String
@@ -80,7 +79,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim Ac As New AppSettings
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim sSql As String
         Dim sCentral As String
@@ -134,7 +132,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim Ac As New AppSettings
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim sSql As String
         Dim sCentral As String
@@ -189,7 +186,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim Ac As New AppSettings
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim sSql As String
         Dim sCentral As String
@@ -235,7 +231,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim Ac As New AppSettings
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim sSql As String
         Dim sCentral As String
@@ -276,7 +271,6 @@ Partial Public Class EclaimResubmissionDAL
         Dim OdbCmd As New OleDb.OleDbCommand
         Dim OdbTrans As OleDb.OleDbTransaction
         Dim OdbCon As New OleDb.OleDbConnection
-        Dim OdbDtr As OleDb.OleDbDataReader
         Dim OdoDt As New DataTable
         Dim bIsRowModified, bRecordExists As Boolean
         Dim odsPatients As New DataSet

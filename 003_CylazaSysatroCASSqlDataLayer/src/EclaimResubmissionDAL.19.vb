@@ -18,7 +18,7 @@ Partial Public Class EclaimResubmissionDAL
         Dim sCon As String = ""
         Dim multi As String = ""
 
-        multi = Configuration.ConfigurationManager.AppSettings("Multi")
+        multi = System.Configuration.ConfigurationManager.AppSettings("Multi")
         If IsNothing(multi) Then
             multi = "N"
         End If

@@ -339,7 +339,7 @@ Partial Public Class EclaimResubmissionDAL
             oCon.Open()
             oCmd.Connection = oCon
             ' A missing "Multi" setting counts as "N", which turns the hospital filter off.
-            Dim Multi As String = Configuration.ConfigurationManager.AppSettings("Multi")
+            Dim Multi As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(Multi) Then
                 Multi = "N"
             End If
@@ -397,7 +397,7 @@ Partial Public Class EclaimResubmissionDAL
             oCon.ConnectionString = oAppSettings.GetConnectionString
             oCon.Open()
             oCmd.Connection = oCon
-            Dim Multi As String = Configuration.ConfigurationManager.AppSettings("Multi")
+            Dim Multi As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(Multi) Then
                 Multi = "N"
             End If

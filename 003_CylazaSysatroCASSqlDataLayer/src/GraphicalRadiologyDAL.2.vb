@@ -100,7 +100,7 @@ Partial Public Class GraphicalRadiologyDAL
                     sql = sql & _OpConsultDto.OpnKey & ","
                     sql = sql & "'" & _OpConsultDto.VisitSlNo & "',"
                     sql = sql & "'" & _OpConsultDto.PatientNo & "',"
-                    sql = sql & "to_date('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                    sql = sql & "to_date('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                     sql = sql & "'" & _OpConsultDto.DoctorCode & "',"
                     sql = sql & "'" & drGrpwise.PD_CODE & "',"
                     sql = sql & "" & drGrpwise.ItemSlno & ","
@@ -305,7 +305,7 @@ Partial Public Class GraphicalRadiologyDAL
                         If dtPrReqData.Rows(0).Item("BILLED_CANCELLED") = "N" Then
                             If drGraphical.PD_CODE <> "" Then
                                 If drGraphical.lb_CODE <> sOutCode Or drGraphical.FutureReq = "Y" Then
-                                    Dim ReqNo As String = " Select  gen_procd_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                    Dim ReqNo As String = " Select  gen_procd_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                     oleDbCmd.CommandText = (ReqNo)
 
                                     sPrNo = oleDbCmd.ExecuteScalar & ""
@@ -317,7 +317,7 @@ Partial Public Class GraphicalRadiologyDAL
                                     If drGraphical.FutureReq = "Y" Then
                                         sql = "insert into PATPROCDREQMST(pR_SLNO,pRD_DATE,DO_CODE,PT_NO,lb_CODE,ou_code,ip_no,us_code,visit_slno,PRC_MHCODE,PRD_ORDERED_DATE,PRC_MODULE)values("
                                         sql = sql & "'" & sPrNo & "',"
-                                        sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                        sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                         sql = sql & "'" & drGraphical.DO_CODE & "',"
                                         sql = sql & "'" & drGraphical.PT_NO & "',"
                                         sql = sql & "'" & drGraphical.lb_CODE & "',"
@@ -328,7 +328,7 @@ Partial Public Class GraphicalRadiologyDAL
                                     Else
                                         sql = "insert into PATPROCDREQMST(pR_SLNO,pRD_DATE,DO_CODE,PT_NO,lb_CODE,ou_code,ip_no,us_code,visit_slno,PRC_MHCODE,PRC_MODULE)values("
                                         sql = sql & "'" & sPrNo & "',"
-                                        sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                        sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                         sql = sql & "'" & drGraphical.DO_CODE & "',"
                                         sql = sql & "'" & drGraphical.PT_NO & "',"
                                         sql = sql & "'" & drGraphical.lb_CODE & "',"
@@ -350,7 +350,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 End If
 
                                 Dim sq1 As String
-                                sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                 oleDbCmd.CommandText = (sq1)
 
                                 sOPNKEY = oleDbCmd.ExecuteScalar & ""
@@ -364,7 +364,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & drGraphical.PE_REMARKS & "',"
-                                sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                                sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                                 sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
                                 sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                                 oleDbCmd.CommandText = (sql)
@@ -376,7 +376,7 @@ Partial Public Class GraphicalRadiologyDAL
                     Else
                         If drGraphical.PD_CODE <> "" Then
                             If drGraphical.lb_CODE <> sOutCode Then
-                                Dim ReqNo As String = " Select  gen_procd_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                Dim ReqNo As String = " Select  gen_procd_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                 oleDbCmd.CommandText = (ReqNo)
 
                                 sPrNo = oleDbCmd.ExecuteScalar & ""
@@ -386,7 +386,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 If drGraphical.FutureReq = "Y" Then
                                     sql = "insert into PATPROCDREQMST(pR_SLNO,pRD_DATE,DO_CODE,PT_NO,lb_CODE,ou_code,ip_no,us_code,visit_slno,PRC_MHCODE,PRD_ORDERED_DATE,PRC_MODULE)values("
                                     sql = sql & "'" & sPrNo & "',"
-                                    sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                    sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                     sql = sql & "'" & drGraphical.DO_CODE & "',"
                                     sql = sql & "'" & drGraphical.PT_NO & "',"
                                     sql = sql & "'" & drGraphical.lb_CODE & "',"
@@ -399,7 +399,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 Else
                                     sql = "insert into PATPROCDREQMST(pR_SLNO,pRD_DATE,DO_CODE,PT_NO,lb_CODE,ou_code,ip_no,us_code,visit_slno,PRC_MHCODE,PRC_MODULE)values("
                                     sql = sql & "'" & sPrNo & "',"
-                                    sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                    sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                     sql = sql & "'" & drGraphical.DO_CODE & "',"
                                     sql = sql & "'" & drGraphical.PT_NO & "',"
                                     sql = sql & "'" & drGraphical.lb_CODE & "',"
@@ -469,7 +469,7 @@ Partial Public Class GraphicalRadiologyDAL
 
 
                             Dim sq1 As String
-                            sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                            sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                             oleDbCmd.CommandText = (sq1)
 
                             sOPNKEY = oleDbCmd.ExecuteScalar & ""
@@ -483,7 +483,7 @@ Partial Public Class GraphicalRadiologyDAL
                             sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                             sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
                             sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & drGraphical.PE_REMARKS & "',"
-                            sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                            sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                             sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
                             sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                             oleDbCmd.CommandText = (sql)
@@ -512,7 +512,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 If drGraphical.lb_CODE <> sInsOutCode Or drGraphical.FutureReq = "Y" Then
                                     sFutureReqNo = ""
                                     sFutureInvReqNo = ""
-                                    Dim ReqNo As String = " Select  gen_ins_proc_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                    Dim ReqNo As String = " Select  gen_ins_proc_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                     oleDbCmd.CommandText = (ReqNo)
                                     sInsNo = oleDbCmd.ExecuteScalar & ""
                                     If sInsNo = "" Then
@@ -528,8 +528,8 @@ Partial Public Class GraphicalRadiologyDAL
                                         sql = sql & " and ind_ordered_date is not null "
                                         sql = sql & " and INS_CANCEL is null"
                                         sql = sql & " and INC_CLOSE not in('Y','S','R')"
-                                        sql = sql & " AND INS_DATE between TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                                        sql = sql & " AND TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                                        sql = sql & " AND INS_DATE between TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                                        sql = sql & " AND TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
 
                                         oleDbCmd.CommandText = (sql)
                                         sFutureReqNo = IIf(Not IsDBNull(oleDbCmd.ExecuteScalar), oleDbCmd.ExecuteScalar, "")
@@ -537,9 +537,9 @@ Partial Public Class GraphicalRadiologyDAL
                                         If IsDBNull(sFutureReqNo) Or sFutureReqNo = "" Then
                                             sql = "INSERT INTO INSPROCREQMST (INC_SLNO, INS_SLNO, PT_NO, INS_DATE, OU_CODE, DO_CODE, VSC_SLNO,INC_CLOSE,INS_PRIORITY,US_CODE,INC_MHCODE,IND_ORDERED_DATE,INC_VSCSLNO"
                                             sql = sql & ")VALUES ('" & sInsNo & "','" & drGraphical.INS_SLNO & "','" & drGraphical.PT_NO & "', "
-                                            sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                            sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                             sql = sql & "'" & drGraphical.lb_CODE & "','" & drGraphical.DO_CODE & "','" & _VisitDto.VisitSlNoUnique & "',"
-                                            sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "',TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & drGraphical.VSC_SLNO & "')"
+                                            sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "',TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & drGraphical.VSC_SLNO & "')"
                                             oleDbCmd.CommandText = (sql)
                                             oleDbCmd.ExecuteNonQuery()
 
@@ -562,7 +562,7 @@ Partial Public Class GraphicalRadiologyDAL
                                         If IsDBNull(sFutureInvReqNo) Or sFutureInvReqNo = "" Then
                                             sql = "INSERT INTO INSPROCREQMST (INC_SLNO, INS_SLNO, PT_NO, INS_DATE, OU_CODE, DO_CODE, VSC_SLNO,INC_CLOSE,INS_PRIORITY,US_CODE,INC_MHCODE,INC_VSCSLNO"
                                             sql = sql & ")VALUES ('" & sInsNo & "','" & drGraphical.INS_SLNO & "','" & drGraphical.PT_NO & "', "
-                                            sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                            sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                             sql = sql & "'" & drGraphical.lb_CODE & "','" & drGraphical.DO_CODE & "','" & _VisitDto.VisitSlNoUnique & "',"
                                             sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.VSC_SLNO & "')"
                                             oleDbCmd.CommandText = (sql)
@@ -591,7 +591,7 @@ Partial Public Class GraphicalRadiologyDAL
 
 
                                 Dim sq1 As String
-                                sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                sq1 = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                 oleDbCmd.CommandText = (sq1)
 
                                 sOPNKEY = oleDbCmd.ExecuteScalar & ""
@@ -605,7 +605,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & drGraphical.PE_REMARKS & "',"
-                                sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                 sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
                                 sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "',"
                                 sql = sql & "'" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
@@ -618,7 +618,7 @@ Partial Public Class GraphicalRadiologyDAL
                     Else
                         If drGraphical.PD_CODE <> "" Then
                             If drGraphical.lb_CODE <> sInsOutCode Or drGraphical.FutureReq = "Y" Then
-                                Dim ReqNo As String = " Select  gen_ins_proc_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                                Dim ReqNo As String = " Select  gen_ins_proc_req_slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                                 oleDbCmd.CommandText = (ReqNo)
                                 sInsNo = oleDbCmd.ExecuteScalar & ""
                                 If sInsNo = "" Then
@@ -635,8 +635,8 @@ Partial Public Class GraphicalRadiologyDAL
                                     sql = sql & " and ind_ordered_date is not null "
                                     sql = sql & " and INS_CANCEL is null"
                                     sql = sql & " and INC_CLOSE not in('Y','S','R')"
-                                    sql = sql & " AND INS_DATE between TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                                    sql = sql & " AND TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                                    sql = sql & " AND INS_DATE between TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                                    sql = sql & " AND TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
 
                                     oleDbCmd.CommandText = (sql)
                                     sFutureReqNo = IIf(Not IsDBNull(oleDbCmd.ExecuteScalar), oleDbCmd.ExecuteScalar, "")
@@ -644,9 +644,9 @@ Partial Public Class GraphicalRadiologyDAL
                                     If IsDBNull(sFutureReqNo) Or sFutureReqNo = "" Then
                                         sql = "INSERT INTO INSPROCREQMST (INC_SLNO, INS_SLNO, PT_NO, INS_DATE, OU_CODE, DO_CODE, VSC_SLNO,INC_CLOSE,INS_PRIORITY,US_CODE,INC_MHCODE,IND_ORDERED_DATE,INC_VSCSLNO"
                                         sql = sql & " )VALUES ('" & sInsNo & "','" & drGraphical.INS_SLNO & "','" & drGraphical.PT_NO & "', "
-                                        sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                        sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                         sql = sql & "'" & drGraphical.lb_CODE & "','" & drGraphical.DO_CODE & "','" & _VisitDto.VisitSlNoUnique & "',"
-                                        sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "',TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & drGraphical.VSC_SLNO & "')"
+                                        sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "',TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & drGraphical.VSC_SLNO & "')"
                                         oleDbCmd.CommandText = (sql)
                                         oleDbCmd.ExecuteNonQuery()
 
@@ -669,7 +669,7 @@ Partial Public Class GraphicalRadiologyDAL
                                     If IsDBNull(sFutureInvReqNo) Or sFutureInvReqNo = "" Then
                                         sql = "INSERT INTO INSPROCREQMST (INC_SLNO, INS_SLNO, PT_NO, INS_DATE, OU_CODE, DO_CODE, VSC_SLNO,INC_CLOSE,INS_PRIORITY,US_CODE,INC_MHCODE,INC_VSCSLNO"
                                         sql = sql & " )VALUES ('" & sInsNo & "','" & drGraphical.INS_SLNO & "','" & drGraphical.PT_NO & "', "
-                                        sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                                        sql = sql & " TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                                         sql = sql & "'" & drGraphical.lb_CODE & "','" & drGraphical.DO_CODE & "','" & _VisitDto.VisitSlNoUnique & "',"
                                         sql = sql & "'N','N','" & HttpContext.Current.Session("usercode") & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.VSC_SLNO & "')"
                                         oleDbCmd.CommandText = (sql)
@@ -739,7 +739,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 End If
                             End If
 
-                            sql = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
+                            sql = " Select  gen_PatProcdReqExamdetl_Slno(" & _OpConsultDto.VisitDate.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & HttpContext.Current.Session("HoCode") & "') from dual "
                             oleDbCmd.CommandText = (sql)
                             sOPNKEY = oleDbCmd.ExecuteScalar & ""
                             If sOPNKEY = "" Then
@@ -750,7 +750,7 @@ Partial Public Class GraphicalRadiologyDAL
                             sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                             sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
                             sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & drGraphical.PE_REMARKS & "',"
-                            sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                            sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                             sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
                             sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "',"
                             sql = sql & "'" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"

@@ -10,7 +10,7 @@ Imports System.Linq
 Public Class HospitalDAL
 
     Public Function GetHospital(ByVal _Criteria As Criteria) As IEnumerable(Of HospitalDto)
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim olsHospital As New List(Of HospitalDto)
@@ -154,7 +154,7 @@ Public Class HospitalDAL
     End Function
 
     Private Function GetDatatable(Optional ByVal sFilterConditions As String = "", Optional ByVal _sMhCode As String = "") As DataTable
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim olsHospital As New List(Of UserGroupDto)
@@ -234,7 +234,7 @@ Public Class HospitalDAL
     End Function
     Public Function GetMultiHospital(Optional ByVal usCode As String = "", Optional ByVal MH_CODE As String = "") As DataTable
 
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim outputDT As New DataTable
@@ -290,7 +290,7 @@ Public Class HospitalDAL
 
     Public Function getcurrency(Optional ByVal MH_CODE As String = "") As DataTable
 
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim outputDT As New DataTable
@@ -332,7 +332,7 @@ Public Class HospitalDAL
 
     Public Function GetTaxes(Optional ByVal SqlQueryString As String = "") As DataTable
 
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim outputDt As New DataTable
@@ -383,7 +383,7 @@ Public Class HospitalDAL
 
     Public Function GetTaxSettings(ByVal _MhCode As String) As DataTable
 
-        Dim cAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim cAppSettings As New AppSettings
         Dim oOleDbConnection As New OleDbConnection
         Dim oOleDbCommand As New OleDbCommand
         Dim outputDt As New DataTable

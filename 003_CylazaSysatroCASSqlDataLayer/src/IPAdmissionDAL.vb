@@ -23,10 +23,10 @@ Partial Public Class IPAdmissionDAL
     Private BilltempCnCode As String = ""
 
     Public Function GetIpParamDate(ByVal mhcode As String) As String
-        Dim mAppSettingsDal As Core.AppSettings
+        Dim mAppSettingsDal As AppSettings
         Dim mOleDbCommand As OleDb.OleDbCommand
         Dim mOleDbConnection As New OleDb.OleDbConnection
-        mAppSettingsDal = New Core.AppSettings()
+        mAppSettingsDal = New AppSettings()
         mOleDbCommand = New OleDb.OleDbCommand
         Dim sqlQuery As String = ""
 
@@ -57,7 +57,7 @@ Partial Public Class IPAdmissionDAL
     End Function
 
     Public Function IpPrinterHead(Optional ByVal mhcode As String = "") As DataTable
-        Dim mAppSettingsDal As Core.AppSettings = New Core.AppSettings()
+        Dim mAppSettingsDal As AppSettings = New AppSettings()
         Dim dtPrinterHead As DataTable
         Dim mOleDbCommand As OleDb.OleDbCommand
         Dim mOleDbConnection As New OleDb.OleDbConnection
@@ -90,7 +90,7 @@ Partial Public Class IPAdmissionDAL
     End Function
 
     Public Function GetCounter(ByVal Mhcode As String) As DataTable
-        Dim mAppSettingsDal As Core.AppSettings = New Core.AppSettings()
+        Dim mAppSettingsDal As AppSettings = New AppSettings()
         Dim dtCounter As DataTable
         Dim mOleDbConnection As OleDb.OleDbConnection
         Dim mOleDbCommand As New OleDb.OleDbCommand
@@ -138,7 +138,7 @@ Partial Public Class IPAdmissionDAL
     ''' <returns>Datatable</returns>
     Public Function GetAdmissionRequisition(ByVal type As String, ByVal HoCode As String, ByVal vdate As Date) As DataTable
 
-        Dim mAppSettingsDal As Core.AppSettings = New Core.AppSettings()
+        Dim mAppSettingsDal As AppSettings = New AppSettings()
         Dim mOleDbConnection As New OleDb.OleDbConnection
         Dim mOleDbCommand As New OleDb.OleDbCommand
         Dim sqlQuery As String = ""
@@ -312,7 +312,7 @@ Partial Public Class IPAdmissionDAL
     ''' failure, with all changes rolled back.
     ''' </summary>
     Public Function UpdateAdmissionRequisition(List As List(Of AdmissionRequisitionDto)) As Boolean
-        Dim mAppSettingsDal As Core.AppSettings = New Core.AppSettings()
+        Dim mAppSettingsDal As AppSettings = New AppSettings()
         Dim mOleDbConnection As New OleDb.OleDbConnection
         Dim mOleDbCommand As New OleDb.OleDbCommand
         Dim sqlQuery As String = ""
@@ -371,7 +371,7 @@ Partial Public Class IPAdmissionDAL
     ''' </summary>
     Public Function GetDischargeRequisition(ByVal HoCode As String, vdate As Date) As DataTable
         Dim mOleDbConnection As New OleDb.OleDbConnection
-        Dim mAppSettingsDal As Core.AppSettings = New Core.AppSettings()
+        Dim mAppSettingsDal As AppSettings = New AppSettings()
         Dim mOleDbCommand As New OleDb.OleDbCommand
         Dim sqlQuery As String = ""
         Dim dsMorbidTable As DataTable = New DataTable

@@ -286,7 +286,7 @@ Public Class IPSurgeryRequestDAL
             ' VB maps the index on Distinct() to ElementAtOrDefault, so this takes the first
             ' item's MultiHospitalCode. An empty list gives Nothing here, ToString throws, and
             ' the call returns False.
-            Dim sHoCode As String = SurgeryRequestList.Select(Function(x) x.MultiHospitalCode).Distinct(0).ToString
+            Dim sHoCode As String = SurgeryRequestList.Select(Function(x) x.MultiHospitalCode).Distinct()(0).ToString
             ' This serial goes into SR_SLNOUQ and is generated once per call, so every row
             ' inserted in the same call shares it. It uses the first item's hospital code,
             ' while SR_SLNO is generated per row with that row's own code.

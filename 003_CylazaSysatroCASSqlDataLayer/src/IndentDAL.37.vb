@@ -52,7 +52,6 @@ Partial Public Class IndentDAL
         Dim dtbResult As DataTable
         Dim oleCommand As New OleDbCommand
         Dim oleConnection As New OleDbConnection
-        Dim ListIndentItemslistDto As List(Of IndentItemslistDto)
         Dim sSqlQuery As String = ""
         Dim bIsCentral As Boolean
         dtbResult = New DataTable

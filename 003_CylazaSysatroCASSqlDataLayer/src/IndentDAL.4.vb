@@ -26,7 +26,7 @@ Partial Public Class IndentDAL
             Con.ConnectionString = mySettings.GetConnectionString()
             Con.Open()
             Cmd.Connection = Con
-            Dim _hospSett As Core.HospitalSettingsDto = GetHospitalSettings()
+            Dim _hospSett As Core.IndentHospitalSettingsDto = GetHospitalSettings()
             CentralHospital = _hospSett.CentralHospital
 
             sQuery = "SELECT  "
@@ -309,7 +309,7 @@ Partial Public Class IndentDAL
             myTrans = Con.BeginTransaction
             Cmd.Transaction = myTrans
 
-            Dim _hospSett As Core.HospitalSettingsDto = GetHospitalSettings()
+            Dim _hospSett As Core.IndentHospitalSettingsDto = GetHospitalSettings()
             iUpStat = _hospSett.CentralHospital
 
             sQuery = "SELECT COUNT(*) "

@@ -17,7 +17,6 @@ Partial Public Class IndentDAL
         Dim cnAdmin As New AppSettings
         Dim cmdListofRequests As New OleDbCommand
         Dim dt As New DataTable
-        Dim dr As OleDbDataReader
         Dim cnOpen As New OleDbConnection()
         Dim SQL As String = ""
         Dim strDate As String = ""
@@ -35,8 +34,8 @@ Partial Public Class IndentDAL
             ' to Tdate 23:59:59, so equal Fdate and Tdate return one full day.
             ' InvariantCulture keeps "/" as the separator; a culture with another date
             ' separator would produce text that no longer fits the Oracle mask.
-            strDate = " And STRMEDMAST.SRD_DATE >= To_Date('" & Fdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "  00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            strDate += " And STRMEDMAST.SRD_DATE <=To_Date('" & Tdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "  23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            strDate = " And STRMEDMAST.SRD_DATE >= To_Date('" & Fdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "  00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            strDate += " And STRMEDMAST.SRD_DATE <=To_Date('" & Tdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "  23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
             'Added for MultiHospital
 
@@ -208,7 +207,6 @@ Partial Public Class IndentDAL
         Dim cnAdmin As New AppSettings
         Dim cmdListofRequests As New OleDbCommand
         Dim dt As New DataTable
-        Dim dr As OleDbDataReader
         Dim cnOpen As New OleDbConnection()
         Dim strQuery As String = ""
         Dim strautdt As String = ""
@@ -259,7 +257,6 @@ Partial Public Class IndentDAL
         Dim cnAdmin As New AppSettings
         Dim cmdListofRequests As New OleDbCommand
         Dim dt As New DataTable
-        Dim dr As OleDbDataReader
         Dim cnOpen As New OleDbConnection()
         Dim strQuery As String = ""
         Dim strautdt As String = ""
@@ -303,7 +300,6 @@ Partial Public Class IndentDAL
         Dim cnAdmin As New AppSettings
         Dim cmdListofRequests As New OleDbCommand
         Dim dt As New DataTable
-        Dim dr As OleDbDataReader
         Dim cnOpen As New OleDbConnection()
         Dim SQL As String = ""
         Dim strDate As String = ""
@@ -485,7 +481,6 @@ Partial Public Class IndentDAL
         Dim cnAdmin As New AppSettings
         Dim cmdListofRequests As New OleDbCommand
         Dim dt As New DataTable
-        Dim dr As OleDbDataReader
         Dim cnOpen As New OleDbConnection()
         Dim SQL As String = ""
         Dim strDate As String = ""

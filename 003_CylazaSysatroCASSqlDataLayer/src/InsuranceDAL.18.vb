@@ -25,7 +25,7 @@ Partial Public Class InsuranceDAL
             cmd.Connection = oleDbConnection
 
             Dim vstrCh As Object = Web.HttpContext.Current.Session("CentralHospital")
-            Dim strMulti As String = Configuration.ConfigurationManager.AppSettings("Multi")
+            Dim strMulti As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
 
             If IsNothing(strMulti) Then
                 strMulti = "N"

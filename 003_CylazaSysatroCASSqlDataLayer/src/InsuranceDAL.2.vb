@@ -27,7 +27,7 @@ Partial Public Class InsuranceDAL
             multiUser = HttpContext.Current.Session("CentralHospital")
             ' A missing "Multi" setting counts as "N". The test is case-sensitive, so any other
             ' value, including "n", takes the multi-branch query below.
-            Dim chk As String = Configuration.ConfigurationManager.AppSettings("Multi")
+            Dim chk As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(chk) Then
                 chk = "N"
             End If

@@ -33,7 +33,7 @@ Partial Public Class InsuranceDAL
             Dim CHospital = HttpContext.Current.Session("CentralHospital")
             ' ConfigurationManager.AppSettings gives Nothing when the key is absent. A missing
             ' Multi key therefore counts as "N", and the single-site query below is used.
-            Dim strMulti As String = Configuration.ConfigurationManager.AppSettings("Multi")
+            Dim strMulti As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(strMulti) Then
                 strMulti = "N"
             End If

@@ -14,7 +14,7 @@ Partial Public Class InsuranceDAL
     ''' more.
     ''' </summary>
     Public Function GetSpecialityRejection(ByVal fdte As Date, ByVal tdte As Date, Optional ByVal SelCriter As String = "") As DataTable
-        Dim objAppset As New CoreUtility.AppSettings
+        Dim objAppset As New AppSettings
         Dim objOraCon As New OleDb.OleDbConnection
         Dim objOraCmd As New OleDb.OleDbCommand
         Dim dt As New DataTable

@@ -12,7 +12,7 @@ Partial Public Class InsuranceDAL
     ''' for Nothing as well as for zero rows.
     ''' </summary>
     Public Function GetNonRecoverableClaimSummery(ByVal fdte As DateTime, ByVal tdte As DateTime, Optional ByVal Docode As String = "", Optional ByVal SelCriter As String = "", Optional ByVal modules As String = "", Optional ByVal clinic As String = "", Optional ByVal customer As String = "", Optional ByVal denial As String = "") As DataTable
-        Dim _app As CoreFx40.AppSettings = New AppSettings()
+        Dim _app As AppSettings = New AppSettings()
         Dim cn As OleDbConnection = New OleDbConnection()
         Dim cmd As OleDbCommand = New OleDbCommand()
         Dim dtreturn As New DataTable

@@ -28,7 +28,7 @@ Partial Public Class InsuranceDAL
             ' InvariantCulture keeps "/" as the separator on any server culture, so the text
             ' matches the Oracle mask. The upper bound is 23:59:59 on Billto, and Between is
             ' inclusive, so the whole last day is in range.
-            Wh = "to_date('" + BillFrom.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and to_date('" + Billto.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            Wh = "to_date('" + BillFrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and to_date('" + Billto.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
         End If
 
         Try

@@ -485,7 +485,7 @@ Partial Public Class InsuranceDAL
                 ' The amount is parsed and written in the invariant culture, so "12.5" is
                 ' stored as 12.5. A culture-specific form such as "12,5", or a thousands
                 ' separator, fails to parse, rolls back and returns False.
-                str = "Update Recpcollectionmast Set Rcn_Balamt = " & Decimal.Parse(balAmount, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture).ToString(Globalization.CultureInfo.InvariantCulture)
+                str = "Update Recpcollectionmast Set Rcn_Balamt = " & Decimal.Parse(balAmount, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' Every row with this serial is updated. If no row matches, the commit still
                 ' happens and the method returns True.
                 str = str & " Where Rcc_Slno = '" & Replace(rccSlno, "'", "''") & "'"

@@ -20,7 +20,7 @@ Partial Public Class InvestigationDAL
         Dim strExeQuery As String = ""
         Dim DeptToShow As String = ""
         Try
-            objcri.Add("DoCode", "=", DoCode)
+            objcri.Add("DoCode", "=", DoCode, "")
             ' If no doctor matches, index 0 throws; the Catch logs it and returns False.
             oDocDto = oDocDal.GetDoctor(objcri)(0)
             sClinicalUser = ErrorLog.GetClinicalUser()

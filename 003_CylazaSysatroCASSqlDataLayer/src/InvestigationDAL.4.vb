@@ -625,8 +625,8 @@ Partial Public Class InvestigationDAL
                    sQuery &= " and TO_DATE(:pFutureDate || ' 23:59:59','dd/MM/yyyy hh24:mi:ss') and  "
                    ' Only the date part of the parsed requested date is used, which bounds the
                    ' ordered date to that whole day.
-                   sQuery &= " IND_ORDERED_DATE between TO_DATE('" & DtOrder.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                   sQuery &= " AND TO_DATE('" & DtOrder.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                   sQuery &= " IND_ORDERED_DATE between TO_DATE('" & DtOrder.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                   sQuery &= " AND TO_DATE('" & DtOrder.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                    sQuery &= " and DO_CODE=:pRowDoCode "
                    _sqlComm.CommandText = sQuery
                    _sqlComm.Parameters.Clear()
@@ -701,8 +701,8 @@ Partial Public Class InvestigationDAL
                    sQuery &= "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=:pPtNo and PATPROCDREQDET.PD_CODE=:pPdCode  and PATPROCDREQDET.PRN_ITEMSLNO=:pItemSlno  AND  "
                    sQuery &= " PATPROCDREQMST.PRD_DATE between TO_DATE(:pFutureDate || ' 00:00:00','dd/MM/yyyy hh24:mi:ss')   "
                    sQuery &= " and TO_DATE(:pFutureDate || ' 23:59:59','dd/MM/yyyy hh24:mi:ss')   "
-                   sQuery &= " and PATPROCDREQMST.PRD_ORDERED_DATE between TO_DATE('" & FTrDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                   sQuery &= " and TO_DATE('" & FTrDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                   sQuery &= " and PATPROCDREQMST.PRD_ORDERED_DATE between TO_DATE('" & FTrDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                   sQuery &= " and TO_DATE('" & FTrDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                    sQuery &= " and DO_CODE=:pRowDoCode "
                    _sqlComm.CommandText = sQuery
                    _sqlComm.Parameters.Clear()

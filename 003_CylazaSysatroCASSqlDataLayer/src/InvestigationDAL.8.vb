@@ -385,7 +385,6 @@ Partial Public Class InvestigationDAL
         Dim oConfig As New AppSettings
         Dim oCmd As New OleDb.OleDbCommand
         Dim oConn As New OleDb.OleDbConnection
-        Dim oReader As OleDb.OleDbDataReader
         Dim ClsFun As New ClassDbFunctions
         Dim dttemp As New DataTable
         Dim sSql As String = ""
@@ -507,7 +506,6 @@ Partial Public Class InvestigationDAL
         Dim oConfig As New AppSettings
         Dim oCmd As New OleDb.OleDbCommand
         Dim oConn As New OleDb.OleDbConnection
-        Dim oReader As OleDb.OleDbDataReader
         Dim dtTemp As New DataTable
         Dim sSQL As String = ""
         Try

@@ -1400,21 +1400,6 @@ Public Class IpInvestigationDAL
             sqlConnection.Dispose()
         End Try
     End Function
-    ''' <summary>
-    ''' Maps the enum to CLINICALPROCCODE text. Unlisted values fall back to "LAB". Nothing maps to
-    ''' "", which binds as NULL.
-    ''' </summary>
-    Private Function GetInvestTypeString(ByVal invstType As InvestigationDto.InvestigationType) As String
-        Select Case invstType
-            Case InvestigationDto.InvestigationType.Lab : Return "LAB"
-            Case InvestigationDto.InvestigationType.Radio : Return "RADIOLOGY"
-            Case InvestigationDto.InvestigationType.Treatment : Return "TREATMENT"
-            Case InvestigationDto.InvestigationType.Procedure : Return "PROCEDURE"
-            Case InvestigationDto.InvestigationType.All : Return "ALL"
-            Case InvestigationDto.InvestigationType.[Nothing] : Return ""
-            Case Else : Return "LAB"
-        End Select
-    End Function
 
     ''' <summary>
     ''' Loads a verbal order's investigations in the same shape as LoadIpInvestigations, with the
@@ -2098,3 +2083,24 @@ Public Class IpInvestigationDAL
     End Sub
 
 End Class
+
+''' <summary>
+''' Holds GetInvestTypeString, shared by IpInvestigationDAL and InvestigationDAL.
+''' </summary>
+Friend Module InvestigationTypeText
+    ''' <summary>
+    ''' Maps the enum to CLINICALPROCCODE text. Unlisted values fall back to "LAB". Nothing maps to
+    ''' "", which binds as NULL.
+    ''' </summary>
+    Friend Function GetInvestTypeString(ByVal invstType As InvestigationDto.InvestigationType) As String
+        Select Case invstType
+            Case InvestigationDto.InvestigationType.Lab : Return "LAB"
+            Case InvestigationDto.InvestigationType.Radio : Return "RADIOLOGY"
+            Case InvestigationDto.InvestigationType.Treatment : Return "TREATMENT"
+            Case InvestigationDto.InvestigationType.Procedure : Return "PROCEDURE"
+            Case InvestigationDto.InvestigationType.All : Return "ALL"
+            Case InvestigationDto.InvestigationType.[Nothing] : Return ""
+            Case Else : Return "LAB"
+        End Select
+    End Function
+End Module

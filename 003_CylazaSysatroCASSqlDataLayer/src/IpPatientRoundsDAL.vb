@@ -224,12 +224,12 @@ Public Class IpPatientRoundsDAL
             ' All dates use invariant dd/MM/yyyy HH:mm:ss to match the Oracle mask, whatever the
             ' server culture.
             If _ProgressDto.PrevVsdDate <> Nothing Then
-                varSqlString &= "to_date('" & _ProgressDto.PrevVsdDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                varSqlString &= "to_date('" & _ProgressDto.PrevVsdDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
             ElseIf _ProgressDto.IRD_ROUNDSDATESelect = "Y" Then
-                varSqlString &= "to_date('" & _ProgressDto.IRD_ROUNDSDATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                varSqlString &= "to_date('" & _ProgressDto.IRD_ROUNDSDATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
             Else
 
-                varSqlString &= "to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                varSqlString &= "to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
             End If
             ' The entering user comes from the session, not from the DTO.
             varSqlString &= "'" & SqlText(HttpContext.Current.Session("UserCode")) & "', "
@@ -241,7 +241,7 @@ Public Class IpPatientRoundsDAL
             varSqlString &= "" & _ProgressDto.IRN_DRAINAGEVOL & ", "
             varSqlString &= "'" & SqlText(_ProgressDto.IRC_DRESSING) & "', "
             varSqlString &= "'" & SqlText(_ProgressDto.IRC_REMARKS) & "', "
-            varSqlString &= "to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+            varSqlString &= "to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
             varSqlString &= "'" & SqlText(_ProgressDto.IRC_ROUNDSDO_CODE) & "', "
             ' The print flag is reset to 'N' on every save, edits included.
             varSqlString &= "'N', "
@@ -249,7 +249,7 @@ Public Class IpPatientRoundsDAL
             varSqlString &= "'" & SqlText(_ProgressDto.IRC_TREATFINISH) & "', "
             ' The rounds date is stored only when the user picked one, otherwise NULL.
             If _ProgressDto.IRD_ROUNDSDATESelect = "Y" Then
-                varSqlString &= "to_date('" & _ProgressDto.IRD_ROUNDSDATE.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                varSqlString &= "to_date('" & _ProgressDto.IRD_ROUNDSDATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
             Else
                 varSqlString &= "NULL, "
             End If
@@ -265,7 +265,7 @@ Public Class IpPatientRoundsDAL
             ' Only 'Y' or 'N' with a cross visit number has any effect. The current-state
             ' condition makes a repeat save a no-op, so the first close date is kept.
             If _ProgressDto.IRC_TREATFINISH = "Y" And _ProgressDto.CV_SLNO <> "" Then
-                varSqlString = "Update PatCrossVisit set cvc_close='Y', Cvd_Closeddate=to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), Cvc_Closeduscode='" & SqlText(_IPConsultDto.UserCode) & "' where cv_slno='" & SqlText(_ProgressDto.CV_SLNO) & "' and cvc_ipop='I' and nvl(cvc_close,'N')='N'"
+                varSqlString = "Update PatCrossVisit set cvc_close='Y', Cvd_Closeddate=to_date('" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), Cvc_Closeduscode='" & SqlText(_IPConsultDto.UserCode) & "' where cv_slno='" & SqlText(_ProgressDto.CV_SLNO) & "' and cvc_ipop='I' and nvl(cvc_close,'N')='N'"
                 ocommand.CommandText = varSqlString
                 ocommand.ExecuteNonQuery()
             ElseIf _ProgressDto.IRC_TREATFINISH = "N" And _ProgressDto.CV_SLNO <> "" Then
@@ -333,8 +333,8 @@ Public Class IpPatientRoundsDAL
             str &= " IPROUNDSEDIT.ip_no=IPADMISS.ip_no and ipadmiss.sa_code=salutation.sa_code(+) and"
             str &= " IPROUNDSEDIT.PT_NO=PATIENT.PT_NO and IPROUNDSEDIT.DO_CODE=DOCTOR.DO_CODE and "
             str &= " ipadmiss.bd_code=BED.bd_code and roommaster.RM_CODE(+)=BED.RM_CODE and "
-            str &= " IED_EDTDATE between TO_DATE('" & dFromDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') and   "
-            str &= " TO_DATE('" & dTodate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/mm/yyyy hh24:mi:ss')"
+            str &= " IED_EDTDATE between TO_DATE('" & dFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') and   "
+            str &= " TO_DATE('" & dTodate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/mm/yyyy hh24:mi:ss')"
 
             ' Entries already opened by a user are excluded.
             str &= " AND IEC_VIEWUSCODE is null "

@@ -13,7 +13,7 @@ Partial Public Class LabPortalDAL
     ''' Return number of printed reports
     ''' MAX-UI-001
     ''' </summary>
-    Public Function GetTestPrntCnt(ByVal ProcessDate As DateTime, ByVal RHCode) As Integer
+    Public Function GetTestPrntCnt(ByVal ProcessDate As DateTime, ByVal RHCode As String) As Integer
 
         Dim strSQL As String = ""
         Dim objSettings As New AppSettings
@@ -52,8 +52,7 @@ Partial Public Class LabPortalDAL
             strSQL = strSQL & " and BILLMAST.bmc_slno  in (select testresult.bmc_slno from testresult where testresult.bmc_slno = BILLMAST.bmc_slno  "
             strSQL = strSQL & " And billdetl.BMC_CNT = testresult.BMC_CNT AND NVL(TESTRESULT.TSC_PRINTED,'N')='Y' ) AND BILLMAST.RH_CODE        =?"
             oleDbCommand.CommandText = strSQL
-            ' RHCode is untyped, so it is converted to a string, and an empty string is bound when
-            ' the conversion gives Nothing.
+            ' An empty string is bound when RHCode is Nothing.
             oleDbCommand.Parameters.AddWithValue("?", If(CStr(RHCode), ""))
 
             intCnt = oleDbCommand.ExecuteScalar()
@@ -76,7 +75,7 @@ Partial Public Class LabPortalDAL
     ''' <summary>
     ''' Returns number of reports pending
     ''' </summary>
-    Public Function GetTestPendingCnt(ByVal ProcessDate As DateTime, ByVal RHCode) As Integer
+    Public Function GetTestPendingCnt(ByVal ProcessDate As DateTime, ByVal RHCode As String) As Integer
 
         Dim strSQL As String = ""
         Dim objSettings As New AppSettings

@@ -286,7 +286,7 @@ Partial Public Class LabResultDAL
         Try
             With FreFormDTO
                 If .RPC_SLNO.Trim.Length <= 0 Then
-                    sSQL = " SELECT GEN_DEFINE_SLNO(" & CType(Date.Now.ToString("yyyy", Globalization.CultureInfo.InvariantCulture), Integer) & ",?) from dual "
+                    sSQL = " SELECT GEN_DEFINE_SLNO(" & CType(Date.Now.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture), Integer) & ",?) from dual "
                     cmd.Parameters.Clear()
                     cmd.Parameters.Add("?", OleDbType.VarChar).Value = If(.MH_CODE, "")
                     cmd.CommandText = sSQL
@@ -479,19 +479,6 @@ Partial Public Class LabResultDAL
             cmd.Dispose()
             oCon.Dispose()
         End Try
-    End Function
-
-    Private Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal sList As String) As String
-        Dim oMarks As New List(Of String)
-        For Each sItem As String In If(sList, "").Split(","c)
-            Dim sValue As String = sItem.Trim
-            If sValue.Length >= 2 AndAlso sValue.StartsWith("'") AndAlso sValue.EndsWith("'") Then
-                sValue = sValue.Substring(1, sValue.Length - 2).Replace("''", "'")
-            End If
-            oMarks.Add("?")
-            cmd.Parameters.Add("?", OleDbType.VarChar).Value = sValue
-        Next
-        Return String.Join(",", oMarks.ToArray())
     End Function
 
 End Class

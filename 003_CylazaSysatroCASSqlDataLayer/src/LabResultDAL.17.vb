@@ -63,13 +63,13 @@ Partial Public Class LabResultDAL
                 strsql = strsql + "       AND (patientgroup.bmc_cnt = ?)  "
                 objOleDbCommand.Parameters.AddWithValue("?", BmcCnt.Trim())
             ElseIf Fprint = "P" Then
-                strsql = strsql + "       AND patientgroup.bmc_slno in (" & AddInListParameters(objOleDbCommand, "'" & BmcSlno.Trim() & "'") & ") "
-                strsql = strsql + "       AND patientgroup.pd_code in (" & AddInListParameters(objOleDbCommand, PdCode.Trim()) & ") "
-                strsql = strsql + "       AND patientgroup.bmc_cnt in (" & AddInListParameters(objOleDbCommand, BmcCnt.Trim()) & ")  "
+                strsql = strsql + "       AND patientgroup.bmc_slno in (" & AddInListParametersTrimQuotes(objOleDbCommand, "'" & BmcSlno.Trim() & "'") & ") "
+                strsql = strsql + "       AND patientgroup.pd_code in (" & AddInListParametersTrimQuotes(objOleDbCommand, PdCode.Trim()) & ") "
+                strsql = strsql + "       AND patientgroup.bmc_cnt in (" & AddInListParametersTrimQuotes(objOleDbCommand, BmcCnt.Trim()) & ")  "
             ElseIf Fprint = "C" Then
-                strsql = strsql + "       AND patientgroup.bmc_slno in (" & AddInListParameters(objOleDbCommand, BmcSlno.Trim()) & ") "
-                strsql = strsql + "       AND patientgroup.pd_code in (" & AddInListParameters(objOleDbCommand, PdCode.Trim()) & ") "
-                strsql = strsql + "       AND patientgroup.bmc_cnt in (" & AddInListParameters(objOleDbCommand, BmcCnt.Trim()) & ")  "
+                strsql = strsql + "       AND patientgroup.bmc_slno in (" & AddInListParametersTrimQuotes(objOleDbCommand, BmcSlno.Trim()) & ") "
+                strsql = strsql + "       AND patientgroup.pd_code in (" & AddInListParametersTrimQuotes(objOleDbCommand, PdCode.Trim()) & ") "
+                strsql = strsql + "       AND patientgroup.bmc_cnt in (" & AddInListParametersTrimQuotes(objOleDbCommand, BmcCnt.Trim()) & ")  "
 
             End If
 
@@ -91,7 +91,7 @@ Partial Public Class LabResultDAL
 
     End Function
 
-    Private Function AddInListParameters(ByVal oCommand As OleDb.OleDbCommand, ByVal sList As String) As String
+    Private Function AddInListParametersTrimQuotes(ByVal oCommand As OleDb.OleDbCommand, ByVal sList As String) As String
         Dim sMarkers As String = ""
         For Each sItem As String In sList.Split(","c)
             Dim sValue As String = sItem.Trim().Trim("'"c).Replace("''", "'")

@@ -89,8 +89,8 @@ Partial Public Class LabResultDAL
                 cmdToExcute.Parameters.AddWithValue("?", bmccnt.Trim())
 
             ElseIf Fprint = "P" Then
-                sqlstr &= "                 testresult.TSC_PDCODESUB in (" & AddInListParameters(cmdToExcute, pdcode.Trim()) & ") and "
-                sqlstr &= "                testresult.bmc_cnt in (" & AddInListParameters(cmdToExcute, bmccnt.Trim()) & ")  "
+                sqlstr &= "                 testresult.TSC_PDCODESUB in (" & AddInListParametersTrimInQuotes(cmdToExcute, pdcode.Trim()) & ") and "
+                sqlstr &= "                testresult.bmc_cnt in (" & AddInListParametersTrimInQuotes(cmdToExcute, bmccnt.Trim()) & ")  "
 
             End If
 
@@ -120,7 +120,7 @@ Partial Public Class LabResultDAL
     ''' 'B''2'" yields "?,?" bound to A1 and B'2. An empty string still yields one "?" bound to an
     ''' empty value. Duplicate items are kept.
     ''' </summary>
-    Private Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
+    Private Function AddInListParametersTrimInQuotes(ByVal cmd As OleDbCommand, ByVal values As String) As String
         Dim placeholders As New System.Collections.Generic.List(Of String)
         For Each item As String In values.Split(","c)
             Dim value As String = item.Trim()

@@ -135,7 +135,7 @@ Partial Public Class LabResultDAL
 
         Dim names As New System.Collections.Generic.List(Of String)
         For n As Integer = 0 To values.Count - 1
-            Dim name As String = ":" & prefix & n.ToString(Globalization.CultureInfo.InvariantCulture)
+            Dim name As String = ":" & prefix & n.ToString(System.Globalization.CultureInfo.InvariantCulture)
             cmd.Parameters.AddWithValue(name, values(n))
             names.Add(name)
         Next
@@ -171,9 +171,9 @@ Partial Public Class LabResultDAL
                 strSql = strSql & "     SET   "
 
                 strSql = strSql & "            LAB_NO =:labno,"
-                strSql = strSql & "            HPD_COLLECT=to_date('" & objHisto.HPD_COLLECT.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                strSql = strSql & "            HPD_RECVD=to_date('" & objHisto.HPD_RECVD.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                strSql = strSql & "            HPD_REPORTON=to_date('" & objHisto.HPD_REPORTON.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                strSql = strSql & "            HPD_COLLECT=to_date('" & objHisto.HPD_COLLECT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                strSql = strSql & "            HPD_RECVD=to_date('" & objHisto.HPD_RECVD.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                strSql = strSql & "            HPD_REPORTON=to_date('" & objHisto.HPD_REPORTON.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                 strSql = strSql & "            HPC_HISTORY=:history,"
                 strSql = strSql & "            HPC_CLINICAL=:clinical,"
                 strSql = strSql & "            HPC_SPECIMEN=:specimen,"
@@ -207,7 +207,7 @@ Partial Public Class LabResultDAL
 
             Else
                 blnUpdate = False
-                strSql = " select GEN_HISTOPATHOLOGY_SLNO(" & DateTime.Now.ToString("yyyy", Globalization.CultureInfo.InvariantCulture) & ",'" & objHisto.MultiHospitalCode.Trim.Replace("'", "''") & "') from dual "
+                strSql = " select GEN_HISTOPATHOLOGY_SLNO(" & DateTime.Now.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & ",'" & objHisto.MultiHospitalCode.Trim.Replace("'", "''") & "') from dual "
                 OraCommand.CommandText = strSql
                 objHisto.HPC_SLNO = OraCommand.ExecuteScalar()
                 If objHisto.HPC_SLNO.Trim.Length > 0 Then
@@ -249,9 +249,9 @@ Partial Public Class LabResultDAL
                     strSql = strSql & "                      HPC_MHCODE,HPC_FCHECKDOCODE)"
                     strSql = strSql & " VALUES ("
                     strSql = strSql & " :labno,"
-                    strSql = strSql & " to_date('" & objHisto.HPD_COLLECT.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                    strSql = strSql & " to_date('" & objHisto.HPD_RECVD.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                    strSql = strSql & "  to_date('" & objHisto.HPD_REPORTON.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                    strSql = strSql & " to_date('" & objHisto.HPD_COLLECT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                    strSql = strSql & " to_date('" & objHisto.HPD_RECVD.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                    strSql = strSql & "  to_date('" & objHisto.HPD_REPORTON.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                     strSql = strSql & " :history,"
                     strSql = strSql & " :clinical,"
                     strSql = strSql & " :specimen,"
@@ -368,7 +368,7 @@ Partial Public Class LabResultDAL
                 strSql = strSql & "               'LR', "
                 strSql = strSql & "               sysdate, "
                 strSql = strSql & "               '" & Replace(objHisto.BilSlNo, "'", "''") & "', "
-                strSql = strSql & "              to_date('" & objHisto.BillDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
+                strSql = strSql & "              to_date('" & objHisto.BillDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                 strSql = strSql & "               'HISTOPATHOLOGY REPORT', "
                 strSql = strSql & "               'Histopathology Report of Patient # " & Replace(objHisto.Pt_NO, "'", "''") & " Bill # " & Replace(objHisto.BilSlNo, "'", "''") & " Sample No: ', "
                 strSql = strSql & "               'M', "

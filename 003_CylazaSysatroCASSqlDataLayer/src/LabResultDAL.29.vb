@@ -134,8 +134,8 @@ Partial Public Class LabResultDAL
                     ' The dates are written with the invariant culture and a 24-hour "HH",
                     ' matching the 'hh24' mask. The text then parses the same whatever the server
                     ' culture. A quarter past two in the afternoon is written as 14:15:00.
-                    sql = sql & "TO_DATE ('" & .CollectedDateTime.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
-                    sql = sql & "TO_DATE ('" & .ExaminedDateTime.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
+                    sql = sql & "TO_DATE ('" & .CollectedDateTime.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
+                    sql = sql & "TO_DATE ('" & .ExaminedDateTime.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
                     sql = sql & "'" & EscapeSqlText(.Colour) & "', "
                     sql = sql & "'" & EscapeSqlText(.Odour) & "', "
                     sql = sql & "'" & EscapeSqlText(.Liquification) & "', "
@@ -207,8 +207,8 @@ Partial Public Class LabResultDAL
                     ' updates nothing and raises no error.
                     sql = "UPDATE SEMENANALYSIS "
                     sql = sql & "SET PROV_DIAG='" & EscapeSqlText(.ProvisionalDiagnosis) & "', "
-                    sql = sql & "SMN_COLLCTDT=TO_DATE ('" & .CollectedDateTime.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
-                    sql = sql & "SMN_EXAMNDT=TO_DATE ('" & .ExaminedDateTime.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
+                    sql = sql & "SMN_COLLCTDT=TO_DATE ('" & .CollectedDateTime.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
+                    sql = sql & "SMN_EXAMNDT=TO_DATE ('" & .ExaminedDateTime.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy hh24:mi:ss'), "
                     sql = sql & "COLOUR='" & EscapeSqlText(.Colour) & "', "
                     sql = sql & "ODOUR='" & EscapeSqlText(.Odour) & "', "
                     sql = sql & "LIQUIFICATION='" & EscapeSqlText(.Liquification) & "', "

@@ -106,7 +106,6 @@ Partial Public Class LabResultDAL
 
         Dim dt As New DataTable
         Dim Sqlstr As String = ""
-        Dim ConStr As String = ""
 
         Dim constr As New AppSettings
 
@@ -160,7 +159,6 @@ Partial Public Class LabResultDAL
 
         Dim dt As New DataTable
         Dim Sqlstr As String = ""
-        Dim ConStr As String = ""
 
         Dim constr As New AppSettings
 
@@ -206,7 +204,6 @@ Partial Public Class LabResultDAL
 
         Dim dt As New DataTable
         Dim Sqlstr As String = ""
-        Dim ConStr As String = ""
 
         Dim constr As New AppSettings
 
@@ -256,7 +253,6 @@ Partial Public Class LabResultDAL
 
         Dim dt As New DataTable
         Dim Sqlstr As String = ""
-        Dim ConStr As String = ""
 
         Dim constr As New AppSettings
 

@@ -6,28 +6,12 @@ Imports System.Web
 Partial Public Class LabResultDAL
 
 
-    Private Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal name As String, ByVal values As String) As String
-        Dim marks As String = ""
-        Dim i As Integer = 0
-        For Each item As String In values.Split(","c)
-            Dim v As String = item.Trim()
-            If v.Length >= 2 AndAlso v.StartsWith("'") AndAlso v.EndsWith("'") Then
-                v = v.Substring(1, v.Length - 2).Replace("''", "'")
-            End If
-            cmd.Parameters.AddWithValue(name & i.ToString(), v)
-            If i > 0 Then marks &= ","
-            marks &= "?"
-            i += 1
-        Next
-        Return marks
-    End Function
-
 #Region "Get"
 
 #Region "Cytology"
     Public Function GetCytologyResultPrintingDetails(ByVal BillBookNo As String, ByVal BillNo As String, ByVal Test As String) As DataTable
         Dim oUser As New DataTable
-        Dim Appinfo As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim Appinfo As New AppSettings
         Dim StrSql As String = ""
         Dim SqlParam As String = ""
 
@@ -139,7 +123,7 @@ Partial Public Class LabResultDAL
     End Function
     Public Function GetPROGROUPcodeName(ByVal BillBookNo As String, ByVal BillNo As String, ByVal Test As String, ByVal mainPro As String) As DataTable
         Dim oUser As New DataTable
-        Dim Appinfo As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim Appinfo As New AppSettings
         Dim StrSql As String = ""
         Dim SqlParam As String = ""
 
@@ -188,7 +172,7 @@ Partial Public Class LabResultDAL
 #Region "Block Unblock"
     Public Function GetPrintBlockUnblock(ByVal Filter As String, ByVal Clinic As String, ByVal BillNo As String, ByVal Pt_Type As String, ByVal pt_no As String, Optional ByVal serviceno As String = "") As DataTable
         Dim oUser As New DataTable
-        Dim Appinfo As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim Appinfo As New AppSettings
         Dim StrSql As String = ""
         Dim SqlParam As String = ""
 

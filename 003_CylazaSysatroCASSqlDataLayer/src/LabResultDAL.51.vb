@@ -399,10 +399,10 @@ Partial Public Class LabResultDAL
             ' Wrapping BillBookNo in quotes makes the whole value one list item, so any commas or
             ' spaces in it are kept rather than split. The four calls add parameters in the order
             ' their placeholders appear in the SQL, so they must stay in this order.
-            MySqlStr = MySqlStr + "WHERE BMC_SLNO in (" & AddInListParameters(objCommand, "'" & BillBookNo & "'") & ") "
-            MySqlStr = MySqlStr + "AND BMC_CNT in (" & AddInListParameters(objCommand, BillNo) & ") "
-            MySqlStr = MySqlStr + "AND TSC_PDCODESUB in (" & AddInListParameters(objCommand, mainPro) & ") "
-            MySqlStr = MySqlStr + "AND PD_CODE  in (" & AddInListParameters(objCommand, Test) & ")  "
+            MySqlStr = MySqlStr + "WHERE BMC_SLNO in (" & AddQuoteAwareInListParameters(objCommand, "'" & BillBookNo & "'") & ") "
+            MySqlStr = MySqlStr + "AND BMC_CNT in (" & AddQuoteAwareInListParameters(objCommand, BillNo) & ") "
+            MySqlStr = MySqlStr + "AND TSC_PDCODESUB in (" & AddQuoteAwareInListParameters(objCommand, mainPro) & ") "
+            MySqlStr = MySqlStr + "AND PD_CODE  in (" & AddQuoteAwareInListParameters(objCommand, Test) & ")  "
             objCommand.CommandText = MySqlStr
             Using dr As OleDbDataReader = objCommand.ExecuteReader
                 objDataTable.Load(dr)
@@ -425,7 +425,7 @@ Partial Public Class LabResultDAL
     ''' example "'A,1', B ,'C''D'" gives the values "A,1", "B" and "C'D" and returns "?,?,?". An
     ''' empty list still yields one empty value and a single "?".
     ''' </summary>
-    Private Shared Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal list As String) As String
+    Private Shared Function AddQuoteAwareInListParameters(ByVal cmd As OleDbCommand, ByVal list As String) As String
         Dim values As New System.Collections.Generic.List(Of String)
         Dim current As New System.Text.StringBuilder
         Dim inQuote As Boolean = False

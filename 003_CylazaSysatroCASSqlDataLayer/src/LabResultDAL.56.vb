@@ -35,12 +35,12 @@ Partial Public Class LabResultDAL
             ocmdAuth.Connection = ocnAuth
             ' The values leave the SQL text here and become bound parameters. From this point
             ' pdcodesub holds only the placeholder list.
-            pdcodesub = BindInList(ocmdAuth, pdcodesub, "PDCODESUB")
+            pdcodesub = BindQuoteAwareInList(ocmdAuth, pdcodesub, "PDCODESUB")
             ' A blank bmccnt binds nothing and stays "". Every later bmccnt <> "" test then drops
             ' the BMC_CNT filter, and a whitespace-only value ends up being treated the same as
             ' "".
             If bmccnt <> "" Then
-                bmccnt = BindInList(ocmdAuth, bmccnt, "BMCCNT")
+                bmccnt = BindQuoteAwareInList(ocmdAuth, bmccnt, "BMCCNT")
             End If
             ''/* Get Authorization First Check User */
 
@@ -354,9 +354,9 @@ Partial Public Class LabResultDAL
             ocmdAuth.Connection = ocnAuth
             ' Placeholders replace the raw values before any SQL is built. The bound names stay on
             ' the command for both queries.
-            pdcodesub = BindInList(ocmdAuth, pdcodesub, "PDCODESUB")
+            pdcodesub = BindQuoteAwareInList(ocmdAuth, pdcodesub, "PDCODESUB")
             If bmccnt <> "" Then
-                bmccnt = BindInList(ocmdAuth, bmccnt, "BMCCNT")
+                bmccnt = BindQuoteAwareInList(ocmdAuth, bmccnt, "BMCCNT")
             End If
             ''/* Get Preliminary Check User */
 
@@ -525,7 +525,7 @@ Partial Public Class LabResultDAL
     ''' with prefix P binds P0="A1", P1="B'2" and P2="C", and returns ":P0, :P1, :P2". A blank or
     ''' Nothing list binds nothing and returns "".
     ''' </summary>
-    Private Shared Function BindInList(cmd As OracleCommand, list As String, prefix As String) As String
+    Private Shared Function BindQuoteAwareInList(cmd As OracleCommand, list As String, prefix As String) As String
         Dim text As String = If(list, "")
         If text.Trim() = "" Then Return ""
         Dim items As New System.Collections.Generic.List(Of String)

@@ -10,7 +10,7 @@ Partial Public Class LabResultDAL
 
 #Region "Functions"
     ''' <summary>
-    ''' Each argument is a comma list in the format AddInListParameters accepts. Any failure is
+    ''' Each argument is a comma list in the format AddTypedInListParameters accepts. Any failure is
     ''' logged and returns Nothing rather than an empty table.
     ''' </summary>
     Public Function GetCombinedResult(ByVal bmcslno As String, ByVal bmccnt As String, ByVal pdcode As String, ByVal pdcodesub As String) As DataTable
@@ -105,10 +105,10 @@ Partial Public Class LabResultDAL
             ' the same order as their markers in the SQL text. Each call appends its parameters to
             ' DbCmdObj as it goes. A bad list throws, which is logged below, and the method then
             ' returns Nothing.
-            strSQL &= "       AND TESTRESULT.BMC_SLNO IN (" & AddInListParameters(DbCmdObj, bmcslno) & ") "
-            strSQL &= "       AND TESTRESULT.BMC_CNT IN(" & AddInListParameters(DbCmdObj, bmccnt) & " ) "
-            strSQL &= "       AND TESTRESULT.PD_CODE IN (" & AddInListParameters(DbCmdObj, pdcode) & " ) "
-            strSQL &= "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddInListParameters(DbCmdObj, pdcodesub) & ") "
+            strSQL &= "       AND TESTRESULT.BMC_SLNO IN (" & AddTypedInListParameters(DbCmdObj, bmcslno) & ") "
+            strSQL &= "       AND TESTRESULT.BMC_CNT IN(" & AddTypedInListParameters(DbCmdObj, bmccnt) & " ) "
+            strSQL &= "       AND TESTRESULT.PD_CODE IN (" & AddTypedInListParameters(DbCmdObj, pdcode) & " ) "
+            strSQL &= "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddTypedInListParameters(DbCmdObj, pdcodesub) & ") "
             ' This must stay the same expression as PRODESCRIPTION_PDC_REPTYPE above. The filter
             ' applies to the effective report type, not the stored column.
             strSQL &= "       AND DECODE (NVL (TESTRESULT.PDC_TESTREPTYPE, '-'), "
@@ -140,7 +140,7 @@ Partial Public Class LabResultDAL
     ''' empty item, a trailing comma, an unclosed quote, a non-number outside quotes, or text after
     ''' a closing quote all throw ArgumentException.
     ''' </summary>
-    Private Shared Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal list As String) As String
+    Private Shared Function AddTypedInListParameters(ByVal cmd As OleDbCommand, ByVal list As String) As String
         ' Nothing is treated as an empty list, which then fails as "Empty value in list."
         Dim s As String = If(list, String.Empty)
         Dim pos As Integer = 0

@@ -444,11 +444,11 @@ Partial Public Class LabResultDAL
             strsql &= "AND TESTRESULT.BMC_CNT                                       = MICROMAST.BMC_CNT "
             strsql &= "AND (TESTRESULT.BMC_SLNO                                     = ?) "
             cmd.Parameters.AddWithValue("?", BmscSlno)
-            ' AddInListParameters appends parameters while this string is being built. This
+            ' AddQuoteCommaInListParameters appends parameters while this string is being built. This
             ' call, the next one and the AddWithValue calls around them must stay in the order
             ' of their markers in the query, or the values bind to the wrong markers.
-            strsql &= "AND (TESTRESULT.BMC_CNT                                     IN( " & AddInListParameters(cmd, BmcCnt) & " )) "
-            strsql &= "AND (TESTRESULT.TSC_PDCODESUB                               IN ( " & AddInListParameters(cmd, PDCODESUB) & " )) "
+            strsql &= "AND (TESTRESULT.BMC_CNT                                     IN( " & AddQuoteCommaInListParameters(cmd, BmcCnt) & " )) "
+            strsql &= "AND (TESTRESULT.TSC_PDCODESUB                               IN ( " & AddQuoteCommaInListParameters(cmd, PDCODESUB) & " )) "
             ' PeriodDt must use exactly the DD/MM/YYYY HH24:MI text that GetMLPClogDateSlno
             ' returns in MRD_EDDATE. Seconds are dropped, so every log row edited within the
             ' same minute matches.
@@ -519,8 +519,8 @@ Partial Public Class LabResultDAL
             strsql &= "  AND TESTRESULT.BMC_CNT         = MICROMAST.BMC_CNT "
             strsql &= "  AND (TESTRESULT.BMC_SLNO       = ?) "
             cmd.Parameters.AddWithValue("?", BmscSlno)
-            strsql &= "  AND (TESTRESULT.BMC_CNT       IN( " & AddInListParameters(cmd, BmcCnt) & " )) "
-            strsql &= "  AND (TESTRESULT.TSC_PDCODESUB IN ( " & AddInListParameters(cmd, PDCODESUB) & " )) "
+            strsql &= "  AND (TESTRESULT.BMC_CNT       IN( " & AddQuoteCommaInListParameters(cmd, BmcCnt) & " )) "
+            strsql &= "  AND (TESTRESULT.TSC_PDCODESUB IN ( " & AddQuoteCommaInListParameters(cmd, PDCODESUB) & " )) "
             strsql &= "  ) "
             strsql &= "ORDER BY MRD_EDDATE ASC"
 
@@ -541,7 +541,7 @@ Partial Public Class LabResultDAL
         End Try
     End Function
 
-    Private Shared Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
+    Private Shared Function AddQuoteCommaInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
         ' Callers pass the list already joined by quote-comma-quote, so "A1','B2" becomes the
         ' two items "A1" and "B2". An empty or Nothing value still yields one item, so the IN
         ' list always gets at least one placeholder.

@@ -262,7 +262,7 @@ Partial Public Class LabResultDAL
            sQry = sQry & "       TESTRESULT.SMC_SLNO,DECODE(NVL(BILLMAST.INS_SLNO,'N'),'N','N','Y') INSURED,  "
            sQry = sQry & "       BILLMAST.BMN_TOKEN  OPN_TOKEN, "
            sQry = sQry & "       NURSTATION.NSC_DESC,  "
-           sQry = sQry & "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = TESTRESULT.BMC_SLNO AND TSC_PDCODESUB IN (" & AddInListParameters(oCmd, pdcode) & ") AND SMC_CANCEL IS NULL) SECSAMDATE,TESTRESULT.TSC_WORKLISTNO   "
+           sQry = sQry & "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = TESTRESULT.BMC_SLNO AND TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ") AND SMC_CANCEL IS NULL) SECSAMDATE,TESTRESULT.TSC_WORKLISTNO   "
            sQry = sQry & "  FROM TESTRESULT, "
            sQry = sQry & "       BILLMAST, "
            sQry = sQry & "       SALUTATION, "
@@ -283,9 +283,9 @@ Partial Public Class LabResultDAL
            sQry = sQry & "       AND SPECIALITY.DP_CODE = DEPARTMENT.DP_CODE(+) "
            sQry = sQry & "       AND BILLMAST.IP_NO = IPADMISS.IP_NO(+) AND IPADMISS.BD_CODE = BED.BD_CODE(+) "
            sQry = sQry & "       AND BED.NS_CODE = NURSTATION.NS_CODE(+) "
-           sQry = sQry & "       AND TESTRESULT.BMC_SLNO IN (" & AddInListParameters(oCmd, bmcslno) & ") "
+           sQry = sQry & "       AND TESTRESULT.BMC_SLNO IN (" & AddInListParametersSkipBlank(oCmd, bmcslno) & ") "
 
-           sQry = sQry & "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddInListParameters(oCmd, pdcode) & ") "
+           sQry = sQry & "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ") "
 
            oCmd.CommandText = sQry
            Using drDataReader As OleDbDataReader = oCmd.ExecuteReader()
@@ -323,7 +323,7 @@ Partial Public Class LabResultDAL
                sQry &= "WHERE  A.CMODULE = B.CMODULE  "
                sQry &= "       AND A.NMAIN_MENU = B.NMAIN_MENU  "
                sQry &= "       AND A.CMODULE = '" & Replace(sModule, "'", "''") & "'  "
-               sQry &= "       AND B.ENTRY_REPORT IN ( " & AddInListParameters(oCmd, "'" & ReportType & "'") & " )  "
+               sQry &= "       AND B.ENTRY_REPORT IN ( " & AddInListParametersSkipBlank(oCmd, "'" & ReportType & "'") & " )  "
                If UniqueID.Trim.Length > 0 Then
                    sQry &= "       AND NVL(A.CMENU_UNIQUEID, '') = '" & Replace(UniqueID, "'", "''") & "'  "
                End If
@@ -335,7 +335,7 @@ Partial Public Class LabResultDAL
                sQry &= "WHERE  A.CMODULE = B.CMODULE  "
                sQry &= "       AND A.NMAIN_MENU = B.NMAIN_MENU  "
                sQry &= "       AND A.CMODULE = '" & Replace(sModule, "'", "''") & "'  "
-               sQry &= "       AND B.ENTRY_REPORT IN ( " & AddInListParameters(oCmd, "'" & ReportType & "'") & " )  "
+               sQry &= "       AND B.ENTRY_REPORT IN ( " & AddInListParametersSkipBlank(oCmd, "'" & ReportType & "'") & " )  "
                sQry &= "       AND A.CMODULE = WEBRIGHTS.CMODULE(+)  "
                sQry &= "       AND A.NSUBMENU_ID = WEBRIGHTS.NSUBMENU_ID(+)  "
                If sLinked = "Y" Then
@@ -421,7 +421,7 @@ Partial Public Class LabResultDAL
        End Try
    End Function
 
-   Private Function AddInListParameters(ByVal oCmd As OleDb.OleDbCommand, ByVal sList As String) As String
+   Private Function AddInListParametersSkipBlank(ByVal oCmd As OleDb.OleDbCommand, ByVal sList As String) As String
        Dim sMarks As New System.Collections.Generic.List(Of String)
        For Each sItem As String In sList.Split(","c)
            Dim sValue As String = sItem.Trim

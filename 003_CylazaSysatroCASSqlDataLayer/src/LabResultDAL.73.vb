@@ -54,8 +54,8 @@ Partial Public Class LabResultDAL
             strQuery += "WHERE    BMC_SLNO = '" + LRVDto.BmcSlno.Trim.Replace("'", "''") + "' "
             strQuery += "AND smc_slno = '" + LRVDto.SmcSlno.Trim.Replace("'", "''") + "' "
             command.Parameters.Clear()
-            strQuery += "AND PD_CODE IN(" + AddInListParameters(command, LRVDto.pdcodes) + ") "
-            strQuery += "AND TSC_PDCODESUB IN(" + AddInListParameters(command, LRVDto.PdCodeSubs) + " ) "
+            strQuery += "AND PD_CODE IN(" + AddInListParametersTrimQuotesKeepDoubled(command, LRVDto.pdcodes) + ") "
+            strQuery += "AND TSC_PDCODESUB IN(" + AddInListParametersTrimQuotesKeepDoubled(command, LRVDto.PdCodeSubs) + " ) "
 
             Dim testresultdt As New DataTable
 
@@ -394,7 +394,7 @@ Partial Public Class LabResultDAL
 
     End Function
 
-    Private Function AddInListParameters(ByVal cmd As OleDb.OleDbCommand, ByVal values As String) As String
+    Private Function AddInListParametersTrimQuotesKeepDoubled(ByVal cmd As OleDb.OleDbCommand, ByVal values As String) As String
         Dim marks As New System.Collections.Generic.List(Of String)
         For Each part As String In values.Trim().Split(","c)
             Dim p As New OleDb.OleDbParameter("?", OleDb.OleDbType.VarChar)

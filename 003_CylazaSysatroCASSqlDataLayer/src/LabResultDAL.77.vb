@@ -65,7 +65,7 @@ Partial Public Class LabResultDAL
             ' OLE DB parameters bind by position, so the IN-list values must be added here,
             ' before the bmc_slno and Aec_No values below. Moving this call after those lines
             ' would bind the values to the wrong markers.
-            strsql = strsql & "    AND Addendumentry.tsc_pdcodesub IN (" & AddInListParameters(oOleDbCommand, pdcode.Trim()) & ") "
+            strsql = strsql & "    AND Addendumentry.tsc_pdcodesub IN (" & AddInListParametersSkipEmpty(oOleDbCommand, pdcode.Trim()) & ") "
             strsql = strsql & "    AND Addendumentry.bmc_slno       = ? "
             strsql = strsql & "    AND Addendumentry.Aec_No = ?"
             strsql = strsql & "  ) "
@@ -104,7 +104,7 @@ Partial Public Class LabResultDAL
     ''' parameters and returns an empty string. For the input 'A1', 'B''2' it adds A1 and B'2
     ''' and returns "?, ?".
     ''' </summary>
-    Private Shared Function AddInListParameters(ByVal oCommand As OleDbCommand, ByVal sList As String) As String
+    Private Shared Function AddInListParametersSkipEmpty(ByVal oCommand As OleDbCommand, ByVal sList As String) As String
         Dim sPlaceholders As String = ""
         For Each sItem As String In sList.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
             Dim sValue As String = sItem.Trim()

@@ -20,7 +20,6 @@ Partial Public Class LaundryDAL
         Dim objCmd As New OleDbCommand
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
-        Dim objReader As OleDbDataReader
         objDt = New DataTable
         Try
             objConn.ConnectionString = objAppSettings.GetConnectionString
@@ -83,7 +82,6 @@ Partial Public Class LaundryDAL
         Dim objCmd As New OleDbCommand
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
-        Dim objReader As OleDbDataReader
         objDt = New DataTable
         Try
             objConn.ConnectionString = objAppSettings.GetConnectionString
@@ -137,7 +135,6 @@ Partial Public Class LaundryDAL
         Dim objCmd As New OleDbCommand
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
-        Dim objReader As OleDbDataReader
         objDt = New DataTable
         Try
             objConn.ConnectionString = objAppSettings.GetConnectionString
@@ -254,7 +251,6 @@ Partial Public Class LaundryDAL
         Dim objCmd As New OleDbCommand
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
-        Dim objReader As OleDbDataReader
         objDt = New DataTable
         Try
             objConn.ConnectionString = objAppSettings.GetConnectionString
@@ -295,7 +291,6 @@ Partial Public Class LaundryDAL
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
         Dim objTran As OleDbTransaction
-        Dim objReader As OleDbDataReader
         Dim iRetVal As Integer = 0
         Dim sReqFromType As String = ""
         Dim sReqFromCode As String = ""
@@ -506,7 +501,6 @@ Partial Public Class LaundryDAL
         Dim objCmd As New OleDbCommand
         Dim objConn As New OleDbConnection
         Dim strSQL As String = ""
-        Dim objReader As OleDbDataReader
         objDt = New DataTable
         Try
             objConn.ConnectionString = objAppSettings.GetConnectionString

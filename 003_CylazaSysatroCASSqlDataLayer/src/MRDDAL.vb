@@ -92,7 +92,7 @@ Public Class MRDDAL
             _SQLString += "    AND PT_NO = ? "
             _cmd.Parameters.AddWithValue("?", If(PtNo, ""))
             _SQLString += "    AND VSD_DATE >= "
-            _SQLString += "                TO_DATE ('" & System.DateTime.Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM', 'dd/mm/yyyy hh:mi:ss AM')-" & BlckDays & " "
+            _SQLString += "                TO_DATE ('" & System.DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM', 'dd/mm/yyyy hh:mi:ss AM')-" & BlckDays & " "
             _SQLString += " ORDER BY VSD_DATE DESC "
             _cmd.CommandText = _SQLString
             Using dr1 As OleDbDataReader = _cmd.ExecuteReader()
@@ -179,7 +179,7 @@ Public Class MRDDAL
             _SQLString += "         AND PT_NO = ? "
             _cmd.Parameters.AddWithValue("?", If(ptno, ""))
             _SQLString += "         AND IPD_DATE >= "
-            _SQLString += "                TO_DATE ('" & System.DateTime.Now.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM', 'dd/mm/yyyy hh:mi:ss AM') -" & BlckDays & " "
+            _SQLString += "                TO_DATE ('" & System.DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM', 'dd/mm/yyyy hh:mi:ss AM') -" & BlckDays & " "
             _SQLString += " ORDER BY IPD_DATE DESC "
             _cmd.CommandText = _SQLString
 
@@ -342,8 +342,8 @@ Public Class MRDDAL
             sClinicalUser = appset.GetClinicalUser()
             _cmd.Connection = _DBConn
 
-            _SQLString = "select count(CHD_out) chOut,count(chd_in) chIn  from chartout where chd_out between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            _SQLString = "select count(CHD_out) chOut,count(chd_in) chIn  from chartout where chd_out between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             _SQLString += "  and chc_mhcode='" & HttpContext.Current.Session("HoCode") & "'"
 
             _cmd.CommandText = _SQLString
@@ -376,17 +376,17 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
             If (Type = "YESTER") Then
                 _SQLString += " SELECT count(*) chIn FROM missingchart_doctor a WHERE a.chd_out = (SELECT MAX (b.chd_out) FROM missingchart_doctor b WHERE b.pt_no = a.pt_no and b.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
-                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
+                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
                 _SQLString += " and TYP1 in('A', 'D') and a.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
             ElseIf (Type = "WEEKLY") Then
                 _SQLString += " SELECT count(*) chIn FROM missingchart_doctor a WHERE a.chd_out = (SELECT MAX (b.chd_out) FROM missingchart_doctor b WHERE b.pt_no = a.pt_no  and b.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
-                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
+                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
                 _SQLString += " and TYP1 in('A', 'D')  and a.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
 
             ElseIf (Type = "MONTHLY") Then
 
                 _SQLString += " SELECT count(*) chIn FROM missingchart_doctor a WHERE a.chd_out = (SELECT MAX (b.chd_out) FROM missingchart_doctor b WHERE b.pt_no = a.pt_no  and b.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
-                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
+                _SQLString += " and a.CHD_OUT >=to_date('" & DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  a.CHD_OUT <= to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
                 _SQLString += " and TYP1 in('A', 'D')  and a.CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
 
             End If
@@ -421,8 +421,8 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
 
             _SQLString = "select count(nvl(chd_in,sysdate)) chIn, trunc(chd_out) chdout from chartout " & _
-                            " where chd_out  between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')and chd_in is null and chc_mhcode='" & HttpContext.Current.Session("HoCode") & "' group by trunc(chd_out),chc_mhcode,chd_in  order by chdout"
+                            " where chd_out  between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')and chd_in is null and chc_mhcode='" & HttpContext.Current.Session("HoCode") & "' group by trunc(chd_out),chc_mhcode,chd_in  order by chdout"
 
 
             _cmd.CommandText = _SQLString
@@ -455,8 +455,8 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
 
             _SQLString = "select count(nvl(chd_in,sysdate)) chIn, trunc(chd_out) chdout from chartout " & _
-                            " where chd_out  between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')and chd_in is null and chc_mhcode='" & HttpContext.Current.Session("HoCode") & "' group by trunc(chd_out),chc_mhcode,chd_in  order by chdout"
+                            " where chd_out  between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + " 23:59:59','dd/MM/yyyy hh24:mi:ss')and chd_in is null and chc_mhcode='" & HttpContext.Current.Session("HoCode") & "' group by trunc(chd_out),chc_mhcode,chd_in  order by chdout"
 
             _cmd.CommandText = _SQLString
             Using dr1 As OleDbDataReader = _cmd.ExecuteReader()
@@ -518,28 +518,28 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
             _SQLString = " select ( select count(pt_no) from ipadmiss where  "
             If (Type = "TODAY") Then
-                _SQLString += "  ipd_disc between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  ipd_disc between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf (Type = "WEEKLY") Then
-                _SQLString += "  ipd_disc between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  ipd_disc between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf (Type = "MONTHLY") Then
-                _SQLString += "  ipd_disc between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  ipd_disc between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             End If
             _SQLString += " AND ipc_status is  not null AND IPC_MHCode='" & HttpContext.Current.Session("HoCode") & "') ptcount,"
             _SQLString += "(select count(*) from (select B.ds_slno from ipadmiss A, " & sClinicalUser & "discharge_diagnosis B  "
             _SQLString += "where A.ip_no = B.ipno  "
             _SQLString += "and A.ipc_status is  not null   "
             If (Type = "TODAY") Then
-                _SQLString += " and A.ipd_disc between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and A.ipd_disc between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf (Type = "WEEKLY") Then
-                _SQLString += " and A.ipd_disc between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and A.ipd_disc between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf (Type = "MONTHLY") Then
-                _SQLString += " and A.ipd_disc between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and A.ipd_disc between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             End If
 
             _SQLString += "    and A.IPC_MHCode='" & HttpContext.Current.Session("HoCode") & "'  group by B.ds_slno)) icdcount from dual "
@@ -574,17 +574,17 @@ Public Class MRDDAL
             _SQLString = "select  (SELECT COUNT (*) FROM chartout " & _
             " WHERE " & _
             " CHC_TYPE = 'R' and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' and " & _
-            " CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
-            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) reqcnt," & _
+            " CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
+            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) reqcnt," & _
             "(SELECT COUNT (*)  FROM chartout " & _
-            " WHERE  CHC_TYPE in  ('V','N','C') and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
-            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) ConsultCnt," & _
+            " WHERE  CHC_TYPE in  ('V','N','C') and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
+            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) ConsultCnt," & _
             "(SELECT COUNT (*)  FROM chartout " & _
-            "WHERE  CHC_TYPE= 'A' and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
-            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) AppCnt," & _
+            "WHERE  CHC_TYPE= 'A' and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
+            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) AppCnt," & _
             "(SELECT COUNT (*)  FROM chartout " & _
-            "WHERE  CHC_TYPE= 'I' and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
-            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) AdmissionCnt from dual"
+            "WHERE  CHC_TYPE= 'I' and CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' AND CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
+            " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) AdmissionCnt from dual"
 
 
             _cmd.CommandText = _SQLString
@@ -617,8 +617,8 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
             _SQLString = "SELECT  initcap(dpc_desc) dpc_desc,count(pt_no) cnt  FROM chartout, doctor,speciality,department where "
             _SQLString += " chartout.do_code=doctor.do_code and doctor.sp_code=speciality.sp_code and speciality.dp_code=department.dp_code and  CHC_TYPE in  ('V','N','C') "
-            _SQLString += " AND  CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' and CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  group by dpc_desc "
+            _SQLString += " AND  CHC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' and CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  group by dpc_desc "
 
             _cmd.CommandText = _SQLString
             Using dr1 As OleDbDataReader = _cmd.ExecuteReader()
@@ -870,7 +870,7 @@ Public Class MRDDAL
             _SQLString += "         Decode(typ,'IP','N',get_ipchart(a.pt_no,a.chd_out,'" & HttpContext.Current.Session("HoCode") & "')) IPchart"
             _SQLString += "         from missingchart a"
             _SQLString += "         where a.chd_out = (select max(b.chd_out) from missingchart b where b.pt_no=a.pt_no"
-            _SQLString += "         and a.CHD_OUT >=TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM','dd/MM/yyyy hh:mi:ss AM') and  a.CHD_OUT <= TO_DATE('" & Todate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 11:59:59 PM','dd/MM/yyyy hh:mi:ss AM'))"
+            _SQLString += "         and a.CHD_OUT >=TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 12:00:00 AM','dd/MM/yyyy hh:mi:ss AM') and  a.CHD_OUT <= TO_DATE('" & Todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 11:59:59 PM','dd/MM/yyyy hh:mi:ss AM'))"
             If (OpIp = "Y") Then
                 _SQLString += "         and TYP1 in('A')"
             ElseIf (OpIp = "B") Then
@@ -921,7 +921,7 @@ Public Class MRDDAL
             _SQLString += "         a.CHC_TYPE,a.VSCSLNO,a.DCTR_CODE,A.RSC_DESC,A.RS_CODE "
             _SQLString += "         FROM missingchart_doctor a,SALUTATION B,PATIENT P"
             _SQLString += "         WHERE "
-            _SQLString += "          a.CHD_OUT >=TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy  hh24:mi:ss') and  a.CHD_OUT <= TO_DATE('" & Todate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy  hh24:mi:ss')"
+            _SQLString += "          a.CHD_OUT >=TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy  hh24:mi:ss') and  a.CHD_OUT <= TO_DATE('" & Todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy  hh24:mi:ss')"
             If (DoCode <> "") Then
                 Dim doctorCodes As String() = DoCode.Split(","c)
                 _SQLString += "         and a.dctr_code IN(" & String.Join(",", Enumerable.Repeat("?", doctorCodes.Length)) & ") "
@@ -1068,7 +1068,7 @@ Public Class MRDDAL
             _SQLString += "   SET DT_CODE = ? "
             _cmd.Parameters.AddWithValue("?", If(DtCode, ""))
             If (Releasedate <> Nothing) Then
-                _SQLString += ",IPD_ACTRELEASE=to_date('" & Releasedate.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
+                _SQLString += ",IPD_ACTRELEASE=to_date('" & Releasedate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
             End If
             _SQLString += " WHERE IP_NO = ? "
             _cmd.Parameters.AddWithValue("?", If(IpNo, ""))
@@ -1102,18 +1102,18 @@ Public Class MRDDAL
             _SQLString = "select ( select COUNT(visitdetl.pt_no) from visitdetl where "
 
             If type = "TODAY" Then
-                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf type = "WEEKLY" Then
 
-                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
 
             ElseIf type = "MONTHLY" Then
 
-                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += "  visitdetl.vsd_date between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
             End If
 
@@ -1126,16 +1126,16 @@ Public Class MRDDAL
 
 
             If type = "TODAY" Then
-                _SQLString += " and B.vsd_date between to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and B.vsd_date between to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ElseIf type = "WEEKLY" Then
-                _SQLString += " and  B.vsd_date between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and  B.vsd_date between to_date('" & System.DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
 
             ElseIf type = "MONTHLY" Then
-                _SQLString += " and  B.vsd_date between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                _SQLString += " and  B.vsd_date between to_date('" & System.DateTime.Today.AddDays(-30).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                _SQLString += " and to_date('" & System.DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
 
             End If
@@ -1213,7 +1213,7 @@ Public Class MRDDAL
                     _SQLString = "UPDATE ""CHARTOUT"" "
                     _SQLString += "   SET RS_CODE =   ? "
                     _cmd.Parameters.AddWithValue("?", If(item.RSCODE, ""))
-                    _SQLString += "   WHERE CHD_OUT = to_date('" & item.CHDOUT.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
+                    _SQLString += "   WHERE CHD_OUT = to_date('" & item.CHDOUT.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
                     _SQLString += "   AND  VSC_SLNO = ?"
                     _cmd.Parameters.AddWithValue("?", If(item.VSCSLNO, ""))
                     _SQLString += "   AND  PT_NO =    ? "
@@ -1295,9 +1295,9 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
             _SQLString = "  select * from chartout where pt_no=? " & _
                          " and chd_in is null and " & _
-                         " CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                         " CHD_OUT between to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
             _cmd.Parameters.AddWithValue("?", If(ptNo, ""))
-            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            _SQLString += " and to_date('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             _cmd.CommandText = _SQLString
             Using dr As OleDbDataReader = _cmd.ExecuteReader()
                 _dt.Load(dr)

@@ -351,12 +351,12 @@ Partial Public Class OPBillDAL
             strSql += "A.LH_CODE= F.MH_CODE "
             ' The invariant culture keeps the day/month order matching the to_date mask
             ' whatever the server culture is.
-            strSql += "and A.PTD_DATE between to_date('" & dFromDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            strSql += "and A.PTD_DATE between to_date('" & dFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
 
             ' The end of the range is pushed to 23:59:59 so that bookings with a time on the
             ' last day are still included.
-            strSql += " and  to_date('" & dTodate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            strSql += " and  to_date('" & dTodate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
             ' An empty string or "0" means no doctor filter. A Nothing value equals "" in VB,
             ' so it also skips the filter.
             If (sDoctors <> "") And (sDoctors <> "0") Then

@@ -9,7 +9,7 @@ Partial Public Class OPBillDAL
 
     Public Function Getopbillprint(ByVal rpcslno As String) As DataTable
         Dim CN As String = ""
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetOpBillPrint As New OleDbCommand
         Dim tnGetOpBillprint As OleDbTransaction = Nothing
         Dim cnGetopbillprint As OleDbConnection = New OleDbConnection
@@ -213,7 +213,7 @@ Partial Public Class OPBillDAL
 
     Public Function GetAmountBillRefund(ByVal rpcslno As String) As Decimal
         Dim CN As String = ""
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetAmountBillRefund As New OleDbCommand
         Dim cnGetAmountBillRefund As OleDbConnection = New OleDbConnection
         Dim BilledAmount As Decimal = 0.0
@@ -242,7 +242,7 @@ Partial Public Class OPBillDAL
 
     Public Function GetAmountBilled(ByVal rpcslno As String) As Decimal
         Dim CN As String = ""
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetAmountBilled As New OleDbCommand
         Dim cnGetAmountBilled As OleDbConnection = New OleDbConnection
         Dim BilledAmount As Decimal = 0.0
@@ -279,7 +279,7 @@ Partial Public Class OPBillDAL
         Dim CNT As String = ""
         Dim DtBillBatch As DataTable
         Dim ClsDbFunctions As ClassDbFunctions
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetOpdaycloseOPBill As New OleDbCommand
         Dim cnGetopdaycloseOPBill As OleDbConnection = New OleDbConnection
         Dim strCashclose As String
@@ -367,7 +367,7 @@ Partial Public Class OPBillDAL
     Public Function GetcustomerforPartPay() As DataTable
         Dim CN As String = ""
         Dim DtGetcustomerforps As DataTable
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetcustomerforpartpay As New OleDbCommand
         Dim cnGetcustomerforpartpay As OleDbConnection = New OleDbConnection
         Try
@@ -408,7 +408,7 @@ Partial Public Class OPBillDAL
     Public Function GetbankdepforPartPay() As DataTable
         Dim CN As String = ""
         Dim DtGetbankdepforpp As DataTable
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetbankdepforpartpay As New OleDbCommand
         Dim cnGetbankdepforpartpay As OleDbConnection = New OleDbConnection
         Try
@@ -447,7 +447,7 @@ Partial Public Class OPBillDAL
     Public Function GenOPrcptno(ByVal mhcode As String) As String
         Dim GenRpNo As String
         Dim CN As String = ""
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetOpRcptno As New OleDbCommand
         Dim cnGetOprcptno As OleDbConnection = New OleDbConnection
         Try
@@ -482,7 +482,7 @@ Partial Public Class OPBillDAL
     Public Function GetCucodeforpartpay() As String
         Dim customercode As String
         Dim CN As String = ""
-        Dim objAppSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim objAppSettings As New AppSettings
         Dim cmdGetCucodeforpartpay As New OleDbCommand
         Dim cnGetCucodeforpartpay As OleDbConnection = New OleDbConnection
         Dim count As Integer = 0

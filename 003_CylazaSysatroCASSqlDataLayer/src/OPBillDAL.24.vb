@@ -17,7 +17,7 @@ Partial Public Class OPBillDAL
     ''' generated key. Returns False and logs on any failure, with both inserts rolled back.
     ''' </summary>
     Public Function DirectBill(ByVal ptno As String, ByVal docode As String, ByVal mhcode As String, Optional ByVal TaxRequired As Boolean = True) As Boolean
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim otraTrana As OleDb.OleDbTransaction
@@ -106,7 +106,7 @@ Partial Public Class OPBillDAL
     ''' so callers cannot tell the two apart.
     ''' </summary>
     Public Function GetPatientVisitCount(ByVal ptNo As String, ByVal dtVisit As Date, ByVal mhCode As String) As Integer
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -153,7 +153,7 @@ Partial Public Class OPBillDAL
     ''' the query fails. A null flag comes back as an empty string, not "N".
     ''' </summary>
     Public Function VisitReqForCustomer(ByVal cuCode As String) As String
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -194,7 +194,7 @@ Partial Public Class OPBillDAL
     ''' an empty table, not Nothing.
     ''' </summary>
     Public Function GetPatientVisitDetails(ByVal ptNo As String, ByVal dtVisit As Date, ByVal mhCode As String, Optional ByVal doCode As String = "", Optional ByVal strStatus As String = "N") As DataTable
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -248,7 +248,7 @@ Partial Public Class OPBillDAL
     ''' name. Returns Nothing on error.
     ''' </summary>
     Public Function GetVisitReqFromOpparm() As DataTable
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -284,7 +284,7 @@ Partial Public Class OPBillDAL
     ''' Nothing.
     ''' </summary>
     Public Function GetSchemeRate(ByVal scCode As String, ByVal pdCode As String, ByVal mhCode As String) As DataTable
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -323,7 +323,7 @@ Partial Public Class OPBillDAL
     ''' Nothing on error.
     ''' </summary>
     Public Function UserWiseDiscount(ByVal usCode As String, ByVal mhCode As String) As DataTable
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""
@@ -354,7 +354,7 @@ Partial Public Class OPBillDAL
     ''' Returns Po_Code for the insurance linked to the visit key.
     ''' </summary>
     Public Function GetPolicyFromPatientInsurance(ByVal vscSlno As String) As String
-        Dim ahAppSettings As New Cylaza.Sysatro.CAS.CoreFunctions.AppSettings
+        Dim ahAppSettings As New AppSettings
         Dim ocmdCommand As New OleDb.OleDbCommand
         Dim ocnConnection As New OleDb.OleDbConnection
         Dim strSQL As String = ""

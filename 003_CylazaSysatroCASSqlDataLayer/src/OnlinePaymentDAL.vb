@@ -240,8 +240,8 @@ Public Class OnlinePaymentDAL
             ' detected. Todate is read only when Fromdate is set, so pass both. The bounds cover
             ' whole days, from 00:00:00 of Fromdate to 23:59:59 of Todate.
             If Fromdate <> Nothing Then
-                sSql += " AND OPD_DATE BETWEEN TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-                sSql += " AND TO_DATE('" & Todate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                sSql += " AND OPD_DATE BETWEEN TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                sSql += " AND TO_DATE('" & Todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             End If
             sSql += ") "
             sSql += "Select * from ( "
@@ -376,8 +376,8 @@ Public Class OnlinePaymentDAL
             End If
 
             If Fromdate <> Nothing Then
-                sSql += " AND OPD_DATE BETWEEN TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-                sSql += " AND TO_DATE('" & Todate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                sSql += " AND OPD_DATE BETWEEN TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                sSql += " AND TO_DATE('" & Todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             End If
             sSql += " order by A.opd_date desc,PTC_PTNAME"
 

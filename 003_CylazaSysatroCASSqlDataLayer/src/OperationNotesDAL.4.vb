@@ -71,7 +71,7 @@ Partial Public Class OperationNotesDAL
                         ' The InvariantCulture "tt" gives AM/PM, which matches the HH12 ... AM
                         ' mask. Changing either the .NET format or the Oracle mask alone breaks
                         ' the conversion.
-                        S = S & "TO_DATE('" & .OTSTARTTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
+                        S = S & "TO_DATE('" & .OTSTARTTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     Else
                         ' Writes an empty string literal, which Oracle stores as NULL.
                         S = S & "'',"
@@ -79,7 +79,7 @@ Partial Public Class OperationNotesDAL
 
                     S = S & "Otendtime= "
                     If Not IsNothing(.OTENDTIME) Then
-                        S = S & "TO_DATE('" & .OTENDTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
+                        S = S & "TO_DATE('" & .OTENDTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     Else
                         S = S & "'',"
                     End If
@@ -91,8 +91,8 @@ Partial Public Class OperationNotesDAL
                     ' Date.MinValue marks that no tourniquet was used. In that case both start and
                     ' end become NULL, and the end time is only written when a start time is set.
                     If .STARTTOUNIQUET <> Date.MinValue Then
-                        S = S & "StartTouniquet= to_date( '" & .STARTTOUNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
-                        S = S & "EndTourniquet= to_date( '" & .ENDTOURNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
+                        S = S & "StartTouniquet= to_date( '" & .STARTTOUNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
+                        S = S & "EndTourniquet= to_date( '" & .ENDTOURNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
                     Else
                         S = S & "StartTouniquet= NULL,"
                         S = S & "EndTourniquet= NULL,"
@@ -105,7 +105,7 @@ Partial Public Class OperationNotesDAL
                     S = S & "LOOSE=" & AddTextParameter(OlecommandPRES, .LOOSE) & ",LOOSEDN=" & AddTextParameter(OlecommandPRES, .LOOSEDN) & ",OPIP=" & AddTextParameter(OlecommandPRES, .OPIP) & ",TOURNIQUETDURN=" & AddValueParameter(OlecommandPRES, .TOURNIQUETDURN) & ",ADMBED=" & AddTextParameter(OlecommandPRES, .ADMBED) & ",PREOPER=" & AddTextParameter(OlecommandPRES, .PREOPER) & ",US_CODE=" & AddTextParameter(OlecommandPRES, .US_CODE) & ",COURSESURG=" & AddTextParameter(OlecommandPRES, .COURSESURG) & ","
                     ' This stamp uses a 12-hour clock with AM/PM, while the inserts use a 24-hour
                     ' HH with the hh24 mask. Each format must stay paired with its own mask.
-                    S = S & "edt_date= to_date( '" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),ONN_SpongeCount=" & AddValueParameter(OlecommandPRES, .SpongeCount) & ",ONC_SpongeWhome=" & AddTextParameter(OlecommandPRES, .SpongeWhome) & ",ONC_POSTOPINSTRUCTIONS=" & AddTextParameter(OlecommandPRES, .PostOPInstructions) & " Where OtNote_code =" & OTNote_Code
+                    S = S & "edt_date= to_date( '" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),ONN_SpongeCount=" & AddValueParameter(OlecommandPRES, .SpongeCount) & ",ONC_SpongeWhome=" & AddTextParameter(OlecommandPRES, .SpongeWhome) & ",ONC_POSTOPINSTRUCTIONS=" & AddTextParameter(OlecommandPRES, .PostOPInstructions) & " Where OtNote_code =" & OTNote_Code
                 Else
 
                     ' NVL makes the first note code 1 on an empty table. For example, a current
@@ -123,16 +123,16 @@ Partial Public Class OperationNotesDAL
                     S = S & "Draintype_code,Drain_no,SuturedtoSkinYesNo,SpongeCheckYesNo,FROZENSECTIONYESNO,CULTUREYESNO,Recover_code,rt_code,prep_by,"
                     S = S & "OPRPROCEDURE,DO_CODE,REMARKS,FATPAD,FATPADDN,KLEBISH,KLEBISHDN,PATELLAR,PATELLARDN,LATERALREL,LATERALRELDN,GUTTERS,GUTTERSDN,"
                     S = S & "ACL,ACLDN,LATERALMENI,LATERALMENIDN,LOOSE,LOOSEDN,OPIP,TOURNIQUETDURN,ADMBED,PREOPER,US_CODE,COURSESURG,edt_date,ONC_MHCODE,ONN_SpongeCount,ONC_SpongeWhome,ONC_ENTRYFROM,ONC_POSTOPINSTRUCTIONS) VALUES("
-                    S = S & "" & OTNote_Code & "," & AddTextParameter(OlecommandPRES, .PT_NO) & "," & AddTextParameter(OlecommandPRES, .IP_NO) & "," & AddTextParameter(OlecommandPRES, .DEPT_CODE) & ",to_date('" & .OT_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & AddTextParameter(OlecommandPRES, .POSTOPER) & ","
+                    S = S & "" & OTNote_Code & "," & AddTextParameter(OlecommandPRES, .PT_NO) & "," & AddTextParameter(OlecommandPRES, .IP_NO) & "," & AddTextParameter(OlecommandPRES, .DEPT_CODE) & ",to_date('" & .OT_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & AddTextParameter(OlecommandPRES, .POSTOPER) & ","
 
                     If Not IsNothing(.OTSTARTTIME) Then
-                        S = S & "TO_DATE('" & .OTSTARTTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
+                        S = S & "TO_DATE('" & .OTSTARTTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     Else
                         S = S & "'',"
                     End If
 
                     If Not IsNothing(.OTENDTIME) Then
-                        S = S & "TO_DATE('" & .OTENDTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
+                        S = S & "TO_DATE('" & .OTENDTIME.Value.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),"
                     Else
                         S = S & "'',"
                     End If
@@ -143,8 +143,8 @@ Partial Public Class OperationNotesDAL
                     ' Same sentinel as the update branch: two NULLs fill the StartTouniquet and
                     ' EndTourniquet positions.
                     If .STARTTOUNIQUET <> Date.MinValue Then
-                        S = S & " to_date( '" & .STARTTOUNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
-                        S = S & " to_date( '" & .ENDTOURNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
+                        S = S & " to_date( '" & .STARTTOUNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
+                        S = S & " to_date( '" & .ENDTOURNIQUET.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh:mi:ss AM'),"
                     Else
                         S = S & "NULL,NULL,"
                     End If
@@ -352,7 +352,7 @@ Partial Public Class OperationNotesDAL
                 S = S & "  filetype,phy_slno,PT_NO,FTP_FILENAME,OTNOTE_CODE,OIN_SLNO ) "
                 ' imagePath is stored as both FILENAME and FTP_FILENAME.
                 S = S & "  values('" & Tempn & "'," & AddTextParameter(OlecommandPRES, X.imagePath) & ",'Operation note image"
-                S = S & "',to_date('" & Date.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy ')," & AddTextParameter(OlecommandPRES, OPnotesDto.DO_CODE)
+                S = S & "',to_date('" & Date.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy ')," & AddTextParameter(OlecommandPRES, OPnotesDto.DO_CODE)
                 ' IP_NO is bound twice, once for VSC_SLNO and once for IP_NO.
                 S = S & "," & AddTextParameter(OlecommandPRES, OPnotesDto.US_CODE) & "," & AddTextParameter(OlecommandPRES, OPnotesDto.IP_NO)
                 S = S & "," & AddTextParameter(OlecommandPRES, OPnotesDto.IP_NO) & ",sysdate," & AddTextParameter(OlecommandPRES, X.PatientFileSize)

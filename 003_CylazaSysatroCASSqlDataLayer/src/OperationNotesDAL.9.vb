@@ -13,7 +13,6 @@ Partial Public Class OperationNotesDAL
         Dim trnMain As OleDbTransaction
 
         Dim bFlag As Boolean
-        Dim _IpconsultDto As New IPConsultDto
         Dim _IPConsultDal As New IPConsultDAL
         Dim _StrDrgReqSlno As String
         Dim _DrgReqDtlsSlno As Integer

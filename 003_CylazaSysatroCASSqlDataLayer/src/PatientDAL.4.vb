@@ -362,7 +362,7 @@ Partial Public Class PatientDAL
                 If IsDBNull(eRstr) Or eRstr = "" Then
                     i = InStr(PatientNo, "-")
                     If i = 0 Then
-                        PatientNo = Date.Today.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & Right(Format((Val(Right(PatientNo, 3))), "000000000"), 7)
+                        PatientNo = Date.Today.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & Right(Format((Val(Right(PatientNo, 3))), "000000000"), 7)
                     Else
                         PatientNo = Left(PatientNo, i) & Right(Format((Val(Right(PatientNo, Len(PatientNo) - i))), "000000000"), 10 - i)
                     End If

@@ -318,7 +318,7 @@ Partial Public Class PatientDAL
             oConnection.Open()
             oSQLCommand.Connection = oConnection
 
-            sSqlString = "SELECT * FROM VISITDETL WHERE PT_NO=? AND VSD_DATE=TO_DATE('" & VisitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND VSC_EXTADMN='R' AND  visitdetl.DO_CODE <>?"
+            sSqlString = "SELECT * FROM VISITDETL WHERE PT_NO=? AND VSD_DATE=TO_DATE('" & VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND VSC_EXTADMN='R' AND  visitdetl.DO_CODE <>?"
             oSQLCommand.CommandText = sSqlString
             oSQLCommand.Parameters.AddWithValue("?", PtNo & "")
             oSQLCommand.Parameters.AddWithValue("?", DocCode & "")
@@ -332,7 +332,7 @@ Partial Public Class PatientDAL
             sSqlString = "  UPDATE VISITDETL SET VSC_EXTADMN=?,   "
             sSqlString += " VSC_EXTREFDOCODE=? ,VSD_EXTADMREQDATE= "
             If Not AdmitDate = Date.MinValue Then
-                sSqlString += " TO_DATE('" & AdmitDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') WHERE "
+                sSqlString += " TO_DATE('" & AdmitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') WHERE "
             Else
                 sSqlString += " NULL WHERE "
             End If

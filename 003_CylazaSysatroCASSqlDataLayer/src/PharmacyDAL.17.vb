@@ -423,12 +423,4 @@ Partial Public Class PharmacyDAL
         End Try
     End Function
 
-    ' An empty value is bound as NULL, as Oracle reads an empty literal.
-    Private Shared Sub AddTextParameter(ByVal command As OleDbCommand, ByVal value As String)
-        If String.IsNullOrEmpty(value) Then
-            command.Parameters.AddWithValue("?", DBNull.Value)
-        Else
-            command.Parameters.AddWithValue("?", value)
-        End If
-    End Sub
 End Class

@@ -227,7 +227,7 @@ Partial Public Class PharmacyDAL
             ' The Ou_Code parameter is added before the list parameters because its
             ' placeholder comes first in the SQL text, and positional binding must follow that
             ' order.
-            strSQL = strSQL & "And Meddesc.It_Code In (" & AddInListParameters(cmd, itCode) & ") "
+            strSQL = strSQL & "And Meddesc.It_Code In (" & AddInListParametersTrimQuotes(cmd, itCode) & ") "
             cmd.CommandText = strSQL
             Using dr As OleDbDataReader = cmd.ExecuteReader
                 dt.Load(dr)
@@ -436,7 +436,7 @@ Partial Public Class PharmacyDAL
             ' USERS is an inner join, so a bill whose US_CODE has no user row is left out of
             ' every total.
             strSql = strSql & " FROM PBILLMAST, USERS,Bankpaymenttypes,bankmast,SWIPEMACHINES WHERE  PBILLMAST.US_CODE = USERS.US_CODE AND nvl(PBILLMAST.BMC_CANCEL,'N') = 'N' AND  "
-            strSql = strSql & " BMC_SLNO in (" & AddInListParameters(cmd, bmcSlno) & ") "
+            strSql = strSql & " BMC_SLNO in (" & AddInListParametersTrimQuotes(cmd, bmcSlno) & ") "
             strSql = strSql & " AND PBILLMAST.bp_code = Bankpaymenttypes.bp_code(+)"
             strSql = strSql & " AND PBILLMAST.BKC_CODE = bankmast.BKC_CODE(+) AND PBILLMAST.SW_CODE = SWIPEMACHINES.SW_CODE(+)"
             ' Groups whose net total sums to zero are dropped from the result.
@@ -465,7 +465,7 @@ Partial Public Class PharmacyDAL
     ''' gives "?,?" bound to "A1" and "B2". Nothing or an empty string still yields one
     ''' placeholder bound to an empty string.
     ''' </summary>
-    Private Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
+    Private Function AddInListParametersTrimQuotes(ByVal cmd As OleDbCommand, ByVal values As String) As String
         Dim items() As String = (values & "").Split(","c)
         Dim marks(items.Length - 1) As String
         For i As Integer = 0 To items.Length - 1

@@ -127,7 +127,7 @@ Partial Public Class PharmacyStoreDAL
                     ' PHAM_PROCESSDATE runs either way.
                     If row > 0 Then
                         ' Insert details
-                        For Each dtl As StoreReturnDetlDTO In .StoreRetDetl
+                        For Each dtl As StoreReturnDetMEDDTO In .StoreRetDetl
 
                             With dtl
                                 ' Stock is checked only for lines marked Stockable = "Y", and each

@@ -426,7 +426,7 @@ Partial Public Class PharmacyStoreDAL
             Me._OleDbCommand.Parameters.AddWithValue("?", If(StoreCode, ""))
             ' The IN-list parameters come after HoCode and StoreCode, matching where their
             ' placeholders sit in the text.
-            sQuery += "         AND ( (PORDDETL.POC_SLNO IN (" & AddInListParameters(PocSlno) & ")) "
+            sQuery += "         AND ( (PORDDETL.POC_SLNO IN (" & AddQuoteCommaInListParameters(PocSlno) & ")) "
             ' Keeps only lines still owed, where the actual quantity or the actual free quantity
             ' exceeds what has been supplied.
             sQuery += "              AND (NVL (PORDDETL.PoN_actQTY, 0) > NVL (PORDDETL.PDN_SUPQTY, 0) "
@@ -480,7 +480,7 @@ Partial Public Class PharmacyStoreDAL
                 sQuery += " WHERE PORDMAST.POC_SLNO IN "
                 ' The IN list precedes ST_CODE and POC_MHCODE in the text, so its parameters must
                 ' be added first, as they are here.
-                sQuery += "          (" & AddInListParameters(PocSlno) & ") "
+                sQuery += "          (" & AddQuoteCommaInListParameters(PocSlno) & ") "
                 sQuery += "       AND PORDMAST.ST_CODE = ? "
                 Me._OleDbCommand.Parameters.AddWithValue("?", If(StoreCode, ""))
                 sQuery += "       AND PORDMAST.POC_MHCODE = ? "
@@ -510,7 +510,7 @@ Partial Public Class PharmacyStoreDAL
     ''' no trimming. For example, "101','102" gives two parameters and "?,?". Null or empty input
     ''' still gives one empty parameter and a single "?".
     ''' </summary>
-    Private Function AddInListParameters(values As String) As String
+    Private Function AddQuoteCommaInListParameters(values As String) As String
         Dim items As String() = If(values, "").Split(New String() {"','"}, StringSplitOptions.None)
         Dim placeholders As String = ""
         For i As Integer = 0 To items.Length - 1

@@ -29,8 +29,8 @@ Partial Public Class PharmacyStoreDAL
             strsql += "         purclaimast.PCC_SLNO "
             strsql += "    FROM purclaimast, SUPPLIER "
             strsql += "   WHERE (SUPPLIER.SU_CODE = purclaimast.SU_CODE) "
-            strsql += "         AND purclaimast.PCD_DATE >=TO_DATE ('" & DateFrm.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-            strsql += "         AND purclaimast.PCD_DATE <= TO_DATE ( '" & DateTo.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+            strsql += "         AND purclaimast.PCD_DATE >=TO_DATE ('" & DateFrm.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+            strsql += "         AND purclaimast.PCD_DATE <= TO_DATE ( '" & DateTo.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             strsql += "         AND purclaimast.st_code = ? "
             _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
 

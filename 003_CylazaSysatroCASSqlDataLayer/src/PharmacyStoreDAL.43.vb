@@ -181,7 +181,7 @@ Partial Public Class PharmacyStoreDAL
                         ' Formatting with the invariant culture and the same dd/MM/yyyy mask
                         ' in to_date keeps the date independent of the server's regional
                         ' settings.
-                        QueryStr = QueryStr & "             to_date('" & .OR_DATE.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
+                        QueryStr = QueryStr & "             to_date('" & .OR_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                         QueryStr = QueryStr & "             ?, "
                         QueryStr = QueryStr & "             ?, "
                         QueryStr = QueryStr & "             ?, "
@@ -246,7 +246,7 @@ Partial Public Class PharmacyStoreDAL
                             QueryStr = QueryStr & " ?,"
                             QueryStr = QueryStr & " ?,"
                             QueryStr = QueryStr & " '" & .InnQty & "',"
-                            QueryStr = QueryStr & " to_date('" & .IndDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
+                            QueryStr = QueryStr & " to_date('" & .IndDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                             QueryStr = QueryStr & " ?,"
                             QueryStr = QueryStr & " 'Y',"
                             QueryStr = QueryStr & " '" & .OrderQty - .InnQty & "',"

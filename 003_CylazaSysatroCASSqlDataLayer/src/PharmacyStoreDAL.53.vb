@@ -532,9 +532,4 @@ Partial Public Class PharmacyStoreDAL
 
     End Function
 
-    Private Shared Sub AddTextParameter(ByVal cmd As OleDbCommand, ByVal value As Object)
-        Dim _Text As String = If(value Is Nothing OrElse IsDBNull(value), "", CStr(value))
-        cmd.Parameters.Add("?", OleDbType.VarWChar).Value = _Text
-    End Sub
-
 End Class

@@ -26,7 +26,7 @@ Partial Public Class PharmacyStoreDAL
         Dim ds As New DataTable
         Dim sqlQuery As String = ""
         Dim Filter As String = ""
-        Dim genericCodes As List(Of String) = SplitCodeList(genericCode)
+        Dim genericCodes As List(Of String) = SplitCodeListNoneIfBlank(genericCode)
         Dim genericMarks As String = ""
         ' Builds one marker per code, so three codes give "?,?,?". The codes are bound as
         ' parameters and never placed in the text.
@@ -378,7 +378,7 @@ Partial Public Class PharmacyStoreDAL
     ''' example, "'A1', 'B''2',C3" gives A1, B'2 and C3. Null or blank input gives an empty
     ''' list.
     ''' </summary>
-    Private Shared Function SplitCodeList(ByVal codeList As String) As List(Of String)
+    Private Shared Function SplitCodeListNoneIfBlank(ByVal codeList As String) As List(Of String)
         Dim codes As New List(Of String)
         If codeList Is Nothing OrElse codeList.Trim().Length = 0 Then Return codes
         ' Splitting happens before quotes are removed, so a code cannot itself contain a

@@ -6,15 +6,6 @@ Imports System.Web
 Imports Cylaza.Sysatro.CAS.Core.PharmacyInventory.Store
 Imports System.Data.OleDb
 Partial Public Class PharmacyStoreDAL
-    Private Function AddInListParameters(ByVal values As String) As String
-        Dim parts As String() = values.Split(New String() {"','"}, StringSplitOptions.None)
-        Dim marks(parts.Length - 1) As String
-        For i As Integer = 0 To parts.Length - 1
-            marks(i) = "?"
-            _OleDbCommand.Parameters.AddWithValue("?", parts(i))
-        Next
-        Return String.Join(",", marks)
-    End Function
     Public Function GetLatestBachDetails(ByVal ItemCode As String, ByVal StoreCode As String) As DataTable
         Dim sSQL As String = ""
         Dim dt As New DataTable
@@ -100,7 +91,7 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.AddWithValue("?", "%" & MedWord.ToUpper() & "%")
                 End If
                 If Not IsNothing(MedCat) AndAlso MedCat.Trim.Length > 0 Then
-                    sSQL += " AND UPPER(MEDDESC.MC_CODE) IN (" & AddInListParameters(MedCat) & ") "
+                    sSQL += " AND UPPER(MEDDESC.MC_CODE) IN (" & AddQuoteCommaInListParameters(MedCat) & ") "
                 End If
                 sSQL += "AND (SISMEDDETL.SIN_QTY - NVL (SISMEDDETL.SIN_RETQTY, 0)) > 0 "
                 sSQL += "AND NVL(SIC_CANCEL,'N')='N' "
@@ -157,7 +148,7 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.AddWithValue("?", "%" & MedWord.ToUpper() & "%")
                 End If
                 If Not IsNothing(MedCat) AndAlso MedCat.Trim.Length > 0 Then
-                    sSQL += " AND UPPER(MEDDESC.MC_CODE) IN (" & AddInListParameters(MedCat) & ") "
+                    sSQL += " AND UPPER(MEDDESC.MC_CODE) IN (" & AddQuoteCommaInListParameters(MedCat) & ") "
                 End If
                 sSQL += "ORDER BY MEDDESC.ITC_DESC ASC"
                 'Modified on Oct 31st 2012 - Version 1.1.0 End

@@ -10,7 +10,7 @@ Partial Public Class RadiologyDAL
     ''' nothing and returns True.
     ''' </summary>
     Public Function SaveCancelResult(LstCancelData As List(Of RadiologyResultCancelDTO))
-        Dim ObjSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim ObjSettings As New AppSettings
         Dim dt As New DataTable
         Dim Con As New OleDbConnection
         Dim Cmd As New OleDbCommand
@@ -190,7 +190,7 @@ Partial Public Class RadiologyDAL
     ''' error rather than an empty table, so callers must test for Nothing.
     ''' </summary>
     Public Function GetPendingProcedures(Optional Outlet As String = "") As DataTable
-        Dim ObjSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim ObjSettings As New AppSettings
         Dim Con As New OleDbConnection
         Dim Cmd As New OleDbCommand
         Dim dt As New DataTable
@@ -338,7 +338,7 @@ Partial Public Class RadiologyDAL
     ''' later than DateTo, no rows are returned.
     ''' </summary>
     Public Function GetPendingProceduresSrch(DateFrm As Date, DateTo As Date, Optional Outlet As String = "") As DataTable
-        Dim ObjSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim ObjSettings As New AppSettings
         Dim Con As New OleDbConnection
         Dim Cmd As New OleDbCommand
         Dim dt As New DataTable

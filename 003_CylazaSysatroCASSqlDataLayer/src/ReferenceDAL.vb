@@ -174,7 +174,7 @@ Partial Public Class ReferenceDAL
         Try
             Dim sSQL As String = ""
             Dim HideAdmitReq As String = ""
-            Dim objdal As New OpPatientConsultDAL
+            Dim objdal As New OpConsultDAL
             Dim appsetting As New AppSettings
             Dim OpVisitcounter As Integer = 0
             Dim sVisitslNo As String = ""

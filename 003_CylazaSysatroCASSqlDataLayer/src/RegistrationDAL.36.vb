@@ -332,7 +332,6 @@ Partial Public Class RegistrationDAL
         Dim cmd As New OleDbCommand
         Dim dr As OleDbDataReader
         Dim dt As DataTable
-        Dim objapparam As AppParameter
 
         Dim sQuery As String = ""
         Dim clsFunctions As New ClassDbFunctions
@@ -365,7 +364,6 @@ Partial Public Class RegistrationDAL
         Dim cmd As New OleDbCommand
         Dim dr As OleDbDataReader
         Dim dt As DataTable
-        Dim objapparam As AppParameter
 
         Dim sQuery As String = ""
         Dim clsFunctions As New ClassDbFunctions
@@ -398,7 +396,6 @@ Partial Public Class RegistrationDAL
         Dim cmd As New OleDbCommand
         Dim dr As OleDbDataReader
         Dim dt As DataTable
-        Dim objapparam As AppParameter
 
         Dim sQuery As String = ""
         Dim clsFunctions As New ClassDbFunctions

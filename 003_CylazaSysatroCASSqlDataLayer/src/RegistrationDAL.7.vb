@@ -227,14 +227,14 @@ Partial Public Class RegistrationDAL
                         If (_CategoryCode = "") Then
                             Dim d As Date
                             d = Date.Today
-                            _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                            _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                         Else
                             _PatientNo = _CategoryCode & _EffectiveFromNo.ToString().PadLeft(8, Convert.ToChar("0"))
                         End If
                     Else
                         Dim d As Date
                         d = Date.Today
-                        _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                        _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                     End If
                 Else
                     ' FOR PATIENT NOGENMODE = '_PatNoGenMode'
@@ -277,7 +277,7 @@ Partial Public Class RegistrationDAL
                     Dim sPno As String = Pno.ToString.PadLeft(8, Convert.ToChar("0"))
                     Dim d As Date
                     d = Date.Today
-                    _PatientNo = sPno & d.ToString("yy", Globalization.CultureInfo.InvariantCulture)
+                    _PatientNo = sPno & d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture)
 
                 End If
             End If
@@ -367,14 +367,14 @@ Partial Public Class RegistrationDAL
                                     If (_CategoryCode = "") Then
                                         Dim d As Date
                                         d = Date.Today
-                                        _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                                        _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                                     Else
                                         _PatientNo = _CategoryCode & _EffectiveFromNo.ToString().PadLeft(8, Convert.ToChar("0"))
                                     End If
                                 Else
                                     Dim d As Date
                                     d = Date.Today
-                                    _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                                    _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                                 End If
                             Else
                                 If (Len(_AddtionalCharacter) = 2) Then
@@ -392,7 +392,7 @@ Partial Public Class RegistrationDAL
                                 Dim sPno As String = Pno.ToString.PadLeft(8, Convert.ToChar("0"))
                                 Dim d As Date
                                 d = Date.Today
-                                _PatientNo = sPno & d.ToString("yy", Globalization.CultureInfo.InvariantCulture)
+                                _PatientNo = sPno & d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture)
                             Else
                                 _PatientNo = _EffectiveFromNo.ToString().PadLeft(10, Convert.ToChar("0"))
                             End If
@@ -430,14 +430,14 @@ Partial Public Class RegistrationDAL
                                 If (_CategoryCode = "") Then
                                     Dim d As Date
                                     d = Date.Today
-                                    _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                                    _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                                 Else
                                     _PatientNo = _CategoryCode & _EffectiveFromNo.ToString().PadLeft(8, Convert.ToChar("0"))
                                 End If
                             Else
                                 Dim d As Date
                                 d = Date.Today
-                                _PatientNo = d.ToString("yy", Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
+                                _PatientNo = d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & _EffectiveFromNo.ToString().PadLeft(7, Convert.ToChar("0"))
                             End If
                         Else
                             If (Len(_AddtionalCharacter) = 2) Then
@@ -455,7 +455,7 @@ Partial Public Class RegistrationDAL
                             Dim sPno As String = Pno.ToString.PadLeft(8, Convert.ToChar("0"))
                             Dim d As Date
                             d = Date.Today
-                            _PatientNo = sPno & d.ToString("yy", Globalization.CultureInfo.InvariantCulture)
+                            _PatientNo = sPno & d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture)
                         Else
                             _PatientNo = _EffectiveFromNo.ToString().PadLeft(10, Convert.ToChar("0"))
                         End If
@@ -498,7 +498,7 @@ Partial Public Class RegistrationDAL
             sc += "WHERE CASHCLOSEMAST.CMC_SLNO =CASHCLOSEDETL.CMC_SLNO AND CASHCLOSEMAST.US_CODE = ?  "
             ' Only the date part of regdate is sent, in invariant dd/MM/yyyy form, matching the
             ' to_date mask. The time of day is ignored.
-            sc += "AND CASHCLOSEMAST.CMD_DATE >=to_date('" & regdate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') AND CASHCLOSEDETL.CDC_TRANSTYPE ='OP Billing'  "
+            sc += "AND CASHCLOSEMAST.CMD_DATE >=to_date('" & regdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') AND CASHCLOSEDETL.CDC_TRANSTYPE ='OP Billing'  "
             sc += "AND ( ? BETWEEN CASHCLOSEDETL.CDC_FROM_SL AND CASHCLOSEDETL.CDC_TO_SL )  "
 
             oDbCommand.CommandText = sc

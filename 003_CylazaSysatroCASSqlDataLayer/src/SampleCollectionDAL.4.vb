@@ -524,16 +524,5 @@ Partial Public Class SampleCollectionDAL
         End Try
     End Function
 
-    ' adds a positional parameter; a missing value is bound as an empty string
-    Private Shared Sub AddSampleParameter(ByVal cmd As OleDbCommand, ByVal value As Object)
-        ' Every value is bound as a string through CStr, so numbers and dates reach Oracle as text
-        ' and are converted there.
-        If value Is Nothing OrElse IsDBNull(value) Then
-            cmd.Parameters.AddWithValue("?", "")
-        Else
-            cmd.Parameters.AddWithValue("?", CStr(value))
-        End If
-    End Sub
-
 
 End Class

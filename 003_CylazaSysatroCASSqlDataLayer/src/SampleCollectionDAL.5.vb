@@ -49,7 +49,7 @@ Partial Public Class SampleCollectionDAL
 
             Comm.Transaction = trans
 
-            Dim HoCode As String = SamplAcceptList.Select(Function(x) x.MultiHospitalCode).Distinct(0).ToString
+            Dim HoCode As String = SamplAcceptList.Select(Function(x) x.MultiHospitalCode).Distinct()(0).ToString
 
             For Each SamplAcceptItem As SampleCollectionDto In SamplAcceptList
                 With SamplAcceptItem

@@ -39,7 +39,7 @@ Partial Public Class SampleCollectionDAL
 
             ' The print code begins with the first distinct ToString value of the items. An empty
             ' list throws here, which rolls back the transaction and returns Nothing.
-            SampleNumList = (From c In SampleCollectionBarcode Select c.ToString Distinct).ToList
+            SampleNumList = (From c In SampleCollectionBarcode Select SampleNum = c.ToString Distinct).ToList
             ' The print code is that value, a random 0 to 9999 and the time as hhmmss on a 12-hour
             ' clock with no AM/PM. For example, "S100", 42 and 03:15:09 give "S10042031509". The
             ' random part is not padded, so code length varies.

@@ -9,12 +9,6 @@ Imports System.Math
 Public Class SettingsDAL
 
     ''' <summary>
-    ''' Holds the prefix for the CLINICALPARAM table name. GetHospitalSettingsForApi sets it on each
-    ''' call before the query text is built.
-    ''' </summary>
-    Dim sClinicalUser As String
-
-    ''' <summary>
     ''' Builds one HospitalSettingsDto from the HOSPITAL, CLINICALPARAM, OPPARAM and OUTLET tables.
     ''' Returns the filled DTO, or Nothing when any step throws, after the error has been logged.
     ''' </summary>

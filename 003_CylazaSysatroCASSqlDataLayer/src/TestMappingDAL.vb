@@ -17,7 +17,7 @@ Public Class TestMappingDAL
     ''' </summary>
     ''' <returns>System.Data.DataTable</returns>
     Public Function GetLabAnalyzers() As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable
@@ -60,7 +60,7 @@ Public Class TestMappingDAL
     ''' <param name="Eqcode">Selected Eqcode</param>
     ''' <returns>System.Data.DataTable</returns>
     Public Function GetSavedEquipmentProceduresMapping(Eqcode As String) As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable
@@ -100,7 +100,7 @@ Public Class TestMappingDAL
     End Function
 
     Public Function GetEquipmentTypeCodeforEquipmentSelected(Eqcode As String) As String
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim sSQl As String = ""
@@ -139,7 +139,7 @@ Public Class TestMappingDAL
     End Function
 
     Public Function GetProceduresForTestMaping(Optional sFilter As String = "", Optional MhCode As String = "") As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable
@@ -255,7 +255,7 @@ Public Class TestMappingDAL
     End Sub
 
     Public Function GetOrganismsForMaping(Optional sFilter As String = "", Optional TypeCode As String = "A") As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable
@@ -390,7 +390,7 @@ Public Class TestMappingDAL
 
 
     Public Function GetSavedEquipmentItemMapping(Eqcode As String, Optional TypeCode As String = "A") As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable
@@ -436,7 +436,7 @@ Public Class TestMappingDAL
     End Function
 
     Public Function LoadAllOrganismsForItemMapping(Eqcode As String, Optional TypeCode As String = "A") As System.Data.DataTable
-        Dim appSettings As New Cylaza.Sysatro.CAS.Core.AppSettings
+        Dim appSettings As New AppSettings
         Dim dbConnection As New OleDbConnection
         Dim dbCommand As New OleDbCommand
         Dim dtResult As New System.Data.DataTable

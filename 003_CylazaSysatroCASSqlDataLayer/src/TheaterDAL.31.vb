@@ -298,9 +298,8 @@ Partial Public Class TheaterDAL
             ElseIf Type = "Edit" Then
                 ' VB indexing on a query takes the first distinct group key only, so the delete
                 ' and the audit entry cover one group while each insert uses its own item's key;
-                ' the list is expected to hold a single group. An empty list gives Nothing here,
-                ' ToString throws, and the whole save rolls back and returns False.
-                Dim GrpKey As String = LstDashboardDto.Select(Function(d) d.GrpKey).Distinct(0).ToString
+                ' the list is expected to hold a single group. An empty list gives the key 0 here.
+                Dim GrpKey As String = LstDashboardDto.Select(Function(d) d.GrpKey).Distinct()(0).ToString
                 strSql = "SELECT COUNT(*) FROM DASHBOARDRIGHTS "
                 strSql &= "     WHERE  "
                 strSql &= "           UG_KEY  = ?  AND "
@@ -353,7 +352,7 @@ Partial Public Class TheaterDAL
 
             ' Read again so the audit entry also runs after an Add; the same empty-list rule
             ' applies.
-            Dim GrpKeyApp As String = LstDashboardDto.Select(Function(d) d.GrpKey).Distinct(0).ToString
+            Dim GrpKeyApp As String = LstDashboardDto.Select(Function(d) d.GrpKey).Distinct()(0).ToString
             strSql = " INSERT INTO APPLOG (APC_MODULE, "
             strSql &= "                    APD_DATE, "
             strSql &= "                    APC_DOCNO, "

@@ -371,9 +371,9 @@ Partial Public Class TheaterDAL
                 ' InvariantCulture keeps "/" as a literal separator so the text matches the
                 ' TO_DATE mask. For example, frmDt = toDt = 5 March covers 05/03 00:00:00 through
                 ' 05/03 23:59:59.
-                UserString = UserString & "TO_DATE ('" & frmDt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
+                UserString = UserString & "TO_DATE ('" & frmDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
                 UserString = UserString & "   AND " & "theatbookresourcesdetl.TBN_CREATEDDATE <= "
-                UserString = UserString & "TO_DATE ('" & toDt.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')) and "
+                UserString = UserString & "TO_DATE ('" & toDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',  'dd/MM/yyyy hh24:mi:ss')) and "
             End If
 
             ' The resource filter applies only when both UserType and usercode are non-blank. A

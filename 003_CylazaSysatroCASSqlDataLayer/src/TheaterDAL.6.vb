@@ -506,7 +506,7 @@ Partial Public Class TheaterDAL
                         strsql = strsql + " '" & Context1.MultiHospitalCode.Trim() & "','" & sc_code.Trim() & "',"
 
                         If Context1.SurDate.ToString().Length > 0 Then
-                            strsql += "  to_date('" + Context1.SurDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'), "
+                            strsql += "  to_date('" + Context1.SurDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'), "
                         Else
                             strsql += " NULL, "
                         End If
@@ -591,7 +591,7 @@ Partial Public Class TheaterDAL
                         strsql = strsql + " ," & PAN_CODE & " "
 
                         If Context1.SurDate.ToString().Length > 0 Then
-                            strsql += " , to_date('" + Context1.SurDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy') "
+                            strsql += " , to_date('" + Context1.SurDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy') "
                         Else
                             strsql += " NULL, "
                         End If
@@ -851,7 +851,7 @@ Partial Public Class TheaterDAL
                             strsql = strsql + " '" & context.MultiHospitalCode.Trim() & "','" & sc_code.Trim() & "',"
 
                             If context.SurDate.ToString().Length > 0 Then
-                                strsql += "  to_date('" + context.SurDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'), "
+                                strsql += "  to_date('" + context.SurDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'), "
                             Else
                                 strsql += " NULL, "
                             End If
@@ -866,7 +866,7 @@ Partial Public Class TheaterDAL
                             strsql = strsql + " PAC_ADMREASONCODE='" & rs_code & "', "
                             strsql = strsql + " PAC_ROOMCATCODE='" & rc_code & "', "
                             strsql = strsql + " SC_CODE='" & sc_code.Trim() & "',"
-                            strsql = strsql + "PAD_ASMTDATE=to_date('" + context.SurDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'),"
+                            strsql = strsql + "PAD_ASMTDATE=to_date('" + context.SurDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'),"
                             strsql = strsql + "INS_SLNO='" & ip_ins_slno.Trim() & "'"
                             strsql = strsql + " WHERE "
                             strsql = strsql + " PAN_CODE=" & PAN_CODE & " AND "
@@ -950,7 +950,7 @@ Partial Public Class TheaterDAL
                         strsql = strsql + " VALUES  (" & AS_SLNO & " "
                         strsql = strsql + " ," & PAN_CODE & " "
                         If context.SurDate.ToString().Length > 0 Then
-                            strsql += " , to_date('" + context.SurDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy') "
+                            strsql += " , to_date('" + context.SurDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy') "
                         Else
                             strsql += " NULL, "
                         End If

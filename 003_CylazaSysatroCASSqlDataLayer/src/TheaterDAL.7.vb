@@ -378,7 +378,7 @@ Partial Public Class TheaterDAL
                 End Select
                 strsql = strsql & "          AND  DOCTOR_MULTI.DOC_STATUS='Y' "
                 If SelDocCode <> "" Then
-                    strsql = strsql & "AND DOCTOR.DO_CODE  NOT IN (" & AddInListParameters(OraCommand, SelDocCode) & ") "
+                    strsql = strsql & "AND DOCTOR.DO_CODE  NOT IN (" & AddQuoteCommaInListParameters(OraCommand, SelDocCode) & ") "
                 End If
                 ' DOC_NAME here is the DOCTOR column, because WHERE cannot see the select alias.
                 ' The match is case-sensitive.
@@ -407,7 +407,7 @@ Partial Public Class TheaterDAL
                 End Select
                 strsql = strsql & "  AND  DOC_STATUS='Y' "
                 If SelDocCode <> "" Then
-                    strsql = strsql & "AND DOCTOR.DO_CODE  NOT IN (" & AddInListParameters(OraCommand, SelDocCode) & ") "
+                    strsql = strsql & "AND DOCTOR.DO_CODE  NOT IN (" & AddQuoteCommaInListParameters(OraCommand, SelDocCode) & ") "
                 End If
                 strsql = strsql & " AND (DOC_NAME LIKE '%' || ? || '%')"
                 OraCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
@@ -445,7 +445,7 @@ Partial Public Class TheaterDAL
             OraCommand.Connection = oraConnection
             ' The exclusion list parameters are added here, before SearchVal, matching the
             ' placeholder order in the text.
-            strsql = "SELECT INITCAP(nr_name) nr_name,nr_slno from nurse WHERE nr_STATUS='Y' and nr_slno Not in (" & AddInListParameters(OraCommand, If(SelNurseID, "")) & ") "
+            strsql = "SELECT INITCAP(nr_name) nr_name,nr_slno from nurse WHERE nr_STATUS='Y' and nr_slno Not in (" & AddQuoteCommaInListParameters(OraCommand, If(SelNurseID, "")) & ") "
             strsql = strsql & "AND UPPER(nr_name) LIKE '%' || ? || '%'  ORDER BY nr_name ASC "
             OraCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
             OraCommand.CommandText = strsql
@@ -468,7 +468,7 @@ Partial Public Class TheaterDAL
     ''' placeholder bound to the empty string. Parameters are appended to the collection, so call
     ''' this exactly where its placeholders fall in the SQL text.
     ''' </summary>
-    Private Shared Function AddInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
+    Private Shared Function AddQuoteCommaInListParameters(ByVal cmd As OleDbCommand, ByVal values As String) As String
         Dim parts As String() = values.Split(New String() {"','"}, StringSplitOptions.None)
         Dim marks(parts.Length - 1) As String
         For i As Integer = 0 To parts.Length - 1

@@ -442,14 +442,4 @@ Partial Public Class TheaterDAL
 
     End Function
 
-    Private Shared Sub AddSqlTextParameter(ByVal command As OleDb.OleDbCommand, ByVal value As Object)
-        Dim param As New OleDbParameter("?", OleDbType.VarChar)
-        If value Is Nothing Then
-            param.Value = DBNull.Value
-        Else
-            param.Value = value.ToString
-        End If
-        command.Parameters.Add(param)
-    End Sub
-
 End Class

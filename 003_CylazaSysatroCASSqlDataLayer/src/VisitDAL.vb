@@ -11,7 +11,6 @@ Public Class VisitDAL
         Dim cnLocal As New OleDbConnection
         Dim cmdLocal As New OleDbCommand
         Dim _appSettings As New AppSettings
-        Dim drLocal As OleDbDataReader
         Dim _visitDto As New VisitDto
         Dim sQuery As String = ""
 
@@ -1002,7 +1001,6 @@ re:
         Dim cmdLocal As New OleDbCommand
         Dim _appSettings As New AppSettings
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim sQuery As String = ""
         Try
             cnLocal.ConnectionString = _appSettings.GetConnectionString
@@ -1052,7 +1050,6 @@ re:
         Dim _appSettings As New AppSettings
         Dim _classDbFunctions As New ClassDbFunctions
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim sQuery As String = ""
 
         Try
@@ -1092,11 +1089,9 @@ ByVal tokenNo As String, ByVal ptNo As String, ByVal mhCode As String, Optional 
         Dim _appSettings As New AppSettings
         Dim _classDbFunctions As New ClassDbFunctions
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim sQuery As String = ""
 
         Dim dtPriority As New DataTable
-        Dim drPriority, drPriorityTokenCheck As OleDbDataReader
 
 
         Try
@@ -1178,7 +1173,6 @@ ByVal tokenNo As String, ByVal ptNo As String, ByVal mhCode As String, Optional 
         Dim cmdLocal As New OleDbCommand
         Dim _appSettings As New AppSettings
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim TransLocal As OleDbTransaction
         Dim sQuery As String = ""
         Dim sReturn As String
@@ -1319,7 +1313,6 @@ ConnClose:
         Dim cmdLocal As New OleDbCommand
         Dim _appSettings As New AppSettings
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim sQuery As String = ""
 
         Try
@@ -1358,7 +1351,6 @@ ConnClose:
         Dim cmdLocal As New OleDbCommand
         Dim _appSettings As New AppSettings
         Dim dtLocal As New DataTable
-        Dim drLocal As OleDbDataReader
         Dim sQuery As String = ""
         Dim sUserName As String = ""
 

@@ -1,0 +1,712 @@
+' Stands in for: the Oracle server's SQL dialect. Used by the System.Data.OleDb and
+' System.Data.OracleClient stand-ins in this folder: it turns the Oracle SQL the code sends into
+' what PostgreSQL 15 with orafce (search_path "$user", public, oracle) takes, and no more:
+' ? and :name binds, bare SYSDATE, seq.NEXTVAL/CURRVAL, '' as NULL, (+) outer joins, ROWNUM
+' limits, MINUS, BEGIN proc(...); END; and double-quoted upper-case names. String literals and
+' comments are left as they are. What it can't translate raises NotSupportedException.
+Imports System.Collections.Generic
+Imports System.Linq
+Imports System.Text
+
+Namespace Global.OracleStandIn
+
+    Friend Enum BindStyle
+        Positional  ' OleDb: ?
+        Named       ' OracleClient: :name
+    End Enum
+
+    ''' <summary>One statement to send: text with $1..$n; Slots(k - 1) is the bind slot that $k takes.</summary>
+    Friend NotInheritable Class PgStatement
+        Public Sql As String
+        Public ReadOnly Slots As New List(Of Integer)
+        ''' <summary>Set for a procedure call: Sql is name(args), to be sent after CALL or SELECT.</summary>
+        Public ProcName As String
+    End Class
+
+    Friend NotInheritable Class PgTranslation
+        Public ReadOnly Statements As New List(Of PgStatement)
+        ''' <summary>Named style: the name of each slot; positional style: empty.</summary>
+        Public ReadOnly BindNames As New List(Of String)
+        Public BindCount As Integer
+    End Class
+
+    Friend Enum TK
+        Space   ' white space and comments
+        Str
+        QIdent
+        Word
+        Num
+        Bind
+        Op
+        Group   ' ( ... ), content in Items
+        Outer   ' (+)
+    End Enum
+
+    Friend NotInheritable Class Tok
+        Public Kind As TK
+        Public Text As String
+        Public Slot As Integer = -1
+        Public Items As List(Of Tok)
+        Public Sub New(kind As TK, text As String)
+            Me.Kind = kind
+            Me.Text = text
+        End Sub
+        Public Function IsWord(ParamArray words() As String) As Boolean
+            If Kind <> TK.Word Then Return False
+            For Each w In words
+                If String.Equals(Text, w, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+            Return False
+        End Function
+        Public Function IsOp(op As String) As Boolean
+            Return Kind = TK.Op AndAlso Text = op
+        End Function
+    End Class
+
+    Friend Module OracleSql
+
+        Private ReadOnly NotColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+            "AND", "OR", "NOT", "NULL", "IS", "IN", "LIKE", "BETWEEN", "CASE", "WHEN", "THEN", "ELSE", "END",
+            "EXISTS", "ESCAPE", "SELECT", "FROM", "WHERE", "AS", "DISTINCT", "ALL", "ANY", "SOME", "PRIOR"}
+        Private ReadOnly Aggregates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+            "COUNT", "SUM", "MIN", "MAX", "AVG", "LISTAGG", "WM_CONCAT", "STDDEV", "VARIANCE"}
+
+        Public Function Translate(sql As String, style As BindStyle) As PgTranslation
+            Dim tr As New PgTranslation()
+            Dim top = Parse(sql, style, tr)
+            Simple(top)
+            Dim aliasNo = 0
+            Rewrite(top, aliasNo)
+            If HasOuter(top) Then Throw New NotSupportedException("(+) outside the WHERE clause of a SELECT with a FROM list")
+            Dim first = NextSig(top, -1)
+            If first >= 0 AndAlso top(first).IsWord("DECLARE") Then Throw New NotSupportedException("PL/SQL block with DECLARE")
+            If first >= 0 AndAlso top(first).IsWord("BEGIN") Then
+                SplitBlock(top, first, tr)
+            Else
+                Dim st As New PgStatement()
+                st.Sql = Render(top, st, True)
+                st.Slots.Clear()
+                For k = 0 To tr.BindCount - 1 : st.Slots.Add(k) : Next
+                tr.Statements.Add(st)
+            End If
+            Return tr
+        End Function
+
+        ' ---------------------------------------------------------------- tokens
+
+        Private Function Parse(sql As String, style As BindStyle, tr As PgTranslation) As List(Of Tok)
+            Dim stack As New Stack(Of List(Of Tok))
+            Dim cur As New List(Of Tok)
+            Dim n = sql.Length, i = 0
+            While i < n
+                Dim c = sql(i), j = i + 1
+                If Char.IsWhiteSpace(c) Then
+                    While j < n AndAlso Char.IsWhiteSpace(sql(j)) : j += 1 : End While
+                    cur.Add(New Tok(TK.Space, sql.Substring(i, j - i)))
+                ElseIf c = "-"c AndAlso j < n AndAlso sql(j) = "-"c Then
+                    While j < n AndAlso sql(j) <> vbLf(0) : j += 1 : End While
+                    cur.Add(New Tok(TK.Space, sql.Substring(i, j - i)))
+                ElseIf c = "/"c AndAlso j < n AndAlso sql(j) = "*"c Then
+                    j = sql.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                    If j < 0 Then Throw New NotSupportedException("unterminated comment")
+                    j += 2
+                    cur.Add(New Tok(TK.Space, sql.Substring(i, j - i)))
+                ElseIf c = "'"c OrElse c = """"c Then
+                    Do
+                        If j >= n Then Throw New NotSupportedException("unterminated quote")
+                        If sql(j) = c Then
+                            If j + 1 < n AndAlso sql(j + 1) = c Then j += 2 Else Exit Do
+                        Else
+                            j += 1
+                        End If
+                    Loop
+                    j += 1
+                    cur.Add(New Tok(If(c = "'"c, TK.Str, TK.QIdent), sql.Substring(i, j - i)))
+                ElseIf Char.IsLetter(c) OrElse c = "_"c Then
+                    While j < n AndAlso IsNameChar(sql(j)) : j += 1 : End While
+                    cur.Add(New Tok(TK.Word, sql.Substring(i, j - i)))
+                ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso j < n AndAlso Char.IsDigit(sql(j))) Then
+                    While j < n AndAlso (Char.IsDigit(sql(j)) OrElse sql(j) = "."c) : j += 1 : End While
+                    If j < n AndAlso (sql(j) = "e"c OrElse sql(j) = "E"c) AndAlso j + 1 < n AndAlso
+                        (Char.IsDigit(sql(j + 1)) OrElse ((sql(j + 1) = "+"c OrElse sql(j + 1) = "-"c) AndAlso j + 2 < n AndAlso Char.IsDigit(sql(j + 2)))) Then
+                        j += 2
+                        While j < n AndAlso Char.IsDigit(sql(j)) : j += 1 : End While
+                    End If
+                    cur.Add(New Tok(TK.Num, sql.Substring(i, j - i)))
+                ElseIf c = "?"c AndAlso style = BindStyle.Positional Then
+                    cur.Add(New Tok(TK.Bind, "?") With {.Slot = tr.BindCount})
+                    tr.BindCount += 1
+                ElseIf c = ":"c AndAlso style = BindStyle.Named AndAlso j < n AndAlso IsNameChar(sql(j)) AndAlso (i = 0 OrElse sql(i - 1) <> ":"c) Then
+                    While j < n AndAlso IsNameChar(sql(j)) : j += 1 : End While
+                    Dim name = sql.Substring(i + 1, j - i - 1)
+                    Dim slot = tr.BindNames.FindIndex(Function(x) String.Equals(x, name, StringComparison.OrdinalIgnoreCase))
+                    If slot < 0 Then
+                        slot = tr.BindNames.Count
+                        tr.BindNames.Add(name)
+                        tr.BindCount += 1
+                    End If
+                    cur.Add(New Tok(TK.Bind, ":" & name) With {.Slot = slot})
+                ElseIf c = "("c Then
+                    Dim k = j
+                    While k < n AndAlso Char.IsWhiteSpace(sql(k)) : k += 1 : End While
+                    If k < n AndAlso sql(k) = "+"c Then
+                        k += 1
+                        While k < n AndAlso Char.IsWhiteSpace(sql(k)) : k += 1 : End While
+                    Else
+                        k = -1
+                    End If
+                    If k > 0 AndAlso k < n AndAlso sql(k) = ")"c Then
+                        cur.Add(New Tok(TK.Outer, "(+)"))
+                        j = k + 1
+                    Else
+                        Dim g As New Tok(TK.Group, "") With {.Items = New List(Of Tok)}
+                        cur.Add(g)
+                        stack.Push(cur)
+                        cur = g.Items
+                    End If
+                ElseIf c = ")"c Then
+                    If stack.Count = 0 Then Throw New NotSupportedException("unbalanced )")
+                    cur = stack.Pop()
+                Else
+                    Dim two = If(j < n, sql.Substring(i, 2), "")
+                    If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" OrElse
+                        two = ":=" OrElse two = "::" OrElse two = "=>" Then j += 1
+                    cur.Add(New Tok(TK.Op, sql.Substring(i, j - i)))
+                End If
+                i = j
+            End While
+            If stack.Count > 0 Then Throw New NotSupportedException("unbalanced (")
+            Return cur
+        End Function
+
+        Private Function IsNameChar(c As Char) As Boolean
+            Return Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "$"c OrElse c = "#"c
+        End Function
+
+        ''' <summary>Writes the tokens out; binds become $k numbered for statement st (fixed: $slot+1).</summary>
+        Private Function Render(list As List(Of Tok), st As PgStatement, fixedSlots As Boolean) As String
+            Dim sb As New StringBuilder()
+            RenderTo(sb, list, st, fixedSlots)
+            Return sb.ToString()
+        End Function
+
+        Private Sub RenderTo(sb As StringBuilder, list As List(Of Tok), st As PgStatement, fixedSlots As Boolean)
+            For i = 0 To list.Count - 1
+                Dim t = list(i)
+                If i > 0 AndAlso list(i - 1).Kind = TK.Bind AndAlso (t.Kind = TK.Word OrElse t.Kind = TK.Num) Then sb.Append(" ")   ' ?AND -> $1 AND
+                Select Case t.Kind
+                    Case TK.Group
+                        sb.Append("(")
+                        RenderTo(sb, t.Items, st, fixedSlots)
+                        sb.Append(")")
+                    Case TK.Bind
+                        If fixedSlots Then
+                            sb.Append("$").Append(t.Slot + 1)
+                            If Not st.Slots.Contains(t.Slot) Then st.Slots.Add(t.Slot)
+                        Else
+                            Dim k = st.Slots.IndexOf(t.Slot)
+                            If k < 0 Then
+                                st.Slots.Add(t.Slot)
+                                k = st.Slots.Count - 1
+                            End If
+                            sb.Append("$").Append(k + 1)
+                        End If
+                    Case Else
+                        sb.Append(t.Text)
+                End Select
+            Next
+        End Sub
+
+        Private Function NextSig(list As List(Of Tok), i As Integer) As Integer
+            For k = i + 1 To list.Count - 1
+                If list(k).Kind <> TK.Space Then Return k
+            Next
+            Return -1
+        End Function
+
+        Private Function PrevSig(list As List(Of Tok), i As Integer) As Integer
+            For k = i - 1 To 0 Step -1
+                If list(k).Kind <> TK.Space Then Return k
+            Next
+            Return -1
+        End Function
+
+        Private Function HasOuter(list As List(Of Tok)) As Boolean
+            For Each t In list
+                If t.Kind = TK.Outer Then Return True
+                If t.Kind = TK.Group AndAlso HasOuter(t.Items) Then Return True
+            Next
+            Return False
+        End Function
+
+        Private Function Trimmed(list As IEnumerable(Of Tok)) As List(Of Tok)
+            Dim r As New List(Of Tok)(list)
+            While r.Count > 0 AndAlso r(0).Kind = TK.Space : r.RemoveAt(0) : End While
+            While r.Count > 0 AndAlso r(r.Count - 1).Kind = TK.Space : r.RemoveAt(r.Count - 1) : End While
+            Return r
+        End Function
+
+        Private Function Sp(text As String) As Tok
+            Return New Tok(TK.Space, text)
+        End Function
+
+        ' ---------------------------------------------------------------- token-level rules
+
+        Private Sub Simple(list As List(Of Tok))
+            Dim i = 0
+            While i < list.Count
+                Dim t = list(i)
+                Select Case t.Kind
+                    Case TK.Group
+                        Simple(t.Items)
+                    Case TK.QIdent
+                        ' Oracle folds unquoted names to upper case, PostgreSQL to lower case.
+                        Dim inner = t.Text.Substring(1, t.Text.Length - 2)
+                        If inner.Length > 0 AndAlso inner = inner.ToUpperInvariant() AndAlso Char.IsLetter(inner(0)) AndAlso
+                            inner.All(Function(ch) IsNameChar(ch)) Then t.Text = """" & inner.ToLowerInvariant() & """"
+                    Case TK.Str
+                        ' Oracle stores '' as NULL; next to || it stays '' (Oracle's || skips NULLs).
+                        Dim p = PrevSig(list, i), nx = NextSig(list, i)
+                        If t.Text = "''" AndAlso Not (i > 0 AndAlso list(i - 1).IsWord("N")) AndAlso
+                            Not (p >= 0 AndAlso list(p).IsOp("||")) AndAlso Not (nx >= 0 AndAlso list(nx).IsOp("||")) Then
+                            t.Kind = TK.Word
+                            t.Text = " NULL "   ' spaced: the literal may touch a word (else'')
+                        End If
+                    Case TK.Word
+                        Dim p = PrevSig(list, i), nx = NextSig(list, i)
+                        If t.IsWord("MINUS") Then
+                            t.Text = "EXCEPT"
+                        ElseIf t.IsWord("SYSDATE") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
+                            Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
+                            t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT
+                        ElseIf t.IsWord("NEXTVAL", "CURRVAL") AndAlso p >= 0 AndAlso list(p).IsOp(".") Then
+                            ' seq.NEXTVAL / schema.seq.NEXTVAL -> nextval('schema.seq')
+                            Dim start = p, name = ""
+                            Do
+                                Dim q = PrevSig(list, start)
+                                If q < 0 OrElse (list(q).Kind <> TK.Word AndAlso list(q).Kind <> TK.QIdent) Then Exit Do
+                                name = list(q).Text & If(name = "", "", "." & name)
+                                start = q
+                                Dim d = PrevSig(list, start)
+                                If d < 0 OrElse Not list(d).IsOp(".") Then Exit Do
+                                start = d
+                            Loop
+                            If name = "" Then Throw New NotSupportedException("." & t.Text & " without a sequence name")
+                            list.RemoveRange(start, i - start + 1)
+                            list.Insert(start, New Tok(TK.Word, t.Text.ToLowerInvariant() & "('" & name.Replace("'", "''") & "')"))
+                            i = start
+                        End If
+                End Select
+                i += 1
+            End While
+        End Sub
+
+        ' ---------------------------------------------------------------- SELECT blocks
+
+        Private Sub Rewrite(list As List(Of Tok), ByRef aliasNo As Integer)
+            For Each t In list
+                If t.Kind = TK.Group Then Rewrite(t.Items, aliasNo)
+            Next
+            Dim starts As New List(Of Integer), setOps As New List(Of Integer)
+            For i = 0 To list.Count - 1
+                If list(i).IsWord("SELECT") Then starts.Add(i)
+                If list(i).IsWord("UNION", "INTERSECT", "EXCEPT") Then setOps.Add(i)
+            Next
+            Dim compound = setOps.Count > 0
+            For b = starts.Count - 1 To 0 Step -1
+                Dim s = starts(b), e = list.Count
+                For Each o In setOps
+                    If o > s Then e = o : Exit For
+                Next
+                Dim isLast = Not setOps.Any(Function(o) o > s)
+                RewriteBlock(list, s, e, compound, isLast, aliasNo)
+            Next
+        End Sub
+
+        Private Function FindWord(list As List(Of Tok), from As Integer, [to] As Integer, word As String, Optional nextWord As String = Nothing) As Integer
+            For i = from To [to] - 1
+                If list(i).IsWord(word) Then
+                    If nextWord Is Nothing Then Return i
+                    Dim nx = NextSig(list, i)
+                    If nx >= 0 AndAlso nx < [to] AndAlso list(nx).IsWord(nextWord) Then Return i
+                End If
+            Next
+            Return -1
+        End Function
+
+        Private Class FromItem
+            Public Toks As List(Of Tok)
+            Public Name As String
+            Public ReadOnly Conds As New List(Of List(Of Tok))
+            Public ReadOnly Deps As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Public AllInner As Boolean
+            Public Group As Integer
+            Public ReadOnly Property IsOuter As Boolean
+                Get
+                    Return Conds.Count > 0
+                End Get
+            End Property
+        End Class
+
+        Private Sub RewriteBlock(list As List(Of Tok), s As Integer, e As Integer, compound As Boolean, isLast As Boolean, ByRef aliasNo As Integer)
+            Dim fromIdx = FindWord(list, s + 1, e, "FROM")
+            If fromIdx < 0 Then
+                If HasOuter(list.GetRange(s, e - s)) Then Throw New NotSupportedException("(+) in a SELECT without FROM")
+                Return
+            End If
+            ' clause ends at this level
+            Dim tailIdx = e
+            For Each kw In {New String() {"GROUP", "BY"}, New String() {"HAVING", Nothing}, New String() {"ORDER", "BY"}, New String() {"ORDER", "SIBLINGS"},
+                            New String() {"CONNECT", "BY"}, New String() {"START", "WITH"}, New String() {"FOR", "UPDATE"}}
+                Dim k = FindWord(list, fromIdx + 1, e, kw(0), kw(1))
+                If k >= 0 AndAlso k < tailIdx Then tailIdx = k
+            Next
+            Dim whereIdx = FindWord(list, fromIdx + 1, tailIdx, "WHERE")
+            Dim fromEnd = If(whereIdx >= 0, whereIdx, tailIdx)
+
+            ' FROM items, split at commas of this level
+            Dim items As New List(Of FromItem)
+            Dim cur As New List(Of Tok)
+            For i = fromIdx + 1 To fromEnd - 1
+                If list(i).IsOp(",") Then
+                    items.Add(New FromItem With {.Toks = cur}) : cur = New List(Of Tok)
+                Else
+                    cur.Add(list(i))
+                End If
+            Next
+            items.Add(New FromItem With {.Toks = cur})
+            Dim fromChanged = False
+            For Each it In items
+                Dim sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+                If sig.Count = 1 AndAlso sig(0).Kind = TK.Group Then
+                    ' PostgreSQL 15 wants an alias on a subquery in FROM
+                    aliasNo += 1
+                    it.Toks.Add(Sp(" ")) : it.Toks.Add(New Tok(TK.Word, "sq" & aliasNo))
+                    sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+                    fromChanged = True
+                End If
+                it.Name = ItemName(sig)
+            Next
+
+            Dim conds As New List(Of List(Of Tok))
+            Dim hasOr = False
+            If whereIdx >= 0 Then conds = SplitAnd(list.GetRange(whereIdx + 1, tailIdx - whereIdx - 1), hasOr)
+            Dim outer = HasOuter(list.GetRange(s, e - s))
+            If outer AndAlso whereIdx < 0 Then Throw New NotSupportedException("(+) outside the WHERE clause")
+
+            ' ROWNUM limits
+            Dim limit As List(Of Tok) = Nothing
+            For ci = conds.Count - 1 To 0 Step -1
+                Dim l = RownumLimit(conds(ci))
+                If l Is Nothing Then Continue For
+                If limit IsNot Nothing Then Throw New NotSupportedException("two ROWNUM limits")
+                If hasOr Then Throw New NotSupportedException("ROWNUM limit in a WHERE with a top-level OR")
+                If tailIdx < e AndAlso (FindWord(list, tailIdx, e, "GROUP", "BY") >= 0 OrElse FindWord(list, tailIdx, e, "HAVING") >= 0) Then
+                    Throw New NotSupportedException("ROWNUM limit before GROUP BY")
+                End If
+                For k = s + 1 To fromIdx - 1
+                    Dim nx = NextSig(list, k)
+                    If list(k).Kind = TK.Word AndAlso Aggregates.Contains(list(k).Text) AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then
+                        Throw New NotSupportedException("ROWNUM limit before an aggregate")
+                    End If
+                Next
+                limit = l
+                conds.RemoveAt(ci)
+            Next
+
+            If outer Then
+                If hasOr Then Throw New NotSupportedException("(+) in a WHERE with a top-level OR")
+                JoinOuter(items, conds)
+                fromChanged = True
+            End If
+            If Not fromChanged AndAlso limit Is Nothing Then Return
+
+            ' rebuild the block
+            Dim block As New List(Of Tok)
+            block.AddRange(list.GetRange(s, fromIdx + 1 - s))
+            block.Add(Sp(" "))
+            If outer Then
+                block.AddRange(RenderFrom(items))
+            Else
+                For k = 0 To items.Count - 1
+                    If k > 0 Then block.Add(New Tok(TK.Op, ","))
+                    block.AddRange(items(k).Toks)
+                Next
+            End If
+            Dim kept = conds.Select(Function(c) Trimmed(c)).Where(Function(c) c.Count > 0).ToList()
+            If kept.Count > 0 Then
+                block.Add(Sp(" ")) : block.Add(New Tok(TK.Word, "WHERE")) : block.Add(Sp(" "))
+                For k = 0 To kept.Count - 1
+                    If k > 0 Then block.Add(Sp(" ")) : block.Add(New Tok(TK.Word, "AND")) : block.Add(Sp(" "))
+                    block.AddRange(kept(k))
+                Next
+            End If
+            block.Add(Sp(" "))
+            Dim tail = list.GetRange(tailIdx, e - tailIdx)
+            Dim after As New List(Of Tok)
+            If limit IsNot Nothing Then
+                Dim cut = tail.Count
+                If compound AndAlso isLast Then
+                    Dim o = FindWord(tail, 0, tail.Count, "ORDER", "BY")   ' the compound's ORDER BY stays outside
+                    If o >= 0 Then cut = o
+                Else
+                    Dim f = FindWord(tail, 0, tail.Count, "FOR", "UPDATE")
+                    If f >= 0 Then cut = f
+                End If
+                after = tail.GetRange(cut, tail.Count - cut)
+                tail = tail.GetRange(0, cut)
+                block.AddRange(tail)
+                block.Add(Sp(" ")) : block.Add(New Tok(TK.Word, "LIMIT")) : block.Add(Sp(" "))
+                block.AddRange(limit)
+                block.Add(Sp(" "))
+                If compound Then block = New List(Of Tok) From {New Tok(TK.Group, "") With {.Items = block}, Sp(" ")}
+                block.AddRange(after)
+            Else
+                block.AddRange(tail)
+            End If
+            list.RemoveRange(s, e - s)
+            list.InsertRange(s, block)
+        End Sub
+
+        ''' <summary>Name a FROM item is reached by: its alias, else the table name without schema.</summary>
+        Private Function ItemName(sig As List(Of Tok)) As String
+            If sig.Count = 0 Then Return ""
+            Dim last = sig(sig.Count - 1)
+            If last.Kind = TK.Word OrElse last.Kind = TK.QIdent Then Return last.Text.Trim(""""c)
+            Return ""
+        End Function
+
+        Private Function SplitAnd(toks As List(Of Tok), ByRef hasOr As Boolean) As List(Of List(Of Tok))
+            Dim res As New List(Of List(Of Tok)), cur As New List(Of Tok)
+            Dim caseDepth = 0, between = False
+            For Each t In toks
+                If t.Kind = TK.Word Then
+                    If t.IsWord("CASE") Then caseDepth += 1
+                    If t.IsWord("END") AndAlso caseDepth > 0 Then caseDepth -= 1
+                    If caseDepth = 0 Then
+                        If t.IsWord("BETWEEN") Then between = True
+                        If t.IsWord("OR") Then hasOr = True
+                        If t.IsWord("AND") Then
+                            If between Then
+                                between = False
+                            Else
+                                res.Add(cur) : cur = New List(Of Tok)
+                                Continue For
+                            End If
+                        End If
+                    End If
+                End If
+                cur.Add(t)
+            Next
+            res.Add(cur)
+            Return res
+        End Function
+
+        ''' <summary>ROWNUM &lt;= x, ROWNUM &lt; x, ROWNUM = 1 (or mirrored): the LIMIT tokens, else Nothing.</summary>
+        Private Function RownumLimit(cond As List(Of Tok)) As List(Of Tok)
+            Dim sig = cond.Where(Function(z) z.Kind <> TK.Space).ToList()
+            If sig.Count = 1 AndAlso sig(0).Kind = TK.Group Then sig = sig(0).Items.Where(Function(z) z.Kind <> TK.Space).ToList()
+            If sig.Count <> 3 OrElse sig(1).Kind <> TK.Op Then Return Nothing
+            Dim op = sig(1).Text, x As Tok
+            If sig(0).IsWord("ROWNUM") Then
+                x = sig(2)
+            ElseIf sig(2).IsWord("ROWNUM") Then
+                x = sig(0)
+                op = If(op = ">=", "<=", If(op = ">", "<", If(op = "=", "=", "?")))
+            Else
+                Return Nothing
+            End If
+            If x.Kind <> TK.Num AndAlso x.Kind <> TK.Str AndAlso x.Kind <> TK.Bind Then Throw New NotSupportedException("ROWNUM compared with an expression")
+            Dim n As Long = 0
+            Dim isNum = x.Kind <> TK.Bind AndAlso Long.TryParse(x.Text.Trim("'"c).Trim(), n)
+            If x.Kind <> TK.Bind AndAlso Not isNum Then Throw New NotSupportedException("ROWNUM compared with " & x.Text)
+            Select Case op
+                Case "<="
+                    Return New List(Of Tok) From {If(isNum, New Tok(TK.Num, CStr(Math.Max(n, 0))), x)}
+                Case "<"
+                    If isNum Then Return New List(Of Tok) From {New Tok(TK.Num, CStr(Math.Max(n - 1, 0)))}
+                    Return New List(Of Tok) From {New Tok(TK.Group, "") With {.Items = New List(Of Tok) From {x, Sp(" "), New Tok(TK.Op, "-"), Sp(" "), New Tok(TK.Num, "1")}}}
+                Case "="
+                    If isNum AndAlso n = 1 Then Return New List(Of Tok) From {New Tok(TK.Num, "1")}
+            End Select
+            Throw New NotSupportedException("ROWNUM " & sig(1).Text & " " & x.Text)
+        End Function
+
+        ' ---------------------------------------------------------------- (+) outer joins
+
+        Private Sub JoinOuter(items As List(Of FromItem), conds As List(Of List(Of Tok)))
+            Dim byName As New Dictionary(Of String, FromItem)(StringComparer.OrdinalIgnoreCase)
+            For Each it In items
+                Dim sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+                If it.Name = "" OrElse sig.Any(Function(x) x.IsWord("JOIN")) Then Throw New NotSupportedException("(+) with a FROM item that is not a table or subquery with a name")
+                If byName.ContainsKey(it.Name) Then Throw New NotSupportedException("(+) with two FROM items named " & it.Name)
+                byName.Add(it.Name, it)
+            Next
+            Dim unqualified As New List(Of List(Of Tok))
+            For ci = conds.Count - 1 To 0 Step -1
+                Dim quals As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                Dim unq = False
+                TakeOuters(conds(ci), quals, unq)
+                If quals.Count = 0 AndAlso Not unq Then Continue For
+                If quals.Count > 1 OrElse (quals.Count = 1 AndAlso unq) Then Throw New NotSupportedException("(+) on two tables in one condition")
+                If unq Then
+                    unqualified.Add(conds(ci))
+                Else
+                    Dim it As FromItem = Nothing
+                    If Not byName.TryGetValue(quals.First(), it) Then Throw New NotSupportedException("(+) on " & quals.First() & ", which is not in the FROM list")
+                    it.Conds.Insert(0, Trimmed(conds(ci)))
+                End If
+                conds.RemoveAt(ci)
+            Next
+            If unqualified.Count > 0 Then
+                Dim outers = items.Where(Function(x) x.IsOuter).ToList()
+                If outers.Count <> 1 Then Throw New NotSupportedException("(+) on a column without its table name")
+                For Each c In unqualified : outers(0).Conds.Insert(0, Trimmed(c)) : Next
+            End If
+            ' dependencies and groups of items that must sit in one join chain
+            For k = 0 To items.Count - 1 : items(k).Group = k : Next
+            For Each it In items.Where(Function(x) x.IsOuter).ToList()
+                For Each c In it.Conds : CollectRefs(c, it, byName) : Next
+                it.Deps.Remove(it.Name)
+                If it.Deps.Count = 0 AndAlso (Not it.AllInner OrElse items.Count = 1) Then
+                    ' joined to no other table in this FROM (constants, binds, an outer query's
+                    ' columns): Oracle ignores the (+) and the conditions filter as usual
+                    conds.AddRange(it.Conds)
+                    it.Conds.Clear()
+                    it.AllInner = False
+                End If
+            Next
+            For Each it In items.Where(Function(x) x.IsOuter)
+                For Each d In it.Deps : Merge(items, it.Group, byName(d).Group) : Next
+                If it.AllInner Then
+                    For Each other In items.Where(Function(x) Not x.IsOuter) : Merge(items, it.Group, other.Group) : Next
+                End If
+            Next
+        End Sub
+
+        Private Sub Merge(items As List(Of FromItem), a As Integer, b As Integer)
+            If a = b Then Return
+            Dim keep = Math.Min(a, b), drop = Math.Max(a, b)
+            For Each it In items
+                If it.Group = drop Then it.Group = keep
+            Next
+        End Sub
+
+        ''' <summary>Removes the (+) marks from cond and records the table each was on.</summary>
+        Private Sub TakeOuters(list As List(Of Tok), quals As HashSet(Of String), ByRef unq As Boolean)
+            Dim i = 0
+            While i < list.Count
+                Dim t = list(i)
+                If t.Kind = TK.Group Then TakeOuters(t.Items, quals, unq)
+                If t.Kind = TK.Outer Then
+                    Dim p = PrevSig(list, i)
+                    If p < 0 OrElse (list(p).Kind <> TK.Word AndAlso list(p).Kind <> TK.QIdent) Then Throw New NotSupportedException("(+) after something that is not a column")
+                    Dim d = PrevSig(list, p)
+                    If d >= 0 AndAlso list(d).IsOp(".") Then
+                        Dim q = PrevSig(list, d)
+                        If q < 0 OrElse (list(q).Kind <> TK.Word AndAlso list(q).Kind <> TK.QIdent) Then Throw New NotSupportedException("(+) after something that is not a column")
+                        quals.Add(list(q).Text.Trim(""""c))
+                    Else
+                        unq = True
+                    End If
+                    list(i) = Sp(" ")   ' b.k(+)AND -> b.k AND
+                End If
+                i += 1
+            End While
+        End Sub
+
+        ''' <summary>Records on item the FROM items that cond names (q.col), or AllInner for a bare column.</summary>
+        Private Sub CollectRefs(list As List(Of Tok), it As FromItem, byName As Dictionary(Of String, FromItem))
+            For i = 0 To list.Count - 1
+                Dim t = list(i)
+                If t.Kind = TK.Group Then CollectRefs(t.Items, it, byName) : Continue For
+                If t.Kind <> TK.Word AndAlso t.Kind <> TK.QIdent Then Continue For
+                Dim p = PrevSig(list, i), nx = NextSig(list, i)
+                Dim afterDot = p >= 0 AndAlso list(p).IsOp(".")
+                Dim beforeDot = nx >= 0 AndAlso list(nx).IsOp(".")
+                If beforeDot Then
+                    Dim name = t.Text.Trim(""""c)
+                    If byName.ContainsKey(name) Then it.Deps.Add(name)
+                ElseIf Not afterDot AndAlso Not (nx >= 0 AndAlso list(nx).Kind = TK.Group) AndAlso
+                    t.Kind = TK.Word AndAlso Not NotColumns.Contains(t.Text) AndAlso t.Text.IndexOf("("c) < 0 Then
+                    it.AllInner = True
+                End If
+            Next
+        End Sub
+
+        Private Function RenderFrom(items As List(Of FromItem)) As List(Of Tok)
+            Dim res As New List(Of Tok)
+            For Each g In items.Select(Function(x) x.Group).Distinct().OrderBy(Function(x) x).ToList()
+                Dim members = items.Where(Function(x) x.Group = g).ToList()
+                Dim inner = members.Where(Function(x) Not x.IsOuter).ToList()
+                If inner.Count = 0 Then Throw New NotSupportedException("(+) joins that go round in a circle")
+                If res.Count > 0 Then res.Add(New Tok(TK.Op, ",")) : res.Add(Sp(" "))
+                Dim placed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                For k = 0 To inner.Count - 1
+                    If k > 0 Then res.Add(Sp(" CROSS JOIN "))
+                    res.AddRange(Trimmed(inner(k).Toks))
+                    placed.Add(inner(k).Name)
+                Next
+                Dim waiting = members.Where(Function(x) x.IsOuter).ToList()
+                While waiting.Count > 0
+                    Dim nxt = waiting.FirstOrDefault(Function(x) x.Deps.All(Function(d) placed.Contains(d)))
+                    If nxt Is Nothing Then Throw New NotSupportedException("(+) joins that go round in a circle")
+                    res.Add(Sp(" LEFT JOIN "))
+                    res.AddRange(Trimmed(nxt.Toks))
+                    res.Add(Sp(" ON "))
+                    For k = 0 To nxt.Conds.Count - 1
+                        If k > 0 Then res.Add(Sp(" AND "))
+                        res.AddRange(nxt.Conds(k))
+                    Next
+                    placed.Add(nxt.Name)
+                    waiting.Remove(nxt)
+                End While
+            Next
+            res.Add(Sp(" "))
+            Return res
+        End Function
+
+        ' ---------------------------------------------------------------- BEGIN proc(...); END;
+
+        Private Sub SplitBlock(top As List(Of Tok), first As Integer, tr As PgTranslation)
+            Dim i = NextSig(top, first)
+            While True
+                If i < 0 Then Throw New NotSupportedException("PL/SQL block without END")
+                If top(i).IsWord("END") Then
+                    Dim k = NextSig(top, i)
+                    If k >= 0 AndAlso top(k).IsOp(";") Then k = NextSig(top, k)
+                    If k >= 0 Then Throw New NotSupportedException("text after END")
+                    Exit While
+                End If
+                ' name[.name] [(args)] ;
+                Dim st As New PgStatement()
+                Dim name As New StringBuilder()
+                Do
+                    If top(i).Kind <> TK.Word AndAlso top(i).Kind <> TK.QIdent Then Throw New NotSupportedException("PL/SQL block other than procedure calls")
+                    name.Append(top(i).Text)
+                    i = NextSig(top, i)
+                    If i >= 0 AndAlso top(i).IsOp(".") Then
+                        name.Append(".")
+                        i = NextSig(top, i)
+                    Else
+                        Exit Do
+                    End If
+                    If i < 0 Then Throw New NotSupportedException("PL/SQL block other than procedure calls")
+                Loop
+                Dim args = ""
+                If i >= 0 AndAlso top(i).Kind = TK.Group Then
+                    args = Render(top(i).Items, st, False)
+                    i = NextSig(top, i)
+                End If
+                If i < 0 OrElse Not top(i).IsOp(";") Then Throw New NotSupportedException("PL/SQL block other than procedure calls")
+                st.ProcName = name.ToString()
+                st.Sql = st.ProcName & "(" & args & ")"
+                tr.Statements.Add(st)
+                i = NextSig(top, i)
+            End While
+            If tr.Statements.Count = 0 Then Throw New NotSupportedException("empty PL/SQL block")
+        End Sub
+
+    End Module
+
+End Namespace
