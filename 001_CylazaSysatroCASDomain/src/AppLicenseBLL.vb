@@ -17,7 +17,7 @@ Public Class AppLicenseBLL
             Next
             ' No rows leaves strData empty, so the licence is invalid.
             If Len(strData) > 10 Then
-                If Left(strData, 8).ToUpper = "SYSATRO" Then
+                If Left(strData, 7).ToUpper = "SYSATRO" Then
                     datValue = strData.Split("|")
                     If datValue.Count > 4 Then
                         pAppLicDTO.CompanyInfo = datValue(1)

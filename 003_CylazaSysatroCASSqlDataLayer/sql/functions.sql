@@ -1,0 +1,128 @@
+-- Database functions the code's SQL calls, for PostgreSQL 15 + orafce; load after schema.sql.
+-- Written from what their callers pass and expect; more are added as their jobs need them.
+
+-- Whether a live APPBLOCK row (AppBlockDAL.CreateBlock) of the doctor covers the slot: by time
+-- of day (APD_DATETIME/APD_TODATETIME hold only the time), or by token range within a session.
+CREATE OR REPLACE FUNCTION f_appoint_blocked(
+    p_from timestamp, p_to timestamp, p_docode text, p_token numeric, p_mhcode text, p_session text)
+RETURNS boolean LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN EXISTS (SELECT 1 FROM appblock b
+                    WHERE b.do_code = p_docode AND b.apd_date = date_trunc('day', p_from)
+                      AND coalesce(b.apc_canceled, 'N') = 'N'
+                      AND (p_mhcode IS NULL OR b.lh_code = p_mhcode)
+                      AND ((b.apd_datetime IS NOT NULL
+                            AND b.apd_datetime::time <= p_to::time
+                            AND coalesce(b.apd_todatetime, b.apd_datetime)::time >= p_from::time)
+                           OR (p_token > 0 AND coalesce(b.apn_totoken, 0) > 0
+                               AND p_token BETWEEN b.apn_fromtoken AND b.apn_totoken
+                               AND (p_session IS NULL OR b.cs_code = p_session))));
+END $$;
+
+-- F_APPOINT_EXISTS: AppointmentDAL.CheckAppTimeDuplication (and PortalUserDAL's) before a booking
+-- is written. Returns 0 when the booking may go ahead, else the clash AppointmentBLL reports:
+--   1 the doctor already has a booking overlapping this slot (or holding this token),
+--   2 the slot falls in a block of the doctor's time (APPBLOCK),
+--   3 the patient has a booking overlapping this slot with another doctor,
+--   4 the patient already has a booking with this doctor on this day.
+-- p_from/p_to are the starts of the first and the last slot of the booking, as stored in
+-- ADVBOOKBLCK.PTD_DATETIME/PTD_TODATETIME. p_flag 1 is a new booking; 2 an edit, whose own
+-- booking (same doctor, day and token) is not counted. p_mhcode is the local hospital code
+-- (ADVBOOKBLCK.LH_CODE); the patient is p_ptno, or, without one, the portal member/user.
+CREATE OR REPLACE FUNCTION f_appoint_exists(
+    p_from timestamp, p_to timestamp, p_docode text, p_flag numeric, p_token numeric,
+    p_ptno text DEFAULT NULL, p_mhcode text DEFAULT NULL, p_memberslno text DEFAULT NULL,
+    p_portaluser text DEFAULT NULL, p_session text DEFAULT NULL)
+RETURNS integer LANGUAGE plpgsql AS $$
+DECLARE
+    v_day timestamp := date_trunc('day', p_from);
+BEGIN
+    IF EXISTS (SELECT 1 FROM advbookblck a
+                WHERE a.do_code = p_docode AND a.ptd_date = v_day
+                  AND coalesce(a.adc_cancel, 'N') = 'N' AND coalesce(a.ptc_standby, 'N') = 'N'
+                  AND (p_mhcode IS NULL OR a.lh_code = p_mhcode)
+                  AND NOT (p_flag = 2 AND a.don_token = p_token)
+                  AND ((a.ptd_datetime <= p_to AND coalesce(a.ptd_todatetime, a.ptd_datetime) >= p_from)
+                       OR (p_token > 0 AND a.don_token = p_token
+                           AND (p_session IS NULL OR a.cs_code = p_session)))) THEN
+        RETURN 1;
+    END IF;
+    IF f_appoint_blocked(p_from, p_to, p_docode, p_token, p_mhcode, p_session) THEN
+        RETURN 2;
+    END IF;
+    IF p_ptno IS NULL AND p_memberslno IS NULL AND p_portaluser IS NULL THEN
+        RETURN 0;
+    END IF;
+    IF EXISTS (SELECT 1 FROM advbookblck a
+                WHERE a.do_code <> p_docode AND a.ptd_date = v_day
+                  AND coalesce(a.adc_cancel, 'N') = 'N'
+                  AND ((p_ptno IS NOT NULL AND a.pt_no = p_ptno)
+                       OR (p_ptno IS NULL AND p_memberslno IS NOT NULL AND a.ppn_memberslno::text = p_memberslno)
+                       OR (p_ptno IS NULL AND p_portaluser IS NOT NULL AND a.pun_slno::text = p_portaluser))
+                  AND a.ptd_datetime <= p_to AND coalesce(a.ptd_todatetime, a.ptd_datetime) >= p_from) THEN
+        RETURN 3;
+    END IF;
+    IF EXISTS (SELECT 1 FROM advbookblck a
+                WHERE a.do_code = p_docode AND a.ptd_date = v_day
+                  AND coalesce(a.adc_cancel, 'N') = 'N'
+                  AND NOT (p_flag = 2 AND a.don_token = p_token)
+                  AND ((p_ptno IS NOT NULL AND a.pt_no = p_ptno)
+                       OR (p_ptno IS NULL AND p_memberslno IS NOT NULL AND a.ppn_memberslno::text = p_memberslno)
+                       OR (p_ptno IS NULL AND p_portaluser IS NOT NULL AND a.pun_slno::text = p_portaluser))) THEN
+        RETURN 4;
+    END IF;
+    RETURN 0;
+END $$;
+
+-- F_STANDBYAPPOINT_EXISTS: the same check for a stand-by booking (PTC_STANDBY 'Y', tokens from
+-- 750 up): 1 when the doctor already has a stand-by booking with this token that day, 2 when
+-- the slot falls in a block; else 0.
+CREATE OR REPLACE FUNCTION f_standbyappoint_exists(
+    p_from timestamp, p_to timestamp, p_docode text, p_flag numeric, p_token numeric,
+    p_ptno text DEFAULT NULL, p_mhcode text DEFAULT NULL)
+RETURNS integer LANGUAGE plpgsql AS $$
+BEGIN
+    IF p_flag <> 2 AND EXISTS (SELECT 1 FROM advbookblck a
+                WHERE a.do_code = p_docode AND a.ptd_date = date_trunc('day', p_from)
+                  AND coalesce(a.adc_cancel, 'N') = 'N' AND a.ptc_standby = 'Y'
+                  AND (p_mhcode IS NULL OR a.lh_code = p_mhcode)
+                  AND a.don_token IN (p_token, p_token + 749)) THEN
+        RETURN 1;
+    END IF;
+    IF f_appoint_blocked(p_from, p_to, p_docode, NULL, p_mhcode, NULL) THEN
+        RETURN 2;
+    END IF;
+    RETURN 0;
+END $$;
+
+-- DECODE beyond what orafce has: orafce's decode takes at most three search pairs, and its
+-- subject and search values must be of one type, so DECODE(NVL(numeric_col, 0), 1, 'Y', 0, 'N')
+-- (UserProfileDAL.GetUserRights) finds no function. These overloads take a numeric subject with
+-- integer search values (1 to 14 pairs), and any subject with 4 to 14 pairs; results text,
+-- numeric or timestamp; a NULL subject matches a NULL search value, as in Oracle.
+DO $$
+DECLARE
+    n int; r text; s text; d boolean; args text; body text;
+BEGIN
+    FOREACH r IN ARRAY ARRAY['text', 'numeric', 'timestamp'] LOOP
+        FOREACH s IN ARRAY ARRAY['numeric,integer', 'anyelement,anyelement'] LOOP
+            FOR n IN 1..14 LOOP
+                CONTINUE WHEN s LIKE 'anyelement%' AND n <= 3;
+                FOREACH d IN ARRAY ARRAY[false, true] LOOP
+                    args := split_part(s, ',', 1);
+                    body := 'CASE';
+                    FOR i IN 1..n LOOP
+                        args := args || ', ' || split_part(s, ',', 2) || ', ' || r;
+                        body := body || format(' WHEN $1 IS NOT DISTINCT FROM $%s THEN $%s', 2 * i, 2 * i + 1);
+                    END LOOP;
+                    IF d THEN
+                        args := args || ', ' || r;
+                        body := body || format(' ELSE $%s', 2 * n + 2);
+                    END IF;
+                    EXECUTE format('CREATE OR REPLACE FUNCTION public.decode(%s) RETURNS %s LANGUAGE sql IMMUTABLE AS %L',
+                                   args, r, 'SELECT ' || body || ' END');
+                END LOOP;
+            END LOOP;
+        END LOOP;
+    END LOOP;
+END $$;
