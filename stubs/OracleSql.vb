@@ -279,6 +279,10 @@ Namespace Global.OracleStandIn
                         ElseIf t.IsWord("SYSDATE") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
                             Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
                             t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT
+                        ElseIf p >= 0 AndAlso list(p).IsWord("SELECT") AndAlso Not NotColumns.Contains(t.Text) AndAlso
+                            Not t.IsWord("SYSTIMESTAMP", "USER", "UID", "ROWNUM", "LEVEL", "DUMMY", "CURRENT_DATE", "CURRENT_TIMESTAMP", "LOCALTIMESTAMP") AndAlso
+                            FromDualAfter(list, nx) Then
+                            t.Text &= "()"   ' Oracle calls a function without arguments without (): SELECT f [alias] FROM DUAL
                         ElseIf t.IsWord("NEXTVAL", "CURRVAL") AndAlso p >= 0 AndAlso list(p).IsOp(".") Then
                             ' seq.NEXTVAL / schema.seq.NEXTVAL -> nextval('schema.seq')
                             Dim start = p, name = ""
@@ -300,6 +304,15 @@ Namespace Global.OracleStandIn
                 i += 1
             End While
         End Sub
+
+        ''' <summary>From list(i) on: [[AS] alias] FROM DUAL and nothing more.</summary>
+        Private Function FromDualAfter(list As List(Of Tok), i As Integer) As Boolean
+            If i >= 0 AndAlso list(i).IsWord("AS") Then i = NextSig(list, i)
+            If i >= 0 AndAlso list(i).Kind = TK.Word AndAlso Not list(i).IsWord("FROM") Then i = NextSig(list, i)
+            If i < 0 OrElse Not list(i).IsWord("FROM") Then Return False
+            i = NextSig(list, i)
+            Return i >= 0 AndAlso list(i).IsWord("DUAL") AndAlso NextSig(list, i) < 0
+        End Function
 
         ' ---------------------------------------------------------------- SELECT blocks
 
@@ -354,6 +367,11 @@ Namespace Global.OracleStandIn
                 If HasOuter(list.GetRange(s, e - s)) Then Throw New NotSupportedException("(+) in a SELECT without FROM")
                 Return
             End If
+            ' ROWNUM as a column of the select list: Oracle numbers the rows before ORDER BY
+            For k = s + 1 To fromIdx - 1
+                Dim pk = PrevSig(list, k)
+                If list(k).IsWord("ROWNUM") AndAlso Not (pk >= 0 AndAlso list(pk).IsOp(".")) Then list(k).Text = "row_number() over ()"
+            Next
             ' clause ends at this level
             Dim tailIdx = e
             For Each kw In {New String() {"GROUP", "BY"}, New String() {"HAVING", Nothing}, New String() {"ORDER", "BY"}, New String() {"ORDER", "SIBLINGS"},

@@ -49,7 +49,7 @@ Namespace Global.OracleStandIn
         ''' <summary>
         ''' A bind value as PostgreSQL should see it. Strings and numbers go as text of unknown type,
         ''' so that PostgreSQL types them from where they stand, as it does a literal (Oracle converts
-        ''' '5' and 5 alike). "" goes as NULL, as Oracle stores it. Dates go as timestamps; a string
+        ''' '5' and 5 alike). "" goes as NULL, as Oracle stores it. Dates go as timestamps to the second; a string
         ''' bound as a date is read as a date first, as the providers do.
         ''' </summary>
         Public Function ToPg(value As Object, isDate As Boolean) As NpgsqlParameter
@@ -60,7 +60,8 @@ Namespace Global.OracleStandIn
                 p.Value = DBNull.Value
             ElseIf TypeOf value Is DateTime Then
                 p.NpgsqlDbType = NpgsqlDbType.Timestamp
-                p.Value = DateTime.SpecifyKind(CDate(value), DateTimeKind.Unspecified)
+                Dim d = CDate(value)
+                p.Value = DateTime.SpecifyKind(d.AddTicks(-(d.Ticks Mod TimeSpan.TicksPerSecond)), DateTimeKind.Unspecified)   ' Oracle's DATE keeps whole seconds
             ElseIf TypeOf value Is Byte() Then
                 p.NpgsqlDbType = NpgsqlDbType.Bytea
                 p.Value = value

@@ -76,7 +76,7 @@ Namespace Global.OracleStandIn
         Protected Overrides Sub Dispose(disposing As Boolean)
             If disposing Then
                 Current = Nothing
-                Pg.Dispose()
+                Pg.Close()   ' as the providers: a disposed connection may be given its string and opened again
             End If
             MyBase.Dispose(disposing)
         End Sub

@@ -42,7 +42,7 @@ Public Class DrugSchedulesDAL
             sqlCommand.Transaction = dbTrans
             With _DrugSchedulesDto
                 If .ScheduleCode <= 0 Then
-                    sqlCommand.CommandText = "SELECT NVL(MAX(FM_CODE),0)+1 FROM FREQMAST"
+                    sqlCommand.CommandText = "SELECT NVL(MAX(TO_NUMBER(FM_CODE)),0)+1 FROM FREQMAST"
                     .ScheduleCode = CDbl(sqlCommand.ExecuteScalar())
                     sqlCommand.CommandText = "INSERT INTO FREQMAST (FMC_DESC, FMC_STATUS, US_CODE, FMD_EDDATE, FM_CODE) VALUES (?, ?, ?, SYSDATE, ?)"
                 Else

@@ -26,11 +26,11 @@ Public Class IPDashboardDAL
     Public Function GetBOR(ByVal mhcode As String, ByVal fdate As Date, ByVal tdate As Date) As DataTable
         Dim dFrom As Date = fdate.Date, dTo As Date = tdate.Date.AddDays(1)
         Dim sSql As String = "SELECT TOTBEDS, DAYS, OCCUPIEDDAYS, DECODE(TOTBEDS * DAYS, 0, 0, ROUND(OCCUPIEDDAYS * 100 / (TOTBEDS * DAYS), 2)) BOR FROM (" &
-                             "SELECT (SELECT COUNT(*) FROM BED WHERE BED.BDC_STATUS = 'Y' AND BED.BDC_MHCODE = ?) TOTBEDS, ? DAYS, " &
+                             "SELECT (SELECT COUNT(*) FROM BED WHERE BED.BDC_STATUS = 'Y' AND BED.BDC_MHCODE = ?) TOTBEDS, (? - ?) DAYS, " &
                              "(SELECT NVL(SUM(LEAST(NVL(RMALL.RMD_RELESEDATE, ?), ?) - GREATEST(RMALL.RMD_OCCUPDATE, ?)), 0) FROM RMALL, IPADMISS " &
                              "WHERE RMALL.IP_NO = IPADMISS.IP_NO AND RMALL.RMC_OCCUPBY = 'P' AND IPADMISS.IPC_MHCODE = ? AND RMALL.RMD_OCCUPDATE < ? " &
                              "AND NVL(RMALL.RMD_RELESEDATE, ?) > ?) OCCUPIEDDAYS FROM DUAL)"
-        Return GetTable(sSql, If(mhcode, ""), CInt((dTo - dFrom).TotalDays), dTo, dTo, dFrom, If(mhcode, ""), dTo, dTo, dFrom)
+        Return GetTable(sSql, If(mhcode, ""), dTo, dFrom, dTo, dTo, dFrom, If(mhcode, ""), dTo, dTo, dFrom)
     End Function
 
     ''' <summary>

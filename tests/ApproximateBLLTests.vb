@@ -1,0 +1,67 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' ApproximateBLL.GetPatientwiseApproximateBillingDetails: the head of an inpatient's approximate
+''' bill: the admission with bed, ward, doctor, the billing customer (the TPA's when the policy has
+''' one, else the admission's own) and the advances paid less refunds, leaving out cancelled ones.
+''' </summary>
+Public Class ApproximateBLLTests
+
+    Private Sub PutAdmissions()
+        TestDb.Empty("hospital", "ipadmiss", "salutation", "bed", "nurstation", "doctor", "customer", "ipadvance",
+                     "patinsurance", "policymaster", "insurancemaster", "schememast", "tpamaster")
+        TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital) VALUES ('GENERAL HOSPITAL', 'N')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD A')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1'), ('B2', '102', 'N1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('C1', 'CASH PATIENTS'), ('C2', 'STAR INSURANCE'), ('C3', 'MEDI ASSIST TPA')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, cu_code) VALUES ('I1', 'C2')")
+        TestDb.Exec("INSERT INTO tpamaster (tp_code, cu_code) VALUES ('T1', 'C3')")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('S1', 'GENERAL')")
+        TestDb.Exec("INSERT INTO policymaster (in_code, po_code, sc_code, mh_code) VALUES ('I1', 'P1', 'S1', '01')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, in_code, po_code, tp_code, pt_no, ptc_mhcode) VALUES ('INS1', 'I1', 'P1', 'T1', '4567', '01')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, bd_code, do_code, cu_code, ins_slno, ipc_mhcode, ipd_date, ipc_status) VALUES " &
+                    "('IP1', '4567', 'JOHN MATHEW', 'MR', 'B1', 'D001', 'C1', 'INS1', '01', '2024-05-02 10:00', NULL), " &
+                    "('IP2', '4568', 'RAVI VARMA', 'MR', 'B2', 'D001', 'C1', NULL, '01', '2024-05-03 09:00', NULL), " &
+                    "('IP3', '4569', 'SUNIL DAS', 'MR', 'B2', 'D001', 'C1', NULL, '01', '2024-04-01 09:00', 'D')")
+        TestDb.Exec("INSERT INTO ipadvance (ip_no, ar_no, arn_amount, arn_refund, arc_cancel, dmc_slno) VALUES " &
+                    "('IP1', 'A1', 5000, 0, NULL, NULL), ('IP1', 'A2', 3000, 1000, NULL, '0'), ('IP1', 'A3', 9000, 0, 'Y', NULL), ('IP2', 'A4', 700, 0, NULL, NULL)")
+    End Sub
+
+    <Fact>
+    Public Sub BillHeadCarriesTheTpaAsCustomerAndTheNetAdvance()
+        TestDb.StartPage()
+        PutAdmissions()
+
+        Dim head As DataTable = New ApproximateBLL().GetPatientwiseApproximateBillingDetails("IP1", Date.Today, "01")
+
+        Assert.Equal(1, head.Rows.Count)
+        Assert.Equal("0000004567", head.Rows(0)("pt_no"))
+        Assert.Equal("JOHN MATHEW", head.Rows(0)("PTC_PTNAME"))
+        Assert.Equal("101", head.Rows(0)("BDC_NO"))
+        Assert.Equal("WARD A", head.Rows(0)("Nurstation"))
+        Assert.Equal("C3", head.Rows(0)("Cu_Code"))
+        Assert.Equal("MEDI ASSIST TPA", head.Rows(0)("CUC_NAME"))
+        Assert.Equal("Y", head.Rows(0)("insured"))
+        Assert.Equal(7000D, CDec(head.Rows(0)("AdvanceAmount")))
+        Assert.Equal("02/05/2024", head.Rows(0)("Ipd_Date"))
+    End Sub
+
+    <Fact>
+    Public Sub UninsuredPatientIsBilledToItsOwnCustomerAndDischargedOnesAreLeftOut()
+        TestDb.StartPage()
+        PutAdmissions()
+
+        Dim uninsured As DataTable = New ApproximateBLL().GetPatientwiseApproximateBillingDetails("IP2", Date.Today, "01")
+        Dim discharged As DataTable = New ApproximateBLL().GetPatientwiseApproximateBillingDetails("IP3", Date.Today, "01")
+
+        Assert.Equal("CASH PATIENTS", uninsured.Rows(0)("CUC_NAME"))
+        Assert.Equal("N", uninsured.Rows(0)("insured"))
+        Assert.Equal(700D, CDec(uninsured.Rows(0)("AdvanceAmount")))
+        Assert.Equal(0, discharged.Rows.Count)
+    End Sub
+
+End Class

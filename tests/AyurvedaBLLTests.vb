@@ -1,0 +1,70 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' AyurvedaBLL.SaveRadiologyBooking books a patient on a therapy machine (AYURBOOKING, with its
+''' procedures in AYURPROCEDURES and the IP number of a current admission); GetAppointmentForMachine
+''' shows the machine's bookings. An edit that stretches a booking into a block is refused.
+''' </summary>
+Public Class AyurvedaBLLTests
+
+    Private ReadOnly Day As Date = Date.Today.AddDays(1)
+
+    Private Sub PutMachine()
+        TestDb.Empty("ayurbooking", "ayurprocedures", "prodescription", "ipadmiss", "equipmentblock", "equipments", "radiologybooking")
+        TestDb.Exec("INSERT INTO equipments (eq_code, eq_name) VALUES ('EQ1', 'DHARA TABLE')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'SHIRODHARA'), ('PD2', 'ABHYANGAM')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode, ipd_date, ipc_status) VALUES ('IP9', 'P1', '01', '2024-01-01', 'D'), ('IP10', 'P1', '01', $1, NULL)", Date.Today)
+    End Sub
+
+    Private Function Booking() As AyurvedaDto
+        Return New AyurvedaDto With {
+            .EquipmentCode = "EQ1", .EquipmentTypeCode = "T1", .PatientNo = "P1", .PatientName = "LEELA MENON", .Mobile = "9847000002",
+            .Gender = "F"c, .SalutationCode = "MRS", .DOB = New Date(1970, 3, 1), .YearAge = 54, .ProcCode = "PD1", .DoCode = "D001",
+            .UserCode = "ADMN", .BookDate = Day, .FromTime = Day.AddHours(10), .ToTime = Day.AddHours(10.5), .ConfirmationRemarks = "",
+            .AyurProcedureList = New List(Of AyurProcedures) From {
+                New AyurProcedures With {.PdCode = "PD1", .UserCode = "ADMN"}, New AyurProcedures With {.PdCode = "PD2", .UserCode = "ADMN"}}}
+    End Function
+
+    <Fact>
+    Public Sub BookingIsSavedWithItsProceduresAndShownForTheMachine()
+        TestDb.StartPage()
+        PutMachine()
+
+        Dim result = New AyurvedaBLL().SaveRadiologyBooking(Booking())
+        Dim shown As DataTable = New AyurvedaBLL().GetAppointmentForMachine("EQ1", Day, Day)
+
+        Assert.Equal("Success", result)
+        Assert.Equal(1, shown.Rows.Count)
+        Assert.Equal(1D, CDec(shown.Rows(0)("BK_SLNO")))
+        Assert.Equal("LEELA MENON", shown.Rows(0)("PTC_NAME"))
+        Assert.Equal("SHIRODHARA", shown.Rows(0)("PROCNAME"))
+        Assert.Equal(Day.AddHours(10), shown.Rows(0)("BOOK_FRMTIME"))
+        Assert.Equal(1030D, CDec(shown.Rows(0)("ApBk_AppNTo")))
+        Assert.Equal("IP10", shown.Rows(0)("IP_NO"))
+        Assert.Equal({"PD1", "PD2"}, TestDb.Rows("SELECT pd_code FROM ayurprocedures WHERE bk_slno = 1 ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EditStretchingTheBookingIntoABlockIsRefused()
+        TestDb.StartPage()
+        PutMachine()
+        Call New AyurvedaBLL().SaveRadiologyBooking(Booking())
+        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES ('1', 'EQ1', $1, $2, 'N')", Day.AddHours(10.75), Day.AddHours(12))
+        Dim longer = Booking()
+        longer.EditMode = "E"
+        longer.BK_SlNo = 1
+        longer.OldToTime = Day.AddHours(10.5)
+        longer.ToTime = Day.AddHours(11)
+
+        Dim result = New AyurvedaBLL().SaveRadiologyBooking(longer)
+
+        Assert.Equal("Overlapped Block Exists For The Time Slot", result)
+        Assert.Equal(Day.AddHours(10.5), TestDb.Rows("SELECT book_totime FROM ayurbooking WHERE bk_slno = 1").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,80 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' BillingBLL.SaveBilling: an OP cash bill whose header agrees with its lines is saved under the
+''' next bill serial and number (BILLMAST, a BILLDETL row per line, a new visit key, the billed
+''' procedure request marked); GetBillItem reads its lines back. A header that does not agree with
+''' its lines is refused before anything is written.
+''' </summary>
+Public Class BillingBLLTests
+
+    Private ReadOnly Yy As String = (Date.Now.Year Mod 100).ToString("00")
+
+    Private Sub PutTables()
+        TestDb.Empty("billmast", "billdetl", "visitkey", "visit_doctors", "billcounter", "opbilladv", "prodescription", "labmast", "patprocdreqdet", "patprocdreqmst")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_status, blc_billno) VALUES ('OU1', 'Y', 'A')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'CBC'), ('PD2', 'LIPID PROFILE')")
+        TestDb.Exec("INSERT INTO labmast (lb_code, lbc_desc) VALUES ('L1', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, ou_code, mh_code) VALUES ($1, '000041', 'OU1', '01')", "01" & Yy & "000009")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, prc_cancel) VALUES ('PR1', 'P1', 'N')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code, prn_qty, pac_mark) VALUES ('PR1', 'PD1', 1, 'N')")
+    End Sub
+
+    Private Function Bill(ByVal netAmount As Decimal) As BillingDto
+        Return New BillingDto With {.OuCode = "OU1", .Cn_Code = "C1", .billType = "C", .billMode = "O", .PatientNo = "P1", .sa_Code = "MR",
+            .PatientName = "JOHN MATHEW", .DoctorCode = "D001", .Do_Code = "D001", .MH_Code = "01", .UserCode = "ADMN", .BillDate = New Date(2024, 6, 5, 10, 30, 0),
+            .GrossAmount = 1000, .DiscAmount = 100, .NetAmount = netAmount, .PatientPayable = 900, .bmc_cash = 900}
+    End Function
+
+    Private Function Lines() As List(Of BillingDto)
+        Return New List(Of BillingDto) From {
+            New BillingDto With {.procedureCode = "PD1", .LabCode = "L1", .actualRate = 600, .quantity = 1, .DiscAmount = 100, .NetAmount = 500, .promastslNo = "PR1"},
+            New BillingDto With {.procedureCode = "PD2", .LabCode = "L1", .actualRate = 400, .quantity = 1, .NetAmount = 400},
+            New BillingDto With {.procedureCode = "PD9", .actualRate = 50, .quantity = 1, .NetAmount = 50, .IsRemoved = True}}
+    End Function
+
+    <Fact>
+    Public Sub BillAgreeingWithItsLinesIsSavedAndReadBack()
+        TestDb.StartPage()
+        PutTables()
+        Dim header = Bill(900)
+
+        Dim slno = New BillingBLL().SaveBilling(header, Lines(), New List(Of BillingDto))
+        Dim items As DataTable = New BillingBLL().GetBillItem(slno, "OU1")
+
+        Assert.Equal("01" & Yy & "000010", slno)
+        Assert.Equal("000042", header.BillNo)
+        Dim mast = TestDb.Rows("SELECT bm_no, bmn_groamt, bmn_disamt, bmn_netamt, bmn_cash, bmc_cacr, bmc_ipop, vsc_slno FROM billmast WHERE bmc_slno = $1", slno).Rows(0)
+        Assert.Equal("000042", mast("bm_no"))
+        Assert.Equal(900D, mast("bmn_netamt"))
+        Assert.Equal(100D, mast("bmn_disamt"))
+        Assert.Equal("C", mast("bmc_cacr"))
+        Assert.Equal("O", mast("bmc_ipop"))
+        Assert.Equal("0124000001", mast("vsc_slno"))
+        Assert.Equal("P1", TestDb.Rows("SELECT pt_no FROM visitkey WHERE vsc_slno = $1", mast("vsc_slno")).Rows(0)(0))
+        Assert.Equal({"CBC", "LIPID PROFILE"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("pdc_desc"))).OrderBy(Function(d) d).ToArray())
+        Dim cbc = items.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("pd_code")) = "PD1")
+        Assert.Equal(500D, CDec(cbc("bmn_netamt")))
+        Assert.Equal("HAEMATOLOGY", cbc("LBC_DESC"))
+        Assert.Equal("Y", TestDb.Rows("SELECT pac_mark FROM patprocdreqdet WHERE pr_slno = 'PR1'").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT prc_cancel FROM patprocdreqmst WHERE pr_slno = 'PR1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub HeaderDisagreeingWithItsLinesIsRefused()
+        TestDb.StartPage()
+        PutTables()
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New BillingBLL().SaveBilling(Bill(950), Lines(), New List(Of BillingDto)))
+
+        Assert.Equal("Mismatch in net amount", refused.Message)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM billmast").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM billdetl").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,73 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' BloodBankBLL.InsertBloodBankDonors (editCode "0") registers a donor in DONORLIST under the
+''' hospital's next donor id, with the questionnaire answers in COMMONCHECKLISTDATA;
+''' GetDonorDetailsWithID shows the donor. With yearly donor ids the id is prefix, year and the
+''' year's next number.
+''' </summary>
+Public Class BloodBankBLLTests
+
+    Private Sub PutMasters(ByVal yearly As String)
+        TestDb.Empty("donorlist", "commonchecklistdata", "bloodbankparameter", "lastslnobloodyearly", "salutation", "blooddonortypes", "bloodbankcamps",
+                     "users", "nationality", "occupation", "relation", "bloodgroup", "state")
+        TestDb.Exec("INSERT INTO bloodbankparameter (blc_donoridyearly, blc_donoridprefix) VALUES ($1, 'M')", yearly)
+        TestDb.Exec("INSERT INTO lastslnobloodyearly (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('BLD', 'BDR', '01', $1, 41)", Date.Now.Year.ToString())
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO blooddonortypes (bdtc_code, bdtc_name) VALUES ('V', 'VOLUNTARY')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_alias) VALUES ('ADMN', 'ADM')")
+        TestDb.Exec("INSERT INTO relation (re_code, rec_desc) VALUES ('BR', 'BROTHER')")
+        TestDb.Exec("INSERT INTO bloodgroup (bg_code, bgc_alias) VALUES ('B+', 'B Positive')")
+        TestDb.Exec("INSERT INTO donorlist (dnc_code, dnc_name, mh_code, sa_code, dnc_donortype, dnc_usercode, dnc_status) VALUES ('7', 'OLD DONOR', '01', 'MR', 'V', 'ADMN', 'Y')")
+    End Sub
+
+    Private Function Donor() As BloodBankDonorDto
+        Return New BloodBankDonorDto With {.RegDate = New Date(2024, 6, 5), .DonorType = "V", .Salution = "MR", .DonorName = "SURESH BABU", .Gender = "M",
+            .DOB = New Date(1990, 4, 12), .age = 34, .Address1 = "KOCHI", .Married = "M"c, .RelationStatus = "N"c, .Relation = "BR", .PatientStatus = "N"c,
+            .Mobile = "9847000003", .Weight = 68, .BloodGroup = "B+", .NameBloodGroup = "B", .RHtypeBloodGroup = "P", .User = "ADMN"}
+    End Function
+
+    Private Function Answers() As List(Of BloodBankDonorQuestionnaire)
+        Return New List(Of BloodBankDonorQuestionnaire) From {
+            New BloodBankDonorQuestionnaire With {.CCN_SLNO = 1, .ModuleCode = "BB", .CCC_ANSWER = "N", .CCC_YESANS = "", .CCC_NOANS = "NO RECENT ILLNESS", .UserCode = "ADMN"},
+            New BloodBankDonorQuestionnaire With {.CCN_SLNO = 2, .ModuleCode = "BB", .CCC_ANSWER = "Y", .CCC_YESANS = "TATTOO 2019", .CCC_NOANS = "", .UserCode = "ADMN"}}
+    End Function
+
+    <Fact>
+    Public Sub DonorIsRegisteredUnderTheNextIdAndShown()
+        TestDb.StartPage()
+        PutMasters("N")
+
+        Dim saved = New BloodBankBLL().InsertBloodBankDonors(Donor(), "0", Answers(), "01")
+        Dim shown As DataTable = New BloodBankBLL().GetDonorDetailsWithID("8", "01")
+
+        Assert.True(saved)
+        Assert.Equal(1, shown.Rows.Count)
+        Assert.Equal("Suresh Babu", shown.Rows(0)("DONOR"))
+        Assert.Equal("12/04/1990", shown.Rows(0)("DOB"))
+        Assert.Equal("Male", shown.Rows(0)("GENDER"))
+        Assert.Equal("Married", shown.Rows(0)("MARIATIALSTAT"))
+        Assert.Equal("Positive", shown.Rows(0)("polarity"))
+        Assert.Equal("B Positive", shown.Rows(0)("BG"))
+        Assert.Equal("BROTHER", shown.Rows(0)("RELATIONNAME"))
+        Assert.Equal("Voluntary", shown.Rows(0)("DONORTYPE"))
+        Assert.Equal("TATTOO 2019", TestDb.Rows("SELECT ccc_yesans FROM commonchecklistdata WHERE dnc_code = '8' AND ccn_slno = 2").Rows(0)(0))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM commonchecklistdata WHERE dnc_code = '8' AND mh_code = '01'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub YearlyDonorIdsCarryThePrefixAndTheYearsNextNumber()
+        TestDb.StartPage()
+        PutMasters("Y")
+
+        Assert.True(New BloodBankBLL().InsertBloodBankDonors(Donor(), "0", Answers(), "01"))
+
+        Dim id = "M" & Date.Now.ToString("yy") & "0042"
+        Assert.Equal("SURESH BABU", TestDb.Rows("SELECT dnc_name FROM donorlist WHERE dnc_code = $1", id).Rows(0)(0))
+    End Sub
+
+End Class

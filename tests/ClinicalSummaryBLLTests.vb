@@ -1,0 +1,57 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' ClinicalSummaryBLL.SaveEditIpClinicSummary: a new summary opens the day's IP consultation
+''' (IPPATIENTCONSULT) when there is none, writes IPCLINICALSUMMARY under its key and fills the
+''' template columns; GetClinicalSummary reads it back. A column the table lacks saves nothing.
+''' </summary>
+Public Class ClinicalSummaryBLLTests
+
+    Private Sub PutAdmission()
+        TestDb.Empty("ipadmiss", "ippatientconsult", "ipclinicalsummary")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP001', 'P001')")
+    End Sub
+
+    Private Function Summary() As ClinicalSummaryDto
+        Return New ClinicalSummaryDto With {.IPNO = "IP001", .PatientNo = "P001", .DOCODE = "D001", .UserCode = "ADMN", .EnterDate = New Date(2024, 3, 5, 10, 30, 0)}
+    End Function
+
+    <Fact>
+    Public Sub NewSummaryIsWrittenUnderANewConsultationAndReadBack()
+        TestDb.StartPage()
+        PutAdmission()
+
+        Dim saved = New ClinicalSummaryBLL().SaveEditIpClinicSummary(Summary(),
+            New List(Of ClinicalsummaryTransDto) From {New ClinicalsummaryTransDto With {.ColumnName = "PRESENTILL", .ClinicSummaryText = "FEVER FOR 3 DAYS"}})
+        Dim found As DataTable = New ClinicalSummaryBLL().GetClinicalSummary("IP001", "D001", "P001")
+
+        Assert.True(saved)
+        Dim consult = TestDb.Rows("SELECT opn_key, vsc_slno, do_code, ipc_mhcode FROM ippatientconsult")
+        Assert.Equal(1, consult.Rows.Count)
+        Assert.Equal(1D, consult.Rows(0)("opn_key"))
+        Assert.Equal("01", consult.Rows(0)("ipc_mhcode"))
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal(1D, found.Rows(0)("OPN_KEY"))
+        Assert.Equal("FEVER FOR 3 DAYS", found.Rows(0)("PRESENTILL"))
+        Assert.Equal(New Date(2024, 3, 5, 10, 30, 0), found.Rows(0)("ENT_DATE"))
+        Assert.Equal("ADMN", found.Rows(0)("US_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnNotInTheSummaryTableSavesNothing()
+        TestDb.StartPage()
+        PutAdmission()
+
+        Dim saved = New ClinicalSummaryBLL().SaveEditIpClinicSummary(Summary(),
+            New List(Of ClinicalsummaryTransDto) From {New ClinicalsummaryTransDto With {.ColumnName = "PT_NO=NULL, PRESENTILL", .ClinicSummaryText = "X"}})
+
+        Assert.False(saved)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ipclinicalsummary").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ippatientconsult").Rows(0)(0))
+    End Sub
+
+End Class

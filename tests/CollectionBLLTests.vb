@@ -1,0 +1,65 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' CollectionBLL.InsertUserCollectionDetails records a cashier's daily handover (DAILYUSERCOLLECTION,
+''' with its APPLOG entry) under a new serial and document number, or edits the one whose serial it
+''' is given; GetUserDailyCollectionDetails lists it back.
+''' </summary>
+Public Class CollectionBLLTests
+
+    Private ReadOnly Handover As New Date(2024, 3, 5, 18, 30, 0)
+
+    Private Sub PutUsers()
+        TestDb.Empty("hospital", "users", "dailyusercollection", "applog")
+        TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital) VALUES ('GENERAL HOSPITAL', 'Y')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN'), ('C001', 'RAJAN PILLAI')")
+    End Sub
+
+    Private Function Collection(ByVal amount As Double) As UserCollectionDto
+        Return New UserCollectionDto With {.COL_USER = "C001", .COL_DATE = Handover, .COL_AMT = amount, .COL_ACTAMT = amount,
+            .COL_REMARKS = "EVENING SHIFT", .COL_FINYEAR = "2024", .COL_MHCODE = "01", .COL_USCODE = "ADMN", .COL_YEAR = "2024"}
+    End Function
+
+    <Fact>
+    Public Sub HandoverIsWrittenAndListedBack()
+        TestDb.StartPage()
+        PutUsers()
+
+        Dim slno = New CollectionBLL().InsertUserCollectionDetails(Collection(1500))
+        Dim listed As DataTable = New CollectionBLL().GetUserDailyCollectionDetails(New UserCollectionDto With {.COL_DUCSLNO = slno})
+
+        Assert.Equal("202401000001", slno)
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal("1", listed.Rows(0)("DU_NO"))
+        Assert.Equal("Rajan Pillai", listed.Rows(0)("USER"))
+        Assert.Equal("Admin", listed.Rows(0)("ENTEREDUSER"))
+        Assert.Equal(1500D, listed.Rows(0)("AMOUNT"))
+        Assert.Equal("05/03/2024 06:30:00 PM", listed.Rows(0)("DATE"))
+        Assert.Equal("Evening Shift", listed.Rows(0)("REMARKS"))
+        Dim log = TestDb.Rows("SELECT apc_docno, apc_action, apc_mhcode FROM applog")
+        Assert.Equal("1", log.Rows(0)("apc_docno"))
+        Assert.Equal("I", log.Rows(0)("apc_action"))
+    End Sub
+
+    <Fact>
+    Public Sub HandoverWithASerialIsEditedInPlace()
+        TestDb.StartPage()
+        PutUsers()
+        Dim slno = New CollectionBLL().InsertUserCollectionDetails(Collection(1500))
+        Dim edit = Collection(1750)
+        edit.COL_DUCSLNO = slno
+        edit.COL_DOCNO = "1"
+
+        Assert.Equal(slno, New CollectionBLL().InsertUserCollectionDetails(edit))
+
+        Dim rows = TestDb.Rows("SELECT dun_amount, dun_cash FROM dailyusercollection")
+        Assert.Equal(1, rows.Rows.Count)
+        Assert.Equal(1750D, rows.Rows(0)("dun_amount"))
+        Assert.Equal(1750D, rows.Rows(0)("dun_cash"))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM applog WHERE apc_action = 'E' AND apc_docno = '1'").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,59 @@
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' DoctorBLL.Retrieve: the doctor master read by criteria, with speciality, department and
+''' salutation joined in (outer joins: a doctor without salutation reads "Dr.").
+''' IsValid refuses a record before anything is written, one message at a time.
+''' </summary>
+Public Class DoctorBLLTests
+
+    <Fact>
+    Public Sub DoctorsAreReadByCriteriaWithSpecialityAndDepartment()
+        TestDb.StartPage()
+        TestDb.Empty("doctor", "speciality", "department", "salutation")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_desc, dpc_dptype) VALUES ('01', 'MEDICINE', 'C')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc, dp_code) VALUES ('05', 'CARDIOLOGY', '01')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('PR', 'Prof.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_alias, sp_code, sa_code, doc_qual, doc_mobile, doc_status, us_code) VALUES " &
+                    "('D001', 'ANIL KUMAR', 'AK', '05', NULL, 'MD', '9847000001', 'Y', 'ADMN'), ('D002', 'MEERA NAIR', 'MN', '05', 'PR', NULL, NULL, 'N', 'ADMN')")
+        Dim byCode As New Criteria
+        byCode.Add("DoCode", "=", "D001", "")
+        Dim inSpeciality As New Criteria
+        inSpeciality.Add("SpCode", "=", "05", "")
+
+        Dim anil = New DoctorBLL().Retrieve(byCode).Single()
+        Dim both = New DoctorBLL().Retrieve(inSpeciality).ToList()
+
+        Assert.Equal("ANIL KUMAR", anil.DocName)
+        Assert.Equal("AK", anil.DocShortName)
+        Assert.Equal("CARDIOLOGY", anil.Speciality)
+        Assert.Equal("MEDICINE", anil.DepartmentName)
+        Assert.Equal("MD", anil.DocQualification)
+        Assert.Equal("9847000001", anil.DocMobile)
+        Assert.Equal("Dr.", anil.Salutation)
+        Assert.True(anil.Active)
+        Assert.Equal({"D001", "D002"}, both.Select(Function(d) d.DoCode).ToArray())
+        Assert.Equal("Prof.", both(1).Salutation)
+        Assert.False(both(1).Active)
+        Assert.Equal("", both(1).DocQualification)
+    End Sub
+
+    <Fact>
+    Public Sub InvalidDoctorIsRefusedBeforeSaving()
+        TestDb.StartPage()
+        Dim doctor As New DoctorDto With {.DocName = "ANIL KUMAR", .DocShortName = "ANILKUMAR01", .SpCode = "05", .DocQualification = "", .DocAddress1 = "",
+                                          .DocAddress2 = "", .DocAddress3 = "", .DocAddress4 = "", .DocPhone = "", .DocMobile = "", .DocRegNo = ""}
+
+        Dim tooLong = Assert.Throws(Of Exception)(Function() New DoctorBLL().Create(doctor))
+        doctor.DocShortName = "AK"
+        doctor.SpCode = "0"
+        Dim noSpeciality = Assert.Throws(Of Exception)(Function() New DoctorBLL().Create(doctor))
+
+        Assert.Equal("Short Name length exceeds [11] the limit of 10 characters.", tooLong.Message)
+        Assert.Equal("Speciality cannot be blank.", noSpeciality.Message)
+    End Sub
+
+End Class

@@ -1,0 +1,41 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' DoctorIncentiveBLL: the incentive edit of a lab bill. The doctor's share typed per bill line is
+''' written to BILLDETL (keyed by bill serial, procedure and line count) and shows again in the
+''' bill's line items.
+''' </summary>
+Public Class DoctorIncentiveBLLTests
+
+    <Fact>
+    Public Sub DoctorShareOfLabBillLineIsSavedAndShownAgain()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "salutation", "doctor", "vw_prodescription", "pattype")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO pattype (pt_code, ptc_desc) VALUES ('GEN', 'GENERAL')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, mh_code) VALUES ('L01', 'SERUM CREATININE', '01'), ('L02', 'BLOOD SUGAR', '01')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, bmc_ipop, pt_no, ptc_name, sa_code, bmc_ptcode, bmn_netamt) VALUES ('B100', 'LB/100', '2024-03-05', 'O', 'P001', 'JOHN MATHEW', 'MR', 'GEN', 500)")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, mh_code, bmc_do_code, pdn_qty, pdn_rate, bmn_netamt) VALUES " &
+                    "('B100', '1', 'L01', '01', 'D001', 1, 300, 300), ('B100', '2', 'L02', '01', 'D001', 1, 200, 200)")
+
+        Dim saved = New DoctorIncentiveBLL().UpdateDoctorShareAmount(New List(Of DoctorShareDto) From {
+            New DoctorShareDto With {.Type = "L", .Billslno = "B100", .Pdcode = "L01", .Bmccnt = "1", .Shareamt = 45.5},
+            New DoctorShareDto With {.Type = "L", .Billslno = "B100", .Pdcode = "L02", .Bmccnt = "2", .Shareamt = 20}})
+        Dim lines As DataTable = New DoctorIncentiveBLL().GetBillDetailsForIncentiveEdit("B100", "L")
+
+        Assert.True(saved)
+        Assert.Equal(2, lines.Rows.Count)
+        Assert.Equal("SERUM CREATININE", lines.Rows(0)("PROCEDURE"))
+        Assert.Equal(45.5D, lines.Rows(0)("BMN_DOCSHAMT"))
+        Assert.Equal(20D, lines.Rows(1)("BMN_DOCSHAMT"))
+        Assert.Equal("05/03/2024", lines.Rows(0)("BMD_DATE"))
+        Assert.Equal("ANIL KUMAR", lines.Rows(0)("DOC_NAME"))
+        Assert.Equal(45.5D, TestDb.Rows("SELECT bmn_docshamt FROM billdetl WHERE bmc_cnt = '1'").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,62 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' IPDischargeBLL.SaveDischargePrescription: the discharge summary of the admission
+''' (DISCHARGESUMMARY, with the next DS_SLNO, the ward's bed and the advice) and its medicines
+''' (DISCHARGEMEDICINE); GetDischargeMedicines reads them back with dosage, route and price.
+''' Saving again rewrites the same summary's medicines.
+''' </summary>
+Public Class IPDischargeBLLTests
+
+    Private Function Prescription(ByVal qty As Double) As IPPrescriptionDto
+        Dim medicine As New IPPrescMedDto With {.MedicineCode = "IT1", .MedicineName = "DOLO 650", .GenericCode = "G1", .GenericName = "PARACETAMOL",
+            .TotalQty = qty, .Period = 5, .PeriodType = "D", .Frequency = 3, .FrequencyDesc = "1-1-1", .Dosage = 1, .Route = "OR", .RouteDesc = "ORAL",
+            .Remarks = "AFTER FOOD", .Strength = "650MG", .UOM = "TAB", .Mrp = 2, .MhCode = "01", .PrescDate = Date.Today.AddHours(9), .UserCode = "ADMN"}
+        Return New IPPrescriptionDto With {.VisitNo = "IP1", .PatientNo = "P1", .Docode = "D001", .UserCode = "ADMN", .MhCode = "01",
+            .RequestToPharmacy = False, .MedicineList = New List(Of IPPrescMedDto) From {medicine}}
+    End Function
+
+    Private Function Consult() As IPConsultDto
+        Return New IPConsultDto With {.VisitSlNo = "IP1", .PatientNo = "P1", .DoctorCode = "D001", .VisitDate = Date.Today.AddHours(9),
+            .IPOthrAdvice = "REST FOR A WEEK", .CVSlno = "", .TRSlno = ""}
+    End Function
+
+    <Fact>
+    Public Sub DischargeMedicinesAreSavedUnderTheSummaryAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "bed", "nurstation", "dischargesummary", "dischargemedicine", "dischargemultidosage", "dsotheradvice", "dosagemast",
+                     "medroute", "meddesc", "uom", "patdrgreqmst", "patdrgreqdet")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, ipc_curstatus) VALUES ('IP1', 'P1', 'B1', 'ADM')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias, ou_code) VALUES ('NS1', 'WA', 'OU1')")
+        TestDb.Exec("INSERT INTO dosagemast (ds_code, dsc_desc, qty, duration) VALUES (3, 'THRICE DAILY', 3, 1)")
+        TestDb.Exec("INSERT INTO medroute (mr_code, mr_desc) VALUES ('OR', 'ORAL')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itn_mrp, itn_qty) VALUES ('IT1', 2, 10)")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('TAB', 'Tab')")
+        Dim summaryNo As Long
+
+        Assert.True(New IPDischargeBLL().SaveDischargePrescription(Prescription(15), Consult(), Nothing, summaryNo))
+        Assert.True(New IPDischargeBLL().SaveDischargePrescription(Prescription(10), Consult(), Nothing, summaryNo))
+        Dim medicines As DataTable = New IPDischargeBLL().GetDischargeMedicines("IP1", "P1")
+
+        Assert.Equal(1L, summaryNo)
+        Assert.Equal(1, medicines.Rows.Count)
+        Assert.Equal("DOLO 650", medicines.Rows(0)("MedicineName"))
+        Assert.Equal(10D, medicines.Rows(0)("Total_Qty"))
+        Assert.Equal("THRICE DAILY", medicines.Rows(0)("Frequency"))
+        Assert.Equal("ORAL", medicines.Rows(0)("Route"))
+        Assert.Equal("Days", medicines.Rows(0)("PeriodTypeDesc"))
+        Assert.Equal("0", medicines.Rows(0)("Billed"))
+        Dim summary = TestDb.Rows("SELECT bdc_no, nsc_alias, dsc_advice, do_code FROM dischargesummary")
+        Assert.Equal(1, summary.Rows.Count)
+        Assert.Equal("101", summary.Rows(0)("bdc_no"))
+        Assert.Equal("WA", summary.Rows(0)("nsc_alias"))
+        Assert.Equal("REST FOR A WEEK", summary.Rows(0)("dsc_advice"))
+        Assert.Equal("DSP", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
+    End Sub
+
+End Class

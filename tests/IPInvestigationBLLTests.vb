@@ -1,0 +1,52 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' IPInvestigationBLL.Save: a doctor orders investigations for an admitted patient: the visit is
+''' saved when new, the orders go to IPPATIENTINVGST and, when sent, to a lab request
+''' (PATPROCDREQMST/DET numbered by GEN_PROCD_REQ_SLNO); LoadInvestigations reads the orders back
+''' with the request they went out on.
+''' </summary>
+Public Class IPInvestigationBLLTests
+
+    <Fact>
+    Public Sub OrderedInvestigationIsRequestedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ippatientinvgst", "ippatientconsult", "prodescription", "progroup", "procategory", "doctor", "users", "radiologyinvgstchecklist",
+                     "schemeip", "pharmacysettings", "testgroup", "insprocreqmst", "insprocreqdetl", "patprocdreqmst", "patprocdreqdet", "clinicalparam", "outlet")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc, pc_code) VALUES ('PG1', 'HAEMATOLOGY', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, cpt_code) VALUES ('PD1', 'COMPLETE BLOOD COUNT', 'PG1', '85025')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        Dim visit As New IPConsultDto With {.VisitSlNo = "IP1", .PatientNo = "P1", .DoctorCode = "D001", .VisitDate = Date.Now, .CVSlno = "", .TRSlno = "", .Priority = "H"}
+        Dim cbc As New IpInvestigationDTO With {.ProcedureCode = "PD1", .ProcedureName = "LAB", .VisitOrder = 1, .Rate = 350, .OutletCode = "LB1",
+            .Remarks = "FASTING", .ApprovalReq = "N", .ProcdPriority = "H"}
+
+        Assert.True(New IPInvestigationBLL().Save(New List(Of IpInvestigationDTO) From {cbc}, visit, True, ""))
+        Dim orders As DataTable = New IPInvestigationBLL().LoadInvestigations(visit.OpnKey)
+
+        Dim requestNo = Date.Today.Year & "000001"
+        Assert.Equal(1L, visit.OpnKey)
+        Assert.Equal(requestNo, cbc.PRSlno)
+        Assert.Equal(1, orders.Rows.Count)
+        Assert.Equal("COMPLETE BLOOD COUNT", orders.Rows(0)("Description"))
+        Assert.Equal(350.0, orders.Rows(0)("Rate"))
+        Assert.Equal("Anil Kumar", orders.Rows(0)("DocName"))
+        Assert.Equal("HAEMATOLOGY", orders.Rows(0)("Group"))
+        Assert.Equal(requestNo, orders.Rows(0)("PRSlno"))
+        Assert.Equal("N", orders.Rows(0)("Billed"))
+        Dim request = TestDb.Rows("SELECT m.ip_no, m.ou_code, m.prc_priority, d.pd_code, d.remarks, d.prc_lbcode FROM patprocdreqmst m JOIN patprocdreqdet d ON d.pr_slno = m.pr_slno")
+        Assert.Equal(1, request.Rows.Count)
+        Assert.Equal("IP1", request.Rows(0)("ip_no"))
+        Assert.Equal("CL1", request.Rows(0)("ou_code"))
+        Assert.Equal("H", request.Rows(0)("prc_priority"))
+        Assert.Equal("FASTING", request.Rows(0)("remarks"))
+        Assert.Equal("LB1", request.Rows(0)("prc_lbcode"))
+    End Sub
+
+End Class

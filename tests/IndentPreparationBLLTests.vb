@@ -1,0 +1,53 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' IndentPreparationBLL.SaveIndentPreparation: a new purchase indent of a store is written
+''' (INDENTMAST under FB_LAST_INDSLNO / GEN_INDENTNO, one INDENTDETL row per item, the store
+''' requisition lines it covers marked with the indent); GetIndentPreparationMasterDetails and
+''' GetIndentPreparationDetails read it back.
+''' </summary>
+Public Class IndentPreparationBLLTests
+
+    <Fact>
+    Public Sub NewIndentIsWrittenAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "indentmast", "indentdetl", "strmeddetl", "outlet", "meddesc", "medgencomb", "medmanuf", "doctor", "supplier", "uom", "pstmeddetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name, hon_fmonth) VALUES ('01', 'GENERAL HOSPITAL', 4)")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('O1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code, itn_strip) VALUES ('M1', 'PARACETAMOL 500', 'U1', 10)")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'ALPHA PHARMA')")
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, itn_qoh) VALUES ('S1', 'M1', 12)")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, it_code, srn_qty) VALUES ('R1', 'M1', 50), ('R2', 'M1', 5)")
+        Dim indent As New IndentPreparationDto With {
+            .IND_DATE = Date.Today, .OU_CODE = "O1", .ST_CODE = "S1", .INC_TYPE = "N", .INC_REMARK = "MONTHLY", .US_CODE = "ADMN",
+            .INC_MTCODE = "01", .INN_ORDERFORDAY = 30, .IND_SALEFROM = Date.Today.AddDays(-30), .IND_SALETO = Date.Today, .INC_REREQUEST = "N"}
+        indent.MultiHospitalCode = "01"
+        indent.LisDetial.Add(New IndentpreparationDetailDTO With {
+            .IT_CODE = "M1", .INN_QTY = 40, .INN_ORDQTY = 40, .SU_CODE = "SU1", .INN_RATE = 2.5, .INN_STQOH = 12, .INN_PHQOH = 3, .ITN_SLNO = "1", .ReqSlno = "R1"})
+
+        Dim incSlno As String = New IndentPreparationBLL().SaveIndentPreparation(indent)
+
+        Assert.Equal(Date.Now.Year.ToString() & "01000001", incSlno)
+        Dim master As DataTable = New IndentPreparationBLL().GetIndentPreparationMasterDetails(incSlno)
+        Assert.Equal("000001", master.Rows(0)("IN_NO"))
+        Assert.Equal("WARD 1", master.Rows(0)("OUC_DESC"))
+        Assert.Equal("MONTHLY", master.Rows(0)("INC_REMARK"))
+        Assert.Equal(Date.Today, master.Rows(0)("IND_DATE"))
+        Assert.Equal(30D, CDec(master.Rows(0)("INN_ORDERFORDAY")))
+        Dim lines As DataTable = New IndentPreparationBLL().GetIndentPreparationDetails(incSlno)
+        Assert.Equal("M1", lines.Rows.Cast(Of DataRow).Single()("Itemcode"))
+        Assert.Equal(40D, CDec(lines.Rows(0)("Quantity")))
+        Assert.Equal(100D, CDec(lines.Rows(0)("Value")))
+        Assert.Equal("ALPHA PHARMA", lines.Rows(0)("Supplier"))
+        Assert.Equal("NOS", lines.Rows(0)("Unit"))
+        Assert.Equal(12D, CDec(lines.Rows(0)("PSTITN_QOH")))
+        Assert.Equal({incSlno, Nothing}, TestDb.Rows("SELECT inc_slno FROM strmeddetl ORDER BY src_slno").Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r(0)), Nothing, CStr(r(0)))).ToArray())
+    End Sub
+
+End Class

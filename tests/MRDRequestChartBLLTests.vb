@@ -1,0 +1,43 @@
+Imports System.Data
+Imports System.Linq
+Imports System.Collections.Generic
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' MRDRequestChartBLL: the chart desk lists open chart requisitions (not cancelled, not yet out)
+''' for the day; SavePendingChartout sends them out (RRC_CHATOUTSTATUS 'Y', taken by), so they
+''' leave the list.
+''' </summary>
+Public Class MRDRequestChartBLLTests
+
+    <Fact>
+    Public Sub PendingRequisitionIsListedAndSentOut()
+        TestDb.StartPage()
+        TestDb.Empty("recordrequisition", "patient", "outlet", "oprack", "salutation", "pattype", "chartout")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('05', 'CARDIOLOGY OPD')")
+        TestDb.Exec("INSERT INTO oprack (rk_code, rkc_desc) VALUES ('R1', 'RACK ONE')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname, rk_code) VALUES ('P0001', 'MR', 'ANIL KUMAR', 'R1'), ('P0002', 'MR', 'BINU JOSE', NULL)")
+        TestDb.Exec("INSERT INTO recordrequisition (rr_slno, pt_no, ou_code, rrd_date, rrc_mhcode, rrc_reqby, rrc_desc, rrc_cancel, rrc_chatoutstatus) VALUES " &
+                    "('0124000001', 'P0001', '05', $1, '01', 'DR MEERA', 'REVIEW', NULL, 'N'), ('0124000002', 'P0002', '05', $1, '01', 'DR MEERA', NULL, 'C', NULL), " &
+                    "('0124000003', 'P0002', '05', $1, '02', 'DR MEERA', NULL, NULL, NULL)", New DateTime(2024, 3, 5, 10, 0, 0))
+
+        Dim pending As DataTable = New MRDRequestChartBLL().GetPendingRequestChart("05/03/2024", "05/03/2024")
+
+        Assert.Equal({"0124000001"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+        Assert.Equal("Mr.Anil Kumar", pending.Rows(0)("PTNAME"))
+        Assert.Equal("CARDIOLOGY OPD", pending.Rows(0)("OUTLET"))
+        Assert.Equal("RACK ONE", pending.Rows(0)("RACK"))
+        Assert.Equal("P", pending.Rows(0)("MISSCHART"))
+
+        Call New MRDRequestChartBLL().SavePendingChartout(New List(Of MRDRequestChartDto) From {New MRDRequestChartDto With {.RR_SLNO = "0124000001", .RRC_TAKEN = "RAJU"}})
+
+        Assert.Equal(0, New MRDRequestChartBLL().GetPendingRequestChart("05/03/2024", "05/03/2024").Rows.Count)
+        Dim sent = TestDb.Rows("SELECT rrc_chatoutstatus, rrc_taken FROM recordrequisition WHERE rr_slno = '0124000001'")
+        Assert.Equal("Y", sent.Rows(0)("rrc_chatoutstatus"))
+        Assert.Equal("RAJU", sent.Rows(0)("rrc_taken"))
+    End Sub
+
+End Class

@@ -1,0 +1,51 @@
+Imports System.Data
+Imports System.Linq
+Imports System.Collections.Generic
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' MedicineBLL: a doctor's favourite medicine is saved (DRMEDICINE with frequency, period, dosage;
+''' DRGENERIC for its generic) and the doctor's favourites list shows it with its frequency; an
+''' item saved as no longer favourite leaves the list.
+''' </summary>
+Public Class MedicineBLLTests
+
+    Private Function Favourite(ByVal itCode As String, ByVal isFavourite As Boolean) As MedicineDto
+        Return New MedicineDto With {.MedicineCode = itCode, .DoctorCode = "D001", .ConsultType = "O", .FrequencyCode = "BD", .PeriodType = "D", .Period = "5",
+            .RemarksCode = "AF", .Remarks = "AFTER FOOD", .Dosage = "2", .UnCode = "TAB", .Favourites = isFavourite}
+    End Function
+
+    <Fact>
+    Public Sub FavouriteMedicineIsSavedAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("drmedicine", "drgeneric", "medgencomb", "meddesc", "dosagemast", "medroute", "uom", "medcategory", "doctor", "speciality", "freqdetl")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('01', 'MED')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'MEERA NAIR', '01')")
+        TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc, cmc_status) VALUES ('G1', 'PARACETAMOL', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, cm_code, itc_status, itc_medicine, itn_mrp, itc_mrptype, itn_strip, mr_code, un_code_dosage_default) VALUES " &
+                    "('M001', 'DOLO 650', 'G1', 'Y', 'Y', 20, 'S', 10, 'OR', 'TAB'), ('M002', 'CALPOL 500', 'G1', 'Y', 'Y', 15, 'S', 10, 'OR', 'TAB')")
+        TestDb.Exec("INSERT INTO dosagemast (ds_code, dsc_alias, fm_code) VALUES ('BD', '1-0-1', 'F2')")
+        TestDb.Exec("INSERT INTO medroute (mr_code, mr_desc) VALUES ('OR', 'ORAL')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('TAB', 'Tab')")
+
+        Assert.True(New MedicineBLL().SaveFavouriteMedicine(New List(Of MedicineDto) From {Favourite("M001", True), Favourite("M002", True)}, False))
+        Assert.True(New MedicineBLL().SaveFavouriteMedicine(New List(Of MedicineDto) From {Favourite("M002", False)}, False))
+        Dim listed As DataTable = New MedicineBLL().GetMedicineItems("D001", True, "O")
+
+        Assert.Equal({"M001"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
+        Assert.Equal("1-0-1", listed.Rows(0)("FREQUENCY"))
+        Assert.Equal("Y", listed.Rows(0)("FAVOURITES"))
+        Assert.Equal("After Food", listed.Rows(0)("REMARKS"))
+        Assert.Equal("5", listed.Rows(0)("PERIOD"))
+        Assert.Equal("2", CStr(listed.Rows(0)("DOSAGE")))
+        Assert.Equal("ORAL", listed.Rows(0)("ROUTE"))
+        Assert.Equal(2D, CDec(listed.Rows(0)("MRP")))
+        Dim generic = TestDb.Rows("SELECT cm_code, dp_code FROM drgeneric WHERE do_code = 'D001'")
+        Assert.Equal(1, generic.Rows.Count)
+        Assert.Equal("MED", generic.Rows(0)("dp_code"))
+        Assert.Equal("ADMN", TestDb.Rows("SELECT us_code FROM drmedicine WHERE it_code = 'M001'").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,68 @@
+Imports System.Data
+Imports System.Collections.Generic
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' MedicineReturnBLL: a pharmacy return against a bill is saved (MRETMAST under the hospital/year
+''' serial and the outlet's GEN_PHA_MRETNO number, MRETDETL lines, returned quantity added to the
+''' bill line) and read back by its serial; a collection that does not match the payable is refused.
+''' </summary>
+Public Class MedicineReturnBLLTests
+
+    Private Function ReturnOf(ByVal cash As Decimal, ByVal payable As Decimal) As MedReturnMastDto
+        Return New MedReturnMastDto With {.ptno = "P0001", .cacr = "C", .sacode = "MR", .patientName = "ANIL KUMAR", .oucode = "01", .bmcslno = "B0001",
+            .mrddate = New DateTime(2024, 3, 5, 11, 0, 0), .grossamt = 40, .netamt = 40, .mrcpatient = "Y", .uscode = "ADMN", .ipop = "O", .mhcode = "01",
+            .bmc_cash = cash, .finalrtptpayable = payable, .remarks = "EXCESS"}
+    End Function
+
+    Private Function Line() As MedicineReturnDetlDto
+        Return New MedicineReturnDetlDto With {.IT_CODE = "M001", .ITC_DOCTYPE = "G", .ITC_SLNO = "1", .ITC_DOCNO = "GRN1", .ITC_DOCDT = New DateTime(2024, 1, 2),
+            .DRC_BATCHNO = "BT1", .DRD_EXPDATE = New DateTime(2026, 1, 31), .DRN_MRP = 20, .Qty = 2, .DRN_AMOUNT = 40, .TX_CODE = "T5", .BMCSLNO = "B0001"}
+    End Function
+
+    Private Sub PutBill()
+        TestDb.Empty("mretmast", "mretdetl", "pbillmast", "pbilldetl", "meddesc", "medcategory", "customer", "salutation", "tax", "mretreqmast")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('M001', 'DOLO 650', 'C1')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('C1', 'TABLET')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, bmc_cacr) VALUES ('B0001', '000123', $1, 'C')", New DateTime(2024, 3, 1))
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, itc_doctype, itc_slno, itc_docno, bdn_qty, bdn_retqty) VALUES ('B0001', 'M001', 'G', '1', 'GRN1', 10, 1)")
+    End Sub
+
+    <Fact>
+    Public Sub ReturnIsSavedAndReadBack()
+        TestDb.StartPage()
+        PutBill()
+        Dim back = ReturnOf(40, 40)
+
+        Dim serials As String = New MedicineReturnBLL().SaveMedReturnDetails(back, Nothing, New List(Of MedicineReturnDetlDto) From {Line()})
+
+        Dim serial = "0124000001"
+        Assert.Equal(serial, serials)
+        Assert.Equal(serial, back.mrcslno)
+        Dim found As DataTable = New MedicineReturnBLL().GetSearchMedicineReturnDetails(serial)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("000001", found.Rows(0)("MR_NO"))
+        Assert.Equal("Cash", found.Rows(0)("CACR"))
+        Assert.Equal("DOLO 650", found.Rows(0)("ITC_DESC"))
+        Assert.Equal(2D, found.Rows(0)("MRN_QTY"))
+        Assert.Equal("000123", found.Rows(0)("BM_NO"))
+        Assert.Equal("05/03/2024", found.Rows(0)("MRDDATE"))
+        Assert.Equal("EXCESS", found.Rows(0)("MRC_REMARKS"))
+        Assert.Equal(3D, TestDb.Rows("SELECT bdn_retqty FROM pbilldetl WHERE bmc_slno = 'B0001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CollectionNotMatchingThePayableIsRefused()
+        TestDb.StartPage()
+        PutBill()
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New MedicineReturnBLL().SaveMedReturnDetails(ReturnOf(30, 40), Nothing, New List(Of MedicineReturnDetlDto) From {Line()}))
+
+        Assert.Equal("Mismatch in collected amount and patient payable amount", refused.Message)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM mretmast").Rows(0)(0))
+    End Sub
+
+End Class

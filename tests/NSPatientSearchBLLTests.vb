@@ -1,0 +1,45 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' NSPatientSearchBLL.GetPatientListasdt: the nurse station's search of the patients now admitted
+''' (IPADMISS not discharged, in a bed of RMALL not released) by the page's criteria, with bed, doctor,
+''' address and age.
+''' </summary>
+Public Class NSPatientSearchBLLTests
+
+    <Fact>
+    Public Sub StationListsItsAdmittedPatientsOnly()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "admnreason", "patient", "salutation", "bed", "nurstation", "doctor", "rmall")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'FEVER')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('NS1', 'WARD 1'), ('NS2', 'WARD 2')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1'), ('B2', '201', 'NS2'), ('B3', '102', 'NS1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_loadd1, ptc_loadd2, ptn_yearage, ptn_dayage) VALUES " &
+                    "('P0001', 'JOHN MATHEW', 'MR', 'ROSE VILLA', 'KOCHI', 34, 5), ('P0002', 'ANU', NULL, NULL, NULL, 20, 0), ('P0003', 'BINU', NULL, NULL, NULL, 40, 0)")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, rs_code, bd_code, do_code, ptc_sex, ipd_date, dmc_slno) VALUES " &
+                    "('IP1', 'P0001', 'R1', 'B1', 'D001', 'M', $1, NULL), ('IP2', 'P0002', 'R1', 'B2', 'D001', 'F', $1, NULL), ('IP3', 'P0003', 'R1', 'B3', 'D001', 'M', $1, 'DS1')", New Date(2024, 8, 1))
+        TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmc_occupby) VALUES ('IP1', 'B1', 'P'), ('IP2', 'B2', 'P'), ('IP3', 'B3', 'P')")
+        Dim criteria As New Criteria()
+        criteria.Add("NsCode", "=", "NS1", "AND")
+
+        Dim found As DataTable = New NSPatientSearchBLL().GetPatientListasdt(criteria, "ADMN", "", "IP")
+
+        Assert.Equal({"P0001"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PatientNo"))).ToArray())
+        Assert.Equal("IP1", found.Rows(0)("IP_NO"))
+        Assert.Equal("John Mathew", found.Rows(0)("PTC_PTNAME"))
+        Assert.Equal("Male", found.Rows(0)("PTC_SEX"))
+        Assert.Equal("Rose Villa Kochi  ", found.Rows(0)("ADDRESS"))
+        Assert.Equal("34Y 5D ", found.Rows(0)("AGE"))
+        Assert.Equal("Anil Kumar", found.Rows(0)("ADMITDOCTORNAME"))
+        Assert.Equal("101", found.Rows(0)("BDC_NO"))
+        Assert.Equal("01/08/2024", found.Rows(0)("ADMITDATE"))
+        Assert.Equal("Patient", found.Rows(0)("RMC_OCCUPBY"))
+    End Sub
+
+End Class

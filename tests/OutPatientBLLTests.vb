@@ -1,0 +1,40 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' OutPatientBLL.GetOutPatientList: a doctor's outpatient list of a day in this hospital (VISITDETL
+''' with the patient, session and visit), by appointment time; cancelled visits, other doctors' and
+''' other hospitals' visits are left out.
+''' </summary>
+Public Class OutPatientBLLTests
+
+    <Fact>
+    Public Sub ListsTheDoctorsVisitsOfTheDayByAppointmentTime()
+        TestDb.StartPage()
+        TestDb.Empty("visitdetl", "patient", "csession", "salutation", "visitmast", "visitkey", "visitreqmast", "consultingroommaster",
+                     "oppatientconsult", "pat_dis_status", "pattype", "docwisepatremarks", "speciality", "doctor", "pharmacysettings", "schememast")
+        Dim day = Date.Today
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias, csc_desc) VALUES ('MOR', 'MOR', 'MORNING')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_sex, ptn_yearage) VALUES " &
+                    "('P0001', 'JOHN MATHEW', 'MR', 'M', 40), ('P0002', 'RAVI NAIR', 'MR', 'M', 35), ('P0003', 'ARUN DAS', 'MR', 'M', 50)")
+        For Each v In {New Object() {"V1", "P0001", "D001", "01", Nothing, 11}, New Object() {"V2", "P0002", "D001", "01", Nothing, 9},
+                       New Object() {"V3", "P0003", "D001", "01", "C", 10}, New Object() {"V4", "P0003", "D002", "01", Nothing, 10},
+                       New Object() {"V5", "P0003", "D001", "02", Nothing, 10}}
+            TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date) VALUES ($1, $1, $2, $3)", v(0), v(1), day.AddHours(8))
+            TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, mh_code, vsc_cancel, cs_code, vsd_date, vsd_apptime, vsn_token) " &
+                        "VALUES ($1, $2, $3, $4, $5, 'MOR', $6, $7, $8)", v(0), v(1), v(2), v(3), v(4), day, day.AddHours(CInt(v(5))), v(5))
+        Next
+
+        Dim list As DataTable = New OutPatientBLL().GetOutPatientList("D001", day, day)
+
+        Assert.Equal({"V2", "V1"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VSC_SLNO"))).ToArray())
+        Assert.Equal("Ravi Nair", list.Rows(0)("PATIENTNAME"))
+        Assert.Equal("Morning", list.Rows(0)("CSC_DESC"))
+        Assert.Equal("P", list.Rows(0)("VSC_STATUS"))
+        Assert.Equal("09:00:00 AM", list.Rows(0)("VSD_APPTIME"))
+    End Sub
+
+End Class

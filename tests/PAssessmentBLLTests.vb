@@ -1,0 +1,52 @@
+Imports System.Collections.Generic
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' PAssessmentBLL.Save writes a patient's pre-admission cost assessment (PATIENTASSESSMENT under the
+''' next PAN_CODE, its rooms in ASS_ROOMS) and marks a bed shift request waiting on it assessed;
+''' GetPatientAssessment reads it back by its code with the doctor's name and room descriptions.
+''' </summary>
+Public Class PAssessmentBLLTests
+
+    <Fact>
+    Public Sub SavedAssessmentIsReadBackByItsCode()
+        TestDb.StartPage()
+        TestDb.Empty("patientassessment", "ass_surgery", "ass_investigations", "ass_rooms", "bedshiftrequest", "visitreqmast", "doctor", "roomcategory",
+                     "admnreason", "tpamaster", "insurancemaster", "customer", "occupation", "organisation", "pattype", "patient", "salutation", "roomtype")
+        TestDb.Exec("INSERT INTO patientassessment (pan_code, pt_no) VALUES (6, 'P0009')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_desc) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rtc_desc) VALUES ('ICU', 'INTENSIVE CARE')")
+        Dim assessment As New PAssessmentDto With {
+            .Pt_No = "P0001", .DOCODE = "D001", .ASSREASONCODE = "SUR", .EXADMDATE = New Date(2024, 4, 2), .ASMTDATE = New Date(2024, 3, 30),
+            .ICUROOMDAYS = 2, .ROOM_AMT = 6000, .TOTAL_AMT = 48500, .ESTAMOUNT = 50000, .TOBEADVCOLLECTED = 20000,
+            .DOCTORREMARKS = "KNEE REPLACEMENT", .UserCode = "ADMN",
+            .AssRoomDtoList = New List(Of AssessmentRoomsDto) From {
+                New AssessmentRoomsDto With {.AssessmentRoomCode = "ICU", .AssessmentRoomDays = 2, .AssessmentRoomRate = 3000, .TotalAmount = 6000}}}
+
+        Dim saved = New PAssessmentBLL().Save(assessment)
+        Dim criteria As New Criteria
+        criteria.Add("AssessmentCode", "=", saved.AssessmentCode, "")
+        Dim found = New PAssessmentBLL().GetPatientAssessment(criteria)
+
+        Assert.Equal(7L, saved.AssessmentCode)
+        Assert.Equal(7L, found.AssessmentCode)
+        Assert.Equal("P0001", found.Pt_No)
+        Assert.Equal("ANIL KUMAR", found.DOCNAME)
+        Assert.Equal("Mr.John Mathew", found.PtName)
+        Assert.Equal("KNEE REPLACEMENT", found.DOCTORREMARKS)
+        Assert.Equal(50000.0, found.ESTAMOUNT)
+        Assert.Equal(20000.0, found.TOBEADVCOLLECTED)
+        Assert.Equal("01", found.MH_CODE)
+        Assert.Equal("Y", found.ASSESSMENTPENDING)
+        Assert.Equal(New Date(2024, 4, 2), found.EXADMDATE)
+        Assert.Equal(1, found.AssRoomDtoList.Count)
+        Assert.Equal("INTENSIVE CARE", found.AssRoomDtoList(0).AssessmentRoomDet)
+        Assert.Equal(6000.0, found.AssRoomDtoList(0).TotalAmount)
+        Assert.Equal(2, found.AssRoomDtoList(0).AssessmentRoomDays)
+    End Sub
+
+End Class

@@ -1,0 +1,51 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' PFeedBackBLL: InsertFeedBack opens a patient's feedback (PFBMASTER under the next PFB_SLNO),
+''' InsertFeedBackDetails writes the answered options (PFBDETL) and the score (PSI); GetFeedBack reads
+''' the answers back in form order with their group and sub-group.
+''' </summary>
+Public Class PFeedBackBLLTests
+
+    <Fact>
+    Public Sub AnsweredFeedBackIsReadBackInFormOrder()
+        TestDb.StartPage()
+        TestDb.Empty("pfbmaster", "pfbdetl", "fbgroup", "fbsubgroup", "pfgrouprights", "useremplink")
+        TestDb.Exec("INSERT INTO pfbmaster (pfb_slno, pt_no) VALUES (3, 'P0009')")
+        TestDb.Exec("INSERT INTO fbgroup (gr_code, grc_desc) VALUES ('1', 'DOCTOR')")
+        TestDb.Exec("INSERT INTO fbsubgroup (gr_code, sg_code, sgc_desc) VALUES ('1', '1', 'CONSULTATION')")
+        Dim feedBack As New PFeedBackDto With {
+            .FeedBackType = "O", .PatientNo = "P0001", .VisitSlNo = "V0001", .DoctorCode = "D001", .ConsultingDate = New Date(2024, 3, 5),
+            .FeedBackFormSlNo = 1, .FeedBackFormName = "OP FEEDBACK", .EntryUser = "ADMN", .HoCode = "01", .PendingStatus = True}
+
+        Dim opened = New PFeedBackBLL().InsertFeedBack(feedBack)
+        opened.PSI = 4.5
+        opened.Comments = "GOOD SERVICE"
+        opened.PendingStatus = False
+        opened.FeedBackList = New List(Of PFeedBackDetlDto) From {
+            New PFeedBackDetlDto With {.OptionSlNo = 7, .OptionName = "WAITING TIME", .GroupId = 1, .SubGroupId = 1, .FeedBackOrder = 2, .AnswerValue = 4},
+            New PFeedBackDetlDto With {.OptionSlNo = 8, .OptionName = "COURTESY", .GroupId = 1, .SubGroupId = 1, .FeedBackOrder = 1, .AnswerValue = 5}}
+        Dim answered = New PFeedBackBLL().InsertFeedBackDetails(opened)
+        Dim found As DataTable = New PFeedBackBLL().GetFeedBack(" AND A.PFB_SLNO = 4")
+
+        Assert.Equal(4L, answered.FeedBackSlNo)
+        Assert.Equal(2, found.Rows.Count)
+        Assert.Equal("COURTESY", found.Rows(0)("PFC_OPTION"))
+        Assert.Equal("true", found.Rows(0)("A5"))
+        Assert.Equal("WAITING TIME", found.Rows(1)("PFC_OPTION"))
+        Assert.Equal("true", found.Rows(1)("A4"))
+        Assert.Equal("DOCTOR", found.Rows(1)("GRC_DESC"))
+        Assert.Equal("CONSULTATION", found.Rows(1)("SGC_DESC"))
+        Assert.Equal("GOOD SERVICE", found.Rows(0)("FBC_COMMENT"))
+        Assert.Equal(4.5D, CDec(found.Rows(0)("PSI")))
+        Dim header = TestDb.Rows("SELECT pt_no, pfb_pending, cons_date FROM pfbmaster WHERE pfb_slno = 4").Rows(0)
+        Assert.Equal("P0001", header("pt_no"))
+        Assert.Equal("N", header("pfb_pending"))
+        Assert.Equal(New Date(2024, 3, 5), header("cons_date"))
+    End Sub
+
+End Class
