@@ -71,10 +71,15 @@ Namespace Global.OracleStandIn
         Private ReadOnly Aggregates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "COUNT", "SUM", "MIN", "MAX", "AVG", "LISTAGG", "WM_CONCAT", "STDDEV", "VARIANCE"}
 
+        ''' <summary>Set by the command around Translate: whether a table has a column (the catalog),
+        ''' for a (+) on a column without its table name where several tables are outer-joined.</summary>
+        <ThreadStatic> Friend HasColumn As Func(Of String, String, Boolean)
+
         Public Function Translate(sql As String, style As BindStyle) As PgTranslation
             Dim tr As New PgTranslation()
             Dim top = Parse(sql, style, tr)
             Simple(top)
+            UpdateSetTargets(top)
             Dim aliasNo = 0
             Rewrite(top, aliasNo)
             If HasOuter(top) Then Throw New NotSupportedException("(+) outside the WHERE clause of a SELECT with a FROM list")
@@ -259,11 +264,16 @@ Namespace Global.OracleStandIn
                 Select Case t.Kind
                     Case TK.Group
                         Simple(t.Items)
+                    Case TK.Op
+                        ' Oracle divides two whole-number literals exactly (5/9 is 0.55..); PostgreSQL's integer division gives 0
+                        Dim p = PrevSig(list, i), nx = NextSig(list, i)
+                        If t.Text = "/" AndAlso p >= 0 AndAlso nx >= 0 AndAlso list(p).Kind = TK.Num AndAlso list(nx).Kind = TK.Num AndAlso
+                            list(p).Text.All(Function(ch) Char.IsDigit(ch)) AndAlso list(nx).Text.All(Function(ch) Char.IsDigit(ch)) Then list(nx).Text &= ".0"
                     Case TK.QIdent
                         ' Oracle folds unquoted names to upper case, PostgreSQL to lower case.
                         Dim inner = t.Text.Substring(1, t.Text.Length - 2)
                         If inner.Length > 0 AndAlso inner = inner.ToUpperInvariant() AndAlso Char.IsLetter(inner(0)) AndAlso
-                            inner.All(Function(ch) IsNameChar(ch)) Then t.Text = """" & inner.ToLowerInvariant() & """"
+                            inner.All(Function(ch) IsNameChar(ch)) AndAlso inner <> "CTID" Then t.Text = """" & inner.ToLowerInvariant() & """"
                     Case TK.Str
                         ' Oracle stores '' as NULL; next to || it stays '' (Oracle's || skips NULLs).
                         Dim p = PrevSig(list, i), nx = NextSig(list, i)
@@ -276,13 +286,31 @@ Namespace Global.OracleStandIn
                         Dim p = PrevSig(list, i), nx = NextSig(list, i)
                         If t.IsWord("MINUS") Then
                             t.Text = "EXCEPT"
+                        ElseIf t.IsWord("CTID") Then
+                            t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
+                        ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then
+                            t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
                         ElseIf t.IsWord("SYSDATE") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
                             Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
                             t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT
                         ElseIf p >= 0 AndAlso list(p).IsWord("SELECT") AndAlso Not NotColumns.Contains(t.Text) AndAlso
                             Not t.IsWord("SYSTIMESTAMP", "USER", "UID", "ROWNUM", "LEVEL", "DUMMY", "CURRENT_DATE", "CURRENT_TIMESTAMP", "LOCALTIMESTAMP") AndAlso
-                            FromDualAfter(list, nx) Then
-                            t.Text &= "()"   ' Oracle calls a function without arguments without (): SELECT f [alias] FROM DUAL
+                            (FromDualAfter(list, nx) OrElse (nx >= 0 AndAlso list(nx).IsOp(",") AndAlso ListFromDual(list, nx))) Then
+                            t.Text &= "()"   ' Oracle calls a function without arguments without (): SELECT f [alias] [, ...] FROM DUAL
+                        ElseIf t.IsWord("YEAR", "MONTH", "DAY", "HOUR", "MINUTE", "SECOND") AndAlso p >= 0 AndAlso
+                            (list(p).IsOp(")") OrElse list(p).Kind = TK.Group OrElse list(p).Kind = TK.QIdent OrElse list(p).Kind = TK.Num OrElse
+                             (list(p).Kind = TK.Word AndAlso Not NotColumns.Contains(list(p).Text) AndAlso Not list(p).IsWord("TO", "BY", "ON", "INTERVAL"))) AndAlso
+                            (nx < 0 OrElse list(nx).IsOp(",") OrElse list(nx).IsWord("FROM")) Then
+                            t.Text = "AS " & t.Text   ' a bare column alias (substr(..)year): PostgreSQL needs AS before these keywords
+                        ElseIf t.IsWord("WITHIN") AndAlso p >= 0 AndAlso list(p).Kind = TK.Group AndAlso nx >= 0 AndAlso list(nx).IsWord("GROUP") AndAlso
+                            NextSig(list, nx) >= 0 AndAlso list(NextSig(list, nx)).Kind = TK.Group AndAlso PrevSig(list, p) >= 0 AndAlso list(PrevSig(list, p)).IsWord("LISTAGG") Then
+                            ' LISTAGG(x, sep) WITHIN GROUP (ORDER BY y) -> LISTAGG(x, sep ORDER BY y): orafce's listagg is a plain aggregate
+                            Dim g = NextSig(list, nx)
+                            Simple(list(g).Items)
+                            list(p).Items.Add(Sp(" "))
+                            list(p).Items.AddRange(list(g).Items)
+                            list.RemoveRange(i, g - i + 1)
+                            i -= 1
                         ElseIf t.IsWord("NEXTVAL", "CURRVAL") AndAlso p >= 0 AndAlso list(p).IsOp(".") Then
                             ' seq.NEXTVAL / schema.seq.NEXTVAL -> nextval('schema.seq')
                             Dim start = p, name = ""
@@ -314,6 +342,34 @@ Namespace Global.OracleStandIn
             Return i >= 0 AndAlso list(i).IsWord("DUAL") AndAlso NextSig(list, i) < 0
         End Function
 
+        ''' <summary>From list(i) on: anything up to the first FROM of this level, then DUAL and nothing more.</summary>
+        Private Function ListFromDual(list As List(Of Tok), i As Integer) As Boolean
+            While i >= 0 AndAlso Not list(i).IsWord("FROM") : i = NextSig(list, i) : End While
+            If i < 0 Then Return False
+            i = NextSig(list, i)
+            Return i >= 0 AndAlso list(i).IsWord("DUAL") AndAlso NextSig(list, i) < 0
+        End Function
+
+        '''<summary>UPDATE t [a] SET t.col = ..: Oracle takes a target column qualified by the table or its alias; PostgreSQL wants it bare.</summary>
+        Private Sub UpdateSetTargets(list As List(Of Tok))
+            Dim u = NextSig(list, -1)
+            If u < 0 OrElse Not list(u).IsWord("UPDATE") Then Return
+            Dim names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Dim k = NextSig(list, u)
+            While k >= 0 AndAlso Not list(k).IsWord("SET")
+                If list(k).Kind = TK.Word Then names.Add(list(k).Text)
+                k = NextSig(list, k)
+            End While
+            While k >= 0 AndAlso Not list(k).IsWord("WHERE")
+                Dim q = NextSig(list, k), d = If(q >= 0, NextSig(list, q), -1), c = If(d >= 0, NextSig(list, d), -1), eq = If(c >= 0, NextSig(list, c), -1)
+                If (list(k).IsWord("SET") OrElse list(k).IsOp(",")) AndAlso eq >= 0 AndAlso list(q).Kind = TK.Word AndAlso names.Contains(list(q).Text) AndAlso
+                    list(d).IsOp(".") AndAlso list(c).Kind = TK.Word AndAlso list(eq).IsOp("=") Then
+                    list.RemoveRange(q, c - q)
+                End If
+                k = NextSig(list, k)
+            End While
+        End Sub
+
         ' ---------------------------------------------------------------- SELECT blocks
 
         Private Sub Rewrite(list As List(Of Tok), ByRef aliasNo As Integer)
@@ -335,6 +391,37 @@ Namespace Global.OracleStandIn
                 RewriteBlock(list, s, e, compound, isLast, aliasNo)
             Next
         End Sub
+
+        ''' <summary>
+        ''' The row generator FROM DUAL CONNECT BY LEVEL &lt;= n (or &lt; n) becomes
+        ''' FROM generate_series(1, n) AS dual_level(level): rows 1..n with LEVEL as their number.
+        ''' Returns the block's new end.
+        ''' </summary>
+        Private Function RowGenerator(list As List(Of Tok), fromIdx As Integer, e As Integer) As Integer
+            Dim cb = FindWord(list, fromIdx + 1, e, "CONNECT", "BY")
+            Dim dual = NextSig(list, fromIdx)
+            If cb < 0 OrElse dual < 0 OrElse Not list(dual).IsWord("DUAL") OrElse NextSig(list, dual) <> cb OrElse FindWord(list, fromIdx, e, "START", "WITH") >= 0 Then Return e
+            Dim lv = NextSig(list, NextSig(list, cb))
+            Dim op = If(lv >= 0, NextSig(list, lv), -1)
+            If lv < 0 OrElse Not list(lv).IsWord("LEVEL") OrElse op < 0 OrElse Not (list(op).IsOp("<=") OrElse list(op).IsOp("<")) Then Return e
+            Dim clauseEnd = e
+            For Each kw In {New String() {"ORDER", "BY"}, New String() {"GROUP", "BY"}, New String() {"HAVING", Nothing}}
+                Dim k = FindWord(list, op + 1, e, kw(0), kw(1))
+                If k >= 0 AndAlso k < clauseEnd Then clauseEnd = k
+            Next
+            Dim expr = list.GetRange(op + 1, clauseEnd - op - 1)
+            If expr.Any(Function(x) x.IsWord("PRIOR")) Then Return e
+            Dim upper As New List(Of Tok) From {New Tok(TK.Word, If(list(op).IsOp("<"), "ceil", "floor")), New Tok(TK.Group, "") With {.Items = expr},
+                                                Sp(" "), New Tok(TK.Word, "AS"), Sp(" "), New Tok(TK.Word, "integer")}
+            Dim args As New List(Of Tok) From {New Tok(TK.Num, "1"), New Tok(TK.Op, ","), Sp(" "), New Tok(TK.Word, "CAST"), New Tok(TK.Group, "") With {.Items = upper}}
+            If list(op).IsOp("<") Then args.AddRange({Sp(" "), New Tok(TK.Op, "-"), Sp(" "), New Tok(TK.Num, "1")})
+            Dim series As New List(Of Tok) From {New Tok(TK.Word, "generate_series"), New Tok(TK.Group, "") With {.Items = args}, Sp(" "), New Tok(TK.Word, "AS"),
+                                                 Sp(" "), New Tok(TK.Word, "dual_level"), New Tok(TK.Group, "") With {.Items = New List(Of Tok) From {New Tok(TK.Word, "level")}}, Sp(" ")}
+            list.RemoveRange(cb, clauseEnd - cb)
+            list.RemoveAt(dual)
+            list.InsertRange(dual, series)
+            Return e - (clauseEnd - cb) + series.Count - 1
+        End Function
 
         Private Function FindWord(list As List(Of Tok), from As Integer, [to] As Integer, word As String, Optional nextWord As String = Nothing) As Integer
             For i = from To [to] - 1
@@ -367,6 +454,7 @@ Namespace Global.OracleStandIn
                 If HasOuter(list.GetRange(s, e - s)) Then Throw New NotSupportedException("(+) in a SELECT without FROM")
                 Return
             End If
+            e = RowGenerator(list, fromIdx, e)
             ' ROWNUM as a column of the select list: Oracle numbers the rows before ORDER BY
             For k = s + 1 To fromIdx - 1
                 Dim pk = PrevSig(list, k)
@@ -396,6 +484,14 @@ Namespace Global.OracleStandIn
             Dim fromChanged = False
             For Each it In items
                 Dim sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+                If sig.Count > 0 AndAlso sig(0).Kind = TK.Group AndAlso sig(0).Items.Any(Function(x) x.Kind <> TK.Space) AndAlso
+                    sig(0).Items.All(Function(x) x.Kind = TK.Space OrElse x.Kind = TK.QIdent OrElse x.IsOp(".") OrElse (x.Kind = TK.Word AndAlso Not x.IsWord("SELECT", "WITH"))) Then
+                    ' Oracle takes a table name in parentheses, FROM (t); PostgreSQL only a subquery
+                    Dim k = it.Toks.IndexOf(sig(0))
+                    it.Toks.RemoveAt(k) : it.Toks.InsertRange(k, sig(0).Items)
+                    sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+                    fromChanged = True
+                End If
                 If sig.Count = 1 AndAlso sig(0).Kind = TK.Group Then
                     ' PostgreSQL 15 wants an alias on a subquery in FROM
                     aliasNo += 1
@@ -487,6 +583,14 @@ Namespace Global.OracleStandIn
         End Sub
 
         ''' <summary>Name a FROM item is reached by: its alias, else the table name without schema.</summary>
+        ''' <summary>The table a FROM item reads (without its schema), "" for a subquery.</summary>
+        Private Function TableName(it As FromItem) As String
+            Dim sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
+            Dim k = If(sig.Count > 2 AndAlso sig(1).IsOp("."), 2, 0)
+            If sig.Count = 0 OrElse (sig(k).Kind <> TK.Word AndAlso sig(k).Kind <> TK.QIdent) Then Return ""
+            Return sig(k).Text.Trim(""""c)
+        End Function
+
         Private Function ItemName(sig As List(Of Tok)) As String
             If sig.Count = 0 Then Return ""
             Dim last = sig(sig.Count - 1)
@@ -561,10 +665,13 @@ Namespace Global.OracleStandIn
                 byName.Add(it.Name, it)
             Next
             Dim unqualified As New List(Of List(Of Tok))
+            Dim unqCols As New Dictionary(Of List(Of Tok), List(Of String))
             For ci = conds.Count - 1 To 0 Step -1
                 Dim quals As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 Dim unq = False
-                TakeOuters(conds(ci), quals, unq)
+                Dim cols As New List(Of String)
+                TakeOuters(conds(ci), quals, unq, cols)
+                unqCols(conds(ci)) = cols
                 If quals.Count = 0 AndAlso Not unq Then Continue For
                 If quals.Count > 1 OrElse (quals.Count = 1 AndAlso unq) Then Throw New NotSupportedException("(+) on two tables in one condition")
                 If unq Then
@@ -578,8 +685,16 @@ Namespace Global.OracleStandIn
             Next
             If unqualified.Count > 0 Then
                 Dim outers = items.Where(Function(x) x.IsOuter).ToList()
-                If outers.Count <> 1 Then Throw New NotSupportedException("(+) on a column without its table name")
-                For Each c In unqualified : outers(0).Conds.Insert(0, Trimmed(c)) : Next
+                For Each c In unqualified
+                    Dim owner = If(outers.Count = 1, outers(0), Nothing)
+                    If owner Is Nothing AndAlso HasColumn IsNot Nothing Then
+                        ' as Oracle, by the catalog: the one FROM table that has the column
+                        Dim owners = items.Where(Function(x) unqCols(c).All(Function(col) HasColumn(TableName(x), col))).ToList()
+                        If owners.Count = 1 Then owner = owners(0)
+                    End If
+                    If owner Is Nothing Then Throw New NotSupportedException("(+) on a column without its table name")
+                    owner.Conds.Insert(0, Trimmed(c))
+                Next
             End If
             ' dependencies and groups of items that must sit in one join chain
             For k = 0 To items.Count - 1 : items(k).Group = k : Next
@@ -611,11 +726,11 @@ Namespace Global.OracleStandIn
         End Sub
 
         ''' <summary>Removes the (+) marks from cond and records the table each was on.</summary>
-        Private Sub TakeOuters(list As List(Of Tok), quals As HashSet(Of String), ByRef unq As Boolean)
+        Private Sub TakeOuters(list As List(Of Tok), quals As HashSet(Of String), ByRef unq As Boolean, cols As List(Of String))
             Dim i = 0
             While i < list.Count
                 Dim t = list(i)
-                If t.Kind = TK.Group Then TakeOuters(t.Items, quals, unq)
+                If t.Kind = TK.Group Then TakeOuters(t.Items, quals, unq, cols)
                 If t.Kind = TK.Outer Then
                     Dim p = PrevSig(list, i)
                     If p < 0 OrElse (list(p).Kind <> TK.Word AndAlso list(p).Kind <> TK.QIdent) Then Throw New NotSupportedException("(+) after something that is not a column")
@@ -626,6 +741,7 @@ Namespace Global.OracleStandIn
                         quals.Add(list(q).Text.Trim(""""c))
                     Else
                         unq = True
+                        cols.Add(list(p).Text.Trim(""""c))
                     End If
                     list(i) = Sp(" ")   ' b.k(+)AND -> b.k AND
                 End If

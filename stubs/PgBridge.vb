@@ -89,6 +89,23 @@ Namespace Global.OracleStandIn
         End Function
 
         Private ReadOnly Verbs As New ConcurrentDictionary(Of String, String)
+        Private ReadOnly Columns As New ConcurrentDictionary(Of String, Boolean)
+
+        ''' <summary>Whether a table on the search path has the column (the catalog, as Oracle reads it).</summary>
+        Public Function HasColumn(conn As NpgsqlConnection, table As String, column As String) As Boolean
+            If table = "" Then Return False
+            Dim key = conn.ConnectionString & "|" & table.ToLowerInvariant() & "|" & column.ToLowerInvariant()
+            Dim found As Boolean
+            If Columns.TryGetValue(key, found) Then Return found
+            Using cmd As New NpgsqlCommand("SELECT count(*) FROM pg_attribute a JOIN pg_class c ON c.oid = a.attrelid " &
+                                           "WHERE c.relname = $1 AND a.attname = $2 AND a.attnum > 0 AND NOT a.attisdropped AND pg_table_is_visible(c.oid)", conn)
+                cmd.Parameters.Add(New NpgsqlParameter() With {.NpgsqlDbType = NpgsqlDbType.Text, .Value = table.ToLowerInvariant()})
+                cmd.Parameters.Add(New NpgsqlParameter() With {.NpgsqlDbType = NpgsqlDbType.Text, .Value = column.ToLowerInvariant()})
+                found = CLng(cmd.ExecuteScalar()) > 0
+            End Using
+            Columns(key) = found
+            Return found
+        End Function
 
         ''' <summary>CALL for a procedure, SELECT for a function (Oracle calls both the same way).</summary>
         Public Function CallVerb(conn As NpgsqlConnection, name As String) As String

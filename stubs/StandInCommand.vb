@@ -148,6 +148,7 @@ Namespace Global.OracleStandIn
                 tr.Statements.Add(st)
                 bound = inputs
             Else
+                OracleSql.HasColumn = Function(t, c) PgBridge.HasColumn(_conn.Pg, t, c)
                 tr = OracleSql.Translate(_text, Style)
                 If Style = BindStyle.Positional Then
                     If inputs.Count < tr.BindCount Then Throw New NotSupportedException("the statement has " & tr.BindCount & " binds and the command " & inputs.Count & " parameters")

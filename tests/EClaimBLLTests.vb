@@ -43,8 +43,8 @@ Public Class EClaimBLLTests
         Assert.Equal("B1", status.Rows(0)("ins_mainslno"))
         Assert.Equal("S", status.Rows(0)("ins_status"))
         Assert.Equal(750.5D, status.Rows(0)("ind_submittedamt"))
-        Assert.Equal({"S", Nothing}, {TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B1'").Rows(0)(0),
-                                      If(TypeOf TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B2'").Rows(0)(0) Is DBNull, Nothing, "?")})
+        Assert.Equal("S", TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B1'").Rows(0)(0))
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B2'").Rows(0)(0))
     End Sub
 
 End Class

@@ -441,11 +441,11 @@ Public Class CASettingsDAL
                 AddParam(Comm, Key)
             Else
                 ' On an empty table MAX(CAC_KEY) is NULL and so is NULL+1, so the DBNull branch
-                ' gives the first row a key of 0. For example, existing keys 3 and 7 give a new
-                ' key of 8.
+                ' gives the first row a key of 1 (a key of 0 would read as "no row" above). For
+                ' example, existing keys 3 and 7 give a new key of 8.
                 Query = "SELECT max(CAC_KEY)+1 FROM CASUALTYPARAM  "
                 Comm.CommandText = Query
-                Key = IIf(IsDBNull(Comm.ExecuteScalar), 0, Comm.ExecuteScalar)
+                Key = IIf(IsDBNull(Comm.ExecuteScalar), 1, Comm.ExecuteScalar)
 
                 ' The column list and the AddParam calls must line up one to one. ProcPendMin
                 ' comes sixth and hoCode seventh, which differs from the UPDATE order above.

@@ -396,7 +396,7 @@ Partial Public Class InvestigationDAL
         For Each oInv As Core.InvestigationDto In (From I In _invDtoList Where Not I.Removed Order By I.ApprovalRequired, I.FutureReqDate, I.OutletCode, I.InvestType Select I)
             Dim bFuture As Boolean = oInv.FutureReqDate <> Nothing
             If oInv.ItemEditted AndAlso oInv.PRSlno <> "" Then
-                RunInvSql(oCmd, "update " & IIf(oInv.ApprovalRequired, "insprocreqdetl", "patprocdreqdet") & " set PRN_QTY = ? where " & IIf(oInv.ApprovalRequired, "INC_SLNO", "PR_SLNO") & " = ? and PD_CODE = ? and PRN_ITEMSLNO = ?",
+                RunInvSql(oCmd, "update " & If(oInv.ApprovalRequired, "insprocreqdetl", "patprocdreqdet") & " set PRN_QTY = ? where " & If(oInv.ApprovalRequired, "INC_SLNO", "PR_SLNO") & " = ? and PD_CODE = ? and PRN_ITEMSLNO = ?",
                           oInv.Quantity, oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
                 Continue For
             End If
@@ -407,13 +407,13 @@ Partial Public Class InvestigationDAL
                     sSlno = RunInvSql(oCmd, "select NVL(gen_ins_proc_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
                     If sSlno = "" OrElse sSlno = "0" Then sSlno = Date.Today.Year & "000001"
                     RunInvSql(oCmd, "insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, IND_ORDERED_DATE, OU_CODE, DO_CODE, INS_PRIORITY, VSC_SLNO, US_CODE, INC_CLOSE, INC_MHCODE, INC_VSCSLNO, IP_NO) " &
-                              "values(?, ?, ?, " & IIf(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, 'N', ?, ?, ?)",
+                              "values(?, ?, ?, " & If(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, 'N', ?, ?, ?)",
                               InvRequestValues(bFuture, oInv.FutureReqDate.Date, sSlno, sInsSlno, sPtNo, sOutlet, sDoCode, sPriority, sVisitUniq, sUser, sHoCode, sVisitSlno, sIpNo)).ExecuteNonQuery()
                 Else
                     sSlno = RunInvSql(oCmd, "select NVL(gen_procd_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
                     If sSlno = "" OrElse sSlno = "0" Then sSlno = Date.Today.Year & "000001"
                     RunInvSql(oCmd, "insert into patprocdreqmst(PR_SLNO, VISIT_SLNO, IP_NO, PRD_DATE, PRD_ORDERED_DATE, OU_CODE, DO_CODE, PT_NO, LB_CODE, US_CODE, PRC_PRIORITY, PRC_MHCODE) " &
-                              "values(?, ?, ?, " & IIf(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, ?, ?)",
+                              "values(?, ?, ?, " & If(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, ?, ?)",
                               InvRequestValues(bFuture, oInv.FutureReqDate.Date, sSlno, sVisitSlno, sIpNo, sOutlet, sDoCode, sPtNo, oInv.OutletCode, sUser, sPriority, sHoCode)).ExecuteNonQuery()
                 End If
                 sPrevKey = sKey

@@ -251,12 +251,12 @@ Public Class InvestigationtPackageDAL
                     sqlstr = sqlstr & "to_date('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
                     sqlstr = sqlstr & "'" & SqlText(_OpConsultDto.DoctorCode) & "',"
                     sqlstr = sqlstr & "'" & SqlText(InvdtoTemp.ProcedureCode) & "',"
-                    sqlstr = String.Concat(sqlstr, "", InvdtoTemp.ItemSlno, ",")
+                    sqlstr = String.Concat(sqlstr, "", CStr(InvdtoTemp.ItemSlno), ",")
                     sqlstr = sqlstr & "'" & SqlText(OutletCode) & "',"
                     sqlstr = sqlstr & "'" & SqlText(InvdtoTemp.OutletCode) & "',"
                     sqlstr = sqlstr & "'PACKAGE',"
-                    sqlstr = String.Concat(sqlstr, "", InvdtoTemp.Rate, ",")
-                    sqlstr = String.Concat(sqlstr, "", InvdtoTemp.ApprovedQuantity, ",")
+                    sqlstr = String.Concat(sqlstr, "", CStr(InvdtoTemp.Rate), ",")
+                    sqlstr = String.Concat(sqlstr, "", CStr(InvdtoTemp.ApprovedQuantity), ",")
                     sqlstr = sqlstr & " '" & SqlText(InvdtoTemp.PackageCode) & "',"
                     ' INVGST_REQUEST records whether requests were raised in this save.
                     sqlstr = sqlstr & "'" & IIf(bSendRequest, "Y", "N") & "',"
@@ -358,11 +358,11 @@ Public Class InvestigationtPackageDAL
                         ' PRN_QTY is always 1. The doctor's quantity goes into
                         ' PRN_DOAPPROVEDQTY.
                         sqlstr = sqlstr & "1,"
-                        sqlstr = String.Concat(sqlstr, "", InvdtoTemp.ApprovedQuantity, ",")
+                        sqlstr = String.Concat(sqlstr, "", CStr(InvdtoTemp.ApprovedQuantity), ",")
                         sqlstr = sqlstr & " '" & SqlText(_OpConsultDto.DoctorCode) & "',"
                         ' PRN_ITEMSLNO holds the same number as VSN_ORDER in PACKAGEINVGST.
                         ' LoadInvestigations uses that link to find the request line again.
-                        sqlstr = String.Concat(sqlstr, "", InvdtoTemp.ItemSlno, ",'")
+                        sqlstr = String.Concat(sqlstr, "", CStr(InvdtoTemp.ItemSlno), ",'")
                         sqlstr = sqlstr & SqlText(HttpContext.Current.Session("hoCode")) & "','" & SqlText(InvdtoTemp.OutletCode) & "')"
                         _OleDbCommand.CommandText = sqlstr
                         _OleDbCommand.ExecuteNonQuery()
@@ -374,7 +374,7 @@ Public Class InvestigationtPackageDAL
                         ' PRSlno, procedure and item number. No new master is created for it.
                         sqlstr = " update patprocdreqdet set REMARKS='" & SqlText(InvdtoTemp.Remarks) & "',"
                         sqlstr = sqlstr & "PRN_QTY=1,"
-                        sqlstr = String.Concat(sqlstr, " PRN_DOAPPROVEDQTY=", InvdtoTemp.ApprovedQuantity, "")
+                        sqlstr = String.Concat(sqlstr, " PRN_DOAPPROVEDQTY=", CStr(InvdtoTemp.ApprovedQuantity), "")
                         sqlstr = sqlstr & " where PD_CODE='" & SqlText(InvdtoTemp.ProcedureCode) & "' and "
                         sqlstr = sqlstr & " PRN_ITEMSLNO=" & InvdtoTemp.ItemSlno & " and "
                         sqlstr = sqlstr & " PR_SLNO ='" & SqlText(InvdtoTemp.PRSlno) & "'"

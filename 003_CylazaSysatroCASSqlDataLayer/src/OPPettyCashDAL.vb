@@ -132,7 +132,7 @@ Public Class OPPettyCashDAL
                     .PCC_SLNO = SlNo
                     strSql = " INSERT INTO ""OPPETTYCASH"" ( ""PCC_TYPE"", ""DO_CODE"", ""PCN_AMOUNT"", ""PCC_DESC"", ""PCC_SLNO"", "
                     strSql = strSql & " ""PCC_CANCEL"", ""PC_NO"", ""PCD_DATE"", ""US_CODE"", ""CN_CODE"", ""PCC_MHCODE"" )  "
-                    strSql = strSql & "VALUES ( '" & SqlText(.PCC_TYPE) & "', '" & SqlText(.DoCode) & "', '" & .PCN_AMOUNT & "', '" & SqlText(.PCC_DESC) & "', '" & SqlText(.PCC_SLNO) & "', " & .PCC_CANCEL & ",  "
+                    strSql = strSql & "VALUES ( '" & SqlText(.PCC_TYPE) & "', '" & SqlText(.DoCode) & "', '" & .PCN_AMOUNT & "', '" & SqlText(.PCC_DESC) & "', '" & SqlText(.PCC_SLNO) & "', '" & SqlText(.PCC_CANCEL) & "',  "
                     strSql = strSql & " '" & SqlText(.PC_NO) & "', TO_DATE('" & .PCD_DATE.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/mm/yyyy') , "
                     strSql = strSql & " '" & SqlText(.US_CODE) & "', '" & SqlText(.CN_CODE) & "', '" & SqlText(.PCC_MHCODE) & "' ) "
                     _dbCommand.CommandText = strSql

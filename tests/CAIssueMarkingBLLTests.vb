@@ -1,0 +1,38 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' CAIssueMarkingBLL: the outlet's medicine issues waiting to be marked (SISMEDMAST marked 'N', not
+''' cancelled, with an unmarked line of the outlet) and the unmarked lines of one issue with item
+''' and category. (SaveIssueMarking ends in the database procedure PHAM_PROCESSDATE, whose work
+''' nothing here shows, so it is not run.)
+''' </summary>
+Public Class CAIssueMarkingBLLTests
+
+    <Fact>
+    Public Sub PendingIssuesOfTheOutletAndTheirUnmarkedLinesAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("sismedmast", "sismeddetl", "meddesc", "medcategory")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('TB', 'TAB'), ('IN', 'INJ')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('I1', 'PARACETAMOL 500', 'TB'), ('I2', 'CEFTRIAXONE 1G', 'IN')")
+        TestDb.Exec("INSERT INTO sismedmast (sic_slno, si_no, sid_date, ou_code, sic_mark, sic_cancel) VALUES " &
+                    "('S2', '12', '2024-06-05', 'OU1', 'N', NULL), ('S1', '11', '2024-06-04', 'OU1', 'N', 'N'), ('S3', '13', '2024-06-05', 'OU1', 'Y', NULL), " &
+                    "('S4', '14', '2024-06-05', 'OU1', 'N', 'C'), ('S5', '15', '2024-06-05', 'OU2', 'N', NULL), ('S6', '16', '2024-06-05', 'OU1', 'N', NULL)")
+        TestDb.Exec("INSERT INTO sismeddetl (sic_slno, it_code, itc_batchno, sin_qty, itn_mrp, ou_code, sic_mark, sic_cancel) VALUES " &
+                    "('S1', 'I2', 'B22', 2, 85, 'OU1', 'N', NULL), ('S1', 'I1', 'B11', 10, 2, 'OU1', 'N', NULL), ('S1', 'I1', 'B10', 5, 2, 'OU1', 'Y', NULL), " &
+                    "('S2', 'I1', 'B11', 4, 2, 'OU1', 'N', NULL), ('S4', 'I1', 'B11', 1, 2, 'OU1', 'N', NULL), ('S5', 'I1', 'B11', 1, 2, 'OU2', 'N', NULL), " &
+                    "('S6', 'I1', 'B11', 3, 2, 'OU1', 'N', 'C')")
+
+        Dim pending As DataTable = New CAIssueMarkingBLL().GetIssuedMarkPending("OU1")
+        Dim lines As DataTable = New CAIssueMarkingBLL().GetIssuedMarkDetls("S1")
+
+        Assert.Equal({"S1", "S2"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SIC_SLNO"))).ToArray())
+        Assert.Equal({"CEFTRIAXONE 1G", "PARACETAMOL 500"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITC_DESC"))).ToArray())
+        Assert.Equal("INJ", lines.Rows(0)("MCC_ALIAS"))
+        Assert.Equal(10D, CDec(lines.Rows(1)("SIN_QTY")))
+        Assert.Equal("B11", lines.Rows(1)("ITC_BATCHNO"))
+    End Sub
+
+End Class

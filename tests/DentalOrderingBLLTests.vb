@@ -1,0 +1,42 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' DentalOrderingBLL.SaveDentalExam charts a periodontal examination for an out-patient visit: it
+''' opens the visit's consultation (OPPATIENTCONSULT) when there is none and writes the chart
+''' (PERIODONTICSCONSULT) under it; GetDentalExam reads the chart of that consultation back.
+''' </summary>
+Public Class DentalOrderingBLLTests
+
+    <Fact>
+    Public Sub PeriodontalChartIsSavedUnderANewConsultationAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "periodonticsconsult", "doctor", "users")
+        Dim visited As New Date(2024, 3, 5, 10, 0, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V001', 'P001', $1)", visited)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V001', 'D001', $1, '01')", visited)
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+
+        Dim chart = New DentalExamDto With {.UBUC_RPOC1 = 3, .UBUC_RPOC2 = 5, .LLINGBUC_LMOB8 = 2, .PCC_TREATMENTPLAN = "SCALING AND ROOT PLANING"}
+        Dim consult = New OpConsultDto With {.VisitSlNo = "V001", .PatientNo = "P001", .DoctorCode = "D001", .VisitDate = visited, .UserCode = "ADMN"}
+        Assert.True(New DentalOrderingBLL().SaveDentalExam(New List(Of DentalExamDto) From {chart}, consult))
+
+        Dim opnKey = TestDb.Rows("SELECT opn_key FROM oppatientconsult WHERE vsc_slno = 'V001' AND do_code = 'D001'")
+        Assert.Equal(1, opnKey.Rows.Count)
+        Assert.Equal(1D, opnKey.Rows(0)(0))
+        Dim found As DataTable = New DentalOrderingBLL().GetDentalExam("P001", "V001", "D001", 1)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal(1D, found.Rows(0)("GI_SLNO"))
+        Assert.Equal("3", found.Rows(0)("UBUC_RPOC1"))
+        Assert.Equal("5", found.Rows(0)("UBUC_RPOC2"))
+        Assert.Equal("2", found.Rows(0)("LLINGBUC_LMOB8"))
+        Assert.Equal("0", found.Rows(0)("UPAL_RPOC1"))
+        Assert.Equal("SCALING AND ROOT PLANING", found.Rows(0)("PCC_TREATMENTPLAN"))
+        Assert.Equal(New Date(2024, 3, 5), found.Rows(0)("VSD_DATE"))
+        Assert.Equal("01", found.Rows(0)("POC_MHCODE"))
+    End Sub
+
+End Class

@@ -1,0 +1,37 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' EMRIPDynamicPageDisplayBLL: showing an inpatient's saved EMR pages (IPCOMPLAINTEXAM). The save
+''' points of a page type on a day are listed with doctor and user (that day and page only, one
+''' row per saved item), and GetSavedPageData reads the items of the last save.
+''' </summary>
+Public Class EMRIPDynamicPageDisplayBLLTests
+
+    <Fact>
+    Public Sub SavePointsOfTheDayAndTheLastSavedItemsAreShown()
+        TestDb.StartPage()
+        TestDb.Empty("ipcomplaintexam", "doctor", "users", "salutation")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO ipcomplaintexam (ip_no, edn_type, opn_key, icn_slno, edn_slno, icc_data, do_code, us_code, icd_entdate) VALUES " &
+                    "('IP1', '7', 11, 1, 101, 'FEVER 3 DAYS', 'D001', 'ADMN', '2024-03-04 09:15'), " &
+                    "('IP1', '7', 12, 1, 101, 'FEVER SUBSIDED', 'D001', 'ADMN', '2024-03-05 08:00'), ('IP1', '7', 12, 2, 102, 'NO VOMITING', 'D001', 'ADMN', '2024-03-05 08:00'), " &
+                    "('IP1', '7', 13, 1, 101, 'AFEBRILE', 'D001', 'ADMN', '2024-03-05 18:30'), ('IP1', '8', 14, 1, 201, 'OTHER PAGE', 'D001', 'ADMN', '2024-03-05 10:00')")
+
+        Dim points As DataTable = New EMRIPDynamicPageDisplayBLL().GetListOfSavePointForPageType("IP1", "7", New Date(2024, 3, 5), "IP")
+        Dim last As DataTable = New EMRIPDynamicPageDisplayBLL().GetSavedPageData(New EMRIPDynamicPageDisplayDto With {.OPIP = "IP", .IpNo = "IP1", .EdnType = "7"}, True)
+
+        Assert.Equal({12D, 13D}, points.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("OPNKEY"))).Distinct().OrderBy(Function(k) k).ToArray())
+        Dim evening = points.Select("OPNKEY = 13")(0)
+        Assert.Equal("05/03/2024 06:30:00 pm", CStr(evening("ICDENTDATE")).ToLower())
+        Assert.Equal("Dr. ANIL KUMAR", evening("DOC_NAME"))
+        Assert.Equal("ADMIN", evening("USERNAME"))
+        Assert.Equal(1, last.Rows.Count)
+        Assert.Equal("AFEBRILE", last.Rows(0)("ICC_DATA"))
+    End Sub
+
+End Class

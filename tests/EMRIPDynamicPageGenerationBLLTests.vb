@@ -1,0 +1,43 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' EMRIPDynamicPageGenerationBLL.SaveRequest: a doctor fills an EMR page for an inpatient. With no
+''' consultation key yet, the day's inpatient consultation (IPPATIENTCONSULT) is created and its
+''' key used; each item goes to IPCOMPLAINTEXAM (and its log) under the next entry number of the
+''' page; GetSavedPageData ("Consultation") reads the last entry back.
+''' </summary>
+Public Class EMRIPDynamicPageGenerationBLLTests
+
+    <Fact>
+    Public Sub PageOfInpatientIsSavedUnderTheDaysConsultationAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "ippatientconsult", "ipcomplaintexam", "ipcomplaintexam_log", "doctor", "users")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, ipc_mhcode) VALUES ('IP1', 'P1', 'D001', '01')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO ippatientconsult (opn_key, vsc_slno, pt_no, do_code, vsd_date, ipc_mhcode) VALUES (4, 'IP0', 'P0', 'D001', localtimestamp, '01')")
+        Dim page As New EMRIPDynamicPageGenerationDto With {.OPIP = "IP", .IpNo = "IP1", .PtNo = "P1", .DoctorCode = "D001", .UserCode = "ADMN", .EdnType = "7",
+                                                            .CdEntDate = Date.Today.AddHours(10).AddMinutes(5), .FormAction = "Consultation"}
+        page.ListOfEntry.Add(New EMRIPDynamicPageGenerationEntry With {.EdnSlno = "101", .IccData = "FEVER 3 DAYS"})
+        page.ListOfEntry.Add(New EMRIPDynamicPageGenerationEntry With {.EdnSlno = "102", .IccData = "NO VOMITING"})
+
+        Dim saved = New EMRIPDynamicPageGenerationBLL().SaveRequest(page)
+        Dim read As DataTable = New EMRIPDynamicPageGenerationBLL().GetSavedPageData(
+            New EMRIPDynamicPageGenerationDto With {.OPIP = "IP", .IpNo = "IP1", .EdnType = "7", .FormAction = "Consultation"}, True)
+
+        Assert.Equal("5", saved.OpnKey)
+        Assert.Equal("1", CStr(saved.IcnSlno))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM ippatientconsult WHERE opn_key = 5 AND vsc_slno = 'IP1' AND do_code = 'D001'").Rows(0)(0))
+        Assert.Equal({"FEVER 3 DAYS", "NO VOMITING"}, read.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ICC_DATA"))).ToArray())
+        Assert.Equal(5D, read.Rows(0)("OPN_KEY"))
+        Assert.Equal(Date.Today.ToString("dd/MM/yyyy") & " 10:05:00 AM", read.Rows(0)("ICD_ENTDATE"))
+        Assert.Equal("ANIL KUMAR", read.Rows(0)("DOC_NAME"))
+        Assert.Equal("ADMIN", read.Rows(0)("USERNAME"))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM ipcomplaintexam_log WHERE opn_key = 5 AND log_slno = 1").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,46 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' EMRIPDynamicPageGenerationMasterBLL: designing an EMR page (EMR_DATAMAST). AddControl gives a
+''' control the next EDN_SLNO and places it last under its parent, or - with a selected control -
+''' in that control's place, moving the later siblings down; GetAllControl and GetControlProperty
+''' read the design back.
+''' </summary>
+Public Class EMRIPDynamicPageGenerationMasterBLLTests
+
+    Private Function Control(ByVal label As String, ByVal type As String, Optional ByVal before As String = "") As EMRIPDynamicPageGenerationMasterDto
+        Return New EMRIPDynamicPageGenerationMasterDto With {.EdnType = "9", .EdnParentTSlno = "50", .EdcDesc = label, .EdcControlType = type,
+                                                            .EdcControlData = "", .EdcMandatory = "N", .EmcPageSetType = "I", .UserCode = "ADMN", .SelId = before}
+    End Function
+
+    <Fact>
+    Public Sub ControlsAreAddedInOrderAndInsertedBeforeASelectedOne()
+        TestDb.StartPage()
+        TestDb.Empty("emr_datamast")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_desc, edc_repkey, emc_type, edn_active) VALUES (50, '9', 'PageStartFor_9', 'DIABETIC FOLLOW UP', 'I', 1)")
+        Dim design As New EMRIPDynamicPageGenerationMasterBLL
+
+        Assert.True(design.AddControl(Control("BLOOD SUGAR", "TEXTBOX")))
+        Assert.True(design.AddControl(Control("FOOT EXAM", "CHECKBOX")))
+        Assert.True(design.AddControl(Control("HBA1C", "TEXTBOX", before:="52")))
+        Dim controls As DataTable = design.GetAllControl(New EMRIPDynamicPageGenerationMasterDto With {.EdnType = "9", .EdnParentTSlno = "50"})
+        Dim foot = design.GetControlProperty(New EMRIPDynamicPageGenerationMasterDto With {.EdnType = "9", .EdnSlno = "52"})
+
+        Dim byOrder = controls.Rows.Cast(Of DataRow).OrderBy(Function(r) CDec(r("EDN_ORDER"))).Select(Function(r) CStr(r("CNTRLLABEL"))).ToArray()
+        Assert.Equal({"BLOOD SUGAR", "HBA1C", "FOOT EXAM"}, byOrder)
+        Assert.Equal("FOOT EXAM", foot.EdcDesc)
+        Assert.Equal("3", foot.EdnOrder)
+        Assert.Equal("CHECKBOX", foot.EdcControlType)
+        Assert.Equal("50", foot.EdnParentTSlno)
+        Dim added = TestDb.Rows("SELECT edn_slno, edn_active, edc_usercode, emc_type FROM emr_datamast WHERE edc_desc = 'HBA1C'").Rows(0)
+        Assert.Equal(53D, added("edn_slno"))
+        Assert.Equal(0D, added("edn_active"))
+        Assert.Equal("ADMN", added("edc_usercode"))
+        Assert.Equal("I", added("emc_type"))
+    End Sub
+
+End Class

@@ -1,0 +1,43 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' EclaimResubmissionBLL: working on a remittance's denials before resubmission. SaveDenialDetails
+''' writes the comment, corrections and save status onto the denied activity (ECLAIMDENIAL, by bill,
+''' CPT code, remittance and serial) and marks it done; GetDenialDetails lists the saved denials of
+''' the bill in the date range, leaving out those not saved.
+''' </summary>
+Public Class EclaimResubmissionBLLTests
+
+    <Fact>
+    Public Sub CorrectedDenialIsSavedAndListedForResubmission()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimdenial", "eclaimdenialcode")
+        TestDb.Exec("INSERT INTO eclaimdenialcode (denial_code, denial_descr) VALUES ('MNEC-004', 'SERVICE NOT CLINICALLY INDICATED'), ('CODE-010', 'ACTIVITY CODE INCONSISTENT')")
+        TestDb.Exec("INSERT INTO eclaimdenial (serialno, rem_no, module, billno, billdate, cpt_code, denialcode, netamount, copay) VALUES " &
+                    "('1', 4, 'BIL', '01015', '2024-03-05 09:00', '82947', 'MNEC-004', 200, 0), ('2', 4, 'BIL', '01015', '2024-03-05 09:00', '80061', 'CODE-010', 150, 0)")
+        Dim corrected As New EclaimResubmissionDto
+        corrected.DiganocisList.Add(New Diganocis With {.billNo = "5", .billSlno = "01015", .cptCode = "82947", .REMNO = "4", .serialno = "1", .eClaimComment = "fasting sugar ordered for diabetes follow up",
+                                                        .eClaimtype = "1", .correctionAmt = "200", .correctionCopay = "0", .SaveStatus = "Y", .pdCode = "L02", .UsCode = "ADMN", .eclaimwriteoff = "0"})
+
+        Dim saved = New EclaimResubmissionBLL().SaveDenialDetails(corrected)
+        Dim listed As DataTable = New EclaimResubmissionBLL().GetDenialDetails(New EclaimResubmissionDto With {
+            .Modules = "BIL", .Billno = "5", .Slno = "01015", .Fdate = New Date(2024, 3, 1), .Tdate = New Date(2024, 3, 31), .stdcon1 = ""}).Tables(0)
+
+        Assert.True(saved)
+        Assert.Equal(1, listed.Rows.Count)
+        Dim row = listed.Rows(0)
+        Assert.Equal("82947", row("CPTCODE"))
+        Assert.Equal("Fasting Sugar Ordered For Diabetes Follow Up", row("ECLAIMCOMMENT"))
+        Assert.Equal(200D, row("CORRECTIONAMT"))
+        Assert.Equal("L02", row("PD_CODE"))
+        Assert.Equal("Service Not Clinically Indicated", row("DENIAL_DESCR"))
+        Dim written = TestDb.Rows("SELECT status, savestatus, us_code FROM eclaimdenial WHERE serialno = '1'").Rows(0)
+        Assert.Equal({"Y", "Y", "ADMN"}, {written("status"), written("savestatus"), written("us_code")})
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT status FROM eclaimdenial WHERE serialno = '2'").Rows(0)(0))
+    End Sub
+
+End Class

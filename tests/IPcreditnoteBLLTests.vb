@@ -1,0 +1,44 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' IPcreditnoteBLL: a credit note against a discharge bill takes its serial (GET_RICSLNO,
+''' GEN_IPREFUND_SLNO) and number (GET_RINO, GEN_IPRETURN_BILLNO), is saved into IPREFUNDMAST
+''' (savetomaster) and found with its bill, patient and customer by SearchCreditNote.
+''' </summary>
+Public Class IPcreditnoteBLLTests
+
+    <Fact>
+    Public Sub CreditNoteIsNumberedSavedAndFoundWithItsBill()
+        TestDb.StartPage()
+        TestDb.Empty("iprefundmast", "iprefunddetl", "iprefunditemdetl", "ipadmiss", "disbillmast", "schememast", "customer")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sc_code) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'SC1')")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('SC1', 'STAFF SCHEME')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dm_no, ip_no, pt_no, cu_code, mh_code) VALUES ('DS1', 'DB000042', 'IP1', 'P1', 'CU1', '01')")
+        Dim notes As New IPcreditnoteBLL
+
+        Dim serial = CStr(notes.GET_RICSLNO("01").Rows(0)("ricslno"))
+        Dim number = CStr(notes.GET_RINO("R", "01").Rows(0)("rino"))
+        Dim note As New IPCreditNoteDto With {.RIC_SLNO = serial, .RI_NO = number, .RIC_CACR = "R", .RID_DATE = Date.Today.AddHours(11), .CN_CODE = "CN1",
+            .DMC_SLNO = "DS1", .RIN_ROOM = "1500", .RIN_GROSS = "1500", .RIN_DISCOUNT = "0", .RIN_NETAMT = "1500", .RIN_CREDIT = "1500", .RIC_REMARKS = "EXCESS ROOM RENT",
+            .US_CODE = "ADMN", .IP_NO = "IP1", .PT_NO = "P1", .CU_CODE = "CU1", .MH_CODE = "01"}
+        Dim saved = notes.savetomaster(note)
+        Dim found As DataTable = notes.SearchCreditNote(" AND ipadmiss.pt_no = 'P1' ")
+
+        Assert.Equal(Date.Today.Year & "01000001", serial)
+        Assert.Equal("R000001", number)
+        Assert.Equal("saved", saved)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("R000001", found.Rows(0)("RI_NO"))
+        Assert.Equal("Credit", found.Rows(0)("RIC_CACR"))
+        Assert.Equal("DB000042", found.Rows(0)("DM_NO"))
+        Assert.Equal("STAFF SCHEME", found.Rows(0)("scheme"))
+        Assert.Equal("STAR HEALTH", found.Rows(0)("CUC_NAME"))
+        Assert.Equal(serial, found.Rows(0)("RIC_SLNO"))
+        Assert.Equal(1500D, TestDb.Rows("SELECT rin_netamt FROM iprefundmast").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,39 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' InPatientVisitBLL.insertIPVisit: a doctor's daily visit to an admitted patient is charged
+''' (PATVISIT, next VS_SLNO; with insurance on, under the admission's insurance serial) and
+''' GetPatientVisitList lists the admission's visits with visit type, doctor and net amount.
+''' </summary>
+Public Class InPatientVisitBLLTests
+
+    <Fact>
+    Public Sub VisitIsChargedUnderTheAdmissionsInsuranceAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("patvisit", "visitype", "doctor", "discountauthority", "discountcategory", "users", "ipadmiss", "ipcreditlimit")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ins_slno) VALUES ('IP1', 'P1', '15')")
+        TestDb.Exec("INSERT INTO visitype (vs_code, vsc_desc, vsc_alias) VALUES ('V1', 'SPECIALIST VISIT', 'SV')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        Dim visitAt = Date.Today.AddHours(9.5)
+        Dim visit As New InPatientVisitDto With {.InPatientNo = "IP1", .PatientCode = "P1", .VisitCode = "V1", .DoctorCode = "D001", .VisitDate = visitAt,
+            .VisitRate = 800, .DiscountPerecnt = 10, .DiscountAmount = 80, .VisitConsult = "Y", .OutletCode = "NS1", .RpcSchem = "N", .InsurStatus = True}
+
+        Dim saved = New InPatientVisitBLL().insertIPVisit(visit, "01")
+        Dim visits As DataTable = New InPatientVisitBLL().GetPatientVisitList("IP1")
+
+        Assert.Equal("True", saved)
+        Assert.Equal(1, visits.Rows.Count)
+        Assert.Equal("1", visits.Rows(0)("VisitSlNo"))
+        Assert.Equal("SPECIALIST VISIT", visits.Rows(0)("VisitDesc"))
+        Assert.Equal("ANIL KUMAR", visits.Rows(0)("DocName"))
+        Assert.Equal(visitAt, visits.Rows(0)("VisitDate"))
+        Assert.Equal(720D, visits.Rows(0)("NETAMOUNT"))
+        Assert.Equal("15", visits.Rows(0)("InsurnsSlNo"))
+        Assert.Equal("ADMIN", visits.Rows(0)("UserName"))
+    End Sub
+
+End Class

@@ -1,0 +1,63 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' IpDischargeBillBLL.save_disbill prepares an inpatient's discharge bill (DISBILLMAST and one
+''' DISBILLDETL line per category, numbered by GEN_DISCHARGE_SLNO / GEN_DIS_BILLNO), links the
+''' admission's bills to it and marks the admission billed; GetSearchData reads the bill back by
+''' category. A second bill for an admission already billed is refused.
+''' </summary>
+Public Class IpDischargeBillBLLTests
+
+    Private Function Bill() As DischargebillDto
+        Dim dto As New DischargebillDto With {.IP_NO = "IP1", .PT_NO = "P1", .DO_CODE = "DR1", .DMC_CACR = "C", .DMN_NETAMT = "6500", .DMN_GROSS = "7000", .DMN_DISCOUNT = "500"}
+        dto.disbilldetlist.Add(New DischargebilldetlDto With {.PC_CODE = "RM", .DSN_ROOM = "5000", .DSN_VISIT = "0", .DSN_SERVICE = "0", .DSN_SURGERY = "0", .DSN_NURSING = "0", .DSN_OTHER = "0", .DSN_DISCOUNT = "500"})
+        dto.disbilldetlist.Add(New DischargebilldetlDto With {.PC_CODE = "LB", .DSN_ROOM = "0", .DSN_VISIT = "0", .DSN_SERVICE = "2000", .DSN_SURGERY = "0", .DSN_NURSING = "0", .DSN_OTHER = "0", .DSN_DISCOUNT = "0"})
+        Return dto
+    End Function
+
+    Private Sub PutAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "ipadmiss", "disbillmast", "disbilldetl", "disroomdetl", "disrmrentdetl", "opbilladv", "patsurgery", "pbillmast", "billmast", "patvisit", "patservice",
+                     "patinsurance", "procategory", "disbillheadmast", "disbillheaddetl", "customer", "doctor", "vw_opparam", "disbillpayeealloc", "packagemaster")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code) VALUES ('IP1', 'P1', 'DR1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, bmc_cacr, bmc_cancel) VALUES ('B1', 'IP1', 'I', 'N'), ('B2', 'IP1', 'I', 'Y')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcn_order) VALUES ('RM', 'ROOM RENT', 1), ('LB', 'LABORATORY', 2)")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('DR1', 'MEERA NAIR')")
+    End Sub
+
+    <Fact>
+    Public Sub DischargeBillIsWrittenAndReadBackByCategory()
+        PutAdmission()
+
+        Dim slno As String = New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+
+        Assert.Equal(Date.Now.Year & "01000001", slno)
+        Dim lines = New IpDischargeBillBLL().GetSearchData(slno).Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"ROOM RENT", "LABORATORY"}, lines.Select(Function(r) CStr(r("Pcc_Desc"))).ToArray())
+        Assert.Equal({5000D, 2000D}, lines.Select(Function(r) CDec(r("Gross"))).ToArray())
+        Assert.Equal(500D, CDec(lines(0)("Dsn_Discount")))
+        Assert.Equal("C000001", lines(0)("Dm_No"))
+        Assert.Equal(6500D, CDec(lines(0)("Dmn_Netamt")))
+        Assert.Equal("MEERA NAIR", lines(0)("Doc_Name"))
+        Assert.Equal("DBC", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
+        Assert.Equal({slno, Nothing}, TestDb.Rows("SELECT dmc_slno FROM billmast ORDER BY bmc_slno").Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r(0)), Nothing, CStr(r(0)))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AdmissionAlreadyBilledIsRefused()
+        PutAdmission()
+        Call New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto)))
+
+        Assert.Equal("Discharge bill already prepared for this admission.", refused.InnerException.Message)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM disbillmast").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,50 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' LabPortalBLL: SaveLPUserDetails creates a referring hospital's lab-portal user (LABPORTALUSER,
+''' number MAX+1); GetLPUsers lists it with its hospital; ValidateUser logs it in by name (any case)
+''' and password, refusing a wrong password and an inactive user.
+''' </summary>
+Public Class LabPortalBLLTests
+
+    Private Sub PutUser()
+        TestDb.StartPage()
+        TestDb.Empty("labportaluser", "multihospital", "refhosp")
+        TestDb.Exec("INSERT INTO refhosp (rh_code, rhc_desc) VALUES ('RH1', 'CITY CLINIC')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_lp_defuscode) VALUES ('01', 'LPUSR')")
+        TestDb.Exec("INSERT INTO labportaluser (lpn_slno, lpc_name, lpc_password, lpn_active) VALUES (4, 'OLDLAB', 'old', 0)")
+        Assert.True(New LabPortalBLL().SaveLPUserDetails(New LabPortalUserDto With {
+            .LPC_Name = "CityLab", .LPC_password = "Secret9", .LPC_DisplayName = "CITY CLINIC LAB", .LPC_UserType = "ADM", .LPN_Active = 1,
+            .RH_CODE = "RH1", .MhCode = "01", .US_CODE = "ADMN", .LPC_LABRESULT = "Y", .LPC_LABPRINT = "Y"}))
+    End Sub
+
+    <Fact>
+    Public Sub CreatedUserIsListedAndCanLogIn()
+        PutUser()
+
+        Dim listed = New LabPortalBLL().GetLPUsers("5").Rows.Cast(Of DataRow).Single()
+        Dim user = New LabPortalBLL().ValidateUser("CITYLAB", "secret9")
+
+        Assert.Equal("CITY CLINIC LAB", listed("LPC_DISPLAYNAME"))
+        Assert.Equal("Admin User", listed("LPC_USERTYPE"))
+        Assert.Equal("CITY CLINIC", listed("RefHospitalName"))
+        Assert.Equal(5, user.LPN_SLNO)
+        Assert.Equal("RH1", user.RH_CODE)
+        Assert.Equal("Y", user.LPC_LABRESULT)
+        Assert.Equal("N", user.LPC_REPORTS)
+        Assert.Equal("LPUSR", user.DefLPUserCode)
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordAndInactiveUserAreRefused()
+        PutUser()
+
+        Assert.Equal("Invalid Password", Assert.Throws(Of Exception)(Function() New LabPortalBLL().ValidateUser("citylab", "secret")).Message)
+        Assert.Equal("Invalid User", Assert.Throws(Of Exception)(Function() New LabPortalBLL().ValidateUser("oldlab", "old")).Message)
+    End Sub
+
+End Class

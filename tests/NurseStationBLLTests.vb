@@ -1,0 +1,48 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' NurseStationBLL: the nurse's pain assessment of an inpatient. SaveIpAssessments writes an entry
+''' (IPNURSEASSESSMENT, a new serial for a new assessment, the next count for a repeat) with its pain
+''' lines (IPNURSEASSESSMENTPAIN); GetNurseAssessments and GetIPPainAssessments read them back.
+''' </summary>
+Public Class NurseStationBLLTests
+
+    Private Function Assessment(ByVal serial As Integer, ByVal score As String, ByVal location As String) As NsipassessmentDto
+        Dim entry As New NsipassessmentDto With {.ipnSlno = serial, .PatientNo = "P0001", .IpNo = "IP1", .DocCode = "D001", .Pain = "Y", .PAIN_SCORE = score}
+        entry.LstIpNursePain.Add(New IpNurseAssesPain With {.NpLocation = location, .NpIntensity = "SEVERE", .NpFrequency = "CONSTANT", .NCHCode = 2, .NpDuration = "2 DAYS"})
+        entry.LstIpNursePain.Add(New IpNurseAssesPain With {.NpLocation = "BACK", .NpIntensity = "MILD", .NpFrequency = "OCCASIONAL", .NCHCode = 1})
+        Return entry
+    End Function
+
+    <Fact>
+    Public Sub AssessmentAndItsRepeatAreKeptAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ipnurseassessment", "ipnurseassessmentpain", "nurse_asses_character", "users", "doctor")
+        TestDb.Exec("INSERT INTO ipnurseassessment (ipn_slno, ipn_cnt, pt_no, ip_no, mh_code) VALUES (8, 1, 'P0099', 'IP9', '01')")
+        TestDb.Exec("INSERT INTO nurse_asses_character (nch_code, nch_desc) VALUES ('1', 'DULL'), ('2', 'SHARP')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        Dim first = Assessment(0, "7", "ABDOMEN")
+
+        Assert.True(New NurseStationBLL().SaveIpAssessments(first))
+        Assert.Equal({9, "1"}, {CObj(first.ipnSlno), first.IpnCnt})
+        Dim repeat = Assessment(9, "3", "ABDOMEN LOWER")
+        Assert.True(New NurseStationBLL().SaveIpAssessments(repeat))
+        Assert.Equal("2", repeat.IpnCnt)
+
+        Dim entries As DataTable = New NurseStationBLL().GetNurseAssessments("P0001", "IP1")
+        Assert.Equal({2D, 1D}, entries.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("IPN_CNT"))).ToArray())
+        Assert.Equal({3D, 7D}, entries.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("IPN_PAINSCORE"))).ToArray())
+        Assert.Equal({"Admin", "Anil Kumar", "01"}, {entries.Rows(0)("USC_NAME"), entries.Rows(0)("DOC_NAME"), entries.Rows(0)("MH_CODE")})
+        Dim pain As DataTable = New NurseStationBLL().GetIPPainAssessments("9", "2")
+        Dim lines = pain.Rows.Cast(Of DataRow).OrderBy(Function(r) CDec(r("IPN_ORDER"))).ToArray()
+        Assert.Equal({"ABDOMEN LOWER", "BACK"}, lines.Select(Function(r) CStr(r("IPC_LOCATION"))).ToArray())
+        Assert.Equal({"SHARP", "DULL"}, lines.Select(Function(r) CStr(r("NP_CHARDESC"))).ToArray())
+        Assert.Equal({"SEVERE", "2 DAYS", "ADMN"}, {lines(0)("IPC_INTENSITY"), lines(0)("IPC_DURATION"), lines(0)("US_CODE")})
+    End Sub
+
+End Class

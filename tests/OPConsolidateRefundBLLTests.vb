@@ -1,0 +1,53 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' OPConsolidateRefundBLL.SaveOPBillRefund: the refund of a consolidated OP bill. A new refund is
+''' numbered after the hospital's last (ROC_SLNO, RO_NO) and written to OPBILLREFUNDMAST, and the
+''' receipt refunds it gathers (REFUNDRECEIPTMAST) are tied to it; LoadRefund reads it back with the
+''' bill's patient, LoadRecieptRfslno lists what it gathers and LoadConsoleRefund totals it by category.
+''' </summary>
+Public Class OPConsolidateRefundBLLTests
+
+    <Fact>
+    Public Sub RefundIsNumberedGathersItsReceiptRefundsAndLoadsBack()
+        TestDb.StartPage()
+        TestDb.Empty("opbillrefundmast", "opbillmast", "refundreceiptmast", "refundreceiptdetl", "receiptdetl", "refundbillmast", "refundbilldetl", "billdetl",
+                     "patient", "salutation", "doctor", "customer", "schememast", "hospital", "patinsurance", "insurancemaster", "prodescription", "progroup", "procategory")
+        TestDb.Exec("INSERT INTO hospital (hoc_name) VALUES ('GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_sex, ptn_yearage) VALUES ('P0001', 'JOHN MATHEW', 'MR', 'M', 34)")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, pt_no, do_code, opc_cacr) VALUES ('OPC1', '55', 'P0001', 'D001', 'C')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, ro_no, bl_code, roc_cacr, mh_code) VALUES ('0125000002', '9', 'B1', 'C', '01')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('C1', 'CARDIOLOGY')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('P1', 'ECG', 'G1')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, pd_code, rpc_cnt) VALUES ('RP1', 'P1', '1')")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rpc_slno) VALUES ('RR1', 'RP1'), ('RR2', 'RP1')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, rpc_slno, pd_code, rpc_cnt, rpn_groamt, rpn_disamt, rpn_netamt) VALUES ('RR1', 'RP1', 'P1', '1', 450, 50, 400)")
+        Dim refund As New List(Of OPConsolidateRefundDto) From {
+            New OPConsolidateRefundDto With {.DetailsType = "M", .ROC_CACR = "C", .ROD_DATE = New Date(2025, 4, 2, 12, 0, 0), .RON_GROSS = "450", .RON_DISCOUNT = "50", .RON_NETAMT = "400",
+                .RON_CASH = "400", .OPC_SLNO = "OPC1", .US_CODE = "ADMN", .ROC_FINYEAR = "2025", .BL_CODE = "B1", .OPC_REMARKS = "TEST NOT DONE"},
+            New OPConsolidateRefundDto With {.RFC_SLNO = "RR1", .billtype = "OP"}}
+
+        Assert.True(New OPConsolidateRefundBLL().SaveOPBillRefund(refund, Nothing))
+
+        Dim serial = refund(0).ROC_SLNO
+        Assert.Equal("0125000003", serial)
+        Dim loaded As DataTable = New OPConsolidateRefundBLL().LoadRefund(serial)
+        Assert.Equal(1, loaded.Rows.Count)
+        Assert.Equal({"10", "P0001", "JOHN MATHEW", "ANIL KUMAR", "34 Years", "TEST NOT DONE"},
+                     {loaded.Rows(0)("RO_NO"), loaded.Rows(0)("PT_NO"), loaded.Rows(0)("PTC_PTNAME"), loaded.Rows(0)("DOC_NAME"), loaded.Rows(0)("AGE"), loaded.Rows(0)("OPC_REMARKS")})
+        Assert.Equal(400D, loaded.Rows(0)("RON_NETAMT"))
+        Assert.Equal({"RR1"}, New OPConsolidateRefundBLL().LoadRecieptRfslno(serial).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Dim byCategory As DataTable = New OPConsolidateRefundBLL().LoadConsoleRefund(serial)
+        Assert.Equal(1, byCategory.Rows.Count)
+        Assert.Equal({"CARDIOLOGY", CObj(450D), CObj(50D), CObj(400D)}, {byCategory.Rows(0)("PCC_DESC"), byCategory.Rows(0)("OPGRO"), byCategory.Rows(0)("OPDIS"), byCategory.Rows(0)("TOTREFUND")})
+    End Sub
+
+End Class

@@ -1,0 +1,36 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' PatientQueryBLL.GetVisitDetails: a patient's outpatient visits of a period in a hospital, oldest
+''' first, with doctor, session, token and fee; visits outside the period or of other hospitals are left out.
+''' </summary>
+Public Class PatientQueryBLLTests
+
+    <Fact>
+    Public Sub ListsThePatientsVisitsOfThePeriod()
+        TestDb.StartPage()
+        TestDb.Empty("vw_opparam", "visitdetl", "csession", "salutation", "users", "doctor")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias, csc_desc) VALUES ('MOR', 'MOR', 'MORNING')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('DR', 'Dr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sa_code) VALUES ('D001', 'ANIL KUMAR', 'DR'), ('D002', 'MEERA NAIR', NULL)")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        For Each v In {New Object() {"V1", "D001", "01", New Date(2024, 3, 5), 4, "C"}, New Object() {"V2", "D002", "01", New Date(2024, 3, 2), 7, Nothing},
+                       New Object() {"V3", "D001", "02", New Date(2024, 3, 3), 1, "C"}, New Object() {"V4", "D001", "01", New Date(2024, 2, 1), 2, "C"}}
+            TestDb.Exec("INSERT INTO visitdetl (vs_no, pt_no, do_code, mh_code, vsd_date, vsn_token, vsc_status, cs_code, us_code, vsc_fees) " &
+                        "VALUES ($1, 'P0001', $2, $3, $4, $5, $6, 'MOR', 'ADMN', 'Y')", v(0), v(1), v(2), v(3), v(4), v(5))
+        Next
+
+        Dim visits As DataTable = New PatientQueryBLL().GetVisitDetails("P0001", New Date(2024, 3, 1), New Date(2024, 3, 31), "01")
+
+        Assert.Equal({"V2", "V1"}, visits.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VS_NO"))).ToArray())
+        Assert.Equal("MEERA NAIR", visits.Rows(0)("DOCNAME"))
+        Assert.Equal("Dr. ANIL KUMAR", visits.Rows(1)("DOCNAME"))
+        Assert.Equal("05/03/2024", visits.Rows(1)("VSD_DATE"))
+        Assert.Equal("MORNING", visits.Rows(1)("CSC_DESC"))
+        Assert.Equal("Yes", visits.Rows(1)("VSC_FEE"))
+    End Sub
+
+End Class

@@ -1,0 +1,77 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' PharmacyBLL.SaveBilling checks the bill header against its lines, then writes the pharmacy bill
+''' (PBILLMAST under the next BMC_SLNO, a PBILLDETL row per line); PB_BilledDetails reads the bill back
+''' line by line. A header that does not add up to its lines is refused before anything is written.
+''' </summary>
+Public Class PharmacyBLLTests
+
+    Private Sub PutMasters()
+        TestDb.Empty("pbillmast", "pbilldetl", "meddesc", "uom", "doctor", "salutation", "pattype", "customer", "refdoctor", "bed", "discountauthority",
+                     "discountcategory", "creditauthauthority", "department", "phaparam", "speciality", "schememast", "nationality", "medmanuf", "outlet",
+                     "phcounter", "tax", "users", "nurstation", "phameddetl", "psrackmast", "medgencomb", "vw_opparam", "patdrgbilldet", "patdrgreqdet",
+                     "patdrgreqmst", "opbilladv", "applog", "recpcollectionmast", "recpcollectiondetl", "insurancemaster", "patinsurance", "policymaster",
+                     "ipadvance", "opadvance", "commonmedicinemast", "medcategory", "complimentarytype")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, ou_code) VALUES ('41', 'PB0000', 'PH1')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('TAB', 'Tab')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code) VALUES ('IT01', 'PARACETAMOL 500', 'TAB')")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_desc) VALUES ('01', 'MEDICINE')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('S1', '01')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'S1')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO phaparam (ou_code) VALUES ('PH1')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('PH1', 'MAIN PHARMACY')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+    End Sub
+
+    Private Function Line() As PharmacyDTO
+        Return New PharmacyDTO With {.medicineCode = "IT01", .batchNo = "B12", .expiryDate = New Date(2026, 1, 31), .docno = "GRN1", .docType = "GR", .itcslno = "1",
+                                     .quantity = 10, .loose = 0, .mrp = 10, .amount = 90, .DiscAmount = 10, .salestax = "0", .cess = "0"}
+    End Function
+
+    Private Function Bill(ByVal net As Decimal) As PharmacyDTO
+        Return New PharmacyDTO With {.BillNo = "PB0001", .BillDate = New Date(2024, 3, 5, 11, 30, 0), .OuCode = "PH1", .billType = "C", .billMode = "OP",
+                                     .PatientNo = "P0001", .PatientName = "JOHN MATHEW", .sa_Code = "MR", .Doctor = "D001", .UserCode = "ADMN", .MH_Code = "01",
+                                     .GrossAmount = 100, .DiscAmount = 10, .NetAmount = net, .bmcCah = 90, .CollectedAmt = 90, .finalptpayable = "90"}
+    End Function
+
+    <Fact>
+    Public Sub BillIsWrittenAndReadBackLineByLine()
+        TestDb.StartPage()
+        PutMasters()
+
+        Dim slno = New PharmacyBLL().SaveBilling(Bill(90), New List(Of PharmacyDTO) From {Line()}, New List(Of BillingDto))
+        Dim billed As DataTable = New PharmacyBLL().PB_BilledDetails(slno)
+
+        Assert.Equal("42", slno)
+        Assert.Equal(1, billed.Rows.Count)
+        Assert.Equal("PB0001", billed.Rows(0)("Bm_No"))
+        Assert.Equal("PARACETAMOL 500", billed.Rows(0)("Itc_Desc"))
+        Assert.Equal(10D, CDec(billed.Rows(0)("Bdn_Qty")))
+        Assert.Equal(90D, CDec(billed.Rows(0)("Bdn_Amount")))
+        Assert.Equal(90D, CDec(billed.Rows(0)("Bmn_Netamt")))
+        Assert.Equal(90D, CDec(billed.Rows(0)("Bmn_Cash")))
+        Assert.Equal("05/03/2024", billed.Rows(0)("Bmd_Date"))
+        Assert.Equal("ANIL KUMAR", billed.Rows(0)("Doc_Name"))
+        Assert.Equal("Tab", billed.Rows(0)("Unc_Alias"))
+        Assert.Equal("B12", billed.Rows(0)("Itc_Batchno"))
+    End Sub
+
+    <Fact>
+    Public Sub BillWhoseNetDoesNotMatchItsLinesIsRefused()
+        TestDb.StartPage()
+        PutMasters()
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New PharmacyBLL().SaveBilling(Bill(95), New List(Of PharmacyDTO) From {Line()}, New List(Of BillingDto)))
+
+        Assert.Equal("Mismatch in net amount", refused.Message)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM pbillmast").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM pbilldetl").Rows(0)(0))
+    End Sub
+
+End Class

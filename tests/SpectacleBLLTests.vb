@@ -1,0 +1,65 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' SpectacleBLL.Create writes a spectacle prescription (EYE_EXAMINATION, status 'P') for an
+''' out-patient visit, opening the doctor's consultation first when there is none;
+''' GetSpectaclePrescription reads it back for this hospital. A blank patient number is refused.
+''' </summary>
+Public Class SpectacleBLLTests
+
+    Private ReadOnly VisitDay As Date = New Date(2024, 3, 5, 10, 30, 0)
+
+    Private Sub PutVisit()
+        TestDb.Empty("eye_examination", "oppatientconsult", "visitmast", "visitdetl", "doctor", "users", "salutation")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date) VALUES ('V0001', 'P0001', $1)", VisitDay)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code, vsc_status) VALUES ('V0001', 'P0001', 'D001', $1, '01', 'C')", VisitDay)
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+    End Sub
+
+    Private Function Prescription(ByVal ptNo As String) As SpectacleDto
+        Return New SpectacleDto With {.ptno = ptNo, .VisitSlNo = "V0001", .docode = "D001", .Pat_type = "O", .us_code = "ADMN",
+            .sphdvR_value = "-1.25", .cyldvR_value = "-0.50", .AxisDVR = "90", .visionDVR = "6/6",
+            .sphdvL_value = "-1.00", .cyldvL_value = "-0.25", .AxisDVL = "180", .visionDVL = "6/9", .Advice = "CONSTANT WEAR", .Bifical = "N"}
+    End Function
+
+    Private Function Consult() As OpConsultDto
+        Return New OpConsultDto With {.VisitSlNo = "V0001", .PatientNo = "P0001", .DoctorCode = "D001", .VisitDate = VisitDay}
+    End Function
+
+    <Fact>
+    Public Sub PrescriptionIsWrittenWithItsConsultationAndReadBack()
+        TestDb.StartPage()
+        PutVisit()
+
+        Dim saved = New SpectacleBLL().Create(Prescription("P0001"), Consult())
+        Dim found As DataTable = New SpectacleBLL().GetSpectaclePrescription("pt_no = 'P0001'")
+
+        Assert.True(saved)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("-1.25", found.Rows(0)("eec_dvrsph"))
+        Assert.Equal("180", found.Rows(0)("een_dvlaxis").ToString())
+        Assert.Equal("6/9", found.Rows(0)("eec_dvlvision"))
+        Assert.Equal("CONSTANT WEAR", found.Rows(0)("eec_advice"))
+        Assert.Equal("P", found.Rows(0)("eec_status"))
+        Dim opened = TestDb.Rows("SELECT opn_key FROM oppatientconsult WHERE vsc_slno = 'V0001' AND do_code = 'D001'")
+        Assert.Equal(1, opened.Rows.Count)
+        Assert.Equal(opened.Rows(0)("opn_key").ToString(), found.Rows(0)("opn_key").ToString())
+        Assert.Equal("V0001", found.Rows(0)("vsc_slno"))
+    End Sub
+
+    <Fact>
+    Public Sub PrescriptionWithoutPatientIsRefused()
+        TestDb.StartPage()
+        PutVisit()
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New SpectacleBLL().Create(Prescription(" "), Consult()))
+
+        Assert.Equal("Patient Number cannot be blank.", refused.Message)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM eye_examination").Rows(0)(0))
+    End Sub
+
+End Class
