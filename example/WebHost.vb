@@ -6,14 +6,17 @@ Imports System.Web.SessionState
 
 ''' <summary>
 ''' Does the ASP.NET host's part for a program outside a web server: an HttpContext for this
-''' thread with a session holding the values the pages put there. The settings stay those of the
-''' program's own App.config (Mono's System.Web would otherwise switch to a web.config reader).
+''' thread with a session holding the values the pages put there, in an application rooted at the
+''' program's folder. The settings stay those of the program's own App.config (Mono's System.Web
+''' would otherwise switch to a web.config reader).
 ''' </summary>
 Public Module WebHost
 
     Public Sub StartRequest(ByVal session As IDictionary(Of String, Object))
         Dim configField As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static)
         Dim configSystem As Object = If(configField Is Nothing, Nothing, configField.GetValue(Nothing))
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         Dim context As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("local", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         HttpContext.Current = context

@@ -198,7 +198,7 @@ Namespace Global.OracleStandIn
         Private Sub RenderTo(sb As StringBuilder, list As List(Of Tok), st As PgStatement, fixedSlots As Boolean)
             For i = 0 To list.Count - 1
                 Dim t = list(i)
-                If i > 0 AndAlso list(i - 1).Kind = TK.Bind AndAlso (t.Kind = TK.Word OrElse t.Kind = TK.Num) Then sb.Append(" ")   ' ?AND -> $1 AND
+                If i > 0 AndAlso ((list(i - 1).Kind = TK.Bind AndAlso (t.Kind = TK.Word OrElse t.Kind = TK.Num)) OrElse (list(i - 1).Kind = TK.Num AndAlso t.Kind = TK.Word)) Then sb.Append(" ")   ' ?AND -> $1 AND, 42WHERE -> 42 WHERE
                 Select Case t.Kind
                     Case TK.Group
                         sb.Append("(")

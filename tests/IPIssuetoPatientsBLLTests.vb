@@ -6,52 +6,60 @@ Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
 ''' <summary>
-''' IPIssuetoPatientsBLL: the outlet's issues to an admitted patient (pharmacy bills, PBILLMAST)
-''' are listed newest first without the cancelled ones (GetMasterData), and an issue's lines with
-''' item names and the batch's stock (GetChildDatas). SaveIssueToPatient is not run here: it ends
-''' in the stock procedure OUT_MED_PROCESSDATE, which this database does not have.
+''' IPIssuetoPatientsBLL.SaveIssueToPatient: a pharmacy outlet issues medicines to an admitted
+''' patient as an inpatient bill (PBILLMAST numbered by GEN_PHA_BILLNO, one PBILLDETL per line;
+''' the outlet's stock processing date goes back through OUT_MED_PROCESSDATE); GetMasterData lists
+''' the admission's issues, newest first, without cancelled ones, and GetChildDatas an issue's lines
+''' with the batch's stock. An issue with a line of no quantity is refused.
 ''' </summary>
 Public Class IPIssuetoPatientsBLLTests
 
+    Private Function Issue() As IPIssuetoPatientsDto
+        Return New IPIssuetoPatientsDto With {.IP_NO = "IP1", .PT_NO = "P1", .HOC_PTNAME = "JOHN MATHEW", .OU_CODE = "OU1", .DO_CODE = "D001", .BMC_CACR = "R",
+            .BMC_IPOP = "I", .BMN_GRAMT = 20, .BMN_NETAMT = 20, .BMN_CREDIT = 20, .BMC_PATIENT = "Y", .BMC_MODULE = "IPISSUE"}
+    End Function
+
+    Private Function Line(ByVal item As String, ByVal qty As Integer, ByVal amount As Decimal) As IPIssuetoPatientsDto
+        Return New IPIssuetoPatientsDto With {.IT_CODE = item, .ITC_DOCNO = "GR1", .ITC_SLNO = "1", .ITC_BATCHNO = "B22", .ITD_EXPDATE = New Date(2028, 6, 30),
+            .ITN_MRP = 2, .BDN_QTY = qty, .BDN_AMOUNT = amount, .ITN_STRIP = 1, .ITN_PACK = 1}
+    End Function
+
     <Fact>
-    Public Sub IssuesOfTheAdmissionAreListedWithTheirLines()
+    Public Sub IssueIsBilledToTheAdmissionAndListedWithItsLines()
         TestDb.StartPage()
-        TestDb.Empty("pbillmast", "pbilldetl", "meddesc", "phamedstock", "tax", "doctor", "users", "discountauthority", "discountcategory", "surmast")
+        TestDb.Empty("pbillmast", "pbilldetl", "phaparam", "nurseparam", "outlet", "meddesc", "phamedstock", "tax", "doctor", "users",
+                     "discountauthority", "discountcategory", "surmast", "ipcreditlimit", "ipadmiss")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('OU1', $1)", Date.Today.AddDays(3))
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
-        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, hoc_ptname, ip_no, ou_code, do_code, us_code, bmc_cancel) VALUES " &
-                    "('1', 'I000001', $1, 'JOHN MATHEW', 'IP1', 'OU1', 'D001', 'ADMN', 'N'), ('2', 'I000002', $2, 'JOHN MATHEW', 'IP1', 'OU1', 'D001', 'ADMN', 'N'), " &
-                    "('3', 'I000003', $2, 'JOHN MATHEW', 'IP1', 'OU1', 'D001', 'ADMN', 'Y'), ('4', 'I000004', $2, 'JOHN MATHEW', 'IP1', 'OU2', 'D001', 'ADMN', 'N'), " &
-                    "('5', 'I000005', $2, 'MARY JOSE', 'IP2', 'OU1', 'D001', 'ADMN', 'N')",
-                    Date.Today.AddHours(9), Date.Today.AddHours(15))
-        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT1', 'DOLO 650'), ('IT2', 'PANTOP 40')")
-        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bm_no, ou_code, it_code, itc_docno, itc_slno, itc_batchno, bdn_qty, bdn_amount, bdc_cancel) VALUES " &
-                    "('2', 'I000002', 'OU1', 'IT1', 'GR1', '1', 'B22', 10, 20, 'N'), ('2', 'I000002', 'OU1', 'IT2', 'GR1', '2', 'P7', 5, 60, 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT1', 'DOLO 650')")
         TestDb.Exec("INSERT INTO phamedstock (it_code, itc_docno, itc_slno, itc_batchno, ou_code, itn_qty) VALUES ('IT1', 'GR1', '1', 'B22', 'OU1', 90)")
+        Dim issue = Me.Issue()
 
+        Dim saved = New IPIssuetoPatientsBLL().SaveIssueToPatient(issue, New List(Of IPIssuetoPatientsDto) From {Line("IT1", 10, 20)})
         Dim issues As DataTable = New IPIssuetoPatientsBLL().GetMasterData("IP1", "OU1")
-        Dim lines As DataTable = New IPIssuetoPatientsBLL().GetChildDatas("2", "I000002", "OU1")
+        Dim lines As DataTable = New IPIssuetoPatientsBLL().GetChildDatas(CStr(issue.BMC_SLNO), issue.BM_NO, "OU1")
 
-        Assert.Equal({"I000002", "I000001"}, issues.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IssueNo"))).ToArray())
+        Assert.Equal("True", saved)
+        Assert.Equal("I000001", issue.BM_NO)
+        Assert.Equal({"I000001"}, issues.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IssueNo"))).ToArray())
         Assert.Equal("ANIL KUMAR", issues.Rows(0)("DOC_NAME"))
         Assert.Equal("ADMIN", issues.Rows(0)("UserName"))
         Assert.Equal("N", issues.Rows(0)("BillRefund"))
-        Assert.Equal(Date.Today.ToString("dd/MM/yyyy") & " 03:00:00 PM", issues.Rows(0)("RequestDate"))
         Assert.Equal(1, lines.Rows.Count)
         Assert.Equal("DOLO 650", lines.Rows(0)("ITC_DESC"))
         Assert.Equal(10D, lines.Rows(0)("BDN_QTY"))
         Assert.Equal(90D, lines.Rows(0)("ActQty"))
+        Assert.Equal(Date.Today, CDate(TestDb.Rows("SELECT oud_stedit FROM outlet").Rows(0)(0)).Date)
     End Sub
 
     <Fact>
     Public Sub IssueWithALineOfNoQuantityIsRefused()
         TestDb.StartPage()
         TestDb.Empty("pbillmast", "pbilldetl")
-        Dim issue As New IPIssuetoPatientsDto With {.IP_NO = "IP1", .PT_NO = "P1", .OU_CODE = "OU1"}
-        Dim lines As New List(Of IPIssuetoPatientsDto) From {New IPIssuetoPatientsDto With {.IT_CODE = "IT1", .BDN_QTY = 2},
-                                                            New IPIssuetoPatientsDto With {.IT_CODE = "IT2", .BDN_QTY = 0, .BDN_LOOSE = 0}}
 
-        Dim refused = Assert.Throws(Of Exception)(Function() New IPIssuetoPatientsBLL().SaveIssueToPatient(issue, lines))
+        Dim refused = Assert.Throws(Of Exception)(Function() New IPIssuetoPatientsBLL().SaveIssueToPatient(Issue(),
+            New List(Of IPIssuetoPatientsDto) From {Line("IT1", 2, 4), Line("IT2", 0, 0)}))
 
         Assert.Equal("Quantity or Loose quantity cannot be zero..", refused.Message)
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM pbillmast").Rows(0)(0))

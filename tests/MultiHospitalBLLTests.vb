@@ -31,6 +31,21 @@ Public Class MultiHospitalBLLTests
     End Sub
 
     <Fact>
+    Public Sub RetrieveGivesTheHospitalsWithTheirStatusAsActive()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc, mhc_alias, mhc_add1, mhc_add2, mhc_add3, mhc_add4, mhc_phone, mhc_email, mhc_staticip, mhc_colour, last_eddate, mhc_status) VALUES " &
+                    "('01', 'GENERAL HOSPITAL', 'GH', 'MG ROAD', 'KOCHI', 'KERALA', 'INDIA', '0484-2000001', 'gh@example.com', '10.0.0.1', 'BLUE', $1, 'Y'), " &
+                    "('03', 'OLD ANNEX', 'OA', 'PARK ST', 'KOCHI', 'KERALA', 'INDIA', '0484-2000003', 'oa@example.com', '10.0.0.3', 'GREY', $1, 'N')", New Date(2024, 3, 5))
+        Dim found = New MultiHospitalBLL().Retrieve(New Criteria()).OrderBy(Function(h) h.MH_Code).ToList()
+
+        Assert.Equal({"01", "03"}, found.Select(Function(h) h.MH_Code).ToArray())
+        Assert.Equal("GENERAL HOSPITAL", found(0).MultiHospitalName)
+        Assert.True(found(0).Active)
+        Assert.False(found(1).Active)
+    End Sub
+
+    <Fact>
     Public Sub IsValidRefusesLongCodeAndBlankName()
         Dim hospital As New MultiHospitalDto With {.MH_Code = "001", .MultiHospitalName = "GENERAL HOSPITAL", .MultiHospitalAlias = "GH", .MultiAddress1 = "", .MultiAddress2 = "",
             .MultiAddress3 = "", .MultiAddress4 = "", .MultiPhone = "", .MultiStaticIP = "", .MultiColour = "", .MultiEmail = ""}

@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -6,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' NSMedicationErrorFormBLL: the page takes the next report number (Getslno), saves the medication
 ''' error report (SaveMedicationError mode "S" into MEDICATIONERRFORM) and lists the patient's
-''' reports with medicine, dosage and route label (Getmedicationsearch).
+''' reports with medicine, dosage and route label (Getmedicationsearch); GetMedication offers the
+''' patient's billed and requested medicines, narrowed by a search word.
 ''' </summary>
 Public Class NSMedicationErrorFormBLLTests
 
@@ -35,6 +37,23 @@ Public Class NSMedicationErrorFormBLLTests
         Assert.Equal(New Date(2024, 6, 3), found.Rows(0)("MED_INCIDATE"))
         Assert.Equal("DOUBLE DOSE DRAWN", found.Rows(0)("MEC_DESCRINCIDENT"))
         Assert.Equal("42", form.getserialno("P0001", "IP0001"))
+    End Sub
+
+    <Fact>
+    Public Sub MedicinePickListKeepsToTheSearchWord()
+        TestDb.StartPage()
+        TestDb.Empty("meddesc", "pbillmast", "pbilldetl", "patdrgreqmst", "patdrgreqdet")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('M001', 'CEFTRIAXONE 1G'), ('M002', 'PARACETAMOL 500'), ('M003', 'CEFIXIME 200')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, pt_no) VALUES ('B1', 'P0001')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code) VALUES ('B1', 'M001'), ('B1', 'M002')")
+        TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, pt_no) VALUES ('R1', 'P0001')")
+        TestDb.Exec("INSERT INTO patdrgreqdet (dr_slno, it_code) VALUES ('R1', 'M003'), ('R1', 'M002')")
+
+        Dim all As DataTable = New NSMedicationErrorFormBLL().GetMedication("P0001")
+        Dim cef As DataTable = New NSMedicationErrorFormBLL().GetMedication("P0001", "cef")
+
+        Assert.Equal(4, all.Rows.Count)
+        Assert.Equal({"CEFIXIME 200", "CEFTRIAXONE 1G"}, cef.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MEDICINE"))).OrderBy(Function(m) m).ToArray())
     End Sub
 
 End Class

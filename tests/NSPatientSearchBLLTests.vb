@@ -6,8 +6,8 @@ Imports Xunit
 
 ''' <summary>
 ''' NSPatientSearchBLL.GetPatientListasdt: the nurse station's search of the patients now admitted
-''' (IPADMISS not discharged, in a bed of RMALL not released) by the page's criteria, with bed, doctor,
-''' address and age.
+''' (IPADMISS not discharged, in a bed of RMALL not released) by the page's criteria (station, first
+''' name, ...), with bed, doctor, address and age.
 ''' </summary>
 Public Class NSPatientSearchBLLTests
 
@@ -20,8 +20,8 @@ Public Class NSPatientSearchBLLTests
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('NS1', 'WARD 1'), ('NS2', 'WARD 2')")
         TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1'), ('B2', '201', 'NS2'), ('B3', '102', 'NS1')")
-        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_loadd1, ptc_loadd2, ptn_yearage, ptn_dayage) VALUES " &
-                    "('P0001', 'JOHN MATHEW', 'MR', 'ROSE VILLA', 'KOCHI', 34, 5), ('P0002', 'ANU', NULL, NULL, NULL, 20, 0), ('P0003', 'BINU', NULL, NULL, NULL, 40, 0)")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, firstname, sa_code, ptc_loadd1, ptc_loadd2, ptn_yearage, ptn_dayage) VALUES " &
+                    "('P0001', 'JOHN MATHEW', 'JOHN', 'MR', 'ROSE VILLA', 'KOCHI', 34, 5), ('P0002', 'ANU', 'ANU', NULL, NULL, NULL, 20, 0), ('P0003', 'BINU', 'BINU', NULL, NULL, NULL, 40, 0)")
         TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, rs_code, bd_code, do_code, ptc_sex, ipd_date, dmc_slno) VALUES " &
                     "('IP1', 'P0001', 'R1', 'B1', 'D001', 'M', $1, NULL), ('IP2', 'P0002', 'R1', 'B2', 'D001', 'F', $1, NULL), ('IP3', 'P0003', 'R1', 'B3', 'D001', 'M', $1, 'DS1')", New Date(2024, 8, 1))
         TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmc_occupby) VALUES ('IP1', 'B1', 'P'), ('IP2', 'B2', 'P'), ('IP3', 'B3', 'P')")
@@ -40,6 +40,10 @@ Public Class NSPatientSearchBLLTests
         Assert.Equal("101", found.Rows(0)("BDC_NO"))
         Assert.Equal("01/08/2024", found.Rows(0)("ADMITDATE"))
         Assert.Equal("Patient", found.Rows(0)("RMC_OCCUPBY"))
+        Dim byFirstName As New Criteria()
+        byFirstName.Add("PtFirstName", "LIKE", "an", "")
+        Dim named As DataTable = New NSPatientSearchBLL().GetPatientListasdt(byFirstName, "ADMN", "", "IP")
+        Assert.Equal({"P0002"}, named.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PatientNo"))).ToArray())
     End Sub
 
 End Class

@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' NurseStationBLL: the nurse's pain assessment of an inpatient. SaveIpAssessments writes an entry
 ''' (IPNURSEASSESSMENT, a new serial for a new assessment, the next count for a repeat) with its pain
-''' lines (IPNURSEASSESSMENTPAIN); GetNurseAssessments and GetIPPainAssessments read them back.
+''' lines (IPNURSEASSESSMENTPAIN); GetNurseAssessments and GetIPPainAssessments read them back. A
+''' relieve request takes the year's next number and is written (IPPATIENTRELEASEREQ, DISBILLMAST).
 ''' </summary>
 Public Class NurseStationBLLTests
 
@@ -43,6 +44,25 @@ Public Class NurseStationBLLTests
         Assert.Equal({"ABDOMEN LOWER", "BACK"}, lines.Select(Function(r) CStr(r("IPC_LOCATION"))).ToArray())
         Assert.Equal({"SHARP", "DULL"}, lines.Select(Function(r) CStr(r("NP_CHARDESC"))).ToArray())
         Assert.Equal({"SEVERE", "2 DAYS", "ADMN"}, {lines(0)("IPC_INTENSITY"), lines(0)("IPC_DURATION"), lines(0)("US_CODE")})
+    End Sub
+
+    <Fact>
+    Public Sub RelieveRequestTakesTheNextNumberOfTheYear()
+        TestDb.StartPage()
+        TestDb.Empty("ippatientreleasereq", "disbillmast")
+        Dim prefix = "01" & (Date.Now.Year Mod 100).ToString("00")
+        TestDb.Exec("INSERT INTO ippatientreleasereq (ipc_slno, pt_no, ip_no, mh_code) VALUES ($1, 'P0099', 'IP9', '01')", prefix & "000004")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, pt_no) VALUES ('DS1', 'IP1', 'P0001')")
+        Dim station As New NurseStationBLL()
+
+        Dim serial = station.GetSerialNumberForRelieveRequest("P0001", "01")
+        Dim saved = station.RelieveRequestSave("IP1", "P0001", serial, "JOHN MATHEW", "01", "FIT FOR DISCHARGE", "DS1")
+
+        Assert.Equal(prefix & "000005", serial)
+        Assert.True(saved)
+        Dim request = TestDb.Rows("SELECT pt_no, ip_no, ptc_name, irc_uscode, irc_mark, irc_cancel, irc_markedrem FROM ippatientreleasereq WHERE ipc_slno = $1", serial).Rows(0)
+        Assert.Equal({"P0001", "IP1", "JOHN MATHEW", "ADMN", "Y", "N", "FIT FOR DISCHARGE"}, request.ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal(serial, TestDb.Rows("SELECT ipc_slno FROM disbillmast WHERE dmc_slno = 'DS1'").Rows(0)(0))
     End Sub
 
 End Class

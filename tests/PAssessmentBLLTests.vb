@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' PAssessmentBLL.Save writes a patient's pre-admission cost assessment (PATIENTASSESSMENT under the
 ''' next PAN_CODE, its rooms in ASS_ROOMS) and marks a bed shift request waiting on it assessed;
-''' GetPatientAssessment reads it back by its code with the doctor's name and room descriptions.
+''' GetPatientAssessment reads it back by its code with the doctor's name and room descriptions. With
+''' ADMN set, the admission request is written too (VISITREQMAST under the year's next number).
 ''' </summary>
 Public Class PAssessmentBLLTests
 
@@ -47,6 +48,25 @@ Public Class PAssessmentBLLTests
         Assert.Equal("INTENSIVE CARE", found.AssRoomDtoList(0).AssessmentRoomDet)
         Assert.Equal(6000.0, found.AssRoomDtoList(0).TotalAmount)
         Assert.Equal(2, found.AssRoomDtoList(0).AssessmentRoomDays)
+    End Sub
+
+    <Fact>
+    Public Sub AdmissionRequestIsNumberedAndKeptWithTheAssessment()
+        TestDb.StartPage()
+        TestDb.Empty("patientassessment", "ass_surgery", "ass_investigations", "ass_rooms", "bedshiftrequest", "visitreqmast")
+        Dim prefix = "01" & (Date.Today.Year Mod 100).ToString("00")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no) VALUES ($1, 'P0009')", prefix & "000007")
+        Dim assessment As New PAssessmentDto With {
+            .Pt_No = "P0001", .DOCODE = "D001", .REQDOCODE = "D002", .ADMN = True, .ADMNREMARKS = "ADMIT FOR SURGERY",
+            .EXADMDATE = New Date(2024, 4, 2), .ASMTDATE = New Date(2024, 3, 30), .UserCode = "ADMN"}
+
+        Dim saved = New PAssessmentBLL().Save(assessment)
+
+        Assert.Equal(prefix & "000008", saved.ADMNSLNO)
+        Dim request = TestDb.Rows("SELECT pt_no, do_code, vrc_reqby, vrc_remarks, vsc_type, vrd_visitdate, vrc_mhcode FROM visitreqmast WHERE vrq_slno = $1", saved.ADMNSLNO).Rows(0)
+        Assert.Equal({"P0001", "D002", "D001", "ADMIT FOR SURGERY", "A", "01"}, {request("pt_no"), request("do_code"), request("vrc_reqby"), request("vrc_remarks"), request("vsc_type"), request("vrc_mhcode")})
+        Assert.Equal(New Date(2024, 4, 2), request("vrd_visitdate"))
+        Assert.Equal(saved.ADMNSLNO, TestDb.Rows("SELECT pac_vrq_slno FROM patientassessment WHERE pt_no = 'P0001'").Rows(0)(0))
     End Sub
 
 End Class

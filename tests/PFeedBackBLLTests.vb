@@ -48,4 +48,42 @@ Public Class PFeedBackBLLTests
         Assert.Equal(New Date(2024, 3, 5), header("cons_date"))
     End Sub
 
+    <Fact>
+    Public Sub FeedBackListKeepsTheTypeStatusAndDatesAsked()
+        TestDb.StartPage()
+        TestDb.Empty("pfbmaster", "pfbdetl", "patient", "salutation", "pfopdtyperights", "opdmaster", "useremplink", "pfgrouprights")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'BINU', 'MR')")
+        TestDb.Exec("INSERT INTO pfbmaster (pfb_slno, pfbtype, pt_no, cons_date, pfb_verified, pfb_closed, pfb_canceled, pfb_pending) VALUES " &
+                    "(1, 'O', 'P0001', $1, 'Y', 'N', 'N', 'N'), (2, 'O', 'P0002', $1, 'N', 'N', 'N', 'Y'), (3, 'O', 'P0001', $2, 'Y', 'N', 'N', 'N'), " &
+                    "(4, 'I', 'P0002', NULL, 'Y', 'N', 'N', 'N')", New Date(2024, 3, 5), New Date(2024, 4, 20))
+
+        Dim verified As DataTable = New PFeedBackBLL().GetFeedBackList(New Date(2024, 3, 1), New Date(2024, 3, 31), "O", "Verified")
+
+        Assert.Equal(1, verified.Rows.Count)
+        Assert.Equal(1D, verified.Rows(0)("FB_PFBSLNO"))
+        Assert.Equal("JOHN MATHEW", verified.Rows(0)("FB_PTNAME"))
+        Assert.Equal("OP", verified.Rows(0)("FB_TYPE"))
+        Assert.Equal("05/03/2024", verified.Rows(0)("CONSULTORDISCHDATE"))
+    End Sub
+
+    <Fact>
+    Public Sub OutPatientListTakesThePagesFilter()
+        TestDb.StartPage()
+        TestDb.Empty("visitdetl", "visitmast", "visitkey", "patient", "salutation", "doctor", "csession", "consultingroommaster", "oppatientconsult", "visitreqmast", "pfbmaster")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'BINU', 'MR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias) VALUES ('M', 'MORNING')")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date) VALUES ('V1', 'P0001', $1), ('V2', 'P0002', $1)", New Date(2024, 3, 5, 9, 30, 0))
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, cs_code, vsd_date) VALUES ('V1', 'P0001', 'D001', 'M', $1), ('V2', 'P0002', 'D002', 'M', $1)", New Date(2024, 3, 5, 9, 30, 0))
+
+        Dim seen As DataTable = New PFeedBackBLL().GetOutPatientList(" AND visitdetl.do_code = 'D002'")
+
+        Assert.Equal(1, seen.Rows.Count)
+        Assert.Equal("P0002", seen.Rows(0)("PT_NO"))
+        Assert.Equal("Meera Nair", seen.Rows(0)("DOCTORNAME"))
+        Assert.Equal("MR.Binu", seen.Rows(0)("PATIENTNAME"))
+    End Sub
+
 End Class

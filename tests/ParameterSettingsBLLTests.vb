@@ -5,14 +5,15 @@ Imports Xunit
 
 ''' <summary>
 ''' ParameterSettingsBLL.SaveData writes a hospital's inpatient billing parameters (its IPPARAM row)
-''' and the service tax settings (HOSPITAL); RetrieveparamData reads the hospital's parameters back.
+''' and the service tax settings (HOSPITAL) and logs the change (APPLOG); RetrieveparamData reads
+''' the hospital's parameters back.
 ''' </summary>
 Public Class ParameterSettingsBLLTests
 
     <Fact>
     Public Sub SavedParametersAreReadBackForTheHospital()
         TestDb.StartPage()
-        TestDb.Empty("ipparam", "hospital")
+        TestDb.Empty("ipparam", "hospital", "applog")
         TestDb.Exec("INSERT INTO ipparam (mh_code, ip_key, ipc_billsep, ipn_cash) VALUES ('01', '1', 'N', 1), ('02', '2', 'N', 1)")
         TestDb.Exec("INSERT INTO hospital (hoc_name) VALUES ('GENERAL HOSPITAL')")
         Dim settings As New ParameterSettingsDto With {
@@ -33,6 +34,12 @@ Public Class ParameterSettingsBLLTests
         Assert.Equal(48D, CDec(found.Rows(0)("IPN_REIPHOURS")))
         Assert.Equal("N", TestDb.Rows("SELECT ipc_billsep FROM ipparam WHERE mh_code = '02'").Rows(0)(0))
         Assert.Equal("ST-0042", TestDb.Rows("SELECT hoc_serviceregno FROM hospital").Rows(0)(0))
+        Dim logged = TestDb.Rows("SELECT apc_module, apc_type, apc_action, us_code, apc_mhcode FROM applog")
+        Assert.Equal(1, logged.Rows.Count)
+        Assert.Equal("Parameter Setting", logged.Rows(0)("apc_type"))
+        Assert.Equal("M", logged.Rows(0)("apc_action"))
+        Assert.Equal("ADMN", logged.Rows(0)("us_code"))
+        Assert.Equal("01", logged.Rows(0)("apc_mhcode"))
     End Sub
 
 End Class

@@ -92,12 +92,12 @@ Public Class NurseStationBLL
         Return _NurseStationDAL.GetPharmacyOutlet(Ph_Code)
     End Function
     ''' <summary>
-    ''' Keyed by Pt_No and MhCode, unlike GeSerialNumberForRR below, which is keyed by ip_No and
-    ''' Pt_No.
+    ''' The next relieve request number of this year at hospital MhCode (Pt_No is not used),
+    ''' unlike GeSerialNumberForRR below, which reads the request of ip_No and Pt_No.
     ''' </summary>
     Public Function GetSerialNumberForRelieveRequest(ByVal Pt_No As String, ByVal MhCode As String) As String
         Dim _NurseStationDAL As New SqlDataLayer.NurseStationDAL
-        Return _NurseStationDAL.GetSerialNumberForRelieveRequest(Pt_No, MhCode)
+        Return _NurseStationDAL.GetSerialNumberForRelieveRequest(Now.Year, MhCode)
     End Function
     ''' <summary>
     ''' The public name lacks the "t" in "Get" while the DAL member has it, so callers must use

@@ -126,9 +126,9 @@ Public Class PFeedBackBLL
     ''' </summary>
     Public Function GetFeedBackList(ByVal dFromDate As Date, ByVal dTodate As Date, Optional ByVal Type As String = "", Optional ByVal Status As String = "", Optional ByVal PatientId As String = "", Optional ByVal Flag As String = "") As DataTable
         Dim _objDAL As PFeedBackDAL = New PFeedBackDAL
-        ' The last two data-layer arguments are always empty strings; Type, Status, PatientId and
+        ' The user code and the filter passed on are empty strings; Type, Status, PatientId and
         ' Flag default to empty strings when omitted.
-        Dim dtRoles As DataTable = _objDAL.GetFeedBackList(dFromDate, dTodate, Type, Status, PatientId, Flag, "", "")
+        Dim dtRoles As DataTable = _objDAL.GetFeedBackList("", dFromDate, dTodate, Type, Status, PatientId, Flag, "")
         Return (dtRoles)
     End Function
     ''' <summary>
@@ -163,8 +163,7 @@ Public Class PFeedBackBLL
     ''' </summary>
     Public Function GetInPatientListFrontDesk(Optional ByVal sFilter As String = "") As DataTable
         Dim _objDAL As PFeedBackDAL = New PFeedBackDAL
-        ' The second data-layer argument is always an empty string.
-        Dim dtRoles As DataTable = _objDAL.GetInPatientListFrontDesk(sFilter, "")
+        Dim dtRoles As DataTable = _objDAL.GetInPatientListFrontDesk(Today, sFilter)
         Return (dtRoles)
     End Function
     ''' <summary>
@@ -180,8 +179,7 @@ Public Class PFeedBackBLL
     ''' </summary>
     Public Function GetOutPatientList(Optional ByVal sFilter As String = "") As DataTable
         Dim _objDAL As PFeedBackDAL = New PFeedBackDAL
-        ' The second data-layer argument is always an empty string.
-        Dim dtRoles As DataTable = _objDAL.GetOutPatientList(sFilter, "")
+        Dim dtRoles As DataTable = _objDAL.GetOutPatientList(Today, sFilter)
         Return (dtRoles)
     End Function
     ''' <summary>

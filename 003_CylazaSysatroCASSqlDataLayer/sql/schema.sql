@@ -2670,6 +2670,7 @@ CREATE TABLE IF NOT EXISTS cert_templates (
     ed_date timestamp
 );
 CREATE TABLE IF NOT EXISTS cert_templates_log (
+    "CTID" numeric,
     active text,
     ctemplate text,
     ctname text,
@@ -13365,7 +13366,7 @@ CREATE TABLE IF NOT EXISTS opmedicinepresc (
     ep_code text,
     erxrefno text,
     erxupid numeric,
-    insulindosage numeric,
+    insulindosage text,
     itn_mrp numeric,
     it_code text,
     mr_code text,
@@ -13399,7 +13400,7 @@ CREATE TABLE IF NOT EXISTS opmedicine_approval (
     do_code text,
     ds_code text,
     emn_code text,
-    insulindosage numeric,
+    insulindosage text,
     it_code text,
     mr_code text,
     omc_multidosage text,
@@ -17896,10 +17897,10 @@ CREATE TABLE IF NOT EXISTS precathinvgstchecklist_invgst (
     ip_no text,
     pcn_slno numeric,
     pic_nporemark text,
-    pin_pdcode numeric,
+    pin_pdcode text,
     pin_slno numeric,
-    pin_values numeric,
-    pin_verify numeric,
+    pin_values text,
+    pin_verify text,
     pt_no text
 );
 CREATE TABLE IF NOT EXISTS preliminarydeath (
@@ -21042,7 +21043,7 @@ CREATE TABLE IF NOT EXISTS strmeddetl (
     srn_qty numeric,
     srn_remark text,
     srn_saleqty numeric,
-    srn_supqty numeric,
+    srn_supqty numeric DEFAULT 0,
     srn_uomqty numeric,
     sr_no text
 );

@@ -4,10 +4,10 @@ Imports Cylaza.Sysatro.CAS.Core
 Partial Public Class DietaryBillingDAL
     ''' <summary>
     ''' Saves a canteen/diet bill in one transaction: the CANBILLMAST row (CM_NO from GetBillno's
-    ''' GEN_CANBILLNO when the DTO has none, CMC_SLNO the next serial when it has none, both set
-    ''' back on the DTO), one CANBILLDETL row per line (the rows LoadBill and LoadBillCancel read),
-    ''' and the diet bookings the lines come from are marked billed (DBC_BILLED 'Y'), as CancelBill
-    ''' undoes. False after rollback and logging on failure.
+    ''' GEN_CANBILLNO when the DTO has none, CMC_SLNO from GEN_CAN_SLNO as DietMarkDAL draws it when
+    ''' it has none, both set back on the DTO), one CANBILLDETL row per line (the rows LoadBill and
+    ''' LoadBillCancel read), and the diet bookings the lines come from are marked billed
+    ''' (DBC_BILLED 'Y'), as CancelBill undoes. False after rollback and logging on failure.
     ''' </summary>
     Public Function SaveDietryBill(ByVal _Dtdata As DietaryBillingDto, ByVal _BillDetailsList As List(Of DietaryBillingDetlDto)) As Boolean
         Dim o_AppSettings As New AppSettings
@@ -30,7 +30,8 @@ Partial Public Class DietaryBillingDAL
                 End If
                 If String.IsNullOrEmpty(.CMC_SLNO) Then
                     o_OleDbCommand.Parameters.Clear()
-                    o_OleDbCommand.CommandText = "select NVL(MAX(TO_NUMBER(CMC_SLNO)),0)+1 from CANBILLMAST"
+                    o_OleDbCommand.CommandText = "select GEN_CAN_SLNO(" & Date.Today.Year & ", ?) from dual"
+                    o_OleDbCommand.Parameters.AddWithValue("?", If(.CMC_MHCODE, If(HttpContext.Current.Session("HoCode"), "")))
                     .CMC_SLNO = CStr(o_OleDbCommand.ExecuteScalar())
                 End If
                 sSql = "INSERT INTO CANBILLMAST (CMC_SLNO, CM_NO, CMD_DATE, CMC_CACR, CMC_TYPE, CU_CODE, PT_NO, IP_NO, CMC_NAME, EM_CODE, ST_CODE, SC_CODE, "

@@ -71,26 +71,26 @@ Partial Public Class DischargeEntryDAL
                     End If
                     _oleDbCommand.Parameters.Clear()
                     _oleDbCommand.CommandText = ssql
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.DR_NO, ""))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.DR_NO))
                     _oleDbCommand.Parameters.AddWithValue("?", If(.DRD_DATE = Date.MinValue, Dischargedate, .DRD_DATE))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.PT_NO), If(ptno, ""), .PT_NO))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.SA_CODE, ""))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.PTC_PTNAME, ""))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.DRC_SEX, ""))
+                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.PT_NO), If(ptno, ""), AsEntered(.PT_NO)))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.SA_CODE))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.PTC_PTNAME))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.DRC_SEX))
                     _oleDbCommand.Parameters.AddWithValue("?", Val(.PTN_YEARAGE))
                     _oleDbCommand.Parameters.AddWithValue("?", Val(.PTN_MONTHAGE))
                     _oleDbCommand.Parameters.AddWithValue("?", Val(.PTN_DAYAGE))
                     _oleDbCommand.Parameters.AddWithValue("?", If(.DRD_ADMN = Date.MinValue, DBNull.Value, CObj(.DRD_ADMN)))
                     _oleDbCommand.Parameters.AddWithValue("?", .DRD_DEATH)
-                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.BD_CODE), If(bdcode, ""), .BD_CODE))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.DRC_ADDOCODE), If(docode, ""), .DRC_ADDOCODE))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.DRC_DECDOCODE, ""))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.DRC_TYPE, ""))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.IPOP), "IP", .IPOP))
-                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.US_CODE), If(Uscode, ""), .US_CODE))
+                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.BD_CODE), If(bdcode, ""), AsEntered(.BD_CODE)))
+                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.DRC_ADDOCODE), If(docode, ""), AsEntered(.DRC_ADDOCODE)))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.DRC_DECDOCODE))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.DRC_TYPE))
+                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.IPOP), "IP", AsEntered(.IPOP)))
+                    _oleDbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(.US_CODE), If(Uscode, ""), AsEntered(.US_CODE)))
                     _oleDbCommand.Parameters.AddWithValue("?", .DRC_MHCODE)
                     _oleDbCommand.Parameters.AddWithValue("?", .IP_No)
-                    _oleDbCommand.Parameters.AddWithValue("?", If(.DRC_MLC, ""))
+                    _oleDbCommand.Parameters.AddWithValue("?", AsEntered(.DRC_MLC))
                     _oleDbCommand.Parameters.AddWithValue("?", .DR_SLNO)
                     _oleDbCommand.ExecuteNonQuery()
                 End With
@@ -121,5 +121,13 @@ Partial Public Class DischargeEntryDAL
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' DischargeEntryBLL doubles the quotes in the DTO's strings, as for SQL literals. Bound as
+    ''' parameters they would be stored doubled, so the doubling is undone: D''SOUZA is D'SOUZA.
+    ''' </summary>
+    Private Shared Function AsEntered(ByVal value As String) As String
+        Return If(value, "").Replace("''", "'")
     End Function
 End Class

@@ -63,7 +63,7 @@ Public Class MultiHospitalDAL
                     _MultiHospitalDto.MultiStaticIP = myReader.GetString(9)
                     _MultiHospitalDto.MultiColour = myReader.GetString(10)
                     _MultiHospitalDto.EditDate = myReader.GetDateTime(11)
-                    _MultiHospitalDto.Active = myReader.GetString(12)
+                    _MultiHospitalDto.Active = myReader.GetString(12) = "Y"
 
                     _MultiHospital.Add(_MultiHospitalDto)
 

@@ -26,7 +26,7 @@ Public Class NSPatientSearchDAL
                 Case "PtFullName"
                     sClause = "patient.PTC_PTNAME"
                 Case "PtFirstName"
-                    sClause = "patientFIRSTNAME"
+                    sClause = "patient.FIRSTNAME"
                 Case "PtMiddleName"
                     sClause = "patient.MIDDLENAME"
                 Case "PtLastName"

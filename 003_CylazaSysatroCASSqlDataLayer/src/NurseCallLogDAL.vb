@@ -46,7 +46,7 @@ Public Class NurseCallLogDAL
             sSQL = sSQL & "                          ECC_USCODE, "
             sSQL = sSQL & "                          ECD_EDDATE)  "
             sSQL = sSQL & "  values (" & _slno & " ,TO_DATE ('" & _NsCallLogDto.CallDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
-            sSQL = sSQL & " TO_DATE ('" & _NsCallLogDto.CallDate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'), "
+            sSQL = sSQL & " TO_DATE ('" & _NsCallLogDto.CallTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH:MI:SS AM'), "
             sSQL = sSQL & " '" & Replace(_NsCallLogDto.CallType, "'", "''") & "',"
             sSQL = sSQL & " '" & _NsCallLogDto.Calledperson.Replace("'", "''") & "','" & _NsCallLogDto.Purpose.ToUpper.Replace("'", "''") & "', "
             sSQL = sSQL & " '" & _NsCallLogDto.Remarks.Replace("'", "''") & "','" & _NsCallLogDto.RoutedTo.Replace("'", "''") & "','" & Replace(_NsCallLogDto.RoutedType, "'", "''") & "','" & Replace(_NsCallLogDto.DpCode, "'", "''") & "', "

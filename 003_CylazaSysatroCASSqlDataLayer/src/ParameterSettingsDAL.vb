@@ -351,6 +351,8 @@ Public Class ParameterSettingsDAL
             sSql += "'" & System.Environment.MachineName & "', "
             sSql += "'" & System.Environment.UserName & "', "
             sSql += "'" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString(4) & "') "
+            odbcCmd.CommandText = sSql
+            odbcCmd.ExecuteNonQuery()
 
             tran.Commit()
             conn.Close()

@@ -1,0 +1,37 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' MRDBLL, discharge analysis in medical records: GetPatientIpAdmissDetails lists the patient's
+''' admissions in the hospital within the look-back days (newest first, older ones left out);
+''' SaveDischargeAnalysisType records the admission's analysis type and actual release time;
+''' GetIPCStatusValue names its discharge type.
+''' </summary>
+Public Class MRDBLLTests
+
+    <Fact>
+    Public Sub DischargeAnalysisOfARecentAdmissionIsRecorded()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "doctor", "speciality", "dischargetype")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('S1', 'GENERAL SURGERY')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'S1')")
+        TestDb.Exec("INSERT INTO dischargetype (ds_code, dsc_desc) VALUES ('N', 'NORMAL DISCHARGE')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, ipc_mhcode, ipd_date, ipc_status) VALUES " &
+                    "('IP2', 'P1', 'DR1', '01', $1, 'N'), ('IP1', 'P1', 'DR1', '01', $2, 'N'), ('IP0', 'P1', 'DR1', '01', $3, 'N'), ('IP9', 'P1', 'DR1', '02', $1, 'N')",
+                    Date.Today.AddDays(-5), Date.Today.AddDays(-40), Date.Today.AddDays(-150))
+
+        Dim admissions As DataTable = New MRDBLL().GetPatientIpAdmissDetails("P1", "01")
+        Dim saved = New MRDBLL().SaveDischargeAnalysisType("IP2", "DT3", New Date(2026, 3, 4, 17, 45, 0))
+
+        Assert.Equal({"IP2", "IP1"}, admissions.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ip_no"))).ToArray())
+        Assert.Equal("GENERAL SURGERY", admissions.Rows(0)("spc_desc"))
+        Assert.True(saved)
+        Dim row = TestDb.Rows("SELECT dt_code, ipd_actrelease FROM ipadmiss WHERE ip_no = 'IP2'").Rows(0)
+        Assert.Equal("DT3", row("dt_code"))
+        Assert.Equal(New Date(2026, 3, 4, 17, 45, 0), row("ipd_actrelease"))
+        Assert.Equal("NORMAL DISCHARGE", New MRDBLL().GetIPCStatusValue("IP2"))
+    End Sub
+
+End Class

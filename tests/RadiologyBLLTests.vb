@@ -1,0 +1,72 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' RadiologyBLL.SaveResultEntry writes the radiologist's report of a billed scan (SCANRESULT under
+''' the next scan number, the booking marked completed, the bill line's on-call flag, APPLOG);
+''' GetRadiologyResult reads the report back with the bill's patient and the doctors' names. Saving
+''' the same bill line again rewrites that scan instead of opening another.
+''' </summary>
+Public Class RadiologyBLLTests
+
+    Private Function Report(ByVal impression As String) As RadiologyResultMainDTO
+        Return New RadiologyResultMainDTO With {
+            .BmcSlno = "B100", .BmcNo = "B100", .BmcCnt = "1", .PdCode = "R01", .BillDate = New Date(2024, 6, 3, 10, 0, 0), .PtNo = "P0001",
+            .Ptcname = "ANNA JOSEPH", .SaCode = "MS", .Sex = "F"c, .YearAge = 44, .UsCode = "ADMN", .RadDoCode = "D007", .EqCode = "EQ1",
+            .AnaesDoctor = "", .AnaesCode = "", .AnaesRemarks = "", .Mh_Code = "01", .RadOuCode = "RAD", .OnCall = "Y"c,
+            .ScanReportData = "<p>Liver normal in size.</p>", .ScanImpression = impression, .RadResultChecked = "Y"c}
+    End Function
+
+    Private Sub PutBill()
+        TestDb.StartPage()
+        TestDb.Empty("scanresult", "billmast", "billdetl", "radiologybooking", "salutation", "formatedform", "doctor", "equipments", "prodescription",
+                     "ipadmiss", "bed", "applog", "radiologyattachments", "radiologycontrastdetl", "radiologyfilmdetl", "radiology_medication", "scanresultdoctors")
+        TestDb.Exec("INSERT INTO scanresult (scan_no, bmc_slno, pd_code, bmc_cnt, sa_code) VALUES (41, 'B099', 'R01', '1', 'MS')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, ptc_name, ptc_sex, ptn_yearage, do_code) VALUES ('B100', 'OP/100', 'ANNA JOSEPH', 'F', 44, 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bdc_oncall) VALUES ('B100', '1', 'R01', 'N')")
+        TestDb.Exec("INSERT INTO radiologybooking (bmc_slno, bmc_cnt, pd_code, book_status) VALUES ('B100', '1', 'R01', 'A')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MS', 'Ms.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D007', 'SUSAN GEORGE')")
+        TestDb.Exec("INSERT INTO equipments (eq_code, eq_name) VALUES ('EQ1', 'USG MACHINE 1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('R01', 'USG ABDOMEN')")
+    End Sub
+
+    <Fact>
+    Public Sub ReportIsWrittenUnderTheNextScanNumberAndReadBack()
+        PutBill()
+
+        Dim saved As RadiologyResultMainDTO = New RadiologyBLL().SaveResultEntry(Report("NORMAL STUDY"))
+        Dim result As DataTable = New RadiologyBLL().GetRadiologyResult(saved.ScanNo.ToString())
+
+        Assert.Equal(42, saved.ScanNo)
+        Assert.Equal(1, result.Rows.Count)
+        Assert.Equal("NORMAL STUDY", result.Rows(0)("impression"))
+        Assert.Equal("<p>Liver normal in size.</p>", result.Rows(0)("scandata"))
+        Assert.Equal("OP/100", result.Rows(0)("bm_no"))
+        Assert.Equal("Female", result.Rows(0)("sex"))
+        Assert.Equal("SUSAN GEORGE", result.Rows(0)("Radiologist"))
+        Assert.Equal("ANIL KUMAR", result.Rows(0)("DOC_NAME"))
+        Assert.Equal("USG MACHINE 1", result.Rows(0)("Equipment"))
+        Assert.Equal("USG ABDOMEN", result.Rows(0)("pdc_desc"))
+        Assert.Equal("Y", result.Rows(0)("SCAN_CHECKED"))
+        Assert.Equal("Y", result.Rows(0)("BDC_ONCALL"))
+        Assert.Equal("C", TestDb.Rows("SELECT book_status FROM radiologybooking").Rows(0)(0))
+        Assert.Equal("MODIFY RESULT", TestDb.Rows("SELECT apc_type FROM applog WHERE apc_docno = 'B100'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SavingTheBillLineAgainRewritesItsScan()
+        PutBill()
+        Call New RadiologyBLL().SaveResultEntry(Report("NORMAL STUDY"))
+
+        Dim saved As RadiologyResultMainDTO = New RadiologyBLL().SaveResultEntry(Report("FATTY LIVER GRADE I"))
+
+        Assert.Equal(42, saved.ScanNo)
+        Dim scans = TestDb.Rows("SELECT scan_no, impression FROM scanresult WHERE bmc_slno = 'B100'").Rows
+        Assert.Equal(1, scans.Count)
+        Assert.Equal("FATTY LIVER GRADE I", scans(0)("impression"))
+    End Sub
+
+End Class
