@@ -286,10 +286,23 @@ Namespace Global.OracleStandIn
                         Dim p = PrevSig(list, i), nx = NextSig(list, i)
                         If t.IsWord("MINUS") Then
                             t.Text = "EXCEPT"
+                        ElseIf t.IsWord("DELETE") AndAlso (p < 0 OrElse list(p).IsOp(";")) AndAlso nx >= 0 AndAlso
+                            (list(nx).Kind = TK.Word OrElse list(nx).Kind = TK.QIdent) AndAlso Not list(nx).IsWord("FROM") Then
+                            t.Text = "DELETE FROM"   ' Oracle takes DELETE t WHERE .. without FROM, PostgreSQL does not
                         ElseIf t.IsWord("CTID") Then
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then
                             t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
+                        ElseIf t.IsWord("ADD") AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group AndAlso list(NextSig(list, -1)).IsWord("ALTER") Then
+                            ' ALTER TABLE t ADD (c type[, c2 type2]) -> ADD c type[, ADD c2 type2], NUMBER(n) -> numeric(n): PostgreSQL takes neither
+                            Dim cols As New List(Of Tok) From {Sp(" ")}
+                            For Each it In list(nx).Items
+                                If it.IsWord("NUMBER") Then it.Text = "numeric"
+                                cols.Add(it)
+                                If it.IsOp(",") Then cols.Add(Sp(" ADD "))
+                            Next
+                            list.RemoveAt(nx)
+                            list.InsertRange(nx, cols)
                         ElseIf t.IsWord("SYSDATE") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
                             Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
                             t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT

@@ -5,7 +5,8 @@ Imports Xunit
 
 ''' <summary>
 ''' AllergiesBLL.RetrieveAsDt: a patient's allergies from PATIENTALLERGIES, drug allergies by
-''' medicine name by default, other types with "X", cut to nRows after sorting.
+''' medicine name by default, other types with "X", cut to nRows after sorting; the pharmacy
+''' (PharmacyBLL.GetAllergeticMedicineDetails) sees the same allergies.
 ''' </summary>
 Public Class AllergiesBLLTests
 
@@ -39,6 +40,18 @@ Public Class AllergiesBLLTests
         Assert.Equal(1, allergies.Rows.Count)
         Assert.Equal("Food Allergies", allergies.Rows(0)("ALGYTYPE"))
         Assert.Equal("PEANUTS", allergies.Rows(0)("OtherAllergy"))
+    End Sub
+
+    <Fact>
+    Public Sub ThePharmacySeesThePatientsAllergies()
+        TestDb.StartPage()
+        PutAllergies()
+
+        Dim shown As DataTable = New PharmacyBLL().GetAllergeticMedicineDetails("P1")
+
+        Assert.Equal(4, shown.Rows.Count)
+        Assert.Equal({"ASPIRIN", "DOLO 650"}, shown.Rows.Cast(Of DataRow).Where(Function(r) Not IsDBNull(r("MEDDESC"))).Select(Function(r) CStr(r("MEDDESC"))).OrderBy(Function(m) m).ToArray())
+        Assert.Equal({"PEANUTS", "POLLEN"}, shown.Rows.Cast(Of DataRow).Where(Function(r) Not IsDBNull(r("OTHERALLERGY"))).Select(Function(r) CStr(r("OTHERALLERGY"))).OrderBy(Function(m) m).ToArray())
     End Sub
 
 End Class

@@ -42,4 +42,24 @@ Public Class AntenatalBLLTests
         Assert.Equal(0, forSummary.Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub NotesOfTheConsultationAndRemarksOfThePatientsOtherVisits()
+        TestDb.StartPage()
+        TestDb.Empty("antenatalnotes", "obstetricsremarks")
+        TestDb.Exec("INSERT INTO antenatalnotes (opn_key, pt_no, do_code, ant_date, gravida, anc_obstetrics, anc_obstetricschart) VALUES " &
+                    "(30, 'P1', 'D001', '2024-04-10', 'G2', 'Y', NULL), (20, 'P1', 'D001', '2024-03-10', 'G2', NULL, 'Y'), (31, 'P2', 'D001', '2024-04-10', 'G1', NULL, NULL)")
+        TestDb.Exec("INSERT INTO obstetricsremarks (orn_slno, opn_key, pt_no, ord_date, orc_haemoglobin, orc_bloodgroup) VALUES " &
+                    "(1, 10, 'P1', '2024-02-10', '10.5', 'O+'), (2, 20, 'P1', '2024-03-10', '11.2', 'O+'), (3, 30, 'P1', '2024-04-10', '11.8', 'O+'), (4, 20, 'P2', '2024-03-11', '9.0', 'B+')")
+
+        Dim notes As DataTable = New AntenatalBLL().LoadAntenatalNotes(30)
+        Dim chartNotes As DataTable = New AntenatalBLL().LoadAntenatalNotes(0, "P1", "D001", Nothing, Nothing, "OBSTETRICS")
+        Dim remarks As DataTable = New AntenatalBLL().LoadObstetricsRemarks(30, "P1", 20)
+
+        Assert.Equal(1, notes.Rows.Count)
+        Assert.Equal("G2", notes.Rows(0)("gravida"))
+        Assert.Equal({New Date(2024, 4, 10)}, chartNotes.Rows.Cast(Of DataRow).Select(Function(r) CDate(r("ant_date"))).ToArray())
+        Assert.Equal({"11.2"}, remarks.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ORC_HAEMOGLOBIN"))).ToArray())
+        Assert.Equal("10/03/2024", remarks.Rows(0)("ORD_DATE"))
+    End Sub
+
 End Class

@@ -67,4 +67,26 @@ Public Class AyurvedaBLLTests
         Assert.Equal(Day.AddHours(10.5), TestDb.Rows("SELECT book_totime FROM ayurbooking WHERE bk_slno = 1").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BlockOfTheMachineIsSavedUnderTheNextNumberAndShown()
+        TestDb.StartPage()
+        PutMachine()
+        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockdate, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES (9, 'EQ2', $1, $2, $3, 'N'), (10, 'EQ2', $1, $3, $4, 'Y')", Day, Day.AddHours(8), Day.AddHours(9), Day.AddHours(10))
+        Dim block As New AyurvedaDto With {.EQ_Code = "EQ1", .EQ_TypeCode = "T1", .EQBLK_Date = Day, .EQBLK_FrmTime = Day.AddHours(14), .EQBLK_ToTime = Day.AddHours(15.5),
+                                           .EQBLK_Remarks = "OIL CHANGE", .UserCode = "ADMN"}
+
+        Dim saved = New AyurvedaBLL().CreateBlockAppnmnt(block)
+        Dim shown As DataTable = New AyurvedaBLL().GetAppSlotBlockingForMachine("EQ1", Day, Day)
+
+        Assert.Same(block, saved)
+        Assert.Equal(11, block.EQBLK_No)
+        Assert.Equal(1, shown.Rows.Count)
+        Assert.Equal(11D, CDec(shown.Rows(0)("EQ_BLOCK_NO")))
+        Assert.Equal(1400D, CDec(shown.Rows(0)("ApBk_AppNFrom")))
+        Assert.Equal(1530D, CDec(shown.Rows(0)("ApBk_AppNTo")))
+        Assert.Equal("OIL CHANGE", shown.Rows(0)("REMARKS"))
+        Assert.Equal("N", shown.Rows(0)("BLOCK_CANCEL"))
+        Assert.Equal("ADMN", shown.Rows(0)("US_CODE"))
+    End Sub
+
 End Class

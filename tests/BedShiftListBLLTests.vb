@@ -66,4 +66,44 @@ Public Class BedShiftListBLLTests
         Assert.Equal(New Date(2024, 5, 3), row("bsd_reqnsappdate"))
     End Sub
 
+    <Fact>
+    Public Sub DischargeBillIsAllocatedToItsPayeesAndShown()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "disbillpayeealloc", "opbilladv", "hospinsurancemast", "patient", "salutation", "customer")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dm_no, pt_no, ip_no, dmc_cacr, dmc_multicreditdisbill, dmn_netamt, mh_code) VALUES ('D1', '000051', 'P1', 'IP1', 'U', 'Y', 1000, '01')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('C1', 'AXA GULF')")
+        TestDb.Exec("INSERT INTO hospinsurancemast (hic_slno, hin_usedamt) VALUES ('H1', 100)")
+        Dim alloc As New DisbillpayeeallocDtomast With {.DMD_DATE = Date.Today.AddHours(11), .DMC_CACR = "R", .DMN_CREDIT = "800", .DMN_FINALCREDIT = "800",
+            .DMN_PTPAYABLE = "200", .DMN_FINALPTPAYABLE = "200", .DMN_ADVANCECH = "150", .DMC_SLNO = "D1", .MH_CODE = "01", .DPN_TOTALAMT = "1000",
+            .DMC_ALLOCREMARKS = "SPLIT WITH INSURER", .DMC_INSCLAIM = "CLM77"}
+        For Each line In {New DisbillpayeeallocDto With {.DPN_ROWSLNO = "1", .CU_CODE = "C1", .DPN_CREDIT = "800", .DPN_PTPAYABLE = "0", .HIC_SLNO = "H1"},
+                          New DisbillpayeeallocDto With {.DPN_ROWSLNO = "2", .CU_CODE = "", .DPN_CREDIT = "0", .DPN_PTPAYABLE = "200"}}
+            line.DPC_SLNO = "A1" : line.DP_NO = "000007" : line.PT_NO = "P1" : line.IP_NO = "IP1" : line.DMC_SLNO = "D1" : line.DMC_CACR = "R"
+            line.US_CODE = "ADMN" : line.MH_CODE = "01" : line.DPD_DATE = Date.Today.AddHours(11)
+            alloc.DisbillpayeeallocList.Add(line)
+        Next
+        alloc.DisbillpayeeAdvance.Add(New DisbillpayeeAdvanceDto With {.AR_SLNO = "AR1", .OAC_AMOUNT = "150", .OAC_MHCODE = "01"})
+
+        Dim dpNo = New BedShiftListBLL().SaveDisbillPayeeAlloc(alloc)
+        Dim found As DataTable = New BedShiftListBLL().GetDisbillpayeesearch("01", Date.Today, Date.Today)
+        Dim lines As DataTable = New BedShiftListBLL().GetDisbillPendingsinglesearchLoadmode("000007", "D1")
+
+        Assert.Equal("000007", dpNo)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("Mr. JOHN MATHEW", found.Rows(0)("ptname"))
+        Assert.Equal(1000D, CDec(found.Rows(0)("DPN_TOTALAMT")))
+        Assert.Equal(2, lines.Rows.Count)
+        Assert.Equal("AXA GULF", lines.Rows(0)("customer"))
+        Assert.Equal(800D, CDec(lines.Rows(0)("amount")))
+        Assert.Equal(200D, CDec(lines.Rows(1)("DPN_PTPAYABLE")))
+        Assert.Equal("CLM77", lines.Rows(0)("DMC_INSCLAIM"))
+        Dim bill = TestDb.Rows("SELECT dmc_cacr, dmn_finalcredit, dmn_finalptpayable, dmn_advancech, dmc_allocremarks FROM disbillmast WHERE dmc_slno = 'D1'").Rows(0)
+        Assert.Equal({"R", "SPLIT WITH INSURER"}, {bill("dmc_cacr"), bill("dmc_allocremarks")})
+        Assert.Equal({800D, 200D, 150D}, {CDec(bill("dmn_finalcredit")), CDec(bill("dmn_finalptpayable")), CDec(bill("dmn_advancech"))})
+        Assert.Equal(150D, CDec(TestDb.Rows("SELECT oac_amount FROM opbilladv WHERE opc_slno = 'D1' AND ar_slno = 'AR1' AND oac_module = 'IPC'").Rows(0)(0)))
+        Assert.Equal(900D, CDec(TestDb.Rows("SELECT hin_usedamt FROM hospinsurancemast WHERE hic_slno = 'H1'").Rows(0)(0)))
+    End Sub
+
 End Class

@@ -77,4 +77,52 @@ Public Class BillingBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM billdetl").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RefundOfABillLineIsSavedUnderTheNextNumbersShownAndCancelled()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("refundbillmast", "refundbilldetl", "salutation", "doctor", "progroup", "procategory")
+        Dim bill = "01" & Yy & "000010"
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, sa_code, do_code, bmc_cacr, ou_code, mh_code, bmn_netamt) VALUES ($1, '000042', 'P1', 'JOHN MATHEW', 'MR', 'D001', 'C', 'OU1', '01', 900)", bill)
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, lb_code, pdn_rate, pdn_qty, bmn_netamt) VALUES ($1, '1', 'PD1', 'L1', 600, 1, 500), ($1, '2', 'PD2', 'L1', 400, 1, 400)", bill)
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("UPDATE prodescription SET pg_code = 'G1'")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_type) VALUES ('C1', 'L')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rf_no, rfc_cacr, cn_code, bmc_slno) VALUES ($1, '000005', 'C', 'C1', 'X')", "01" & Yy & "000003")
+        Dim refund As New LabRefundDto With {.RFC_CACR = "C", .BMC_SLNO = bill, .RFN_GROAMT = "600", .RFN_DISAMT = "100", .RFN_NETAMT = "500", .RFN_CASH = 500,
+            .RFC_PATIENT = "N", .US_CODE = "ADMN", .OU_CODE = "OU1", .CN_CODE = "C1", .MH_CODE = "01", .RFC_REMARKS = "SAMPLE NOT TAKEN"}
+        Dim line As New LabRefundDto With {.BMC_CNT = "1", .PD_CODE = "PD1", .LB_CODE = "L1", .PDN_RATE = "600", .PDN_QTY = "1", .RFN_QTY = "1", .RFN_DISAMT = "100", .RFN_NETAMT = "500"}
+
+        Dim slno = New BillingBLL().SaveRefundEntry(refund, New List(Of LabRefundDto) From {line}, Nothing)
+        Dim found As DataTable = New BillingBLL().SearchLabRefund(" AND REFUNDBILLMAST.RFC_SLNO = '" & slno & "' ")
+        Dim lines As DataTable = New BillingBLL().LoadRefundProcedureDetails(slno, "OU1")
+
+        Assert.Equal("01" & Yy & "000004", slno)
+        Assert.Equal("000006", refund.RF_NO)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("000006", found.Rows(0)("RF_NO"))
+        Assert.Equal(500D, CDec(found.Rows(0)("RFN_NETAMT")))
+        Assert.Equal("Mr.", found.Rows(0)("sac_alias"))
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal("CBC", lines.Rows(0)("PDC_DESC"))
+        Assert.Equal(500D, CDec(lines.Rows(0)("refundamt")))
+        Assert.Equal("SAMPLE NOT TAKEN", New BillingBLL().LoadPatientDetails(slno).Rows(0)("RFC_REMARKS"))
+        Assert.Equal(1D, CDec(TestDb.Rows("SELECT bdn_refund FROM billdetl WHERE bmc_slno = $1 AND bmc_cnt = '1'", bill).Rows(0)(0)))
+        Assert.Equal(500D, CDec(TestDb.Rows("SELECT bmn_refund FROM billmast WHERE bmc_slno = $1", bill).Rows(0)(0)))
+
+        TestDb.Empty("applog")
+        Dim cancelled = New BillingBLL().SaveRefundEntry(refund, New List(Of LabRefundDto) From {line},
+            New ApplogDto With {.APC_MODULE = "LAB", .APC_TYPE = "LAB REFUND", .APC_ACTION = "C", .APC_REASON = "WRONG PATIENT", .US_CODE = "ADMN"}, "D", ptno:="P1")
+
+        Assert.Equal("1", cancelled)
+        Assert.Equal("Y", New BillingBLL().SearchLabRefund(" AND REFUNDBILLMAST.RFC_SLNO = '" & slno & "' ").Rows(0)("RFC_CANCEL"))
+        Assert.Equal("C", New BillingBLL().LoadRefundProcedureDetails(slno, "OU1").Rows(0)("RFC_CANCEL"))
+        Assert.Equal(0D, CDec(TestDb.Rows("SELECT bdn_refund FROM billdetl WHERE bmc_slno = $1 AND bmc_cnt = '1'", bill).Rows(0)(0)))
+        Assert.Equal(0D, CDec(TestDb.Rows("SELECT bmn_refund FROM billmast WHERE bmc_slno = $1", bill).Rows(0)(0)))
+        Dim logged = TestDb.Rows("SELECT apc_docno, apc_reason, pt_no, apc_mhcode FROM applog").Rows(0)
+        Assert.Equal({"000006", "WRONG PATIENT", "P1", "01"}, {logged("apc_docno"), logged("apc_reason"), logged("pt_no"), logged("apc_mhcode")})
+    End Sub
+
 End Class

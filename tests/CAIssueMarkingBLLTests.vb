@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Domain
@@ -6,8 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' CAIssueMarkingBLL: the outlet's medicine issues waiting to be marked (SISMEDMAST marked 'N', not
 ''' cancelled, with an unmarked line of the outlet) and the unmarked lines of one issue with item
-''' and category. (SaveIssueMarking ends in the database procedure PHAM_PROCESSDATE, whose work
-''' nothing here shows, so it is not run.)
+''' and category. SaveIssueMarking marks issues and their lines and brings the pharmacy's stock
+''' processing date back to the marking (PHAM_PROCESSDATE).
 ''' </summary>
 Public Class CAIssueMarkingBLLTests
 
@@ -33,6 +34,23 @@ Public Class CAIssueMarkingBLLTests
         Assert.Equal("INJ", lines.Rows(0)("MCC_ALIAS"))
         Assert.Equal(10D, CDec(lines.Rows(1)("SIN_QTY")))
         Assert.Equal("B11", lines.Rows(1)("ITC_BATCHNO"))
+    End Sub
+
+    <Fact>
+    Public Sub MarkedIssuesAreMarkedAndThePharmacysProcessDateBroughtBack()
+        TestDb.StartPage()
+        TestDb.Empty("sismedmast", "sismeddetl", "pharmacy")
+        TestDb.Exec("INSERT INTO sismedmast (sic_slno, ou_code, sic_mark) VALUES ('S1', 'OU1', 'N'), ('S2', 'OU1', 'N')")
+        TestDb.Exec("INSERT INTO sismeddetl (sic_slno, it_code, sic_mark) VALUES ('S1', 'I1', 'N'), ('S1', 'I2', 'N'), ('S2', 'I1', 'N')")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code, phd_stedit) VALUES ('OU1', $1), ('OU2', $1)", Date.Today.AddDays(5))
+
+        Assert.True(New CAIssueMarkingBLL().SaveIssueMarking(New List(Of String) From {"S1"}, "OU1"))
+
+        Assert.Equal({"Y", "N"}, TestDb.Rows("SELECT sic_mark FROM sismedmast ORDER BY sic_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"Y", "Y", "N"}, TestDb.Rows("SELECT sic_mark FROM sismeddetl ORDER BY sic_slno, it_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Dim processed = TestDb.Rows("SELECT ou_code, phd_stedit FROM pharmacy ORDER BY ou_code")
+        Assert.Equal(Date.Today, CDate(processed.Rows(0)("phd_stedit")).Date)
+        Assert.Equal(Date.Today.AddDays(5), processed.Rows(1)("phd_stedit"))
     End Sub
 
 End Class

@@ -15,11 +15,12 @@ Public Class CAProcedureRefundBLLTests
     Private ReadOnly Refunded As New Date(2024, 6, 6, 10, 15, 0)
 
     Private Function SaveRefund() As String
-        TestDb.Empty("receiptmast", "refundreceiptmast", "refundreceiptdetl", "patient", "salutation", "doctor", "vw_prodescription")
+        TestDb.Empty("receiptmast", "refundreceiptmast", "refundreceiptdetl", "patient", "salutation", "doctor", "prodescription", "prodescription_multi")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc) VALUES ('PD1', 'ECG')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'ECG')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01')")
         TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, bl_code, rpc_cacr, pt_no, do_code, rpd_date, mh_code) VALUES ('R1', '18', 'PB', 'C', 'P1', 'D001', '2024-06-05 15:40', '01')")
         Dim billing As New CAProcedureBillingBLL()
         Dim refund As New CAProcedureRefundDto With {.BL_CODE = "PB", .RFC_CACR = "C", .RFC_SLNO = billing.GetProcedurRefundSlno(), .RF_NO = billing.GetProcedurRefundno("PB", "C"),

@@ -11,13 +11,13 @@ Imports Xunit
 Public Class CAProceduresBLLTests
 
     Private Sub PutProcedures()
-        TestDb.Empty("vw_opparam", "vw_prodescription", "procategory", "progroup", "schemedetl", "schemeop")
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opc_oucode) VALUES ('01', 'OU1')")
+        TestDb.Empty("opparam", "opparam_multi", "prodescription", "prodescription_multi", "procategory", "progroup", "schemedetl", "schemeop")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opc_oucode) VALUES ('01', 'OU1')")
         TestDb.Exec("INSERT INTO procategory (pc_code, bl_code) VALUES ('C1', 'PB')")
         TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, pdn_rate, pg_code, pdc_status, mh_code, ou_code) VALUES " &
-                    "('PD1', 'ECG', 250, 'G1', 'Y', '01', 'OU1'), ('PD2', 'XRAY CHEST', 400, 'G1', 'Y', '01', 'OU1'), ('PD3', 'ECHO', 1500, 'G1', 'N', '01', 'OU1'), " &
-                    "('PD4', 'EEG', 900, 'G1', 'Y', '01', 'OU2'), ('PD5', 'DRESSING', 100, 'G1', 'Y', '01', 'OU1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_status, ou_code) VALUES " &
+                    "('PD1', 'ECG', 'G1', 'Y', 'OU1'), ('PD2', 'XRAY CHEST', 'G1', 'Y', 'OU1'), ('PD3', 'ECHO', 'G1', 'N', 'OU1'), ('PD4', 'EEG', 'G1', 'Y', 'OU2'), ('PD5', 'DRESSING', 'G1', 'Y', 'OU1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('PD1', '01', 250), ('PD2', '01', 400), ('PD3', '01', 1500), ('PD4', '01', 900), ('PD5', '01', 100)")
         TestDb.Exec("INSERT INTO schemedetl (sc_code, pd_code, scheme_desc) VALUES ('S1', 'PD2', 'ARK CHEST RADIOGRAPH')")
         TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scc_mhcode, sc_status, sc_approvalreq) VALUES ('S1', 'PD2', '01', 'Y', 'Y')")
     End Sub

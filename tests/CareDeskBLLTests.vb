@@ -70,4 +70,34 @@ Public Class CareDeskBLLTests
         Assert.Equal("LEFT ARM", pain.Rows(0)("NP_LOCATION"))
     End Sub
 
+    <Fact>
+    Public Sub ERNoteIsSavedWithItsComplaintAndReportLines()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Empty("nursingreport")
+        Dim note = Assessment()
+        note.Complaints = "FALL FROM BIKE"
+        note.TRIAGE = "1"
+        note.ARRIVALTIME = Date.Today.AddHours(7.5)
+        note.OpnKey = 12
+        note.lstNurseReports = New List(Of NursingReportsDto) From {
+            New NursingReportsDto With {.NRC_DESC = "IV LINE SECURED", .NRD_DATE = Date.Today.AddHours(7.75), .FromER = "Y"c}}
+
+        Dim saved = New CareDeskBLL().SaveERCareDeskNote(note)
+        Dim notes As DataTable = New CareDeskBLL().GetNurseNotes("P1", "V1", "ERASSESSMENT")
+        Dim reports As DataTable = New CareDeskBLL().GetERNursesNotes(note.NASlno)
+
+        Assert.True(saved)
+        Assert.Equal(1, notes.Rows.Count)
+        Assert.Equal("FALL FROM BIKE", notes.Rows(0)("nac_complaint"))
+        Assert.Equal("1", notes.Rows(0)("triage"))
+        Assert.Equal(Date.Today.AddHours(7.5), CDate(notes.Rows(0)("arrivaltime")))
+        Assert.Equal(1, reports.Rows.Count)
+        Assert.Equal("IV LINE SECURED", reports.Rows(0)("nrc_desc"))
+        Assert.Equal("ADMIN", reports.Rows(0)("username"))
+        Assert.Equal("Y", reports.Rows(0)("nrc_er"))
+        Assert.Equal(12D, CDec(reports.Rows(0)("opn_key")))
+        Assert.Equal("B", TestDb.Rows("SELECT vsc_status FROM visitdetl WHERE vsc_slno = 'V1'").Rows(0)(0))
+    End Sub
+
 End Class

@@ -51,4 +51,26 @@ Public Class CssdBLLTests
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM productionmast WHERE pmc_cssdstatus = 'S'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BlockOfTheMachineIsSavedUnderTheNextNumberAndShown()
+        TestDb.StartPage()
+        TestDb.Empty("equipmentblock")
+        Dim day = Date.Today.AddDays(2)
+        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockdate, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES (9, 'EQ02', $1, $2, $3, 'N'), (10, 'EQ02', $1, $3, $4, 'Y')", day, day.AddHours(8), day.AddHours(9), day.AddHours(10))
+        Dim block As New RadiologyAppomntDTO With {.EQ_Code = "EQ01", .EQ_TypeCode = "AC", .EQBLK_Date = day, .EQBLK_FrmTime = day.AddHours(11), .EQBLK_ToTime = day.AddHours(12),
+                                                   .EQBLK_Remarks = "VALIDATION RUN", .EQBLK_User = "ADMN"}
+
+        Dim saved = New CssdBLL().CreateBlockAppnmnt(block)
+        Dim shown As DataTable = New CssdBLL().GetAppSlotBlockingForMachine("EQ01", day, day)
+
+        Assert.Same(block, saved)
+        Assert.Equal(11, block.EQBLK_No)
+        Assert.Equal(1, shown.Rows.Count)
+        Assert.Equal(11D, CDec(shown.Rows(0)("EQ_BLOCK_NO")))
+        Assert.Equal(day.AddHours(11), shown.Rows(0)("EQ_BLOCKFROMTIME"))
+        Assert.Equal(1200D, CDec(shown.Rows(0)("ApBk_AppNTo")))
+        Assert.Equal("VALIDATION RUN", shown.Rows(0)("REMARKS"))
+        Assert.Equal("ADMN", shown.Rows(0)("US_CODE"))
+    End Sub
+
 End Class

@@ -7,16 +7,14 @@ Imports Xunit
 ''' <summary>
 ''' DietMarkBLL: the day's approved bookings of a meal time for patients in their beds are listed
 ''' (GetDietMarkList); SaveDietMarkList marks a booking served (DIETMARKING) and bills the food
-''' items of its diet at the patient's room-category rate (CANBILLMAST, CANBILLDETL), after which
-''' the booking is billed and off the list.
+''' items of its diet at the patient's room-category rate, or the item's general rate where the
+''' category has none (CANBILLMAST, CANBILLDETL), after which the booking is billed and off the list.
 ''' </summary>
 Public Class DietMarkBLLTests
 
     Private ReadOnly Day As Date = Date.Today
 
-    <Fact>
-    Public Sub ServedDietIsBilledAndLeavesTheList()
-        TestDb.StartPage()
+    Private Sub PutBooking()
         TestDb.Empty("dietbookingmast", "dietbookingdetl", "ipadmiss", "bed", "diettype", "nurstation", "rmall", "canroomcategory", "dietcomp", "dietcompdetl",
                      "fooditemdetl", "fooditem", "dietmarking", "canbillmast", "canbilldetl", "hospital")
         TestDb.Exec("INSERT INTO hospital (hoc_name, hon_fmonth) VALUES ('GENERAL HOSPITAL', 1)")
@@ -28,18 +26,27 @@ Public Class DietMarkBLLTests
         TestDb.Exec("INSERT INTO canroomcategory (rc_code, sc_code) VALUES ('RC1', 'SC1')")
         TestDb.Exec("INSERT INTO dietcomp (dc_code, dt_code, cs_code, dcc_status) VALUES ('DC1', 'D1', 'BRK', 'Y')")
         TestDb.Exec("INSERT INTO dietcompdetl (dc_code, fi_code, dcn_qty) VALUES ('DC1', 'F1', 2)")
-        TestDb.Exec("INSERT INTO fooditemdetl (fi_code, sc_code, fi_rate) VALUES ('F1', 'SC1', 40), ('F1', 'SC2', 55)")
         TestDb.Exec("INSERT INTO dietbookingmast (db_slno, pt_no, ip_no, dbd_date, dbc_cancel, dbc_approval, dmc_mhcode) VALUES ('DB1', 'P001', 'IP001', $1, 'N', 'Y', '01')", Day)
         TestDb.Exec("INSERT INTO dietbookingdetl (db_slno, dbn_order, dbc_type, dt_code, cs_code, dbc_cancel, dbc_billed) VALUES ('DB1', 1, 'P', 'D1', 'BRK', 'N', 'N')")
+    End Sub
+
+    Private Function Served() As DietMarkDto
+        Return New DietMarkDto With {.DM_SLNO = "DB1", .DMD_DATE = Day, .IP_NO = "IP001", .Pt_NO = "P001", .Pt_Name = "JOHN MATHEW", .BD_CODE = "B12",
+            .RC_CODE = "RC1", .CS_CODE = "BRK", .DMC_CONSUMETYPE = "P", .DT_CODE = "D1", .OU_CODE = "CAN1", .MultiHospitalCode = "01", .UserCode = "ADMN"}
+    End Function
+
+    <Fact>
+    Public Sub ServedDietIsBilledAndLeavesTheList()
+        TestDb.StartPage()
+        PutBooking()
+        TestDb.Exec("INSERT INTO fooditemdetl (fi_code, sc_code, fi_rate) VALUES ('F1', 'SC1', 40), ('F1', 'SC2', 55)")
 
         Dim toServe As DataTable = New DietMarkBLL().GetDietMarkList(Day, "All", "BRK")
         Assert.Equal(1, toServe.Rows.Count)
         Assert.Equal("DIABETIC", toServe.Rows(0)("DTC_DESC"))
         Assert.Equal("WARD ONE", toServe.Rows(0)("NSC_DESC"))
 
-        Dim served = New DietMarkDto With {.DM_SLNO = "DB1", .DMD_DATE = Day, .IP_NO = "IP001", .Pt_NO = "P001", .Pt_Name = "JOHN MATHEW", .BD_CODE = "B12",
-            .RC_CODE = "RC1", .CS_CODE = "BRK", .DMC_CONSUMETYPE = "P", .DT_CODE = "D1", .OU_CODE = "CAN1", .MultiHospitalCode = "01", .UserCode = "ADMN"}
-        Assert.True(New DietMarkBLL().SaveDietMarkList(New List(Of DietMarkDto) From {served}))
+        Assert.True(New DietMarkBLL().SaveDietMarkList(New List(Of DietMarkDto) From {Served()}))
 
         Assert.Equal(0, New DietMarkBLL().GetDietMarkList(Day, "All", "BRK").Rows.Count)
         Dim canSlno = "01" & Day.ToString("yy") & "000001"
@@ -55,6 +62,20 @@ Public Class DietMarkBLLTests
         Assert.Equal(40D, line("cdn_rate"))
         Assert.Equal(canSlno, TestDb.Rows("SELECT cmc_slno FROM dietbookingdetl WHERE db_slno = 'DB1'").Rows(0)(0))
         Assert.Equal("BRK", TestDb.Rows("SELECT dmc_suptime FROM dietmarking WHERE ip_no = 'IP001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub ItemWithoutARoomCategoryRateIsBilledAtItsGeneralRate()
+        TestDb.StartPage()
+        PutBooking()
+        TestDb.Exec("INSERT INTO fooditemdetl (fi_code, sc_code, fi_rate) VALUES ('F1', 'SC2', 55)")
+        TestDb.Exec("INSERT INTO fooditem (fi_code, fic_genrate) VALUES ('F1', 35)")
+
+        Assert.True(New DietMarkBLL().SaveDietMarkList(New List(Of DietMarkDto) From {Served()}))
+
+        Dim canSlno = "01" & Day.ToString("yy") & "000001"
+        Assert.Equal(35D, TestDb.Rows("SELECT cdn_rate FROM canbilldetl WHERE cmc_slno = $1", canSlno).Rows(0)(0))
+        Assert.Equal(70D, TestDb.Rows("SELECT cmn_gross FROM canbillmast WHERE cmc_slno = $1", canSlno).Rows(0)(0))
     End Sub
 
 End Class

@@ -42,4 +42,32 @@ Public Class DischargeSummaryBLLTests
         Assert.Equal("DSP", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub TemplateFieldAndDepartmentLayoutAreSavedAndShown()
+        TestDb.StartPage()
+        TestDb.Empty("dissummtemplate", "dissummreporttemplate")
+        TestDb.Exec("INSERT INTO dissummtemplate (dtn_slno, dtc_desc, dtc_dbcolumnname, dtc_displaydesc, dtc_status, dtn_sortorder) VALUES (1, 'DIAGNOSIS', 'DSC_DIAGNOSIS', 'Diagnosis', 'Y', 1)")
+        TestDb.Exec("INSERT INTO dissummreporttemplate (dtn_slno, dtc_dpcode, dtc_desc, dtc_displaydescrpt, dtn_sortorderrpt) VALUES (1, 'SUR', 'DIAGNOSIS', 'Surgical Diagnosis', 5), (1, 'MED', 'DIAGNOSIS', 'Old', 9)")
+        Dim course As New DischargeSummaryDto With {.Description = "COURSE IN HOSPITAL", .ColumnName = "DSC_COURSE", .DisplayDesc = "Course", .Status = "Y", .SortOrder = 2, .Type = "E"}
+
+        Assert.True(New DischargeSummaryBLL().SaveEditDischargeTemp(course, "N"c))
+        Assert.True(New DischargeSummaryBLL().SaveDischargeRpt(New List(Of DischargeSummaryDto) From {
+            New DischargeSummaryDto With {.SlNo = 1, .DpCode = "MED", .Description = "DIAGNOSIS", .DisplayDescRpt = "Final Diagnosis", .SortOrderRpt = 2, .Selected = 1},
+            New DischargeSummaryDto With {.SlNo = 2, .DpCode = "MED", .Description = "COURSE IN HOSPITAL", .DisplayDescRpt = "Hospital Course", .SortOrderRpt = 1, .Selected = 1},
+            New DischargeSummaryDto With {.SlNo = 3, .DpCode = "MED", .Description = "UNUSED", .Selected = 0}}))
+        Assert.True(New DischargeSummaryBLL().SaveEditDischargeTempRpt(New DischargeSummaryDto With {.SlNo = 2, .DpCode = "MED", .Description = "COURSE IN HOSPITAL",
+            .DisplayDescRpt = "Course", .SortOrderRpt = 1, .TemplateReqd = "Y"}))
+        Dim medicine As DataTable = New DischargeSummaryBLL().GetDischargeTemplate("MED")
+
+        Assert.Equal(2, course.SlNo)
+        Assert.Equal(2, medicine.Rows.Count)
+        Assert.Equal({"DSC_DIAGNOSIS", "DSC_COURSE"}, {medicine.Rows(0)("DTC_DBCOLUMNNAME"), medicine.Rows(1)("DTC_DBCOLUMNNAME")})
+        Assert.Equal({"Final Diagnosis", "Course"}, {medicine.Rows(0)("DTC_DISPLAYDESCRPT"), medicine.Rows(1)("DTC_DISPLAYDESCRPT")})
+        Assert.Equal({2D, 1D}, {CDec(medicine.Rows(0)("DTN_SORTORDERRPT")), CDec(medicine.Rows(1)("DTN_SORTORDERRPT"))})
+        Assert.Equal({"N", "Y"}, {medicine.Rows(0)("DTC_TEMPLATE"), medicine.Rows(1)("DTC_TEMPLATE")})
+        Assert.Equal("COURSE IN HOSPITAL", medicine.Rows(1)("DataExist"))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM dissummreporttemplate WHERE dtc_dpcode = 'MED'").Rows(0)(0))
+        Assert.Equal("Surgical Diagnosis", New DischargeSummaryBLL().GetDischargeTemplate("SUR").Rows(0)("DTC_DISPLAYDESCRPT"))
+    End Sub
+
 End Class

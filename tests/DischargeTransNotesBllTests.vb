@@ -43,7 +43,7 @@ Public Class DischargeTransNotesBllTests
         Dim vitals As DataTable = New DischargeTransNotesBll().LoadVitals("IP001")
         Assert.Equal(1, vitals.Rows.Count)
         Assert.Equal(78D, vitals.Rows(0)("Pulse"))
-        Assert.Equal(98.6D, vitals.Rows(0)("FarenHeat"))
+        Assert.Equal(98.6D, CDec(vitals.Rows(0)("FarenHeat")))
         Assert.Equal("STAFF NURSE", vitals.Rows(0)("UserName"))
     End Sub
 

@@ -13,9 +13,10 @@ Public Class DocLabResultsBLLTests
     <Fact>
     Public Sub SavedFavouritesAreListedAndClearedOnesRemoved()
         TestDb.StartPage()
-        TestDb.Empty("vw_prodescription", "drlabresult")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, pdc_status, pdc_reqinbillscrn, clinicalproccode, pdc_reptype, mh_code) VALUES " &
-                    "('L01', 'SERUM CREATININE', 'Y', 'Y', 'LAB', 'N', '01'), ('L02', 'BLOOD SUGAR', 'Y', 'Y', 'LAB', 'N', '01'), ('L03', 'LIPID PROFILE', 'Y', 'Y', 'LAB', 'N', '01')")
+        TestDb.Empty("prodescription", "prodescription_multi", "drlabresult")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_status, pdc_reqinbillscrn, clinicalproccode, pdc_reptype) VALUES " &
+                    "('L01', 'SERUM CREATININE', 'Y', 'Y', 'LAB', 'N'), ('L02', 'BLOOD SUGAR', 'Y', 'Y', 'LAB', 'N'), ('L03', 'LIPID PROFILE', 'Y', 'Y', 'LAB', 'N')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('L01', '01'), ('L02', '01'), ('L03', '01')")
         TestDb.Exec("INSERT INTO drlabresult (do_code, pd_code, mh_code, dln_order) VALUES ('D001', 'L03', '01', 9)")
 
         Dim saved = New DocLabResultsBLL().SaveFavourite(New List(Of DocLabResultsDto) From {

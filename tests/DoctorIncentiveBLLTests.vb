@@ -14,11 +14,12 @@ Public Class DoctorIncentiveBLLTests
     <Fact>
     Public Sub DoctorShareOfLabBillLineIsSavedAndShownAgain()
         TestDb.StartPage()
-        TestDb.Empty("billmast", "billdetl", "salutation", "doctor", "vw_prodescription", "pattype")
+        TestDb.Empty("billmast", "billdetl", "salutation", "doctor", "prodescription", "prodescription_multi", "pattype")
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO pattype (pt_code, ptc_desc) VALUES ('GEN', 'GENERAL')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, mh_code) VALUES ('L01', 'SERUM CREATININE', '01'), ('L02', 'BLOOD SUGAR', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('L01', 'SERUM CREATININE'), ('L02', 'BLOOD SUGAR')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('L01', '01'), ('L02', '01')")
         TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, bmc_ipop, pt_no, ptc_name, sa_code, bmc_ptcode, bmn_netamt) VALUES ('B100', 'LB/100', '2024-03-05', 'O', 'P001', 'JOHN MATHEW', 'MR', 'GEN', 500)")
         TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, mh_code, bmc_do_code, pdn_qty, pdn_rate, bmn_netamt) VALUES " &
                     "('B100', '1', 'L01', '01', 'D001', 1, 300, 300), ('B100', '2', 'L02', '01', 'D001', 1, 200, 200)")

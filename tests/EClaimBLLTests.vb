@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -45,6 +46,114 @@ Public Class EClaimBLLTests
         Assert.Equal(750.5D, status.Rows(0)("ind_submittedamt"))
         Assert.Equal("S", TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B1'").Rows(0)(0))
         Assert.Equal(DBNull.Value, TestDb.Rows("SELECT bmc_claim FROM billmast WHERE bmc_slno = 'B2'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CeedLogIsWrittenThenRewrittenUnderItsNumber()
+        TestDb.StartPage()
+        TestDb.Empty("ceedeclaimlogmast", "ceedeclaimlogsubdetl", "tpamaster", "insurancemaster")
+        TestDb.Exec("INSERT INTO tpamaster (tp_code, tpa_name) VALUES ('T1', 'NEXTCARE')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('I1', 'AXA GULF'), ('I2', 'DAMAN')")
+        TestDb.Exec("INSERT INTO ceedeclaimlogmast (cen_subno, ced_subfrom, ced_subto) VALUES (6, '2024-01-01', '2024-01-31')")
+        Dim log As New EClaimbtngenerateDto With {.UserID = "ADMN", .MHCode = "01", .TPAval = "T1", .Insval = "I1", .Fdate = New Date(2024, 3, 1), .Tdate = New Date(2024, 3, 31),
+            .XMLFilename = "ceed7.xml", .CeedMsg = "ACCEPTED",
+            .SubComponents = New List(Of EclaimbtngeneratedgNwInsDto) From {New EclaimbtngeneratedgNwInsDto With {.Incode = "I1", .Pocode = "P9"}}}
+
+        Dim logNo = New EClaimBLL().SaveCeedlog(log)
+        log.subrefno = CInt(logNo)
+        log.Insval = "I2"
+        log.SubComponents = New List(Of EclaimbtngeneratedgNwInsDto) From {New EclaimbtngeneratedgNwInsDto With {.Incode = "I2", .Pocode = "P3"}}
+        Dim again = New EClaimBLL().SaveCeedlog(log)
+        Dim shown As DataTable = New EClaimBLL().GetdgCeedSearch(logNo)
+        Dim insurers As DataTable = New EClaimBLL().GetIncodeCeed(logNo)
+
+        Assert.Equal("7", logNo)
+        Assert.Equal("7", again)
+        Assert.Equal(1, shown.Rows.Count)
+        Assert.Equal("NEXTCARE", shown.Rows(0)("TPA_NAME"))
+        Assert.Equal("DAMAN", shown.Rows(0)("INC_DESC"))
+        Assert.Equal(New Date(2024, 3, 31), CDate(shown.Rows(0)("CED_SUBTO")))
+        Assert.Equal({"I2"}, insurers.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IN_CODE"))).ToArray())
+        Assert.Equal("ACCEPTED", TestDb.Rows("SELECT cec_msg FROM ceedeclaimlogmast WHERE cen_subno = 7").Rows(0)(0))
+    End Sub
+
+    Private ReadOnly PayDay As New Date(2024, 3, 20, 10, 15, 0)
+
+    Private Sub PutRemittance()
+        TestDb.Empty("billmast", "customer", "eclaimdenialmast", "eclaimdenial", "recpcollectiondetl", "patient", "salutation")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW'), ('P2', 'RAVI VARMA'), ('P3', 'ANU THOMAS')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('C1', 'AXA GULF'), ('C2', 'DAMAN')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, cu_code, ou_code, cn_code, bmd_date, mh_code) VALUES " &
+                    "('0124000010', '000042', 'C1', 'OU1', 'CN1', '2024-02-02 09:00', '01'), ('0124000011', '000043', 'C1', 'OU1', 'CN1', '2024-02-03', '01'), " &
+                    "('0124000012', '000044', 'C2', 'OU1', 'CN1', '2024-02-04', '01')")
+        TestDb.Exec("INSERT INTO eclaimdenialmast (billno, rem_no, module, paydate) VALUES ('0124000042', 5, 'BIL', $1), ('0124000043', 5, 'BIL', $1), ('0124000044', 5, 'BIL', $1), ('0124000043', 4, 'BIL', $2)",
+                    PayDay, PayDay.AddDays(-10))
+        TestDb.Exec("INSERT INTO eclaimdenial (billno, rem_no, module, serialno, pt_no, ptc_ptname, referenceno, copay, eclaimwriteoff, prpc_collection, prpc_writeoff) VALUES " &
+                    "('0124000042', 5, 'BIL', '1', 'P1', 'JOHN MATHEW', 'REF9', 100, 30, 'N', 'N'), ('0124000042', 5, 'BIL', '2', 'P1', 'JOHN MATHEW', 'REF9', 0, 20, 'N', 'N'), " &
+                    "('0124000043', 5, 'BIL', '3', 'P2', 'RAVI VARMA', 'REF9', 60, 0, NULL, 'N'), ('0124000043', 5, 'BIL', '4', 'P2', 'RAVI VARMA', 'REF9', 25, 0, 'Y', 'N'), " &
+                    "('0124000044', 5, 'BIL', '5', 'P3', 'ANU THOMAS', 'REF9', 40, 0, 'N', 'N'), ('0124000043', 4, 'BIL', '6', 'P2', 'RAVI VARMA', 'REF8', 70, 0, 'N', 'N')")
+    End Sub
+
+    <Fact>
+    Public Sub RemittancePaymentsAreSummedPerCustomerForThePeriod()
+        TestDb.StartPage()
+        PutRemittance()
+
+        Dim paid As DataTable = New EClaimBLL().GetPaymentAmt("BIL", "", False, False, "N", "01", PayDay.Date, PayDay.Date, False)
+        Dim axaOnly As DataTable = New EClaimBLL().GetPaymentAmt("BIL", "C1", False, True, "N", "01", PayDay.Date, PayDay.Date, False)
+
+        Assert.Equal({"Axa Gulf", "Daman"}, paid.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("custname"))).ToArray())
+        Assert.Equal({160D, 40D}, paid.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Payamt"))).ToArray())
+        Assert.Equal("BIL", paid.Rows(0)("module"))
+        Assert.Equal("20/03/2024 10:15:00 AM", paid.Rows(0)("PayDate"))
+        Assert.Equal(1, axaOnly.Rows.Count)
+        Assert.Equal(185D, CDec(axaOnly.Rows(0)("Payamt")))
+    End Sub
+
+    <Fact>
+    Public Sub WriteOffIsPostedPerBillAndLeavesTheList()
+        TestDb.StartPage()
+        PutRemittance()
+        TestDb.Exec("INSERT INTO recpcollectiondetl (rcc_slno, rcn_sl, rcc_type) VALUES ('RC1', 3, 'E')")
+        Dim before As DataTable = New EClaimBLL().Getwriteoffdetails("BIL", "N", "01", PayDay.Date, PayDay.Date.AddDays(1))
+        Dim post As New RecpcollectionDto With {.RequestedComponents = New List(Of RecpcollectionDetlDto) From {
+            New RecpcollectionDetlDto With {.rccslno = "RC1", .rcno = "R5", .Modules = "BIL", .cuscode = "C1", .PayDate1 = PayDay, .MHcode = "01"}}}
+
+        Dim result = New EClaimBLL().SaveWriteoff(post)
+        Dim after As DataTable = New EClaimBLL().Getwriteoffdetails("BIL", "N", "01", PayDay.Date, PayDay.Date.AddDays(1))
+
+        Assert.Equal("1", result)
+        Assert.Equal(1, before.Rows.Count)
+        Assert.Equal(50D, CDec(before.Rows(0)("Writeoffamt")))
+        Assert.Equal(0, after.Rows.Count)
+        Dim posted = TestDb.Rows("SELECT rcn_sl, moduleslno, billno, rdn_discount, rcc_type, ptc_ptname, rem_no, e_payrefernceno, ou_code FROM recpcollectiondetl WHERE rcc_type = 'W'").Rows
+        Assert.Equal(1, posted.Count)
+        Assert.Equal({"0124000010", "000042", "W", "John Mathew", "REF9", "OU1"}, {posted(0)("moduleslno"), posted(0)("billno"), posted(0)("rcc_type"), posted(0)("ptc_ptname"), posted(0)("e_payrefernceno"), posted(0)("ou_code")})
+        Assert.Equal({4D, 50D, 5D}, {CDec(posted(0)("rcn_sl")), CDec(posted(0)("rdn_discount")), CDec(posted(0)("rem_no"))})
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM eclaimdenial WHERE prpc_writeoff = 'Y'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceLinesOfABillAreReadNetOfRefunds()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmc_cacr, do_code) VALUES ('0124000010', '000042', 'R', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bmd_date) VALUES ('0124000010', '1', 'PD1', 1, 500, '2024-02-02'), ('0124000010', '2', 'PD2', 2, 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, bmc_slno, rfc_cacr) VALUES ('RF1', '0124000010', 'R')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('RF1', '0124000010', '2', 'PD2', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('PD1', 'CBC', '85025'), ('PD2', 'LIPID PROFILE', '80061')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim invoice As DataTable = New EClaimBLL().GetInvoiceDetails("BIL", "0124000010").Tables(0)
+        Dim oneCode As DataTable = New EClaimBLL().GetInvoiceDetails("BIL", "0124000010", "80061", "PD2").Tables(0)
+
+        Assert.Equal({"80061", "85025"}, invoice.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Itemdesc"))).OrderBy(Function(c) c).ToArray())
+        Dim lipid = invoice.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemdesc")) = "80061")
+        Assert.Equal(200D, CDec(lipid("Net")))
+        Assert.Equal("Lipid Profile", lipid("Servdesc"))
+        Assert.Equal("MOH123", lipid("Doc_Moh"))
+        Assert.Equal(1, oneCode.Rows.Count)
+        Assert.Equal("PD2", oneCode.Rows(0)("Itemcode"))
     End Sub
 
 End Class

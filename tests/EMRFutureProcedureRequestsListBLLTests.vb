@@ -15,10 +15,11 @@ Public Class EMRFutureProcedureRequestsListBLLTests
     Public Sub DoctorsFutureRequestsAreListedWithinTheDates()
         TestDb.StartPage()
         HttpContext.Current.Session("DoCode") = "D001"
-        TestDb.Empty("futureinvgstreq", "patient", "salutation", "vw_prodescription")
+        TestDb.Empty("futureinvgstreq", "patient", "salutation", "prodescription", "prodescription_multi")
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
         TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname) VALUES ('P001', 'MR', 'JOHN MATHEW'), ('P002', 'MR', 'RAVI MENON')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, mh_code) VALUES ('L01', 'LIPID PROFILE', '01'), ('L02', 'HBA1C', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('L01', 'LIPID PROFILE'), ('L02', 'HBA1C')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('L01', '01'), ('L02', '01')")
         TestDb.Exec("INSERT INTO futureinvgstreq (pt_no, do_code, pd_code, future_date, requested_date) VALUES " &
                     "('P001', 'D001', 'L01', '2024-04-10 23:30', '2024-03-01'), ('P002', 'D001', 'L02', '2024-05-02', '2024-03-01'), ('P002', 'D002', 'L01', '2024-04-12', '2024-03-01')")
 

@@ -40,4 +40,36 @@ Public Class EclaimResubmissionBLLTests
         Assert.Equal(DBNull.Value, TestDb.Rows("SELECT status FROM eclaimdenial WHERE serialno = '2'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub DenialCodesAreListedByCategory()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimdenialcode")
+        TestDb.Exec("INSERT INTO eclaimdenialcode (denial_code, denial_descr) VALUES ('MNEC-004', 'SERVICE NOT CLINICALLY INDICATED'), ('CODE-010', 'ACTIVITY CODE INCONSISTENT'), " &
+                    "('MNEC-001', 'NOT MEDICALLY NECESSARY')")
+
+        Dim mnec As DataTable = New EclaimResubmissionBLL().GetDenialTypeDetails(New EclaimResubmissionDto With {.eType = "MNEC"}).Tables(0)
+        Dim all As DataTable = New EclaimResubmissionBLL().GetDenialTypeDetails(New EclaimResubmissionDto).Tables(0)
+
+        Assert.Equal({"MNEC-001", "MNEC-004"}, mnec.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Denial_Code"))).ToArray())
+        Assert.Equal("Not Medically Necessary", mnec.Rows(0)("Denial_Descr"))
+        Assert.Equal(3, all.Rows.Count)
+        Assert.Equal("CODE", all.Rows(0)("Category"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceLinesOfAReceiptAreReadForResubmission()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpc_cacr) VALUES ('0124000007', '17', 'R')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpd_date) VALUES ('0124000007', '1', 'CONS', 'D001', 250, '2024-02-02'), ('0124000007', '2', 'ECG', 'D001', 80, '2024-02-02')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('CONS', 'CONSULTATION', '99213'), ('ECG', 'ECG', '93000')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EclaimResubmissionBLL().GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "OPR", .sBillno = "0124000007", .PdCode = ""})
+
+        Assert.Equal({"93000", "99213"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Itemdesc"))).OrderBy(Function(c) c).ToArray())
+        Assert.Equal(250D, CDec(lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemcode")) = "CONS")("Net")))
+        Assert.Equal("Consultation", lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemcode")) = "CONS")("Servdesc"))
+    End Sub
+
 End Class

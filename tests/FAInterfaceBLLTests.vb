@@ -39,4 +39,33 @@ Public Class FAInterfaceBLLTests
         Assert.Equal({"C2"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("CU_CODE"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub IPCreditBillsArePostedBillToBill()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "patient", "customer", "customermark", "acc_accounts", "tallygensettings", "ipreceipt")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('C1', 'AXA GULF')")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (4101, 'AXA RECEIVABLE'), (3001, 'INPATIENT REVENUE')")
+        TestDb.Exec("INSERT INTO customermark (cu_code, mh_code, nacc_code) VALUES ('C1', '01', 4101)")
+        TestDb.Exec("INSERT INTO tallygensettings (tsc_paramid, tsn_accountcode) VALUES ('TALLY_IPBILLING', 3001)")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dmc_dispbillno, pt_no, cu_code, dmc_cacr, dmd_date, mh_code, dmn_finalcredit, dmn_advance, dmn_netamt, dmn_salestaxch) VALUES " &
+                    "('D1', 'IP/51', 'P1', 'C1', 'R', '2024-03-05 18:00', '01', 800, 150, 1000, 50), ('D2', 'IP/52', 'P1', 'C1', 'R', '2024-03-09', '01', 100, 0, 100, 0), " &
+                    "('D3', 'IP/53', 'P1', 'C1', 'C', '2024-03-05', '01', 0, 0, 300, 0)")
+        TestDb.Exec("INSERT INTO ipreceipt (dmc_slno, irn_amount, irc_cancel) VALUES ('D1', 100, 'N'), ('D1', 40, 'Y')")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetIPCreditBilltoBill(New Date(2024, 3, 1), New Date(2024, 3, 5), "", "01")
+
+        Dim byAccount = rows.Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("ACCOUNTNAME")))
+        Assert.Equal({"D1"}, rows.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("UNIQUEID"))).Distinct().ToArray())
+        Assert.Equal(4, rows.Rows.Count)
+        Assert.Equal(800D, CDec(byAccount("AXA RECEIVABLE")("DEBIT")))
+        Assert.Equal("AXA GULF", byAccount("AXA RECEIVABLE")("CUSTOMERNAME"))
+        Assert.Equal(100D, CDec(byAccount("CASH")("DEBIT")))
+        Assert.Equal(150D, CDec(byAccount("ADVANCE")("DEBIT")))
+        Assert.Equal(1050D, CDec(byAccount("INPATIENT REVENUE")("CREDIT")))
+        Assert.Equal("IP/51", byAccount("CASH")("REFNO"))
+        Assert.Equal("JOHN MATHEW", byAccount("CASH")("PATIENTNAME"))
+        Assert.Equal(New Date(2024, 3, 5), CDate(byAccount("CASH")("BILDATE")))
+    End Sub
+
 End Class

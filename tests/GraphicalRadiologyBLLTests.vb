@@ -18,7 +18,7 @@ Public Class GraphicalRadiologyBLLTests
         TestDb.StartPage()
         TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "doctor", "users", "salutation", "clinicalparam", "outlet", "oppatientinvgst",
                      "patprocdreqmst", "patprocdreqdet", "patprocdreqexamdetl", "proexamorganprocdetl", "proexammast", "proradiologytype", "proorgansmast",
-                     "vw_prodescription", "drproorgans", "insprocreqmst", "insprocreqdetl")
+                     "prodescription", "prodescription_multi", "drproorgans", "insprocreqmst", "insprocreqdetl")
         Dim day As New Date(2024, 3, 5, 10, 30, 0)
         TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V0001', 'P0001', $1)", day)
         TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code, vsc_status) VALUES ('V0001', 'P0001', 'D001', $1, '01', 'C')", day)
@@ -29,7 +29,8 @@ Public Class GraphicalRadiologyBLLTests
         TestDb.Exec("INSERT INTO proexammast (pe_code, pec_desc) VALUES ('E1', 'AP VIEW')")
         TestDb.Exec("INSERT INTO proorgansmast (po_code, poc_desc, pon_totalviews) VALUES ('O1', 'CHEST', 1)")
         TestDb.Exec("INSERT INTO proexamorganprocdetl (prc_code, pe_code, po_code, pd_code) VALUES ('XR', 'E1', 'O1', 'R01')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, mh_code, ou_code, cpt_code) VALUES ('R01', 'X-RAY CHEST AP', '01', 'RAD', '71045')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, ou_code, cpt_code) VALUES ('R01', 'X-RAY CHEST AP', 'RAD', '71045')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('R01', '01')")
         Dim consult As New OpConsultDto With {.VisitSlNo = "V0001", .PatientNo = "P0001", .DoctorCode = "D001", .VisitDate = day}
         Dim chest As New GraphicalRadiologyDto With {.PT_NO = "P0001", .VSC_SLNO = "V0001", .DO_CODE = "D001", .PRC_CODE = "XR", .PE_CODE = "E1", .PO_CODE = "O1",
             .PD_CODE = "R01", .lb_CODE = "RAD", .ApprovalRequired = "N", .AppReqrequest = "N", .Quantity = 1, .pRN_QTY = 1, .Rate = 350, .ItemSlno = 1, .Order = 1,

@@ -49,4 +49,103 @@ Public Class HouseKeepingBLLTests
         Assert.Equal("A", TestDb.Rows("SELECT bdc_occup FROM bed WHERE bd_code = 'B1'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BuildingFloorAndLocationAreAddedRenamedAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("hk_locations", "buildingmstr", "floormstr", "hkparameter", "hk_usergrouprights")
+        Dim housekeeping As New HouseKeepingBLL
+
+        Assert.True(housekeeping.saveEditBuilding(New BuildingMasterDto With {.sBuildName = "MAIN BLOCK"}, "N"))
+        Assert.True(housekeeping.saveEditFloor(New FlorrMasterDto With {.sFloorName = "GROUND"}, "N"))
+        Assert.True(housekeeping.saveEditFloor(New FlorrMasterDto With {.sFlorCode = "1", .sFloorName = "GROUND FLOOR"}, "E"))
+        Dim location As New HK_LocationMasterDto With {.LocDesc = "LOBBY", .LocShortName = "LB", .LocStatus = "Y"c, .BuildingCode = "1", .FloorCode = "1"}
+        Assert.Equal("Location Saved Successfully-S", housekeeping.SaveEditLocation(location, "N"c))
+        location.LocDesc = "MAIN LOBBY"
+        Assert.Equal("Location Updated Successfully-S", housekeeping.SaveEditLocation(location, "E"c))
+
+        Dim listed As DataTable = housekeeping.RetriveHKLocation()
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal("1", listed.Rows(0)("HL_CODE").ToString())
+        Assert.Equal("MAIN LOBBY", listed.Rows(0)("HLC_LOCATION"))
+        Assert.Equal("MAIN BLOCK", listed.Rows(0)("BUILD_NAME"))
+        Assert.Equal("GROUND FLOOR", listed.Rows(0)("FLOOR_DESC"))
+        Assert.Equal("Active", listed.Rows(0)("STATUS"))
+        Assert.Equal("MAIN LOBBY", housekeeping.Getlocation().Rows(0)("HLC_LOCATION"))
+    End Sub
+
+    <Fact>
+    Public Sub UserRightsLimitTheNursingStationsShown()
+        TestDb.StartPage()
+        TestDb.Empty("hk_usergrouprights", "hkparameter", "hospital", "bed", "nurstation", "multihospital")
+        TestDb.Exec("INSERT INTO hkparameter (hkc_defaultoutlet, mh_code, hkc_enableusergroupwiserights) VALUES ('01', '01', 'Y')")
+        TestDb.Exec("INSERT INTO hospital (hoc_centralhospital) VALUES ('N')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc, nsc_status) VALUES ('NS1', 'WARD A', 'Y'), ('NS2', 'WARD B', 'Y')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code, bdc_status) VALUES ('B1', '101', 'NS1', 'Y'), ('B2', '201', 'NS2', 'Y')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        Dim housekeeping As New HouseKeepingBLL
+        Dim rights As New HouseKeepingDto With {.usercode = "ADMN", .location = New List(Of LocationDto) From {New LocationDto With {.hlcode = 3}},
+            .beds = New List(Of BedsDto) From {New BedsDto With {.bdcode = "B1"}}}
+
+        Assert.True(housekeeping.SaveUserSettings(rights))
+        Dim granted As DataTable = housekeeping.GetUserGroupSettings("ADMN")
+        Dim stations As DataTable = housekeeping.GetNursingStationHK()
+
+        Assert.Equal(2, granted.Rows.Count)
+        Assert.Equal("3", granted.Select("BD_CODE IS NULL")(0)("HL_CODE").ToString())
+        Assert.Equal(1, granted.Select("BD_CODE = 'B1'").Length)
+        Assert.Equal(1, stations.Rows.Count)
+        Assert.Equal("WARD A", stations.Rows(0)("NSC_DESC"))
+        Assert.Equal(2, housekeeping.GetBeds().Rows.Count)
+        Assert.Equal("CITY HOSPITAL", housekeeping.GetHospitals().Rows(0)("MHC_DESC"))
+    End Sub
+
+    <Fact>
+    Public Sub DutyPlanIsSavedCompletedAndLeaveMarked()
+        TestDb.StartPage()
+        TestDb.Empty("hk_dutyplanmast", "hk_dutyplandetl", "empmaster", "shiftmast")
+        TestDb.Exec("INSERT INTO empmaster (em_code, emc_name) VALUES ('E1', 'RAVI'), ('E2', 'SUNIL')")
+        TestDb.Exec("INSERT INTO shiftmast (sh_code, shc_name) VALUES ('S1', 'MORNING')")
+        Dim day As Date = Date.Today
+        Dim plan As New HK_DutyPlanDto With {.FromDate = day, .ToDate = day.AddDays(6), .Remarks = "WEEK PLAN", .userCode = "ADMN", .SheduleType = "W"c,
+            .DPDetailsList = New List(Of HK_DutyPlanDetailDto) From {
+                New HK_DutyPlanDetailDto With {.ScheduleDate = day, .EmployeeCode = "E1", .HospLocationCode = 3, .ShiftCode = "S1", .sWeakelyOff = "SUN"},
+                New HK_DutyPlanDetailDto With {.ScheduleDate = day, .EmployeeCode = "E2", .BedCode = "B1", .NSCode = "NS1", .ShiftCode = "S1"}}}
+        Dim housekeeping As New HouseKeepingBLL
+
+        Assert.True(housekeeping.SaveDutyPlan(plan, "N"))
+        Dim saved As HK_DutyPlanDto = housekeeping.GetDutyPlan(plan.SerialNo)
+        Assert.Equal(1L, plan.SerialNo)
+        Assert.Equal("WEEK PLAN", saved.Remarks)
+        Assert.Equal(day.AddDays(6), saved.ToDate)
+        Assert.Equal(2, saved.DPDetailsList.Count)
+        Assert.Equal(3L, saved.DPDetailsList.Single(Function(d) d.EmployeeCode = "E1").HospLocationCode)
+        Assert.Equal("B1", saved.DPDetailsList.Single(Function(d) d.EmployeeCode = "E2").BedCode)
+
+        Assert.True(housekeeping.SaveDutyPlanComplete(New List(Of HK_DutyPlanDetailDto) From {
+            New HK_DutyPlanDetailDto With {.SerialNo = 1, .EmployeeCode = "E1", .ShiftCode = "S1", .ScheduleDate = day, .sCompleted = "Y"}}))
+        Assert.True(housekeeping.SaveLeaveMarkingForEmployee("1", "S1", "E2", "FULL_DAY", "SICK", day))
+
+        Dim duties As DataTable = housekeeping.GetDateEmpDistinctDtailTbl(" A.DP_SLNO = 1 ")
+        Assert.Equal("Y", duties.Select("EM_CODE = 'E1'")(0)("HDC_COMPLETED"))
+        Assert.Equal("Y", duties.Select("EM_CODE = 'E2'")(0)("HDC_ONLEAVE"))
+        Assert.Equal("Sick", duties.Select("EM_CODE = 'E2'")(0)("Remarks"))
+        Dim working As DataTable = housekeeping.GetDateEmpDistinctDtailTbl(" A.DP_SLNO = 1 ", "N"c)
+        Assert.Equal(1, working.Rows.Count)
+        Assert.Equal("E1", working.Rows(0)("EM_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub PendingRequestIsPutOnHold()
+        TestDb.StartPage()
+        TestDb.Empty("hk_cleaning")
+        TestDb.Exec("INSERT INTO hk_cleaning (req_no, bd_code, req_status, req_remarks) VALUES ('0125000001', 'B1', 'P', 'DISCHARGED'), ('0125000002', 'B2', 'P', 'SHIFTED')")
+
+        Assert.True(New HouseKeepingBLL().updateHoldRequest(New CleaningRequestDto With {.sbedcode = "B1", .sRemarks = "PATIENT STILL IN ROOM"}))
+
+        Dim rows = TestDb.Rows("SELECT req_no, req_status, req_remarks FROM hk_cleaning ORDER BY req_no")
+        Assert.Equal("H", rows.Rows(0)("req_status"))
+        Assert.Equal("PATIENT STILL IN ROOM", rows.Rows(0)("req_remarks"))
+        Assert.Equal("P", rows.Rows(1)("req_status"))
+    End Sub
+
 End Class

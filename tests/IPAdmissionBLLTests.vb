@@ -1,4 +1,6 @@
+Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -48,6 +50,200 @@ Public Class IPAdmissionBLLTests
         Assert.Equal("B1", allotment.Rows(0)("bd_code"))
         Assert.Equal(Admitted, allotment.Rows(0)("rmd_occupdate"))
         Assert.Equal("O", TestDb.Rows("SELECT bdc_occup FROM bed WHERE bd_code = 'B1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub RoomIsBookedAndChanged()
+        TestDb.StartPage()
+        TestDb.Empty("bedbooking", "roomtype", "doctor", "admnreason")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rtc_desc) VALUES ('RT1', 'SINGLE ROOM')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'RENU GEORGE')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'SURGERY')")
+        Dim admission As New IPAdmissionBLL
+        Dim bookedFor As Date = Date.Today.AddDays(3)
+
+        Assert.True(admission.SaveRoomBooking("P1", "JOHN MATHEW", "RT1", "D001", "R1", bookedFor.AddHours(9), "01", Admitted, "N"))
+        Assert.True(admission.SaveRoomBooking("P1", "JOHN MATHEW", "RT1", "D002", "R1", bookedFor, "01", Admitted, "E", "1"))
+
+        Dim booking As DataTable = admission.GetRoomBookingData("1")
+        Assert.Equal(1, booking.Rows.Count)
+        Assert.Equal("P1", booking.Rows(0)("PT_NO"))
+        Assert.Equal("RENU GEORGE", booking.Rows(0)("DOC_NAME"))
+        Assert.Equal("SINGLE ROOM", booking.Rows(0)("RTC_DESC"))
+        Assert.Equal("SURGERY", booking.Rows(0)("RSC_DESC"))
+        Assert.Equal(bookedFor.ToString("dd/MM/yyyy"), booking.Rows(0)("BKD_BOOKING"))
+        Assert.Equal(1, admission.checkRoomBooking("P1", bookedFor))
+    End Sub
+
+    <Fact>
+    Public Sub ReadmissionApprovalIsRequestedAsPending()
+        TestDb.StartPage()
+        TestDb.Empty("reipapproval", "ipadmiss", "doctor", "salutation", "bed")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, bd_code) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'MR', 'B1')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B1', '101')")
+        Dim request As New ReIPApprovalDTO With {.RIC_PTNO = "P1", .RIC_PREIPNO = "IP1", .RID_PREADMNDATE = Admitted.AddDays(-10),
+            .RID_PREDISDATE = Admitted.AddDays(-2), .RIC_PREDISDOCODE = "D001", .RIC_PREDISFROM = "W", .RIC_REQREASON = "RELAPSE"}
+
+        Assert.True(New IPAdmissionBLL().SaveReApprovalRequest(request))
+
+        Dim pending As DataTable = New IPAdmissionBLL().GetReapprovalDetails("P1", "", "P")
+        Assert.Equal(1, pending.Rows.Count)
+        Assert.Equal("1", pending.Rows(0)("RI_SLNO").ToString())
+        Assert.Equal("RELAPSE", pending.Rows(0)("RIC_REQREASON"))
+        Assert.Equal("ADMN", pending.Rows(0)("RIC_REQUSCODE"))
+        Assert.Equal("Mr. John Mathew", pending.Rows(0)("ptname"))
+        Assert.Equal(Date.Today, CDate(pending.Rows(0)("RID_REQDATE")).Date)
+    End Sub
+
+    <Fact>
+    Public Sub AdvanceIsTakenAndCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("ipadvance", "applog", "ipadmiss", "salutation", "patient", "bed", "roommaster")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, bd_code, ipd_date) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'MR', 'B1', $1)", Admitted)
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_sex, ptn_yearage) VALUES ('P1', 'JOHN MATHEW', 'M', 45)")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B1', '101')")
+        Dim advance As New IPAdvanceDTO With {.IPNO = "IP1", .PT_NO = "P1", .TotAdvAmount = 5000, .CashAmount = 5000, .AdvType = "C", .AdvDescription = "ADVANCE FOR SURGERY",
+            .CN_CODE = "CN1", .FinYear = "2025"}
+        Dim admission As New IPAdmissionBLL
+
+        Assert.Equal("True", admission.SaveAdvanceEntry(advance, Nothing))
+        Dim saved As DataTable = admission.AdvanceDetails(advance.SLNO)
+        Assert.Equal("202501000001", advance.SLNO)
+        Assert.Equal("000001", advance.AdvNO)
+        Assert.Equal(1, saved.Rows.Count)
+        Assert.Equal(5000D, CDec(saved.Rows(0)("ARN_AMOUNT")))
+        Assert.Equal("ADVANCE FOR SURGERY", saved.Rows(0)("ARC_DESCRIPTION"))
+        Assert.Equal("ADMN", saved.Rows(0)("US_CODE"))
+        Assert.True(IsDBNull(saved.Rows(0)("ARC_CANCEL")))
+
+        Dim cancel As New IPAdvanceDTO With {.SLNO = advance.SLNO, .Cancel = "C"}
+        Dim log As New ApplogDto With {.APC_MODULE = "IPADV", .APC_DOCNO = advance.SLNO, .APC_TYPE = "CANCEL", .PT_NO = "P1", .US_CODE = "ADMN", .APC_REASON = "WRONG PATIENT"}
+        Assert.Equal("True", admission.SaveAdvanceEntry(cancel, log, "D"))
+        Assert.Equal("C", admission.AdvanceDetails(advance.SLNO).Rows(0)("ARC_CANCEL"))
+        Assert.Equal("WRONG PATIENT", TestDb.Rows("SELECT apc_reason FROM applog WHERE apc_docno = $1", advance.SLNO).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DiscountVoucherIsNumberedAndTotalledOnTheBill()
+        TestDb.StartPage()
+        TestDb.Empty("ipreceipt")
+        Dim voucher As New DiscountVoucherDto With {.DMC_SLNO = "DB1", .DMC_TYPE = "F", .PT_NO = "P1", .IRN_DISCOUNT = "750", .DA_CODE = "DA1", .IRC_DESC = "STAFF DISCOUNT",
+            .IRN_TOTAL = "750", .CN_CODE = "CN1", .IRC_FINYEAR = "2025"}
+        Dim serialNo As String = ""
+        Dim voucherNo As String = ""
+
+        Assert.True(New IPAdmissionBLL().savediscount(voucher, serialNo, voucherNo))
+
+        Assert.Equal(Date.Today.Year & "01000001", serialNo)
+        Assert.Equal("000001", voucherNo)
+        Dim totals As DataTable = New IPAdmissionBLL().getdiscount("DB1")
+        Assert.Equal(750D, CDec(totals.Rows(0)("IRN_DISCOUNT")))
+        Dim row = TestDb.Rows("SELECT irc_screen, us_code, ipc_mhcode, pt_no FROM ipreceipt WHERE irc_slno = $1", serialNo).Rows(0)
+        Assert.Equal("DISCOUNT", row("irc_screen"))
+        Assert.Equal("ADMN", row("us_code"))
+        Assert.Equal("01", row("ipc_mhcode"))
+    End Sub
+
+    <Fact>
+    Public Sub OpBillsAndAdvancesMoveToTheAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "pbillmast", "receiptmast", "opadvance", "ipadvance", "ipadmiss", "visitdetl")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP1', 'P1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, pt_no, bmc_cacr) VALUES ('LB1', 'P1', 'O'), ('LB2', 'P1', 'O')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, pt_no, bmc_cacr) VALUES ('PB1', 'P1', 'O')")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, pt_no) VALUES ('RP1', 'P1')")
+        TestDb.Exec("INSERT INTO opadvance (ar_slno, pt_no, mh_code, arn_amount) VALUES ('OA1', 'P1', '01', 2000)")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, vsc_status) VALUES ('V1', 'P1', 'O')")
+        Dim admission As New IPAdmissionBLL
+        Assert.Equal(1, admission.GetAdvanceDataOpTransfer("P1").Rows.Count)
+
+        Assert.True(admission.SaveOpBillTransfer(New List(Of billMastDto) From {New billMastDto With {.BMC_SLNO = "LB1"}},
+                                                 New List(Of OPBillTransferDto) From {New OPBillTransferDto With {.BMC_SLNO = "PB1"}},
+                                                 New List(Of IPAdvanceDTO) From {New IPAdvanceDTO With {.PT_NO = "P1", .TotAdvAmount = 2000, .CashAmount = 2000, .AdvType = "C", .CN_CODE = "CN1"}},
+                                                 New List(Of ReceiptDTO) From {New ReceiptDTO With {.Rpc_SlNo = "RP1"}}, "IP1", "Y", "V1"))
+
+        Dim bills = TestDb.Rows("SELECT bmc_slno, ip_no, bmc_transfer FROM billmast ORDER BY bmc_slno")
+        Assert.Equal("IP1", bills.Rows(0)("ip_no"))
+        Assert.Equal("Y", bills.Rows(0)("bmc_transfer"))
+        Assert.True(IsDBNull(bills.Rows(1)("ip_no")))
+        Assert.Equal("IP1", TestDb.Rows("SELECT ip_no FROM pbillmast WHERE bmc_slno = 'PB1'").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT rpc_transfer FROM receiptmast WHERE rpc_slno = 'RP1'").Rows(0)(0))
+        Assert.Equal(0, admission.GetAdvanceDataOpTransfer("P1").Rows.Count)
+        Dim moved = TestDb.Rows("SELECT ip_no, arn_amount, arc_transfer FROM ipadvance")
+        Assert.Equal(1, moved.Rows.Count)
+        Assert.Equal(2000D, CDec(moved.Rows(0)("arn_amount")))
+        Assert.Equal("Y", moved.Rows(0)("arc_transfer"))
+        Assert.Equal("Y", TestDb.Rows("SELECT ipc_taxreq FROM ipadmiss WHERE ip_no = 'IP1'").Rows(0)(0))
+        Assert.Equal("I", TestDb.Rows("SELECT vsc_status FROM visitdetl WHERE vsc_slno = 'V1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DeathIsRegisteredWithItsIcdCodesAndEdited()
+        TestDb.StartPage()
+        TestDb.Empty("deathregmast", "deathicds", "salutation", "doctor", "relation", "bed", "nurstation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'RENU GEORGE')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('NS1', 'WARD A')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        Dim death As New DeathEntryDto With {.DR_NO = "DR1", .DRD_DATE = Date.Today, .PT_NO = "P1", .SA_CODE = "MR", .PTC_PTNAME = "JOHN MATHEW", .DRC_SEX = "M",
+            .PTN_YEARAGE = "70", .DRD_ADMN = Admitted.AddDays(-5), .DRD_DEATH = Admitted, .BD_CODE = "B1", .DRC_ADDOCODE = "D001", .DRC_DECDOCODE = "D001",
+            .DRC_TYPE = "N", .IPOP = "I", .IP_No = "IP1", .DRC_REGNO = "REG7"}
+        Dim icds As New List(Of DeathIcdDto) From {New DeathIcdDto With {.IC_CODE = "I21", .PRIMARY = 1}, New DeathIcdDto With {.IC_CODE = "E11", .PRIMARY = 0}}
+        Dim admission As New IPAdmissionBLL
+
+        Dim drSlno As String = admission.SaveDeathEntry(icds, death, "N")
+        Assert.Equal(Date.Today.Year & "01000001", drSlno)
+        death.DRC_DECDOCODE = "D002"
+        Assert.Equal(drSlno, admission.SaveDeathEntry(icds.Take(1).ToList(), death, "E"))
+
+        Dim found As DataTable = admission.GetDeathDetails("", drSlno)
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("JOHN MATHEW", found.Rows(0)("PTC_PTNAME"))
+        Assert.Equal("ANIL KUMAR", found.Rows(0)("DR_ADMITTED"))
+        Assert.Equal("RENU GEORGE", found.Rows(0)("DR_DECALRED"))
+        Assert.Equal("WARD A", found.Rows(0)("NSC_DESC"))
+        Assert.Equal(Admitted, found.Rows(0)("DRD_DEATH"))
+        Dim codes = TestDb.Rows("SELECT ic_code, dic_mhcode FROM deathicds WHERE dr_slno = $1", drSlno)
+        Assert.Equal(1, codes.Rows.Count)
+        Assert.Equal("I21", codes.Rows(0)("ic_code"))
+        Assert.Equal("01", codes.Rows(0)("dic_mhcode"))
+    End Sub
+
+    <Fact>
+    Public Sub BirthIsRegisteredWithBabiesStillBirthAndDoctors()
+        TestDb.StartPage()
+        TestDb.Empty("birthregmast", "brithregdetl", "stillbrithregdetl", "brithregdoc", "patient", "salutation", "doctor", "admnreason", "ipadmiss",
+                     "icdscodes", "icdscategory")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'MARY JOSEPH', 'MRS'), ('P2', 'BABY OF MARY', 'BO')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MRS', 'Mrs.'), ('BO', 'B/o')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'RENU GEORGE')")
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_desc, it_code) VALUES ('P95', 'STILLBIRTH', 'T1')")
+        TestDb.Exec("INSERT INTO icdscategory (it_code, itc_desc) VALUES ('T1', 'PERINATAL')")
+        Dim mother As New BirthRegDto With {.PtDate = Date.Today, .PtNo = "P1", .PatIpno = "IP1", .PatName = "MARY JOSEPH", .BrnAge = "29", .BdCode = "B1",
+            .BrcHusband = "JOSEPH", .BrnTotal = "2", .BrnLive = "1", .brcRegNo = "BR7", .UsCode = "ADMN"}
+        Dim live As New List(Of BirthRegDto) From {New BirthRegDto With {.childPtNo = "P2", .brcSex = "F", .brdDate = Admitted, .childIpno = "IP2", .BRN_WEIGHT = "3.1"}}
+        Dim still As New List(Of BirthRegDto) From {New BirthRegDto With {.brdDate = Admitted, .brcSex = "M", .brCause = "CORD PROLAPSE", .DoCode = "D001", .IcCode = "P95"}}
+        Dim admission As New IPAdmissionBLL
+
+        Assert.True(admission.SaveBirthEntry(mother, still, live, New List(Of String) From {"D001"}))
+
+        Assert.Equal("1", mother.brSlno)
+        Dim master As DataTable = admission.loadBirthPatientOPDetails("1")
+        Assert.Equal("MARY JOSEPH", master.Rows(0)("PTC_PTNAME"))
+        Assert.Equal("JOSEPH", master.Rows(0)("BRC_HUSBAND"))
+        Dim babies As DataTable = admission.loadChildDetails("1")
+        Assert.Equal(1, babies.Rows.Count)
+        Assert.Equal("P2", babies.Rows(0)("Patient#"))
+        Assert.Equal("IP2", babies.Rows(0)("CHILD_IPNO"))
+        Dim doctors As DataTable = admission.loadBirthDoctor("1")
+        Assert.Equal("RENU GEORGE", doctors.Rows(0)("DOC_NAME"))
+        Dim stillBirths As DataTable = admission.loadStillBirth("1")
+        Assert.Equal(1, stillBirths.Rows.Count)
+        Assert.Equal("CORD PROLAPSE", stillBirths.Rows(0)("CauseOfDeath"))
+        Assert.Equal("Male", stillBirths.Rows(0)("Sex"))
     End Sub
 
 End Class

@@ -17,13 +17,14 @@ Public Class ImmunizationBLLTests
 
     Private Sub PutSchedule()
         TestDb.StartPage()
-        TestDb.Empty("immunization", "immunization_chart", "vw_prodescription", "patient", "users", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "immunization_medicinereq")
+        TestDb.Empty("immunization", "immunization_chart", "prodescription", "prodescription_multi", "patient", "users", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "immunization_medicinereq")
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptd_dob) VALUES ('P1', 'BABY OF MARY', $1)", Born)
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
         TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
         TestDb.Exec("INSERT INTO immunization (imm_slno, vaccination, disease, age, duration, no_days, end_nodays, sortorder, status, vacc_type, imm_group) VALUES " &
                     "('PD1', 'BCG', 'TUBERCULOSIS', '0', 'Days', 0, 30, 1, 'Y', 'M', 0), ('PD2', 'OPV 1', 'POLIO', '6', 'Weeks', 42, 56, 2, 'Y', 'M', 0)")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, ou_code, mh_code) VALUES ('PD1', 'BCG VACCINE', 'LB1', '01'), ('PD2', 'OPV VACCINE', 'LB1', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, ou_code) VALUES ('PD1', 'BCG VACCINE', 'LB1'), ('PD2', 'OPV VACCINE', 'LB1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01'), ('PD2', '01')")
     End Sub
 
     <Fact>

@@ -16,7 +16,7 @@ Public Class InvestigationBLLTests
     Public Sub SentOrderIsWrittenWithItsRequestAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "doctor", "users", "salutation", "clinicalparam", "outlet",
-                     "oppatientinvgst", "futureinvgstreq", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "vw_prodescription",
+                     "oppatientinvgst", "futureinvgstreq", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription", "prodescription_multi",
                      "progroup", "procategory", "drprocedure", "tax", "patprocdreqexamdetl", "radiologyinvgstchecklist", "schemeop", "testgroup", "pharmacysettings")
         TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date, vsc_slnouniq) VALUES ('1', 'V1', 'P1', $1, 'VU1')", Date.Today)
         TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V1', 'DR1', $1, '01')", Date.Today)
@@ -26,7 +26,8 @@ Public Class InvestigationBLLTests
         TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
         TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
         TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'BIOCHEMISTRY')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, pg_code, mh_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('CBC', '01')")
         Dim order As New InvestigationDto With {.ProcedureCode = "CBC", .ItemSlno = 1, .InvestType = InvestigationDto.InvestigationType.Laboratory,
                                                 .Rate = 350, .Quantity = 1, .Remarks = "FASTING", .OutletCode = "LAB1", .ProcdPriority = "H"}
         Dim consult As New OpConsultDto With {.VisitSlNo = "V1", .PatientNo = "P1", .DoctorCode = "DR1", .Priority = "H"}
@@ -48,6 +49,82 @@ Public Class InvestigationBLLTests
         Assert.Equal("N", row("Billed"))
         Dim request = TestDb.Rows("SELECT m.pt_no, m.visit_slno, m.ou_code, d.pd_code, d.prc_lbcode FROM patprocdreqmst m JOIN patprocdreqdet d ON d.pr_slno = m.pr_slno").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"P1", "V1", "CL1", "CBC", "LAB1"}, request.ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FavouritesOfTheDoctorAndOfHisDepartmentAreSavedAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("vw_prodescription", "doctor", "speciality", "drprocedure", "deptprocedure")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'SP1')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('SP1', 'DP1')")
+        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, clinicalproccode, mh_code, pdc_status, pdc_reqinbillscrn) VALUES " &
+                    "('CBC', 'COMPLETE BLOOD COUNT', 'LAB', '01', 'Y', 'Y'), ('ECG', 'ELECTROCARDIOGRAM', 'PROCEDURE', '01', 'Y', 'Y'), " &
+                    "('XR', 'X-RAY CHEST', 'RADIOLOGY', '01', 'Y', 'Y'), ('MRI', 'MRI BRAIN', 'SCAN', '02', 'Y', 'Y')")
+        Dim bll As New InvestigationBLL()
+
+        Assert.True(bll.SaveFavourite(New List(Of InverstigationFavouriteDTO) From {
+            New InverstigationFavouriteDTO With {.DocCode = "DR1", .ProcCode = "CBC", .Favourite = True, .NickName = "BLOOD", .SortOrder = 2, .DefaultValue = True},
+            New InverstigationFavouriteDTO With {.DocCode = "DR1", .ProcCode = "ECG", .Favourite = True, .SortOrder = 1}}))
+        Assert.True(bll.SaveFavourite(New List(Of InverstigationFavouriteDTO) From {New InverstigationFavouriteDTO With {.DocCode = "DR1", .ProcCode = "ECG", .Favourite = False}}))
+        Assert.True(bll.SaveDepartFavourite(New List(Of InverstigationFavouriteDTO) From {New InverstigationFavouriteDTO With {.DocCode = "DR1", .ProcCode = "XR", .Favourite = True, .SortOrder = 3}}))
+
+        Dim mine = bll.LoadProcedureForFavourite("DR1", "ALL").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"CBC", "BLOOD", "Y", "2"}, {mine("PD_CODE"), mine("NickName"), mine("DefaultValue"), mine("SortOrder")}.Select(Function(v) CStr(v)).ToArray())
+        Dim all = bll.LoadProcedureForFavourite("DR1", "", bFavourites:=False).Rows.Cast(Of DataRow)
+        Assert.Equal({"CBC:Y", "ECG:N", "XR:N"}, all.Select(Function(r) r("PD_CODE") & ":" & r("Favourite")).ToArray())
+        Dim dept = bll.GetProcedureforDeptFavourite("DR1", "RADIOLOGY").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"XR", "3"}, {CStr(dept("PD_CODE")), CStr(dept("SortOrder"))})
+        Assert.Equal({"DP1:SP1:DR1:CBC:O"}, TestDb.Rows("SELECT dp_code || ':' || sp_code || ':' || do_code || ':' || pd_code || ':' || dpc_consulttype FROM drprocedure").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"LAB", "PROCEDURE", "RADIOLOGY"}, bll.GetProcedureType().Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ResultViewedByTheDoctorIsNoLongerPending()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, pt_no, vsc_slno) VALUES ('B1', 'P1', 'V1')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmc_do_code) VALUES ('B1', '1', 'CBC', 'DR1')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsc_checked) VALUES ('B1', '1', 'CBC', 'HB', 'P1', 'Y')")
+        Dim bll As New InvestigationBLL()
+        Assert.True(bll.CheckResultStatus("DR1", "P1"))
+        Assert.True(bll.CheckResultStatus("DR1", "P1", "V1"))
+        Assert.False(bll.CheckResultStatus("DR1", "P1", "V2"))
+        Assert.False(bll.CheckResultStatus("DR2", "P1"))
+
+        Assert.True(bll.ChangeViewStatus("B1", "1", "CBC", "HB", "DR1"))
+
+        Assert.False(bll.CheckResultStatus("DR1", "P1"))
+        Dim viewed = TestDb.Rows("SELECT tdc_doctorview, tsc_vieweddocode, tsd_doctorviewdate FROM testresult").Rows(0)
+        Assert.Equal("Y", viewed("tdc_doctorview"))
+        Assert.Equal("DR1", viewed("tsc_vieweddocode"))
+        Assert.False(IsDBNull(viewed("tsd_doctorviewdate")))
+    End Sub
+
+    <Fact>
+    Public Sub DischargeOrdersAreSavedRequestedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("dischargeinvgstreq", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "vw_prodescription",
+                     "progroup", "procategory", "doctor", "users", "salutation", "tax", "pharmacysettings")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('DR1', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'BIOCHEMISTRY')")
+        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, pg_code, mh_code) VALUES ('LFT', 'LIVER FUNCTION TEST', 'PG1', '01')")
+        Dim due = Date.Today.AddDays(7)
+        Dim order As New InvestigationDto With {.ProcedureCode = "LFT", .ItemSlno = 1, .InvestType = InvestigationDto.InvestigationType.Laboratory,
+                                                .Rate = 600, .Quantity = 1, .Remarks = "REVIEW", .OutletCode = "LAB1", .FutureReqDate = due}
+        Dim discharge As New DischargeInvestigationDTO With {.IPNo = "IP1", .PatientNo = "P1", .DoCode = "DR1", .Priority = "L"}
+
+        Assert.True(New InvestigationBLL().SaveDischrgeInvgst(New List(Of InvestigationDto) From {order}, discharge, True, ""))
+
+        Dim row = CType(New InvestigationBLL().LoadDischargeInvgst("IP1", "DR1"), DataTable).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"LFT", "LIVER FUNCTION TEST", "BIOCHEMISTRY", "1", "LAB1", "REVIEW", "1", due.ToString("dd/MM/yyyy")},
+                     {"PdCode", "Description", "Group", "Type", "OutletCode", "Remarks", "ItemSlno", "FutureDate"}.Select(Function(c) CStr(row(c))).ToArray())
+        Assert.Equal(600.0, row("Value"))
+        Dim request = TestDb.Rows("SELECT m.pr_slno, m.ip_no, m.pt_no, m.prd_date, d.pd_code, d.prn_itemslno FROM patprocdreqmst m JOIN patprocdreqdet d ON d.pr_slno = m.pr_slno").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({Date.Today.Year & "000001", "IP1", "P1", "LFT", "1"}, {"pr_slno", "ip_no", "pt_no", "pd_code", "prn_itemslno"}.Select(Function(c) CStr(request(c))).ToArray())
+        Assert.Equal(due, CDate(request("prd_date")))
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Public Class IpDischargeBillBLLTests
     Private Sub PutAdmission()
         TestDb.StartPage()
         TestDb.Empty("hospital", "ipadmiss", "disbillmast", "disbilldetl", "disroomdetl", "disrmrentdetl", "opbilladv", "patsurgery", "pbillmast", "billmast", "patvisit", "patservice",
-                     "patinsurance", "procategory", "disbillheadmast", "disbillheaddetl", "customer", "doctor", "vw_opparam", "disbillpayeealloc", "packagemaster")
+                     "patinsurance", "procategory", "disbillheadmast", "disbillheaddetl", "customer", "doctor", "opparam", "opparam_multi", "disbillpayeealloc", "packagemaster")
         TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
         TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code) VALUES ('IP1', 'P1', 'DR1')")
         TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, bmc_cacr, bmc_cancel) VALUES ('B1', 'IP1', 'I', 'N'), ('B2', 'IP1', 'I', 'Y')")

@@ -13,7 +13,7 @@ Public Class MRDSettingsBLLTests
     <Fact>
     Public Sub SettingsAreSavedAndReadBack()
         TestDb.StartPage()
-        TestDb.Empty("opparam", "opparam_multi", "clinicalparam", "vw_opparam")
+        TestDb.Empty("opparam", "opparam_multi", "clinicalparam")
         TestDb.Exec("INSERT INTO opparam (opc_prkey, opc_autocharout) VALUES ('OP', 'N')")
         TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01'), ('02')")
         Dim settings As New MRDSettingsDto With {.AutoChartout = True, .ChartListCount = 25, .AutoRefreshCheck = True, .AutoRefreshValue = 30,
@@ -35,8 +35,6 @@ Public Class MRDSettingsBLLTests
         Assert.Equal(9D, clinical.Rows(0)("mrd_viewdata"))
         Assert.Equal("/mrd/analysis", clinical.Rows(0)("diseaseanalysispath"))
 
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opc_autocharout, opn_chartlistcount, opc_chartoutautorefreshdur, opc_directchartoutmrd, opc_mrdopcncode, opc_lastconsultemr) " &
-                    "SELECT m.mh_code, o.opc_autocharout, o.opn_chartlistcount, o.opc_chartoutautorefreshdur, o.opc_directchartoutmrd, m.opc_mrdopcncode, m.opc_lastconsultemr FROM opparam o, opparam_multi m")
         Dim read As MRDSettingsDto = New MRDSettingsBLL().GetMRDSettngs()
 
         Assert.True(read.AutoChartout)

@@ -17,9 +17,10 @@ Public Class OPBillBLLTests
     <Fact>
     Public Sub ReceiptBillIsNumberedWrittenAndLoadedBack()
         TestDb.StartPage()
-        TestDb.Empty("receiptmast", "receiptdetl", "vw_opparam", "prodescription", "doctor", "discountcategory", "discountauthority", "tax", "visitkey",
+        TestDb.Empty("receiptmast", "receiptdetl", "opparam", "opparam_multi", "prodescription", "doctor", "discountcategory", "discountauthority", "tax", "visitkey",
                      "doctor_multi", "prodescription_multi", "opbilladv", "applog")
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opc_payroll) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO opparam (opc_payroll) VALUES ('N')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
         TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_alias, cpt_code) VALUES ('P1', 'ECG', 'ECG', '93000'), ('P2', 'DRESSING', NULL, NULL)")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_billgenerated, vsc_mhcode) VALUES ('VK1', 'P0001', 'N', '01')")

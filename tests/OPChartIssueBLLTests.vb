@@ -14,9 +14,10 @@ Public Class OPChartIssueBLLTests
     <Fact>
     Public Sub RequisitionIsNumberedSavedAndReadBack()
         TestDb.StartPage()
-        TestDb.Empty("recordrequisition", "lastslnoopyearly", "vw_opparam", "hospital", "patient", "salutation", "outlet")
+        TestDb.Empty("recordrequisition", "lastslnoopyearly", "opparam", "opparam_multi", "hospital", "patient", "salutation", "outlet")
         TestDb.Exec("INSERT INTO hospital (hoc_name, hod_eddate) VALUES ('GENERAL HOSPITAL', $1)", Date.Today)
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opc_char, opc_patnogenmode) VALUES ('01', 'N', 'D')")
+        TestDb.Exec("INSERT INTO opparam (opc_char, opc_patnogenmode) VALUES ('N', 'D')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
         TestDb.Exec("INSERT INTO lastslnoopyearly (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('OPB', 'CRQ', '01', $1, 4), ('OPB', 'CRQ', '02', $1, 70)", CStr(Date.Now.Year))
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptn_yearage) VALUES ('P0001', 'JOHN MATHEW', 'MR', 34)")

@@ -11,9 +11,9 @@ Public Class OPParameterBLLTests
     <Fact>
     Public Sub SettingsOfTheSessionsHospitalAreRead()
         TestDb.StartPage("02")
-        TestDb.Empty("vw_opparam")
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opc_char, opc_first, opc_ptnostartchar, opc_visit_graceminutes, opc_token_chk, opd_wdate, opc_ptcode) VALUES " &
-                    "('01', 'Y', 'A', 'AB', 30, 'T', $1, 'GEN'), ('02', 'N', NULL, NULL, NULL, NULL, $2, 'OPD')", New Date(2025, 1, 1), New Date(2025, 6, 2))
+        TestDb.Empty("opparam", "opparam_multi")
+        TestDb.Exec("INSERT INTO opparam (opc_char, opc_ptnostartchar, opc_visit_graceminutes, opc_token_chk, opc_ptcode) VALUES ('N', NULL, NULL, NULL, 'OPD')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opc_first, opd_wdate) VALUES ('01', 'A', $1), ('02', NULL, $2)", New Date(2025, 1, 1), New Date(2025, 6, 2))
 
         Dim settings As DataTable = New OPParameterBLL().RetrieveAsDt()
 

@@ -17,8 +17,8 @@ Public Class OPVisitCloseBLLTests
     <Fact>
     Public Sub UnbilledVisitIsListedThenClosed()
         TestDb.StartPage()
-        TestDb.Empty("vw_opparam", "visitkey", "visit_doctors", "visitmast", "visitdetl", "patient", "doctor", "salutation", "applog")
-        TestDb.Exec("INSERT INTO vw_opparam (mh_code, opn_visitclosedays) VALUES ('01', 2)")
+        TestDb.Empty("opparam", "opparam_multi", "visitkey", "visit_doctors", "visitmast", "visitdetl", "patient", "doctor", "salutation", "applog")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_visitclosedays) VALUES ('01', 2)")
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'BINU', 'MR')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")

@@ -17,8 +17,9 @@ Public Class ObservationNotesBLLTests
     <Fact>
     Public Sub NoteIsSavedListedEditedAndPrinted()
         TestDb.StartPage()
-        TestDb.Empty("observationnotes", "vw_doctor")
-        TestDb.Exec("INSERT INTO vw_doctor (do_code, doc_name, doc_status, mh_code) VALUES ('D001', 'ANIL KUMAR', 'Y', '01'), ('D002', 'MEERA NAIR', 'Y', '01')")
+        TestDb.Empty("observationnotes", "doctor", "doctor_multi")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, doc_status, mh_code) VALUES ('D001', 'Y', '01'), ('D002', 'Y', '01')")
         TestDb.Exec("INSERT INTO observationnotes (onn_slno, pt_no, vsc_slno, do_code, onc_obsernotes, ond_time, us_code, onc_mhcode) VALUES (4, 'P0001', 'VK1', 'D001', 'BP 130/90', $1, 'ADMN', '01')", At.AddHours(-3))
         Dim bll As New ObservationNotesBLL()
         Dim note As New ObservationNotesDto With {.Pt_NO = "P0001", .VisitNo = "VK1", .DoCode = "D001", .ONCDoCode = "D002", .ObservationNotes = "PULSE 88, SPO2 97%", .ObserTime = At}

@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -7,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' OpVisitSummaryBLL.SaveEditOpVisitSummary writes a visit's summary (OPVISITSUMMARY, one row per
 ''' patient, visit and doctor, a column per department template field); GetOpvisitSummary reads it
-''' back. Saving again for the same visit edits that row.
+''' back. Saving again for the same visit edits that row. A department's template field
+''' (SaveEditVisitSummTemp) adds its column to OPVISITSUMMARY; deleting the field drops it.
 ''' </summary>
 Public Class OpVisitSummaryBLLTests
 
@@ -51,6 +53,26 @@ Public Class OpVisitSummaryBLLTests
         Dim rows = TestDb.Rows("SELECT osn_slno, chief_complaint FROM opvisitsummary WHERE vsc_slno = 'V0001'")
         Assert.Equal(1, rows.Rows.Count)
         Assert.Equal("FEVER AND COUGH", rows.Rows(0)("chief_complaint"))
+    End Sub
+
+    <Fact>
+    Public Sub NewTemplateFieldAddsItsColumnAndDeletingDropsIt()
+        TestDb.StartPage()
+        TestDb.Exec("ALTER TABLE opvisitsummary DROP COLUMN IF EXISTS bp_reading, DROP COLUMN IF EXISTS next_review")
+        TestDb.Empty("opvisitsumtemplate")
+        Dim bll As New OpVisitSummaryBLL()
+        Dim columns = Function() TestDb.Rows("SELECT column_name FROM information_schema.columns WHERE table_name = 'opvisitsummary' AND column_name IN ('bp_reading', 'next_review') ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
+
+        Assert.True(bll.SaveEditVisitSummTemp(New OpVisitSummTempDto With {.DpCode = "GM", .Description = "BP", .ClmnName = "BP_READING", .DisplayDesc = "Blood pressure", .SortOrder = 1, .CntrlType = "NT", .TextType = "T"}))
+        Assert.True(bll.SaveEditVisitSummTemp(New OpVisitSummTempDto With {.DpCode = "GM", .Description = "REVIEW", .ClmnName = "NEXT_REVIEW", .DisplayDesc = "Next review", .SortOrder = 2, .CntrlType = "DT", .TextType = "D"}))
+
+        Assert.Equal({"bp_reading", "next_review"}, columns())
+        Dim fields As DataTable = bll.GetOpSumTemp("GM")
+        Assert.Equal({"BP_READING", "NEXT_REVIEW"}, fields.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OTC_DBCOLUMNNAME"))).ToArray())
+        Assert.Equal("Normal Text", fields.Rows(0)("CNTRLDESC"))
+        Assert.True(bll.DeleteVisitSumTemp(CStr(fields.Rows(0)("SLNO")), "GM"))
+        Assert.Equal({"next_review"}, columns())
+        bll.DeleteVisitSumTemp(CStr(fields.Rows(1)("SLNO")), "GM")
     End Sub
 
 End Class

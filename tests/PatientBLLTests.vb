@@ -5,7 +5,8 @@ Imports Xunit
 
 ''' <summary>
 ''' PatientBLL.SavePatientRegistration rewrites a registered patient's details (the PATIENT row of
-''' its PT_NO); GetPatientById reads the patient back with salutation, age text and gender.
+''' its PT_NO), or inserts a new one when no PT_NO is given; GetPatientById reads the patient back
+''' with salutation, age text and gender.
 ''' </summary>
 Public Class PatientBLLTests
 
@@ -38,6 +39,25 @@ Public Class PatientBLLTests
         Assert.Equal("ROSE VILLA", found.Rows(0)("PTC_LOADD1"))
         Assert.Equal("ERNAKULAM", found.Rows(0)("REGION"))
         Assert.Equal("RAVI NAIR", TestDb.Rows("SELECT ptc_ptname FROM patient WHERE pt_no = 'P0002'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub NewPatientWithoutNumberIsInserted()
+        TestDb.StartPage()
+        TestDb.Empty("patient")
+        Dim registered As New PatientDto With {
+            .PtNo = "", .PtServiceNo = "S42", .PtDate = New Date(2024, 3, 5), .PtFullName = "ANNA MATHEW", .PtFirstName = "ANNA", .PtMiddleName = "", .PtGender = "F",
+            .SalutationCode = "MS", .PtDOB = New Date(1990, 6, 15), .YearAge = 33, .MonthAge = 8, .DayAge = 0, .PtMobile = "9847000009", .PtAddress1 = "ROSE VILLA",
+            .PtNationality = "INDIAN", .PtReligionCode = "HIN", .PatientType = "GEN", .BloodGorup = "B+", .CivilCardNo = "784-1990-1234567-1"}
+
+        Assert.True(New PatientBLL().SavePatientRegistration(registered))
+
+        Dim row = TestDb.Rows("SELECT ptc_servno, ptd_date, ptc_type, ptc_sex, ptn_yearage, sa_code, ptc_loadd1, ptc_nationality, rl_code, pt_code, bg_code, ptc_ent, ptc_civilcardno " &
+                              "FROM patient WHERE ptc_ptname = 'ANNA MATHEW'").Rows(0)
+        Assert.Equal({"S42", "O", "F", "MS", "ROSE VILLA", "INDIAN", "HIN", "GEN", "B+", "N", "784-1990-1234567-1"},
+                     {row("ptc_servno"), row("ptc_type"), row("ptc_sex"), row("sa_code"), row("ptc_loadd1"), row("ptc_nationality"), row("rl_code"), row("pt_code"), row("bg_code"), row("ptc_ent"), row("ptc_civilcardno")})
+        Assert.Equal(New Date(2024, 3, 5), row("ptd_date"))
+        Assert.Equal(33D, row("ptn_yearage"))
     End Sub
 
 End Class

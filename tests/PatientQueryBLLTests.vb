@@ -12,7 +12,7 @@ Public Class PatientQueryBLLTests
     <Fact>
     Public Sub ListsThePatientsVisitsOfThePeriod()
         TestDb.StartPage()
-        TestDb.Empty("vw_opparam", "visitdetl", "csession", "salutation", "users", "doctor")
+        TestDb.Empty("opparam", "opparam_multi", "visitdetl", "csession", "salutation", "users", "doctor")
         TestDb.Exec("INSERT INTO csession (cs_code, csc_alias, csc_desc) VALUES ('MOR', 'MOR', 'MORNING')")
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('DR', 'Dr.')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sa_code) VALUES ('D001', 'ANIL KUMAR', 'DR'), ('D002', 'MEERA NAIR', NULL)")

@@ -14,7 +14,7 @@ Public Class PharmacyBLLTests
     Private Sub PutMasters()
         TestDb.Empty("pbillmast", "pbilldetl", "meddesc", "uom", "doctor", "salutation", "pattype", "customer", "refdoctor", "bed", "discountauthority",
                      "discountcategory", "creditauthauthority", "department", "phaparam", "speciality", "schememast", "nationality", "medmanuf", "outlet",
-                     "phcounter", "tax", "users", "nurstation", "phameddetl", "psrackmast", "medgencomb", "vw_opparam", "patdrgbilldet", "patdrgreqdet",
+                     "phcounter", "tax", "users", "nurstation", "phameddetl", "psrackmast", "medgencomb", "opparam", "opparam_multi", "patdrgbilldet", "patdrgreqdet",
                      "patdrgreqmst", "opbilladv", "applog", "recpcollectionmast", "recpcollectiondetl", "insurancemaster", "patinsurance", "policymaster",
                      "ipadvance", "opadvance", "commonmedicinemast", "medcategory", "complimentarytype")
         TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, ou_code) VALUES ('41', 'PB0000', 'PH1')")

@@ -70,7 +70,7 @@ Public Class AyurvedaBLL
     ''' stay Boolean.
     ''' </summary>
     Public Function CheckRadioTimeExists(ByVal EQ_Code As String, ByVal FrmTime As DateTime, ByVal ToTime As DateTime, Optional ByVal OldToTime As DateTime = Nothing, Optional EditMode As String = "")
-        Dim _CssdDal As CssdDAL = New CssdDAL
+        Dim _CssdDal As AyurvedaDAL = New AyurvedaDAL
         Dim Diff As Object = Nothing
         Dim _Result As String = ""
         ' OldToTime defaults to Nothing, which for DateTime is its minimum value, so this compare

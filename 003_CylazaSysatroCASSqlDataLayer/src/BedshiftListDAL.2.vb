@@ -7,7 +7,7 @@ Partial Public Class BedshiftListDAL
     ''' <summary>
     ''' Saves a discharge bill payee allocation in one transaction: one DISBILLPAYEEALLOC row per
     ''' payee line (the rows GetDisbillpayeesearch and GetDisbillPendingsinglesearchLoadmode read
-    ''' back), the allocated amounts on DISBILLMAST, the linked advances in OPBILLADV and the
+    ''' back), the allocated amounts and claim number on DISBILLMAST, the linked advances in OPBILLADV and the
     ''' insurance used amount. DeleteDisbillPayeeAlloc undoes it. Returns the allocation number,
     ''' or an empty string after rollback and logging on failure.
     ''' </summary>
@@ -65,7 +65,7 @@ Partial Public Class BedshiftListDAL
             Next
             sSqlString = "UPDATE DISBILLMAST SET DMD_DATE = ?, DMC_CACR = ?, DMN_ADVANCECH = ?, DMN_PTPAYABLE = ?, DMN_FINALPTPAYABLE = ?, "
             sSqlString += "DMN_CREDIT = ?, DMN_FINALCREDIT = ?, DMN_SALESTAXCH = ?, DMN_SALESTAXCR = ?, DMN_CESSCH = ?, DMN_CESSCR = ?, "
-            sSqlString += "DMC_ALLOCREMARKS = ?, DMC_SENDFORAPPROVAL = 'N' WHERE DMC_SLNO = ? AND MH_CODE = ?"
+            sSqlString += "DMC_ALLOCREMARKS = ?, DMC_INSCLAIM = NVL(?, DMC_INSCLAIM), DMC_SENDFORAPPROVAL = 'N' WHERE DMC_SLNO = ? AND MH_CODE = ?"
             oCommand.CommandText = sSqlString
             oCommand.Parameters.Clear()
             With Dblpayaloc
@@ -81,6 +81,7 @@ Partial Public Class BedshiftListDAL
                 oCommand.Parameters.AddWithValue("?", Val(.DMN_CESSCH))
                 oCommand.Parameters.AddWithValue("?", Val(.DMN_CESSCR))
                 oCommand.Parameters.AddWithValue("?", If(.DMC_ALLOCREMARKS, ""))
+                oCommand.Parameters.AddWithValue("?", If(.DMC_INSCLAIM, ""))
                 oCommand.Parameters.AddWithValue("?", If(.DMC_SLNO, ""))
                 oCommand.Parameters.AddWithValue("?", If(.MH_CODE, ""))
             End With

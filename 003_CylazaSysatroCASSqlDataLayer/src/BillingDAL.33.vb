@@ -199,9 +199,9 @@ Partial Public Class BillingDAL
 
                 For Each oLine As LabRefundDto In LabRefundDetl
                     With oLine
-                        Dim detlVals() As Object = {LabRefundDto.RFC_SLNO, LabRefundDto.RFD_DATE, If(.OU_CODE, LabRefundDto.OU_CODE), LabRefundDto.BMC_SLNO, .BMC_CNT, .PD_CODE, .LB_CODE,
-                            Val(.PDN_RATE), Val(.PDN_QTY), Val(.RFN_QTY), Val(.BMN_DISPER), Val(.RFN_DISAMT), Val(.RFN_NETAMT), If(.RFC_PATIENT, LabRefundDto.RFC_PATIENT),
-                            .RPC_SCHEME, Val(.RPN_RTCOPAYMENT), Val(.RPN_RTDEDUCT), .RFC_IPOPPKCODE, .RFC_IPOPPACKAGE, If(.US_CODE, LabRefundDto.US_CODE), LabRefundDto.MH_CODE,
+                        Dim detlVals() As Object = {LabRefundDto.RFC_SLNO, LabRefundDto.RFD_DATE, If(String.IsNullOrEmpty(.OU_CODE), LabRefundDto.OU_CODE, .OU_CODE), LabRefundDto.BMC_SLNO, .BMC_CNT, .PD_CODE, .LB_CODE,
+                            Val(.PDN_RATE), Val(.PDN_QTY), Val(.RFN_QTY), Val(.BMN_DISPER), Val(.RFN_DISAMT), Val(.RFN_NETAMT), If(String.IsNullOrEmpty(.RFC_PATIENT), LabRefundDto.RFC_PATIENT, .RFC_PATIENT),
+                            .RPC_SCHEME, Val(.RPN_RTCOPAYMENT), Val(.RPN_RTDEDUCT), .RFC_IPOPPKCODE, .RFC_IPOPPACKAGE, If(String.IsNullOrEmpty(.US_CODE), LabRefundDto.US_CODE, .US_CODE), LabRefundDto.MH_CODE,
                             .RFC_TAXCODE, .RFN_TAXPER, .RFN_TOTTAX, .RFN_TOTTAXCH, .RFN_TOTTAXCR, .Rfn_Cessper, .Rfn_Totcess, .Rfn_Totcessch, .Rfn_Totcesscr}
                         BillSql(cmd, "INSERT INTO REFUNDBILLDETL (RFC_SLNO, RFD_DATE, OU_CODE, BMC_SLNO, BMC_CNT, PD_CODE, LB_CODE, PDN_RATE, PDN_QTY, RFN_QTY, BMN_DISPER, RFN_DISAMT, " &
                                 "RFN_NETAMT, RFC_PATIENT, RPC_SCHEME, RPN_RTCOPAYMENT, RPN_RTDEDUCT, RFC_IPOPPKCODE, RFC_IPOPPACKAGE, US_CODE, MH_CODE, RFC_TAXCODE, RFN_TAXPER, " &

@@ -32,7 +32,7 @@ Partial Public Class CANewRegistrationDAL
         Dim cmd As New OleDbCommand
         Dim trans As OleDbTransaction = Nothing
         Dim qry As String = ""
-        Dim hoCode As String = If(_visitDto.HospitalCode, If(_visitDto.mh_Code, ""))
+        Dim hoCode As String = If(String.IsNullOrEmpty(_visitDto.HospitalCode), _visitDto.mh_Code & "", _visitDto.HospitalCode)
         Dim visitSlno As String = "", visitKey As String = "", visitNo As String = "", renewed As String = "F"
         Try
             cn.ConnectionString = u.GetConnectionString
@@ -110,7 +110,7 @@ Partial Public Class CANewRegistrationDAL
             cmd.Parameters.AddWithValue("?", visitNo)
             cmd.Parameters.AddWithValue("?", visitDate)
             cmd.Parameters.AddWithValue("?", visitSlno)
-            cmd.Parameters.AddWithValue("?", If(_visitDto.us_Code, If(_patientDto.UserCode, "")))
+            cmd.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(_visitDto.us_Code), _patientDto.UserCode & "", _visitDto.us_Code))
             cmd.Parameters.AddWithValue("?", If(cnCode, ""))
             cmd.Parameters.AddWithValue("?", visitDate)
             cmd.Parameters.AddWithValue("?", If(_visitDto.InsuranceNo, ""))
@@ -137,7 +137,7 @@ Partial Public Class CANewRegistrationDAL
             cmd.Parameters.AddWithValue("?", If(_visitDto.PatientNo, ""))
             cmd.Parameters.AddWithValue("?", If(receiptSlno = "", "N", "Y"))
             cmd.Parameters.AddWithValue("?", If(cnCode, ""))
-            cmd.Parameters.AddWithValue("?", If(_visitDto.us_Code, If(_patientDto.UserCode, "")))
+            cmd.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(_visitDto.us_Code), _patientDto.UserCode & "", _visitDto.us_Code))
             cmd.Parameters.AddWithValue("?", renewed)
             cmd.Parameters.AddWithValue("?", If(_visitDto.vsd_AppTime = Date.MinValue, DBNull.Value, CObj(_visitDto.vsd_AppTime)))
             cmd.Parameters.AddWithValue("?", If(_visitDto.vsd_ToappTime = Date.MinValue, DBNull.Value, CObj(_visitDto.vsd_ToappTime)))
@@ -250,9 +250,9 @@ Partial Public Class CANewRegistrationDAL
                 cmd.Parameters.AddWithValue("?", ptNo)
                 cmd.Parameters.AddWithValue("?", .Rpc_SlNo)
                 cmd.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(line.Rpc_Cnt), lineNo.ToString(), line.Rpc_Cnt))
-                cmd.Parameters.AddWithValue("?", If(line.Rpc_Cacr, If(.Rpc_Cacr, "")))
+                cmd.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(line.Rpc_Cacr), .Rpc_Cacr, line.Rpc_Cacr))
                 cmd.Parameters.AddWithValue("?", If(line.Rpc_Code, ""))
-                cmd.Parameters.AddWithValue("?", If(line.Do_Code, If(.Do_Code, "")))
+                cmd.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(line.Do_Code), .Do_Code, line.Do_Code))
                 cmd.Parameters.AddWithValue("?", If(line.Pd_Code, ""))
                 cmd.Parameters.AddWithValue("?", If(.Rpc_Patient, ""))
                 cmd.Parameters.AddWithValue("?", line.Rpn_GroAmt)

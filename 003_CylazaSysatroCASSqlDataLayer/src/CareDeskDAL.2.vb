@@ -65,7 +65,7 @@ Partial Public Class CareDeskDAL
                     Else
                         _comm.CommandText = "SELECT NVL(MAX(NRN_SLNO),0)+1 FROM " & user & "NURSINGREPORT"
                         report.NRN_SLNO = _comm.ExecuteScalar()
-                        _comm.CommandText = "INSERT INTO " & user & "NURSINGREPORT (NRN_SLNO, NA_CODE, NA_SLNO, OPN_KEY, NRC_DESC, NRD_DATE, US_CODE, MH_CODE) VALUES (?, ?, ?, ?, ?, ?, ?, ?)"
+                        _comm.CommandText = "INSERT INTO " & user & "NURSINGREPORT (NRN_SLNO, NA_CODE, NA_SLNO, OPN_KEY, NRC_DESC, NRD_DATE, US_CODE, MH_CODE, NRC_ER) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?)"
                         _comm.Parameters.AddWithValue("?", report.NRN_SLNO)
                         _comm.Parameters.AddWithValue("?", .NACode)
                         _comm.Parameters.AddWithValue("?", .NASlno)
@@ -74,6 +74,7 @@ Partial Public Class CareDeskDAL
                         _comm.Parameters.AddWithValue("?", If(report.NRD_DATE = Date.MinValue, DateTime.Now, report.NRD_DATE))
                         _comm.Parameters.AddWithValue("?", If(report.us_code, If(.UserCode, "")))
                         _comm.Parameters.AddWithValue("?", If(report.NRC_MHCODE, HttpContext.Current.Session("HoCode")))
+                        _comm.Parameters.AddWithValue("?", CStr(report.FromER))
                     End If
                     _comm.ExecuteNonQuery()
                 Next

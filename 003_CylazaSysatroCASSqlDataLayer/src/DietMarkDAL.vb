@@ -278,6 +278,7 @@ Public Class DietMarkDAL
                             cmd.CommandText = sQuery
                             cmd.Parameters.Clear()
                             AddParameter(cmd, dr("fi_code"))
+                            dRate = cmd.ExecuteScalar()
                         Else
                             ' dRate is declared at method level, so the bill lines and totals
                             ' below use whatever value it holds once this loop ends.

@@ -198,7 +198,7 @@ Partial Public Class EClaimDAL
 
     ''' <summary>
     ''' Sums, per customer, pay date and module, what the remittances paid (COPAY) on the claims of
-    ''' the modules in billtype (comma separated: BIL, OPC, OPR, PBL, IP/IPC) between fdte and
+    ''' the modules in billtype (comma separated: BIL, OPC, OPR/OPD, PBL, IP/IPC) between fdte and
     ''' tdte. Only lines not yet collected count unless chkstatus; chkrej keeps only rejected
     ''' lines (nothing paid), chkexneg drops negative lines; a customer code narrows to that
     ''' customer. Nothing on failure.
@@ -220,7 +220,7 @@ Partial Public Class EClaimDAL
                 Select Case sModule
                     Case "BIL" : sTable = "BILLMAST" : sNo = "BM_NO" : sSlno = "BMC_SLNO"
                     Case "OPC" : sTable = "OPBILLMAST" : sNo = "OP_NO" : sSlno = "OPC_SLNO"
-                    Case "OPR" : sTable = "RECEIPTMAST" : sNo = "RP_NO" : sSlno = "RPC_SLNO"
+                    Case "OPR", "OPD" : sTable = "RECEIPTMAST" : sNo = "RP_NO" : sSlno = "RPC_SLNO" : sLabel = "OPR"
                     Case "PBL" : sTable = "PBILLMAST" : sNo = "BM_NO" : sSlno = "BMC_SLNO"
                     Case "IP", "IPC" : sTable = "DISBILLMAST" : sNo = "DM_NO" : sSlno = "DMC_SLNO" : sLabel = "IPC"
                 End Select

@@ -157,7 +157,7 @@ Partial Public Class PatientDAL
                 strQuery = strQuery & "?,?"
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.CountryCode, ""))
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.VisitSlno, ""))
-                strQuery = strQuery & ",?,'','N',? )"
+                strQuery = strQuery & ",?,'N',? )"
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.BloodGorup, ""))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.CivilCardNo))
             End If

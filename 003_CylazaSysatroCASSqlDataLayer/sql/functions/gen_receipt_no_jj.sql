@@ -1,0 +1,13 @@
+-- GEN_RECEIPT_NO_JJ(flag, counter): the next in-patient receipt number IPRECEIPT.IR_NO of a cash
+-- counter (ReceiptEntryDAL GEN_RECEIPT_NO and SaveIpReceipt, IPAdmissionDAL getreceipt), six
+-- digits. Every caller passes '' as the flag; it does not change the number.
+CREATE OR REPLACE FUNCTION gen_receipt_no_jj(p_flag text, p_cncode text)
+RETURNS text LANGUAGE plpgsql AS $$
+DECLARE
+    v_last numeric;
+BEGIN
+    SELECT max(ir_no::numeric) INTO v_last
+      FROM ipreceipt
+     WHERE cn_code IS NOT DISTINCT FROM p_cncode AND ir_no ~ '^[0-9]+$';
+    RETURN lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
+END $$;

@@ -1,0 +1,46 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' ReferenceBLL.Save writes a doctor's reference of a patient to another doctor (VISITREQMAST under
+''' the hospital's next request number) and reports how many were saved; GetReferenceItems lists the
+''' patient's open references with the referred doctor, department and visit type.
+''' </summary>
+Public Class ReferenceBLLTests
+
+    <Fact>
+    Public Sub ReferenceIsWrittenUnderTheNextNumberAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("visitreqmast", "opparam", "opparam_multi", "doctor", "speciality", "department", "advbookblck", "multihospital", "admnreason", "patcrossvisit")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', '01'), ('D002', 'MEERA NAIR', '02')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc, dp_code) VALUES ('01', 'GENERAL MEDICINE', '01'), ('02', 'CARDIOLOGY', '02')")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_desc) VALUES ('01', 'MEDICINE'), ('02', 'CARDIOLOGY DEPT')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'GENERAL HOSPITAL')")
+        Dim yy = (Date.Now.Year Mod 100).ToString("00")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no, do_code, vrc_reqby, vrc_mhcode, vrd_date) VALUES ($1, 'P0009', 'D002', 'D001', '01', '2020-01-01')", "01" & yy & "000004")
+        Dim referredOn = Date.Today.AddHours(9)
+        Dim reference As New ReferenceDto With {
+            .PtNo = "P0001", .ReqByDoctorCode = "D001", .ReqToDoctorCode = "D002", .RemarksBy = "CHEST PAIN ON EXERTION, KINDLY EVALUATE",
+            .VisiReqByDate = referredOn, .VisiReqToDate = Date.Today.AddDays(1), .VisitType = "V", .VisitRequestIpNo = "", .RequestType = "U",
+            .RequestToHospital = "01", .UserCode = "ADMN"}
+        Dim savedCount As String = ""
+
+        Dim saved = New ReferenceBLL().Save(New List(Of ReferenceDto) From {reference}, savedCount)
+        Dim listed As DataTable = New ReferenceBLL().GetReferenceItems("P0001", "D001")
+
+        Assert.True(saved)
+        Assert.Equal("1 Out of  1", savedCount)
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal("01" & yy & "000005", listed.Rows(0)("VREQSLNO"))
+        Assert.Equal("MEERA NAIR", listed.Rows(0)("DOCTORTONAME"))
+        Assert.Equal("ANIL KUMAR", listed.Rows(0)("doctorbyname"))
+        Assert.Equal("CARDIOLOGY DEPT", listed.Rows(0)("DocDeptDesc"))
+        Assert.Equal("Consultation", listed.Rows(0)("VISITTYPE"))
+        Assert.Equal("Urgent", listed.Rows(0)("ReqType"))
+        Assert.Equal(Date.Today.AddDays(1).ToString("dd/MM/yyyy"), listed.Rows(0)("VREQTODATE"))
+        Assert.Equal("CHEST PAIN ON EXERTION, KINDLY EVALUATE", listed.Rows(0)("VISITREMARKS"))
+    End Sub
+
+End Class

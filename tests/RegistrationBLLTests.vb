@@ -1,0 +1,85 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' RegistrationBLL.SaveVisit registers a registered patient's OP visit to a doctor with its
+''' consultation-fee receipt, after checking the receipt's totals against its lines: VISITKEY,
+''' RECEIPTMAST/RECEIPTDETL, VISITMAST, VISIT_DOCTORS and VISITDETL (with the session's next token);
+''' OPReceiptDetail and GetVisitDoctors read the visit back. A receipt whose totals do not match its
+''' lines is refused before anything is written.
+''' </summary>
+Public Class RegistrationBLLTests
+
+    Private ReadOnly Today As Date = Date.Today.AddHours(10)
+    Private ReadOnly Yy As String = (Date.Today.Year Mod 100).ToString("00")
+
+    Private Sub PutTables()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitkey", "visit_doctors", "receiptmast", "receiptdetl", "insurancedetl", "advbookblck", "opbilladv",
+                     "opcreditlimit", "patregistration", "csession", "docsession", "doctor", "doctor_multi", "hospital", "clinicalparam", "opparam",
+                     "opparam_multi", "outlet", "opcounter", "users", "consultingroommaster", "department", "speciality", "complimentarytype",
+                     "customer", "schememast", "mlctype", "tax")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, cs_code, vsn_token, vsd_date, mh_code) VALUES ('01' || $1 || '000007', 'P0009', 'D001', 'MOR', 4, $2, '01')", Yy, Date.Today)
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date, mh_code) VALUES ('01' || $1 || '000007', 'P0009', $2, '01')", Yy, Date.Today)
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_desc) VALUES ('MOR', 'MORNING')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code, doc_contype) VALUES ('D001', 'ANIL KUMAR', '01', 'C')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc, dp_code) VALUES ('01', 'GENERAL MEDICINE', '01')")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_desc) VALUES ('01', 'MEDICINE')")
+    End Sub
+
+    Private Function Fee() As ReceiptDTO
+        Return New ReceiptDTO With {.Do_Code = "D001", .Pd_Code = "CONS", .Rpc_Code = "C", .RPN_QTY = "1", .Rpn_Rate = 300, .Rpn_GroAmt = 300, .Rpn_NetAmt = 300, .Rpn_Deduct = "0", .Rpn_Copayment = "0"}
+    End Function
+
+    Private Function NewReceipt(ByVal net As Decimal) As ReceiptDTO
+        Return New ReceiptDTO With {.Bl_Code = "RG", .Rpc_Cacr = "C", .Rpc_Patient = "N", .Rpc_Type = "V", .Rpc_Ent = "V", .Ptc_Name = "JOHN MATHEW", .Sa_Code = "MR",
+                                    .Do_Code = "D001", .Rpn_GroAmt = 300, .Rpn_NetAmt = net, .Rpn_Cash = net}
+    End Function
+
+    Private Function NewVisit() As VisitDto
+        Return New VisitDto With {.PatientNo = "P0001", .DoctorCode = "D001", .cs_Code = "MOR", .HospitalCode = "01", .VisitDate = Today, .cn_Code = "OPC1", .UserCode = "ADMN"}
+    End Function
+
+    <Fact>
+    Public Sub VisitIsRegisteredWithItsReceiptAndReadBack()
+        PutTables()
+        Dim visit = NewVisit()
+        Dim receipt = NewReceipt(300)
+
+        Dim saved = New RegistrationBLL().SaveVisit(visit, False, New PatientDto With {.PtNo = "P0001"}, New List(Of ReceiptDTO) From {Fee()}, receipt, New List(Of ReceiptDTO))
+        Dim detail As DataTable = New RegistrationBLL().OPReceiptDetail(receipt.Rpc_SlNo, "", "")
+        Dim doctors As DataTable = New RegistrationBLL().GetVisitDoctors(visit.VisitSlNoUnique, "01")
+
+        Assert.True(saved)
+        Assert.Equal("01" & Yy & "000008", visit.VisitSlNo)
+        Assert.Equal("01" & Yy & "000001", receipt.Rpc_SlNo)
+        Assert.Equal("1", receipt.rp_no)
+        Assert.Equal(5, visit.vsn_Token)
+        Assert.Equal(1, detail.Rows.Count)
+        Assert.Equal("P0001", detail.Rows(0)("PT_NO"))
+        Assert.Equal("ANIL KUMAR", detail.Rows(0)("DOC_NAME"))
+        Assert.Equal("MORNING", detail.Rows(0)("CSC_DESC"))
+        Assert.Equal("MEDICINE", detail.Rows(0)("DPC_DESC"))
+        Assert.Equal(300D, CDec(detail.Rows(0)("totnetamount")))
+        Assert.Equal(300D, CDec(detail.Rows(0)("RPN_CASH")))
+        Assert.Equal(5D, CDec(detail.Rows(0)("VSN_TOKEN")))
+        Assert.Equal(visit.VisitSlNoUnique, detail.Rows(0)("VSC_SLNOUNIQ"))
+        Assert.Equal(1, doctors.Rows.Count)
+        Assert.Equal("D001", doctors.Rows(0)("DO_CODE"))
+        Assert.Equal("F", TestDb.Rows("SELECT vsc_first FROM visitdetl WHERE pt_no = 'P0001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptWhoseTotalDoesNotMatchItsLinesIsRefused()
+        PutTables()
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New RegistrationBLL().SaveVisit(NewVisit(), False, New PatientDto With {.PtNo = "P0001"}, New List(Of ReceiptDTO) From {Fee()}, NewReceipt(250), New List(Of ReceiptDTO)))
+
+        Assert.Equal("Mismatch in net amount", refused.Message)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM visitmast WHERE pt_no = 'P0001'").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM receiptmast").Rows(0)(0))
+    End Sub
+
+End Class

@@ -1,0 +1,51 @@
+Imports System.Data
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' SampleCollectionBLL.AcceptSample: the lab accepts collected samples (SAMPLECOLLECTION accepted,
+''' the test's TESTRESULT row given its work group and, with a worklist number, the worklist entry
+''' WORKLISTGENERATION under the year's next serial); GetSampleCollectionDataForAcceptance lists the
+''' bill's samples still waiting at the lab, so accepted ones leave it.
+''' (GenerateSampleNumber, the collection itself, numbers samples through GEN_SMCSLNO_NEW and
+''' PROC_GEN_SMCSLNO_UPDATE, database routines over a counter whose table and numbering rules the
+''' code does not show; not run here.)
+''' </summary>
+Public Class SampleCollectionBLLTests
+
+    <Fact>
+    Public Sub AcceptedSamplesGetTheirWorkGroupAndLeaveTheWaitingList()
+        TestDb.StartPage()
+        TestDb.Empty("samplecollection", "testresult", "worklistgeneration", "workgroupmast", "prodescription")
+        TestDb.Exec("INSERT INTO samplecollection (smc_slno, bmc_slno, bmc_cnt, pd_code, smc_tscpdcode) VALUES ('S1', 'B100', '001', 'L01', 'L01'), ('S2', 'B100', '002', 'L02', 'L02')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet) VALUES ('B100', '001', 'L01', 'L01', 'LAB'), ('B100', '002', 'L02', 'L02', 'LAB')")
+        TestDb.Exec("INSERT INTO workgroupmast (wg_code, wgc_desc, wgn_lastno) VALUES ('HEM', 'HAEMATOLOGY', 40)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('L01', 'HAEMOGRAM'), ('L02', 'ESR')")
+        Dim waiting As DataTable = New SampleCollectionBLL().GetSampleCollectionDataForAcceptance("B100", "LAB")
+        Dim samples As New List(Of SampleCollectionDto) From {
+            New SampleCollectionDto With {.SampleNo = "S1", .BillSlno = "B100", .BillCnt = "001", .MainPdCode = "L01", .SubPdCode = "L01", .UserCode = "ADMN",
+                                          .MultiHospitalCode = "01", .WorkGroupCode = "HEM", .WorkListNo = "HEM41", .LastNo = "41"},
+            New SampleCollectionDto With {.SampleNo = "S2", .BillSlno = "B100", .BillCnt = "002", .MainPdCode = "L02", .SubPdCode = "L02", .UserCode = "ADMN",
+                                          .MultiHospitalCode = "01", .WorkGroupCode = "HEM", .WorkListNo = ""}}
+
+        Dim accepted = New SampleCollectionBLL().AcceptSample(samples)
+        Dim stillWaiting As DataTable = New SampleCollectionBLL().GetSampleCollectionDataForAcceptance("B100", "LAB")
+
+        Dim serial = Date.Now.Year & "01000001"
+        Assert.Equal(2, waiting.Rows.Count)
+        Assert.Equal("HAEMOGRAM", waiting.Rows(0)("SUB"))
+        Assert.True(accepted)
+        Assert.Equal(0, stillWaiting.Rows.Count)
+        Dim results = TestDb.Rows("SELECT wg_code, tsc_smpaccepted, tsc_worklistno, tsc_wlcslno FROM testresult ORDER BY bmc_cnt").Rows
+        Assert.Equal({"HEM", "Y", "HEM41", serial}, {results(0)(0), results(0)(1), results(0)(2), results(0)(3)})
+        Assert.Equal("HEM", results(1)("wg_code"))
+        Assert.True(IsDBNull(results(1)("tsc_worklistno")))
+        Assert.Equal("ADMN", TestDb.Rows("SELECT smc_accepteduscode FROM samplecollection WHERE smc_slno = 'S2'").Rows(0)(0))
+        Dim worklist = TestDb.Rows("SELECT wlc_slno, wlc_worklistnofrom, wlc_status FROM worklistgeneration").Rows
+        Assert.Equal(1, worklist.Count)
+        Assert.Equal({serial, "41", "P"}, {worklist(0)(0), worklist(0)(1), worklist(0)(2)})
+        Assert.Equal(41D, CDec(TestDb.Rows("SELECT wgn_lastno FROM workgroupmast").Rows(0)(0)))
+    End Sub
+
+End Class

@@ -1,0 +1,58 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' ServiceEntryBLL.InsertMultiServiceEntry charges services to an admitted patient at a ward
+''' (PATSERVICE, one line per service under the next serial, all under one service number, the
+''' discount worked out from its percentage and the procedure's own hospital rate kept beside the
+''' entered one); ListAllServiceEntry lists the admission's services at that outlet.
+''' </summary>
+Public Class ServiceEntryBLLTests
+
+    Private Function Service(ByVal pdCode As String, ByVal qty As Double, ByVal rate As Double, ByVal discPer As Double) As ServiceEntryDto
+        Return New ServiceEntryDto With {.ProcedureCode = pdCode, .DoctorCode = "D001", .ServiceQty = qty, .ServiceRate = rate, .ServiceDiscPersnt = discPer,
+                                         .ServiceCancel = "I", .ServiceSlno = "NIL", .IP_No = "IP100", .OU_Code = "W1", .RC_Code = "GEN", .BD_Code = "B12",
+                                         .US_Code = "ADMN", .MultiHospitalCode = "01", .RPC_Scheme = "N", .DA_Code = "", .DC_Code = "", .INS_Slno = "", .svc_pkcode = "",
+                                         .ServiceNo = "", .Service_Equip = "N"}
+    End Function
+
+    <Fact>
+    Public Sub ServicesAreChargedUnderOneNumberAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("patservice", "disbillmast", "ipcreditlimit", "ipadmiss", "prodescription", "prodescription_multi", "doctor", "outlet", "salutation", "users", "schemedetl",
+                     "hospital", "clinicalparam", "opparam", "opparam_multi")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code) VALUES ('IP100', 'P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('N10', 'NEBULISATION'), ('N11', 'CATHETERISATION')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('N10', '01', 120), ('N11', '01', NULL)")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sa_code) VALUES ('D001', 'ANIL KUMAR', 'PR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('PR', 'Prof.')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('W1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        Dim services As New List(Of ServiceEntryDto) From {Service("N10", 3, 100, 10), Service("N11", 1, 450, 0)}
+
+        Dim result = New ServiceEntryBLL().InsertMultiServiceEntry(services)
+        Dim listed As DataTable = New ServiceEntryBLL().ListAllServiceEntry(New ServiceEntryDto With {.IP_No = "IP100", .OU_Code = "W1", .ServiceNo = "", .Service_Equip = "N"}, sHideCancel:="Y")
+
+        Dim year = Date.Today.Year.ToString()
+        Assert.Equal("True", result)
+        Assert.Equal(year & "01000001", services(0).ServiceSlno)
+        Assert.Equal(year & "01000002", services(1).ServiceSlno)
+        Assert.Equal(services(0).ServiceNo, services(1).ServiceNo)
+        Assert.EndsWith("01000001", services(0).ServiceNo)
+        Assert.Equal(2, listed.Rows.Count)
+        Dim nebulisation = listed.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("ProcCode")) = "N10")
+        Assert.Equal("NEBULISATION", nebulisation("ProDesc"))
+        Assert.Equal("Prof. ANIL KUMAR", nebulisation("DocName"))
+        Assert.Equal("WARD 1", nebulisation("OutletName"))
+        Assert.Equal(30D, CDec(nebulisation("SVN_DISAMT")))
+        Assert.Equal(270D, CDec(nebulisation("ServAmt")))
+        Assert.Equal("JOHN MATHEW", nebulisation("patientName"))
+        Dim rates = TestDb.Rows("SELECT pd_code, svn_hospitalrate, svc_rateinfo FROM patservice ORDER BY pd_code").Rows
+        Assert.Equal({"120", "IP Rate"}, {CDec(rates(0)(1)).ToString(), CStr(rates(0)(2))})
+        Assert.Equal({"450", "Entered Rate"}, {CDec(rates(1)(1)).ToString(), CStr(rates(1)(2))})
+    End Sub
+
+End Class

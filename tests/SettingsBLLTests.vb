@@ -1,0 +1,40 @@
+Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
+Imports Xunit
+
+''' <summary>
+''' SettingsBLL.SaveUsersDoctorMarking sets the doctors a user works for in a hospital (USERDRLINK,
+''' replacing the earlier marking) and the user's default doctor (USERS.DO_CODE, DEFAULTUSER_CLINIC);
+''' GetMarkedDoctors lists the user's active marked doctors with the default one flagged.
+''' </summary>
+Public Class SettingsBLLTests
+
+    <Fact>
+    Public Sub MarkedDoctorsReplaceTheEarlierOnesAndAreListedWithTheDefault()
+        TestDb.StartPage()
+        TestDb.Empty("userdrlink", "users", "defaultuser_clinic", "doctor", "salutation", "hospital", "doctor_multi")
+        TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital) VALUES ('GENERAL HOSPITAL', 'N')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, do_code) VALUES ('NUR1', 'MARY THOMAS', 'D003')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_status, sa_code) VALUES ('D001', 'ANIL KUMAR', 'Y', NULL), ('D002', 'MEERA NAIR', 'Y', 'PR'), ('D003', 'BINU JOSE', 'Y', NULL), ('D004', 'RETIRED DOC', 'N', NULL)")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('PR', 'Prof.')")
+        TestDb.Exec("INSERT INTO userdrlink (us_code, do_code, dept_name, us_type, ud_mhcode, udc_opip) VALUES ('NUR1', 'D003', 'GE', 'D', '01', 'O'), ('NUR1', 'D003', 'GE', 'D', '02', 'O')")
+        Dim marking As New List(Of DoctorMarkingDto) From {
+            New DoctorMarkingDto With {.DoCode = "D001", .usType = "O"}, New DoctorMarkingDto With {.DoCode = "D002", .usType = "I"},
+            New DoctorMarkingDto With {.DoCode = "D004", .usType = "O"}}
+
+        Dim saved = New SettingsBLL().SaveUsersDoctorMarking("NUR1", "D001,D002,D004", "D001", "01", "", marking)
+        Dim marked As DataTable = New SettingsBLL().GetMarkedDoctors("NUR1", "01")
+
+        Assert.True(saved)
+        Assert.Equal({"D001", "D002"}, marked.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).OrderBy(Function(s) s).ToArray())
+        Dim anil = marked.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("DO_CODE")) = "D001")
+        Dim meera = marked.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("DO_CODE")) = "D002")
+        Assert.Equal({"Y", "O", "Dr."}, {CStr(anil("DEFADOCTOR")), CStr(anil("UserOpIp")), CStr(anil("DocSalutAlias"))})
+        Assert.Equal({"N", "I", "Prof."}, {CStr(meera("DEFADOCTOR")), CStr(meera("UserOpIp")), CStr(meera("DocSalutAlias"))})
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM userdrlink WHERE us_code = 'NUR1' AND ud_mhcode = '02'").Rows(0)(0))
+        Assert.Equal("D001", TestDb.Rows("SELECT do_code FROM defaultuser_clinic WHERE us_code = 'NUR1' AND mh_code = '01'").Rows(0)(0))
+    End Sub
+
+End Class
