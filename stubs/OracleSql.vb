@@ -289,6 +289,8 @@ Namespace Global.OracleStandIn
                         ElseIf t.IsWord("DELETE") AndAlso (p < 0 OrElse list(p).IsOp(";")) AndAlso nx >= 0 AndAlso
                             (list(nx).Kind = TK.Word OrElse list(nx).Kind = TK.QIdent) AndAlso Not list(nx).IsWord("FROM") Then
                             t.Text = "DELETE FROM"   ' Oracle takes DELETE t WHERE .. without FROM, PostgreSQL does not
+                        ElseIf t.Text.Contains("#"c) Then
+                            t.Text = """" & t.Text.ToLowerInvariant() & """"   ' Oracle takes # in a bare name (alias Patient#), PostgreSQL only quoted
                         ElseIf t.IsWord("CTID") Then
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then

@@ -132,7 +132,10 @@ Namespace Global.OracleStandIn
             Dim inputs = Params.Items.Where(Function(p) p.Direction <> ParameterDirection.ReturnValue).ToList()
             Dim tr As PgTranslation
             Dim bound As New List(Of StandInParameter)
-            If CommandType = CommandType.StoredProcedure Then
+            ' Oracle's providers put "(" & the parameters & ")" after a procedure's name only when it has
+            ' parameters, so a name that already carries its arguments, name('a', b), runs as it stands.
+            Dim argsInText = CommandType = CommandType.StoredProcedure AndAlso inputs.Count = 0 AndAlso _text.TrimEnd().EndsWith(")")
+            If CommandType = CommandType.StoredProcedure AndAlso Not argsInText Then
                 tr = New PgTranslation()
                 Dim st As New PgStatement()
                 Dim args = String.Join(", ", Enumerable.Range(1, inputs.Count).Select(Function(k) "$" & k))
@@ -149,7 +152,9 @@ Namespace Global.OracleStandIn
                 bound = inputs
             Else
                 OracleSql.HasColumn = Function(t, c) PgBridge.HasColumn(_conn.Pg, t, c)
-                tr = OracleSql.Translate(_text, Style)
+                Dim text = _text
+                If argsInText Then text = If(ret Is Nothing, "BEGIN " & _text & "; END;", If(ret.IsCursor, "SELECT * FROM ", "SELECT ") & _text)
+                tr = OracleSql.Translate(text, Style)
                 If Style = BindStyle.Positional Then
                     If inputs.Count < tr.BindCount Then Throw New NotSupportedException("the statement has " & tr.BindCount & " binds and the command " & inputs.Count & " parameters")
                     bound = inputs.GetRange(0, tr.BindCount)

@@ -57,4 +57,69 @@ Public Class IndentBLLTests
         Assert.Equal("N", items.Rows(1)("SRD_GENAUTH"))
     End Sub
 
+    <Fact>
+    Public Sub ConsumptionIsListedAmongTheOutletsTransactionsUntilCancelled()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "deptconsumptionmast", "deptconsumptiondetl", "phamedstock", "medcategory", "meddesc", "tax", "stkadjph", "phadadetl", "storeretdetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('C1', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('R1', 'GLUCOSE REAGENT', 'C1')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_salper) VALUES ('T5', 5)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_mrp, tx_code) VALUES ('O1', 'R1', 'GRN', 'G1', '1', 'B7', 40, 12, 'T5')")
+        Dim consumption As New ReagentConsumptionDto With {.ReAgConspOuCode = "O1", .ReAgConspTotAmount = "24", .ReAgConspFinYear = "2526"}
+        consumption.ReAgConspItem.Add(New ReagentItemConsumptionDto With {.ReAgConspItCode = "R1", .ReAgConspBatch = "B7", .ReAgConspDocType = "GRN", .ReAgConspDocNo = "G1",
+            .ReAgConspItcSlno = "1", .ReAgConspQty = "2", .ReAgConspAmount = "24", .ReAgConspRemarks = "QC RUN"})
+        Dim indent As New IndentBLL
+
+        Assert.True(indent.InsertConsumption(consumption))
+
+        Assert.Equal(Date.Now.Year & "000001", consumption.ReAgConspDecSlno)
+        Assert.Equal("000001", consumption.ReAgConspDecNo)
+        Dim listed As DataTable = indent.GetOutletTransaction("O1", "CON", Date.Today, Date.Today)
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal("000001", listed.Rows(0)("DOCNO"))
+        Assert.Equal("Glucose Reagent", listed.Rows(0)("ITC_DESC"))
+        Assert.Equal(2D, CDec(listed.Rows(0)("QTY")))
+        Dim line = TestDb.Rows("SELECT dcn_qoh, itn_mrp, txn_salper, consumremark, mcc_batchrqd FROM deptconsumptiondetl").Rows(0)
+        Assert.Equal(40D, CDec(line("dcn_qoh")))
+        Assert.Equal(5D, CDec(line("txn_salper")))
+        Assert.Equal("QC RUN", line("consumremark"))
+
+        Assert.Equal(True, indent.DeleteConsumption(consumption.ReAgConspDecSlno))
+        Assert.Equal(0, indent.GetOutletTransaction("O1", "", Date.Today, Date.Today).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentIssueIsWrittenAndReadBackWithItsSubstitute()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "deptissuemast", "deptissuedetl", "deptmedissuedetl", "phamedstock", "meddesc", "outlet", "users", "multihospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('M1', 'GAUZE ROLL'), ('M2', 'GAUZE SWAB')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('O1', 'CENTRAL STORE'), ('O2', 'THEATRE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc, mhc_status) VALUES ('01', 'CITY HOSPITAL', 'Y')")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_prate, itd_expdate) VALUES ('O1', 'M2', 'GRN', 'G1', '1', 'B1', 50, 4, $1)", New Date(2028, 1, 31))
+        Dim issue As New DeptWiseIssueDto With {.DeptWiseIssue = New List(Of DeptWiseIssueItemList) From {
+            New DeptWiseIssueItemList With {.Itcode = "M2", .AltItcode = "M1", .Doctype = "GRN", .Docno = "G1", .ItcSlno = "1", .ItcBatchNo = "B1", .PhyQty = 10, .QOH = 50,
+                .ItnMrp = 5, .ItAmount = 50, .MccStockable = "Y", .Mcc_batchrqd = "Y"}}}
+        Dim indent As New IndentBLL
+
+        Dim slno As String = indent.SaveDeptWiseIssue(issue, "RAVI", 50, "O2", "01")
+
+        Assert.Equal(Date.Now.Year & "01000001", slno)
+        Dim history As DataTable = indent.GetDeptIssueHistory(Date.Today, Date.Today)
+        Assert.Equal(1, history.Rows.Count)
+        Assert.Equal("1", history.Rows(0)("IM_NO"))
+        Assert.Equal("Theatre", history.Rows(0)("OUC_DESC"))
+        Assert.Equal("Ravi", history.Rows(0)("IMC_RECV"))
+        Dim items As DataTable = indent.GetDeptWiseIssueItemDetails(slno)
+        Assert.Equal(1, items.Rows.Count)
+        Assert.Equal("M1", items.Rows(0)("It_Code"))
+        Assert.Equal("Gauze Swab", items.Rows(0)("Issitem"))
+        Assert.Equal(10D, CDec(items.Rows(0)("Issueqty")))
+        Assert.Equal(New Date(2028, 1, 31), items.Rows(0)("Itd_Expdate"))
+    End Sub
+
 End Class

@@ -1,3 +1,5 @@
+Imports System.Collections
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
@@ -40,6 +42,181 @@ Public Class InsuranceBLLTests
         Assert.Equal(Date.Today, valid("TODATE"))
         Assert.Equal(10D, CDec(valid("OPCOPAYMENTPER")))
         Assert.Equal(50000D, CDec(valid("IND_MAXLIMIT")))
+    End Sub
+
+    <Fact>
+    Public Sub PreApprovalIsRequestedSentAndApprovedWithItsCreditLimit()
+        TestDb.StartPage()
+        TestDb.Empty("insprereqmst", "ipcreditlimit", "patinsurance", "insurancemaster", "policymaster", "patient", "salutation", "doctor", "bed", "ins_filedetl")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('IN1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO policymaster (in_code, po_code, poc_name) VALUES ('IN1', 'PO1', 'FAMILY FLOATER')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code, po_code) VALUES ('5', 'P1', 'IN1', 'PO1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        Dim request As New InsurancePreRequestMasterDto With {.Type = "IP", .PatientNo = "P1", .InsuranceCode = "IN1", .PolicyCode = "PO1", .Ins_slno = "5", .ip_no = "IP1",
+            .PreReqAmount = 40000, .NoOfDays = 3, .Reason = "APPENDICECTOMY", .DoctorCode = "D001", .PreReqUser = "ADMN"}
+        Dim insurance As New InsuranceBLL
+
+        Assert.True(insurance.SaveInsurencePreRequest(request))
+        Assert.Equal(1, request.InsurancePreReqSlNo)
+        request.Ins_Send_Remarks = "FORM ATTACHED"
+        Assert.True(insurance.UpdateInsurencePreRequest(request, "Send"))
+        request.Ins_ApprFilePath = "/claims/ap1.pdf"
+        Assert.True(insurance.updateSeperateInsuranceFile(request, "Approve"))
+        request.ApprovedDate = Date.Today : request.ApprovedAmnt = "35000" : request.ApprovedUser = "ADMN" : request.ApproveCode = "AP-9"
+        request.ApproveRemarks = "APPROVED FOR 3 DAYS" : request.EditUser = "ADMN"
+        Assert.True(insurance.UpdateIPcreditLimit("IP1", "CU1", "35000", request, "Approve", "5"))
+
+        Dim found = insurance.GetInsurancePreRequest("1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("A", found("PreReqStatus"))
+        Assert.Equal("IP", found("TYPE"))
+        Assert.Equal("APPENDICECTOMY", found("INS_REASON"))
+        Assert.Equal("AP-9", found("ApproveCode"))
+        Assert.Equal("35000", found("ApprAmnt"))
+        Assert.Equal("FORM ATTACHED", found("sremark"))
+        Assert.Equal("/claims/ap1.pdf", found("afilepath"))
+        Assert.Equal("ANIL KUMAR", found("DoctorName"))
+        Assert.Equal(35000D, CDec(TestDb.Rows("SELECT credit_limit FROM ipcreditlimit WHERE ip_no = 'IP1' AND cu_code = 'CU1'").Rows(0)(0)))
+        Assert.Equal(35000D, CDec(TestDb.Rows("SELECT ind_ipmaxlimit FROM patinsurance WHERE ins_slno = '5'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureRequestIsSentThenAnsweredAndClosed()
+        TestDb.StartPage()
+        TestDb.Empty("insprocreqmst", "insprocreqdetl", "patprocdreqdet")
+        TestDb.Exec("INSERT INTO insprocreqmst (inc_slno, pt_no, inc_close) VALUES ('R1', 'P1', 'N'), ('R2', 'P1', 'N')")
+        TestDb.Exec("INSERT INTO insprocreqdetl (inc_slno, pd_code, pr_slno, prn_itemslno, ins_mark) VALUES ('R1', 'PD1', 'PR1', 1, 'N'), ('R1', 'PD2', 'PR1', 2, 'N'), ('R2', 'PD3', 'PR2', 1, 'N')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code, prn_itemslno) VALUES ('PR1', 'PD1', 1), ('PR1', 'PD2', 2), ('PR2', 'PD3', 1)")
+        Dim insurance As New InsuranceBLL
+
+        Assert.True(insurance.SendProcedureRequest("R1", "PLEASE APPROVE", "ADMN", "/claims/form1.pdf~/claims/x.pdf"))
+        Dim sent = TestDb.Rows("SELECT inc_close, inc_sendremark, inc_claimformpath FROM insprocreqmst WHERE inc_slno = 'R1'").Rows(0)
+        Assert.Equal("S", sent("inc_close"))
+        Assert.Equal("/claims/form1.pdf", sent("inc_claimformpath"))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM insprocreqdetl WHERE inc_slno = 'R1' AND ins_senddate IS NOT NULL").Rows(0)(0))
+
+        Assert.True(insurance.ApproveProcedureRequest("R1", New ArrayList From {"PD1", "PD2"}, "ADMN", "", New ArrayList From {"AC-1", ""}, New ArrayList From {Date.Today.ToString("dd/MM/yyyy"), ""},
+            New ArrayList From {Date.Today.AddDays(30).ToString("dd/MM/yyyy"), ""}, New ArrayList From {"OK", "NOT COVERED"}, New ArrayList From {"", ""}, New ArrayList From {"Y", "R"},
+            "01", "", "", "D001", "P1", ""))
+        Dim lines = TestDb.Rows("SELECT d.pd_code, d.ins_mark, d.remarks, p.ins_approvalcode, p.prd_appexpdate, p.pac_reject FROM insprocreqdetl d JOIN patprocdreqdet p " &
+                                "ON p.pr_slno = d.pr_slno AND p.pd_code = d.pd_code WHERE d.inc_slno = 'R1' ORDER BY d.pd_code")
+        Assert.Equal("Y", lines.Rows(0)("ins_mark"))
+        Assert.Equal("AC-1", lines.Rows(0)("ins_approvalcode"))
+        Assert.Equal(Date.Today.AddDays(30), lines.Rows(0)("prd_appexpdate"))
+        Assert.Equal("R", lines.Rows(1)("ins_mark"))
+        Assert.Equal("NOT COVERED", lines.Rows(1)("remarks"))
+        Assert.Equal("Y", lines.Rows(1)("pac_reject"))
+        Assert.Equal("Y", TestDb.Rows("SELECT inc_close FROM insprocreqmst WHERE inc_slno = 'R1'").Rows(0)(0))
+
+        Assert.True(insurance.ApproveProcedureRequest(New List(Of InsProcApproveDto) From {New InsProcApproveDto With {.IncSlNo = "R2", .PdCode = "PD3", .ItemSlno = 1, .DenialCode = "MN-1"}}))
+        Assert.Equal("R", TestDb.Rows("SELECT ins_mark FROM insprocreqdetl WHERE inc_slno = 'R2'").Rows(0)(0))
+        Assert.Equal("MN-1", TestDb.Rows("SELECT inc_denialcode FROM insprocreqdetl WHERE inc_slno = 'R2'").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT inc_close FROM insprocreqmst WHERE inc_slno = 'R2'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SurgeryRequestAndBookingTakeTheInsurersAnswer()
+        TestDb.StartPage()
+        TestDb.Empty("patsurreqmast", "theatbook")
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, pt_no) VALUES ('SR1', 'P1')")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, pt_no) VALUES ('TB1', 'P1')")
+        Dim insurance As New InsuranceBLL
+
+        Assert.True(insurance.UpdateSurgeryRequestTable("Send", "SR1", Date.Today, "", "SENT WITH ESTIMATE", "ADMN"))
+        Assert.True(insurance.UpdateSurgeryRequestTable("Approve", "SR1", Date.Today, "AP-31", "APPROVED 60000"))
+        Assert.True(insurance.UpdateSurgeryRequestTable("Reject", "TB1", Date.Today, "", "NOT COVERED", "ADMN", "/claims/tb1.pdf", "", "IP", "S"))
+        Assert.False(insurance.UpdateSurgeryRequestTable("Approve", "SR9", Date.Today))
+
+        Dim request = TestDb.Rows("SELECT ins_status, ins_appdate, ins_appcode, ins_appremark, ins_sendremark, ins_senduscod, ins_senddate FROM patsurreqmast WHERE sr_slno = 'SR1'").Rows(0)
+        Assert.Equal("A", request("ins_status"))
+        Assert.Equal(Date.Today, request("ins_appdate"))
+        Assert.Equal("AP-31", request("ins_appcode"))
+        Assert.Equal("APPROVED 60000", request("ins_appremark"))
+        Assert.Equal("SENT WITH ESTIMATE", request("ins_sendremark"))
+        Assert.Equal("ADMN", request("ins_senduscod"))
+        Assert.Equal(Date.Today, CDate(request("ins_senddate")).Date)
+        Dim booking = TestDb.Rows("SELECT ins_status, ins_appdate, ins_appremark, tbc_claimformpath FROM theatbook WHERE tb_slno = 'TB1'").Rows(0)
+        Assert.Equal("R", booking("ins_status"))
+        Assert.True(IsDBNull(booking("ins_appdate")))
+        Assert.Equal("NOT COVERED", booking("ins_appremark"))
+        Assert.Equal("/claims/tb1.pdf", booking("tbc_claimformpath"))
+    End Sub
+
+    <Fact>
+    Public Sub BillsGoIntoClaimBatches()
+        TestDb.StartPage()
+        TestDb.Empty("ins_claimstatus", "disbillmast")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, pt_no) VALUES ('DB1', 'IP1', 'P1')")
+        Dim claim As New InsuranceClaimBatchDetDto With {.SlNo = "DB1", .Reqcount = 1, .Modules = "IP", .InsStatus = "S", .InsuranceNo = "5", .BatchNo = "12",
+            .SubmittedAmount = 18000, .InsType = "M"}
+        Dim insurance As New InsuranceBLL
+
+        Assert.True(insurance.CreateBatch(claim))
+        claim.BatchNo = "14"
+        Assert.True(insurance.CreateBatchReSubmission(claim, "2"))
+
+        Dim rows = TestDb.Rows("SELECT ins_subno, inn_number, ins_module, ins_status, ind_submittedamt, mh_code, us_code FROM ins_claimstatus WHERE ins_mainslno = 'DB1' ORDER BY ins_subno")
+        Assert.Equal(2, rows.Rows.Count)
+        Assert.Equal({12D, 1D}, {CDec(rows.Rows(0)("ins_subno")), CDec(rows.Rows(0)("inn_number"))})
+        Assert.Equal({14D, 2D}, {CDec(rows.Rows(1)("ins_subno")), CDec(rows.Rows(1)("inn_number"))})
+        Assert.Equal(18000D, CDec(rows.Rows(0)("ind_submittedamt")))
+        Assert.Equal("01", rows.Rows(0)("mh_code"))
+        Assert.Equal("ADMN", rows.Rows(0)("us_code"))
+        Dim bill As DataTable = insurance.GetIpnoFromDisbillmastSlno("DB1").Tables(0)
+        Assert.Equal("IP1", bill.Rows(0)("IP_NO"))
+    End Sub
+
+    <Fact>
+    Public Sub ReimbursementClaimIsReceivedThenChecked()
+        TestDb.StartPage()
+        TestDb.Empty("ins_reimbursmentmast", "ins_reimbursmentdetl")
+        Dim insurance As New InsuranceBLL
+        Assert.Equal("1", insurance.GetReimbursmentNo())
+        Dim claim As New ReimbursmentDto With {.rei_ptno = "P1", .rei_ipno = "IP1", .rei_billtype = "IP", .rei_moduleslno = "DB1", .rei_remarks = "ORIGINAL BILLS"}
+        Dim checklist As New ReimbursmentdetlDto With {.itemcode = New ArrayList From {"BILL", "DS"}, .rei_recvd = New ArrayList From {"Y", "Y"}}
+
+        Assert.True(insurance.InsertReimbursmentDetl(claim, checklist, ""))
+        Assert.Equal("1", claim.Reimbursmentslno)
+        Assert.Equal(1D, CDec(insurance.GetReimbursmentRequests(Date.Today, Date.Today).Compute("SUM(Req)", "")))
+        checklist.rei_chked = New ArrayList From {"Y", "N"}
+        Assert.True(insurance.InsertReimbursmentDetl(claim, checklist, "C"))
+
+        Dim counts As DataTable = insurance.GetReimbursmentRequests(Date.Today, Date.Today)
+        Assert.Equal(0D, CDec(counts.Compute("SUM(Req)", "")))
+        Assert.Equal(1D, CDec(counts.Compute("SUM(chk)", "")))
+        Dim master = TestDb.Rows("SELECT ri_no, ric_status, ric_recvduscode, ric_remarks FROM ins_reimbursmentmast").Rows(0)
+        Assert.Equal("1", master("ri_no"))
+        Assert.Equal("ADMN", master("ric_recvduscode"))
+        Dim items = TestDb.Rows("SELECT inscl_itemcode, ric_recvd, ric_checked FROM ins_reimbursmentdetl ORDER BY inscl_itemcode")
+        Assert.Equal(2, items.Rows.Count)
+        Assert.Equal("N", items.Rows(1)("ric_checked"))
+    End Sub
+
+    <Fact>
+    Public Sub CollectionReceiptIsSavedWithItsBillLines()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "recpcollectiondetl", "users", "customer", "opcounter", "patient", "salutation", "bankmast", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, usc_alias) VALUES ('ADMN', 'ADMIN', 'ADM')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        Dim receipt As New CollectionDTO With {.CustomerCode = "CU1", .Cheque = 12000, .ChequeOrDdNo = "CQ-77", .Bank = "SBI", .ChequeOrDdDate = Date.Today, .CounterCode = "C1", .FinYear = "2526"}
+        Dim lines As New InsuranceDto With {.ReceiptItemsList = New List(Of ReceiptDetailsDto) From {
+            New ReceiptDetailsDto With {.Modules = "IP", .Order = 1, .RecieptDate = Date.Today, .BillSLNO = "DB1", .NetAmount = 12000, .PatientNo = "P1", .PatientName = "JOHN MATHEW",
+                .BillNo = "B-1", .BillDate = Date.Today, .EnterDate = Date.Now, .Remarks = "", .ClaimNo = "CL-1", .UserCode = "ADMN"}}}
+        Dim insurance As New InsuranceBLL
+
+        Dim slno As String = insurance.InsertAllReciept(receipt, lines)
+
+        Assert.Equal("1", slno)
+        Assert.Equal("1", receipt.RecieptNo)
+        Dim printed = insurance.PrintCashReceipt(slno, "01").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(12000D, CDec(printed("RCN_CHK")))
+        Assert.Equal("CQ-77", printed("RCC_CHQDDNO"))
+        Assert.Equal("STAR HEALTH", printed("cuc_name"))
+        Dim line = TestDb.Rows("SELECT rc_no, moduleslno, rcn_amount, mh_code FROM recpcollectiondetl WHERE rcc_slno = '1'").Rows(0)
+        Assert.Equal("1", line("rc_no"))
+        Assert.Equal("DB1", line("moduleslno"))
+        Assert.Equal(12000D, CDec(line("rcn_amount")))
     End Sub
 
 End Class

@@ -56,4 +56,28 @@ Public Class IntakeOutputBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM intakeouttake").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub EntryIsCorrectedAndALineAddedToTheSameChart()
+        TestDb.StartPage()
+        TestDb.Empty("inoutsum", "intakeouttake")
+        Call New IntakeOutputBLL().InsertInOutputEntry(Entry(Day.AddHours(10), 200, 0, 150))
+        Dim slno As String = CStr(TestDb.Rows("SELECT slno FROM inoutsum").Rows(0)(0))
+        Dim corrected = Entry(Day.AddHours(10), 250, 100, 150)
+        corrected.SLNO = slno
+        corrected.InOutItem(0).INSLNO = "1"
+        corrected.InOutItem(0).VALUE_PAR = 0
+        corrected.InOutItem(0).ITEM_PAR = ""
+        corrected.InOutItem.Add(New IntakeOuttakeItemsClass With {.INTIME = Day.AddHours(14), .ITEM_PAR = "RL", .VALUE_PAR = 100})
+
+        Assert.True(New IntakeOutputBLL().UpdateIntakeOutputEntry(corrected))
+
+        Dim summary = New IntakeOutputBLL().GetInOutSummary(New IntakeOutputDto With {.IPNO = "IP1", .INDATE = Day}, True).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(350D, CDec(summary("INTAKE_SUM")))
+        Assert.Equal(150D, CDec(summary("OUTPUT_SUM")))
+        Dim lines As DataTable = New IntakeOutputBLL().GetInoutEntryDetails(New IntakeOutputDto With {.IPNO = "IP1", .SLNO = slno, .INDATE = Day})
+        Assert.Equal(2, lines.Rows.Count)
+        Assert.Equal("250", CStr(lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("INSLNO")) = "1")("VALUE_ORA")))
+        Assert.Equal("RL", lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("INSLNO")) = "2")("ITEM_PAR"))
+    End Sub
+
 End Class

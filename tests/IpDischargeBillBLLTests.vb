@@ -60,4 +60,26 @@ Public Class IpDischargeBillBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM disbillmast").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BillLinesAreTakenIntoThePackageAndItsApprovedAmountKept()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbilldetl", "prodescription", "progroup", "procategory", "patient_packagedetl", "packagemaster")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, bmc_cacr) VALUES ('B1', 'IP1', 'I')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, bm_no, bmd_date, pd_code, pdn_qty, pdn_rate) VALUES ('B1', '1', 'I0001', $1, 'CBC', 1, 300), ('B1', '2', 'I0001', $1, 'LFT', 1, 600)", Date.Today)
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1'), ('LFT', 'LIVER FUNCTION TEST', 'PG1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'BIOCHEMISTRY')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO packagemaster (pk_code, pkc_desc) VALUES ('PK1', 'NORMAL DELIVERY')")
+        TestDb.Exec("INSERT INTO patient_packagedetl (ip_no, pt_no, pk_code, pkn_amount) VALUES ('IP1', 'P1', 'PK1', 5000)")
+        Dim lines As New List(Of PatientPackageBillDto) From {New PatientPackageBillDto With {.Transtype = "BIL", .Billslno = "B1", .Billcnt = "1", .Itemcode = "CBC", .Pkcode = "PK1"}}
+
+        Assert.Equal("True", New IpDischargeBillBLL().SavePatientPackageBillDetails(lines, "AS APPROVED", "PK1", 4500, "IP1", 5200))
+
+        Dim billed = New IpDischargeBillBLL().GetPackageBillingDetails("IP1", "BIL").Rows.Cast(Of DataRow)
+        Assert.Equal({"CBC:PK1", "LFT:"}, billed.OrderBy(Function(r) CStr(r("Itemcode"))).Select(Function(r) r("Itemcode") & ":" & r("Pk_Code")).ToArray())
+        Dim package = New IpDischargeBillBLL().GetPatientPackageDetails("IP1", "DB").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({4500D, 5200D}, {CDec(package("Appamount")), CDec(package("Amount"))})
+        Assert.Equal({"AS APPROVED", "ADMN"}, TestDb.Rows("SELECT pkc_remarks, edit_us_code FROM patient_packagedetl").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
 End Class

@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
@@ -33,6 +34,139 @@ Public Class LabResultBLLTests
         Assert.Equal("HAEMATOLOGY", found("TESTGROUPNAME"))
         Assert.Equal("PERIPHERAL SMEAR STUDY", found("PDC_DESC"))
         Assert.Equal({"Y", Nothing}, TestDb.Rows("SELECT tsc_entered FROM testresult ORDER BY bmc_cnt").Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r(0)), Nothing, CStr(r(0)))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DoctorsWardsAndGraceTimeOfTheHospitalAreLookedUp()
+        TestDb.StartPage()
+        TestDb.Empty("doctor", "doctor_multi", "nurstation", "multihospital")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_alias, doc_status) VALUES ('D1', 'ANIL MENON', 'AM', 'Y'), ('D2', 'ANITHA RAJ', 'AR', 'N'), ('D3', 'BABU ANISH', 'BA', 'Y')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code, doc_status) VALUES ('D1', '01', 'Y'), ('D2', '01', 'Y'), ('D3', '02', 'Y')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc, nsc_alias, nsc_status, nsc_mhcode) VALUES ('N1', 'WARD ONE', 'W1', 'Y', '01'), ('N2', 'ICU', 'ICU', 'Y', '01'), ('N3', 'WARD TWO', 'W2', 'Y', '02')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_samplelistgracemints) VALUES ('01', 90), ('02', NULL)")
+        Dim bll As New LabResultBLL()
+
+        Assert.Equal({"D1"}, bll.GetDoctorList("ani", "01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).ToArray())
+        Assert.Equal({"N1"}, bll.GetNursingStationList("ward", "01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("NS_CODE"))).ToArray())
+        Assert.Equal({"90", "120"}, {bll.GetHospitalDuration("01"), bll.GetHospitalDuration("02")})
+    End Sub
+
+    <Fact>
+    Public Sub DueLabRequestsOfAdmittedPatientsArePendingUntilTheSampleIsCollected()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "prodescription", "patient", "ipadmiss", "bed", "nurstation", "doctor")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, clinicalproccode) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'LAB'), ('XR', 'X-RAY CHEST', 'RADIOLOGY')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'ANIL KUMAR'), ('P2', 'BINU JOSE')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, ipc_curstatus) VALUES ('IP1', 'P1', 'B1', 'ADM'), ('IP2', 'P2', 'B2', 'DIS')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101A', 'N1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, ip_no, prd_date, prc_mhcode) VALUES ('R1', 'P1', 'IP1', $1, '01'), ('R2', 'P1', 'IP1', $2, '01'), ('R3', 'P2', 'IP2', $1, '01')",
+                    Date.Now.AddHours(-1), Date.Now.AddDays(1))
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code) VALUES ('R1', 'CBC'), ('R1', 'XR'), ('R2', 'CBC'), ('R3', 'CBC')")
+        Dim bll As New LabResultBLL()
+
+        Dim pending = bll.GetIPSampleCollectionPendingList("01").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"R1", "CBC", "ANIL KUMAR", "101A", "Ward One"}, {"PR_SLNO", "PD_CODE", "PTC_PTNAME", "Bed", "Ward"}.Select(Function(c) CStr(pending(c))).ToArray())
+
+        Assert.True(CBool(bll.SaveIPSampleCollection(New List(Of LabResultDto) From {New LabResultDto With {.RequestNo = "R1", .ProcedureCode = "CBC", .SampleCollected = "Y", .UserCode = "ADMN"}})))
+
+        Assert.Equal(0, bll.GetIPSampleCollectionPendingList("01").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CollectedSamplesAreListedForTheWorkListAndNumberedOnce()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "workgroupdetl", "workgroupmast", "billmast", "prodescription", "worklistgeneration")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, ptc_name, mh_code, bmc_ipop) VALUES ('B1', 'L0001', $1, 'ANIL KUMAR', '01', 'O')", Date.Now)
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN'), ('PCV', 'PACKED CELL VOLUME')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pg_code, pt_no, smc_slno, laboutlet, tsc_mhcode, tsc_worklistno) VALUES " &
+                    "('B1', '1', 'CBC', 'HB', 'HEM', 'P1', 'S1', 'LAB1', '01', NULL), ('B1', '1', 'CBC', 'PCV', 'HEM', 'P1', 'S1', 'LAB1', '01', 'H5')")
+        TestDb.Exec("INSERT INTO workgroupdetl (pd_code, wg_code) VALUES ('HB', 'WG1'), ('PCV', 'WG1')")
+        TestDb.Exec("INSERT INTO workgroupmast (wg_code, wgc_desc, wgc_startchar, ou_code, mh_code, wgc_status, wgn_lastno) VALUES ('WG1', 'HAEMATOLOGY', 'H', 'LAB1', '01', 'Y', 7)")
+        Dim bll As New LabResultBLL()
+
+        Dim sample = bll.GetInfoForWorkListPreparation("01", "LAB1", Date.Today, Date.Today).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"B1", "1", "CBC", "HB", "WG1", "HAEMOGLOBIN"}, {"bmc_slno", "bmc_cnt", "pd_code", "tsc_pdcodesub", "wg_code", "pdc_desc"}.Select(Function(c) CStr(sample(c))).ToArray())
+        Dim group = bll.GetNextWorkNumWithPrefixStr("01", "LAB1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"WG1", "H", "8"}, {"WG_CODE", "PrefixStr", "NextWorkNum"}.Select(Function(c) CStr(group(c))).ToArray())
+        Dim serial = bll.GetLastWorkListSerial("01", "2026", "WL")
+        Assert.Equal("WL2026000001", serial)
+
+        Assert.True(bll.UpdateWorkNumbers(New LabResultWorkListDto With {.SerialNo = serial, .MHcode = "01", .UserCode = "ADMN", .WorkNumList = New List(Of LabResultWorkListInfo) From {
+            New LabResultWorkListInfo With {.WorkNum = "H8", .WorkGroupCode = "WG1", .SubProcedure = "HB", .BillSerail = "B1", .BillDetailSerial = "1", .ProcedureGroup = "CBC"}}}, 8, 8, "LAB1", "01"))
+
+        Assert.Equal(0, bll.GetInfoForWorkListPreparation("01", "LAB1", Date.Today, Date.Today).Rows.Count)
+        Assert.Equal("9", CStr(bll.GetNextWorkNumWithPrefixStr("01", "LAB1", "WG1").Rows(0)("NextWorkNum")))
+        Assert.Equal("WL2026000002", bll.GetLastWorkListSerial("01", "2026", "WL"))
+    End Sub
+
+    <Fact>
+    Public Sub CytologyResultIsEnteredReadBackAndKeptOnceChecked()
+        TestDb.StartPage()
+        TestDb.Empty("cytology", "testresult", "prodescription", "labtechnician", "billmast")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('PAP', 'PAP SMEAR', 'C')")
+        TestDb.Exec("INSERT INTO labtechnician (lt_code, ltc_desc) VALUES ('LT1', 'RAHUL (LAB TECH)')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, ptc_name) VALUES ('B1', 'L0001', 'SITA DEVI')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet) VALUES ('B1', '1', 'PAP', 'PAP', 'LAB1')")
+        Dim result As New CytologyDto With {.BillNo = "B1", .BmcCnt = "1", .PdCode = "PAP", .OuCode = "LAB1", .EntryDone = "LT1", .ClinicalDiagnosis = "ROUTINE SCREENING",
+                                            .SpecimenReceived = "CERVICAL SMEAR", .Satisfactory = "Y"c, .DiagnosisNegative = "Y"c, .InterpretationORrecommendation = "REPEAT IN 3 YEARS"}
+
+        Dim saved = New LabResultBLL().SaveCytologyResult(result, "I")
+
+        Assert.Equal("T", saved.ReturnStatus)
+        Assert.Equal("01" & Date.Now.Year & "000001", saved.CytologySerial)
+        Dim found = New LabResultBLL().GetExistingCytologyResult("B1", "1", "PAP").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({saved.CytologySerial, "ROUTINE SCREENING", "CERVICAL SMEAR", "Y", "Y", "RAHUL (LAB TECH)"},
+                     {"CYC_SLNO", "CYC_CLINICAL", "CYC_SPECIMEN", "CYC_SPC_ADEQUACY_SAT", "CYC_CAT_DIAGNOSIS", "LTC_DESC"}.Select(Function(c) CStr(found(c))).ToArray())
+        Dim print = New LabResultBLL().GetSelectedResultForTempPrint("B1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"L0001", "SITA DEVI", "PAP", "Y", "LT1", "C"}, {"BM_NO", "PTC_NAME", "TSC_PDCODESUB", "TSC_ENTERED", "LT_CODE", "PDC_REPTYPE"}.Select(Function(c) CStr(print(c))).ToArray())
+
+        TestDb.Exec("UPDATE testresult SET tsc_checked = 'Y'")
+        result.InterpretationORrecommendation = "CHANGED"
+        Dim refused = New LabResultBLL().SaveCytologyResult(result, "U")
+
+        Assert.Equal({"C", "Pap Smear"}, {refused.ReturnStatus, refused.ReturnRemark})
+        Assert.Equal("REPEAT IN 3 YEARS", TestDb.Rows("SELECT cyc_recommend FROM cytology").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "testresult_log")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsn_result, tsc_result, tsc_checked) VALUES " &
+                    "('B1', '1', 'CBC', 'HB', 'P1', 11.2, NULL, 'N'), ('B1', '1', 'CBC', 'BG', 'P1', NULL, 'A', 'N'), ('B1', '1', 'CBC', 'WBC', 'P1', 7000, NULL, 'Y')")
+        Dim chosen As New List(Of Dictionary(Of String, String)) From {
+            New Dictionary(Of String, String) From {{"BmcSlno", "B1"}, {"PdCode", "CBC"}, {"TestPdCode", "HB"}, {"Result", "12.5"}, {"NormType", "N"}},
+            New Dictionary(Of String, String) From {{"BmcSlno", "B1"}, {"PdCode", "CBC"}, {"TestPdCode", "BG"}, {"Result", "B"}, {"NormType", "C"}},
+            New Dictionary(Of String, String) From {{"BmcSlno", "B1"}, {"PdCode", "CBC"}, {"TestPdCode", "WBC"}, {"Result", "9000"}, {"NormType", "N"}}}
+
+        Assert.Equal("T", New LabResultBLL().UpdateMechineGroupResultChanges(chosen))
+
+        Dim rows = TestDb.Rows("SELECT tsc_pdcodesub, tsn_result, tsc_result FROM testresult ORDER BY tsc_pdcodesub").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"BG::B", "HB:12.5:", "WBC:7000:"}, rows.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
+        Assert.Equal({"BG:A", "HB:11.2"}, TestDb.Rows("SELECT tsc_pdcodesub || ':' || coalesce(tsc_result, tsn_result::text) FROM testresult_log ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
+        TestDb.StartPage()
+        TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
+        TestDb.Exec("INSERT INTO tvpatcallrooms (trn_slno, trc_displayname, trc_status) VALUES (5, 'SAMPLE ROOM 1', 'Y'), (6, 'OPD ROOM 2', 'Y')")
+        TestDb.Exec("INSERT INTO tvdisproommapping (trn_slno, tdc_laboutlet, mh_code) VALUES (5, 'LAB1', '01'), (6, NULL, '01')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MS', 'Ms.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname, ptc_sex, ptn_yearage) VALUES ('P1', 'MS', 'SITA DEVI', 'F', 34)")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no) VALUES ('B1', 'L0001')")
+        TestDb.Exec("INSERT INTO tvpatcalling (pcn_slno, pcc_type, trn_slno, pt_no, pcc_status) VALUES (1, 'LB', 5, 'P0', 'Y')")
+        Dim bll As New LabResultBLL()
+
+        Dim room = bll.GetRoomsforlabResult("01").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("SAMPLE ROOM 1", room("TRC_DISPLAYNAME"))
+
+        Assert.True(bll.TV_SavePatient("P1", "B1", CStr(room("TRN_SLNO"))))
+
+        Dim calls = TestDb.Rows("SELECT pcn_slno, pt_no, pcc_status, pcc_type, pcc_patientname, pcc_pgenderage, pcc_billno FROM tvpatcalling ORDER BY pcn_slno").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"1:P0:N", "2:P1:Y"}, calls.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
+        Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
     End Sub
 
 End Class

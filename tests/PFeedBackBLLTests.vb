@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -84,6 +85,42 @@ Public Class PFeedBackBLLTests
         Assert.Equal("P0002", seen.Rows(0)("PT_NO"))
         Assert.Equal("Meera Nair", seen.Rows(0)("DOCTORNAME"))
         Assert.Equal("MR.Binu", seen.Rows(0)("PATIENTNAME"))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewedFeedBackIsRewrittenThenClosedOrCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("pfbmaster", "pfbdetl", "fbgroup", "fbsubgroup", "pfgrouprights", "useremplink", "patient", "salutation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO fbgroup (gr_code, grc_desc) VALUES ('1', 'DOCTOR')")
+        TestDb.Exec("INSERT INTO fbsubgroup (gr_code, sg_code, sgc_desc) VALUES ('1', '1', 'CONSULTATION')")
+        TestDb.Exec("INSERT INTO pfbmaster (pfb_slno, pfbtype, pt_no, cons_date, pfb_verified, pfb_closed, pfb_canceled, pfb_pending) VALUES " &
+                    "(1, 'O', 'P0001', $1, 'N', 'N', 'N', 'Y'), (2, 'O', 'P0001', $1, 'N', 'N', 'N', 'Y')", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO pfbdetl (pfb_slno, pfop_slno, pfc_option, gr_code, sg_code, fborder, pfb_ansvalue) VALUES (1, 7, 'WAITING TIME', '1', '1', 1, 2)")
+        Dim reviewed As New PFeedBackDto With {.FeedBackSlNo = 1, .PSI = 2, .Comments = "CALLED BACK", .VerifyStatus = True,
+            .FeedBackList = New List(Of PFeedBackDetlDto) From {
+                New PFeedBackDetlDto With {.OptionSlNo = 7, .GroupId = 1, .SubGroupId = 1, .AnswerValue = 1, .Remarks = "LONG QUEUE", .Action = "EXTRA COUNTER", .ActionReq = "Y"}}}
+
+        Call New PFeedBackBLL().UpdateFeedBackDetails(reviewed)
+        Call New PFeedBackBLL().CloseFeedBack(New PFeedBackDto With {.FeedBackSlNo = 1, .ClosedUser = "ADMN"})
+        Call New PFeedBackBLL().CancelFeedBack(New PFeedBackDto With {.FeedBackSlNo = 2, .CancelledUser = "NURSE1"})
+        Dim answers As DataTable = New PFeedBackBLL().GetFeedBack(" AND A.PFB_SLNO = 1")
+        Dim closed As DataTable = New PFeedBackBLL().GetFeedBackList(New Date(2024, 3, 1), New Date(2024, 3, 31), "O", "Closed")
+        Dim cancelled As DataTable = New PFeedBackBLL().GetFeedBackList(New Date(2024, 3, 1), New Date(2024, 3, 31), "O", "Cancelled")
+
+        Assert.Equal("LONG QUEUE", answers.Rows(0)("PFB_REMARKS"))
+        Assert.Equal("EXTRA COUNTER", answers.Rows(0)("PFB_ACTIONS"))
+        Assert.Equal("true", answers.Rows(0)("A1"))
+        Assert.Equal("true", answers.Rows(0)("ActionReq"))
+        Assert.Equal("CALLED BACK", answers.Rows(0)("FBC_COMMENT"))
+        Assert.Equal("Y", answers.Rows(0)("PFB_VERIFIED"))
+        Assert.Equal(1D, closed.Rows.Cast(Of DataRow).Single()("FB_PFBSLNO"))
+        Assert.Equal(1D, CDec(closed.Rows(0)("ActionReq")))
+        Assert.Equal(2D, cancelled.Rows.Cast(Of DataRow).Single()("FB_PFBSLNO"))
+        Dim states = TestDb.Rows("SELECT pfb_closeduser, pfb_canceleduser FROM pfbmaster ORDER BY pfb_slno")
+        Assert.Equal("ADMN", states.Rows(0)("pfb_closeduser"))
+        Assert.Equal("NURSE1", states.Rows(1)("pfb_canceleduser"))
     End Sub
 
 End Class

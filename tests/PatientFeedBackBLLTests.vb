@@ -38,4 +38,53 @@ Public Class PatientFeedBackBLLTests
         Assert.Equal("Y", TestDb.Rows("SELECT fbc_status FROM feedbackmaster WHERE fb_slno = 3").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub EmployeesRightsAreReplacedByTheNewMarking()
+        TestDb.StartPage()
+        TestDb.Empty("pfroomrights", "pfopdtyperights", "pfgrouprights", "bed", "nurstation", "opdmaster", "fbgroup")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1'), ('B2', '102', 'N1'), ('B3', '103', 'N1')")
+        TestDb.Exec("INSERT INTO opdmaster (opdc_code, opdc_desc, opdc_status) VALUES ('G', 'GENERAL', 'Y'), ('C', 'CORPORATE', 'Y')")
+        TestDb.Exec("INSERT INTO fbgroup (gr_code, grc_desc) VALUES ('1', 'DOCTOR'), ('2', 'NURSING')")
+        TestDb.Exec("INSERT INTO pfroomrights (em_code, bd_code) VALUES ('E001', 'B1')")
+        TestDb.Exec("INSERT INTO pfroomrights (em_code, bd_code) VALUES ('E002', 'B1')")
+        Dim bll As New PatientFeedBackBLL
+
+        Assert.True(bll.AssignBedToEmployee("E001", New ArrayList From {"B2", "B3"}))
+        Assert.True(bll.AssignOPDToEmployee("E001", New ArrayList From {"C"}))
+        Assert.True(bll.AssignGroupToEmployee("E001", New ArrayList From {"2"}))
+
+        Assert.Equal({"102", "103"}, bll.GetAssignedBeds("E001").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("BDC_NO"))).OrderBy(Function(n) n).ToArray())
+        Assert.Equal("B1", TestDb.Rows("SELECT bd_code FROM pfroomrights WHERE em_code = 'E002'").Rows(0)(0))
+        Dim opds = bll.GetOPDTypes("E001").Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("OPDC_CODE")), Function(r) CStr(r("status")))
+        Assert.Equal("true", opds("C"))
+        Assert.Equal("false", opds("G"))
+        Dim groups = bll.GetAssignedGroups("E001").Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("GR_CODE")), Function(r) CStr(r("status")))
+        Assert.Equal("true", groups("2"))
+        Assert.Equal("false", groups("1"))
+    End Sub
+
+    <Fact>
+    Public Sub QuestionIsReorderedAndGroupRemarkReplaced()
+        TestDb.StartPage()
+        TestDb.Empty("feedbackmaster", "feedbackdetl", "fbgroup", "fbsubgroup", "pfoptions", "pf_groupremarks")
+        TestDb.Exec("INSERT INTO feedbackmaster (fb_slno, fbc_formname) VALUES (1, 'OP FEEDBACK')")
+        TestDb.Exec("INSERT INTO fbgroup (gr_code, grc_desc) VALUES ('1', 'DOCTOR')")
+        TestDb.Exec("INSERT INTO fbsubgroup (gr_code, sg_code, sgc_desc) VALUES ('1', '1', 'CONSULTATION')")
+        TestDb.Exec("INSERT INTO pfoptions (pfop_slno, pfc_option) VALUES (7, 'WAITING TIME'), (8, 'COURTESY')")
+        TestDb.Exec("INSERT INTO feedbackdetl (fb_slno, gr_code, sg_code, pfop_slno, fborder, fbc_status) VALUES (1, '1', '1', 7, 1, 'N'), (1, '1', '1', 8, 2, 'N')")
+        TestDb.Exec("INSERT INTO pf_groupremarks (pfb_slno, gr_code, remarks) VALUES (4, '1', 'FIRST CALL')")
+        Dim bll As New PatientFeedBackBLL
+
+        bll.UpdateFeedBackFormDetails(New FeedBackFormDetlDto With {.FormSlNo = 1, .GroupID = 1, .SubGroupID = 1, .OptionSlNo = 7, .Order = 3, .OptionStatus = True})
+        Assert.True(bll.InsertGroupRemarks(New PFGroupRemarksDto With {.FeedBackSlNo = 4, .GroupId = 1, .Remarks = "DOCTOR SPOKE TO PATIENT"}))
+
+        Dim found As DataTable = bll.GetFeedBackFormMaster("A.FB_SLNO = 1")
+        Assert.Equal({"COURTESY", "WAITING TIME"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PFC_OPTION"))).ToArray())
+        Assert.Equal("Yes", found.Rows(1)("FBC_STATUS"))
+        Assert.Equal("No", found.Rows(0)("FBC_STATUS"))
+        Assert.Equal("DOCTOR SPOKE TO PATIENT", bll.GetRemarks(New PFGroupRemarksDto With {.FeedBackSlNo = 4, .GroupId = 1}))
+        Assert.Equal(1, TestDb.Rows("SELECT * FROM pf_groupremarks").Rows.Count)
+    End Sub
+
 End Class

@@ -74,4 +74,52 @@ Public Class PharmacyBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM pbilldetl").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub DepartmentReturnIsWrittenAndTakenOffTheIssue()
+        TestDb.StartPage()
+        TestDb.Empty("deptretmast", "deptretdetl", "deptissuedetl", "phamedstock", "meddesc", "supplier", "tax", "outlet", "users")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT01', 'PARACETAMOL 500')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('S1', 'MEDIPLUS')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_alias) VALUES ('T0', 'NIL')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('ST1', 'MAIN STORE'), ('WD1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_docno, itc_doctype, itc_slno) VALUES ('ST1', 'IT01', 'GRN1', 'GR', '1')")
+        TestDb.Exec("INSERT INTO deptissuedetl (imc_slno, ou_code, imc_oucode, it_code, su_code, tx_code, itc_batchno, itc_docno, itc_doctype, itc_slno, idn_qty) " &
+                    "VALUES ('5', 'ST1', 'WD1', 'IT01', 'S1', 'T0', 'B12', 'GRN1', 'GR', '1', 10)")
+        Dim line As New DeptReturnDetl With {.IT_CODE = "IT01", .SU_CODE = "S1", .DRC_BATCHNO = "B12", .DRN_QTY = "4", .DRN_MRP = "2", .DRN_AMOUNT = "8", .TX_CODE = "T0",
+                                              .OU_CODE = "ST1", .DRC_OUCODE = "WD1", .ITC_DOCNO = "GRN1", .ITC_DOCTYPE = "GR", .ITC_SLNO = "1", .IMC_SLNO = "5", .US_CODE = "ADMN"}
+        Dim ret As New DeptReturnDto With {.DRN_AMOUNT = "8", .DRC_TYPE = "R", .pbilldetlDtoList = New List(Of DeptReturnDetl) From {line}}
+
+        Assert.True(New PharmacyBLL().SaveDepartmentReturn(New List(Of DeptReturnDto) From {ret}, Nothing))
+
+        Dim found = CType(New PharmacyBLL().SearchDepartmentReturn("ST1", Today, Today), DataTable)
+        Assert.Equal("1", found.Rows(0)("DR_NO"))
+        Assert.Equal("WARD ONE", found.Rows(0)("OUC_DESC"))
+        Assert.Equal("ADMIN", found.Rows(0)("USC_NAME"))
+        Assert.Equal(8D, CDec(found.Rows(0)("DRN_AMOUNT")))
+        Dim lines As DataTable = New PharmacyBLL().LoadSearchData(CStr(found.Rows(0)("DRC_SLNO")))
+        Assert.Equal(4D, CDec(lines.Rows(0)("bal_qty")))
+        Assert.Equal("1", lines.Rows(0)("itc_slno"))
+        Assert.Equal(6D, CDec(New PharmacyBLL().GetIssueDetails("5").Rows(0)("bal_qty")))
+    End Sub
+
+    <Fact>
+    Public Sub CalledTokenTakesTheRoomFromTheOneCalledBefore()
+        TestDb.StartPage()
+        TestDb.Empty("tvautotokens")
+        TestDb.Exec("INSERT INTO tvautotokens (ttd_date, ou_code, mh_code, ttc_type, ttn_token, ttc_called, ttc_skipped, ttc_arrived, ttc_noofcalls, ttn_trnslno) VALUES " &
+                    "($1, 'PH1', '01', 'PB', 13, 'Y', 'N', 'N', 1, 3), ($1, 'PH1', '01', 'PB', 14, 'N', 'Y', 'N', 1, NULL), ($1, 'PH1', '02', 'PB', 14, 'N', 'N', 'N', 0, NULL)", Today)
+
+        Dim called = New PharmacyBLL().UpdateCallTokenDetails("PH1", "C2", "14", "", "3")
+
+        Assert.Equal("14,2", called)
+        Dim list As DataTable = New PharmacyBLL().GetTokenListDetails("PH1")
+        Assert.Equal(1, list.Rows.Count)
+        Assert.Equal(14D, CDec(list.Rows(0)("Ttn_Token")))
+        Assert.Equal("No", list.Rows(0)("Ttc_Skipped"))
+        Dim other = TestDb.Rows("SELECT ttc_called, ttc_noofcalls FROM tvautotokens WHERE mh_code = '02'").Rows(0)
+        Assert.Equal("N", other("ttc_called"))
+        Assert.Equal("C2", TestDb.Rows("SELECT cn_code FROM tvautotokens WHERE mh_code = '01' AND ttn_token = 14").Rows(0)(0))
+    End Sub
+
 End Class

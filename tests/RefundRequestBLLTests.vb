@@ -7,7 +7,8 @@ Imports Xunit
 ''' RefundRequestBLL.SaveRefundRequest raises a refund request for billed procedures (REFUNDREQMAST
 ''' under the year's next number of the hospital, one REFUNDREQDETL line per procedure);
 ''' GetProcedureForRefundRequestApproval lists it for approval with the bill and the amount asked.
-''' A bill line that already has an open request is refused.
+''' A bill line that already has an open request is refused. A new request is open (RFC_CLOSE
+''' 'N', the column's default, as the reads that sum or count open requests expect).
 ''' </summary>
 Public Class RefundRequestBLLTests
 
@@ -60,6 +61,20 @@ Public Class RefundRequestBLLTests
         Assert.Equal("REFRQSENT", refused.InnerException.Message)
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM refundreqdetl").Rows(0)(0))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM refundreqmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub NewRequestCountsAsOpenAndAClosedOneNoLonger()
+        PutBill()
+        TestDb.Exec("INSERT INTO refundreqdetl (rrc_slno, rfc_moduleslno, rfc_modulecnt, pd_code, rfc_cancel, mh_code, rfn_reqqty, rfn_rate) VALUES ($1, 'B100', '001', 'L101', 'N', '01', 5, 100)", Year & "01000003")
+
+        Dim number = New RefundRequestBLL().SaveRefundRequest(Request(), New List(Of RefundRequestDtlDto) From {Line("L045", 1, 250), Line("L101", 2, 100)})
+        Dim asked As DataTable = New RefundRequestBLL().GetTotalQuantityRequested("B100", "L101", "01")
+
+        Assert.Equal(2D, CDec(asked.Rows(0)("RFN_REQQTY")))
+        Assert.Equal(200D, CDec(asked.Rows(0)("RFN_RATE")))
+        Assert.Equal("1", New RefundRequestBLL().RefundRequestCount("B100", "01"))
+        Assert.Equal("N", TestDb.Rows("SELECT rfc_close FROM refundreqmast WHERE rrc_slno = $1", number).Rows(0)(0))
     End Sub
 
 End Class

@@ -8,9 +8,10 @@ Imports Xunit
 ''' the test's TESTRESULT row given its work group and, with a worklist number, the worklist entry
 ''' WORKLISTGENERATION under the year's next serial); GetSampleCollectionDataForAcceptance lists the
 ''' bill's samples still waiting at the lab, so accepted ones leave it.
-''' (GenerateSampleNumber, the collection itself, numbers samples through GEN_SMCSLNO_NEW and
-''' PROC_GEN_SMCSLNO_UPDATE, database routines over a counter whose table and numbering rules the
-''' code does not show; not run here.)
+''' GenerateSampleNumber, the collection itself: each collected test (by its sub-test code) gets the
+''' year's next sample number (GEN_SMCSLNO_NEW, stored back by PROC_GEN_SMCSLNO_UPDATE), a
+''' SAMPLECOLLECTION row, its TESTRESULT row the number and collection time and its BILLDETL row
+''' 'collected'; a test of the bill left without a sample at the lab is marked not collected.
 ''' </summary>
 Public Class SampleCollectionBLLTests
 
@@ -46,6 +47,33 @@ Public Class SampleCollectionBLLTests
         Assert.Equal(1, worklist.Count)
         Assert.Equal({serial, "41", "P"}, {worklist(0)(0), worklist(0)(1), worklist(0)(2)})
         Assert.Equal(41D, CDec(TestDb.Rows("SELECT wgn_lastno FROM workgroupmast").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub CollectedTestsGetTheYearsNextSampleNumbersAndWaitAtTheLab()
+        TestDb.StartPage()
+        TestDb.Empty("samplecollection", "testresult", "billdetl", "billcounter", "hospital", "lastslnobilyearly", "prodescription")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_centralhospital) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, sampleno_generation) VALUES ('LAB', 'N')")
+        TestDb.Exec("INSERT INTO lastslnobilyearly (la_year, lnc_module, lnc_trans, lan_lastslno) VALUES ($1, 'LAB', 'SMC', 41)", CStr(Date.Now.Year))
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('L01', 'HAEMOGRAM'), ('L02', 'ESR')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet) VALUES ('B100', '001', 'L01', 'L01', 'LAB'), ('B100', '002', 'L02', 'L02', 'LAB'), ('B100', '003', 'L03', 'L03', 'LAB')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmc_scoll) VALUES ('B100', '001', 'L01', NULL), ('B100', '002', 'L02', NULL), ('B100', '003', 'L03', 'Y')")
+        Dim items = {"L01", "L02"}.Select(Function(code, i) New SampleCollectionDto With {
+            .BillSlno = "B100", .BillCnt = "00" & (i + 1), .MainPdCode = code, .SubPdCode = code, .Marked = "Y", .UserCode = "ADMN", .MultiHospitalCode = "01",
+            .OriginalOuCode = "LAB", .DestinationOutlet = "LAB", .OutsideTest = "N", .AppName = "CAS", .MachineName = "PC1", .UserDomainName = "LAB1"}).ToList()
+
+        Dim generated = New SampleCollectionBLL().GenerateSampleNumber(items)
+        Dim waiting As DataTable = New SampleCollectionBLL().GetSampleCollectionDataForAcceptance("B100", "LAB")
+
+        Dim first = Date.Now.Year & "000042", second = Date.Now.Year & "000043"
+        Assert.True(generated)
+        Assert.Equal({"HAEMOGRAM " & first, "ESR " & second}, waiting.Rows.Cast(Of DataRow).OrderBy(Function(r) r("SMC_SLNO")).Select(Function(r) r("SUB") & " " & r("SMC_SLNO")).ToArray())
+        Dim results = TestDb.Rows("SELECT smc_slno, laboutlet, tsc_smpdelivered, bmd_coll IS NOT NULL FROM testresult ORDER BY bmc_cnt").Rows
+        Assert.Equal({first, "LAB", "N", True}, {results(0)(0), results(0)(1), results(0)(2), results(0)(3)})
+        Assert.True(IsDBNull(results(2)("smc_slno")))
+        Assert.Equal({"Y", "Y", "N"}, TestDb.Rows("SELECT bmc_scoll FROM billdetl ORDER BY bmc_cnt").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(43D, CDec(TestDb.Rows("SELECT lan_lastslno FROM lastslnobilyearly WHERE lnc_module = 'LAB' AND lnc_trans = 'SMC'").Rows(0)(0)))
     End Sub
 
 End Class

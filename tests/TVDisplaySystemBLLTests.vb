@@ -54,4 +54,78 @@ Public Class TVDisplaySystemBLLTests
         Assert.Equal(0, New TVDisplaySystemBLL().DuplicateTVConsultingRooms(saved, "01"))
     End Sub
 
+    <Fact>
+    Public Sub MappingsAreSavedAndListedByTheirKind()
+        TestDb.StartPage()
+        PutHospital()
+        TestDb.Empty("tvdisproommapping", "doctor", "salutation", "outlet", "equipments", "opcounter")
+        TestDb.Exec("INSERT INTO tvpatcallrooms (trn_slno, mh_code, trc_desc, trc_displayname) VALUES (1, '01', 'ENT', 'ROOM 1'), (2, '01', 'LAB', 'ROOM 2'), (3, '01', 'RECEPTION', 'COUNTER 3')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('LB1', 'MAIN LAB')")
+        TestDb.Exec("INSERT INTO opcounter (cn_code, cnc_desc) VALUES ('C1', 'FRONT DESK')")
+        Dim bll As New TVDisplaySystemBLL
+        Dim doctorRoom As New TVDisplayRoomsMappingDto With {.MhCode = "01", .TrnSlNo = 1, .DoCode = "D001", .UserCode = "ADMN"}
+
+        Assert.True(bll.SaveDisplayRoomMapping(doctorRoom, "DOC"))
+        Assert.True(bll.SaveDisplayRoomMapping(New TVDisplayRoomsMappingDto With {.MhCode = "01", .TrnSlNo = 2, .LBOutlet = "LB1", .UserCode = "ADMN"}, "LAB"))
+        Assert.True(bll.SaveDisplayRoomMapping(New TVDisplayRoomsMappingDto With {.MhCode = "01", .TrnSlNo = 3, .CnCode = "C1", .OPTYPE = "NR", .UserCode = "ADMN"}, "OP"))
+        doctorRoom.TrnSlNo = 2
+        Assert.True(bll.SaveDisplayRoomMapping(doctorRoom, "DOC"))
+
+        Dim all As DataTable = bll.GetDisplayRoomMapping("01")
+        Assert.Equal({"COUNTER 3", "ROOM 2", "ROOM 2"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TRC_DISPLAYNAME"))).ToArray())
+        Dim doctors As DataTable = bll.GetDisplayDoctorMapping("01")
+        Assert.Equal(1D, CDec(doctors.Rows.Cast(Of DataRow).Single()("TMN_SLNO")))
+        Assert.Equal("ROOM 2", doctors.Rows(0)("TRC_DISPLAYNAME"))
+        Assert.Equal("Dr. Anil Kumar", doctors.Rows(0)("DOC_NAME"))
+        Dim labs As DataTable = bll.GetLabRoomMapping("01")
+        Assert.Equal("MAIN LAB", labs.Rows.Cast(Of DataRow).Single()("laboutlet"))
+        Dim counters As DataTable = bll.GetOpTokenRoomMapping("01")
+        Assert.Equal("FRONT DESK", counters.Rows.Cast(Of DataRow).Single()("CNC_DESC"))
+        Assert.Equal("New Registration", counters.Rows(0)("Type"))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM applog WHERE apc_type = 'TV LAB ROOM MAPPING'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedRoomLeavesTheList()
+        TestDb.StartPage()
+        PutHospital()
+        TestDb.Exec("INSERT INTO tvpatcallrooms (trn_slno, mh_code, trc_desc, trc_displayname) VALUES (1, '01', 'ENT', 'ROOM 1'), (2, '01', 'EYE', 'ROOM 2')")
+
+        Assert.True(New TVDisplaySystemBLL().DeleteTVConsultingRooms("1", "01", "ADMN"))
+
+        Assert.Equal({"EYE"}, New TVDisplaySystemBLL().GetTVConsultingRooms("01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TRC_DESC"))).ToArray())
+        Assert.Equal("ADMN", TestDb.Rows("SELECT us_code FROM applog WHERE apc_action = 'D' AND apc_docno = '1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CalledPatientIsShownOnTheRoomsDisplay()
+        TestDb.StartPage()
+        PutHospital()
+        TestDb.Empty("tvpatcalling", "tvdisplaydevice", "tvdisplaydeviceroommapping", "tvdisproommapping", "patient", "salutation", "doctor", "phcounter", "outlet")
+        TestDb.Exec("INSERT INTO tvpatcallrooms (trn_slno, mh_code, trc_desc, trc_displayname) VALUES (3, '01', 'PHARMACY', 'COUNTER 3')")
+        TestDb.Exec("INSERT INTO tvdisproommapping (tmn_slno, trn_slno, mh_code, cn_code, ou_code) VALUES (1, 3, '01', 'PC1', 'PH1')")
+        TestDb.Exec("INSERT INTO tvdisplaydevice (tdn_slno, mh_code, tdc_status, tdc_desc) VALUES (1, '01', 'Y', 'PHARMACY TV')")
+        TestDb.Exec("INSERT INTO tvdisplaydeviceroommapping (tdn_slno, trn_slno) VALUES (1, 3)")
+        TestDb.Exec("INSERT INTO phcounter (pc_cntrcode, pcc_desc) VALUES ('PC1', 'COUNTER ONE')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('PH1', 'MAIN PHARMACY')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_sex, ptn_yearage) VALUES ('P0001', 'JOHN MATHEW', 'MR', 'M', 40)")
+        TestDb.Exec("INSERT INTO tvpatcalling (pcn_slno, trn_slno, pt_no, pcc_status, pcd_calltime) VALUES (7, 3, 'P0002', 'Y', $1)", Now)
+
+        Assert.True(New TVDisplaySystemBLL().TV_SavePatient("P0001", "3", "14", "41"))
+        Assert.False(New TVDisplaySystemBLL().TV_SavePatient("P9999", "3", "15", "42"))
+
+        Dim shown As DataTable = New TVDisplaySystemBLL().LoadTokensinTV("01")
+        Dim call1 = shown.Rows.Cast(Of DataRow).Single()
+        Assert.Equal(8D, CDec(call1("PCN_SLNO")))
+        Assert.Equal("Mr. JOHN MATHEW", call1("PCC_PATIENTNAME"))
+        Assert.Equal("Male 40 Y", call1("PCC_PGENDERAGE"))
+        Assert.Equal("PB", call1("PCC_TYPE"))
+        Assert.Equal("41", CStr(call1("PCC_BILLNO")))
+        Assert.Equal("COUNTER ONE", call1("COUNTERNAME"))
+        Assert.Equal("MAIN PHARMACY", call1("OutletName"))
+        Assert.Equal("N", TestDb.Rows("SELECT pcc_status FROM tvpatcalling WHERE pcn_slno = 7").Rows(0)(0))
+    End Sub
+
 End Class

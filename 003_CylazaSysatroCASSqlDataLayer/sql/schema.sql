@@ -9176,7 +9176,7 @@ CREATE TABLE IF NOT EXISTS ipadvance (
     arc_cardname text,
     arc_cardno text,
     arc_ccauthcode text,
-    arc_cheqdate text,
+    arc_cheqdate timestamp,
     arc_chequno text,
     arc_crcode text,
     arc_description text,
@@ -10957,15 +10957,19 @@ CREATE TABLE IF NOT EXISTS ll_dressmakingrequestdtl (
     dmrn_list_serial text,
     dmrn_serial text,
     drn_reqperitem numeric,
-    drn_totrequirement numeric
+    drn_totrequirement numeric,
+    mh_code text
 );
 CREATE TABLE IF NOT EXISTS ll_dressmakingrequesthdr (
+    dmrc_remarks text,
     dmrc_tlr_code text,
+    dmrc_us_code text,
     dmrd_entdate timestamp,
     dmrd_refdate timestamp,
     dmrn_cancel text,
     dmrn_cancelreason text,
     dmrn_canuscode text,
+    dmrn_refno text,
     dmrn_serial text,
     mh_code text
 );
@@ -11087,8 +11091,10 @@ CREATE TABLE IF NOT EXISTS ll_uniform_cw_hdr (
     ucwc_cancelreason text,
     ucwc_canuscode text,
     ucwc_remarks text,
+    ucwc_us_code text,
     ucwd_entdate timestamp,
     ucwd_refdate timestamp,
+    ucwn_refno text,
     ucwn_serial text
 );
 CREATE TABLE IF NOT EXISTS ll_uniform_issue (
@@ -11116,6 +11122,7 @@ CREATE TABLE IF NOT EXISTS ll_uniform_issue_history (
     uihn_serial numeric
 );
 CREATE TABLE IF NOT EXISTS ll_unifromirvendordtl (
+    mh_code text,
     uic_foriron text,
     uic_forwash text,
     uic_transtype text,
@@ -11136,9 +11143,12 @@ CREATE TABLE IF NOT EXISTS ll_unifromirvendorhdr (
     uirvc_cancel text,
     uirvc_cancelreason text,
     uirvc_canuscode text,
+    uirvc_remarks text,
+    uirvc_us_code text,
     uirvc_vendor_code text,
     uirvd_entdate timestamp,
     uirvd_refdate timestamp,
+    uirvn_refno text,
     uirvn_serial text
 );
 CREATE TABLE IF NOT EXISTS ll_vendormaster (
@@ -19821,7 +19831,7 @@ CREATE TABLE IF NOT EXISTS refundreqmast (
     rfc_approved text,
     rfc_appruscode text,
     rfc_cancel text,
-    rfc_close text,
+    rfc_close text DEFAULT 'N',
     rfc_cls_uscode text,
     rfc_moduleconvslno text,
     rfc_moduleslno text,

@@ -351,8 +351,11 @@ Partial Public Class InsuranceDAL
     ''' Records the insurer's answer on a surgery booking (ReqType "S", THEATBOOK by TB_SLNO) or
     ''' surgery request (otherwise, PATSURREQMAST by SR_SLNO), as GetSurgeryRequests reads them:
     ''' flag "Approve"/"A" sets INS_STATUS 'A' with the approval date, "Reject"/"R" 'R', "Send"/"S"
-    ''' 'S', and any other one-letter flag is stored as it is. A booking also keeps the approval and
-    ''' claim files. With a SendFlag the mail or SMS goes to the send list.
+    ''' 'S', and any other one-letter flag is stored as it is. An approval or rejection keeps its
+    ''' code and remark (INS_APPCODE, INS_APPREMARK) and a send its user, date and remark
+    ''' (INS_SENDUSCOD, INS_SENDDATE, INS_SENDREMARK), the columns TheaterDAL carries from a request
+    ''' to its booking. A booking also keeps the approval and claim files. With a SendFlag the mail
+    ''' or SMS goes to the send list.
     ''' </summary>
     Public Function UpdateSurgeryRequestTable(ByVal flag As String, ByVal BookingNo As String, ByVal ApprovalDate As Date, Optional ByVal ApprovalCode As String = "", Optional ByVal Remarks As String = "",
                                               Optional ByVal UserCode As String = "", Optional ByVal FileUrl As String = "", Optional ByVal ApprFilepath As String = "", Optional ByVal hdntype As String = "OP", Optional ByVal ReqType As String = "R",
@@ -371,13 +374,21 @@ Partial Public Class InsuranceDAL
             connection.ConnectionString = appSettings.GetConnectionString()
             connection.Open()
             cmd.Connection = connection
-            If ReqType = "S" Then
-                InsSql(cmd, "UPDATE THEATBOOK SET INS_STATUS=?, INS_APPDATE=?, TBC_APPRFILEPATH=NVL(?,TBC_APPRFILEPATH), TBC_CLAIMFORMPATH=NVL(?,TBC_CLAIMFORMPATH) WHERE TB_SLNO=?",
-                       sStatus, If(sStatus = "A", InsDateValue(ApprovalDate), DBNull.Value), ApprFilepath, (FileUrl & "").Split("~"c)(0), BookingNo)
-            Else
-                InsSql(cmd, "UPDATE PATSURREQMAST SET INS_STATUS=?, INS_APPDATE=? WHERE SR_SLNO=?",
-                       sStatus, If(sStatus = "A", InsDateValue(ApprovalDate), DBNull.Value), BookingNo)
+            Dim sSet As String = "INS_STATUS=?, INS_APPDATE=?"
+            Dim values As New List(Of Object) From {sStatus, If(sStatus = "A", InsDateValue(ApprovalDate), DBNull.Value)}
+            If sStatus = "A" Or sStatus = "R" Then
+                sSet &= ", INS_APPCODE=?, INS_APPREMARK=?"
+                values.AddRange(New Object() {ApprovalCode, Remarks})
+            ElseIf sStatus = "S" Then
+                sSet &= ", INS_SENDDATE=SYSDATE, INS_SENDUSCOD=?, INS_SENDREMARK=?"
+                values.AddRange(New Object() {If(UserCode <> "", UserCode, HttpContext.Current.Session("UserCode") & ""), Remarks})
             End If
+            If ReqType = "S" Then
+                sSet &= ", TBC_APPRFILEPATH=NVL(?,TBC_APPRFILEPATH), TBC_CLAIMFORMPATH=NVL(?,TBC_CLAIMFORMPATH)"
+                values.AddRange(New Object() {ApprFilepath, (FileUrl & "").Split("~"c)(0)})
+            End If
+            values.Add(BookingNo)
+            InsSql(cmd, "UPDATE " & If(ReqType = "S", "THEATBOOK", "PATSURREQMAST") & " SET " & sSet & " WHERE " & If(ReqType = "S", "TB_SLNO", "SR_SLNO") & "=?", values.ToArray())
             If cmd.ExecuteNonQuery() = 0 Then Return False
             connection.Close()
         Catch ex As Exception

@@ -310,7 +310,7 @@ Partial Public Class LabResultDAL
                        "TSC_NORMAL, TSN_FROM_NORM, TSN_TO_NORM, TSD_ENTDATE) SELECT BMC_SLNO, BMC_CNT, PD_CODE, TSC_PDCODESUB, PT_NO, TSC_RESULT, TSN_RESULT, SYSDATE, ?, 'E', " &
                        "'EDITED THOUGH MECHINE RESULT SELECTION PROCESS', 'RESULT VERIFICATION MECHINE RESULT  EDITING', TSC_NORMAL, TSN_FROM_NORM, TSN_TO_NORM, TSD_ENTDATE FROM testresult" & sWhere,
                        New Object() {System.Web.HttpContext.Current.Session("UserCode") & ""}.Concat(oKeys).ToArray()).ExecuteNonQuery()
-                LabSql(oCmd, "UPDATE testresult SET " & IIf(GetValue("NormType", "normtype") = "C", "tsc_result", "tsn_result") & " = ?" & sWhere,
+                LabSql(oCmd, "UPDATE testresult SET " & If(GetValue("NormType", "normtype") = "C", "tsc_result", "tsn_result") & " = ?" & sWhere,
                        New Object() {GetValue("Result", "result")}.Concat(oKeys).ToArray()).ExecuteNonQuery()
             Next
             oTrans.Commit()

@@ -120,7 +120,7 @@ Partial Public Class LaundryDAL
         Return SaveLaundryDocument(bEdit, "LL_UnifromIRVendorHDR", "UIRVN_SERIAL", _Hdr.SerialNo, New String() {"UIRVN_REFNO", "UIRVD_REFDATE", "UIRVC_US_CODE", "UIRVC_VENDOR_CODE", "UIRVC_REMARKS"},
                                    New Object() {_Hdr.ReferenceNo, _Hdr.ReferenceDate, _Hdr.User, _Hdr.Vendor, _Hdr.Remarks}, "UIRVD_ENTDATE",
                                    "LL_UnifromIRVendorDTL", New String() {"UIRVN_LIST_SERIAL", "UIRVC_ITEM_CODE", "UIRVN_ITEM_ISSUED_QTY", "UIRVN_ITEM_RQSTD_QTY", "UIRVC_VENDOR_CODE", "UIC_FORWASH",
-                                   "UIC_FORIRON", "UIN_WASHRATE", "UIN_IRONRATE", "UIN_WASHAMOUNT", "UIN_IRONAMOUNT", "UIN_TOTALAMOUNT", "UIC_TRANSTYPE"}, oRows)
+                                   "UIC_FORIRON", "UIN_WASHRATE", "UIN_IRONRATE", "UIN_WASHAMOUNT", "UIN_IRONAMOUNT", "UIN_TOTALMOUNT", "UIC_TRANSTYPE"}, oRows)
     End Function
 
     ''' <summary>

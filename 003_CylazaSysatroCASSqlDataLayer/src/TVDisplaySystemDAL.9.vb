@@ -181,7 +181,8 @@ Partial Public Class TVDisplaySystemDAL
 #Region "Display Room Mapping"
     '-----------------------------------------------------
     ' Purpose: Save a room mapping (insert when TmnSlNo is 0), as SavePharmacyMapping does for
-    ' counters; sType names the mapping in APPLOG as DeleteDisplayRoomMapping does
+    ' counters; a lab room's outlet goes to TDC_LABOUTLET, which GetLabRoomMapping reads; sType
+    ' names the mapping in APPLOG as DeleteDisplayRoomMapping does
     '-----------------------------------------------------
     Public Function SaveDisplayRoomMapping(ByVal _TVDispRooms As TVDisplayRoomsMappingDto, Optional ByVal sType As String = "") As Boolean
         Dim objSettings As New AppSettings
@@ -197,18 +198,19 @@ Partial Public Class TVDisplaySystemDAL
             oleDbCmd.Transaction = oleDbTran
             With _TVDispRooms
                 If .TmnSlNo > 0 Then
-                    strSQL = "UPDATE TVDispRoomMapping SET MH_CODE=?,TRN_SLNO=?,EQ_CODE=?,DO_CODE=?,OU_CODE=?,CN_CODE=?,TDC_OPTYPE=?,US_CODE=?,RMD_EDDATE=SYSDATE WHERE TMN_SLNO=?"
+                    strSQL = "UPDATE TVDispRoomMapping SET MH_CODE=?,TRN_SLNO=?,EQ_CODE=?,DO_CODE=?,OU_CODE=?,TDC_LABOUTLET=?,CN_CODE=?,TDC_OPTYPE=?,US_CODE=?,RMD_EDDATE=SYSDATE WHERE TMN_SLNO=?"
                 Else
                     oleDbCmd.CommandText = "select NVL(MAX(TMN_SLNO),0)+1 from TVDispRoomMapping"
                     .TmnSlNo = oleDbCmd.ExecuteScalar()
-                    strSQL = "INSERT INTO TVDispRoomMapping (MH_CODE,TRN_SLNO,EQ_CODE,DO_CODE,OU_CODE,CN_CODE,TDC_OPTYPE,US_CODE,RMD_EDDATE,TMN_SLNO) VALUES (?,?,?,?,?,?,?,?,SYSDATE,?)"
+                    strSQL = "INSERT INTO TVDispRoomMapping (MH_CODE,TRN_SLNO,EQ_CODE,DO_CODE,OU_CODE,TDC_LABOUTLET,CN_CODE,TDC_OPTYPE,US_CODE,RMD_EDDATE,TMN_SLNO) VALUES (?,?,?,?,?,?,?,?,?,SYSDATE,?)"
                 End If
                 oleDbCmd.CommandText = strSQL
                 oleDbCmd.Parameters.AddWithValue("MH_CODE", If(.MhCode, ""))
                 oleDbCmd.Parameters.AddWithValue("TRN_SLNO", .TrnSlNo)
                 oleDbCmd.Parameters.AddWithValue("EQ_CODE", If(.EqCode, ""))
                 oleDbCmd.Parameters.AddWithValue("DO_CODE", If(.DoCode, ""))
-                oleDbCmd.Parameters.AddWithValue("OU_CODE", If(String.IsNullOrEmpty(.OuCode), If(.LBOutlet, ""), .OuCode))
+                oleDbCmd.Parameters.AddWithValue("OU_CODE", If(.OuCode, ""))
+                oleDbCmd.Parameters.AddWithValue("TDC_LABOUTLET", If(.LBOutlet, ""))
                 oleDbCmd.Parameters.AddWithValue("CN_CODE", If(.CnCode, ""))
                 oleDbCmd.Parameters.AddWithValue("TDC_OPTYPE", If(.OPTYPE, ""))
                 oleDbCmd.Parameters.AddWithValue("US_CODE", If(.UserCode, ""))
@@ -243,7 +245,7 @@ Partial Public Class TVDisplaySystemDAL
             oleDbCn.Open()
             oleDbCmd.Connection = oleDbCn
             strSQL = "SELECT TVDISPROOMMAPPING.TMN_SLNO,TVDISPROOMMAPPING.TRN_SLNO,TVPATCALLROOMS.TRC_DISPLAYNAME,TVDISPROOMMAPPING.MH_CODE,multihospital.MHC_DESC,"
-            strSQL = strSQL & " TVDISPROOMMAPPING.EQ_CODE,EQUIPMENTS.EQ_NAME,TVDISPROOMMAPPING.DO_CODE,DOCTOR.DOC_NAME,TVDISPROOMMAPPING.OU_CODE,OUTLET.OUC_DESC,"
+            strSQL = strSQL & " TVDISPROOMMAPPING.EQ_CODE,EQUIPMENTS.EQ_NAME,TVDISPROOMMAPPING.DO_CODE,DOCTOR.DOC_NAME,TVDISPROOMMAPPING.OU_CODE,OUTLET.OUC_DESC,TVDISPROOMMAPPING.TDC_LABOUTLET,"
             strSQL = strSQL & " TVDISPROOMMAPPING.CN_CODE,TVDISPROOMMAPPING.TDC_OPTYPE,TVDISPROOMMAPPING.US_CODE,TVDISPROOMMAPPING.RMD_EDDATE"
             strSQL = strSQL & " FROM TVDispRoomMapping,TVPATCallRooms,multihospital,EQUIPMENTS,DOCTOR,OUTLET"
             strSQL = strSQL & " WHERE TVDISPROOMMAPPING.TRN_SLNO=TVPATCALLROOMS.TRN_SLNO AND TVDISPROOMMAPPING.MH_CODE=multihospital.MH_CODE"

@@ -12,9 +12,9 @@ Partial Public Class TVDisplaySystemDAL
     ''' command's parameters before building its query, so values left from an earlier call
     ''' cannot shift the positional binding.
     ''' </summary>
-    Private _appSetting As AppSettings
-    Private _sqlCon As System.Data.OleDb.OleDbConnection
-    Private _OleDbCommand As System.Data.OleDb.OleDbCommand
+    Private _appSetting As New AppSettings
+    Private _sqlCon As New System.Data.OleDb.OleDbConnection
+    Private _OleDbCommand As New System.Data.OleDb.OleDbCommand
 
 #Region "Display Room Assignment"
 
