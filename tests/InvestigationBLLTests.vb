@@ -54,12 +54,13 @@ Public Class InvestigationBLLTests
     <Fact>
     Public Sub FavouritesOfTheDoctorAndOfHisDepartmentAreSavedAndListed()
         TestDb.StartPage()
-        TestDb.Empty("vw_prodescription", "doctor", "speciality", "drprocedure", "deptprocedure")
+        TestDb.Empty("prodescription", "prodescription_multi", "doctor", "speciality", "drprocedure", "deptprocedure")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'SP1')")
         TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('SP1', 'DP1')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, clinicalproccode, mh_code, pdc_status, pdc_reqinbillscrn) VALUES " &
-                    "('CBC', 'COMPLETE BLOOD COUNT', 'LAB', '01', 'Y', 'Y'), ('ECG', 'ELECTROCARDIOGRAM', 'PROCEDURE', '01', 'Y', 'Y'), " &
-                    "('XR', 'X-RAY CHEST', 'RADIOLOGY', '01', 'Y', 'Y'), ('MRI', 'MRI BRAIN', 'SCAN', '02', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES " &
+                    "('CBC', 'COMPLETE BLOOD COUNT', 'LAB', 'Y', 'Y'), ('ECG', 'ELECTROCARDIOGRAM', 'PROCEDURE', 'Y', 'Y'), " &
+                    "('XR', 'X-RAY CHEST', 'RADIOLOGY', 'Y', 'Y'), ('MRI', 'MRI BRAIN', 'SCAN', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('CBC', '01'), ('ECG', '01'), ('XR', '01'), ('MRI', '02')")
         Dim bll As New InvestigationBLL()
 
         Assert.True(bll.SaveFavourite(New List(Of InverstigationFavouriteDTO) From {
@@ -103,14 +104,15 @@ Public Class InvestigationBLLTests
     <Fact>
     Public Sub DischargeOrdersAreSavedRequestedAndReadBack()
         TestDb.StartPage()
-        TestDb.Empty("dischargeinvgstreq", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "vw_prodescription",
-                     "progroup", "procategory", "doctor", "users", "salutation", "tax", "pharmacysettings")
+        TestDb.Empty("dischargeinvgstreq", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription",
+                     "prodescription_multi", "progroup", "procategory", "doctor", "users", "salutation", "tax", "pharmacysettings")
         TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('DR1', 'MEERA NAIR')")
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
         TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
         TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'BIOCHEMISTRY')")
-        TestDb.Exec("INSERT INTO vw_prodescription (pd_code, pdc_desc, pg_code, mh_code) VALUES ('LFT', 'LIVER FUNCTION TEST', 'PG1', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('LFT', 'LIVER FUNCTION TEST', 'PG1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('LFT', '01')")
         Dim due = Date.Today.AddDays(7)
         Dim order As New InvestigationDto With {.ProcedureCode = "LFT", .ItemSlno = 1, .InvestType = InvestigationDto.InvestigationType.Laboratory,
                                                 .Rate = 600, .Quantity = 1, .Remarks = "REVIEW", .OutletCode = "LAB1", .FutureReqDate = due}

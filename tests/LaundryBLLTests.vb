@@ -40,4 +40,93 @@ Public Class LaundryBLLTests
         Assert.Equal({10D, 5D}, ward.Select(Function(r) CDec(r("LLN_STOCK"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub UniformsIssuedToAVendorAndReturnedMakeItsStock()
+        TestDb.StartPage()
+        TestDb.Empty("ll_unifromirvendorhdr", "ll_unifromirvendordtl", "ll_vendormaster", "ll_vendorrates", "ll_itemmaster", "ll_washingreqdetl", "ll_washingreqmast")
+        TestDb.Exec("INSERT INTO ll_vendormaster (vendorcode, vendorname, status, mh_code) VALUES ('V1', 'CLEAN WASH', 'Y', '01')")
+        TestDb.Exec("INSERT INTO ll_itemmaster (itemcode, itemname) VALUES ('SH', 'SCRUB SHIRT')")
+        TestDb.Exec("INSERT INTO ll_vendorrates (vendorcode, itemcode, nrate, pressing_rate) VALUES ('V1', 'SH', 5, 2)")
+        Dim issue As New LLuniformIssueReturnVendorDtoHDR With {.Vendor = "V1", .ReferenceDate = Date.Today, .User = "ADMN", .Remarks = "WEEKLY WASH", .ItemList = New List(Of LLuniformIssueReturnVendorDtoDTL) From {
+            New LLuniformIssueReturnVendorDtoDTL With {.Item = "SH", .IssuedQty = 10, .ForWash = "Y", .ForIron = "N", .WashRate = 5, .WashAmount = 50, .TotalAmount = 50, .TransType = "I"}}}
+        Dim back As New LLuniformIssueReturnVendorDtoHDR With {.Vendor = "V1", .ReferenceDate = Date.Today, .User = "ADMN", .ItemList = New List(Of LLuniformIssueReturnVendorDtoDTL) From {
+            New LLuniformIssueReturnVendorDtoDTL With {.Item = "SH", .ReturnedQty = 4, .ForWash = "Y", .ForIron = "N", .TransType = "R"}}}
+
+        Assert.True(New LaundryBLL().SaveLLuniformIssueReturnVendor(issue))
+        Assert.True(New LaundryBLL().SaveLLuniformIssueReturnVendor(back))
+
+        Assert.Equal({1D, 2D}, {CDec(issue.SerialNo), CDec(back.SerialNo)})
+        Dim docs = New LaundryBLL().GetSearchGridUnifromIRVendor(Nothing, Nothing, "clean", 0).Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("DocNo"))).ToArray()
+        Assert.Equal({"1:Issue:10:50", "2:Return:4:0"}, docs.Select(Function(r) r("DocNo") & ":" & r("TransType") & ":" & CDec(r("Quantity")) & ":" & CDec(r("RateToBePaid"))).ToArray())
+        Dim line = New LaundryBLL().GetDtlsSearchResult(1, "UniformIssueReturnVendorHDR").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"SCRUB SHIRT", "Y", "50"}, {CStr(line("ItemName")), CStr(line("FORWASH")), CStr(CDec(line("TOTALMOUNT")))})
+        Dim stock = New LaundryBLL().GetVenderStock("V1", Date.Today, Date.Today).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({0D, 10D, 4D, 6D}, {"OPENSTOCK", "ISSUEDQTY", "RETURNEDQTY", "CLOSINGSTOCK"}.Select(Function(c) CDec(stock(c))).ToArray())
+        Assert.Equal(6D, CDec(New LaundryBLL().GetVenderOpenStock("V1", Date.Today.AddDays(1)).Rows(0)("OPENSTOCK")))
+    End Sub
+
+    <Fact>
+    Public Sub UniformsCollectedForWashingAreSavedAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("ll_uniform_cw_hdr", "ll_uniform_cw_dtl")
+        Dim collection As New LLuniformCollectionWashingDtoMain With {.ReferenceDate = Date.Today, .User = "ADMN", .Remarks = "WARD 3 UNIFORMS", .ItemList = New List(Of LLuniformCollectionWashingDtoDTL) From {
+            New LLuniformCollectionWashingDtoDTL With {.Department = "D1", .Employee = "E1", .Item = "SH", .Received_QTY = 3},
+            New LLuniformCollectionWashingDtoDTL With {.Department = "D1", .Employee = "E2", .Item = "PT", .Received_QTY = 2, .Returned_QTY = 1}}}
+
+        Assert.True(New LaundryBLL().SaveLLuniformCollectionWashing(collection))
+
+        Dim doc = New LaundryBLL().GetSearchGridUniformCollectionWashing(Nothing, Nothing, "ward", 0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"1", "1", "2", "2", "5", "1", "WARD 3 UNIFORMS"}, {"DocNo", "NoDepartments", "NoEmployees", "NoUniformTypes", "ReceivedUniforms", "ReturnedUniforms", "Remarks"}.Select(Function(c) CStr(CObj(doc(c)))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DressMakingRequestToATailorIsSavedAndListedAtItsRate()
+        TestDb.StartPage()
+        TestDb.Empty("ll_dressmakingrequesthdr", "ll_dressmakingrequestdtl", "ll_tailormaster", "ll_tailorrates", "ll_itemmaster")
+        TestDb.Exec("INSERT INTO ll_tailormaster (tailorcode, tailorname, status, mh_code) VALUES ('T1', 'RAMAN TAILORS', 'Y', '01')")
+        TestDb.Exec("INSERT INTO ll_tailorrates (tailorcode, itemcode, nrate) VALUES ('T1', 'CT', 40)")
+        Dim request As New LLdressMakingTailorRequestDtoHDR With {.Tailor = "T1", .ReferenceDate = Date.Today, .User = "ADMN", .ItemList = New List(Of LLdressMakingTailorRequestDtoDTL) From {
+            New LLdressMakingTailorRequestDtoDTL With {.Item = "CT", .RequestedQty = "5", .DRN_REQPERITEM = 2, .DRN_TOTREQUIREMENT = 10}}}
+
+        Assert.True(New LaundryBLL().SaveLLdressMakingRequestTailor(request))
+
+        Dim doc = New LaundryBLL().GetSearchGridDressMakingRequestTailor("raman", 0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"1", "RAMAN TAILORS", "1", "5", "200"}, {"DocNo", "TAILORNAME", "NoOFitems", "RequestedQty", "Rate"}.Select(Function(c) CStr(CObj(doc(c)))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub OpeningStockIsKeptPerItemAndMovesTheLiveStockByItsChange()
+        TestDb.StartPage()
+        TestDb.Empty("ll_itemmaster", "ll_openingstock", "ll_itemlivestock")
+        TestDb.Exec("INSERT INTO ll_itemmaster (itemcode, itemname, status) VALUES ('L1', 'BEDSHEET', 'Y'), ('L2', 'TOWEL', 'Y'), ('L3', 'OLD CURTAIN', 'N')")
+        TestDb.Exec("INSERT INTO ll_itemlivestock (itemcode, mh_code, lln_stock) VALUES ('L1', '01', 5)")
+
+        Assert.True(CBool(New LaundryBLL().SaveLLOpeningStock(New List(Of LLOpeningstockDto) From {New LLOpeningstockDto With {.ItemCode = "L1", .LlnQty = 100, .UserCode = "ADMN"}})))
+        Assert.True(CBool(New LaundryBLL().SaveLLOpeningStock(New List(Of LLOpeningstockDto) From {New LLOpeningstockDto With {.ItemCode = "L1", .LlnQty = 80, .UserCode = "ADMN"}})))
+
+        Dim items = New LaundryBLL().GetAllItemsForOpeningstock("01").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"BEDSHEET:80:85", "TOWEL:0:0"}, items.Select(Function(r) r("ITEMNAME") & ":" & CDec(r("LLN_QTY")) & ":" & CDec(r("LLN_STOCK"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentsAndOutletsMappedToTheLaundryAreSavedAndRead()
+        TestDb.StartPage()
+        TestDb.Empty("ll_deptoutletmapping", "deptmast", "outlet", "multihospital")
+        TestDb.Exec("INSERT INTO deptmast (dp_code, dpc_desc) VALUES ('D1', 'GENERAL WARD')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status, ouc_mhcode, ouc_type) VALUES ('LD', 'LAUNDRY', 'Y', '01', 'L'), ('N1', 'NURSING STATION ONE', 'Y', '01', 'N'), ('X1', 'LAUNDRY ANNEX', 'Y', '02', 'L')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO ll_deptoutletmapping (dp_code, ou_code, doc_type, mh_code) VALUES ('D9', NULL, 'D', '01')")
+        Dim mapping As New LaundryOutletMappingDTO
+        mapping.LstDeptDto.Add(New LaundryOutletMappingDTO With {.DpCode = "D1"})
+        mapping.LstDeptDto.Add(New LaundryOutletMappingDTO With {.DpCode = "D9", .Saved = True, .Removed = True})
+        mapping.LstNsDto.Add(New LaundryOutletMappingDTO With {.OuCode = "N1"})
+
+        Assert.True(CBool(New LaundryBLL().SaveOutletMapping(mapping, "LD")))
+
+        Dim saved = New LaundryBLL().GetSavedOutlets("01").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"D:GENERAL WARD", "N:NURSING STATION ONE"}, saved.Select(Function(r) r("DOC_TYPE") & ":" & r("DEPNAME")).ToArray())
+        Assert.Equal("LD", TestDb.Rows("SELECT mhc_defldoucode FROM multihospital").Rows(0)(0))
+        Assert.Equal({"LD"}, New LaundryBLL().GetOutlets("", "laundry").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OU_CODE"))).ToArray())
+    End Sub
+
 End Class

@@ -40,4 +40,17 @@ Public Class MRDRequestChartBLLTests
         Assert.Equal("RAJU", sent.Rows(0)("rrc_taken"))
     End Sub
 
+    <Fact>
+    Public Sub PrintTextIsStoredUnderTheNextSerialAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("dosprintfile")
+        TestDb.Exec("INSERT INTO dosprintfile (dpn_slno, dpc_description) VALUES (41, 'EARLIER PRINT')")
+
+        Dim slno As Long = New MRDRequestChartBLL().SaveDosPrintFile("CHART REQUISITION" & vbCrLf & "P0001 ANIL KUMAR")
+
+        Assert.Equal(42L, slno)
+        Assert.Equal("CHART REQUISITION" & vbCrLf & "P0001 ANIL KUMAR", New MRDRequestChartBLL().GetDosPrintFile(slno))
+        Assert.Equal("ADMN", TestDb.Rows("SELECT us_code FROM dosprintfile WHERE dpn_slno = 42").Rows(0)(0))
+    End Sub
+
 End Class

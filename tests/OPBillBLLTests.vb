@@ -47,4 +47,70 @@ Public Class OPBillBLLTests
         Assert.Equal("Y", TestDb.Rows("SELECT vsd_billgenerated FROM visitkey WHERE vsc_slno = 'VK1'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub VisitKeyIsOpenedForThePatientAndAwaitsItsBill()
+        TestDb.StartPage()
+        TestDb.Empty("visitkey", "visit_doctors")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, vsd_date, pt_no, vsd_billgenerated, vsc_mhcode) VALUES ('0125000004', $1, 'P0009', 'N', '01')", Day)
+
+        Dim key = New OPBillBLL().SaveVisitKey(Day, "P0001", "01")
+
+        Assert.Equal("0125000005", key)
+        Dim open = New OPBillBLL().GetPatientVisitDetails("P0001", Day.Date, "01").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({key, "N", "N", "Y"}, {"Vsc_Slno", "Vsc_Billstatus", "Vsd_Billgenerated", "VSC_TAXREQ"}.Select(Function(c) CStr(open(c))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ConsolidatedBillIsNumberedTakesInItsReceiptsAndLoadsBack()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbilldetl", "opbilladv", "receiptdetl", "billmast", "pbillmast", "visitkey", "visit_doctors", "procategory", "customer", "doctor",
+                     "recpcollectionmast", "recpcollectiondetl", "applog")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, bl_code, opc_cacr, mh_code) VALUES ('0125000002', '7', 'B1', 'C', '01')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code) VALUES ('R1', '1', 'P1'), ('R1', '2', 'P2'), ('R2', '1', 'P1')")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_billgenerated, vsc_mhcode) VALUES ('VK1', 'P0001', 'N', '01')")
+        TestDb.Exec("INSERT INTO visit_doctors (vsc_slnouniq, do_code, vsc_billstatus) VALUES ('VK1', 'D001', 'N')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'PROCEDURES')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        Dim bill As New OPConsoleDetlsDto With {.Dtotype = "M", .OPC_FINYEAR = "2025", .BL_CODE = "B1", .OPC_CACR = "C", .OPD_DATE = Day, .PT_NO = "P0001", .DO_CODE = "D001",
+            .OPN_OPRECIPT = 650, .OPN_GROSS = 650, .OPN_DISCOUNT = 50, .OPN_NETAMT = 600, .OPN_CASH = 600, .OPN_CANCEL = "N", .US_CODE = "ADMN", .VSC_SLNOUNIQ = "VK1"}
+        Dim category As New OPConsoleDetlsDto With {.PC_CODE = "PC1", .OPD_DATE = Day, .OPC_CACR = "C", .OPDN_OPRECIPT = 650, .OPDN_DISCOUNT = 50}
+        Dim receipt As New OPConsoleDetlsDto With {.RPC_SLNO = "R1"}
+
+        Assert.True(New OPBillBLL().SaveOPConsoleBill(New List(Of OPConsoleDetlsDto) From {bill, category, receipt}, Nothing, 0))
+
+        Assert.Equal({"0125000003", "8"}, {bill.OPC_SLNO, bill.OP_NO})
+        Dim mast = New OPBillBLL().GetConsoleBillMast(bill.OPC_SLNO).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({650D, 650D, 600D, 600D}, {"OPN_OPRECIPT", "OPN_GROSS", "OPN_NETAMT", "OPN_CASH"}.Select(Function(c) CDec(mast(c))).ToArray())
+        Assert.Equal("ANIL KUMAR", mast("DOC_NAME"))
+        Dim line = TestDb.Rows("SELECT opc_slno, op_no, pc_code, opdn_oprecipt, opdn_discount FROM opbilldetl").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"0125000003", "8", "PC1", "650", "50"}, line.ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"R1:1:0125000003", "R1:2:0125000003", "R2:1:"}, TestDb.Rows("SELECT rpc_slno || ':' || rpc_cnt || ':' || coalesce(opc_slno, '') FROM receiptdetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("Y", TestDb.Rows("SELECT vsd_billgenerated FROM visitkey").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT vsc_billstatus FROM visit_doctors").Rows(0)(0))
+
+        Assert.True(New OPBillBLL().SaveOPConsoleBill(New List(Of OPConsoleDetlsDto) From {bill}, New ApplogDto With {.APC_MODULE = "OPC", .APC_REASON = "WRONG PATIENT"}, 0, "C"))
+
+        Assert.Equal("Y", New OPBillBLL().GetConsoleBillMast(bill.OPC_SLNO).Rows(0)("OPN_CANCEL"))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM receiptdetl WHERE opc_slno IS NOT NULL").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM opbilldetl").Rows(0)(0))
+        Assert.Equal("WRONG PATIENT", TestDb.Rows("SELECT apc_reason FROM applog").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub LabBillRefundIsSavedAndFoundByTheRefundSearch()
+        TestDb.StartPage()
+        TestDb.Empty("refundbillmast", "refundbilldetl", "billmast", "billdetl", "salutation")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, sa_code, bmc_cacr, mh_code) VALUES ('B1', '000042', 'P0001', 'JOHN MATHEW', 'MR', 'C', '01')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_rate, pdn_qty) VALUES ('B1', '1', 'P1', 300, 1)")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        Dim refund As New LabRefundDto With {.RFC_CACR = "C", .BMC_SLNO = "B1", .RFN_GROAMT = "300", .RFN_NETAMT = "300", .RFN_CASH = 300, .US_CODE = "ADMN", .OU_CODE = "OU1", .CN_CODE = "C1"}
+        Dim line As New LabRefundDto With {.BMC_CNT = "1", .PD_CODE = "P1", .PDN_RATE = "300", .PDN_QTY = "1", .RFN_QTY = "1", .RFN_NETAMT = "300"}
+
+        Assert.True(New OPBillBLL().SaveRefundEntry(refund, New List(Of LabRefundDto) From {line}, Nothing))
+
+        Dim found = New OPBillBLL().SearchLabRefund(" AND REFUNDBILLMAST.RFC_SLNO = '" & refund.RFC_SLNO & "' ").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"000001", "Cash", "P0001", "300"}, {CStr(found("RF_NO")), CStr(found("RFC_CACR")), CStr(found("pt_no")), CStr(CDec(found("RFN_NETAMT")))})
+        Assert.Equal(1D, CDec(TestDb.Rows("SELECT bdn_refund FROM billdetl").Rows(0)(0)))
+    End Sub
+
 End Class

@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -44,6 +45,27 @@ Public Class OnlinePaymentBLLTests
         Dim requests = TestDb.Rows("SELECT prc_key, opc_key FROM paymentrequest ORDER BY prc_key")
         Assert.Equal(saved.OpcKey, requests.Rows(0)("opc_key"))
         Assert.Equal(DBNull.Value, requests.Rows(1)("opc_key"))
+    End Sub
+
+    <Fact>
+    Public Sub PaidAdvanceIsPostedAsAnAdvanceOfThePatient()
+        TestDb.StartPage()
+        TestDb.Empty("onlinepayments", "paymentrequest", "portalsettings", "users", "paymentgatewaymast", "paymentgatewaydetl", "bankpaymenttypes", "swipemachines",
+                     "multihospital", "hospital", "opadvance", "applog")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO portalsettings (mh_code, psc_defportaluscode, psc_defportaloucode, psc_opcntrcode) VALUES ('01', 'WEB', 'OU1', 'CN1')")
+        TestDb.Exec("INSERT INTO paymentgatewaymast (pg_slno, mh_code, bp_code, pgc_paytype) VALUES (3, '01', 'BP1', 'C')")
+        TestDb.Exec("INSERT INTO paymentgatewaydetl (pg_slno, mh_code, bkc_code) VALUES (3, '01', 'BK1')")
+        TestDb.Exec("INSERT INTO bankpaymenttypes (bp_code, bpc_transtype) VALUES ('BP1', 'NEFT')")
+        Dim paid = New OnlinePaymentBLL().SavePayment(Payment("WEB"))
+        Dim gateway As New PGInfo With {.OrderId = paid.OpcKey, .TransactionType = "Advance", .GatewayId = "3", .HoCode = "01", .PayStatus = True}
+        Dim answer As New PaymentResponseInfo With {.amount = 1500.5, .OrderId = paid.OpcKey, .ResponseStatus = True, .PGTransactionId = "PGT1", .PGReceiptNo = "R9"}
+
+        Assert.True(New OnlinePaymentBLL().ProcessPayment(gateway, answer))
+
+        Dim advance = TestDb.Rows("SELECT pt_no, arn_amount, arn_card, arc_description, opc_key, us_code, cn_code, ou_code, mh_code, arc_cancel, bkc_code FROM opadvance").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"P0001", "1500.5", "1500.5", "Paid through online", paid.OpcKey, "WEB", "CN1", "OU1", "01", "N", "BK1"}, advance.ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal("S", TestDb.Rows("SELECT opc_paymentstatus FROM onlinepayments").Rows(0)(0))
     End Sub
 
 End Class

@@ -1,5 +1,7 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
@@ -35,6 +37,24 @@ Public Class OutPatientBLLTests
         Assert.Equal("Morning", list.Rows(0)("CSC_DESC"))
         Assert.Equal("P", list.Rows(0)("VSC_STATUS"))
         Assert.Equal("09:00:00 AM", list.Rows(0)("VSD_APPTIME"))
+    End Sub
+
+    <Fact>
+    Public Sub ChartRequestIsNumberedAndWaitsAtTheChartDesk()
+        TestDb.StartPage()
+        TestDb.Empty("recordrequisition", "patient", "outlet", "oprack", "salutation", "pattype", "chartout")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('05', 'CARDIOLOGY OPD')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname) VALUES ('P0001', 'MR', 'ANIL KUMAR')")
+        Dim request As New ChartRequestDto With {.PT_NO = "P0001", .OU_CODE = "05", .RRC_REQBY = "DR MEERA", .RRC_DESC = "REVIEW", .RRD_DATE = New DateTime(2024, 3, 5, 10, 0, 0)}
+
+        Assert.True(New OutPatientBLL().SaveChartRequest(New List(Of ChartRequestDto) From {request}))
+
+        Dim slno = "01" & Date.Now.ToString("yy") & "000001"
+        Assert.Equal(slno, request.RR_SLNO)
+        Dim pending = New MRDRequestChartBLL().GetPendingRequestChart("05/03/2024", "05/03/2024").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({slno, "CARDIOLOGY OPD"}, {CStr(pending("SLNO")), CStr(pending("OUTLET"))})
+        Assert.Equal({"N", "ADMN", "01"}, TestDb.Rows("SELECT rrc_chatoutstatus, us_code, rrc_mhcode FROM recordrequisition").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
 
 End Class

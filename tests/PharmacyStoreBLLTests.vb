@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -49,6 +50,166 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal(12D, CDec(line(0)("pdn_mrp")))
         Assert.Equal(1D, CDec(line(0)("pdn_order")))
         Assert.Equal("STRIP OF 10", line(0)("pdn_specification"))
+    End Sub
+
+    Private Sub PutStore(ByVal ackRequired As String)
+        TestDb.Empty("sismedmast", "sismeddetl", "strmedissuedetl", "strmedmast", "strmeddetl", "pstparam", "pstmeddetl", "meddesc", "medcategory", "outlet",
+                     "users", "multihospital", "phameddetl", "psrackmast", "medmanuf")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc, psn_lsino, psc_siamt, psc_directiss_ackmnt) VALUES ('ST1', 'MAIN STORE', 41, 'M', $1)", ackRequired)
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias, mcc_batchrqd) VALUES ('TB', 'TABLETS', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('IT01', 'PARACETAMOL 500', 'TB'), ('IT02', 'CALPOL 500', 'TB')")
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, itn_qoh) VALUES ('ST1', 'IT01', 500), ('ST1', 'IT02', 300)")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('WD1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, usc_alias) VALUES ('ADMN', 'ADMIN', 'ADM')")
+    End Sub
+
+    Private Function Issue(ByVal itemCode As String, ByVal qty As String) As StoreIssueMasterDto
+        Return New StoreIssueMasterDto With {.OU_CODE = "WD1", .ST_CODE = "ST1", .SIC_ISSUEDBY = "RAVI", .SIC_RECVDBY = "ANU", .SIN_AMOUNT = "20", .SIC_MHCODE = "01", .UserCode = "ADMN",
+            .SIC_DETL = New List(Of StoreIssueDetailDTO) From {
+                New StoreIssueDetailDTO With {.IT_CODE = itemCode, .ITC_BATCHNO = "B12", .ITD_EXPDATE = New Date(2026, 1, 31), .SIN_QTY = qty, .ITN_MRP = "2", .ITN_PRATE = "1.5",
+                                              .ITN_PACK = "10", .ITN_STRIP = "10", .ITC_DOCNO = "0000000001", .ITC_DOCTYPE = "P", .ITC_SLNO = "1", .SU_CODE = "SU1", .TX_CODE = "T0"}}}
+    End Function
+
+    <Fact>
+    Public Sub IssueAgainstARequestIsWrittenAndClosesTheRequest()
+        TestDb.StartPage()
+        PutStore("N")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, sr_no, st_code, ou_code, src_close) VALUES ('R1', '000005', 'ST1', 'WD1', 'N')")
+        Dim request = Issue("IT01", "10")
+        request.SR_NO = "R1"
+        request.SIC_DETL(0).SMC_ISSITCODE = "IT02"
+
+        Assert.True(CBool(New PharmacyStoreBLL().SavIssuetoStoreFromRequest(request)))
+
+        Dim found As DataTable = New PharmacyStoreBLL().GetStoreIssueDetailsFromRequest(request.SIC_SLNO, "ST1")
+        Assert.Equal(Date.Now.Year.ToString() & "01000001", request.SIC_SLNO)
+        Assert.Equal("000042", found.Rows(0)("SI_NO"))
+        Assert.Equal("PARACETAMOL 500", found.Rows(0)("REQITEM"))
+        Assert.Equal("CALPOL 500", found.Rows(0)("ISSITEM"))
+        Assert.Equal(10D, CDec(found.Rows(0)("SIN_QTY")))
+        Assert.Equal("000005", found.Rows(0)("ReqNo"))
+        Assert.Equal("WARD ONE", found.Rows(0)("OUC_DESC"))
+        Assert.Equal("Y", TestDb.Rows("SELECT src_close FROM strmedmast WHERE src_slno = 'R1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DirectIssueIsMarkedReceivedUnlessTheStoreAsksForAcknowledgement()
+        TestDb.StartPage()
+        PutStore("N")
+        Dim direct = Issue("IT01", "10")
+        Dim plain = Issue("IT02", "4")
+
+        Assert.True(CBool(New PharmacyStoreBLL().SaveDirectIssuetoStore(direct)))
+        Assert.True(CBool(New PharmacyStoreBLL().SavIssuetoStore(plain)))
+        TestDb.Exec("UPDATE pstparam SET psc_directiss_ackmnt = 'Y'")
+        Dim acknowledged = Issue("IT01", "1")
+        Assert.True(CBool(New PharmacyStoreBLL().SaveDirectIssuetoStore(acknowledged)))
+
+        Dim items As DataTable = New PharmacyStoreBLL().GetDirectStoreIssueItemDetails(direct.SIC_SLNO, "M")
+        Assert.Equal("PARACETAMOL 500", items.Rows(0)("ITEMNAME"))
+        Assert.Equal(20D, CDec(items.Rows(0)("AMOUNT")))
+        Assert.Equal("MAIN STORE", items.Rows(0)("psc_desc"))
+        Dim listed As DataTable = New PharmacyStoreBLL().GetStoreIssueList("ST1", Today, Today)
+        Assert.Equal(3, listed.Rows.Count)
+        Dim marks = TestDb.Rows("SELECT sic_slno, sic_mark FROM sismedmast ORDER BY sic_slno").Rows
+        Assert.Equal({direct.SIC_SLNO, plain.SIC_SLNO, acknowledged.SIC_SLNO}, marks.Cast(Of DataRow).Select(Function(r) CStr(r("sic_slno"))).ToArray())
+        Assert.Equal({"Y", "N", "N"}, marks.Cast(Of DataRow).Select(Function(r) CStr(r("sic_mark"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub GrnIsWrittenUnderTheNextNumbersAndTheHeldOneDropped()
+        TestDb.StartPage()
+        TestDb.Empty("purmast", "purdetl", "puritemcharges", "purothr", "purmast_hold", "purdetl_hold", "puritemcharges_hold", "purothr_hold", "pstparam", "pstmedstock",
+                     "meddesc", "medcategory", "tax", "supplier", "users", "uom", "medmanuf")
+        TestDb.Exec("INSERT INTO purmast (puc_slno, pu_no, st_code) VALUES ('0000000006', '000011', 'ST1')")
+        TestDb.Exec("INSERT INTO purmast_hold (puc_slno, pu_no, st_code) VALUES ('0000000002', '000012', 'ST1')")
+        TestDb.Exec("INSERT INTO purdetl_hold (puc_slno, it_code) VALUES ('0000000002', 'IT01')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('IT01', 'PARACETAMOL 500', 'TB')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc, txn_purper) VALUES ('T5', 'GST 5', 5)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        Dim grn As New GRNMasterDTO With {.SupplierCode = "SU1", .PucType = "C"c, .PucBillno = "INV-77", .PudBillDate = New Date(2024, 3, 4), .PudRecdDate = New Date(2024, 3, 5),
+            .PunAmount = 1000, .PunTax = 50, .UsCode = "ADMN", .StoreCode = "ST1", .HoCode = "01", .PucApproval = "N"c,
+            .ListDetailDTO = New List(Of GRNDetailsDTO) From {
+                New GRNDetailsDTO With {.ItemCode = "IT01", .ItcBatchNo = "B12", .ItdExpDate = New Date(2026, 1, 31), .PdnQty = 100, .PdnFree = 10, .PdnRate = 10, .PdnTaxPer = 5,
+                                        .PdnTaxAmount = 50, .TaxCode = "T5", .ItnMrp = 12, .ItnPack = 10, .ItnStrip = 10, .PdcType = "D"c, .ItcSlNo = "1", .MccBatchRequired = "Y"c,
+                                        .ItcPType = "S"c, .ItcMrpType = "S"c, .ItcFreeType = "S"c, .PdnOrder = 1},
+                New GRNDetailsDTO With {.ItemCode = "IT01", .ItcBatchNo = "B13", .PdnQty = 5, .TaxCode = "T5", .ItcSlNo = "2", .Removed = True}}}
+
+        Assert.Equal("T", New PharmacyStoreBLL().SaveGRN(grn, Nothing, Nothing, "0000000002"))
+
+        Dim master As DataTable = New PharmacyStoreBLL().GetSavedGRNmasterInfo(grn.PucSlNo)
+        Dim lines As DataTable = New PharmacyStoreBLL().GetSavedGRNdetailInfo(grn.PucSlNo)
+        Assert.Equal("0000000007", grn.PucSlNo)
+        Assert.Equal("000012", master.Rows(0)("PU_NO"))
+        Assert.Equal("CITY DRUG HOUSE", master.Rows(0)("SUC_NAME"))
+        Assert.Equal("INV-77", master.Rows(0)("PUC_BILLNO"))
+        Assert.Equal(1050D, CDec(master.Rows(0)("TMPAMT")))
+        Assert.Equal("ADMIN", master.Rows(0)("USC_NAME"))
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal("PARACETAMOL 500", lines.Rows(0)("ITC_DESC"))
+        Assert.Equal(100D, CDec(lines.Rows(0)("PDN_QTY")))
+        Assert.Equal(10D, CDec(lines.Rows(0)("PDN_FREE")))
+        Assert.Equal("B12", lines.Rows(0)("ITC_BATCHNO"))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM purmast_hold").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM purdetl_hold").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub TemporaryGrnIsWrittenUnderTheNextNumbersAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("grnmast", "grndetl", "pstparam", "pstmedstock", "supplier", "medmanuf")
+        TestDb.Exec("INSERT INTO grnmast (grc_slno, gr_no, st_code, su_code) VALUES ('0000000003', '000009', 'ST1', 'SU1')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO medmanuf (mf_code, mfc_desc) VALUES ('MF1', 'GOOD PHARMA')")
+        Dim grn As New TemporaryGrnMasterDTO With {.SupplierCode = "SU1", .GRC_DELNO = "DC-55", .GRD_DELDATE = New Date(2024, 3, 4), .GrnAmount = 500, .UesrCode = "ADMN",
+            .StoreCode = "ST1", .HoCode = "01", .GRC_MFCODE = "MF1",
+            .ListDetailDTO = New List(Of TemporaryGrnDetailsDTO) From {
+                New TemporaryGrnDetailsDTO With {.ItemCode = "IT01", .BatchRequired = "N"c, .GRC_TYPE = "D"c, .Strip = 10, .Pack = 10, .ITC_SLNO = "1", .GRN_QTY = 50,
+                                                 .GRN_RATE = 10, .ITN_MRP = 12, .TaxCode = "T5", .StoreCode = "ST1"}}}
+
+        Dim saved = New PharmacyStoreBLL().SaveTemporaryGRN(grn)
+
+        Dim master = CType(New PharmacyStoreBLL().GetTemperoryGrnMasterBySlNo(saved.GrcSLNO), List(Of TemporaryGrnMasterDTO))(0)
+        Assert.Equal("0000000004", saved.GrcSLNO)
+        Assert.Equal("000010", master.GR_NO)
+        Assert.Equal("CITY DRUG HOUSE", master.SupplierName)
+        Assert.Equal("DC-55", master.GRC_DELNO)
+        Assert.Equal(500.0, master.GrnAmount)
+        Assert.Equal("N", master.GRC_CANCEL.ToString())
+        Dim line = TestDb.Rows("SELECT it_code, grn_qty, itc_batchno, itd_expdate, grc_cancel FROM grndetl WHERE grc_slno = '0000000004'").Rows(0)
+        Assert.Equal(50D, CDec(line("grn_qty")))
+        Assert.Equal("0000000004", line("itc_batchno"))
+        Assert.Equal(Today.AddYears(10), line("itd_expdate"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseClaimIsWrittenWithItsLinesAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("purclaimast", "purclaidetl", "pstparam", "supplier", "meddesc")
+        TestDb.Exec("INSERT INTO purclaimast (pcc_slno, pc_no, st_code, su_code) VALUES ('4', '000004', 'ST1', 'SU1')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT01', 'PARACETAMOL 500')")
+        Dim claim As New PurchaseClaimDTO With {.SupplierCode = "SU1", .CreditOrCash = "C"c, .PurClaimDesc = "SHORT SUPPLY", .PurClaimTotalAmnt = 60, .PurClaimUserCode = "ADMN",
+            .StoreCode = "ST1", .HoCode = "01",
+            .PurchaseClaimDetail = New List(Of PurchaseClaimDetailDTO) From {
+                New PurchaseClaimDetailDTO With {.ItemCode = "IT01", .BatchNo = "B12", .Qty = 6, .Rate = 10, .Amount = 60, .TaxCode = "T5", .ItemSlno = "1", .DocNo = "0000000007", .DocType = "P"c},
+                New PurchaseClaimDetailDTO With {.ItemCode = "IT01", .BatchNo = "B13", .Qty = 1, .Amount = 10, .Removed = True}}}
+
+        Dim slno = New PharmacyStoreBLL().SavePurchaseClaim(claim)
+
+        Dim master As DataTable = New PharmacyStoreBLL().GetPurchaseClaimMaster(CStr(slno))
+        Dim lines As DataTable = New PharmacyStoreBLL().GetPurchaseClaimDetails(CStr(slno))
+        Assert.Equal("5", slno)
+        Assert.Equal("000005", master.Rows(0)("PC_NO"))
+        Assert.Equal("CITY DRUG HOUSE", master.Rows(0)("SUC_NAME"))
+        Assert.Equal("SHORT SUPPLY", master.Rows(0)("PCC_DESC"))
+        Assert.Equal(60D, CDec(master.Rows(0)("PCN_AMOUNT")))
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal("PARACETAMOL 500", lines.Rows(0)("ITC_DESC"))
+        Assert.Equal(6D, CDec(lines.Rows(0)("PDN_QTY")))
+        Assert.Equal("SU1", lines.Rows(0)("SU_CODE"))
     End Sub
 
 End Class

@@ -44,4 +44,26 @@ Public Class PhysioBLLTests
         Assert.Equal("PHYSIOTHERAPY BOOKING", TestDb.Rows("SELECT apc_type FROM applog WHERE apc_docno = '8'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub MachineSlotIsBlockedUnderTheNextNumberAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("equipmentblock", "physiobooking", "equipments")
+        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockdate, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES (4, 'EQ2', $1, $2, $3, 'N')",
+                    Day, Day.AddHours(8), Day.AddHours(9))
+        Dim block As New PhysiAppoinmentDTO With {.EQ_Code = "EQ1", .EQ_TypeCode = "T1", .EQBLK_Date = Day, .EQBLK_FrmTime = Day.AddHours(10), .EQBLK_ToTime = Day.AddHours(11.5),
+                                                 .EQBLK_Remarks = " SERVICE VISIT ", .EQBLK_User = "ADMN"}
+
+        Dim saved = CType(New PhysioBLL().CreateBlockAppnmnt(block), PhysiAppoinmentDTO)
+
+        Assert.Equal(5, saved.EQBLK_No)
+        Dim listed As DataTable = New PhysioBLL().GetAppSlotBlockingForMachine("EQ1", Day, Day)
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal(5D, CDec(listed.Rows(0)("EQ_BLOCK_NO")))
+        Assert.Equal(1000D, CDec(listed.Rows(0)("ApBk_AppNFrom")))
+        Assert.Equal(1130D, CDec(listed.Rows(0)("ApBk_AppNTo")))
+        Assert.Equal("SERVICE VISIT", listed.Rows(0)("REMARKS"))
+        Assert.Equal("N", listed.Rows(0)("BLOCK_CANCEL"))
+        Assert.Equal("ADMN", New PhysioBLL().GetBlockDatatable("EQ_BLOCK_NO = 5").Rows(0)("US_CODE"))
+    End Sub
+
 End Class

@@ -49,4 +49,27 @@ Public Class PhysiotherapyScheduleBLLTests
         Assert.Equal("L4-L5", TestDb.Rows("SELECT pdc_remarks FROM physiotherapy_diagnosis WHERE pdn_physiocode = 12 AND pdn_diagcode = 3").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub UpdatedRequestRewritesItsDiagnosesAndTheSessionsGiven()
+        TestDb.StartPage()
+        TestDb.Empty("physiotherapy", "physiotherapy_diagnosis", "physiotherapy_procedure", "physiotherapyresult", "physiotherapyresultdetl", "physioshiftmst", "prodescription", "doctor", "refdoctor")
+        TestDb.Exec("INSERT INTO physiotherapy (physiocode, pt_no, vsc_slno, do_code, diagnosis, status, phy_mhcode) VALUES (12, 'P0001', 'V100', 'D001', 'BACK PAIN', 'Y', '01')")
+        TestDb.Exec("INSERT INTO physiotherapy_diagnosis (pdn_physiocode, pdn_diagcode, pdc_remarks) VALUES (12, 3, 'L4-L5')")
+        TestDb.Exec("INSERT INTO physiotherapy_procedure (physiocode, pt_no, phy_date, psn_slno, pd_code) VALUES (12, 'P0001', $1, 1, 'PD1'), (12, 'P0001', $2, 1, 'PD1')", New Date(2024, 6, 4), New Date(2024, 6, 5))
+        TestDb.Exec("INSERT INTO physiotherapyresult (physiocode, pt_no, phy_date, psn_slno, phy_resultstatus) VALUES (12, 'P0001', $1, 1, 'Y')", New Date(2024, 6, 4))
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'IFT'), ('PD2', 'ULTRASOUND THERAPY')")
+        Dim request As New PhysiotherapyScheduleDto With {.PhysioTherapyCode = 12, .PtNo = "P0001", .VisitSlno = "V100", .DocCode = "D001", .Diagnosis = "LUMBAR SPONDYLOSIS", .PhysioDoCode = "D009"}
+        Dim diagnoses As New List(Of PhysiotherapyScheduleDiagnosisDto) From {New PhysiotherapyScheduleDiagnosisDto With {.diagcode = "7", .diagremark = "SCIATICA"}}
+        Dim schedule As New List(Of PhysiotherapyprocedureDto) From {
+            New PhysiotherapyprocedureDto With {.phydate = New Date(2024, 6, 4), .psn_slno = 1, .pd_code = "PD2", .times = 1, .phycount = 1}}
+
+        Assert.True(New PhysiotherapyScheduleBLL().PhysiotherapyUpdate(request, diagnoses, schedule, "OP", ""))
+
+        Assert.Equal("LUMBAR SPONDYLOSIS", TestDb.Rows("SELECT diagnosis FROM physiotherapy WHERE physiocode = 12").Rows(0)(0))
+        Assert.Equal({"ULTRASOUND THERAPY"}, New PhysiotherapyScheduleBLL().getprevprocedures("12", New Date(2024, 6, 4), "1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("pdc_desc"))).ToArray())
+        Assert.Equal("PD1", TestDb.Rows("SELECT pd_code FROM physiotherapy_procedure WHERE physiocode = 12 AND phy_date = $1", New Date(2024, 6, 5)).Rows.Cast(Of DataRow).Single()(0))
+        Assert.Equal("7", CStr(TestDb.Rows("SELECT pdn_diagcode FROM physiotherapy_diagnosis WHERE pdn_physiocode = 12").Rows.Cast(Of DataRow).Single()(0)))
+        Assert.Equal("Y", TestDb.Rows("SELECT phy_resultstatus FROM physiotherapyresult WHERE physiocode = 12").Rows.Cast(Of DataRow).Single()(0))
+    End Sub
+
 End Class

@@ -58,4 +58,59 @@ Public Class PortalUserBLLTests
         Assert.Equal("Invalid User Name / Mobile Number", refused.Message)
     End Sub
 
+    <Fact>
+    Public Sub PaidAppointmentIsConfirmedWithItsReceipt()
+        TestDb.StartPage()
+        TestDb.Empty("advbookblck", "onlinepayments", "receiptmast", "receiptdetl", "patient", "hospital")
+        TestDb.Exec("INSERT INTO advbookblck (bk_slno, lh_code, pt_no, do_code, ptd_date, adc_cancel, ptc_confirm) VALUES (15, '01', 'P0001', 'D001', $1, 'Y', 'N'), (16, '01', 'P0002', 'D001', $1, 'Y', 'N')", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO onlinepayments (opc_transactionid, opc_key, opc_transtype) VALUES ('15', 'K1', 'APP')")
+        Dim booking As New PortalAppointmnetDTO With {.BkSlno = "15", .ADCCANCEL = "N", .ADCCONSULTFEE = "Y", .RefNumber = "ORD-9", .OpcKey = "K1", .MultiHospitalCode = "01", .UserCode = "PORTAL"}
+        Dim receipt As New PortalReceiptMastDTO With {.Blcode = "OP", .RpcCACR = "C", .RpcType = "O", .RpcEnt = "V", .RPCPATIENT = "N", .PtNo = "P0001", .Ptname = "ANNA JOSEPH",
+            .DO_CODE = "D001", .RPMGROAMT = 500, .RPNNETAMT = 500, .RPNCARD = 500,
+            .LstDetlDto = New List(Of PortalReceiptDetlDTO) From {New PortalReceiptDetlDTO With {.RPC_CNT = "001", .RPC_CACR = "C", .RPC_CODE = "CN", .PD_CODE = "CON1", .RPN_GROAMT = 500, .RPN_NETAMT = 500}}}
+
+        Assert.True(CBool(New PortalUserBLL().UpdateAppointmentStatus(booking, receipt, "S")))
+
+        Dim paid As DataTable = New PortalUserBLL().GetReceiptDtl("P0001", "05/03/2024", "D001")
+        Assert.Equal(500D, CDec(paid.Rows.Cast(Of DataRow).Single()("RPN_PTPAYABLE")))
+        Assert.Equal(receipt.RpNo, CStr(paid.Rows(0)("RP_NO")))
+        Dim bookings = TestDb.Rows("SELECT adc_cancel, ptc_confirm, adc_consultfee, adc_pgtransid, opc_key, rpc_slno FROM advbookblck ORDER BY bk_slno").Rows
+        Assert.Equal("N", bookings(0)("adc_cancel"))
+        Assert.Equal("Y", bookings(0)("ptc_confirm"))
+        Assert.Equal("ORD-9", bookings(0)("adc_pgtransid"))
+        Assert.Equal(receipt.RpcSlno, bookings(0)("rpc_slno"))
+        Assert.Equal("Y", bookings(1)("adc_cancel"))
+        Dim line = TestDb.Rows("SELECT rp_no, pd_code, rpn_netamt FROM receiptdetl WHERE rpc_slno = $1", receipt.RpcSlno).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("CON1", line("pd_code"))
+        Assert.Equal(500D, CDec(line("rpn_netamt")))
+    End Sub
+
+    <Fact>
+    Public Sub PortalFeedBackAndApiCallsAreWritten()
+        TestDb.StartPage()
+        TestDb.Empty("pfbmaster", "pfbdetl", "fbgroup", "fbsubgroup", "pfgrouprights", "useremplink", "mobapptransactionlog")
+        TestDb.Exec("INSERT INTO pfbmaster (pfb_slno) VALUES (6)")
+        TestDb.Exec("INSERT INTO mobapptransactionlog (slno, apiname) VALUES (40, 'LOGIN')")
+        TestDb.Exec("INSERT INTO fbgroup (gr_code, grc_desc) VALUES ('1', 'DOCTOR')")
+        TestDb.Exec("INSERT INTO fbsubgroup (gr_code, sg_code, sgc_desc) VALUES ('1', '1', 'CONSULTATION')")
+        Dim feedBack As New PFeedBackDto With {.FeedBackType = "O", .PatientNo = "P0001", .FeedBackFormSlNo = 2, .FeedBackFormName = "GENERAL", .Comments = "QUICK SERVICE", .HoCode = "01",
+            .FeedBackList = New List(Of PFeedBackDetlDto) From {New PFeedBackDetlDto With {.OptionSlNo = 7, .OptionName = "WAITING TIME", .GroupId = 1, .SubGroupId = 1, .AnswerValue = 5}}}
+        Dim apiCall As New MobappTransactionLog With {.APINAME = "BOOKAPPOINTMENT", .DESCRIPTION = "BOOKED 15", .MH_CODE = "01", .ptNo = "P0001", .DeviceName = "PIXEL"}
+
+        Dim saved = New PortalUserBLL().InsertGeneralFeedBack(feedBack)
+        Dim logged = New PortalUserBLL().InsertTransactionLog(apiCall)
+
+        Assert.Equal(7L, saved.FeedBackSlNo)
+        Dim answers As DataTable = New PFeedBackBLL().GetFeedBack(" AND A.PFB_SLNO = 7")
+        Assert.Equal("WAITING TIME", answers.Rows.Cast(Of DataRow).Single()("PFC_OPTION"))
+        Assert.Equal("true", answers.Rows(0)("A5"))
+        Assert.Equal("QUICK SERVICE", answers.Rows(0)("FBC_COMMENT"))
+        Assert.Equal("41", logged.SLNO)
+        Dim row = TestDb.Rows("SELECT apiname, description, pt_no, devicename, logdate FROM mobapptransactionlog WHERE slno = 41").Rows(0)
+        Assert.Equal("BOOKAPPOINTMENT", row("apiname"))
+        Assert.Equal("P0001", row("pt_no"))
+        Assert.Equal("PIXEL", row("devicename"))
+        Assert.False(IsDBNull(row("logdate")))
+    End Sub
+
 End Class

@@ -53,4 +53,31 @@ Public Class PrescriptionBLLTests
         Assert.Equal(10D, CDec(request(0)("drn_qty")))
     End Sub
 
+    <Fact>
+    Public Sub InfusionOrdersReplaceThoseNotYetGiven()
+        TestDb.StartPage()
+        TestDb.Empty("erfluidmedicine", "fluidtypemast", "users", "doctor")
+        TestDb.Exec("INSERT INTO fluidtypemast (ftn_code, ftc_desc) VALUES (1, 'NORMAL SALINE'), (2, 'RINGER LACTATE')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO erfluidmedicine (opn_key, vsn_order, ftn_code, efc_givenby) VALUES (7001, 1, 1, 'NURSE1'), (7001, 2, 2, NULL), (7002, 1, 2, NULL)")
+        Dim orders As New List(Of ERInfusionDto) From {
+            New ERInfusionDto With {.SlNo = "1", .FluidCode = "1", .GivenBY = "NURSE1"},
+            New ERInfusionDto With {.SlNo = "3", .VSC_SLNO = "V100", .PT_NO = "P0001", .DO_CODE = "D001", .OrderDate = New Date(2024, 3, 5), .OrderTime = New Date(2024, 3, 5, 10, 15, 0),
+                                    .FluidCode = "2", .InfTime = "2 HRS", .Additives = "kcl 10 meq"},
+            New ERInfusionDto With {.SlNo = "4", .FluidCode = "1", .Removed = True}}
+
+        Assert.True(New PrescriptionBLL().SaveERInfusion(orders, "7001"))
+
+        Dim found As DataTable = New PrescriptionBLL().LoadERInfusions(7001)
+        Assert.Equal({"1", "3"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+        Assert.Equal("Ringer Lactate", found.Rows(1)("FluidName"))
+        Assert.Equal("Kcl 10 Meq", found.Rows(1)("Additives"))
+        Assert.Equal("05/03/2024", found.Rows(1)("OrderDate"))
+        Assert.Equal("10:15", found.Rows(1)("OrderTime"))
+        Assert.Equal("Anil Kumar", found.Rows(1)("OrderedDRName"))
+        Assert.Equal("ADMIN", found.Rows(1)("UserName"))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM erfluidmedicine WHERE opn_key = 7002").Rows(0)(0))
+    End Sub
+
 End Class

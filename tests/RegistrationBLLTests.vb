@@ -82,4 +82,67 @@ Public Class RegistrationBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM receiptmast").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RevisitJoinsTheDaysVisitKeyAndTakesTheAdvance()
+        PutTables()
+        Dim key = "01" & Yy & "000003"
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_date, vsc_mhcode) VALUES ($1, 'P0001', $2, '01')", key, Date.Today)
+        TestDb.Exec("INSERT INTO visit_doctors (vsc_slnouniq, do_code, vsc_billstatus, doc_mhcode) VALUES ($1, 'D002', 'N', '01')", key)
+        Dim visit = NewVisit()
+        visit.VisitSlNoUnique = key
+        Dim receipt = NewReceipt(300)
+        Dim advances As New List(Of BillingDto) From {New BillingDto With {.Ar_Slno = "AR7", .Oac_Amount = "100"}}
+
+        Assert.True(New RegistrationBLL().SaveRevisit(visit, False, New PatientDto With {.PtNo = "P0001"}, New List(Of ReceiptDTO) From {Fee()}, receipt, New List(Of ReceiptDTO), "", "N", Nothing, False, Nothing, advances))
+
+        Assert.Equal(key, visit.VisitSlNoUnique)
+        Assert.Equal({"D001", "D002"}, New RegistrationBLL().GetVisitDoctors(key, "01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).OrderBy(Function(c) c).ToArray())
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM visitkey").Rows(0)(0))
+        Assert.Equal(key, TestDb.Rows("SELECT vsc_slnouniq FROM visitmast WHERE vsc_slno = $1", visit.VisitSlNo).Rows(0)(0))
+        Dim adjusted = TestDb.Rows("SELECT opc_slno, oac_amount, oac_module FROM opbilladv WHERE ar_slno = 'AR7'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(receipt.Rpc_SlNo, adjusted("opc_slno"))
+        Assert.Equal(100D, CDec(adjusted("oac_amount")))
+        Assert.Equal("OPR", adjusted("oac_module"))
+    End Sub
+
+    <Fact>
+    Public Sub KioskRegistrationIsListedUnderTheNextNumber()
+        PutTables()
+        TestDb.Empty("salutation", "mstatus", "relation", "religion", "region", "occupation", "nationality", "refhosp", "refdoctor")
+        TestDb.Exec("INSERT INTO patregistration (pr_no, prc_ptname, prd_date) VALUES (4, 'OLD ENTRY', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        Dim kiosk As New KIOSkRegistrationDTO With {.SalutationCode = "MR", .PatientName = "JOHN MATHEW", .DOB = New Date(1980, 5, 1), .YearAge = 44, .Gender = "M",
+                                                   .DoctorCode = "D001", .MobileNo = "9847000001", .LOAddress1 = "MG ROAD", .PRAddress1 = "KOCHI"}
+
+        Dim saved = New RegistrationBLL().SaveKioskRegistartion(kiosk)
+
+        Assert.Equal(5, saved.PRNo)
+        Dim found As DataTable = New RegistrationBLL().GetKIOSKRegPatients("5")
+        Assert.Equal("JOHN MATHEW", found.Rows.Cast(Of DataRow).Single()("PRC_PTNAME"))
+        Assert.Equal("ANIL KUMAR", found.Rows(0)("DOC_NAME"))
+        Assert.Equal("MEDICINE", found.Rows(0)("DPC_DESC"))
+        Assert.Equal("44Y/Male", found.Rows(0)("Age"))
+        Assert.Equal("N", found.Rows(0)("SIGNED"))
+        Assert.Equal("", New RegistrationBLL().GetKioskRegPatientNumber(5))
+    End Sub
+
+    <Fact>
+    Public Sub InvoicesOfTheKindAndDaysAskedAreListed()
+        PutTables()
+        TestDb.Empty("patient", "customer")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpd_date, pt_no, cu_code, rpc_cacr, rpn_netamt, rpn_credit, rpc_cancel, mh_code) VALUES " &
+                    "('R1', '11', $1, 'P0001', 'CU1', 'R', 300, 250, 'N', '01'), ('R2', '12', $1, 'P0001', NULL, 'C', 200, 0, 'Y', '01'), " &
+                    "('R3', '13', $2, 'P0001', NULL, 'C', 100, 0, 'N', '01'), ('R4', '14', $1, 'P0001', NULL, 'C', 100, 0, 'N', '02')", New Date(2024, 3, 5, 18, 0, 0), New Date(2024, 3, 7))
+
+        Dim found As DataTable = New RegistrationBLL().GetInvoiceDetails("OPR", New Date(2024, 3, 5), New Date(2024, 3, 6))
+
+        Dim invoice = found.Rows.Cast(Of DataRow).Single()
+        Assert.Equal("R1", invoice("BILLSLNO"))
+        Assert.Equal("JOHN MATHEW", invoice("PTC_PTNAME"))
+        Assert.Equal("STAR HEALTH", invoice("CUC_NAME"))
+        Assert.Equal(250D, CDec(invoice("CREDITAMT")))
+    End Sub
+
 End Class

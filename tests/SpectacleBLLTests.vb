@@ -62,4 +62,29 @@ Public Class SpectacleBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM eye_examination").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub EyeExaminationIsWrittenWithItsConsultationAndReadBack()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Exec("INSERT INTO eye_examination (eye_code, pt_no, eyc_mhcode) VALUES (6, 'P0009', '01')")
+        Dim exam As New EyeExamination With {.PAT_TYPE = "O", .PtNo = "P0001", .VSC_Slno = "V0001", .DoCode = "D001", .UserCode = "ADMN", .MultiHospitalCode = "01",
+            .PL_RIGHT = "Y", .VA_RIGHT_WOG = "6/12", .SPHRIGHT_PLUS = "-", .SP_RIGHT_VAL = 1.25, .IOP_RIGHT = 16, .MACULARIGHT = True, .RETINA_DIAG_RIGHT = "NORMAL",
+            .VA_LEFT_WOG = "6/9", .SPHLEFT_PLUS = "-", .SP_LEFT_VAL = 1, .IOP_LEFT = 18, .MACULALEFT = False}
+
+        Assert.True(New SpectacleBLL().SaveEyeExam(exam, Consult()))
+
+        Dim found As DataTable = New SpectacleBLL().GetEyeExamination("eye_examination.pt_no = 'P0001'")
+        Dim row = found.Rows.Cast(Of DataRow).Single()
+        Assert.Equal("7", exam.eye_code)
+        Assert.Equal("Y", row("pl_right"))
+        Assert.Equal("6/12", row("va_right_wog"))
+        Assert.Equal(1.25D, CDec(row("sp_right_val")))
+        Assert.Equal(18D, CDec(row("iop_left")))
+        Assert.Equal("Y", row("mak_right"))
+        Assert.Equal("N", row("mak_left"))
+        Assert.Equal("ANIL KUMAR", CStr(row("doc_name")).TrimStart("."c))
+        Dim opened = TestDb.Rows("SELECT opn_key FROM oppatientconsult WHERE vsc_slno = 'V0001' AND do_code = 'D001'")
+        Assert.Equal(opened.Rows(0)("opn_key").ToString(), row("opn_key").ToString())
+    End Sub
+
 End Class

@@ -583,8 +583,8 @@ Public Class OPBillBLL
     ''' mode defaults to an empty string. The header DTO and the detail list are both LabRefundDto.
     ''' </summary>
     Public Function SaveRefundEntry(ByVal LabRefundDto As LabRefundDto, ByVal LabRefundDetl As List(Of LabRefundDto), ByVal _ApplogDTO As ApplogDto, Optional ByVal mode As String = "") As Boolean
-        Dim ObjDAL As New OPBillDAL
-        Return ObjDAL.SaveRefundEntry(LabRefundDto, LabRefundDetl, _ApplogDTO, mode)
+        Dim ObjDAL As New BillingDAL
+        Return ObjDAL.SaveRefundEntry(LabRefundDto, LabRefundDetl, _ApplogDTO, mode) <> ""
     End Function
 
     Public Function SearchLabRefund(ByVal Filter As String) As DataTable

@@ -5304,7 +5304,6 @@ CREATE TABLE IF NOT EXISTS doctor (
     do_code text,
     do_rank numeric,
     dt_code text,
-    mh_code text,
     sa_code text,
     sp_code text,
     us_code text

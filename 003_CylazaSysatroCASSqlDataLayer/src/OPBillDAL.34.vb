@@ -125,7 +125,10 @@ Partial Public Class OPBillDAL
     Public Function SaveOPConsoleBill(ByVal ConsoleDtlsList As List(Of Cylaza.Sysatro.CAS.Core.OPConsoleDetlsDto), ByVal _ApplogDTO As Cylaza.Sysatro.CAS.Core.ApplogDto, ByVal ipReceipt As Double, Optional ByVal mode As String = "", Optional ByVal partpay As String = "", Optional ByVal surgbill As String = "") As Boolean
         Dim aMastCols() As String = {"OP_NO", "OPC_CACR", "OPD_DATE", "OP_VISTNO", "PT_NO", "CU_CODE", "DO_CODE", "OPN_GROSS", "OPN_DISCOUNT", "OPN_ADVANCE", "OPN_NETAMT", "OPN_CANCEL", "US_CODE",
             "OPC_FINYEAR", "BL_CODE", "CN_CODE", "OPN_REFUND", "INS_SLNO", "SC_CODE", "RPN_TOTDEDUCT", "RPN_TOTCOPAYMENT", "RPN_PTPAYABLE", "OPN_CASH", "OPN_CHEQUE", "OPC_CHQNO", "OPD_CHQDATE", "OPC_BANK",
-            "OPN_CARD", "OPC_CARDNO", "OPN_CREDIT", "RPN_ORGCOPAYMENT", "OPC_INSCLAME", "OPC_EMPCODE", "MH_CODE", "OPC_BANKTRANSTYPE", "BP_CODE", "OPC_HOSBKCCODE", "SW_CODE", "OPN_TOTTAX", "OPN_TOTCESS"}
+            "OPN_CARD", "OPC_CARDNO", "OPN_CREDIT", "RPN_ORGCOPAYMENT", "OPC_INSCLAME", "OPC_EMPCODE", "MH_CODE", "OPC_BANKTRANSTYPE", "BP_CODE", "OPC_HOSBKCCODE", "SW_CODE", "OPN_TOTTAX", "OPN_TOTCESS",
+            "FOLIO", "OPN_OPRECIPT", "OPN_SURGERY", "OPN_BILLING", "OPN_PHARMACY", "OPN_RECVD", "OPC_DESC", "OPC_ACCNO", "OPD_EXPDATE", "INS_OPAPPROVALCODE", "OPC_MACHINE", "OPC_OSUSER", "OPC_MODULE",
+            "OPN_COLLEDCASH", "OPN_BALANCECASHRETURN", "BMC_CCAUTHCODE", "OPC_CARDAPPCODE", "OPN_SALETAXCH", "OPN_SALETAXCR", "OPN_CGST", "OPN_SGST", "OPN_TAXSPLIT1CH", "OPN_TAXSPLIT2CH",
+            "OPN_TAXSPLIT1CR", "OPN_TAXSPLIT2CR", "OPN_CESSCH", "OPN_CESSCR"}
         Dim aDetlCols() As String = {"OP_NO", "FOLIO", "OPC_CACR", "OPD_DATE", "RPN_PTPAYABLE", "PC_CODE", "OPDN_OPRECIPT", "OPDN_SURGERY", "OPDN_BILLING", "OPDN_PHARMACY", "OPDN_DISCOUNT", "OPDN_REFUND",
             "RPN_DEDUCT", "RPN_COPAYMENT", "RPN_NOTINSURED", "MH_CODE"}
         Dim ahAppSettings As New AppSettings
@@ -190,64 +193,6 @@ Partial Public Class OPBillDAL
                     End If
                 End If
                 If mode <> "" AndAlso _ApplogDTO IsNot Nothing Then InsertOpBillApplog(ocmdCommand, _ApplogDTO)
-            End With
-            otraTrana.Commit()
-            ocnConnection.Close()
-            Return True
-        Catch ex As Exception
-            If otraTrana IsNot Nothing Then otraTrana.Rollback()
-            ahAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            ocmdCommand.Dispose()
-            ocnConnection.Dispose()
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' Saves a lab bill refund in one transaction: a new refund (mode "") is numbered by GEN_RFSLNO
-    ''' and GEN_REFUND_NO and written to REFUNDBILLMAST with its lines in REFUNDBILLDETL, as
-    ''' SearchLabRefund and the refund prints read it; mode "C" cancels the refund and its lines and
-    ''' is logged in APPLOG. False after a logged failure.
-    ''' </summary>
-    Public Function SaveRefundEntry(ByVal LabRefundDto As Cylaza.Sysatro.CAS.Core.LabRefundDto, ByVal LabRefundDetl As List(Of Cylaza.Sysatro.CAS.Core.LabRefundDto), ByVal _ApplogDTO As Cylaza.Sysatro.CAS.Core.ApplogDto, Optional ByVal mode As String = "") As Boolean
-        Dim aMastCols() As String = {"RFC_CACR", "BMC_SLNO", "RFN_GROAMT", "RFN_DISAMT", "RFN_NETAMT", "RFC_CANCEL", "US_CODE", "OU_CODE", "RF_NO", "RFD_DATE", "CN_CODE", "RPN_RTPTPAYABLE",
-            "RPN_RTTOTCOPAYMENT", "BMN_RTCREDIT", "RFN_CASH", "RFN_CHEQUE", "RFC_CHQNO", "RFD_CHQDATE", "RFC_ACCNO", "RFC_BANKNAME", "RFN_CARD", "RFC_CARDNO", "RFC_CARDNAME", "RFD_EXPDATE", "RFC_CU_CODE",
-            "MH_CODE", "RPN_RTTOTDEDUCT", "RFC_PTCODE", "RFC_REMARKS", "RFC_TAXONNET", "RFN_TOTTAX", "RFN_TOTTAXCH", "RFN_TOTTAXCR", "RFN_TAXSPLIT1", "RFN_TAXSPLIT2", "RFN_TOTCESS", "RFN_TOTCESSCH", "RFN_TOTCESSCR"}
-        Dim aDetlCols() As String = {"BMC_SLNO", "RFN_DISAMT", "RFN_NETAMT", "RFC_PATIENT", "RFC_CANCEL", "US_CODE", "OU_CODE", "RFD_DATE", "MH_CODE", "BMC_CNT", "PD_CODE", "LB_CODE", "PDN_RATE",
-            "PDN_QTY", "RFN_QTY", "BMN_DISPER", "RPC_SCHEME", "RPN_RTCOPAYMENT", "RPN_RTDEDUCT", "RFC_IPOPPKCODE", "RFC_TAXCODE", "RFN_TAXPER", "RFN_TOTTAX", "RFN_TOTTAXCH", "RFN_TOTTAXCR", "RFN_TAXSPLIT1",
-            "RFN_TAXSPLIT2", "RFN_TAXSPLIT1CH", "RFN_TAXSPLIT2CH", "RFN_TAXSPLIT1CR", "RFN_TAXSPLIT2CR", "RFN_CESSPER", "RFN_TOTCESS", "RFN_TOTCESSCH", "RFN_TOTCESSCR"}
-        Dim ahAppSettings As New AppSettings
-        Dim ocmdCommand As New OleDb.OleDbCommand
-        Dim ocnConnection As New OleDb.OleDbConnection
-        Dim otraTrana As OleDb.OleDbTransaction = Nothing
-        Try
-            ocnConnection.ConnectionString = ahAppSettings.GetConnectionString
-            ocnConnection.Open()
-            ocmdCommand.Connection = ocnConnection
-            otraTrana = ocnConnection.BeginTransaction
-            ocmdCommand.Transaction = otraTrana
-            With LabRefundDto
-                If .MH_CODE & "" = "" Then .MH_CODE = System.Web.HttpContext.Current.Session("HoCode") & ""
-                If mode = "C" Then
-                    For Each sTable As String In New String() {"REFUNDBILLMAST", "REFUNDBILLDETL"}
-                        OpBillSql(ocmdCommand, "UPDATE " & sTable & " SET RFC_CANCEL = 'Y' WHERE RFC_SLNO = ?", .RFC_SLNO).ExecuteNonQuery()
-                    Next
-                    If _ApplogDTO IsNot Nothing Then InsertOpBillApplog(ocmdCommand, _ApplogDTO)
-                Else
-                    If .RFC_SLNO & "" = "" Then .RFC_SLNO = OpBillSql(ocmdCommand, "Select GEN_RFSLNO(?,?) from dual", .RFC_FINYEAR, .MH_CODE).ExecuteScalar() & ""
-                    If .RF_NO & "" = "" Then .RF_NO = OpBillSql(ocmdCommand, "Select GEN_REFUND_NO(?,?,?) from dual", .RFC_CACR, .CN_CODE, .blcode).ExecuteScalar() & ""
-                    If .RFD_DATE = Nothing Then .RFD_DATE = DateTime.Now
-                    OpBillSql(ocmdCommand, "INSERT INTO REFUNDBILLMAST (RFC_SLNO, " & String.Join(", ", aMastCols) & ") VALUES (?, " & String.Join(", ", Enumerable.Repeat("?", aMastCols.Length)) & ")",
-                              New Object() {.RFC_SLNO}.Concat(DtoColumnValues(LabRefundDto, aMastCols)).ToArray()).ExecuteNonQuery()
-                    For Each oDetail As Cylaza.Sysatro.CAS.Core.LabRefundDto In LabRefundDetl
-                        If oDetail.BMC_SLNO & "" = "" Then oDetail.BMC_SLNO = .BMC_SLNO
-                        If oDetail.MH_CODE & "" = "" Then oDetail.MH_CODE = .MH_CODE
-                        If oDetail.RFD_DATE = Nothing Then oDetail.RFD_DATE = .RFD_DATE
-                        OpBillSql(ocmdCommand, "INSERT INTO REFUNDBILLDETL (RFC_SLNO, " & String.Join(", ", aDetlCols) & ") VALUES (?, " & String.Join(", ", Enumerable.Repeat("?", aDetlCols.Length)) & ")",
-                                  New Object() {.RFC_SLNO}.Concat(DtoColumnValues(oDetail, aDetlCols)).ToArray()).ExecuteNonQuery()
-                    Next
-                End If
             End With
             otraTrana.Commit()
             ocnConnection.Close()

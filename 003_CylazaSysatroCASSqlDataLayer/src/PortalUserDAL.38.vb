@@ -94,7 +94,8 @@ Partial Public Class PortalUserDAL
     ''' <summary>
     ''' Confirms a portal appointment after its online payment, in one transaction. When a
     ''' receipt is given it is written as AppointmentDAL.CreateAppointment writes one (RECEIPTMAST
-    ''' and RECEIPTDETL, serial from GEN_RPCSLNO, number from GEN_RPNO, FN_GETFINYEAR), and its
+    ''' with the net amount as the patient's payable, which GetReceiptDtl reads, and RECEIPTDETL,
+    ''' serial from GEN_RPCSLNO, number from GEN_RPNO, FN_GETFINYEAR), and its
     ''' serial is stored on the booking. The ADVBOOKBLCK row (BK_SLNO, LH_CODE) gets the cancel
     ''' flag, the consultation-fee flag, the payment reference and key, and with sFrom "S"
     ''' PTC_CONFIRM 'Y'. A set renewal date renews the patient (PTD_RENW). False on failure.
@@ -133,8 +134,8 @@ Partial Public Class PortalUserDAL
                     .RPCFINYEAR = cmd.ExecuteScalar()
 
                     strQuery = "INSERT INTO RECEIPTMAST (RP_NO,BL_CODE,RPD_DATE,RPC_TYPE,RPC_SLNO,RPC_CACR,RPC_ENT,CN_CODE,SA_CODE,PT_NO,PTC_NAME,DO_CODE,"
-                    strQuery = strQuery + "RPN_GROAMT,RPN_DISAMT,RPN_NETAMT,RPN_CASH,RPN_CARD,RPN_COLLEDCASH,RPC_PATIENT,RPC_FINYEAR,US_CODE,MH_CODE,BKC_CODE,RPC_COLLUSCODE,RPD_COLLDATE) "
-                    strQuery = strQuery + "VALUES (?,?,SYSDATE,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE)"
+                    strQuery = strQuery + "RPN_GROAMT,RPN_DISAMT,RPN_NETAMT,RPN_PTPAYABLE,RPN_CASH,RPN_CARD,RPN_COLLEDCASH,RPC_PATIENT,RPC_FINYEAR,US_CODE,MH_CODE,BKC_CODE,RPC_COLLUSCODE,RPD_COLLDATE) "
+                    strQuery = strQuery + "VALUES (?,?,SYSDATE,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE)"
                     cmd.CommandText = strQuery
                     cmd.Parameters.AddWithValue("@RpNo", .RpNo)
                     cmd.Parameters.AddWithValue("@BlCode", If(.Blcode, ""))
@@ -150,6 +151,7 @@ Partial Public Class PortalUserDAL
                     cmd.Parameters.AddWithValue("@GroAmt", .RPMGROAMT)
                     cmd.Parameters.AddWithValue("@DisAmt", .RPNDISAMT)
                     cmd.Parameters.AddWithValue("@NetAmt", .RPNNETAMT)
+                    cmd.Parameters.AddWithValue("@PtPayable", .RPNNETAMT)
                     cmd.Parameters.AddWithValue("@Cash", .RPNCASH)
                     cmd.Parameters.AddWithValue("@Card", .RPNCARD)
                     cmd.Parameters.AddWithValue("@Collected", .RPNCOLLECTED)
