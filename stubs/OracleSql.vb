@@ -1,11 +1,11 @@
 ' Stands in for: the Oracle server's SQL dialect. Used by the System.Data.OleDb and
 ' System.Data.OracleClient stand-ins in this folder: it turns the Oracle SQL the code sends into
 ' what PostgreSQL 15 with orafce (search_path "$user", public, oracle) takes, and no more:
-' ? and :name binds, bare SYSDATE, seq.NEXTVAL/CURRVAL, '' as NULL, (+) outer joins, ROWNUM
-' limits, MINUS, BEGIN proc(...); END; and double-quoted upper-case names. String literals and
-' comments are left as they are. What it can't translate raises NotSupportedException.
-Imports System.Collections.Generic
-Imports System.Linq
+' ? and :name binds, bare SYSDATE, seq.NEXTVAL/CURRVAL, '' as NULL, (+) outer joins, ROWNUM,
+' MINUS, BEGIN proc(...); END;, double-quoted upper-case names, and the other forms Oracle takes
+' and PostgreSQL refuses that the rules of Simple, UpdateSetTargets and RewriteBlock name, each
+' with its reason. String literals and comments are left as they are. What it can't translate
+' raises NotSupportedException.
 Imports System.Text
 
 Namespace Global.OracleStandIn
@@ -273,7 +273,7 @@ Namespace Global.OracleStandIn
                         ' Oracle folds unquoted names to upper case, PostgreSQL to lower case.
                         Dim inner = t.Text.Substring(1, t.Text.Length - 2)
                         If inner.Length > 0 AndAlso inner = inner.ToUpperInvariant() AndAlso Char.IsLetter(inner(0)) AndAlso
-                            inner.All(Function(ch) IsNameChar(ch)) AndAlso inner <> "CTID" Then t.Text = """" & inner.ToLowerInvariant() & """"
+                            inner.All(Function(ch) IsNameChar(ch)) Then t.Text = """" & inner.ToLowerInvariant() & """"
                     Case TK.Str
                         ' Oracle stores '' as NULL; next to || it stays '' (Oracle's || skips NULLs).
                         Dim p = PrevSig(list, i), nx = NextSig(list, i)
@@ -295,11 +295,12 @@ Namespace Global.OracleStandIn
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then
                             t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
+                        ElseIf t.IsWord("NUMBER") Then
+                            t.Text = "numeric"   ' Oracle's NUMBER[(p[,s])] type (a reserved word there, never a name)
                         ElseIf t.IsWord("ADD") AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group AndAlso list(NextSig(list, -1)).IsWord("ALTER") Then
-                            ' ALTER TABLE t ADD (c type[, c2 type2]) -> ADD c type[, ADD c2 type2], NUMBER(n) -> numeric(n): PostgreSQL takes neither
+                            ' ALTER TABLE t ADD (c type[, c2 type2]) -> ADD c type[, ADD c2 type2]: PostgreSQL takes no parentheses
                             Dim cols As New List(Of Tok) From {Sp(" ")}
                             For Each it In list(nx).Items
-                                If it.IsWord("NUMBER") Then it.Text = "numeric"
                                 cols.Add(it)
                                 If it.IsOp(",") Then cols.Add(Sp(" ADD "))
                             Next
@@ -310,10 +311,10 @@ Namespace Global.OracleStandIn
                             t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT
                         ElseIf p >= 0 AndAlso list(p).IsWord("SELECT") AndAlso Not NotColumns.Contains(t.Text) AndAlso
                             Not t.IsWord("SYSTIMESTAMP", "USER", "UID", "ROWNUM", "LEVEL", "DUMMY", "CURRENT_DATE", "CURRENT_TIMESTAMP", "LOCALTIMESTAMP") AndAlso
-                            (FromDualAfter(list, nx) OrElse (nx >= 0 AndAlso list(nx).IsOp(",") AndAlso ListFromDual(list, nx))) Then
+                            FromDualAfter(list, nx) Then
                             t.Text &= "()"   ' Oracle calls a function without arguments without (): SELECT f [alias] [, ...] FROM DUAL
                         ElseIf t.IsWord("YEAR", "MONTH", "DAY", "HOUR", "MINUTE", "SECOND") AndAlso p >= 0 AndAlso
-                            (list(p).IsOp(")") OrElse list(p).Kind = TK.Group OrElse list(p).Kind = TK.QIdent OrElse list(p).Kind = TK.Num OrElse
+                            (list(p).Kind = TK.Group OrElse list(p).Kind = TK.QIdent OrElse list(p).Kind = TK.Num OrElse
                              (list(p).Kind = TK.Word AndAlso Not NotColumns.Contains(list(p).Text) AndAlso Not list(p).IsWord("TO", "BY", "ON", "INTERVAL"))) AndAlso
                             (nx < 0 OrElse list(nx).IsOp(",") OrElse list(nx).IsWord("FROM")) Then
                             t.Text = "AS " & t.Text   ' a bare column alias (substr(..)year): PostgreSQL needs AS before these keywords
@@ -348,19 +349,15 @@ Namespace Global.OracleStandIn
             End While
         End Sub
 
-        ''' <summary>From list(i) on: [[AS] alias] FROM DUAL and nothing more.</summary>
+        ''' <summary>From list(i) on: [[AS] alias] FROM DUAL, or , more items FROM DUAL, and nothing more.</summary>
         Private Function FromDualAfter(list As List(Of Tok), i As Integer) As Boolean
-            If i >= 0 AndAlso list(i).IsWord("AS") Then i = NextSig(list, i)
-            If i >= 0 AndAlso list(i).Kind = TK.Word AndAlso Not list(i).IsWord("FROM") Then i = NextSig(list, i)
+            If i >= 0 AndAlso list(i).IsOp(",") Then
+                While i >= 0 AndAlso Not list(i).IsWord("FROM") : i = NextSig(list, i) : End While
+            Else
+                If i >= 0 AndAlso list(i).IsWord("AS") Then i = NextSig(list, i)
+                If i >= 0 AndAlso list(i).Kind = TK.Word AndAlso Not list(i).IsWord("FROM") Then i = NextSig(list, i)
+            End If
             If i < 0 OrElse Not list(i).IsWord("FROM") Then Return False
-            i = NextSig(list, i)
-            Return i >= 0 AndAlso list(i).IsWord("DUAL") AndAlso NextSig(list, i) < 0
-        End Function
-
-        ''' <summary>From list(i) on: anything up to the first FROM of this level, then DUAL and nothing more.</summary>
-        Private Function ListFromDual(list As List(Of Tok), i As Integer) As Boolean
-            While i >= 0 AndAlso Not list(i).IsWord("FROM") : i = NextSig(list, i) : End While
-            If i < 0 Then Return False
             i = NextSig(list, i)
             Return i >= 0 AndAlso list(i).IsWord("DUAL") AndAlso NextSig(list, i) < 0
         End Function
@@ -597,7 +594,6 @@ Namespace Global.OracleStandIn
             list.InsertRange(s, block)
         End Sub
 
-        ''' <summary>Name a FROM item is reached by: its alias, else the table name without schema.</summary>
         ''' <summary>The table a FROM item reads (without its schema), "" for a subquery.</summary>
         Private Function TableName(it As FromItem) As String
             Dim sig = it.Toks.Where(Function(x) x.Kind <> TK.Space).ToList()
@@ -606,6 +602,7 @@ Namespace Global.OracleStandIn
             Return sig(k).Text.Trim(""""c)
         End Function
 
+        ''' <summary>Name a FROM item is reached by: its alias, else the table name without schema.</summary>
         Private Function ItemName(sig As List(Of Tok)) As String
             If sig.Count = 0 Then Return ""
             Dim last = sig(sig.Count - 1)

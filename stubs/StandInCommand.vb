@@ -4,9 +4,7 @@
 ' CALL/SELECT. Inside a transaction each command runs after a savepoint, so that a failing
 ' statement is undone alone, as in Oracle. A statement that can't be translated or that
 ' PostgreSQL refuses raises the provider's exception, naming the statement.
-Imports System.Collections.Generic
 Imports System.Data.Common
-Imports System.Linq
 Imports Npgsql
 
 Namespace Global.OracleStandIn

@@ -2,7 +2,6 @@
 ' at once, so that the connection is free for the next command while the code still reads (the
 ' providers allow that; Npgsql does not). Column names PostgreSQL folded to lower case come back
 ' in upper case as Oracle gives them; numbers come back as Decimal, as Oracle's NUMBER does.
-Imports System.Collections.Generic
 Imports System.Data.Common
 Imports Npgsql
 

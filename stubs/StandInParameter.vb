@@ -1,8 +1,6 @@
 ' Stands in for: what OleDbParameter/OracleParameter and their collections share. The values
 ' are sent by StandInCommand (see PgBridge.ToPg); the provider classes add their type enums.
-Imports System.Collections.Generic
 Imports System.Data.Common
-Imports System.Linq
 
 Namespace Global.OracleStandIn
 

@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' AyurvedaBLL.SaveRadiologyBooking books a patient on a therapy machine (AYURBOOKING, with its
 ''' procedures in AYURPROCEDURES and the IP number of a current admission); GetAppointmentForMachine
-''' shows the machine's bookings. An edit that stretches a booking into a block is refused.
+''' shows the machine's bookings. An edit that stretches a booking into the machine's next booking
+''' or into a block is refused and the booking keeps its time.
 ''' </summary>
 Public Class AyurvedaBLLTests
 
@@ -50,21 +51,28 @@ Public Class AyurvedaBLLTests
     End Sub
 
     <Fact>
-    Public Sub EditStretchingTheBookingIntoABlockIsRefused()
+    Public Sub EditStretchingIntoTheNextBookingOrABlockIsRefused()
         TestDb.StartPage()
         PutMachine()
-        Call New AyurvedaBLL().SaveRadiologyBooking(Booking())
-        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES ('1', 'EQ1', $1, $2, 'N')", Day.AddHours(10.75), Day.AddHours(12))
-        Dim longer = Booking()
-        longer.EditMode = "E"
-        longer.BK_SlNo = 1
-        longer.OldToTime = Day.AddHours(10.5)
-        longer.ToTime = Day.AddHours(11)
+        Dim first = Booking()
+        Dim second = Booking()
+        second.FromTime = Day.AddHours(11)
+        second.ToTime = Day.AddHours(11.5)
+        Call New AyurvedaBLL().SaveRadiologyBooking(first)
+        Call New AyurvedaBLL().SaveRadiologyBooking(second)
+        TestDb.Exec("INSERT INTO equipmentblock (eq_block_no, eq_code, eq_blockfromtime, eq_blocktotime, block_cancel) VALUES ('1', 'EQ1', $1, $2, 'N')", Day.AddHours(12), Day.AddHours(13))
+        For Each edit In {first, second}
+            edit.EditMode = "E"
+            edit.OldToTime = edit.ToTime
+        Next
+        first.BK_SlNo = 1
+        first.ToTime = Day.AddHours(11.25)
+        second.BK_SlNo = 2
+        second.ToTime = Day.AddHours(12.5)
 
-        Dim result = New AyurvedaBLL().SaveRadiologyBooking(longer)
-
-        Assert.Equal("Overlapped Block Exists For The Time Slot", result)
-        Assert.Equal(Day.AddHours(10.5), TestDb.Rows("SELECT book_totime FROM ayurbooking WHERE bk_slno = 1").Rows(0)(0))
+        Assert.Equal("Overlapped Appointment Exists For The Time Slot ", New AyurvedaBLL().SaveRadiologyBooking(first))
+        Assert.Equal("Overlapped Block Exists For The Time Slot", New AyurvedaBLL().SaveRadiologyBooking(second))
+        Assert.Equal({Day.AddHours(10.5), Day.AddHours(11.5)}, TestDb.Rows("SELECT book_totime FROM ayurbooking ORDER BY bk_slno").Rows.Cast(Of DataRow).Select(Function(r) CDate(r(0))).ToArray())
     End Sub
 
     <Fact>

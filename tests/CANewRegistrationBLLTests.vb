@@ -7,20 +7,25 @@ Imports Xunit
 ''' <summary>
 ''' CANewRegistrationBLL.SaveVisit with a new registration: the patient is written to PATIENT and
 ''' the visit to the doctor under the next visit serial, visit key and visit number (VISITKEY,
-''' VISIT_DOCTORS, VISITMAST, VISITDETL); GetVisitDetailsForRevisit shows the visit back.
+''' VISIT_DOCTORS, VISITMAST, VISITDETL); GetVisitDetailsForRevisit shows the visit back. SaveRevisit
+''' registers a known patient's visit with its fee receipt (RECEIPTMAST, RECEIPTDETL).
 ''' </summary>
 Public Class CANewRegistrationBLLTests
 
-    <Fact>
-    Public Sub NewPatientsVisitIsRegisteredAndShown()
-        TestDb.StartPage()
-        TestDb.Empty("patient", "cform", "visitkey", "visit_doctors", "visitmast", "visitdetl", "hospital", "clinicalparam", "opparam", "opparam_multi", "outlet",
-                     "doctor", "opcounter", "users", "csession", "consultingroommaster", "schememast")
+    Private Sub PutMasters()
+        TestDb.Empty("patient", "cform", "visitkey", "visit_doctors", "visitmast", "visitdetl", "receiptmast", "receiptdetl", "hospital", "clinicalparam", "opparam",
+                     "opparam_multi", "outlet", "doctor", "opcounter", "users", "csession", "consultingroommaster", "schememast")
         TestDb.Exec("INSERT INTO hospital (hoc_name, hon_fmonth) VALUES ('GENERAL HOSPITAL', 4)")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO opcounter (cn_code, cnc_desc) VALUES ('CN1', 'OP COUNTER 1')")
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
         TestDb.Exec("INSERT INTO csession (cs_code, csc_desc) VALUES ('MOR', 'MORNING')")
+    End Sub
+
+    <Fact>
+    Public Sub NewPatientsVisitIsRegisteredAndShown()
+        TestDb.StartPage()
+        PutMasters()
         TestDb.Exec("INSERT INTO visitmast (vsc_slno, vs_no, mh_code, pt_no) VALUES ($1, '000041', '01', 'P0000')", "01" & Date.Today.ToString("yy") & "000006")
         Dim patient As New CANewRegPatientDto With {.PtNo = "P0001", .PtFullName = "anu thomas", .PtFirstName = "anu", .PtGender = "F", .PtDOB = New Date(1995, 2, 20),
             .YearAge = 29, .SalutationCode = "MS", .PtMobile = "9847000004", .UserCode = "ADMN", .mhcode = "01", .Ptc_Patient = "N", .ptmlc = "N"}
@@ -47,13 +52,7 @@ Public Class CANewRegistrationBLLTests
     <Fact>
     Public Sub RevisitOfAKnownPatientIsRegisteredWithItsReceipt()
         TestDb.StartPage()
-        TestDb.Empty("patient", "cform", "visitkey", "visit_doctors", "visitmast", "visitdetl", "receiptmast", "receiptdetl", "hospital", "doctor", "opcounter", "users",
-                     "csession", "consultingroommaster", "schememast")
-        TestDb.Exec("INSERT INTO hospital (hoc_name, hon_fmonth) VALUES ('GENERAL HOSPITAL', 4)")
-        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
-        TestDb.Exec("INSERT INTO opcounter (cn_code, cnc_desc) VALUES ('CN1', 'OP COUNTER 1')")
-        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
-        TestDb.Exec("INSERT INTO csession (cs_code, csc_desc) VALUES ('MOR', 'MORNING')")
+        PutMasters()
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptn_yearage) VALUES ('P0001', 'ANU THOMAS', 28)")
         TestDb.Exec("INSERT INTO visitmast (vsc_slno, vs_no, mh_code, pt_no, cn_code, vsd_date) VALUES ('OLD1', '000041', '01', 'P0001', 'CN1', '2024-01-10')")
         TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, pt_no, mh_code) VALUES ('OLD1', 'D001', 'P0001', '01')")

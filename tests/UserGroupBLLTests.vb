@@ -4,12 +4,28 @@ Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
 ''' <summary>
-''' UserGroupBLL.Update writes a user group's name and active flag (USER_GROUP, Y/N) after IsValid;
-''' Retrieve reads the groups matching the page's criteria back. A blank name is refused. (Create
-''' takes its GRP_KEY through ClassDbFunctions.GetMasterNumericNo, which opens the "cString"
-''' setting that the tests' App.config does not have.)
+''' UserGroupBLL.Create adds a user group (USER_GROUP) under the next GRP_KEY with its active flag
+''' as Y/N and Update rewrites a group's name and flag, each after IsValid; Retrieve finds the
+''' groups matching the page's criteria. A blank name is refused.
 ''' </summary>
 Public Class UserGroupBLLTests
+
+    <Fact>
+    Public Sub NewGroupTakesTheNextKeyAndIsRetrieved()
+        TestDb.StartPage()
+        TestDb.Empty("user_group")
+        TestDb.Exec("INSERT INTO user_group (grp_key, user_group, active) VALUES (4, 'BILLING', 'Y')")
+
+        Dim created = New UserGroupBLL().Create(New UserGroupDto With {.GroupName = "PHARMACISTS", .Active = True})
+        Dim criteria As New Criteria
+        criteria.Add("GroupName", "LIKE", "PHARM", "")
+        Dim found = New UserGroupBLL().Retrieve(criteria).ToList()
+
+        Assert.Equal(5L, created.GroupCode)
+        Assert.Equal(5L, found.Single().GroupCode)
+        Assert.True(found(0).Active)
+        Assert.Equal("Y", TestDb.Rows("SELECT active FROM user_group WHERE grp_key = 5").Rows(0)(0))
+    End Sub
 
     <Fact>
     Public Sub EditedGroupIsWrittenAndRetrieved()

@@ -1,8 +1,29 @@
--- Database functions the code's SQL calls, for PostgreSQL 15 + orafce; load after schema.sql.
+-- Database functions the code's SQL calls, for PostgreSQL 15 + orafce; load after schema.sql and
+-- before functions/*.sql, whose serial-number generators call NEXT_SERIAL from here.
 -- Written from what their callers pass and expect; more are added as their jobs need them.
 
--- Whether a live APPBLOCK row (AppBlockDAL.CreateBlock) of the doctor covers the slot: by time
--- of day (APD_DATETIME/APD_TODATETIME hold only the time), or by token range within a session.
+-- NEXT_SERIAL(table, column, prefix[, scope column, scope value]): the next number of a series
+-- "prefix || 6-digit running number", for the generators in functions/ (GEN_..., FN_..., F_...);
+-- the code does not call it. The prefix followed by one more than the largest running number
+-- among the column's values of that form, '000001' for the first; with a scope column, counted
+-- only over the rows holding the scope value there (NULL matches NULL).
+CREATE OR REPLACE FUNCTION next_serial(p_table text, p_column text, p_prefix text,
+                                       p_scope_column text DEFAULT NULL, p_scope text DEFAULT NULL)
+RETURNS text LANGUAGE plpgsql AS $$
+DECLARE
+    v_last numeric;
+BEGIN
+    EXECUTE format('SELECT max(substr(%1$I::text, length($1) + 1)::numeric) FROM %2$I
+                     WHERE %1$I::text LIKE $1 || ''%%'' AND length(%1$I::text) = length($1) + 6
+                       AND substr(%1$I::text, length($1) + 1) ~ ''^[0-9]+$''', p_column, p_table)
+            || CASE WHEN p_scope_column IS NULL THEN '' ELSE format(' AND %I IS NOT DISTINCT FROM $2', p_scope_column) END
+       INTO v_last USING p_prefix, p_scope;
+    RETURN p_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
+END $$;
+
+-- F_APPOINT_BLOCKED (for F_APPOINT_EXISTS and F_STANDBYAPPOINT_EXISTS): whether a live APPBLOCK
+-- row (AppBlockDAL.CreateBlock) of the doctor covers the slot: by time of day
+-- (APD_DATETIME/APD_TODATETIME hold only the time), or by token range within a session.
 CREATE OR REPLACE FUNCTION f_appoint_blocked(
     p_from timestamp, p_to timestamp, p_docode text, p_token numeric, p_mhcode text, p_session text)
 RETURNS boolean LANGUAGE plpgsql AS $$
@@ -74,9 +95,9 @@ BEGIN
     RETURN 0;
 END $$;
 
--- F_STANDBYAPPOINT_EXISTS: the same check for a stand-by booking (PTC_STANDBY 'Y', tokens from
--- 750 up): 1 when the doctor already has a stand-by booking with this token that day, 2 when
--- the slot falls in a block; else 0.
+-- F_STANDBYAPPOINT_EXISTS (AppointmentDAL, PortalUserDAL): the same check for a stand-by booking
+-- (PTC_STANDBY 'Y', tokens from 750 up): 1 when the doctor already has a stand-by booking with
+-- this token that day, 2 when the slot falls in a block; else 0.
 CREATE OR REPLACE FUNCTION f_standbyappoint_exists(
     p_from timestamp, p_to timestamp, p_docode text, p_flag numeric, p_token numeric,
     p_ptno text DEFAULT NULL, p_mhcode text DEFAULT NULL)
@@ -93,36 +114,4 @@ BEGIN
         RETURN 2;
     END IF;
     RETURN 0;
-END $$;
-
--- DECODE beyond what orafce has: orafce's decode takes at most three search pairs, and its
--- subject and search values must be of one type, so DECODE(NVL(numeric_col, 0), 1, 'Y', 0, 'N')
--- (UserProfileDAL.GetUserRights) finds no function. These overloads take a numeric subject with
--- integer search values (1 to 14 pairs), and any subject with 4 to 14 pairs; results text,
--- numeric or timestamp; a NULL subject matches a NULL search value, as in Oracle.
-DO $$
-DECLARE
-    n int; r text; s text; d boolean; args text; body text;
-BEGIN
-    FOREACH r IN ARRAY ARRAY['text', 'numeric', 'timestamp'] LOOP
-        FOREACH s IN ARRAY ARRAY['numeric,integer', 'anyelement,anyelement'] LOOP
-            FOR n IN 1..14 LOOP
-                CONTINUE WHEN s LIKE 'anyelement%' AND n <= 3;
-                FOREACH d IN ARRAY ARRAY[false, true] LOOP
-                    args := split_part(s, ',', 1);
-                    body := 'CASE';
-                    FOR i IN 1..n LOOP
-                        args := args || ', ' || split_part(s, ',', 2) || ', ' || r;
-                        body := body || format(' WHEN $1 IS NOT DISTINCT FROM $%s THEN $%s', 2 * i, 2 * i + 1);
-                    END LOOP;
-                    IF d THEN
-                        args := args || ', ' || r;
-                        body := body || format(' ELSE $%s', 2 * n + 2);
-                    END IF;
-                    EXECUTE format('CREATE OR REPLACE FUNCTION public.decode(%s) RETURNS %s LANGUAGE sql IMMUTABLE AS %L',
-                                   args, r, 'SELECT ' || body || ' END');
-                END LOOP;
-            END LOOP;
-        END LOOP;
-    END LOOP;
 END $$;

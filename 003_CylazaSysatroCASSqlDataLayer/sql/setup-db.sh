@@ -17,7 +17,8 @@ export PGPASSWORD=sysatro
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -c "CREATE EXTENSION IF NOT EXISTS orafce"
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$here/schema.sql"
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$here/functions.sql"
-# One file per further database function or procedure, each written as its job needed it.
+# One file per further database function, procedure or view (with its overloads); functions.sql
+# goes first, as the serial-number generators here call its NEXT_SERIAL.
 for f in "$here"/functions/*.sql; do
   [ -e "$f" ] && psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$f"
 done

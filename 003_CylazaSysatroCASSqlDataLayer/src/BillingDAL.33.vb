@@ -42,26 +42,26 @@ Partial Public Class BillingDAL
                 If .BillDate = Date.MinValue Then .BillDate = DateTime.Now
                 Dim oldHold As String = If(.BmnSlno, "")
                 If oldHold <> "" Then
-                    BillSql(cmd, "DELETE FROM BILLDETL_HOLD WHERE BMN_SLNO = ?", Val(oldHold)).ExecuteNonQuery()
-                    BillSql(cmd, "DELETE FROM BILLMAST_HOLD WHERE BMN_SLNO = ?", Val(oldHold)).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "DELETE FROM BILLDETL_HOLD WHERE BMN_SLNO = ?", Val(oldHold)).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "DELETE FROM BILLMAST_HOLD WHERE BMN_SLNO = ?", Val(oldHold)).ExecuteNonQuery()
                 End If
                 Dim sKey As String
                 If holdMode Then
-                    .BmnSlno = CStr(BillSql(cmd, "SELECT NVL(MAX(BMN_SLNO),0)+1 FROM BILLMAST_HOLD").ExecuteScalar())
+                    .BmnSlno = CStr(OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(BMN_SLNO),0)+1 FROM BILLMAST_HOLD").ExecuteScalar())
                     sKey = .BmnSlno
                 Else
-                    Dim sSlno As String = BillSql(cmd, "SELECT gen_bmcslno(?,?) FROM DUAL", Date.Now.Year.ToString, .MH_Code).ExecuteScalar() & ""
+                    Dim sSlno As String = OPBillDAL.OpBillSql(cmd, "SELECT gen_bmcslno(?,?) FROM DUAL", Date.Now.Year.ToString, .MH_Code).ExecuteScalar() & ""
                     .SlNo = .MH_Code & sSlno.Remove(0, Math.Min(2, sSlno.Length))
-                    Dim billSrNo As Object = BillSql(cmd, "SELECT BLC_BILLNO FROM BILLCOUNTER WHERE BCC_STATUS = 'Y' AND OU_CODE = ?", .OuCode).ExecuteScalar()
-                    .BillNo = BillSql(cmd, "SELECT GEN_BILLNO(?,?,'N',?,?) FROM DUAL", .OuCode, .billType, .billMode, If(IsDBNull(billSrNo), "", billSrNo)).ExecuteScalar() & ""
+                    Dim billSrNo As Object = OPBillDAL.OpBillSql(cmd, "SELECT BLC_BILLNO FROM BILLCOUNTER WHERE BCC_STATUS = 'Y' AND OU_CODE = ?", .OuCode).ExecuteScalar()
+                    .BillNo = OPBillDAL.OpBillSql(cmd, "SELECT GEN_BILLNO(?,?,'N',?,?) FROM DUAL", .OuCode, .billType, .billMode, If(IsDBNull(billSrNo), "", billSrNo)).ExecuteScalar() & ""
                     If .BillNo = "" Then .BillNo = "000001"
                     If String.IsNullOrEmpty(.vscslno) Then .vscslno = If(vscslnoforconsldt, "")
                     If .vscslno = "" AndAlso String.IsNullOrEmpty(.IpNo) Then
-                        Dim sVisit As String = BillSql(cmd, "SELECT gen_visitkey(?,?) FROM DUAL", .BillDate.Date, .MH_Code).ExecuteScalar() & ""
+                        Dim sVisit As String = OPBillDAL.OpBillSql(cmd, "SELECT gen_visitkey(?,?) FROM DUAL", .BillDate.Date, .MH_Code).ExecuteScalar() & ""
                         .vscslno = .MH_Code & sVisit.Substring(Math.Min(2, sVisit.Length))
-                        BillSql(cmd, "INSERT INTO VISITKEY (VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED, VSC_FROM, VSC_MHCODE, INS_SLNO, SC_CODE) VALUES (?, ?, ?, 'N', 'B', ?, ?, ?)",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO VISITKEY (VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED, VSC_FROM, VSC_MHCODE, INS_SLNO, SC_CODE) VALUES (?, ?, ?, 'N', 'B', ?, ?, ?)",
                                 .vscslno, .BillDate, .PatientNo, .MH_Code, .insslno, .scheme).ExecuteNonQuery()
-                        BillSql(cmd, "INSERT INTO VISIT_DOCTORS (VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, DOC_MHCODE, OPC_USCODE, OPC_DIRECTBL) VALUES (?, ?, 'N', ?, ?, 'B')",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO VISIT_DOCTORS (VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, DOC_MHCODE, OPC_USCODE, OPC_DIRECTBL) VALUES (?, ?, 'N', ?, ?, 'B')",
                                 .vscslno, .Do_Code, .MH_Code, .UserCode).ExecuteNonQuery()
                     End If
                     sKey = .SlNo
@@ -74,9 +74,9 @@ Partial Public Class BillingDAL
                     .BMN_TAXSPLIT1, .BMN_TAXSPLIT2, .BMN_TOTTAXCH, .BMN_TAXSPLIT1CH, .BMN_TAXSPLIT2CH, .BMN_TOTTAXCR, .BMN_TAXSPLIT1CR, .BMN_TAXSPLIT2CR, .BMC_TAXONNET,
                     .Bmn_Totcess, .Bmn_Totcessch, .Bmn_Totcesscr, .Bmc_Email}
                 If holdMode Then
-                    BillSql(cmd, "INSERT INTO BILLMAST_HOLD (" & BillMastCols & ", BMN_SLNO) VALUES (" & Marks(mastVals.Length + 1) & ")", Append(mastVals, Val(sKey))).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO BILLMAST_HOLD (" & BillMastCols & ", BMN_SLNO) VALUES (" & Marks(mastVals.Length + 1) & ")", Append(mastVals, Val(sKey))).ExecuteNonQuery()
                 Else
-                    BillSql(cmd, "INSERT INTO BILLMAST (" & BillMastCols & ", BM_NO, BMC_SLNO, BMC_FINYEAR, BMN_ROUND, BMN_COLLEDCASH, BMC_COLLECT, BMC_CANCEL, BMC_MACHINE, BMC_OSUSER, BMC_MODULE) " &
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO BILLMAST (" & BillMastCols & ", BM_NO, BMC_SLNO, BMC_FINYEAR, BMN_ROUND, BMN_COLLEDCASH, BMC_COLLECT, BMC_CANCEL, BMC_MACHINE, BMC_OSUSER, BMC_MODULE) " &
                             "VALUES (" & Marks(mastVals.Length + 10) & ")",
                             Append(mastVals, .BillNo, sKey, .FinYr, .roundedAmt, .pcollectedcash, .CollectedAmt, .bmc_cancel, .bmc_Machine, .bmc_OsUser, .bmc_Module)).ExecuteNonQuery()
                 End If
@@ -94,16 +94,16 @@ Partial Public Class BillingDAL
                             .BDN_TAXSPLIT1, .BDN_TAXSPLIT2, .BDN_TOTTAXCH, .BDN_TAXSPLIT1CH, .BDN_TAXSPLIT2CH, .BDN_TOTTAXCR, .BDN_TAXSPLIT1CR, .BDN_TAXSPLIT2CR, .AllowZeroRate,
                             .Bdn_Cessper, .Bdn_Totcess, .Bdn_Totcessch, .Bdn_Totcesscr, .Pp_Code, .BDC_PRODESC}
                         If holdMode Then
-                            BillSql(cmd, "INSERT INTO BILLDETL_HOLD (" & BillDetlCols & ", BMN_SLNO) VALUES (" & Marks(detlVals.Length + 1) & ")", Append(detlVals, Val(sKey))).ExecuteNonQuery()
+                            OPBillDAL.OpBillSql(cmd, "INSERT INTO BILLDETL_HOLD (" & BillDetlCols & ", BMN_SLNO) VALUES (" & Marks(detlVals.Length + 1) & ")", Append(detlVals, Val(sKey))).ExecuteNonQuery()
                         Else
-                            BillSql(cmd, "INSERT INTO BILLDETL (" & BillDetlCols & ", BM_NO, BMC_SLNO, BMC_IPNO, BDC_VSCSLNOUNIQ, OPC_SLNO, ORIGINAL_OUCODE) VALUES (" & Marks(detlVals.Length + 6) & ")",
+                            OPBillDAL.OpBillSql(cmd, "INSERT INTO BILLDETL (" & BillDetlCols & ", BM_NO, BMC_SLNO, BMC_IPNO, BDC_VSCSLNOUNIQ, OPC_SLNO, ORIGINAL_OUCODE) VALUES (" & Marks(detlVals.Length + 6) & ")",
                                     Append(detlVals, _billingdto.BillNo, sKey, _billingdto.IpNo, _billingdto.vscslno, .OPC_SLNO, If(.OuCode, _billingdto.OuCode))).ExecuteNonQuery()
                             Dim sReq As String = If(String.IsNullOrEmpty(.promastslNo), If(prSlno, ""), .promastslNo)
                             If sReq <> "" Then
-                                BillSql(cmd, "UPDATE PATPROCDREQDET SET PAC_MARK = 'Y', BMC_SLNO = ?, PRN_BILLQTY = NVL(PRN_BILLQTY,0) + ? WHERE PD_CODE = ? AND PR_SLNO = ?",
+                                OPBillDAL.OpBillSql(cmd, "UPDATE PATPROCDREQDET SET PAC_MARK = 'Y', BMC_SLNO = ?, PRN_BILLQTY = NVL(PRN_BILLQTY,0) + ? WHERE PD_CODE = ? AND PR_SLNO = ?",
                                         sKey, .quantity, .procedureCode, sReq).ExecuteNonQuery()
-                                If CInt(BillSql(cmd, "SELECT COUNT(PR_SLNO) FROM PATPROCDREQDET WHERE PR_SLNO = ? AND NVL(PAC_MARK,'N') = 'N'", sReq).ExecuteScalar()) = 0 Then
-                                    BillSql(cmd, "UPDATE PATPROCDREQMST SET PRC_CANCEL = 'Y', BMC_SLNO = ? WHERE PR_SLNO = ?", sKey, sReq).ExecuteNonQuery()
+                                If CInt(OPBillDAL.OpBillSql(cmd, "SELECT COUNT(PR_SLNO) FROM PATPROCDREQDET WHERE PR_SLNO = ? AND NVL(PAC_MARK,'N') = 'N'", sReq).ExecuteScalar()) = 0 Then
+                                    OPBillDAL.OpBillSql(cmd, "UPDATE PATPROCDREQMST SET PRC_CANCEL = 'Y', BMC_SLNO = ? WHERE PR_SLNO = ?", sKey, sReq).ExecuteNonQuery()
                                 End If
                             End If
                         End If
@@ -113,7 +113,7 @@ Partial Public Class BillingDAL
                 If Not holdMode AndAlso _ListAdvance IsNot Nothing Then
                     For Each oAdv As BillingDto In _ListAdvance
                         If String.IsNullOrEmpty(oAdv.Ar_Slno) Then Continue For
-                        BillSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'BIL')",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'BIL')",
                                 sKey, oAdv.Ar_Slno, Val(oAdv.Oac_Amount), .MH_Code).ExecuteNonQuery()
                     Next
                 End If
@@ -156,17 +156,17 @@ Partial Public Class BillingDAL
                 If String.IsNullOrEmpty(.MH_CODE) Then .MH_CODE = HttpContext.Current.Session("HoCode") & ""
                 If mode = "D" Then
                     For Each oLine As LabRefundDto In LabRefundDetl
-                        BillSql(cmd, "UPDATE REFUNDBILLDETL SET RFC_CANCEL = ? WHERE RFC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
+                        OPBillDAL.OpBillSql(cmd, "UPDATE REFUNDBILLDETL SET RFC_CANCEL = ? WHERE RFC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
                                 If(String.IsNullOrEmpty(oLine.RFC_CANCEL), "C", oLine.RFC_CANCEL), .RFC_SLNO, oLine.BMC_CNT, oLine.PD_CODE).ExecuteNonQuery()
-                        BillSql(cmd, "UPDATE BILLDETL SET BDN_REFUND = NVL(BDN_REFUND,0) - ?, BDN_REFUNDAMT = NVL(BDN_REFUNDAMT,0) - ? WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
+                        OPBillDAL.OpBillSql(cmd, "UPDATE BILLDETL SET BDN_REFUND = NVL(BDN_REFUND,0) - ?, BDN_REFUNDAMT = NVL(BDN_REFUNDAMT,0) - ? WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
                                 Val(oLine.RFN_QTY), Val(oLine.RFN_NETAMT), .BMC_SLNO, oLine.BMC_CNT, oLine.PD_CODE).ExecuteNonQuery()
-                        BillSql(cmd, "UPDATE BILLMAST SET BMN_REFUND = NVL(BMN_REFUND,0) - ? WHERE BMC_SLNO = ?", Val(oLine.RFN_NETAMT), .BMC_SLNO).ExecuteNonQuery()
+                        OPBillDAL.OpBillSql(cmd, "UPDATE BILLMAST SET BMN_REFUND = NVL(BMN_REFUND,0) - ? WHERE BMC_SLNO = ?", Val(oLine.RFN_NETAMT), .BMC_SLNO).ExecuteNonQuery()
                     Next
-                    If CInt(BillSql(cmd, "SELECT COUNT(*) FROM REFUNDBILLDETL WHERE RFC_SLNO = ? AND NVL(RFC_CANCEL,'N') = 'N'", .RFC_SLNO).ExecuteScalar()) = 0 Then
-                        BillSql(cmd, "UPDATE REFUNDBILLMAST SET RFC_CANCEL = 'Y' WHERE RFC_SLNO = ?", .RFC_SLNO).ExecuteNonQuery()
+                    If CInt(OPBillDAL.OpBillSql(cmd, "SELECT COUNT(*) FROM REFUNDBILLDETL WHERE RFC_SLNO = ? AND NVL(RFC_CANCEL,'N') = 'N'", .RFC_SLNO).ExecuteScalar()) = 0 Then
+                        OPBillDAL.OpBillSql(cmd, "UPDATE REFUNDBILLMAST SET RFC_CANCEL = 'Y' WHERE RFC_SLNO = ?", .RFC_SLNO).ExecuteNonQuery()
                     End If
                     If _ApplogDTO IsNot Nothing Then
-                        BillSql(cmd, "INSERT INTO APPLOG (APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION, APC_AFTER, PT_NO, US_CODE, APC_REASON, CREATED_US_CODE, APC_MHCODE) " &
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO APPLOG (APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION, APC_AFTER, PT_NO, US_CODE, APC_REASON, CREATED_US_CODE, APC_MHCODE) " &
                                 "VALUES (?, SYSDATE, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
                                 _ApplogDTO.APC_MODULE, If(String.IsNullOrEmpty(_ApplogDTO.APC_DOCNO), .RF_NO, _ApplogDTO.APC_DOCNO), If(_ApplogDTO.APD_DOCDATE = Date.MinValue, .RFD_DATE, _ApplogDTO.APD_DOCDATE),
                                 _ApplogDTO.APC_TYPE, _ApplogDTO.APC_BEFORE, _ApplogDTO.APC_ACTION, _ApplogDTO.APC_AFTER, If(String.IsNullOrEmpty(_ApplogDTO.PT_NO), ptno, _ApplogDTO.PT_NO),
@@ -179,11 +179,11 @@ Partial Public Class BillingDAL
 
                 If .RFD_DATE = Date.MinValue Then .RFD_DATE = DateTime.Now
                 If String.IsNullOrEmpty(.RFC_SLNO) Then
-                    Dim sSlno As String = BillSql(cmd, "SELECT GEN_RFSLNO(?,?) FROM DUAL", Date.Now.Year.ToString, .MH_CODE).ExecuteScalar() & ""
+                    Dim sSlno As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_RFSLNO(?,?) FROM DUAL", Date.Now.Year.ToString, .MH_CODE).ExecuteScalar() & ""
                     .RFC_SLNO = .MH_CODE & sSlno.Remove(0, Math.Min(2, sSlno.Length))
                 End If
                 If String.IsNullOrEmpty(.RF_NO) Then
-                    .RF_NO = BillSql(cmd, "SELECT GEN_REFUND_NO(?,?,?) FROM DUAL", .RFC_CACR, .CN_CODE, .blcode).ExecuteScalar() & ""
+                    .RF_NO = OPBillDAL.OpBillSql(cmd, "SELECT GEN_REFUND_NO(?,?,?) FROM DUAL", .RFC_CACR, .CN_CODE, .blcode).ExecuteScalar() & ""
                 End If
                 Dim mastVals() As Object = {.RFC_SLNO, .RF_NO, .RFD_DATE, .BMC_SLNO, .RFC_CACR, Val(.RFN_GROAMT), Val(.RFN_DISAMT), Val(.RFN_NETAMT), .RFC_FINYEAR, .RFC_PATIENT,
                     .DMC_SLNO, .RC_CODE, .US_CODE, .OU_CODE, .CN_CODE, .RFC_COLLPRINT, Val(.RPN_RTPTPAYABLE), Val(.RPN_RTTOTCOPAYMENT), Val(.BMN_RTCREDIT), .RFN_CASH,
@@ -191,7 +191,7 @@ Partial Public Class BillingDAL
                     .RFC_CARDNAME, If(.RFD_EXPDATE = Date.MinValue, DBNull.Value, CObj(.RFD_EXPDATE)), .RFC_CU_CODE, .MH_CODE, .RFC_MACHINE, .RFC_OSUSER, .RFC_MODULE,
                     Val(.RPN_RTTOTDEDUCT), .RFC_INHOUSE, .RFC_PTCODE, .RFC_REMARKS, .RFN_TOTTAXMast, .RFN_TOTTAXCHMast, .RFN_TOTTAXCRMast, .RFC_TAXONNET, .Rfn_Totcessmast,
                     .Rfn_Totcesschmast, .Rfn_Totcesscrmast, .Sw_Code, .Bp_Code, .Bkc_Code}
-                BillSql(cmd, "INSERT INTO REFUNDBILLMAST (RFC_SLNO, RF_NO, RFD_DATE, BMC_SLNO, RFC_CACR, RFN_GROAMT, RFN_DISAMT, RFN_NETAMT, RFC_FINYEAR, RFC_PATIENT, DMC_SLNO, RC_CODE, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO REFUNDBILLMAST (RFC_SLNO, RF_NO, RFD_DATE, BMC_SLNO, RFC_CACR, RFN_GROAMT, RFN_DISAMT, RFN_NETAMT, RFC_FINYEAR, RFC_PATIENT, DMC_SLNO, RC_CODE, " &
                         "US_CODE, OU_CODE, CN_CODE, RFC_COLLPRINT, RPN_RTPTPAYABLE, RPN_RTTOTCOPAYMENT, BMN_RTCREDIT, RFN_CASH, RFN_CHEQUE, RFC_CHQNO, RFD_CHQDATE, RFC_ACCNO, " &
                         "RFC_BANKNAME, RFN_CARD, RFC_CARDNO, RFC_CARDNAME, RFD_EXPDATE, RFC_CU_CODE, MH_CODE, RFC_MACHINE, RFC_OSUSER, RFC_MODULE, RPN_RTTOTDEDUCT, RFC_INHOUSE, " &
                         "RFC_PTCODE, RFC_REMARKS, RFN_TOTTAX, RFN_TOTTAXCH, RFN_TOTTAXCR, RFC_TAXONNET, RFN_TOTCESS, RFN_TOTCESSCH, RFN_TOTCESSCR, SW_CODE, BP_CODE, BKC_CODE) " &
@@ -203,22 +203,22 @@ Partial Public Class BillingDAL
                             Val(.PDN_RATE), Val(.PDN_QTY), Val(.RFN_QTY), Val(.BMN_DISPER), Val(.RFN_DISAMT), Val(.RFN_NETAMT), If(String.IsNullOrEmpty(.RFC_PATIENT), LabRefundDto.RFC_PATIENT, .RFC_PATIENT),
                             .RPC_SCHEME, Val(.RPN_RTCOPAYMENT), Val(.RPN_RTDEDUCT), .RFC_IPOPPKCODE, .RFC_IPOPPACKAGE, If(String.IsNullOrEmpty(.US_CODE), LabRefundDto.US_CODE, .US_CODE), LabRefundDto.MH_CODE,
                             .RFC_TAXCODE, .RFN_TAXPER, .RFN_TOTTAX, .RFN_TOTTAXCH, .RFN_TOTTAXCR, .Rfn_Cessper, .Rfn_Totcess, .Rfn_Totcessch, .Rfn_Totcesscr}
-                        BillSql(cmd, "INSERT INTO REFUNDBILLDETL (RFC_SLNO, RFD_DATE, OU_CODE, BMC_SLNO, BMC_CNT, PD_CODE, LB_CODE, PDN_RATE, PDN_QTY, RFN_QTY, BMN_DISPER, RFN_DISAMT, " &
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO REFUNDBILLDETL (RFC_SLNO, RFD_DATE, OU_CODE, BMC_SLNO, BMC_CNT, PD_CODE, LB_CODE, PDN_RATE, PDN_QTY, RFN_QTY, BMN_DISPER, RFN_DISAMT, " &
                                 "RFN_NETAMT, RFC_PATIENT, RPC_SCHEME, RPN_RTCOPAYMENT, RPN_RTDEDUCT, RFC_IPOPPKCODE, RFC_IPOPPACKAGE, US_CODE, MH_CODE, RFC_TAXCODE, RFN_TAXPER, " &
                                 "RFN_TOTTAX, RFN_TOTTAXCH, RFN_TOTTAXCR, RFN_CESSPER, RFN_TOTCESS, RFN_TOTCESSCH, RFN_TOTCESSCR, RFC_CANCEL) VALUES (" & Marks(detlVals.Length) & ", 'N')",
                                 detlVals).ExecuteNonQuery()
-                        BillSql(cmd, "UPDATE BILLDETL SET BDN_REFUND = NVL(BDN_REFUND,0) + ?, BDN_REFUNDAMT = NVL(BDN_REFUNDAMT,0) + ? WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
+                        OPBillDAL.OpBillSql(cmd, "UPDATE BILLDETL SET BDN_REFUND = NVL(BDN_REFUND,0) + ?, BDN_REFUNDAMT = NVL(BDN_REFUNDAMT,0) + ? WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ?",
                                 Val(.RFN_QTY), Val(.RFN_NETAMT), LabRefundDto.BMC_SLNO, .BMC_CNT, .PD_CODE).ExecuteNonQuery()
                     End With
                 Next
-                BillSql(cmd, "UPDATE BILLMAST SET BMN_REFUND = NVL(BMN_REFUND,0) + ? WHERE BMC_SLNO = ?", Val(.RFN_NETAMT), .BMC_SLNO).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "UPDATE BILLMAST SET BMN_REFUND = NVL(BMN_REFUND,0) + ? WHERE BMC_SLNO = ?", Val(.RFN_NETAMT), .BMC_SLNO).ExecuteNonQuery()
 
                 If _IsBasedOnRequest AndAlso Not String.IsNullOrEmpty(_RequestSlnos) Then
                     Dim reqVals As New List(Of Object) From {.US_CODE, .RFC_SLNO}
                     For Each sReq As String In _RequestSlnos.Split(","c)
                         reqVals.Add(sReq.Trim().Trim("'"c).Trim())
                     Next
-                    BillSql(cmd, "UPDATE REFUNDREQMAST SET RFC_CLOSE = 'Y', RFC_CLS_USCODE = ?, RFD_CLS_DATE = SYSDATE, RFC_MODULECONVSLNO = ? WHERE RRC_SLNO IN (" & Marks(reqVals.Count - 2) & ")",
+                    OPBillDAL.OpBillSql(cmd, "UPDATE REFUNDREQMAST SET RFC_CLOSE = 'Y', RFC_CLS_USCODE = ?, RFD_CLS_DATE = SYSDATE, RFC_MODULECONVSLNO = ? WHERE RRC_SLNO IN (" & Marks(reqVals.Count - 2) & ")",
                             reqVals.ToArray()).ExecuteNonQuery()
                 End If
                 trans.Commit()
@@ -233,20 +233,6 @@ Partial Public Class BillingDAL
             cmd.Dispose()
             conn.Dispose()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and binds the values in order ("?" is positional); Nothing is sent
-    ''' as an empty string and Date.MinValue as NULL.
-    ''' </summary>
-    Private Shared Function BillSql(ByVal cmd As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        cmd.Parameters.Clear()
-        For Each oValue As Object In values
-            If TypeOf oValue Is Date AndAlso CDate(oValue) = Date.MinValue Then oValue = DBNull.Value
-            cmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        cmd.CommandText = sSql
-        Return cmd
     End Function
 
     Private Shared Function Marks(ByVal count As Integer) As String

@@ -30,7 +30,8 @@ Partial Public Class DietaryBillingDAL
                 End If
                 If String.IsNullOrEmpty(.CMC_SLNO) Then
                     o_OleDbCommand.Parameters.Clear()
-                    o_OleDbCommand.CommandText = "select GEN_CAN_SLNO(" & Date.Today.Year & ", ?) from dual"
+                    o_OleDbCommand.CommandText = "select GEN_CAN_SLNO(?, ?) from dual"
+                    o_OleDbCommand.Parameters.AddWithValue("?", Date.Today.Year)
                     o_OleDbCommand.Parameters.AddWithValue("?", If(.CMC_MHCODE, If(HttpContext.Current.Session("HoCode"), "")))
                     .CMC_SLNO = CStr(o_OleDbCommand.ExecuteScalar())
                 End If

@@ -63,32 +63,7 @@ Partial Public Class HouseKeepingDAL
     ''' status "E" renames floor sFlorCode; any other status adds a floor with the next FLOOR_CODE.
     ''' </summary>
     Public Function saveEditFloor(ByVal florDto As FlorrMasterDto, ByVal status As String) As Boolean
-        Dim objAppSettings As New AppSettings
-        Dim _OleDbCommand As OleDbCommand = New OleDbCommand
-        Dim _OleConn As OleDbConnection = New OleDbConnection
-        Dim strSQL As String = ""
-        Try
-            _OleConn.ConnectionString = objAppSettings.GetConnectionString()
-            _OleConn.Open()
-            _OleDbCommand.Connection = _OleConn
-            If status = "E" Then
-                strSQL = "UPDATE FLOORMSTR SET FLOOR_DESC=? WHERE FLOOR_CODE=?"
-                _OleDbCommand.Parameters.AddWithValue("FLOOR_DESC", If(florDto.sFloorName, ""))
-                _OleDbCommand.Parameters.AddWithValue("FLOOR_CODE", If(florDto.sFlorCode, ""))
-            Else
-                strSQL = "INSERT INTO FLOORMSTR (FLOOR_CODE, FLOOR_DESC) SELECT NVL(MAX(TO_NUMBER(FLOOR_CODE)),0)+1, ? FROM FLOORMSTR"
-                _OleDbCommand.Parameters.AddWithValue("FLOOR_DESC", If(florDto.sFloorName, ""))
-            End If
-            _OleDbCommand.CommandText = strSQL
-            Return CBool(_OleDbCommand.ExecuteNonQuery())
-        Catch ex As Exception
-            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            _OleConn.Close()
-            _OleDbCommand.Dispose()
-            _OleConn.Dispose()
-        End Try
+        Return SaveCodeName("FLOORMSTR", "FLOOR_CODE", "FLOOR_DESC", florDto.sFlorCode, florDto.sFloorName, status)
     End Function
 
     ''' <summary>
@@ -96,23 +71,27 @@ Partial Public Class HouseKeepingDAL
     ''' BUILD_CODE.
     ''' </summary>
     Public Function saveEditBuilding(ByVal BuildDto As BuildingMasterDto, ByVal status As String) As Boolean
+        Return SaveCodeName("BUILDINGMSTR", "BUILD_CODE", "BUILD_NAME", BuildDto.sBuildCode, BuildDto.sBuildName, status)
+    End Function
+
+    ' status "E" renames row sCode of a code/name master table; any other status adds sName under
+    ' the next numeric code.
+    Private Function SaveCodeName(ByVal sTable As String, ByVal sCodeCol As String, ByVal sNameCol As String, ByVal sCode As String, ByVal sName As String, ByVal status As String) As Boolean
         Dim objAppSettings As New AppSettings
         Dim _OleDbCommand As OleDbCommand = New OleDbCommand
         Dim _OleConn As OleDbConnection = New OleDbConnection
-        Dim strSQL As String = ""
         Try
             _OleConn.ConnectionString = objAppSettings.GetConnectionString()
             _OleConn.Open()
             _OleDbCommand.Connection = _OleConn
             If status = "E" Then
-                strSQL = "UPDATE BUILDINGMSTR SET BUILD_NAME=? WHERE BUILD_CODE=?"
-                _OleDbCommand.Parameters.AddWithValue("BUILD_NAME", If(BuildDto.sBuildName, ""))
-                _OleDbCommand.Parameters.AddWithValue("BUILD_CODE", If(BuildDto.sBuildCode, ""))
+                _OleDbCommand.CommandText = "UPDATE " & sTable & " SET " & sNameCol & "=? WHERE " & sCodeCol & "=?"
+                _OleDbCommand.Parameters.AddWithValue(sNameCol, If(sName, ""))
+                _OleDbCommand.Parameters.AddWithValue(sCodeCol, If(sCode, ""))
             Else
-                strSQL = "INSERT INTO BUILDINGMSTR (BUILD_CODE, BUILD_NAME) SELECT NVL(MAX(TO_NUMBER(BUILD_CODE)),0)+1, ? FROM BUILDINGMSTR"
-                _OleDbCommand.Parameters.AddWithValue("BUILD_NAME", If(BuildDto.sBuildName, ""))
+                _OleDbCommand.CommandText = "INSERT INTO " & sTable & " (" & sCodeCol & ", " & sNameCol & ") SELECT NVL(MAX(TO_NUMBER(" & sCodeCol & ")),0)+1, ? FROM " & sTable
+                _OleDbCommand.Parameters.AddWithValue(sNameCol, If(sName, ""))
             End If
-            _OleDbCommand.CommandText = strSQL
             Return CBool(_OleDbCommand.ExecuteNonQuery())
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -435,7 +414,8 @@ Partial Public Class HouseKeepingDAL
             Trans = _OleConn.BeginTransaction()
             _OleDbCommand.Transaction = Trans
             With CleaningRequestDto
-                _OleDbCommand.CommandText = "Select GEN_hkcleaning_SLNO(" & Date.Today.Year & ",?) from dual"
+                _OleDbCommand.CommandText = "Select GEN_hkcleaning_SLNO(?,?) from dual"
+                _OleDbCommand.Parameters.AddWithValue("YEAR", Date.Today.Year)
                 _OleDbCommand.Parameters.AddWithValue("MH_CODE", .MH_CODE & "")
                 .cReqNo = _OleDbCommand.ExecuteScalar() & ""
 

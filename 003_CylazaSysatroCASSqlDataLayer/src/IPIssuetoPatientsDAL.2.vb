@@ -92,8 +92,8 @@ Partial Public Class IPIssuetoPatientsDAL
                     End If
                 End If
                 If crdLmtPntNo <> "" And .BMN_DISAMT <> 0 Then
-                    cmd.CommandText = " declare  result number;  begin  result := DISC_CHECK(?,0,?,to_date('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "','dd/MM/yyyy'));  end;"
-                    SetParameters(cmd, crdLmtPntNo, .BMN_DISAMT)
+                    cmd.CommandText = " declare  result number;  begin  result := DISC_CHECK(?,0,?,to_date(?,'dd/MM/yyyy'));  end;"
+                    SetParameters(cmd, crdLmtPntNo, .BMN_DISAMT, DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
                     cmd.ExecuteNonQuery()
                 End If
                 cmd.CommandText = "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?); END;"

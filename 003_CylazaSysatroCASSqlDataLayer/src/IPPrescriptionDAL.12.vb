@@ -38,17 +38,17 @@ Partial Public Class IPPrescriptionDAL
             If Not bVerbal AndAlso _ipConsultDto.OpnKey = 0 Then
                 _ipConsultDto = New IPConsultDAL().Save(_ipConsultDto, conobj, trans)
             End If
-            dNow = CDate(IpPresSql(comm, "select sysdate from dual").ExecuteScalar())
+            dNow = CDate(OPBillDAL.OpBillSql(comm, "select sysdate from dual").ExecuteScalar())
             sTable = If(bVerbal, "IPMEDICINEPRESC_VERBALORDER", sClinicalUser & "IPMEDICINEPRESC")
 
             For Each oMed As IPPrescMedDto In _prescrDto.MedicineList
                 With oMed
                     If .Removed Then
                         If .SerialNo > 0 AndAlso bVerbal Then
-                            IpPresSql(comm, "update " & sTable & " set VOC_STATUS = 'N', VOC_REMOVEREM = ? where SLNO = ? and VON_SLNO = ?",
+                            OPBillDAL.OpBillSql(comm, "update " & sTable & " set VOC_STATUS = 'N', VOC_REMOVEREM = ? where SLNO = ? and VON_SLNO = ?",
                                       .RemoveRemarks, .SerialNo, VonSlno).ExecuteNonQuery()
                         ElseIf .SerialNo > 0 Then
-                            IpPresSql(comm, "update " & sTable & " set IMC_STATUS = 'N', IMC_REMOVEREM = ?, IMC_DISCONTINUEDREASON = ?, IMC_DISCONTINUEDBY = 'D', " &
+                            OPBillDAL.OpBillSql(comm, "update " & sTable & " set IMC_STATUS = 'N', IMC_REMOVEREM = ?, IMC_DISCONTINUEDREASON = ?, IMC_DISCONTINUEDBY = 'D', " &
                                       "IMC_DISCONTUSCODE = ?, IMD_DISCONTINUEDDATE = ? where SLNO = ? and VSC_SLNO = ?",
                                       .RemoveRemarks, If(.DiscontinueReason & "" <> "", .DiscontinueReason, .RemoveRemarks), sUser, dNow, .SerialNo, _ipConsultDto.VisitSlNo).ExecuteNonQuery()
                         End If
@@ -57,9 +57,9 @@ Partial Public Class IPPrescriptionDAL
                     If .SerialNo > 0 Then
                         If Not (.Edited Or .SavedAndEdited) Then Continue For
                         lSlno = .SerialNo
-                        IpPresSql(comm, "delete from " & sTable & " where SLNO = ?", lSlno).ExecuteNonQuery()
+                        OPBillDAL.OpBillSql(comm, "delete from " & sTable & " where SLNO = ?", lSlno).ExecuteNonQuery()
                     Else
-                        lSlno = CLng(IpPresSql(comm, "select nvl(max(SLNO),0)+1 from " & sTable).ExecuteScalar())
+                        lSlno = CLng(OPBillDAL.OpBillSql(comm, "select nvl(max(SLNO),0)+1 from " & sTable).ExecuteScalar())
                         .SerialNo = lSlno
                         lstNew.Add(oMed)
                     End If
@@ -86,21 +86,21 @@ Partial Public Class IPPrescriptionDAL
                     End If
                     values.Add(If(.ScheduleTime = Date.MinValue, dNow, .ScheduleTime))
                     values.Add(If(.PrescEndDate = Date.MinValue, CObj(DBNull.Value), .PrescEndDate))
-                    IpPresSql(comm, "insert into " & sTable & " (" & sCols & ") values (" & sMarks & ")", values.ToArray()).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(comm, "insert into " & sTable & " (" & sCols & ") values (" & sMarks & ")", values.ToArray()).ExecuteNonQuery()
                 End With
             Next
 
             If _prescrDto.RequestToPharmacy AndAlso Not bVerbal AndAlso lstNew.Count > 0 Then
-                Dim sDrSlno As String = IpPresSql(comm, "SELECT GEN_MED_REQ_SLNO(?,?) FROM DUAL", dNow.Year.ToString(), sHoCode).ExecuteScalar() & ""
+                Dim sDrSlno As String = OPBillDAL.OpBillSql(comm, "SELECT GEN_MED_REQ_SLNO(?,?) FROM DUAL", dNow.Year.ToString(), sHoCode).ExecuteScalar() & ""
                 If sDrSlno.Trim = "" Then sDrSlno = dNow.Year & "000001"
-                IpPresSql(comm, "insert into PATDRGREQMST (DR_SLNO, IP_NO, PT_NO, DRD_DATE, PH_CODE, DO_CODE, OU_CODE, US_CODE, DRC_PRIORITY, CV_SLNO, DRC_TRSLNO, DRC_MHCODE, DRC_MODULE) " &
+                OPBillDAL.OpBillSql(comm, "insert into PATDRGREQMST (DR_SLNO, IP_NO, PT_NO, DRD_DATE, PH_CODE, DO_CODE, OU_CODE, US_CODE, DRC_PRIORITY, CV_SLNO, DRC_TRSLNO, DRC_MHCODE, DRC_MODULE) " &
                           "values (?,?,?,?,?,?,(select OU_CODE from pharmacy where PH_CODE = ?),?,?,?,?,?,'NS')",
                           sDrSlno, _ipConsultDto.VisitSlNo, _prescrDto.PatientNo, dNow, _prescrDto.PharmacyCode, _prescrDto.Docode, _prescrDto.PharmacyCode, sUser,
                           Left(_prescrDto.RequestPriority & "", 1), _ipConsultDto.CVSlno, _ipConsultDto.TRSlno, sHoCode).ExecuteNonQuery()
                 Dim iOrder As Integer = 0
                 For Each oMed As IPPrescMedDto In lstNew
                     iOrder += 1
-                    IpPresSql(comm, "insert into PATDRGREQDET (DR_SLNO, DRN_ORDER, IT_CODE, CM_CODE, DRN_QTY, ITN_RATE, DDC_MHCODE) values (?,?,?,?,?,?,?)",
+                    OPBillDAL.OpBillSql(comm, "insert into PATDRGREQDET (DR_SLNO, DRN_ORDER, IT_CODE, CM_CODE, DRN_QTY, ITN_RATE, DDC_MHCODE) values (?,?,?,?,?,?,?)",
                               sDrSlno, iOrder, oMed.MedicineCode, oMed.GenericCode, oMed.TotalQty, oMed.Mrp, sHoCode).ExecuteNonQuery()
                     oMed.DrgReqNo = sDrSlno
                 Next
@@ -118,18 +118,6 @@ Partial Public Class IPPrescriptionDAL
             comm.Dispose()
             conobj.Dispose()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function IpPresSql(ByVal comm As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        comm.Parameters.Clear()
-        For Each oValue As Object In values
-            comm.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        comm.CommandText = sSql
-        Return comm
     End Function
 
 End Class

@@ -70,11 +70,12 @@ Partial Public Class InPatientVisitDAL
         strSql = " declare"
         strSql &= "  result number;"
         strSql &= "  begin"
-        strSql &= "  result := DISC_CHECK(?,0,?,to_date('" & Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
+        strSql &= "  result := DISC_CHECK(?,0,?,to_date(?,'dd/MM/yyyy'));"
         strSql &= "  end;"
         oleDbCmd.CommandText = strSql
         oleDbCmd.Parameters.AddWithValue("?", creditLmtPntNo)
         oleDbCmd.Parameters.AddWithValue("?", InPatVisitDto.DiscountAmount)
+        oleDbCmd.Parameters.AddWithValue("?", Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
         oleDbCmd.ExecuteNonQuery()
         oleDbCmd.Parameters.Clear()
       End If

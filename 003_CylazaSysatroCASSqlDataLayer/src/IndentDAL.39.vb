@@ -24,15 +24,15 @@ Partial Public Class IndentDAL
             _DbCommand.Transaction = _DbTransaction
             Dim centralHospitalStatus As Boolean = GetHospitalSettings().CentralHospital
             With _StoreReq
-                .StoreReqSlno = IndentSql(_DbCommand, "SELECT GEN_STOREREQ(?) FROM DUAL", Date.Now.Year.ToString).ExecuteScalar() & ""
+                .StoreReqSlno = OPBillDAL.OpBillSql(_DbCommand, "SELECT GEN_STOREREQ(?) FROM DUAL", Date.Now.Year.ToString).ExecuteScalar() & ""
                 If (.SrCode & "").Trim = "" Then .SrCode = .StoreReqSlno
-                IndentSql(_DbCommand, "INSERT INTO STRMEDMAST ( OU_CODE, SRC_TYPE, SRC_REQUEST, SRC_REQTO, ST_CODE, SRC_PHACODE, SR_NO, SRD_DATE, SRC_SLNO, US_CODE, " &
+                OPBillDAL.OpBillSql(_DbCommand, "INSERT INTO STRMEDMAST ( OU_CODE, SRC_TYPE, SRC_REQUEST, SRC_REQTO, ST_CODE, SRC_PHACODE, SR_NO, SRD_DATE, SRC_SLNO, US_CODE, " &
                           "SRC_CANCEL, SRC_FINYEAR, SRD_PRIORITY, SRC_MHCODE, SRC_DESTMHCODE ) VALUES ( ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, NULL, ?, ?, ?, ? )",
                           .outletCode, .StoreRqsType, .StoreRqtBy, .StoreRqtTo, .StoreCode, .PharmCode, .SrCode, .ReqDate, .StoreReqSlno,
                           If(.UserCode & "" <> "", .UserCode, HttpContext.Current.Session("UserCode") & ""), .StoreReqFinYear, .StoreReqPriority, sMhCode, .StoreDestMhcode).ExecuteNonQuery()
 
                 If (.StoreRqtTo & "").Trim.StartsWith("S") And (.outletCode & "").Trim.Length > 0 Then
-                    Dim oApproval As Object = IndentSql(_DbCommand, "SELECT NVL(OUTLETSTOREAPPROVAL.OUC_APPROVAL,'N') APPROVE FROM OUTLET,OUTLETSTOREAPPROVAL " &
+                    Dim oApproval As Object = OPBillDAL.OpBillSql(_DbCommand, "SELECT NVL(OUTLETSTOREAPPROVAL.OUC_APPROVAL,'N') APPROVE FROM OUTLET,OUTLETSTOREAPPROVAL " &
                                                         "WHERE OUTLET.OU_CODE = OUTLETSTOREAPPROVAL.OU_CODE(+) AND OUTLETSTOREAPPROVAL.ST_CODE(+) = ? AND OUTLET.OU_CODE = ?",
                                                         (.StoreCode & "").Trim, .outletCode.Trim).ExecuteScalar()
                     approvalStatus = If(IsDBNull(oApproval) OrElse oApproval Is Nothing, "N", oApproval.ToString)
@@ -43,7 +43,7 @@ Partial Public Class IndentDAL
                 Dim sGenAuth As Object = If(approvalStatus = "B" Or approvalStatus = "G", DBNull.Value, CObj("Y"))
 
                 For Each _ReqItem As StoreNewRequisItem In .ReqStoreItem
-                    IndentSql(_DbCommand, "INSERT INTO STRMEDDETL ( IT_CODE, SRN_QTY, SRC_SLNO, SR_NO, SRD_DATE, SRN_REMARK, SRC_CANCEL, SRN_ORDER, SRN_QOH, SRD_DEPAUTH, SRD_GENAUTH, " &
+                    OPBillDAL.OpBillSql(_DbCommand, "INSERT INTO STRMEDDETL ( IT_CODE, SRN_QTY, SRC_SLNO, SR_NO, SRD_DATE, SRN_REMARK, SRC_CANCEL, SRN_ORDER, SRN_QOH, SRD_DEPAUTH, SRD_GENAUTH, " &
                               "SRN_SALEQTY, SDC_MHCODE, SRC_DESTMHCODE, SRC_UOMTYPE, SRN_UOMQTY ) VALUES ( ?, ?, ?, ?, ?, ?, NULL, ?, ?, ?, ?, ?, ?, ?, ?, ? )",
                               _ReqItem.Item_Code.Trim, CStr(_ReqItem.Srn_Qty), .StoreReqSlno, .SrCode, .ReqDate, _ReqItem.StoreReqRemarks, _ReqItem.SrItem_Order,
                               _ReqItem.Srn_Qoh, sDepAuth, sGenAuth, _ReqItem.Srn_SaleQty, If(centralHospitalStatus, sMhCode, ""),
@@ -101,7 +101,7 @@ Partial Public Class IndentDAL
                                  "FROM (" & String.Join(" UNION ALL ", lstParts.ToArray()) & ") T, MEDDESC WHERE MEDDESC.IT_CODE(+) = T.IT_CODE "
             If sFilter.Trim.Length > 0 Then sSql &= sFilter
             sSql &= " ORDER BY T.TRANSDATE, T.DOCNO"
-            IndentSql(Cmd, sSql, lstValues.ToArray())
+            OPBillDAL.OpBillSql(Cmd, sSql, lstValues.ToArray())
             Using DtReader As OleDbDataReader = Cmd.ExecuteReader
                 DtTable.Load(DtReader)
             End Using
@@ -139,15 +139,15 @@ Partial Public Class IndentDAL
             oledbTrans = oledbConn.BeginTransaction
             Cmd.Transaction = oledbTrans
 
-            sImcSlno = IndentSql(Cmd, "SELECT GEN_ISSUE_SLNO(?,?) FROM DUAL", Date.Now.Year.ToString, sMhCode).ExecuteScalar() & ""
-            sImNo = IndentSql(Cmd, "SELECT GEN_ISSUE_NO(?) FROM DUAL", sOuCode).ExecuteScalar() & ""
-            IndentSql(Cmd, "INSERT INTO DEPTISSUEMAST (IMC_OUCODE, IM_NO, IMD_DATE, IMN_AMOUNT, IMC_CANCEL, US_CODE, IMC_SLNO, OU_CODE, IMC_TYPE, IMC_FINYEAR, IMC_MHCODE, IMC_DESTMHCODE, IMC_RECV, SRC_SLNO) " &
+            sImcSlno = OPBillDAL.OpBillSql(Cmd, "SELECT GEN_ISSUE_SLNO(?,?) FROM DUAL", Date.Now.Year.ToString, sMhCode).ExecuteScalar() & ""
+            sImNo = OPBillDAL.OpBillSql(Cmd, "SELECT GEN_ISSUE_NO(?) FROM DUAL", sOuCode).ExecuteScalar() & ""
+            OPBillDAL.OpBillSql(Cmd, "INSERT INTO DEPTISSUEMAST (IMC_OUCODE, IM_NO, IMD_DATE, IMN_AMOUNT, IMC_CANCEL, US_CODE, IMC_SLNO, OU_CODE, IMC_TYPE, IMC_FINYEAR, IMC_MHCODE, IMC_DESTMHCODE, IMC_RECV, SRC_SLNO) " &
                       "VALUES (?, ?, SYSDATE, ?, 'N', ?, ?, ?, 'D', FN_GETFINYEAR(SYSDATE), ?, ?, ?, ?)",
                       ImcOuCodeVal, sImNo, GrantAmount, HttpContext.Current.Session("UserCode") & "", sImcSlno, sOuCode, sMhCode, DestClinic, ImcRecvd, SrcSlno).ExecuteNonQuery()
 
             For Each oItem As DeptWiseIssueItemList In _objDeptWiseIssueDtoc.DeptWiseIssue
                 With oItem
-                    Dim iRows As Integer = IndentSql(Cmd, "INSERT INTO DEPTISSUEDETL (IMC_SLNO, IM_NO, IMD_DATE, OU_CODE, IMC_OUCODE, IT_CODE, ITC_DOCNO, ITC_DOCTYPE, ITC_SLNO, ITC_BATCHNO, " &
+                    Dim iRows As Integer = OPBillDAL.OpBillSql(Cmd, "INSERT INTO DEPTISSUEDETL (IMC_SLNO, IM_NO, IMD_DATE, OU_CODE, IMC_OUCODE, IT_CODE, ITC_DOCNO, ITC_DOCTYPE, ITC_SLNO, ITC_BATCHNO, " &
                               "ITD_DOCDT, ITD_EXPDATE, ITN_PRATE, ITC_PURTYPE, SU_CODE, ITN_ORIGINALMRP, IDN_QTY, IDN_LOOSE, IDN_AMOUNT, IDN_QOH, IDN_LQOH, ITN_MRP, ITC_MRPTYPE, " &
                               "ITN_STRIP, ITN_PACK, MCC_STOCKABLE, MCC_BATCHRQD, TX_CODE, TXN_SALPER, IMC_CANCEL, IDC_MHCODE) " &
                               "SELECT ?, ?, SYSDATE, ?, ?, PHAMEDSTOCK.IT_CODE, PHAMEDSTOCK.ITC_DOCNO, PHAMEDSTOCK.ITC_DOCTYPE, PHAMEDSTOCK.ITC_SLNO, PHAMEDSTOCK.ITC_BATCHNO, " &
@@ -163,13 +163,13 @@ Partial Public Class IndentDAL
                     Dim sReqItem As String = If(.AltItcode & "" <> "", .AltItcode, .Itcode)
                     If Not lstItems.Contains(sReqItem & "|" & .Itcode) Then
                         lstItems.Add(sReqItem & "|" & .Itcode)
-                        IndentSql(Cmd, "INSERT INTO DEPTMEDISSUEDETL (IMC_SLNO, IT_CODE, IMC_ISSITCODE, IMC_CANCEL) VALUES (?, ?, ?, 'N')",
+                        OPBillDAL.OpBillSql(Cmd, "INSERT INTO DEPTMEDISSUEDETL (IMC_SLNO, IT_CODE, IMC_ISSITCODE, IMC_CANCEL) VALUES (?, ?, ?, 'N')",
                                   sImcSlno, sReqItem, If(.AltItcode & "" <> "", CObj(.Itcode), DBNull.Value)).ExecuteNonQuery()
                     End If
                 End With
             Next
 
-            IndentSql(Cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?); END;", sOuCode).ExecuteNonQuery()
+            OPBillDAL.OpBillSql(Cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?); END;", sOuCode).ExecuteNonQuery()
             oledbTrans.Commit()
             oledbConn.Close()
             Return sImcSlno
@@ -181,18 +181,6 @@ Partial Public Class IndentDAL
             Cmd.Dispose()
             oledbConn.Dispose()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function IndentSql(ByVal cmd As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        cmd.Parameters.Clear()
-        For Each oValue As Object In values
-            cmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        cmd.CommandText = sSql
-        Return cmd
     End Function
 
 End Class

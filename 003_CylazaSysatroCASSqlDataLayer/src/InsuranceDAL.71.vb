@@ -45,8 +45,8 @@ Partial Public Class InsuranceDAL
     ' Adds one PATINSURANCE row from an InsuranceDto or a TopInsuranceDto (the two share these
     ' member names, read late-bound) under the next INS_SLNO, and returns that number.
     Private Function InsertPatPolicy(ByVal cmd As OleDbCommand, ByVal p As Object, ByVal sTopUpSlno As String) As String
-        Dim sSlno As String = InsSql(cmd, "SELECT NVL(MAX(TO_NUMBER(INS_SLNO)),0)+1 FROM PATINSURANCE").ExecuteScalar() & ""
-        InsSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
+        Dim sSlno As String = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(INS_SLNO)),0)+1 FROM PATINSURANCE").ExecuteScalar() & ""
+        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
                "IND_PFDATE, IND_PTO, OP_COPAYMENTPER, PH_COPAYMENTPER, OP_CONCOPAYMENTPER, OP_COPAYFORALL, OP_COPERBASEDON, IND_MAXLIMIT, OP_MAXCEILING, OPN_DEDUCTPER, " &
                "OPN_PRODEDUCTPER, OPN_PHDEDUCTPER, OP_DEDUCTAMT, OPN_PRODEDUCTAMT, OPN_PHDEDUCTAMT, IND_IPMAXLIMIT, IP_COPERBASEDON, IP_COPAYMENTPER, PHIP_COPAYMENTPER, " &
                "INC_SCHEMEBASEDON, INS_CARDFILENAME, INS_CARDPATH, PTC_COPAYDED_INSSLNO, PTC_MHCODE, US_CODE, EDDATE) " &
@@ -77,9 +77,9 @@ Partial Public Class InsuranceDAL
             conn.Open()
             cmd.Connection = conn
             With _insuranceDto
-                .InsurancePreReqSlNo = CLng(InsSql(cmd, "SELECT NVL(MAX(INSPRE_SLNO),0)+1 FROM INSPREREQMST").ExecuteScalar())
+                .InsurancePreReqSlNo = CLng(OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(INSPRE_SLNO),0)+1 FROM INSPREREQMST").ExecuteScalar())
                 If (.PreReqNo & "") = "" Then .PreReqNo = CStr(.InsurancePreReqSlNo)
-                InsSql(cmd, "INSERT INTO INSPREREQMST (INSPRE_SLNO, PRE_NO, INSIPOP, INSPRE_DATE, INS_SLNO, PT_NO, TP_CODE, IN_CODE, PO_CODE, PO_TYPE, INS_POLICYNO, BD_CODE, INSPRE_AMT, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO INSPREREQMST (INSPRE_SLNO, PRE_NO, INSIPOP, INSPRE_DATE, INS_SLNO, PT_NO, TP_CODE, IN_CODE, PO_CODE, PO_TYPE, INS_POLICYNO, BD_CODE, INSPRE_AMT, " &
                        "INSPRE_REQ_USER, INS_STAYDAY, INSPRE_REMARK, INS_REASON, INS_DOCODE, IP_NO, INSPRE_STATUS, INSPRE_EXTSTATUS, MH_CODE) " &
                        "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,NVL(?,'P'),'N',?)",
                        .InsurancePreReqSlNo, .PreReqNo, Left(.Type & "", 1), If(.PreReqDate = Date.MinValue, Date.Now, .PreReqDate), .Ins_slno, .PatientNo, .TpaCode,
@@ -149,7 +149,7 @@ Partial Public Class InsuranceDAL
                 End If
                 values.Add(.InsurancePreReqSlNo)
             End With
-            InsSql(cmd, "UPDATE INSPREREQMST SET " & sSet & " WHERE INSPRE_SLNO=?", values.ToArray())
+            OPBillDAL.OpBillSql(cmd, "UPDATE INSPREREQMST SET " & sSet & " WHERE INSPRE_SLNO=?", values.ToArray())
             Return CBool(cmd.ExecuteNonQuery())
         Catch ex As Exception
             obj_AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -173,7 +173,7 @@ Partial Public Class InsuranceDAL
             conn.ConnectionString = obj_AppSettings.GetConnectionString
             conn.Open()
             cmd.Connection = conn
-            InsSql(cmd, "UPDATE INSPREREQMST SET " & If(Flag = "Send", "INC_SENDFILEPATH", "INC_APPROVFILEPATH") & "=?, IP_NO=NVL(?,IP_NO), INS_SLNO=NVL(?,INS_SLNO) WHERE INSPRE_SLNO=?",
+            OPBillDAL.OpBillSql(cmd, "UPDATE INSPREREQMST SET " & If(Flag = "Send", "INC_SENDFILEPATH", "INC_APPROVFILEPATH") & "=?, IP_NO=NVL(?,IP_NO), INS_SLNO=NVL(?,INS_SLNO) WHERE INSPRE_SLNO=?",
                    If(Flag = "Send", _insuranceDto.Ins_SendFilePath, _insuranceDto.Ins_ApprFilePath), ip_no, ins_slno,
                    If(PreReqSlNo <> "", PreReqSlNo, CStr(_insuranceDto.InsurancePreReqSlNo)))
             Return CBool(cmd.ExecuteNonQuery())
@@ -199,8 +199,8 @@ Partial Public Class InsuranceDAL
             conn.ConnectionString = obj_AppSettings.GetConnectionString
             conn.Open()
             cmd.Connection = conn
-            If InsSql(cmd, "UPDATE IPCREDITLIMIT SET CREDIT_LIMIT=? WHERE IP_NO=? AND CU_CODE=?", ApprAmnt, ip_no, cu_code).ExecuteNonQuery() = 0 Then
-                InsSql(cmd, "INSERT INTO IPCREDITLIMIT (IP_NO, CU_CODE, CREDIT_LIMIT, IN_CODE, MH_CODE) VALUES (?,?,?,?,?)",
+            If OPBillDAL.OpBillSql(cmd, "UPDATE IPCREDITLIMIT SET CREDIT_LIMIT=? WHERE IP_NO=? AND CU_CODE=?", ApprAmnt, ip_no, cu_code).ExecuteNonQuery() = 0 Then
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO IPCREDITLIMIT (IP_NO, CU_CODE, CREDIT_LIMIT, IN_CODE, MH_CODE) VALUES (?,?,?,?,?)",
                        ip_no, cu_code, ApprAmnt, _insuranceDto.InsuranceCode, HttpContext.Current.Session("HoCode") & "").ExecuteNonQuery()
             End If
             conn.Close()
@@ -239,9 +239,9 @@ Partial Public Class InsuranceDAL
             cmd.Transaction = transaction
             For i As Integer = 0 To ProcedureCodes.Count - 1
                 Dim sMode As String = InsListItem(mode, i)
-                InsSql(cmd, "UPDATE INSPROCREQDETL SET INS_MARK=?, MARK_USCODE=?, REMARKS=NVL(?,REMARKS), INC_FILEPATH=NVL(?,INC_FILEPATH) WHERE INC_SLNO=? AND PD_CODE=?",
+                OPBillDAL.OpBillSql(cmd, "UPDATE INSPROCREQDETL SET INS_MARK=?, MARK_USCODE=?, REMARKS=NVL(?,REMARKS), INC_FILEPATH=NVL(?,INC_FILEPATH) WHERE INC_SLNO=? AND PD_CODE=?",
                        sMode, UserCode, InsListItem(Remarks, i), If(ProcFile IsNot Nothing AndAlso i < ProcFile.Length, ProcFile(i), ""), IncSlno, ProcedureCodes(i)).ExecuteNonQuery()
-                InsSql(cmd, "UPDATE PATPROCDREQDET SET INS_APPROVALCODE=?, INS_APPDATE=?, PRD_APPEXPDATE=?, REMARKS=NVL(?,REMARKS), PAC_REJECT=? " &
+                OPBillDAL.OpBillSql(cmd, "UPDATE PATPROCDREQDET SET INS_APPROVALCODE=?, INS_APPDATE=?, PRD_APPEXPDATE=?, REMARKS=NVL(?,REMARKS), PAC_REJECT=? " &
                        "WHERE (PR_SLNO, PD_CODE, PRN_ITEMSLNO) IN (SELECT PR_SLNO, PD_CODE, PRN_ITEMSLNO FROM INSPROCREQDETL WHERE INC_SLNO=? AND PD_CODE=?)",
                        InsListItem(ApprovalCodes, i), InsDateValue(InsListValue(Approvaldates, i)), InsDateValue(InsListValue(ArrExdate, i)), InsListItem(_DocRemarks, i),
                        If(sMode = "R", CObj("Y"), DBNull.Value), IncSlno, ProcedureCodes(i)).ExecuteNonQuery()
@@ -282,10 +282,10 @@ Partial Public Class InsuranceDAL
             cmd.Transaction = transaction
             For Each oDto As InsProcApproveDto In IncProcApproveDtoList
                 Dim bDenied As Boolean = (oDto.DenialCode & "").Trim <> ""
-                InsSql(cmd, "UPDATE INSPROCREQDETL SET INS_MARK=?, INC_DENIALCODE=?, REMARKS=NVL(?,REMARKS), MARK_USCODE=? WHERE INC_SLNO=? AND PD_CODE=? AND PRN_ITEMSLNO=?",
+                OPBillDAL.OpBillSql(cmd, "UPDATE INSPROCREQDETL SET INS_MARK=?, INC_DENIALCODE=?, REMARKS=NVL(?,REMARKS), MARK_USCODE=? WHERE INC_SLNO=? AND PD_CODE=? AND PRN_ITEMSLNO=?",
                        If(bDenied, "R", "Y"), oDto.DenialCode, If(oDto.Remarks & "" <> "", oDto.Remarks, oDto.EauthComment), HttpContext.Current.Session("UserCode") & "",
                        oDto.IncSlNo, oDto.PdCode, oDto.ItemSlno).ExecuteNonQuery()
-                InsSql(cmd, "UPDATE PATPROCDREQDET SET INS_APPROVALCODE=?, INS_APPDATE=SYSDATE, PAC_REJECT=? " &
+                OPBillDAL.OpBillSql(cmd, "UPDATE PATPROCDREQDET SET INS_APPROVALCODE=?, INS_APPDATE=SYSDATE, PAC_REJECT=? " &
                        "WHERE (PR_SLNO, PD_CODE, PRN_ITEMSLNO) IN (SELECT PR_SLNO, PD_CODE, PRN_ITEMSLNO FROM INSPROCREQDETL WHERE INC_SLNO=? AND PD_CODE=? AND PRN_ITEMSLNO=?)",
                        oDto.ApprovalCode, If(bDenied, CObj("Y"), DBNull.Value), oDto.IncSlNo, oDto.PdCode, oDto.ItemSlno).ExecuteNonQuery()
                 If Not lstRequests.Contains(oDto.IncSlNo) Then lstRequests.Add(oDto.IncSlNo)
@@ -309,7 +309,7 @@ Partial Public Class InsuranceDAL
     ' Closes procedure request IncSlno ('Y') once none of its lines is pending, keeping the
     ' approval file when one is given.
     Private Sub InsCloseProcedureRequest(ByVal cmd As OleDbCommand, ByVal IncSlno As String, ByVal ApprFilepath As String)
-        InsSql(cmd, "UPDATE INSPROCREQMST SET INC_APPRFILEPATH=NVL(?,INC_APPRFILEPATH), INC_CLOSE='Y' WHERE INC_SLNO=? " &
+        OPBillDAL.OpBillSql(cmd, "UPDATE INSPROCREQMST SET INC_APPRFILEPATH=NVL(?,INC_APPRFILEPATH), INC_CLOSE='Y' WHERE INC_SLNO=? " &
                "AND NOT EXISTS (SELECT 1 FROM INSPROCREQDETL WHERE INSPROCREQDETL.INC_SLNO=INSPROCREQMST.INC_SLNO AND NVL(INSPROCREQDETL.INS_MARK,'N')='N')",
                ApprFilepath, IncSlno).ExecuteNonQuery()
     End Sub
@@ -330,9 +330,9 @@ Partial Public Class InsuranceDAL
             cmd.Connection = connection
             transaction = connection.BeginTransaction()
             cmd.Transaction = transaction
-            InsSql(cmd, "UPDATE INSPROCREQMST SET INC_CLOSE='S', INC_SENDREMARK=?, INC_SENDUSCODE=?, INC_CLAIMFORMPATH=NVL(?,INC_CLAIMFORMPATH), INC_EAUTHID=NVL(?,INC_EAUTHID) WHERE INC_SLNO=?",
+            OPBillDAL.OpBillSql(cmd, "UPDATE INSPROCREQMST SET INC_CLOSE='S', INC_SENDREMARK=?, INC_SENDUSCODE=?, INC_CLAIMFORMPATH=NVL(?,INC_CLAIMFORMPATH), INC_EAUTHID=NVL(?,INC_EAUTHID) WHERE INC_SLNO=?",
                    remarks, userCode, (FileUrl & "").Split("~"c)(0), eAuthFileID, IncSlno).ExecuteNonQuery()
-            InsSql(cmd, "UPDATE INSPROCREQDETL SET INS_SENDDATE=SYSDATE, INC_FILEPATH=NVL(?,INC_FILEPATH) WHERE INC_SLNO=?",
+            OPBillDAL.OpBillSql(cmd, "UPDATE INSPROCREQDETL SET INS_SENDDATE=SYSDATE, INC_FILEPATH=NVL(?,INC_FILEPATH) WHERE INC_SLNO=?",
                    If(fileflag, procFilepath, ""), IncSlno).ExecuteNonQuery()
             transaction.Commit()
             connection.Close()
@@ -388,7 +388,7 @@ Partial Public Class InsuranceDAL
                 values.AddRange(New Object() {ApprFilepath, (FileUrl & "").Split("~"c)(0)})
             End If
             values.Add(BookingNo)
-            InsSql(cmd, "UPDATE " & If(ReqType = "S", "THEATBOOK", "PATSURREQMAST") & " SET " & sSet & " WHERE " & If(ReqType = "S", "TB_SLNO", "SR_SLNO") & "=?", values.ToArray())
+            OPBillDAL.OpBillSql(cmd, "UPDATE " & If(ReqType = "S", "THEATBOOK", "PATSURREQMAST") & " SET " & sSet & " WHERE " & If(ReqType = "S", "TB_SLNO", "SR_SLNO") & "=?", values.ToArray())
             If cmd.ExecuteNonQuery() = 0 Then Return False
             connection.Close()
         Catch ex As Exception
@@ -431,7 +431,7 @@ Partial Public Class InsuranceDAL
             connection.Open()
             cmd.Connection = connection
             With _insBatchDto
-                InsSql(cmd, "INSERT INTO INS_CLAIMSTATUS (INS_MAINSLNO, INN_NUMBER, INS_MODULE, INS_STATUS, INS_DATE, US_CODE, EDITDATE, INS_SLNO, MH_CODE, INS_SUBNO, INS_SEQNO, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO INS_CLAIMSTATUS (INS_MAINSLNO, INN_NUMBER, INS_MODULE, INS_STATUS, INS_DATE, US_CODE, EDITDATE, INS_SLNO, MH_CODE, INS_SUBNO, INS_SEQNO, " &
                        "INS_REMARKS, IND_SUBMITTEDAMT, IND_WRITEOFFAMT, IND_SETTLEDAMT, IND_REJECTEDDAMT, INC_TYPE, INC_TOPBILL) VALUES (?,?,?,?,?,?,SYSDATE,?,?,?,?,?,?,?,?,?,?,?)",
                        .SlNo, lNumber, .Modules, .InsStatus, If(.InsuranceDate = Date.MinValue, Date.Now, .InsuranceDate), HttpContext.Current.Session("UserCode") & "",
                        .InsuranceNo, If(.HospitalCode & "" <> "", .HospitalCode, HttpContext.Current.Session("HoCode") & ""), .BatchNo, .InsSeqNo, .Remarks,
@@ -460,7 +460,7 @@ Partial Public Class InsuranceDAL
             connection.ConnectionString = appSettings.GetConnectionString()
             connection.Open()
             cmd.Connection = connection
-            InsSql(cmd, "SELECT IP_NO, PT_NO, DMC_SLNO FROM DISBILLMAST WHERE DMC_SLNO=?", dmc_slno)
+            OPBillDAL.OpBillSql(cmd, "SELECT IP_NO, PT_NO, DMC_SLNO FROM DISBILLMAST WHERE DMC_SLNO=?", dmc_slno)
             Using oAdapter As New OleDbDataAdapter(cmd)
                 oAdapter.Fill(ds)
             End Using
@@ -489,7 +489,7 @@ Partial Public Class InsuranceDAL
             connection.ConnectionString = appSettings.GetConnectionString()
             connection.Open()
             cmd.Connection = connection
-            Return InsSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RI_NO)),0)+1 FROM INS_REIMBURSMENTMAST WHERE MH_CODE=?", HttpContext.Current.Session("HoCode") & "").ExecuteScalar() & ""
+            Return OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RI_NO)),0)+1 FROM INS_REIMBURSMENTMAST WHERE MH_CODE=?", HttpContext.Current.Session("HoCode") & "").ExecuteScalar() & ""
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -521,9 +521,9 @@ Partial Public Class InsuranceDAL
             cmd.Transaction = transaction
             With Ins_Reimbursment
                 If (.Reimbursmentslno & "") = "" Then
-                    .Reimbursmentslno = InsSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RIC_SLNO)),0)+1 FROM INS_REIMBURSMENTMAST").ExecuteScalar() & ""
-                    If (.rei_no & "") = "" Then .rei_no = InsSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RI_NO)),0)+1 FROM INS_REIMBURSMENTMAST WHERE MH_CODE=?", sMhCode).ExecuteScalar() & ""
-                    InsSql(cmd, "INSERT INTO INS_REIMBURSMENTMAST (RIC_SLNO, RI_NO, PT_NO, IP_NO, RIC_BILLTYPE, RIC_MODULESLNO, RID_DATE, RID_RECVDDATE, RIC_RECVDUSCODE, RID_DUEDATE, " &
+                    .Reimbursmentslno = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RIC_SLNO)),0)+1 FROM INS_REIMBURSMENTMAST").ExecuteScalar() & ""
+                    If (.rei_no & "") = "" Then .rei_no = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RI_NO)),0)+1 FROM INS_REIMBURSMENTMAST WHERE MH_CODE=?", sMhCode).ExecuteScalar() & ""
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO INS_REIMBURSMENTMAST (RIC_SLNO, RI_NO, PT_NO, IP_NO, RIC_BILLTYPE, RIC_MODULESLNO, RID_DATE, RID_RECVDDATE, RIC_RECVDUSCODE, RID_DUEDATE, " &
                            "RIC_REMARKS, RIC_STATUS, RIC_CANCEL, MH_CODE) VALUES (?,?,?,?,?,?,?,SYSDATE,?,?,?,?,?,?)",
                            .Reimbursmentslno, .rei_no, .rei_ptno, .rei_ipno, .rei_billtype, .rei_moduleslno, If(.rei_Date = Date.MinValue, Date.Now, .rei_Date),
                            If(.rei_Recvuscode & "" <> "", .rei_Recvuscode, sUser), InsDateValue(.rei_duedate), .rei_remarks, If(FormType <> "", FormType, "R"), .rei_cancel,
@@ -539,13 +539,13 @@ Partial Public Class InsuranceDAL
                     Dim stageValues As New List(Of Object) From {FormType, .rei_remarks, InsDateValue(.rei_duedate), .rei_cancel}
                     If sStage.EndsWith("?") Then stageValues.Add(sUser)
                     stageValues.Add(.Reimbursmentslno)
-                    InsSql(cmd, "UPDATE INS_REIMBURSMENTMAST SET RIC_STATUS=?, RIC_REMARKS=NVL(?,RIC_REMARKS), RID_DUEDATE=NVL(?,RID_DUEDATE), RIC_CANCEL=NVL(?,RIC_CANCEL), " & sStage & " WHERE RIC_SLNO=?",
+                    OPBillDAL.OpBillSql(cmd, "UPDATE INS_REIMBURSMENTMAST SET RIC_STATUS=?, RIC_REMARKS=NVL(?,RIC_REMARKS), RID_DUEDATE=NVL(?,RID_DUEDATE), RIC_CANCEL=NVL(?,RIC_CANCEL), " & sStage & " WHERE RIC_SLNO=?",
                            stageValues.ToArray()).ExecuteNonQuery()
                 End If
-                InsSql(cmd, "DELETE FROM INS_REIMBURSMENTDETL WHERE RIC_SLNO=?", .Reimbursmentslno).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "DELETE FROM INS_REIMBURSMENTDETL WHERE RIC_SLNO=?", .Reimbursmentslno).ExecuteNonQuery()
                 If Ins_Reimbursmentdetl IsNot Nothing AndAlso Ins_Reimbursmentdetl.itemcode IsNot Nothing Then
                     For i As Integer = 0 To Ins_Reimbursmentdetl.itemcode.Count - 1
-                        InsSql(cmd, "INSERT INTO INS_REIMBURSMENTDETL (RIC_SLNO, INSCL_ITEMCODE, RIC_CANCEL, RIC_RECVD, RIC_CHECKED, RIC_ACKD, RIC_RETURNED) VALUES (?,?,?,?,?,?,?)",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO INS_REIMBURSMENTDETL (RIC_SLNO, INSCL_ITEMCODE, RIC_CANCEL, RIC_RECVD, RIC_CHECKED, RIC_ACKD, RIC_RETURNED) VALUES (?,?,?,?,?,?,?)",
                                .Reimbursmentslno, Ins_Reimbursmentdetl.itemcode(i), InsListItem(Ins_Reimbursmentdetl.rei_cancel, i), InsListItem(Ins_Reimbursmentdetl.rei_recvd, i),
                                InsListItem(Ins_Reimbursmentdetl.rei_chked, i), InsListItem(Ins_Reimbursmentdetl.rei_ackd, i), InsListItem(Ins_Reimbursmentdetl.rei_returned, i)).ExecuteNonQuery()
                     Next
@@ -587,10 +587,10 @@ Partial Public Class InsuranceDAL
             transaction = connection.BeginTransaction()
             cmd.Transaction = transaction
             With _CollcetionDto
-                If (.RecieptNo & "") = "" Then .RecieptNo = InsSql(cmd, "SELECT GEN_OPRECEIPT_NO(?) FROM DUAL", sMhCode).ExecuteScalar() & ""
-                If (.RecieptSlno & "") = "" Then .RecieptSlno = InsSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RCC_SLNO)),0)+1 FROM RECPCOLLECTIONMAST").ExecuteScalar() & ""
+                If (.RecieptNo & "") = "" Then .RecieptNo = OPBillDAL.OpBillSql(cmd, "SELECT GEN_OPRECEIPT_NO(?) FROM DUAL", sMhCode).ExecuteScalar() & ""
+                If (.RecieptSlno & "") = "" Then .RecieptSlno = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(RCC_SLNO)),0)+1 FROM RECPCOLLECTIONMAST").ExecuteScalar() & ""
                 Dim dTotal As Double = .Cash + .Cheque + .DD + .CreditCard + .NEFTTransfer
-                InsSql(cmd, "INSERT INTO RECPCOLLECTIONMAST (RCC_SLNO, RC_NO, RCD_DATE, CU_CODE, RCN_AMOUNT, RCN_BALAMT, RCN_CASH, RCN_CHK, RCN_DD, RCN_CARD, RCN_NEFT, RCD_CHQDDDATE, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO RECPCOLLECTIONMAST (RCC_SLNO, RC_NO, RCD_DATE, CU_CODE, RCN_AMOUNT, RCN_BALAMT, RCN_CASH, RCN_CHK, RCN_DD, RCN_CARD, RCN_NEFT, RCD_CHQDDDATE, " &
                        "RCC_CHQDDNO, RCC_ACCNO, RCC_BANK, RCC_CRNAME, RCD_NEFTDATE, RCC_NEFTREFNO, RCC_NEFTBANK, RCC_HOSBKCCODE, SW_CODE, RCC_FINYEAR, CN_CODE, DA_CODE, DC_CODE, " &
                        "RCC_PATIENTADVANCE, RCC_PTNO, US_CODE, MH_CODE) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)",
                        .RecieptSlno, .RecieptNo, If(.receiptDate = Date.MinValue, Date.Now, .receiptDate), .CustomerCode, dTotal, dTotal, .Cash, .Cheque, .DD, .CreditCard,
@@ -635,7 +635,7 @@ Partial Public Class InsuranceDAL
             connection.ConnectionString = appSettings.GetConnectionString()
             connection.Open()
             cmd.Connection = connection
-            InsSql(cmd, "DELETE FROM RECPCOLLECTIONMAST WHERE RCC_SLNO=?", oReceipt.RecieptSlno).ExecuteNonQuery()
+            OPBillDAL.OpBillSql(cmd, "DELETE FROM RECPCOLLECTIONMAST WHERE RCC_SLNO=?", oReceipt.RecieptSlno).ExecuteNonQuery()
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -646,18 +646,6 @@ Partial Public Class InsuranceDAL
     End Function
 
 #End Region
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function InsSql(ByVal cmd As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        cmd.Parameters.Clear()
-        For Each oValue As Object In values
-            cmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        cmd.CommandText = sSql
-        Return cmd
-    End Function
 
     ' A date (or a "dd/MM/yyyy" text) as a parameter value; an unset date or empty text is NULL.
     Private Shared Function InsDateValue(ByVal value As Object) As Object

@@ -93,25 +93,25 @@ Partial Public Class InvestigationDAL
             oConn.ConnectionString = objAppSettings.GetConnectionString()
             oConn.Open()
             oCmd.Connection = oConn
+            Dim sOwner As String = DocCode & ""
+            If bDept Then
+                ' The doctor's department comes first: an outer join can not take a subquery.
+                oCmd.CommandText = "select SPECIALITY.DP_CODE from DOCTOR, SPECIALITY where DOCTOR.SP_CODE = SPECIALITY.SP_CODE and DOCTOR.DO_CODE = ?"
+                oCmd.Parameters.AddWithValue("?", DocCode & "")
+                sOwner = oCmd.ExecuteScalar() & ""
+                oCmd.Parameters.Clear()
+            End If
             stSql = "select ROW_NUMBER() over(order by P.PDC_DESC) SLNO, decode(F.PD_CODE,null,'N','Y') Favourite, "
             stSql &= " decode(?,'Y',nvl(P.PDC_CPTDESC,P.PDC_DESC),P.PDC_DESC) PDC_DESC, P.PD_CODE, P.CLINICALPROCCODE, P.PG_CODE, P.CPT_CODE, "
             oCmd.Parameters.AddWithValue("?", SecondaryDesc & "")
             If bDept Then
-                ' The doctor's department comes first: an outer join can not take a subquery.
-                oCmd.CommandText = "select SPECIALITY.DP_CODE from DOCTOR, SPECIALITY where DOCTOR.SP_CODE = SPECIALITY.SP_CODE and DOCTOR.DO_CODE = ?"
-                oCmd.Parameters.Clear()
-                oCmd.Parameters.AddWithValue("?", DocCode & "")
-                Dim sDpCode As String = oCmd.ExecuteScalar() & ""
-                oCmd.Parameters.Clear()
-                oCmd.Parameters.AddWithValue("?", SecondaryDesc & "")
                 stSql &= " '' NickName, 'N' DefaultValue, nvl(F.RANK,0) SortOrder from VW_PRODESCRIPTION P, deptprocedure F "
                 stSql &= " where F.PD_CODE(+) = P.PD_CODE and F.DP_CODE(+) = ? and F.DPC_CONSULTTYPE(+) = ? "
-                oCmd.Parameters.AddWithValue("?", sDpCode)
             Else
                 stSql &= " F.DPC_FAVNAME NickName, nvl(F.DEFVAL,'N') DefaultValue, nvl(F.DR_RANK,0) SortOrder from VW_PRODESCRIPTION P, drprocedure F "
                 stSql &= " where F.PD_CODE(+) = P.PD_CODE and F.DO_CODE(+) = ? and F.DPC_CONSULTTYPE(+) = ? "
-                oCmd.Parameters.AddWithValue("?", DocCode & "")
             End If
+            oCmd.Parameters.AddWithValue("?", sOwner)
             oCmd.Parameters.AddWithValue("?", ConsultType & "")
             stSql &= " and P.PDC_STATUS = 'Y' and P.PDC_REQINBILLSCRN = 'Y' and P.MH_CODE = ? "
             oCmd.Parameters.AddWithValue("?", System.Web.HttpContext.Current.Session("HoCode") & "")
@@ -262,15 +262,15 @@ Partial Public Class InvestigationDAL
             End If
             sOutlet = GetInvRequestOutlet(oCmd)
 
-            Dim dNow As DateTime = CDate(RunInvSql(oCmd, "select sysdate from dual").ExecuteScalar())
+            Dim dNow As DateTime = CDate(OPBillDAL.OpBillSql(oCmd, "select sysdate from dual").ExecuteScalar())
             For Each oInv As Core.InvestigationDto In _invDtoList
                 ' A current order lives in OPPATIENTINVGST, one with a due date in FUTUREINVGSTREQ;
                 ' a removed order leaves both. A stored order is updated in place, keeping its
                 ' request date, so its request lines still find it.
                 Dim aKeyVals() As Object = {_OpConsultDto.OpnKey, oInv.ProcedureCode, oInv.ItemSlno}
                 Dim bFuture As Boolean = oInv.FutureReqDate <> Nothing
-                If oInv.Removed OrElse bFuture Then RunInvSql(oCmd, "delete from " & sClinicalUser & "OPPATIENTINVGST where OPN_KEY = ? and PD_CODE = ? and VSN_ORDER = ?", aKeyVals).ExecuteNonQuery()
-                If oInv.Removed OrElse Not bFuture Then RunInvSql(oCmd, "delete from " & sClinicalUser & "FUTUREINVGSTREQ where OPN_KEY = ? and PD_CODE = ? and FIN_ORDER = ?", aKeyVals).ExecuteNonQuery()
+                If oInv.Removed OrElse bFuture Then OPBillDAL.OpBillSql(oCmd, "delete from " & sClinicalUser & "OPPATIENTINVGST where OPN_KEY = ? and PD_CODE = ? and VSN_ORDER = ?", aKeyVals).ExecuteNonQuery()
+                If oInv.Removed OrElse Not bFuture Then OPBillDAL.OpBillSql(oCmd, "delete from " & sClinicalUser & "FUTUREINVGSTREQ where OPN_KEY = ? and PD_CODE = ? and FIN_ORDER = ?", aKeyVals).ExecuteNonQuery()
                 If oInv.Removed Then Continue For
                 If Not bFuture Then
                     SaveInvRow(oCmd, sClinicalUser & "OPPATIENTINVGST", New String() {"OPN_KEY", "PD_CODE", "VSN_ORDER"}, aKeyVals,
@@ -293,8 +293,8 @@ Partial Public Class InvestigationDAL
 
             SaveInvRequests(oCmd, _invDtoList, bSendRequest, _OpConsultDto.PatientNo, _OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.VisitSlNoUnique, _VisitDto.InsuranceNo, "", sOutlet, sPriority, Comment, MHCode)
 
-            RunInvSql(oCmd, "update " & sClinicalUser & "oppatientconsult set OPC_DRCOMMENTS = ? where OPN_KEY = ?", Comment, _OpConsultDto.OpnKey).ExecuteNonQuery()
-            RunInvSql(oCmd, "update visitdetl set VSC_DRCOMMENTS = ? where VSC_SLNO = ?", Comment, _OpConsultDto.VisitSlNo).ExecuteNonQuery()
+            OPBillDAL.OpBillSql(oCmd, "update " & sClinicalUser & "oppatientconsult set OPC_DRCOMMENTS = ? where OPN_KEY = ?", Comment, _OpConsultDto.OpnKey).ExecuteNonQuery()
+            OPBillDAL.OpBillSql(oCmd, "update visitdetl set VSC_DRCOMMENTS = ? where VSC_SLNO = ?", Comment, _OpConsultDto.VisitSlNo).ExecuteNonQuery()
             oTrans.Commit()
             oConn.Close()
             Return True
@@ -329,14 +329,14 @@ Partial Public Class InvestigationDAL
             oTrans = oConn.BeginTransaction()
             oCmd.Transaction = oTrans
             sOutlet = GetInvRequestOutlet(oCmd)
-            Dim dNow As DateTime = CDate(RunInvSql(oCmd, "select sysdate from dual").ExecuteScalar())
+            Dim dNow As DateTime = CDate(OPBillDAL.OpBillSql(oCmd, "select sysdate from dual").ExecuteScalar())
             For Each oInv As Core.InvestigationDto In _invDtoList
                 ' Discharge orders are all future requests; one without a date is due today. A
                 ' stored order is updated in place, keeping its request date.
                 If oInv.FutureReqDate = Nothing Then oInv.FutureReqDate = Date.Today
                 Dim aKeyVals() As Object = {_dischargeInvgstDto.IPNo, oInv.ProcedureCode, oInv.ItemSlno, sHoCode}
                 If oInv.Removed Then
-                    RunInvSql(oCmd, "delete from " & sClinicalUser & "dischargeinvgstreq where IP_NO = ? and PD_CODE = ? and DPN_ORDER = ? and DPC_MHCODE = ?", aKeyVals).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from " & sClinicalUser & "dischargeinvgstreq where IP_NO = ? and PD_CODE = ? and DPN_ORDER = ? and DPC_MHCODE = ?", aKeyVals).ExecuteNonQuery()
                     Continue For
                 End If
                 SaveInvRow(oCmd, sClinicalUser & "dischargeinvgstreq", New String() {"IP_NO", "PD_CODE", "DPN_ORDER", "DPC_MHCODE"}, aKeyVals,
@@ -363,9 +363,9 @@ Partial Public Class InvestigationDAL
     ''' The ordering outlet: clinicalparam's outlet for the session hospital, else the CLINICAL outlet.
     ''' </summary>
     Private Function GetInvRequestOutlet(ByVal oCmd As OleDb.OleDbCommand) As String
-        Dim sOutlet As String = RunInvSql(oCmd, "select CPC_OUCODE from " & sClinicalUser & "clinicalparam where MH_CODE = ?", System.Web.HttpContext.Current.Session("HoCode") & "").ExecuteScalar() & ""
+        Dim sOutlet As String = OPBillDAL.OpBillSql(oCmd, "select CPC_OUCODE from " & sClinicalUser & "clinicalparam where MH_CODE = ?", System.Web.HttpContext.Current.Session("HoCode") & "").ExecuteScalar() & ""
         If sOutlet = "" Then
-            sOutlet = RunInvSql(oCmd, "select ou_code from outlet where ouc_desc = 'CLINICAL'").ExecuteScalar() & ""
+            sOutlet = OPBillDAL.OpBillSql(oCmd, "select ou_code from outlet where ouc_desc = 'CLINICAL'").ExecuteScalar() & ""
         End If
         Return sOutlet
     End Function
@@ -386,17 +386,17 @@ Partial Public Class InvestigationDAL
         Dim sPrevKey As String = "", sSlno As String = ""
         For Each oInv As Core.InvestigationDto In _invDtoList
             If oInv.Removed AndAlso oInv.PRSlno <> "" Then
-                RunInvSql(oCmd, "delete from patprocdreqdet where PR_SLNO = ? and PD_CODE = ? and PRN_ITEMSLNO = ?", oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
-                RunInvSql(oCmd, "delete from patprocdreqmst where PR_SLNO = ? and not exists (select 1 from patprocdreqdet where patprocdreqdet.PR_SLNO = patprocdreqmst.PR_SLNO)", oInv.PRSlno).ExecuteNonQuery()
-                RunInvSql(oCmd, "delete from insprocreqdetl where INC_SLNO = ? and PD_CODE = ? and PRN_ITEMSLNO = ?", oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
-                RunInvSql(oCmd, "delete from insprocreqmst where INC_SLNO = ? and not exists (select 1 from insprocreqdetl where insprocreqdetl.INC_SLNO = insprocreqmst.INC_SLNO)", oInv.PRSlno).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(oCmd, "delete from patprocdreqdet where PR_SLNO = ? and PD_CODE = ? and PRN_ITEMSLNO = ?", oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(oCmd, "delete from patprocdreqmst where PR_SLNO = ? and not exists (select 1 from patprocdreqdet where patprocdreqdet.PR_SLNO = patprocdreqmst.PR_SLNO)", oInv.PRSlno).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(oCmd, "delete from insprocreqdetl where INC_SLNO = ? and PD_CODE = ? and PRN_ITEMSLNO = ?", oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(oCmd, "delete from insprocreqmst where INC_SLNO = ? and not exists (select 1 from insprocreqdetl where insprocreqdetl.INC_SLNO = insprocreqmst.INC_SLNO)", oInv.PRSlno).ExecuteNonQuery()
             End If
         Next
         If Not bSendRequest Then Exit Sub
         For Each oInv As Core.InvestigationDto In (From I In _invDtoList Where Not I.Removed Order By I.ApprovalRequired, I.FutureReqDate, I.OutletCode, I.InvestType Select I)
             Dim bFuture As Boolean = oInv.FutureReqDate <> Nothing
             If oInv.ItemEditted AndAlso oInv.PRSlno <> "" Then
-                RunInvSql(oCmd, "update " & If(oInv.ApprovalRequired, "insprocreqdetl", "patprocdreqdet") & " set PRN_QTY = ? where " & If(oInv.ApprovalRequired, "INC_SLNO", "PR_SLNO") & " = ? and PD_CODE = ? and PRN_ITEMSLNO = ?",
+                OPBillDAL.OpBillSql(oCmd, "update " & If(oInv.ApprovalRequired, "insprocreqdetl", "patprocdreqdet") & " set PRN_QTY = ? where " & If(oInv.ApprovalRequired, "INC_SLNO", "PR_SLNO") & " = ? and PD_CODE = ? and PRN_ITEMSLNO = ?",
                           oInv.Quantity, oInv.PRSlno, oInv.ProcedureCode, oInv.ItemSlno).ExecuteNonQuery()
                 Continue For
             End If
@@ -404,25 +404,25 @@ Partial Public Class InvestigationDAL
             Dim sKey As String = oInv.ApprovalRequired & "|" & oInv.FutureReqDate.Date.Ticks & "|" & oInv.OutletCode & "|" & oInv.InvestType
             If sKey <> sPrevKey Then
                 If oInv.ApprovalRequired Then
-                    sSlno = RunInvSql(oCmd, "select NVL(gen_ins_proc_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
+                    sSlno = OPBillDAL.OpBillSql(oCmd, "select NVL(gen_ins_proc_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
                     If sSlno = "" OrElse sSlno = "0" Then sSlno = Date.Today.Year & "000001"
-                    RunInvSql(oCmd, "insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, IND_ORDERED_DATE, OU_CODE, DO_CODE, INS_PRIORITY, VSC_SLNO, US_CODE, INC_CLOSE, INC_MHCODE, INC_VSCSLNO, IP_NO) " &
+                    OPBillDAL.OpBillSql(oCmd, "insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, IND_ORDERED_DATE, OU_CODE, DO_CODE, INS_PRIORITY, VSC_SLNO, US_CODE, INC_CLOSE, INC_MHCODE, INC_VSCSLNO, IP_NO) " &
                               "values(?, ?, ?, " & If(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, 'N', ?, ?, ?)",
                               InvRequestValues(bFuture, oInv.FutureReqDate.Date, sSlno, sInsSlno, sPtNo, sOutlet, sDoCode, sPriority, sVisitUniq, sUser, sHoCode, sVisitSlno, sIpNo)).ExecuteNonQuery()
                 Else
-                    sSlno = RunInvSql(oCmd, "select NVL(gen_procd_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
+                    sSlno = OPBillDAL.OpBillSql(oCmd, "select NVL(gen_procd_req_slno(?, ?),0) from dual", Date.Today.Year.ToString, sMhCode).ExecuteScalar() & ""
                     If sSlno = "" OrElse sSlno = "0" Then sSlno = Date.Today.Year & "000001"
-                    RunInvSql(oCmd, "insert into patprocdreqmst(PR_SLNO, VISIT_SLNO, IP_NO, PRD_DATE, PRD_ORDERED_DATE, OU_CODE, DO_CODE, PT_NO, LB_CODE, US_CODE, PRC_PRIORITY, PRC_MHCODE) " &
+                    OPBillDAL.OpBillSql(oCmd, "insert into patprocdreqmst(PR_SLNO, VISIT_SLNO, IP_NO, PRD_DATE, PRD_ORDERED_DATE, OU_CODE, DO_CODE, PT_NO, LB_CODE, US_CODE, PRC_PRIORITY, PRC_MHCODE) " &
                               "values(?, ?, ?, " & If(bFuture, "?, trunc(sysdate)", "sysdate, null") & ", ?, ?, ?, ?, ?, ?, ?)",
                               InvRequestValues(bFuture, oInv.FutureReqDate.Date, sSlno, sVisitSlno, sIpNo, sOutlet, sDoCode, sPtNo, oInv.OutletCode, sUser, sPriority, sHoCode)).ExecuteNonQuery()
                 End If
                 sPrevKey = sKey
             End If
             If oInv.ApprovalRequired Then
-                RunInvSql(oCmd, "insert into insprocreqdetl(INC_SLNO, PD_CODE, PRN_QTY, LB_CODE, REMARKS, IDC_MHCODE, PRN_ITEMSLNO, INC_TOOTHNO) values(?,?,?,?,?,?,?,?)",
+                OPBillDAL.OpBillSql(oCmd, "insert into insprocreqdetl(INC_SLNO, PD_CODE, PRN_QTY, LB_CODE, REMARKS, IDC_MHCODE, PRN_ITEMSLNO, INC_TOOTHNO) values(?,?,?,?,?,?,?,?)",
                           sSlno, oInv.ProcedureCode, oInv.Quantity, oInv.OutletCode, If(sComment <> "", sComment, oInv.Remarks), sHoCode, oInv.ItemSlno, oInv.Tooth).ExecuteNonQuery()
             Else
-                RunInvSql(oCmd, "insert into patprocdreqdet(PR_SLNO, PD_CODE, REMARKS, PAC_MARK, PRN_QTY, PRN_ITEMSLNO, PDC_MHCODE, PRC_LBCODE, PRC_TOOTHNO, PRC_APPROVEDDOCTOR) values(?,?,?,'N',?,?,?,?,?,?)",
+                OPBillDAL.OpBillSql(oCmd, "insert into patprocdreqdet(PR_SLNO, PD_CODE, REMARKS, PAC_MARK, PRN_QTY, PRN_ITEMSLNO, PDC_MHCODE, PRC_LBCODE, PRC_TOOTHNO, PRC_APPROVEDDOCTOR) values(?,?,?,'N',?,?,?,?,?,?)",
                           sSlno, oInv.ProcedureCode, If(sComment <> "", sComment, oInv.Remarks), oInv.Quantity, oInv.ItemSlno, sHoCode, oInv.OutletCode, oInv.Tooth, sDoCode).ExecuteNonQuery()
             End If
             oInv.PRSlno = sSlno
@@ -435,9 +435,9 @@ Partial Public Class InvestigationDAL
     ''' </summary>
     Friend Shared Sub SaveInvRow(ByVal oCmd As OleDb.OleDbCommand, ByVal sTable As String, ByVal aKeyCols() As String, ByVal aKeyVals() As Object, ByVal aCols() As String, ByVal aVals() As Object,
                                  ByVal aNewCols() As String, ByVal aNewVals() As Object)
-        If RunInvSql(oCmd, "update " & sTable & " set " & String.Join(" = ?, ", aCols) & " = ? where " & String.Join(" = ? and ", aKeyCols) & " = ?", aVals.Concat(aKeyVals).ToArray()).ExecuteNonQuery() = 0 Then
+        If OPBillDAL.OpBillSql(oCmd, "update " & sTable & " set " & String.Join(" = ?, ", aCols) & " = ? where " & String.Join(" = ? and ", aKeyCols) & " = ?", aVals.Concat(aKeyVals).ToArray()).ExecuteNonQuery() = 0 Then
             Dim aAllCols() As String = aKeyCols.Concat(aCols).Concat(aNewCols).ToArray()
-            RunInvSql(oCmd, "insert into " & sTable & "(" & String.Join(", ", aAllCols) & ") values(" & String.Join(", ", Enumerable.Repeat("?", aAllCols.Length)) & ")",
+            OPBillDAL.OpBillSql(oCmd, "insert into " & sTable & "(" & String.Join(", ", aAllCols) & ") values(" & String.Join(", ", Enumerable.Repeat("?", aAllCols.Length)) & ")",
                       aKeyVals.Concat(aVals).Concat(aNewVals).ToArray()).ExecuteNonQuery()
         End If
     End Sub
@@ -450,18 +450,6 @@ Partial Public Class InvestigationDAL
         Dim oList As New List(Of Object)(values)
         If bFuture Then oList.Insert(3, dDue)
         Return oList.ToArray()
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function RunInvSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

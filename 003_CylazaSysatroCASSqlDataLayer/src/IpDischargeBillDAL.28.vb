@@ -23,12 +23,12 @@ Partial Public Class IpDischargeBillDAL
             ocmd.Transaction = sqlTrans
             With objdisbill
                 sMhCode = IIf(.MH_CODE = "", System.Web.HttpContext.Current.Session("HoCode") & "", .MH_CODE)
-                If allowMultiCredit <> "Y" AndAlso CInt(DisbillSql(ocmd, "select count(*) from ipadmiss where ip_no = ? and dmc_slno is not null", .IP_NO).ExecuteScalar()) > 0 Then
+                If allowMultiCredit <> "Y" AndAlso CInt(OPBillDAL.OpBillSql(ocmd, "select count(*) from ipadmiss where ip_no = ? and dmc_slno is not null", .IP_NO).ExecuteScalar()) > 0 Then
                     Throw New Exception("Discharge bill already prepared for this admission.")
                 End If
-                .DMC_SLNO = DisbillSql(ocmd, "select GEN_DISCHARGE_SLNO(?, ?) from dual", DateTime.Now.Year.ToString(), sMhCode).ExecuteScalar() & ""
-                .DM_NO = DisbillSql(ocmd, "select GEN_DIS_BILLNO(?, ?, ?) from dual", .DMC_CACR, .PT_NO, sMhCode).ExecuteScalar() & ""
-                If .DMC_FINYEAR = "" Then .DMC_FINYEAR = DisbillSql(ocmd, "select FN_GETFINYEAR(sysdate) from dual").ExecuteScalar() & ""
+                .DMC_SLNO = OPBillDAL.OpBillSql(ocmd, "select GEN_DISCHARGE_SLNO(?, ?) from dual", DateTime.Now.Year.ToString(), sMhCode).ExecuteScalar() & ""
+                .DM_NO = OPBillDAL.OpBillSql(ocmd, "select GEN_DIS_BILLNO(?, ?, ?) from dual", .DMC_CACR, .PT_NO, sMhCode).ExecuteScalar() & ""
+                If .DMC_FINYEAR = "" Then .DMC_FINYEAR = OPBillDAL.OpBillSql(ocmd, "select FN_GETFINYEAR(sysdate) from dual").ExecuteScalar() & ""
                 If .DMD_DATE = Nothing Then .DMD_DATE = DateTime.Now
 
                 Dim aCols() As String = {"DMC_SLNO", "DM_NO", "DMD_DATE", "IP_NO", "PT_NO", "US_CODE", "DMC_FINYEAR", "DMC_REF", "SC_CODE", "DMC_CACR", "CU_CODE", "DMC_DESC", "DMN_TMPADV", "DMN_ROOM", "DMN_SERVICE", "DO_CODE",
@@ -47,10 +47,10 @@ Partial Public Class IpDischargeBillDAL
                     .DMN_FINALCREDIT, .DMC_COPAYDED_SPLIT, .DMC_COPAYDED_INSSLNO, .DMN_COPAYDED_CREDIT, .DMC_COPAYDED_CUCODE, .DMC_CRCODE, .DMN_EXRATE, sMhCode, .DMC_ADMITTYPCODE,
                     .DMC_ADMITTYPE, .DMN_FINALSALESTAXCR, .DMN_FINALCESSCR, .DMC_INHOUSE, .DMN_TAXSPLIT1, .DMN_TAXSPLIT2, .DMN_TAXSPLIT1CH, .DMN_TAXSPLIT2CH, .DMN_TAXSPLIT1CR,
                     .DMN_TAXSPLIT2CR, .DMC_STAFFCREDIT, .DMC_SENDFORAPPROVAL, .DMC_MULTICREDITDISBILL, .DMC_PRINTCOPY}
-                DisbillSql(ocmd, "insert into DISBILLMAST(" & String.Join(", ", aCols) & ", DMD_EDDATE) values(" & String.Join(", ", Enumerable.Repeat("?", aCols.Length)) & ", sysdate)", aVals).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(ocmd, "insert into DISBILLMAST(" & String.Join(", ", aCols) & ", DMD_EDDATE) values(" & String.Join(", ", Enumerable.Repeat("?", aCols.Length)) & ", sysdate)", aVals).ExecuteNonQuery()
 
                 For Each p As Cylaza.Sysatro.CAS.Core.DischargebilldetlDto In .disbilldetlist
-                    DisbillSql(ocmd, "insert into DISBILLDETL(DMC_SLNO, PC_CODE, DM_NO, DSN_DSPER, DSN_DISCOUNT, DMD_DATE, DMC_CACR, DSN_SERVICE, DSN_ROOM, DSN_SURGERY, DSN_NURSING, DSC_CANCEL, DSC_PATIENT, " &
+                    OPBillDAL.OpBillSql(ocmd, "insert into DISBILLDETL(DMC_SLNO, PC_CODE, DM_NO, DSN_DSPER, DSN_DISCOUNT, DMD_DATE, DMC_CACR, DSN_SERVICE, DSN_ROOM, DSN_SURGERY, DSN_NURSING, DSC_CANCEL, DSC_PATIENT, " &
                                "DSN_VISIT, DSC_DESC, DSN_OTHER, DSN_NOTINSURED, RPN_COPAYMENT, DSN_PTPAYABLE, DSN_RETGROSS, DSN_RETDIS, DSN_SERVICEAPPAMT, DSN_NONINSSALETAX, DSN_NONINSCESS, DSN_INSSALETAX, " &
                                "DSN_INSCESS, DSN_PACKAGEAMT, DSN_PACKAGEADJAMT, DSC_MHCODE, DSN_TOTTAX, DSN_COPAYTAXCH, DSN_TAXSPLIT1CH, DSN_TAXSPLIT2CH, DSN_TAXSPLIT1CR, DSN_TAXSPLIT2CR, PK_CODE, DSC_PKSTATUS) " &
                                "values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)",
@@ -62,11 +62,11 @@ Partial Public Class IpDischargeBillDAL
                 ' Room stays, numbered in list order unless the row carries its own number.
                 For Each q As Cylaza.Sysatro.CAS.Core.RoomRentdetlDto In _RmListBilling
                     j += 1
-                    DisbillSql(ocmd, "insert into Disroomdetl(DMC_SLNO, DRN_SLNO, IP_NO, RM_SLNO, RT_CODE, BD_CODE, DMC_OCCUPBY, DRD_STDATE, DRD_ENDATE, DRN_RENT, DRN_DAYS, DRS_PKCODE) values(?,?,?,?,?,?,?,?,?,?,?,?)",
+                    OPBillDAL.OpBillSql(ocmd, "insert into Disroomdetl(DMC_SLNO, DRN_SLNO, IP_NO, RM_SLNO, RT_CODE, BD_CODE, DMC_OCCUPBY, DRD_STDATE, DRD_ENDATE, DRN_RENT, DRN_DAYS, DRS_PKCODE) values(?,?,?,?,?,?,?,?,?,?,?,?)",
                                .DMC_SLNO, IIf(q.drslno & "" = "", j.ToString, q.drslno), .IP_NO, q.rmslno, q.rtcode, q.bdcode, q.rmcoccupby, q.stdate, q.enddate, Trim(q.rent & ""), q.drndays, q.pkcode).ExecuteNonQuery()
                 Next
                 For Each q As Cylaza.Sysatro.CAS.Core.RoomRentdetlDto In _disRmListBilling
-                    DisbillSql(ocmd, "insert into DISRMRENTDETL(RMC_RENTSHARETYPE, RPC_SCHEME, RMC_OCCUPBY, RM_SLNO, IP_NO, DMC_SLNO, RDC_MHCODE, DC_CODE, RT_CODE, PC_CODE, BD_CODE, RDN_COPAYAMT, RDN_HOSAMOUNT, " &
+                    OPBillDAL.OpBillSql(ocmd, "insert into DISRMRENTDETL(RMC_RENTSHARETYPE, RPC_SCHEME, RMC_OCCUPBY, RM_SLNO, IP_NO, DMC_SLNO, RDC_MHCODE, DC_CODE, RT_CODE, PC_CODE, BD_CODE, RDN_COPAYAMT, RDN_HOSAMOUNT, " &
                                "RDN_REFNETAMT, RDN_DISAMT, RDN_AMOUNT, RDN_DOCSHPER, RDN_DISPER, RDN_DAYS, RDN_COPER, RDC_REMARKS, RDC_MODIFIER, RDC_ACTIVITYID, RDC_CPTCODE, RDC_TAXCODE, RDN_TAXPER, RDN_TOTTAX, " &
                                "RDN_TOTTAXCH, RDN_TOTTAXCR, RDN_TAXSPLITPER, RDN_TAXSPLIT1, RDN_TAXSPLIT2, RDN_TAXSPLIT1CH, RDN_TAXSPLIT2CH, RDN_TAXSPLIT1CR, RDN_TAXSPLIT2CR) " &
                                "values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)",
@@ -75,22 +75,22 @@ Partial Public Class IpDischargeBillDAL
                                q.Tottaxch, q.Tottaxcr, q.Taxsplitper, q.Taxsplit1, q.Taxsplit2, q.Taxsplit1ch, q.Taxsplit2ch, q.Taxsplit1cr, q.Taxsplit2cr).ExecuteNonQuery()
                 Next
                 For Each p As Cylaza.Sysatro.CAS.Core.DisbillAdvanceDto In .disbillAdvance
-                    DisbillSql(ocmd, "insert into Opbilladv(Opc_Slno, Ar_Slno, Oac_Amount, Oac_Cancel, Oac_Mhcode, Oac_Module) values(?,?,?,?,?,'IPC')",
+                    OPBillDAL.OpBillSql(ocmd, "insert into Opbilladv(Opc_Slno, Ar_Slno, Oac_Amount, Oac_Cancel, Oac_Mhcode, Oac_Module) values(?,?,?,?,?,'IPC')",
                                .DMC_SLNO, p.AR_SLNO, p.OAC_AMOUNT, p.OAC_CANCEL, p.OAC_MHCODE).ExecuteNonQuery()
                 Next
                 For Each SrSlno As String In .SR_SLNOlist
-                    DisbillSql(ocmd, "update PATSURGERY set DMC_SLNO = ? where SR_SLNO = ?", .DMC_SLNO, SrSlno).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(ocmd, "update PATSURGERY set DMC_SLNO = ? where SR_SLNO = ?", .DMC_SLNO, SrSlno).ExecuteNonQuery()
                 Next
                 For Each sLink As String In New String() {"PBILLMAST set DMC_SLNO = ? where ip_no = ? and nvl(BMC_CANCEL,'N') = 'N' and BMC_CACR = 'I'",
                                                           "BILLMAST set DMC_SLNO = ? where ip_no = ? and nvl(BMC_CANCEL,'N') = 'N' and BMC_CACR = 'I'",
                                                           "PATVISIT set DMC_SLNO = ? where ip_no = ? and nvl(VSC_CANCEL,'N') = 'N'",
                                                           "PATSERVICE set DMC_SLNO = ? where ip_no = ? and nvl(SVC_CANCEL,'N') = 'N'"}
-                    DisbillSql(ocmd, "update " & sLink, .DMC_SLNO, .IP_NO).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(ocmd, "update " & sLink, .DMC_SLNO, .IP_NO).ExecuteNonQuery()
                 Next
-                DisbillSql(ocmd, "update ipadmiss set DMC_SLNO = ?, IPC_INSPPROVALCODE = ?, ipc_eccode_end = ?, Ipc_Disbillprocess_Uscode = NULL, Ipc_Disbillpros_Usrterminal = NULL, " &
+                OPBillDAL.OpBillSql(ocmd, "update ipadmiss set DMC_SLNO = ?, IPC_INSPPROVALCODE = ?, ipc_eccode_end = ?, Ipc_Disbillprocess_Uscode = NULL, Ipc_Disbillpros_Usrterminal = NULL, " &
                            "Ipc_Disbillpros_Osuser = NULL, Ipc_Orasid = NULL, Ipc_Oraserial = NULL, Ipd_Processeddate = NULL, IPC_CURSTATUS = 'DBC' where ip_no = ?",
                            .DMC_SLNO, .IPC_INSPPROVALCODE, .EC_CODE, .IP_NO).ExecuteNonQuery()
-                DisbillSql(ocmd, "update Patinsurance set Inc_Used = 'Y' where Ins_Slno = (select Ins_Slno from Ipadmiss where Ip_No = ?)", .IP_NO).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(ocmd, "update Patinsurance set Inc_Used = 'Y' where Ins_Slno = (select Ins_Slno from Ipadmiss where Ip_No = ?)", .IP_NO).ExecuteNonQuery()
             End With
             sqlTrans.Commit()
             ocnn.Close()
@@ -126,17 +126,17 @@ Partial Public Class IpDischargeBillDAL
             For Each oItem As Cylaza.Sysatro.CAS.Core.PatientPackageBillDto In _ListPackage
                 Dim sPk As Object = IIf(oItem.Pkcode & "" = "", DBNull.Value, oItem.Pkcode)
                 Select Case oItem.Transtype
-                    Case "SVR" : DisbillSql(Objcmd, "update patservice set pk_code = ? where sv_slno = ? and pd_code = ?", sPk, oItem.Billslno, oItem.Itemcode).ExecuteNonQuery()
-                    Case "VST" : DisbillSql(Objcmd, "update patvisit set pk_code = ? where vs_slno = ?", sPk, oItem.Billslno).ExecuteNonQuery()
-                    Case "BIL" : DisbillSql(Objcmd, "update billdetl set pk_code = ? where bmc_slno = ? and bmc_cnt = ? and pd_code = ?", sPk, oItem.Billslno, oItem.Billcnt, oItem.Itemcode).ExecuteNonQuery()
-                    Case "PHB" : DisbillSql(Objcmd, "update pbilldetl set pk_code = ? where bmc_slno = ? and it_code = ? and itc_doctype = ? and itc_slno = ? and itc_docno = ?",
+                    Case "SVR" : OPBillDAL.OpBillSql(Objcmd, "update patservice set pk_code = ? where sv_slno = ? and pd_code = ?", sPk, oItem.Billslno, oItem.Itemcode).ExecuteNonQuery()
+                    Case "VST" : OPBillDAL.OpBillSql(Objcmd, "update patvisit set pk_code = ? where vs_slno = ?", sPk, oItem.Billslno).ExecuteNonQuery()
+                    Case "BIL" : OPBillDAL.OpBillSql(Objcmd, "update billdetl set pk_code = ? where bmc_slno = ? and bmc_cnt = ? and pd_code = ?", sPk, oItem.Billslno, oItem.Billcnt, oItem.Itemcode).ExecuteNonQuery()
+                    Case "PHB" : OPBillDAL.OpBillSql(Objcmd, "update pbilldetl set pk_code = ? where bmc_slno = ? and it_code = ? and itc_doctype = ? and itc_slno = ? and itc_docno = ?",
                                             sPk, oItem.Billslno, oItem.Itemcode, oItem.Doctype, oItem.Itcslno, oItem.Itcdocno).ExecuteNonQuery()
-                    Case "SUR" : DisbillSql(Objcmd, "update patsurgery set pk_code = ? where sr_slno = ?", sPk, oItem.Billslno).ExecuteNonQuery()
-                    Case "ROM" : DisbillSql(Objcmd, "update rmall set pk_code = ? where ip_no = ? and rm_slno = ? and rmc_occupby = ?", sPk, IIf(oItem.Ipno & "" = "", ipNo, oItem.Ipno), oItem.Billslno, oItem.Occupby).ExecuteNonQuery()
+                    Case "SUR" : OPBillDAL.OpBillSql(Objcmd, "update patsurgery set pk_code = ? where sr_slno = ?", sPk, oItem.Billslno).ExecuteNonQuery()
+                    Case "ROM" : OPBillDAL.OpBillSql(Objcmd, "update rmall set pk_code = ? where ip_no = ? and rm_slno = ? and rmc_occupby = ?", sPk, IIf(oItem.Ipno & "" = "", ipNo, oItem.Ipno), oItem.Billslno, oItem.Occupby).ExecuteNonQuery()
                 End Select
             Next
             If selpkCode <> "" Then
-                DisbillSql(Objcmd, "update Patient_Packagedetl set Pkn_Appamount = ?, Pkn_Amount = ?, Pkc_Remarks = ?, Edit_Us_Code = ?, Edd_Date = sysdate where Ip_No = ? and Pk_Code = ?",
+                OPBillDAL.OpBillSql(Objcmd, "update Patient_Packagedetl set Pkn_Appamount = ?, Pkn_Amount = ?, Pkc_Remarks = ?, Edit_Us_Code = ?, Edd_Date = sysdate where Ip_No = ? and Pk_Code = ?",
                            pknAppamount, pkgAmount, sRemarks, System.Web.HttpContext.Current.Session("UserCode") & "", ipNo, selpkCode).ExecuteNonQuery()
             End If
             ECLTrans.Commit()
@@ -150,18 +150,6 @@ Partial Public Class IpDischargeBillDAL
             Objcmd.Dispose()
             ConnObj.Dispose()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function DisbillSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

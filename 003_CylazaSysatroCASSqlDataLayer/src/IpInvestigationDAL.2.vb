@@ -33,10 +33,10 @@ Partial Public Class IpInvestigationDAL
                 _IpConsultDto = New IPConsultDAL().Save(_IpConsultDto, oConn, oTrans)
             End If
             ' One server time, to the second, is both the orders' time and their requests' date.
-            dNow = CDate(IpInvSql(oCmd, "select sysdate from dual").ExecuteScalar())
+            dNow = CDate(OPBillDAL.OpBillSql(oCmd, "select sysdate from dual").ExecuteScalar())
             dNow = New DateTime(dNow.Ticks - dNow.Ticks Mod TimeSpan.TicksPerSecond)
-            sOutlet = IpInvSql(oCmd, "select CPC_OUCODE from " & sClinicalUser & "clinicalparam where MH_CODE = ?", sHoCode).ExecuteScalar() & ""
-            If sOutlet = "" Then sOutlet = IpInvSql(oCmd, "select ou_code from outlet where ouc_desc = 'CLINICAL'").ExecuteScalar() & ""
+            sOutlet = OPBillDAL.OpBillSql(oCmd, "select CPC_OUCODE from " & sClinicalUser & "clinicalparam where MH_CODE = ?", sHoCode).ExecuteScalar() & ""
+            If sOutlet = "" Then sOutlet = OPBillDAL.OpBillSql(oCmd, "select ou_code from outlet where ouc_desc = 'CLINICAL'").ExecuteScalar() & ""
             sTable = sClinicalUser & IIf(bVerbal, "IPPATIENTINVGST_VERBALORDER", "IPPATIENTINVGST")
             For Each oInv As Core.IpInvestigationDTO In _IPinvDtoList
                 ' A stored order is updated in place, keeping its order time (VSD_DATE), which its
@@ -44,7 +44,7 @@ Partial Public Class IpInvestigationDAL
                 Dim aKeyCols() As String = {IIf(bVerbal, "VON_SLNO", "OPN_KEY"), "PD_CODE", "VSN_ORDER"}
                 Dim aKeyVals() As Object = {IIf(bVerbal, VonSlno, _IpConsultDto.OpnKey), oInv.ProcedureCode, oInv.VisitOrder}
                 If oInv.Removed Then
-                    IpInvSql(oCmd, "delete from " & sTable & " where " & String.Join(" = ? and ", aKeyCols) & " = ?", aKeyVals).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from " & sTable & " where " & String.Join(" = ? and ", aKeyCols) & " = ?", aKeyVals).ExecuteNonQuery()
                 Else
                     InvestigationDAL.SaveInvRow(oCmd, sTable, aKeyCols, aKeyVals,
                                                 New String() {IIf(bVerbal, "IP_NO", "VSC_SLNO"), "PT_NO", "OU_CODE", "RATE", "DO_CODE", "OUCODE1", "RC_CODE", "SC_CODE", "INS_SLNO", "REMARKS", "SC_APPROVALREQ",
@@ -55,37 +55,37 @@ Partial Public Class IpInvestigationDAL
                                                 New String() {"VSD_DATE"}, New Object() {dNow})
                 End If
                 If oInv.Removed AndAlso oInv.PRSlno <> "" Then
-                    IpInvSql(oCmd, "delete from patprocdreqdet where PR_SLNO = ? and PD_CODE = ?", oInv.PRSlno, oInv.ProcedureCode).ExecuteNonQuery()
-                    IpInvSql(oCmd, "delete from patprocdreqmst where PR_SLNO = ? and not exists (select 1 from patprocdreqdet where patprocdreqdet.PR_SLNO = patprocdreqmst.PR_SLNO)", oInv.PRSlno).ExecuteNonQuery()
-                    IpInvSql(oCmd, "delete from insprocreqdetl where INC_SLNO = ? and PD_CODE = ?", oInv.PRSlno, oInv.ProcedureCode).ExecuteNonQuery()
-                    IpInvSql(oCmd, "delete from insprocreqmst where INC_SLNO = ? and not exists (select 1 from insprocreqdetl where insprocreqdetl.INC_SLNO = insprocreqmst.INC_SLNO)", oInv.PRSlno).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from patprocdreqdet where PR_SLNO = ? and PD_CODE = ?", oInv.PRSlno, oInv.ProcedureCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from patprocdreqmst where PR_SLNO = ? and not exists (select 1 from patprocdreqdet where patprocdreqdet.PR_SLNO = patprocdreqmst.PR_SLNO)", oInv.PRSlno).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from insprocreqdetl where INC_SLNO = ? and PD_CODE = ?", oInv.PRSlno, oInv.ProcedureCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "delete from insprocreqmst where INC_SLNO = ? and not exists (select 1 from insprocreqdetl where insprocreqdetl.INC_SLNO = insprocreqmst.INC_SLNO)", oInv.PRSlno).ExecuteNonQuery()
                 End If
             Next
             If bSendRequest And Not bVerbal Then
                 For Each oInv As Core.IpInvestigationDTO In (From I In _IPinvDtoList Where Not I.Removed And I.PRSlno & "" = "" Order By I.ApprovalReq, I.FutureReqDate, I.OutletCode, I.ProcedureName Select I)
                     Dim bFuture As Boolean = oInv.FutureReqDate <> Nothing
                     ' The order takes the request's time, which LoadIpInvestigations matches them on.
-                    IpInvSql(oCmd, "update " & sTable & " set VSD_DATE = ? where OPN_KEY = ? and PD_CODE = ? and VSN_ORDER = ?", dNow, _IpConsultDto.OpnKey, oInv.ProcedureCode, oInv.VisitOrder).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "update " & sTable & " set VSD_DATE = ? where OPN_KEY = ? and PD_CODE = ? and VSN_ORDER = ?", dNow, _IpConsultDto.OpnKey, oInv.ProcedureCode, oInv.VisitOrder).ExecuteNonQuery()
                     sKey = oInv.ApprovalReq & "|" & oInv.FutureReqDate.Date.Ticks & "|" & oInv.OutletCode & "|" & oInv.ProcedureName
                     If sKey <> sPrevKey Then
-                        sSlno = IpInvSql(oCmd, "select NVL(" & IIf(oInv.ApprovalReq = "Y", "gen_ins_proc_req_slno", "gen_procd_req_slno") & "(?, ?),0) from dual", dNow.Year.ToString, sHoCode).ExecuteScalar() & ""
+                        sSlno = OPBillDAL.OpBillSql(oCmd, "select NVL(" & IIf(oInv.ApprovalReq = "Y", "gen_ins_proc_req_slno", "gen_procd_req_slno") & "(?, ?),0) from dual", dNow.Year.ToString, sHoCode).ExecuteScalar() & ""
                         If sSlno = "" OrElse sSlno = "0" Then sSlno = dNow.Year & "000001"
                         If oInv.ApprovalReq = "Y" Then
-                            IpInvSql(oCmd, "insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, IND_ORDERED_DATE, OU_CODE, DO_CODE, INS_PRIORITY, US_CODE, INC_CLOSE, INC_MHCODE, IP_NO) values(?,?,?,?,?,?,?,?,?,'N',?,?)",
+                            OPBillDAL.OpBillSql(oCmd, "insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, IND_ORDERED_DATE, OU_CODE, DO_CODE, INS_PRIORITY, US_CODE, INC_CLOSE, INC_MHCODE, IP_NO) values(?,?,?,?,?,?,?,?,?,'N',?,?)",
                                      sSlno, _IpConsultDto.InsuranceNo, _IpConsultDto.PatientNo, IIf(bFuture, oInv.FutureReqDate.Date, dNow), IIf(bFuture, dNow.Date, DBNull.Value), sOutlet,
                                      _IpConsultDto.DoctorCode, sPriority, sUser, sHoCode, _IpConsultDto.VisitSlNo).ExecuteNonQuery()
                         Else
-                            IpInvSql(oCmd, "insert into patprocdreqmst(PR_SLNO, IP_NO, PRD_DATE, PRD_ORDERED_DATE, OU_CODE, DO_CODE, PT_NO, LB_CODE, US_CODE, PRC_PRIORITY, PRC_MHCODE) values(?,?,?,?,?,?,?,?,?,?,?)",
+                            OPBillDAL.OpBillSql(oCmd, "insert into patprocdreqmst(PR_SLNO, IP_NO, PRD_DATE, PRD_ORDERED_DATE, OU_CODE, DO_CODE, PT_NO, LB_CODE, US_CODE, PRC_PRIORITY, PRC_MHCODE) values(?,?,?,?,?,?,?,?,?,?,?)",
                                      sSlno, _IpConsultDto.VisitSlNo, IIf(bFuture, oInv.FutureReqDate.Date, dNow), IIf(bFuture, dNow.Date, DBNull.Value), sOutlet, _IpConsultDto.DoctorCode,
                                      _IpConsultDto.PatientNo, oInv.OutletCode, sUser, sPriority, sHoCode).ExecuteNonQuery()
                         End If
                         sPrevKey = sKey
                     End If
                     If oInv.ApprovalReq = "Y" Then
-                        IpInvSql(oCmd, "insert into insprocreqdetl(INC_SLNO, PD_CODE, PRN_QTY, LB_CODE, REMARKS, IDC_MHCODE, PRN_ITEMSLNO) values(?,?,1,?,?,?,?)",
+                        OPBillDAL.OpBillSql(oCmd, "insert into insprocreqdetl(INC_SLNO, PD_CODE, PRN_QTY, LB_CODE, REMARKS, IDC_MHCODE, PRN_ITEMSLNO) values(?,?,1,?,?,?,?)",
                                  sSlno, oInv.ProcedureCode, oInv.OutletCode, If(Comment <> "", Comment, oInv.Remarks), sHoCode, oInv.VisitOrder).ExecuteNonQuery()
                     Else
-                        IpInvSql(oCmd, "insert into patprocdreqdet(PR_SLNO, PD_CODE, REMARKS, PAC_MARK, PRN_QTY, PRN_ITEMSLNO, PDC_MHCODE, PRC_LBCODE, PRC_APPROVEDDOCTOR) values(?,?,?,'N',1,?,?,?,?)",
+                        OPBillDAL.OpBillSql(oCmd, "insert into patprocdreqdet(PR_SLNO, PD_CODE, REMARKS, PAC_MARK, PRN_QTY, PRN_ITEMSLNO, PDC_MHCODE, PRC_LBCODE, PRC_APPROVEDDOCTOR) values(?,?,?,'N',1,?,?,?,?)",
                                  sSlno, oInv.ProcedureCode, If(Comment <> "", Comment, oInv.Remarks), oInv.VisitOrder, sHoCode, oInv.OutletCode, _IpConsultDto.DoctorCode).ExecuteNonQuery()
                     End If
                     oInv.PRSlno = sSlno
@@ -102,18 +102,6 @@ Partial Public Class IpInvestigationDAL
             oCmd.Dispose()
             oConn.Dispose()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function IpInvSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

@@ -179,9 +179,9 @@ Partial Public Class LabResultDAL
             oCmd.Connection = oConn
             oTrans = oConn.BeginTransaction
             oCmd.Transaction = oTrans
-            LabSql(oCmd, "UPDATE TVPATCALLING SET PCC_STATUS = 'N' WHERE TRN_SLNO = ? AND PCC_TYPE = 'LB' AND PCC_STATUS = 'Y'", RoomId).ExecuteNonQuery()
-            Dim nSlno As Long = CLng(LabSql(oCmd, "SELECT NVL(MAX(PCN_SLNO),0) + 1 FROM TVPATCALLING").ExecuteScalar())
-            LabSql(oCmd, "INSERT INTO TVPATCALLING (PCN_SLNO, PCC_TYPE, TRN_SLNO, PT_NO, PCC_PATIENTNAME, PCC_PATIENTPHOTO, PCC_PGENDERAGE, PCC_STATUS, PCC_BILLNO, PCD_CALLTIME) " &
+            OPBillDAL.OpBillSql(oCmd, "UPDATE TVPATCALLING SET PCC_STATUS = 'N' WHERE TRN_SLNO = ? AND PCC_TYPE = 'LB' AND PCC_STATUS = 'Y'", RoomId).ExecuteNonQuery()
+            Dim nSlno As Long = CLng(OPBillDAL.OpBillSql(oCmd, "SELECT NVL(MAX(PCN_SLNO),0) + 1 FROM TVPATCALLING").ExecuteScalar())
+            OPBillDAL.OpBillSql(oCmd, "INSERT INTO TVPATCALLING (PCN_SLNO, PCC_TYPE, TRN_SLNO, PT_NO, PCC_PATIENTNAME, PCC_PATIENTPHOTO, PCC_PGENDERAGE, PCC_STATUS, PCC_BILLNO, PCD_CALLTIME) " &
                    "SELECT ?, 'LB', ?, PATIENT.PT_NO, NVL2(SALUTATION.SAC_ALIAS, SALUTATION.SAC_ALIAS || ' ', '') || PATIENT.PTC_PTNAME, PATIENT.PTC_PATIENTIMAGENAME, " &
                    "DECODE(PATIENT.PTC_SEX,'M','Male','F','Female','T','Transgender','Other') || ' ' || PATIENT.PTN_YEARAGE || ' Y', 'Y', " &
                    "(SELECT BM_NO FROM BILLMAST WHERE BMC_SLNO = ?), SYSDATE FROM PATIENT, SALUTATION WHERE PATIENT.SA_CODE = SALUTATION.SA_CODE(+) AND PATIENT.PT_NO = ?",
@@ -220,7 +220,7 @@ Partial Public Class LabResultDAL
             oCmd.Transaction = oTrans
             With _CytologyParameters
                 Dim oCheck As New DataTable
-                Using oReader As OleDb.OleDbDataReader = LabSql(oCmd, "SELECT NVL(testresult.tsc_checked,'N') tsc_checked, INITCAP(Prodescription.Pdc_Desc) Pdc_Desc FROM testresult, Prodescription " &
+                Using oReader As OleDb.OleDbDataReader = OPBillDAL.OpBillSql(oCmd, "SELECT NVL(testresult.tsc_checked,'N') tsc_checked, INITCAP(Prodescription.Pdc_Desc) Pdc_Desc FROM testresult, Prodescription " &
                                                                   "WHERE Prodescription.pd_code = testresult.Tsc_Pdcodesub AND testresult.bmc_slno = ? AND testresult.bmc_cnt = ? AND testresult.pd_code = ? AND testresult.TSC_PDCODESUB = ?",
                                                                   .BillNo, .BmcCnt, .PdCode, IIf(.PdSubCode & "" = "", .PdCode, .PdSubCode)).ExecuteReader()
                     oCheck.Load(oReader)
@@ -251,18 +251,18 @@ Partial Public Class LabResultDAL
                 Select Case Trim(RequiredAction & "")
                     Case "I"
                         Dim sPrefix As String = sHoCode.ToUpper & .EntryDate.Year
-                        Dim sLast As String = LabSql(oCmd, "SELECT MAX(CYC_SLNO) FROM CYTOLOGY WHERE CYC_SLNO LIKE ?", sPrefix & "%").ExecuteScalar() & ""
+                        Dim sLast As String = OPBillDAL.OpBillSql(oCmd, "SELECT MAX(CYC_SLNO) FROM CYTOLOGY WHERE CYC_SLNO LIKE ?", sPrefix & "%").ExecuteScalar() & ""
                         .CytologySerial = sPrefix & (Val(Mid(sLast, sPrefix.Length + 1)) + 1).ToString("000000")
                         aVals.AddRange(New Object() {.CytologySerial, .OuCode, .BillNo, .BmcCnt, .PdCode, System.Web.HttpContext.Current.Session("UserCode") & ""})
-                        LabSql(oCmd, "INSERT INTO CYTOLOGY (" & String.Join(", ", aCols) & ", CYC_SLNO, OU_CODE, BMC_SLNO, BMC_CNT, PD_CODE, US_CODE) VALUES (" &
+                        OPBillDAL.OpBillSql(oCmd, "INSERT INTO CYTOLOGY (" & String.Join(", ", aCols) & ", CYC_SLNO, OU_CODE, BMC_SLNO, BMC_CNT, PD_CODE, US_CODE) VALUES (" &
                                String.Join(", ", Enumerable.Repeat("?", aVals.Count)) & ")", aVals.ToArray()).ExecuteNonQuery()
                     Case "U"
                         aVals.Add(.CytologySerial)
-                        LabSql(oCmd, "UPDATE CYTOLOGY SET " & String.Join(" = ?, ", aCols) & " = ? WHERE CYC_SLNO = ?", aVals.ToArray()).ExecuteNonQuery()
+                        OPBillDAL.OpBillSql(oCmd, "UPDATE CYTOLOGY SET " & String.Join(" = ?, ", aCols) & " = ? WHERE CYC_SLNO = ?", aVals.ToArray()).ExecuteNonQuery()
                     Case Else
                         Throw New Exception("Unable to continue save action")
                 End Select
-                LabSql(oCmd, "UPDATE TESTRESULT SET TSC_PREPUSCODE = ?, TSC_ENTERED = 'Y', TSC_CHECKED = ?, TSD_ENTDATE = SYSDATE, TSC_PROVRESULT_USCODE = ?, TSD_PROVRESULT_DATE = SYSDATE, " &
+                OPBillDAL.OpBillSql(oCmd, "UPDATE TESTRESULT SET TSC_PREPUSCODE = ?, TSC_ENTERED = 'Y', TSC_CHECKED = ?, TSD_ENTDATE = SYSDATE, TSC_PROVRESULT_USCODE = ?, TSD_PROVRESULT_DATE = SYSDATE, " &
                        "TSC_RESULTHIDE = ?, LT_CODE = ? WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ? AND TSC_PDCODESUB = ?",
                        System.Web.HttpContext.Current.Session("UserCode") & "", IIf(.ProvisionalResult & "" = "", "N", .ProvisionalResult), System.Web.HttpContext.Current.Session("UserCode") & "",
                        IIf(.HideResult & "" = "", "N", .HideResult), .EntryDone, .BillNo, .BmcCnt, .PdCode, IIf(.PdSubCode & "" = "", .PdCode, .PdSubCode)).ExecuteNonQuery()
@@ -306,11 +306,11 @@ Partial Public Class LabResultDAL
                 Dim sWhere As String = " WHERE bmc_slno = ? AND pd_code = ? AND tsc_pdcodesub = ? AND NVL(TSC_CHECKED,'N') = 'N'"
                 Dim oKeys As New List(Of Object)(New Object() {GetValue("BmcSlno", "BMC_SLNO"), GetValue("PdCode", "PD_CODE"), GetValue("TestPdCode", "mapcode")})
                 If GetValue("SmcSlno", "SMC_SLNO") <> "" Then sWhere &= " AND smc_slno = ?" : oKeys.Add(GetValue("SmcSlno", "SMC_SLNO"))
-                LabSql(oCmd, "INSERT INTO testresult_log (BMC_SLNO, BMC_CNT, PD_CODE, TSC_PDCODESUB, PT_NO, TSC_RESULT, TSN_RESULT, TSD_EDDATE, TSC_EDUSCODE, TSC_ACTION, TSC_REASON, TSC_MODIFIEDFROM, " &
+                OPBillDAL.OpBillSql(oCmd, "INSERT INTO testresult_log (BMC_SLNO, BMC_CNT, PD_CODE, TSC_PDCODESUB, PT_NO, TSC_RESULT, TSN_RESULT, TSD_EDDATE, TSC_EDUSCODE, TSC_ACTION, TSC_REASON, TSC_MODIFIEDFROM, " &
                        "TSC_NORMAL, TSN_FROM_NORM, TSN_TO_NORM, TSD_ENTDATE) SELECT BMC_SLNO, BMC_CNT, PD_CODE, TSC_PDCODESUB, PT_NO, TSC_RESULT, TSN_RESULT, SYSDATE, ?, 'E', " &
                        "'EDITED THOUGH MECHINE RESULT SELECTION PROCESS', 'RESULT VERIFICATION MECHINE RESULT  EDITING', TSC_NORMAL, TSN_FROM_NORM, TSN_TO_NORM, TSD_ENTDATE FROM testresult" & sWhere,
                        New Object() {System.Web.HttpContext.Current.Session("UserCode") & ""}.Concat(oKeys).ToArray()).ExecuteNonQuery()
-                LabSql(oCmd, "UPDATE testresult SET " & If(GetValue("NormType", "normtype") = "C", "tsc_result", "tsn_result") & " = ?" & sWhere,
+                OPBillDAL.OpBillSql(oCmd, "UPDATE testresult SET " & If(GetValue("NormType", "normtype") = "C", "tsc_result", "tsn_result") & " = ?" & sWhere,
                        New Object() {GetValue("Result", "result")}.Concat(oKeys).ToArray()).ExecuteNonQuery()
             Next
             oTrans.Commit()
@@ -337,23 +337,11 @@ Partial Public Class LabResultDAL
             oConn.ConnectionString = objAppSettings.GetConnectionString
             oConn.Open()
             oCmd.Connection = oConn
-            Using oReader As OleDb.OleDbDataReader = LabSql(oCmd, sSql, values).ExecuteReader()
+            Using oReader As OleDb.OleDbDataReader = OPBillDAL.OpBillSql(oCmd, sSql, values).ExecuteReader()
                 oTable.Load(oReader)
             End Using
         End Using
         Return oTable
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function LabSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
     Private Sub LogLabError(ByVal ex As Exception, ByVal oMethod As System.Reflection.MethodBase)

@@ -30,7 +30,7 @@ Partial Public Class LaundryDAL
                 objCommand.Transaction = OraTrans
                 If bEdit Then
                     Dim oOld As New DataTable
-                    Using oReader As OleDb.OleDbDataReader = LaundrySql(objCommand, "select D.IRC_ITEMCODE, D.IRC_TRANSTYPE, NVL(D.IRN_ISSUED_QTY,0) + NVL(D.IRN_RECEIVED_QTY,0) QTY, H.IRC_TYPE, H.IRC_DP_CODE, H.IRC_OU_CODE " &
+                    Using oReader As OleDb.OleDbDataReader = OPBillDAL.OpBillSql(objCommand, "select D.IRC_ITEMCODE, D.IRC_TRANSTYPE, NVL(D.IRN_ISSUED_QTY,0) + NVL(D.IRN_RECEIVED_QTY,0) QTY, H.IRC_TYPE, H.IRC_DP_CODE, H.IRC_OU_CODE " &
                                                                          "from LL_ISSUERECEIPTDTL D, LL_ISSUERECEIPTHDR H where D.IRN_SERIAL = H.IRN_SERIAL and H.IRN_SERIAL = ?", .SerialNo).ExecuteReader()
                         oOld.Load(oReader)
                     End Using
@@ -39,18 +39,18 @@ Partial Public Class LaundryDAL
                         MoveLaundryStock(objCommand, oRow("IRC_ITEMCODE") & "", IIf(oRow("IRC_TRANSTYPE") & "" = "I", -1, 1) * Val(oRow("QTY") & ""),
                                          oRow("IRC_TYPE") & "" = "D", IIf(oRow("IRC_TYPE") & "" = "D", oRow("IRC_DP_CODE"), oRow("IRC_OU_CODE")) & "", sHoCode)
                     Next
-                    LaundrySql(objCommand, "delete from LL_ISSUERECEIPTDTL where IRN_SERIAL = ?", .SerialNo).ExecuteNonQuery()
-                    LaundrySql(objCommand, "update LL_ISSUERECEIPTHDR set IRD_REFDATE = ?, IRC_TYPE = ?, IRC_DP_CODE = ?, IRC_OU_CODE = ?, IRC_REMARKS = ?, EM_CODE = ?, IRC_US_CODE = ? where IRN_SERIAL = ?",
+                    OPBillDAL.OpBillSql(objCommand, "delete from LL_ISSUERECEIPTDTL where IRN_SERIAL = ?", .SerialNo).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(objCommand, "update LL_ISSUERECEIPTHDR set IRD_REFDATE = ?, IRC_TYPE = ?, IRC_DP_CODE = ?, IRC_OU_CODE = ?, IRC_REMARKS = ?, EM_CODE = ?, IRC_US_CODE = ? where IRN_SERIAL = ?",
                                .ReferenceDate, .WhetherDEPTorNS, IIf(bDept, sPlace, ""), IIf(bDept, "", sPlace), .Remarks, .HKemployee, .UserCode, .SerialNo).ExecuteNonQuery()
                 Else
-                    LaundrySql(objCommand, "insert into LL_ISSUERECEIPTHDR(IRN_SERIAL, IRN_REFNO, IRD_REFDATE, IRD_ENTDATE, IRC_TYPE, IRC_DP_CODE, IRC_OU_CODE, IRC_REMARKS, EM_CODE, IRC_US_CODE, MH_CODE) values(?,?,?,sysdate,?,?,?,?,?,?,?)",
+                    OPBillDAL.OpBillSql(objCommand, "insert into LL_ISSUERECEIPTHDR(IRN_SERIAL, IRN_REFNO, IRD_REFDATE, IRD_ENTDATE, IRC_TYPE, IRC_DP_CODE, IRC_OU_CODE, IRC_REMARKS, EM_CODE, IRC_US_CODE, MH_CODE) values(?,?,?,sysdate,?,?,?,?,?,?,?)",
                                .SerialNo, .ReferenceNo, .ReferenceDate, .WhetherDEPTorNS, IIf(bDept, sPlace, ""), IIf(bDept, "", sPlace), .Remarks, .HKemployee, .UserCode, sHoCode).ExecuteNonQuery()
                 End If
                 Dim nLine As Integer = 0
                 For Each oItem As Cylaza.Sysatro.CAS.Core.LLissueReceiptITEMdto In .ItemList
                     nLine += 1
                     Dim sTrans As String = IIf(.TransType <> Nothing, CStr(.TransType), IIf(oItem.IssuedQty > 0, "I", "R"))
-                    LaundrySql(objCommand, "insert into LL_ISSUERECEIPTDTL(IRN_SERIAL, IRN_LIST_SERIAL, IRC_ITEMCODE, IRN_ISSUED_QTY, IRN_RECEIVED_QTY, IRC_TRANSTYPE, IRC_REMARKS, IRC_DAMAGED, IRC_DMAPPROVED, IRC_DMAPPROVEDBY, MH_CODE) " &
+                    OPBillDAL.OpBillSql(objCommand, "insert into LL_ISSUERECEIPTDTL(IRN_SERIAL, IRN_LIST_SERIAL, IRC_ITEMCODE, IRN_ISSUED_QTY, IRN_RECEIVED_QTY, IRC_TRANSTYPE, IRC_REMARKS, IRC_DAMAGED, IRC_DMAPPROVED, IRC_DMAPPROVEDBY, MH_CODE) " &
                                "values(?,?,?,?,?,?,?,?,?,?,?)",
                                .SerialNo, IIf(oItem.ItemListOrderSerial > 0, oItem.ItemListOrderSerial, nLine), oItem.ItemCode, IIf(sTrans = "I", oItem.IssuedQty, 0), IIf(sTrans = "I", 0, oItem.ReceivedQty),
                                sTrans, oItem.ItemRemarks, CStr(oItem.DamageMark), CStr(oItem.IsApproved), oItem.ApprovedBy, sHoCode).ExecuteNonQuery()
@@ -183,9 +183,9 @@ Partial Public Class LaundryDAL
             objCommand.Transaction = OraTrans
             For Each oItem As Cylaza.Sysatro.CAS.Core.LLOpeningstockDto In LLOpeningStockList
                 Dim sHoCode As String = IIf(oItem.HoCode & "" = "", System.Web.HttpContext.Current.Session("HoCode") & "", oItem.HoCode)
-                Dim nOld As Double = Val(LaundrySql(objCommand, "select NVL(SUM(LLN_QTY),0) from LL_OPENINGSTOCK where ITEMCODE = ? and MH_CODE = ?", oItem.ItemCode, sHoCode).ExecuteScalar() & "")
-                LaundrySql(objCommand, "delete from LL_OPENINGSTOCK where ITEMCODE = ? and MH_CODE = ?", oItem.ItemCode, sHoCode).ExecuteNonQuery()
-                LaundrySql(objCommand, "insert into LL_OPENINGSTOCK(ITEMCODE, LLD_DATE, LLN_QTY, US_CODE, LLD_EDITDATE, MH_CODE) values(?,?,?,?,sysdate,?)",
+                Dim nOld As Double = Val(OPBillDAL.OpBillSql(objCommand, "select NVL(SUM(LLN_QTY),0) from LL_OPENINGSTOCK where ITEMCODE = ? and MH_CODE = ?", oItem.ItemCode, sHoCode).ExecuteScalar() & "")
+                OPBillDAL.OpBillSql(objCommand, "delete from LL_OPENINGSTOCK where ITEMCODE = ? and MH_CODE = ?", oItem.ItemCode, sHoCode).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(objCommand, "insert into LL_OPENINGSTOCK(ITEMCODE, LLD_DATE, LLN_QTY, US_CODE, LLD_EDITDATE, MH_CODE) values(?,?,?,?,sysdate,?)",
                            oItem.ItemCode, IIf(oItem.LldDate = Nothing, Date.Today, oItem.LldDate), oItem.LlnQty, oItem.UserCode, sHoCode).ExecuteNonQuery()
                 AddLiveStock(objCommand, oItem.ItemCode, oItem.LlnQty - nOld, sHoCode)
             Next
@@ -238,18 +238,18 @@ Partial Public Class LaundryDAL
             OraTrans = objConnection.BeginTransaction
             objCommand.Transaction = OraTrans
             If LaundryOutlet <> "" Then
-                LaundrySql(objCommand, "update MULTIHOSPITAL set MHC_DEFLDOUCODE = ? where MH_CODE = ?", LaundryOutlet, sHoCode).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(objCommand, "update MULTIHOSPITAL set MHC_DEFLDOUCODE = ? where MH_CODE = ?", LaundryOutlet, sHoCode).ExecuteNonQuery()
             End If
             With LLDeptOutletmappingDto
                 For Each oList As Object() In New Object()() {New Object() {"D", .LstDeptDto}, New Object() {"N", .LstNsDto}, New Object() {"T", .LstTheatDto}, New Object() {"O", .LstOtherDto}}
                     For Each oItem As Cylaza.Sysatro.CAS.Core.LaundryOutletMappingDTO In CType(oList(1), List(Of Cylaza.Sysatro.CAS.Core.LaundryOutletMappingDTO))
                         Dim sType As String = IIf(oItem.Type & "" = "", oList(0), oItem.Type)
                         If oItem.Removed Or oItem.Saved Then
-                            LaundrySql(objCommand, "delete from LL_DEPTOUTLETMAPPING where NVL(DP_CODE,' ') = NVL(?,' ') and NVL(OU_CODE,' ') = NVL(?,' ') and DOC_TYPE = ? and MH_CODE = ?",
+                            OPBillDAL.OpBillSql(objCommand, "delete from LL_DEPTOUTLETMAPPING where NVL(DP_CODE,' ') = NVL(?,' ') and NVL(OU_CODE,' ') = NVL(?,' ') and DOC_TYPE = ? and MH_CODE = ?",
                                        oItem.DpCode, oItem.OuCode, sType, sHoCode).ExecuteNonQuery()
                         End If
                         If Not oItem.Removed Then
-                            LaundrySql(objCommand, "insert into LL_DEPTOUTLETMAPPING(DP_CODE, OU_CODE, DOC_TYPE, MH_CODE) values(?,?,?,?)", oItem.DpCode, oItem.OuCode, sType, sHoCode).ExecuteNonQuery()
+                            OPBillDAL.OpBillSql(objCommand, "insert into LL_DEPTOUTLETMAPPING(DP_CODE, OU_CODE, DOC_TYPE, MH_CODE) values(?,?,?,?)", oItem.DpCode, oItem.OuCode, sType, sHoCode).ExecuteNonQuery()
                         End If
                     Next
                 Next
@@ -286,14 +286,14 @@ Partial Public Class LaundryDAL
             OraTrans = objConnection.BeginTransaction
             objCommand.Transaction = OraTrans
             If bEdit Then
-                LaundrySql(objCommand, "update " & sHdrTable & " set " & String.Join(" = ?, ", aHdrCols) & " = ? where " & sSerialCol & " = ?", aHdrVals.Concat(New Object() {nSerial}).ToArray()).ExecuteNonQuery()
-                LaundrySql(objCommand, "delete from " & sDtlTable & " where " & sSerialCol & " = ?", nSerial).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(objCommand, "update " & sHdrTable & " set " & String.Join(" = ?, ", aHdrCols) & " = ? where " & sSerialCol & " = ?", aHdrVals.Concat(New Object() {nSerial}).ToArray()).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(objCommand, "delete from " & sDtlTable & " where " & sSerialCol & " = ?", nSerial).ExecuteNonQuery()
             Else
-                LaundrySql(objCommand, "insert into " & sHdrTable & "(" & sSerialCol & ", " & String.Join(", ", aHdrCols) & ", " & sEntDateCol & ", MH_CODE) values(?, " &
+                OPBillDAL.OpBillSql(objCommand, "insert into " & sHdrTable & "(" & sSerialCol & ", " & String.Join(", ", aHdrCols) & ", " & sEntDateCol & ", MH_CODE) values(?, " &
                            String.Join(", ", Enumerable.Repeat("?", aHdrCols.Length)) & ", sysdate, ?)", New Object() {nSerial}.Concat(aHdrVals).Concat(New Object() {sHoCode}).ToArray()).ExecuteNonQuery()
             End If
             For Each oRow As Object() In oDtlRows
-                LaundrySql(objCommand, "insert into " & sDtlTable & "(" & sSerialCol & ", " & String.Join(", ", aDtlCols) & ", MH_CODE) values(?, " & String.Join(", ", Enumerable.Repeat("?", aDtlCols.Length)) & ", ?)",
+                OPBillDAL.OpBillSql(objCommand, "insert into " & sDtlTable & "(" & sSerialCol & ", " & String.Join(", ", aDtlCols) & ", MH_CODE) values(?, " & String.Join(", ", Enumerable.Repeat("?", aDtlCols.Length)) & ", ?)",
                            New Object() {nSerial}.Concat(oRow).Concat(New Object() {sHoCode}).ToArray()).ExecuteNonQuery()
             Next
             OraTrans.Commit()
@@ -316,14 +316,14 @@ Partial Public Class LaundryDAL
     Private Sub MoveLaundryStock(ByVal oCmd As OleDb.OleDbCommand, ByVal sItem As String, ByVal nQty As Double, ByVal bDept As Boolean, ByVal sPlace As String, ByVal sHoCode As String)
         AddLiveStock(oCmd, sItem, -nQty, sHoCode)
         Dim sCol As String = IIf(bDept, "DP_CODE", "OU_CODE")
-        If LaundrySql(oCmd, "update LL_DEPTOUTLETSTOCK set STOCKQTY = NVL(STOCKQTY,0) + ? where " & sCol & " = ? and MH_CODE = ? and ITEMCODE = ?", nQty, sPlace, sHoCode, sItem).ExecuteNonQuery() = 0 Then
-            LaundrySql(oCmd, "insert into LL_DEPTOUTLETSTOCK(ITEMCODE, MH_CODE, " & sCol & ", STOCKQTY) values(?,?,?,?)", sItem, sHoCode, sPlace, nQty).ExecuteNonQuery()
+        If OPBillDAL.OpBillSql(oCmd, "update LL_DEPTOUTLETSTOCK set STOCKQTY = NVL(STOCKQTY,0) + ? where " & sCol & " = ? and MH_CODE = ? and ITEMCODE = ?", nQty, sPlace, sHoCode, sItem).ExecuteNonQuery() = 0 Then
+            OPBillDAL.OpBillSql(oCmd, "insert into LL_DEPTOUTLETSTOCK(ITEMCODE, MH_CODE, " & sCol & ", STOCKQTY) values(?,?,?,?)", sItem, sHoCode, sPlace, nQty).ExecuteNonQuery()
         End If
     End Sub
 
     Private Sub AddLiveStock(ByVal oCmd As OleDb.OleDbCommand, ByVal sItem As String, ByVal nQty As Double, ByVal sHoCode As String)
-        If LaundrySql(oCmd, "update LL_ITEMLIVESTOCK set LLN_STOCK = NVL(LLN_STOCK,0) + ? where ITEMCODE = ? and MH_CODE = ?", nQty, sItem, sHoCode).ExecuteNonQuery() = 0 Then
-            LaundrySql(oCmd, "insert into LL_ITEMLIVESTOCK(ITEMCODE, MH_CODE, LLN_STOCK) values(?,?,?)", sItem, sHoCode, nQty).ExecuteNonQuery()
+        If OPBillDAL.OpBillSql(oCmd, "update LL_ITEMLIVESTOCK set LLN_STOCK = NVL(LLN_STOCK,0) + ? where ITEMCODE = ? and MH_CODE = ?", nQty, sItem, sHoCode).ExecuteNonQuery() = 0 Then
+            OPBillDAL.OpBillSql(oCmd, "insert into LL_ITEMLIVESTOCK(ITEMCODE, MH_CODE, LLN_STOCK) values(?,?,?)", sItem, sHoCode, nQty).ExecuteNonQuery()
         End If
     End Sub
 
@@ -334,23 +334,11 @@ Partial Public Class LaundryDAL
             oConn.ConnectionString = appset.GetConnectionString
             oConn.Open()
             oCmd.Connection = oConn
-            Using oReader As OleDb.OleDbDataReader = LaundrySql(oCmd, sSql, values).ExecuteReader()
+            Using oReader As OleDb.OleDbDataReader = OPBillDAL.OpBillSql(oCmd, sSql, values).ExecuteReader()
                 oTable.Load(oReader)
             End Using
         End Using
         Return oTable
-    End Function
-
-    ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
-    ''' </summary>
-    Private Shared Function LaundrySql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
     Private Sub LogLaundryError(ByVal ex As Exception, ByVal oMethod As System.Reflection.MethodBase)

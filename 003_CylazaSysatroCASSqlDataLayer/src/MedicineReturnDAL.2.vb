@@ -30,14 +30,14 @@ Partial Public Class MedicineReturnDAL
                     Dim sMhCode As String = IIf(.mhcode & "" = "", System.Web.HttpContext.Current.Session("HoCode") & "", .mhcode)
                     Dim dDate As DateTime = IIf(.mrddate = Nothing, DateTime.Now, .mrddate)
                     If sInsSlno <> "" AndAlso .cucode & "" = "" Then
-                        .cucode = MedRetSql(cmd, "select cu_code from insurancemaster where in_code = (select in_code from patinsurance where ins_slno = ?)", sInsSlno).ExecuteScalar() & ""
+                        .cucode = OPBillDAL.OpBillSql(cmd, "select cu_code from insurancemaster where in_code = (select in_code from patinsurance where ins_slno = ?)", sInsSlno).ExecuteScalar() & ""
                     End If
                     Dim sPrefix As String = sMhCode & dDate.ToString("yy")
-                    Dim sLast As String = MedRetSql(cmd, "select max(MRC_SLNO) from MRETMAST where MRC_SLNO like ?", sPrefix & "%").ExecuteScalar() & ""
+                    Dim sLast As String = OPBillDAL.OpBillSql(cmd, "select max(MRC_SLNO) from MRETMAST where MRC_SLNO like ?", sPrefix & "%").ExecuteScalar() & ""
                     .mrcslno = sPrefix & (Val(Mid(sLast, sPrefix.Length + 1)) + 1).ToString("000000")
                     .mrno = oReturnNos(i)
                     oSlnos.Add(.mrcslno)
-                    MedRetSql(cmd, "INSERT INTO MRETMAST (MRC_SLNO, MR_NO, MRD_DATE, BMC_SLNO, PT_NO, MRC_CACR, SA_CODE, HOC_PTNAME, MRC_RECVBY, CU_CODE, MRN_DISPER, MRN_DISAMT, OU_CODE, PC_CNTRCODE, " &
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO MRETMAST (MRC_SLNO, MR_NO, MRD_DATE, BMC_SLNO, PT_NO, MRC_CACR, SA_CODE, HOC_PTNAME, MRC_RECVBY, CU_CODE, MRN_DISPER, MRN_DISAMT, OU_CODE, PC_CNTRCODE, " &
                               "MRN_GRAMT, MRN_NETAMT, MRN_COLLECTED, MRN_BALANCE, MRN_ADJPAID, MRN_ADJRECV, MRN_OUTSTAND, MRN_CGSTAMT, MRN_SGSTAMT, MRN_IGSTAMT, MRC_IGSTBILL, MRC_PATIENT, US_CODE, " &
                               "MRC_FINYEAR, MRC_IPOP, RPN_RTPTPAYABLE, RPN_RTTOTCOPAYMENT, BMN_RTCREDIT, MRN_CASH, MRN_CHEQUE, MRN_CARD, MRN_SALETAXCH, MRN_CESSCH, MRN_SALETAXCR, MRN_CESSCR, " &
                               "RPN_FINALRTPTPAYABLE, MRC_REMARKS, MRC_RETUSCODE, MRC_RETCNCODE, MH_CODE) VALUES (" & String.Join(", ", Enumerable.Repeat("?", 44)) & ")",
@@ -47,7 +47,7 @@ Partial Public Class MedicineReturnDAL
                               .finalrtptpayable, .remarks, IIf(.rtuscode & "" = "", .uscode, .rtuscode), .countercode, sMhCode).ExecuteNonQuery()
                     For Each oItem As Cylaza.Sysatro.CAS.Core.MedicineReturnDetlDto In _ListDetlBilling
                         If oBills.Count > 1 AndAlso oItem.BMCSLNO <> .bmcslno Then Continue For
-                        MedRetSql(cmd, "INSERT INTO MRETDETL (MRC_SLNO, MR_NO, MRD_DATE, BMC_SLNO, IT_CODE, ITC_DOCTYPE, ITC_SLNO, ITC_DOCNO, ITD_DOCDT, ITC_BATCHNO, ITD_EXPDATE, ITC_MRPTYPE, ITN_MRP, " &
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO MRETDETL (MRC_SLNO, MR_NO, MRD_DATE, BMC_SLNO, IT_CODE, ITC_DOCTYPE, ITC_SLNO, ITC_DOCNO, ITD_DOCDT, ITC_BATCHNO, ITD_EXPDATE, ITC_MRPTYPE, ITN_MRP, " &
                                   "ITN_ORIGINALMRP, ITN_ACTMRP, ITC_PURTYPE, ITN_PRATE, ITN_STRIP, ITN_PACK, MRN_QTY, MRN_LOOSE, MRN_QOH, MRN_LQOH, MRN_AMOUNT, MRN_DISAMT, MRN_DISPER, RPC_SCHEME, " &
                                   "RPN_RTCOPAYMENT, MRC_CACR, TX_CODE, TXN_SALPER, MRN_SALETAX, MRN_CESS, MRN_CESSPER, MRN_CGSTPER, MRN_SGSTPER, MRN_IGSTPER, MRN_CGSTAMT, MRN_SGSTAMT, MRN_IGSTAMT, " &
                                   "MRN_TOTTAXCH, MRN_TOTTAXCR, MRC_TAXONNET, MRET_MARK, OU_CODE, SU_CODE, DO_CODE, MH_CODE) VALUES (" & String.Join(", ", Enumerable.Repeat("?", 48)) & ")",
@@ -57,13 +57,13 @@ Partial Public Class MedicineReturnDAL
                                   oItem.TX_CODE, oItem.TXN_SALPER, oItem.SALESTAX, oItem.CESS, oItem.cessper, Val(oItem.CGSTPerc & ""), Val(oItem.SGSTPerc & ""), oItem.IGSTPer, Val(oItem.CGSTAmt & ""),
                                   Val(oItem.SGSTAmt & ""), oItem.IGSTAmt, oItem.TOTTAXCH, oItem.TOTTAXCR, oItem.taxOnNet, oItem.MRETMARK, IIf(oItem.OU_CODE & "" = "", .oucode, oItem.OU_CODE),
                                   oItem.SU_CODE, oItem.DOCODE, sMhCode).ExecuteNonQuery()
-                        MedRetSql(cmd, "UPDATE PBILLDETL SET BDN_RETQTY = NVL(BDN_RETQTY,0) + ?, BDN_RETLOS = NVL(BDN_RETLOS,0) + ? WHERE IT_CODE = ? AND BMC_SLNO = ? AND ITC_DOCTYPE = ? AND ITC_SLNO = ? AND ITC_DOCNO = ?",
+                        OPBillDAL.OpBillSql(cmd, "UPDATE PBILLDETL SET BDN_RETQTY = NVL(BDN_RETQTY,0) + ?, BDN_RETLOS = NVL(BDN_RETLOS,0) + ? WHERE IT_CODE = ? AND BMC_SLNO = ? AND ITC_DOCTYPE = ? AND ITC_SLNO = ? AND ITC_DOCNO = ?",
                                   oItem.Qty, oItem.LOOSE, oItem.IT_CODE, IIf(oItem.BMCSLNO & "" = "", .bmcslno, oItem.BMCSLNO), oItem.ITC_DOCTYPE, oItem.ITC_SLNO, oItem.ITC_DOCNO).ExecuteNonQuery()
                     Next
                 End With
             Next
             If reqNum <> "" Then
-                MedRetSql(cmd, "UPDATE MRETREQMAST SET MRC_SLNO = ? WHERE MRQ_SLNO = ?", oSlnos(0), reqNum).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "UPDATE MRETREQMAST SET MRC_SLNO = ? WHERE MRQ_SLNO = ?", oSlnos(0), reqNum).ExecuteNonQuery()
             End If
             _medicineReturnDto.mrcslno = oSlnos(0)
             trans.Commit()
@@ -77,15 +77,6 @@ Partial Public Class MedicineReturnDAL
             cmd.Dispose()
             con.Dispose()
         End Try
-    End Function
-
-    Private Shared Function MedRetSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

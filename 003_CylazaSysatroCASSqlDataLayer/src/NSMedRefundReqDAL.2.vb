@@ -20,11 +20,11 @@ Partial Public Class NSMedRefundReqDAL
             objTrans = objConn.BeginTransaction
             objComm.Transaction = objTrans
             With _MedDtoMast
-                MedReqSql(objComm, "INSERT INTO MRETREQMAST (MRQ_SLNO, MRQ_NO, MRD_DATE, PT_NO, IP_NO, DO_CODE, US_CODE, OU_CODE, PH_CODE, BD_CODE, MRC_REQBY, MRN_NETAMT, MRC_REMARK, MRC_FINYEAR, MH_CODE) " &
+                OPBillDAL.OpBillSql(objComm, "INSERT INTO MRETREQMAST (MRQ_SLNO, MRQ_NO, MRD_DATE, PT_NO, IP_NO, DO_CODE, US_CODE, OU_CODE, PH_CODE, BD_CODE, MRC_REQBY, MRN_NETAMT, MRC_REMARK, MRC_FINYEAR, MH_CODE) " &
                           "VALUES (?, ?, SYSDATE, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
                           sSlno, sReqNo, .PT_NO, .IPNO, .DO_CODE, .US_CODE, .OU_CODE, .PH_CODE, .BD_CODE, .ReqBy, .NETAMT, .Remarks, GetFinYear().ToString, _mhcode).ExecuteNonQuery()
                 For Each oItem As Cylaza.Sysatro.CAS.Core.NSMedRefundReqDto In .NsMedReqList
-                    MedReqSql(objComm, "INSERT INTO MRETREQDETL (MRQ_SLNO, MRQ_NO, IT_CODE, BMC_SLNO, ITC_DOCTYPE, ITC_SLNO, ITC_DOCNO, ITD_DOCDT, ITC_BATCHNO, ITD_EXPDATE, ITN_MRP, ITC_MRPTYPE, " &
+                    OPBillDAL.OpBillSql(objComm, "INSERT INTO MRETREQDETL (MRQ_SLNO, MRQ_NO, IT_CODE, BMC_SLNO, ITC_DOCTYPE, ITC_SLNO, ITC_DOCNO, ITD_DOCDT, ITC_BATCHNO, ITD_EXPDATE, ITN_MRP, ITC_MRPTYPE, " &
                               "ITC_PURTYPE, ITN_PRATE, ITN_STRIP, ITN_PACK, TX_CODE, TXN_SALPER, MRN_QTY, MRN_LOOSE, MRN_AMOUNT, MRN_QOH, MRN_LQOH, OU_CODE, DO_CODE) " &
                               "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
                               sSlno, sReqNo, oItem.IT_CODE, oItem.BMC_SLNO, oItem.DOCTYPE, oItem.ITC_SLNO, oItem.DOCNO, oItem.DOCDT, oItem.BATCHNO, oItem.EXPDATE, oItem.MRP, oItem.MTYPE,
@@ -43,15 +43,6 @@ Partial Public Class NSMedRefundReqDAL
             objComm.Dispose()
             objConn.Dispose()
         End Try
-    End Function
-
-    Private Shared Function MedReqSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

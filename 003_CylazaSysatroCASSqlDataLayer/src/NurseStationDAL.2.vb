@@ -26,26 +26,16 @@ Partial Public Class NurseStationDAL
                     oCmd.CommandText = "SELECT NVL(MAX(IPN_SLNO),0) + 1 FROM " & sClinicalUser & "IPNURSEASSESSMENT"
                     .ipnSlno = CInt(oCmd.ExecuteScalar())
                 End If
-                oCmd.CommandText = "SELECT NVL(MAX(IPN_CNT),0) + 1 FROM " & sClinicalUser & "IPNURSEASSESSMENT WHERE IPN_SLNO = ?"
-                AddParameter(oCmd, .ipnSlno)
-                .IpnCnt = oCmd.ExecuteScalar().ToString
-                oCmd.Parameters.Clear()
-                oCmd.CommandText = "INSERT INTO " & sClinicalUser & "IPNURSEASSESSMENT (IPN_SLNO, IPN_CNT, PT_NO, IP_NO, DO_CODE, US_CODE, MH_CODE, IPC_PAIN, IPN_PAINSCORE, IPD_ENTDATE) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)"
-                For Each oValue As Object In New Object() {.ipnSlno, .IpnCnt, .PatientNo, .IpNo, .DocCode, sUser, sHoCode, .Pain, .PAIN_SCORE}
-                    oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-                Next
-                oCmd.ExecuteNonQuery()
+                .IpnCnt = OPBillDAL.OpBillSql(oCmd, "SELECT NVL(MAX(IPN_CNT),0) + 1 FROM " & sClinicalUser & "IPNURSEASSESSMENT WHERE IPN_SLNO = ?", .ipnSlno).ExecuteScalar().ToString
+                OPBillDAL.OpBillSql(oCmd, "INSERT INTO " & sClinicalUser & "IPNURSEASSESSMENT (IPN_SLNO, IPN_CNT, PT_NO, IP_NO, DO_CODE, US_CODE, MH_CODE, IPC_PAIN, IPN_PAINSCORE, IPD_ENTDATE) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)",
+                                    .ipnSlno, .IpnCnt, .PatientNo, .IpNo, .DocCode, sUser, sHoCode, .Pain, .PAIN_SCORE).ExecuteNonQuery()
                 Dim nOrder As Integer = 0
                 For Each oPain As Cylaza.Sysatro.CAS.Core.IpNurseAssesPain In .LstIpNursePain
                     nOrder += 1
-                    oCmd.Parameters.Clear()
-                    oCmd.CommandText = "INSERT INTO " & sClinicalUser & "IPNurseAssessmentPain (IPN_SLNO, IPN_CNT, IPN_ORDER, IPC_LOCATION, IPC_INTENSITY, IPC_FREQUENCY, NCH_CODE, IPC_DURATION, IPC_RADIATION, " &
-                                       "IPC_INTERVENTION, NA_CODE, MH_CODE, US_CODE, IPD_EDDATE) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)"
-                    For Each oValue As Object In New Object() {.ipnSlno, .IpnCnt, IIf(oPain.IPN_ORDER > 0, oPain.IPN_ORDER, nOrder), oPain.NpLocation, oPain.NpIntensity, oPain.NpFrequency, oPain.NCHCode,
-                                                               oPain.NpDuration, oPain.NPRadiation, oPain.NpINTERVENTION, oPain.NACode, sHoCode, IIf(oPain.UserCode & "" = "", sUser, oPain.UserCode)}
-                        oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-                    Next
-                    oCmd.ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(oCmd, "INSERT INTO " & sClinicalUser & "IPNurseAssessmentPain (IPN_SLNO, IPN_CNT, IPN_ORDER, IPC_LOCATION, IPC_INTENSITY, IPC_FREQUENCY, NCH_CODE, IPC_DURATION, IPC_RADIATION, " &
+                                        "IPC_INTERVENTION, NA_CODE, MH_CODE, US_CODE, IPD_EDDATE) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)",
+                                        .ipnSlno, .IpnCnt, IIf(oPain.IPN_ORDER > 0, oPain.IPN_ORDER, nOrder), oPain.NpLocation, oPain.NpIntensity, oPain.NpFrequency, oPain.NCHCode,
+                                        oPain.NpDuration, oPain.NPRadiation, oPain.NpINTERVENTION, oPain.NACode, sHoCode, IIf(oPain.UserCode & "" = "", sUser, oPain.UserCode)).ExecuteNonQuery()
                 Next
             End With
             oTrans.Commit()

@@ -5,30 +5,13 @@ Partial Public Class OPBillDAL
     ''' at the hospital and returns it, or "" after a logged failure.
     ''' </summary>
     Public Function SaveVisitKey(ByVal dtVisit As Date, ByVal ptNo As String, ByVal mhCode As String) As String
-        Dim ahAppSettings As New AppSettings
-        Dim ocmdCommand As New OleDb.OleDbCommand
-        Dim ocnConnection As New OleDb.OleDbConnection
-        Dim otraTrana As OleDb.OleDbTransaction = Nothing
-        Try
-            ocnConnection.ConnectionString = ahAppSettings.GetConnectionString
-            ocnConnection.Open()
-            ocmdCommand.Connection = ocnConnection
-            otraTrana = ocnConnection.BeginTransaction
-            ocmdCommand.Transaction = otraTrana
-            Dim sVscNo As String = OpBillSql(ocmdCommand, "SELECT gen_visitkey(?,?) from dual", dtVisit, mhCode).ExecuteScalar() & ""
+        Dim sVscNo As String = ""
+        Dim bSaved As Boolean = SaveInTransaction("OPBillDAL", "SaveVisitKey", Sub(ocmdCommand As OleDb.OleDbCommand)
+            sVscNo = OpBillSql(ocmdCommand, "SELECT gen_visitkey(?,?) from dual", dtVisit, mhCode).ExecuteScalar() & ""
             OpBillSql(ocmdCommand, "INSERT INTO VISITKEY (VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED, VSC_MHCODE, VSC_TAXREQ) VALUES (?, ?, ?, 'N', ?, 'Y')",
                       sVscNo.Trim, dtVisit, Trim(ptNo & ""), mhCode).ExecuteNonQuery()
-            otraTrana.Commit()
-            ocnConnection.Close()
-            Return sVscNo.Trim
-        Catch ex As Exception
-            If otraTrana IsNot Nothing Then otraTrana.Rollback()
-            ahAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return ""
-        Finally
-            ocmdCommand.Dispose()
-            ocnConnection.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, sVscNo.Trim, "")
     End Function
 
     ''' <summary>
@@ -131,18 +114,9 @@ Partial Public Class OPBillDAL
             "OPN_TAXSPLIT1CR", "OPN_TAXSPLIT2CR", "OPN_CESSCH", "OPN_CESSCR"}
         Dim aDetlCols() As String = {"OP_NO", "FOLIO", "OPC_CACR", "OPD_DATE", "RPN_PTPAYABLE", "PC_CODE", "OPDN_OPRECIPT", "OPDN_SURGERY", "OPDN_BILLING", "OPDN_PHARMACY", "OPDN_DISCOUNT", "OPDN_REFUND",
             "RPN_DEDUCT", "RPN_COPAYMENT", "RPN_NOTINSURED", "MH_CODE"}
-        Dim ahAppSettings As New AppSettings
-        Dim ocmdCommand As New OleDb.OleDbCommand
-        Dim ocnConnection As New OleDb.OleDbConnection
-        Dim otraTrana As OleDb.OleDbTransaction = Nothing
-        Try
+        Return SaveInTransaction("OPBillDAL", "SaveOPConsoleBill", Sub(ocmdCommand As OleDb.OleDbCommand)
             Dim oMast As Cylaza.Sysatro.CAS.Core.OPConsoleDetlsDto = ConsoleDtlsList.FirstOrDefault(Function(r) r.Dtotype & "" = "M")
             If oMast Is Nothing Then oMast = ConsoleDtlsList(0)
-            ocnConnection.ConnectionString = ahAppSettings.GetConnectionString
-            ocnConnection.Open()
-            ocmdCommand.Connection = ocnConnection
-            otraTrana = ocnConnection.BeginTransaction
-            ocmdCommand.Transaction = otraTrana
             With oMast
                 If .MH_CODE & "" = "" Then .MH_CODE = System.Web.HttpContext.Current.Session("HoCode") & ""
                 If mode <> "" Then
@@ -194,17 +168,7 @@ Partial Public Class OPBillDAL
                 End If
                 If mode <> "" AndAlso _ApplogDTO IsNot Nothing Then InsertOpBillApplog(ocmdCommand, _ApplogDTO)
             End With
-            otraTrana.Commit()
-            ocnConnection.Close()
-            Return True
-        Catch ex As Exception
-            If otraTrana IsNot Nothing Then otraTrana.Rollback()
-            ahAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            ocmdCommand.Dispose()
-            ocnConnection.Dispose()
-        End Try
+        End Sub)
     End Function
 
     ''' <summary>
@@ -239,15 +203,47 @@ Partial Public Class OPBillDAL
     End Sub
 
     ''' <summary>
-    ''' Sets the command's text and its positional values (Nothing goes as ""), ready to run.
+    ''' Sets the command's text and its positional values (Nothing goes as "", an unset date as
+    ''' NULL), ready to run. The saves of other DAL classes bind through it too.
     ''' </summary>
     Friend Shared Function OpBillSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
         oCmd.Parameters.Clear()
         For Each oValue As Object In values
+            If TypeOf oValue Is Date AndAlso CDate(oValue) = Date.MinValue Then oValue = DBNull.Value
             oCmd.Parameters.AddWithValue("?", If(oValue, ""))
         Next
         oCmd.CommandText = sSql
         Return oCmd
+    End Function
+
+    ''' <summary>
+    ''' Runs the writes of one save on a command of its own connection in one transaction and
+    ''' returns True; on failure rolls back, logs it under sClass and sMethod and returns False.
+    ''' The saves of other DAL classes run through it too.
+    ''' </summary>
+    Friend Shared Function SaveInTransaction(ByVal sClass As String, ByVal sMethod As String, ByVal writes As Action(Of OleDb.OleDbCommand)) As Boolean
+        Dim ahAppSettings As New AppSettings
+        Dim ocmdCommand As New OleDb.OleDbCommand
+        Dim ocnConnection As New OleDb.OleDbConnection
+        Dim otraTrana As OleDb.OleDbTransaction = Nothing
+        Try
+            ocnConnection.ConnectionString = ahAppSettings.GetConnectionString
+            ocnConnection.Open()
+            ocmdCommand.Connection = ocnConnection
+            otraTrana = ocnConnection.BeginTransaction
+            ocmdCommand.Transaction = otraTrana
+            writes(ocmdCommand)
+            otraTrana.Commit()
+            ocnConnection.Close()
+            Return True
+        Catch ex As Exception
+            If otraTrana IsNot Nothing Then otraTrana.Rollback()
+            ahAppSettings.SaveTextToFile("Method : " & sClass & " : " & sMethod & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & sClass, ex, "", "")
+            Return False
+        Finally
+            ocmdCommand.Dispose()
+            ocnConnection.Dispose()
+        End Try
     End Function
 
 End Class

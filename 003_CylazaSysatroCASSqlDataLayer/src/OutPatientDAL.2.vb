@@ -20,8 +20,9 @@ Partial Public Class OutPatientDAL
             For Each oRequest As Cylaza.Sysatro.CAS.Core.ChartRequestDto In _PTList
                 With oRequest
                     Dim sMhCode As String = IIf(.RRC_MHCODE & "" = "", System.Web.HttpContext.Current.Session("HoCode") & "", .RRC_MHCODE)
+                    Dim bNew As Boolean = .RR_SLNO & "" = ""
                     myOleDbCommand.Parameters.Clear()
-                    If .RR_SLNO & "" = "" Then
+                    If bNew Then
                         myOleDbCommand.CommandText = "select gen_reqslno(?,?) from dual"
                         myOleDbCommand.Parameters.AddWithValue("?", DateTime.Now.Year)
                         myOleDbCommand.Parameters.AddWithValue("?", sMhCode)
@@ -36,7 +37,7 @@ Partial Public Class OutPatientDAL
                     For Each oValue As Object In New Object() {.RRC_DESC, .OU_CODE, .RRC_TAKEN, .RRC_REQBY, IIf(.RRC_CHATOUTSTATUS = Nothing, "N", CStr(.RRC_CHATOUTSTATUS)), .RRC_CHARTPRINT, .RR_SLNO}
                         myOleDbCommand.Parameters.AddWithValue("?", If(oValue, ""))
                     Next
-                    If myOleDbCommand.CommandText.StartsWith("INSERT") Then
+                    If bNew Then
                         myOleDbCommand.Parameters.AddWithValue("?", .PT_NO & "")
                         myOleDbCommand.Parameters.AddWithValue("?", IIf(.RRD_DATE = Nothing, DateTime.Now, .RRD_DATE))
                         myOleDbCommand.Parameters.AddWithValue("?", IIf(.US_CODE & "" = "", System.Web.HttpContext.Current.Session("UserCode") & "", .US_CODE))

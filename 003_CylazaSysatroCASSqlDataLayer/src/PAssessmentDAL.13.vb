@@ -37,38 +37,38 @@ Partial Public Class PAssessmentDAL
                     "PAN_SPECIALINVESTIGATION", "PAN_ROOM", "PAN_TOTAL", "PAN_ESTAMOUNT", "PAN_TOBEADVCOLLECTED", "PAN_PREVESTAMOUNT", "PAN_PREVADVCOLLECTED", "PAC_REMARKS", "PAC_VRQ_SLNO", "MH_CODE",
                     "SC_CODE", "INS_SLNO", "PAC_FINALASSESSMENT", "PAN_APPROVALDAY", "PAN_APPROVALAMT", "PAC_DECLARATION", "PAC_LETTERNO", "PAN_INVESTIGATIONCOST", "PAN_MEDIANDOTHERCOST",
                     "PAC_ORGNISATION", "PAC_ASSMENTNO", "US_CODE"}
-                Dim aVals() As Object = {.Pt_No, .Ip_No, .DOCODE, .ASSREASONCODE, AssessmentDate(.EXADMDATE), .ADMREASONCODE, .SPECIALIMPLANTS, .ESTIMPLANTSCOST, .SPECIALDISPOSABLES,
+                Dim aVals() As Object = {.Pt_No, .Ip_No, .DOCODE, .ASSREASONCODE, .EXADMDATE, .ADMREASONCODE, .SPECIALIMPLANTS, .ESTIMPLANTSCOST, .SPECIALDISPOSABLES,
                     .ESTDISPOSABLESCOST, AssessmentFlag(.VENTILATOR), AssessmentFlag(.SPECIALINVESTIGATION), .BLOODTRANSUNITS, .PNROOMDAYS, .ICUROOMDAYS, AssessmentFlag(.MEDICASHLESS), .TPAINSCODE, AssessmentFlag(.INSTYPE),
-                    .DOCTORREMARKS, AssessmentFlag(.ASSESSMENTPENDING), AssessmentDate(.ASMTDATE), .PATIENTTYPE, .RINAME, .RELATION, .PROCCUPATIONCODE, .PRORGANISATIONCODE, AssessmentFlag(.PAYCORPCR),
+                    .DOCTORREMARKS, AssessmentFlag(.ASSESSMENTPENDING), .ASMTDATE, .PATIENTTYPE, .RINAME, .RELATION, .PROCCUPATIONCODE, .PRORGANISATIONCODE, AssessmentFlag(.PAYCORPCR),
                     .PAYCOMPANY, AssessmentFlag(.PAYINSURANCE), .ASSTPAINSCODE, AssessmentFlag(.ASSINSTYPE), AssessmentFlag(.PAYCASH), .ROOMCATCODE, .IMPLANT_AMT, .SPECIALDISPOSABLES_AMT, .SURGERY_AMT,
                     .SPECIALINVESTIGATION_AMT, .ROOM_AMT, .TOTAL_AMT, .ESTAMOUNT, .TOBEADVCOLLECTED, .PREVESTAMOUNT, .PREVADVCOLLECTED, .REMARKS, .ADMNSLNO, .MH_CODE,
                     .SC_CODE, .INS_SLNO, IIf(.FINAL_ASSESSMENT & "" = "", "N", .FINAL_ASSESSMENT), .APPR_DAY, .APPR_AMT, CStr(.Declaration & ""), .LetterNo, .InvestigationCost, .MedicationAndOtherCharges,
                     .Organisation, .AssessmentNo, .UserCode}
                 If bNew Then
-                    AssessmentSql(_OleDbCommand, "INSERT INTO PATIENTASSESSMENT (PAN_CODE, " & String.Join(", ", aCols) & ", PAD_ADDDATE) VALUES (?, " & String.Join(", ", Enumerable.Repeat("?", aCols.Length)) & ", SYSDATE)",
+                    OPBillDAL.OpBillSql(_OleDbCommand, "INSERT INTO PATIENTASSESSMENT (PAN_CODE, " & String.Join(", ", aCols) & ", PAD_ADDDATE) VALUES (?, " & String.Join(", ", Enumerable.Repeat("?", aCols.Length)) & ", SYSDATE)",
                                   New Object() {.AssessmentCode}.Concat(aVals).ToArray()).ExecuteNonQuery()
                 Else
-                    AssessmentSql(_OleDbCommand, "UPDATE PATIENTASSESSMENT SET " & String.Join(" = ?, ", aCols) & " = ? WHERE PAN_CODE = ?", aVals.Concat(New Object() {.AssessmentCode}).ToArray()).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(_OleDbCommand, "UPDATE PATIENTASSESSMENT SET " & String.Join(" = ?, ", aCols) & " = ? WHERE PAN_CODE = ?", aVals.Concat(New Object() {.AssessmentCode}).ToArray()).ExecuteNonQuery()
                 End If
                 For Each sTable As String In New String() {"ASS_SURGERY", "ASS_INVESTIGATIONS", "ASS_ROOMS"}
-                    AssessmentSql(_OleDbCommand, "DELETE FROM " & sTable & " WHERE PAN_CODE = ?", .AssessmentCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(_OleDbCommand, "DELETE FROM " & sTable & " WHERE PAN_CODE = ?", .AssessmentCode).ExecuteNonQuery()
                 Next
                 Dim nSlno As Long = 0
                 For Each oSurgery As Cylaza.Sysatro.CAS.Core.AssessmentSurgeryDto In If(.AssSurgeryDtoList, New List(Of Cylaza.Sysatro.CAS.Core.AssessmentSurgeryDto))
                     nSlno += 1
-                    AssessmentSql(_OleDbCommand, "INSERT INTO ASS_SURGERY (AS_SLNO, PAN_CODE, AS_EXPTDATE, SR_CODE, ANATHESIATYPE, TOTALAMT, RC_CODE, DO_CODE) VALUES (?, ?, ?, ?, ?, ?, ?, ?)",
-                                  nSlno, .AssessmentCode, AssessmentDate(oSurgery.AssSurgeryExptDate), oSurgery.SurgeryCode, oSurgery.AnathesiaCode, oSurgery.TotalAmount, oSurgery.RoomCatCode, oSurgery.SurgenCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(_OleDbCommand, "INSERT INTO ASS_SURGERY (AS_SLNO, PAN_CODE, AS_EXPTDATE, SR_CODE, ANATHESIATYPE, TOTALAMT, RC_CODE, DO_CODE) VALUES (?, ?, ?, ?, ?, ?, ?, ?)",
+                                  nSlno, .AssessmentCode, oSurgery.AssSurgeryExptDate, oSurgery.SurgeryCode, oSurgery.AnathesiaCode, oSurgery.TotalAmount, oSurgery.RoomCatCode, oSurgery.SurgenCode).ExecuteNonQuery()
                 Next
                 nSlno = 0
                 For Each oInvestigation As Cylaza.Sysatro.CAS.Core.AssessmentInvestigationDto In If(.AssInvestDtoList, New List(Of Cylaza.Sysatro.CAS.Core.AssessmentInvestigationDto))
                     nSlno += 1
-                    AssessmentSql(_OleDbCommand, "INSERT INTO ASS_INVESTIGATIONS (AI_SLNO, PAN_CODE, TOTALAMT, PD_CODE) VALUES (?, ?, ?, ?)",
+                    OPBillDAL.OpBillSql(_OleDbCommand, "INSERT INTO ASS_INVESTIGATIONS (AI_SLNO, PAN_CODE, TOTALAMT, PD_CODE) VALUES (?, ?, ?, ?)",
                                   nSlno, .AssessmentCode, oInvestigation.TotalAmount, oInvestigation.InvestigationCode).ExecuteNonQuery()
                 Next
                 nSlno = 0
                 For Each oRoom As Cylaza.Sysatro.CAS.Core.AssessmentRoomsDto In If(.AssRoomDtoList, New List(Of Cylaza.Sysatro.CAS.Core.AssessmentRoomsDto))
                     nSlno += 1
-                    AssessmentSql(_OleDbCommand, "INSERT INTO ASS_ROOMS (AR_SLNO, PAN_CODE, ARN_ROOMDAYS, ARN_ROOMRATE, TOTALAMT, RT_CODE) VALUES (?, ?, ?, ?, ?, ?)",
+                    OPBillDAL.OpBillSql(_OleDbCommand, "INSERT INTO ASS_ROOMS (AR_SLNO, PAN_CODE, ARN_ROOMDAYS, ARN_ROOMRATE, TOTALAMT, RT_CODE) VALUES (?, ?, ?, ?, ?, ?)",
                                   nSlno, .AssessmentCode, oRoom.AssessmentRoomDays, oRoom.AssessmentRoomRate, oRoom.TotalAmount, oRoom.AssessmentRoomCode).ExecuteNonQuery()
                 Next
                 If Not SaveBedShiftReqAss(_AssessmentDto, _OleDbCommand) Then
@@ -93,19 +93,6 @@ Partial Public Class PAssessmentDAL
     ''' </summary>
     Private Shared Function AssessmentFlag(ByVal cFlag As Char) As Object
         Return IIf(cFlag = Nothing, DBNull.Value, CStr(cFlag))
-    End Function
-
-    Private Shared Function AssessmentDate(ByVal dValue As Date) As Object
-        Return IIf(dValue = Nothing, DBNull.Value, dValue)
-    End Function
-
-    Private Shared Function AssessmentSql(ByVal oCmd As OleDb.OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDb.OleDbCommand
-        oCmd.Parameters.Clear()
-        For Each oValue As Object In values
-            oCmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        oCmd.CommandText = sSql
-        Return oCmd
     End Function
 
 End Class

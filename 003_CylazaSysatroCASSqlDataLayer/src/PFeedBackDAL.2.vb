@@ -5,8 +5,8 @@ Imports Cylaza.Sysatro.CAS.Core
 ''' Saves of the patient feedback area: the form masters (FEEDBACKMASTER/FEEDBACKDETL), the
 ''' feedback entries (PFBMASTER/PFBDETL), the employee rights (PFROOMRIGHTS, PFOPDTYPERIGHTS,
 ''' PFGROUPRIGHTS) and the group remarks (PF_GROUPREMARKS), with the keys the Get methods of this
-''' class read them by. Each save runs in one transaction; on failure it rolls back, logs and
-''' returns Nothing (DTO results) or False (Boolean results).
+''' class read them by. Each save runs in one transaction (OPBillDAL.SaveInTransaction); on
+''' failure it rolls back, logs and returns Nothing (DTO results) or False (Boolean results).
 ''' </summary>
 Partial Public Class PFeedBackDAL
 
@@ -20,26 +20,13 @@ Partial Public Class PFeedBackDAL
         Return value
     End Function
 
-    Private Sub PfLog(ByVal dbBIMData As AppSettings, ByVal ex As Exception, ByVal methodName As String)
-        dbBIMData.SaveTextToFile("Method : " & Me.GetType().Name & " : " & methodName & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Me.GetType().Name, ex, "", "")
-    End Sub
-
 #Region "Feed Back Form"
     ''' <summary>
     ''' Inserts the form header into FEEDBACKMASTER with the next FB_SLNO when FormSlNo is 0 and
     ''' sets FormSlNo; otherwise updates that form's name, short name and status.
     ''' </summary>
     Public Function InsertFeedBackForm(ByVal pfFormDto As FeedBackFormDto) As FeedBackFormDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", "InsertFeedBackForm", Sub(oCmd As OleDbCommand)
             If pfFormDto.FormSlNo = 0 Then
                 oCmd.CommandText = "select NVL(MAX(FB_SLNO),0)+1 from FEEDBACKMASTER"
                 pfFormDto.FormSlNo = oCmd.ExecuteScalar
@@ -58,17 +45,8 @@ Partial Public Class PFeedBackDAL
                 oCmd.Parameters.AddWithValue("?", pfFormDto.FormSlNo)
             End If
             oCmd.ExecuteNonQuery()
-            oTx.Commit()
-            oConn.Close()
-            Return pfFormDto
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "InsertFeedBackForm")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, pfFormDto, Nothing)
     End Function
 
     ''' <summary>
@@ -76,16 +54,7 @@ Partial Public Class PFeedBackDAL
     ''' own FormSlNo is not used).
     ''' </summary>
     Public Function InsertFeedBackFormDetails(ByVal pfFormDto As FeedBackFormDto) As FeedBackFormDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", "InsertFeedBackFormDetails", Sub(oCmd As OleDbCommand)
             oCmd.CommandText = "INSERT INTO FEEDBACKDETL (FB_SLNO,GR_CODE,SG_CODE,PFOP_SLNO,FBORDER,FBC_STATUS) VALUES (?,?,?,?,?,?)"
             For Each det As FeedBackFormDetlDto In pfFormDto.OptionsList
                 oCmd.Parameters.Clear()
@@ -97,17 +66,8 @@ Partial Public Class PFeedBackDAL
                 oCmd.Parameters.AddWithValue("?", PfYN(det.OptionStatus))
                 oCmd.ExecuteNonQuery()
             Next
-            oTx.Commit()
-            oConn.Close()
-            Return pfFormDto
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "InsertFeedBackFormDetails")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, pfFormDto, Nothing)
     End Function
 
     ''' <summary>
@@ -115,13 +75,7 @@ Partial Public Class PFeedBackDAL
     ''' and option.
     ''' </summary>
     Public Function UpdateFeedBackFormDetails(ByVal pfFormDetDto As FeedBackFormDetlDto) As FeedBackFormDetlDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", "UpdateFeedBackFormDetails", Sub(oCmd As OleDbCommand)
             oCmd.CommandText = "UPDATE FEEDBACKDETL SET FBC_STATUS=?,FBORDER=? WHERE FB_SLNO=? AND GR_CODE=? AND SG_CODE=? AND PFOP_SLNO=?"
             oCmd.Parameters.AddWithValue("?", PfYN(pfFormDetDto.OptionStatus))
             oCmd.Parameters.AddWithValue("?", pfFormDetDto.Order)
@@ -130,15 +84,8 @@ Partial Public Class PFeedBackDAL
             oCmd.Parameters.AddWithValue("?", pfFormDetDto.SubGroupID)
             oCmd.Parameters.AddWithValue("?", pfFormDetDto.OptionSlNo)
             oCmd.ExecuteNonQuery()
-            oConn.Close()
-            Return pfFormDetDto
-        Catch ex As Exception
-            PfLog(dbBIMData, ex, "UpdateFeedBackFormDetails")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, pfFormDetDto, Nothing)
     End Function
 #End Region
 
@@ -148,28 +95,7 @@ Partial Public Class PFeedBackDAL
     ''' ENTER_DATE is EntryDate, or now when it is not set.
     ''' </summary>
     Public Function InsertFeedBack(ByVal _pfDto As PFeedBackDto) As PFeedBackDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
-            InsertPfbMaster(oCmd, _pfDto)
-            oTx.Commit()
-            oConn.Close()
-            Return _pfDto
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "InsertFeedBack")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        Return If(OPBillDAL.SaveInTransaction("PFeedBackDAL", "InsertFeedBack", Sub(oCmd As OleDbCommand) InsertPfbMaster(oCmd, _pfDto)), _pfDto, Nothing)
     End Function
 
     ''' <summary>
@@ -177,29 +103,11 @@ Partial Public Class PFeedBackDAL
     ''' header's PSI, comment, pending and verified flags.
     ''' </summary>
     Public Function InsertFeedBackDetails(ByVal _pfDto As PFeedBackDto) As PFeedBackDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", "InsertFeedBackDetails", Sub(oCmd As OleDbCommand)
             InsertPfbDetails(oCmd, _pfDto)
             UpdatePfbMaster(oCmd, _pfDto)
-            oTx.Commit()
-            oConn.Close()
-            Return _pfDto
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "InsertFeedBackDetails")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, _pfDto, Nothing)
     End Function
 
     ''' <summary>
@@ -207,18 +115,8 @@ Partial Public Class PFeedBackDAL
     ''' by feedback, option, group and sub-group, and the header as InsertFeedBackDetails does.
     ''' </summary>
     Public Function UpdateFeedBackDetails(ByVal _pfDto As PFeedBackDto) As PFeedBackDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Dim strSql As String
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
-            strSql = "UPDATE PFBDETL SET PFB_ANSVALUE=?,PFB_REMARKS=?,PFB_ACTIONS=?,PFB_ACTIONREQ=?,PFB_ACTION_STATUS=? "
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", "UpdateFeedBackDetails", Sub(oCmd As OleDbCommand)
+            Dim strSql As String = "UPDATE PFBDETL SET PFB_ANSVALUE=?,PFB_REMARKS=?,PFB_ACTIONS=?,PFB_ACTIONREQ=?,PFB_ACTION_STATUS=? "
             strSql &= "WHERE PFB_SLNO=? AND PFOP_SLNO=? AND GR_CODE=? AND SG_CODE=?"
             oCmd.CommandText = strSql
             For Each det As PFeedBackDetlDto In _pfDto.FeedBackList
@@ -235,17 +133,8 @@ Partial Public Class PFeedBackDAL
                 oCmd.ExecuteNonQuery()
             Next
             UpdatePfbMaster(oCmd, _pfDto)
-            oTx.Commit()
-            oConn.Close()
-            Return _pfDto
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "UpdateFeedBackDetails")
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, _pfDto, Nothing)
     End Function
 
     ''' <summary>
@@ -335,43 +224,21 @@ Partial Public Class PFeedBackDAL
     End Function
 
     Private Function SetFeedBackState(ByVal _pfDto As PFeedBackDto, ByVal strSql As String, ByVal userCode As String, ByVal stateDate As Date, ByVal methodName As String) As PFeedBackDto
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PFeedBackDAL", methodName, Sub(oCmd As OleDbCommand)
             oCmd.CommandText = strSql
             oCmd.Parameters.AddWithValue("?", If(userCode, ""))
             oCmd.Parameters.AddWithValue("?", If(stateDate = Date.MinValue, Now, stateDate))
             oCmd.Parameters.AddWithValue("?", _pfDto.FeedBackSlNo)
             oCmd.ExecuteNonQuery()
-            oConn.Close()
-            Return _pfDto
-        Catch ex As Exception
-            PfLog(dbBIMData, ex, methodName)
-            Return Nothing
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, _pfDto, Nothing)
     End Function
 
     ''' <summary>
     ''' Replaces the remark of one feedback and group in PF_GROUPREMARKS (the row GetRemarks reads).
     ''' </summary>
     Public Function InsertGroupRemarks(ByVal _pfRemarksDto As PFGroupRemarksDto) As Boolean
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
+        Return OPBillDAL.SaveInTransaction("PFeedBackDAL", "InsertGroupRemarks", Sub(oCmd As OleDbCommand)
             oCmd.CommandText = "DELETE FROM PF_GROUPREMARKS WHERE PFB_SLNO=? AND GR_CODE=?"
             oCmd.Parameters.AddWithValue("?", _pfRemarksDto.FeedBackSlNo)
             oCmd.Parameters.AddWithValue("?", _pfRemarksDto.GroupId)
@@ -382,17 +249,7 @@ Partial Public Class PFeedBackDAL
             oCmd.Parameters.AddWithValue("?", _pfRemarksDto.GroupId)
             oCmd.Parameters.AddWithValue("?", If(_pfRemarksDto.Remarks, ""))
             oCmd.ExecuteNonQuery()
-            oTx.Commit()
-            oConn.Close()
-            Return True
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, "InsertGroupRemarks")
-            Return False
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
     End Function
 #End Region
 
@@ -417,16 +274,7 @@ Partial Public Class PFeedBackDAL
     ''' one transaction. Table and column names are fixed by the callers above.
     ''' </summary>
     Private Function AssignToEmployee(ByVal tableName As String, ByVal codeColumn As String, ByVal EmPCode As String, ByVal codes As ArrayList, ByVal methodName As String) As Boolean
-        Dim dbBIMData As New AppSettings
-        Dim oConn As New OleDbConnection
-        Dim oCmd As New OleDbCommand
-        Dim oTx As OleDbTransaction = Nothing
-        Try
-            oConn.ConnectionString = dbBIMData.GetConnectionString
-            oConn.Open()
-            oCmd.Connection = oConn
-            oTx = oConn.BeginTransaction()
-            oCmd.Transaction = oTx
+        Return OPBillDAL.SaveInTransaction("PFeedBackDAL", methodName, Sub(oCmd As OleDbCommand)
             oCmd.CommandText = "DELETE FROM " & tableName & " WHERE EM_CODE=?"
             oCmd.Parameters.AddWithValue("?", If(EmPCode, ""))
             oCmd.ExecuteNonQuery()
@@ -437,17 +285,7 @@ Partial Public Class PFeedBackDAL
                 oCmd.Parameters.AddWithValue("?", Convert.ToString(code))
                 oCmd.ExecuteNonQuery()
             Next
-            oTx.Commit()
-            oConn.Close()
-            Return True
-        Catch ex As Exception
-            If oTx IsNot Nothing Then oTx.Rollback()
-            PfLog(dbBIMData, ex, methodName)
-            Return False
-        Finally
-            oCmd.Dispose()
-            oConn.Dispose()
-        End Try
+        End Sub)
     End Function
 #End Region
 

@@ -60,25 +60,7 @@ Partial Public Class PhPettyCashDAL
                     count = cmdAppDB.ExecuteNonQuery()
                 End If
             End With
-            If count = 1 Then
-                With ApplogDTO
-                    cmdAppDB.Parameters.Clear()
-                    cmdAppDB.CommandText = "Insert Into Applog (Apc_Module,Apd_Date,Apc_Docno,Apd_Docdate,Apc_Type,Apc_Before,Apc_Action,Apc_After,Pt_No,Us_Code,Created_Us_Code,Apc_Mhcode,Apc_Reason) Values (?,Sysdate,?,?,?,?,?,?,?,?,?,?,?)"
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_MODULE, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_DOCNO, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", .APD_DOCDATE)
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_TYPE, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_BEFORE, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_ACTION, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_AFTER, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.PT_NO, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.US_CODE, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.CREATED_US_CODE, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.apc_mhcode, ""))
-                    cmdAppDB.Parameters.AddWithValue("?", If(.APC_REASON, ""))
-                    cmdAppDB.ExecuteNonQuery()
-                End With
-            End If
+            If count = 1 Then OPBillDAL.InsertOpBillApplog(cmdAppDB, ApplogDTO)
             trnAppDB.Commit()
             conAppDB.Close()
             Return True

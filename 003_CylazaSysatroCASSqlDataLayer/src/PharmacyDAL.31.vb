@@ -12,18 +12,10 @@ Partial Public Class PharmacyDAL
     ''' instead. Returns "token,calls" like GetTokenDetails, or Nothing on failure.
     ''' </summary>
     Public Function UpdateCallTokenDetails(ByVal ouCode As String, ByVal cnCode As String, ByVal iToken As String, Optional ByVal sMode As String = "", Optional ByVal trnSlno As String = "") As String
-        Dim oAppSettings As New AppSettings
-        Dim cn As New OleDbConnection
-        Dim cmd As New OleDbCommand
-        Dim tran As OleDbTransaction = Nothing
-        Dim strSQL As String = ""
         Dim hoCode As String = CStr(HttpContext.Current.Session("HoCode")) & ""
-        Try
-            cn.ConnectionString = oAppSettings.GetConnectionString()
-            cn.Open()
-            cmd.Connection = cn
-            tran = cn.BeginTransaction()
-            cmd.Transaction = tran
+        Dim sCalledCount As String = ""
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PharmacyDAL", "UpdateCallTokenDetails", Sub(cmd As OleDbCommand)
+            Dim strSQL As String = ""
             If sMode = "A" Then
                 strSQL = "Update Tvautotokens Set Ttc_Arrived = 'Y', Ttd_Arrivedtime = Sysdate "
             Else
@@ -50,18 +42,9 @@ Partial Public Class PharmacyDAL
             cmd.Parameters.AddWithValue("?", ouCode & "")
             cmd.Parameters.AddWithValue("?", hoCode)
             cmd.Parameters.AddWithValue("?", iToken & "")
-            Dim sCalledCount As String = cmd.ExecuteScalar() & ""
-            tran.Commit()
-            cn.Close()
-            Return iToken & "," & sCalledCount
-        Catch ex As Exception
-            If tran IsNot Nothing Then tran.Rollback()
-            oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
-        Finally
-            cmd.Dispose()
-            cn.Dispose()
-        End Try
+            sCalledCount = cmd.ExecuteScalar() & ""
+        End Sub)
+        Return If(bSaved, iToken & "," & sCalledCount, Nothing)
     End Function
 
     ''' <summary>
@@ -74,17 +57,7 @@ Partial Public Class PharmacyDAL
     ''' outlet as SaveDepatmentIssue does. False after rollback and logging.
     ''' </summary>
     Public Function SaveDepartmentReturn(ByVal DeptReturnDtoList As List(Of DeptReturnDto), ByVal DeptReturnDetlList As List(Of DeptReturnDetl)) As Boolean
-        Dim cm As New AppSettings
-        Dim cn As New OleDbConnection
-        Dim cmd As New OleDbCommand
-        Dim tran As OleDbTransaction = Nothing
-        Dim str As String = ""
-        Try
-            cn.ConnectionString = cm.GetConnectionString()
-            cn.Open()
-            cmd.Connection = cn
-            tran = cn.BeginTransaction()
-            cmd.Transaction = tran
+        Return OPBillDAL.SaveInTransaction("PharmacyDAL", "SaveDepartmentReturn", Sub(cmd As OleDbCommand)
             For Each mast As DeptReturnDto In DeptReturnDtoList
                 Dim lines As List(Of DeptReturnDetl) = If(mast.pbilldetlDtoList IsNot Nothing AndAlso mast.pbilldetlDtoList.Count > 0, mast.pbilldetlDtoList, DeptReturnDetlList)
                 If lines Is Nothing OrElse lines.Count = 0 Then Continue For
@@ -92,73 +65,29 @@ Partial Public Class PharmacyDAL
                 Dim mhCode As String = If(String.IsNullOrEmpty(CType(mast, DTO).MultiHospitalCode), lines(0).DDC_MHCODE & "", CType(mast, DTO).MultiHospitalCode)
                 Dim usCode As String = If(String.IsNullOrEmpty(CType(mast, DTO).UserCode), lines(0).US_CODE & "", CType(mast, DTO).UserCode)
 
-                cmd.Parameters.Clear()
-                cmd.CommandText = "select gen_DEPTRETMASTDRNO(?) from dual"
-                cmd.Parameters.AddWithValue("?", ouCode)
-                Dim drNo As String = CStr(cmd.ExecuteScalar())
-                cmd.Parameters.Clear()
-                cmd.CommandText = "select NVL(MAX(TO_NUMBER(DRC_SLNO)),0)+1 from DEPTRETMAST"
-                mast.DRC_SLNO = CStr(cmd.ExecuteScalar())
-
-                cmd.Parameters.Clear()
-                str = "INSERT INTO DEPTRETMAST (DR_NO,DRC_SLNO,DRD_DATE,OU_CODE,DRC_OUCODE,DRN_AMOUNT,DRC_CANCEL,US_CODE,DRC_TYPE,DRC_MRPTYPE,DRC_FINYEAR,DRC_MHCODE) "
-                str = str & "VALUES (?,?,SYSDATE,?,?,?,'N',?,?,?,?,?)"
-                cmd.CommandText = str
-                cmd.Parameters.AddWithValue("?", drNo)
-                cmd.Parameters.AddWithValue("?", mast.DRC_SLNO)
-                cmd.Parameters.AddWithValue("?", ouCode)
-                cmd.Parameters.AddWithValue("?", lines(0).DRC_OUCODE & "")
-                cmd.Parameters.AddWithValue("?", Val(mast.DRN_AMOUNT))
-                cmd.Parameters.AddWithValue("?", usCode)
-                cmd.Parameters.AddWithValue("?", mast.DRC_TYPE & "")
-                cmd.Parameters.AddWithValue("?", mast.DRC_MRPTYPE & "")
-                cmd.Parameters.AddWithValue("?", mast.DRC_FINYEAR & "")
-                cmd.Parameters.AddWithValue("?", mhCode)
-                cmd.ExecuteNonQuery()
+                Dim drNo As String = CStr(OPBillDAL.OpBillSql(cmd, "select gen_DEPTRETMASTDRNO(?) from dual", ouCode).ExecuteScalar())
+                mast.DRC_SLNO = CStr(OPBillDAL.OpBillSql(cmd, "select NVL(MAX(TO_NUMBER(DRC_SLNO)),0)+1 from DEPTRETMAST").ExecuteScalar())
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO DEPTRETMAST (DR_NO,DRC_SLNO,DRD_DATE,OU_CODE,DRC_OUCODE,DRN_AMOUNT,DRC_CANCEL,US_CODE,DRC_TYPE,DRC_MRPTYPE,DRC_FINYEAR,DRC_MHCODE) " &
+                                    "VALUES (?,?,SYSDATE,?,?,?,'N',?,?,?,?,?)",
+                                    drNo, mast.DRC_SLNO, ouCode, lines(0).DRC_OUCODE & "", Val(mast.DRN_AMOUNT), usCode, mast.DRC_TYPE & "", mast.DRC_MRPTYPE & "", mast.DRC_FINYEAR & "", mhCode).ExecuteNonQuery()
 
                 For Each det As DeptReturnDetl In lines
-                    cmd.Parameters.Clear()
-                    str = "INSERT INTO DEPTRETDETL (DRC_SLNO,DRC_NO,IT_CODE,SU_CODE,DRC_BATCHNO,DRD_EXPDATE,DRN_QTY,DRC_MRPTYPE,DRN_MRP,TX_CODE,DRC_PURTYPE,DRN_PRATE,"
-                    str = str & "OU_CODE,OUC_STOCK,DRC_OUCODE,DRN_STRIP,DRC_BATCHRQD,DRD_DATE,DRN_AMOUNT,DRC_CANCEL,DRN_PACK,TXN_SALPER,ITC_DOCTYPE,ITC_DOCNO,IMC_SLNO,"
-                    str = str & "PDN_BARCODE,ITN_ORIGINALMRP,DPC_ITC_BREAKABLE,DPN_ITN_BREAKQTY,DDC_MHCODE) "
-                    str = str & "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE,?,'N',?,?,?,?,?,?,?,?,?,?)"
-                    cmd.CommandText = str
-                    For Each v As Object In New Object() {mast.DRC_SLNO, If(String.IsNullOrEmpty(det.DRC_NO), det.ITC_SLNO, det.DRC_NO), det.IT_CODE, det.SU_CODE, det.DRC_BATCHNO,
-                                                          If(det.DRD_EXPDATE = Date.MinValue, Nothing, CObj(det.DRD_EXPDATE)), Val(det.DRN_QTY), det.DRC_MRPTYPE, Val(det.DRN_MRP),
-                                                          det.TX_CODE, det.DRC_PURTYPE, Val(det.DRN_PRATE), det.OU_CODE, det.OUC_STOCK, det.DRC_OUCODE, Val(det.DRN_STRIP),
-                                                          det.DRC_BATCHRQD, Val(det.DRN_AMOUNT), Val(det.DRN_PACK), Val(det.TXN_SALPER), det.ITC_DOCTYPE, det.ITC_DOCNO,
-                                                          det.IMC_SLNO, det.PDN_BARCODE, det.ITN_ORIGINALMRP, det.DPC_ITC_BREAKABLE, Val(det.DPN_ITN_BREAKQTY), mhCode}
-                        cmd.Parameters.AddWithValue("?", If(v Is Nothing, CObj(DBNull.Value), v))
-                    Next
-                    cmd.ExecuteNonQuery()
-
-                    cmd.Parameters.Clear()
-                    cmd.CommandText = "UPDATE DEPTISSUEDETL SET IDN_RETQTY = NVL(IDN_RETQTY,0) + ? WHERE IMC_SLNO = ? AND IT_CODE = ? AND ITC_DOCNO = ? AND ITC_DOCTYPE = ? AND ITC_SLNO = ?"
-                    cmd.Parameters.AddWithValue("?", Val(det.DRN_QTY))
-                    cmd.Parameters.AddWithValue("?", det.IMC_SLNO & "")
-                    cmd.Parameters.AddWithValue("?", det.IT_CODE & "")
-                    cmd.Parameters.AddWithValue("?", det.ITC_DOCNO & "")
-                    cmd.Parameters.AddWithValue("?", det.ITC_DOCTYPE & "")
-                    cmd.Parameters.AddWithValue("?", det.ITC_SLNO & "")
-                    cmd.ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO DEPTRETDETL (DRC_SLNO,DRC_NO,IT_CODE,SU_CODE,DRC_BATCHNO,DRD_EXPDATE,DRN_QTY,DRC_MRPTYPE,DRN_MRP,TX_CODE,DRC_PURTYPE,DRN_PRATE," &
+                                        "OU_CODE,OUC_STOCK,DRC_OUCODE,DRN_STRIP,DRC_BATCHRQD,DRD_DATE,DRN_AMOUNT,DRC_CANCEL,DRN_PACK,TXN_SALPER,ITC_DOCTYPE,ITC_DOCNO,IMC_SLNO," &
+                                        "PDN_BARCODE,ITN_ORIGINALMRP,DPC_ITC_BREAKABLE,DPN_ITN_BREAKQTY,DDC_MHCODE) " &
+                                        "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE,?,'N',?,?,?,?,?,?,?,?,?,?)",
+                                        mast.DRC_SLNO, If(String.IsNullOrEmpty(det.DRC_NO), det.ITC_SLNO, det.DRC_NO), det.IT_CODE, det.SU_CODE, det.DRC_BATCHNO,
+                                        det.DRD_EXPDATE, Val(det.DRN_QTY), det.DRC_MRPTYPE, Val(det.DRN_MRP),
+                                        det.TX_CODE, det.DRC_PURTYPE, Val(det.DRN_PRATE), det.OU_CODE, det.OUC_STOCK, det.DRC_OUCODE, Val(det.DRN_STRIP),
+                                        det.DRC_BATCHRQD, Val(det.DRN_AMOUNT), Val(det.DRN_PACK), Val(det.TXN_SALPER), det.ITC_DOCTYPE, det.ITC_DOCNO,
+                                        det.IMC_SLNO, det.PDN_BARCODE, det.ITN_ORIGINALMRP, det.DPC_ITC_BREAKABLE, Val(det.DPN_ITN_BREAKQTY), mhCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "UPDATE DEPTISSUEDETL SET IDN_RETQTY = NVL(IDN_RETQTY,0) + ? WHERE IMC_SLNO = ? AND IT_CODE = ? AND ITC_DOCNO = ? AND ITC_DOCTYPE = ? AND ITC_SLNO = ?",
+                                        Val(det.DRN_QTY), det.IMC_SLNO & "", det.IT_CODE & "", det.ITC_DOCNO & "", det.ITC_DOCTYPE & "", det.ITC_SLNO & "").ExecuteNonQuery()
                 Next
 
-                cmd.Parameters.Clear()
-                cmd.CommandText = "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?);END;"
-                cmd.Parameters.AddWithValue("?", ouCode)
-                cmd.ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?);END;", ouCode).ExecuteNonQuery()
             Next
-            tran.Commit()
-            cn.Close()
-            Return True
-        Catch ex As Exception
-            If tran IsNot Nothing Then tran.Rollback()
-            cm.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            cmd.Dispose()
-            cn.Dispose()
-        End Try
+        End Sub)
     End Function
 
     ''' <summary>
@@ -197,8 +126,8 @@ Partial Public Class PharmacyDAL
                 Dim sCounter As String = If(String.IsNullOrEmpty(.CounterCode), .centrecode, .CounterCode)
 
                 If holdMode Then
-                    .SlNo = CStr(PhSql(cmd, "SELECT NVL(MAX(PBN_SLNO),0)+1 FROM PBILLMAST_HOLD").ExecuteScalar())
-                    PhSql(cmd, "INSERT INTO PBILLMAST_HOLD (PBN_SLNO, OU_CODE, PC_CNTRCODE, BMD_DATE, BMC_CACR, BMC_IPOP, PT_NO, HOC_PTNAME, CU_CODE, DO_CODE, US_CODE, SA_CODE, " &
+                    .SlNo = CStr(OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(PBN_SLNO),0)+1 FROM PBILLMAST_HOLD").ExecuteScalar())
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO PBILLMAST_HOLD (PBN_SLNO, OU_CODE, PC_CNTRCODE, BMD_DATE, BMC_CACR, BMC_IPOP, PT_NO, HOC_PTNAME, CU_CODE, DO_CODE, US_CODE, SA_CODE, " &
                           "DA_CODE, BMN_ADVAMOUNT, INS_SLNO, BMC_INSCLAME, CO_CODE, BMN_YEARAGE, BMN_MONTHAGE, BMN_DAYAGE, BMC_REMARK, MH_CODE, BMC_REFDOCODE, BMC_MOBILENO, " &
                           "BMC_LOADD1, BMC_LOADD2, DC_CODE, CA_CODE, BMC_PTCODE, PTC_SEX, BMN_BILLTOCKEN, INS_PHAPPROVALCODE, BMC_EMPCODE, SC_CODE) " &
                           "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
@@ -208,7 +137,7 @@ Partial Public Class PharmacyDAL
                     Dim nHold As Integer = 0
                     For Each oLine As PharmacyDTO In lines
                         nHold += 1
-                        PhSql(cmd, "INSERT INTO PBILLDETL_HOLD (PBN_SLNO, ITN_SLNO, IT_CODE, BDN_QTY, BDN_LOOSE, RPC_SCHEME, BMN_DISAMT, BMN_DISPER, RPN_COPAYMENTPER, RPN_COPAYMENT, " &
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO PBILLDETL_HOLD (PBN_SLNO, ITN_SLNO, IT_CODE, BDN_QTY, BDN_LOOSE, RPC_SCHEME, BMN_DISAMT, BMN_DISPER, RPN_COPAYMENTPER, RPN_COPAYMENT, " &
                               "PDN_BARCODE, PBC_IPOPPAKAGE, BDC_SALETYPE, DR_SLNO, INS_PHDTLAPPROVALCODE, INS_MEDAPPREQ, TX_CODE) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
                               Val(.SlNo), nHold, oLine.medicineCode, oLine.quantity, oLine.loose, oLine.Insured, oLine.DiscAmount, oLine.DiscPerc, oLine.copaymentperc, oLine.coPayment,
                               oLine.barcode, oLine.package, oLine.saleType, If(String.IsNullOrEmpty(oLine.Dr_Slno), prSlno, oLine.Dr_Slno), oLine.approvalCode, oLine.approvalReqrd,
@@ -219,11 +148,11 @@ Partial Public Class PharmacyDAL
                     Return .SlNo
                 End If
 
-                .SlNo = PhSql(cmd, "SELECT NVL(MAX(TO_NUMBER(BMC_SLNO)),0)+1 FROM PBILLMAST").ExecuteScalar() & ""
+                .SlNo = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(BMC_SLNO)),0)+1 FROM PBILLMAST").ExecuteScalar() & ""
                 If String.IsNullOrEmpty(.BillNo) Then
-                    .BillNo = PhSql(cmd, "SELECT gen_pha_billno(?,?,?,?) FROM DUAL", .billType, .bmcPatient, .OuCode, "").ExecuteScalar() & ""
+                    .BillNo = OPBillDAL.OpBillSql(cmd, "SELECT gen_pha_billno(?,?,?,?) FROM DUAL", .billType, .bmcPatient, .OuCode, "").ExecuteScalar() & ""
                 End If
-                PhSql(cmd, "INSERT INTO PBILLMAST (BMC_SLNO, BM_NO, BMD_DATE, PT_NO, HOC_PTNAME, SA_CODE, PTC_SEX, IP_NO, VSC_SLNO, OU_CODE, DO_CODE, BD_CODE, PC_CNTRCODE, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO PBILLMAST (BMC_SLNO, BM_NO, BMD_DATE, PT_NO, HOC_PTNAME, SA_CODE, PTC_SEX, IP_NO, VSC_SLNO, OU_CODE, DO_CODE, BD_CODE, PC_CNTRCODE, " &
                       "BMC_CACR, BMC_IPOP, CU_CODE, INS_SLNO, SC_CODE, DA_CODE, DC_CODE, CA_CODE, BMN_DISPER, BMN_DISAMT, BMN_GRAMT, BMN_NETAMT, BMN_ROUND, BMN_COLLECTED, " &
                       "BMN_CREDIT, BMN_CASH, BMN_CHEQUE, BMN_CARD, RPN_PTPAYABLE, RPN_TOTCOPAYMENT, RPN_FINALPTPAYABLE, BMN_SALETAXCH, BMN_SALETAXCR, BMN_CESSCH, BMN_CESSCR, " &
                       "BMN_TAXSPLIT1CH, BMN_TAXSPLIT1CR, BMN_TAXSPLIT2CH, BMN_TAXSPLIT2CR, BMN_CGSTAMT, BMN_SGSTAMT, BMN_IGSTAMT, BMC_IGSTBILL, BMC_PATIENT, BMC_FINYEAR, " &
@@ -251,7 +180,7 @@ Partial Public Class PharmacyDAL
                 Dim requests As New List(Of String)
                 For Each oLine As PharmacyDTO In lines
                     nLine += 1
-                    PhSql(cmd, "INSERT INTO PBILLDETL (BMC_SLNO, BM_NO, BMD_DATE, OU_CODE, BMC_CACR, IT_CODE, ITC_DOCNO, ITD_DOCDT, ITC_DOCTYPE, ITC_SLNO, ITC_BATCHNO, ITD_EXPDATE, " &
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO PBILLDETL (BMC_SLNO, BM_NO, BMD_DATE, OU_CODE, BMC_CACR, IT_CODE, ITC_DOCNO, ITD_DOCDT, ITC_DOCTYPE, ITC_SLNO, ITC_BATCHNO, ITD_EXPDATE, " &
                           "ITN_PRATE, ITC_PURTYPE, ITN_MRP, ITN_ACTMRP, ITN_ORIGINALMRP, ITC_MRPTYPE, ITN_STRIP, ITN_PACK, SU_CODE, MCC_STOCKABLE, MCC_BATCHRQD, BDN_QTY, BDN_LOOSE, " &
                           "BDN_AMOUNT, TX_CODE, PBC_ACTTXCODE, TXN_SALPER, BMN_SALETAX, BMN_CESS, PBN_CESSPER, BDN_TOTTAXCH, BDN_TOTTAXCR, BDN_TAXSPLIT1CH, BDN_TAXSPLIT1CR, " &
                           "BDN_TAXSPLIT2CH, BDN_TAXSPLIT2CR, BDN_CGSTPER, BDN_CGSTAMT, BDN_SGSTPER, BDN_SGSTAMT, BDN_IGSTPER, BDN_IGSTAMT, BDC_TAXONNET, BMN_DISPER, BMN_DISAMT, " &
@@ -275,30 +204,30 @@ Partial Public Class PharmacyDAL
                     Dim sDrSlno As String = If(String.IsNullOrEmpty(oLine.Dr_Slno), prSlno & "", oLine.Dr_Slno)
                     If sDrSlno <> "" Then
                         Dim sReqItem As String = If(String.IsNullOrEmpty(oLine.OrgmedicineCode), oLine.medicineCode, oLine.OrgmedicineCode)
-                        PhSql(cmd, "INSERT INTO PATDRGBILLDET (DR_SLNO, IT_CODE, BMC_SLNO, DRC_SALECODE, DRN_SALEQTY, DRN_SALELOOSE, DRN_CANQTY, DRN_CANLOOSE) VALUES (?, ?, ?, ?, ?, ?, 0, 0)",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATDRGBILLDET (DR_SLNO, IT_CODE, BMC_SLNO, DRC_SALECODE, DRN_SALEQTY, DRN_SALELOOSE, DRN_CANQTY, DRN_CANLOOSE) VALUES (?, ?, ?, ?, ?, ?, 0, 0)",
                               sDrSlno, sReqItem, .SlNo, oLine.medicineCode, oLine.quantity, oLine.loose).ExecuteNonQuery()
-                        PhSql(cmd, "UPDATE PATDRGREQDET SET DRN_SALEQTY = NVL(DRN_SALEQTY,0) + ?, DRN_SALELOOSE = NVL(DRN_SALELOOSE,0) + ?, DRC_MARK = 'Y', RS_CODE = ? WHERE DR_SLNO = ? AND IT_CODE = ?",
+                        OPBillDAL.OpBillSql(cmd, "UPDATE PATDRGREQDET SET DRN_SALEQTY = NVL(DRN_SALEQTY,0) + ?, DRN_SALELOOSE = NVL(DRN_SALELOOSE,0) + ?, DRC_MARK = 'Y', RS_CODE = ? WHERE DR_SLNO = ? AND IT_CODE = ?",
                               oLine.quantity, oLine.loose, oLine.Rs_Code, sDrSlno, sReqItem).ExecuteNonQuery()
                         If Not requests.Contains(sDrSlno) Then requests.Add(sDrSlno)
                     End If
                 Next
                 For Each sDrSlno As String In requests
-                    PhSql(cmd, "UPDATE PATDRGREQMST SET BMC_SLNO = ?, DRC_CANCEL = ? WHERE DR_SLNO = ?", .SlNo, If(.IsCloseRequest = "Y", "Y", ""), sDrSlno).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "UPDATE PATDRGREQMST SET BMC_SLNO = ?, DRC_CANCEL = ? WHERE DR_SLNO = ?", .SlNo, If(.IsCloseRequest = "Y", "Y", ""), sDrSlno).ExecuteNonQuery()
                 Next
 
                 For Each oAdv As BillingDto In If(_ListAdvance, New List(Of BillingDto))
                     If String.IsNullOrEmpty(oAdv.Ar_Slno) Then Continue For
-                    PhSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'PBL')",
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'PBL')",
                           .SlNo, oAdv.Ar_Slno, Val(oAdv.Oac_Amount & ""), .MH_Code).ExecuteNonQuery()
                 Next
 
                 If Not String.IsNullOrEmpty(sReason) Then
-                    PhSql(cmd, "INSERT INTO APPLOG (APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION, APC_AFTER, PT_NO, US_CODE, APC_REASON, DA_CODE) " &
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO APPLOG (APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION, APC_AFTER, PT_NO, US_CODE, APC_REASON, DA_CODE) " &
                           "VALUES ('PH', SYSDATE, ?, ?, 'PHARMACY BILLING', '', 'I', ?, ?, ?, ?, ' ')",
                           .SlNo, .BillDate, "BILLING " & (.PatientNo & "").Trim, .PatientNo, sUser, Left(sReason.Trim, 50)).ExecuteNonQuery()
                 End If
 
-                PhSql(cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?); END;", .OuCode).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?); END;", .OuCode).ExecuteNonQuery()
                 trans.Commit()
                 conn.Close()
                 Return .SlNo
@@ -313,17 +242,4 @@ Partial Public Class PharmacyDAL
         End Try
     End Function
 
-    ''' <summary>
-    ''' Sets the command's text and binds the values in order ("?" is positional); Nothing is sent
-    ''' as an empty string and Date.MinValue as NULL.
-    ''' </summary>
-    Private Shared Function PhSql(ByVal cmd As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        cmd.Parameters.Clear()
-        For Each oValue As Object In values
-            If TypeOf oValue Is Date AndAlso CDate(oValue) = Date.MinValue Then oValue = DBNull.Value
-            cmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        cmd.CommandText = sSql
-        Return cmd
-    End Function
 End Class

@@ -1,6 +1,5 @@
 Imports System.Data.OleDb
 Imports System.Web
-Imports System.Reflection
 Imports Cylaza.Sysatro.CAS.Core
 
 ''' <summary>
@@ -44,17 +43,8 @@ Partial Public Class PharmacyStoreDAL
     End Function
 
     Private Function SaveStoreIssue(ByVal dto As StoreIssueMasterDto, ByVal fromRequest As Boolean, ByVal direct As Boolean, ByVal methodName As String) As Object
-        Dim objAppSettings As New AppSettings
-        Dim objCommand As New OleDbCommand
-        Dim objConnection As New OleDbConnection
-        Dim objTransaction As OleDbTransaction = Nothing
-        Dim strSql As String = ""
-        Try
-            objConnection.ConnectionString = objAppSettings.GetConnectionString
-            objConnection.Open()
-            objCommand.Connection = objConnection
-            objTransaction = objConnection.BeginTransaction
-            objCommand.Transaction = objTransaction
+        Return OPBillDAL.SaveInTransaction("PharmacyStoreDAL", methodName, Sub(objCommand As OleDbCommand)
+            Dim strSql As String = ""
             With dto
                 Dim mhCode As String = If(String.IsNullOrEmpty(.SIC_MHCODE), CStr(HttpContext.Current.Session("HoCode")) & "", .SIC_MHCODE)
                 Dim sicMark As String = If(String.IsNullOrEmpty(.SIC_MARK), "N", .SIC_MARK)
@@ -134,17 +124,7 @@ Partial Public Class PharmacyStoreDAL
                 StoreParam(objCommand, .ST_CODE)
                 objCommand.ExecuteNonQuery()
             End With
-            objTransaction.Commit()
-            objConnection.Close()
-            Return True
-        Catch ex As Exception
-            If objTransaction IsNot Nothing Then objTransaction.Rollback()
-            objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & methodName & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            objCommand.Dispose()
-            objConnection.Dispose()
-        End Try
+        End Sub)
     End Function
 #End Region
 
@@ -158,17 +138,8 @@ Partial Public Class PharmacyStoreDAL
     ''' rollback and logging, as HoldingGRN does.
     ''' </summary>
     Public Function SaveGRN(ByVal GRNMasterDto As GRNMasterDTO, Optional ByVal _BatchOtherChargesList As List(Of GRNbatchOtherCharges) = Nothing, Optional ByVal _GRNCommonChargesList As List(Of GRNCommonCharges) = Nothing, Optional ByVal HeldGRNPucSlNo As String = "") As String
-        Dim trn As OleDbTransaction = Nothing
-        Dim appSettings As New AppSettings()
-        Dim oleDbCon As New OleDbConnection()
-        Dim Oledbcmd As New OleDbCommand()
-        Dim Str As String = ""
-        Try
-            oleDbCon.ConnectionString = appSettings.GetConnectionString()
-            oleDbCon.Open()
-            Oledbcmd.Connection = oleDbCon
-            trn = oleDbCon.BeginTransaction()
-            Oledbcmd.Transaction = trn
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PharmacyStoreDAL", "SaveGRN", Sub(Oledbcmd As OleDbCommand)
+            Dim Str As String = ""
             With GRNMasterDto
                 Dim userCode As String = If(String.IsNullOrEmpty(.Usercode), .UsCode, .Usercode)
                 Oledbcmd.CommandText = "SELECT NVL(MAX(TO_NUMBER(PUC_SLNO)),0)+1 FROM PURMAST"
@@ -276,17 +247,8 @@ Partial Public Class PharmacyStoreDAL
                 StoreParam(Oledbcmd, .StoreCode)
                 Oledbcmd.ExecuteNonQuery()
             End With
-            trn.Commit()
-            oleDbCon.Close()
-            Return "T"
-        Catch e As Exception
-            If trn IsNot Nothing Then trn.Rollback()
-            appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & e.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, e, "", "")
-            Return "F"
-        Finally
-            Oledbcmd.Dispose()
-            oleDbCon.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, "T", "F")
     End Function
 
     ''' <summary>
@@ -297,17 +259,8 @@ Partial Public Class PharmacyStoreDAL
     ''' RetFlag "N", or Nothing after rollback and logging. sMode is not used.
     ''' </summary>
     Public Function SaveTemporaryGRN(ByVal MainDTO As TemporaryGrnMasterDTO, Optional ByVal sMode As String = "") As Object
-        Dim trn As OleDbTransaction = Nothing
-        Dim appSettings As New AppSettings()
-        Dim oleDbCon As New OleDbConnection()
-        Dim Oledbcmd As New OleDbCommand()
-        Dim Str As String = ""
-        Try
-            oleDbCon.ConnectionString = appSettings.GetConnectionString()
-            oleDbCon.Open()
-            Oledbcmd.Connection = oleDbCon
-            trn = oleDbCon.BeginTransaction()
-            Oledbcmd.Transaction = trn
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PharmacyStoreDAL", "SaveTemporaryGRN", Sub(Oledbcmd As OleDbCommand)
+            Dim Str As String = ""
             With MainDTO
                 Dim userCode As String = If(String.IsNullOrEmpty(.UesrCode), .Usercode, .UesrCode)
                 Oledbcmd.CommandText = "SELECT NVL(MAX(TO_NUMBER(GRC_SLNO)),0)+1 FROM GRNMAST"
@@ -374,17 +327,8 @@ Partial Public Class PharmacyStoreDAL
                 Oledbcmd.ExecuteNonQuery()
                 .RetFlag = "N"c
             End With
-            trn.Commit()
-            oleDbCon.Close()
-            Return MainDTO
-        Catch e As Exception
-            If trn IsNot Nothing Then trn.Rollback()
-            appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & e.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, e, "", "")
-            Return Nothing
-        Finally
-            Oledbcmd.Dispose()
-            oleDbCon.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, MainDTO, Nothing)
     End Function
 #End Region
 
@@ -397,17 +341,8 @@ Partial Public Class PharmacyStoreDAL
     ''' the DTO), or Nothing after rollback and logging.
     ''' </summary>
     Public Function SavePurchaseClaim(ByVal PurchaseClaimDto As PurchaseClaimDTO, Optional ByVal Mode As String = "") As Object
-        Dim objAppSetting As New AppSettings
-        Dim _sqlCon As New OleDbConnection
-        Dim OleDbTransaction As OleDbTransaction = Nothing
-        Dim _OleDbCommand As New OleDbCommand
-        Dim sSql As String = ""
-        Try
-            _sqlCon.ConnectionString = objAppSetting.GetConnectionString
-            _sqlCon.Open()
-            _OleDbCommand.Connection = _sqlCon
-            OleDbTransaction = _sqlCon.BeginTransaction
-            _OleDbCommand.Transaction = OleDbTransaction
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PharmacyStoreDAL", "SavePurchaseClaim", Sub(_OleDbCommand As OleDbCommand)
+            Dim sSql As String = ""
             If Mode = "" Or Mode = "S" Then
                 With PurchaseClaimDto
                     Dim mhCode As String = If(String.IsNullOrEmpty(.HoCode), CType(PurchaseClaimDto, DTO).MultiHospitalCode, .HoCode)
@@ -452,27 +387,14 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.ExecuteNonQuery()
                 End With
             End If
-            OleDbTransaction.Commit()
-            _sqlCon.Close()
-            Return PurchaseClaimDto.PurClaimSlno
-        Catch ex As Exception
-            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
-            objAppSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
-        Finally
-            _OleDbCommand.Dispose()
-            _sqlCon.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, PurchaseClaimDto.PurClaimSlno, Nothing)
     End Function
 #End Region
 
-    ''' <summary>Adds a positional parameter; Nothing, and an unset Char, become NULL.</summary>
+    ''' <summary>Adds a positional parameter as AddParameter does; an unset Char (CStr gives ChrW(0)) is NULL too.</summary>
     Private Shared Sub StoreParam(ByVal cmd As OleDbCommand, ByVal value As Object)
-        If value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value) = ChrW(0)) Then
-            cmd.Parameters.AddWithValue("?", DBNull.Value)
-        Else
-            cmd.Parameters.AddWithValue("?", value)
-        End If
+        AddParameter(cmd, If(TypeOf value Is String AndAlso CStr(value) = ChrW(0), Nothing, value))
     End Sub
 
     ''' <summary>Date.MinValue (not set) is written as NULL.</summary>

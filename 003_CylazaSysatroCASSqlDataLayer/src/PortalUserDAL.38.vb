@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Data.OleDb
 Imports Cylaza.Sysatro.CAS.Core
 
@@ -10,31 +9,13 @@ Partial Public Class PortalUserDAL
     ''' its PFBDETL rows, in one transaction, as PFeedBackDAL writes them. Nothing on failure.
     ''' </summary>
     Public Function InsertGeneralFeedBack(ByVal _pfDto As PFeedBackDto) As PFeedBackDto
-        Dim cnTrans As OleDbTransaction = Nothing
-        Dim appLog As New AppSettings
-        Dim con As New OleDbConnection
-        Dim cmd As New OleDbCommand
-        Try
-            con.ConnectionString = appLog.GetConnectionString
-            con.Open()
-            cmd.Connection = con
-            cnTrans = con.BeginTransaction
-            cmd.Transaction = cnTrans
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PortalUserDAL", "InsertGeneralFeedBack", Sub(cmd As OleDbCommand)
             PFeedBackDAL.InsertPfbMaster(cmd, _pfDto)
             If _pfDto.FeedBackList IsNot Nothing Then
                 PFeedBackDAL.InsertPfbDetails(cmd, _pfDto)
             End If
-            cnTrans.Commit()
-            con.Close()
-            Return _pfDto
-        Catch ex As Exception
-            If cnTrans IsNot Nothing Then cnTrans.Rollback()
-            appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
-        Finally
-            cmd.Dispose()
-            con.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, _pfDto, Nothing)
     End Function
 
     ''' <summary>
@@ -42,17 +23,8 @@ Partial Public Class PortalUserDAL
     ''' and the server time. Nothing on failure.
     ''' </summary>
     Public Function InsertTransactionLog(ByVal _mobtrans As MobappTransactionLog) As MobappTransactionLog
-        Dim appLog As New AppSettings
-        Dim con As New OleDbConnection
-        Dim cmd As New OleDbCommand
-        Dim cnTrans As OleDbTransaction = Nothing
-        Dim strQuery As String = ""
-        Try
-            con.ConnectionString = appLog.GetConnectionString
-            con.Open()
-            cmd.Connection = con
-            cnTrans = con.BeginTransaction
-            cmd.Transaction = cnTrans
+        Dim bSaved As Boolean = OPBillDAL.SaveInTransaction("PortalUserDAL", "InsertTransactionLog", Sub(cmd As OleDbCommand)
+            Dim strQuery As String = ""
             cmd.CommandText = "SELECT NVL(MAX(SLNO),0)+1 FROM MOBAPPTRANSACTIONLOG"
             _mobtrans.SLNO = CStr(cmd.ExecuteScalar())
             strQuery = "INSERT INTO MOBAPPTRANSACTIONLOG (SLNO,LOGDATE,APINAME,DESCRIPTION,US_CODE,DO_CODE,CLIENTOS,DEVICEID,MH_CODE,MODULENAME,"
@@ -78,17 +50,8 @@ Partial Public Class PortalUserDAL
                 cmd.Parameters.AddWithValue("@PT_NO", If(.ptNo, ""))
             End With
             cmd.ExecuteNonQuery()
-            cnTrans.Commit()
-            con.Close()
-            Return _mobtrans
-        Catch ex As Exception
-            If cnTrans IsNot Nothing Then cnTrans.Rollback()
-            appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
-        Finally
-            cmd.Dispose()
-            con.Dispose()
-        End Try
+        End Sub)
+        Return If(bSaved, _mobtrans, Nothing)
     End Function
 
     ''' <summary>
@@ -101,18 +64,9 @@ Partial Public Class PortalUserDAL
     ''' PTC_CONFIRM 'Y'. A set renewal date renews the patient (PTD_RENW). False on failure.
     ''' </summary>
     Public Function UpdateAppointmentStatus(ByVal AppDto As PortalAppointmnetDTO, Optional ByVal PortalReceiptMastDto As PortalReceiptMastDTO = Nothing, Optional ByVal sFrom As String = "S") As Boolean
-        Dim cnTrans As OleDbTransaction = Nothing
-        Dim appLog As New AppSettings
-        Dim con As New OleDbConnection
-        Dim cmd As New OleDbCommand
-        Dim strQuery As String = ""
         Dim mhCode As String = If(AppDto.MultiHospitalCode, "")
-        Try
-            con.ConnectionString = appLog.GetConnectionString
-            con.Open()
-            cmd.Connection = con
-            cnTrans = con.BeginTransaction
-            cmd.Transaction = cnTrans
+        Return OPBillDAL.SaveInTransaction("PortalUserDAL", "UpdateAppointmentStatus", Sub(cmd As OleDbCommand)
+            Dim strQuery As String = ""
 
             If PortalReceiptMastDto IsNot Nothing Then
                 With PortalReceiptMastDto
@@ -217,16 +171,6 @@ Partial Public Class PortalUserDAL
                 cmd.Parameters.AddWithValue("@PtNo", AppDto.PatientNumber)
                 cmd.ExecuteNonQuery()
             End If
-            cnTrans.Commit()
-            con.Close()
-            Return True
-        Catch ex As Exception
-            If cnTrans IsNot Nothing Then cnTrans.Rollback()
-            appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            cmd.Dispose()
-            con.Dispose()
-        End Try
+        End Sub)
     End Function
 End Class

@@ -19,10 +19,12 @@ Partial Public Class ReceiptEntryDAL
         Dim trans1 As OleDbTransaction = Nothing
         Dim cmd As New System.Data.OleDb.OleDbCommand
         Dim strSQLQuery As String = ""
-        ' The column named in each putValue call is the column the value is for; the INSERT
-        ' below lists the columns in the same order, so both must change together.
+        ' Each putValue call names the column its value is for; the INSERT below is built from
+        ' these columns in the order they were put.
+        Dim cols As New List(Of String)
         Dim putValue = Sub(col As String, value As Object)
-                           cmd.Parameters.AddWithValue("?", If(value Is Nothing, CObj(DBNull.Value), value))
+                           cols.Add(col)
+                           AddParameter(cmd, value)
                        End Sub
         Dim toDate = Function(value As String) As Object
                          If String.IsNullOrEmpty(value) OrElse Not IsDate(value) Then Return Nothing
@@ -115,14 +117,7 @@ Partial Public Class ReceiptEntryDAL
                 putValue("IRC_BANKTRANSTYPE", .IRC_BANKTRANSTYPE)
                 putValue("OPC_KEY", .OnlinePayementKey)
             End With
-            strSQLQuery = "INSERT INTO IPRECEIPT (IRC_SLNO,IR_NO,IRD_DATE,DMC_SLNO,DMC_TYPE,PT_NO,IRN_DISCOUNT,DA_CODE,DC_CODE,IRC_DESC,"
-            strSQLQuery += "IRN_AMOUNT,IRN_CHEQUE,IRC_CHQNO,IRD_CHQDATE,IRC_ACCNO,IRC_BANK,IRN_CARD,IRC_CARDNO,IRC_CARDNAME,IRD_CARDEXPDT,"
-            strSQLQuery += "IRC_CCAUTHCODE,IRC_CARDAPPCODE,IRN_NEFT,IRC_NEFTREFNO,IRD_NEFTDATE,IRC_NEFTBANK,IRN_BALANCE,IRN_REFCHEQ,IRC_REFCHQNO,IRD_REFCHQDT,"
-            strSQLQuery += "IRC_REFACCNO,IRC_REFBANK,IRN_REFCARD,IRC_REFCARDNO,IRC_REFCARDNAME,IRD_REFCARDEXPDT,IRC_REFCCAUTHCODE,IRC_REFPATHOLDERNAME,IRC_REFPATACCNO,IRC_REFPATBANK,"
-            strSQLQuery += "IRC_REFIFSCNO,IRN_COLLECTED,IRN_OUTSTAND,IRN_ADJPAID,IRN_ADJRECV,IRN_TOTAL,IRN_SALETAX,IRN_CESS,IRN_SALETAXCOLL,IRN_CESSCOLL,"
-            strSQLQuery += "IRC_CANCEL,IRC_CLOSE,IRC_FINYEAR,IRC_PATIENT,IPC_ENT,CN_CODE,US_CODE,IPC_MHCODE,IRC_HOSBKCCODE,IRC_PAN,"
-            strSQLQuery += "IRC_SWBKCODE,SW_CODE,BP_CODE,IRC_BANKTRANSTYPE,OPC_KEY) "
-            strSQLQuery += "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
+            strSQLQuery = "INSERT INTO IPRECEIPT (" & String.Join(",", cols) & ") VALUES (" & String.Join(",", Enumerable.Repeat("?", cols.Count)) & ")"
             cmd.CommandText = strSQLQuery
             cmd.ExecuteNonQuery()
             trans1.Commit()

@@ -58,9 +58,9 @@ Partial Public Class RegistrationDAL
             If userCode = "" Then userCode = HttpContext.Current.Session("UserCode") & ""
 
             ' Visit serial and visit number, as SaveRevisitList makes them.
-            Dim sNo As String = RegSql(cmd, "SELECT GEN_VSCSLNO(?,?) FROM DUAL", Date.Today.Year, hoCode).ExecuteScalar() & ""
+            Dim sNo As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_VSCSLNO(?,?) FROM DUAL", Date.Today.Year, hoCode).ExecuteScalar() & ""
             Dim visitSlno As String = If(sNo.Length > 2, hoCode & sNo.Substring(2), Date.Today.Year & "000001")
-            Dim visitNo As String = RegSql(cmd, "SELECT GEN_VSNO('N',?) FROM DUAL", hoCode).ExecuteScalar() & ""
+            Dim visitNo As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_VSNO('N',?) FROM DUAL", hoCode).ExecuteScalar() & ""
             If visitNo = "" Then visitNo = "000001"
 
             If NewRegistration Then
@@ -86,17 +86,17 @@ Partial Public Class RegistrationDAL
                 _visitDto.SchemeCode = _insuranceDto.SchemeCode
             End If
             If (_visitDto.InsuranceNo & "") <> "" Then
-                Dim insNo As Object = RegSql(cmd, "SELECT NVL(MAX(INS_NO),0)+1 FROM INSURANCEDETL WHERE INS_SLNO = ?", _visitDto.InsuranceNo).ExecuteScalar()
-                RegSql(cmd, "INSERT INTO INSURANCEDETL (INS_SLNO, INS_NO, PT_NO, VSC_SLNO, EDDATE, US_CODE) VALUES (?, ?, ?, ?, SYSDATE, ?)",
+                Dim insNo As Object = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(INS_NO),0)+1 FROM INSURANCEDETL WHERE INS_SLNO = ?", _visitDto.InsuranceNo).ExecuteScalar()
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO INSURANCEDETL (INS_SLNO, INS_NO, PT_NO, VSC_SLNO, EDDATE, US_CODE) VALUES (?, ?, ?, ?, SYSDATE, ?)",
                        _visitDto.InsuranceNo, insNo, ptNo, visitSlno, userCode).ExecuteNonQuery()
             End If
 
             ' Visit key: a new one, or the day's key the visit joins.
             Dim visitKey As String = _visitDto.VisitSlNoUnique & ""
             If visitKeyGen = "Y" OrElse visitKey = "" Then
-                Dim sKey As String = RegSql(cmd, "SELECT GEN_VISITKEY(?,?) FROM DUAL", Date.Today, hoCode).ExecuteScalar() & ""
+                Dim sKey As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_VISITKEY(?,?) FROM DUAL", Date.Today, hoCode).ExecuteScalar() & ""
                 visitKey = If(sKey.Length > 2, hoCode & sKey.Substring(2), Date.Today.Year.ToString.Substring(2) & "000001")
-                RegSql(cmd, "INSERT INTO VISITKEY (VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED, INS_SLNO, SC_CODE, EMERGENCY_REG, VSC_FROM, VSC_MHCODE, VSC_TAXREQ) VALUES (?, ?, ?, 'N', ?, ?, ?, 'V', ?, ?)",
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO VISITKEY (VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED, INS_SLNO, SC_CODE, EMERGENCY_REG, VSC_FROM, VSC_MHCODE, VSC_TAXREQ) VALUES (?, ?, ?, 'N', ?, ?, ?, 'V', ?, ?)",
                        visitKey, visitDate, ptNo, _visitDto.InsuranceNo, _visitDto.SchemeCode, If(_visitDto.EmergencyVisit, "Y", "N"), hoCode, _visitDto.VSC_TAXREQ).ExecuteNonQuery()
             End If
 
@@ -108,7 +108,7 @@ Partial Public Class RegistrationDAL
                 receiptSlno = InsertVisitReceipt(cmd, _receipt, receiptLines, ptNo, visitKey, hoCode, userCode, cnCode, _visitDto)
             End If
 
-            RegSql(cmd, "INSERT INTO VISITMAST (PT_NO, VSC_TYPE, VS_NO, VSD_DATE, VSC_SLNO, VSC_ENT, US_CODE, VSC_PATIENT, CN_CODE, VSC_FINYEAR, INS_SLNO, SC_CODE, " &
+            OPBillDAL.OpBillSql(cmd, "INSERT INTO VISITMAST (PT_NO, VSC_TYPE, VS_NO, VSD_DATE, VSC_SLNO, VSC_ENT, US_CODE, VSC_PATIENT, CN_CODE, VSC_FINYEAR, INS_SLNO, SC_CODE, " &
                    "VSC_SLNOUNIQ, VSC_MLC, EMERGENCY_VISIT, VISIT_FROM_CLINICAL, VSD_EDDATE, MH_CODE, RPC_SLNO, VSC_MODULE, VSC_MACHINE, VSC_OSUSER, VSC_INHOUSE, " &
                    "PTC_MRDSERNO, VSC_MLCODE, VSC_USERREMARKS) VALUES (?, ?, ?, ?, ?, 'V', ?, 'N', ?, FN_GETFINYEAR(?), ?, ?, ?, ?, ?, 'WO', SYSDATE, ?, ?, 'OP', ?, ?, ?, ?, ?, ?)",
                    ptNo, If(String.IsNullOrEmpty(_visitDto.vsc_Type), "D", _visitDto.vsc_Type), visitNo, visitDate, visitSlno, userCode, cnCode, visitDate,
@@ -135,26 +135,26 @@ Partial Public Class RegistrationDAL
                 Dim doCode As String = oLine.Do_Code & ""
                 Dim sessionCode As String = If(String.IsNullOrEmpty(oLine.sessioncode), _visitDto.cs_Code & "", oLine.sessioncode)
                 If sessionCode = "" Then
-                    sessionCode = RegSql(cmd, "SELECT MIN(CSESSION.CS_CODE) FROM CSESSION, DOCSESSION WHERE CSESSION.CS_CODE = DOCSESSION.CS_CODE AND DOCSESSION.DO_CODE = ? AND DOCSESSION.SSC_MHCODE = ? " &
+                    sessionCode = OPBillDAL.OpBillSql(cmd, "SELECT MIN(CSESSION.CS_CODE) FROM CSESSION, DOCSESSION WHERE CSESSION.CS_CODE = DOCSESSION.CS_CODE AND DOCSESSION.DO_CODE = ? AND DOCSESSION.SSC_MHCODE = ? " &
                                          "AND ? BETWEEN TO_NUMBER(TO_CHAR(CSN_STIME,'hh24mi')) AND TO_NUMBER(TO_CHAR(CSN_ETIME,'hh24mi'))", doCode, hoCode, CInt(visitDate.ToString("HHmm"))).ExecuteScalar() & ""
                 End If
                 If sessionCode = "" Then
-                    sessionCode = RegSql(cmd, "SELECT MIN(CS_CODE) FROM CSESSION WHERE ? BETWEEN TO_NUMBER(TO_CHAR(CSN_STIME,'hh24mi')) AND TO_NUMBER(TO_CHAR(CSN_ETIME,'hh24mi'))",
+                    sessionCode = OPBillDAL.OpBillSql(cmd, "SELECT MIN(CS_CODE) FROM CSESSION WHERE ? BETWEEN TO_NUMBER(TO_CHAR(CSN_STIME,'hh24mi')) AND TO_NUMBER(TO_CHAR(CSN_ETIME,'hh24mi'))",
                                          CInt(visitDate.ToString("HHmm"))).ExecuteScalar() & ""
                 End If
                 Dim token As Integer = CInt(Val(oLine.tokenno & ""))
                 If token <= 0 Then
                     Dim sTokenFn As String = If(hosSettings.AppointmentMode = HospitalSettingsDto.AppointmentModes.Time, "GEN_TIME_TOKEN", "GEN_TOKEN")
-                    token = CInt(Val(RegSql(cmd, "SELECT " & sTokenFn & "(?,?,?,?) FROM DUAL", visitDate.Date, doCode, sessionCode, hoCode).ExecuteScalar() & ""))
+                    token = CInt(Val(OPBillDAL.OpBillSql(cmd, "SELECT " & sTokenFn & "(?,?,?,?) FROM DUAL", visitDate.Date, doCode, sessionCode, hoCode).ExecuteScalar() & ""))
                 End If
                 If firstToken = 0 Then firstToken = token
                 Dim docConType As String
                 If hosSettings.CentralHospital Then
-                    docConType = RegSql(cmd, "SELECT DOC_CONTYPE FROM DOCTOR_MULTI WHERE DO_CODE = ? AND MH_CODE = ?", doCode, hoCode).ExecuteScalar() & ""
+                    docConType = OPBillDAL.OpBillSql(cmd, "SELECT DOC_CONTYPE FROM DOCTOR_MULTI WHERE DO_CODE = ? AND MH_CODE = ?", doCode, hoCode).ExecuteScalar() & ""
                 Else
-                    docConType = RegSql(cmd, "SELECT DOC_CONTYPE FROM DOCTOR WHERE DO_CODE = ?", doCode).ExecuteScalar() & ""
+                    docConType = OPBillDAL.OpBillSql(cmd, "SELECT DOC_CONTYPE FROM DOCTOR WHERE DO_CODE = ?", doCode).ExecuteScalar() & ""
                 End If
-                Dim visitStatus As String = RegSql(cmd, "SELECT CHK_PATVISITSTATUS(?,?,?,0,?) FROM DUAL", doCode, ptNo, visitSlno, hoCode).ExecuteScalar() & ""
+                Dim visitStatus As String = OPBillDAL.OpBillSql(cmd, "SELECT CHK_PATVISITSTATUS(?,?,?,0,?) FROM DUAL", doCode, ptNo, visitSlno, hoCode).ExecuteScalar() & ""
                 Dim rpcCnt As String = oLine.Rpc_Cnt & ""
                 If rpcCnt = "" AndAlso receiptSlno <> "" Then
                     Dim oFee As ReceiptDTO = receiptLines.FirstOrDefault(Function(l) (l.Do_Code & "") = doCode)
@@ -162,10 +162,10 @@ Partial Public Class RegistrationDAL
                 End If
                 Dim bkSlno As Long = CLng(Val(oLine.APBK_BKSLNO & ""))
 
-                If CInt(RegSql(cmd, "SELECT COUNT(*) FROM VISIT_DOCTORS WHERE VSC_SLNOUNIQ = ? AND DO_CODE = ?", visitKey, doCode).ExecuteScalar()) = 0 Then
-                    RegSql(cmd, "INSERT INTO VISIT_DOCTORS (VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, DOC_MHCODE) VALUES (?, ?, 'N', ?)", visitKey, doCode, hoCode).ExecuteNonQuery()
+                If CInt(OPBillDAL.OpBillSql(cmd, "SELECT COUNT(*) FROM VISIT_DOCTORS WHERE VSC_SLNOUNIQ = ? AND DO_CODE = ?", visitKey, doCode).ExecuteScalar()) = 0 Then
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO VISIT_DOCTORS (VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, DOC_MHCODE) VALUES (?, ?, 'N', ?)", visitKey, doCode, hoCode).ExecuteNonQuery()
                 End If
-                RegSql(cmd, "INSERT INTO VISITDETL (MH_CODE, DO_CODE, CS_CODE, VSN_TOKEN, VS_NO, VSD_DATE, VSC_SLNO, PT_NO, VSC_MARK, VSC_FEES, VSC_ENT, RPC_CNT, VSC_PATIENT, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO VISITDETL (MH_CODE, DO_CODE, CS_CODE, VSN_TOKEN, VS_NO, VSD_DATE, VSC_SLNO, PT_NO, VSC_MARK, VSC_FEES, VSC_ENT, RPC_CNT, VSC_PATIENT, " &
                        "DOC_CONTYPE, CN_CODE, US_CODE, VSC_IND, VSN_ORDER, VSC_ADVBKFEE, VSC_ENTRY, VSC_FIRST, PRIORITY, RPC_CACR, VSC_REFDOCTOR, VSC_REFDOCODE, VSC_CONFEE_RENEWED, " &
                        "VSD_EDDATE, BK_SLNO, VSC_ROOMCODE, VSD_LASTFEEDT, VSC_OPDCODE, VSD_APPTIME, VSD_TOAPPTIME, VSC_REFREQDOCODE, VSC_REFREQHOCODE, VSC_ECCODE, VSC_ECCODE_START, " &
                        "VSC_TAXREQ, VSN_SERIALNO, PTC_STANDBY) " &
@@ -177,24 +177,24 @@ Partial Public Class RegistrationDAL
                        If(receiptSlno <> "", CObj(Date.Today), DBNull.Value), _visitDto.vsc_OpdCode, oLine.VSD_APPTIME, oLine.VSD_TOAPPTIME, _visitDto.VSC_REFREQDOCODE,
                        _visitDto.VSC_REFREQHOCODE, _visitDto.VSC_ECCODE, _visitDto.VSC_ECCODE_START, _visitDto.VSC_TAXREQ, _visitDto.vsn_SerialNo, _visitDto.ptc_StandBy).ExecuteNonQuery()
                 If bkSlno > 0 Then
-                    RegSql(cmd, "UPDATE ADVBOOKBLCK SET PTC_MARK = 'Y', VSC_SLNO = ? WHERE BK_SLNO = ? AND LH_CODE = ?", visitSlno, bkSlno, hoCode).ExecuteNonQuery()
+                    OPBillDAL.OpBillSql(cmd, "UPDATE ADVBOOKBLCK SET PTC_MARK = 'Y', VSC_SLNO = ? WHERE BK_SLNO = ? AND LH_CODE = ?", visitSlno, bkSlno, hoCode).ExecuteNonQuery()
                 End If
             Next
 
             If receiptSlno <> "" Then
                 For Each oAdvance As BillingDto In If(_ListAdvance, New List(Of BillingDto))
                     If String.IsNullOrEmpty(oAdvance.Ar_Slno) Then Continue For
-                    RegSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'OPR')",
+                    OPBillDAL.OpBillSql(cmd, "INSERT INTO OPBILLADV (OPC_SLNO, AR_SLNO, OAC_AMOUNT, OAC_CANCEL, OAC_MHCODE, OAC_MODULE) VALUES (?, ?, ?, 'N', ?, 'OPR')",
                            receiptSlno, oAdvance.Ar_Slno, Val(oAdvance.Oac_Amount & ""), hoCode).ExecuteNonQuery()
                 Next
                 ' Credit given to the patient on this receipt is added to the open OP credit limit
                 ' (the row RegistrationDAL reads by patient, customer and hospital).
                 If _CreditLimitDto IsNot Nothing AndAlso _receipt.Rpn_Credit > 0 Then
                     Dim cuCode As String = If(String.IsNullOrEmpty(_CreditLimitDto.CU_CODE), _receipt.Cu_Code & "", _CreditLimitDto.CU_CODE)
-                    Dim nRows As Integer = RegSql(cmd, "UPDATE OPCREDITLIMIT SET CREDIT_GIVEN = NVL(CREDIT_GIVEN,0) + ? WHERE PT_NO = ? AND CU_CODE = ? AND OPC_MHCODE = ? AND NVL(CREDIT_STATUS,'N') = 'N'",
+                    Dim nRows As Integer = OPBillDAL.OpBillSql(cmd, "UPDATE OPCREDITLIMIT SET CREDIT_GIVEN = NVL(CREDIT_GIVEN,0) + ? WHERE PT_NO = ? AND CU_CODE = ? AND OPC_MHCODE = ? AND NVL(CREDIT_STATUS,'N') = 'N'",
                                                   _receipt.Rpn_Credit, ptNo, cuCode, hoCode).ExecuteNonQuery()
                     If nRows = 0 AndAlso Val(_CreditLimitDto.CREDIT_LIMIT & "") > 0 Then
-                        RegSql(cmd, "INSERT INTO OPCREDITLIMIT (PT_NO, FROM_DATE, TO_DATE, CREDIT_LIMIT, CREDIT_GIVEN, CU_CODE, CREDIT_STATUS, US_CODE, OPC_MHCODE, EDDATE) VALUES (?, ?, ?, ?, ?, ?, 'N', ?, ?, SYSDATE)",
+                        OPBillDAL.OpBillSql(cmd, "INSERT INTO OPCREDITLIMIT (PT_NO, FROM_DATE, TO_DATE, CREDIT_LIMIT, CREDIT_GIVEN, CU_CODE, CREDIT_STATUS, US_CODE, OPC_MHCODE, EDDATE) VALUES (?, ?, ?, ?, ?, ?, 'N', ?, ?, SYSDATE)",
                                ptNo, _CreditLimitDto.FROM_DATE, _CreditLimitDto.TO_DATE, Val(_CreditLimitDto.CREDIT_LIMIT & ""), _receipt.Rpn_Credit, cuCode, userCode, hoCode).ExecuteNonQuery()
                     End If
                 End If
@@ -202,7 +202,7 @@ Partial Public Class RegistrationDAL
 
             ' A kiosk registration converted here is marked with the patient number.
             If _receipt IsNot Nothing AndAlso Val(_receipt.KioskPtNo & "") > 0 Then
-                RegSql(cmd, "UPDATE PATREGISTRATION SET PRC_PTNO = ? WHERE PR_NO = ?", ptNo, CInt(Val(_receipt.KioskPtNo))).ExecuteNonQuery()
+                OPBillDAL.OpBillSql(cmd, "UPDATE PATREGISTRATION SET PRC_PTNO = ? WHERE PR_NO = ?", ptNo, CInt(Val(_receipt.KioskPtNo))).ExecuteNonQuery()
             End If
 
             oTransaction.Commit()
@@ -226,10 +226,10 @@ Partial Public Class RegistrationDAL
     ' Adds one PATINSURANCE row (InsuranceDto or TopInsuranceDto, read late-bound through the
     ' members the two share) under the next gen_parequest_slno number, as VisitDAL.SaveVisit does.
     Private Function InsertVisitPolicy(ByVal cmd As OleDbCommand, ByVal p As Object, ByVal ptNo As String, ByVal sTopUp As String, ByVal hoCode As String, ByVal userCode As String, ByVal visitDate As Date) As String
-        Dim sNo As String = RegSql(cmd, "SELECT GEN_PAREQUEST_SLNO(?,?) FROM DUAL", visitDate.Year, hoCode).ExecuteScalar() & ""
+        Dim sNo As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_PAREQUEST_SLNO(?,?) FROM DUAL", visitDate.Year, hoCode).ExecuteScalar() & ""
         If sNo = "" Then sNo = Date.Today.Year & "000001"
         Dim sSlno As String = hoCode & sNo.Substring(Math.Min(2, sNo.Length))
-        RegSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
+        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
                "IND_PFDATE, IND_PTO, OP_COPAYMENTPER, PH_COPAYMENTPER, OP_CONCOPAYMENTPER, OP_COPAYFORALL, OP_COPERBASEDON, IND_MAXLIMIT, OP_MAXCEILING, OPN_DEDUCTPER, " &
                "OPN_PRODEDUCTPER, OPN_PHDEDUCTPER, OP_DEDUCTAMT, OPN_PRODEDUCTAMT, OPN_PHDEDUCTAMT, IND_IPMAXLIMIT, IP_COPERBASEDON, IP_COPAYMENTPER, PHIP_COPAYMENTPER, " &
                "INC_SCHEMEBASEDON, INS_CARDFILENAME, INS_CARDPATH, PTC_COPAYDED_INSSLNO, PTC_MHCODE, US_CODE, EDDATE) " &
@@ -247,12 +247,12 @@ Partial Public Class RegistrationDAL
     ' RECEIPTDETL row per line. Sets the serial and number back on _receipt; returns the serial.
     Private Function InsertVisitReceipt(ByVal cmd As OleDbCommand, ByVal _receipt As ReceiptDTO, ByVal lines As List(Of ReceiptDTO), ByVal ptNo As String, ByVal visitKey As String, ByVal hoCode As String, ByVal userCode As String, ByVal cnCode As String, ByVal _visitDto As VisitDto) As String
         With _receipt
-            .Rpc_SlNo = RegSql(cmd, "SELECT GEN_RPCSLNO(?,?) FROM DUAL", DateTime.Now.Year.ToString(), hoCode).ExecuteScalar() & ""
-            .rp_no = RegSql(cmd, "SELECT GEN_RPNO(?,?,?,?) FROM DUAL", .Bl_Code, .Rpc_Cacr, .Rpc_Patient, hoCode).ExecuteScalar() & ""
+            .Rpc_SlNo = OPBillDAL.OpBillSql(cmd, "SELECT GEN_RPCSLNO(?,?) FROM DUAL", DateTime.Now.Year.ToString(), hoCode).ExecuteScalar() & ""
+            .rp_no = OPBillDAL.OpBillSql(cmd, "SELECT GEN_RPNO(?,?,?,?) FROM DUAL", .Bl_Code, .Rpc_Cacr, .Rpc_Patient, hoCode).ExecuteScalar() & ""
             .Pt_No = ptNo
             .Vsc_SlNo = visitKey
             If String.IsNullOrEmpty(.Cn_Code) Then .Cn_Code = cnCode
-            RegSql(cmd, "INSERT INTO RECEIPTMAST (RP_NO, BL_CODE, RPD_DATE, RPC_TYPE, RPC_SLNO, RPC_CACR, RPC_ENT, CN_CODE, SA_CODE, PT_NO, PTC_NAME, CU_CODE, DO_CODE, " &
+            OPBillDAL.OpBillSql(cmd, "INSERT INTO RECEIPTMAST (RP_NO, BL_CODE, RPD_DATE, RPC_TYPE, RPC_SLNO, RPC_CACR, RPC_ENT, CN_CODE, SA_CODE, PT_NO, PTC_NAME, CU_CODE, DO_CODE, " &
                    "RPN_GROAMT, RPN_DISAMT, RPN_NETAMT, RPC_PATIENT, RPC_FINYEAR, US_CODE, MH_CODE, VSC_SLNO, INS_SLNO, SC_CODE, RPN_TOTDEDUCT, RPN_TOTCOPAYMENT, " &
                    "RPN_PTPAYABLE, RPN_CREDIT, RPN_CASH, RPN_CHEQUE, RPN_CARD, RPC_EMPCODE, CMT_CODE, RPC_NAME, RPC_ACCNO, RPD_CHQDATE, RPC_NO, RPC_CARDNO, RPC_CARDNAME, " &
                    "RPD_EXPDATE, RPC_MACHINE, RPC_OSUSER, RPC_MODULE, RPC_INHOUSE, RPC_OPDCODE, RPC_CARDAPPCODE, RPC_CCAUTHCODE, RPN_COLLEDCASH, RPN_BALANCECASHRETURN, " &
@@ -277,7 +277,7 @@ Partial Public Class RegistrationDAL
                 If String.IsNullOrEmpty(oLine.Rpc_Cnt) Then oLine.Rpc_Cnt = lineNo.ToString("000")
                 oLine.Rpc_SlNo = .Rpc_SlNo
                 oLine.rp_no = .rp_no
-                RegSql(cmd, "INSERT INTO RECEIPTDETL (RP_NO, BL_CODE, RPD_DATE, PT_NO, RPC_SLNO, RPC_CNT, RPC_CACR, RPC_CODE, DO_CODE, PD_CODE, RPC_PATIENT, RPN_QTY, RPN_RATE, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO RECEIPTDETL (RP_NO, BL_CODE, RPD_DATE, PT_NO, RPC_SLNO, RPC_CNT, RPC_CACR, RPC_CODE, DO_CODE, PD_CODE, RPC_PATIENT, RPN_QTY, RPN_RATE, " &
                        "RPN_GROAMT, RPN_DISPER, RPN_DISAMT, RPN_NETAMT, US_CODE, MH_CODE, RPC_SCHEME, RPN_DEDUCT, OPN_DEDUCTPER, RPN_COPAYMENT, RPN_COPAYMENTPER, DC_CODE, DA_CODE, " &
                        "RPC_TAXCODE, RPN_TAXPER, RPN_TAXSPLITPER, RPN_TOTTAX, RPN_TOTTAXCH, RPN_TOTTAXCR, RPN_TAXSPLIT1, RPN_TAXSPLIT2, RPN_TAXSPLIT1CH, RPN_TAXSPLIT2CH, " &
                        "RPN_TAXSPLIT1CR, RPN_TAXSPLIT2CR) " &
@@ -315,9 +315,9 @@ Partial Public Class RegistrationDAL
             trans = con.BeginTransaction
             cmd.Transaction = trans
             With KIOSKRegDTO
-                .PRNo = CInt(RegSql(cmd, "SELECT NVL(MAX(PR_NO),0)+1 FROM PATREGISTRATION").ExecuteScalar())
+                .PRNo = CInt(OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(PR_NO),0)+1 FROM PATREGISTRATION").ExecuteScalar())
                 Dim bSigned As Boolean = Not String.IsNullOrEmpty(.ImageData)
-                RegSql(cmd, "INSERT INTO PATREGISTRATION (PR_NO, PRD_DATE, SA_CODE, PRC_PTNAME, PRD_DOB, PRN_YEARAGE, PRN_MONTHAGE, PRN_DAYAGE, MS_CODE, PRC_RELATION, PRC_SEX, " &
+                OPBillDAL.OpBillSql(cmd, "INSERT INTO PATREGISTRATION (PR_NO, PRD_DATE, SA_CODE, PRC_PTNAME, PRD_DOB, PRN_YEARAGE, PRN_MONTHAGE, PRN_DAYAGE, MS_CODE, PRC_RELATION, PRC_SEX, " &
                        "RE_CODE, DP_CODE, DO_CODE, PRC_MOBILE, PRC_LOPHONE, PRC_EMAIL, OC_CODE, RL_CODE, PRC_PLACEOFWORK, PRC_LOADD1, PRC_LOADD2, PRC_LOADD3, PRC_LOADD4, " &
                        "RG_CODE, PRC_DTCODE, ST_CODE, PRC_LOPIN, PRC_PRADD1, PRC_PRADD2, PRC_PRADD3, PRC_PRADD4, PRC_PRADD5, PRC_PRRGCODE, PRC_PRDTCODE, PRC_PRSTCODE, " &
                        "PRC_PRPIN, NC_CODE, PRC_CONSENTAPROVEDBY, PRC_CONSIGNEDREL_CODE, PRC_AADHAARID, PRC_REFREQHOCODE, PRC_REFREQDOCODE, PRC_SIGNED, PRC_SIGNIMAGE) " &
@@ -411,17 +411,4 @@ Partial Public Class RegistrationDAL
 
 #End Region
 
-    ''' <summary>
-    ''' Sets the command's text and binds the values in order ("?" is positional); Nothing is sent
-    ''' as an empty string and Date.MinValue as NULL.
-    ''' </summary>
-    Private Shared Function RegSql(ByVal cmd As OleDbCommand, ByVal sSql As String, ByVal ParamArray values() As Object) As OleDbCommand
-        cmd.Parameters.Clear()
-        For Each oValue As Object In values
-            If TypeOf oValue Is Date AndAlso CDate(oValue) = Date.MinValue Then oValue = DBNull.Value
-            cmd.Parameters.AddWithValue("?", If(oValue, ""))
-        Next
-        cmd.CommandText = sSql
-        Return cmd
-    End Function
 End Class

@@ -77,8 +77,11 @@ Partial Public Class ServiceEntryDAL
                     Continue For
                 End If
 
-                ' Values in the order of the column lists of the INSERT and UPDATE below, which
-                ' name the same columns in the same order.
+                ' The columns the INSERT and the UPDATE below write, and their values in the same order.
+                Dim aCols() As String = {"PD_CODE", "DO_CODE", "SVN_QTY", "SVN_RATE", "SVN_DISPER", "SVN_DISAMT", "DA_CODE", "DC_CODE", "BD_CODE",
+                    "RC_CODE", "IP_NO", "OU_CODE", "SVD_EDDATE", "SVC_FINYEAR", "RPC_SCHEME", "IP_COPAYMENTPER", "IP_COPAYMENT", "INS_SLNO",
+                    "SVC_PACKAGE", "SVC_PKCODE", "SVN_HOSPITALRATE", "SVC_RATEINFO", "SVC_TAXCODE", "SVN_TAXPER", "SVN_TOTTAX", "SVN_TOTTAXCH", "SVN_TOTTAXCR",
+                    "SVC_TAXONNET", "SVN_TAXSPLITPER", "SVN_TAXSPLIT1", "SVN_TAXSPLIT2", "SVN_TAXSPLIT1CH", "SVN_TAXSPLIT2CH", "SVN_TAXSPLIT1CR", "SVN_TAXSPLIT2CR"}
                 Dim vals As Object() = {dto.ProcedureCode, dto.DoctorCode, dto.ServiceQty, dto.ServiceRate, dto.ServiceDiscPersnt, dto.ServiceDiscAmt,
                                         If(dto.DA_Code = "", Nothing, dto.DA_Code), If(dto.DC_Code = "", Nothing, dto.DC_Code),
                                         dto.BD_Code, dto.RC_Code, dto.IP_No, dto.OU_Code, dto.Service_EdtDate, dto.Service_FinYear, dto.RPC_Scheme,
@@ -94,17 +97,9 @@ Partial Public Class ServiceEntryDAL
                     _OleDbCommand.Parameters.AddWithValue("?", If(dto.MultiHospitalCode, ""))
                     _OleDbCommand.Parameters.AddWithValue("?", If(dto.US_Code, ""))
                     _OleDbCommand.Parameters.AddWithValue("?", If(dto.ServiceDate = Date.MinValue, Now, dto.ServiceDate))
-                    _sqlQueryString &= "PD_CODE, DO_CODE, SVN_QTY, SVN_RATE, SVN_DISPER, SVN_DISAMT, DA_CODE, DC_CODE, BD_CODE, "
-                    _sqlQueryString &= "RC_CODE, IP_NO, OU_CODE, SVD_EDDATE, SVC_FINYEAR, RPC_SCHEME, IP_COPAYMENTPER, IP_COPAYMENT, INS_SLNO, "
-                    _sqlQueryString &= "SVC_PACKAGE, SVC_PKCODE, SVN_HOSPITALRATE, SVC_RATEINFO, SVC_TAXCODE, SVN_TAXPER, SVN_TOTTAX, SVN_TOTTAXCH, SVN_TOTTAXCR, "
-                    _sqlQueryString &= "SVC_TAXONNET, SVN_TAXSPLITPER, SVN_TAXSPLIT1, SVN_TAXSPLIT2, SVN_TAXSPLIT1CH, SVN_TAXSPLIT2CH, SVN_TAXSPLIT1CR, SVN_TAXSPLIT2CR) "
-                    _sqlQueryString &= "VALUES (?, ?, NULL, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)"
+                    _sqlQueryString &= String.Join(", ", aCols) & ") VALUES (?, ?, NULL, ?, ?, ?, " & String.Join(", ", Enumerable.Repeat("?", aCols.Length)) & ")"
                 Else
-                    _sqlQueryString &= "PD_CODE = ?, DO_CODE = ?, SVN_QTY = ?, SVN_RATE = ?, SVN_DISPER = ?, SVN_DISAMT = ?, DA_CODE = ?, "
-                    _sqlQueryString &= "DC_CODE = ?, BD_CODE = ?, RC_CODE = ?, IP_NO = ?, OU_CODE = ?, SVD_EDDATE = ?, SVC_FINYEAR = ?, "
-                    _sqlQueryString &= "RPC_SCHEME = ?, IP_COPAYMENTPER = ?, IP_COPAYMENT = ?, INS_SLNO = ?, SVC_PACKAGE = ?, SVC_PKCODE = ?, SVN_HOSPITALRATE = ?, "
-                    _sqlQueryString &= "SVC_RATEINFO = ?, SVC_TAXCODE = ?, SVN_TAXPER = ?, SVN_TOTTAX = ?, SVN_TOTTAXCH = ?, SVN_TOTTAXCR = ?, SVC_TAXONNET = ?, "
-                    _sqlQueryString &= "SVN_TAXSPLITPER = ?, SVN_TAXSPLIT1 = ?, SVN_TAXSPLIT2 = ?, SVN_TAXSPLIT1CH = ?, SVN_TAXSPLIT2CH = ?, SVN_TAXSPLIT1CR = ?, SVN_TAXSPLIT2CR = ? WHERE SV_SLNO = ?"
+                    _sqlQueryString &= String.Join(" = ?, ", aCols) & " = ? WHERE SV_SLNO = ?"
                 End If
                 For Each v As Object In vals
                     _OleDbCommand.Parameters.AddWithValue("?", If(v Is Nothing, CObj(DBNull.Value), v))

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports Cylaza.Sysatro.CAS.Core
 Imports System.Data.OleDb
 Imports System.Web
@@ -15,21 +14,11 @@ Partial Public Class SpectacleDAL
   ''' _IpConsultDto is stored. _from is not used. False after rollback and logging on failure.
   ''' </summary>
   Public Function Create(ByVal _spDto As SpectacleDto, ByVal _OpConsultDto As OpConsultDto, Optional ByVal _from As String = "", Optional ByVal _Pagefrom As String = "", Optional ByVal Type As String = "", Optional ByVal _IpConsultDto As IPConsultDto = Nothing) As Boolean
-    Dim oTrans As OleDbTransaction = Nothing
-    Dim App As New AppSettings
-    Dim oDbConnection As New OleDbConnection
-    Dim oDbCommand As New OleDbCommand
-    Dim sSql As String = ""
-    Try
-      sClinicalUser = App.GetClinicalUser()
-      oDbConnection.ConnectionString = App.GetConnectionString()
-      oDbConnection.Open()
-      oDbCommand.Connection = oDbConnection
-      oTrans = oDbConnection.BeginTransaction()
-      oDbCommand.Transaction = oTrans
-
+    Return OPBillDAL.SaveInTransaction("SpectacleDAL", "Create", Sub(oDbCommand As OleDbCommand)
+      Dim sSql As String = ""
+      sClinicalUser = New AppSettings().GetClinicalUser()
       With _spDto
-        Dim opnKey As Object = EyeConsultKey(.Pat_type, .VisitSlNo, .ptno, .docode, .opn_key, _OpConsultDto, _IpConsultDto, _Pagefrom, oDbConnection, oTrans)
+        Dim opnKey As Object = EyeConsultKey(.Pat_type, .VisitSlNo, .ptno, .docode, .opn_key, _OpConsultDto, _IpConsultDto, _Pagefrom, oDbCommand.Connection, oDbCommand.Transaction)
         .eye_code = NextEyeCode(oDbCommand)
         If Type = "Old" Then
           sSql = "INSERT INTO " & sClinicalUser & "eye_examination (SPHRIGHT_PLUS,SP_RIGHT_VAL,CYLRIGHT_PLUS,CYL_RIGHT_VAL,CYL_RIGHT_AXIS,NEAR_RIGHT_PLUS,RIGHT_NEAR,"
@@ -56,18 +45,7 @@ Partial Public Class SpectacleDAL
       End With
       oDbCommand.CommandText = sSql
       oDbCommand.ExecuteNonQuery()
-      oTrans.Commit()
-      oDbConnection.Close()
-      Return True
-    Catch ex As Exception
-      If oTrans IsNot Nothing Then oTrans.Rollback()
-      App.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & _
-                   " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-      Return False
-    Finally
-      oDbCommand.Dispose()
-      oDbConnection.Dispose()
-    End Try
+    End Sub)
   End Function
 
   ''' <summary>
@@ -77,21 +55,11 @@ Partial Public Class SpectacleDAL
   ''' "CD" the user goes to EYC_USCODE, else to US_CODE. False after rollback and logging.
   ''' </summary>
   Public Function SaveEyeExam(ByVal _spDto As EyeExamination, ByVal _OpConsultDto As OpConsultDto, Optional ByVal _from As String = "", Optional ByVal _Pagefrom As String = "", Optional ByVal _IpConsultDto As IPConsultDto = Nothing) As Boolean
-    Dim oTrans As OleDbTransaction = Nothing
-    Dim App As New AppSettings
-    Dim oDbConnection As New OleDbConnection
-    Dim oDbCommand As New OleDbCommand
-    Dim sSql As String = ""
-    Try
-      sClinicalUser = App.GetClinicalUser()
-      oDbConnection.ConnectionString = App.GetConnectionString()
-      oDbConnection.Open()
-      oDbCommand.Connection = oDbConnection
-      oTrans = oDbConnection.BeginTransaction()
-      oDbCommand.Transaction = oTrans
-
+    Return OPBillDAL.SaveInTransaction("SpectacleDAL", "SaveEyeExam", Sub(oDbCommand As OleDbCommand)
+      Dim sSql As String = ""
+      sClinicalUser = New AppSettings().GetClinicalUser()
       With _spDto
-        Dim opnKey As Object = EyeConsultKey(.PAT_TYPE, .VSC_Slno, .PtNo, .DoCode, Nothing, _OpConsultDto, _IpConsultDto, _Pagefrom, oDbConnection, oTrans)
+        Dim opnKey As Object = EyeConsultKey(.PAT_TYPE, .VSC_Slno, .PtNo, .DoCode, Nothing, _OpConsultDto, _IpConsultDto, _Pagefrom, oDbCommand.Connection, oDbCommand.Transaction)
         .eye_code = NextEyeCode(oDbCommand).ToString()
         sSql = "INSERT INTO " & sClinicalUser & "eye_examination (PL_RIGHT,FCIMP_RIGHT,FCIMP_VALUE_RIGHT,HMCF_RIGHT,VA_RIGHT_WG,VA_RIGHT_WOG,VA_RIGHT_WPH,VA_RIGHT_WPG,"
         sSql = sSql & "SPHRIGHT_PLUS,SP_RIGHT_VAL,CYLRIGHT_PLUS,CYL_RIGHT_VAL,CYL_RIGHT_AXIS,NEAR_RIGHT_PLUS,RIGHT_NEAR,IOP_RIGHT,ANT_RIGHT_STATUS,ANT_RIGHT_REMARK,"
@@ -115,18 +83,7 @@ Partial Public Class SpectacleDAL
       End With
       oDbCommand.CommandText = sSql
       oDbCommand.ExecuteNonQuery()
-      oTrans.Commit()
-      oDbConnection.Close()
-      Return True
-    Catch ex As Exception
-      If oTrans IsNot Nothing Then oTrans.Rollback()
-      App.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & _
-                         " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-      Return False
-    Finally
-      oDbCommand.Dispose()
-      oDbConnection.Dispose()
-    End Try
+    End Sub)
   End Function
 
   ''' <summary>

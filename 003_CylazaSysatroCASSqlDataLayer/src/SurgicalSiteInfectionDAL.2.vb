@@ -16,6 +16,15 @@ Partial Public Class SurgicalSiteInfectionDAL
         Dim _oleDbTrans As OleDb.OleDbTransaction = Nothing
         Dim strSql As String = ""
         Dim isNew As Boolean
+        ' The entry's columns, as the insert and the update write them (SIN_SLNO and the patient keys aside).
+        Dim aCols() As String = {"SIC_EVENTDET", "SIC_SPECDRAINAGE", "SIC_SPECPAIN", "SIC_SPECLOCALIZED", "SIC_SPECREDNESS", "SIC_SPECFEVER",
+            "SIC_SPECINCISION", "SIC_SPECWOUND", "SIC_SPECABSCESS", "SIC_SPECHEPOTHERMIA", "SIC_LABPOSITIVE", "SIC_LABPOSBLOOD",
+            "SIC_LABBLOOD", "SIC_LABORGANISMS", "SIC_DETECTDET", "SIC_SURTYPE", "SIC_SURDURATION", "SIC_REDO",
+            "SIC_PROSTHETIC", "SIC_MULTIPROCEDURES", "SIC_RISKDM", "SIC_RISKGLYCOS", "SIC_OBESITY", "SIC_ANEMIA",
+            "SIC_CONINFECT", "SIC_LONGSTAY", "SIC_HAIRREMOVAL", "SIC_SURGERYROUTINE", "SIC_OBSTETRICS", "SIC_ANTIBIOTICGIVEN",
+            "SIC_PROPHYLAXIS", "SIC_SURGICALDOCTEAM", "SIC_SURGICALNURSETEAM", "SIC_ANAESTEAM", "SIC_PATHISTORY", "SIC_ANTIBIOGRAM",
+            "SIC_READMISSION", "SIC_PATIENTOUTCOME", "SIC_PDCODE", "SID_PDDATE", "SID_ONSETDATE", "SIC_MHCODE",
+            "US_CODE"}
         Try
             _SqlConnection.ConnectionString = ac.GetConnectionString
             _SqlConnection.Open()
@@ -31,25 +40,9 @@ Partial Public Class SurgicalSiteInfectionDAL
                     _oleDbCommand.Parameters.AddWithValue("@DoCode", If(.Docode, ""))
                     .SISlno = Convert.ToString(_oleDbCommand.ExecuteScalar())
                     _oleDbCommand.Parameters.Clear()
-                    strSql = "INSERT INTO SURGSITEINFECTION (SIC_EVENTDET,SIC_SPECDRAINAGE,SIC_SPECPAIN,SIC_SPECLOCALIZED,SIC_SPECREDNESS,SIC_SPECFEVER,"
-                    strSql = strSql & "SIC_SPECINCISION,SIC_SPECWOUND,SIC_SPECABSCESS,SIC_SPECHEPOTHERMIA,SIC_LABPOSITIVE,SIC_LABPOSBLOOD,"
-                    strSql = strSql & "SIC_LABBLOOD,SIC_LABORGANISMS,SIC_DETECTDET,SIC_SURTYPE,SIC_SURDURATION,SIC_REDO,"
-                    strSql = strSql & "SIC_PROSTHETIC,SIC_MULTIPROCEDURES,SIC_RISKDM,SIC_RISKGLYCOS,SIC_OBESITY,SIC_ANEMIA,"
-                    strSql = strSql & "SIC_CONINFECT,SIC_LONGSTAY,SIC_HAIRREMOVAL,SIC_SURGERYROUTINE,SIC_OBSTETRICS,SIC_ANTIBIOTICGIVEN,"
-                    strSql = strSql & "SIC_PROPHYLAXIS,SIC_SURGICALDOCTEAM,SIC_SURGICALNURSETEAM,SIC_ANAESTEAM,SIC_PATHISTORY,SIC_ANTIBIOGRAM,"
-                    strSql = strSql & "SIC_READMISSION,SIC_PATIENTOUTCOME,SIC_PDCODE,SID_PDDATE,SID_ONSETDATE,SIC_MHCODE,"
-                    strSql = strSql & "US_CODE,"
-                    strSql = strSql & "SIN_SLNO,PT_NO,IP_NO,DO_CODE) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
+                    strSql = "INSERT INTO SURGSITEINFECTION (" & String.Join(",", aCols) & ",SIN_SLNO,PT_NO,IP_NO,DO_CODE) VALUES (" & String.Join(",", Enumerable.Repeat("?", aCols.Length + 4)) & ")"
                 Else
-                    strSql = "UPDATE SURGSITEINFECTION SET SIC_EVENTDET=?,SIC_SPECDRAINAGE=?,SIC_SPECPAIN=?,SIC_SPECLOCALIZED=?,SIC_SPECREDNESS=?,SIC_SPECFEVER=?,"
-                    strSql = strSql & "SIC_SPECINCISION=?,SIC_SPECWOUND=?,SIC_SPECABSCESS=?,SIC_SPECHEPOTHERMIA=?,SIC_LABPOSITIVE=?,SIC_LABPOSBLOOD=?,"
-                    strSql = strSql & "SIC_LABBLOOD=?,SIC_LABORGANISMS=?,SIC_DETECTDET=?,SIC_SURTYPE=?,SIC_SURDURATION=?,SIC_REDO=?,"
-                    strSql = strSql & "SIC_PROSTHETIC=?,SIC_MULTIPROCEDURES=?,SIC_RISKDM=?,SIC_RISKGLYCOS=?,SIC_OBESITY=?,SIC_ANEMIA=?,"
-                    strSql = strSql & "SIC_CONINFECT=?,SIC_LONGSTAY=?,SIC_HAIRREMOVAL=?,SIC_SURGERYROUTINE=?,SIC_OBSTETRICS=?,SIC_ANTIBIOTICGIVEN=?,"
-                    strSql = strSql & "SIC_PROPHYLAXIS=?,SIC_SURGICALDOCTEAM=?,SIC_SURGICALNURSETEAM=?,SIC_ANAESTEAM=?,SIC_PATHISTORY=?,SIC_ANTIBIOGRAM=?,"
-                    strSql = strSql & "SIC_READMISSION=?,SIC_PATIENTOUTCOME=?,SIC_PDCODE=?,SID_PDDATE=?,SID_ONSETDATE=?,SIC_MHCODE=?,"
-                    strSql = strSql & "US_CODE=?"
-                    strSql = strSql & " WHERE SIN_SLNO=? AND PT_NO=? AND IP_NO=? AND DO_CODE=?"
+                    strSql = "UPDATE SURGSITEINFECTION SET " & String.Join("=?,", aCols) & "=? WHERE SIN_SLNO=? AND PT_NO=? AND IP_NO=? AND DO_CODE=?"
                 End If
                 For Each v As Object In New Object() {.EventDet, .SpecDrainage, .SpecPain, .SpecLocalized, .SpecRedness, .SpecFever, .SpecIncision, .SpecWound,
                                                       .SpecAbscess, .SpecHepothermia, .LabPositive, .LabPosBlood, .LabBlood, .LabOrganisms, .DetectDet, .SurType,

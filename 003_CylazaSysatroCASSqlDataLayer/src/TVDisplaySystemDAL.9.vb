@@ -15,17 +15,8 @@ Partial Public Class TVDisplaySystemDAL
     ' Purpose: Save a calling room (insert when TrnSlNo is 0)
     '-----------------------------------------------------
     Public Function SaveTVConsultingRooms(ByVal _TVRooms As TVConsultingRooms) As Boolean
-        Dim objSettings As New AppSettings
-        Dim oleDbTran As OleDbTransaction = Nothing
-        Dim oleDbCn As New OleDbConnection
-        Dim oleDbCmd As New OleDbCommand
-        Dim strSQL As String = ""
-        Try
-            oleDbCn.ConnectionString = objSettings.GetConnectionString()
-            oleDbCn.Open()
-            oleDbCmd.Connection = oleDbCn
-            oleDbTran = oleDbCn.BeginTransaction()
-            oleDbCmd.Transaction = oleDbTran
+        Return OPBillDAL.SaveInTransaction("TVDisplaySystemDAL", "SaveTVConsultingRooms", Sub(oleDbCmd As OleDbCommand)
+            Dim strSQL As String = ""
             With _TVRooms
                 If .TrnSlNo > 0 Then
                     strSQL = "UPDATE TVPATCALLROOMS SET MH_CODE=?,TRC_DESC=?,TRC_DISPLAYNAME=?,TRC_STATUS=?,US_CODE=?,TRD_EDDATE=SYSDATE,TRC_TYPE=? WHERE TRN_SLNO=?"
@@ -45,17 +36,7 @@ Partial Public Class TVDisplaySystemDAL
                 oleDbCmd.ExecuteNonQuery()
                 TVLog(oleDbCmd, .TrnSlNo.ToString(), "TV ROOM", "M", .UserCode)
             End With
-            oleDbTran.Commit()
-            oleDbCn.Close()
-            Return True
-        Catch ex As Exception
-            If oleDbTran IsNot Nothing Then oleDbTran.Rollback()
-            objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            oleDbCmd.Dispose()
-            oleDbCn.Dispose()
-        End Try
+        End Sub)
     End Function
 
     '-----------------------------------------------------
@@ -149,32 +130,13 @@ Partial Public Class TVDisplaySystemDAL
     ' Purpose: Delete a calling room of a hospital
     '-----------------------------------------------------
     Public Function DeleteTVConsultingRooms(ByVal TrnSlNo As String, ByVal MhCode As String, Optional ByVal sUsCode As String = "") As Boolean
-        Dim objSettings As New AppSettings
-        Dim oleDbTran As OleDbTransaction = Nothing
-        Dim oleDbCn As New OleDbConnection
-        Dim oleDbCmd As New OleDbCommand
-        Try
-            oleDbCn.ConnectionString = objSettings.GetConnectionString()
-            oleDbCn.Open()
-            oleDbCmd.Connection = oleDbCn
-            oleDbTran = oleDbCn.BeginTransaction()
-            oleDbCmd.Transaction = oleDbTran
+        Return OPBillDAL.SaveInTransaction("TVDisplaySystemDAL", "DeleteTVConsultingRooms", Sub(oleDbCmd As OleDbCommand)
             oleDbCmd.CommandText = "DELETE FROM TVPATCALLROOMS WHERE TRN_SLNO=? and MH_CODE=?"
             oleDbCmd.Parameters.AddWithValue("TRN_SLNO", If(TrnSlNo, ""))
             oleDbCmd.Parameters.AddWithValue("MH_CODE", If(MhCode, ""))
             oleDbCmd.ExecuteNonQuery()
             TVLog(oleDbCmd, TrnSlNo, "TV ROOM", "D", sUsCode)
-            oleDbTran.Commit()
-            oleDbCn.Close()
-            Return True
-        Catch ex As Exception
-            If oleDbTran IsNot Nothing Then oleDbTran.Rollback()
-            objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            oleDbCmd.Dispose()
-            oleDbCn.Dispose()
-        End Try
+        End Sub)
     End Function
 #End Region
 
@@ -185,17 +147,8 @@ Partial Public Class TVDisplaySystemDAL
     ' names the mapping in APPLOG as DeleteDisplayRoomMapping does
     '-----------------------------------------------------
     Public Function SaveDisplayRoomMapping(ByVal _TVDispRooms As TVDisplayRoomsMappingDto, Optional ByVal sType As String = "") As Boolean
-        Dim objSettings As New AppSettings
-        Dim oleDbTran As OleDbTransaction = Nothing
-        Dim oleDbCn As New OleDbConnection
-        Dim oleDbCmd As New OleDbCommand
-        Dim strSQL As String = ""
-        Try
-            oleDbCn.ConnectionString = objSettings.GetConnectionString()
-            oleDbCn.Open()
-            oleDbCmd.Connection = oleDbCn
-            oleDbTran = oleDbCn.BeginTransaction()
-            oleDbCmd.Transaction = oleDbTran
+        Return OPBillDAL.SaveInTransaction("TVDisplaySystemDAL", "SaveDisplayRoomMapping", Sub(oleDbCmd As OleDbCommand)
+            Dim strSQL As String = ""
             With _TVDispRooms
                 If .TmnSlNo > 0 Then
                     strSQL = "UPDATE TVDispRoomMapping SET MH_CODE=?,TRN_SLNO=?,EQ_CODE=?,DO_CODE=?,OU_CODE=?,TDC_LABOUTLET=?,CN_CODE=?,TDC_OPTYPE=?,US_CODE=?,RMD_EDDATE=SYSDATE WHERE TMN_SLNO=?"
@@ -218,17 +171,7 @@ Partial Public Class TVDisplaySystemDAL
                 oleDbCmd.ExecuteNonQuery()
                 TVLog(oleDbCmd, .TmnSlNo.ToString(), TVMapType(sType), "M", .UserCode)
             End With
-            oleDbTran.Commit()
-            oleDbCn.Close()
-            Return True
-        Catch ex As Exception
-            If oleDbTran IsNot Nothing Then oleDbTran.Rollback()
-            objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
-        Finally
-            oleDbCmd.Dispose()
-            oleDbCn.Dispose()
-        End Try
+        End Sub)
     End Function
 
     '-------------------------------------------------------------------

@@ -1,7 +1,6 @@
 ' Stands in for: System.Data.OleDb.OleDbConnection (Oracle over OLE DB), on PostgreSQL through
 ' Npgsql. Takes an Npgsql connection string, or an OleDb one (see PgBridge.MapConnectionString).
 Imports System.Data.Common
-Imports System.Linq
 Imports Npgsql
 Imports OracleStandIn
 

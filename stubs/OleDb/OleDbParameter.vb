@@ -47,18 +47,6 @@ Namespace Global.System.Data.OleDb
         Friend Sub New()
         End Sub
 
-        Default Public Shadows ReadOnly Property Item(index As Integer) As OleDbParameter
-            Get
-                Return DirectCast(Items(index), OleDbParameter)
-            End Get
-        End Property
-
-        Default Public Shadows ReadOnly Property Item(parameterName As String) As OleDbParameter
-            Get
-                Return DirectCast(GetParameter(parameterName), OleDbParameter)
-            End Get
-        End Property
-
         Public Overloads Function Add(value As OleDbParameter) As OleDbParameter
             Items.Add(value)
             Return value

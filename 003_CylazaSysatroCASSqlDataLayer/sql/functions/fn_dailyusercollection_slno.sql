@@ -2,13 +2,4 @@
 -- InsertUserCollectionDetails), given the year and the hospital: year || hospital || a 6-digit
 -- running number.
 CREATE OR REPLACE FUNCTION fn_dailyusercollection_slno(p_year text, p_mhcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_prefix text := coalesce(p_year, '') || coalesce(p_mhcode, '');
-    v_last numeric;
-BEGIN
-    SELECT max(substr(duc_slno, length(v_prefix) + 1)::numeric) INTO v_last
-      FROM dailyusercollection
-     WHERE duc_slno LIKE v_prefix || '%' AND length(duc_slno) = length(v_prefix) + 6;
-    RETURN v_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+RETURNS text LANGUAGE sql AS $$ SELECT next_serial('dailyusercollection', 'duc_slno', coalesce(p_year, '') || coalesce(p_mhcode, '')) $$;

@@ -1,6 +1,7 @@
 -- FN_GETFINYEAR(date): the financial year of a date, as SettingsDAL.GetFinancialYear works it
 -- out from the hospital's starting month (HOSPITAL.HON_FMONTH, 4 when not set): the year itself
 -- when the year starts in January, else yy of its first year || yy of its second ('2425').
+-- Called by RegistrationDAL, AppointmentDAL, PharmacyDAL, PharmacyStoreDAL, IpDischargeBillDAL, ...
 CREATE OR REPLACE FUNCTION fn_getfinyear(p_date timestamp)
 RETURNS text LANGUAGE plpgsql STABLE AS $$
 DECLARE

@@ -2,12 +2,8 @@
 -- (DietaryCrBillCollectionDAL.GetReceiptNo, SaveCrBillColl), six digits as the callers' fallback
 -- "000001".
 CREATE OR REPLACE FUNCTION gen_canreceiptno(p_oucode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(pr_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT lpad((coalesce(max(pr_no::numeric), 0) + 1)::text, 6, '0')
       FROM canrecpmast
-     WHERE ou_code IS NOT DISTINCT FROM p_oucode AND pr_no ~ '^[0-9]+$';
-    RETURN lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+     WHERE ou_code IS NOT DISTINCT FROM p_oucode AND pr_no ~ '^[0-9]+$'
+$$;

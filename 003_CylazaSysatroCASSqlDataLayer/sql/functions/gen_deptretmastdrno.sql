@@ -1,12 +1,8 @@
 -- GEN_DEPTRETMASTDRNO: the next department return number DEPTRETMAST.DR_NO of an outlet
 -- (PharmacyDAL.GetDeptRetMastDrNo, SaveDepartmentReturn), a running number per outlet.
 CREATE OR REPLACE FUNCTION gen_deptretmastdrno(p_oucode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(dr_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT (coalesce(max(dr_no::numeric), 0) + 1)::text
       FROM deptretmast
-     WHERE ou_code = p_oucode AND dr_no ~ '^[0-9]+$';
-    RETURN (coalesce(v_last, 0) + 1)::text;
-END $$;
+     WHERE ou_code = p_oucode AND dr_no ~ '^[0-9]+$'
+$$;

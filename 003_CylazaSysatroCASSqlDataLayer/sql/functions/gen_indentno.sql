@@ -2,12 +2,8 @@
 -- SaveIndentPreparation, PharmacyStoreDAL): the store's running number, 6 digits, so that the
 -- lists' ORDER BY IN_NO keeps issue order.
 CREATE OR REPLACE FUNCTION gen_indentno(p_stcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(in_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT lpad((coalesce(max(in_no::numeric), 0) + 1)::text, 6, '0')
       FROM indentmast
-     WHERE st_code = p_stcode AND in_no ~ '^[0-9]+$';
-    RETURN lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+     WHERE st_code = p_stcode AND in_no ~ '^[0-9]+$'
+$$;

@@ -1,13 +1,4 @@
 -- GEN_IPCASHSLNO: the next IPOPENCASH.OP_SLNO (OpeningCashDAL.SaveOpeningCash), given the year and
 -- the hospital: year || hospital || a 6-digit running number, so that the newest is the largest.
 CREATE OR REPLACE FUNCTION gen_ipcashslno(p_year text, p_mhcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_prefix text := p_year || coalesce(p_mhcode, '');
-    v_last numeric;
-BEGIN
-    SELECT max(substr(op_slno, length(v_prefix) + 1)::numeric) INTO v_last
-      FROM ipopencash
-     WHERE op_slno LIKE v_prefix || '%' AND length(op_slno) = length(v_prefix) + 6;
-    RETURN v_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+RETURNS text LANGUAGE sql AS $$ SELECT next_serial('ipopencash', 'op_slno', p_year || coalesce(p_mhcode, '')) $$;

@@ -1,12 +1,8 @@
 -- GEN_OPADVANCE_NO: the next advance receipt number OPADVANCE.AR_NO of the hospital
 -- (OPAdvanceDAL/BillingDAL/PharmacyDAL GetAdvNo, OPAdvanceDAL.SaveAdvanceEntry).
 CREATE OR REPLACE FUNCTION gen_opadvance_no(p_mhcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(ar_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT (coalesce(max(ar_no::numeric), 0) + 1)::text
       FROM opadvance
-     WHERE mh_code = p_mhcode AND ar_no ~ '^[0-9]+$';
-    RETURN (coalesce(v_last, 0) + 1)::text;
-END $$;
+     WHERE mh_code = p_mhcode AND ar_no ~ '^[0-9]+$'
+$$;

@@ -2,12 +2,8 @@
 -- GeneratePharmacyReturnBillNo, for SaveMedReturnDetails), given the payment type, patient flag,
 -- outlet and bill: a 6-digit running number per outlet.
 CREATE OR REPLACE FUNCTION gen_pha_mretno(p_cacr text, p_patient text, p_oucode text, p_billno text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(mr_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT lpad((coalesce(max(mr_no::numeric), 0) + 1)::text, 6, '0')
       FROM mretmast
-     WHERE ou_code IS NOT DISTINCT FROM p_oucode AND mr_no ~ '^[0-9]+$';
-    RETURN lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+     WHERE ou_code IS NOT DISTINCT FROM p_oucode AND mr_no ~ '^[0-9]+$'
+$$;

@@ -1,12 +1,8 @@
 -- GEN_PHADAM_NO: the next damage entry number PHADAMAST.DM_NO of an outlet (DamageDAL.GetDamageSlno),
 -- a running number per outlet.
 CREATE OR REPLACE FUNCTION gen_phadam_no(p_oucode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_last numeric;
-BEGIN
-    SELECT max(dm_no::numeric) INTO v_last
+RETURNS text LANGUAGE sql AS $$
+    SELECT (coalesce(max(dm_no::numeric), 0) + 1)::text
       FROM phadamast
-     WHERE ou_code = p_oucode AND dm_no ~ '^[0-9]+$';
-    RETURN (coalesce(v_last, 0) + 1)::text;
-END $$;
+     WHERE ou_code = p_oucode AND dm_no ~ '^[0-9]+$'
+$$;

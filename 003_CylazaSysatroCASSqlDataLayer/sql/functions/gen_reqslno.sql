@@ -2,13 +2,4 @@
 -- OutPatientDAL SaveChartRequest), given the year and the hospital: hospital || yy || a 6-digit
 -- running number, the form the callers fall back to ('01' || '24' || '000001').
 CREATE OR REPLACE FUNCTION gen_reqslno(p_year numeric, p_mhcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_prefix text := coalesce(p_mhcode, '') || lpad((p_year % 100)::integer::text, 2, '0');
-    v_last numeric;
-BEGIN
-    SELECT max(substr(rr_slno, length(v_prefix) + 1)::numeric) INTO v_last
-      FROM recordrequisition
-     WHERE rr_slno LIKE v_prefix || '%' AND length(rr_slno) = length(v_prefix) + 6;
-    RETURN v_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+RETURNS text LANGUAGE sql AS $$ SELECT next_serial('recordrequisition', 'rr_slno', coalesce(p_mhcode, '') || lpad((p_year % 100)::integer::text, 2, '0')) $$;

@@ -1,14 +1,5 @@
 -- GEN_RPCSLNO: the next RECEIPTMAST.RPC_SLNO (OP bills, care desk procedure bills and visit
--- receipts, appointment fees), given the year and the hospital: hospital || yy || a 6-digit
--- running number.
+-- receipts, appointment fees: OPBillDAL, CAProcedureBillingDAL, RegistrationDAL, AppointmentDAL,
+-- ...), given the year and the hospital: hospital || yy || a 6-digit running number.
 CREATE OR REPLACE FUNCTION gen_rpcslno(p_year numeric, p_mhcode text)
-RETURNS text LANGUAGE plpgsql AS $$
-DECLARE
-    v_prefix text := coalesce(p_mhcode, '') || lpad((p_year % 100)::integer::text, 2, '0');
-    v_last numeric;
-BEGIN
-    SELECT max(substr(rpc_slno, length(v_prefix) + 1)::numeric) INTO v_last
-      FROM receiptmast
-     WHERE rpc_slno LIKE v_prefix || '%' AND length(rpc_slno) = length(v_prefix) + 6;
-    RETURN v_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
-END $$;
+RETURNS text LANGUAGE sql AS $$ SELECT next_serial('receiptmast', 'rpc_slno', coalesce(p_mhcode, '') || lpad((p_year % 100)::integer::text, 2, '0')) $$;

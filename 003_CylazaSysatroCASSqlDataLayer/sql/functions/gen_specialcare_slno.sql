@@ -3,8 +3,4 @@
 -- 6-digit running number of the year, the form of the caller's own fallback (year || '000001').
 -- The hospital is passed by the caller; the number runs across hospitals so that it stays unique.
 CREATE OR REPLACE FUNCTION gen_specialcare_slno(p_year numeric, p_mhcode text)
-RETURNS text LANGUAGE sql AS $$
-    SELECT p_year::text || lpad((coalesce(max(substr(scc_slno, 5)::numeric), 0) + 1)::text, 6, '0')
-      FROM specialcaredetl
-     WHERE scc_slno LIKE p_year::text || '%' AND length(scc_slno) = 10 AND substr(scc_slno, 5) ~ '^[0-9]+$'
-$$;
+RETURNS text LANGUAGE sql AS $$ SELECT next_serial('specialcaredetl', 'scc_slno', p_year::text) $$;
