@@ -34,7 +34,7 @@ Module Program
         Console.WriteLine("Booked appointment " & booking.ApBk_SLNO & " with " & booking.ApBk_DoctorCode & " on " & day.ToString("dd/MM/yyyy"))
 
         For Each row As DataRow In New AppointmentBLL().GetAppointmentForDoctor("01", "D001", day, day).Rows
-            Console.WriteLine("  read back: " & String.Join(" | ", row.ItemArray))
+            Console.WriteLine("  read back: appointment " & row("APBK_SLNO") & ", token " & row("APBK_APPTOKEN") & ", " & row("APBK_PTNAME") & " at " & CDate(row("APBK_APPFROM")).ToString("dd/MM/yyyy HH:mm"))
         Next
     End Sub
 
