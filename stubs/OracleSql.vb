@@ -435,6 +435,184 @@ Namespace Global.OracleStandIn
             Return e - (clauseEnd - cb) + series.Count - 1
         End Function
 
+        ' ---------------------------------------------------------------- tree queries
+
+        ''' <summary>
+        ''' The tree query SELECT .. FROM .. [WHERE ..] [START WITH ..] CONNECT BY .. [ORDER SIBLINGS BY ..]
+        ''' (PostgreSQL has no CONNECT BY) becomes WITH RECURSIVE .. SELECT .. FROM tree_walk, LATERAL ..,
+        ''' with Oracle's meaning. tree_base: the rows of the FROM list joined by the WHERE conditions that
+        ''' join two of its items or carry (+) (Oracle joins before the walk), each item's row kept whole
+        ''' (tree_1, ..), its rank by the ORDER SIBLINGS BY keys (tree_ord) and the values PRIOR reads
+        ''' (tree_p1, ..). tree_walk: the START WITH rows (every row without it) at level 1, then level by
+        ''' level the rows the CONNECT BY condition joins to a row of the level above, carrying LEVEL
+        ''' (level), the ranks from the root down (tree_path) and SYS_CONNECT_BY_PATH (tree_s1, ..). The
+        ''' SELECT reads each item back under its own name, keeps the other WHERE conditions (Oracle
+        ''' filters after the walk) and orders by tree_path: depth-first, siblings in ORDER SIBLINGS BY
+        ''' order. Moves s and fromIdx past the WITH; returns the block's new end.
+        ''' </summary>
+        Private Function TreeQuery(list As List(Of Tok), ByRef s As Integer, ByRef fromIdx As Integer, e As Integer, ByRef aliasNo As Integer) As Integer
+            e = CollectionRows(list, fromIdx, e)
+            Dim cb = FindWord(list, fromIdx + 1, e, "CONNECT", "BY")
+            If cb < 0 Then Return e
+            Dim whereIdx = FindWord(list, fromIdx + 1, e, "WHERE"), sw = FindWord(list, fromIdx + 1, e, "START", "WITH")
+            Dim tailIdx = {FindWord(list, fromIdx + 1, e, "ORDER"), FindWord(list, fromIdx + 1, e, "GROUP"), FindWord(list, fromIdx + 1, e, "HAVING"), e}.Where(Function(x) x >= 0).Min()
+            Dim marks = {fromIdx, whereIdx, sw, cb, tailIdx}
+            Dim clause = Function(k As Integer, words As Integer) As List(Of Tok)   ' the clause at k, without its key words
+                             If k < 0 Then Return Nothing
+                             Dim b = k
+                             For w = 2 To words : b = NextSig(list, b) : Next
+                             Return list.GetRange(b + 1, marks.Where(Function(x) x > k).Min() - b - 1)
+                         End Function
+            Dim fromToks = clause(fromIdx, 1), where = clause(whereIdx, 1), startWith = clause(sw, 2), connectBy = clause(cb, 2)
+            Dim keys As New List(Of Tok), tail = list.GetRange(tailIdx, e - tailIdx)
+            Dim sib = NextSig(list, tailIdx)
+            ' ORDER SIBLINGS BY orders only rows of one parent: the keys rank the rows of tree_base, tree_path compares those ranks
+            If tailIdx < e AndAlso list(tailIdx).IsWord("ORDER") AndAlso list(sib).IsWord("SIBLINGS") Then
+                keys = Template("ORDER BY tree_x0", {list.GetRange(NextSig(list, sib) + 1, e - NextSig(list, sib) - 1)})
+                tail = Template(" ORDER BY tree_walk.tree_path", {})
+            ElseIf tail.All(Function(x) x.Kind = TK.Space) Then
+                tail = Template(" ORDER BY tree_walk.tree_path", {})   ' without ORDER BY Oracle gives the rows depth-first too
+            End If
+            ' each FROM item's row goes through the walk whole, so that the SELECT reads its columns as written
+            Dim names As New List(Of String), item As New List(Of Tok)
+            For Each t In fromToks.Concat({New Tok(TK.Op, ",")})
+                If Not t.IsOp(",") Then item.Add(t) : Continue For
+                If ItemName(item.Where(Function(x) x.Kind <> TK.Space).ToList()) = "" Then Throw New NotSupportedException("CONNECT BY over a FROM item without a name")
+                names.Add(item.Last(Function(x) x.Kind <> TK.Space).Text)
+                item = New List(Of Tok)
+            Next
+            Dim hasOr = False
+            Dim conds = If(where Is Nothing, New List(Of List(Of Tok)), SplitAnd(where, hasOr))
+            If hasOr Then conds = New List(Of List(Of Tok)) From {where}
+            ' Oracle applies the conditions that join two FROM items (or carry (+)) before the walk, the other ones after it
+            Dim joins = conds.Where(Function(c) HasOuter(c) OrElse QualifiedBy(c, names).Count > 1).ToList()
+            ' LEVEL is 1 in START WITH and the next level in CONNECT BY; PRIOR x is x on the row of the level above
+            Dim priors As New List(Of List(Of Tok))
+            If startWith IsNot Nothing Then TreeRefs(startWith, "1", priors)
+            TreeRefs(connectBy, "(tree_w.level + 1)", priors)
+            ' the select list: ROWNUM numbers the rows in tree order after the WHERE, named ROWNUM as Oracle does
+            For k = s + 1 To fromIdx - 1
+                If list(k).IsWord("ROWNUM") Then
+                    Dim bare = (list(PrevSig(list, k)).IsWord("SELECT") OrElse list(PrevSig(list, k)).IsOp(",")) AndAlso (list(NextSig(list, k)).IsOp(",") OrElse list(NextSig(list, k)).IsWord("FROM"))
+                    list(k).Text = "row_number() OVER (ORDER BY tree_walk.tree_path)" & If(bare, " AS rownum", "")
+                End If
+            Next
+            ' SYS_CONNECT_BY_PATH(x, sep) is sep || x of each row from the root down: built up level by level
+            Dim pieces As New List(Of List(Of Tok))
+            PathPieces(list, s + 1, fromIdx, pieces)
+
+            Dim parts As New List(Of List(Of Tok)) From {keys, fromToks, AndList("WHERE", joins)}
+            Dim cols = String.Join(", ", names.Select(Function(n, k) n & " AS tree_" & (k + 1)))
+            For k = 0 To priors.Count - 1 : cols &= ", tree_x" & parts.Count & " AS tree_p" & (k + 1) : parts.Add(priors(k)) : Next
+            For k = 0 To pieces.Count - 1 : cols &= ", tree_x" & parts.Count & " AS tree_q" & (k + 1) : parts.Add(pieces(k)) : Next
+            Dim base = Template("SELECT " & cols & ", row_number() OVER (tree_x0) AS tree_ord FROM tree_x1 tree_x2", parts)
+            RewriteBlock(base, 0, base.Count, False, True, aliasNo)   ' its (+) joins as in any SELECT
+
+            ' PostgreSQL reads the fields of a row kept whole from a subquery only at the level of its WITH: the WITH goes before the SELECT
+            Dim rows = Function(r As String) String.Concat(names.Select(Function(n, k) ", LATERAL (SELECT (" & r & ".tree_" & (k + 1) & ").*) " & n))
+            Dim path0 = String.Concat(pieces.Select(Function(p, k) ", tree_b.tree_q" & (k + 1) & " AS tree_s" & (k + 1)))
+            Dim path1 = String.Concat(pieces.Select(Function(p, k) ", tree_w.tree_s" & (k + 1) & " || tree_c.tree_q" & (k + 1)))
+            Dim walk = Template("WITH RECURSIVE tree_base AS (tree_x0), tree_walk AS (SELECT tree_b.*, 1 AS level, ARRAY[tree_b.tree_ord] AS tree_path" & path0 &
+                                " FROM tree_base tree_b" & rows("tree_b") & " tree_x1 UNION ALL SELECT tree_c.*, tree_w.level + 1, tree_w.tree_path || tree_c.tree_ord" & path1 &
+                                " FROM tree_walk tree_w, tree_base tree_c" & rows("tree_c") & " WHERE tree_x2) ", {base, AndList("WHERE", If(startWith Is Nothing, {}, {startWith})), connectBy})
+            Dim from = Template(" tree_walk" & rows("tree_walk") & " tree_x0 tree_x1", {AndList("WHERE", conds.Except(joins)), tail})
+            list.RemoveRange(fromIdx + 1, e - fromIdx - 1)
+            list.InsertRange(fromIdx + 1, from)
+            list.InsertRange(s, walk)
+            s += walk.Count
+            fromIdx += walk.Count
+            Return fromIdx + 1 + from.Count
+        End Function
+
+        ''' <summary>TABLE (CAST (MULTISET (subquery) AS type)) alias -> LATERAL (subquery) alias(column_value):
+        ''' Oracle's TABLE() gives a row per element of the collection, named COLUMN_VALUE, and sees the
+        ''' FROM items before it. Returns the block's new end.</summary>
+        Private Function CollectionRows(list As List(Of Tok), fromIdx As Integer, e As Integer) As Integer
+            For i = fromIdx + 1 To e - 1
+                Dim g = NextSig(list, i)
+                If Not list(i).IsWord("TABLE") OrElse g < 0 OrElse list(g).Kind <> TK.Group Then Continue For
+                Dim cast = list(g).Items.Where(Function(x) x.Kind <> TK.Space).ToList()
+                If cast.Count <> 2 OrElse Not cast(0).IsWord("CAST") OrElse cast(1).Kind <> TK.Group Then Continue For
+                Dim multiset = cast(1).Items.Where(Function(x) x.Kind <> TK.Space).ToList()
+                If multiset.Count < 3 OrElse Not multiset(0).IsWord("MULTISET") OrElse multiset(1).Kind <> TK.Group OrElse Not multiset(2).IsWord("AS") Then Continue For
+                Dim a = NextSig(list, g)
+                If a < 0 OrElse list(a).Kind <> TK.Word Then Throw New NotSupportedException("TABLE(CAST(MULTISET(..))) without an alias")
+                list(i).Text = "LATERAL"
+                list(g).Items = multiset(1).Items
+                list.Insert(a + 1, New Tok(TK.Group, "") With {.Items = New List(Of Tok) From {New Tok(TK.Word, "column_value")}})
+                e += 1
+            Next
+            Return e
+        End Function
+
+        ''' <summary>The FROM items (of names) that cond names as name.column.</summary>
+        Private Function QualifiedBy(cond As List(Of Tok), names As List(Of String)) As HashSet(Of String)
+            Dim found As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For i = 0 To cond.Count - 1
+                If cond(i).Kind = TK.Group Then found.UnionWith(QualifiedBy(cond(i).Items, names))
+                Dim nx = NextSig(cond, i)
+                If nx >= 0 AndAlso cond(nx).IsOp(".") AndAlso names.Contains(cond(i).Text, StringComparer.OrdinalIgnoreCase) Then found.Add(cond(i).Text)
+            Next
+            Return found
+        End Function
+
+        ''' <summary>LEVEL -> level; PRIOR x -> tree_w.tree_pK, x added to priors as the K-th.</summary>
+        Private Sub TreeRefs(list As List(Of Tok), level As String, priors As List(Of List(Of Tok)))
+            For i = list.Count - 1 To 0 Step -1
+                If list(i).Kind = TK.Group Then TreeRefs(list(i).Items, level, priors)
+                If list(i).IsWord("LEVEL") Then list(i).Text = level
+                If list(i).IsWord("PRIOR") Then
+                    Dim k = NextSig(list, i)
+                    While NextSig(list, k) >= 0 AndAlso list(NextSig(list, k)).IsOp(".") : k = NextSig(list, NextSig(list, k)) : End While
+                    priors.Add(list.GetRange(i + 1, k - i))
+                    list.RemoveRange(i + 1, k - i)
+                    list(i).Text = "tree_w.tree_p" & priors.Count
+                End If
+            Next
+        End Sub
+
+        ''' <summary>SYS_CONNECT_BY_PATH(x, sep) -> tree_walk.tree_sK, with (sep) || (x) added to pieces as the K-th.</summary>
+        Private Sub PathPieces(list As List(Of Tok), from As Integer, [to] As Integer, pieces As List(Of List(Of Tok)))
+            For i = from To [to] - 1
+                Dim g = NextSig(list, i)
+                If list(i).Kind = TK.Group Then PathPieces(list(i).Items, 0, list(i).Items.Count, pieces)
+                If list(i).IsWord("SYS_CONNECT_BY_PATH") AndAlso g >= 0 AndAlso list(g).Kind = TK.Group Then
+                    Dim args = list(g).Items, c = args.FindIndex(Function(x) x.IsOp(","))
+                    pieces.Add(Template("(tree_x0) || (tree_x1)", {args.GetRange(c + 1, args.Count - c - 1), args.GetRange(0, c)}))
+                    list(i).Text = "tree_walk.tree_s" & pieces.Count
+                    list(g) = Sp("")
+                End If
+            Next
+        End Sub
+
+        ''' <summary>" keyword c1 AND c2 ..", or nothing without conditions.</summary>
+        Private Function AndList(keyword As String, conds As IEnumerable(Of List(Of Tok))) As List(Of Tok)
+            Dim res As New List(Of Tok)
+            For Each c In conds
+                res.AddRange({Sp(" "), New Tok(TK.Word, If(res.Count = 0, keyword, "AND")), Sp(" ")})
+                res.AddRange(Trimmed(c))
+            Next
+            Return res
+        End Function
+
+        ''' <summary>The tokens of text, with each word tree_xK replaced by parts(K).</summary>
+        Private Function Template(text As String, parts As IList(Of List(Of Tok))) As List(Of Tok)
+            Dim toks = Parse(text, BindStyle.Positional, New PgTranslation())
+            Fill(toks, parts)
+            Return toks
+        End Function
+
+        Private Sub Fill(toks As List(Of Tok), parts As IList(Of List(Of Tok)))
+            For i = toks.Count - 1 To 0 Step -1
+                If toks(i).Kind = TK.Group Then Fill(toks(i).Items, parts)
+                If toks(i).Kind = TK.Word AndAlso toks(i).Text.StartsWith("tree_x") Then
+                    Dim part = parts(CInt(toks(i).Text.Substring(6)))
+                    toks.RemoveAt(i)
+                    toks.InsertRange(i, part)
+                End If
+            Next
+        End Sub
+
         Private Function FindWord(list As List(Of Tok), from As Integer, [to] As Integer, word As String, Optional nextWord As String = Nothing) As Integer
             For i = from To [to] - 1
                 If list(i).IsWord(word) Then
@@ -467,6 +645,7 @@ Namespace Global.OracleStandIn
                 Return
             End If
             e = RowGenerator(list, fromIdx, e)
+            e = TreeQuery(list, s, fromIdx, e, aliasNo)
             ' ROWNUM as a column of the select list: Oracle numbers the rows before ORDER BY
             For k = s + 1 To fromIdx - 1
                 Dim pk = PrevSig(list, k)

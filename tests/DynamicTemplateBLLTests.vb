@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -7,7 +8,8 @@ Imports Xunit
 ''' DynamicTemplateBLL: the EMR template designer. CreateNewTemplate starts a template (a new
 ''' ECN_TYPE with its root row in EMRCOMMONTEMPLATE), AddControl adds controls under a parent,
 ''' numbered in order among their siblings, and GetControlProperty / GetTemplateList read them
-''' back. (The tree views are CONNECT BY queries the PostgreSQL stand-in does not translate.)
+''' back; GenerateTreeForTemplateType shows the template as a tree (CONNECT BY), and a template
+''' staged by SaveTemplateData is read back as its tree.
 ''' </summary>
 Public Class DynamicTemplateBLLTests
 
@@ -27,6 +29,7 @@ Public Class DynamicTemplateBLLTests
         Assert.True(templates.AddControl(second))
         Dim read = templates.GetControlProperty(New DynamicTemplateDto With {.EcnSlno = second.EcnSlno, .EcnType = page.EcnType})
         Dim listed As DataTable = templates.GetTemplateList()
+        Dim tree As DataTable = templates.GenerateTreeForTemplateType(page.EcnType)
 
         Assert.Equal(4, page.EcnSlno)
         Assert.Equal(3, page.EcnType)
@@ -41,6 +44,28 @@ Public Class DynamicTemplateBLLTests
         Assert.Equal(2, listed.Rows.Count)
         Assert.Equal("ADMISSION NOTE", listed.Rows(0)("ECCTEMPDESC"))
         Assert.Equal(3D, listed.Rows(0)("ECNTYPE"))
+        Assert.Equal({"PageStartFor_3", "COMPLAINTS", "HISTORY"}, tree.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ECC_DESC"))).ToArray())
+        Assert.Equal({1, 2, 2}, tree.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LEVEL"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub StagedTemplateIsReadBackAsItsTree()
+        TestDb.StartPage()
+        TestDb.Empty("temp_emrcommontemplate")
+        Dim staged As New DynamicTemplateList
+        For Each c In {New DynamicTemplateDto With {.EcnSlno = 1, .EcnType = 3, .EccDesc = "ADMISSION NOTE", .EcnOrder = "1"},
+                       New DynamicTemplateDto With {.EcnSlno = 2, .EcnType = 3, .EccDesc = "REMARKS", .EcnParentSlno = 1},
+                       New DynamicTemplateDto With {.EcnSlno = 3, .EcnType = 3, .EccDesc = "COMPLAINTS", .EcnParentSlno = 1, .EcnOrder = "1"},
+                       New DynamicTemplateDto With {.EcnSlno = 4, .EcnType = 3, .EccDesc = "DURATION", .EcnParentSlno = 3, .EcnOrder = "1"}}
+            c.EccControlType = "TEXTBOX"
+            staged.DynTempDtoList.Add(c)
+        Next
+        Dim templates As New DynamicTemplateBLL
+
+        Dim tree As DataTable = templates.GenerateTreeFromDynTemplateSavedDataTable(templates.SaveTemplateData(staged).RandomTempId)
+
+        Assert.Equal({"ADMISSION NOTE", "COMPLAINTS", "DURATION", "REMARKS"}, tree.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ECC_DESC"))).ToArray())
+        Assert.Equal({1, 2, 3, 2}, tree.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LEVEL"))).ToArray())
     End Sub
 
 End Class

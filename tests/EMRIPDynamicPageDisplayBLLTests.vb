@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' EMRIPDynamicPageDisplayBLL: showing an inpatient's saved EMR pages (IPCOMPLAINTEXAM). The save
 ''' points of a page type on a day are listed with doctor and user (that day and page only, one
-''' row per saved item), and GetSavedPageData reads the items of the last save.
+''' row per saved item), and GetSavedPageData reads the items of the last save. GetPageDesign gives
+''' the page's items as a tree (CONNECT BY), each under its parent in EDN_ORDER.
 ''' </summary>
 Public Class EMRIPDynamicPageDisplayBLLTests
 
@@ -32,6 +33,22 @@ Public Class EMRIPDynamicPageDisplayBLLTests
         Assert.Equal("ADMIN", evening("USERNAME"))
         Assert.Equal(1, last.Rows.Count)
         Assert.Equal("AFEBRILE", last.Rows(0)("ICC_DATA"))
+    End Sub
+
+    <Fact>
+    Public Sub PageDesignIsTheTreeOfActiveItemsOfTheType()
+        TestDb.StartPage()
+        TestDb.Empty("emr_datamast")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_desc, edn_parentslno, edn_order, edn_active) VALUES " &
+                    "(1, 7, 'FEVER CHART', NULL, 1, 1), (2, 7, 'VITALS', 1, 2, 1), (3, 7, 'HISTORY', 1, 1, 1), (4, 7, 'TEMPERATURE', 2, 1, 1), " &
+                    "(5, 7, 'OLD SECTION', 1, 3, 0), (6, 7, 'UNDER OLD', 5, 1, 1), (7, 8, 'SHARED BLOCK', 1, 4, 1), (8, 7, 'CHILL', 7, 1, 1), (9, 8, 'OTHER PAGE', NULL, 1, 1)")
+
+        Dim design As DataTable = New EMRIPDynamicPageDisplayBLL().GetPageDesign("7")
+
+        Assert.Equal({1D, 3D, 2D, 4D, 8D}, design.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("EDN_SLNO"))).ToArray())
+        Assert.Equal({1, 2, 2, 3, 3}, design.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LEVEL"))).ToArray())
+        Assert.Equal({1L, 2L, 3L, 4L, 5L}, design.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("ROWNUM"))).ToArray())
+        Assert.Equal("      HISTORY", design.Rows(1)("LABELED"))
     End Sub
 
 End Class

@@ -8,7 +8,8 @@ Imports Xunit
 ''' EMRIPDynamicPageGenerationBLL.SaveRequest: a doctor fills an EMR page for an inpatient. With no
 ''' consultation key yet, the day's inpatient consultation (IPPATIENTCONSULT) is created and its
 ''' key used; each item goes to IPCOMPLAINTEXAM (and its log) under the next entry number of the
-''' page; GetSavedPageData ("Consultation") reads the last entry back.
+''' page; GetSavedPageData ("Consultation") reads the last entry back. GenerateTreeForType and
+''' DetLabelheadings give the page's active controls (and sections) as a tree (CONNECT BY).
 ''' </summary>
 Public Class EMRIPDynamicPageGenerationBLLTests
 
@@ -38,6 +39,24 @@ Public Class EMRIPDynamicPageGenerationBLLTests
         Assert.Equal("ANIL KUMAR", read.Rows(0)("DOC_NAME"))
         Assert.Equal("ADMIN", read.Rows(0)("USERNAME"))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM ipcomplaintexam_log WHERE opn_key = 5 AND log_slno = 1").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub PageControlsAreGivenAsTheirTree()
+        TestDb.StartPage()
+        TestDb.Empty("emr_datamast")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_desc, edn_parentslno, edn_order, edn_active, edc_controltype) VALUES " &
+                    "(1, 7, 'PageStartFor_7', NULL, 1, 1, 'PAGE'), (2, 7, 'BLOOD SUGAR', 1, 2, 1, 'TEXTBOX'), (3, 7, 'EXAMINATION', 1, 1, 1, 'NEWDIV'), " &
+                    "(4, 7, 'FOOT EXAM', 3, 1, 1, 'NEWDIV'), (5, 7, 'RETIRED', 1, 3, 0, 'TEXTBOX'), (6, 9, 'OTHER PAGE', NULL, 1, 1, 'PAGE')")
+        Dim pages As New EMRIPDynamicPageGenerationBLL
+        Dim slnos = Function(t As DataTable) t.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("EDN_SLNO"))).ToArray()
+
+        Dim tree As DataTable = pages.GenerateTreeForType("7")
+
+        Assert.Equal({1D, 3D, 4D, 2D}, slnos(tree))
+        Assert.Equal({1, 2, 3, 2}, tree.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LEVEL"))).ToArray())
+        Assert.Equal({1D, 2D}, slnos(pages.GenerateTreeForType("7", "1,2")))
+        Assert.Equal({3D, 4D}, slnos(pages.DetLabelheadings(7)))
     End Sub
 
 End Class

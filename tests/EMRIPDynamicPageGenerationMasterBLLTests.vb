@@ -8,7 +8,7 @@ Imports Xunit
 ''' EMRIPDynamicPageGenerationMasterBLL: designing an EMR page (EMR_DATAMAST). AddControl gives a
 ''' control the next EDN_SLNO and places it last under its parent, or - with a selected control -
 ''' in that control's place, moving the later siblings down; GetAllControl and GetControlProperty
-''' read the design back.
+''' read the design back, GenerateTreeForType as the page's tree (CONNECT BY).
 ''' </summary>
 Public Class EMRIPDynamicPageGenerationMasterBLLTests
 
@@ -29,9 +29,11 @@ Public Class EMRIPDynamicPageGenerationMasterBLLTests
         Assert.True(design.AddControl(Control("HBA1C", "TEXTBOX", before:="52")))
         Dim controls As DataTable = design.GetAllControl(New EMRIPDynamicPageGenerationMasterDto With {.EdnType = "9", .EdnParentTSlno = "50"})
         Dim foot = design.GetControlProperty(New EMRIPDynamicPageGenerationMasterDto With {.EdnType = "9", .EdnSlno = "52"})
+        Dim tree As DataTable = design.GenerateTreeForType("9")
 
         Dim byOrder = controls.Rows.Cast(Of DataRow).OrderBy(Function(r) CDec(r("EDN_ORDER"))).Select(Function(r) CStr(r("CNTRLLABEL"))).ToArray()
         Assert.Equal({"BLOOD SUGAR", "HBA1C", "FOOT EXAM"}, byOrder)
+        Assert.Equal({"PageStartFor_9", "BLOOD SUGAR", "HBA1C", "FOOT EXAM"}, tree.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("EDC_DESC"))).ToArray())
         Assert.Equal("FOOT EXAM", foot.EdcDesc)
         Assert.Equal("3", foot.EdnOrder)
         Assert.Equal("CHECKBOX", foot.EdcControlType)

@@ -9,6 +9,8 @@ Imports Xunit
 ''' LabResultBLL.SaveFreeFormResult enters a free-form (report text) lab result: a REPORTDEF row
 ''' under a GEN_DEFINE_SLNO serial, and the bill's test marked entered by the technician;
 ''' GetFreeFormResult reads it back with the format, the technician and the test group.
+''' GetTestForPrint gives a bill's entered results for the print, a result below 1 with the test's
+''' decimals (3 when it has none).
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -167,6 +169,23 @@ Public Class LabResultBLLTests
         Dim calls = TestDb.Rows("SELECT pcn_slno, pt_no, pcc_status, pcc_type, pcc_patientname, pcc_pgenderage, pcc_billno FROM tvpatcalling ORDER BY pcn_slno").Rows.Cast(Of DataRow).ToArray()
         Assert.Equal({"1:P0:N", "2:P1:Y"}, calls.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
         Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
+    End Sub
+
+    <Fact>
+    Public Sub ResultsBelowOneArePrintedWithTheTestsDecimals()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "testresult", "billmast", "billdetl", "prodescription", "progroup")
+        TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, ptc_name) VALUES ('B1', 'OP/1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc, pgn_order) VALUES ('BIO', 'BIOCHEMISTRY', 1)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdn_resultround, pdn_order) VALUES ('CRT', 'CREATININE', 'BIO', 2, 1), ('CRP', 'C REACTIVE PROTEIN', 'BIO', 0, 2), ('GLU', 'GLUCOSE', 'BIO', 1, 3)")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_main_pdcodesub, pg_code, tsn_result, tsc_printed, tsc_entered) VALUES " &
+                    "('B1', '1', 'CRT', 'CRT', 'CRT', 'BIO', 0.4567, 'N', 'Y'), ('B1', '2', 'CRP', 'CRP', 'CRP', 'BIO', 0.4567, 'N', 'Y'), ('B1', '3', 'GLU', 'GLU', 'GLU', 'BIO', 98.5, 'N', 'Y')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmn_netamt) VALUES ('B1', '1', 'CRT', 100), ('B1', '2', 'CRP', 300), ('B1', '3', 'GLU', 50)")
+
+        Dim print As DataTable = New LabResultBLL().GetTestForPrint("B1")
+
+        Assert.Equal({"0.46", "0.457", "98.5"}, print.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TSN_RESULT"))).ToArray())
     End Sub
 
 End Class

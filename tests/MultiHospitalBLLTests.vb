@@ -7,7 +7,7 @@ Imports Xunit
 ''' <summary>
 ''' MultiHospitalBLL: the hospitals of the group (MULTIHOSPITAL) are listed, filtered by the
 ''' page's criteria, with their flags defaulted to 'N'; IsValid refuses a code over 2 characters
-''' and a blank name.
+''' and a blank name; GetLocation lists the places of the active hospitals (their comma lists split).
 ''' </summary>
 Public Class MultiHospitalBLLTests
 
@@ -56,6 +56,18 @@ Public Class MultiHospitalBLLTests
         Assert.Equal("MultiHospital Name cannot be blank.", Assert.Throws(Of Exception)(Function() New MultiHospitalBLL().IsValid(hospital)).Message)
         hospital.MultiHospitalName = "GENERAL HOSPITAL"
         Assert.True(New MultiHospitalBLL().IsValid(hospital))
+    End Sub
+
+    <Fact>
+    Public Sub LocationsOfActiveHospitalsAreListedOnceEach()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc, mhc_locations, mhc_status) VALUES " &
+                    "('01', 'GENERAL HOSPITAL', 'Kochi, Aluva', 'Y'), ('02', 'CITY CLINIC', 'Thrissur', 'Y'), ('03', 'OLD ANNEX', 'Kannur', 'N'), ('04', 'DAY CARE', 'kochi', 'Y')")
+
+        Dim places As DataTable = New MultiHospitalBLL().GetLocation()
+
+        Assert.Equal({"ALUVA", "KOCHI", "THRISSUR"}, places.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("LOCATION"))).OrderBy(Function(p) p).ToArray())
     End Sub
 
 End Class

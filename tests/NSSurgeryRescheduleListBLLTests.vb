@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' NSSurgeryRescheduleListBLL.GetSurReSchPendList: the hospital's rescheduled surgery bookings
 ''' (THEATBOOK marked TBC_RESCHEDULE, the first of their chain) booked within the days, left out
-''' once the newest booking of the chain is cancelled.
+''' once the newest booking of the chain is cancelled. GetReSchDetl follows a booking's chain of
+''' reschedules (CONNECT BY), the booking first.
 ''' </summary>
 Public Class NSSurgeryRescheduleListBLLTests
 
@@ -34,6 +35,24 @@ Public Class NSSurgeryRescheduleListBLLTests
         Assert.Equal("Appendicectomy", pending.Rows(0)("SRC_DESC"))
         Assert.Equal("Dr.Anil Kumar", pending.Rows(0)("DOC_NAME"))
         Assert.Equal("N", pending.Rows(0)("TB_CANCEL"))
+    End Sub
+
+    <Fact>
+    Public Sub ChainOfReschedulesIsFollowedFromTheBookingOfTheHospital()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, tbc_resch_tbslno, pt_no, tbc_mhcode, tbc_canremarks) VALUES " &
+                    "('TB1', NULL, 'P0001', '01', 'SURGEON ON LEAVE'), ('TB2', 'TB1', 'P0001', '01', 'THEATRE BUSY'), ('TB3', 'TB2', 'P0001', '01', NULL), " &
+                    "('TB4', NULL, 'P0002', '01', NULL), ('TB5', NULL, 'P0003', '02', NULL), ('TB6', 'TB5', 'P0003', '02', NULL)")
+        Dim list As New NSSurgeryRescheduleListBLL
+
+        Dim chain As DataTable = list.GetReSchDetl("TB1")
+
+        Assert.Equal({"TB1", "TB2", "TB3"}, chain.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TB_SLNO"))).ToArray())
+        Assert.Equal({1, 2, 3}, chain.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("LEVEL"))).ToArray())
+        Assert.Equal("THEATRE BUSY", chain.Rows(1)("TBC_CANREMARKS"))
+        Assert.Equal({"TB2", "TB3"}, list.GetReSchDetl("TB2").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TB_SLNO"))).ToArray())
+        Assert.Equal(0, list.GetReSchDetl("TB5").Rows.Count)
     End Sub
 
 End Class
