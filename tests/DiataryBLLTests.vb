@@ -1,4 +1,6 @@
+Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -6,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' DiataryBLL: the dietitian's note on an admitted patient is saved (DIETNOTE) under the next
 ''' serial (getslno); LoadPreviousDietaryList lists the notes of the patient's current admission
-''' with the admitting doctor and the user's own dietitian.
+''' with the admitting doctor and the user's own dietitian. A diet booking (DIETBOOKINGMAST, numbered by
+''' GEN_CANDIETBOOK_SLNO for the year 2015 the DAL sends) is saved and then its items.
 ''' </summary>
 Public Class DiataryBLLTests
 
@@ -31,6 +34,30 @@ Public Class DiataryBLLTests
         Assert.Equal("JOHN MATHEW", notes.Rows(0)("PTC_PTNAME"))
         Assert.Equal("Dr. Anil Kumar", notes.Rows(0)("DOC_NAME"))
         Assert.Equal("Ms. REKHA", notes.Rows(0)("dietician"))
+    End Sub
+
+    <Fact>
+    Public Sub DietBookingIsSavedWithItsItems()
+        TestDb.StartPage()
+        TestDb.Empty("dietbookingmast", "dietbookingdetl")
+        Dim diet As New DiataryBLL
+        Dim booking As New Dietarydto With {.PT_NO = "P001", .IP_NO = "IP001", .DBD_DATE = Date.Today, .DBD_TODATE = Date.Today.AddDays(2), .US_CODE = "ADMN",
+            .OU_CODE = "01", .DBC_CANCEL = "N", .MHCode = "01", .DBC_DIETTYPE = "S", .DBC_REMARKS = "LOW SALT"}
+
+        Assert.True(diet.saveorupdatedietbookmast(booking))
+        booking.DB_SLNO = CStr(TestDb.Rows("SELECT db_slno FROM dietbookingmast").Rows(0)(0))
+        booking.dietbookingdt = New List(Of dietbookingdetail) From {New dietbookingdetail With {.DBC_TYPE = "P", .DT_CODE = "BF", .CS_CODE = "IDLY", .DBN_QTY = "2",
+            .DBN_ORDER = "1", .DB_SLNO = booking.DB_SLNO, .DBC_CANCEL = "N", .DDC_MHCODE = "01", .DBC_CHARGEABLE = "Y"}}
+        Assert.True(diet.saveorupdatedietdetl(booking))
+
+        Assert.Equal("201501000001", booking.DB_SLNO)
+        Dim mast = TestDb.Rows("SELECT ip_no, dbd_todate, dbc_remarks FROM dietbookingmast").Rows(0)
+        Assert.Equal(Date.Today.AddDays(2), mast("dbd_todate"))
+        Assert.Equal("LOW SALT", mast("dbc_remarks"))
+        Dim item = TestDb.Rows("SELECT db_slno, cs_code, dbn_qty FROM dietbookingdetl").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("201501000001", item("db_slno"))
+        Assert.Equal("IDLY", item("cs_code"))
+        Assert.Equal(2D, item("dbn_qty"))
     End Sub
 
 End Class

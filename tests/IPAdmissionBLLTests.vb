@@ -9,6 +9,8 @@ Imports Xunit
 ''' IPAdmissionBLL.SaveAdmission admits a patient: the IPADMISS row under a new number from
 ''' GEN_IPADMISSION_NO, the open room allotment (RMALL) and the bed marked occupied;
 ''' GetAdmittedPatientDetails reads the admission back with its doctor, bed, room and reason.
+''' A doctor transfer (TRANSFERDOC) and a bed block (ROOMBLOCKING) take the next serials of the
+''' hospital's year; a scheme's rate and discount are its in-patient (room category) or out-patient ones.
 ''' </summary>
 Public Class IPAdmissionBLLTests
 
@@ -244,6 +246,51 @@ Public Class IPAdmissionBLLTests
         Assert.Equal(1, stillBirths.Rows.Count)
         Assert.Equal("CORD PROLAPSE", stillBirths.Rows(0)("CauseOfDeath"))
         Assert.Equal("Male", stillBirths.Rows(0)("Sex"))
+    End Sub
+
+    <Fact>
+    Public Sub DoctorTransfersAreNumberedPerHospitalAndYear()
+        TestDb.StartPage()
+        TestDb.Empty("transferdoc")
+        Dim admission As New IPAdmissionBLL
+
+        Assert.True(admission.SaveTransferDoctorSingle("D001", "D002", "IP1", "01", "ADMN"))
+        Assert.True(admission.SaveTransferDoctorSingle("D002", "D003", "IP1", "01", "ADMN"))
+
+        Dim transfers = TestDb.Rows("SELECT tr_slno, tr_crdocode, tr_nwdocode, mh_code FROM transferdoc ORDER BY tr_slno")
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, transfers.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("tr_slno"))).ToArray())
+        Assert.Equal("D003", transfers.Rows(1)("tr_nwdocode"))
+        Assert.Equal("D002", transfers.Rows(1)("tr_crdocode"))
+    End Sub
+
+    <Fact>
+    Public Sub BedIsBlockedUnderANewNumber()
+        TestDb.StartPage()
+        TestDb.Empty("roomblocking", "bed")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_occup) VALUES ('B1', 'A')")
+
+        Assert.True(New IPAdmissionBLL().saveRoomBlocking("P1", "B1", "6", Date.Today.AddHours(9), "SURGERY", "ADMN", "01"))
+
+        Dim block = TestDb.Rows("SELECT rbc_slno, pt_no, rbd_date, rbn_blockedhr, rbc_purpose FROM roomblocking").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(Date.Today.Year & "01000001", block("rbc_slno"))
+        Assert.Equal(Date.Today.AddHours(9), block("rbd_date"))
+        Assert.Equal(6D, block("rbn_blockedhr"))
+        Assert.Equal("B", TestDb.Rows("SELECT bdc_occup FROM bed").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SchemeRateAndDiscountFollowTheBillType()
+        TestDb.StartPage()
+        TestDb.Empty("schemeip", "schemeop")
+        TestDb.Exec("INSERT INTO schemeip (sc_code, pd_code, rc_code, scc_mhcode, scn_iprate, scn_discountper) VALUES ('S1', 'XRAY', 'RC1', '01', 500, 10), ('S1', 'XRAY', 'RC2', '01', 700, 5)")
+        TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scc_mhcode, scn_oprate, scn_discountper) VALUES ('S1', 'XRAY', '01', 300, 20)")
+        Dim admission As New IPAdmissionBLL
+
+        Assert.Equal("700", admission.GetSchemeRate("S1", "I", "RC2", "XRAY", "01"))
+        Assert.Equal("5", admission.GetSchemeDiscount("S1", "I", "RC2", "XRAY", "01"))
+        Assert.Equal("300", admission.GetSchemeRate("S1", "O", "", "XRAY", "01"))
+        Assert.Equal("20", admission.GetSchemeDiscount("S1", "O", "", "XRAY", "01"))
+        Assert.Equal("0", admission.GetSchemeRate("S1", "O", "", "ECG", "01"))
     End Sub
 
 End Class

@@ -10,6 +10,7 @@ Imports Xunit
 ''' booking (DIETBOOKINGMAST, number from GEN_CANDIETBOOK_SLNO) with its items (DIETBOOKINGDETL) per
 ''' day; getDietBookedSummary lists the admission's bookings with the ward and getPatientDayDietList
 ''' a booking's items by supply time. Booking the same items again for those days is refused.
+''' SaveRestart records a diet restart (SPECIALDIET under GEN_SPECIALDIET_SLNO) with the last booked diet.
 ''' </summary>
 Public Class InPatDietBookingBLLTests
 
@@ -56,6 +57,22 @@ Public Class InPatDietBookingBLLTests
         Assert.Throws(Of InPatDietBookingBLLException_DietScheduled)(Function() New InPatDietBookingBLL().InsertDietRequest(NewBooking()))
 
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM dietbookingmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DietRestartIsRecordedWithThePreviousDiet()
+        TestDb.StartPage()
+        TestDb.Empty("specialdiet", "dietbookingmast", "dietbookingdetl")
+        TestDb.Exec("INSERT INTO specialdiet (sd_slno, ip_no) VALUES ($1, 'IP0')", Date.Today.Year & "000004")
+        TestDb.Exec("INSERT INTO dietbookingmast (db_slno, ip_no) VALUES ('DB1', 'IP1')")
+        TestDb.Exec("INSERT INTO dietbookingdetl (db_slno, dt_code) VALUES ('DB1', 'SOFT')")
+
+        Assert.True(New InPatDietBookingBLL().SaveRestart(New NPODto With {.SDC_NPO = "N", .SDC_RESTART = "Y", .OU_CODE = "W1", .IP_NO = "IP1", .DO_CODE = "D001"}))
+
+        Dim order = TestDb.Rows("SELECT sd_slno, sdc_restart, sdc_prevdiet FROM specialdiet WHERE ip_no = 'IP1'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(Date.Today.Year & "000005", order("sd_slno"))
+        Assert.Equal("Y", order("sdc_restart"))
+        Assert.Equal("SOFT", order("sdc_prevdiet"))
     End Sub
 
 End Class

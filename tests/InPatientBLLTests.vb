@@ -1,11 +1,16 @@
+Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
+Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
 ''' <summary>
 ''' InPatientBLL: the ward requests a patient's discharge (DISREQUESTDETL with the planned date,
 ''' approving doctor and reason; IPADMISS flagged), which GetDischargeRequestDetails shows; a second
-''' request while one is open is refused, and a cancelled request is no longer shown.
+''' request while one is open is refused, and a cancelled request is no longer shown. Bed-shift
+''' requests are numbered by GEN_BESHIFTREQ_SLNO; a released patient takes over the bystander's bed
+''' under a new RMALL serial (GEN_RMALL_SLNO), which the closed rows point to.
 ''' </summary>
 Public Class InPatientBLLTests
 
@@ -32,6 +37,48 @@ Public Class InPatientBLLTests
         Assert.Equal(1, cancelled.Rows.Count)
         Assert.Equal("N02", cancelled.Rows(0)("cancel_user"))
         Assert.True(IsDBNull(TestDb.Rows("SELECT ipc_dicreqstatus FROM ipadmiss").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub BedShiftRequestsAreNumbered()
+        TestDb.StartPage()
+        TestDb.Empty("bedshiftrequest")
+        Dim inPatients As New InPatientBLL
+
+        For Each ip In {"IP1", "IP2"}
+            Assert.Equal("Success", inPatients.SaveBedShiftRequest(New BedShiftRequestDto With {.PatientNo = "P" & ip, .IpNumber = ip, .CurrentBDCode = "B1",
+                .CurrentRCategoryCode = "RC1", .RequiredRCategoryCode = "RC1", .RoomICU = "N", .AllocationType = "P", .Remarks = "NEAR WINDOW", .UserCode = "ADMN", .MultiHospitalCode = "01"}))
+        Next
+
+        Dim requests = TestDb.Rows("SELECT bsc_slno, ip_no, bsc_assesstatus, bsc_remarks FROM bedshiftrequest ORDER BY bsc_slno")
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, requests.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("bsc_slno"))).ToArray())
+        Assert.Equal("IP2", requests.Rows(1)("ip_no"))
+        Assert.Equal("C", requests.Rows(1)("bsc_assesstatus"))
+        Assert.Equal("NEAR WINDOW", requests.Rows(1)("bsc_remarks"))
+    End Sub
+
+    <Fact>
+    Public Sub PatientTakesOverTheBystandersBedUnderANewSerial()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "roomtype", "roomcategory", "lastslnobilyearly")
+        Dim yy = Date.Today.ToString("yy")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rc_code) VALUES ('RT1', 'RC1')")
+        TestDb.Exec("INSERT INTO roomcategory (rc_code) VALUES ('RC1')")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, bd_code, rmc_occupby, rmc_rtcode, rmc_rccode, rmn_no, rmc_mhcode, rmd_occupdate) VALUES " &
+                    "($1, 'IP1', 'B1', 'P', 'RT1', 'RC1', 1, '01', $3), ($2, 'IP1', 'B2', 'B', 'RT1', 'RC1', 1, '01', $3)", "01" & yy & "000006", "01" & yy & "000007", Date.Today.AddDays(-2))
+        Dim released = Date.Today.AddHours(11)
+
+        Assert.True(New InPatientBLL().SaveBedRelease(New List(Of BedAllocationDto) From {New BedAllocationDto With {.IpNo = "IP1", .AllocationType = "P", .OccupyDate = released,
+            .MultiHospitalCode = "01", .UserCode = "ADMN"}}))
+
+        Dim serial = "01" & yy & "000008"
+        Dim rows = TestDb.Rows("SELECT rm_slno, bd_code, rmc_occupby, rmc_relesetype, rmc_rlno, rmd_occupdate FROM rmall ORDER BY rm_slno")
+        Assert.Equal({"R", "R", Nothing}, rows.Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r("rmc_relesetype")), Nothing, CStr(r("rmc_relesetype")))).ToArray())
+        Assert.Equal({serial, serial}, {rows.Rows(0)("rmc_rlno"), rows.Rows(1)("rmc_rlno")})
+        Assert.Equal(serial, rows.Rows(2)("rm_slno"))
+        Assert.Equal("B2", rows.Rows(2)("bd_code"))
+        Assert.Equal("P", rows.Rows(2)("rmc_occupby"))
+        Assert.Equal(released, rows.Rows(2)("rmd_occupdate"))
     End Sub
 
 End Class

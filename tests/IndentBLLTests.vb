@@ -9,7 +9,8 @@ Imports Xunit
 ''' IndentBLL.InsertRequisitionRequest: an outlet's requisition on a store is written (STRMEDMAST +
 ''' STRMEDDETL) under a GEN_STOREREQ serial with the financial year, the items numbered in list
 ''' order and pre-authorised as the outlet's store approval says; GetStoreRequestsList and
-''' GetRequestedItemList read it back.
+''' GetRequestedItemList read it back. _GenStockAdSlno offers the next outlet stock adjustment
+''' serial (GEN_PHAM_STKADJ; on a central-hospital database within the session's hospital).
 ''' </summary>
 Public Class IndentBLLTests
 
@@ -120,6 +121,18 @@ Public Class IndentBLLTests
         Assert.Equal("Gauze Swab", items.Rows(0)("Issitem"))
         Assert.Equal(10D, CDec(items.Rows(0)("Issueqty")))
         Assert.Equal(New Date(2028, 1, 31), items.Rows(0)("Itd_Expdate"))
+    End Sub
+
+    <Fact>
+    Public Sub OutletStockAdjustmentSerialFollowsTheHospitalsLast()
+        TestDb.StartPage()
+        TestDb.Empty("stkadjph", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_centralhospital) VALUES ('01', 'Y')")
+        TestDb.Exec("INSERT INTO stkadjph (st_slno) VALUES ($1)", Date.Today.Year & "01000003")
+
+        Dim serial As DataTable = New IndentBLL()._GenStockAdSlno(CStr(Date.Today.Year))
+
+        Assert.Equal(Date.Today.Year & "01000004", serial.Rows(0)("SLNO"))
     End Sub
 
 End Class

@@ -9,6 +9,8 @@ Imports Xunit
 ''' LabResultBLL.SaveFreeFormResult enters a free-form (report text) lab result: a REPORTDEF row
 ''' under a GEN_DEFINE_SLNO serial, and the bill's test marked entered by the technician;
 ''' GetFreeFormResult reads it back with the format, the technician and the test group.
+''' The other result kinds each take their hospital's yearly serial (hospital || yy || 6 digits),
+''' which the Rh and urine microscopy screens read ahead (GEN_BGSLNO, GEN_URCSLNO ...).
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -167,6 +169,58 @@ Public Class LabResultBLLTests
         Dim calls = TestDb.Rows("SELECT pcn_slno, pt_no, pcc_status, pcc_type, pcc_patientname, pcc_pgenderage, pcc_billno FROM tvpatcalling ORDER BY pcn_slno").Rows.Cast(Of DataRow).ToArray()
         Assert.Equal({"1:P0:N", "2:P1:Y"}, calls.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
         Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
+    End Sub
+
+    ' The fields every result entry carries: bill B1/1, the test (group and sub-test alike), the
+    ' lab outlet, technician, user and hospital 01.
+    Private Shared Function Entry(Of T)(ByVal result As T, ByVal test As String) As T
+        Dim r As Object = result
+        r.BillNo = "B1" : r.BmcCnt = "1" : r.PdCode = test : r.PdSubCode = test : r.OuCode = "LAB1" : r.EntryDone = "LT1"
+        r.UserCode = "ADMN" : r.MultiHospitalCode = "01" : r.ProvisionalResult = "N" : r.HideResult = "N"
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub EachResultKindIsNumberedPerHospitalAndYear()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "prodescription", "patientgroup", "urinemicro", "stoolr", "dcresult", "gttreport", "histopathology", "applog", "micromast", "semenanalysis")
+        Dim tests = {"STL", "DC", "GTT", "HP", "MIC", "SEM"}
+        For Each test In tests
+            TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet, tsc_mhcode) VALUES ('B1', '1', $1, $1, 'LAB1', '01')", test)
+            TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ($1, $1)", test)
+        Next
+        Dim serial = Function(n As Integer) "01" & Date.Today.ToString("yy") & n.ToString("000000")
+        TestDb.Exec("INSERT INTO patientgroup (ptc_slno) VALUES ($1)", serial(4))
+        TestDb.Exec("INSERT INTO urinemicro (urc_slno) VALUES ($1)", serial(9))
+        Dim lab As New LabResultBLL
+        Dim year = CStr(Date.Today.Year)
+
+        Assert.Equal(serial(5), lab.GetLastRHTypeResultSerial("01", year))
+        Assert.Equal(serial(10), lab.GetLastUrineMicroscopyResultSerial("01", year))
+        Dim stool = Entry(New StoolResultEntryDto With {.Mode = "Save", .PUSReading = "2-4", .OccultBloodReading = "NEGATIVE"}, "STL")
+        Assert.Equal("T", lab.SaveStoolResultEntry(stool).ReturnStatus)
+        Dim count = Entry(New DCResultEntryDto With {.Mode = "Save", .Neutro = "60", .Lymph = "30", .Eosin = "4", .Mono = "5", .Baso = "1", .Blast = "0",
+            .PMeylo = "0", .Meylo = "0", .MMeylo = "0", .Stab = "0", .Others = ""}, "DC")
+        Assert.Equal("T", lab.SaveDcResultEntry(count).ReturnStatus)
+        Dim readings = {0, 60}.Select(Function(m) New GTTResultEntryDto With {.BillSlno = "B1", .BmcCnt = "1", .GTPdCode = "GTT", .OutletCode = "LAB1", .GTTime = Date.Today.AddMinutes(480 + m),
+            .GTFast = "95", .GTDone = "LT1", .Checked = "N", .ResultHide = "N", .UserCode = "ADMN", .MultiHospitalCode = "01"}).ToList()
+        lab.SaveGTTResultEntry(readings)
+        Dim histo = Entry(New HistopathologyDTO With {.LAB_NO = "H1", .HPC_DIAGNOSIS = "BENIGN", .LT_CODE = "LT1", .TSC_ENTERED = "Y"c}, "HP")
+        Assert.Equal("T", lab.SaveHistopathologyResult(histo).ReturnStatus)
+        Dim micro = Entry(New MicroscopyResult With {.Mode = "Save", .SpecimenCode = "URINE", .Site = "", .LabNo = "M1", .FinalReport = "NO GROWTH"}, "MIC")
+        Assert.Equal("T", lab.SaveMicroscopyResultEntry(micro).ReturnStatus)
+        Dim semen = Entry(New SemenAnalysisDto With {.Colour = "GREYISH WHITE", .CollectedDateTime = Date.Today, .ExaminedDateTime = Date.Today}, "SEM")
+        Assert.Equal("T", lab.SaveSemenAnalysisResult(semen, "I").ReturnStatus)
+
+        Assert.Equal(serial(1), TestDb.Rows("SELECT src_slno FROM stoolr").Rows(0)(0))
+        Assert.Equal(serial(1), TestDb.Rows("SELECT dcc_slno FROM dcresult").Rows(0)(0))
+        Assert.Equal({serial(1), serial(2)}, TestDb.Rows("SELECT gtc_slno FROM gttreport ORDER BY gtt_time").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(serial(1), TestDb.Rows("SELECT hpc_slno FROM histopathology").Rows(0)(0))
+        Dim mast = TestDb.Rows("SELECT mrc_slno, mr_no FROM micromast").Rows(0)
+        Assert.Equal(serial(1), mast("mrc_slno"))
+        Assert.Equal("1", mast("mr_no"))
+        Assert.Equal(serial(1), TestDb.Rows("SELECT smn_slno FROM semenanalysis").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT min(tsc_entered) FROM testresult").Rows(0)(0))
     End Sub
 
 End Class

@@ -8,6 +8,8 @@ Imports Xunit
 ''' LeadManagementBLL.SaveLeadStatus records a marketing lead (MKLEAD, numbered by
 ''' GEN_LEADMGMT_NO within the financial year and GEN_LEADMGMT_SLNO); LeadeSearch lists it as
 ''' pending with its type and preferred communication, LeadDetails reads it back in full.
+''' SaveLeadCommunication records a follow-up (MKLEADCOMMU: GEN_LEADCOMM_SLNO, numbered within the
+''' lead by GEN_LEADCOMM_NO, which GetFollowUpCnt shows) and moves the lead's status and follow-up date.
 ''' </summary>
 Public Class LeadManagementBLLTests
 
@@ -41,6 +43,29 @@ Public Class LeadManagementBLLTests
         Assert.Equal("01/02/1980", details("LDD_DOB"))
         Assert.Equal("NEWSPAPER", details("IS_DESC"))
         Assert.Equal("9847000001", details("LDC_LOPHONE"))
+    End Sub
+
+    <Fact>
+    Public Sub CommunicationsAreNumberedWithinTheLead()
+        TestDb.StartPage()
+        TestDb.Empty("mklead", "mkleadcommu")
+        TestDb.Exec("INSERT INTO mklead (ldc_slno, ldc_mhcode, lsc_code) VALUES ('L1', '01', 'P'), ('L2', '01', 'P')")
+        TestDb.Exec("INSERT INTO mkleadcommu (lcc_slno, lcc_no, ldc_slno, lcc_mhcode) VALUES ('X', '1', 'L2', '01')")
+        Dim leads As New LeadManagementBLL
+
+        For Each remark In {"CALLED", "VISITED"}
+            Assert.True(leads.SaveLeadCommunication(New LeadCommunicationDto With {.LDC_SLNO = "L1", .LSC_CODE = "F", .CTC_CODE = "PH", .EntDate = Date.Today,
+                .FollowUpDt = Date.Today.AddDays(2), .LCC_REMARK = remark, .LCC_MHCODE = "01", .UserCode = "ADMN"}))
+        Next
+
+        Dim saved = TestDb.Rows("SELECT lcc_slno, lcc_no, lcc_remark FROM mkleadcommu WHERE ldc_slno = 'L1' ORDER BY lcc_slno")
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, saved.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("lcc_slno"))).ToArray())
+        Assert.Equal({"1", "2"}, saved.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("lcc_no"))).ToArray())
+        Assert.Equal("VISITED", saved.Rows(1)("lcc_remark"))
+        Assert.Equal("3", leads.GetFollowUpCnt("L1", "01"))
+        Dim lead = TestDb.Rows("SELECT lsc_code, ldd_fdate FROM mklead WHERE ldc_slno = 'L1'").Rows(0)
+        Assert.Equal("F", lead("lsc_code"))
+        Assert.Equal(Date.Today.AddDays(2), lead("ldd_fdate"))
     End Sub
 
 End Class

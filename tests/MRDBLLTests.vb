@@ -7,7 +7,8 @@ Imports Xunit
 ''' MRDBLL, discharge analysis in medical records: GetPatientIpAdmissDetails lists the patient's
 ''' admissions in the hospital within the look-back days (newest first, older ones left out);
 ''' SaveDischargeAnalysisType records the admission's analysis type and actual release time;
-''' GetIPCStatusValue names its discharge type.
+''' GetIPCStatusValue names its discharge type. GetMissingChartList marks a missing OP chart whose
+''' patient was in the hospital's ward when it went out (GET_IPCHART).
 ''' </summary>
 Public Class MRDBLLTests
 
@@ -32,6 +33,20 @@ Public Class MRDBLLTests
         Assert.Equal("DT3", row("dt_code"))
         Assert.Equal(New Date(2026, 3, 4, 17, 45, 0), row("ipd_actrelease"))
         Assert.Equal("NORMAL DISCHARGE", New MRDBLL().GetIPCStatusValue("IP2"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingChartOfAnInPatientIsMarkedAsWithTheWard()
+        TestDb.StartPage()
+        TestDb.Empty("missingchart", "ipadmiss")
+        Dim out = Date.Today.AddHours(10)
+        TestDb.Exec("INSERT INTO missingchart (pt_no, ptc_ptname, typ, typ1, chd_out) VALUES ('P1', 'JOHN', 'Visit', 'D', $1), ('P2', 'MARY', 'Visit', 'D', $1), ('P3', 'RAVI', 'Visit', 'D', $1)", out)
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode, ipd_date, ipd_disc) VALUES ('IP1', 'P1', '01', $1, NULL), ('IP2', 'P2', '01', $2, $3), ('IP3', 'P3', '02', $1, NULL)",
+                    out.AddDays(-1), out.AddDays(-5), out.AddDays(-2))
+
+        Dim charts = New MRDBLL().GetMissingChartList(Date.Today, Date.Today).Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("pt_no")))
+
+        Assert.Equal({"Y", "N", "N"}, charts.Select(Function(r) CStr(r("IPchart"))).ToArray())
     End Sub
 
 End Class

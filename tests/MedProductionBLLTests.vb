@@ -9,7 +9,9 @@ Imports Xunit
 ''' MedProductionBLL: a production is saved as one PRODUCTIONMAST row (next GEN_MEDPRODUCTION
 ''' serial and outlet product number, pack/strip/tax from the product's MEDDESC row) with a
 ''' PRODUCTIONDETL row per ingredient batch; the ingredients of a recipe are allocated from the
-''' outlet's stock, latest expiry first, and an ingredient without enough stock is reported.
+''' outlet's stock, latest expiry first, and an ingredient without enough stock is reported. A return
+''' is posted as a department consumption (DEPTCONSUMPTIONMAST under GEN_CONSUMPTIONSLNO) with its
+''' items, the returnable ones apart.
 ''' </summary>
 Public Class MedProductionBLLTests
 
@@ -63,6 +65,28 @@ Public Class MedProductionBLLTests
         Assert.Equal({4D, 2D}, taken.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QTY"))).ToArray())
         Assert.Equal("GAUZE ROLL", taken.Rows(0)("Medicine"))
         Assert.Equal("COTTON SWAB Stock Not Found <br/>", message)
+    End Sub
+
+    <Fact>
+    Public Sub ReturnIsPostedAsADepartmentConsumption()
+        TestDb.StartPage()
+        TestDb.Empty("deptconsumptionmast", "deptconsumptiondetl", "deptreusableitemdetl")
+        Dim consumption As New MedProductionDto With {.OutletCode = "01", .ProductRate = 40, .UserCode = "ADMN", .FinYear = 2425, .MultiHospitalCode = "01", .PatientNo = "P1",
+            .IngredientsList = New List(Of MedIngredientsDto) From {
+                New MedIngredientsDto With {.IngredientMedCode = "GAUZE", .Quantity = 2, .DocNo = "GRN9", .DocDate = New DateTime(2024, 1, 2), .DocType = "G"c, .BatchNo = "G1",
+                    .ExpiryDate = New DateTime(2027, 6, 30), .PurchaseType = "C"c, .MrpType = "P"c, .MultiHospitalCode = "01"},
+                New MedIngredientsDto With {.IngredientMedCode = "SCISSORS", .Quantity = 1, .DocNo = "GRN9", .DocDate = New DateTime(2024, 1, 2), .DocType = "G"c, .BatchNo = "S1",
+                    .ExpiryDate = New DateTime(2029, 6, 30), .PurchaseType = "C"c, .MrpType = "P"c, .Returnable = True, .MultiHospitalCode = "01"}}}
+
+        Assert.True(New MedProductionBLL().SaveReturn(consumption))
+
+        Dim serial = Date.Today.Year & "01000001"
+        Dim mast = TestDb.Rows("SELECT dec_slno, dec_no, den_amount, pt_no FROM deptconsumptionmast").Rows.Cast(Of DataRow).Single()
+        Assert.Equal(serial, mast("dec_slno"))
+        Assert.Equal("000001", mast("dec_no"))
+        Assert.Equal(40D, mast("den_amount"))
+        Assert.Equal("GAUZE", TestDb.Rows("SELECT it_code FROM deptconsumptiondetl WHERE dec_slno = $1", serial).Rows(0)(0))
+        Assert.Equal("SCISSORS", TestDb.Rows("SELECT it_code FROM deptreusableitemdetl WHERE dec_slno = $1", serial).Rows(0)(0))
     End Sub
 
 End Class

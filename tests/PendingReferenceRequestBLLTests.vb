@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' PendingReferenceRequestBLL.GetPendingRequest lists the open doctor-to-doctor reference requests
 ''' (VISITREQMAST, neither closed nor cancelled) by visit date, of both or one visit type;
-''' CloseRequest closes them, which takes them off the list.
+''' CloseRequest closes them, which takes them off the list; ConvertCrossVisit closes one under a new
+''' cross-visit number (GEN_CROSSVISIT_SLNO) and opens the PATCROSSVISIT row.
 ''' </summary>
 Public Class PendingReferenceRequestBLLTests
 
@@ -44,6 +45,29 @@ Public Class PendingReferenceRequestBLLTests
         Dim row = TestDb.Rows("SELECT vrc_close, vrc_closeduscode FROM visitreqmast WHERE vrq_slno = 'R2'").Rows(0)
         Assert.Equal("Y", row("vrc_close"))
         Assert.Equal("ADMN", row("vrc_closeduscode"))
+    End Sub
+
+    <Fact>
+    Public Sub RequestIsConvertedToACrossVisit()
+        TestDb.StartPage()
+        TestDb.Empty("visitreqmast", "patcrossvisit")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no, do_code, vsc_type) VALUES ('R1', 'P0001', 'D002', 'I'), ('R2', 'P0002', 'D002', 'I')")
+        Dim requests As New PendingReferenceRequestBLL
+
+        For Each request In {"R1", "R2"}
+            Assert.True(requests.ConvertCrossVisit(New PendingReferenceRequestDto With {.VrqSlNo = request, .CvcVrqSlNo = request, .DoCode = "D002", .CvDate = Date.Today,
+                .CvCode = "WWW", .IpNo = "IP" & request, .CvStatus = "P", .CvcIPOP = "I", .UserCode = "ADMN", .MultiHospitalCode = "01"}))
+        Next
+
+        Dim first = Date.Today.Year & "000001", second = Date.Today.Year & "000002"
+        Dim closed = TestDb.Rows("SELECT vrc_close, vsc_slno FROM visitreqmast ORDER BY vrq_slno")
+        Assert.Equal({"Y", "Y"}, closed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("vrc_close"))).ToArray())
+        Assert.Equal({first, second}, closed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("vsc_slno"))).ToArray())
+        Dim visits = TestDb.Rows("SELECT cv_slno, ip_no, cvc_vrqslno, cv_date FROM patcrossvisit ORDER BY cv_slno")
+        Assert.Equal({CDec(first), CDec(second)}, visits.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("cv_slno"))).ToArray())
+        Assert.Equal("IPR2", visits.Rows(1)("ip_no"))
+        Assert.Equal("R2", visits.Rows(1)("cvc_vrqslno"))
+        Assert.Equal(Date.Today, visits.Rows(1)("cv_date"))
     End Sub
 
 End Class

@@ -8,6 +8,7 @@ Imports Xunit
 ''' PharmacyBLL.SaveBilling checks the bill header against its lines, then writes the pharmacy bill
 ''' (PBILLMAST under the next BMC_SLNO, a PBILLDETL row per line); PB_BilledDetails reads the bill back
 ''' line by line. A header that does not add up to its lines is refused before anything is written.
+''' SaveInsurance records a policy under the year's next serial (GEN_PAREQUEST_SLNO).
 ''' </summary>
 Public Class PharmacyBLLTests
 
@@ -120,6 +121,20 @@ Public Class PharmacyBLLTests
         Dim other = TestDb.Rows("SELECT ttc_called, ttc_noofcalls FROM tvautotokens WHERE mh_code = '02'").Rows(0)
         Assert.Equal("N", other("ttc_called"))
         Assert.Equal("C2", TestDb.Rows("SELECT cn_code FROM tvautotokens WHERE mh_code = '01' AND ttn_token = 14").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub InsurancePolicyIsNumberedInTheYear()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno) VALUES ($1)", Date.Today.Year & "000006")
+
+        Assert.True(New PharmacyBLL().SaveInsurance(New InsuranceDto With {.TPACode = "T1", .InsuranceCode = "IN1", .PolicyNumber = "POL-77", .FromDate = Date.Today,
+            .ToDate = Date.Today.AddYears(1), .UserCode = "ADMN"}))
+
+        Dim policy = TestDb.Rows("SELECT ins_slno, ind_pto FROM patinsurance WHERE ins_policyno = 'POL-77'").Rows(0)
+        Assert.Equal(Date.Today.Year & "000007", policy("ins_slno"))
+        Assert.Equal(Date.Today.AddYears(1), policy("ind_pto"))
     End Sub
 
 End Class

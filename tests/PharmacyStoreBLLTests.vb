@@ -8,7 +8,10 @@ Imports Xunit
 ''' <summary>
 ''' PharmacyStoreBLL.SavePurchaseOrder raises a store's purchase order: PORDMAST under the year's
 ''' next serial and the store's next order number, a PORDDETL row per item; GetPurchaseOrderMasterData
-''' reads the order back with its supplier and manufacturer.
+''' reads the order back with its supplier and manufacturer. Supplier return statements, stock
+''' adjustments, damage entries, purchase and store returns and quotations take their store's or
+''' hospital's next numbers (GEN_CREDITCRNO/SLNO, GEN_PST_STKADJ, GEN_PSTDAM_NO, GEN_PSTDAMAGE_SLNO,
+''' GEN_PURRET_NO/SLNO, GEN_STRET_NO/SLNO, GEN_QUOTATIONNO[_SUPP]); GetItemPrate reads a stock line's rate.
 ''' </summary>
 Public Class PharmacyStoreBLLTests
 
@@ -210,6 +213,113 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("PARACETAMOL 500", lines.Rows(0)("ITC_DESC"))
         Assert.Equal(6D, CDec(lines.Rows(0)("PDN_QTY")))
         Assert.Equal("SU1", lines.Rows(0)("SU_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierReturnStatementsAreNumberedPerStore()
+        TestDb.StartPage()
+        TestDb.Empty("crnotemast", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO crnotemast (cr_slno, cr_no, st_code) VALUES ('X', '7', 'ST2')")
+        Dim store As New PharmacyStoreBLL
+        Dim statement = Function(ref As String) New ReturnStatementMasterDTO With {.SuCode = "SU1", .RefNo = ref, .BillDate = Date.Today, .CrDate = Date.Today,
+            .CrAmount = 250, .usCode = "ADMN", .StCode = "ST1", .MhCode = "01"}
+
+        Dim first = store.SaveReturnStatement(statement("INV-1"), New List(Of ReturnStatementDetailDTO), Nothing)
+        Dim second = store.SaveReturnStatement(statement("INV-2"), New List(Of ReturnStatementDetailDTO), Nothing)
+
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, {first, second})
+        Dim notes = TestDb.Rows("SELECT cr_no, crc_billno, crn_cramt FROM crnotemast WHERE st_code = 'ST1' ORDER BY cr_slno")
+        Assert.Equal({"1", "2"}, notes.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("cr_no"))).ToArray())
+        Assert.Equal("INV-2", notes.Rows(1)("crc_billno"))
+        Assert.Equal(250D, notes.Rows(1)("crn_cramt"))
+    End Sub
+
+    <Fact>
+    Public Sub StockAdjustmentsNeverReuseAHandedOutSerial()
+        TestDb.StartPage()
+        TestDb.Empty("stkadjpst", "lastslnobilyearly")
+        Dim year = Date.Today.Year & "01"
+        TestDb.Exec("INSERT INTO stkadjpst (st_slno, it_code) VALUES ($1, 'OLD')", year & "000002")
+        TestDb.Exec("INSERT INTO lastslnobilyearly (lnc_module, lnc_trans, la_year, mh_code, lan_lastslno) VALUES ('PST', 'STA', $1, '01', 5)", CStr(Date.Today.Year))
+        Dim adjustment = Function(item As String) New StoreStockAdjustmentDto With {.ItemCode = item, .ItemType = "E", .ItemBatchNo = "B1", .ItemExpDate = Date.Today.AddYears(1),
+            .ItemDocDate = Date.Today, .Qty = -2, .PhysicalStock = 8, .StCode = "ST1", .MhCode = "01", .UserCode = "ADMN", .ItcNew = "N"}
+
+        Assert.Equal(True, New PharmacyStoreBLL().SaveMultipleStockAdjustment(New List(Of StoreStockAdjustmentDto) From {adjustment("PARA"), adjustment("ASP")}))
+
+        Dim rows = TestDb.Rows("SELECT st_slno, it_code FROM stkadjpst WHERE it_code <> 'OLD' ORDER BY st_slno")
+        Assert.Equal({year & "000006", year & "000007"}, rows.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("st_slno"))).ToArray())
+        Assert.Equal("ASP", rows.Rows(1)("it_code"))
+    End Sub
+
+    <Fact>
+    Public Sub DamageEntryTakesTheStoresNextNumber()
+        TestDb.StartPage()
+        TestDb.Empty("pstdamast", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        Dim yy = Date.Today.ToString("yy")
+        TestDb.Exec("INSERT INTO pstdamast (dm_no, dmc_slno, st_code) VALUES ('4', $1, 'ST1')", "01" & yy & "000002")
+        System.Web.HttpContext.Current.Session("StoreCounter") = "ST1"
+        Dim store As New PharmacyStoreBLL
+
+        Dim no = store.GetSlNo()
+        Assert.Equal("True", store.SaveDamageEntry(New DamageDto With {.DM_NO = CStr(no), .ST_CODE = "ST1", .DMD_DATE = Date.Today, .DMN_AMOUNT = 120,
+            .DMC_DESCRIPTION = "BROKEN VIALS", .US_CODE = "ADMN", .MH_CODE = "01"}))
+
+        Assert.Equal(5, no)
+        Dim entry = TestDb.Rows("SELECT dmc_slno, dmc_description FROM pstdamast WHERE dm_no = '5'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("01" & yy & "000003", entry("dmc_slno"))
+        Assert.Equal("BROKEN VIALS", entry("dmc_description"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseReturnIsNumberedInItsStore()
+        TestDb.StartPage()
+        TestDb.Empty("puretmast", "pstmedstock", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO puretmast (prc_slno, pr_no, st_code) VALUES ('X', '000003', 'ST1')")
+        TestDb.Exec("INSERT INTO pstmedstock (itc_docno, itc_doctype, it_code, itc_slno, itn_prate, st_code) VALUES ('GRN1', 'G', 'PARA', '1', 1.25, 'ST1'), ('GRN1', 'G', 'PARA', '2', 1.4, 'ST1')")
+        Dim store As New PharmacyStoreBLL
+
+        Assert.Equal("000004", store.GetPurchaseRetNumber("ST1"))
+        Assert.Equal("000001", store.GetPurchaseRetNumber("ST2"))
+        Assert.Equal(1.4D, store.GetItemPrate("GRN1", "G", "PARA", "2"))
+        Dim slno = store.SavePurchaseReturn(New PurchaseReturnDTO With {.MastSuCode = "SU1", .Prc_Type = "C", .BillNo = "INV-9", .PrnAmount = "0", .prnTax = "0", .StCode = "ST1",
+            .UserCode = "ADMN", .MultiHospitalCode = "01", .PurchaseRetDetl = New List(Of PurchaseReturnDetlDTO)}, "S")
+
+        Assert.Equal(Date.Today.Year & "01000001", slno)
+        Assert.Equal("000004", TestDb.Rows("SELECT pr_no FROM puretmast WHERE prc_slno = $1", slno).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub QuotationNumbersRunPerStore()
+        TestDb.StartPage()
+        TestDb.Empty("quotationmast", "quotationmastsupp")
+        TestDb.Exec("INSERT INTO quotationmast (quc_slno, qu_no, quc_stcode) VALUES ('X', '000011', 'ST1'), ('Y', '000030', 'ST2')")
+        TestDb.Exec("INSERT INTO quotationmastsupp (quc_slno, qu_no, quc_stcode) VALUES ('X', '000004', 'ST1')")
+        Dim store As New PharmacyStoreBLL
+
+        Assert.Equal("000012", store.GetQuotationNo("ST1"))
+        Assert.Equal("000005", store.GetQuotationNoSupplierAndManufType("ST1"))
+        Assert.Equal("000001", store.GetQuotationNoSupplierAndManufType("ST2"))
+    End Sub
+
+    <Fact>
+    Public Sub StoreReturnIsNumberedInItsStore()
+        TestDb.StartPage()
+        TestDb.Empty("storeretmast", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO storeretmast (smc_slno, sm_no, st_code) VALUES ('X', '2', 'ST1')")
+        Dim store As New PharmacyStoreBLL
+
+        Dim offered = store.GetStoreRetNumber("ST1")
+        Assert.Equal(True, store.SaveStoreReturn(New StoreReturnMasterDTO With {.OuCode = "01", .StCode = "ST1", .RetBy = "NURSE", .RecBy = "STORE", .UserCode = "ADMN",
+            .MultiHospitalCode = "01", .StoreRetDetl = New List(Of StoreReturnDetMEDDTO)}, "S"))
+
+        Assert.Equal("3", offered)
+        Dim saved = TestDb.Rows("SELECT sm_no, smc_slno FROM storeretmast WHERE smc_slno <> 'X'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("3", saved("sm_no"))
+        Assert.Equal(Date.Today.Year & "01000001", saved("smc_slno"))
     End Sub
 
 End Class

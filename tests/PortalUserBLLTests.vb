@@ -7,6 +7,8 @@ Imports Xunit
 ''' PortalUserBLL.RegisterUser opens a patient-portal account (PORTALUSER, inactive, with the
 ''' patient linked in PORTALPATIENTS) and hands back its activation id; ActivateUser switches it on,
 ''' after which ValidateUser logs the user in and GetLinkedPatients lists the linked patient.
+''' SavePackageBooking books a health package under the next PORTALPACKAGEBOOKINGS serial
+''' (GEN_PACKAGEBOOK_SLNO).
 ''' </summary>
 Public Class PortalUserBLLTests
 
@@ -111,6 +113,20 @@ Public Class PortalUserBLLTests
         Assert.Equal("P0001", row("pt_no"))
         Assert.Equal("PIXEL", row("devicename"))
         Assert.False(IsDBNull(row("logdate")))
+    End Sub
+
+    <Fact>
+    Public Sub PackageBookingIsNumbered()
+        TestDb.StartPage()
+        TestDb.Empty("portalpackagebookings")
+
+        Assert.Equal(True, New PortalUserBLL().SavePackageBooking(New PackageBookingDTO With {.PackageCode = "PK1", .BookDate = Date.Today.AddDays(2), .Ptno = "P1", .PunSlno = "5",
+            .Isnewpatient = "Y", .Memberslno = "2", .MultiHospitalCode = "01"}))
+
+        Dim booking = TestDb.Rows("SELECT pbc_slno, pk_code, pbd_bookingdate, ppn_memberslno FROM portalpackagebookings").Rows(0)
+        Assert.Equal(Date.Today.Year & "01000001", booking("pbc_slno"))
+        Assert.Equal(Date.Today.AddDays(2), booking("pbd_bookingdate"))
+        Assert.Equal(2D, booking("ppn_memberslno"))
     End Sub
 
 End Class

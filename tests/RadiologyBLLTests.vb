@@ -7,7 +7,8 @@ Imports Xunit
 ''' RadiologyBLL.SaveResultEntry writes the radiologist's report of a billed scan (SCANRESULT under
 ''' the next scan number, the booking marked completed, the bill line's on-call flag, APPLOG);
 ''' GetRadiologyResult reads the report back with the bill's patient and the doctors' names. Saving
-''' the same bill line again rewrites that scan instead of opening another.
+''' the same bill line again rewrites that scan instead of opening another. GetNextOrderNo offers the
+''' next order number after the hospital's yearly 'RAD'/'RWL' counter (GEN_RAD_ORDERNO).
 ''' </summary>
 Public Class RadiologyBLLTests
 
@@ -67,6 +68,17 @@ Public Class RadiologyBLLTests
         Dim scans = TestDb.Rows("SELECT scan_no, impression FROM scanresult WHERE bmc_slno = 'B100'").Rows
         Assert.Equal(1, scans.Count)
         Assert.Equal("FATTY LIVER GRADE I", scans(0)("impression"))
+    End Sub
+
+    <Fact>
+    Public Sub NextOrderNumberFollowsTheHospitalsYearlyCounter()
+        TestDb.StartPage()
+        TestDb.Empty("lastslnobilyearly")
+        TestDb.Exec("INSERT INTO lastslnobilyearly (lnc_module, lnc_trans, la_year, mh_code, lan_lastslno) VALUES ('RAD', 'RWL', $1, '01', 41), ('RAD', 'RWL', $1, '02', 7)", CStr(Date.Today.Year))
+        Dim radiology As New RadiologyBLL
+
+        Assert.Equal("000042", radiology.GetNextOrderNo(Date.Today.Year, "01").Rows(0)("RadSerial"))
+        Assert.Equal("000001", radiology.GetNextOrderNo(Date.Today.Year + 1, "01").Rows(0)("RadSerial"))
     End Sub
 
 End Class

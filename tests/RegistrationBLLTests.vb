@@ -8,7 +8,8 @@ Imports Xunit
 ''' consultation-fee receipt, after checking the receipt's totals against its lines: VISITKEY,
 ''' RECEIPTMAST/RECEIPTDETL, VISITMAST, VISIT_DOCTORS and VISITDETL (with the session's next token);
 ''' OPReceiptDetail and GetVisitDoctors read the visit back. A receipt whose totals do not match its
-''' lines is refused before anything is written.
+''' lines is refused before anything is written. GetMRDSerialno offers the next yearly medical-record
+''' serial of the session's hospital (GEN_MRDSERIALNO).
 ''' </summary>
 Public Class RegistrationBLLTests
 
@@ -143,6 +144,15 @@ Public Class RegistrationBLLTests
         Assert.Equal("JOHN MATHEW", invoice("PTC_PTNAME"))
         Assert.Equal("STAR HEALTH", invoice("CUC_NAME"))
         Assert.Equal(250D, CDec(invoice("CREDITAMT")))
+    End Sub
+
+    <Fact>
+    Public Sub MedicalRecordSerialRunsPerHospitalAndYear()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, ptc_mrdserno) VALUES ('V1', $1), ('V2', $2)", Date.Today.Year & "01000003", Date.Today.Year & "02000009")
+
+        Assert.Equal(Date.Today.Year & "01000004", New RegistrationBLL().GetMRDSerialno())
     End Sub
 
 End Class

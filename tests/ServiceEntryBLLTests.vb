@@ -9,6 +9,7 @@ Imports Xunit
 ''' (PATSERVICE, one line per service under the next serial, all under one service number, the
 ''' discount worked out from its percentage and the procedure's own hospital rate kept beside the
 ''' entered one); ListAllServiceEntry lists the admission's services at that outlet.
+''' GetPackageItemAvail tells whether the admission's package still covers an item (GET_PACKAGEITEM).
 ''' </summary>
 Public Class ServiceEntryBLLTests
 
@@ -53,6 +54,20 @@ Public Class ServiceEntryBLLTests
         Dim rates = TestDb.Rows("SELECT pd_code, svn_hospitalrate, svc_rateinfo FROM patservice ORDER BY pd_code").Rows
         Assert.Equal({"120", "IP Rate"}, {CDec(rates(0)(1)).ToString(), CStr(rates(0)(2))})
         Assert.Equal({"450", "Entered Rate"}, {CDec(rates(1)(1)).ToString(), CStr(rates(1)(2))})
+    End Sub
+
+    <Fact>
+    Public Sub PackageItemIsAvailableUpToItsQuantity()
+        TestDb.StartPage()
+        TestDb.Empty("packagedetail_service", "patservice")
+        TestDb.Exec("INSERT INTO packagedetail_service (pk_code, pd_code, pkn_qty) VALUES ('PK1', 'XRAY', 2)")
+        TestDb.Exec("INSERT INTO patservice (sv_slno, ip_no, pd_code, svc_pkcode, svn_qty, svc_cancel) VALUES ('S1', 'IP1', 'XRAY', 'PK1', 1, NULL), ('S2', 'IP1', 'XRAY', 'PK1', 1, 'Y')")
+        Dim services As New ServiceEntryBLL
+
+        Assert.Equal("Y", services.GetPackageItemAvail("I", "PK1", "IP1", "XRAY", "1", "0"))
+        Assert.Equal("N", services.GetPackageItemAvail("I", "PK1", "IP1", "XRAY", "2", "0"))
+        Assert.Equal("Y", services.GetPackageItemAvail("I", "PK1", "IP1", "XRAY", "2", "1"))
+        Assert.Equal("N", services.GetPackageItemAvail("I", "PK1", "IP1", "ECG", "1", "0"))
     End Sub
 
 End Class

@@ -9,7 +9,9 @@ Imports Xunit
 ''' TheaterBLL.SaveSurgeryRequest: a doctor requests a surgery for an out-patient's visit
 ''' (PATSURREQMAST under a GEN_SUR_REQ_SLNO number, status R, with its surgeons in
 ''' PATSURREQRESOURCEDETL and diagnoses in SURGDIAGNOSIS); GetLastSavedSurgReqMast reads the
-''' patient's requests by that doctor back.
+''' patient's requests by that doctor back. A theatre block (BLOCKTHEATRE), a rescheduled booking
+''' (THEATBOOK copied under a new number) and a surgery entry (PATSURGERY) take the next serials of the
+''' hospital's year (GEN_BLOCKTHEATRE_SLNO, GEN_THEATSLNO, GEN_SUR_SLNO).
 ''' </summary>
 Public Class TheaterBLLTests
 
@@ -47,6 +49,31 @@ Public Class TheaterBLLTests
         Assert.Equal({"OT1", "FASTING FROM MIDNIGHT", "V0001", "01"}, master.ItemArray.Select(Function(v) CStr(v)).ToArray())
         Assert.Equal("D002", TestDb.Rows("SELECT do_code FROM patsurreqresourcedetl WHERE sr_slno = $1 AND src_resourcetype = 'CHEIFSURG'", reqNo).Rows(0)(0))
         Assert.Equal("K40.9", TestDb.Rows("SELECT ic_code FROM surgdiagnosis WHERE sr_slno = $1", reqNo).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BlockRescheduleAndSurgeryTakeTheYearsNextSerials()
+        TestDb.StartPage()
+        TestDb.Empty("blocktheatre", "theatbook", "theatbookresourcesdetl", "patsurgpostreq", "applog", "patsurgery")
+        Dim year = Date.Today.Year & "01"
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, sr_code, ip_no, pt_no, th_code, ot_code, tbc_mhcode, tbd_date, tbd_enddate) VALUES ($1, 'SR1', 'IP1', 'P1', 'TH1', 'OT1', '01', $2, $3)",
+                    year & "000005", SurgeryDay, SurgeryDay.AddHours(2))
+        Dim theatre As New TheaterBLL
+
+        Assert.Equal(True, theatre.BlockUnblockTable(New TheatreBlockDTO With {.Mode = "N", .ThCode = "TH2", .TabCode = "OT2", .BkFrom = SurgeryDay, .BkTo = SurgeryDay.AddHours(3),
+            .BkRemarks = "MAINTENANCE", .UserCode = "ADMN", .MultiHospitalCode = "01"}))
+        Assert.Equal(True, theatre.RescheduleAppointment(New TheatreBlockDTO With {.ThCode = "TH1", .TabCode = "OT3", .BkFrom = SurgeryDay.AddHours(4), .BkTo = SurgeryDay.AddHours(6),
+            .Remark = "SURGEON DELAYED", .UserCode = "ADMN"}, SurgeryDay.AddHours(4), year & "000005"))
+        Dim entry = theatre.SaveSurgeryEntry(New SurgeryEntryDTO With {.IpNo = "IP1", .PatientNo = "P1", .SurgeryCode = "SR1", .SurgeryDate = SurgeryDay, .IPOP = "I"c, .SurgeryPlanType = "E"c, .RoomCatCode = "RC1",
+            .AnesthesiaType = "AN1", .TheatreCode = "TH1", .OuCode = "OT1", .ChiefSurgeon = "D001", .UserCode = "ADMN", .MultiHospitalCode = "01"})
+
+        Assert.Equal(year & "000001", TestDb.Rows("SELECT blk_slno FROM blocktheatre").Rows(0)(0))
+        Dim moved = TestDb.Rows("SELECT ot_code, tbc_resch_tbslno FROM theatbook WHERE tb_slno = $1", year & "000006").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("OT3", moved("ot_code"))
+        Assert.Equal(year & "000005", moved("tbc_resch_tbslno"))
+        Assert.Equal("Y", TestDb.Rows("SELECT tb_cancel FROM theatbook WHERE tb_slno = $1", year & "000005").Rows(0)(0))
+        Assert.Equal(SurgeryDay.Year & "01000001", entry.SR_SLNO)
+        Assert.Equal("SR1", TestDb.Rows("SELECT sr_code FROM patsurgery WHERE sr_slno = $1", entry.SR_SLNO).Rows(0)(0))
     End Sub
 
 End Class

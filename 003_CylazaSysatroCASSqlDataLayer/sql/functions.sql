@@ -21,6 +21,30 @@ BEGIN
     RETURN p_prefix || lpad((coalesce(v_last, 0) + 1)::text, 6, '0');
 END $$;
 
+-- NEXT_SERIAL_KEPT(table, column, prefix, module, transaction, year, hospital): NEXT_SERIAL for
+-- the generators whose callers take several numbers before they write one (GEN_PST_STKADJ,
+-- GEN_RMALL_SLNO): the number handed out last is kept in LASTSLNOBILYEARLY (LNC_MODULE,
+-- LNC_TRANS, LA_YEAR, MH_CODE), the yearly counter table, and each call gives one more than the
+-- larger of it and the table's own highest, so that no number is handed out twice.
+CREATE OR REPLACE FUNCTION next_serial_kept(p_table text, p_column text, p_prefix text,
+                                            p_module text, p_trans text, p_year text, p_mhcode text)
+RETURNS text LANGUAGE plpgsql AS $$
+DECLARE
+    v_no numeric := right(next_serial(p_table, p_column, p_prefix), 6)::numeric;
+    v_kept numeric;
+BEGIN
+    SELECT max(lan_lastslno) INTO v_kept FROM lastslnobilyearly
+     WHERE lnc_module = p_module AND lnc_trans = p_trans AND la_year = p_year AND mh_code IS NOT DISTINCT FROM p_mhcode;
+    v_no := greatest(v_no, coalesce(v_kept, 0) + 1);
+    UPDATE lastslnobilyearly SET lan_lastslno = v_no
+     WHERE lnc_module = p_module AND lnc_trans = p_trans AND la_year = p_year AND mh_code IS NOT DISTINCT FROM p_mhcode;
+    IF NOT FOUND THEN
+        INSERT INTO lastslnobilyearly (lnc_module, lnc_trans, la_year, mh_code, lan_lastslno)
+        VALUES (p_module, p_trans, p_year, p_mhcode, v_no);
+    END IF;
+    RETURN p_prefix || lpad(v_no::text, 6, '0');
+END $$;
+
 -- F_APPOINT_BLOCKED (for F_APPOINT_EXISTS and F_STANDBYAPPOINT_EXISTS): whether a live APPBLOCK
 -- row (AppBlockDAL.CreateBlock) of the doctor covers the slot: by time of day
 -- (APD_DATETIME/APD_TODATETIME hold only the time), or by token range within a session.

@@ -20449,8 +20449,8 @@ CREATE TABLE IF NOT EXISTS semenanalysis (
     long_bifid_tail text,
     long_neck text,
     micro_head text,
-    mod_motle_first timestamp,
-    mod_motle_second timestamp,
+    mod_motle_first numeric,
+    mod_motle_second numeric,
     non_motle_first numeric,
     non_motle_second numeric,
     normal_forms text,
@@ -20485,7 +20485,7 @@ CREATE TABLE IF NOT EXISTS semenanalysis (
     smn_comments numeric,
     smn_date timestamp,
     smn_examndt timestamp,
-    smn_slno numeric,
+    smn_slno text,
     us_code text,
     viscosity text,
     volume text
@@ -20957,7 +20957,7 @@ CREATE TABLE IF NOT EXISTS stoolr (
     src_slno text,
     src_trupo text,
     srd_date timestamp,
-    srd_done timestamp,
+    srd_done text,
     us_code text
 );
 CREATE TABLE IF NOT EXISTS store (

@@ -8,3 +8,7 @@ CREATE OR REPLACE FUNCTION gen_consumptionslno(p_year text)
 RETURNS text LANGUAGE sql AS $$
     SELECT gen_consumptionslno(p_year, NULL);
 $$;
+
+-- The year as a number (MedProductionDAL.SaveReturn).
+CREATE OR REPLACE FUNCTION gen_consumptionslno(p_year numeric, p_mhcode text)
+RETURNS text LANGUAGE sql AS $$ SELECT gen_consumptionslno(p_year::text, p_mhcode) $$;
