@@ -17,7 +17,7 @@ Public Module WebHost
         Dim configSystem As Object = If(configField Is Nothing, Nothing, configField.GetValue(Nothing))
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
-        Dim context As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New StringWriter()))
+        Dim context As New HttpContext(New Hosting.SimpleWorkerRequest("", "", New StringWriter()))
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("local", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         HttpContext.Current = context
         If configField IsNot Nothing Then configField.SetValue(Nothing, configSystem)

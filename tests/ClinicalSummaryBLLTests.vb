@@ -8,6 +8,8 @@ Imports Xunit
 ''' ClinicalSummaryBLL.SaveEditIpClinicSummary: a new summary opens the day's IP consultation
 ''' (IPPATIENTCONSULT) when there is none, writes IPCLINICALSUMMARY under its key and fills the
 ''' template columns; GetClinicalSummary reads it back. A column the table lacks saves nothing.
+''' GetLastPrescOpnKey gives the consultation key of the admission's last prescription
+''' (IPMEDICINEPRESC), of the cross visit or transfer when one is given.
 ''' </summary>
 Public Class ClinicalSummaryBLLTests
 
@@ -52,6 +54,19 @@ Public Class ClinicalSummaryBLLTests
         Assert.False(saved)
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ipclinicalsummary").Rows(0)(0))
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ippatientconsult").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub LastPrescriptionOfTheAdmissionGivesItsConsultationKey()
+        TestDb.StartPage()
+        TestDb.Empty("ipmedicinepresc")
+        TestDb.Exec("INSERT INTO ipmedicinepresc (opn_key, vsc_slno, pt_no, cv_slno, tr_slno) VALUES (14, 'IP001', 'P001', NULL, NULL), (11, 'IP001', 'P001', NULL, '31'), " &
+                    "(12, 'IP001', 'P001', 5, NULL), (20, 'IP002', 'P001', NULL, NULL)")
+        Dim summary As New ClinicalSummaryBLL()
+
+        Assert.Equal("14", summary.GetLastPrescOpnKey("IP001", "P001", "", ""))
+        Assert.Equal("12", summary.GetLastPrescOpnKey("IP001", "P001", "5", ""))
+        Assert.Equal("11", summary.GetLastPrescOpnKey("IP001", "P001", "", "31"))
     End Sub
 
 End Class

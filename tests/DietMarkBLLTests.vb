@@ -8,7 +8,8 @@ Imports Xunit
 ''' DietMarkBLL: the day's approved bookings of a meal time for patients in their beds are listed
 ''' (GetDietMarkList); SaveDietMarkList marks a booking served (DIETMARKING) and bills the food
 ''' items of its diet at the patient's room-category rate, or the item's general rate where the
-''' category has none (CANBILLMAST, CANBILLDETL), after which the booking is billed and off the list.
+''' category has none (CANBILLMAST, CANBILLDETL), each line at its own item's rate, after which the
+''' booking is billed and off the list.
 ''' </summary>
 Public Class DietMarkBLLTests
 
@@ -76,6 +77,21 @@ Public Class DietMarkBLLTests
         Dim canSlno = "01" & Day.ToString("yy") & "000001"
         Assert.Equal(35D, TestDb.Rows("SELECT cdn_rate FROM canbilldetl WHERE cmc_slno = $1", canSlno).Rows(0)(0))
         Assert.Equal(70D, TestDb.Rows("SELECT cmn_gross FROM canbillmast WHERE cmc_slno = $1", canSlno).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EachItemOfTheBillIsChargedAtItsOwnRate()
+        TestDb.StartPage()
+        PutBooking()
+        TestDb.Exec("INSERT INTO dietbookingdetl (db_slno, dbn_order, dbc_type, cs_code, db_ficode, dbn_qty, dbc_cancel, dbc_billed) VALUES ('DB1', 2, 'P', 'BRK', 'F2', 1, 'N', 'N')")
+        TestDb.Exec("INSERT INTO fooditemdetl (fi_code, sc_code, fi_rate) VALUES ('F1', 'SC1', 12), ('F2', 'SC1', 20)")
+
+        Assert.True(New DietMarkBLL().SaveDietMarkList(New List(Of DietMarkDto) From {Served()}))
+
+        Dim canSlno = "01" & Day.ToString("yy") & "000001"
+        Dim lines = TestDb.Rows("SELECT cdn_qty, cdn_rate FROM canbilldetl WHERE cmc_slno = $1 ORDER BY fi_code", canSlno)
+        Assert.Equal({2D, 12D, 1D, 20D}, {CDec(lines.Rows(0)(0)), CDec(lines.Rows(0)(1)), CDec(lines.Rows(1)(0)), CDec(lines.Rows(1)(1))})
+        Assert.Equal(44D, TestDb.Rows("SELECT cmn_gross FROM canbillmast WHERE cmc_slno = $1", canSlno).Rows(0)(0))
     End Sub
 
 End Class

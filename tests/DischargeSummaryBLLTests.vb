@@ -6,9 +6,9 @@ Imports Xunit
 
 ''' <summary>
 ''' DischargeSummaryBLL.SaveEditDischargeSummary opens the discharge summary of an admission
-''' (DISCHARGESUMMARY, next DS_SLNO, with the admission's dates, doctor and bed) and fills the
-''' template's columns, text or date; GetDischargeSummary reads it back. The admission moves from
-''' 'ADM' to 'DSP'.
+''' (DISCHARGESUMMARY, next DS_SLNO, 1 for the first, with the admission's dates, doctor and bed)
+''' and fills the template's columns, text or date; GetDischargeSummary reads it back. The
+''' admission moves from 'ADM' to 'DSP'.
 ''' </summary>
 Public Class DischargeSummaryBLLTests
 
@@ -16,7 +16,6 @@ Public Class DischargeSummaryBLLTests
     Public Sub SummaryOfAnAdmissionIsWrittenAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("dischargesummary", "ipadmiss", "doctor")
-        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, ip_no, pt_no) VALUES (7, 'IP000', 'P009')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, ipd_date, ipc_curstatus) VALUES ('IP001', 'P001', 'D001', 'B12', $1, 'ADM')", New Date(2024, 3, 1, 9, 30, 0))
         Dim review As New Date(2024, 3, 13, 10, 0, 0)
@@ -29,7 +28,7 @@ Public Class DischargeSummaryBLLTests
 
         Assert.Equal(1, summary.Rows.Count)
         Dim row = summary.Rows(0)
-        Assert.Equal(8D, row("DS_SLNO"))
+        Assert.Equal(1D, row("DS_SLNO"))
         Assert.Equal("UNEVENTFUL RECOVERY", row("DSC_COURSE"))
         Assert.Equal("REVIEW AFTER ONE WEEK", row("DSC_ADVICE"))
         Assert.Equal(review, row("REVIEWDATE"))

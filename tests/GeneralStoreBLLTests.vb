@@ -7,7 +7,8 @@ Imports Xunit
 ''' GeneralStoreBLL: picking a medicine and its batch in an outlet. GetMedicineListForOutlet lists
 ''' the outlet's active medicines matching the search (in stock only when asked), with stock on hand
 ''' and category flags; GetBatchDetailsForMedicine lists the medicine's unexpired batches with
-''' stock in the outlet, earliest expiry first.
+''' stock in the outlet, earliest expiry first; GetReorderLevel reads an item's reorder level,
+''' reorder quantity and stock in an outlet.
 ''' </summary>
 Public Class GeneralStoreBLLTests
 
@@ -36,6 +37,18 @@ Public Class GeneralStoreBLLTests
         Assert.Equal({"B1", "B2"}, batches.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITC_BATCHNO"))).ToArray())
         Assert.Equal(40D, batches.Rows(0)("ITN_QTY"))
         Assert.Equal(5D, batches.Rows(0)("TXN_SALPER"))
+    End Sub
+
+    <Fact>
+    Public Sub ReorderLevelOfAnItemInAnOutletIsRead()
+        TestDb.StartPage()
+        TestDb.Empty("phameddetl")
+        TestDb.Exec("INSERT INTO phameddetl (it_code, ou_code, itn_reminlvl, itn_reorderqty, itn_qoh) VALUES ('I01', 'PH1', 20, 100, 12), ('I01', 'PH2', 5, 10, 50)")
+
+        Dim level As DataTable = New GeneralStoreBLL().GetReorderLevel("I01", "PH1")
+
+        Assert.Equal(1, level.Rows.Count)
+        Assert.Equal({20D, 100D, 12D}, level.Rows(0).ItemArray.Select(Function(v) CDec(v)).ToArray())
     End Sub
 
 End Class

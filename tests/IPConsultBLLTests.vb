@@ -5,7 +5,8 @@ Imports Xunit
 ''' <summary>
 ''' IPConsultBLL: a doctor's visit to an admitted patient is saved into IPPATIENTCONSULT with the
 ''' next OPN_KEY, and GetIPConsultation finds today's visit of that doctor for the admission,
-''' with the admission's insurance; a visit without a doctor is refused.
+''' with the admission's insurance; Update rewrites a visit under its key. A visit without a
+''' doctor is refused, and the refusal is written to the error log in the program's folder.
 ''' </summary>
 Public Class IPConsultBLLTests
 
@@ -44,11 +45,30 @@ Public Class IPConsultBLLTests
     Public Sub VisitWithoutADoctorIsRefused()
         TestDb.StartPage()
         PutAdmission()
+        Dim log As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ErrorLog", "Errorlog.txt")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(log))
+        IO.File.Delete(log)
 
         Dim refused = Assert.Throws(Of Exception)(Function() New IPConsultBLL().Save(Visit("")))
 
         Assert.Equal("Cannot Save Consultation. Invalid Doctor Code.", refused.InnerException.Message)
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ippatientconsult").Rows(0)(0))
+        Assert.Contains("Cannot Save Consultation. Invalid Doctor Code.", IO.File.ReadAllText(log))
+    End Sub
+
+    <Fact>
+    Public Sub VisitIsUpdatedUnderItsKey()
+        TestDb.StartPage()
+        PutAdmission()
+        TestDb.Exec("INSERT INTO ippatientconsult (opn_key, vsc_slno, pt_no, do_code, diagnosis) VALUES (7, 'IP0', 'P0', 'D001', 'ASTHMA')")
+        Dim saved = New IPConsultBLL().Save(Visit("D001"))
+        saved.DoctorCode = "D002" : saved.IPOthrDiagnosis = "DENGUE FEVER" : saved.IPOthrInvestigation = "NS1 ANTIGEN"
+
+        Call New IPConsultBLL().Update(saved)
+
+        Dim found = New IPConsultBLL().GetIPConsultation(8L)
+        Assert.Equal({"IP1", "P1", "D002", "DENGUE FEVER", "NS1 ANTIGEN"}, {found.VisitSlNo, found.PatientNo, found.DoctorCode, found.IPOthrDiagnosis, found.IPOthrInvestigation})
+        Assert.Equal("ASTHMA", TestDb.Rows("SELECT diagnosis FROM ippatientconsult WHERE opn_key = 7").Rows(0)(0))
     End Sub
 
 End Class

@@ -9,7 +9,8 @@ Imports Xunit
 ''' IndentBLL.InsertRequisitionRequest: an outlet's requisition on a store is written (STRMEDMAST +
 ''' STRMEDDETL) under a GEN_STOREREQ serial with the financial year, the items numbered in list
 ''' order and pre-authorised as the outlet's store approval says; GetStoreRequestsList and
-''' GetRequestedItemList read it back.
+''' GetRequestedItemList read it back. UpdateRequisitionRequest rewrites a line and deletes a removed
+''' one, logging it (APPLOG).
 ''' </summary>
 Public Class IndentBLLTests
 
@@ -120,6 +121,24 @@ Public Class IndentBLLTests
         Assert.Equal("Gauze Swab", items.Rows(0)("Issitem"))
         Assert.Equal(10D, CDec(items.Rows(0)("Issueqty")))
         Assert.Equal(New Date(2028, 1, 31), items.Rows(0)("Itd_Expdate"))
+    End Sub
+
+    <Fact>
+    Public Sub RemovedLineIsLoggedAndDeletedAndTheOtherUpdated()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "strmedmast", "strmeddetl", "applog")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, srd_priority) VALUES ('R1', 'N')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, srn_order, it_code, srn_qty) VALUES ('R1', 1, 'M1', 30), ('R1', 2, 'M2', 10)")
+        Dim request As New StoreNewRequisitionDto With {.StoreReqSlno = "R1", .StoreReqPriority = "H"}
+        request.ReqStoreItem.Add(New StoreNewRequisItem With {.DbSerialNo = "R1", .SrItem_Order = "1", .Item_Code = "M1", .Srn_Qty = 40})
+        request.ReqStoreItem.Add(New StoreNewRequisItem With {.DbSerialNo = "R1", .SrItem_Order = "2", .Item_Code = "M2", .Src_Cancel = "C"})
+
+        Assert.True(New IndentBLL().UpdateRequisitionRequest(request))
+
+        Dim line = TestDb.Rows("SELECT it_code, srn_qty FROM strmeddetl").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"M1", "40"}, {CStr(line("it_code")), CStr(line("srn_qty"))})
+        Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
 End Class

@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' MedicineBLL: a doctor's favourite medicine is saved (DRMEDICINE with frequency, period, dosage;
 ''' DRGENERIC for its generic) and the doctor's favourites list shows it with its frequency; an
-''' item saved as no longer favourite leaves the list.
+''' item saved as no longer favourite leaves the list, and the generic with its last item.
+''' GetMedicineItems finds a name with an apostrophe.
 ''' </summary>
 Public Class MedicineBLLTests
 
@@ -46,6 +47,20 @@ Public Class MedicineBLLTests
         Assert.Equal(1, generic.Rows.Count)
         Assert.Equal("MED", generic.Rows(0)("dp_code"))
         Assert.Equal("ADMN", TestDb.Rows("SELECT us_code FROM drmedicine WHERE it_code = 'M001'").Rows(0)(0))
+        Assert.True(New MedicineBLL().SaveFavouriteMedicine(New List(Of MedicineDto) From {Favourite("M001", False)}, False))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM drgeneric").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub MedicineNamedWithAnApostropheIsFound()
+        TestDb.StartPage()
+        TestDb.Empty("medgencomb", "meddesc", "medroute", "uom", "medcategory")
+        TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc, cmc_status) VALUES ('G2', 'ORAL REHYDRATION SALTS', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, cm_code, itc_status, itc_medicine) VALUES ('M010', 'DR REDDY''S ORS', 'G2', 'Y', 'Y'), ('M011', 'ELECTRAL ORS', 'G2', 'Y', 'Y')")
+
+        Dim found As DataTable = New MedicineBLL().GetMedicineItems(sFilter:="REDDY'S")
+
+        Assert.Equal({"M010"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
     End Sub
 
 End Class

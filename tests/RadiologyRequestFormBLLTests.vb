@@ -6,8 +6,9 @@ Imports Xunit
 
 ''' <summary>
 ''' RadiologyRequestFormBLL.SaveRequest writes a visit's radiology request form (RADIOLOGY_REQUEST
-''' under the next SLNO) with its tests (RADIOLOGY_REQUEST_TEST); GetSavedPatientRadiologyRequest
-''' and GetSavedRadiologyTestsForPatient read them back. Saving the visit again replaces the form.
+''' under the next SLNO, 1 for the first) with its tests (RADIOLOGY_REQUEST_TEST);
+''' GetSavedPatientRadiologyRequest and GetSavedRadiologyTestsForPatient read them back. Saving the
+''' visit again replaces the form.
 ''' </summary>
 Public Class RadiologyRequestFormBLLTests
 
@@ -22,7 +23,6 @@ Public Class RadiologyRequestFormBLLTests
     Private Sub PutTables()
         TestDb.StartPage()
         TestDb.Empty("radiology_request", "radiology_request_test", "doctor", "prodescription")
-        TestDb.Exec("INSERT INTO radiology_request (slno, pt_no, vsc_slno, do_code) VALUES (7, 'P0009', 'V050', 'D001')")
         TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
         TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('R10', 'CT ABDOMEN'), ('R11', 'CT PELVIS')")
     End Sub
@@ -34,10 +34,10 @@ Public Class RadiologyRequestFormBLLTests
 
         Dim saved = New RadiologyRequestFormBLL().SaveRequest(form)
         Dim request As DataTable = New RadiologyRequestFormBLL().GetSavedPatientRadiologyRequest("P0001", "V100")
-        Dim tests As DataTable = New RadiologyRequestFormBLL().GetSavedRadiologyTestsForPatient("P0001", "V100", "8")
+        Dim tests As DataTable = New RadiologyRequestFormBLL().GetSavedRadiologyTestsForPatient("P0001", "V100", "1")
 
         Assert.True(saved)
-        Assert.Equal("8", form.SLNO)
+        Assert.Equal("1", form.SLNO)
         Assert.Equal(1, request.Rows.Count)
         Assert.Equal("ANIL KUMAR", request.Rows(0)("DocName"))
         Assert.Equal("?APPENDICITIS", request.Rows(0)("OtherDiag"))
@@ -50,6 +50,7 @@ Public Class RadiologyRequestFormBLLTests
     <Fact>
     Public Sub SavingTheVisitAgainReplacesItsForm()
         PutTables()
+        TestDb.Exec("INSERT INTO radiology_request (slno, pt_no, vsc_slno, do_code) VALUES (7, 'P0009', 'V050', 'D001')")
         Call New RadiologyRequestFormBLL().SaveRequest(NewForm("R10", "R11"))
 
         Assert.True(New RadiologyRequestFormBLL().SaveRequest(NewForm("R11")))

@@ -35,6 +35,6 @@ Public Class ClinicalSummaryBLL
     End Function
     Public Function GetLastPrescOpnKey(ByVal IPNo As String, ByVal Pt_No As String, ByVal CVSlno As String, ByVal TrSlno As String) As String
         Dim ClinicalSummarydal As New ClinicalSummaryDAL
-
+        Return ClinicalSummarydal.getLastOpnKey(IPNo, Pt_No, If(CVSlno <> "", CVSlno, TrSlno))
     End Function
 End Class

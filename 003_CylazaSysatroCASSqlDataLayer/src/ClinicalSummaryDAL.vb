@@ -309,12 +309,14 @@ Public Class ClinicalSummaryDAL
             cmd.Connection = conn
             sClinicalUser = appsettings.getclinicaluser
             sSqlQuery = "select nvl(max(opn_Key),0) from " & sClinicalUser & " ipmedicinepresc "
-            sSqlQuery = sSqlQuery & " where ip_no=? and pt_No=?"
+            sSqlQuery = sSqlQuery & " where vsc_slno=? and pt_No=?"
             AddParameter(cmd, IPNo)
             AddParameter(cmd, PatientNo)
-            sSqlQuery = sSqlQuery & " and (cv_slno=? or tr_slno=?)"
-            AddParameter(cmd, CvSlnoTrSlno)
-            AddParameter(cmd, CvSlnoTrSlno)
+            If CvSlnoTrSlno <> "" Then
+                sSqlQuery = sSqlQuery & " and (cv_slno=? or tr_slno=?)"
+                AddParameter(cmd, CvSlnoTrSlno)
+                AddParameter(cmd, CvSlnoTrSlno)
+            End If
             cmd.CommandText = sSqlQuery
             Dim opnKey As Int64 = CLng(cmd.ExecuteScalar)
             getLastOpnKey = opnKey

@@ -273,17 +273,6 @@ Public Class DietMarkDAL
 
                     For Each dr In dtItems.Select
                         TotalAmt = 0
-                        If dr("fi_rate") = 0 Then
-                            sQuery = "select fic_genrate from fooditem where fi_code =? "
-                            cmd.CommandText = sQuery
-                            cmd.Parameters.Clear()
-                            AddParameter(cmd, dr("fi_code"))
-                            dRate = cmd.ExecuteScalar()
-                        Else
-                            ' dRate is declared at method level, so the bill lines and totals
-                            ' below use whatever value it holds once this loop ends.
-                            dRate = dr("fi_rate")
-                        End If
 
                         ' Marking the booking line billed and stamping it with the bill serial
                         ' keeps a repeat save from picking it up again. The item query only reads
@@ -367,6 +356,15 @@ Public Class DietMarkDAL
                         ' A food item with a null code becomes an empty string in the grouping and
                         ' gets no bill line.
                         If Not objFooditem.FI_CODE = "" Then
+                            If drs(0)("fi_rate") = 0 Then
+                                sQuery = "select fic_genrate from fooditem where fi_code =? "
+                                cmd.CommandText = sQuery
+                                cmd.Parameters.Clear()
+                                AddParameter(cmd, objFooditem.FI_CODE)
+                                dRate = cmd.ExecuteScalar()
+                            Else
+                                dRate = drs(0)("fi_rate")
+                            End If
                             sInsert2 = "INSERT INTO CANBILLDETL (FI_CODE, CDN_QTY, CDN_RATE, CDN_DISPER,  "
                             sInsert2 = sInsert2 & _
                                 " CDN_DISAMT, CDC_CANCEL, CMC_SLNO, DB_SLNO, " _

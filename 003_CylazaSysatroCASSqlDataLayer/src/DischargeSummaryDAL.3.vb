@@ -140,7 +140,7 @@ Partial Public Class DischargeSummaryDAL
 
             If (Mode.Length = 0) Then
 
-                sSQL = " select max(DS_SLNO)  as DSSlNo from " & sClinicalUser & "dischargesummary "
+                sSQL = " select nvl(max(DS_SLNO),0)  as DSSlNo from " & sClinicalUser & "dischargesummary "
                 cmd.CommandText = sSQL
                 NewDsSlNo = cmd.ExecuteScalar() + 1
 

@@ -116,9 +116,9 @@ Public Class GeneralStoreDAL
             sql &= " PHAMEDDETL.ITN_REMINLVL,PHAMEDDETL.ITN_REORDERQTY, PHAMEDDETL.ITN_QOH "
             sql &= " FROM PHAMEDDETL "
             sql &= " WHERE  PHAMEDDETL.OU_CODE =?"
-            cmd.Parameters.AddWithValue("?", itemCode.Trim().ToString())
-            sql &= " AND PHAMEDDETL.IT_CODE =?"
             cmd.Parameters.AddWithValue("?", outletCode.Trim().ToString())
+            sql &= " AND PHAMEDDETL.IT_CODE =?"
+            cmd.Parameters.AddWithValue("?", itemCode.Trim().ToString())
 
             cmd.CommandText = sql
             Using dr As OleDbDataReader = cmd.ExecuteReader()

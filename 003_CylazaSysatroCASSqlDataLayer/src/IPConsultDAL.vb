@@ -454,7 +454,10 @@ Public Class IPConsultDAL
 
             With _ipConsultDto
 
-                sqlStr = " Update  " & sClinicalUser & "ippatientconsult set "
+                sqlStr = " Update  " & sClinicalUser & "ippatientconsult set VSC_SLNO=?,PT_NO=?,DO_CODE=?,DIAGNOSIS=?,cv_slno=?,Tr_Slno=?,INVGST=? where OPN_KEY=?"
+                For Each value As Object In New Object() {.VisitSlNo, .PatientNo, .DoctorCode, .IPOthrDiagnosis, .CVSlno, .TRSlno, .IPOthrInvestigation, .OpnKey}
+                    sqlCom.Parameters.AddWithValue("?", ParamValue(value))
+                Next
 
             End With
 

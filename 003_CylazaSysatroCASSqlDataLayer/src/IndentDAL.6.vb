@@ -308,7 +308,9 @@ Partial Public Class IndentDAL
                             _DbDelete = "DELETE FROM STRMEDDETL  "
                             _DbDelete = _DbDelete & " WHERE SRC_SLNO='" & Replace(_ReqItem.DbSerialNo, "'", "''") & "'"
                             _DbDelete = _DbDelete & "   AND SRN_ORDER= '" & Replace(_ReqItem.SrItem_Order, "'", "''") & "'"
-                            remarkIndex = 0
+                            _DbCommand.CommandText = _DbDelete
+                            _DbCommand.ExecuteNonQuery()
+                            Continue For
                         Else
                             'PROCEED TO UPDATE
                             _DbInsert = "UPDATE STRMEDDETL SET "

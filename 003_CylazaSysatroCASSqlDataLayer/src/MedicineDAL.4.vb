@@ -441,16 +441,15 @@ Partial Public Class MedicineDAL
                 cmd.ExecuteNonQuery()
 
                 If bExternalMedicine = False Then
-                    sSQL = "select count(cm_code) from drgeneric where do_code='" & Replace(_MedicineDto.DoctorCode, "'", "''") & "' and cm_code=(select cm_code from drmedicine,meddesc "
+                    sSQL = "select count(meddesc.cm_code) from drmedicine,meddesc where drmedicine.do_code='" & Replace(_MedicineDto.DoctorCode, "'", "''") & "' and meddesc.cm_code=(select cm_code from meddesc "
                     ' This count runs after the drmedicine delete above, in the same transaction,
-                    ' so the subquery reads drmedicine without the row just removed. If the
-                    ' subquery yields more than one row, Oracle raises an error and the whole
-                    ' batch rolls back.
-                    sSQL = sSQL & "where drmedicine.it_code=meddesc.it_code and drmedicine.it_code='" & Replace(_MedicineDto.MedicineCode, "'", "''") & "' and drmedicine.do_code='" & Replace(_MedicineDto.DoctorCode, "'", "''") & "' AND drmedicine.CONSULT_TYPE='" & Replace(_MedicineDto.ConsultType, "'", "''") & "')"
+                    ' so it counts the doctor's other favourite items of the same generic; with
+                    ' none left the generic stops being a favourite.
+                    sSQL = sSQL & "where it_code='" & Replace(_MedicineDto.MedicineCode, "'", "''") & "') and drmedicine.it_code=meddesc.it_code"
                     cmd.CommandText = sSQL
                     If cmd.ExecuteScalar = 0 Then
                         sSQL = "DELETE FROM  drgeneric WHERE DO_CODE='" & Replace(_MedicineDto.DoctorCode, "'", "''") & "' "
-                        sSQL = sSQL & "AND cm_code='" & Replace(_MedicineDto.MedicineCode, "'", "''") & "' "
+                        sSQL = sSQL & "AND cm_code=(select cm_code from meddesc where it_code='" & Replace(_MedicineDto.MedicineCode, "'", "''") & "') "
                         cmd.CommandText = sSQL
                         cmd.ExecuteNonQuery()
                     End If

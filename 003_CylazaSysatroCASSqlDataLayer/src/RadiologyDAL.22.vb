@@ -260,8 +260,8 @@ Public Class RadiologyRequestFormDAL
             oCmd.ExecuteNonQuery()
 
             ' The next serial is one above the highest stored; with a highest SLNO of 41 the
-            ' new request gets 42. nvl only makes rows with a null SLNO count as 0.
-            sSql = "SELECT MAX(nvl(SLNO,0))+1 FROM RADIOLOGY_REQUEST"
+            ' new request gets 42, and the first gets 1.
+            sSql = "SELECT nvl(MAX(SLNO),0)+1 FROM RADIOLOGY_REQUEST"
             oCmd.CommandText = sSql
             oCmd.Parameters.Clear()
             ' The new serial is written back into the DTO so that the test rows below and the
