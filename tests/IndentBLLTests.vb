@@ -11,6 +11,8 @@ Imports Xunit
 ''' order and pre-authorised as the outlet's store approval says; GetStoreRequestsList and
 ''' GetRequestedItemList read it back. _GenStockAdSlno offers the next outlet stock adjustment
 ''' serial (GEN_PHAM_STKADJ; on a central-hospital database within the session's hospital).
+''' GetRequestedItemList read it back. UpdateRequisitionRequest rewrites a line and deletes a removed
+''' one, logging it (APPLOG).
 ''' </summary>
 Public Class IndentBLLTests
 
@@ -133,6 +135,24 @@ Public Class IndentBLLTests
         Dim serial As DataTable = New IndentBLL()._GenStockAdSlno(CStr(Date.Today.Year))
 
         Assert.Equal(Date.Today.Year & "01000004", serial.Rows(0)("SLNO"))
+    End Sub
+
+    <Fact>
+    Public Sub RemovedLineIsLoggedAndDeletedAndTheOtherUpdated()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "strmedmast", "strmeddetl", "applog")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, srd_priority) VALUES ('R1', 'N')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, srn_order, it_code, srn_qty) VALUES ('R1', 1, 'M1', 30), ('R1', 2, 'M2', 10)")
+        Dim request As New StoreNewRequisitionDto With {.StoreReqSlno = "R1", .StoreReqPriority = "H"}
+        request.ReqStoreItem.Add(New StoreNewRequisItem With {.DbSerialNo = "R1", .SrItem_Order = "1", .Item_Code = "M1", .Srn_Qty = 40})
+        request.ReqStoreItem.Add(New StoreNewRequisItem With {.DbSerialNo = "R1", .SrItem_Order = "2", .Item_Code = "M2", .Src_Cancel = "C"})
+
+        Assert.True(New IndentBLL().UpdateRequisitionRequest(request))
+
+        Dim line = TestDb.Rows("SELECT it_code, srn_qty FROM strmeddetl").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"M1", "40"}, {CStr(line("it_code")), CStr(line("srn_qty"))})
+        Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
 End Class
