@@ -79,4 +79,14 @@ Public Class IPPrescriptionBLLTests
         Assert.Equal("ADMN", stopped.Rows(0)("imc_discontuscode"))
     End Sub
 
+    <Fact>
+    Public Sub NextOrderFollowsTheLargerOfRegularAndVerbalOrders()
+        TestDb.StartPage()
+        TestDb.Empty("ipmedicinepresc", "ipmedicinepresc_verbalorder")
+        TestDb.Exec("INSERT INTO ipmedicinepresc (vsc_slno, vsn_order) VALUES ('IP1', 4), ('IP2', 9)")
+        TestDb.Exec("INSERT INTO ipmedicinepresc_verbalorder (ip_no, vsn_order) VALUES ('IP1', 7)")
+
+        Assert.Equal(7, New IPPrescriptionBLL().GetMax_VsnOrder("IP1"))
+    End Sub
+
 End Class

@@ -61,6 +61,8 @@ Public Class MedicineBLLTests
         Dim found As DataTable = New MedicineBLL().GetMedicineItems(sFilter:="REDDY'S")
 
         Assert.Equal({"M010"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
+        Dim inDept As DataTable = New MedicineBLL().GetMedicineItemsDept(bFavourites:=False, sFilter:="REDDY'S")
+        Assert.Equal({"M010"}, inDept.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
     End Sub
 
 End Class

@@ -16,7 +16,7 @@ Public Class MedicineBLL
 
     Public Function GetMedicineItemsDept(Optional ByVal DoCode As String = "", Optional ByVal bFavourites As Boolean = True, Optional ByVal ConsultType As String = "O", Optional ByVal GenericCode As String = "", Optional ByVal sFilter As String = "", Optional ByVal PharmacyCode As String = "", Optional ByVal MedcategoryCode As String = "", Optional ByVal bAnyWhereSearch As Boolean = True, Optional ByVal DispRowCount As Integer = 50, Optional ByVal AllergyItemDisplay As Boolean = True, Optional ByVal pt_no As String = "", Optional ByVal Showstorestock As Boolean = False, Optional ByVal HideItem As Boolean = False, Optional ByVal OraConn As String = "", Optional ByVal MedGroupCode As String = "") As DataTable
         Dim _MedicineDAL As New MedicineDAL
-        Return _MedicineDAL.GetMedicineItemsDept(DoCode, bFavourites, ConsultType, GenericCode, sFilter.Replace("'", "''"), PharmacyCode, MedcategoryCode, bAnyWhereSearch, DispRowCount, AllergyItemDisplay, pt_no, Showstorestock, HideItem, OraConn, MedGroupCode)
+        Return _MedicineDAL.GetMedicineItemsDept(DoCode, bFavourites, ConsultType, GenericCode, sFilter, PharmacyCode, MedcategoryCode, bAnyWhereSearch, DispRowCount, AllergyItemDisplay, pt_no, Showstorestock, HideItem, OraConn, MedGroupCode)
     End Function
 
     Public Function GetUOM(Optional ByVal sFilter As String = "") As DataTable

@@ -9496,7 +9496,6 @@ CREATE TABLE IF NOT EXISTS ipmedicinepresc (
     ipc_multidosage text,
     ipc_multidosmark text,
     ipn_multidosqty numeric,
-    ip_no text,
     itn_mrp numeric,
     it_code text,
     mr_code text,
