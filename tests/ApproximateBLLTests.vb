@@ -64,4 +64,19 @@ Public Class ApproximateBLLTests
         Assert.Equal(0, discharged.Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub RoomDaysCountTheStayWithinTheDatesAsked()
+        TestDb.StartPage()
+        TestDb.Empty("rmall")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, rmc_occupby, rmc_mhcode, rmd_occupdate, rmd_relesedate) VALUES ('R1', 'IP1', 'P', '01', $1, $2), ('R2', 'IP1', 'P', '01', $2, NULL)",
+                    New Date(2024, 3, 1, 14, 0, 0), New Date(2024, 3, 5, 9, 0, 0))
+        Dim bll As New ApproximateBLL()
+
+        Assert.Equal("4", bll.GetPatientRommRentDays("R1", "P", "IP1", "01"))
+        Assert.Equal("2", bll.GetPatientRommRentDays("R1", "P", "IP1", "01", New Date(2024, 3, 3)))
+        Assert.Equal("1", bll.GetPatientRommRentDays("R1", "P", "IP1", "01", New Date(2024, 3, 2), New Date(2024, 3, 2)))
+        Assert.Equal("6", bll.GetPatientRommRentDays("R2", "P", "IP1", "01", Nothing, New Date(2024, 3, 11)))
+        Assert.Equal("0", bll.GetPatientRommRentDays("R1", "B", "IP1", "01"))
+    End Sub
+
 End Class

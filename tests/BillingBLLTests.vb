@@ -125,4 +125,44 @@ Public Class BillingBLLTests
         Assert.Equal({"000006", "WRONG PATIENT", "P1", "01"}, {logged("apc_docno"), logged("apc_reason"), logged("pt_no"), logged("apc_mhcode")})
     End Sub
 
+    <Fact>
+    Public Sub NewBillDataShowsThePatientNumberAndTheLinesLeftAfterRefunds()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "salutation", "bed", "doctor", "prodescription", "speciality", "department", "users", "billcounter", "blcounter", "pattype")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, pt_no, sa_code, ptc_name, ou_code, us_code, cn_code, do_code, bmc_ptcode) " &
+                    "VALUES ('B1', '000041', $1, 'P0001', 'MR', 'JOHN MATHEW', 'OU1', 'ADMN', 'C1', 'D001', 'GN')", New Date(2024, 6, 5, 10, 30, 0))
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, pd_code, pdn_qty, pdn_rate, bdn_refund, bmn_disper) VALUES ('B1', 'PD1', 3, 100, 1, 10), ('B1', 'PD2', 1, 50, 1, 10)")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'S1')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('S1', 'DP1')")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_desc) VALUES ('DP1', 'MEDICINE')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'CBC'), ('PD2', 'ESR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('OU1', 'LAB COUNTER')")
+        TestDb.Exec("INSERT INTO blcounter (cn_code, cnc_desc) VALUES ('C1', 'MAIN')")
+        TestDb.Exec("INSERT INTO pattype (pt_code, ptc_desc) VALUES ('GN', 'GENERAL')")
+
+        Dim lines As DataTable = New BillingBLL().GetNewBillData("B1")
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal("P0001", lines.Rows(0)("PT_NO"))
+        Assert.Equal("Mr. John Mathew", lines.Rows(0)("PTC_NAME"))
+        Assert.Equal("Cbc", lines.Rows(0)("PDC_DESC"))
+        Assert.Equal(2D, lines.Rows(0)("PDN_QTY"))
+        Assert.Equal(20D, CDec(lines.Rows(0)("BMN_DISAMT")))
+    End Sub
+
+    <Fact>
+    Public Sub CashIsTakenOnlyInAnOpenShiftWhereShiftsAreKept()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "usercashshift")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_usercashshift) VALUES ('01', 'Y'), ('02', 'N')")
+        TestDb.Exec("INSERT INTO usercashshift (ucc_slno, us_code, mh_code, ucc_status, ucd_stdate) VALUES ('1', 'ADMN', '01', 'O', $1), ('2', 'CASH', '01', 'C', $1)", Date.Today.AddHours(8))
+        Dim bll As New BillingBLL()
+
+        Assert.Equal("0", bll.CheckUserShift(Date.Today, "ADMN", "01"))
+        Assert.Equal("Shift not opened for the user", bll.CheckUserShift(Date.Today, "CASH", "01"))
+        Assert.Equal("0", bll.CheckUserShift(Date.Today, "CASH", "02"))
+    End Sub
+
 End Class

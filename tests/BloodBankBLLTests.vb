@@ -70,4 +70,20 @@ Public Class BloodBankBLLTests
         Assert.Equal("SURESH BABU", TestDb.Rows("SELECT dnc_name FROM donorlist WHERE dnc_code = $1", id).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub CrossMatchReservationAndBulkSaleTakeTheYearsNextSerials()
+        TestDb.StartPage()
+        TestDb.Empty("bloodcrsmatchreservation", "bloodcomponentstockdetail", "bloodbulksalemast", "bloodbulksaledetl")
+        Dim y = Date.Now.Year & "01"
+        TestDb.Exec("INSERT INTO bloodcrsmatchreservation (brc_slno, pt_no, bsc_bagno) VALUES ($1, 'P0009', 'BAG9')", y & "000002")
+        Dim reservation As New BBCrossMatchReservationDto With {.PatientNo = "P0001", .BscBagNo = "BAG1", .BrCode = "BR1", .UserCode = "ADMN", .MHCode = "01"}
+        Dim sale As New BloodBankBulkSaleDTO With {.EntDate = Date.Today, .SuCode = "SU1", .MultiHospitalCode = "01", .UserCode = "ADMN",
+            .BagItemDetails = New List(Of BloodBankBulkSaleDetailDTO) From {New BloodBankBulkSaleDetailDTO With {.BagNo = "BAG2"}}}
+
+        Assert.Equal("S"c, New BloodBankBLL().SaveCrossMatchMarking(reservation, "S"c))
+        Assert.True(CBool(New BloodBankBLL().SaveBulkSale(sale, "S")))
+        Assert.Equal(y & "000003", reservation.BrcSlNo)
+        Assert.Equal(y & "000001", TestDb.Rows("SELECT bsc_slno FROM bloodbulksaledetl WHERE bsc_bagno = 'BAG2'").Rows(0)(0))
+    End Sub
+
 End Class

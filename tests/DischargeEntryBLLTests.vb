@@ -61,4 +61,20 @@ Public Class DischargeEntryBLLTests
         Assert.Equal("01", registered("drc_mhcode"))
     End Sub
 
+    <Fact>
+    Public Sub DischargeWaitsForTheOutpatientVisitsToBeBilled()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "visitkey")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode, ipd_date) VALUES ('IP1', 'P001', '01', $1)", New Date(2024, 3, 1, 10, 0, 0))
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsc_mhcode, vsd_date, vsd_billgenerated) VALUES ('V1', 'P001', '01', $1, 'N'), ('V2', 'P001', '01', $2, 'Y')",
+                    New Date(2024, 2, 20), New Date(2024, 3, 3))
+        Dim bll As New DischargeEntryBLL()
+
+        Assert.Equal("Y", bll.GetBilledStatus("IP1"))
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsc_mhcode, vsd_date, vsd_billgenerated) VALUES ('V3', 'P001', '01', $1, 'N')", New Date(2024, 3, 4, 11, 0, 0))
+        Assert.Equal("N", bll.GetBilledStatus("IP1"))
+        Assert.Equal("N", bll.GettingBilledStatus("P001", New Date(2024, 3, 4)))
+        Assert.Equal("Y", bll.GettingBilledStatus("P001", New Date(2024, 3, 5)))
+    End Sub
+
 End Class

@@ -56,4 +56,22 @@ Public Class DoctorBLLTests
         Assert.Equal("Speciality cannot be blank.", noSpeciality.Message)
     End Sub
 
+    <Fact>
+    Public Sub LeaveAndConsultationFeeOfTheDayAreFound()
+        TestDb.StartPage()
+        TestDb.Empty("docleave", "doctor", "doctor_multi", "actfeedetails")
+        TestDb.Exec("INSERT INTO docleave (do_code, do_date, cs_code, doc_mhcode) VALUES ('D001', $1, 'MOR', '01')", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code, don_confirst, don_consecond, don_period, doc_prdtype, doc_rentype, don_teleconsultfee) VALUES ('D001', '01', 500, 200, 7, 'D', 'P', 300)")
+        TestDb.Exec("INSERT INTO actfeedetails (pt_no, do_code, vsc_mhcode, vsd_date, atn_visits) VALUES ('P0001', 'D001', '01', $1, 1)", New Date(2024, 3, 1))
+        Dim bll As New DoctorBLL()
+        Dim fee = Function(day As Date, visitType As String) CStr(bll.GetDoctorFee("P0001", "D001", "", day, "", "", "01", visitType).Rows(0)("ConsultFee"))
+
+        Assert.Equal("Y", bll.CheckDoctorLeave(New Date(2024, 3, 5), "D001", "MOR", "01").Rows(0)("LeaveStatus"))
+        Assert.Equal("N", bll.CheckDoctorLeave(New Date(2024, 3, 6), "D001", "MOR", "01").Rows(0)("LeaveStatus"))
+        Assert.Equal("200,0", fee(New Date(2024, 3, 8), "D"))
+        Assert.Equal("500,0", fee(New Date(2024, 3, 9), "D"))
+        Assert.Equal("300,0", fee(New Date(2024, 3, 8), "V"))
+    End Sub
+
 End Class

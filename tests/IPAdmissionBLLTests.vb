@@ -246,4 +246,18 @@ Public Class IPAdmissionBLLTests
         Assert.Equal("Male", stillBirths.Rows(0)("Sex"))
     End Sub
 
+    <Fact>
+    Public Sub RegisteredDeathAndDischargeBillAreFound()
+        TestDb.StartPage()
+        TestDb.Empty("deathregmast", "disbillmast")
+        TestDb.Exec("INSERT INTO deathregmast (dr_slno, pt_no) VALUES ('1', 'P0001')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, mh_code, dmc_cancel) VALUES ('D1', 'IP1', '01', NULL), ('D2', 'IP2', '01', 'Y')")
+        Dim bll As New IPAdmissionBLL()
+
+        Assert.Equal("Y", bll.ChkDeathEntryDuplication("P0001"))
+        Assert.Equal("N", bll.ChkDeathEntryDuplication("P0002"))
+        Assert.Equal("Y", bll.CheckDischargeStatus("IP1", "01"))
+        Assert.Equal("N", bll.CheckDischargeStatus("IP2", "01"))
+    End Sub
+
 End Class

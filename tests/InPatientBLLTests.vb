@@ -34,4 +34,15 @@ Public Class InPatientBLLTests
         Assert.True(IsDBNull(TestDb.Rows("SELECT ipc_dicreqstatus FROM ipadmiss").Rows(0)(0)))
     End Sub
 
+    <Fact>
+    Public Sub InpatientNumberIsFoundWhileTheAdmissionIsOpen()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode, ipc_status) VALUES ('IP1', 'P0001', '01', NULL), ('IP2', 'P0002', '02', 'R')")
+        Dim bll As New InPatientBLL()
+
+        Assert.Equal("N", bll.CheckINPatientExist("IP1"))
+        Assert.Equal("Y", bll.CheckINPatientExist("IP2"))
+    End Sub
+
 End Class

@@ -36,4 +36,20 @@ Public Class InPatientVisitBLLTests
         Assert.Equal("ADMIN", visits.Rows(0)("UserName"))
     End Sub
 
+    <Fact>
+    Public Sub DoctorOfTheSameUnitAndRepeatConsultationAreFound()
+        TestDb.StartPage()
+        TestDb.Empty("patvisit", "visitype", "doctor", "docunitdetl", "discountauthority", "discountcategory", "users")
+        TestDb.Exec("INSERT INTO visitype (vs_code, vsc_desc) VALUES ('V1', 'SPECIALIST VISIT')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'BINU'), ('D003', 'CIBI')")
+        TestDb.Exec("INSERT INTO docunitdetl (ut_code, do_code, duc_status) VALUES ('U1', 'D001', 'Y'), ('U1', 'D002', 'Y'), ('U2', 'D003', 'Y')")
+        TestDb.Exec("INSERT INTO patvisit (vs_slno, ip_no, pt_no, vs_code, do_code, vsd_date, vsc_consult, ivc_mhcode) VALUES ('1', 'IP1', 'P1', 'V1', 'D001', $1, 'C', '01')", Date.Today.AddHours(9))
+        Dim bll As New InPatientVisitBLL()
+
+        Assert.Equal("Y", bll.DoctorGroupCheck("IP1", "D002"))
+        Assert.Equal("N", bll.DoctorGroupCheck("IP1", "D003"))
+        Assert.Equal("Y", bll.GetConType("P1", "D001", "C"))
+        Assert.Equal("N", bll.GetConType("P1", "D002", "C"))
+    End Sub
+
 End Class

@@ -169,4 +169,21 @@ Public Class LabResultBLLTests
         Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
     End Sub
 
+    <Fact>
+    Public Sub CultureReportNamesEachOrganismAndItsGrowth()
+        TestDb.StartPage()
+        TestDb.Empty("micromast", "organism", "growth")
+        TestDb.Exec("INSERT INTO organism (or_code, orc_desc) VALUES ('O1', 'E. COLI'), ('O2', 'KLEBSIELLA')")
+        TestDb.Exec("INSERT INTO growth (gr_code, grc_desc) VALUES ('G1', 'HEAVY GROWTH')")
+        TestDb.Exec("INSERT INTO micromast (mrc_slno, or_code1, gr_code1, or_code2) VALUES ('M1', 'O1', 'G1', 'O2')")
+
+        Dim slots As DataTable = New LabResultBLL().GetOrganismDataForPrint("M1")
+
+        Assert.Equal(4, slots.Rows.Count)
+        Assert.Equal("E. COLI", slots.Rows(0)("ORC_DESC"))
+        Assert.Equal("HEAVY GROWTH", slots.Rows(0)("GROWTH"))
+        Assert.Equal("KLEBSIELLA", slots.Rows(1)("ORC_DESC"))
+        Assert.True(IsDBNull(slots.Rows(1)("GROWTH")))
+    End Sub
+
 End Class

@@ -37,4 +37,16 @@ Public Class MRDChartInBLLTests
         Assert.Equal("R07", TestDb.Rows("SELECT rk_code FROM patient WHERE pt_no = 'P0001'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub PatientNowAdmittedIsNotFreeForANewAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode, ipc_status, ipd_date) VALUES ('IP1', 'P0001', '01', NULL, $1), ('IP2', 'P0002', '01', 'R', $1)", New Date(2024, 3, 1))
+        Dim bll As New MRDChartInBLL()
+
+        Assert.Equal("N", bll.CheckPtno("P0001", "01"))
+        Assert.Equal("Y", bll.CheckPtno("P0002", "01"))
+        Assert.Equal("Y", bll.CheckPtno("P0001", "02"))
+    End Sub
+
 End Class

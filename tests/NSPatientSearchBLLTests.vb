@@ -46,4 +46,21 @@ Public Class NSPatientSearchBLLTests
         Assert.Equal({"P0002"}, named.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PatientNo"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub DiscountIsCheckedAgainstThePatientsBalanceAndBooked()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "patient_paymenttype")
+        TestDb.Exec("INSERT INTO patient (pt_no, disc_bal) VALUES ('P0001', 100), ('P0002', 0), ('P0003', 50)")
+        TestDb.Exec("INSERT INTO patient_paymenttype (pt_no, ptc_status, ptd_validto) VALUES ('P0003', 'Y', $1)", Date.Today.AddDays(-1))
+        Dim bll As New NSPatientSearchBLL()
+
+        Assert.Equal("100", bll.GetAvailableDIscountBalance("P0001"))
+        Assert.Equal("60", bll.PatientWiseDiscCheck("P0001", 0, 60))
+        Assert.Equal("110", bll.PatientWiseDiscCheck("P0001", 10, 150))
+        Assert.Equal("-1", bll.PatientWiseDiscCheck("P0002", 0, 10))
+        Assert.Equal("-2", bll.PatientWiseDiscCheck("P0003", 0, 10))
+        Assert.Equal("50", bll.UpdateDiscount("P0001", 10, 60))
+        Assert.Equal(50D, TestDb.Rows("SELECT disc_bal FROM patient WHERE pt_no = 'P0001'").Rows(0)(0))
+    End Sub
+
 End Class

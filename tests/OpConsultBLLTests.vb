@@ -61,4 +61,18 @@ Public Class OpConsultBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM oppatientconsult").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub StopRequestAndRoomOccupancyTakeTheYearsNextSerials()
+        TestDb.StartPage()
+        TestDb.Empty("appointmentstoprequest", "consultingroommaster", "visitdetl", "oproomoccupancy")
+        Dim y = Date.Today.Year.ToString()
+        TestDb.Exec("INSERT INTO appointmentstoprequest (asc_slno, do_code, asc_cancel, mh_code) VALUES ($1, 'D002', 'Y', '01')", y & "000004")
+        TestDb.Exec("INSERT INTO oproomoccupancy (orc_slno, mh_code) VALUES ($1, '01')", y & "01000002")
+        Dim bll As New OpConsultBLL()
+
+        Assert.Equal(y & "000005", bll.StopConsultation("N", "D001", "IN THEATRE", Date.Now, Date.Now.AddHours(2)))
+        Assert.True(bll.Assignroom(New AssignroomDto With {.rcode = "R1", .pcode = "P0001", .vscode = "V1", .dcode = "D001", .uscode = "ADMN", .mhcode = "01"}))
+        Assert.Equal(y & "01000003", TestDb.Rows("SELECT orc_slno FROM oproomoccupancy WHERE pt_no = 'P0001'").Rows(0)(0))
+    End Sub
+
 End Class

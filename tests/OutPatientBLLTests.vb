@@ -57,4 +57,19 @@ Public Class OutPatientBLLTests
         Assert.Equal({"N", "ADMN", "01"}, TestDb.Rows("SELECT rrc_chatoutstatus, us_code, rrc_mhcode FROM recordrequisition").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub EmpanelledAdmissionsAreRecordedUnderTheYearsSerials()
+        TestDb.StartPage()
+        TestDb.Empty("extipadmiss", "visitdetl")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code) VALUES ('V1', 'P0001', 'D001')")
+        Dim admit As New EmpanelledAdmitDto With {.PT_NO = "P0001", .DO_CODE = "D001", .REF_DOCODE = "R1", .YEAR_AGE = 40, .ADMIT_DATE = New Date(2024, 3, 5, 11, 0, 0),
+                                                  .BED_NO = "", .ROOM_NO = "", .REMARKS = "", .VSCSlno = "V1"}
+
+        Assert.True(New OutPatientBLL().EmpanelledPatientAdmit(admit))
+        Assert.True(New OutPatientBLL().EmpanelledPatientAdmit(admit))
+        Dim y = Date.Today.Year & "01"
+        Assert.Equal({y & "000001", y & "000002"}, TestDb.Rows("SELECT eac_slno FROM extipadmiss ORDER BY eac_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("A", TestDb.Rows("SELECT vsc_extadmn FROM visitdetl").Rows(0)(0))
+    End Sub
+
 End Class

@@ -212,4 +212,35 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("SU1", lines.Rows(0)("SU_CODE"))
     End Sub
 
+    <Fact>
+    Public Sub QuotationsAreNumberedByHospitalAndYear()
+        TestDb.StartPage()
+        TestDb.Empty("quotationmast", "quotationdetl", "quotationmastsupp", "quotationdetlsupp")
+        Dim head = "01" & (Date.Now.Year Mod 100).ToString("00")
+        TestDb.Exec("INSERT INTO quotationmast (quc_slno, quc_mhcode) VALUES ($1, '01')", head & "000004")
+        Dim store As New StoreQuotationDTO With {.Quodate = Date.Today, .SuCode = "SU1", .QuoType = "S"c, .QuoExpiryDate = Date.Today.AddDays(30), .QuoSlNo = "",
+                                                 .UserCode = "ADMN", .MhCode = "01", .StCode = "ST1"}
+        Dim supplier As New QuotationSupplierAndManufTypeMasterDTO With {.QUD_DATE = Date.Today, .QUD_EXPIRY = Date.Today.AddDays(30), .QUC_SLNO = "", .US_CODE = "ADMN",
+                                                                        .QUC_MHCODE = "01", .QUC_STCODE = "ST1"}
+
+        Call New PharmacyStoreBLL().SaveQuotation(store)
+        Call New PharmacyStoreBLL().SaveMnufAndSupplierQuotation(supplier)
+
+        Assert.Equal(head & "000005", store.QuoSlNo)
+        Assert.Equal(head & "000001", supplier.QUC_SLNO)
+    End Sub
+
+    <Fact>
+    Public Sub TransferredStockIsReceivedUnderTheYearsPurchaseSerial()
+        TestDb.StartPage()
+        TestDb.Empty("stocktransfer", "purmast", "purdetl", "pstparam")
+        Dim y = Date.Now.Year & "01"
+        TestDb.Exec("INSERT INTO purmast (puc_slno, pu_no, st_code) VALUES ($1, '000003', 'ST1')", y & "000006")
+        TestDb.Exec("INSERT INTO stocktransfer (sic_slno, suc_transferedhocode, su_code, si_no, sid_date, pun_amount) VALUES ('T1', '02', 'SU1', '25', $1, 500)", Date.Today)
+
+        Assert.Equal("T" & y & "000007", New PharmacyStoreBLL().SavePendingTranferredStock("T1", "02", "ST1", "ADMN", "T5"))
+        Assert.Equal(y & "000007", TestDb.Rows("SELECT stc_convpucslno FROM stocktransfer").Rows(0)(0))
+        Assert.Equal("02-Trns25", TestDb.Rows("SELECT puc_billno FROM purmast WHERE puc_slno = $1", y & "000007").Rows(0)(0))
+    End Sub
+
 End Class

@@ -113,4 +113,18 @@ Public Class PortalUserBLLTests
         Assert.False(IsDBNull(row("logdate")))
     End Sub
 
+    <Fact>
+    Public Sub PortalDoctorsAreNumberedOneAfterAnother()
+        TestDb.StartPage()
+        TestDb.Empty("portalmultidoctor")
+        TestDb.Exec("INSERT INTO portalmultidoctor (pmc_slno, do_code, mh_code) VALUES ('OLD', 'D009', '01')")
+        Dim doctors As New List(Of DrMappingSettingsDTO) From {
+            New DrMappingSettingsDTO With {.PmcDoCode = "D001", .PmcDocName = "ANIL KUMAR", .MhCode = "01", .PmcStatus = "Y"c, .UsCode = "ADMN"},
+            New DrMappingSettingsDTO With {.PmcDoCode = "D002", .PmcDocName = "BINU", .MhCode = "01", .PmcStatus = "Y"c, .UsCode = "ADMN"}}
+
+        Assert.True(CBool(New PortalUserBLL().UpdateDoctorDetails(doctors, "01")))
+        Dim y = Date.Now.Year & "01"
+        Assert.Equal({y & "000001 D001", y & "000002 D002"}, TestDb.Rows("SELECT pmc_slno || ' ' || do_code FROM portalmultidoctor ORDER BY pmc_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class

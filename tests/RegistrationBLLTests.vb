@@ -145,4 +145,58 @@ Public Class RegistrationBLLTests
         Assert.Equal(250D, CDec(invoice("CREDITAMT")))
     End Sub
 
+    <Fact>
+    Public Sub RenewalDueAndAdvanceBookingsAreFound()
+        TestDb.StartPage()
+        TestDb.Empty("advbookblck")
+        TestDb.Exec("INSERT INTO advbookblck (pt_no, do_code, ptd_date, mh_code, adc_cancel) VALUES ('P0001', 'D001', $1, '01', NULL), ('P0001', 'D002', $1, '01', 'Y')", New Date(2024, 3, 5))
+        Dim bll As New RegistrationBLL()
+
+        Assert.Equal("False", bll.GettingRenewalDate(New Date(2024, 3, 1), New Date(2024, 8, 27), 180, "D"))
+        Assert.Equal("True", bll.GettingRenewalDate(New Date(2024, 3, 1), New Date(2024, 8, 28), 180, "D"))
+        Assert.Equal("True", bll.GettingRenewalDate(New Date(2024, 3, 1), New Date(2025, 3, 1), 12, "M"))
+        Assert.Equal("1", bll.CheckAdvanceBook(New Date(2024, 3, 5, 9, 0, 0), "P0001", "01"))
+        Assert.Equal("Y", bll.CheckAdvanceBookBlock(New Date(2024, 3, 5), "P0001", "I1", "D001", "01"))
+        Assert.Equal("N", bll.CheckAdvanceBookBlock(New Date(2024, 3, 5), "P0001", "I1", "D002", "01"))
+    End Sub
+
+    <Fact>
+    Public Sub VisitsCrossConsultationTransferDeletionAndTokenAreChecked()
+        TestDb.StartPage()
+        TestDb.Empty("visitdetl", "crossconsultation")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, cs_code, vsn_token, vsd_date, mh_code, vsc_cancel) VALUES " &
+                    "('V1', 'P0001', 'D001', 'MOR', 3, $1, '01', 'Y'), ('V1', 'P0001', 'D002', 'MOR', 3, $1, '01', NULL), ('V2', 'P0002', 'D001', 'MOR', 4, $1, '01', NULL)", New Date(2024, 3, 5, 10, 0, 0))
+        TestDb.Exec("INSERT INTO crossconsultation (cc_slno, vsc_slno, pt_no, do_code, ccc_docode) VALUES ('C1', 'V2', 'P0002', 'D001', 'D002')")
+        Dim bll As New RegistrationBLL()
+        Dim token = Function(no As Integer, ptNo As String) CStr(bll.CheckTokenDuplicate(New Date(2024, 3, 5), "D001", "MOR", no, ptNo, "01").Rows(0)("TokenStatus"))
+
+        Assert.Equal("Y", bll.GetCrossConsultation("V2"))
+        Assert.Equal("N", bll.GetCrossConsultation("V1"))
+        Assert.Equal("Y", bll.GetTransDoctorDetails("V1"))
+        Assert.Equal("N", bll.GetTransDoctorDetails("V2"))
+        Assert.Equal("1", bll.GetVisitDetailsForDeletion("V1", "P0001", "D002"))
+        Assert.Equal("0", bll.GetVisitDetailsForDeletion("V1", "P0001", "D001"))
+        Assert.Equal("Y", token(4, "P0001"))
+        Assert.Equal("N", token(4, "P0002"))
+        Assert.Equal("N", token(3, "P0002"))
+    End Sub
+
+    <Fact>
+    Public Sub DoctorsSessionIsFoundByWeekdayOrSeparateSchedule()
+        TestDb.StartPage()
+        TestDb.Empty("docsession", "docsessiondaywise", "docappschedulemast", "docappscheduledetl")
+        TestDb.Exec("INSERT INTO docsession (do_code, cs_code, ssc_mhcode) VALUES ('D001', 'MOR', '01'), ('D002', 'MOR', '01')")
+        TestDb.Exec("INSERT INTO docsessiondaywise (do_code, cs_code, ssc_mhcode, ddc_day) VALUES ('D002', 'MOR', '01', 'MON')")
+        TestDb.Exec("INSERT INTO docappschedulemast (doc_slno, mh_code, doc_cancel) VALUES ('S1', '01', 'N')")
+        TestDb.Exec("INSERT INTO docappscheduledetl (doc_slno, do_code, dod_date, doc_cancel) VALUES ('S1', 'D003', $1, 'N')", New Date(2024, 3, 5))
+        Dim bll As New RegistrationBLL()
+        Dim session = Function(doCode As String, day As Date) CStr(bll.GetDoctorSessionDetails(doCode, "MOR", day, "01", "").Rows(0)("DocSessionValue"))
+
+        Assert.Equal("Y", session("D001", New Date(2024, 3, 5)))
+        Assert.Equal("Y", session("D002", New Date(2024, 3, 4)))
+        Assert.Equal("N", session("D002", New Date(2024, 3, 5)))
+        Assert.Equal("Y", session("D003", New Date(2024, 3, 5)))
+        Assert.Equal("N", session("D003", New Date(2024, 3, 6)))
+    End Sub
+
 End Class

@@ -51,4 +51,18 @@ Public Class VisitBLLTests
         Assert.Equal("D001", TestDb.Rows("SELECT do_code FROM visit_doctors WHERE vsc_slnouniq = $1", found.VisitSlNoUnique).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BlockedOrBookedTokensAreNotGiven()
+        TestDb.StartPage()
+        TestDb.Empty("appblock", "advbookblck")
+        TestDb.Exec("INSERT INTO appblock (do_code, apd_date, lh_code, cs_code, apn_fromtoken, apn_totoken) VALUES ('D001', $1, '01', 'MOR', 5, 6)", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO advbookblck (do_code, ptd_date, mh_code, cs_code, don_token, pt_no) VALUES ('D001', $1, '01', 'MOR', 8, 'P0002')", New Date(2024, 3, 5))
+        Dim status = Function(token As String, ptNo As String) CStr(New VisitBLL().CheckTokenBlock(New Date(2024, 3, 5), "D001", "MOR", token, ptNo, "01").Rows(0)("TokenStatus"))
+
+        Assert.Equal("Y", status("5", ""))
+        Assert.Equal("N", status("7", ""))
+        Assert.Equal("Y", status("8", "P0001"))
+        Assert.Equal("N", status("8", "P0002"))
+    End Sub
+
 End Class

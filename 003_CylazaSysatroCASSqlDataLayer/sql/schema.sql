@@ -14539,7 +14539,7 @@ CREATE TABLE IF NOT EXISTS patient (
     ct_code text,
     cu_code text,
     deppenduniq text,
-    disc_bal text,
+    disc_bal numeric,
     do_code text,
     firstname text,
     in_code text,
