@@ -8,7 +8,7 @@ Imports Xunit
 ''' BloodBankBLL.InsertBloodBankDonors (editCode "0") registers a donor in DONORLIST under the
 ''' hospital's next donor id, with the questionnaire answers in COMMONCHECKLISTDATA;
 ''' GetDonorDetailsWithID shows the donor. With yearly donor ids the id is prefix, year and the
-''' year's next number.
+''' year's next number. InsertBloodRequisition saves a request with its components in order.
 ''' </summary>
 Public Class BloodBankBLLTests
 
@@ -16,7 +16,7 @@ Public Class BloodBankBLLTests
         TestDb.Empty("donorlist", "commonchecklistdata", "bloodbankparameter", "lastslnobloodyearly", "salutation", "blooddonortypes", "bloodbankcamps",
                      "users", "nationality", "occupation", "relation", "bloodgroup", "state")
         TestDb.Exec("INSERT INTO bloodbankparameter (blc_donoridyearly, blc_donoridprefix) VALUES ($1, 'M')", yearly)
-        TestDb.Exec("INSERT INTO lastslnobloodyearly (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('BLD', 'BDR', '01', $1, 41)", Date.Now.Year.ToString())
+        TestDb.Exec("INSERT INTO lastslnobloodyearly (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('BLD', 'BDR', '01', $1, 40)", Date.Now.Year.ToString()) ' the old donor below takes 41
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO blooddonortypes (bdtc_code, bdtc_name) VALUES ('V', 'VOLUNTARY')")
         TestDb.Exec("INSERT INTO users (us_code, usc_alias) VALUES ('ADMN', 'ADM')")
@@ -68,6 +68,24 @@ Public Class BloodBankBLLTests
 
         Dim id = "M" & Date.Now.ToString("yy") & "0042"
         Assert.Equal("SURESH BABU", TestDb.Rows("SELECT dnc_name FROM donorlist WHERE dnc_code = $1", id).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BloodRequisitionIsSavedWithItsComponentsInOrder()
+        TestDb.StartPage()
+        TestDb.Empty("bloodrequesthdr", "bloodrequestdtl")
+        Dim request As New BloodBankBloodRequestDto With {.Patient = "P0001", .BloodGroup = "B+", .IPNO = "IP1", .RequestedDoctor = "D001", .User = "ADMN",
+            .PreTransfuse = "N"c, .ReasonPreTransfuse = "N"c, .PregHO = "N"c, .Emergency = "Y"c, .RequestType = "R"c, .GroupTestLab = "N"c, .SampleCollected = "Y"c,
+            .RequestedDT = New DateTime(2024, 3, 5, 9, 0, 0), .RequiredDT = New DateTime(2024, 3, 5, 14, 0, 0),
+            .RequestedComponents = New List(Of BloodBankBloodRequestDETAILSDto) From {
+                New BloodBankBloodRequestDETAILSDto With {.SortOrder = 1, .Component = "PRBC", .Type = "N", .Pints = 2},
+                New BloodBankBloodRequestDETAILSDto With {.SortOrder = 2, .Component = "FFP", .Type = "N", .Pints = 1}}}
+
+        Assert.Equal("1", New BloodBankBLL().InsertBloodRequisition(request, "", "01"))
+
+        Dim lines = TestDb.Rows("SELECT brd_sortorder, brd_component FROM bloodrequestdtl WHERE brd_brcode = '1' ORDER BY brd_sortorder")
+        Assert.Equal({1D, 2D}, {lines.Rows(0)(0), lines.Rows(1)(0)})
+        Assert.Equal({"PRBC", "FFP"}, {lines.Rows(0)(1), lines.Rows(1)(1)})
     End Sub
 
 End Class

@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' DietRequestBLL: a doctor asks the dietitian for a diet plan for an in-patient (DIETREQUEST, new
 ''' serial); GetRequestbtPatient lists it as Pending, and once the doctor asks to stop it
-''' (StopRequest) as Stop Requested with the stop date and remarks.
+''' (StopRequest) as Stop Requested with the stop date and remarks; GetRequestList("Req") lists a new
+''' request as pending for the dietitian.
 ''' </summary>
 Public Class DietRequestBLLTests
 
@@ -35,6 +36,23 @@ Public Class DietRequestBLLTests
         Assert.Equal(New Date(2024, 3, 9), stopped("drd_stopdate"))
         Assert.Equal("DISCHARGE PLANNED", stopped("drc_stopremarks"))
         Assert.Equal("01", stopped("drc_mhcode"))
+    End Sub
+
+    <Fact>
+    Public Sub SavedRequestIsListedAsPendingForTheDietitian()
+        TestDb.StartPage()
+        TestDb.Empty("dietrequest", "doctor", "patient", "salutation")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_sex) VALUES ('P001', 'JOHN MATHEW', 'MR', 'M')")
+        Assert.True(New DietRequestBLL().Save(New DietRequestDto With {.Pt_NO = "P001", .IP_NO = "IP001", .DO_CODE = "D001", .DRD_REQDATE = New Date(2024, 3, 5),
+            .DRD_STARTDATE = New Date(2024, 3, 6), .DRC_REQREMARK = "DIABETIC", .REQ_USCODE = "ADMN"}))
+
+        Dim pending As DataTable = New DietRequestBLL().GetRequestList("Req", New Date(2024, 3, 1), New Date(2024, 3, 31))
+
+        Assert.Equal(1, pending.Rows.Count)
+        Assert.Equal({"IP001", "Mr. John Mathew", "DIABETIC"}, {pending.Rows(0)("IP_NO"), pending.Rows(0)("PTNAME"), pending.Rows(0)("DRC_REQREMARKS")})
+        Assert.Equal("N", TestDb.Rows("SELECT drc_reqstatus FROM dietrequest").Rows(0)(0))
     End Sub
 
 End Class

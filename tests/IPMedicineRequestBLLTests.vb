@@ -9,7 +9,8 @@ Imports Xunit
 ''' IPMedicineRequestBLL: a ward nurse requests medicines for an admitted patient from the pharmacy:
 ''' the request takes the next number (GEN_MED_REQ_SLNO), is saved as PATDRGREQMST/DET from the
 ''' nursing station, listed for the admission (GetMedReqMasterDetailsByIpNo) and its lines read
-''' back with names, generics and amounts (GetAllDataFromDetails).
+''' back with names, generics and amounts (GetAllDataFromDetails); a number already taken
+''' (PR_PATDRGREQMAST) makes the save take the next one.
 ''' </summary>
 Public Class IPMedicineRequestBLLTests
 
@@ -45,6 +46,25 @@ Public Class IPMedicineRequestBLLTests
         Assert.Equal("PARACETAMOL", lines.Rows(0)("Generic"))
         Assert.Equal(10D, lines.Rows(0)("Qty"))
         Assert.Equal(25D, CDec(lines.Rows(0)("Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub RequestUnderATakenNumberIsSavedUnderTheNext()
+        TestDb.StartPage()
+        TestDb.Empty("patdrgreqmst", "patdrgreqdet")
+        Dim taken = Date.Today.Year & "01000001"
+        TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, ip_no) VALUES ($1, 'IP9')", taken)
+        Dim request As New IPMedicineRequestDto With {.ReqNo = taken, .PatientNo = "P1", .IPNo = "IP1", .DoCode = "D001", .PhCode = "PH1", .OUCode = "OU1",
+            .PriorityStat = "H", .DisReqStat = "N", .UserCode = "ADMN", .MultiHospitalCode = "01", .paymentMode = "CR"}
+        Dim line As New IPMedicineRequestDto With {.MedicineCode = "IT1", .Qty = 10, .Loose = 0, .UnitAmount = 2.5, .SaveOrder = 1, .MultiHospitalCode = "01"}
+
+        Dim saved = New IPMedicineRequestBLL().SaveMedicineRequest(request, New List(Of IPMedicineRequestDto) From {line})
+
+        Dim nextNo = Date.Today.Year & "01000002"
+        Assert.Equal(nextNo, saved)
+        Dim heads = TestDb.Rows("SELECT dr_slno, ip_no FROM patdrgreqmst ORDER BY dr_slno")
+        Assert.Equal({taken, "IP9", nextNo, "IP1"}, {heads.Rows(0)(0), heads.Rows(0)(1), heads.Rows(1)(0), heads.Rows(1)(1)})
+        Assert.Equal(nextNo, TestDb.Rows("SELECT dr_slno FROM patdrgreqdet").Rows(0)(0))
     End Sub
 
 End Class

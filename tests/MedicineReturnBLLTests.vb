@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' MedicineReturnBLL: a pharmacy return against a bill is saved (MRETMAST under the hospital/year
 ''' serial and the outlet's GEN_PHA_MRETNO number, MRETDETL lines, returned quantity added to the
-''' bill line) and read back by its serial; a collection that does not match the payable is refused.
+''' bill line) and read back by its serial; a return of two bills gets two numbers; a collection that
+''' does not match the payable is refused.
 ''' </summary>
 Public Class MedicineReturnBLLTests
 
@@ -63,6 +64,23 @@ Public Class MedicineReturnBLLTests
 
         Assert.Equal("Mismatch in collected amount and patient payable amount", refused.Message)
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM mretmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnOfTwoBillsGetsTwoReturnNumbers()
+        TestDb.StartPage()
+        PutBill()
+        Dim second = ReturnOf(0, 0)
+        second.bmcslno = "B0002"
+        Dim secondLine = Line()
+        secondLine.BMCSLNO = "B0002"
+
+        Dim serials As String = New MedicineReturnBLL().SaveMedReturnDetails(ReturnOf(0, 0), New List(Of MedReturnMastDto) From {ReturnOf(0, 0), second},
+                                                                             New List(Of MedicineReturnDetlDto) From {Line(), secondLine})
+
+        Assert.Equal("0124000001,0124000002", serials)
+        Dim saved = TestDb.Rows("SELECT bmc_slno, mr_no FROM mretmast ORDER BY mrc_slno")
+        Assert.Equal({"B0001", "000001", "B0002", "000002"}, {saved.Rows(0)(0), saved.Rows(0)(1), saved.Rows(1)(0), saved.Rows(1)(1)})
     End Sub
 
 End Class

@@ -7,7 +7,7 @@ Imports Xunit
 ''' OPChartIssueBLL.SaveChartIssue: a department asks the record room for a patient's chart. A new
 ''' requisition (mode "S") is numbered hospital || year || the next running number of
 ''' LASTSLNOOPYEARLY (OPB/CRQ) and written to RECORDREQUISITION; ChartIssueDetails reads it back
-''' with the patient and the asking outlet.
+''' with the patient and the asking outlet; the next requisition takes the next number.
 ''' </summary>
 Public Class OPChartIssueBLLTests
 
@@ -36,6 +36,11 @@ Public Class OPChartIssueBLLTests
                      {saved.Rows(0)("PT_NO"), saved.Rows(0)("RRC_DESC"), saved.Rows(0)("PTC_PTNAME"), saved.Rows(0)("SAC_ALIAS"), saved.Rows(0)("OUC_DESC"), saved.Rows(0)("RRC_REQBY")})
         Assert.Equal(New Date(2025, 3, 6, 9, 30, 0), saved.Rows(0)("RRD_DATE"))
         Assert.IsType(Of DBNull)(saved.Rows(0)("RRC_CANCEL"))
+
+        request.RRCDESC = "FOLLOW UP"
+        Assert.True(New OPChartIssueBLL().SaveChartIssue(request, Nothing, "S"))
+        Assert.Equal("01" & (Date.Now.Year Mod 100).ToString("00") & "000006", request.RRSLNO)
+        Assert.Equal(2L, TestDb.Rows("SELECT count(DISTINCT rr_slno) FROM recordrequisition").Rows(0)(0))
     End Sub
 
 End Class

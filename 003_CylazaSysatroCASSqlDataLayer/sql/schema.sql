@@ -1987,7 +1987,7 @@ CREATE TABLE IF NOT EXISTS bloodbagwastage (
 );
 CREATE TABLE IF NOT EXISTS bloodbankbleedingdetails (
     bbbc_cpda text,
-    bbbd_activestatus text,
+    bbbd_activestatus text DEFAULT 'Y', -- BloodBankDAL.4.vb:354 leaves it unset, BloodBankDAL.5.vb:30 lists 'Y'
     bbbd_bagno text,
     bbbd_bleededby text,
     bbbd_bleededcode text,
@@ -2280,7 +2280,7 @@ CREATE TABLE IF NOT EXISTS bloodrequestdtl (
     brd_brcode text,
     brd_component text,
     brd_pints numeric,
-    brd_sortorder timestamp,
+    brd_sortorder numeric, -- BloodBankDAL.9.vb:75/145/204 store a number
     brd_type text,
     mh_code text
 );
@@ -4525,7 +4525,7 @@ CREATE TABLE IF NOT EXISTS dietrequest (
     do_code text,
     drc_mhcode text,
     drc_reqremarks text,
-    drc_reqstatus text,
+    drc_reqstatus text DEFAULT 'N', -- DietRequestDAL.vb:56 leaves it unset, :338 lists pending 'N'
     drc_requscode text,
     drc_schuscode text,
     drc_slno text,
@@ -8251,6 +8251,7 @@ CREATE TABLE IF NOT EXISTS incidentdetl (
 );
 CREATE TABLE IF NOT EXISTS incidentmast (
     imc_alias text,
+    imc_desc text, -- IncidentReportDAL.vb:49 (IncidentReportBLL.LoadIncidentTypes)
     imc_status text,
     im_code text
 );
@@ -14518,17 +14519,36 @@ CREATE TABLE IF NOT EXISTS pathealthconditionmast (
     phn_code numeric
 );
 CREATE TABLE IF NOT EXISTS pathology (
+    -- comments, ent_date, pa_clinical, pa_endoscopy, pa_radiology, pa_spec1-9, pa_specmen, surgery_date, us_code:
+    -- MicroBiologyDAL.vb:409 insert, :490 update (MicroBiologyBLL.SavPathologyRequest, UpdatePathologyRequest)
+    comments text,
     do_code text,
+    ent_date timestamp,
     ip_no text,
     opn_key numeric,
     pat_mhcode text,
     pat_type text,
+    pa_clinical text,
     pa_code text,
     pa_date timestamp,
+    pa_endoscopy text,
     pa_history text,
+    pa_radiology text,
+    pa_spec1 text,
+    pa_spec2 text,
+    pa_spec3 text,
+    pa_spec4 text,
+    pa_spec5 text,
+    pa_spec6 text,
+    pa_spec7 text,
+    pa_spec8 text,
+    pa_spec9 text,
+    pa_specmen text,
     pd_code text,
     pr_slno text,
     pt_no text,
+    surgery_date timestamp,
+    us_code text,
     vsc_slno text
 );
 CREATE TABLE IF NOT EXISTS patient (
@@ -14902,7 +14922,9 @@ CREATE TABLE IF NOT EXISTS patientlog (
     pt_no text,
     us_code text
 );
-CREATE TABLE IF NOT EXISTS patientlogtype ();
+CREATE TABLE IF NOT EXISTS patientlogtype (
+    logtype text -- PatientLogDAL.vb:61 (PatientLogBLL.LoadPatientLog)
+);
 CREATE TABLE IF NOT EXISTS patientmergedetl (
     datafrom text,
     mh_code text,
@@ -18165,7 +18187,7 @@ CREATE TABLE IF NOT EXISTS productionmast (
     ou_code text,
     pmc_batchno text,
     pmc_cancel text,
-    pmc_cssdstatus text,
+    pmc_cssdstatus text DEFAULT 'N', -- MedProductionDAL.vb:392 leaves it unset, :986/:1056 list 'N'
     pmc_finyear text,
     pmc_itc_breakable text,
     pmc_mhcode text,

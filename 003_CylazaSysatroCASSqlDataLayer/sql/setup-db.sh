@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Creates the local PostgreSQL database that stands in for the Oracle one (role and database
 # "sysatro", extension orafce, search_path with orafce's Oracle functions ahead of PostgreSQL's own,
-# so that TO_DATE keeps the time of day) and loads schema.sql, functions.sql and functions/*.sql.
+# so that TO_DATE keeps the time of day) and loads schema.sql, keys.sql, functions.sql and functions/*.sql.
 # Run as root or as a user that may `su postgres`. Drops and recreates the database.
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
@@ -16,6 +16,7 @@ SQL
 export PGPASSWORD=sysatro
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -c "CREATE EXTENSION IF NOT EXISTS orafce"
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$here/schema.sql"
+psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$here/keys.sql"
 psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U sysatro -d "$db" -f "$here/functions.sql"
 # One file per further database function, procedure or view (with its overloads); functions.sql
 # goes first, as the serial-number generators here call its NEXT_SERIAL.

@@ -1,0 +1,35 @@
+-- Counters the code reads for the next number and never moves (the Oracle side did): each insert of
+-- the numbered row adds one to its counter, so the next save reads the next number.
+--   LASTSLNOOPYEARLY OPB/CRQ: OPChartIssueDAL.GetSlno (OPChartIssueBLL.SaveChartIssue), RECORDREQUISITION
+--   LASTSLNOBLOODYEARLY BLD/BDR: BloodBankDAL.22.vb:277 (donor id), DONORLIST
+--   PSTPARAM.PSN_LSINO: PharmacyStoreDAL.vb:322, .58/.63/.77/.94 (store issue SI_NO), SISMEDMAST
+-- LASTSLNO_COUNT(counter table, module, transaction, hospital column): the counter of the current
+-- year (as the readers take it), its row created on the year's first number.
+CREATE OR REPLACE FUNCTION lastslno_count() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_mhcode text := to_jsonb(NEW) ->> TG_ARGV[3];
+    v_year text := to_char(localtimestamp, 'YYYY');
+BEGIN
+    EXECUTE format('UPDATE %I SET lan_lastslno = coalesce(lan_lastslno, 0) + 1
+                     WHERE lnc_module = $1 AND lnc_trans = $2 AND mh_code IS NOT DISTINCT FROM $3 AND la_year = $4', TG_ARGV[0])
+       USING TG_ARGV[1], TG_ARGV[2], v_mhcode, v_year;
+    IF NOT FOUND THEN
+        EXECUTE format('INSERT INTO %I (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ($1, $2, $3, $4, 1)', TG_ARGV[0])
+           USING TG_ARGV[1], TG_ARGV[2], v_mhcode, v_year;
+    END IF;
+    RETURN NULL;
+END $$;
+
+CREATE OR REPLACE TRIGGER recordrequisition_crq AFTER INSERT ON recordrequisition
+    FOR EACH ROW EXECUTE FUNCTION lastslno_count('lastslnoopyearly', 'OPB', 'CRQ', 'rrc_mhcode');
+CREATE OR REPLACE TRIGGER donorlist_bdr AFTER INSERT ON donorlist
+    FOR EACH ROW EXECUTE FUNCTION lastslno_count('lastslnobloodyearly', 'BLD', 'BDR', 'mh_code');
+
+-- PSTPARAM.PSN_LSINO: the store's last issue number, moved by each issue (SISMEDMAST row) of the store.
+CREATE OR REPLACE FUNCTION pstparam_lsino_count() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE pstparam SET psn_lsino = coalesce(psn_lsino, 0) + 1 WHERE st_code = NEW.st_code;
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER sismedmast_lsino AFTER INSERT ON sismedmast
+    FOR EACH ROW EXECUTE FUNCTION pstparam_lsino_count();
