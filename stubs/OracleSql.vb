@@ -2,7 +2,7 @@
 ' System.Data.OracleClient stand-ins in this folder: it turns the Oracle SQL the code sends into
 ' what PostgreSQL 15 with orafce (search_path "$user", public, oracle) takes, and no more:
 ' ? and :name binds, bare SYSDATE, seq.NEXTVAL/CURRVAL, '' as NULL, (+) outer joins, ROWNUM,
-' MINUS, BEGIN proc(...); END;, double-quoted upper-case names, and the other forms Oracle takes
+' MINUS, [DECLARE locals] BEGIN proc(...); [COMMIT;] END;, double-quoted upper-case names, and the other forms Oracle takes
 ' and PostgreSQL refuses that the rules of Simple, UpdateSetTargets and RewriteBlock name, each
 ' with its reason. String literals and comments are left as they are. What it can't translate
 ' raises NotSupportedException.
@@ -28,6 +28,8 @@ Namespace Global.OracleStandIn
         ''' <summary>Named style: the name of each slot; positional style: empty.</summary>
         Public ReadOnly BindNames As New List(Of String)
         Public BindCount As Integer
+        ''' <summary>A PL/SQL block (BEGIN ... END;): ExecuteNonQuery reports it as one row, as the code counts on.</summary>
+        Public IsBlock As Boolean
     End Class
 
     Friend Enum TK
@@ -84,9 +86,11 @@ Namespace Global.OracleStandIn
             Rewrite(top, aliasNo)
             If HasOuter(top) Then Throw New NotSupportedException("(+) outside the WHERE clause of a SELECT with a FROM list")
             Dim first = NextSig(top, -1)
-            If first >= 0 AndAlso top(first).IsWord("DECLARE") Then Throw New NotSupportedException("PL/SQL block with DECLARE")
+            Dim locals As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            If first >= 0 AndAlso top(first).IsWord("DECLARE") Then first = DeclaredLocals(top, first, locals)   ' locals the block passes to procedures (FAInterfaceDAL's ErrorMessage)
             If first >= 0 AndAlso top(first).IsWord("BEGIN") Then
-                SplitBlock(top, first, tr)
+                SplitBlock(top, first, tr, locals)
+                tr.IsBlock = True
             Else
                 Dim st As New PgStatement()
                 st.Sql = Render(top, st, True)
@@ -814,7 +818,20 @@ Namespace Global.OracleStandIn
 
         ' ---------------------------------------------------------------- BEGIN proc(...); END;
 
-        Private Sub SplitBlock(top As List(Of Tok), first As Integer, tr As PgTranslation)
+        ''' <summary>DECLARE name type; ... BEGIN: adds the block's local variables to locals; returns BEGIN's index.</summary>
+        Private Function DeclaredLocals(top As List(Of Tok), i As Integer, locals As HashSet(Of String)) As Integer
+            i = NextSig(top, i)
+            While i >= 0 AndAlso Not top(i).IsWord("BEGIN")
+                If top(i).Kind <> TK.Word Then Throw New NotSupportedException("PL/SQL block with DECLARE")
+                locals.Add(top(i).Text)
+                While i >= 0 AndAlso Not top(i).IsOp(";") : i = NextSig(top, i) : End While
+                If i >= 0 Then i = NextSig(top, i)
+            End While
+            If i < 0 Then Throw New NotSupportedException("PL/SQL block with DECLARE")
+            Return i
+        End Function
+
+        Private Sub SplitBlock(top As List(Of Tok), first As Integer, tr As PgTranslation, locals As HashSet(Of String))
             Dim i = NextSig(top, first)
             While True
                 If i < 0 Then Throw New NotSupportedException("PL/SQL block without END")
@@ -823,6 +840,10 @@ Namespace Global.OracleStandIn
                     If k >= 0 AndAlso top(k).IsOp(";") Then k = NextSig(top, k)
                     If k >= 0 Then Throw New NotSupportedException("text after END")
                     Exit While
+                End If
+                If top(i).IsWord("COMMIT") AndAlso NextSig(top, i) >= 0 AndAlso top(NextSig(top, i)).IsOp(";") Then
+                    i = NextSig(top, NextSig(top, i))   ' COMMIT; in a block: the command's own transaction commits the calls, or they run in autocommit
+                    Continue While
                 End If
                 ' name[.name] [(args)] ;
                 Dim st As New PgStatement()
@@ -841,6 +862,9 @@ Namespace Global.OracleStandIn
                 Loop
                 Dim args = ""
                 If i >= 0 AndAlso top(i).Kind = TK.Group Then
+                    For Each a In top(i).Items
+                        If a.Kind = TK.Word AndAlso locals.Contains(a.Text) Then a.Text = "NULL"   ' a declared local as an argument (an OUT one the block never reads, e.g. ErrorMessage): its initial NULL
+                    Next
                     args = Render(top(i).Items, st, False)
                     i = NextSig(top, i)
                 End If

@@ -15,6 +15,7 @@ Namespace Global.OracleStandIn
         Private _text As String = ""
         Private _conn As StandInConnection
         Private _tran As StandInTransaction
+        Private _block As Boolean
 
         Friend MustOverride ReadOnly Property Style As BindStyle
         Friend MustOverride ReadOnly Property Params As StandInParameterCollection
@@ -67,7 +68,8 @@ Namespace Global.OracleStandIn
         End Sub
 
         Public Overrides Function ExecuteNonQuery() As Integer
-            Return Run(CommandBehavior.Default).RecordsAffected
+            Dim affected = Run(CommandBehavior.Default).RecordsAffected
+            Return If(_block, 1, affected)   ' a PL/SQL block that ran counts as one row (LabResultDAL.UpdateLabResultFromInterface takes >= 1 as done); PostgreSQL's CALL counts none
         End Function
 
         ''' <summary>First column of the first row; Nothing when there is no row.</summary>
@@ -164,6 +166,7 @@ Namespace Global.OracleStandIn
                     Next
                 End If
             End If
+            _block = tr.IsBlock
             Dim res As New List(Of NpgsqlBatchCommand)
             For Each st In tr.Statements
                 Dim sql = st.Sql

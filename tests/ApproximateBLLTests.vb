@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
@@ -6,6 +7,7 @@ Imports Xunit
 ''' ApproximateBLL.GetPatientwiseApproximateBillingDetails: the head of an inpatient's approximate
 ''' bill: the admission with bed, ward, doctor, the billing customer (the TPA's when the policy has
 ''' one, else the admission's own) and the advances paid less refunds, leaving out cancelled ones.
+''' GetProcedureRoomrent writes the daily room-rent lines that GetRoomRentAmount reads.
 ''' </summary>
 Public Class ApproximateBLLTests
 
@@ -62,6 +64,24 @@ Public Class ApproximateBLLTests
         Assert.Equal("N", uninsured.Rows(0)("insured"))
         Assert.Equal(700D, CDec(uninsured.Rows(0)("AdvanceAmount")))
         Assert.Equal(0, discharged.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DailyRoomRentIsWrittenAtTheSchemesRateAndBilledRentKept()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "rmall", "rmrentdetl", "roomdetl", "schemermdetl")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sc_code, rc_code) VALUES ('IP1', '4567', 'S1', 'RC1')")
+        TestDb.Exec("INSERT INTO rmall (ip_no, rm_slno, bd_code, rmc_rtcode, rmc_rccode, rmc_occupby, rmc_mhcode, rmd_occupdate, rmd_relesedate) VALUES " &
+                    "('IP1', '1', 'B1', 'RT1', 'RC1', 'P', '01', '2024-05-01 10:00', '2024-05-03 10:00'), ('IP1', '2', 'B2', 'RT2', NULL, 'P', '01', '2024-05-03 10:00', NULL)")
+        TestDb.Exec("INSERT INTO roomdetl (rt_code, rc_code, pc_code, rdn_amount, rdn_disper) VALUES ('RT1', 'RC1', 'RM', 1500, 0), ('RT2', 'RC1', 'RM', 2500, 0), ('RT2', 'RC1', 'NC', 300, 5)")
+        TestDb.Exec("INSERT INTO schemermdetl (sc_code, mh_code, rt_code, rc_code, pc_code, rdn_amount, rdn_discountper) VALUES ('S1', '01', 'RT2', 'RC1', 'RM', 2000, 10)")
+        TestDb.Exec("INSERT INTO rmrentdetl (ip_no, rm_slno, rmc_occupby, rmc_mhcode, pc_code, rdn_amount, dmc_slno) VALUES ('IP1', '1', 'P', '01', 'RM', 1400, 'D1')")
+
+        Assert.Equal("True", New ApproximateBLL().GetProcedureRoomrent("01", "IP1", "4567"))
+
+        Dim rent = New ApproximateBLL().GetRoomRentAmount("IP1").Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("RM_SLNO")) & CStr(r("PC_CODE"))).ToList()
+        Assert.Equal({"1 RM 1400 N", "2 NC 300 N", "2 RM 2000 Y"}, rent.Select(Function(r) r("RM_SLNO") & " " & r("PC_CODE") & " " & CDec(r("RDN_AMOUNT")).ToString("0") & " " & r("RPC_SCHEME")).ToArray())
+        Assert.Equal({0D, 15D, 200D}, rent.Select(Function(r) CDec(r("disamt"))).ToArray())
     End Sub
 
 End Class

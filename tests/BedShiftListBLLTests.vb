@@ -8,6 +8,7 @@ Imports Xunit
 ''' BedShiftListBLL: assessed bed shift requests wait for IP approval (GetIPApprvlPending);
 ''' UpdateSave approves one onto a bed, after which it is listed as approved (GetIPApprvd). With
 ''' the hospital's auto-approval on, the approval also stands as the nurse station's.
+''' GetPackageBedAvail: the package's days left for the bed's room type.
 ''' </summary>
 Public Class BedShiftListBLLTests
 
@@ -104,6 +105,21 @@ Public Class BedShiftListBLLTests
         Assert.Equal({800D, 200D, 150D}, {CDec(bill("dmn_finalcredit")), CDec(bill("dmn_finalptpayable")), CDec(bill("dmn_advancech"))})
         Assert.Equal(150D, CDec(TestDb.Rows("SELECT oac_amount FROM opbilladv WHERE opc_slno = 'D1' AND ar_slno = 'AR1' AND oac_module = 'IPC'").Rows(0)(0)))
         Assert.Equal(900D, CDec(TestDb.Rows("SELECT hin_usedamt FROM hospinsurancemast WHERE hic_slno = 'H1'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub PackageBedDaysLeftAreTheRoomTypesDaysLessTheStayOnThePackage()
+        TestDb.StartPage()
+        TestDb.Empty("bed", "packagedetail_room", "rmall")
+        TestDb.Exec("INSERT INTO bed (bd_code, rt_code) VALUES ('B1', 'RT1'), ('B2', 'RT2')")
+        TestDb.Exec("INSERT INTO packagedetail_room (pk_code, rt_code, pk_noofday, pk_status) VALUES ('PK1', 'RT1', 5, 'Y'), ('PK1', 'RT2', 2, 'N')")
+        TestDb.Exec("INSERT INTO rmall (ip_no, rm_slno, bd_code, rmc_rtcode, pk_code, rmd_occupdate, rmd_relesedate) VALUES " &
+                    "('IP1', '1', 'B1', 'RT1', 'PK1', '2024-05-01 10:00', '2024-05-04 09:00'), ('IP2', '1', 'B1', 'RT1', 'PK1', '2024-05-01 10:00', '2024-05-03 10:00')")
+        Dim bll As New BedShiftListBLL()
+
+        Assert.Equal(3, bll.GetPackageBedAvail("PK1", "B1", "IP1"))
+        Assert.Equal(5, bll.GetPackageBedAvail("PK1", "B1", "IP3"))
+        Assert.Equal(0, bll.GetPackageBedAvail("PK1", "B2", "IP1"))
     End Sub
 
 End Class

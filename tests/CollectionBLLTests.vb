@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -7,6 +8,7 @@ Imports Xunit
 ''' CollectionBLL.InsertUserCollectionDetails records a cashier's daily handover (DAILYUSERCOLLECTION,
 ''' with its APPLOG entry) under a new serial and document number, or edits the one whose serial it
 ''' is given; GetUserDailyCollectionDetails lists it back.
+''' SaveCollectionEntry of an in-patient's bill adds the cash to the admission's cash given.
 ''' </summary>
 Public Class CollectionBLLTests
 
@@ -60,6 +62,20 @@ Public Class CollectionBLLTests
         Assert.Equal(1750D, rows.Rows(0)("dun_amount"))
         Assert.Equal(1750D, rows.Rows(0)("dun_cash"))
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM applog WHERE apc_action = 'E' AND apc_docno = '1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub InpatientBillCollectedInCashCountsTowardsTheAdmissionsCash()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "ipadmiss")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, ip_no, bmc_cancel) VALUES ('PB1', 'IP1', 'Y')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, ipn_collcash) VALUES ('IP1', 200), ('IP2', 300)")
+        Dim paid As New BillCollectionDto With {.BMC_SLNO = "PB1", .IPNO = "IP1", .CASHAMT = 500, .CASHSETTLED = 450, .CASHRET = 50, .CN_CODE = "CN1", .US_CODE = "ADMN"}
+
+        Assert.True(New CollectionBLL().SaveCollectionEntry("Pharmacy Billing", paid))
+
+        Assert.Equal({"IP1:700", "IP2:300"}, TestDb.Rows("SELECT ip_no || ':' || ipn_collcash::float8 FROM ipadmiss ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"N", "450"}, TestDb.Rows("SELECT bmc_cancel, bmn_cash::float8::text FROM pbillmast").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
 
 End Class

@@ -10,6 +10,7 @@ Imports Xunit
 ''' Tally posting. SaveCustomerMapping updates the customer's CUSTOMERMARK row for the hospital or
 ''' adds it; GetCustomerMapping lists the mapped customers with their account, or (pending only)
 ''' the hospital's customers still without one.
+''' GetProcedureFAPosting and GetProcedureTallyIntegration move a module's posted date.
 ''' </summary>
 Public Class FAInterfaceBLLTests
 
@@ -66,6 +67,22 @@ Public Class FAInterfaceBLLTests
         Assert.Equal("IP/51", byAccount("CASH")("REFNO"))
         Assert.Equal("JOHN MATHEW", byAccount("CASH")("PATIENTNAME"))
         Assert.Equal(New Date(2024, 3, 5), CDate(byAccount("CASH")("BILDATE")))
+    End Sub
+
+    <Fact>
+    Public Sub PostingMovesTheModulesPostedDateAndAnEarlierDateIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("post", "accinterfacemast")
+        TestDb.Exec("INSERT INTO post (poc_flag, mh_code, pod_date) VALUES ('OPP', '01', '2024-04-30'), ('OPP', '02', '2024-04-30')")
+        Dim bll As New FAInterfaceBLL()
+
+        Assert.Equal("True", bll.GetProcedureFAPosting("OPP", "01", "02/05/2024", "ADMN", "N"))
+        Assert.Equal("True", bll.GetProcedureTallyIntegration("LBP", "01", "03/05/2024", "ADMN", "GENERAL HOSPITAL"))
+        Assert.Contains("Posting already done up to 02/05/2024", bll.GetProcedureFAPosting("OPP", "01", "01/05/2024", "ADMN", "N"))
+
+        Assert.Equal({"LBP 01 2024-05-03", "OPP 01 2024-05-02", "OPP 02 2024-04-30"}, TestDb.Rows("SELECT poc_flag || ' ' || mh_code || ' ' || to_char(pod_date, 'YYYY-MM-DD') FROM post ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("02/05/2024", bll.GetTallyInterfacedate("01", "OPP"))
+        Assert.Equal("03/05/2024", bll.GetTallyInterfacedate("01", "LBP"))
     End Sub
 
 End Class

@@ -10,6 +10,8 @@ Imports Xunit
 ''' DISBILLDETL line per category, numbered by GEN_DISCHARGE_SLNO / GEN_DIS_BILLNO), links the
 ''' admission's bills to it and marks the admission billed; GetSearchData reads the bill back by
 ''' category. A second bill for an admission already billed is refused.
+''' SaveCoveredAllProcedures puts the undischarged charges on the scheme, ApplyFullDiscount discounts
+''' one kind of them, and an insurance change reaches the charges and the room rent.
 ''' </summary>
 Public Class IpDischargeBillBLLTests
 
@@ -80,6 +82,62 @@ Public Class IpDischargeBillBLLTests
         Dim package = New IpDischargeBillBLL().GetPatientPackageDetails("IP1", "DB").Rows.Cast(Of DataRow).Single()
         Assert.Equal({4500D, 5200D}, {CDec(package("Appamount")), CDec(package("Amount"))})
         Assert.Equal({"AS APPROVED", "ADMN"}, TestDb.Rows("SELECT pkc_remarks, edit_us_code FROM patient_packagedetl").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, dmc_slno, bmc_cancel) VALUES ('B1', 'IP1', NULL, NULL), ('B2', 'IP1', 'D1', NULL), ('B3', 'IP1', NULL, 'C')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, pd_code, rpc_scheme) VALUES ('B1', 'CBC', 'N'), ('B2', 'LFT', 'N'), ('B3', 'ECG', 'N')")
+        TestDb.Exec("INSERT INTO patservice (ip_no, pd_code, rpc_scheme) VALUES ('IP1', 'NEB', 'N'), ('IP2', 'NEB', 'N')")
+        TestDb.Exec("INSERT INTO rmrentdetl (ip_no, pc_code, rpc_scheme) VALUES ('IP1', 'RM', 'N')")
+
+        Assert.True(New IpDischargeBillBLL().SaveCoveredAllProcedures("IP1"))
+
+        Assert.Equal({"CBC:Y", "ECG:N", "LFT:N"}, TestDb.Rows("SELECT pd_code || ':' || rpc_scheme FROM billdetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"IP1:Y", "IP2:N"}, TestDb.Rows("SELECT ip_no || ':' || rpc_scheme FROM patservice ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("Y", TestDb.Rows("SELECT rpc_scheme FROM rmrentdetl").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub FullDiscountIsTakenOffTheChargesOfTheKindAndLogged()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "patservice", "applog")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, bmn_groamt, bmn_netamt) VALUES ('B1', 'IP1', 500, 500)")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, pd_code, pdn_rate, pdn_qty, bmn_netamt) VALUES ('B1', 'CBC', 300, 1, 300), ('B1', 'LFT', 100, 2, 200)")
+        TestDb.Exec("INSERT INTO patservice (ip_no, pd_code, svn_rate, svn_qty, svc_cancel) VALUES ('IP1', 'NEB', 200, 2, NULL), ('IP1', 'O2', 50, 1, 'Y')")
+        Dim bll As New IpDischargeBillBLL()
+
+        Assert.True(bll.ApplyFullDiscount("SVR", "IP1", "P1", "01", ""))
+        Assert.True(bll.ApplyFullDiscount("BIL", "IP1", "P1", "01", "", 50))
+
+        Assert.Equal({"NEB:100:400", "O2::"}, TestDb.Rows("SELECT pd_code || ':' || coalesce(svn_disper::float8::text, '') || ':' || coalesce(svn_disamt::float8::text, '') FROM patservice ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"CBC:150:150", "LFT:100:100"}, TestDb.Rows("SELECT pd_code || ':' || bmn_disamt::float8 || ':' || bmn_netamt::float8 FROM billdetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({250D, 250D}, TestDb.Rows("SELECT bmn_disamt, bmn_netamt FROM billmast").Rows(0).ItemArray.Select(Function(v) CDec(v)).ToArray())
+        Assert.Equal({"Apply full discount to Lab and General Billing", "Apply full discount to Service"}, TestDb.Rows("SELECT apc_after FROM applog ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InsuranceChangedOnTheAdmissionReachesItsChargesAndRoomRent()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "billmast", "patservice", "patinsurance", "rmall", "rmrentdetl", "roomdetl", "schemermdetl", "applog")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sc_code, ins_slno, rc_code) VALUES ('IP1', 'P1', 'S1', 'INS1', 'RC1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, dmc_slno) VALUES ('B1', 'IP1', NULL), ('B2', 'IP1', 'D1')")
+        TestDb.Exec("INSERT INTO patservice (ip_no, pd_code) VALUES ('IP1', 'NEB')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, ptc_iprecalcrequired) VALUES ('INS2', 'Y')")
+        TestDb.Exec("INSERT INTO rmall (ip_no, rm_slno, bd_code, rmc_rtcode, rmc_rccode, rmc_occupby, rmc_mhcode) VALUES ('IP1', '1', 'B1', 'RT1', 'RC1', 'P', '01')")
+        TestDb.Exec("INSERT INTO roomdetl (rt_code, rc_code, pc_code, rdn_amount) VALUES ('RT1', 'RC1', 'RM', 1500), ('RT2', 'RC2', 'RM', 900)")
+        Dim bll As New IpDischargeBillBLL()
+
+        Assert.True(bll.ReloadProcedureInsurance("IP1", "P1", "01", "S2", "INS2"))
+        Assert.True(bll.GetProcedureInsurance("IP1", "P1", "01", "S2", "INS2", "RC2", "ROM", "RT2"))
+
+        Assert.Equal({"B1:S2:INS2", "B2::"}, TestDb.Rows("SELECT bmc_slno || ':' || coalesce(sc_code, '') || ':' || coalesce(ins_slno, '') FROM billmast ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("INS2", TestDb.Rows("SELECT ins_slno FROM patservice").Rows(0)(0))
+        Assert.Equal("N", TestDb.Rows("SELECT ptc_iprecalcrequired FROM patinsurance").Rows(0)(0))
+        Assert.Equal({"S2", "INS2", "RC2"}, TestDb.Rows("SELECT sc_code, ins_slno, rc_code FROM ipadmiss").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"RT2", "RC2", "900"}, TestDb.Rows("SELECT rt_code, rc_code, rdn_amount::float8::text FROM rmrentdetl").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
 
 End Class

@@ -8,6 +8,7 @@ Imports Xunit
 ''' LabPortalBLL: SaveLPUserDetails creates a referring hospital's lab-portal user (LABPORTALUSER,
 ''' number MAX+1); GetLPUsers lists it with its hospital; ValidateUser logs it in by name (any case)
 ''' and password, refusing a wrong password and an inactive user.
+''' GetPendingproceduresDetails lists each sub test of a request's tests.
 ''' </summary>
 Public Class LabPortalBLLTests
 
@@ -45,6 +46,24 @@ Public Class LabPortalBLLTests
 
         Assert.Equal("Invalid Password", Assert.Throws(Of Exception)(Function() New LabPortalBLL().ValidateUser("citylab", "secret")).Message)
         Assert.Equal("Invalid User", Assert.Throws(Of Exception)(Function() New LabPortalBLL().ValidateUser("oldlab", "old")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub PendingRequestListsEachSubTestOfItsTests()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "lpteststatus", "lpsamplecollection", "testgroup", "prodescription", "doctor", "refdoctor", "patient", "sampletype", "multihospital")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, do_code, prc_rhcode, prc_mhcode, prd_date) VALUES ('PR1', 'P1', 'D001', 'RH1', '01', '2024-05-02')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, prn_itemslno, pd_code, prn_qty) VALUES ('PR1', 1, 'CBC', 1), ('PR1', 2, 'GLU', 1)")
+        TestDb.Exec("INSERT INTO testgroup (pd_code, tg_pdcode, tgn_no) VALUES ('CBC', 'WBC', 2), ('CBC', 'HB', 1)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('CBC', 'COMPLETE BLOOD COUNT'), ('HB', 'HAEMOGLOBIN'), ('WBC', 'WBC COUNT'), ('GLU', 'GLUCOSE')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+
+        Call New LabPortalBLL().GetPendingproceduresDetails("'PR1'", "01", "RH1")
+        Dim pending = New LabPortalBLL().GetPendingproceduresDetails("'PR1'", "01", "RH1")
+
+        Assert.Equal({"1 CBC HB", "1 CBC WBC", "2 GLU GLU"}, pending.Rows.Cast(Of DataRow).Select(Function(r) r("Itemslno") & " " & r("Procedurecode") & " " & r("TSC_PDCODESUB")).OrderBy(Function(x) x).ToArray())
+        Assert.Equal(3, TestDb.Rows("SELECT * FROM lpteststatus").Rows.Count)
     End Sub
 
 End Class

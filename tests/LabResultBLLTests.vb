@@ -9,6 +9,7 @@ Imports Xunit
 ''' LabResultBLL.SaveFreeFormResult enters a free-form (report text) lab result: a REPORTDEF row
 ''' under a GEN_DEFINE_SLNO serial, and the bill's test marked entered by the technician;
 ''' GetFreeFormResult reads it back with the format, the technician and the test group.
+''' UpdateLabResultFromInterface puts an analyser's result into the bill's unchecked TESTRESULT row.
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -167,6 +168,25 @@ Public Class LabResultBLLTests
         Dim calls = TestDb.Rows("SELECT pcn_slno, pt_no, pcc_status, pcc_type, pcc_patientname, pcc_pgenderage, pcc_billno FROM tvpatcalling ORDER BY pcn_slno").Rows.Cast(Of DataRow).ToArray()
         Assert.Equal({"1:P0:N", "2:P1:Y"}, calls.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
         Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
+    End Sub
+
+    <Fact>
+    Public Sub AnalyserResultGoesIntoItsUncheckedTest()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "interface_smplist")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, smc_slno, tsc_checked) VALUES ('B1', '1', 'CBC', 'HB', 'S1', NULL), ('B1', '1', 'CBC', 'WBC', 'S1', 'Y')")
+        TestDb.Exec("INSERT INTO interface_smplist (smc_slno, tsc_pdcodesub, ptc_processed) VALUES ('S1', 'HB', 'N')")
+        Dim reading As New LabResultUpdation With {.EquipmentID = "ANA1", .PortNo = "1", .SampleNo = "S1", .SubTestCode = "HB", .CharacterResult = "",
+            .NumericResult = 13.5, .SerialNo = "1", .BillNo = "B1", .MainTestCode = "CBC"}
+
+        Assert.True(New LabResultBLL().UpdateLabResultFromInterface(reading))
+        reading.SubTestCode = "WBC"
+        Call New LabResultBLL().UpdateLabResultFromInterface(reading)
+
+        Dim rows = TestDb.Rows("SELECT tsc_pdcodesub, tsc_result, tsn_result, eq_code, tsc_machineresult FROM testresult ORDER BY tsc_pdcodesub").Rows
+        Assert.Equal({"HB", "13.5", "13.5", "ANA1", "Y"}, rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.True(IsDBNull(rows(1)("tsc_result")))
+        Assert.Equal("Y", TestDb.Rows("SELECT ptc_processed FROM interface_smplist").Rows(0)(0))
     End Sub
 
 End Class

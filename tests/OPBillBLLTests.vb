@@ -9,6 +9,7 @@ Imports Xunit
 ''' OPBillBLL.SaveOPBill: the outpatient procedure bill (receipt). A new bill is numbered after the
 ''' hospital's last (RPC_SLNO, RP_NO), written to RECEIPTMAST with its lines in RECEIPTDETL, and with
 ''' setFlag "Y" its visit is marked billed; GetRPLoadOPBill reads the lines back with the bill's totals.
+''' ReloadInsurance puts the insurance on the visit and its pending requests.
 ''' </summary>
 Public Class OPBillBLLTests
 
@@ -111,6 +112,25 @@ Public Class OPBillBLLTests
         Dim found = New OPBillBLL().SearchLabRefund(" AND REFUNDBILLMAST.RFC_SLNO = '" & refund.RFC_SLNO & "' ").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"000001", "Cash", "P0001", "300"}, {CStr(found("RF_NO")), CStr(found("RFC_CACR")), CStr(found("pt_no")), CStr(CDec(found("RFN_NETAMT")))})
         Assert.Equal(1D, CDec(TestDb.Rows("SELECT bdn_refund FROM billdetl").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ReloadedInsuranceIsPutOnTheVisitAndItsPendingRequests()
+        TestDb.StartPage()
+        TestDb.Empty("visitkey", "visitmast", "visitdetl", "patprocdreqmst", "patinsurance")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no) VALUES ('V1', 'P1'), ('V2', 'P1')")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slnouniq, pt_no) VALUES ('V1', 'P1')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code) VALUES ('V1', 'P1', 'D001'), ('V1', 'P1', 'D002')")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, visit_slno, pt_no, bmc_slno) VALUES ('PR1', 'V1', 'P1', NULL), ('PR2', 'V1', 'P1', 'B1')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, ptc_recalcrequired) VALUES ('INS1', 'Y')")
+
+        Assert.True(New OPBillBLL().ReloadInsurance("P1", "01", "V1", "S1", "D001", "INS1"))
+
+        Assert.Equal({"V1:INS1:S1", "V2::"}, TestDb.Rows("SELECT vsc_slno || ':' || coalesce(ins_slno, '') || ':' || coalesce(sc_code, '') FROM visitkey ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"INS1", "S1"}, TestDb.Rows("SELECT ins_slno, sc_code FROM visitmast").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"D001:S1", "D002:"}, TestDb.Rows("SELECT do_code || ':' || coalesce(sc_code, '') FROM visitdetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"PR1:INS1", "PR2:"}, TestDb.Rows("SELECT pr_slno || ':' || coalesce(ins_slno, '') FROM patprocdreqmst ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("N", TestDb.Rows("SELECT ptc_recalcrequired FROM patinsurance").Rows(0)(0))
     End Sub
 
 End Class

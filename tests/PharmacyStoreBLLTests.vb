@@ -9,6 +9,9 @@ Imports Xunit
 ''' PharmacyStoreBLL.SavePurchaseOrder raises a store's purchase order: PORDMAST under the year's
 ''' next serial and the store's next order number, a PORDDETL row per item; GetPurchaseOrderMasterData
 ''' reads the order back with its supplier and manufacturer.
+''' UpdateBarcodes numbers items on from the year's last barcode; MonthlyStockProcessing moves an
+''' outlet's or store's stock processing date to the next month; SaveCanteenReturn marks the finance
+''' system's stock return taken.
 ''' </summary>
 Public Class PharmacyStoreBLLTests
 
@@ -210,6 +213,48 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("PARACETAMOL 500", lines.Rows(0)("ITC_DESC"))
         Assert.Equal(6D, CDec(lines.Rows(0)("PDN_QTY")))
         Assert.Equal("SU1", lines.Rows(0)("SU_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub BarcodesFollowTheYearsLastOneAndProcessedMonthsMoveTheProcessDates()
+        TestDb.StartPage()
+        TestDb.Empty("pstbarcode", "pstmedstock", "outlet", "pharmacy", "pstparam")
+        Dim year = Date.Now.Year
+        TestDb.Exec("INSERT INTO pstbarcode (pdn_barcode, it_code) VALUES ($1, 'IT01'), ($2, 'IT01')", CDec(year & "41"), CDec((year - 1) & "900"))
+        TestDb.Exec("INSERT INTO pstmedstock (it_code, itc_doctype, itc_docno, itc_slno, st_code) VALUES ('IT01', 'G', 'GR1', '1', 'ST1'), ('IT02', 'G', 'GR1', '2', 'ST1')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('OU1', '2024-03-01'), ('PH1', '2024-03-01')")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code, phd_stedit) VALUES ('PH1', '2024-03-01')")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psd_edit) VALUES ('ST1', '2024-03-01'), ('ST2', '2024-03-01')")
+        Dim items As New List(Of BarcodeItems)
+        For Each line In {"IT01:1", "IT02:2"}
+            items.Add(New BarcodeItems With {.ItemCode = line.Split(":"c)(0), .ItemDocType = "G", .ItemDocNo = "GR1", .ItemSerial = line.Split(":"c)(1), .StoreCode = "ST1", .UserCode = "ADMN"})
+        Next
+        Dim months As New PharmacyStoreDTO With {.MonthlyStockProcessList = New List(Of PharmacyStoreDTO) From {
+            New PharmacyStoreDTO With {.sType = "Outlet", .OutorStoreCode = "PH1", .processdate = New Date(2024, 3, 1)},
+            New PharmacyStoreDTO With {.sType = "Store", .OutorStoreCode = "ST1", .processdate = New Date(2024, 3, 1)}}}
+
+        Dim status = New PharmacyStoreBLL().UpdateBarcodes(items)
+        Dim processed = New PharmacyStoreBLL().MonthlyStockProcessing(months)
+
+        Assert.Equal({CInt(year & "42"), CInt(year & "43")}, {status.StartNo, status.LastNo})
+        Assert.Equal({year & "42", year & "43"}, TestDb.Rows("SELECT pdn_barcode::text FROM pstmedstock ORDER BY it_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("True", processed)
+        Assert.Equal({"OU1 2024-03-01", "PH1 2024-04-01"}, TestDb.Rows("SELECT ou_code || ' ' || to_char(oud_stedit, 'YYYY-MM-DD') FROM outlet ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(New Date(2024, 4, 1), TestDb.Rows("SELECT phd_stedit FROM pharmacy").Rows(0)(0))
+        Assert.Equal({"ST1 2024-04-01", "ST2 2024-03-01"}, TestDb.Rows("SELECT st_code || ' ' || to_char(psd_edit, 'YYYY-MM-DD') FROM pstparam ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact(Skip:="needs GEN_STRET_SLNO and GEN_STRET_NO, written for issue 16 on the other branch")>
+    Public Sub CanteenReturnSavedMarksTheFinanceStockReturnTaken()
+        TestDb.StartPage()
+        TestDb.Empty("medi_stockreturn", "storeretmast", "storeretdetl")
+        TestDb.Exec("INSERT INTO medi_stockreturn (invcfin_year, invnref_no, cmedi_itemcode, invnvalue) VALUES ('2425', '10', 'IT01', 50), ('2425', '11', 'IT02', 70)")
+        Dim ret As New StoreReturnMedMasterDTO With {.OuCode = "OU1", .StCode = "ST1", .finyear = "2425", .refnum = "10", .Amounttot = 50,
+            .StoreRetDetMed = New List(Of StoreReturnDetMEDDTO) From {New StoreReturnDetMEDDTO With {.ItCode = "IT01", .Qty = 5, .Amount = 50}}}
+
+        Assert.Equal(True, New PharmacyStoreBLL().SaveCanteenReturn(New List(Of StoreReturnMedMasterDTO) From {ret}, "S"))
+
+        Assert.Equal({"11"}, New PharmacyStoreBLL().GetStoreReturn_mediware().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("INVNREF_NO"))).ToArray())
     End Sub
 
 End Class

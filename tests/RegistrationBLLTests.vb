@@ -9,6 +9,9 @@ Imports Xunit
 ''' RECEIPTMAST/RECEIPTDETL, VISITMAST, VISIT_DOCTORS and VISITDETL (with the session's next token);
 ''' OPReceiptDetail and GetVisitDoctors read the visit back. A receipt whose totals do not match its
 ''' lines is refused before anything is written.
+''' GetMLCNo gives the number a new MLC entry is saved under; RegistrationRenewalFee is due once the
+''' registration (or the doctor's renewal) has lapsed; GetReceiptDetailsForDeletion finds the
+''' patient's receipt of a day and kind.
 ''' </summary>
 Public Class RegistrationBLLTests
 
@@ -143,6 +146,54 @@ Public Class RegistrationBLLTests
         Assert.Equal("JOHN MATHEW", invoice("PTC_PTNAME"))
         Assert.Equal("STAR HEALTH", invoice("CUC_NAME"))
         Assert.Equal(250D, CDec(invoice("CREDITAMT")))
+    End Sub
+
+    <Fact>
+    Public Sub MlcEntryTakesTheNumberShownAndTheNextOneFollows()
+        TestDb.StartPage()
+        TestDb.Empty("mlcentry", "applog")
+        TestDb.Exec("INSERT INTO mlcentry (ml_slno, mlc_mhcode) VALUES ('01000004', '01'), ('02000009', '02')")
+        Dim bll As New RegistrationBLL()
+
+        Dim shown = bll.GetMLCNo()
+        bll.SaveMlcEntry(New MLCEntryDto With {.ML_SLNO = shown, .PtNo = "4567", .MLD_ARRIVAL = New Date(2024, 5, 2, 10, 0, 0), .MLC_PLACE = "MG ROAD",
+            .mhcode = "01", .MLC_BROUGHT = "POLICE", .DO_CODE = "D001", .ML_CODE = "RTA", .US_CODE = "ADMN"}, "N")
+
+        Assert.Equal("01000005", shown)
+        Assert.Equal("4567", TestDb.Rows("SELECT pt_no FROM mlcentry WHERE ml_slno = '01000005'").Rows(0)(0))
+        Assert.Equal("01000006", bll.GetMLCNo())
+    End Sub
+
+    <Fact>
+    Public Sub RenewalFeeIsDueOnceTheRegistrationOrTheDoctorsRenewalHasLapsed()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "opparam", "opparam_multi", "patient", "actrenfeedetails", "doctor", "doctor_multi")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_docwiseregren) VALUES ('01', 'N'), ('02', 'Y')")
+        TestDb.Exec("INSERT INTO opparam (opc_rentype) VALUES ('M')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_renfee, opn_renprd) VALUES ('01', 150, 6), ('02', 150, 6)")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptd_renw) VALUES ('P1', '2024-01-10'), ('P2', '2023-06-01')")
+        TestDb.Exec("INSERT INTO doctor (do_code) VALUES ('D001')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code, don_renfee) VALUES ('D001', '02', 80)")
+        TestDb.Exec("INSERT INTO actrenfeedetails (pt_no, do_code, vsc_mhcode, atd_validupto) VALUES ('P1', 'D001', '02', '2024-05-31')")
+        Dim bll As New RegistrationBLL()
+        Dim visit As New Date(2024, 5, 2)
+
+        Assert.Equal(0.0, bll.RegistrationRenewalFee("P1", "D001", visit, "", "GEN", "01"))
+        Assert.Equal(150.0, bll.RegistrationRenewalFee("P2", "D001", visit, "", "GEN", "01"))
+        Assert.Equal(0.0, bll.RegistrationRenewalFee("P1", "D001", visit, "", "GEN", "02"))
+        Assert.Equal(80.0, bll.RegistrationRenewalFee("P1", "D001", New Date(2024, 6, 3), "", "GEN", "02"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptToCancelIsFoundByPatientDayAndKind()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, pt_no, rpc_ent, rpd_date, rpc_cancel) VALUES ('R1', 'P1', 'N', '2024-05-02 10:15', NULL), ('R2', 'P2', 'N', '2024-05-02 11:00', 'C')")
+        Dim bll As New RegistrationBLL()
+
+        Assert.Equal("Y", bll.GetReceiptDetailsForDeletion("P1", New Date(2024, 5, 2), "N"))
+        Assert.Equal("N", bll.GetReceiptDetailsForDeletion("P1", New Date(2024, 5, 3), "N"))
+        Assert.Equal("N", bll.GetReceiptDetailsForDeletion("P2", New Date(2024, 5, 2), "N"))
     End Sub
 
 End Class

@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -12,6 +13,7 @@ Imports Xunit
 ''' year's next sample number (GEN_SMCSLNO_NEW, stored back by PROC_GEN_SMCSLNO_UPDATE), a
 ''' SAMPLECOLLECTION row, its TESTRESULT row the number and collection time and its BILLDETL row
 ''' 'collected'; a test of the bill left without a sample at the lab is marked not collected.
+''' ExecuteLabProcedure gives a bill's lab tests their result rows with the patient's normal range.
 ''' </summary>
 Public Class SampleCollectionBLLTests
 
@@ -74,6 +76,27 @@ Public Class SampleCollectionBLLTests
         Assert.True(IsDBNull(results(2)("smc_slno")))
         Assert.Equal({"Y", "Y", "N"}, TestDb.Rows("SELECT bmc_scoll FROM billdetl ORDER BY bmc_cnt").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal(43D, CDec(TestDb.Rows("SELECT lan_lastslno FROM lastslnobilyearly WHERE lnc_module = 'LAB' AND lnc_trans = 'SMC'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub BilledLabTestsGetResultRowsWithThePatientsNormalRange()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "testresult", "prodescription", "procategory", "testgroup", "normvalue", "patient")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, pt_no, ptc_sex, ptn_yearage, mh_code) VALUES ('B1', 'P1', 'F', 30, '01')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '001', 'CBC'), ('B1', '002', 'XRAY')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_type) VALUES ('LAB', 'L'), ('RAD', 'R')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pc_code, pg_code, pdc_normtype) VALUES ('CBC', 'LAB', 'HEM', 'N'), ('XRAY', 'RAD', 'XR', NULL), ('HB', 'LAB', 'HEM', 'N'), ('WBC', 'LAB', 'HEM', 'N')")
+        TestDb.Exec("INSERT INTO testgroup (pd_code, tg_pdcode, tgn_no) VALUES ('CBC', 'HB', 1), ('CBC', 'WBC', 2)")
+        TestDb.Exec("INSERT INTO normvalue (pd_code, ag_code, agc_agetype, agc_limit, nrn_male_from, nrn_male_to, nrn_fema_from, nrn_fema_to) VALUES " &
+                    "('HB', 'A1', 'Y', '12', 11, 14, 11, 14), ('HB', 'A2', 'Y', '150', 13, 17, 12, 15), ('HB', 'A0', 'M', '6', 10, 18, 10, 18)")
+        Dim bll As New SampleCollectionBLL()
+
+        Assert.True(bll.ExecuteLabProcedure("P1", "B1"))
+        Assert.True(bll.ExecuteLabProcedure("P1", "B1"))
+
+        Dim rows = TestDb.Rows("SELECT tsc_pdcodesub || ' ' || tgn_no || ' ' || pg_code || ' ' || tsc_normtype || ' ' || CASE WHEN tsn_from_norm IS NOT NULL THEN tsn_from_norm::float8 || '-' || tsn_to_norm::float8 ELSE '' END " &
+                               "FROM testresult ORDER BY tsc_pdcodesub").Rows
+        Assert.Equal({"HB 1 HEM N 12-15", "WBC 2 HEM N "}, rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
 End Class

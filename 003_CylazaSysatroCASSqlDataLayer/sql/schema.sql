@@ -9121,6 +9121,7 @@ CREATE TABLE IF NOT EXISTS ipadmiss (
     ipd_processeddate timestamp,
     ipd_verifiedupto timestamp,
     ipno text,
+    ipn_collcash numeric,
     ipn_marriageage numeric,
     ipn_rmcode numeric,
     ip_cardno text,
@@ -18886,6 +18887,7 @@ CREATE TABLE IF NOT EXISTS quickresults (
     qrc_cancel text,
     qrc_remark text,
     qrc_slno text,
+    qrd_date timestamp,
     quc_result text
 );
 CREATE TABLE IF NOT EXISTS quotationdetl (
@@ -22839,12 +22841,13 @@ CREATE TABLE IF NOT EXISTS vw_itempendingmarkqty (
     it_code text,
     ou_code text
 );
-CREATE TABLE IF NOT EXISTS vw_medi_stockreturn (
+CREATE TABLE IF NOT EXISTS medi_stockreturn (
     cbatch_no text,
     cmedi_itemcode text,
     creturn_by text,
     expiry_date text,
     invcfin_year text,
+    invc_mark text,
     invcst_from text,
     invcst_to text,
     invdref_date text,
