@@ -13,6 +13,7 @@ Imports Xunit
 ''' decimals (3 when it has none).
 ''' The other result kinds each take their hospital's yearly serial (hospital || yy || 6 digits),
 ''' which the Rh and urine microscopy screens read ahead (GEN_BGSLNO, GEN_URCSLNO ...).
+''' UpdateLabResultFromInterface puts an analyser's result into the bill's unchecked TESTRESULT row.
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -257,6 +258,25 @@ Public Class LabResultBLLTests
         Assert.Equal("HEAVY GROWTH", slots.Rows(0)("GROWTH"))
         Assert.Equal("KLEBSIELLA", slots.Rows(1)("ORC_DESC"))
         Assert.True(IsDBNull(slots.Rows(1)("GROWTH")))
+    End Sub
+
+    <Fact>
+    Public Sub AnalyserResultGoesIntoItsUncheckedTest()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "interface_smplist")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, smc_slno, tsc_checked) VALUES ('B1', '1', 'CBC', 'HB', 'S1', NULL), ('B1', '1', 'CBC', 'WBC', 'S1', 'Y')")
+        TestDb.Exec("INSERT INTO interface_smplist (smc_slno, tsc_pdcodesub, ptc_processed) VALUES ('S1', 'HB', 'N')")
+        Dim reading As New LabResultUpdation With {.EquipmentID = "ANA1", .PortNo = "1", .SampleNo = "S1", .SubTestCode = "HB", .CharacterResult = "",
+            .NumericResult = 13.5, .SerialNo = "1", .BillNo = "B1", .MainTestCode = "CBC"}
+
+        Assert.True(New LabResultBLL().UpdateLabResultFromInterface(reading))
+        reading.SubTestCode = "WBC"
+        Call New LabResultBLL().UpdateLabResultFromInterface(reading)
+
+        Dim rows = TestDb.Rows("SELECT tsc_pdcodesub, tsc_result, tsn_result, eq_code, tsc_machineresult FROM testresult ORDER BY tsc_pdcodesub").Rows
+        Assert.Equal({"HB", "13.5", "13.5", "ANA1", "Y"}, rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.True(IsDBNull(rows(1)("tsc_result")))
+        Assert.Equal("Y", TestDb.Rows("SELECT ptc_processed FROM interface_smplist").Rows(0)(0))
     End Sub
 
 End Class

@@ -12,6 +12,9 @@ Imports Xunit
 ''' adjustments, damage entries, purchase and store returns and quotations take their store's or
 ''' hospital's next numbers (GEN_CREDITCRNO/SLNO, GEN_PST_STKADJ, GEN_PSTDAM_NO, GEN_PSTDAMAGE_SLNO,
 ''' GEN_PURRET_NO/SLNO, GEN_STRET_NO/SLNO, GEN_QUOTATIONNO[_SUPP]); GetItemPrate reads a stock line's rate.
+''' UpdateBarcodes numbers items on from the year's last barcode; MonthlyStockProcessing moves an
+''' outlet's or store's stock processing date to the next month; SaveCanteenReturn marks the finance
+''' system's stock return taken.
 ''' </summary>
 Public Class PharmacyStoreBLLTests
 
@@ -351,6 +354,48 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("T" & y & "000007", New PharmacyStoreBLL().SavePendingTranferredStock("T1", "02", "ST1", "ADMN", "T5"))
         Assert.Equal(y & "000007", TestDb.Rows("SELECT stc_convpucslno FROM stocktransfer").Rows(0)(0))
         Assert.Equal("02-Trns25", TestDb.Rows("SELECT puc_billno FROM purmast WHERE puc_slno = $1", y & "000007").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BarcodesFollowTheYearsLastOneAndProcessedMonthsMoveTheProcessDates()
+        TestDb.StartPage()
+        TestDb.Empty("pstbarcode", "pstmedstock", "outlet", "pharmacy", "pstparam")
+        Dim year = Date.Now.Year
+        TestDb.Exec("INSERT INTO pstbarcode (pdn_barcode, it_code) VALUES ($1, 'IT01'), ($2, 'IT01')", CDec(year & "41"), CDec((year - 1) & "900"))
+        TestDb.Exec("INSERT INTO pstmedstock (it_code, itc_doctype, itc_docno, itc_slno, st_code) VALUES ('IT01', 'G', 'GR1', '1', 'ST1'), ('IT02', 'G', 'GR1', '2', 'ST1')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('OU1', '2024-03-01'), ('PH1', '2024-03-01')")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code, phd_stedit) VALUES ('PH1', '2024-03-01')")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psd_edit) VALUES ('ST1', '2024-03-01'), ('ST2', '2024-03-01')")
+        Dim items As New List(Of BarcodeItems)
+        For Each line In {"IT01:1", "IT02:2"}
+            items.Add(New BarcodeItems With {.ItemCode = line.Split(":"c)(0), .ItemDocType = "G", .ItemDocNo = "GR1", .ItemSerial = line.Split(":"c)(1), .StoreCode = "ST1", .UserCode = "ADMN"})
+        Next
+        Dim months As New PharmacyStoreDTO With {.MonthlyStockProcessList = New List(Of PharmacyStoreDTO) From {
+            New PharmacyStoreDTO With {.sType = "Outlet", .OutorStoreCode = "PH1", .processdate = New Date(2024, 3, 1)},
+            New PharmacyStoreDTO With {.sType = "Store", .OutorStoreCode = "ST1", .processdate = New Date(2024, 3, 1)}}}
+
+        Dim status = New PharmacyStoreBLL().UpdateBarcodes(items)
+        Dim processed = New PharmacyStoreBLL().MonthlyStockProcessing(months)
+
+        Assert.Equal({CInt(year & "42"), CInt(year & "43")}, {status.StartNo, status.LastNo})
+        Assert.Equal({year & "42", year & "43"}, TestDb.Rows("SELECT pdn_barcode::text FROM pstmedstock ORDER BY it_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("True", processed)
+        Assert.Equal({"OU1 2024-03-01", "PH1 2024-04-01"}, TestDb.Rows("SELECT ou_code || ' ' || to_char(oud_stedit, 'YYYY-MM-DD') FROM outlet ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(New Date(2024, 4, 1), TestDb.Rows("SELECT phd_stedit FROM pharmacy").Rows(0)(0))
+        Assert.Equal({"ST1 2024-04-01", "ST2 2024-03-01"}, TestDb.Rows("SELECT st_code || ' ' || to_char(psd_edit, 'YYYY-MM-DD') FROM pstparam ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact(Skip:="needs GEN_STRET_SLNO and GEN_STRET_NO, written for issue 16 on the other branch")>
+    Public Sub CanteenReturnSavedMarksTheFinanceStockReturnTaken()
+        TestDb.StartPage()
+        TestDb.Empty("medi_stockreturn", "storeretmast", "storeretdetl")
+        TestDb.Exec("INSERT INTO medi_stockreturn (invcfin_year, invnref_no, cmedi_itemcode, invnvalue) VALUES ('2425', '10', 'IT01', 50), ('2425', '11', 'IT02', 70)")
+        Dim ret As New StoreReturnMedMasterDTO With {.OuCode = "OU1", .StCode = "ST1", .finyear = "2425", .refnum = "10", .Amounttot = 50,
+            .StoreRetDetMed = New List(Of StoreReturnDetMEDDTO) From {New StoreReturnDetMEDDTO With {.ItCode = "IT01", .Qty = 5, .Amount = 50}}}
+
+        Assert.Equal(True, New PharmacyStoreBLL().SaveCanteenReturn(New List(Of StoreReturnMedMasterDTO) From {ret}, "S"))
+
+        Assert.Equal({"11"}, New PharmacyStoreBLL().GetStoreReturn_mediware().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("INVNREF_NO"))).ToArray())
     End Sub
 
 End Class
