@@ -6,6 +6,7 @@ Imports Xunit
 ''' ApproximateBLL.GetPatientwiseApproximateBillingDetails: the head of an inpatient's approximate
 ''' bill: the admission with bed, ward, doctor, the billing customer (the TPA's when the policy has
 ''' one, else the admission's own) and the advances paid less refunds, leaving out cancelled ones.
+''' GetPatientRommRentAmount: the rent of a bed allotment, its days times its day's rent lines.
 ''' </summary>
 Public Class ApproximateBLLTests
 
@@ -62,6 +63,18 @@ Public Class ApproximateBLLTests
         Assert.Equal("N", uninsured.Rows(0)("insured"))
         Assert.Equal(700D, CDec(uninsured.Rows(0)("AdvanceAmount")))
         Assert.Equal(0, discharged.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RoomRentIsTheDaysOfTheBedTimesItsDayRent()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "rmrentdetl")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, rmc_occupby, rmc_mhcode, rmd_occupdate, rmd_relesedate) VALUES ('R1', 'IP1', 'P', '01', '2024-05-02 10:00', '2024-05-05 09:00')")
+        TestDb.Exec("INSERT INTO rmrentdetl (rm_slno, ip_no, rmc_occupby, rmc_mhcode, pc_code, rdn_amount) VALUES ('R1', 'IP1', 'P', '01', 'RM', 1500), ('R1', 'IP1', 'P', '01', 'NC', 300), ('R1', 'IP1', 'B', '01', 'RM', 500)")
+
+        Assert.Equal("5400.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "P", "IP1", "01"))
+        Assert.Equal("1800.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "P", "IP1", "01", 2, New Date(2024, 5, 3), New Date(2024, 5, 4)))
+        Assert.Equal("0.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "B", "IP1", "01"))
     End Sub
 
 End Class

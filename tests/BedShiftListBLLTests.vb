@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' BedShiftListBLL: assessed bed shift requests wait for IP approval (GetIPApprvlPending);
 ''' UpdateSave approves one onto a bed, after which it is listed as approved (GetIPApprvd). With
-''' the hospital's auto-approval on, the approval also stands as the nurse station's.
+''' the hospital's auto-approval on, the approval also stands as the nurse station's. A discharge
+''' bill's payee allocation is saved, every line under one GetDPCSLNO serial, and listed back.
 ''' </summary>
 Public Class BedShiftListBLLTests
 
@@ -78,9 +79,10 @@ Public Class BedShiftListBLLTests
         Dim alloc As New DisbillpayeeallocDtomast With {.DMD_DATE = Date.Today.AddHours(11), .DMC_CACR = "R", .DMN_CREDIT = "800", .DMN_FINALCREDIT = "800",
             .DMN_PTPAYABLE = "200", .DMN_FINALPTPAYABLE = "200", .DMN_ADVANCECH = "150", .DMC_SLNO = "D1", .MH_CODE = "01", .DPN_TOTALAMT = "1000",
             .DMC_ALLOCREMARKS = "SPLIT WITH INSURER", .DMC_INSCLAIM = "CLM77"}
+        Dim dpcSlno = New BedShiftListBLL().GetDPCSLNO("2425", "01")
         For Each line In {New DisbillpayeeallocDto With {.DPN_ROWSLNO = "1", .CU_CODE = "C1", .DPN_CREDIT = "800", .DPN_PTPAYABLE = "0", .HIC_SLNO = "H1"},
                           New DisbillpayeeallocDto With {.DPN_ROWSLNO = "2", .CU_CODE = "", .DPN_CREDIT = "0", .DPN_PTPAYABLE = "200"}}
-            line.DPC_SLNO = "A1" : line.DP_NO = "000007" : line.PT_NO = "P1" : line.IP_NO = "IP1" : line.DMC_SLNO = "D1" : line.DMC_CACR = "R"
+            line.DPC_SLNO = dpcSlno : line.DP_NO = "000007" : line.PT_NO = "P1" : line.IP_NO = "IP1" : line.DMC_SLNO = "D1" : line.DMC_CACR = "R"
             line.US_CODE = "ADMN" : line.MH_CODE = "01" : line.DPD_DATE = Date.Today.AddHours(11)
             alloc.DisbillpayeeallocList.Add(line)
         Next
@@ -91,6 +93,8 @@ Public Class BedShiftListBLLTests
         Dim lines As DataTable = New BedShiftListBLL().GetDisbillPendingsinglesearchLoadmode("000007", "D1")
 
         Assert.Equal("000007", dpNo)
+        Assert.Equal("242501000001", dpcSlno)
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM disbillpayeealloc WHERE dpc_slno = '242501000001'").Rows(0)(0))
         Assert.Equal(1, found.Rows.Count)
         Assert.Equal("Mr. JOHN MATHEW", found.Rows(0)("ptname"))
         Assert.Equal(1000D, CDec(found.Rows(0)("DPN_TOTALAMT")))

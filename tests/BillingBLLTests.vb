@@ -9,7 +9,9 @@ Imports Xunit
 ''' BillingBLL.SaveBilling: an OP cash bill whose header agrees with its lines is saved under the
 ''' next bill serial and number (BILLMAST, a BILLDETL row per line, a new visit key, the billed
 ''' procedure request marked); GetBillItem reads its lines back. A header that does not agree with
-''' its lines is refused before anything is written.
+''' its lines is refused before anything is written. GetPrevBmcSlNo finds an outlet's bill by its
+''' number, GetLabToken gives the day's next lab token, and Bl_BillCancel of a credit bill gives its
+''' credit back to the customer's and the patient's limits.
 ''' </summary>
 Public Class BillingBLLTests
 
@@ -123,6 +125,34 @@ Public Class BillingBLLTests
         Assert.Equal(0D, CDec(TestDb.Rows("SELECT bmn_refund FROM billmast WHERE bmc_slno = $1", bill).Rows(0)(0)))
         Dim logged = TestDb.Rows("SELECT apc_docno, apc_reason, pt_no, apc_mhcode FROM applog").Rows(0)
         Assert.Equal({"000006", "WRONG PATIENT", "P1", "01"}, {logged("apc_docno"), logged("apc_reason"), logged("pt_no"), logged("apc_mhcode")})
+    End Sub
+
+    <Fact>
+    Public Sub PreviousBillIsFoundByItsNumberAndTheDaysNextLabTokenGiven()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, ou_code, mh_code, bmd_date, bmn_token, bmc_cancel) VALUES " &
+                    "('B1', '000007', 'OU2', '01', $1, 3, 'N'), ('B2', '000008', 'OU1', '01', $1, 7, NULL), ('B3', '000009', 'OU1', '01', $1, 9, 'C'), " &
+                    "('B4', '000010', 'OU1', '02', $1, 12, NULL), ('B5', '000011', 'OU1', '01', $2, 15, NULL)", Date.Today.AddHours(9), Date.Today.AddDays(-1))
+
+        Assert.Equal("01" & Yy & "000009", New BillingBLL().GetPrevBmcSlNo("000041", "OU1"))
+        Assert.Equal("", New BillingBLL().GetPrevBmcSlNo("000007", "OU1"))
+        Assert.Equal("8", New BillingBLL().GetLabToken(Date.Now, "01"))
+    End Sub
+
+    <Fact>
+    Public Sub CancelledCreditBillGivesItsCreditBackToTheCustomerAndThePatient()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("customer_multi", "opcreditlimit", "applog")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, cu_code, bmc_cacr, bmn_actcredit, bmn_credit, bmd_date, ou_code, mh_code) VALUES ('B9', '000050', 'P1', 'C1', 'R', 800, 800, $1, 'OU1', '01')", Date.Now)
+        TestDb.Exec("INSERT INTO customer_multi (cu_code, mh_code, cun_limit, cun_amtgiven) VALUES ('C1', '01', 5000, 1800)")
+        TestDb.Exec("INSERT INTO opcreditlimit (pt_no, cu_code, opc_mhcode, from_date, to_date, credit_limit, credit_given, credit_status) VALUES ('P1', 'C1', '01', $1, $2, 1000, 800, 'N')", Date.Today.AddDays(-1), Date.Today.AddDays(1))
+
+        Call New BillingBLL().Bl_BillCancel("B9", "ADMN", "WRONG ENTRY", "P1", billno:="000050")
+
+        Assert.Equal(1000D, CDec(TestDb.Rows("SELECT cun_amtgiven FROM customer_multi").Rows(0)(0)))
+        Assert.Equal(0D, CDec(TestDb.Rows("SELECT credit_given FROM opcreditlimit").Rows(0)(0)))
     End Sub
 
 End Class

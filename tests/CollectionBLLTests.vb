@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -6,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' CollectionBLL.InsertUserCollectionDetails records a cashier's daily handover (DAILYUSERCOLLECTION,
 ''' with its APPLOG entry) under a new serial and document number, or edits the one whose serial it
-''' is given; GetUserDailyCollectionDetails lists it back.
+''' is given; GetUserDailyCollectionDetails lists it back. UserCashCloseShift_Open opens a cashier's
+''' cash shift (USERCASHSHIFT) under a new serial; Get_UserCashCloseShift lists the open ones.
 ''' </summary>
 Public Class CollectionBLLTests
 
@@ -60,6 +62,21 @@ Public Class CollectionBLLTests
         Assert.Equal(1750D, rows.Rows(0)("dun_amount"))
         Assert.Equal(1750D, rows.Rows(0)("dun_cash"))
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM applog WHERE apc_action = 'E' AND apc_docno = '1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub OpenedCashShiftsAreNumberedAndListedOpen()
+        TestDb.StartPage()
+        TestDb.Empty("usercashshift")
+        Dim shift As New UserCashCloseShift With {.CashClose_us_code = "C001", .CashClose_ucd_stdate = Date.Today.AddHours(8)}
+
+        Assert.True(New CollectionBLL().UserCashCloseShift_Open(shift))
+        Assert.True(New CollectionBLL().UserCashCloseShift_Open(shift))
+
+        Dim open As DataTable = New CollectionBLL().Get_UserCashCloseShift("C001")
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, open.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ucc_slno"))).OrderBy(Function(x) x).ToArray())
+        Assert.Equal("O", open.Rows(0)("ucc_status"))
+        Assert.Equal(Date.Today.ToString("dd/MM/yyyy"), open.Rows(0)("StartDate"))
     End Sub
 
 End Class

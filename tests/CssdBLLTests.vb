@@ -8,7 +8,8 @@ Imports Xunit
 ''' CssdBLL.SaveCSSDprocessStart starts a sterilisation run on a booked machine: the run
 ''' (CSSDSTERILIZATIONMAST) under the next document number, its kits (CSSDSTERILIZATIONDETL), the
 ''' booking marked as loaded and the kits' batches as sent ('S'); the run's header and kits and
-''' the process-start grid read it back.
+''' the process-start grid read it back. An outlet's damage request is saved under the number
+''' GetDamageRequestSlNo offers and listed by GetDamageRequest.
 ''' </summary>
 Public Class CssdBLLTests
 
@@ -71,6 +72,24 @@ Public Class CssdBLLTests
         Assert.Equal(1200D, CDec(shown.Rows(0)("ApBk_AppNTo")))
         Assert.Equal("VALIDATION RUN", shown.Rows(0)("REMARKS"))
         Assert.Equal("ADMN", shown.Rows(0)("US_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub OutletsDamageRequestIsSavedUnderTheNumberOfferedAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("phadareqmast", "phadareqdetl", "outlet", "users")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('01', 'MAIN PHARMACY')")
+        Dim bll As New CssdBLL
+        Dim offered = bll.GetDamageRequestSlNo()
+        Dim request As New CSSDDamageRequestDto With {.OU_CODE = "01", .DRD_DATE = Date.Today, .DRC_DESCRIPTION = "BROKEN VIALS", .DRN_AMOUNT = 240,
+                                                     .DRC_CANCEL = "N"c, .US_CODE = "ADMN", .DRC_MHCODE = "01", .DRC_APPROVED = "N"c}
+
+        Assert.True(bll.SaveDamageRequestForOutlet(request))
+
+        Assert.Equal(Date.Now.Year & "01000001", offered)
+        Assert.Equal(offered, request.DRC_SLNO)
+        Dim listed As DataTable = bll.GetDamageRequest("", request.DRC_SLNO)
+        Assert.Equal({"MAIN PHARMACY", "BROKEN VIALS"}, {listed.Rows(0)("OUC_DESC"), listed.Rows(0)("DRC_DESCRIPTION")})
     End Sub
 
 End Class

@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -8,6 +9,8 @@ Imports Xunit
 ''' DentalOrderingBLL.SaveDentalExam charts a periodontal examination for an out-patient visit: it
 ''' opens the visit's consultation (OPPATIENTCONSULT) when there is none and writes the chart
 ''' (PERIODONTICSCONSULT) under it; GetDentalExam reads the chart of that consultation back.
+''' SaveDentalOrder requests a visit's ordered procedures (PATPROCDREQMST/DET) and keeps each order
+''' line (PATDENTALORDERDETL) under its own serial.
 ''' </summary>
 Public Class DentalOrderingBLLTests
 
@@ -37,6 +40,28 @@ Public Class DentalOrderingBLLTests
         Assert.Equal("SCALING AND ROOT PLANING", found.Rows(0)("PCC_TREATMENTPLAN"))
         Assert.Equal(New Date(2024, 3, 5), found.Rows(0)("VSD_DATE"))
         Assert.Equal("01", found.Rows(0)("POC_MHCODE"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderedProceduresAreRequestedAndEachNumbered()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "periodonticsconsult", "patprocdreqmst", "patprocdreqdet", "patdentalorderdetl", "doctor")
+        Dim visited As New Date(2024, 3, 5, 10, 0, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V001', 'P001', $1)", visited)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V001', 'D001', $1, '01')", visited)
+        Dim orders As New List(Of DentalGraphicalDto)
+        For Each code In {"RCT", "XRAY"}
+            orders.Add(New DentalGraphicalDto With {.pd_code = code, .lb_CODE = "DEN", .pod_date = visited, .pt_no = "P001", .vsc_slno = "V001", .do_code = "D001",
+                                                   .pon_qty = 1, .poc_Remarks = "", .Approvalrequired = "N", .ToothNo = "36", .po_slno = "", .pr_slno = ""})
+        Next
+        Dim consult = New OpConsultDto With {.VisitSlNo = "V001", .PatientNo = "P001", .DoctorCode = "D001", .VisitDate = visited, .UserCode = "ADMN"}
+
+        Assert.True(New DentalOrderingBLL().SaveDentalOrder(orders, consult, False))
+
+        Dim lines = TestDb.Rows("SELECT po_slno, pd_code, pr_slno FROM patdentalorderdetl ORDER BY po_slno")
+        Assert.Equal({"2024000001:RCT", "2024000002:XRAY"}, lines.Rows.Cast(Of DataRow).Select(Function(r) r("po_slno") & ":" & r("pd_code")).ToArray())
+        Assert.Equal("2024000001", lines.Rows(0)("pr_slno"))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM patprocdreqdet WHERE pr_slno = '2024000001'").Rows(0)(0))
     End Sub
 
 End Class

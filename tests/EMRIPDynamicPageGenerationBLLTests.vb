@@ -8,7 +8,8 @@ Imports Xunit
 ''' EMRIPDynamicPageGenerationBLL.SaveRequest: a doctor fills an EMR page for an inpatient. With no
 ''' consultation key yet, the day's inpatient consultation (IPPATIENTCONSULT) is created and its
 ''' key used; each item goes to IPCOMPLAINTEXAM (and its log) under the next entry number of the
-''' page; GetSavedPageData ("Consultation") reads the last entry back.
+''' page; GetSavedPageData ("Consultation") reads the last entry back. SaveDynForm keeps a filled
+''' dynamic form under a new serial; GetSavedFormData reads it back.
 ''' </summary>
 Public Class EMRIPDynamicPageGenerationBLLTests
 
@@ -38,6 +39,24 @@ Public Class EMRIPDynamicPageGenerationBLLTests
         Assert.Equal("ANIL KUMAR", read.Rows(0)("DOC_NAME"))
         Assert.Equal("ADMIN", read.Rows(0)("USERNAME"))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM ipcomplaintexam_log WHERE opn_key = 5 AND log_slno = 1").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DynamicFormIsSavedUnderANewSerialAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("dynformdatamast", "dynformdatamast_log", "dynformdatadetl", "dynformdatadetl_log", "doctor", "users")
+        TestDb.Exec("INSERT INTO dynformdatamast (dfc_slno) VALUES ($1)", Date.Now.Year & "01000004")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        Dim form As New EMRIPDynamicPageGenerationDto With {.OPIP = "IP", .IpNo = "IP1", .PtNo = "P1", .DoctorCode = "D001", .UserCode = "ADMN", .EdnType = "7",
+                                                           .CdEntDate = Date.Today.AddHours(10), .FormAction = "Referral"}
+        form.ListOfEntry.Add(New EMRIPDynamicPageGenerationEntry With {.EdnSlno = "101", .IccData = "CARDIOLOGY OPINION"})
+
+        Dim saved = New EMRIPDynamicPageGenerationBLL().SaveDynForm(form)
+        Dim read As DataTable = New EMRIPDynamicPageGenerationBLL().GetSavedFormData(New EMRIPDynamicPageGenerationDto With {.DFC_SLNO = saved.DFC_SLNO, .PtNo = "P1"})
+
+        Assert.Equal(Date.Now.Year & "01000005", saved.DFC_SLNO)
+        Assert.Equal({"CARDIOLOGY OPINION", "ANIL KUMAR"}, {read.Rows(0)("ICC_DATA"), read.Rows(0)("DOC_NAME")})
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM dynformdatamast_log WHERE dfc_slno = $1 AND dfn_logno = 1", saved.DFC_SLNO).Rows(0)(0))
     End Sub
 
 End Class

@@ -9,7 +9,8 @@ Imports Xunit
 ''' FAInterfaceBLL: mapping the hospital's credit customers to finance ledger accounts before the
 ''' Tally posting. SaveCustomerMapping updates the customer's CUSTOMERMARK row for the hospital or
 ''' adds it; GetCustomerMapping lists the mapped customers with their account, or (pending only)
-''' the hospital's customers still without one.
+''' the hospital's customers still without one. CreateVoucher posts a journal in the accounts'
+''' financial year of its date and refuses one dated outside them.
 ''' </summary>
 Public Class FAInterfaceBLLTests
 
@@ -66,6 +67,25 @@ Public Class FAInterfaceBLLTests
         Assert.Equal("IP/51", byAccount("CASH")("REFNO"))
         Assert.Equal("JOHN MATHEW", byAccount("CASH")("PATIENTNAME"))
         Assert.Equal(New Date(2024, 3, 5), CDate(byAccount("CASH")("BILDATE")))
+    End Sub
+
+    <Fact>
+    Public Sub JournalIsPostedInTheFinancialYearOfItsDate()
+        TestDb.StartPage()
+        TestDb.Empty("acc_finyear", "acc_books", "acc_accounts", "acc_vhr_slno", "acc_setup", "acc_journal", "acc_journal_dtl")
+        TestDb.Exec("INSERT INTO acc_finyear (nfin_slno, dfin_from, dfin_to) VALUES (1, '2023-04-01', '2024-03-31'), (2, '2024-04-01', '2025-03-31')")
+        TestDb.Exec("INSERT INTO acc_books (nbook_code, nbr_code, cbook_type) VALUES ('5', '1', 'J')")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, nbr_code) VALUES (4101, '1'), (4199, '1')")
+        Dim journal = Function(day As String) New Voucher With {.VoucherType = "Journal", .VoucherDate = day, .BookCode = 5, .BranchCode = 1, .ReferenceNo = "R1",
+            .ModuleCode = "BIL", .StCode = "S1", .HoCode = "01", .Ledgers = New List(Of VoucherItem) From {
+                New VoucherItem With {.AccountCode = 4101, .Amount = 500}, New VoucherItem With {.AccountCode = 4199, .Amount = -500}}}
+
+        Call New FAInterfaceBLL().CreateVoucher(New List(Of Voucher) From {journal("2024-05-10")})
+
+        Assert.Equal("2", TestDb.Rows("SELECT nfin_slno FROM acc_journal").Rows(0)(0))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM acc_journal_dtl").Rows(0)(0))
+        Dim refused = Assert.Throws(Of Exception)(Function() New FAInterfaceBLL().CreateVoucher(New List(Of Voucher) From {journal("2026-01-01")}))
+        Assert.Equal("Financial year not found for the voucher date 2026-01-01. Voucher [1] Ref [R1]", refused.InnerException.Message)
     End Sub
 
 End Class

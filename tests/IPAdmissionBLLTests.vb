@@ -9,6 +9,7 @@ Imports Xunit
 ''' IPAdmissionBLL.SaveAdmission admits a patient: the IPADMISS row under a new number from
 ''' GEN_IPADMISSION_NO, the open room allotment (RMALL) and the bed marked occupied;
 ''' GetAdmittedPatientDetails reads the admission back with its doctor, bed, room and reason.
+''' CheckCashLimit checks the cash an admission has paid against the hospital's cash limits.
 ''' </summary>
 Public Class IPAdmissionBLLTests
 
@@ -244,6 +245,19 @@ Public Class IPAdmissionBLLTests
         Assert.Equal(1, stillBirths.Rows.Count)
         Assert.Equal("CORD PROLAPSE", stillBirths.Rows(0)("CauseOfDeath"))
         Assert.Equal("Male", stillBirths.Rows(0)("Sex"))
+    End Sub
+
+    <Fact>
+    Public Sub CashTakenForAnAdmissionIsCheckedAgainstTheLimits()
+        TestDb.StartPage()
+        TestDb.Empty("ipparam", "ipadvance")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipn_cashalertlimit, ipn_cashblocklimit) VALUES ('01', 20000, 50000)")
+        TestDb.Exec("INSERT INTO ipadvance (ip_no, arn_cash, arc_cancel) VALUES ('IP1', 30000, 'N'), ('IP1', 15000, 'Y')")
+        Dim bll As New IPAdmissionBLL
+
+        Assert.Equal("Cash limit will exceed,Please collect Rs. 20000 only as cash", bll.CheckCashLimit(25000, "D", "IP1", "01", 0))
+        Assert.Equal("0", bll.CheckCashLimit(25000, "D", "IP1", "01", 10000))
+        Assert.Equal("Cash collected for this admission will be Rs. 55000, above the cash alert limit of Rs. 20000", bll.CheckCashLimit(25000, "A", "IP1", "01", 0))
     End Sub
 
 End Class

@@ -7,6 +7,7 @@ Imports Xunit
 ''' InPatientVisitBLL.insertIPVisit: a doctor's daily visit to an admitted patient is charged
 ''' (PATVISIT, next VS_SLNO; with insurance on, under the admission's insurance serial) and
 ''' GetPatientVisitList lists the admission's visits with visit type, doctor and net amount.
+''' DocVisitCharge prices a doctor's visit: the doctor's visit rate at the hospital for a first visit.
 ''' </summary>
 Public Class InPatientVisitBLLTests
 
@@ -34,6 +35,27 @@ Public Class InPatientVisitBLLTests
         Assert.Equal(720D, visits.Rows(0)("NETAMOUNT"))
         Assert.Equal("15", visits.Rows(0)("InsurnsSlNo"))
         Assert.Equal("ADMIN", visits.Rows(0)("UserName"))
+    End Sub
+
+    <Fact>
+    Public Sub FirstVisitOfAnUninsuredPatientIsChargedTheDoctorsVisitRate()
+        TestDb.StartPage()
+        TestDb.Empty("patvisit", "ipadmiss", "patient", "doctor", "admnreason", "rmall", "bed", "nurstation", "roomtype", "salutation", "visirate")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, rs_code, bd_code, sa_code) VALUES ('IP1', 'P1', 'D001', 'R1', 'B1', 'MR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code) VALUES ('R1')")
+        TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmc_occupby) VALUES ('IP1', 'B1', 'P')")
+        TestDb.Exec("INSERT INTO bed (bd_code, ns_code, rt_code) VALUES ('B1', 'N1', 'RT1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code) VALUES ('N1')")
+        TestDb.Exec("INSERT INTO roomtype (rt_code) VALUES ('RT1')")
+        TestDb.Exec("INSERT INTO salutation (sa_code) VALUES ('MR')")
+        TestDb.Exec("INSERT INTO visirate (vs_code, do_code, vsc_mhcode, vsn_rate, vsn_secoundrate) VALUES ('V1', 'D001', '01', 650, 400), ('V1', 'D001', '02', 900, 500)")
+
+        Dim tariff As DataTable = New InPatientVisitBLL().DocVisitCharge("D001", "IP1", "V1")
+
+        Assert.Equal("650", tariff.Rows(0)("VisitCharge"))
+        Assert.Equal("0", tariff.Rows(0)("DiscountAmount"))
     End Sub
 
 End Class

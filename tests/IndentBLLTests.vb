@@ -9,7 +9,8 @@ Imports Xunit
 ''' IndentBLL.InsertRequisitionRequest: an outlet's requisition on a store is written (STRMEDMAST +
 ''' STRMEDDETL) under a GEN_STOREREQ serial with the financial year, the items numbered in list
 ''' order and pre-authorised as the outlet's store approval says; GetStoreRequestsList and
-''' GetRequestedItemList read it back.
+''' GetRequestedItemList read it back. On a central-hospital database consumptions are numbered per
+''' hospital within the financial year (GetStockConsumDec_No).
 ''' </summary>
 Public Class IndentBLLTests
 
@@ -88,6 +89,16 @@ Public Class IndentBLLTests
 
         Assert.Equal(True, indent.DeleteConsumption(consumption.ReAgConspDecSlno))
         Assert.Equal(0, indent.GetOutletTransaction("O1", "", Date.Today, Date.Today).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CentralHospitalNumbersConsumptionsPerHospitalWithinTheYear()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "deptconsumptionmast")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'Y')")
+        TestDb.Exec("INSERT INTO deptconsumptionmast (dec_no, dec_mhcode, ded_date) VALUES ('000041', '01', $1), ('000090', '02', $1), ('000077', '01', $2)", Date.Now, Date.Now.AddYears(-2))
+
+        Assert.Equal("000042", New IndentBLL().GetStockConsumDec_No("").Rows(0)(0))
     End Sub
 
     <Fact>

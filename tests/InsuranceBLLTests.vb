@@ -9,7 +9,8 @@ Imports Xunit
 ''' <summary>
 ''' InsuranceBLL.AddPolicyToPatients attaches a policy to a patient (PATINSURANCE, serial MAX+1);
 ''' GetInsurances lists the patient's policies with their insurer, policy, scheme and TPA names,
-''' with ValidOnly leaving out the policies that ended before today.
+''' with ValidOnly leaving out the policies that ended before today. A hospital policy and a bill's
+''' insurance check are kept under new serials (InsertHospInsurance, InsertCheckedBillInfo).
 ''' </summary>
 Public Class InsuranceBLLTests
 
@@ -217,6 +218,40 @@ Public Class InsuranceBLLTests
         Assert.Equal("1", line("rc_no"))
         Assert.Equal("DB1", line("moduleslno"))
         Assert.Equal(12000D, CDec(line("rcn_amount")))
+    End Sub
+
+    <Fact>
+    Public Sub HospitalPolicyIsSavedUnderANewSerialAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("hospinsurancemast", "hospinsurancedetl", "multihospital", "applog")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        Dim policy As New InsuranceHospitalDto With {.INSSLNO = "INS1", .HIC_POLICYNO = "GRP-77", .HIC_BENEFICIARY = "MEERA NAIR", .HIN_PREMIUM = "1200",
+                                                    .HIN_MAXLIMIT = "50000", .US_CODE = "ADMN", .HIC_CANCEL = "N", .MH_CODE = "01"}
+        policy.HospInsDetails.Add(New InsuranceHospitalDetailDto With {.HDN_SLNO = "1", .PT_NO = "P1", .HDC_MEMBERNAME = "MEERA NAIR", .HDC_DEPENDENT = "N",
+                                                                       .HDC_GENDER = "F", .HDD_DOB = New Date(1990, 1, 1), .HDC_CANCEL = "N", .MH_CODE = "01"})
+
+        Dim saved = New InsuranceBLL().InsertHospInsurance(policy)
+        Dim listed As DataTable = New InsuranceBLL().GetHospInsuranceList(Date.Today, Date.Today, "GRP-77", "")
+
+        Assert.Equal(Date.Now.Year & "01000001", saved.HIC_SLNO)
+        Assert.Equal({saved.HIC_SLNO, "Active"}, {listed.Rows(0)("HIC_SLNO"), listed.Rows(0)("STATUS")})
+    End Sub
+
+    <Fact>
+    Public Sub CheckedBillIsKeptUnderTheNextCheckSerial()
+        TestDb.StartPage()
+        TestDb.Empty("ins_checkedbill", "ins_checkbilldetl", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO ins_checkedbill (inc_slno, modules, moduleslno) VALUES ($1, 'BIL', 'B0')", Date.Now.Year & "01000003")
+        Dim check As New InsuranceCheckBillDto With {.ModuleName = "BIL", .ModuleSerial = "B1", .User = "ADMN", .CheckStatus = "Y"c, .BillNo = "000041",
+            .BillDate = Date.Today, .BillAmount = 500, .CreditAmount = 400, .EntryDate = Date.Now, .TopUpFlag = "N",
+            .CheckedItemsList = New List(Of InsuranceCheckBillDetailDto) From {New InsuranceCheckBillDetailDto With {.ModuleName = "BIL", .ModuleSerial = "B1", .CHeckListItem = "CBC", .CheckedStatus = "Y", .checkedRemarks = ""}}}
+
+        Assert.True(New InsuranceBLL().InsertCheckedBillInfo(check, ""))
+
+        Dim slno = Date.Now.Year & "01000004"
+        Assert.Equal({slno, "Y", "400"}, TestDb.Rows("SELECT inc_slno, ins_check, creditamt::text FROM ins_checkedbill WHERE moduleslno = 'B1'").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal("CBC", TestDb.Rows("SELECT inscl_itemcode FROM ins_checkbilldetl WHERE inc_slno = $1", slno).Rows(0)(0))
     End Sub
 
 End Class

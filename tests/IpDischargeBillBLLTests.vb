@@ -6,10 +6,11 @@ Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
 
 ''' <summary>
-''' IpDischargeBillBLL.save_disbill prepares an inpatient's discharge bill (DISBILLMAST and one
-''' DISBILLDETL line per category, numbered by GEN_DISCHARGE_SLNO / GEN_DIS_BILLNO), links the
-''' admission's bills to it and marks the admission billed; GetSearchData reads the bill back by
-''' category. A second bill for an admission already billed is refused.
+''' IpDischargeBillBLL.GET_IPNO finds the patient's admission still to be billed; save_disbill
+''' prepares an inpatient's discharge bill (DISBILLMAST and one DISBILLDETL line per category,
+''' numbered by GEN_DISCHARGE_SLNO / GEN_DIS_BILLNO), links the admission's bills to it and marks
+''' the admission billed; GetSearchData reads the bill back by category. A second bill for an
+''' admission already billed is refused.
 ''' </summary>
 Public Class IpDischargeBillBLLTests
 
@@ -34,6 +35,8 @@ Public Class IpDischargeBillBLLTests
     <Fact>
     Public Sub DischargeBillIsWrittenAndReadBackByCategory()
         PutAdmission()
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipd_date, dmc_slno) VALUES ('IP0', 'P1', '2023-01-05', 'D0')")
+        Assert.Equal("IP1", New IpDischargeBillBLL().GET_IPNO("P1"))
 
         Dim slno As String = New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
 
@@ -45,8 +48,9 @@ Public Class IpDischargeBillBLLTests
         Assert.Equal("C000001", lines(0)("Dm_No"))
         Assert.Equal(6500D, CDec(lines(0)("Dmn_Netamt")))
         Assert.Equal("MEERA NAIR", lines(0)("Doc_Name"))
-        Assert.Equal("DBC", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
+        Assert.Equal("DBC", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss WHERE ip_no = 'IP1'").Rows(0)(0))
         Assert.Equal({slno, Nothing}, TestDb.Rows("SELECT dmc_slno FROM billmast ORDER BY bmc_slno").Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r(0)), Nothing, CStr(r(0)))).ToArray())
+        Assert.Equal("", New IpDischargeBillBLL().GET_IPNO("P1"))
     End Sub
 
     <Fact>

@@ -9,6 +9,7 @@ Imports Xunit
 ''' LabResultBLL.SaveFreeFormResult enters a free-form (report text) lab result: a REPORTDEF row
 ''' under a GEN_DEFINE_SLNO serial, and the bill's test marked entered by the technician;
 ''' GetFreeFormResult reads it back with the format, the technician and the test group.
+''' GetAgeCategory finds a patient's age group of a test, whose range GetNormalRange reads.
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -167,6 +168,18 @@ Public Class LabResultBLLTests
         Dim calls = TestDb.Rows("SELECT pcn_slno, pt_no, pcc_status, pcc_type, pcc_patientname, pcc_pgenderage, pcc_billno FROM tvpatcalling ORDER BY pcn_slno").Rows.Cast(Of DataRow).ToArray()
         Assert.Equal({"1:P0:N", "2:P1:Y"}, calls.Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)).ToArray())
         Assert.Equal({"LB", "Ms. SITA DEVI", "Female 34 Y", "L0001"}, {CStr(calls(1)(3)), CStr(calls(1)(4)), CStr(calls(1)(5)), CStr(calls(1)(6))})
+    End Sub
+
+    <Fact>
+    Public Sub PatientsAgeFindsTheNormalRangeOfItsAgeGroup()
+        TestDb.StartPage()
+        TestDb.Empty("normvalue")
+        TestDb.Exec("INSERT INTO normvalue (pd_code, ag_code, agc_agetype, agc_limit, nrn_male_from, nrn_male_to) VALUES " &
+                    "('HB', 'NB', 'D', '28', 14, 24), ('HB', 'INF', 'M', '12', 10, 14), ('HB', 'CH', 'Y', '12', 11, 16), ('HB', 'AD', 'Y', '150', 13, 17)")
+        Dim bll As New LabResultBLL
+
+        Assert.Equal({"NB", "INF", "AD"}, {bll.GetAgeCategory("HB", "M"c, 0, 0, 10), bll.GetAgeCategory("HB", "F"c, 0, 5, 3), bll.GetAgeCategory("HB", "M"c, 34, 2, 0)})
+        Assert.Equal(13D, CDec(bll.GetNormalRange(bll.GetAgeCategory("HB", "M"c, 34, 2, 0), "HB").Rows(0)("nrn_male_from")))
     End Sub
 
 End Class

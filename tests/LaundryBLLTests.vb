@@ -9,7 +9,7 @@ Imports Xunit
 ''' LaundryBLL.SaveLLissueReceipt: linen issued to a department is written as an issue document
 ''' (LL_ISSUERECEIPTHDR/DTL, the next serial) and moved from the laundry's live stock to the
 ''' department's stock; GetHeaderSearchResult, GetDtlsSearchResult and GetLaundryDepartmentStock
-''' read it back.
+''' read it back. SaveWashingRequest keeps a washing request under the next serial.
 ''' </summary>
 Public Class LaundryBLLTests
 
@@ -127,6 +127,21 @@ Public Class LaundryBLLTests
         Assert.Equal({"D:GENERAL WARD", "N:NURSING STATION ONE"}, saved.Select(Function(r) r("DOC_TYPE") & ":" & r("DEPNAME")).ToArray())
         Assert.Equal("LD", TestDb.Rows("SELECT mhc_defldoucode FROM multihospital").Rows(0)(0))
         Assert.Equal({"LD"}, New LaundryBLL().GetOutlets("", "laundry").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OU_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub WashingRequestIsSavedUnderTheNextSerialAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ll_washingreqmast", "ll_washingreqdetl")
+        TestDb.Exec("INSERT INTO ll_washingreqmast (wrc_slno, mh_code) VALUES ($1, '01')", Date.Now.Year & "01000002")
+        Dim request As New LLwashingRequestMasterDto With {.MhCode = "01", .DEPTorOUName = "W1", .DEPTorOUstatus = "O", .RequestedBy = "SISTER ANNIE", .User = "ADMN",
+            .RequestDate = Date.Today, .ItemList = New List(Of LLwashingRequestDetailDto) From {New LLwashingRequestDetailDto With {.Item = "BEDSHEET", .Qty = 12, .WashStatus = "y", .IronStatus = "n"}}}
+
+        Assert.True(New LaundryBLL().SaveWashingRequest(request, "ADD"))
+
+        Assert.Equal(Date.Now.Year & "01000003", request.WashingSerial)
+        Dim lines As DataTable = New LaundryBLL().GetWashingRequestDetailInfo(request.WashingSerial)
+        Assert.Equal({"BEDSHEET", "12", "Y"}, {CStr(lines.Rows(0)("ITEMCODE")), CStr(CDec(lines.Rows(0)("QUANTITY"))), CStr(lines.Rows(0)("WASH"))})
     End Sub
 
 End Class

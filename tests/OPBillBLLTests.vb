@@ -9,6 +9,7 @@ Imports Xunit
 ''' OPBillBLL.SaveOPBill: the outpatient procedure bill (receipt). A new bill is numbered after the
 ''' hospital's last (RPC_SLNO, RP_NO), written to RECEIPTMAST with its lines in RECEIPTDETL, and with
 ''' setFlag "Y" its visit is marked billed; GetRPLoadOPBill reads the lines back with the bill's totals.
+''' CustomerCreditLimitChecking/PatientCreditLimitChecking answer whether a credit fits the limits.
 ''' </summary>
 Public Class OPBillBLLTests
 
@@ -111,6 +112,21 @@ Public Class OPBillBLLTests
         Dim found = New OPBillBLL().SearchLabRefund(" AND REFUNDBILLMAST.RFC_SLNO = '" & refund.RFC_SLNO & "' ").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"000001", "Cash", "P0001", "300"}, {CStr(found("RF_NO")), CStr(found("RFC_CACR")), CStr(found("pt_no")), CStr(CDec(found("RFN_NETAMT")))})
         Assert.Equal(1D, CDec(TestDb.Rows("SELECT bdn_refund FROM billdetl").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub CreditIsCheckedAgainstTheCustomersAndThePatientsBalance()
+        TestDb.StartPage()
+        TestDb.Empty("customer_multi", "opcreditlimit")
+        TestDb.Exec("INSERT INTO customer_multi (cu_code, mh_code, cun_limit, cun_amtgiven) VALUES ('C1', '01', 5000, 4500)")
+        TestDb.Exec("INSERT INTO opcreditlimit (pt_no, cu_code, opc_mhcode, from_date, to_date, credit_limit, credit_given, credit_status) VALUES ('P1', 'C1', '01', $1, $2, 1000, 800, 'N')", Day.Date.AddDays(-1), Day.Date.AddDays(1))
+        Dim bll As New OPBillBLL
+
+        Assert.Equal("Y,Y,5000,500", bll.CustomerCreditLimitChecking("C1", Day, 400))
+        Assert.Equal("Y,N,5000,500", bll.CustomerCreditLimitChecking("C1", Day, 600))
+        Assert.Equal("N,Y,0,0", bll.CustomerCreditLimitChecking("C2", Day, 600))
+        Assert.Equal("Y,Y,1000,200", bll.PatientCreditLimitChecking("P1", "C1", Day, 300, 150))
+        Assert.Equal("N,Y,0,0", bll.PatientCreditLimitChecking("P1", "C1", Day.AddDays(5), 300))
     End Sub
 
 End Class

@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' PharmacyStoreBLL.SavePurchaseOrder raises a store's purchase order: PORDMAST under the year's
 ''' next serial and the store's next order number, a PORDDETL row per item; GetPurchaseOrderMasterData
-''' reads the order back with its supplier and manufacturer.
+''' reads the order back with its supplier and manufacturer. A quotation enquiry and a stock
+''' verification are kept under new serials; NumberToWords spells an amount for print.
 ''' </summary>
 Public Class PharmacyStoreBLLTests
 
@@ -210,6 +211,50 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("PARACETAMOL 500", lines.Rows(0)("ITC_DESC"))
         Assert.Equal(6D, CDec(lines.Rows(0)("PDN_QTY")))
         Assert.Equal("SU1", lines.Rows(0)("SU_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub QuotationEnquiryIsSavedUnderTheStoresNextNumber()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "quotenquirymast", "quotenquirydetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO quotenquirymast (qec_slno, qe_no, st_code, mh_code, qed_date) VALUES ('Q1', '000004', 'S1', '01', $1), ('Q2', '000009', 'S2', '01', $1)", Date.Now)
+        Dim offered = New PharmacyStoreBLL().GetQuotationEnquiryNo("S1", "01")
+        Dim enquiry As New QuotationEnquiryDto With {
+            .masterlist = New List(Of QuotationEnquiryMstDto) From {New QuotationEnquiryMstDto With {.st_code = "S1", .su_code = "SU1", .qec_remarks = "MONTHLY RATES", .us_code = "ADMN", .mh_code = "01"}},
+            .itemlist = New List(Of QuotationEnquiryDtlsDto) From {New QuotationEnquiryDtlsDto With {.it_code = "PCM", .qdn_qty = 100}}}
+
+        Dim slno = New PharmacyStoreBLL().SaveQuotationEnquiry(enquiry)
+
+        Assert.Equal("000005", offered)
+        Assert.Equal(Date.Now.Year & "01000001", slno)
+        Assert.Equal({offered, "PCM"}, TestDb.Rows("SELECT qe_no, it_code FROM quotenquirydetl WHERE qec_slno = $1", slno).Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EachVerifiedBatchIsKeptUnderItsOwnSerialAndListed()
+        TestDb.StartPage()
+        TestDb.Empty("stockverificationst", "meddesc", "pharmacy")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('PCM', 'PARACETAMOL 500')")
+        Dim batch = Function(no As String) New StockVerificationDto With {.StoreCode = "S1", .SupplierCode = "SU1", .ItemCode = "PCM", .ItcType = "N", .ItcDocNo = "G1",
+            .ItcDocType = "GRN", .ItcSlNo = "1", .ItcBatchNo = no, .ItcNew = "Y", .ItnQty = 40, .ItcPurType = "P", .ItcMrpType = "M", .TaxCode = "T5",
+            .UserCode = "ADMN", .MhCode = "01", .PhysicalStock = 40, .AdjQty = 0, .ItdDocDate = Date.Today, .ItdExpDate = Date.Today.AddYears(2)}
+
+        Assert.True(New PharmacyStoreBLL().SaveStockVerification(New List(Of StockVerificationDto) From {batch("B1"), batch("B2")}))
+
+        Dim day = Date.Today.ToString("dd/MM/yyyy")
+        Dim listed As DataTable = New PharmacyStoreBLL().GetStockVerifiedHistory("S1", day, day, "PCM")
+        Assert.Equal({"B2:" & Date.Now.Year & "01000002", "B1:" & Date.Now.Year & "01000001"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("ITC_BATCHNO") & ":" & r("STC_SLNO")).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AmountIsSpelledInTheRegistrationTypesNumbering()
+        TestDb.StartPage()
+        TestDb.Empty("hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, currancy, coinnotation) VALUES ('01', 'Rupees', 'Paise')")
+
+        Assert.Equal("RUPEES ONE LAKH TWENTY THOUSAND FIVE HUNDRED FIFTEEN AND FIFTY PAISE ONLY ", New PharmacyStoreBLL().NumberToWords("120515", "50"))
+        Assert.Equal("RUPEES ONE MILLION TWO HUNDRED THOUSAND ONLY ", New PharmacyStoreBLL().NumberToWords("1200000", "0", "U"))
     End Sub
 
 End Class

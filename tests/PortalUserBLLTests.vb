@@ -7,6 +7,8 @@ Imports Xunit
 ''' PortalUserBLL.RegisterUser opens a patient-portal account (PORTALUSER, inactive, with the
 ''' patient linked in PORTALPATIENTS) and hands back its activation id; ActivateUser switches it on,
 ''' after which ValidateUser logs the user in and GetLinkedPatients lists the linked patient.
+''' UpdateInsurance keeps a portal patient's insurance (GetInsuranceDetails lists it);
+''' getfreeslotavailability offers the first free run of a doctor's appointment slots.
 ''' </summary>
 Public Class PortalUserBLLTests
 
@@ -111,6 +113,37 @@ Public Class PortalUserBLLTests
         Assert.Equal("P0001", row("pt_no"))
         Assert.Equal("PIXEL", row("devicename"))
         Assert.False(IsDBNull(row("logdate")))
+    End Sub
+
+    <Fact>
+    Public Sub PortalPatientsInsuranceIsSavedUnderANewSerialAndListed()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("portalinsurancemast", "portalpolicymast")
+        TestDb.Exec("INSERT INTO portalinsurancemast (pi_code, pic_desc) VALUES ('PI1', 'DAMAN')")
+        TestDb.Exec("INSERT INTO portalpolicymast (pp_code, pi_code, ppc_desc) VALUES ('PP1', 'PI1', 'BASIC')")
+        TestDb.Exec("INSERT INTO portalpatients (pun_slno, pt_no) VALUES (7, 'P0001')")
+
+        Assert.True(New PortalUserBLL().UpdateInsurance(New PortalInsuranceDto With {.Slno = "", .PPC_CODE = "PP1", .PIC_CODE = "PI1", .punslno = "7", .US_CODE = "ADMN"}))
+
+        Dim listed As DataTable = New PortalUserBLL().GetInsuranceDetails("7")
+        Dim slno = Date.Now.Year & "01000001"
+        Assert.Equal({slno, "Daman", "Basic"}, {listed.Rows(0)("PIC_SLNO"), listed.Rows(0)("PIC_DESC"), listed.Rows(0)("PPC_DESC")})
+        Assert.Equal(slno, TestDb.Rows("SELECT pic_slno FROM portalpatients WHERE pun_slno = 7").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub FirstFreeRunOfSlotsAfterThePreferredTimeIsOffered()
+        TestDb.StartPage()
+        TestDb.Empty("docappschedulemast", "advbookblck", "appblock")
+        Dim day As New Date(2030, 1, 7)
+        TestDb.Exec("INSERT INTO docappschedulemast (doc_slno, dod_con_from, dod_con_to, dod_break_from, dod_break_to, don_duration, mh_code) VALUES ('DS1', '2029-01-01 09:00', '2029-01-01 12:00', '2029-01-01 10:00', '2029-01-01 10:30', 15, '01')")
+        TestDb.Exec("INSERT INTO advbookblck (do_code, ptd_date, ptd_datetime, ptd_todatetime, adc_cancel) VALUES ('D001', $1, $2, $3, 'N')", day, day.AddHours(9), day.AddHours(9.25))
+        Dim bll As New PortalUserBLL
+
+        Assert.Equal("09:30-10:00", bll.getfreeslotavailability("DS1", day, day.AddHours(8), "D001", 2, "01"))
+        Assert.Equal("10:30-11:15", bll.getfreeslotavailability("DS1", day, day.AddHours(8), "D001", 3, "01"))
+        Assert.Equal("NIL-NIL", bll.getfreeslotavailability("DS1", day, day.AddHours(11.5), "D001", 3, "01"))
     End Sub
 
 End Class

@@ -9,6 +9,8 @@ Imports Xunit
 ''' (PATSERVICE, one line per service under the next serial, all under one service number, the
 ''' discount worked out from its percentage and the procedure's own hospital rate kept beside the
 ''' entered one); ListAllServiceEntry lists the admission's services at that outlet.
+''' getProcServiceRate prices a service for a room category; CreditLimit checks the insured amount
+''' against the admission's credit limit.
 ''' </summary>
 Public Class ServiceEntryBLLTests
 
@@ -53,6 +55,21 @@ Public Class ServiceEntryBLLTests
         Dim rates = TestDb.Rows("SELECT pd_code, svn_hospitalrate, svc_rateinfo FROM patservice ORDER BY pd_code").Rows
         Assert.Equal({"120", "IP Rate"}, {CDec(rates(0)(1)).ToString(), CStr(rates(0)(2))})
         Assert.Equal({"450", "Entered Rate"}, {CDec(rates(1)(1)).ToString(), CStr(rates(1)(2))})
+    End Sub
+
+    <Fact>
+    Public Sub ServiceIsPricedByRoomCategoryAndCheckedAgainstTheCreditLimit()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "prdescdetl", "ipcreditlimit")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('N10', 'NEBULISATION')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('N10', '01', 120)")
+        TestDb.Exec("INSERT INTO prdescdetl (pd_code, rc_code, pdc_mhcode, pdn_amount) VALUES ('N10', 'PVT', '01', 180)")
+        TestDb.Exec("INSERT INTO ipcreditlimit (ip_no, credit_limit, credit_given) VALUES ('IP100', 1000, 900)")
+        Dim bll As New ServiceEntryBLL
+
+        Assert.Equal({"180", "120", "0"}, {bll.getProcServiceRate("N10", "PVT", "01"), bll.getProcServiceRate("N10", "GEN", "01"), bll.getProcServiceRate("N12", "GEN", "01")})
+        Assert.Equal("", bll.CreditLimit("S", "IP100", "", "01", "150", "100"))
+        Assert.Equal("Credit limit exceeded: limit Rs. 1000, given Rs. 900, available Rs. 100", bll.CreditLimit("S", "IP100", "", "01", "150", "0"))
     End Sub
 
 End Class

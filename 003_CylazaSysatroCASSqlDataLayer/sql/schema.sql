@@ -160,6 +160,11 @@ CREATE TABLE IF NOT EXISTS acc_cost_centre (
     nccntr_active numeric,
     nccntr_code text
 );
+CREATE TABLE IF NOT EXISTS acc_finyear (
+    dfin_from timestamp,
+    dfin_to timestamp,
+    nfin_slno numeric
+);
 CREATE TABLE IF NOT EXISTS acc_journal (
     cjrn_billno text,
     cjrn_narr text,
