@@ -8,6 +8,7 @@ Imports Xunit
 ''' bill: the admission with bed, ward, doctor, the billing customer (the TPA's when the policy has
 ''' one, else the admission's own) and the advances paid less refunds, leaving out cancelled ones.
 ''' GetProcedureRoomrent writes the daily room-rent lines that GetRoomRentAmount reads.
+''' GetPatientRommRentAmount: the rent of a bed allotment, its days times its day's rent lines.
 ''' </summary>
 Public Class ApproximateBLLTests
 
@@ -97,6 +98,18 @@ Public Class ApproximateBLLTests
         Dim rent = New ApproximateBLL().GetRoomRentAmount("IP1").Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("RM_SLNO")) & CStr(r("PC_CODE"))).ToList()
         Assert.Equal({"1 RM 1400 N", "2 NC 300 N", "2 RM 2000 Y"}, rent.Select(Function(r) r("RM_SLNO") & " " & r("PC_CODE") & " " & CDec(r("RDN_AMOUNT")).ToString("0") & " " & r("RPC_SCHEME")).ToArray())
         Assert.Equal({0D, 15D, 200D}, rent.Select(Function(r) CDec(r("disamt"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RoomRentIsTheDaysOfTheBedTimesItsDayRent()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "rmrentdetl")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, rmc_occupby, rmc_mhcode, rmd_occupdate, rmd_relesedate) VALUES ('R1', 'IP1', 'P', '01', '2024-05-02 10:00', '2024-05-05 09:00')")
+        TestDb.Exec("INSERT INTO rmrentdetl (rm_slno, ip_no, rmc_occupby, rmc_mhcode, pc_code, rdn_amount) VALUES ('R1', 'IP1', 'P', '01', 'RM', 1500), ('R1', 'IP1', 'P', '01', 'NC', 300), ('R1', 'IP1', 'B', '01', 'RM', 500)")
+
+        Assert.Equal("5400.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "P", "IP1", "01"))
+        Assert.Equal("1800.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "P", "IP1", "01", 2, New Date(2024, 5, 3), New Date(2024, 5, 4)))
+        Assert.Equal("0.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "B", "IP1", "01"))
     End Sub
 
 End Class

@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' CollectionBLL.InsertUserCollectionDetails records a cashier's daily handover (DAILYUSERCOLLECTION,
 ''' with its APPLOG entry) under a new serial and document number, or edits the one whose serial it
-''' is given; GetUserDailyCollectionDetails lists it back.
+''' is given; GetUserDailyCollectionDetails lists it back. UserCashCloseShift_Open opens a cashier's
+''' cash shift (USERCASHSHIFT) under a new serial; Get_UserCashCloseShift lists the open ones.
 ''' SaveCollectionEntry of an in-patient's bill adds the cash to the admission's cash given.
 ''' </summary>
 Public Class CollectionBLLTests
@@ -76,6 +77,21 @@ Public Class CollectionBLLTests
 
         Assert.Equal({"IP1:700", "IP2:300"}, TestDb.Rows("SELECT ip_no || ':' || ipn_collcash::float8 FROM ipadmiss ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal({"N", "450"}, TestDb.Rows("SELECT bmc_cancel, bmn_cash::float8::text FROM pbillmast").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub OpenedCashShiftsAreNumberedAndListedOpen()
+        TestDb.StartPage()
+        TestDb.Empty("usercashshift")
+        Dim shift As New UserCashCloseShift With {.CashClose_us_code = "C001", .CashClose_ucd_stdate = Date.Today.AddHours(8)}
+
+        Assert.True(New CollectionBLL().UserCashCloseShift_Open(shift))
+        Assert.True(New CollectionBLL().UserCashCloseShift_Open(shift))
+
+        Dim open As DataTable = New CollectionBLL().Get_UserCashCloseShift("C001")
+        Assert.Equal({Date.Today.Year & "01000001", Date.Today.Year & "01000002"}, open.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ucc_slno"))).OrderBy(Function(x) x).ToArray())
+        Assert.Equal("O", open.Rows(0)("ucc_status"))
+        Assert.Equal(Date.Today.ToString("dd/MM/yyyy"), open.Rows(0)("StartDate"))
     End Sub
 
 End Class

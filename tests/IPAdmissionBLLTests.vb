@@ -11,6 +11,7 @@ Imports Xunit
 ''' GetAdmittedPatientDetails reads the admission back with its doctor, bed, room and reason.
 ''' A doctor transfer (TRANSFERDOC) and a bed block (ROOMBLOCKING) take the next serials of the
 ''' hospital's year; a scheme's rate and discount are its in-patient (room category) or out-patient ones.
+''' CheckCashLimit checks the cash an admission has paid against the hospital's cash limits.
 ''' </summary>
 Public Class IPAdmissionBLLTests
 
@@ -305,6 +306,19 @@ Public Class IPAdmissionBLLTests
         Assert.Equal("N", bll.ChkDeathEntryDuplication("P0002"))
         Assert.Equal("Y", bll.CheckDischargeStatus("IP1", "01"))
         Assert.Equal("N", bll.CheckDischargeStatus("IP2", "01"))
+    End Sub
+
+    <Fact>
+    Public Sub CashTakenForAnAdmissionIsCheckedAgainstTheLimits()
+        TestDb.StartPage()
+        TestDb.Empty("ipparam", "ipadvance")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipn_cashalertlimit, ipn_cashblocklimit) VALUES ('01', 20000, 50000)")
+        TestDb.Exec("INSERT INTO ipadvance (ip_no, arn_cash, arc_cancel) VALUES ('IP1', 30000, 'N'), ('IP1', 15000, 'Y')")
+        Dim bll As New IPAdmissionBLL
+
+        Assert.Equal("Cash limit will exceed,Please collect Rs. 20000 only as cash", bll.CheckCashLimit(25000, "D", "IP1", "01", 0))
+        Assert.Equal("0", bll.CheckCashLimit(25000, "D", "IP1", "01", 10000))
+        Assert.Equal("Cash collected for this admission will be Rs. 55000, above the cash alert limit of Rs. 20000", bll.CheckCashLimit(25000, "A", "IP1", "01", 0))
     End Sub
 
 End Class

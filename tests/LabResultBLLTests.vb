@@ -14,6 +14,7 @@ Imports Xunit
 ''' The other result kinds each take their hospital's yearly serial (hospital || yy || 6 digits),
 ''' which the Rh and urine microscopy screens read ahead (GEN_BGSLNO, GEN_URCSLNO ...).
 ''' UpdateLabResultFromInterface puts an analyser's result into the bill's unchecked TESTRESULT row.
+''' GetAgeCategory finds a patient's age group of a test, whose range GetNormalRange reads.
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -277,6 +278,18 @@ Public Class LabResultBLLTests
         Assert.Equal({"HB", "13.5", "13.5", "ANA1", "Y"}, rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
         Assert.True(IsDBNull(rows(1)("tsc_result")))
         Assert.Equal("Y", TestDb.Rows("SELECT ptc_processed FROM interface_smplist").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub PatientsAgeFindsTheNormalRangeOfItsAgeGroup()
+        TestDb.StartPage()
+        TestDb.Empty("normvalue")
+        TestDb.Exec("INSERT INTO normvalue (pd_code, ag_code, agc_agetype, agc_limit, nrn_male_from, nrn_male_to) VALUES " &
+                    "('HB', 'NB', 'D', '28', 14, 24), ('HB', 'INF', 'M', '12', 10, 14), ('HB', 'CH', 'Y', '12', 11, 16), ('HB', 'AD', 'Y', '150', 13, 17)")
+        Dim bll As New LabResultBLL
+
+        Assert.Equal({"NB", "INF", "AD"}, {bll.GetAgeCategory("HB", "M"c, 0, 0, 10), bll.GetAgeCategory("HB", "F"c, 0, 5, 3), bll.GetAgeCategory("HB", "M"c, 34, 2, 0)})
+        Assert.Equal(13D, CDec(bll.GetNormalRange(bll.GetAgeCategory("HB", "M"c, 34, 2, 0), "HB").Rows(0)("nrn_male_from")))
     End Sub
 
 End Class

@@ -10,6 +10,7 @@ Imports Xunit
 ''' hospital's last (RPC_SLNO, RP_NO), written to RECEIPTMAST with its lines in RECEIPTDETL, and with
 ''' setFlag "Y" its visit is marked billed; GetRPLoadOPBill reads the lines back with the bill's totals.
 ''' ReloadInsurance puts the insurance on the visit and its pending requests.
+''' CustomerCreditLimitChecking/PatientCreditLimitChecking answer whether a credit fits the limits.
 ''' </summary>
 Public Class OPBillBLLTests
 
@@ -131,6 +132,21 @@ Public Class OPBillBLLTests
         Assert.Equal({"D001:S1", "D002:"}, TestDb.Rows("SELECT do_code || ':' || coalesce(sc_code, '') FROM visitdetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal({"PR1:INS1", "PR2:"}, TestDb.Rows("SELECT pr_slno || ':' || coalesce(ins_slno, '') FROM patprocdreqmst ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal("N", TestDb.Rows("SELECT ptc_recalcrequired FROM patinsurance").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CreditIsCheckedAgainstTheCustomersAndThePatientsBalance()
+        TestDb.StartPage()
+        TestDb.Empty("customer_multi", "opcreditlimit")
+        TestDb.Exec("INSERT INTO customer_multi (cu_code, mh_code, cun_limit, cun_amtgiven) VALUES ('C1', '01', 5000, 4500)")
+        TestDb.Exec("INSERT INTO opcreditlimit (pt_no, cu_code, opc_mhcode, from_date, to_date, credit_limit, credit_given, credit_status) VALUES ('P1', 'C1', '01', $1, $2, 1000, 800, 'N')", Day.Date.AddDays(-1), Day.Date.AddDays(1))
+        Dim bll As New OPBillBLL
+
+        Assert.Equal("Y,Y,5000,500", bll.CustomerCreditLimitChecking("C1", Day, 400))
+        Assert.Equal("Y,N,5000,500", bll.CustomerCreditLimitChecking("C1", Day, 600))
+        Assert.Equal("N,Y,0,0", bll.CustomerCreditLimitChecking("C2", Day, 600))
+        Assert.Equal("Y,Y,1000,200", bll.PatientCreditLimitChecking("P1", "C1", Day, 300, 150))
+        Assert.Equal("N,Y,0,0", bll.PatientCreditLimitChecking("P1", "C1", Day.AddDays(5), 300))
     End Sub
 
 End Class
