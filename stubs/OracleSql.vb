@@ -69,7 +69,7 @@ Namespace Global.OracleStandIn
             "AND", "OR", "NOT", "NULL", "IS", "IN", "LIKE", "BETWEEN", "CASE", "WHEN", "THEN", "ELSE", "END",
             "EXISTS", "ESCAPE", "SELECT", "FROM", "WHERE", "AS", "DISTINCT", "ALL", "ANY", "SOME", "PRIOR"}
         Private ReadOnly Aggregates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-            "COUNT", "SUM", "MIN", "MAX", "AVG", "LISTAGG", "WM_CONCAT", "STDDEV", "VARIANCE"}
+            "COUNT", "SUM", "MIN", "MAX", "AVG", "LISTAGG", "WM_CONCAT", "STDDEV", "VARIANCE", "XMLAGG"}
 
         ''' <summary>Set by the command around Translate: whether a table has a column (the catalog),
         ''' for a (+) on a column without its table name where several tables are outer-joined.</summary>
@@ -84,7 +84,11 @@ Namespace Global.OracleStandIn
             Rewrite(top, aliasNo)
             If HasOuter(top) Then Throw New NotSupportedException("(+) outside the WHERE clause of a SELECT with a FROM list")
             Dim first = NextSig(top, -1)
-            If first >= 0 AndAlso top(first).IsWord("DECLARE") Then Throw New NotSupportedException("PL/SQL block with DECLARE")
+            ' DECLARE v type; BEGIN v := f(..); END;: the block's locals are not read after it, so the declarations go
+            If first >= 0 AndAlso top(first).IsWord("DECLARE") Then
+                first = FindWord(top, first, top.Count, "BEGIN")
+                If first < 0 Then Throw New NotSupportedException("PL/SQL block with DECLARE and no BEGIN")
+            End If
             If first >= 0 AndAlso top(first).IsWord("BEGIN") Then
                 SplitBlock(top, first, tr)
             Else
@@ -297,6 +301,21 @@ Namespace Global.OracleStandIn
                             t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
                         ElseIf t.IsWord("NUMBER") Then
                             t.Text = "numeric"   ' Oracle's NUMBER[(p[,s])] type (a reserved word there, never a name)
+                        ElseIf t.IsWord("VARCHAR2") Then
+                            t.Text = "varchar"   ' orafce's varchar2 type, which Npgsql cannot read (ALTER TABLE .. ADD (c varchar2(50)))
+                        ElseIf t.IsWord("XMLELEMENT") AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then
+                            list(nx).Items.InsertRange(0, {New Tok(TK.Word, "NAME"), Sp(" ")})   ' XMLELEMENT(e, ..): PostgreSQL wants NAME before the element's name
+                        ElseIf t.IsWord("EXTRACT", "GETCLOBVAL") AndAlso p >= 0 AndAlso list(p).IsOp(".") AndAlso PrevSig(list, p) >= 0 AndAlso
+                            list(PrevSig(list, p)).Kind = TK.Group AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then
+                            ' XMLType methods x.EXTRACT(path), x.GETCLOBVAL() -> xmltype_extract(x, path), xmltype_getclobval(x) (functions/xmltype.sql)
+                            Dim start = PrevSig(list, p), f = PrevSig(list, start)
+                            If f >= 0 AndAlso list(f).Kind = TK.Word Then start = f   ' XMLAGG(..).EXTRACT: the call is the object
+                            Simple(list(nx).Items)
+                            Dim args As New List(Of Tok)(list.GetRange(start, p - start))
+                            If list(nx).Items.Any(Function(x) x.Kind <> TK.Space) Then args.Add(New Tok(TK.Op, ",")) : args.AddRange(list(nx).Items)
+                            list.RemoveRange(start, nx - start + 1)
+                            list.InsertRange(start, {New Tok(TK.Word, "xmltype_" & t.Text.ToLowerInvariant()), New Tok(TK.Group, "") With {.Items = args}})
+                            i = start + 1
                         ElseIf t.IsWord("ADD") AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group AndAlso list(NextSig(list, -1)).IsWord("ALTER") Then
                             ' ALTER TABLE t ADD (c type[, c2 type2]) -> ADD c type[, ADD c2 type2]: PostgreSQL takes no parentheses
                             Dim cols As New List(Of Tok) From {Sp(" ")}
@@ -471,7 +490,13 @@ Namespace Global.OracleStandIn
             For k = s + 1 To fromIdx - 1
                 Dim pk = PrevSig(list, k)
                 If list(k).IsWord("ROWNUM") AndAlso Not (pk >= 0 AndAlso list(pk).IsOp(".")) Then list(k).Text = "row_number() over ()"
+                ' also in parentheses: (ROWNUM) Itemslno, (rownum+1) ItemSlno
+                If list(k).Kind = TK.Group AndAlso Not list(k).Items.Any(Function(x) x.IsWord("SELECT")) Then
+                    For Each x In list(k).Items.Where(Function(y) y.IsWord("ROWNUM")) : x.Text = "row_number() over ()" : Next
+                End If
             Next
+            e = DistinctOrderBy(list, s, fromIdx, e)
+            e = NestedAggregates(list, s, fromIdx, e, aliasNo)
             ' clause ends at this level
             Dim tailIdx = e
             For Each kw In {New String() {"GROUP", "BY"}, New String() {"HAVING", Nothing}, New String() {"ORDER", "BY"}, New String() {"ORDER", "SIBLINGS"},
@@ -824,6 +849,8 @@ Namespace Global.OracleStandIn
                     If k >= 0 Then Throw New NotSupportedException("text after END")
                     Exit While
                 End If
+                ' v := f(args); runs f(args), the value of the local v not being read after the block
+                If top(i).Kind = TK.Word AndAlso NextSig(top, i) >= 0 AndAlso top(NextSig(top, i)).IsOp(":=") Then i = NextSig(top, NextSig(top, i))
                 ' name[.name] [(args)] ;
                 Dim st As New PgStatement()
                 Dim name As New StringBuilder()
@@ -852,6 +879,85 @@ Namespace Global.OracleStandIn
             End While
             If tr.Statements.Count = 0 Then Throw New NotSupportedException("empty PL/SQL block")
         End Sub
+
+        ' ---------------------------------------------------------------- SELECT DISTINCT .. ORDER BY f(column)
+
+        ''' <summary>
+        ''' SELECT DISTINCT a, b .. ORDER BY f(a): Oracle orders a DISTINCT by any expression over the
+        ''' selected columns, PostgreSQL only by the selected expressions; GROUP BY 1, 2 (the select
+        ''' list by position) gives the same rows and takes such an ORDER BY. Returns the block's new end.
+        ''' </summary>
+        Private Function DistinctOrderBy(list As List(Of Tok), s As Integer, fromIdx As Integer, e As Integer) As Integer
+            Dim d = NextSig(list, s), ob = FindWord(list, fromIdx + 1, e, "ORDER", "BY")
+            If Not list(d).IsWord("DISTINCT") OrElse ob < 0 OrElse FindWord(list, fromIdx + 1, e, "GROUP", "BY") >= 0 OrElse
+                Not list.GetRange(ob, e - ob).Any(Function(x) x.Kind = TK.Group) Then Return e
+            Dim grp As New List(Of Tok) From {New Tok(TK.Word, "GROUP"), Sp(" "), New Tok(TK.Word, "BY"), Sp(" "), New Tok(TK.Num, "1")}
+            Dim cols = 1
+            For k = d + 1 To fromIdx - 1
+                Dim nx = NextSig(list, k)
+                If list(k).IsOp("*") OrElse list(k).IsWord("OVER") OrElse (list(k).Kind = TK.Group AndAlso list(k).Items.Any(Function(x) x.IsWord("SELECT"))) OrElse
+                    (list(k).Kind = TK.Word AndAlso Aggregates.Contains(list(k).Text) AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group) Then Return e
+                If list(k).IsOp(",") Then
+                    cols += 1
+                    grp.AddRange({New Tok(TK.Op, ","), New Tok(TK.Num, CStr(cols))})
+                End If
+            Next
+            grp.Add(Sp(" "))
+            list(d) = Sp(" ")
+            list.InsertRange(ob, grp)
+            Return e + grp.Count
+        End Function
+
+        ' ---------------------------------------------------------------- aggregates over aggregates
+
+        ''' <summary>
+        ''' SELECT XMLAGG(.. COUNT(x) ..) .. GROUP BY g: Oracle takes an aggregate over aggregates (the
+        ''' inner ones per group, the outer over the groups, one row); PostgreSQL nests none. The block
+        ''' becomes SELECT XMLAGG(nested1) .. FROM (SELECT .. COUNT(x) .. nested1 FROM .. GROUP BY g) sq
+        ''' [ORDER BY ..]. Returns the block's new end.
+        ''' </summary>
+        Private Function NestedAggregates(list As List(Of Tok), s As Integer, fromIdx As Integer, e As Integer, ByRef aliasNo As Integer) As Integer
+            Dim exprs As New List(Of List(Of Tok))
+            If FindWord(list, fromIdx + 1, e, "GROUP", "BY") >= 0 Then TakeNested(list.GetRange(s + 1, fromIdx - s - 1), exprs)
+            If exprs.Count = 0 Then Return e
+            Dim ob = FindWord(list, fromIdx + 1, e, "ORDER", "BY"), innerEnd = If(ob >= 0, ob, e)
+            Dim inner As New List(Of Tok) From {New Tok(TK.Word, "SELECT"), Sp(" ")}
+            For k = 0 To exprs.Count - 1
+                If k > 0 Then inner.Add(New Tok(TK.Op, ","))
+                inner.AddRange(exprs(k)) : inner.Add(Sp(" ")) : inner.Add(New Tok(TK.Word, "nested" & (k + 1)))
+            Next
+            inner.Add(Sp(" "))
+            inner.AddRange(list.GetRange(fromIdx, innerEnd - fromIdx))
+            RewriteBlock(inner, 0, inner.Count, False, True, aliasNo)
+            aliasNo += 1
+            Dim from As New List(Of Tok) From {New Tok(TK.Word, "FROM"), Sp(" "), New Tok(TK.Group, "") With {.Items = inner}, Sp(" "), New Tok(TK.Word, "sq" & aliasNo), Sp(" ")}
+            list.RemoveRange(fromIdx, innerEnd - fromIdx)
+            list.InsertRange(fromIdx, from)
+            Return e - (innerEnd - fromIdx) + from.Count
+        End Function
+
+        ''' <summary>Moves the argument of each aggregate over aggregates in toks to exprs, leaving its column name nestedN.</summary>
+        Private Sub TakeNested(toks As List(Of Tok), exprs As List(Of List(Of Tok)))
+            For i = 0 To toks.Count - 1
+                Dim nx = NextSig(toks, i)
+                If toks(i).Kind = TK.Word AndAlso Aggregates.Contains(toks(i).Text) AndAlso nx >= 0 AndAlso toks(nx).Kind = TK.Group AndAlso HasAggregate(toks(nx).Items) Then
+                    exprs.Add(toks(nx).Items)
+                    toks(nx).Items = New List(Of Tok) From {New Tok(TK.Word, "nested" & exprs.Count)}
+                ElseIf toks(i).Kind = TK.Group AndAlso Not toks(i).Items.Any(Function(x) x.IsWord("SELECT")) Then
+                    TakeNested(toks(i).Items, exprs)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>Whether toks call an aggregate (outside subqueries).</summary>
+        Private Function HasAggregate(toks As List(Of Tok)) As Boolean
+            For i = 0 To toks.Count - 1
+                Dim nx = NextSig(toks, i)
+                If toks(i).Kind = TK.Word AndAlso Aggregates.Contains(toks(i).Text) AndAlso nx >= 0 AndAlso toks(nx).Kind = TK.Group Then Return True
+                If toks(i).Kind = TK.Group AndAlso Not toks(i).Items.Any(Function(x) x.IsWord("SELECT")) AndAlso HasAggregate(toks(i).Items) Then Return True
+            Next
+            Return False
+        End Function
 
     End Module
 

@@ -10,6 +10,7 @@ Imports Xunit
 ''' next bill serial and number (BILLMAST, a BILLDETL row per line, a new visit key, the billed
 ''' procedure request marked); GetBillItem reads its lines back. A header that does not agree with
 ''' its lines is refused before anything is written.
+''' BL_BilledDetails numbers a bill's lines and shows their sample pickup time.
 ''' </summary>
 Public Class BillingBLLTests
 
@@ -123,6 +124,27 @@ Public Class BillingBLLTests
         Assert.Equal(0D, CDec(TestDb.Rows("SELECT bmn_refund FROM billmast WHERE bmc_slno = $1", bill).Rows(0)(0)))
         Dim logged = TestDb.Rows("SELECT apc_docno, apc_reason, pt_no, apc_mhcode FROM applog").Rows(0)
         Assert.Equal({"000006", "WRONG PATIENT", "P1", "01"}, {logged("apc_docno"), logged("apc_reason"), logged("pt_no"), logged("apc_mhcode")})
+    End Sub
+
+    <Fact>
+    Public Sub BilledLinesAreNumberedWithTheirSamplePickup()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "salutation", "doctor", "prodescription", "prodescription_multi", "progroup", "outlet", "users")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, sa_code, do_code, ou_code, us_code) VALUES ('B1', 'MR', 'D001', 'OU1', 'ADMN')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, mh_code, bdc_pickupdate) VALUES ('B1', 2, 'PD2', '01', NULL), ('B1', 1, 'PD1', '01', $1)", New Date(2024, 6, 5, 14, 30, 0))
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('PD1', 'CBC', 'G1'), ('PD2', 'LIPID PROFILE', 'G1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01'), ('PD2', '01')")
+        TestDb.Exec("INSERT INTO progroup (pg_code) VALUES ('G1')")
+        TestDb.Exec("INSERT INTO outlet (ou_code) VALUES ('OU1')")
+        TestDb.Exec("INSERT INTO users (us_code) VALUES ('ADMN')")
+
+        Dim lines As DataTable = New BillingBLL().BL_BilledDetails("B1")
+
+        Assert.Equal({"CBC", "LIPID PROFILE"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Procedure"))).ToArray())
+        Assert.Equal({1D, 2D}, lines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Itemslno"))).OrderBy(Function(n) n).ToArray())
+        Assert.Equal("05/06/2024 02:30:00 PM", lines.Rows(0)("Bdc_Pickupdate"))
     End Sub
 
 End Class

@@ -9,6 +9,8 @@ Imports Xunit
 ''' hospital's next donor id, with the questionnaire answers in COMMONCHECKLISTDATA;
 ''' GetDonorDetailsWithID shows the donor. With yearly donor ids the id is prefix, year and the
 ''' year's next number.
+''' A segment number in stock is reported taken; GetCrossMatchedComponents counts a request's
+''' crossmatched components into one line.
 ''' </summary>
 Public Class BloodBankBLLTests
 
@@ -68,6 +70,34 @@ Public Class BloodBankBLLTests
 
         Dim id = "M" & Date.Now.ToString("yy") & "0042"
         Assert.Equal("SURESH BABU", TestDb.Rows("SELECT dnc_name FROM donorlist WHERE dnc_code = $1", id).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SegmentNumberInStockIsReportedTakenSaveUnderItsOwnBleed()
+        TestDb.StartPage()
+        TestDb.Empty("bloodcomponentstockheader", "bloodcomponentstockdetail")
+        TestDb.Exec("INSERT INTO bloodcomponentstockheader (bcsh_processcode, bcsh_bleedcode) VALUES ('PC1', 'BL1')")
+        TestDb.Exec("INSERT INTO bloodcomponentstockdetail (bcsd_headercode, bcsd_segmentno, mh_code) VALUES ('PC1', 'SEG1', '01')")
+        Dim bll As New BloodBankBLL()
+
+        Assert.Equal("Y", bll.ConfirmWhetherSegementNumExists(" SEG1 ", "01"))
+        Assert.Equal("N", bll.ConfirmWhetherSegementNumExists("SEG2", "01"))
+        Assert.Equal("N", bll.ConfirmWhetherSegementNumExists("SEG1", "01", "BL1"))
+    End Sub
+
+    <Fact>
+    Public Sub CrossMatchedComponentsAreCountedIntoOneLine()
+        TestDb.StartPage()
+        TestDb.Empty("bloodbankcrossmatch", "bloodcomponent", "bloodrbctypes")
+        TestDb.Exec("INSERT INTO bloodbankcrossmatch (bbcm_requestcode, bbcm_componentcode, bbcm_componenttype, bbcm_bagno, mh_code) VALUES " &
+                    "('1', 'R001', 'LR', 'BAG1', '01'), ('1', 'R001', 'LR', 'BAG2', '01'), ('1', 'F001', NULL, 'BAG3', '01'), ('2', 'F001', NULL, 'BAG4', '01')")
+        TestDb.Exec("INSERT INTO bloodcomponent (bc_code, bcc_componentname) VALUES ('R001', 'PRBC'), ('F001', 'FFP')")
+        TestDb.Exec("INSERT INTO bloodrbctypes (brt_typecode, brt_typename) VALUES ('LR', 'LEUCOREDUCED')")
+
+        Dim components As DataTable = New BloodBankBLL().GetCrossMatchedComponents("1", "01")
+
+        Assert.Equal(1, components.Rows.Count)
+        Assert.Equal({"FFP - 1", "PRBC - 2"}, CStr(components.Rows(0)("ComponentName")).Split(","c).OrderBy(Function(c) c).ToArray())
     End Sub
 
 End Class

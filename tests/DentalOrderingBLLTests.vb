@@ -8,6 +8,7 @@ Imports Xunit
 ''' DentalOrderingBLL.SaveDentalExam charts a periodontal examination for an out-patient visit: it
 ''' opens the visit's consultation (OPPATIENTCONSULT) when there is none and writes the chart
 ''' (PERIODONTICSCONSULT) under it; GetDentalExam reads the chart of that consultation back.
+''' GetExmTrtDentalCoordsMstHtml joins the active coordinates into one area map.
 ''' </summary>
 Public Class DentalOrderingBLLTests
 
@@ -37,6 +38,20 @@ Public Class DentalOrderingBLLTests
         Assert.Equal("SCALING AND ROOT PLANING", found.Rows(0)("PCC_TREATMENTPLAN"))
         Assert.Equal(New Date(2024, 3, 5), found.Rows(0)("VSD_DATE"))
         Assert.Equal("01", found.Rows(0)("POC_MHCODE"))
+    End Sub
+
+    <Fact>
+    Public Sub CoordinatesBecomeOneAreaMapInCodeOrder()
+        TestDb.StartPage()
+        TestDb.Empty("prodentalcoords")
+        TestDb.Exec("INSERT INTO prodentalcoords (pc_slno, pcc_code, pcc_desc, pcc_coordinate, pcc_status, pcc_type) VALUES " &
+                    "('2', 'T12', 'UPPER LEFT', '5,6', 'Y', 'A'), ('1', 'T11', 'UPPER RIGHT', '1,2x,x', 'Y', 'A'), ('3', 'T13', 'LOWER', '7,8', 'N', 'A')")
+
+        Dim html = New DentalOrderingBLL().GetExmTrtDentalCoordsMstHtml("A")
+
+        Assert.Equal("<area Key=""UPPERRIGHT"" id=""T11"" AreaName=""UPPER RIGHT"" data-pdCode=""T11"" shape=""poly"" value=""1"" slno=""1"" coords=""1,2"" " &
+                     "ondrop=""dropTeeth(event)"" ondragover=""allowDropTeeth(event)"" href=""#"" /> <area Key=""UPPERLEFT"" id=""T12"" AreaName=""UPPER LEFT"" " &
+                     "data-pdCode=""T12"" shape=""poly"" value=""1"" slno=""2"" coords=""5,6"" ondrop=""dropTeeth(event)"" ondragover=""allowDropTeeth(event)"" href=""#"" /> ", html)
     End Sub
 
 End Class

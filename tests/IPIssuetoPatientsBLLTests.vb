@@ -11,6 +11,7 @@ Imports Xunit
 ''' the outlet's stock processing date goes back through OUT_MED_PROCESSDATE); GetMasterData lists
 ''' the admission's issues, newest first, without cancelled ones, and GetChildDatas an issue's lines
 ''' with the batch's stock. An issue with a line of no quantity is refused.
+''' The discount of an issue is taken from the patient's discount balance (DISC_CHECK).
 ''' </summary>
 Public Class IPIssuetoPatientsBLLTests
 
@@ -63,6 +64,22 @@ Public Class IPIssuetoPatientsBLLTests
 
         Assert.Equal("Quantity or Loose quantity cannot be zero..", refused.Message)
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM pbillmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DiscountOfTheIssueIsTakenFromThePatientsBalance()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "outlet", "phamedstock", "patient")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('OU1', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO phamedstock (it_code, itc_docno, itc_slno, itc_batchno, ou_code, itn_qty) VALUES ('IT1', 'GR1', '1', 'B22', 'OU1', 90)")
+        TestDb.Exec("INSERT INTO patient (pt_no, disc_bal) VALUES ('P1', 100)")
+        Dim issue = Me.Issue()
+        issue.BMN_DISAMT = 5
+
+        Dim saved = New IPIssuetoPatientsBLL().SaveIssueToPatient(issue, New List(Of IPIssuetoPatientsDto) From {Line("IT1", 10, 20)}, "P1")
+
+        Assert.Equal("True", saved)
+        Assert.Equal(95D, CDec(TestDb.Rows("SELECT disc_bal FROM patient WHERE pt_no = 'P1'").Rows(0)(0)))
     End Sub
 
 End Class

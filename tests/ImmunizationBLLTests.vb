@@ -10,6 +10,7 @@ Imports Xunit
 ''' (IMMUNIZATION_CHART) with a lab request for it (PATPROCDREQMST/DET); LoadImmunization shows the
 ''' schedule with the given dates and, for the rest, the due dates counted from the date of birth.
 ''' Validate refuses a vaccine while an earlier one of the schedule is still not given.
+''' GetImmunization lists the vaccines found once each, the best match first.
 ''' </summary>
 Public Class ImmunizationBLLTests
 
@@ -57,6 +58,18 @@ Public Class ImmunizationBLLTests
 
         Assert.Equal("Give BCG Vaccine", New ImmunizationBLL().Validate("PD2", "P1", Date.Today))
         Assert.Equal("", New ImmunizationBLL().Validate("PD1", "P1", Date.Today))
+    End Sub
+
+    <Fact>
+    Public Sub VaccinesFoundAreListedOnceBestMatchFirst()
+        PutSchedule()
+        TestDb.Exec("INSERT INTO immunization (imm_slno, vaccination, status) VALUES ('PD3', 'BOPV', 'Y'), ('PD4', 'OPV 0', 'Y'), ('PD5', 'OPV 2', 'N')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD3', 'BOPV'), ('PD4', 'OPV 0'), ('PD5', 'OPV 2')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD2', '02'), ('PD3', '01'), ('PD4', '01'), ('PD5', '01')")
+
+        Dim found As DataTable = New ImmunizationBLL().GetImmunization("opv")
+
+        Assert.Equal({"OPV 0", "OPV 1", "BOPV"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VACCINATION"))).ToArray())
     End Sub
 
 End Class

@@ -7,6 +7,7 @@ Imports Xunit
 ''' MediwareSessionLockBLL: the hospital's IP admissions held by a database session (IPC_ORASID above
 ''' 0) are listed with the doctor and user; releasing one (case 7) clears the lock held by that same
 ''' session, so it leaves the list.
+''' getVSesion reads the caller's own database session, whose lock case 7 releases.
 ''' </summary>
 Public Class MediwareSessionLockBLLTests
 
@@ -32,6 +33,22 @@ Public Class MediwareSessionLockBLLTests
 
         Assert.Equal(0, New MediwareSessionLockBLL().case1fetchdata("01").Rows.Count)
         Assert.True(IsDBNull(TestDb.Rows("SELECT ipc_disbillpros_usrterminal FROM ipadmiss WHERE ip_no = 'IP1'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub OwnSessionIsReadAndItsLockReleased()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss")
+
+        Dim session As DataTable = New MediwareSessionLockBLL().getVSesion()
+
+        Assert.Equal(1, session.Rows.Count)
+        Assert.True(CDec(session.Rows(0)("SID")) > 0 AndAlso CDec(session.Rows(0)("SERIAL#")) > 0)
+        Assert.NotEmpty(CStr(session.Rows(0)("TERMINAL")))
+        Assert.Equal("sysatro", session.Rows(0)("OSUSER"))
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, ipc_mhcode, ipc_orasid, ipc_oraserial) VALUES ('IP1', 'P0001', 'D001', '01', $1, $2)", session.Rows(0)("SID"), session.Rows(0)("SERIAL#"))
+        Assert.True(New MediwareSessionLockBLL().KillSession("7", "", "IP1", CStr(session.Rows(0)("SID")), CStr(session.Rows(0)("SERIAL#")), "D001"))
+        Assert.True(IsDBNull(TestDb.Rows("SELECT ipc_orasid FROM ipadmiss WHERE ip_no = 'IP1'").Rows(0)(0)))
     End Sub
 
 End Class

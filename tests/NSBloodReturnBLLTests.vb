@@ -9,6 +9,7 @@ Imports Xunit
 ''' NSBloodReturnBLL: the bags issued against a patient's blood request are listed; returning one
 ''' writes BLOODBAGRETMAST (next serial) and BLOODBAGRETDETL, marks the stock bag returned and the
 ''' crossmatch no longer issued, so it leaves the list.
+''' GetIssuedRequests lists a patient's crossmatched requests with their components joined.
 ''' </summary>
 Public Class NSBloodReturnBLLTests
 
@@ -38,6 +39,26 @@ Public Class NSBloodReturnBLLTests
         Assert.Equal(New DateTime(2024, 3, 5), TestDb.Rows("SELECT brd_returndate FROM bloodbagretmast WHERE brc_slno = $1 AND br_code = 'BR1'", serial).Rows(0)(0))
         Assert.Equal("NOT USED", TestDb.Rows("SELECT brc_remarks FROM bloodbagretdetl WHERE brc_slno = $1 AND bcsd_finalbagno = 'BAG1'", serial).Rows(0)(0))
         Assert.Equal("R", TestDb.Rows("SELECT bcsd_issuedstatus FROM bloodcomponentstockdetail WHERE bcsd_finalbagno = 'BAG1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub IssuedRequestListsItsComponentsJoined()
+        TestDb.StartPage()
+        TestDb.Empty("bloodrequesthdr", "bloodrequestdtl", "bloodcomponent", "bloodrbctypes", "patient", "doctor", "admnreason")
+        TestDb.Exec("INSERT INTO bloodrequesthdr (br_code, br_patientid, mh_code, br_crossmatch, br_requesteddoctor, br_indication) VALUES " &
+                    "('7', 'P0001', '01', 'Y', 'D001', 'R1'), ('9', 'P0001', '01', 'Y', 'D001', 'R1'), ('8', 'P0001', '01', NULL, 'D001', 'R1')")
+        TestDb.Exec("INSERT INTO bloodrequestdtl (brd_brcode, brd_component, brd_pints, brd_type) VALUES ('9', 'R001', 2, 'LR'), ('9', 'F001', 1, NULL), ('7', 'F001', 3, NULL), ('8', 'F001', 1, NULL)")
+        TestDb.Exec("INSERT INTO bloodcomponent (bc_code, bcc_componentname) VALUES ('R001', 'PRBC'), ('F001', 'FFP')")
+        TestDb.Exec("INSERT INTO bloodrbctypes (brt_typecode, brt_typename) VALUES ('LR', 'LEUCOREDUCED')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'ASHA')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'ANAEMIA')")
+
+        Dim requests As DataTable = New NSBloodReturnBLL().GetIssuedRequests("P0001", "01")
+
+        Assert.Equal({"9", "7"}, requests.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("RequestCode"))).ToArray())
+        Assert.Equal({"FFP-nbsp-1", "PRBC(LEUCOREDUCED)-nbsp-2"}, CStr(requests.Rows(0)("RequstedComponents")).Split(","c).OrderBy(Function(c) c).ToArray())
+        Assert.Equal("FFP-nbsp-3", requests.Rows(1)("RequstedComponents"))
     End Sub
 
 End Class

@@ -10,6 +10,7 @@ Imports Xunit
 ''' patient, visit and doctor, a column per department template field); GetOpvisitSummary reads it
 ''' back. Saving again for the same visit edits that row. A department's template field
 ''' (SaveEditVisitSummTemp) adds its column to OPVISITSUMMARY; deleting the field drops it.
+''' A field added by its template is saved and read back.
 ''' </summary>
 Public Class OpVisitSummaryBLLTests
 
@@ -73,6 +74,21 @@ Public Class OpVisitSummaryBLLTests
         Assert.True(bll.DeleteVisitSumTemp(CStr(fields.Rows(0)("SLNO")), "GM"))
         Assert.Equal({"next_review"}, columns())
         bll.DeleteVisitSumTemp(CStr(fields.Rows(1)("SLNO")), "GM")
+    End Sub
+
+    <Fact>
+    Public Sub FieldAddedByItsTemplateIsSavedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Exec("ALTER TABLE opvisitsummary DROP COLUMN IF EXISTS pulse_rate")
+        TestDb.Empty("opvisitsumtemplate", "opvisitsummary")
+        Dim bll As New OpVisitSummaryBLL()
+        Assert.True(bll.SaveEditVisitSummTemp(New OpVisitSummTempDto With {.DpCode = "GM", .Description = "PULSE", .ClmnName = "PULSE_RATE", .DisplayDesc = "Pulse", .SortOrder = 1, .CntrlType = "NT", .TextType = "T"}))
+
+        Assert.True(bll.SaveEditOpVisitSummary(New List(Of OpVisitSummaryDTO) From {New OpVisitSummaryDTO With {.ColumnName = "PULSE_RATE", .textmode = "T", .OpVstSummText = "72"}}, "P0001", "V0001", "D001"))
+        Dim found As DataTable = bll.GetOpvisitSummary("P0001", "V0001", "D001")
+
+        Assert.Equal("72", found.Rows(0)("PULSE_RATE"))
+        TestDb.Exec("ALTER TABLE opvisitsummary DROP COLUMN pulse_rate")
     End Sub
 
 End Class

@@ -7,6 +7,7 @@ Imports Xunit
 ''' ReferenceBLL.Save writes a doctor's reference of a patient to another doctor (VISITREQMAST under
 ''' the hospital's next request number) and reports how many were saved; GetReferenceItems lists the
 ''' patient's open references with the referred doctor, department and visit type.
+''' GetReferencePatient lists a doctor's referred in-patients with their latest diagnoses.
 ''' </summary>
 Public Class ReferenceBLLTests
 
@@ -41,6 +42,29 @@ Public Class ReferenceBLLTests
         Assert.Equal("Urgent", listed.Rows(0)("ReqType"))
         Assert.Equal(Date.Today.AddDays(1).ToString("dd/MM/yyyy"), listed.Rows(0)("VREQTODATE"))
         Assert.Equal("CHEST PAIN ON EXERTION, KINDLY EVALUATE", listed.Rows(0)("VISITREMARKS"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferredInPatientIsListedWithTheLatestDiagnoses()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "patcrossvisit", "salutation", "bed", "admnreason", "nurstation", "patient", "doctor", "ipdiagnosis", "icdscodes")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, ipd_date, sa_code, bd_code, rs_code, ipc_mhcode) VALUES ('IP1', 'P0001', 'ASHA', $1, 'S1', 'B1', 'R1', '01')", Date.Today)
+        TestDb.Exec("INSERT INTO patcrossvisit (cv_slno, ip_no, do_code, cvc_ipop) VALUES (1, 'IP1', 'D001', 'I')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('S1', 'MS')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'FEVER')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('N1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO patient (pt_no) VALUES ('P0001')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL')")
+        TestDb.Exec("INSERT INTO ipdiagnosis (opn_key, do_code, pt_no, vsc_slno, icd_code, icd_version) VALUES " &
+                    "(5, 'D001', 'P0001', 'IP1', 'B05', '10'), (5, 'D001', 'P0001', 'IP1', 'A01', '10'), (4, 'D001', 'P0001', 'IP1', 'J11', '10')")
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_desc, icc_version) VALUES ('A01', 'TYPHOID', '10'), ('B05', 'MEASLES', '10'), ('J11', 'FLU', '10')")
+
+        Dim patients As DataTable = New ReferenceBLL().GetReferencePatient("D001")
+
+        Assert.Equal(1, patients.Rows.Count)
+        Assert.Equal("P0001", patients.Rows(0)("PT_NO"))
+        Assert.Equal("TYPHOID(A01),MEASLES(B05)", patients.Rows(0)("Diagnosis"))
     End Sub
 
 End Class

@@ -9,6 +9,7 @@ Imports Xunit
 ''' (TVPATCALLROOMS, next TRN_SLNO, logged in APPLOG) and GetTVConsultingRooms lists the rooms by
 ''' display name with the hospital's name; the pickers' list leaves inactive rooms out, and
 ''' DuplicateTVConsultingRooms finds another room of the same description.
+''' DisplayTheatreStatus_TV shows today's theatre patients by their initials.
 ''' </summary>
 Public Class TVDisplaySystemBLLTests
 
@@ -126,6 +127,21 @@ Public Class TVDisplaySystemBLLTests
         Assert.Equal("COUNTER ONE", call1("COUNTERNAME"))
         Assert.Equal("MAIN PHARMACY", call1("OutletName"))
         Assert.Equal("N", TestDb.Rows("SELECT pcc_status FROM tvpatcalling WHERE pcn_slno = 7").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub TheatreBoardShowsTodaysPatientsByInitials()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook", "patient", "thdisplaystatus", "theatre")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, pt_no, th_code, td_code, tbc_mhcode, tbd_edddate) VALUES " &
+                    "('1', 'P1', 'TH1', 'IN', '01', $1), ('2', 'P2', 'TH1', 'IN', '01', $2), ('3', 'P1', 'TH1', 'OUT', '01', $1)", Date.Today.AddHours(8), Date.Today.AddHours(9))
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, firstname, middlename, lastname) VALUES ('P1', 'JOHN PAUL SMITH', 'John', 'Paul', 'Smith'), ('P2', 'anne marie lee', NULL, NULL, NULL)")
+        TestDb.Exec("INSERT INTO thdisplaystatus (td_code, tdc_desc) VALUES ('IN', 'IN SURGERY'), ('OUT', 'out')")
+        TestDb.Exec("INSERT INTO theatre (th_code, thc_desc) VALUES ('TH1', 'MAIN THEATRE')")
+
+        Dim board As DataTable = New TVDisplaySystemBLL().DisplayTheatreStatus_TV("01")
+
+        Assert.Equal({"AML", "JPS"}, board.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SHORTNAME"))).ToArray())
     End Sub
 
 End Class

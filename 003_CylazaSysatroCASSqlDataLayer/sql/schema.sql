@@ -1447,7 +1447,7 @@ CREATE TABLE IF NOT EXISTS billdetl (
     bdc_oncall text,
     bdc_peremarks text,
     bdc_pickupby text,
-    bdc_pickupdate text,
+    bdc_pickupdate timestamp,
     bdc_processed text,
     bdc_processeduscode text,
     bdc_prodesc text,
@@ -1548,7 +1548,7 @@ CREATE TABLE IF NOT EXISTS billdetl (
 );
 CREATE TABLE IF NOT EXISTS billdetl_hold (
     bdc_pickupby text,
-    bdc_pickupdate text,
+    bdc_pickupdate timestamp,
     bdc_prodesc text,
     bdc_remarks text,
     bdc_taxcode text,

@@ -45,3 +45,13 @@ CREATE OR REPLACE FUNCTION public.decode(numeric, integer, text, numeric) RETURN
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::text END $$;
 CREATE OR REPLACE FUNCTION public.decode(numeric, integer, numeric, text) RETURNS numeric LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::numeric END $$;
+
+-- DECODE(text, text, 0, 1): both orafce's decode(anyelement, anyelement, integer, integer) and the
+-- text/numeric one above would take it (EMRAppDAL.vb:26, MobAppSettingsBLL.GetHospitalList's
+-- default hospital first); this one takes it.
+CREATE OR REPLACE FUNCTION public.decode(text, text, integer, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS
+$$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
+-- DECODE(SIGN(0 - COUNT(*)), -1, 'Y', 'N'): PostgreSQL's SIGN of a whole number is double
+-- precision, Oracle's a NUMBER (BloodBankDAL.27.vb:457, the segment-number check of BloodBankBLL).
+CREATE OR REPLACE FUNCTION public.decode(double precision, integer, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
+$$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
