@@ -11,6 +11,7 @@ Imports Xunit
 ''' (PERIODONTICSCONSULT) under it; GetDentalExam reads the chart of that consultation back.
 ''' SaveDentalOrder requests a visit's ordered procedures (PATPROCDREQMST/DET) and keeps each order
 ''' line (PATDENTALORDERDETL) under its own serial.
+''' GetExmTrtDentalCoordsMstHtml joins the active coordinates into one area map.
 ''' </summary>
 Public Class DentalOrderingBLLTests
 
@@ -62,6 +63,20 @@ Public Class DentalOrderingBLLTests
         Assert.Equal({"2024000001:RCT", "2024000002:XRAY"}, lines.Rows.Cast(Of DataRow).Select(Function(r) r("po_slno") & ":" & r("pd_code")).ToArray())
         Assert.Equal("2024000001", lines.Rows(0)("pr_slno"))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM patprocdreqdet WHERE pr_slno = '2024000001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CoordinatesBecomeOneAreaMapInCodeOrder()
+        TestDb.StartPage()
+        TestDb.Empty("prodentalcoords")
+        TestDb.Exec("INSERT INTO prodentalcoords (pc_slno, pcc_code, pcc_desc, pcc_coordinate, pcc_status, pcc_type) VALUES " &
+                    "('2', 'T12', 'UPPER LEFT', '5,6', 'Y', 'A'), ('1', 'T11', 'UPPER RIGHT', '1,2x,x', 'Y', 'A'), ('3', 'T13', 'LOWER', '7,8', 'N', 'A')")
+
+        Dim html = New DentalOrderingBLL().GetExmTrtDentalCoordsMstHtml("A")
+
+        Assert.Equal("<area Key=""UPPERRIGHT"" id=""T11"" AreaName=""UPPER RIGHT"" data-pdCode=""T11"" shape=""poly"" value=""1"" slno=""1"" coords=""1,2"" " &
+                     "ondrop=""dropTeeth(event)"" ondragover=""allowDropTeeth(event)"" href=""#"" /> <area Key=""UPPERLEFT"" id=""T12"" AreaName=""UPPER LEFT"" " &
+                     "data-pdCode=""T12"" shape=""poly"" value=""1"" slno=""2"" coords=""5,6"" ondrop=""dropTeeth(event)"" ondragover=""allowDropTeeth(event)"" href=""#"" /> ", html)
     End Sub
 
 End Class
