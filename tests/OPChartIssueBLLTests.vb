@@ -7,18 +7,20 @@ Imports Xunit
 ''' OPChartIssueBLL.SaveChartIssue: a department asks the record room for a patient's chart. A new
 ''' requisition (mode "S") is numbered hospital || year || the next running number of
 ''' LASTSLNOOPYEARLY (OPB/CRQ) and written to RECORDREQUISITION; ChartIssueDetails reads it back
-''' with the patient and the asking outlet; the next requisition takes the next number.
+''' with the patient and the asking outlet; the first of a year (no counter row for the year yet)
+''' takes 1, the next requisition the next number.
 ''' </summary>
 Public Class OPChartIssueBLLTests
 
     <Fact>
     Public Sub RequisitionIsNumberedSavedAndReadBack()
         TestDb.StartPage()
-        TestDb.Empty("recordrequisition", "lastslnoopyearly", "opparam", "opparam_multi", "hospital", "patient", "salutation", "outlet")
+        TestDb.Empty("recordrequisition", "lastslnoopyearly_stored", "multihospital", "opparam", "opparam_multi", "hospital", "patient", "salutation", "outlet")
         TestDb.Exec("INSERT INTO hospital (hoc_name, hod_eddate) VALUES ('GENERAL HOSPITAL', $1)", Date.Today)
         TestDb.Exec("INSERT INTO opparam (opc_char, opc_patnogenmode) VALUES ('N', 'D')")
         TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
-        TestDb.Exec("INSERT INTO lastslnoopyearly (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('OPB', 'CRQ', '01', $1, 4), ('OPB', 'CRQ', '02', $1, 70)", CStr(Date.Now.Year))
+        TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO lastslnoopyearly_stored (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ('OPB', 'CRQ', '01', $1, 4)", CStr(Date.Now.Year - 1))
         TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
         TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptn_yearage) VALUES ('P0001', 'JOHN MATHEW', 'MR', 34)")
         TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('OU5', 'CARDIOLOGY OPD')")
@@ -28,7 +30,7 @@ Public Class OPChartIssueBLLTests
 
         Assert.True(New OPChartIssueBLL().SaveChartIssue(request, Nothing, "S"))
 
-        Dim serial = "01" & (Date.Now.Year Mod 100).ToString("00") & "000005"
+        Dim serial = "01" & (Date.Now.Year Mod 100).ToString("00") & "000001"
         Assert.Equal(serial, request.RRSLNO)
         Dim saved As DataTable = New OPChartIssueBLL().ChartIssueDetails(serial)
         Assert.Equal(1, saved.Rows.Count)
@@ -39,7 +41,7 @@ Public Class OPChartIssueBLLTests
 
         request.RRCDESC = "FOLLOW UP"
         Assert.True(New OPChartIssueBLL().SaveChartIssue(request, Nothing, "S"))
-        Assert.Equal("01" & (Date.Now.Year Mod 100).ToString("00") & "000006", request.RRSLNO)
+        Assert.Equal("01" & (Date.Now.Year Mod 100).ToString("00") & "000002", request.RRSLNO)
         Assert.Equal(2L, TestDb.Rows("SELECT count(DISTINCT rr_slno) FROM recordrequisition").Rows(0)(0))
     End Sub
 

@@ -10540,7 +10540,7 @@ CREATE TABLE IF NOT EXISTS lastslnobloodyearly (
     lnc_trans text,
     mh_code text
 );
-CREATE TABLE IF NOT EXISTS lastslnoopyearly (
+CREATE TABLE IF NOT EXISTS lastslnoopyearly_stored (
     lan_lastslno numeric,
     la_year text,
     lnc_module text,

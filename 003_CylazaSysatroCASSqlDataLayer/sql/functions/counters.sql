@@ -1,6 +1,7 @@
 -- Counters the code reads for the next number and never moves (the Oracle side did): each insert of
 -- the numbered row adds one to its counter, so the next save reads the next number.
 --   LASTSLNOOPYEARLY OPB/CRQ: OPChartIssueDAL.GetSlno (OPChartIssueBLL.SaveChartIssue), RECORDREQUISITION
+--     (rows stored in LASTSLNOOPYEARLY_STORED, see the view below)
 --   LASTSLNOBLOODYEARLY BLD/BDR: BloodBankDAL.22.vb:277 (donor id), DONORLIST
 --   PSTPARAM.PSN_LSINO: PharmacyStoreDAL.vb:322, .58/.63/.77/.94 (store issue SI_NO), SISMEDMAST
 -- LASTSLNO_COUNT(counter table, module, transaction, hospital column): the counter of the current
@@ -21,9 +22,19 @@ BEGIN
 END $$;
 
 CREATE OR REPLACE TRIGGER recordrequisition_crq AFTER INSERT ON recordrequisition
-    FOR EACH ROW EXECUTE FUNCTION lastslno_count('lastslnoopyearly', 'OPB', 'CRQ', 'rrc_mhcode');
+    FOR EACH ROW EXECUTE FUNCTION lastslno_count('lastslnoopyearly_stored', 'OPB', 'CRQ', 'rrc_mhcode');
 CREATE OR REPLACE TRIGGER donorlist_bdr AFTER INSERT ON donorlist
     FOR EACH ROW EXECUTE FUNCTION lastslno_count('lastslnobloodyearly', 'BLD', 'BDR', 'mh_code');
+
+-- LASTSLNOOPYEARLY: OPChartIssueDAL.vb:107 reads the OPB/CRQ counter of the hospital and year before
+-- the year's first requisition creates its row; the current year's row reads 0 for each hospital
+-- (MULTIHOSPITAL) until then, so that first requisition takes 1.
+CREATE OR REPLACE VIEW lastslnoopyearly AS
+SELECT lan_lastslno, la_year, lnc_module, lnc_trans, mh_code FROM lastslnoopyearly_stored
+UNION ALL
+SELECT 0, to_char(localtimestamp, 'YYYY'), 'OPB', 'CRQ', m.mh_code FROM multihospital m
+ WHERE NOT EXISTS (SELECT 1 FROM lastslnoopyearly_stored s WHERE s.lnc_module = 'OPB' AND s.lnc_trans = 'CRQ'
+                      AND s.mh_code = m.mh_code AND s.la_year = to_char(localtimestamp, 'YYYY'));
 
 -- PSTPARAM.PSN_LSINO: the store's last issue number, moved by each issue (SISMEDMAST row) of the store.
 CREATE OR REPLACE FUNCTION pstparam_lsino_count() RETURNS trigger LANGUAGE plpgsql AS $$
