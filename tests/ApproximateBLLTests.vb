@@ -79,6 +79,7 @@ Public Class ApproximateBLLTests
         Assert.Equal("2", bll.GetPatientRommRentDays("R1", "P", "IP1", "01", New Date(2024, 3, 3)))
         Assert.Equal("1", bll.GetPatientRommRentDays("R1", "P", "IP1", "01", New Date(2024, 3, 2), New Date(2024, 3, 2)))
         Assert.Equal("6", bll.GetPatientRommRentDays("R2", "P", "IP1", "01", Nothing, New Date(2024, 3, 11)))
+        Assert.Equal(CStr((Today - New Date(2024, 3, 5)).Days), bll.GetPatientRommRentDays("R2", "P", "IP1", "01", Nothing, Today.AddDays(3)))
         Assert.Equal("0", bll.GetPatientRommRentDays("R1", "B", "IP1", "01"))
     End Sub
 

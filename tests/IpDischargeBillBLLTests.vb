@@ -13,6 +13,7 @@ Imports Xunit
 ''' admission already billed is refused.
 ''' SaveCoveredAllProcedures puts the undischarged charges on the scheme, ApplyFullDiscount discounts
 ''' one kind of them, and an insurance change reaches the charges and the room rent.
+''' GetPatientRommRentDays and GetPatientRommRentAmount: a held bed's days to today and its rent.
 ''' </summary>
 Public Class IpDischargeBillBLLTests
 
@@ -142,6 +143,18 @@ Public Class IpDischargeBillBLLTests
         Assert.Equal("N", TestDb.Rows("SELECT ptc_iprecalcrequired FROM patinsurance").Rows(0)(0))
         Assert.Equal({"S2", "INS2", "RC2"}, TestDb.Rows("SELECT sc_code, ins_slno, rc_code FROM ipadmiss").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
         Assert.Equal({"RT2", "RC2", "900"}, TestDb.Rows("SELECT rt_code, rc_code, rdn_amount::float8::text FROM rmrentdetl").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RoomRentOfAHeldBedIsItsDaysToTodayTimesItsDayRent()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "rmrentdetl")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, rmc_occupby, rmc_mhcode, rmd_occupdate) VALUES ('R1', 'IP1', 'P', '01', $1)", Today.AddDays(-3).AddHours(10))
+        TestDb.Exec("INSERT INTO rmrentdetl (rm_slno, ip_no, rmc_occupby, rmc_mhcode, pc_code, rdn_amount) VALUES ('R1', 'IP1', 'P', '01', 'RM', 1500), ('R1', 'IP1', 'P', '01', 'NC', 300)")
+        Dim bll As New IpDischargeBillBLL()
+
+        Assert.Equal("3", bll.GetPatientRommRentDays("R1", "P", "IP1", "01"))
+        Assert.Equal("     5400.00", bll.GetPatientRommRentAmount("R1", "P", "IP1", "01"))
     End Sub
 
 End Class

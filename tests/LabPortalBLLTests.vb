@@ -8,7 +8,8 @@ Imports Xunit
 ''' LabPortalBLL: SaveLPUserDetails creates a referring hospital's lab-portal user (LABPORTALUSER,
 ''' number MAX+1); GetLPUsers lists it with its hospital; ValidateUser logs it in by name (any case)
 ''' and password, refusing a wrong password and an inactive user.
-''' GetPendingproceduresDetails lists each sub test of a request's tests.
+''' GetPendingproceduresDetails lists each sub test of a request's tests. SaveAcceptSample bills the
+''' accepted samples, at the referring hospital's scheme rate where the scheme covers the test.
 ''' </summary>
 Public Class LabPortalBLLTests
 
@@ -64,6 +65,36 @@ Public Class LabPortalBLLTests
 
         Assert.Equal({"1 CBC HB", "1 CBC WBC", "2 GLU GLU"}, pending.Rows.Cast(Of DataRow).Select(Function(r) r("Itemslno") & " " & r("Procedurecode") & " " & r("TSC_PDCODESUB")).OrderBy(Function(x) x).ToArray())
         Assert.Equal(3, TestDb.Rows("SELECT * FROM lpteststatus").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AcceptedSamplesAreBilledAtTheSchemesRateWhereItCoversTheTest()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("LbCode") = "LAB"
+        TestDb.Empty("lpsamplecollection", "patprocdreqmst", "patprocdreqdet", "prodescription", "prodescription_multi", "procategory", "progroup", "patient", "salutation",
+                     "refdoctor", "refhosp", "schemeop", "billcounter", "billmast", "billdetl", "testresult", "testgroup", "samplecollection")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_defaultlab, lbc_counter) VALUES ('LAB', 'LAB', 'C1')")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, do_code, prc_rfdocode, prc_rhcode, prd_date) VALUES ('PR1', 'P1', 'D001', 'RD1', 'RH1', '2024-05-02')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, prn_itemslno, pd_code) VALUES ('PR1', 1, 'CBC'), ('PR1', 2, 'GLU')")
+        TestDb.Exec("INSERT INTO lpsamplecollection (pr_slno, prn_itemslno, pd_code, smc_tscpdcode, smc_slno, smc_dispatched, smc_mhcode) VALUES ('PR1', 1, 'CBC', 'CBC', 'S1', 'Y', '01'), ('PR1', 2, 'GLU', 'GLU', 'S2', 'Y', '01')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_type) VALUES ('LAB', 'L')")
+        TestDb.Exec("INSERT INTO progroup (pg_code) VALUES ('HEM')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pc_code, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'LAB', 'HEM'), ('GLU', 'GLUCOSE', 'LAB', 'HEM')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('GLU', '01', 150)")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_sex, ptn_yearage, ptn_monthage, ptn_dayage, pt_code) VALUES ('P1', 'JOHN MATHEW', 'MR', 'M', 40, 0, 0, 'GEN')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_desc) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO refdoctor (do_code, doc_name) VALUES ('RD1', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO refhosp (rh_code, cu_code, rhc_sccode) VALUES ('RH1', 'C1', 'S1')")
+        TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scc_mhcode, scn_oprate, scn_discountper) VALUES ('S1', 'CBC', '01', 400, 10)")
+
+        Assert.True(New LabPortalBLL().SaveAcceptSample(New List(Of TestDeliveryMark) From {
+            New TestDeliveryMark With {.smc_slno = "PR1", .serialNo = "CBC"}, New TestDeliveryMark With {.smc_slno = "PR1", .serialNo = "GLU"}}))
+
+        Assert.Equal({"CBC Y 400 40 360", "GLU N 150 0 150"}, TestDb.Rows("SELECT pd_code, rpc_scheme, pdn_rate::float8, bmn_disamt::float8, bmn_netamt::float8 FROM billdetl ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal({"550 510 S1"}, TestDb.Rows("SELECT bmn_groamt::float8, bmn_netamt::float8, sc_code FROM billmast").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal({"CBC S1 Y", "GLU S2 Y"}, TestDb.Rows("SELECT pd_code, smc_slno, tsc_smpaccepted FROM testresult ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM samplecollection WHERE smc_accepted = 'Y'").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM lpsamplecollection WHERE smc_accepted IS NULL").Rows(0)(0))
     End Sub
 
 End Class

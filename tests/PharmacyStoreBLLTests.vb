@@ -14,7 +14,8 @@ Imports Xunit
 ''' GEN_PURRET_NO/SLNO, GEN_STRET_NO/SLNO, GEN_QUOTATIONNO[_SUPP]); GetItemPrate reads a stock line's rate.
 ''' UpdateBarcodes numbers items on from the year's last barcode; MonthlyStockProcessing moves an
 ''' outlet's or store's stock processing date to the next month; SaveCanteenReturn marks the finance
-''' system's stock return taken.
+''' system's stock return taken. SaveGRN's lines against a purchase order or a temporary GRN recompute
+''' whether it is closed (FB_POCLOSUPDT, FB_GRNCLOSUPDT).
 ''' A quotation enquiry and a stock verification are kept under new serials; NumberToWords spells
 ''' an amount for print.
 ''' </summary>
@@ -162,6 +163,25 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("B12", lines.Rows(0)("ITC_BATCHNO"))
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM purmast_hold").Rows(0)(0))
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM purdetl_hold").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub GrnLinesAgainstAnOrderAndATemporaryGrnRecomputeTheirClosing()
+        TestDb.StartPage()
+        TestDb.Empty("purmast", "purdetl", "pordmast", "porddetl", "grnmast", "grndetl", "pstparam", "pstmedstock", "meddesc", "medcategory")
+        TestDb.Exec("INSERT INTO pordmast (poc_slno, poc_close) VALUES ('PO1', 'N')")
+        TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_qty, pon_canqty) VALUES ('PO1', 'IT01', 130, 10)")
+        TestDb.Exec("INSERT INTO grnmast (grc_slno, grc_closed) VALUES ('G1', NULL)")
+        TestDb.Exec("INSERT INTO grndetl (grc_slno, it_code, grn_qty, grc_type, grc_docno) VALUES ('G1', 'IT01', 20, 'P', 'PO1'), ('G1', 'IT02', 50, 'D', NULL)")
+        Dim grn As New GRNMasterDTO With {.SupplierCode = "SU1", .PucType = "C"c, .UsCode = "ADMN", .StoreCode = "ST1", .HoCode = "01",
+            .ListDetailDTO = New List(Of GRNDetailsDTO) From {
+                New GRNDetailsDTO With {.ItemCode = "IT01", .ItcBatchNo = "B12", .PdnQty = 100, .PdcType = "P"c, .PdcDocNo = "PO1", .ItcSlNo = "1", .MccBatchRequired = "Y"c},
+                New GRNDetailsDTO With {.ItemCode = "IT02", .ItcBatchNo = "B13", .PdnQty = 30, .PdcType = "G"c, .PdcDocNo = "G1", .ItcSlNo = "2", .MccBatchRequired = "Y"c}}}
+
+        Assert.Equal("T", New PharmacyStoreBLL().SaveGRN(grn))
+
+        Assert.Equal("Y", TestDb.Rows("SELECT poc_close FROM pordmast").Rows(0)(0))
+        Assert.Equal("N", TestDb.Rows("SELECT grc_closed FROM grnmast").Rows(0)(0))
     End Sub
 
     <Fact>
