@@ -674,7 +674,7 @@ Namespace Global.OracleStandIn
                     For Each x In list(k).Items.Where(Function(y) y.IsWord("ROWNUM")) : x.Text = "row_number() over ()" : Next
                 End If
             Next
-            e = DistinctOrderBy(list, s, fromIdx, e)
+            e = DistinctOrderBy(list, s, fromIdx, e, aliasNo)
             e = NestedAggregates(list, s, fromIdx, e, aliasNo)
             ' clause ends at this level
             Dim tailIdx = e
@@ -1086,10 +1086,21 @@ Namespace Global.OracleStandIn
         ''' selected columns, PostgreSQL only by the selected expressions; GROUP BY 1, 2 (the select
         ''' list by position) gives the same rows and takes such an ORDER BY. Returns the block's new end.
         ''' </summary>
-        Private Function DistinctOrderBy(list As List(Of Tok), s As Integer, fromIdx As Integer, e As Integer) As Integer
+        Private Function DistinctOrderBy(list As List(Of Tok), s As Integer, fromIdx As Integer, e As Integer, ByRef aliasNo As Integer) As Integer
             Dim d = NextSig(list, s), ob = FindWord(list, fromIdx + 1, e, "ORDER", "BY")
             If Not list(d).IsWord("DISTINCT") OrElse ob < 0 OrElse FindWord(list, fromIdx + 1, e, "GROUP", "BY") >= 0 OrElse
                 Not list.GetRange(ob, e - ob).Any(Function(x) x.Kind = TK.Group) Then Return e
+            If list(NextSig(list, d)).IsOp("*") AndAlso NextSig(list, NextSig(list, d)) = fromIdx Then
+                ' SELECT DISTINCT * has no list to group by (PharmacyStoreDAL.8.vb:206): SELECT * FROM (SELECT DISTINCT * FROM ..) ORDER BY ..
+                Dim inner As New List(Of Tok) From {New Tok(TK.Word, "SELECT"), Sp(" ")}
+                inner.AddRange(list.GetRange(d, ob - d))
+                RewriteBlock(inner, 0, inner.Count, False, True, aliasNo)
+                Dim from As New List(Of Tok) From {New Tok(TK.Word, "FROM"), Sp(" "), New Tok(TK.Group, "") With {.Items = inner}, Sp(" ")}
+                list(d) = Sp(" ")
+                list.RemoveRange(fromIdx, ob - fromIdx)
+                list.InsertRange(fromIdx, from)
+                Return e - (ob - fromIdx) + from.Count
+            End If
             Dim grp As New List(Of Tok) From {New Tok(TK.Word, "GROUP"), Sp(" "), New Tok(TK.Word, "BY"), Sp(" "), New Tok(TK.Num, "1")}
             Dim cols = 1
             For k = d + 1 To fromIdx - 1

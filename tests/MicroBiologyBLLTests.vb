@@ -8,7 +8,7 @@ Imports Xunit
 ''' <summary>
 ''' MicroBiologyBLL: a microbiology request (PATMICROBIOREQMST, next PMN_CODE) with its specimens
 ''' (PATMICROBIOREQDET) is saved for an in-patient and read back with the specimen names; saving it
-''' again in edit mode replaces the specimens. A pathology request (PATHOLOGY) is saved, updated and read back.
+''' again in edit mode replaces the specimens. A pathology request (PATHOLOGY, next PA_CODE) is saved, updated and read back.
 ''' </summary>
 Public Class MicroBiologyBLLTests
 
@@ -44,6 +44,7 @@ Public Class MicroBiologyBLLTests
     Public Sub PathologyRequestIsSavedReadBackAndUpdated()
         TestDb.StartPage()
         TestDb.Empty("pathology")
+        TestDb.Exec("INSERT INTO pathology (pa_code, pt_no, ip_no, pat_mhcode) SELECT g, 'P0002', 'IP2', '01' FROM generate_series(1, 10) g")
         Dim request As New PathologyRequestDto With {.PatientNo = "P0001", .Ipno = "IP1", .DoctorCode = "D001", .Pdcode = "PD2", .PrSlno = "PR1", .History = "LUMP 2 MONTHS",
             .RadioFindngs = "USG: 2 CM NODULE", .Endoscopy = "NIL", .ClinicalDiagnsis = "FIBROADENOMA", .Specimen = "BREAST LUMP", .SpecimenOne = "EXCISION",
             .Comments = "URGENT", .OperationDate = New DateTime(2024, 3, 4, 15, 30, 0)}
@@ -53,7 +54,7 @@ Public Class MicroBiologyBLLTests
         Assert.True(New MicroBiologyBLL().UpdatePathologyRequest(request, code))
         Dim found As DataTable = New MicroBiologyBLL().GetPathologyRequest("P0001", "IP1", "PD2", "D001", "PR1", code)
 
-        Assert.Equal(1, code)
+        Assert.Equal(11, code)
         Assert.Equal(1, found.Rows.Count)
         Assert.Equal({"USG: 3 CM NODULE", "NIL", "FIBROADENOMA", "BREAST LUMP", "EXCISION", "URGENT", "ADMN"},
                      {found.Rows(0)("PA_RADIOLOGY"), found.Rows(0)("PA_ENDOSCOPY"), found.Rows(0)("PA_CLINICAL"), found.Rows(0)("PA_SPECMEN"), found.Rows(0)("PA_SPEC1"), found.Rows(0)("COMMENTS"), found.Rows(0)("US_CODE")})

@@ -16,7 +16,7 @@ Imports Xunit
 ''' outlet's or store's stock processing date to the next month; SaveCanteenReturn marks the finance
 ''' system's stock return taken.
 ''' A quotation enquiry and a stock verification are kept under new serials; NumberToWords spells
-''' an amount for print.
+''' an amount for print. GetPurchaseOrderList shows an order as Expired or with its days left.
 ''' </summary>
 Public Class PharmacyStoreBLLTests
 
@@ -58,6 +58,21 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal(12D, CDec(line(0)("pdn_mrp")))
         Assert.Equal(1D, CDec(line(0)("pdn_order")))
         Assert.Equal("STRIP OF 10", line(0)("pdn_specification"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderListShowsExpiredOrTheDaysLeft()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "supplier", "users")
+        TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code, us_code, pod_date, pod_validupto) VALUES " &
+                    "('1', '000001', 'ST1', 'SU1', 'ADMN', current_date, current_date - 1), ('2', '000002', 'ST1', 'SU1', 'ADMN', current_date, current_date + 5)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+
+        Dim list As DataTable = New PharmacyStoreBLL().GetPurchaseOrderList("ST1", Date.Today, Date.Today)
+
+        Assert.Equal({"000002", "000001"}, list.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("PO_NO"))))
+        Assert.Equal({"5", "Expired"}, list.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("EXPIRY"))))
     End Sub
 
     Private Sub PutStore(ByVal ackRequired As String)

@@ -14534,7 +14534,7 @@ CREATE TABLE IF NOT EXISTS pathology (
     pat_mhcode text,
     pat_type text,
     pa_clinical text,
-    pa_code text,
+    pa_code numeric, -- MicroBiologyDAL.vb:400 numbers it NVL(MAX(PA_CODE),0)+1
     pa_date timestamp,
     pa_endoscopy text,
     pa_history text,

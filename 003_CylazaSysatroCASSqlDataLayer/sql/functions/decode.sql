@@ -45,6 +45,11 @@ CREATE OR REPLACE FUNCTION public.decode(numeric, integer, text, numeric) RETURN
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::text END $$;
 CREATE OR REPLACE FUNCTION public.decode(numeric, integer, numeric, text) RETURNS numeric LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::numeric END $$;
+-- Two text results and a numeric default give text, e.g. PharmacyStoreDAL.8.vb:232's
+-- DECODE(SIGN(days), -1, 'Expired', 0, '', days) (PharmacyStoreBLL.GetPurchaseOrderList); the number
+-- as Oracle writes it, without trailing zeros (5, not the date difference's 5.0000000000000000).
+CREATE OR REPLACE FUNCTION public.decode(numeric, integer, text, integer, text, numeric) RETURNS text LANGUAGE sql IMMUTABLE AS
+$$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 WHEN $1 IS NOT DISTINCT FROM $4 THEN $5 ELSE trim_scale($6)::text END $$;
 
 -- DECODE(text, text, 0, 1): both orafce's decode(anyelement, anyelement, integer, integer) and the
 -- text/numeric one above would take it (EMRAppDAL.vb:26, MobAppSettingsBLL.GetHospitalList's
