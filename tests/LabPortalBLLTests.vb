@@ -91,7 +91,7 @@ Public Class LabPortalBLLTests
             New TestDeliveryMark With {.smc_slno = "PR1", .serialNo = "CBC"}, New TestDeliveryMark With {.smc_slno = "PR1", .serialNo = "GLU"}}))
 
         Assert.Equal({"CBC Y 400 40 360", "GLU N 150 0 150"}, TestDb.Rows("SELECT pd_code, rpc_scheme, pdn_rate::float8, bmn_disamt::float8, bmn_netamt::float8 FROM billdetl ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
-        Assert.Equal({"550 510 S1"}, TestDb.Rows("SELECT bmn_groamt::float8, bmn_netamt::float8, sc_code FROM billmast").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal({"550 40 510 S1"}, TestDb.Rows("SELECT bmn_groamt::float8, bmn_disamt::float8, bmn_netamt::float8, sc_code FROM billmast").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
         Assert.Equal({"CBC S1 Y", "GLU S2 Y"}, TestDb.Rows("SELECT pd_code, smc_slno, tsc_smpaccepted FROM testresult ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM samplecollection WHERE smc_accepted = 'Y'").Rows(0)(0))
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM lpsamplecollection WHERE smc_accepted IS NULL").Rows(0)(0))

@@ -243,7 +243,7 @@ Partial Public Class LabPortalDAL
                                     billDetlDTO.DiscPerc = 0
                                     billDetlDTO.NetAmount = billDetlDTO.actualRate
                                     billingDto.GrossAmount = billingDto.GrossAmount + billDetlDTO.actualRate
-                                    billingDto.DiscAmount = 0
+                                    billingDto.DiscAmount = billingDto.DiscAmount + billDetlDTO.DiscAmount
                                     billingDto.NetAmount = billingDto.NetAmount + billDetlDTO.NetAmount
                                     billingDto.coPayment = 0
                                     billDetlDTO.copaymentperc = 0
