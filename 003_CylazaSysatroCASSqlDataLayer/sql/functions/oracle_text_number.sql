@@ -34,3 +34,15 @@ BEGIN
         CREATE OPERATOR public.+ (LEFTARG = numeric, RIGHTARG = text, FUNCTION = public.numeric_plus_text);
     END IF;
 END $$;
+
+-- number = text: Oracle turns the text into a number, as above: the session-lock code's
+-- SID IN (SELECT SYS_CONTEXT('USERENV', 'SID')) over V$SESSION (v_session.sql).
+CREATE OR REPLACE FUNCTION public.oracle_numeric_eq_text(p_left numeric, p_right text) RETURNS boolean
+LANGUAGE sql IMMUTABLE AS $$ SELECT p_left = p_right::numeric $$;
+DO $$
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '=' AND oprnamespace = 'public'::regnamespace
+                    AND oprleft = 'numeric'::regtype AND oprright = 'text'::regtype) THEN
+        CREATE OPERATOR public.= (LEFTARG = numeric, RIGHTARG = text, FUNCTION = public.oracle_numeric_eq_text);
+    END IF;
+END $$;

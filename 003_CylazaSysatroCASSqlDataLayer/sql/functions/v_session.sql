@@ -17,15 +17,3 @@ CREATE OR REPLACE FUNCTION public.sys_context(p_namespace text, p_parameter text
 LANGUAGE sql STABLE AS $$
     SELECT CASE WHEN upper(p_namespace) = 'USERENV' AND upper(p_parameter) = 'SID' THEN pg_backend_pid()::text END
 $$;
-
--- SID IN (SELECT SYS_CONTEXT(..)): a number met with text in =, which Oracle turns into a number
--- (as oracle_text_number.sql does for text = number).
-CREATE OR REPLACE FUNCTION public.oracle_numeric_eq_text(p_left numeric, p_right text) RETURNS boolean
-LANGUAGE sql IMMUTABLE AS $$ SELECT p_left = p_right::numeric $$;
-DO $$
-BEGIN
-    IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '=' AND oprnamespace = 'public'::regnamespace
-                    AND oprleft = 'numeric'::regtype AND oprright = 'text'::regtype) THEN
-        CREATE OPERATOR public.= (LEFTARG = numeric, RIGHTARG = text, FUNCTION = public.oracle_numeric_eq_text);
-    END IF;
-END $$;
