@@ -7,8 +7,9 @@ Imports Xunit
 ''' <summary>
 ''' CeedBLL: the answers of the CEED claim check for a consultation are logged (CEED_LOG, next
 ''' CLN_SLNO, with the visit's patient, doctor and date) and LoadResponse shows the consultation's
-''' answers newest first, leaving out other visits and doctors. (Building the CEED request and
-''' sending it need the site's XML folder and the CEED service, which do not run here.)
+''' answers newest first, leaving out other visits and doctors. The claim XML of a visit is built
+''' from the patient, the visit and the doctor (sending it needs the CEED service, which does not
+''' run here).
 ''' </summary>
 Public Class CeedBLLTests
 
@@ -29,6 +30,22 @@ Public Class CeedBLLTests
         Dim row = TestDb.Rows("SELECT vsd_date, us_code, clc_status FROM ceed_log WHERE cln_slno = 10").Rows(0)
         Assert.Equal(New Date(2024, 3, 5), row("vsd_date"))
         Assert.Equal({"ADMN", "N"}, {row("us_code"), row("clc_status")})
+    End Sub
+
+    <Fact>
+    Public Sub ClaimXmlOfAVisitCarriesThePatient()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "nurse_assessment", "visitdetl", "encountertype", "opdiagnosis", "doctor")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptd_dob, ptc_sex) VALUES ('P9001', '1980-01-02', 'M')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code) VALUES ('V901', 'D901')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_regno) VALUES ('D901', 'REG901')")
+        Dim ceed As New CeedBLL
+
+        For Each claim In {ceed.Generate_CeedXML("P9001", "V901", "D901", New List(Of CeedDto)), ceed.Generate_AWMEREMedXML("P9001", "V901", "D901", New List(Of CeedDto))}
+            Assert.Contains("<ID>V901D901</ID>", claim)
+            Assert.Contains("<ID>P9001</ID>", claim)
+            Assert.Contains("<BirthDate>02/01/1980</BirthDate>", claim)
+        Next
     End Sub
 
 End Class
