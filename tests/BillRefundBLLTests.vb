@@ -75,4 +75,22 @@ Public Class BillRefundBLLTests
         Assert.Equal("Refund Cancel", TestDb.Rows("SELECT apc_type FROM applog WHERE apc_docno = $1", slno).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub CancellingOneLineOfTwoKeepsTheRefund()
+        TestDb.StartPage()
+        PutReceipt()
+        Dim slno = New BillRefundBLL().SaveRecieptBillRefund(New List(Of BillRefundDto) From {Line("1", "PD1", "300"), Line("2", "PD2", "150")}, Refund(), "", Nothing, "S", True, "'Q1'")
+        Dim cancelLine = Line("1", "PD1", "300")
+        cancelLine.RFC_SLNO = slno
+        cancelLine.RFC_CANCEL = "C"
+        Dim cancelMast As New BillRefundDto With {.RFC_SLNO = slno, .RFC_CANCEL = "C", .RFC_CANREMARKS = "WRONG LINE", .BMC_CANUSCODE = "ADMN", .PT_NO = "P1"}
+        Dim log As New ApplogDto With {.APC_MODULE = "OP", .APC_DOCNO = slno, .APC_TYPE = "Refund Cancel", .US_CODE = "ADMN", .apc_mhcode = "01", .APC_REASON = "WRONG LINE"}
+
+        Dim result = New BillRefundBLL().SaveRecieptBillRefund(New List(Of BillRefundDto) From {cancelLine}, cancelMast, "", log, "D")
+
+        Assert.Equal("1", result)
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT rfc_cancel FROM refundreceiptmast WHERE rfc_slno = $1", slno).Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT rfc_close FROM refundreqmast WHERE rrc_slno = 'Q1'").Rows(0)(0))
+    End Sub
+
 End Class

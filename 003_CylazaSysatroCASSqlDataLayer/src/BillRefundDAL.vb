@@ -508,7 +508,7 @@ Public Class BillRefundDAL
                 Next
 
                 Dim count As Integer = 0
-                sqlQuery = " select count(*)counts from REFUNDRECEIPTDETL where ""RFC_SLNO"" = ? and  ""RFC_CANCEL"" <> 'C' "
+                sqlQuery = " select count(*)counts from REFUNDRECEIPTDETL where ""RFC_SLNO"" = ? and  NVL(""RFC_CANCEL"",'N') <> 'C' "
                 cmd.Parameters.Clear()
                 AddTextParams(cmd, RefundRecieptMast.RFC_SLNO)
                 cmd.CommandText = sqlQuery
