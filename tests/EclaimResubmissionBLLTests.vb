@@ -72,4 +72,19 @@ Public Class EclaimResubmissionBLLTests
         Assert.Equal("Consultation", lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemcode")) = "CONS")("Servdesc"))
     End Sub
 
+    <Fact>
+    Public Sub DenialsOfABillStillToGenerateAreCounted()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimdenial", "eclaimdenialcode")
+        TestDb.Exec("INSERT INTO eclaimdenialcode (denial_code, denial_descr) VALUES ('MNEC-004', 'SERVICE NOT CLINICALLY INDICATED')")
+        TestDb.Exec("INSERT INTO eclaimdenial (serialno, rem_no, billno, billdate, denialcode, status, savestatus, genstatus) VALUES " &
+                    "('1', 4, '01015', '2024-03-05 09:00', 'MNEC-004', 'Y', 'Y', NULL), ('2', 4, '01015', '2024-03-05 09:00', 'MNEC-004', 'Y', 'Y', NULL), " &
+                    "('3', 4, '01015', '2024-03-05 09:00', 'MNEC-004', 'Y', 'Y', 'Y')")
+
+        Dim found As DataTable = New EclaimResubmissionBLL().GetEclaimdenialCount(New EclaimResubmissionDto With {
+            .Remno = "4", .Billno = "5", .Fdate = New Date(2024, 3, 1), .Tdate = New Date(2024, 3, 31)})
+
+        Assert.Equal(2D, CDec(found.Rows(0)("strcount")))
+    End Sub
+
 End Class

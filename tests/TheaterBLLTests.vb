@@ -76,4 +76,19 @@ Public Class TheaterBLLTests
         Assert.Equal("SR1", TestDb.Rows("SELECT sr_code FROM patsurgery WHERE sr_slno = $1", entry.SR_SLNO).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub SurgeryNamesOfABookingAndOfARequestAreJoined()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook", "patsurreqmast", "surmast")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('SR1', 'HERNIA REPAIR'), ('SR2', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, tb_slnouq, sr_code, tbc_primary) VALUES ('T1', 'TB1', 'SR1', 'Y'), ('T2', 'TB1', 'SR2', 'N')")
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, sr_slnouq, sr_code, prc_surgeryname, prc_primary) VALUES ('Q1', 'SQ1', 'SR1', NULL, 'Y'), ('Q2', 'SQ1', 'SRX', 'SKIN BIOPSY', 'N')")
+
+        Dim booked = New TheaterBLL().GetMultipleSurName("TB1")
+        Dim requested = New TheaterBLL().GetMultipleSurNameRequest("SQ1")
+
+        Assert.Equal("APPENDICECTOMY,HERNIA REPAIR", booked)
+        Assert.Equal({"Hernia Repair", "Skin Biopsy"}, requested.Split(","c).OrderBy(Function(n) n).ToArray())
+    End Sub
+
 End Class

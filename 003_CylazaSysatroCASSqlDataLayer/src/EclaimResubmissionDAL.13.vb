@@ -56,7 +56,6 @@ Partial Public Class EclaimResubmissionDAL
                 sQuery = sQuery & " and Eclaimdenial.mh_code=? "
                 cmd.Parameters.AddWithValue("?", If(HttpContext.Current.Session("hoCode"), ""))
             End If
-            sQuery = sQuery & " order by Billno "
 
             cmd.Connection = con
             cmd.CommandText = sQuery

@@ -256,7 +256,7 @@ Partial Public Class TheaterDAL
                 sqlstr = sqlstr + "  DBMS_LOB.SUBSTR(listagg(SRC_DESC,',') within group(order by TBC_PRIMARY),3900,1) "
             End If
             sqlstr = sqlstr + " FROM THEATBOOK, SURMAST WHERE THEATBOOK.SR_CODE = SURMAST.SR_CODE "
-            sqlstr = sqlstr + " AND THEATBOOK.TB_SLNOUQ = :SrSlno  ORDER BY TBC_PRIMARY desc "
+            sqlstr = sqlstr + " AND THEATBOOK.TB_SLNOUQ = :SrSlno "
             sqlCommand.CommandText = sqlstr
             sqlCommand.Parameters.AddWithValue("SrSlno", If(SrSlno, ""))
             ' Concatenating with "" turns a null or DBNull scalar into an empty string.
@@ -511,7 +511,7 @@ Partial Public Class TheaterDAL
             ' PRC_SURGERYNAME.
             sqlstr = "   SELECT  RTRIM(XMLAGG (XMLELEMENT (E, INITCAP(nvl(SRC_DESC,PRC_SURGERYNAME)) ||',')).EXTRACT  ( '//text()' ), ',') "
             sqlstr = sqlstr + " FROM PATSURREQMAST, SURMAST WHERE PATSURREQMAST.SR_CODE = SURMAST.SR_CODE(+) "
-            sqlstr = sqlstr + " AND PATSURREQMAST.SR_SLNOUQ = :SrSlno  ORDER BY PRC_PRIMARY desc "
+            sqlstr = sqlstr + " AND PATSURREQMAST.SR_SLNOUQ = :SrSlno "
 
             sqlCommand.CommandText = sqlstr
             sqlCommand.Parameters.AddWithValue("SrSlno", If(SrSlno, ""))
