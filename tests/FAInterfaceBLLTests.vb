@@ -105,4 +105,18 @@ Public Class FAInterfaceBLLTests
         Assert.Equal("Financial year not found for the voucher date 2026-01-01. Voucher [1] Ref [R1]", refused.InnerException.Message)
     End Sub
 
+    <Fact>
+    Public Sub NewAccountHeadIsListedActiveForTheHospital()
+        TestDb.StartPage()
+        TestDb.Empty("acc_accounts")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (57, 'CASH IN HAND', 1, '01')")
+
+        Dim saved = New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "PHARMACY REVENUE"})
+        Dim listed As DataTable = New FAInterfaceBLL().GetAccountsDetials()
+
+        Assert.True(saved)
+        Assert.Equal({"CASH IN HAND", "PHARMACY REVENUE"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("cacc_desc"))).ToArray())
+        Assert.Equal({58D, "ACTIVE"}, {listed.Rows(1)("nacc_code"), listed.Rows(1)("status")})
+    End Sub
+
 End Class

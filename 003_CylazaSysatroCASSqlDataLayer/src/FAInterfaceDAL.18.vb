@@ -169,9 +169,11 @@ Partial Public Class FAInterfaceDAL
                 objDBCommand.Parameters.AddWithValue("?", _FAAccountMappingDto.AccountCode1)
                 objDBCommand.ExecuteNonQuery()
             Else
-                strQuery = "INSERT INTO ACC_ACCOUNTS(NACC_CODE, CACC_DESC) VALUES(" & iAccountCode & ", ?)"
+                strQuery = "INSERT INTO ACC_ACCOUNTS(NACC_CODE, CACC_DESC, NACC_ACTIVE, MH_CODE) VALUES(" & iAccountCode & ", ?, ?, ?)"
                 objDBCommand.CommandText = strQuery
                 objDBCommand.Parameters.AddWithValue("?", If(_FAAccountMappingDto.AccountName, ""))
+                objDBCommand.Parameters.AddWithValue("?", 1)
+                objDBCommand.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("HoCode")))
                 objDBCommand.ExecuteNonQuery()
             End If
             objDBTrans.Commit()
