@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -57,6 +58,37 @@ Public Class IPDischargeBLLTests
         Assert.Equal("WA", summary.Rows(0)("nsc_alias"))
         Assert.Equal("REST FOR A WEEK", summary.Rows(0)("dsc_advice"))
         Assert.Equal("DSP", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub StoppedMedicineIsLeftOutOfTheNewPharmacyRequest()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "bed", "nurstation", "dischargesummary", "dischargemedicine", "dischargemultidosage", "dsotheradvice", "patdrgreqmst", "patdrgreqdet", "pharmacy")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, ipc_curstatus) VALUES ('IP1', 'P1', 'B1', 'ADM')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias, ou_code) VALUES ('NS1', 'WA', 'OU1')")
+        Dim toPharmacy = Function(reqNo As String, stopped As Boolean)
+                             Dim presc = Prescription(10)
+                             Dim second = Prescription(20).MedicineList(0)
+                             second.MedicineCode = "IT2"
+                             second.Removed = stopped
+                             presc.MedicineList.Add(second)
+                             For Each m In presc.MedicineList
+                                 m.RequestToPharmacy = True
+                                 m.DrgReqNo = reqNo
+                             Next
+                             presc.RequestToPharmacy = True
+                             presc.PharmacyCode = "PH1"
+                             presc.RequestPriority = "ROUTINE"
+                             Return presc
+                         End Function
+        Dim firstReq = Date.Today.Year & "01000001"
+
+        Assert.True(New IPDischargeBLL().SaveDischargePrescription(toPharmacy("", False), Consult()))
+        Assert.True(New IPDischargeBLL().SaveDischargePrescription(toPharmacy(firstReq, True), Consult()))
+
+        Assert.Equal({"IT1"}, TestDb.Rows("SELECT it_code FROM patdrgreqdet WHERE dr_slno = $1", Date.Today.Year & "01000002").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM patdrgreqdet WHERE it_code = 'IT2'").Rows(0)(0))
     End Sub
 
 End Class

@@ -154,7 +154,7 @@ Partial Public Class IPDischargeDAL
             '--------create,update,delete discharge prescription request to pharmacy
             Dim _samemedList = New List(Of IPPrescMedDto)
             _samemedList = (From m As IPPrescMedDto In _IPprescrDto.MedicineList
-                                  Where m.RequestToPharmacy = True
+                                  Where m.RequestToPharmacy = True And Not m.Removed
                                    Select m).ToList()
             If _samemedList.Count > 0 Then
                 If _IPprescrDto.RequestToPharmacy Then
