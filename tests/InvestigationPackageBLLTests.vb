@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' InvestigationPackageBLL.Save: the tests of a health-check package ordered in a consultation are
 ''' written (PACKAGEINVGST) and, when sent, raised as one request per package (PATPROCDREQMST/DET);
-''' LoadInvestigations reads them back with the package, its quantities and the request number.
+''' LoadInvestigations reads them back with the package, its quantities, the request number and
+''' the line's remark.
 ''' </summary>
 Public Class InvestigationPackageBLLTests
 
@@ -27,7 +28,7 @@ Public Class InvestigationPackageBLLTests
         TestDb.Exec("INSERT INTO packagedetail_op (pk_code, pd_code, pkn_qty, pkn_rate) VALUES ('PK1', 'CBC', 1, 300), ('PK1', 'LFT', 2, 450)")
         Dim items As New List(Of InvestigationPackageDTO) From {
             New InvestigationPackageDTO With {.PackageCode = "PK1", .ProcedureCode = "CBC", .ItemSlno = 1, .Rate = 300, .ApprovedQuantity = 1, .OutletCode = "LAB1", .BillOutlet = "LAB1"},
-            New InvestigationPackageDTO With {.PackageCode = "PK1", .ProcedureCode = "LFT", .ItemSlno = 2, .Rate = 450, .ApprovedQuantity = 2, .OutletCode = "LAB1", .BillOutlet = "LAB1"}}
+            New InvestigationPackageDTO With {.PackageCode = "PK1", .ProcedureCode = "LFT", .ItemSlno = 2, .Rate = 450, .ApprovedQuantity = 2, .OutletCode = "LAB1", .BillOutlet = "LAB1", .Remarks = "FASTING SAMPLE"}}
         Dim consult As New OpConsultDto With {.VisitSlNo = "V1", .PatientNo = "P1", .DoctorCode = "DR1", .Priority = "L"}
 
         Assert.True(New InvestigationPackageBLL().Save(items, consult, True, "ANNUAL CHECK", "01"))
@@ -41,6 +42,7 @@ Public Class InvestigationPackageBLLTests
         Assert.Equal("2", lft("ApprQty"))
         Assert.Equal(900.0, lft("Value"))
         Assert.Equal(prSlno, lft("PRSlno"))
+        Assert.Equal("FASTING SAMPLE", lft("Remarks"))
         Assert.Equal(prSlno, found.Rows(0)("PRSlno"))
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM patprocdreqmst WHERE pk_code = 'PK1' AND ou_code = 'CL9'").Rows(0)(0))
         Assert.Equal("ANNUAL CHECK", TestDb.Rows("SELECT opc_drcomments FROM oppatientconsult WHERE opn_key = 77").Rows(0)(0))

@@ -623,6 +623,7 @@ Public Class InvestigationtPackageDAL
                         End If
                         dr2.Item("Priority") = dr12.GetValue(2)
                         dr2.Item("PRSlno") = dr12.GetValue(0)
+                        dr2.Item("Remarks") = dr12.GetValue(3)
 
                     End While
                 End Using
