@@ -161,4 +161,20 @@ Public Class DialysisBLLTests
         Assert.Equal("DM", TestDb.Rows("SELECT cbc_code FROM patientcommorbidities WHERE pt_no = 'P001'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BookingMovedOverAnotherOnTheMachineIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("dialysisbooking", "equipmentblock", "equipments", "dialysisvisit")
+        Dim day As New Date(2024, 3, 11)
+        TestDb.Exec("INSERT INTO dialysisbooking (dbn_slno, eq_code, pt_no, dbd_bookfrmtime, dbd_booktotime, dbc_bookcancel) VALUES (1, 'EQ1', 'P001', $1, $2, 'N'), (2, 'EQ1', 'P002', $3, $4, 'N')",
+                    day.AddHours(10), day.AddHours(12), day.AddHours(8), day.AddHours(9))
+        Dim moved As New DialAppoinment With {.DBN_SLNO = 2, .EQ_CODE = "EQ1", .PT_NO = "P002", .EditMode = "E", .DBD_BOOKFRMTIME = day.AddHours(8), .DBD_BOOKTOTIME = day.AddHours(11),
+            .OldToTime = day.AddHours(9), .DBC_REFDOCODE = "D001", .DBC_PTMOBILE = "", .DBC_PTEMAIL = "", .DBC_REMARKS = "", .RH_CODE = "", .DBC_CONFIRMREMARKS = "", .DBC_CONFIRM = "N"c}
+
+        Dim result = New DialysisBLL().SaveDialBooking(moved)
+
+        Assert.Equal("Overlapped Appoinment Exists For The Time Slot ", result)
+        Assert.Equal(day.AddHours(9), TestDb.Rows("SELECT dbd_booktotime FROM dialysisbooking WHERE dbn_slno = 2").Rows(0)(0))
+    End Sub
+
 End Class

@@ -4221,8 +4221,6 @@ CREATE TABLE IF NOT EXISTS dialysatetype (
     dt_code text
 );
 CREATE TABLE IF NOT EXISTS dialysisbooking (
-    book_cancel text,
-    book_frmtime timestamp,
     dbc_bookcancel text,
     dbc_bookstatus text,
     dbc_confirm text,
