@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -8,7 +9,7 @@ Imports Xunit
 ''' requisition (mode "S") is numbered hospital || year || the next running number of
 ''' LASTSLNOOPYEARLY (OPB/CRQ) and written to RECORDREQUISITION; ChartIssueDetails reads it back
 ''' with the patient and the asking outlet; the first of a year (no counter row for the year yet)
-''' takes 1, the next requisition the next number.
+''' takes 1, the next requisitions the next numbers, moving the year's one counter row.
 ''' </summary>
 Public Class OPChartIssueBLLTests
 
@@ -43,6 +44,9 @@ Public Class OPChartIssueBLLTests
         Assert.True(New OPChartIssueBLL().SaveChartIssue(request, Nothing, "S"))
         Assert.Equal("01" & (Date.Now.Year Mod 100).ToString("00") & "000002", request.RRSLNO)
         Assert.Equal(2L, TestDb.Rows("SELECT count(DISTINCT rr_slno) FROM recordrequisition").Rows(0)(0))
+        Assert.True(New OPChartIssueBLL().SaveChartIssue(request, Nothing, "S"))
+        Assert.Equal("01" & (Date.Now.Year Mod 100).ToString("00") & "000003", request.RRSLNO)
+        Assert.Equal({3D}, TestDb.Rows("SELECT lan_lastslno FROM lastslnoopyearly_stored WHERE la_year = $1", CStr(Date.Now.Year)).Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
     End Sub
 
 End Class

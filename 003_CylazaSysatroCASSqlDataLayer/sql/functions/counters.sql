@@ -10,11 +10,13 @@ CREATE OR REPLACE FUNCTION lastslno_count() RETURNS trigger LANGUAGE plpgsql AS 
 DECLARE
     v_mhcode text := to_jsonb(NEW) ->> TG_ARGV[3];
     v_year text := to_char(localtimestamp, 'YYYY');
+    v_rows bigint;
 BEGIN
     EXECUTE format('UPDATE %I SET lan_lastslno = coalesce(lan_lastslno, 0) + 1
                      WHERE lnc_module = $1 AND lnc_trans = $2 AND mh_code IS NOT DISTINCT FROM $3 AND la_year = $4', TG_ARGV[0])
        USING TG_ARGV[1], TG_ARGV[2], v_mhcode, v_year;
-    IF NOT FOUND THEN
+    GET DIAGNOSTICS v_rows = ROW_COUNT;  -- EXECUTE does not set FOUND
+    IF v_rows = 0 THEN
         EXECUTE format('INSERT INTO %I (lnc_module, lnc_trans, mh_code, la_year, lan_lastslno) VALUES ($1, $2, $3, $4, 1)', TG_ARGV[0])
            USING TG_ARGV[1], TG_ARGV[2], v_mhcode, v_year;
     END IF;
