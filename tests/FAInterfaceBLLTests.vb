@@ -10,7 +10,8 @@ Imports Xunit
 ''' Tally posting. SaveCustomerMapping updates the customer's CUSTOMERMARK row for the hospital or
 ''' adds it; GetCustomerMapping lists the mapped customers with their account, or (pending only)
 ''' the hospital's customers still without one. CreateVoucher posts a journal in the accounts'
-''' financial year of its date and refuses one dated outside them.
+''' financial year of its date and refuses one dated outside them; each voucher takes the next
+''' serial of its kind (ACC_VHR_SLNO) and the next number of its book and type (ACC_SETUP).
 ''' GetProcedureFAPosting and GetProcedureTallyIntegration move a module's posted date.
 ''' </summary>
 Public Class FAInterfaceBLLTests
@@ -103,6 +104,27 @@ Public Class FAInterfaceBLLTests
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM acc_journal_dtl").Rows(0)(0))
         Dim refused = Assert.Throws(Of Exception)(Function() New FAInterfaceBLL().CreateVoucher(New List(Of Voucher) From {journal("2026-01-01")}))
         Assert.Equal("Financial year not found for the voucher date 2026-01-01. Voucher [1] Ref [R1]", refused.InnerException.Message)
+    End Sub
+
+    <Fact>
+    Public Sub VouchersTakeTheNextSerialsAndNumbers()
+        TestDb.StartPage()
+        TestDb.Empty("acc_finyear", "acc_books", "acc_accounts", "acc_vhr_slno", "acc_setup", "acc_journal", "acc_journal_dtl", "acc_cb_book", "acc_cb_dtl")
+        TestDb.Exec("INSERT INTO acc_finyear (nfin_slno, dfin_from, dfin_to) VALUES (2, '2024-04-01', '2025-03-31')")
+        TestDb.Exec("INSERT INTO acc_books (nbook_code, nbr_code, cbook_type, nacc_code) VALUES ('5', '1', 'J', NULL), ('7', '1', 'C', 1001)")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, nbr_code) VALUES (4101, '1'), (4199, '1'), (1001, '1')")
+        TestDb.Exec("INSERT INTO acc_vhr_slno (nslno_last_jrn, nslno_last_cb) VALUES (700, 450)")
+        TestDb.Exec("INSERT INTO acc_setup (nbook_code, nfin_slno, cset_vhr_type, nset_lst_vhrno) VALUES ('5', '2', 'J', 40), ('7', '2', 'R', 10)")
+        Dim voucher = Function(type As String, book As Long) New Voucher With {.VoucherType = type, .VoucherDate = "2024-05-10", .BookCode = book, .BranchCode = 1, .ReferenceNo = "R1",
+            .ModuleCode = "BIL", .StCode = "S1", .HoCode = "01", .Ledgers = New List(Of VoucherItem) From {
+                New VoucherItem With {.AccountCode = 4101, .Amount = 500}, New VoucherItem With {.AccountCode = 4199, .Amount = -500}}}
+
+        Dim posted = New FAInterfaceBLL().CreateVoucher(New List(Of Voucher) From {voucher("Journal", 5), voucher("Journal", 5), voucher("ReceiptVoucher", 7)})
+        Dim later = New FAInterfaceBLL().CreateVoucher(New List(Of Voucher) From {voucher("Journal", 5)})
+
+        Assert.Equal({"701/41", "702/42", "451/11", "703/43"}, posted.Concat(later).Select(Function(v) v.VoucherSerial & "/" & v.VoucherNumber).ToArray())
+        Assert.Equal({"701/41", "702/42", "703/43"}, TestDb.Rows("SELECT njrn_slno || '/' || njrn_number FROM acc_journal ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"451/11/R"}, TestDb.Rows("SELECT nvhr_slno || '/' || nvhr_number || '/' || cvhr_v_type FROM acc_cb_book").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
 End Class

@@ -4,6 +4,8 @@
 --     (rows stored in LASTSLNOOPYEARLY_STORED, see the view below)
 --   LASTSLNOBLOODYEARLY BLD/BDR: BloodBankDAL.22.vb:277 (donor id), DONORLIST
 --   PSTPARAM.PSN_LSINO: PharmacyStoreDAL.vb:322, .58/.63/.77/.94 (store issue SI_NO), SISMEDMAST
+--   ACC_VHR_SLNO.NSLNO_LAST_JRN/NSLNO_LAST_CB, ACC_SETUP.NSET_LST_VHRNO: FAInterfaceDAL.21.vb:40,43,110,114,116
+--     (FAInterfaceBLL.CreateVoucher, voucher serial and number), ACC_JOURNAL, ACC_CB_BOOK
 -- LASTSLNO_COUNT(counter table, module, transaction, hospital column): the counter of the current
 -- year (as the readers take it), its row created on the year's first number.
 CREATE OR REPLACE FUNCTION lastslno_count() RETURNS trigger LANGUAGE plpgsql AS $$
@@ -46,3 +48,26 @@ BEGIN
 END $$;
 CREATE OR REPLACE TRIGGER sismedmast_lsino AFTER INSERT ON sismedmast
     FOR EACH ROW EXECUTE FUNCTION pstparam_lsino_count();
+
+-- ACC_VHR_SLNO (one row): the last journal and cash/bank voucher serials; ACC_SETUP: the last voucher
+-- number of a book, financial year and voucher type ('J', or the cash/bank voucher's 'R'/'P').
+-- CreateVoucher writes last + 1 of each; each ACC_JOURNAL / ACC_CB_BOOK row moves them to what it holds.
+CREATE OR REPLACE FUNCTION acc_journal_count() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE acc_vhr_slno SET nslno_last_jrn = NEW.njrn_slno::numeric;
+    UPDATE acc_setup SET nset_lst_vhrno = NEW.njrn_number::numeric
+     WHERE nbook_code = NEW.nbook_code AND nfin_slno = NEW.nfin_slno AND cset_vhr_type = 'J';
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER acc_journal_count AFTER INSERT ON acc_journal
+    FOR EACH ROW EXECUTE FUNCTION acc_journal_count();
+
+CREATE OR REPLACE FUNCTION acc_cb_book_count() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    UPDATE acc_vhr_slno SET nslno_last_cb = NEW.nvhr_slno::numeric;
+    UPDATE acc_setup SET nset_lst_vhrno = NEW.nvhr_number::numeric
+     WHERE nbook_code = NEW.nbook_code AND nfin_slno = NEW.nfin_slno AND cset_vhr_type = NEW.cvhr_v_type;
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER acc_cb_book_count AFTER INSERT ON acc_cb_book
+    FOR EACH ROW EXECUTE FUNCTION acc_cb_book_count();
