@@ -8210,7 +8210,7 @@ CREATE TABLE IF NOT EXISTS immunization_chart (
     nurse_remarks text,
     pr_slno text,
     pt_no text,
-    status text,
+    status text DEFAULT 'P', -- ImmunizationDAL.vb:474 leaves it unset, ImmunizationStatusDAL.vb:214/:313 list pending 'P'
     us_code text
 );
 CREATE TABLE IF NOT EXISTS immunization_child (
