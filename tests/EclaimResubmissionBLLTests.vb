@@ -8,7 +8,8 @@ Imports Xunit
 ''' EclaimResubmissionBLL: working on a remittance's denials before resubmission. SaveDenialDetails
 ''' writes the comment, corrections and save status onto the denied activity (ECLAIMDENIAL, by bill,
 ''' CPT code, remittance and serial) and marks it done; GetDenialDetails lists the saved denials of
-''' the bill in the date range, leaving out those not saved.
+''' the bill in the date range, leaving out those not saved. UpdateEclaimremitance stamps the
+''' remittance with the resubmitting user, time and file.
 ''' </summary>
 Public Class EclaimResubmissionBLLTests
 
@@ -70,6 +71,19 @@ Public Class EclaimResubmissionBLLTests
         Assert.Equal({"93000", "99213"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Itemdesc"))).OrderBy(Function(c) c).ToArray())
         Assert.Equal(250D, CDec(lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemcode")) = "CONS")("Net")))
         Assert.Equal("Consultation", lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Itemcode")) = "CONS")("Servdesc"))
+    End Sub
+
+    <Fact>
+    Public Sub ResubmissionIsStampedOnTheRemittance()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimremitance")
+        TestDb.Exec("INSERT INTO eclaimremitance (rem_no, filename) VALUES (4, 'rem4.xml')")
+
+        Assert.True(New EclaimResubmissionBLL().UpdateEclaimremitance(New EclaimResubmissionDto With {.Remno = "4", .Genfile = "resub4.xml"}))
+
+        Dim row = TestDb.Rows("SELECT erc_resubuscode, erc_resubdt, erc_resubfilename FROM eclaimremitance").Rows(0)
+        Assert.Equal({"ADMN", "RESUB4.XML"}, {row("erc_resubuscode"), row("erc_resubfilename")})
+        Assert.Equal(Date.Today, DirectCast(row("erc_resubdt"), Date).Date)
     End Sub
 
 End Class

@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' IPcreditnoteBLL: a credit note against a discharge bill takes its serial (GET_RICSLNO,
 ''' GEN_IPREFUND_SLNO) and number (GET_RINO, GEN_IPRETURN_BILLNO), is saved into IPREFUNDMAST
-''' (savetomaster) and found with its bill, patient and customer by SearchCreditNote.
+''' (savetomaster) and found with its bill, patient and customer by SearchCreditNote; its lines
+''' (IPREFUNDITEMDETL) keep the actual rate beside the refunded one (searchloadservicedetails).
 ''' </summary>
 Public Class IPcreditnoteBLLTests
 
@@ -39,6 +40,22 @@ Public Class IPcreditnoteBLLTests
         Assert.Equal("STAR HEALTH", found.Rows(0)("CUC_NAME"))
         Assert.Equal(serial, found.Rows(0)("RIC_SLNO"))
         Assert.Equal(1500D, TestDb.Rows("SELECT rin_netamt FROM iprefundmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteLineKeepsItsActualRate()
+        TestDb.StartPage()
+        TestDb.Empty("iprefundmast", "iprefunddetl", "iprefunditemdetl", "patservice", "procategory", "prodescription", "tax")
+        TestDb.Exec("INSERT INTO patservice (sv_slno, ip_no, dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('0124000001', 'IP1', 'DS1', 'PH01', 1, 2000)")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('SV', 'SERVICES')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PH01', 'PHYSIOTHERAPY')")
+        Dim note As New IPCreditNoteDto With {.RIC_SLNO = "CN1", .RI_NO = "R000001", .RIC_CACR = "R", .RID_DATE = Date.Today, .DMC_SLNO = "DS1", .IP_NO = "IP1", .MH_CODE = "01"}
+        note.itemdetailList.Add(New IPCreditNoteroomitemdetlDto With {.RIC_SLNO = "CN1", .RIN_SL = "1", .RIC_TYPE = "SVR", .DMC_SLNO = "DS1", .IP_NO = "IP1", .PC_CODE = "SV",
+            .PD_CODE = "PH01", .RIN_MODULESLNO = "0124000001", .RIN_UNIT = "1", .RIN_QTY = "1", .RID_ACTUALRATE = "2000", .RIN_RATE = "500", .RIN_NETAMT = "500"})
+
+        Assert.Equal("saved", New IPcreditnoteBLL().savetomaster(note))
+        Dim line = New IPcreditnoteBLL().searchloadservicedetails("CN1").Rows(0)
+        Assert.Equal({2000D, 500D}, {CDec(line("Rate")), CDec(line("RefRate"))})
     End Sub
 
 End Class

@@ -5959,7 +5959,7 @@ CREATE TABLE IF NOT EXISTS eclaimfullypaiddummy (
     tp_code text
 );
 CREATE TABLE IF NOT EXISTS eclaimremitance (
-    erc_resubdt text,
+    erc_resubdt timestamp, -- EclaimResubmissionDAL.13.vb:112 writes To_Date(...)
     erc_resubfilename text,
     erc_resubuscode text,
     erc_uscode text,
@@ -10128,7 +10128,7 @@ CREATE TABLE IF NOT EXISTS iprefunditemdetl (
     ric_slno text,
     ric_taxcode text,
     ric_type text,
-    rid_actualrate timestamp,
+    rid_actualrate numeric, -- IPcreditnoteDAL.vb:1491 writes the line's actual rate, read back as Rate (:1614)
     rid_date timestamp,
     rin_copayment numeric,
     rin_copaymentper numeric,
