@@ -39,10 +39,10 @@ Public Class ServiceEntryBLLTests
         Dim result = New ServiceEntryBLL().InsertMultiServiceEntry(services)
         Dim listed As DataTable = New ServiceEntryBLL().ListAllServiceEntry(New ServiceEntryDto With {.IP_No = "IP100", .OU_Code = "W1", .ServiceNo = "", .Service_Equip = "N"}, sHideCancel:="Y")
 
-        Dim year = Date.Today.Year.ToString()
+        Dim year = Date.Today.ToString("yy")
         Assert.Equal("True", result)
-        Assert.Equal(year & "01000001", services(0).ServiceSlno)
-        Assert.Equal(year & "01000002", services(1).ServiceSlno)
+        Assert.Equal("01" & year & "000001", services(0).ServiceSlno)
+        Assert.Equal("01" & year & "000002", services(1).ServiceSlno)
         Assert.Equal(services(0).ServiceNo, services(1).ServiceNo)
         Assert.EndsWith("01000001", services(0).ServiceNo)
         Assert.Equal(2, listed.Rows.Count)
