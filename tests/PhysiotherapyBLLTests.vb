@@ -7,6 +7,8 @@ Imports Xunit
 ''' PhysiotherapyBLL.PhysiotherapyInsert writes a doctor's physiotherapy request for an OP visit into
 ''' PHYSIOTHERAPY under the next PHYSIOCODE; Physiotherapy(code) reads it back with doctor and patient,
 ''' Physiotherapy(patient, doctor, visit) lists the open requests. PhysiotherapyUpdate rewrites it.
+''' SavePhysioTherapyResult saves a session's procedures (PHYSIOTHERAPYRESULTDETL) and, for an
+''' in-patient, charges each as a PATSERVICE line numbered hospital || yy || 6 digits.
 ''' </summary>
 Public Class PhysiotherapyBLLTests
 
@@ -65,6 +67,29 @@ Public Class PhysiotherapyBLLTests
         Assert.Equal("N", row("req_status"))
         Assert.True(IsDBNull(row("phy_startdate")))
         Assert.True(IsDBNull(row("phy_enddate")))
+    End Sub
+
+    <Fact>
+    Public Sub InpatientSessionIsSavedWithItsChargeLines()
+        TestDb.StartPage()
+        TestDb.Empty("physiotherapyresult", "physiotherapyresultdetl", "physiotherapyequipdetl", "patservice", "ipadmiss", "patinsurance", "prdescdetl")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, rc_code, ins_slno) VALUES ('IP1', 'P0001', 'B12', 'GEN', 'INS1')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, ip_copaymentper) VALUES ('INS1', 10)")
+        TestDb.Exec("INSERT INTO prdescdetl (pd_code, rc_code, pdc_mhcode, pdn_amount) VALUES ('PH01', 'GEN', '01', 300), ('PH02', 'GEN', '01', 500)")
+        Dim session As New PhysioResultDTO With {.PhysioCode = 5, .PhyCnt = 1, .OPIP = "IP", .ResultDate = New Date(2024, 6, 5), .IPNo = "IP1"}
+        For Each pdCode In {"PH01", "PH02"}
+            Dim line As New PhysiotherapyDto With {.PhysioTherapyCode = 5, .Phycnt = 1, .OPIP = "IP", .IpNo = "IP1", .DocCode = "D009", .Procedure = pdCode,
+                                                   .PhysioResultDate = New Date(2024, 6, 5), .PhysioResult = "TOLERATED WELL"}
+            line.lstDoctor.Add(New PhysioDoctorDTO With {.Docode = "D009"})
+            session.lstPhysioresult.Add(line)
+        Next
+
+        Assert.True(New PhysiotherapyBLL().SavePhysioTherapyResult(session))
+
+        Assert.Equal("0124000001:PH01:300:30 0124000002:PH02:500:50",
+                     TestDb.Rows("SELECT string_agg(sv_slno || ':' || pd_code || ':' || svn_rate || ':' || ip_copayment, ' ' ORDER BY sv_slno) FROM patservice").Rows(0)(0))
+        Assert.Equal("0124000001:PH01 0124000002:PH02",
+                     TestDb.Rows("SELECT string_agg(prc_svslno || ':' || prc_pdcode, ' ' ORDER BY prc_svslno) FROM physiotherapyresultdetl").Rows(0)(0))
     End Sub
 
 End Class

@@ -15061,7 +15061,6 @@ CREATE TABLE IF NOT EXISTS patinsurance (
     ptc_phop_paytype text,
     ptc_recalcrequired text,
     pt_no text,
-    sc_code text,
     tpa_id text,
     tp_code text,
     us_code text,

@@ -46,13 +46,13 @@ Partial Public Class InsuranceDAL
     ' member names, read late-bound) under the next INS_SLNO, and returns that number.
     Private Function InsertPatPolicy(ByVal cmd As OleDbCommand, ByVal p As Object, ByVal sTopUpSlno As String) As String
         Dim sSlno As String = OPBillDAL.OpBillSql(cmd, "SELECT NVL(MAX(TO_NUMBER(INS_SLNO)),0)+1 FROM PATINSURANCE").ExecuteScalar() & ""
-        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
+        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, VISIT_REASON, " &
                "IND_PFDATE, IND_PTO, OP_COPAYMENTPER, PH_COPAYMENTPER, OP_CONCOPAYMENTPER, OP_COPAYFORALL, OP_COPERBASEDON, IND_MAXLIMIT, OP_MAXCEILING, OPN_DEDUCTPER, " &
                "OPN_PRODEDUCTPER, OPN_PHDEDUCTPER, OP_DEDUCTAMT, OPN_PRODEDUCTAMT, OPN_PHDEDUCTAMT, IND_IPMAXLIMIT, IP_COPERBASEDON, IP_COPAYMENTPER, PHIP_COPAYMENTPER, " &
                "INC_SCHEMEBASEDON, INS_CARDFILENAME, INS_CARDPATH, PTC_COPAYDED_INSSLNO, PTC_MHCODE, US_CODE, EDDATE) " &
-               "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE)",
+               "VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,SYSDATE)",
                sSlno, p.PatientNo, p.InsuranceCode, p.TPACode, p.TPAId, p.PolicyCode, p.PolicyType, p.PolicyNumber, p.InsuranceMemberID, p.OrganisationCode,
-               p.SchemeCode, p.Reason, InsDateValue(p.FromDate), InsDateValue(p.ToDate), p.OPCoPaymentPer, p.PHCoPaymentPer, p.OPConsultCoPaymentPer, p.OPCopayForAll,
+               p.Reason, InsDateValue(p.FromDate), InsDateValue(p.ToDate), p.OPCoPaymentPer, p.PHCoPaymentPer, p.OPConsultCoPaymentPer, p.OPCopayForAll,
                p.OPCoPerBasedOn, p.MaxLimit_OP, p.CopayCeiling_OP, p.OpDeductPer, p.OpDeductProcPer, p.OpDeductPhPer, p.OPDeductAmt, p.OpDeductProcAmount,
                p.OpDeductPhAmount, p.IpMaxLimit, p.IPCoPerBasedOn, p.IPCoPayProcPer, p.IPCoPayPHPer, If(CBool(p.SchemeBasedOnTPA), "Y", "N"), p.FtpCardFileName,
                p.FtpCardFilePath, sTopUpSlno, HttpContext.Current.Session("HoCode") & "", HttpContext.Current.Session("UserCode") & "").ExecuteNonQuery()

@@ -229,13 +229,13 @@ Partial Public Class RegistrationDAL
         Dim sNo As String = OPBillDAL.OpBillSql(cmd, "SELECT GEN_PAREQUEST_SLNO(?,?) FROM DUAL", visitDate.Year, hoCode).ExecuteScalar() & ""
         If sNo = "" Then sNo = Date.Today.Year & "000001"
         Dim sSlno As String = hoCode & sNo.Substring(Math.Min(2, sNo.Length))
-        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, SC_CODE, VISIT_REASON, " &
+        OPBillDAL.OpBillSql(cmd, "INSERT INTO PATINSURANCE (INS_SLNO, PT_NO, IN_CODE, TP_CODE, TPA_ID, PO_CODE, POC_TYPE, INS_POLICYNO, INC_MEMBERID, OR_CODE, VISIT_REASON, " &
                "IND_PFDATE, IND_PTO, OP_COPAYMENTPER, PH_COPAYMENTPER, OP_CONCOPAYMENTPER, OP_COPAYFORALL, OP_COPERBASEDON, IND_MAXLIMIT, OP_MAXCEILING, OPN_DEDUCTPER, " &
                "OPN_PRODEDUCTPER, OPN_PHDEDUCTPER, OP_DEDUCTAMT, OPN_PRODEDUCTAMT, OPN_PHDEDUCTAMT, IND_IPMAXLIMIT, IP_COPERBASEDON, IP_COPAYMENTPER, PHIP_COPAYMENTPER, " &
                "INC_SCHEMEBASEDON, INS_CARDFILENAME, INS_CARDPATH, PTC_COPAYDED_INSSLNO, PTC_MHCODE, US_CODE, EDDATE) " &
-               "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)",
+               "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, SYSDATE)",
                sSlno, If(String.IsNullOrEmpty(p.PatientNo), ptNo, p.PatientNo), p.InsuranceCode, p.TPACode, p.TPAId, p.PolicyCode, p.PolicyType, p.PolicyNumber,
-               p.InsuranceMemberID, p.OrganisationCode, p.SchemeCode, p.Reason, CDate(p.FromDate), CDate(p.ToDate), p.OPCoPaymentPer, p.PHCoPaymentPer,
+               p.InsuranceMemberID, p.OrganisationCode, p.Reason, CDate(p.FromDate), CDate(p.ToDate), p.OPCoPaymentPer, p.PHCoPaymentPer,
                p.OPConsultCoPaymentPer, p.OPCopayForAll, p.OPCoPerBasedOn, p.MaxLimit_OP, p.CopayCeiling_OP, p.OpDeductPer, p.OpDeductProcPer, p.OpDeductPhPer,
                p.OPDeductAmt, p.OpDeductProcAmount, p.OpDeductPhAmount, p.IpMaxLimit, p.IPCoPerBasedOn, p.IPCoPayProcPer, p.IPCoPayPHPer,
                If(CBool(p.SchemeBasedOnTPA), "T", "P"), p.FtpCardFileName, p.FtpCardFilePath, sTopUp, hoCode, userCode).ExecuteNonQuery()
