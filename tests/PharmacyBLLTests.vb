@@ -137,4 +137,31 @@ Public Class PharmacyBLLTests
         Assert.Equal(Date.Today.AddYears(1), policy("ind_pto"))
     End Sub
 
+    <Fact>
+    Public Sub SaleAndDepartmentReturnMoveTheOutletsStock()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("phamedstock", "deptretmast", "deptretdetl", "deptissuedetl")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+        TestDb.Exec("UPDATE meddesc SET mc_code = 'TB', itc_status = 'Y'")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code, mc_code, itc_status) VALUES ('IT02', 'PARACETAMOL SYRUP', 'TAB', 'TB', 'Y')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh) VALUES ('PH1', 'IT01', 120), ('PH1', 'IT02', 40)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_docno, itc_doctype, itc_slno, itn_qty) VALUES ('PH1', 'IT01', 'GRN1', 'GR', '1', 120), ('PH1', 'IT02', 'GRN1', 'GR', '2', 40)")
+        Dim syrup = Line()
+        syrup.medicineCode = "IT02" : syrup.itcslno = "2" : syrup.quantity = 5 : syrup.amount = 0 : syrup.DiscAmount = 0
+        Dim stock = Function() New PharmacyBLL().GetMedicineList("01", "PH1", "Y").Rows.Cast(Of DataRow).Select(Function(r) r("It_Code") & " " & CInt(r("Stock"))).ToArray()
+        Dim batches = Function() TestDb.Rows("SELECT itn_qty::int FROM phamedstock ORDER BY it_code").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray()
+
+        Dim slno = New PharmacyBLL().SaveBilling(Bill(90), New List(Of PharmacyDTO) From {Line(), syrup}, New List(Of BillingDto))
+        Assert.Equal({"IT01 110", "IT02 35"}, stock())
+        Assert.Equal({110, 35}, batches())
+
+        Dim ret As New DeptReturnDto With {.DRN_AMOUNT = "0", .DRC_TYPE = "R", .pbilldetlDtoList = {"IT01 5 1", "IT02 4 2"}.Select(Function(l) New DeptReturnDetl With {
+            .IT_CODE = l.Split(" "c)(0), .DRN_QTY = l.Split(" "c)(1), .ITC_SLNO = l.Split(" "c)(2), .ITC_DOCNO = "GRN1", .ITC_DOCTYPE = "GR", .DRC_BATCHNO = "B12",
+            .OU_CODE = "PH1", .DRC_OUCODE = "WD1", .IMC_SLNO = "5", .US_CODE = "ADMN"}).ToList()}
+        Assert.True(New PharmacyBLL().SaveDepartmentReturn(New List(Of DeptReturnDto) From {ret}, Nothing))
+        Assert.Equal({"IT01 115", "IT02 39"}, stock())
+        Assert.Equal({115, 39}, batches())
+    End Sub
+
 End Class

@@ -479,4 +479,48 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("RUPEES ONE MILLION TWO HUNDRED THOUSAND ONLY ", New PharmacyStoreBLL().NumberToWords("1200000", "0", "U"))
     End Sub
 
+    <Fact>
+    Public Sub OrderedReceivedAndIssuedQuantitiesMoveWhatTheOrderOwesAndTheStock()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "poitemcharges", "pordothr", "potermstemplate", "purmast", "purdetl", "puritemcharges", "purothr", "grndetl", "pstparam",
+                     "pstmedstock", "pstmeddetl", "psrackmast", "sismedmast", "sismeddetl", "phamedstock", "phameddetl", "meddesc", "medcategory", "tax", "supplier",
+                     "medmanuf", "users", "multihospital", "outlet", "applog")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc, psn_lsino) VALUES ('S75', 'MAIN STORE', 0)")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable, mcc_batchrqd) VALUES ('TB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, itn_strip, itn_pack) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB', 10, 1), ('PCS', 'PARACETAMOL SYRUP', 'TB', 1, 1)")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_purper) VALUES ('T0', 0)")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_stock) VALUES ('PH1', 'MAIN PHARMACY', 'Y')")
+        Dim bll As New PharmacyStoreBLL()
+        Dim orderLine = Function(item As String, type As Char, qty As Integer) New PurchaseOrderDetailDTO With {.IT_CODE = item, .ITC_PURTYPE = type, .ITC_FRETYPE = type,
+            .POC_TAXONMRP = "N"c, .PDN_QTY = qty, .PDN_RATE = 10, .PDN_VALUE = qty * 10, .T_DLYDATE = Today, .TX_CODE = "T0"}
+        Dim order = bll.SavePurchaseOrder(New PurchaseOrderMasterDTO With {.PODDATE = Today, .SUCODE = "SU1", .TYPE = "S"c, .US_CODE = "ADMN", .STCODE = "S75", .MF_CODE = "MF1",
+            .POC_MHCODE = "01", .POD_VALIDUPTO = Today.AddDays(30), .pod_edd = Today, .ListDetailDTO = New List(Of PurchaseOrderDetailDTO) From {orderLine("AMX", "P"c, 20), orderLine("PCS", "N"c, 50)}})
+        Assert.True(bll.ConfirmPurchaseOrder(order.POCSLNO, "OK", order.PONO, "CITY DRUG HOUSE", "S", "700", "", Today, "ADMN"))
+        Dim owed = Function() bll.GetPendingPurchaseOrderItemsByPocSlNo("S75", order.POCSLNO).Rows.Cast(Of DataRow).Select(Function(r) r("IT_CODE") & " " & CInt(r("PON_ACTQTY") - r("PDN_SUPQTY"))).ToArray()
+        Dim receipt = Function(lines() As String) New GRNMasterDTO With {.SupplierCode = "SU1", .PucType = "C"c, .UsCode = "ADMN", .StoreCode = "S75", .HoCode = "01",
+            .ListDetailDTO = lines.Select(Function(l, i) New GRNDetailsDTO With {.ItemCode = l.Split(" "c)(0), .PdnQty = CInt(l.Split(" "c)(1)), .ItcPType = If(l.StartsWith("AMX"), "P"c, "N"c),
+                .ItnStrip = If(l.StartsWith("AMX"), 10, 1), .ItnPack = 1, .TaxCode = "T0", .ItcBatchNo = "B" & i, .PdcType = "P"c, .PdcDocNo = order.POCSLNO, .ItcSlNo = CStr(i + 1), .MccBatchRequired = "Y"c}).ToList()}
+        Dim stock = Function() {"AMX", "PCS"}.Select(Function(item) CInt(bll.GetStoreData("S75", item).Rows(0)("ITN_QOH"))).ToArray()
+        Assert.Equal({"AMX 200", "PCS 50"}, owed())
+
+        Dim first = receipt({"AMX 15", "PCS 50"})
+        Assert.Equal("T", bll.SaveGRN(first))
+        Assert.Equal({"AMX 50"}, owed())
+        Dim second = receipt({"AMX 5"})
+        Assert.Equal("T", bll.SaveGRN(second))
+        Assert.Empty(owed())
+        Assert.Equal({200, 50}, stock())
+        Assert.Equal({150, 50}, bll.GetSavedGRNdetailInfo(first.PucSlNo).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("medstockqty"))).ToArray())
+        Assert.Equal(50, CInt(bll.GetSavedGRNdetailInfo(second.PucSlNo).Rows(0)("medstockqty")))
+
+        Dim issue As New StoreIssueMasterDto With {.OU_CODE = "PH1", .ST_CODE = "S75", .OUC_STOCK = "Y", .SIN_AMOUNT = "500", .SIC_MHCODE = "01", .UserCode = "ADMN",
+            .SIC_DETL = {"AMX 40 1", "PCS 10 2"}.Select(Function(l) New StoreIssueDetailDTO With {.IT_CODE = l.Split(" "c)(0), .SIN_QTY = l.Split(" "c)(1), .ITC_DOCNO = first.PucSlNo,
+                .ITC_DOCTYPE = "P", .ITC_SLNO = l.Split(" "c)(2), .ITC_BATCHNO = "B" & (CInt(l.Split(" "c)(2)) - 1), .ITN_MRP = "12", .ITN_PRATE = "10", .ITN_PACK = "1", .ITN_STRIP = "1"}).ToList()}
+        Assert.True(CBool(bll.SaveDirectIssuetoStore(issue)))
+        Assert.Equal({160, 40}, stock())
+        Assert.Equal({110, 40}, bll.GetSavedGRNdetailInfo(first.PucSlNo).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("medstockqty"))).ToArray())
+        Assert.Equal({"AMX B0 40 40", "PCS B1 10 10"}, TestDb.Rows("SELECT s.it_code || ' ' || s.itc_batchno || ' ' || s.itn_qty || ' ' || d.itn_qoh FROM phamedstock s JOIN phameddetl d USING (ou_code, it_code) " &
+            "WHERE ou_code = 'PH1' AND itc_doctype = 'P' AND itc_docno = $1 ORDER BY 1", first.PucSlNo).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class
