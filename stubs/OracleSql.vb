@@ -74,7 +74,7 @@ Namespace Global.OracleStandIn
             "COUNT", "SUM", "MIN", "MAX", "AVG", "LISTAGG", "WM_CONCAT", "STDDEV", "VARIANCE", "XMLAGG"}
 
         ''' <summary>Set by the command around Translate: whether a table has a column (the catalog),
-        ''' for a (+) on a column without its table name where several tables are outer-joined.</summary>
+        ''' for a (+) on a column without its table name.</summary>
         <ThreadStatic> Friend HasColumn As Func(Of String, String, Boolean)
 
         Public Function Translate(sql As String, style As BindStyle) As PgTranslation
@@ -325,9 +325,11 @@ Namespace Global.OracleStandIn
                             Next
                             list.RemoveAt(nx)
                             list.InsertRange(nx, cols)
-                        ElseIf t.IsWord("SYSDATE") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
+                        ElseIf t.IsWord("SYSDATE", "SYSTIMESTAMP") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
                             Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
-                            t.Text = "LOCALTIMESTAMP(0)"   ' the server's local time to the second; orafce's sysdate() is in GMT
+                            ' SYSDATE: the server's local time to the second; orafce's sysdate() is in GMT. SYSTIMESTAMP: Oracle's
+                            ' TIMESTAMP WITH TIME ZONE, less a DATE an interval that EXTRACT(DAY/HOUR/MINUTE FROM ..) reads (LabResultDAL.8.vb:71)
+                            t.Text = If(t.IsWord("SYSDATE"), "LOCALTIMESTAMP(0)", "CURRENT_TIMESTAMP")
                         ElseIf p >= 0 AndAlso list(p).IsWord("SELECT") AndAlso Not NotColumns.Contains(t.Text) AndAlso
                             Not t.IsWord("SYSTIMESTAMP", "USER", "UID", "ROWNUM", "LEVEL", "DUMMY", "CURRENT_DATE", "CURRENT_TIMESTAMP", "LOCALTIMESTAMP") AndAlso
                             FromDualAfter(list, nx) Then
@@ -717,6 +719,20 @@ Namespace Global.OracleStandIn
                 End If
                 it.Name = ItemName(sig)
             Next
+            ' ROWNUM after ORDER BY or GROUP BY: Oracle numbers the rows as FROM/WHERE give them, before both.
+            ' ORDER BY ROWNUM (PharmacyStoreDAL.15.vb:443) keeps that order: row_number() over (), as in the select
+            ' list. GROUP BY ROWNUM (OPBillDAL.11.vb:264) makes each row its own group; PostgreSQL takes no window
+            ' function there, and the row ids (ctid) of the FROM tables tell the rows apart.
+            Dim ob = FindWord(list, tailIdx, e, "ORDER", "BY"), gb = FindWord(list, tailIdx, e, "GROUP", "BY")
+            For k = tailIdx To e - 1
+                If Not list(k).IsWord("ROWNUM") OrElse list(PrevSig(list, k)).IsOp(".") Then Continue For
+                If ob >= 0 AndAlso k > ob Then
+                    list(k).Text = "row_number() over ()"
+                ElseIf gb >= 0 AndAlso k > gb AndAlso FindWord(list, gb, k, "HAVING") < 0 Then
+                    If items.Any(Function(x) TableName(x) = "" OrElse x.Toks.Any(Function(y) y.IsWord("JOIN"))) Then Throw New NotSupportedException("GROUP BY ROWNUM over a FROM item that is not a table")
+                    list(k).Text = String.Join(", ", items.Select(Function(x) x.Name & ".ctid"))
+                End If
+            Next
 
             Dim conds As New List(Of List(Of Tok))
             Dim hasOr = False
@@ -902,12 +918,14 @@ Namespace Global.OracleStandIn
             If unqualified.Count > 0 Then
                 Dim outers = items.Where(Function(x) x.IsOuter).ToList()
                 For Each c In unqualified
-                    Dim owner = If(outers.Count = 1, outers(0), Nothing)
-                    If owner Is Nothing AndAlso HasColumn IsNot Nothing Then
-                        ' as Oracle, by the catalog: the one FROM table that has the column
+                    Dim owner As FromItem = Nothing
+                    If HasColumn IsNot Nothing Then
+                        ' as Oracle, by the catalog: the one FROM table that has the column (NR_SLNO(+) is NURSE's, not
+                        ' DOCTOR's, the table already outer-joined in LinesAndTubesCareDAL.3.vb:112)
                         Dim owners = items.Where(Function(x) unqCols(c).All(Function(col) HasColumn(TableName(x), col))).ToList()
                         If owners.Count = 1 Then owner = owners(0)
                     End If
+                    If owner Is Nothing AndAlso outers.Count = 1 Then owner = outers(0)   ' no one table has it (a subquery's column): the one outer-joined table
                     If owner Is Nothing Then Throw New NotSupportedException("(+) on a column without its table name")
                     owner.Conds.Insert(0, Trimmed(c))
                 Next

@@ -15,6 +15,7 @@ Imports Xunit
 ''' which the Rh and urine microscopy screens read ahead (GEN_BGSLNO, GEN_URCSLNO ...).
 ''' UpdateLabResultFromInterface puts an analyser's result into the bill's unchecked TESTRESULT row.
 ''' GetAgeCategory finds a patient's age group of a test, whose range GetNormalRange reads.
+''' GetNormalValueResult reads results saved by SaveResultEntry back for the result entry screen.
 ''' </summary>
 Public Class LabResultBLLTests
 
@@ -290,6 +291,30 @@ Public Class LabResultBLLTests
 
         Assert.Equal({"NB", "INF", "AD"}, {bll.GetAgeCategory("HB", "M"c, 0, 0, 10), bll.GetAgeCategory("HB", "F"c, 0, 5, 3), bll.GetAgeCategory("HB", "M"c, 34, 2, 0)})
         Assert.Equal(13D, CDec(bll.GetNormalRange(bll.GetAgeCategory("HB", "M"c, 34, 2, 0), "HB").Rows(0)("nrn_male_from")))
+    End Sub
+
+    <Fact>
+    Public Sub SavedResultsAreReadBackWithUnitsRangesAndTheHighFlag()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "testresult", "billmast", "salutation", "doctor", "prodescription", "prodescription_multi", "progroup", "samplecollection",
+                     "testresultinterpretation", "procinterpretation", "applog")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, sa_code, do_code, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', 'JOHN MATHEW', 'MR', 'D001', '01', now())")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('BIO', 'BIOCHEMISTRY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_reptype) VALUES ('UREA', 'BLOOD UREA', 'BIO', 'N'), ('CRT', 'SERUM CREATININE', 'BIO', 'N')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('UREA', '01'), ('CRT', '01')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_mhcode, pg_code, tgn_no) VALUES ('B1', '1', 'RFT', 'UREA', '01', 'BIO', 1), ('B1', '1', 'RFT', 'CRT', '01', 'BIO', 2)")
+        Dim result = Function(test As String, value As Double, from As String, [to] As String, high As Char) New NormalValueResultEntryDTO With {
+            .BMC_SLNO = "B1", .BMC_CNT = "1", .PD_CODE = "RFT", .TSC_PDCODESUB = test, .TSN_RESULT = value, .TSC_UNITS = "mg/dL", .TSN_FROM_NORM = from, .TSN_TO_NORM = [to],
+            .TSC_ABNORMAL = high, .TSC_ENTERED = "Y"c, .UserCode = "ADMN", .MultiHospitalCode = "01"}
+        Call New LabResultBLL().SaveResultEntry(New List(Of NormalValueResultEntryDTO) From {result("UREA", 28, "15", "40", "N"c), result("CRT", 1.8, "0.6", "1.2", "Y"c)})
+
+        Dim found = New LabResultBLL().GetNormalValueResult("B1").Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal({"UREA 28 mg/dL 15-40 N", "CRT 1.8 mg/dL 0.6-1.2 Y"}, found.Select(Function(r) r("TSC_PDCODESUB") & " " & CDec(r("TSN_RESULT")) & " " & r("TSC_UNITS") & " " &
+            CDec(r("TSN_FROM_NORM")) & "-" & CDec(r("TSN_TO_NORM")) & " " & r("TSC_ABNORMAL")))
     End Sub
 
 End Class

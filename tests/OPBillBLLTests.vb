@@ -11,6 +11,7 @@ Imports Xunit
 ''' setFlag "Y" its visit is marked billed; GetRPLoadOPBill reads the lines back with the bill's totals.
 ''' ReloadInsurance puts the insurance on the visit and its pending requests.
 ''' CustomerCreditLimitChecking/PatientCreditLimitChecking answer whether a credit fits the limits.
+''' GetConsoleBillDetail reads a consolidated bill's category lines back.
 ''' </summary>
 Public Class OPBillBLLTests
 
@@ -147,6 +148,21 @@ Public Class OPBillBLLTests
         Assert.Equal("N,Y,0,0", bll.CustomerCreditLimitChecking("C2", Day, 600))
         Assert.Equal("Y,Y,1000,200", bll.PatientCreditLimitChecking("P1", "C1", Day, 300, 150))
         Assert.Equal("N,Y,0,0", bll.PatientCreditLimitChecking("P1", "C1", Day.AddDays(5), 300))
+    End Sub
+
+    <Fact>
+    Public Sub ConsolidatedBillsCategoryLinesAreReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbilldetl", "opbilladv", "receiptdetl", "visitkey", "visit_doctors", "procategory", "doctor", "applog")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'CONSULTATION'), ('PC2', 'PROCEDURES')")
+        Dim bill As New OPConsoleDetlsDto With {.Dtotype = "M", .OPC_FINYEAR = "2025", .BL_CODE = "B1", .OPC_CACR = "C", .OPD_DATE = Day, .PT_NO = "P0001", .DO_CODE = "D001",
+            .OPN_OPRECIPT = 1300, .OPN_GROSS = 1300, .OPN_NETAMT = 1300, .OPN_CASH = 1300, .OPN_CANCEL = "N", .US_CODE = "ADMN"}
+        Dim category = Function(code As String, amount As Decimal) New OPConsoleDetlsDto With {.PC_CODE = code, .OPD_DATE = Day, .OPC_CACR = "C", .OPDN_OPRECIPT = amount}
+        Assert.True(New OPBillBLL().SaveOPConsoleBill(New List(Of OPConsoleDetlsDto) From {bill, category("PC1", 350), category("PC2", 950)}, Nothing, 0))
+
+        Dim lines = New OPBillBLL().GetConsoleBillDetail(bill.OPC_SLNO).Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal({"CONSULTATION 350 350", "PROCEDURES 950 950"}, lines.Select(Function(r) r("PCC_DESC") & " " & CDec(r("gross")) & " " & CDec(r("net"))))
     End Sub
 
 End Class

@@ -479,4 +479,23 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal("RUPEES ONE MILLION TWO HUNDRED THOUSAND ONLY ", New PharmacyStoreBLL().NumberToWords("1200000", "0", "U"))
     End Sub
 
+    <Fact>
+    Public Sub PurchaseOrderLinesAreReadBackInTheirOrder()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("StoreCounter") = "ST1"
+        TestDb.Empty("pordmast", "porddetl", "poitemcharges", "pordothr", "potermstemplate", "meddesc", "supplier", "users", "signature", "multihospital", "pstparam", "quotationmast")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT01', 'PARACETAMOL 500'), ('IT02', 'AMOXICILLIN 250')")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_mhcode, psn_purchtaxmrpwise) VALUES ('ST1', '01', 'N')")
+        Dim line = Function(item As String, qty As Decimal, rate As Decimal) New PurchaseOrderDetailDTO With {.IT_CODE = item, .ITC_PURTYPE = "N"c, .ITC_FRETYPE = "N"c,
+            .POC_TAXONMRP = "N"c, .PDN_QTY = qty, .PDN_RATE = rate, .PDN_VALUE = qty * rate, .T_DLYDATE = New Date(2024, 3, 12), .TX_CODE = "T0"}
+        Dim order As New PurchaseOrderMasterDTO With {.PODDATE = New Date(2024, 3, 5), .SUCODE = "SU1", .TYPE = "S"c, .NETAMOUNT = 1250, .US_CODE = "ADMN", .POCFINYEAR = "2324",
+            .STCODE = "ST1", .POC_MHCODE = "01", .POD_VALIDUPTO = New Date(2024, 4, 5), .pod_edd = New Date(2024, 3, 12), .POC_PRIORITY = "SM", .InformedtoSupplier = "N",
+            .POC_SPECIALAPPROVALREQ = "N", .ListDetailDTO = New List(Of PurchaseOrderDetailDTO) From {line("IT01", 100, 10.5D), line("IT02", 20, 10)}}
+
+        Dim lines = New PharmacyStoreBLL().GetPurchaseOrderDetailData(New PharmacyStoreBLL().SavePurchaseOrder(order).POCSLNO).Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal({"1", "2"}, lines.Select(Function(r) CStr(r("Sl"))))
+        Assert.Equal({"IT01 100 10.5", "IT02 20 10"}, lines.Select(Function(r) r("it_code") & " " & CDec(r("pdn_qty")) & " " & CDec(r("pdn_rate"))).OrderBy(Function(x) x))
+    End Sub
+
 End Class

@@ -18536,7 +18536,7 @@ CREATE TABLE IF NOT EXISTS pstparam (
     psn_purchtaxmrpwise text,
     psn_puret numeric,
     psn_purissdays numeric,
-    psn_quotmanufwise numeric,
+    psn_quotmanufwise text,
     psn_remax_days numeric,
     psn_remed_days numeric,
     psn_remin_days numeric,

@@ -60,3 +60,9 @@ $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- precision, Oracle's a NUMBER (BloodBankDAL.27.vb:457, the segment-number check of BloodBankBLL).
 CREATE OR REPLACE FUNCTION public.decode(double precision, integer, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
+-- DECODE(NVL(date_col, TO_DATE(..)), TO_DATE(..), '', TO_CHAR(date_col, ..)): a timestamp column met
+-- with orafce's TO_DATE result (oracle.date, a domain over timestamp, which orafce's
+-- decode(anyelement, anyelement, ..) does not take as the column's type); text, as Oracle's first
+-- result '' (NULL) gives (LabResultDAL.8.vb:143, LabResultBLL.GetNormalValueResult's panic date).
+CREATE OR REPLACE FUNCTION public.decode(timestamp, oracle.date, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
+$$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
