@@ -18747,7 +18747,7 @@ CREATE TABLE IF NOT EXISTS puretdetl (
     prn_igstper numeric,
     prn_qoh numeric,
     prn_qty numeric,
-    prn_settqty numeric,
+    prn_settqty numeric DEFAULT 0, -- PharmacyStoreDAL.19.vb:316 leaves it unset, PharmacyStoreDAL.25.vb:147 reads it into a Decimal
     prn_sgstamt numeric,
     prn_sgstper numeric,
     prn_stval numeric,
