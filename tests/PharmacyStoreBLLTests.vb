@@ -542,4 +542,68 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal({"IT01 100 10.5", "IT02 20 10"}, lines.Select(Function(r) r("it_code") & " " & CDec(r("pdn_qty")) & " " & CDec(r("pdn_rate"))).OrderBy(Function(x) x))
     End Sub
 
+    Private Sub PutStoreBatches(ByVal ParamArray batches() As String)
+        TestDb.Empty("stkadjpst", "stockverificationst", "pstdamast", "pstdadetl", "puretmast", "puretdetl", "pstmedstock", "pstmeddetl", "pstparam", "meddesc",
+                     "medcategory", "tax", "supplier", "hospital", "applog", "post", "faparam")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd, mcc_stockable) VALUES ('TB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T0', 'NIL')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        For Each b In batches
+            TestDb.Exec("INSERT INTO pstmedstock (st_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itd_expdate, itn_qty, tx_code, su_code) " &
+                        "VALUES ('S75', 'AMX', 'P', 'PU1', $1, $2, $3, $4, 'T0', 'SU1')", b.Split(" "c)(0), b.Split(" "c)(1), Today.AddYears(2), CDec(b.Split(" "c)(2)))
+        Next
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, itn_qoh) SELECT st_code, it_code, sum(itn_qty) FROM pstmedstock GROUP BY 1, 2")
+    End Sub
+
+    <Fact>
+    Public Sub StoreAdjustmentsVerificationAndDamageMoveTheBatchesAndTheirCancelsRestoreThem()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("StoreCounter") = "S75"
+        PutStoreBatches("1 B1 100", "2 B2 50")
+        Dim bll As New PharmacyStoreBLL()
+        Dim adjustment = Function(type As String, slno As String, qty As Integer) New StoreStockAdjustmentDto With {.ItemCode = "AMX", .ItemType = type, .ItemDocType = "P",
+            .ItemDocNo = "PU1", .ItemSlNo = slno, .ItemBatchNo = "B" & slno, .ItemDocDate = Today, .ItemExpDate = Today.AddYears(2), .Qty = qty, .ItcNew = "O", .StCode = "S75",
+            .MhCode = "01", .UserCode = "ADMN", .SupplierCode = "SU1", .TaxCode = "T0"}
+        Dim short12 = adjustment("S", "1", 12)
+        Dim damaged As New DamageItemDto With {.ST_CODE = "S75", .IT_CODE = "AMX", .ITC_DOCTYPE = "P", .ITC_DOCNO = "PU1", .ITC_SLNO = "2", .ITC_BATCHNO = "B2", .DAN_QTY = "3"}
+        Dim batches = Function() bll.GetBatchDetailsForMultipleItemStockAdjustment("AMX", "S75").Rows.Cast(Of DataRow).Select(Function(r) r("BATCH") & " " & CInt(r("ITN_QTY"))).ToArray()
+
+        Assert.Equal(True, bll.SaveStockAdjustment(short12, "S"))
+        Assert.Equal(True, bll.SaveMultipleStockAdjustment(New List(Of StoreStockAdjustmentDto) From {adjustment("E", "2", 5)}))
+        Assert.True(bll.SaveStockVerification(New List(Of StockVerificationDto) From {New StockVerificationDto With {.StoreCode = "S75", .SupplierCode = "SU1", .ItemCode = "AMX",
+            .ItcType = "E", .ItcNew = "N", .ItcDocType = "P", .ItcSlNo = "1", .ItcBatchNo = "B3", .ItnQty = 7, .AdjQty = 7, .PhysicalStock = 7, .TaxCode = "T0", .UserCode = "ADMN",
+            .MhCode = "01", .ItdDocDate = Today, .ItdExpDate = Today.AddYears(2)}}))
+        Assert.Equal("True", bll.SaveDamageEntry(New DamageDto With {.DM_NO = "1", .ST_CODE = "S75", .DMD_DATE = Today, .DMC_CANCEL = "N", .US_CODE = "ADMN", .MH_CODE = "01",
+            .DamageItem = New List(Of DamageItemDto) From {damaged}}))
+        Assert.Equal({"B1 88", "B2 52", "B3 7"}, batches())
+        Assert.Equal(147, CInt(bll.GetStoreData("S75", "AMX").Rows(0)("ITN_QOH")))
+
+        damaged.DMC_SLNO = CStr(TestDb.Rows("SELECT dmc_slno FROM pstdamast").Rows(0)(0))
+        damaged.DMC_CANCEL = "Y"
+        Assert.Equal(True, bll.CancelStockAdjustment(short12.StockSlNo, "S75"))
+        Assert.True(bll.deleteDamageEntry(New DamageDto With {.DMC_SLNO = damaged.DMC_SLNO, .DMC_CANCEL = "Y", .DamageItem = New List(Of DamageItemDto) From {damaged}}))
+        Assert.Equal({"B1 100", "B2 55", "B3 7"}, batches())
+        Assert.Equal(162, CInt(bll.GetStoreData("S75", "AMX").Rows(0)("ITN_QOH")))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseReturnLeavesTheBatchAndItsCancelBringsItBack()
+        TestDb.StartPage()
+        PutStoreBatches("1 B1 100")
+        Dim bll As New PharmacyStoreBLL()
+        Dim stock = Function() CInt(bll.GetBatchDetails("", "AMX", "S75").Rows(0)("ITN_QTY"))
+
+        Dim slno = CStr(bll.SavePurchaseReturn(New PurchaseReturnDTO With {.MastSuCode = "SU1", .Prc_Type = "C", .BillNo = "INV-9", .PrnAmount = "80", .prnTax = "0",
+            .StCode = "S75", .UserCode = "ADMN", .MultiHospitalCode = "01", .PurchaseRetDetl = New List(Of PurchaseReturnDetlDTO) From {New PurchaseReturnDetlDTO With {
+                .ItCode = "AMX", .Batchno = "B1", .Qty = 8, .Amount = 80, .DocType = "P", .DocNo = "PU1", .ItcSlno = "1", .DocDate = Today, .ExpDate = Today.AddYears(2)}}}, "S"))
+        Assert.Equal(92, stock())
+
+        Assert.Equal(True, bll.CancelPurchaseReturn(slno, "S75", "000001"))
+        Assert.Equal("Y", bll.GetPurchaseReturnMaster(slno).Rows(0)("PRC_CANCEL"))
+        Assert.Equal(100, stock())
+        Assert.Equal(100, CInt(bll.GetStoreData("S75", "AMX").Rows(0)("ITN_QOH")))
+    End Sub
+
 End Class

@@ -149,3 +149,73 @@ BEGIN
 END $$;
 CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
     FOR EACH ROW WHEN (coalesce(NEW.drc_cancel, 'N') = 'N') EXECUTE FUNCTION deptretdetl_returned();
+
+-- Store returns to the supplier, adjustments and damage (issue 28), out of and into the store's batch
+-- (PSTMEDSTOCK under the store, item, ITC_DOCTYPE, ITC_DOCNO and ITC_SLNO the line names, as the code's
+-- reads key it) and PSTMEDDETL.ITN_QOH, in units; a cancellation (its flag going to 'Y') makes the
+-- reverse move once:
+--   PURETDETL (PRN_QTY + PRN_FREE out, as the return statement reads them): PharmacyStoreDAL.19
+--     SavePurchaseReturn; back on PRC_CANCEL, PharmacyStoreDAL.25 CancelPurchaseReturn
+--   STKADJPST (ITN_QTY, ITC_TYPE 'S' short out, 'E' excess in; an ITC_NEW 'N' line creates its batch
+--     row): PharmacyStoreDAL.43 SaveStockAdjustment, .45 SaveMultipleStockAdjustment, .68
+--     SaveStockVerification (STOCKVERIFICATIONST moves nothing); back on STC_CANCEL, .44 CancelStockAdjustment
+--   PSTDADETL (DAN_QTY out): PharmacyStoreDAL.7 SaveDamageEntry; back on DMC_CANCEL, .49 deleteDamageEntry
+CREATE OR REPLACE FUNCTION puretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_qty numeric := coalesce(NEW.prn_qty, 0) + coalesce(NEW.prn_free, 0);
+BEGIN
+    IF TG_OP = 'UPDATE' THEN
+        v_qty := -v_qty;
+    END IF;
+    PERFORM pstmedstock_move(jsonb_build_object('st_code', NEW.st_code, 'psc_mhcode', NEW.prc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
+                'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack,
+                'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode),
+            -v_qty, TG_OP = 'UPDATE');
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER puretdetl_returned AFTER INSERT ON puretdetl
+    FOR EACH ROW WHEN (coalesce(NEW.prc_cancel, 'N') <> 'Y') EXECUTE FUNCTION puretdetl_returned();
+CREATE OR REPLACE TRIGGER puretdetl_cancelled AFTER UPDATE OF prc_cancel ON puretdetl
+    FOR EACH ROW WHEN (NEW.prc_cancel = 'Y' AND OLD.prc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION puretdetl_returned();
+
+CREATE OR REPLACE FUNCTION stkadjpst_adjusted() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_qty numeric := coalesce(NEW.itn_qty, 0) * CASE NEW.itc_type WHEN 'E' THEN 1 WHEN 'S' THEN -1 ELSE 0 END;
+BEGIN
+    IF TG_OP = 'UPDATE' THEN
+        v_qty := -v_qty;
+    END IF;
+    PERFORM pstmedstock_move(jsonb_build_object('st_code', NEW.st_code, 'psc_mhcode', NEW.stc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
+                'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack,
+                'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code),
+            v_qty, v_qty > 0);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER stkadjpst_adjusted AFTER INSERT ON stkadjpst
+    FOR EACH ROW WHEN (coalesce(NEW.stc_cancel, 'N') <> 'Y') EXECUTE FUNCTION stkadjpst_adjusted();
+CREATE OR REPLACE TRIGGER stkadjpst_cancelled AFTER UPDATE OF stc_cancel ON stkadjpst
+    FOR EACH ROW WHEN (NEW.stc_cancel = 'Y' AND OLD.stc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION stkadjpst_adjusted();
+
+CREATE OR REPLACE FUNCTION pstdadetl_damaged() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_qty numeric := coalesce(NEW.dan_qty, 0);
+BEGIN
+    IF TG_OP = 'UPDATE' THEN
+        v_qty := -v_qty;
+    END IF;
+    PERFORM pstmedstock_move(jsonb_build_object('st_code', NEW.st_code, 'psc_mhcode', NEW.dmc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itc_mrptype', NEW.itc_mrptype,
+                'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack, 'itn_strip', NEW.itn_strip,
+                'su_code', NEW.su_code, 'tx_code', NEW.tx_code),
+            -v_qty, TG_OP = 'UPDATE');
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER pstdadetl_damaged AFTER INSERT ON pstdadetl
+    FOR EACH ROW WHEN (coalesce(NEW.dmc_cancel, 'N') <> 'Y') EXECUTE FUNCTION pstdadetl_damaged();
+CREATE OR REPLACE TRIGGER pstdadetl_cancelled AFTER UPDATE OF dmc_cancel ON pstdadetl
+    FOR EACH ROW WHEN (NEW.dmc_cancel = 'Y' AND OLD.dmc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION pstdadetl_damaged();
