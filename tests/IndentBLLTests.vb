@@ -166,4 +166,43 @@ Public Class IndentBLLTests
         Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub OutletAdjustmentsAndDamageMoveTheBatchesUntilCancelled()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "PH1"
+        TestDb.Empty("hospital", "outlet", "meddesc", "medcategory", "tax", "phamedstock", "phameddetl", "stkadjph", "applog", "phadamast", "phadadetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name, hon_fmonth, hoc_centralhospital) VALUES ('01', 'GENERAL HOSPITAL', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status) VALUES ('PH1', 'PHARMACY', 'Y')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_salper) VALUES ('T5', 5)")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable, mcc_batchrqd) VALUES ('TAB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_status, tx_code, mc_code) VALUES ('M1', 'PARACETAMOL 500', 'Y', 'T5', 'TAB')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh, itn_losse) VALUES ('PH1', 'M1', 150, 0)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_loose, tx_code, itd_expdate) VALUES " &
+                    "('PH1', 'M1', 'GRN', 'G1', '1', 'B1', 100, 0, 'T5', $1), ('PH1', 'M1', 'GRN', 'G1', '2', 'B2', 50, 0, 'T5', $1)", Date.Today.AddYears(2))
+        Dim indent As New IndentBLL
+        Dim batches = Function() indent.IT_CheckBatch("", "", "M1", "PH1").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Itn_Qty"))).ToArray()
+        Dim adjustment As New StockAdjustmentDto
+        adjustment.stockAdj.Add(New StockAdjItemList With {.ItemCode = "M1", .Batch = "B1", .Doctype = "GRN", .Docno = "G1", .ItcSlno = "1", .ItcType = "S", .PhyQty = 12})
+        adjustment.stockAdj.Add(New StockAdjItemList With {.ItemCode = "M1", .Batch = "B3", .Doctype = "ADJ", .ItcSlno = "1", .ItcNew = "N", .PhyQty = 5, .ExpiryDate = New Date(2028, 1, 31)})
+        Dim count As New StockAdjustmentDto
+        count.stockAdj.Add(New StockAdjItemList With {.ItemCode = "M1", .Batch = "B2", .Doctype = "GRN", .Docno = "G1", .ItcSlno = "2", .PhyQty = 55})
+
+        Assert.Equal(True, indent.SaveOutletStockAdj(adjustment))
+        Assert.True(indent.SaveStockAdj(count))
+
+        Assert.Equal({88, 55, 5}, batches())
+        Assert.Equal(148D, CDec(indent.IT_CheckBatch("", "", "M1", "PH1").Rows(0)("ITN_QOH")))
+        Assert.Equal(True, indent.CancelStockAdj(Date.Now.Year & "000001"))
+        Assert.True(indent.CancelStkAdj(Date.Now.Year & "000002"))
+        Assert.True(indent.CancelStkAdj(Date.Now.Year & "000003"))
+        Assert.Equal({100, 50, 0}, batches())
+
+        Dim damage As New DamageDto With {.OU_CODE = "PH1", .DM_NO = "1", .DMD_DATE = Date.Today, .DMC_CANCEL = "N", .US_CODE = "ADMN", .MH_CODE = "01",
+            .DamageItem = New List(Of DamageItemDto) From {New DamageItemDto With {.IT_CODE = "M1", .ITC_BATCHNO = "B1", .DAN_QTY = "8", .DAN_AMOUNT = "8"}}}
+        Assert.True(New DamageBLL().InsertDamageEntryForOutLet(damage))
+        Assert.Equal({92, 50, 0}, batches())
+        Assert.True(New DamageBLL().CancelDamageEntry(damage))
+        Assert.Equal({100, 50, 0}, batches())
+    End Sub
+
 End Class

@@ -83,4 +83,41 @@ Public Class MedicineReturnBLLTests
         Assert.Equal({"B0001", "000001", "B0002", "000002"}, {saved.Rows(0)(0), saved.Rows(0)(1), saved.Rows(1)(0), saved.Rows(1)(1)})
     End Sub
 
+    <Fact>
+    Public Sub ReturnAndCancelledIssueLinesComeBackIntoTheBatch()
+        TestDb.StartPage()
+        TestDb.Empty("mretmast", "mretdetl", "pbillmast", "pbilldetl", "phamedstock", "meddesc", "tax", "outlet", "applog", "ipcreditlimit", "ipadmiss")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('PH1', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_status) VALUES ('M001', 'DOLO 650', 'Y'), ('M002', 'CROCIN', 'Y')")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_loose, tx_code, itd_expdate) VALUES " &
+                    "('PH1', 'M001', 'G', 'GRN1', '1', 'BT1', 40, 0, 'T5', $1), ('PH1', 'M002', 'G', 'GRN1', '2', 'BT1', 20, 0, 'T5', $1)", Date.Today.AddYears(2))
+        Dim stock = Function() {"M001", "M002"}.Select(Function(item) CInt(New GeneralStoreBLL().GetBatchDetailsForMedicine(item, "PH1", "BT1").Rows(0)("ITN_QTY"))).ToArray()
+        Dim issue As New IPIssuetoPatientsDto With {.IP_NO = "IP1", .PT_NO = "P0001", .OU_CODE = "PH1", .BMC_CACR = "R", .BMC_IPOP = "I", .BMN_GRAMT = 30, .BMN_NETAMT = 30}
+        Assert.Equal("True", New IPIssuetoPatientsBLL().SaveIssueToPatient(issue, New List(Of IPIssuetoPatientsDto) From {
+            New IPIssuetoPatientsDto With {.IT_CODE = "M001", .ITC_DOCTYPE = "G", .ITC_DOCNO = "GRN1", .ITC_SLNO = "1", .ITC_BATCHNO = "BT1", .BDN_QTY = 10, .BDN_AMOUNT = 20},
+            New IPIssuetoPatientsDto With {.IT_CODE = "M002", .ITC_DOCTYPE = "G", .ITC_DOCNO = "GRN1", .ITC_SLNO = "2", .ITC_BATCHNO = "BT1", .BDN_QTY = 5, .BDN_AMOUNT = 10}}))
+        Dim bill = CStr(issue.BMC_SLNO)
+        Dim back = ReturnOf(0, 0)
+        back.bmcslno = bill
+        back.oucode = "PH1"
+        Dim line = Me.Line()
+        line.BMCSLNO = bill
+        line.Qty = 4
+
+        Call New MedicineReturnBLL().SaveMedReturnDetails(back, Nothing, New List(Of MedicineReturnDetlDto) From {line})
+
+        Assert.Equal({34, 15}, stock())
+        line.MRCSLNO = back.mrcslno
+        line.OU_CODE = "PH1"
+        Assert.True(New MedicineReturnBLL().DeleteMedicineReturn(New MedicineReturnDetlDto With {.MRCSLNO = back.mrcslno, .BMCSLNO = bill, .DRD_DATE = Date.Now},
+                                                                 New List(Of MedicineReturnDetlDto) From {line}))
+        Assert.Equal({30, 15}, stock())
+        Assert.Equal("True", New IPIssuetoPatientsBLL().UpdateIssueToPatient(New List(Of IPIssuetoPatientsDto) From {
+            New IPIssuetoPatientsDto With {.BMC_SLNO = bill, .IT_CODE = "M002", .ListDbState = ListDbStateEnum.Deleted}}, bill, issue.BM_NO, "PH1", "ADMN"))
+        Assert.Equal({30, 20}, stock())
+        Assert.Equal("True", New IPIssuetoPatientsBLL().DeleteIssueToPatient(bill, issue.BM_NO, "PH1", "ADMN"))
+        Assert.Equal({40, 20}, stock())
+    End Sub
+
 End Class

@@ -149,3 +149,76 @@ BEGIN
 END $$;
 CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
     FOR EACH ROW WHEN (coalesce(NEW.drc_cancel, 'N') = 'N') EXECUTE FUNCTION deptretdetl_returned();
+
+-- Outlet adjustments, damage, patients' returns and bill cancellations (the Oracle side kept these too):
+--   STKADJPH (IndentDAL.20 SaveStockAdj, IndentDAL.31 SaveOutletStockAdj): ITC_TYPE 'S' short out of the outlet batch,
+--     'E' excess into it (an ITC_NEW 'N' line is a new batch, ITC_DOCNO = its ST_SLNO), ITN_QTY units and ITN_LOOSE
+--     pieces (STN_ITN_BREAKQTY a unit); reversed by STC_CANCEL 'Y' (IndentDAL.21 CancelStkAdj, IndentDAL.23 CancelStockAdj)
+--   PHADADETL (DamageDAL InsertDamageEntryForOutLet, IndentDAL.22 SaveDamageMedicine): DAN_QTY out of the outlet batch;
+--     back on DMC_CANCEL 'Y' (DamageDAL / IndentDAL.22 CancelDamageEntry)
+--   MRETDETL (MedicineReturnDAL.2 SaveMedReturnDetails): MRN_QTY/MRN_LOOSE back into the batch it was sold from (pieces
+--     a unit as the bill line sold them); out again on MRC_CANCEL 'Y' (MedicineReturnDAL DeleteMedicineReturn)
+--   PBILLDETL cancelled (BDC_CANCEL 'Y': PharmacyDAL.6 PB_BillCancel, IPIssuetoPatientsDAL DeleteIssueToPatient) or
+--     deleted (IPIssuetoPatientsDAL UpdateIssueToPatient): what was not returned (BDN_QTY - BDN_RETQTY, BDN_LOOSE -
+--     BDN_RETLOS) back into the batch
+CREATE OR REPLACE FUNCTION stkadjph_adjusted() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_sign numeric := CASE WHEN NEW.itc_type = 'E' THEN 1 ELSE -1 END * CASE WHEN TG_OP = 'INSERT' THEN 1 ELSE -1 END;
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.stc_mhcode, 'phc_stcode', NEW.stk_stcode,
+                'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno,
+                'itd_docdt', NEW.itd_docdt, 'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_loose', NEW.itn_loose,
+                'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp, 'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype,
+                'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack, 'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code,
+                'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode),
+            v_sign * coalesce(NEW.itn_qty, 0), v_sign * coalesce(NEW.itn_loose, 0), NEW.stn_itn_breakqty, v_sign > 0);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER stkadjph_adjusted AFTER INSERT ON stkadjph
+    FOR EACH ROW WHEN (coalesce(NEW.stc_cancel, 'N') = 'N') EXECUTE FUNCTION stkadjph_adjusted();
+CREATE OR REPLACE TRIGGER stkadjph_cancelled AFTER UPDATE OF stc_cancel ON stkadjph
+    FOR EACH ROW WHEN (NEW.stc_cancel = 'Y' AND OLD.stc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION stkadjph_adjusted();
+
+CREATE OR REPLACE FUNCTION phadadetl_damaged() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype,
+                'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno),
+            CASE WHEN TG_OP = 'INSERT' THEN -1 ELSE 1 END * coalesce(NEW.dan_qty, 0), 0, 1, false);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER phadadetl_damaged AFTER INSERT ON phadadetl
+    FOR EACH ROW WHEN (coalesce(NEW.dmc_cancel, 'N') = 'N') EXECUTE FUNCTION phadadetl_damaged();
+CREATE OR REPLACE TRIGGER phadadetl_cancelled AFTER UPDATE OF dmc_cancel ON phadadetl
+    FOR EACH ROW WHEN (NEW.dmc_cancel = 'Y' AND OLD.dmc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION phadadetl_damaged();
+
+CREATE OR REPLACE FUNCTION mretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_sign numeric := CASE WHEN TG_OP = 'INSERT' THEN 1 ELSE -1 END;
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.mh_code, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
+                'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack,
+                'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code),
+            v_sign * coalesce(NEW.mrn_qty, 0), v_sign * coalesce(NEW.mrn_loose, 0),
+            (SELECT max(pbn_itn_breakqty) FROM pbilldetl WHERE bmc_slno = NEW.bmc_slno AND it_code = NEW.it_code
+                AND itc_doctype = NEW.itc_doctype AND itc_slno = NEW.itc_slno AND itc_docno = NEW.itc_docno), v_sign > 0);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER mretdetl_returned AFTER INSERT ON mretdetl
+    FOR EACH ROW WHEN (coalesce(NEW.mrc_cancel, 'N') = 'N') EXECUTE FUNCTION mretdetl_returned();
+CREATE OR REPLACE TRIGGER mretdetl_cancelled AFTER UPDATE OF mrc_cancel ON mretdetl
+    FOR EACH ROW WHEN (NEW.mrc_cancel = 'Y' AND OLD.mrc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION mretdetl_returned();
+
+CREATE OR REPLACE FUNCTION pbilldetl_cancelled() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', OLD.ou_code, 'it_code', OLD.it_code, 'itc_doctype', OLD.itc_doctype,
+                'itc_docno', OLD.itc_docno, 'itc_slno', OLD.itc_slno),
+            coalesce(OLD.bdn_qty, 0) - coalesce(OLD.bdn_retqty, 0), coalesce(OLD.bdn_loose, 0) - coalesce(OLD.bdn_retlos, 0),
+            OLD.pbn_itn_breakqty, false);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER pbilldetl_cancelled AFTER UPDATE OF bdc_cancel ON pbilldetl
+    FOR EACH ROW WHEN (NEW.bdc_cancel = 'Y' AND OLD.bdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION pbilldetl_cancelled();
+CREATE OR REPLACE TRIGGER pbilldetl_deleted AFTER DELETE ON pbilldetl
+    FOR EACH ROW WHEN (OLD.bdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION pbilldetl_cancelled();
