@@ -205,4 +205,29 @@ Public Class IndentBLLTests
         Assert.Equal({100, 50, 0}, batches())
     End Sub
 
+    <Fact>
+    Public Sub DamageOnANonCentralHospitalIsNumberedInTheYearAndLeavesTheBatch()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "PH1"
+        TestDb.Empty("hospital", "outlet", "meddesc", "medcategory", "tax", "phamedstock", "phameddetl", "phadamast", "phadadetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_stock) VALUES ('PH1', 'Y')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_salper) VALUES ('T5', 5)")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable, mcc_batchrqd) VALUES ('TAB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('M1', 'PARACETAMOL 500', 'TAB')")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_prate) VALUES ('PH1', 'M1', 'GRN', 'G1', '1', 'B1', 40, 2)")
+        Dim damage As New DamageMedicineDto
+        damage.DamageMedicne.Add(New DamageMedicineItemList With {.Itcode = "M1", .McCode = "TAB", .TxCode = "T5", .Doctype = "GRN", .Docno = "G1", .ItcSlno = "1",
+            .ItcBatchNo = "B1", .PhyQty = 6, .ItnMrp = 2, .ItAmount = 12, .Breakable = "N", .BreakQty = 1})
+        Dim indent As New IndentBLL
+
+        Assert.True(indent.SaveDamageMedicine(damage, "1", "EXPIRED", 12))
+
+        Dim serial = Date.Now.Year & "000001"
+        Assert.Equal(serial, System.Web.HttpContext.Current.Session("_dmcSlno"))
+        Dim lines As DataTable = indent.GetDamageItemItemDetails(serial)
+        Assert.Equal(6D, CDec(lines.Rows.Cast(Of DataRow).Single()("issueqty")))
+        Assert.Equal(34D, CDec(lines.Rows(0)("qoh")))
+    End Sub
+
 End Class
