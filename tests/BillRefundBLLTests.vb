@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -91,6 +92,33 @@ Public Class BillRefundBLLTests
         Assert.Equal("1", result)
         Assert.Equal(DBNull.Value, TestDb.Rows("SELECT rfc_cancel FROM refundreceiptmast WHERE rfc_slno = $1", slno).Rows(0)(0))
         Assert.Equal("Y", TestDb.Rows("SELECT rfc_close FROM refundreqmast WHERE rrc_slno = 'Q1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub RefundIsTakenOffTheReceiptAndItsLinesUntilItIsCancelled()
+        TestDb.StartPage()
+        PutReceipt()
+        TestDb.Empty("receiptdetl", "prodescription", "progroup", "procategory", "doctor_multi")
+        TestDb.Exec("UPDATE receiptmast SET rpn_netamt = 1000")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, mh_code, rpn_netamt) VALUES ('R1', '1', 'PD1', 'D1', '01', 600), ('R1', '2', 'PD2', 'D1', '01', 400)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('PD1', 'ECG', 'G1'), ('PD2', 'ECHO', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code) VALUES ('D1', '01')")
+        Dim opRefund = Refund()
+        opRefund.RFC_CACR = "O"
+        Dim left = Function() New BillRefundBLL().GetItemDetails("R1", "").Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("RPC_CNT"))).Select(Function(r) r("RPN_NETAMT") & "/" & r("PENDINGAMOUNT")).ToArray()
+        Dim refundedOp = Function() TestDb.Rows("SELECT m.rpn_refundop || '/' || string_agg(d.rpn_oprefund::text, '/' ORDER BY d.rpc_cnt) FROM receiptmast m JOIN receiptdetl d USING (rpc_slno) GROUP BY m.rpn_refundop").Rows(0)(0)
+
+        Dim slno = New BillRefundBLL().SaveRecieptBillRefund(New List(Of BillRefundDto) From {Line("1", "PD1", "300"), Line("2", "PD2", "150")}, opRefund, "", Nothing, "S")
+
+        Assert.Equal({"300/550", "250/550"}, left())
+        Assert.Equal("450/300/150", refundedOp())
+        Dim cancel = {"1", "2"}.Select(Function(cnt) New BillRefundDto With {.RFC_SLNO = slno, .RPC_CNT = cnt, .RFC_CANCEL = "C"}).ToList()
+        Dim log As New ApplogDto With {.APC_MODULE = "OP", .APC_DOCNO = slno, .APC_TYPE = "Refund Cancel", .US_CODE = "ADMN", .apc_mhcode = "01"}
+        Assert.Equal("1", New BillRefundBLL().SaveRecieptBillRefund(cancel, New BillRefundDto With {.RFC_SLNO = slno, .RFC_CANCEL = "C", .PT_NO = "P1"}, "", log, "D"))
+        Assert.Equal({"600/1000", "400/1000"}, left())
+        Assert.Equal("0/0/0", refundedOp())
     End Sub
 
 End Class

@@ -65,4 +65,22 @@ Public Class CAProcedureRefundBLLTests
         Assert.Equal("C", TestDb.Rows("SELECT rfc_cancel FROM refundreceiptdetl WHERE rfc_slno = $1", slno).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RefundIsTakenOffWhatTheBillLeavesToRefundUntilItIsCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("receiptdetl", "progroup", "procategory", "doctor_multi")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, mh_code, rpn_netamt) VALUES ('R1', '1', 'PD1', 'D001', '01', 500)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code) VALUES ('D001', '01')")
+        Dim slno = SaveRefund()
+        TestDb.Exec("UPDATE prodescription SET pg_code = 'G1'")
+        TestDb.Exec("UPDATE receiptmast SET rpn_netamt = 1000")
+        Dim pending = Function() CDec(New BillRefundBLL().GetItemDetails("R1", "").Rows(0)("PENDINGAMOUNT"))
+
+        Assert.Equal(550D, pending())
+        Assert.True(New CAProcedureRefundBLL().CA_RefundBillCancel(slno))
+        Assert.Equal(1000D, pending())
+    End Sub
+
 End Class

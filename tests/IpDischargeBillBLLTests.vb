@@ -157,4 +157,21 @@ Public Class IpDischargeBillBLLTests
         Assert.Equal("     5400.00", bll.GetPatientRommRentAmount("R1", "P", "IP1", "01"))
     End Sub
 
+    <Fact>
+    Public Sub AdvanceTakenByTheDischargeBillIsNotOfferedUntilTheBillIsCancelled()
+        PutAdmission()
+        TestDb.Empty("ipadvance")
+        TestDb.Exec("INSERT INTO ipadvance (ar_slno, ar_no, ip_no, arn_amount, ard_date) VALUES ('AR1', 'A7', 'IP1', 5000, $1)", Date.Today)
+        Dim dto = Bill()
+        dto.disbillAdvance.Add(New DisbillAdvanceDto With {.AR_SLNO = "AR1", .OAC_AMOUNT = "5000", .OAC_CANCEL = "N", .OAC_MHCODE = "01"})
+        Dim offered = Function() New ReceiptEntryBLL().GetdataAdv("A7", "", Date.Today).Rows.Count
+
+        Dim slno As String = New IpDischargeBillBLL().save_disbill(dto, New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+
+        Assert.Equal(0, offered())
+        Assert.Equal("AR1", New IpDischargeBillBLL().GET_ipadvanceDATA("IP1", slno).Rows(0)("AR_SLNO"))
+        Assert.NotNull(New IpDischargeBillBLL().Bl_BillCancel(slno, "ADMN", "WRONG BILL", "", "P1", "IP1", netamount:="6500"))
+        Assert.Equal(1, offered())
+    End Sub
+
 End Class

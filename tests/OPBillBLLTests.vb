@@ -165,4 +165,22 @@ Public Class OPBillBLLTests
         Assert.Equal({"CONSULTATION 350 350", "PROCEDURES 950 950"}, lines.Select(Function(r) r("PCC_DESC") & " " & CDec(r("gross")) & " " & CDec(r("net"))))
     End Sub
 
+    <Fact>
+    Public Sub OpLabRefundIsTakenOffTheBillLineUntilItIsCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("refundbillmast", "refundbilldetl", "billmast", "billdetl", "prodescription", "progroup")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, mh_code) VALUES ('B1', 'O', '01')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmn_netamt, mh_code) VALUES ('B1', '1', 'P1', 300, '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('P1', 'CBC', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        Dim refund As New LabRefundDto With {.RFC_CACR = "O", .BMC_SLNO = "B1", .RFN_NETAMT = "200", .US_CODE = "ADMN", .OU_CODE = "OU1", .CN_CODE = "C1"}
+        Dim line As New LabRefundDto With {.BMC_CNT = "1", .PD_CODE = "P1", .RFN_QTY = "1", .RFN_NETAMT = "200"}
+        Dim refundedOp = Function() CDec(New IPAdmissionBLL().GetLabBillDetlOpTransfer("B1").Rows(0)("BDN_REFUNDOP")) & "/" & CDec(TestDb.Rows("SELECT bmn_refundop FROM billmast").Rows(0)(0))
+
+        Assert.True(New OPBillBLL().SaveRefundEntry(refund, New List(Of LabRefundDto) From {line}, Nothing))
+        Assert.Equal("200/200", refundedOp())
+        Assert.True(New OPBillBLL().SaveRefundEntry(refund, New List(Of LabRefundDto) From {line}, Nothing, "D"))
+        Assert.Equal("0/0", refundedOp())
+    End Sub
+
 End Class

@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
@@ -37,6 +38,23 @@ Public Class OPRefundBLLTests
         Assert.Equal("Y", TestDb.Rows("SELECT rfc_printed FROM refundopadvance WHERE rfc_slno = $1", refund.RFC_SLNO).Rows(0)(0))
         Dim found As DataTable = New OPRefundBLL().RefundSearch(" REFUNDOPADVANCE.RFC_SLNO = '" & refund.RFC_SLNO & "' ")
         Assert.Equal({"John Mathew", "Male", "ADMIN"}, {found.Rows(0)("PTC_PTNAME"), found.Rows(0)("GENDER"), found.Rows(0)("USC_NAME")})
+    End Sub
+
+    <Fact>
+    Public Sub RefundAndBillTakeTheirPartsOfTheAdvanceAndTheCancelledBillGivesItsPartBack()
+        TestDb.StartPage()
+        TestDb.Empty("refundopadvance", "opadvance", "opbilladv", "receiptmast", "receiptdetl")
+        TestDb.Exec("INSERT INTO opadvance (ar_slno, ar_no, pt_no, arn_amount, opc_op, mh_code) VALUES ('AR1', '42', 'P0001', 5000, 'Y', '01')")
+        Dim balance = Function() CDec(New OPBillBLL().GetAdvance("P0001", "01", "OP").Rows(0)("BALANCE"))
+        Dim bill As New OPBillingsDTO With {.BL_CODE = "B1", .PT_NO = "P0001", .RPC_CACR = "C", .RPC_FINYEAR = "2025", .RPN_NETAMT = "1000", .RPD_DATE = Date.Now, .US_CODE = "ADMN"}
+
+        Assert.True(New OPRefundBLL().SaveRefundEntry(New OPRefundDto With {.AR_SLNO = "AR1", .RFN_AMT = 1500, .RFC_CACR = "C", .US_CODE = "ADMN"}, Nothing))
+        Call New OPBillBLL().SaveOPBill(bill, New List(Of OPBillingsDetailsDto), Nothing, "N", _ListAdvance:=New List(Of BillingDto) From {New BillingDto With {.Ar_Slno = "AR1", .Oac_Amount = "1000"}})
+        Assert.Equal("AR1", New OPAdvanceBLL().SaveAdvanceEntry(New OPAdvanceDto With {.SLNO = "AR1", .AdvNO = "42", .AdvDate = Date.Now, .PT_NO = "P0001", .TotAdvAmount = 5000, .OPC_OP = "Y"}, Nothing, "E"))
+
+        Assert.Equal(2500D, balance())
+        Call New OPBillBLL().SaveOPBill(bill, Nothing, Nothing, "N", "C")
+        Assert.Equal(3500D, balance())
     End Sub
 
 End Class

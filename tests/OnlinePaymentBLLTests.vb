@@ -68,4 +68,17 @@ Public Class OnlinePaymentBLLTests
         Assert.Equal("S", TestDb.Rows("SELECT opc_paymentstatus FROM onlinepayments").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub PaidPaymentPaysTheRequestThatLinksIt()
+        TestDb.StartPage()
+        TestDb.Empty("onlinepayments", "paymentrequest", "patient")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO paymentrequest (prc_key, pt_no, mh_code, prn_reqamount) VALUES ('PR001', 'P0001', '01', 1500.5)")
+        Dim saved = New OnlinePaymentBLL().SavePayment(Payment("PR"))
+
+        Call New OnlinePaymentBLL().SavePayment(saved)
+
+        Assert.Equal(1500.5D, CDec(New IPAdmissionBLL().LoadPaymentRequest("PR001", "", Nothing, Nothing).Rows(0)("PRN_PAIDAMOUNT")))
+    End Sub
+
 End Class

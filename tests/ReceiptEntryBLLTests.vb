@@ -45,4 +45,16 @@ Public Class ReceiptEntryBLLTests
         Assert.Equal("Mr.John Mathew", listed.Rows(0)("ptc_ptname"))
     End Sub
 
+    <Fact>
+    Public Sub RefundOfAnAdvanceIsAddedToItsRefundedAmount()
+        TestDb.StartPage()
+        TestDb.Empty("ipreceipt", "ipadvance")
+        TestDb.Exec("INSERT INTO ipadvance (ar_slno, ar_no, ip_no, arn_amount, ard_date) VALUES ('AR1', 'A7', 'IP1', 5000, $1)", Date.Today)
+        Dim refund As New ReceiptEntryDto With {.DMC_SLNO = "AR1", .DMC_TYPE = "A", .PT_NO = "P0001", .IRN_BALANCE = "1200", .IRN_REFCARD = "300", .CN_CODE = "C1", .US_CODE = "ADMN", .IPC_MHCODE = "01"}
+
+        Assert.Equal("True", New ReceiptEntryBLL().SaveIpReceipt(refund))
+
+        Assert.Equal(1500D, CDec(New ReceiptEntryBLL().GetdataAdv("A7", "", Date.Today).Rows(0)("REFUNDAMNT")))
+    End Sub
+
 End Class

@@ -9203,7 +9203,7 @@ CREATE TABLE IF NOT EXISTS ipadvance (
     arn_cheque numeric,
     arn_exrate numeric,
     arn_neft numeric,
-    arn_refund numeric,
+    arn_refund numeric DEFAULT 0, -- IPAdmissionDAL.34 InsertIpAdvance leaves it unset; refunds raise it (functions/refunded_amounts.sql)
     ar_no text,
     ar_slno text,
     bp_code text,
