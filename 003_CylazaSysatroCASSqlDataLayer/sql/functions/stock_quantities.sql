@@ -35,7 +35,7 @@ END $$;
 
 -- PSTMEDSTOCK_MOVE / PHAMEDSTOCK_MOVE(batch row as jsonb, quantity, [loose, pieces a unit,] whether it comes in):
 -- moves the batch row (store or outlet, item, ITC_DOCTYPE, ITC_DOCNO, ITC_SLNO) and the item's quantity on hand;
--- what comes in creates the rows it does not find.
+-- what comes in creates the rows it does not find, their loose pieces 0 where none come (the code reads them without NVL).
 CREATE OR REPLACE FUNCTION pstmedstock_move(p_batch jsonb, p_qty numeric, p_in boolean) RETURNS void LANGUAGE plpgsql AS $$
 DECLARE
     b pstmedstock := jsonb_populate_record(NULL::pstmedstock, p_batch);
@@ -61,12 +61,13 @@ BEGIN
      WHERE ou_code = b.ou_code AND it_code = b.it_code AND itc_doctype = b.itc_doctype AND itc_docno = b.itc_docno AND itc_slno = b.itc_slno;
     IF NOT FOUND AND p_in THEN
         b.itn_qty := p_qty;
+        b.itn_loose := coalesce(p_loose, 0);
         INSERT INTO phamedstock VALUES (b.*);
     END IF;
     UPDATE phameddetl SET (itn_qoh, itn_losse) = (SELECT * FROM loose_add(itn_qoh, itn_losse, p_qty, p_loose, p_break))
      WHERE ou_code = b.ou_code AND it_code = b.it_code;
     IF NOT FOUND AND p_in THEN
-        INSERT INTO phameddetl (ou_code, it_code, phc_mhcode, itn_qoh) VALUES (b.ou_code, b.it_code, b.phc_mhcode, p_qty);
+        INSERT INTO phameddetl (ou_code, it_code, phc_mhcode, itn_qoh, itn_losse) VALUES (b.ou_code, b.it_code, b.phc_mhcode, p_qty, coalesce(p_loose, 0));
     END IF;
 END $$;
 
