@@ -254,4 +254,27 @@ Public Class InsuranceBLLTests
         Assert.Equal("CBC", TestDb.Rows("SELECT inscl_itemcode FROM ins_checkbilldetl WHERE inc_slno = $1", slno).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub CollectedCreditLeavesThePendingListUntilTheLineIsCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "receiptmast", "billmast", "pbillmast", "disbillmast", "disbillpayeealloc", "patient", "hospital",
+                     "recpcollectionmast", "recpcollectiondetl", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, cu_code, opc_cacr, opn_credit, mh_code) VALUES ('OP0001', 'OP/1', now(), 'P1', 'CU1', 'R', 1000, '01')")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpd_date, pt_no, cu_code, rpc_cacr, rpn_netamt, rpn_credit, rpn_ptpayable, rpn_cash, mh_code) " &
+                    "VALUES ('RP0001', 'RP/1', now(), 'P1', 'CU1', 'R', 500, 300, 200, 200, '01')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_chk, rcn_balamt) VALUES ('RC1', '1', 'CU1', 1000, 1000)")
+        Dim insurance As New InsuranceBLL
+        Dim pending = Function(slno As String) CDec(insurance.GetPendingBills("01", OP:=True, CustomerCode:="CU1").Select("OPC_SLNO = '" & slno & "'").Single()("DUEAMOUNT"))
+        Dim line As New ReceiptBillDetailsDto With {.RecieptSlno = "RC1", .Modules = "OPC", .ReciepNo = "1", .RecieptDate = Date.Today, .BillSLNO = "OP0001", .NetAmount = 400,
+            .paidamt = "400", .PatientNo = "P1", .PatientName = "JOHN MATHEW", .CancelStatus = "N", .BillNo = "OP/1", .BillDate = Date.Today, .EnterDate = Date.Now,
+            .Remarks = "", .ClaimNo = "", .UserCode = "CU1"}
+
+        Assert.Equal({1000D, 300D}, {pending("OP0001"), pending("RP0001")})
+        Assert.IsType(Of Double)(insurance.InsertRecieptBillDetails(line))
+        Assert.Equal(600D, pending("OP0001"))
+        Assert.True(insurance.UpdateBillCancelDetails("RC1", "OP0001", "1", "400", "0", "0", "OPC", "WRONG BILL"))
+        Assert.Equal(1000D, pending("OP0001"))
+    End Sub
+
 End Class

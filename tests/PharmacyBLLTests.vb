@@ -164,4 +164,21 @@ Public Class PharmacyBLLTests
         Assert.Equal({115, 39}, batches())
     End Sub
 
+    <Fact>
+    Public Sub InsurersCollectionIsAddedToWhatWasPaidAtTheBill()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "recpcollectionmast", "recpcollectiondetl", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, ou_code, mh_code, cu_code, bmc_cacr, bmc_cancel, bmn_netamt, bmn_credit, rpn_ptpayable, bmn_cash) " &
+                    "VALUES ('PB1', 'PB/1', now(), 'PH1', '01', 'CU1', 'R', 'N', 1000, 800, 200, 200)")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_chk, rcn_balamt) VALUES ('RC1', '1', 'CU1', 500, 500)")
+        Dim collection As New ReceiptBillDetailsDto With {.RecieptSlno = "RC1", .Modules = "PBL", .ReciepNo = "1", .RecieptDate = Date.Today, .BillSLNO = "PB1", .NetAmount = 500,
+            .paidamt = "500", .PatientNo = "P0001", .PatientName = "JOHN MATHEW", .CancelStatus = "N", .BillNo = "PB/1", .BillDate = Date.Today, .EnterDate = Date.Now,
+            .Remarks = "", .ClaimNo = "", .UserCode = "CU1"}
+
+        Assert.IsType(Of Double)(New InsuranceBLL().InsertRecieptBillDetails(collection))
+
+        Dim bill = New PharmacyBLL().GetCashCollectedStatusForRefund("PB1", "01", "PH1").Rows(0)
+        Assert.Equal(700D, CDec(bill("BMN_OUTCOLL")))
+    End Sub
+
 End Class

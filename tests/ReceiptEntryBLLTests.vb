@@ -45,4 +45,26 @@ Public Class ReceiptEntryBLLTests
         Assert.Equal("Mr.John Mathew", listed.Rows(0)("ptc_ptname"))
     End Sub
 
+    <Fact>
+    Public Sub InsurersCollectionAndPatientsReceiptAreReceivedOnTheDischargeBill()
+        TestDb.StartPage()
+        TestDb.Empty("ipreceipt", "disbillmast", "disbillpayeealloc", "opbillmast", "pbillmast", "billmast", "receiptmast", "patient", "salutation",
+                     "recpcollectionmast", "recpcollectiondetl", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dm_no, dmd_date, ip_no, pt_no, cu_code, dmc_cacr, dmn_credit, dmn_finalcredit, dmn_finalptpayable, mh_code) " &
+                    "VALUES ('DB100', 'DIS/100', now(), 'IP100', 'P0001', 'CU1', 'R', 5000, 5000, 1000, '01')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_neft, rcn_balamt) VALUES ('RC1', '1', 'CU1', 3000, 3000)")
+        Dim collection As New ReceiptBillDetailsDto With {.RecieptSlno = "RC1", .Modules = "IPC", .ReciepNo = "1", .RecieptDate = Date.Today, .BillSLNO = "DB100", .NetAmount = 3000,
+            .paidamt = "3000", .PatientNo = "P0001", .IPNo = "IP100", .PatientName = "JOHN MATHEW", .CancelStatus = "N", .BillNo = "DIS/100", .BillDate = Date.Today,
+            .EnterDate = Date.Now, .Remarks = "", .ClaimNo = "", .UserCode = "CU1"}
+        Dim receipt As New ReceiptEntryDto With {.DMC_SLNO = "DB100", .DMC_TYPE = "R", .PT_NO = "P0001", .IRN_AMOUNT = "600", .CN_CODE = "C1", .US_CODE = "ADMN", .IPC_MHCODE = "01"}
+
+        Assert.IsType(Of Double)(New InsuranceBLL().InsertRecieptBillDetails(collection))
+        Assert.Equal("True", New ReceiptEntryBLL().SaveIpReceipt(receipt))
+
+        Dim bill = New IPAdmissionBLL().pendingbills(Date.Today, "P0001", Date.Today).Select("typ = 'IP'").Single()
+        Assert.Equal({3000D, 2000D, 600D, 400D}, {CDec(bill("DMN_CRRECVD")), CDec(bill("crdue")), CDec(bill("DMN_CHRECVD")), CDec(bill("pattdue"))})
+    End Sub
+
 End Class

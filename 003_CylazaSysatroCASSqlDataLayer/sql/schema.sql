@@ -1706,7 +1706,7 @@ CREATE TABLE IF NOT EXISTS billmast (
     bmn_disamt numeric,
     bmn_groamt numeric,
     bmn_netamt numeric,
-    bmn_outcoll numeric,
+    bmn_outcoll numeric DEFAULT 0, -- billEditDAL.vb:763 subtracts it without NVL (collected_amounts.sql)
     bmn_outnetamt numeric,
     bmn_outstand numeric,
     bmn_printcopy numeric,
@@ -4682,9 +4682,9 @@ CREATE TABLE IF NOT EXISTS disbillmast (
     dmn_cesscrcoll numeric,
     dmn_chrecvd numeric,
     dmn_copayded_credit numeric,
-    dmn_copayded_crrecvd numeric,
+    dmn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:2009 reads it as it is (collected_amounts.sql)
     dmn_credit numeric,
-    dmn_crrecvd numeric,
+    dmn_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:1944 reads it as it is (collected_amounts.sql)
     dmn_discount numeric,
     dmn_dtlprintcopy numeric,
     dmn_edcesstax numeric,
@@ -12928,9 +12928,9 @@ CREATE TABLE IF NOT EXISTS opbillmast (
     opn_cheque numeric,
     opn_colledcash numeric,
     opn_copayded_credit numeric,
-    opn_copayded_crrecvd numeric,
+    opn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:584 reads it as it is (collected_amounts.sql)
     opn_credit numeric,
-    opn_crrecvd numeric,
+    opn_crrecvd numeric DEFAULT 0, -- OPBillDAL.10.vb:157, EClaimDAL.25.vb:502 read it as it is (collected_amounts.sql)
     opn_detprintcopy numeric,
     opn_discount numeric,
     opn_gross numeric,
@@ -16202,7 +16202,7 @@ CREATE TABLE IF NOT EXISTS pbillmast (
     bmn_mretamtip numeric,
     bmn_mretamtop numeric,
     bmn_netamt numeric,
-    bmn_outcoll numeric,
+    bmn_outcoll numeric DEFAULT 0, -- InsuranceDAL.9.vb:414 subtracts it without NVL (collected_amounts.sql)
     bmn_outstand numeric,
     bmn_pbalancecashreturn numeric,
     bmn_pcolledcash numeric,
@@ -19388,7 +19388,7 @@ CREATE TABLE IF NOT EXISTS receiptmast (
     rpn_disamt numeric,
     rpn_groamt numeric,
     rpn_netamt numeric,
-    rpn_outcoll numeric,
+    rpn_outcoll numeric DEFAULT 0, -- InsuranceDAL.9.vb:478 subtracts it without NVL (collected_amounts.sql)
     rpn_outstand numeric,
     rpn_printcopy numeric,
     rpn_ptpayable numeric,
