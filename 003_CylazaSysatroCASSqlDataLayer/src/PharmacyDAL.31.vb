@@ -52,9 +52,10 @@ Partial Public Class PharmacyDAL
     ''' from gen_DEPTRETMASTDRNO of the receiving outlet, as GetDeptRetMastDrNo takes it, and the
     ''' next DRC_SLNO, set on the DTO) and its DEPTRETDETL lines (the header's pbilldetlDtoList, or
     ''' DeptReturnDetlList when that is empty), the rows SearchDepartmentReturn, LoadSearchData and
-    ''' DeleteDeptReturn work on. The returned quantity is added to IDN_RETQTY of the issue line
-    ''' it came from (GetIssueDetails shows IDN_QTY less it), and OUT_MED_PROCESSDATE runs for the
-    ''' outlet as SaveDepatmentIssue does. False after rollback and logging.
+    ''' DeleteDeptReturn work on (the database adds the returned quantity to IDN_RETQTY of the
+    ''' issue line it came from, which GetIssueDetails shows IDN_QTY less, and moves the stock:
+    ''' functions/stock_quantities.sql), and OUT_MED_PROCESSDATE runs for the outlet as
+    ''' SaveDepatmentIssue does. False after rollback and logging.
     ''' </summary>
     Public Function SaveDepartmentReturn(ByVal DeptReturnDtoList As List(Of DeptReturnDto), ByVal DeptReturnDetlList As List(Of DeptReturnDetl)) As Boolean
         Return OPBillDAL.SaveInTransaction("PharmacyDAL", "SaveDepartmentReturn", Sub(cmd As OleDbCommand)
@@ -81,8 +82,6 @@ Partial Public Class PharmacyDAL
                                         det.TX_CODE, det.DRC_PURTYPE, Val(det.DRN_PRATE), det.OU_CODE, det.OUC_STOCK, det.DRC_OUCODE, Val(det.DRN_STRIP),
                                         det.DRC_BATCHRQD, Val(det.DRN_AMOUNT), Val(det.DRN_PACK), Val(det.TXN_SALPER), det.ITC_DOCTYPE, det.ITC_DOCNO,
                                         det.IMC_SLNO, det.PDN_BARCODE, det.ITN_ORIGINALMRP, det.DPC_ITC_BREAKABLE, Val(det.DPN_ITN_BREAKQTY), mhCode).ExecuteNonQuery()
-                    OPBillDAL.OpBillSql(cmd, "UPDATE DEPTISSUEDETL SET IDN_RETQTY = NVL(IDN_RETQTY,0) + ? WHERE IMC_SLNO = ? AND IT_CODE = ? AND ITC_DOCNO = ? AND ITC_DOCTYPE = ? AND ITC_SLNO = ?",
-                                        Val(det.DRN_QTY), det.IMC_SLNO & "", det.IT_CODE & "", det.ITC_DOCNO & "", det.ITC_DOCTYPE & "", det.ITC_SLNO & "").ExecuteNonQuery()
                 Next
 
                 OPBillDAL.OpBillSql(cmd, "BEGIN OUT_MED_PROCESSDATE(SYSDATE,?);END;", ouCode).ExecuteNonQuery()

@@ -7,7 +7,8 @@
 --     PHAMEDSTOCK batch row under the same keys, PHAMEDDETL.ITN_QOH): SISMEDDETL, PharmacyStoreDAL.94
 --     SaveStoreIssue, .58/.77; marked by SRMarkingDAL, IndentDAL.12, CAIssueMarkingDAL
 --   out of the outlet: PBILLDETL, PharmacyDAL.31 SaveBilling, IPIssuetoPatientsDAL.2 SaveIssueToPatient
---   back into the outlet: DEPTRETDETL (ITC_SLNO kept in DRC_NO), PharmacyDAL.31 SaveDepartmentReturn
+--   back into the outlet (and out of a department that keeps stock), DEPTISSUEDETL.IDN_RETQTY raised: DEPTRETDETL
+--     (ITC_SLNO kept in DRC_NO), PharmacyDAL.31 SaveDepartmentReturn; cancelled by PharmacyDAL.18 DeleteDeptReturn
 -- Quantities are in units: a purchase line's quantity is boxes ('B', pack x strip units), packs ('P', strip
 -- units) or units ('N'), as the code's reads convert it (PharmacyStoreDAL.26/.88); a null or 0 pack or strip is 1.
 CREATE OR REPLACE FUNCTION stock_units(p_qty numeric, p_type text, p_pack numeric, p_strip numeric) RETURNS numeric
@@ -136,16 +137,27 @@ END $$;
 CREATE OR REPLACE TRIGGER pbilldetl_sold AFTER INSERT ON pbilldetl
     FOR EACH ROW WHEN (coalesce(NEW.bdc_cancel, 'N') = 'N') EXECUTE FUNCTION pbilldetl_sold();
 
--- A department's return comes back into the outlet's batch.
+-- A department's return comes back into the outlet's batch and, from a department that keeps stock
+-- (OUC_STOCK 'Y'), out of the department's own batch (DRC_OUCODE, the issue's keys), and raises the
+-- returned quantity of the issue line it came from (DEPTISSUEDETL.IDN_RETQTY; PharmacyDAL.18
+-- GetIssueDetails shows IDN_QTY less it). Its cancellation (deptretdetl_cancelled, below) moves it all back.
 CREATE OR REPLACE FUNCTION deptretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
-BEGIN
-    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.ddc_mhcode, 'it_code', NEW.it_code,
+DECLARE
+    v_qty numeric := CASE TG_OP WHEN 'INSERT' THEN 1 ELSE -1 END * coalesce(NEW.drn_qty, 0);
+    v_batch jsonb := jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.ddc_mhcode, 'it_code', NEW.it_code,
                 'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.drc_no, 'itc_batchno', NEW.drc_batchno,
                 'itd_expdate', NEW.drd_expdate, 'itn_mrp', NEW.drn_mrp, 'itn_originalmrp', NEW.itn_originalmrp, 'itc_mrptype', NEW.drc_mrptype,
                 'itc_purtype', NEW.drc_purtype, 'itn_prate', NEW.drn_prate, 'itn_pack', NEW.drn_pack, 'itn_strip', NEW.drn_strip,
-                'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode),
-            coalesce(NEW.drn_qty, 0), 0, 1, true);
+                'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode);
+BEGIN
+    PERFORM phamedstock_move(v_batch, v_qty, 0, 1, v_qty > 0);
+    IF NEW.ouc_stock = 'Y' THEN
+        PERFORM phamedstock_move(v_batch || jsonb_build_object('ou_code', NEW.drc_oucode), -v_qty, 0, 1, v_qty < 0);
+    END IF;
+    UPDATE deptissuedetl SET idn_retqty = coalesce(idn_retqty, 0) + v_qty
+     WHERE imc_slno = NEW.imc_slno AND it_code = NEW.it_code AND itc_docno = NEW.itc_docno AND itc_doctype = NEW.itc_doctype AND itc_slno = NEW.drc_no;
     RETURN NULL;
 END $$;
 CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
     FOR EACH ROW WHEN (coalesce(NEW.drc_cancel, 'N') = 'N') EXECUTE FUNCTION deptretdetl_returned();
+
