@@ -8,7 +8,9 @@ Imports Xunit
 ''' DepartmentIssueBLL.SaveDepatmentIssue issues stock from a pharmacy to a department: the issue
 ''' (DEPTISSUEMAST) under the outlet's next issue number and a new serial, its lines (DEPTISSUEDETL)
 ''' as long as each batch holds the quantity; GetMasterData and GetChildTableData read it back. A
-''' line above the batch's stock saves nothing.
+''' line above the batch's stock saves nothing. The issue takes its quantity out of the pharmacy's batch; once a
+''' line is marked, it comes into the department's batch (same keys) where the department keeps stock; a
+''' cancellation puts both back.
 ''' </summary>
 Public Class DepartmentIssueBLLTests
 
@@ -17,7 +19,7 @@ Public Class DepartmentIssueBLLTests
         TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital, hon_fmonth) VALUES ('GENERAL HOSPITAL', 'N', 1)")
         TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_stock, ouc_mhcode) VALUES ('PH1', 'MAIN PHARMACY', 'N', '01'), ('OT1', 'OPERATION THEATRE', 'Y', '01')")
         TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('M001', 'GLOVES 7.5')")
-        TestDb.Exec("INSERT INTO phamedstock (it_code, ou_code, itc_batchno, itc_slno, itn_qty) VALUES ('M001', 'PH1', 'G77', 'S1', 40)")
+        TestDb.Exec("INSERT INTO phamedstock (it_code, ou_code, itc_doctype, itc_docno, itc_batchno, itc_slno, itn_qty) VALUES ('M001', 'PH1', 'GRN', 'GRN5', 'G77', 'S1', 40)")
     End Sub
 
     Private Function Issue(ByVal imNo As String) As DepartmentIssueDto
@@ -50,7 +52,7 @@ Public Class DepartmentIssueBLLTests
         Assert.Equal("GLOVES 7.5", lines.Rows(0)("MEDDESC"))
         Assert.Equal(30D, lines.Rows(0)("Qty"))
         Assert.Equal("30/06/2026", lines.Rows(0)("BExpDate"))
-        Assert.Equal(40D, lines.Rows(0)("BActQty"))
+        Assert.Equal(10D, lines.Rows(0)("BActQty"))
         Assert.Equal("Y", TestDb.Rows("SELECT ouc_stock FROM deptissuedetl").Rows(0)(0))
     End Sub
 
@@ -63,6 +65,33 @@ Public Class DepartmentIssueBLLTests
 
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM deptissuemast").Rows(0)(0))
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM deptissuedetl").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub MarkedIssueMovesTheBatchIntoAStockKeepingWardUntilCancelled()
+        TestDb.StartPage()
+        PutStock()
+        TestDb.Empty("phameddetl", "phaparam", "tax", "deptmedissuedetl")
+        TestDb.Exec("UPDATE phamedstock SET tx_code = 'T0', itd_expdate = $1", New Date(2030, 6, 30))
+        TestDb.Exec("INSERT INTO phaparam (ou_code) VALUES ('PH1'), ('OT1')")
+        TestDb.Exec("INSERT INTO tax (tx_code) VALUES ('T0')")
+        Dim bll As New DepartmentIssueBLL
+        Dim stock = Function() {"PH1", "OT1"}.Select(Function(ou) bll.GeBatchDetailsForMedicine("M001", ou).Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("ITN_QTY")))).ToArray()
+        Dim lines = Function(imNo As String)
+                        Dim l = Line(imNo, 30)
+                        l.TX_CODE = "T0" : l.ITD_EXPDATE = New Date(2030, 6, 30)
+                        Return New List(Of DepartmentIssueDto) From {l}
+                    End Function
+
+        Assert.True(bll.SaveDepatmentIssue(Issue("1"), lines("1")))
+        Dim reqNo = CStr(bll.GetMasterData("PH1").Rows(0)("ReqNo"))
+        Assert.True(New IndentBLL().SaveDeptIssueMarkingData(New List(Of DeptIssueMarkingDto) From {
+            New DeptIssueMarkingDto With {.IMC_Slno = reqNo, .IT_Code = "M001", .ITC_Doc_Type = "GRN", .ITC_Doc_No = "GRN5", .ITC_SlNo = "S1"}}))
+        Assert.Equal({10D, 30D}, stock())
+        Assert.False(bll.SaveDepatmentIssue(Issue("2"), lines("2")))
+
+        Assert.True(bll.DeleteDepartmentIssue(New DepartmentIssueDto With {.IM_NO = "1", .Ou_COde = "PH1", .Imc_Slno = reqNo, .UserCode = "ADMN"}))
+        Assert.Equal({40D, 0D}, stock())
     End Sub
 
 End Class

@@ -164,4 +164,28 @@ Public Class PharmacyBLLTests
         Assert.Equal({115, 39}, batches())
     End Sub
 
+    <Fact>
+    Public Sub CancelledDepartmentReturnGoesBackToTheWardAndToItsIssueLine()
+        TestDb.StartPage()
+        TestDb.Empty("deptretmast", "deptretdetl", "deptissuedetl", "phamedstock", "phameddetl", "meddesc", "tax")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT01', 'PARACETAMOL 500')")
+        TestDb.Exec("INSERT INTO tax (tx_code) VALUES ('T0')")
+        TestDb.Exec("INSERT INTO deptissuedetl (imc_slno, ou_code, imc_oucode, ouc_stock, it_code, tx_code, itc_batchno, itc_docno, itc_doctype, itc_slno, idn_qty) " &
+                    "VALUES ('5', 'ST1', 'WD1', 'Y', 'IT01', 'T0', 'B12', 'GRN1', 'GR', '1', 10)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_docno, itc_doctype, itc_slno, itn_qty) VALUES ('ST1', 'IT01', 'GRN1', 'GR', '1', 20), ('WD1', 'IT01', 'GRN1', 'GR', '1', 10)")
+        Dim ret As New DeptReturnDto With {.DRN_AMOUNT = "0", .DRC_TYPE = "R", .pbilldetlDtoList = New List(Of DeptReturnDetl) From {New DeptReturnDetl With {.IT_CODE = "IT01",
+            .DRN_QTY = "4", .TX_CODE = "T0", .OU_CODE = "ST1", .OUC_STOCK = "Y", .DRC_OUCODE = "WD1", .ITC_DOCNO = "GRN1", .ITC_DOCTYPE = "GR", .ITC_SLNO = "1", .IMC_SLNO = "5"}}}
+        Dim pharmacy As New PharmacyBLL
+        Dim balance = Function() CDec(pharmacy.GetIssueDetails("5").Rows(0)("bal_qty"))
+        Dim stock = Function() TestDb.Rows("SELECT itn_qty::int FROM phamedstock ORDER BY ou_code").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray()
+
+        Assert.True(pharmacy.SaveDepartmentReturn(New List(Of DeptReturnDto) From {ret}, Nothing))
+        Assert.Equal(6D, balance())
+        Assert.Equal({24, 6}, stock())
+
+        Assert.True(pharmacy.DeleteDeptReturn(ret.DRC_SLNO, New List(Of String) From {"1"}, "0"))
+        Assert.Equal(10D, balance())
+        Assert.Equal({20, 10}, stock())
+    End Sub
+
 End Class

@@ -161,3 +161,139 @@ END $$;
 CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
     FOR EACH ROW WHEN (coalesce(NEW.drc_cancel, 'N') = 'N') EXECUTE FUNCTION deptretdetl_returned();
 
+-- ---------------------------------------------------------------------------------------------------------
+-- Department documents (issue 28): the outlets' stock (PHAMEDSTOCK batch rows, PHAMEDDETL.ITN_QOH) and the
+-- store's (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH) as departments are issued to, consume, produce and return:
+--   department issue, DEPTISSUEDETL: out of the issuing outlet (OU_CODE) when written; into the department
+--     (IMC_OUCODE, same keys; CssdDAL.10 reads it there) once marked (IDC_MARK 'Y') where the department keeps
+--     stock (OUTLET.OUC_STOCK 'Y'); back on cancel (IMC_CANCEL 'Y'). DepartmentIssueDAL SaveDepatmentIssue /
+--     DeleteDepartmentIssue, IndentDAL.39 SaveDeptWiseIssue, CssdDAL.12 SaveReturnMarkedItems (marked as written
+--     on a direct issue); marked by IndentDAL.12 SaveDeptIssueMarkingData; cancelled by IndentDAL.21 CancelDeptIssue
+--   department consumption, DEPTCONSUMPTIONDETL: out of the consuming outlet; back on cancel (DCC_CANCEL 'Y').
+--     IndentDAL.14 InsertStockConsum, .38 InsertReagentItemConsumption, MedProductionDAL SaveReturn; cancelled by
+--     IndentDAL.31 DeleteConsumption
+--   return to the store, STORERETDETL: out of the outlet when written where it keeps stock (OUC_STOCK 'Y'); into
+--     the store's batch (ST_CODE, same keys) once marked (SMC_MARK 'Y'); back on cancel (SMC_CANCEL 'Y').
+--     IndentDAL.6 InsertReturnRequest, PharmacyStoreDAL.22 SaveStoreReturn, .92 SaveCanteenReturn; marked by
+--     PharmacyStoreDAL.14 UpdateStoreDetails; cancelled by IndentDAL.7 CancelReturnRequest
+--   production, PRODUCTIONDETL / PRODUCTIONMAST: the ingredient batches out of the outlet; the product into
+--     PRODUCTIONMAST.OU_CODE as a batch with ITC_DOCNO = PM_SLNO (MedProductionDAL GetCSSDKitDetails and
+--     DepartmentIssueDAL GeCSSDBatchDetailsForMedicine read it so; its ITC_DOCTYPE 'M' and ITC_SLNO '1' are this
+--     project's choice). MedProductionDAL Save
+--   department return cancelled, DEPTRETDETL (DRC_CANCEL 'Y'): deptretdetl_returned reversed. PharmacyDAL.18
+--     DeleteDeptReturn
+-- Quantities are units, with loose pieces where the line has them (pieces a unit from MEDDESC.ITN_BREAKQTY).
+
+-- A department issue line leaves the issuing outlet as it is written, comes into a stock-keeping department
+-- once marked, and goes back on its cancellation.
+CREATE OR REPLACE FUNCTION deptissuedetl_issued() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_out numeric := 0;
+    v_dept numeric := 0;
+    v_break numeric := coalesce(nullif(NEW.dpn_itn_breakqty, 0), (SELECT itn_breakqty FROM meddesc WHERE it_code = NEW.it_code));
+    v_batch jsonb := jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.idc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
+                'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack,
+                'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode);
+BEGIN
+    IF TG_OP = 'INSERT' THEN
+        IF coalesce(NEW.imc_cancel, 'N') = 'Y' THEN RETURN NULL; END IF;
+        v_out := -1;
+        v_dept := CASE WHEN NEW.idc_mark = 'Y' THEN 1 ELSE 0 END;
+    ELSIF NEW.imc_cancel = 'Y' AND OLD.imc_cancel IS DISTINCT FROM 'Y' THEN
+        v_out := 1;
+        v_dept := CASE WHEN OLD.idc_mark = 'Y' THEN -1 ELSE 0 END;
+    ELSIF coalesce(NEW.imc_cancel, 'N') = 'N' AND NEW.idc_mark = 'Y' AND OLD.idc_mark IS DISTINCT FROM 'Y' THEN
+        v_dept := 1;
+    END IF;
+    IF v_out <> 0 THEN
+        PERFORM phamedstock_move(v_batch, v_out * coalesce(NEW.idn_qty, 0), v_out * coalesce(NEW.idn_loose, 0), v_break, v_out > 0);
+    END IF;
+    IF v_dept <> 0 AND EXISTS (SELECT 1 FROM outlet WHERE ou_code = NEW.imc_oucode AND ouc_stock = 'Y') THEN
+        PERFORM phamedstock_move(v_batch || jsonb_build_object('ou_code', NEW.imc_oucode, 'phc_mhcode',
+                    coalesce((SELECT coalesce(imc_destmhcode, imc_mhcode) FROM deptissuemast WHERE imc_slno = NEW.imc_slno), NEW.idc_mhcode)),
+                v_dept * coalesce(NEW.idn_qty, 0), v_dept * coalesce(NEW.idn_loose, 0), v_break, v_dept > 0);
+    END IF;
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER deptissuedetl_issued AFTER INSERT OR UPDATE OF idc_mark, imc_cancel ON deptissuedetl
+    FOR EACH ROW EXECUTE FUNCTION deptissuedetl_issued();
+
+-- A consumption line leaves the consuming outlet, and comes back on its cancellation.
+CREATE OR REPLACE FUNCTION deptconsumptiondetl_consumed() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_sign numeric := CASE TG_OP WHEN 'INSERT' THEN -1 ELSE 1 END;
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype,
+                'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno),
+            v_sign * coalesce(NEW.dcn_qty, 0), v_sign * coalesce(NEW.dcn_loose, 0),
+            (SELECT itn_breakqty FROM meddesc WHERE it_code = NEW.it_code), false);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER deptconsumptiondetl_consumed AFTER INSERT ON deptconsumptiondetl
+    FOR EACH ROW WHEN (coalesce(NEW.dcc_cancel, 'N') = 'N') EXECUTE FUNCTION deptconsumptiondetl_consumed();
+CREATE OR REPLACE TRIGGER deptconsumptiondetl_cancelled AFTER UPDATE OF dcc_cancel ON deptconsumptiondetl
+    FOR EACH ROW WHEN (NEW.dcc_cancel = 'Y' AND OLD.dcc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION deptconsumptiondetl_consumed();
+
+-- A return to the store leaves a stock-keeping outlet as it is written and comes into the store once marked;
+-- its cancellation puts it back in the outlet (and takes it out of the store, had it been marked).
+CREATE OR REPLACE FUNCTION storeretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
+DECLARE
+    v_qty numeric := coalesce(NEW.sdn_qty, 0);
+    v_outlet jsonb := jsonb_build_object('ou_code', NEW.ou_code, 'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype,
+                'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno);
+    v_store jsonb := jsonb_build_object('st_code', NEW.st_code, 'psc_mhcode', NEW.sdc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno, 'itd_docdt', NEW.itd_docdt,
+                'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
+                'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack,
+                'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode);
+BEGIN
+    IF TG_OP = 'INSERT' THEN
+        IF coalesce(NEW.smc_cancel, 'N') = 'Y' THEN RETURN NULL; END IF;
+        IF NEW.ouc_stock = 'Y' THEN
+            PERFORM phamedstock_move(v_outlet, -v_qty, 0, 1, false);
+        END IF;
+    ELSIF NEW.smc_cancel = 'Y' AND OLD.smc_cancel IS DISTINCT FROM 'Y' THEN
+        IF NEW.ouc_stock = 'Y' THEN
+            PERFORM phamedstock_move(v_outlet, v_qty, 0, 1, false);
+        END IF;
+        IF OLD.smc_mark = 'Y' THEN
+            PERFORM pstmedstock_move(v_store, -v_qty, false);
+        END IF;
+        RETURN NULL;
+    END IF;
+    IF NEW.smc_mark = 'Y' AND coalesce(NEW.smc_cancel, 'N') = 'N' AND (TG_OP = 'INSERT' OR OLD.smc_mark IS DISTINCT FROM 'Y') THEN
+        PERFORM pstmedstock_move(v_store, v_qty, true);
+    END IF;
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER storeretdetl_returned AFTER INSERT OR UPDATE OF smc_mark, smc_cancel ON storeretdetl
+    FOR EACH ROW EXECUTE FUNCTION storeretdetl_returned();
+
+-- A production takes its ingredient batches out of the outlet and brings the product into it as a batch of its own.
+CREATE OR REPLACE FUNCTION productiondetl_taken() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype,
+                'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno),
+            -coalesce(NEW.pdn_qty, 0), -coalesce(NEW.pdn_loose, 0), (SELECT itn_breakqty FROM meddesc WHERE it_code = NEW.it_code), false);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER productiondetl_taken AFTER INSERT ON productiondetl
+    FOR EACH ROW WHEN (coalesce(NEW.pmc_cancel, 'N') = 'N') EXECUTE FUNCTION productiondetl_taken();
+
+CREATE OR REPLACE FUNCTION productionmast_produced() RETURNS trigger LANGUAGE plpgsql AS $$
+BEGIN
+    PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.pmc_mhcode, 'it_code', NEW.it_code,
+                'itc_doctype', 'M', 'itc_docno', NEW.pm_slno, 'itc_slno', '1', 'itd_docdt', NEW.pmd_date, 'itc_batchno', NEW.pmc_batchno,
+                'itd_expdate', NEW.pmd_expdate, 'itn_mrp', NEW.pmn_mrp, 'itn_originalmrp', NEW.itn_originalmrp, 'itc_mrptype', NEW.pmc_mrptype,
+                'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack, 'itn_strip', NEW.itn_strip, 'tx_code', NEW.tx_code),
+            coalesce(NEW.pmn_qty, 0), 0, 1, true);
+    RETURN NULL;
+END $$;
+CREATE OR REPLACE TRIGGER productionmast_produced AFTER INSERT ON productionmast
+    FOR EACH ROW WHEN (coalesce(NEW.pmc_cancel, 'N') = 'N') EXECUTE FUNCTION productionmast_produced();
+
+-- A department return's cancellation reverses deptretdetl_returned.
+CREATE OR REPLACE TRIGGER deptretdetl_cancelled AFTER UPDATE OF drc_cancel ON deptretdetl
+    FOR EACH ROW WHEN (NEW.drc_cancel = 'Y' AND OLD.drc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION deptretdetl_returned();
