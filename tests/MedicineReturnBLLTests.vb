@@ -86,7 +86,7 @@ Public Class MedicineReturnBLLTests
     <Fact>
     Public Sub ReturnAndCancelledIssueLinesComeBackIntoTheBatch()
         TestDb.StartPage()
-        TestDb.Empty("mretmast", "mretdetl", "pbillmast", "pbilldetl", "phamedstock", "meddesc", "tax", "outlet", "applog", "ipcreditlimit", "ipadmiss")
+        TestDb.Empty("mretmast", "mretdetl", "pbillmast", "pbilldetl", "phamedstock", "meddesc", "tax", "outlet", "applog", "ipcreditlimit", "ipadmiss", "phaparam")
         TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('PH1', $1)", Date.Today)
         TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
         TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_status) VALUES ('M001', 'DOLO 650', 'Y'), ('M002', 'CROCIN', 'Y')")
