@@ -3,9 +3,9 @@
 ' what PostgreSQL 15 with orafce (search_path "$user", public, oracle) takes, and no more:
 ' ? and :name binds, bare SYSDATE, seq.NEXTVAL/CURRVAL, '' as NULL, (+) outer joins, ROWNUM,
 ' MINUS, [DECLARE locals] BEGIN proc(...); [COMMIT;] END;, double-quoted upper-case names, and the other forms Oracle takes
-' and PostgreSQL refuses that the rules of Simple, UpdateSetTargets and RewriteBlock name, each
-' with its reason. String literals and comments are left as they are. What it can't translate
-' raises NotSupportedException.
+' and PostgreSQL refuses that the rules of Simple, BlankPadded, UpdateSetTargets and RewriteBlock
+' name, each with its reason. String literals (but for the trailing blanks BlankPadded drops) and
+' comments are left as they are. What it can't translate raises NotSupportedException.
 Imports System.Text
 
 Namespace Global.OracleStandIn
@@ -81,6 +81,7 @@ Namespace Global.OracleStandIn
             Dim tr As New PgTranslation()
             Dim top = Parse(sql, style, tr)
             Simple(top)
+            BlankPadded(top)
             UpdateSetTargets(top)
             Dim aliasNo = 0
             Rewrite(top, aliasNo)
@@ -401,6 +402,27 @@ Namespace Global.OracleStandIn
                 End If
                 k = NextSig(list, k)
             End While
+        End Sub
+
+        ''' <summary>
+        ''' = 'X ': a quoted value with trailing blanks, compared. Oracle compares a CHAR column with a text
+        ''' literal blank-padded, so that 'X ' equals the 'X' stored; the code compares its fixed-width codes
+        ''' and serials so (PharmacyDAL.6.vb:74 BMC_SLNO='serial ', and bill, customer, outlet, package, surgeon
+        ''' and rate codes and a salutation's sex in InsuranceDAL.67.vb, TheaterDAL.18.vb, ..). The stand-in's
+        ''' columns are text, where every blank counts: the literal goes without its trailing blanks. Not in
+        ''' UPDATE's SET list, where = assigns, nor a literal of blanks only.
+        ''' </summary>
+        Private Sub BlankPadded(list As List(Of Tok))
+            Dim setList = False
+            For i = 0 To list.Count - 1
+                Dim t = list(i), p = PrevSig(list, i)
+                If t.IsWord("SET") Then setList = True
+                If t.IsWord("WHERE") Then setList = False
+                If t.Kind = TK.Group Then BlankPadded(t.Items)
+                If t.Kind = TK.Str AndAlso Not setList AndAlso p >= 0 AndAlso list(p).IsOp("=") AndAlso t.Text.EndsWith(" '") AndAlso t.Text.Trim("'"c, " "c) <> "" Then
+                    t.Text = t.Text.Substring(0, t.Text.Length - 1).TrimEnd(" "c) & "'"
+                End If
+            Next
         End Sub
 
         ' ---------------------------------------------------------------- SELECT blocks

@@ -86,4 +86,13 @@ Public Class CANewRegistrationBLLTests
         Assert.Equal({"CONS", "C", "D001"}, {detl(0)("pd_code"), detl(0)("rpc_cacr"), detl(0)("do_code")})
     End Sub
 
+    <Fact>
+    Public Sub SalutationMatchesOnlyTheSexItIsFor()
+        TestDb.StartPage()
+        TestDb.Empty("salutation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias, sac_sex, sac_status) VALUES ('MS', 'Ms.', 'F', 'Y')")
+
+        Assert.Equal({"Y", "N"}, {New CANewRegistrationBLL().ChekSalutaionGenderMatch("MS", "F"), New CANewRegistrationBLL().ChekSalutaionGenderMatch("MS", "M")})
+    End Sub
+
 End Class

@@ -164,4 +164,16 @@ Public Class PharmacyBLLTests
         Assert.Equal({115, 39}, batches())
     End Sub
 
+    <Fact>
+    Public Sub CancelledBillAndItsLinesAreMarkedCancelled()
+        TestDb.StartPage()
+        PutMasters()
+        Dim slno = New PharmacyBLL().SaveBilling(Bill(90), New List(Of PharmacyDTO) From {Line()}, New List(Of BillingDto))
+
+        Assert.Equal("1", New PharmacyBLL().PB_BillCancel(slno, "ADMN", "WRONG PATIENT", "P0001"))
+
+        Assert.Equal({"Y", "ADMN"}, TestDb.Rows("SELECT bmc_cancel, bmc_canuscode FROM pbillmast WHERE bmc_slno = $1", slno).Rows(0).ItemArray)
+        Assert.Equal("Y", TestDb.Rows("SELECT bdc_cancel FROM pbilldetl WHERE bmc_slno = $1", slno).Rows(0)(0))
+    End Sub
+
 End Class
