@@ -92,4 +92,23 @@ Public Class CssdBLLTests
         Assert.Equal({"MAIN PHARMACY", "BROKEN VIALS"}, {listed.Rows(0)("OUC_DESC"), listed.Rows(0)("DRC_DESCRIPTION")})
     End Sub
 
+    <Fact>
+    Public Sub ReturnedKitsAreIssuedBackUnderTheYearsSerialOnAHospitalThatIsNotCentral()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "CS1"
+        TestDb.Empty("hospital", "outlet", "deptissuemast", "deptissuedetl", "deptconsumptionmast", "deptreusableitemdetl", "meddesc", "phamedstock")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('CS1', 'CSSD')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('K01', 'DRESSING KIT')")
+        TestDb.Exec("INSERT INTO deptconsumptionmast (dec_slno, dtc_cssdkitreturn) VALUES ('C1', 'N')")
+        TestDb.Exec("INSERT INTO deptreusableitemdetl (dec_slno, it_code, dcn_qty) VALUES ('C1', 'K01', 1)")
+        Dim returned As New CSSDMarkingDetailsDto With {.DEC_SLNO = "C1", .RetOucode = "WD1", .RetUscode = "ADMN", .KitReturn = "Y"c, .DEN_AMOUNT = 0}
+
+        Assert.True(New CssdBLL().SaveReturnMarkedItems(New CSSDReturnKitMarkingDto With {.itemlist = New List(Of CSSDMarkingDetailsDto) From {returned}}))
+
+        Dim issue = New DepartmentIssueBLL().GetMasterData("CS1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({Date.Now.Year & "000001", "WD1"}, {issue("ReqNo"), issue("DepCode")})
+        Assert.Equal("Y", TestDb.Rows("SELECT dtc_cssdkitreturn FROM deptconsumptionmast").Rows(0)(0))
+    End Sub
+
 End Class
