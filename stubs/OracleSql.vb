@@ -764,20 +764,23 @@ Namespace Global.OracleStandIn
 
             ' ROWNUM limits
             Dim limit As List(Of Tok) = Nothing
+            Dim grouped = False
             For ci = conds.Count - 1 To 0 Step -1
                 Dim l = RownumLimit(conds(ci))
                 If l Is Nothing Then Continue For
                 If limit IsNot Nothing Then Throw New NotSupportedException("two ROWNUM limits")
                 If hasOr Then Throw New NotSupportedException("ROWNUM limit in a WHERE with a top-level OR")
-                If tailIdx < e AndAlso (FindWord(list, tailIdx, e, "GROUP", "BY") >= 0 OrElse FindWord(list, tailIdx, e, "HAVING") >= 0) Then
-                    Throw New NotSupportedException("ROWNUM limit before GROUP BY")
-                End If
+                ' A limit before GROUP BY (IndentDAL.5.vb:260, AND ROWNUM <= 100 .. GROUP BY) or an aggregate: Oracle
+                ' limits the rows FROM/WHERE give, before they are grouped. The block keeps its grouping over the
+                ' rows whose row ids (ctid of each FROM table) are among the first n of the same FROM/WHERE.
+                grouped = tailIdx < e AndAlso (FindWord(list, tailIdx, e, "GROUP", "BY") >= 0 OrElse FindWord(list, tailIdx, e, "HAVING") >= 0)
                 For k = s + 1 To fromIdx - 1
                     Dim nx = NextSig(list, k)
-                    If list(k).Kind = TK.Word AndAlso Aggregates.Contains(list(k).Text) AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then
-                        Throw New NotSupportedException("ROWNUM limit before an aggregate")
-                    End If
+                    If list(k).Kind = TK.Word AndAlso Aggregates.Contains(list(k).Text) AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then grouped = True
                 Next
+                If grouped AndAlso (outer OrElse items.Any(Function(x) TableName(x) = "" OrElse x.Toks.Any(Function(y) y.IsWord("JOIN")))) Then
+                    Throw New NotSupportedException("ROWNUM limit before GROUP BY over a FROM item that is not a table")
+                End If
                 limit = l
                 conds.RemoveAt(ci)
             Next
@@ -802,6 +805,18 @@ Namespace Global.OracleStandIn
                 Next
             End If
             Dim kept = conds.Select(Function(c) Trimmed(c)).Where(Function(c) c.Count > 0).ToList()
+            If limit IsNot Nothing AndAlso grouped Then
+                ' .. WHERE conds AND (t1.ctid, ..) IN (SELECT t1.ctid, .. FROM .. WHERE conds LIMIT n) GROUP BY ..
+                Dim ids = String.Join(", ", items.Select(Function(x) x.Name & ".ctid"))
+                Dim from As New List(Of Tok)
+                For k = 0 To items.Count - 1
+                    If k > 0 Then from.Add(New Tok(TK.Op, ","))
+                    from.AddRange(items(k).Toks)
+                Next
+                Dim firstRows = Template("SELECT " & ids & " FROM tree_x0 tree_x1 LIMIT tree_x2", {from, AndList("WHERE", kept), limit})
+                kept.Add(Template("(" & ids & ") IN (tree_x0)", {firstRows}))
+                limit = Nothing
+            End If
             If kept.Count > 0 Then
                 block.Add(Sp(" ")) : block.Add(New Tok(TK.Word, "WHERE")) : block.Add(Sp(" "))
                 For k = 0 To kept.Count - 1

@@ -166,4 +166,18 @@ Public Class IndentBLLTests
         Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub StockToReturnToTheStoreSumsTheFirstHundredIssueLines()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "sismeddetl", "meddesc", "medcategory")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('M1', 'PARACETAMOL 500', 'C1')")
+        TestDb.Exec("INSERT INTO sismeddetl (st_code, ou_code, it_code, sin_qty, sin_retqty, sic_cancel, sic_mark) SELECT 'ST1', 'O1', 'M1', 3, 1, 'N', 'Y' FROM generate_series(1, 150)")
+
+        Dim stock = New IndentBLL().MedStockReturnFromStore("ST1", "O1", "N").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({"M1", "PARACETAMOL 500", "TABLETS", "200"}, {stock("MedCode"), stock("MedDesc"), stock("MCC_DESC"), CStr(CDec(stock("QTY")))})
+    End Sub
+
 End Class
