@@ -165,4 +165,31 @@ Public Class OPBillBLLTests
         Assert.Equal({"CONSULTATION 350 350", "PROCEDURES 950 950"}, lines.Select(Function(r) r("PCC_DESC") & " " & CDec(r("gross")) & " " & CDec(r("net"))))
     End Sub
 
+    <Fact>
+    Public Sub BillsTakenInByAConsolidatedBillAreReadAsItsOwn()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbilldetl", "opbilladv", "receiptdetl", "billmast", "billdetl", "pbillmast", "pbilldetl", "prodescription", "progroup", "meddesc",
+                     "doctor", "mretdetl", "refundbillmast", "refundbilldetl", "visitkey", "visit_doctors", "applog")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('P1', 'CBC', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'LAB')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, do_code) VALUES ('B1', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_rate, pdn_qty, bmn_netamt, bmc_do_code) VALUES ('B1', '1', 'P1', 300, 1, 300, 'D001')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT01', 'PARACETAMOL 500')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, do_code) VALUES ('PB1', 'D001')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bdn_slno, it_code, bdn_qty, bdn_amount) VALUES ('PB1', 1, 'IT01', 10, 90)")
+        Dim bill As New OPConsoleDetlsDto With {.Dtotype = "M", .OPC_FINYEAR = "2025", .BL_CODE = "B1", .OPC_CACR = "C", .OPD_DATE = Day, .PT_NO = "P0001", .DO_CODE = "D001",
+            .OPN_BILLING = 300, .OPN_PHARMACY = 90, .OPN_NETAMT = 390, .OPN_CASH = 390, .OPN_CANCEL = "N", .US_CODE = "ADMN"}
+
+        Assert.True(New OPBillBLL().SaveOPConsoleBill(New List(Of OPConsoleDetlsDto) From {bill, New OPConsoleDetlsDto With {.BMC_SLNO = "B1"},
+            New OPConsoleDetlsDto With {.BMC_SLNO = "PB1", .IT_CODE = "IT01"}}, Nothing, 0))
+
+        Assert.Equal("CBC N", New OPBillBLL().GetLabAndGenDetails("B1").Rows.Cast(Of DataRow).Select(Function(r) r("PDC_DESC") & " " & r("BILLITEM")).Single())
+        Assert.Equal("PARACETAMOL 500 N", New OPBillBLL().GetPharmacyDetails("'PB1'").Rows.Cast(Of DataRow).Select(Function(r) r("ITC_DESC") & " " & r("BILLITEM")).Single())
+
+        Assert.True(New OPBillBLL().SaveOPConsoleBill(New List(Of OPConsoleDetlsDto) From {bill}, New ApplogDto With {.APC_MODULE = "OPC", .APC_REASON = "WRONG PATIENT"}, 0, "C"))
+
+        Assert.Equal("PARACETAMOL 500 Y", New OPBillBLL().GetPharmacyDetails("'PB1'").Rows.Cast(Of DataRow).Select(Function(r) r("ITC_DESC") & " " & r("BILLITEM")).Single())
+    End Sub
+
 End Class

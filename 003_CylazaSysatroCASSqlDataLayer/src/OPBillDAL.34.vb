@@ -124,7 +124,7 @@ Partial Public Class OPBillDAL
                     ' writes it again below.
                     OpBillSql(ocmdCommand, IIf(mode = "C", "UPDATE OPBILLADV SET OAC_CANCEL = 'Y'", "DELETE FROM OPBILLADV") & " WHERE OPC_SLNO = ? AND OAC_MODULE = 'OPC'", .OPC_SLNO).ExecuteNonQuery()
                     OpBillSql(ocmdCommand, "DELETE FROM OPBILLDETL WHERE OPC_SLNO = ?", .OPC_SLNO).ExecuteNonQuery()
-                    For Each sTable As String In New String() {"RECEIPTDETL", "BILLMAST", "PBILLMAST"}
+                    For Each sTable As String In New String() {"RECEIPTDETL", "BILLDETL", "PBILLDETL"}
                         OpBillSql(ocmdCommand, "UPDATE " & sTable & " SET OPC_SLNO = NULL WHERE OPC_SLNO = ?", .OPC_SLNO).ExecuteNonQuery()
                     Next
                 End If
@@ -157,7 +157,7 @@ Partial Public Class OPBillDAL
                                       IIf(oRow.RPC_CNT & "" = "", "%", oRow.RPC_CNT & "")).ExecuteNonQuery()
                         End If
                         If oRow.BMC_SLNO & "" <> "" Then
-                            OpBillSql(ocmdCommand, "UPDATE " & IIf(oRow.IT_CODE & "" = "", "BILLMAST", "PBILLMAST") & " SET OPC_SLNO = ? WHERE BMC_SLNO = ?", .OPC_SLNO, oRow.BMC_SLNO).ExecuteNonQuery()
+                            OpBillSql(ocmdCommand, "UPDATE " & IIf(oRow.IT_CODE & "" = "", "BILLDETL", "PBILLDETL") & " SET OPC_SLNO = ? WHERE BMC_SLNO = ?", .OPC_SLNO, oRow.BMC_SLNO).ExecuteNonQuery()
                         End If
                     Next
                     If .VSC_SLNOUNIQ & "" <> "" Then
