@@ -58,4 +58,30 @@ Public Class IPcreditnoteBLLTests
         Assert.Equal({2000D, 500D}, {CDec(line("Rate")), CDec(line("RefRate"))})
     End Sub
 
+    <Fact>
+    Public Sub CreditedServiceAndSurgeryShowWhatWasCreditedUntilTheNoteIsCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("iprefundmast", "iprefunddetl", "iprefunditemdetl", "patservice", "prodescription", "progroup", "procategory", "tax", "patsurgery", "surmast", "doctor", "ipparam", "applog")
+        TestDb.Exec("INSERT INTO patservice (sv_slno, ip_no, dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('SV1', 'IP1', 'DS1', 'PH01', 3, 500)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('PH01', 'PHYSIOTHERAPY', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'SV')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, dmc_slno, sr_code, src_chdocode, srn_operation) VALUES ('SR1', 'DS1', 'S1', 'D1', 10000)")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('S1', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'DR RAO')")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_oper, ipc_ther) VALUES ('01', 'OP', 'TH')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('SV', 'SERVICES'), ('OP', 'OPERATION'), ('TH', 'THEATRE')")
+        Dim note As New IPCreditNoteDto With {.RIC_SLNO = "CN1", .RI_NO = "R000001", .RIC_CACR = "R", .RID_DATE = Date.Today, .DMC_SLNO = "DS1", .IP_NO = "IP1", .MH_CODE = "01"}
+        note.itemdetailList.Add(New IPCreditNoteroomitemdetlDto With {.RIC_SLNO = "CN1", .RIC_TYPE = "SVR", .DMC_SLNO = "DS1", .RIN_MODULESLNO = "SV1", .RIN_QTY = "1", .RIN_NETAMT = "500"})
+        note.itemdetailList.Add(New IPCreditNoteroomitemdetlDto With {.RIC_SLNO = "CN1", .RIC_TYPE = "SUG", .SR_FEE = "OP", .DMC_SLNO = "DS1", .RIN_MODULESLNO = "SR1", .RIN_NETAMT = "2000"})
+        Dim notes As New IPcreditnoteBLL
+
+        Assert.Equal("saved", notes.savetomaster(note))
+
+        Dim service = notes.FetchServicesDetails("DS1").Rows(0)
+        Assert.Equal({1D, 500D}, {CDec(service("SVN_REFQTY")), CDec(service("SVN_REFNETAMT"))})
+        Assert.Equal(2000D, CDec(notes.FetchSurgeryDetailstop("DS1").Select("SR_FEE = 'OP'")(0)("REFUND")))
+        notes.Billcancel("CN1", "P1", "ADMN", "WRONG NOTE", netamount:="2500")
+        Assert.Equal(0D, CDec(notes.FetchServicesDetails("DS1").Rows(0)("SVN_REFQTY")))
+    End Sub
+
 End Class

@@ -166,4 +166,25 @@ Public Class IndentBLLTests
         Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub StoreReturnCountsOnItsIssueLineUntilCancelled()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "storeretmast", "storeretdetl", "sismeddetl", "meddesc", "medcategory", "tax")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('M1', 'PARACETAMOL 500', 'C1')")
+        TestDb.Exec("INSERT INTO tax (tx_code) VALUES ('T5')")
+        TestDb.Exec("INSERT INTO sismeddetl (sic_slno, st_code, ou_code, it_code, itc_doctype, itc_docno, itc_slno, sin_qty, sic_mark, tx_code) VALUES ('SI1', 'S1', 'O1', 'M1', 'P', 'PU1', '1', 10, 'Y', 'T5')")
+        Dim back As New StoreNewReturnDto With {.StoreCode = "S1", .OutStockable = "N", .UserCode = "ADMN"}
+        back.RetStoreItem.Add(New StoreNewReturnItem With {.Item_Code = "M1", .SmcDoc_Type = "P", .SmcDoc_No = "PU1", .Itc_SlNo = "1", .Iss_SlNo = "SI1", .Smc_Qty = "4", .Itc_PRate = "2"})
+        Dim indent As New IndentBLL
+
+        Dim saved = indent.InsertReturnRequest(back)
+
+        Assert.Equal(6D, CDec(indent.getItemIssue("M1").Rows(0)("SIN_QTY")))
+        Assert.True(indent.CancelReturnRequest(saved))
+        Assert.Equal(10D, CDec(indent.getItemIssue("M1").Rows(0)("SIN_QTY")))
+    End Sub
+
 End Class

@@ -83,4 +83,24 @@ Public Class MedicineReturnBLLTests
         Assert.Equal({"B0001", "000001", "B0002", "000002"}, {saved.Rows(0)(0), saved.Rows(0)(1), saved.Rows(1)(0), saved.Rows(1)(1)})
     End Sub
 
+    <Fact>
+    Public Sub BillReturnedInFullHasNothingLeftAndClosesTheWardsRequestUntilTheReturnIsDeleted()
+        TestDb.StartPage()
+        PutBill()
+        TestDb.Empty("mretreqdetl", "applog")
+        TestDb.Exec("UPDATE pbillmast SET bmn_netamt = 40, mh_code = '01'")
+        TestDb.Exec("INSERT INTO mretreqmast (mrq_slno, ip_no) VALUES ('RQ1', 'IP1')")
+        TestDb.Exec("INSERT INTO mretreqdetl (mrq_slno, it_code) VALUES ('RQ1', 'M001')")
+        Dim returns As New MedicineReturnBLL
+
+        Dim serial = returns.SaveMedReturnDetails(ReturnOf(40, 40), Nothing, New List(Of MedicineReturnDetlDto) From {Line()}, "RQ1")
+
+        Assert.False(returns.CalculateBalanceAmount("B0001", "01"))
+        Assert.Equal("RQ1", New DischargeEntryBLL().GetCompletedPharmacyRefundRequisitionDetails("IP1").Rows(0)("DR_SLNO"))
+        Dim cancelled = Line()
+        cancelled.MRCSLNO = serial
+        Assert.True(returns.DeleteMedicineReturn(New MedicineReturnDetlDto With {.MRCSLNO = serial, .BMCSLNO = "B0001", .DRD_DATE = Date.Now}, New List(Of MedicineReturnDetlDto) From {cancelled}))
+        Assert.True(returns.CalculateBalanceAmount("B0001", "01"))
+    End Sub
+
 End Class

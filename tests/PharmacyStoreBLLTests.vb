@@ -542,4 +542,26 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal({"IT01 100 10.5", "IT02 20 10"}, lines.Select(Function(r) r("it_code") & " " & CDec(r("pdn_qty")) & " " & CDec(r("pdn_rate"))).OrderBy(Function(x) x))
     End Sub
 
+    <Fact>
+    Public Sub ReturnStatementSettlesTheClaimAndReturnLinesItCoversUntilDeleted()
+        TestDb.StartPage()
+        TestDb.Empty("crnotemast", "crnotedetl", "hospital", "purclaimast", "purclaidetl", "puretmast", "puretdetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO purclaimast (pcc_slno, pc_no, su_code) VALUES ('PC1', '000001', 'SU1')")
+        TestDb.Exec("INSERT INTO purclaidetl (pcc_slno, it_code, itc_doctype, itc_docno, itc_slno, pdn_qty) VALUES ('PC1', 'IT01', 'P', 'PU1', '1', 10)")
+        TestDb.Exec("INSERT INTO puretmast (prc_slno, pr_no, su_code) VALUES ('PR1', '000001', 'SU1')")
+        TestDb.Exec("INSERT INTO puretdetl (prc_slno, it_code, itc_doctype, itc_docno, itc_slno, prn_qty, prn_settqty) VALUES ('PR1', 'IT01', 'P', 'PU1', '2', 5, 0)")
+        Dim store As New PharmacyStoreBLL
+        Dim lines = New List(Of ReturnStatementDetailDTO) From {
+            New ReturnStatementDetailDTO With {.CRC_TYPE = "C"c, .CRC_DOCSLNO = "PC1", .IT_CODE = "IT01", .CRC_ITCDOCNO = "PU1", .CRC_DOCTYPE = "P", .CRC_ITCSLNO = "1", .ITC_MRPTYPE = "N"c, .ITC_PURTYPE = "N"c, .CrnQuantity = 4, .RPN_QTY = 2},
+            New ReturnStatementDetailDTO With {.CRC_TYPE = "R"c, .CRC_DOCSLNO = "PR1", .IT_CODE = "IT01", .CRC_ITCDOCNO = "PU1", .CRC_DOCTYPE = "P", .CRC_ITCSLNO = "2", .ITC_MRPTYPE = "N"c, .ITC_PURTYPE = "N"c, .CrnQuantity = 5}}
+
+        Dim slno = store.SaveReturnStatement(New ReturnStatementMasterDTO With {.SuCode = "SU1", .RefNo = "INV-1", .usCode = "ADMN", .StCode = "ST1", .MhCode = "01"}, lines, Nothing)
+
+        Dim pending = Function() store.GetPendingPOForReturnStatement("SU1", "PR1", "PC1").Rows.Cast(Of DataRow).Select(Function(r) CDec(r("PendingQty"))).ToArray()
+        Assert.Equal({0D, 4D}, pending())
+        Assert.True(store.DeleteReturnStatement(slno))
+        Assert.Equal({5D, 10D}, pending())
+    End Sub
+
 End Class

@@ -16002,9 +16002,9 @@ CREATE TABLE IF NOT EXISTS pbilldetl (
     bdn_lqoh numeric,
     bdn_qoh numeric,
     bdn_qty numeric,
-    bdn_refundop numeric,
-    bdn_retlos numeric,
-    bdn_retqty numeric,
+    bdn_refundop numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
+    bdn_retlos numeric DEFAULT 0, -- starts at 0 as MedicineReturnDAL.vb:382 reads it; moved by MedicineReturnDAL.2.vb:60
+    bdn_retqty numeric DEFAULT 0, -- MedicineReturnDAL.vb:382 reads BDN_QTY - BDN_RETQTY; moved by MedicineReturnDAL.2.vb:60
     bdn_saleqty numeric,
     bdn_sgstamt numeric,
     bdn_sgstper numeric,
@@ -16198,9 +16198,9 @@ CREATE TABLE IF NOT EXISTS pbillmast (
     bmn_gramt numeric,
     bmn_igstamt numeric,
     bmn_monthage numeric,
-    bmn_mretamt numeric,
-    bmn_mretamtip numeric,
-    bmn_mretamtop numeric,
+    bmn_mretamt numeric DEFAULT 0, -- starts at 0 (InsuranceDAL.56.vb:200 adds it unwrapped), raised by medicine returns (functions/refunded_amounts.sql)
+    bmn_mretamtip numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
+    bmn_mretamtop numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
     bmn_netamt numeric,
     bmn_outcoll numeric,
     bmn_outstand numeric,
