@@ -134,4 +134,18 @@ Public Class BloodBankBLLTests
         Assert.Equal({"FFP - 1", "PRBC - 2"}, CStr(components.Rows(0)("ComponentName")).Split(","c).OrderBy(Function(c) c).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub NextWholeBloodBagNumberFollowsTheBagsTheBleedingsHold()
+        TestDb.StartPage()
+        TestDb.Empty("bloodbankbleedingdetails", "bloodscreeningtests")
+        TestDb.Exec("INSERT INTO bloodbankbleedingdetails (bbbd_bleededcode, bbbd_bagno, mh_code) VALUES ('1', '00041', '01')")
+        Dim bll As New BloodBankBLL()
+
+        Dim first = bll.GetNextWholeBloodBagNo("01")
+        Assert.True(bll.InsertBleedingInfo(New BloodBankBleedingInfoDto With {.ScreeningCode = "S2", .DonorID = "7", .BloodBagNo = first, .BleededDate = Now, .User = "ADMN"},
+                                           0, New ReagentConsumptionDto(), "01"))
+
+        Assert.Equal({"00042", "00043"}, {first, bll.GetNextWholeBloodBagNo("01")})
+    End Sub
+
 End Class
