@@ -166,4 +166,30 @@ Public Class IndentBLLTests
         Assert.Equal("( M2 )( 2) : R1", TestDb.Rows("SELECT apc_after FROM applog").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub OutletOpeningStockLineTakesTheNextDocumentNumberIntoTheBatchAndAnEditMovesTheDifference()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "PH1"
+        TestDb.Empty("phamedstop", "phamedstock", "phameddetl", "outlet", "meddesc", "medcategory", "supplier", "tax", "applog")
+        TestDb.Exec("INSERT INTO phamedstop (itc_docno, itc_doctype, it_code, ou_code) VALUES ('0000000007', 'O', 'IT09', 'PH2')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status) VALUES ('PH1', 'MAIN PHARMACY', 'Y')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, mc_code, itn_pack, itn_strip, itn_breakqty) VALUES ('IT01', 'TB', 1, 10, 10)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T0', 'NIL')")
+        Dim indent As New IndentBLL()
+        Dim line As New OutletOpeningStockDTO With {.ItemCode = "IT01", .OuCode = "PH1", .HoCode = "01", .SupplierCode = "SU1", .BatchNo = "B1", .ExpDate = New Date(2027, 1, 31),
+            .Qty = 30, .LooseQty = 5, .PurType = "N"c, .PurRate = 10, .MrpType = "N"c, .Mrp = 12, .TaxCode = "T0", .SlNo = "1", .DocDate = Today}
+        Dim read = Function() indent.GetOpeningStock("IT01", "PH1").Rows.Cast(Of DataRow).Select(Function(r) r("ITC_DOCNO") & " " & CInt(r("STOCKQTY")) & " " & CInt(r("STOCKLOOSEQTY")) & " " & CInt(r("CHANGE"))).ToArray()
+
+        Assert.True(CBool(indent.SaveOpeningStock(New List(Of OutletOpeningStockDTO) From {line})))
+        Assert.Equal({"0000000008 30 5 1"}, read())
+
+        line.Saved = True
+        line.ITC_SLNO = "001"
+        line.Qty = 25
+        Assert.True(CBool(indent.SaveOpeningStock(New List(Of OutletOpeningStockDTO) From {line})))
+        Assert.Equal({"0000000008 25 5 1"}, read())
+    End Sub
+
 End Class

@@ -542,4 +542,75 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal({"IT01 100 10.5", "IT02 20 10"}, lines.Select(Function(r) r("it_code") & " " & CDec(r("pdn_qty")) & " " & CDec(r("pdn_rate"))).OrderBy(Function(x) x))
     End Sub
 
+    <Fact>
+    Public Sub OpeningStockLineTakesTheNextDocumentNumberIntoTheStoreBatchAndLeavesItWhenRemoved()
+        TestDb.StartPage()
+        TestDb.Empty("pstmedstop", "pstmedstock", "pstmeddetl", "psrackmast", "supplier", "tax", "meddesc", "medcategory")
+        TestDb.Exec("INSERT INTO pstmedstop (itc_docno, itc_doctype, it_code, st_code) VALUES ('0000000041', 'O', 'IT09', 'ST2')")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        Dim bll As New PharmacyStoreBLL()
+        Dim line As New OpeningStockDTO With {.ItemCode = "IT01", .StoreCode = "ST1", .HoCode = "01", .SupplierCode = "SU1", .BatchNo = "B1", .ExpDate = New Date(2027, 1, 31),
+            .Qty = 40, .PurType = "N"c, .PurRate = 10, .MrpType = "N"c, .Mrp = 12, .TaxCode = "T0", .SlNo = "1", .DocDate = Today, .BatchReqd = "Y"c}
+
+        Assert.True(bll.SaveOpeningStock(New List(Of OpeningStockDTO) From {line}))
+        Dim saved = bll.GetOpeningStock("IT01", "ST1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"0000000042", "40", "Y"}, {CStr(saved("ITC_DOCNO")), CStr(CInt(saved("STOCKQTY"))), CStr(saved("ISEDITABLE"))})
+        Assert.Equal(40, CInt(bll.GetStoreData("ST1", "IT01").Rows(0)("ITN_QOH")))
+
+        line.Saved = True
+        line.Removed = True
+        Assert.True(bll.SaveOpeningStock(New List(Of OpeningStockDTO) From {line}))
+        Assert.Equal(0, CInt(bll.GetStoreData("ST1", "IT01").Rows(0)("ITN_QOH")))
+    End Sub
+
+    <Fact>
+    Public Sub TemporaryGrnIssueAndGrnCancelsMoveTheStoreStockOnceEach()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("StoreCounter") = "S75"
+        TestDb.Empty("grnmast", "grndetl", "purmast", "purdetl", "puritemcharges", "purothr", "pstparam", "store", "pstmedstock", "pstmeddetl", "psrackmast", "sismedmast",
+                     "sismeddetl", "strmedissuedetl", "phamedstock", "phameddetl", "meddesc", "medcategory", "tax", "supplier", "outlet", "pordmast", "porddetl", "post", "faparam", "applog")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc, psc_mhcode, psn_lsino, psc_barcode) VALUES ('S75', 'MAIN STORE', '01', 0, 'N')")
+        TestDb.Exec("INSERT INTO store (st_code, stc_status) VALUES ('S75', 'Y')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_purper) VALUES ('T0', 0)")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_stock) VALUES ('PH1', 'MAIN PHARMACY', 'Y')")
+        TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_qty, itc_purtype, tx_code, poc_mhcode, st_code) VALUES ('PO1', 'AMX', 10, 'N', 'T0', '01', 'S75')")
+        Dim bll As New PharmacyStoreBLL()
+        Dim stock = Function() CInt(bll.GetStoreData("S75", "AMX").Rows(0)("ITN_QOH"))
+        Dim owed = Function() bll.GetPendingPurchaseOrderItemsByPocSlNo("S75", "PO1").Rows.Cast(Of DataRow).Select(Function(r) CInt(r("bal_QTY"))).ToArray()
+        Dim pending = Function(slno As String) bll.GetDetailedTMPgrn(slno).Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Bal_Qty"))).ToArray()
+        Dim temp = bll.SaveTemporaryGRN(New TemporaryGrnMasterDTO With {.SupplierCode = "SU1", .GRD_DELDATE = Today, .UesrCode = "ADMN", .StoreCode = "S75", .HoCode = "01",
+            .ListDetailDTO = New List(Of TemporaryGrnDetailsDTO) From {New TemporaryGrnDetailsDTO With {.ItemCode = "AMX", .BatchRequired = "Y"c, .BatchNo = "B1", .GRC_TYPE = "D"c,
+                .Strip = 10, .Pack = 1, .ITC_SLNO = "1", .GRN_QTY = 5, .PurType = "P"c, .FreeType = "P"c, .GRN_RATE = 10, .TaxCode = "T0", .StoreCode = "S75"}}})
+        Assert.Equal(50, stock())
+        Assert.Equal({5}, pending(temp.GrcSLNO))
+
+        Dim issue As New StoreIssueMasterDto With {.OU_CODE = "PH1", .ST_CODE = "S75", .OUC_STOCK = "Y", .SIN_AMOUNT = "200", .SIC_MHCODE = "01", .UserCode = "ADMN",
+            .SIC_DETL = New List(Of StoreIssueDetailDTO) From {New StoreIssueDetailDTO With {.IT_CODE = "AMX", .SIN_QTY = "20", .ITC_DOCNO = temp.GrcSLNO, .ITC_DOCTYPE = "G",
+                .ITC_SLNO = "1", .ITC_BATCHNO = "B1", .ITN_MRP = "12", .ITN_PRATE = "10", .ITN_PACK = "1", .ITN_STRIP = "10"}}}
+        Assert.True(CBool(bll.SaveDirectIssuetoStore(issue)))
+        Assert.Equal(30, stock())
+        Assert.True(CBool(bll.CancelDirectIssuetoOutlet(issue.SIC_SLNO, "S75")))
+        Assert.Equal(50, stock())
+        Assert.Equal(0, CInt(TestDb.Rows("SELECT itn_qoh FROM phameddetl WHERE ou_code = 'PH1' AND it_code = 'AMX'").Rows(0)(0)))
+
+        Dim grn As New GRNMasterDTO With {.SupplierCode = "SU1", .PucType = "C"c, .PudBillDate = Today, .UsCode = "ADMN", .StoreCode = "S75", .HoCode = "01",
+            .ListDetailDTO = New List(Of GRNDetailsDTO) From {New GRNDetailsDTO With {.ItemCode = "AMX", .ItcBatchNo = "B1", .PdnQty = 5, .ItcPType = "P"c, .ItnStrip = 10, .ItnPack = 1,
+                .TaxCode = "T0", .PdcType = "G"c, .PdcDocNo = temp.GrcSLNO, .PdcDocSlNo = "1", .ItcSlNo = "1", .MccBatchRequired = "Y"c},
+            New GRNDetailsDTO With {.ItemCode = "AMX", .ItcBatchNo = "B2", .PdnQty = 10, .ItcPType = "N"c, .TaxCode = "T0", .PdcType = "P"c, .PdcDocNo = "PO1", .ItcSlNo = "2",
+                .MccBatchRequired = "Y"c}}}
+        Assert.Equal("T", bll.SaveGRN(grn))
+        Assert.Equal(60, stock())
+        Assert.Empty(owed())
+        Assert.Empty(pending(temp.GrcSLNO))
+        Assert.Equal("GRN already marked in Purchase, Cannot edit", bll.CancelTemporaryGRN(temp.GrcSLNO, "WRONG SUPPLY"))
+        Assert.Equal(True, bll.CancelGRN(grn.PucSlNo, "WRONG BILL"))
+        Assert.Equal({5}, pending(temp.GrcSLNO))
+        Assert.Equal({10}, owed())
+        Assert.Equal(50, stock())
+        Assert.Equal(True, bll.CancelTemporaryGRN(temp.GrcSLNO, "WRONG SUPPLY"))
+        Assert.Equal(0, stock())
+    End Sub
+
 End Class
