@@ -83,11 +83,13 @@ CREATE OR REPLACE TRIGGER porddetl_ordered BEFORE INSERT OR UPDATE OF pdn_qty, p
     ON porddetl FOR EACH ROW EXECUTE FUNCTION porddetl_ordered();
 
 -- A receipt line supplies the order it names (PDC_TYPE 'P') and, unless it receives a temporary GRN's
--- line ('G', whose stock is keyed by the GRN), comes into the store as its own batch.
+-- line ('G', whose stock is keyed by the GRN), comes into the store as its own batch; its cancellation
+-- (PDC_CANCEL 'Y') takes both back.
 CREATE OR REPLACE FUNCTION purdetl_received() RETURNS trigger LANGUAGE plpgsql AS $$
 DECLARE
-    v_qty numeric := stock_units(NEW.pdn_qty, NEW.itc_purtype, NEW.itn_pack, NEW.itn_strip);
-    v_free numeric := stock_units(NEW.pdn_free, NEW.itc_fretype, NEW.itn_pack, NEW.itn_strip);
+    v_sign numeric := CASE TG_OP WHEN 'INSERT' THEN 1 ELSE -1 END;
+    v_qty numeric := v_sign * stock_units(NEW.pdn_qty, NEW.itc_purtype, NEW.itn_pack, NEW.itn_strip);
+    v_free numeric := v_sign * stock_units(NEW.pdn_free, NEW.itc_fretype, NEW.itn_pack, NEW.itn_strip);
 BEGIN
     IF NEW.pdc_type = 'P' THEN
         UPDATE porddetl SET pdn_supqty = coalesce(pdn_supqty, 0) + v_qty, pdn_supfrqty = coalesce(pdn_supfrqty, 0) + v_free
@@ -99,12 +101,14 @@ BEGIN
                     'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp,
                     'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype, 'itn_prate', NEW.pdn_rate, 'itn_pack', NEW.itn_pack,
                     'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code, 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode),
-                v_qty + v_free, true);
+                v_qty + v_free, v_sign > 0);
     END IF;
     RETURN NULL;
 END $$;
 CREATE OR REPLACE TRIGGER purdetl_received AFTER INSERT ON purdetl
     FOR EACH ROW WHEN (coalesce(NEW.pdc_cancel, 'N') = 'N') EXECUTE FUNCTION purdetl_received();
+CREATE OR REPLACE TRIGGER purdetl_cancelled AFTER UPDATE OF pdc_cancel ON purdetl
+    FOR EACH ROW WHEN (NEW.pdc_cancel = 'Y' AND OLD.pdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION purdetl_received();
 
 -- An issue line leaves the store as it is written, and comes into the outlet when it is received.
 CREATE OR REPLACE FUNCTION sismeddetl_issued() RETURNS trigger LANGUAGE plpgsql AS $$
@@ -249,7 +253,7 @@ DECLARE
 BEGIN
     PERFORM phamedstock_move(jsonb_build_object('ou_code', NEW.ou_code, 'phc_mhcode', NEW.stc_mhcode, 'phc_stcode', NEW.stk_stcode,
                 'it_code', NEW.it_code, 'itc_doctype', NEW.itc_doctype, 'itc_docno', NEW.itc_docno, 'itc_slno', NEW.itc_slno,
-                'itd_docdt', NEW.itd_docdt, 'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_loose', NEW.itn_loose,
+                'itd_docdt', NEW.itd_docdt, 'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate,
                 'itn_mrp', NEW.itn_mrp, 'itn_originalmrp', NEW.itn_originalmrp, 'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype,
                 'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack, 'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code,
                 'tx_code', NEW.tx_code, 'pdn_barcode', NEW.pdn_barcode),
@@ -490,7 +494,7 @@ BEGIN
                     'itd_docdt', NEW.itd_docdt, 'itc_batchno', NEW.itc_batchno, 'itd_expdate', NEW.itd_expdate, 'itn_mrp', NEW.itn_mrp,
                     'itn_originalmrp', NEW.itn_originalmrp, 'itc_mrptype', NEW.itc_mrptype, 'itc_purtype', NEW.itc_purtype,
                     'itn_prate', NEW.itn_prate, 'itn_pack', NEW.itn_pack, 'itn_strip', NEW.itn_strip, 'su_code', NEW.su_code,
-                    'tx_code', NEW.tx_code, 'itn_loose', coalesce(NEW.itn_loose, 0)),
+                    'tx_code', NEW.tx_code),
                 coalesce(NEW.itn_qty, 0), coalesce(NEW.itn_loose, 0), (SELECT itn_breakqty FROM meddesc WHERE it_code = NEW.it_code), true);
     END IF;
     RETURN NULL;
@@ -539,25 +543,6 @@ CREATE OR REPLACE TRIGGER purdetl_grn_marked AFTER INSERT ON purdetl
     FOR EACH ROW WHEN (NEW.pdc_type = 'G' AND coalesce(NEW.pdc_cancel, 'N') = 'N') EXECUTE FUNCTION purdetl_grn_marked();
 CREATE OR REPLACE TRIGGER purdetl_grn_unmarked AFTER UPDATE OF pdc_cancel ON purdetl
     FOR EACH ROW WHEN (NEW.pdc_type = 'G' AND NEW.pdc_cancel = 'Y' AND OLD.pdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION purdetl_grn_marked();
-
--- A cancelled receipt line takes back what purdetl_received moved.
-CREATE OR REPLACE FUNCTION purdetl_cancelled() RETURNS trigger LANGUAGE plpgsql AS $$
-DECLARE
-    v_qty numeric := stock_units(NEW.pdn_qty, NEW.itc_purtype, NEW.itn_pack, NEW.itn_strip);
-    v_free numeric := stock_units(NEW.pdn_free, NEW.itc_fretype, NEW.itn_pack, NEW.itn_strip);
-BEGIN
-    IF NEW.pdc_type = 'P' THEN
-        UPDATE porddetl SET pdn_supqty = coalesce(pdn_supqty, 0) - v_qty, pdn_supfrqty = coalesce(pdn_supfrqty, 0) - v_free
-         WHERE poc_slno = NEW.pdc_docno AND it_code = NEW.it_code AND coalesce(poc_cancel, 'N') = 'N';
-    END IF;
-    IF coalesce(NEW.pdc_type, ' ') <> 'G' THEN
-        PERFORM pstmedstock_move(jsonb_build_object('st_code', NEW.st_code, 'it_code', NEW.it_code, 'itc_doctype', 'P',
-                    'itc_docno', NEW.puc_slno, 'itc_slno', NEW.itc_slno), -(v_qty + v_free), false);
-    END IF;
-    RETURN NULL;
-END $$;
-CREATE OR REPLACE TRIGGER purdetl_cancelled AFTER UPDATE OF pdc_cancel ON purdetl
-    FOR EACH ROW WHEN (NEW.pdc_cancel = 'Y' AND OLD.pdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION purdetl_cancelled();
 
 -- A cancelled issue line comes back into the store, and out of the outlet that had received it.
 CREATE OR REPLACE FUNCTION sismeddetl_cancelled() RETURNS trigger LANGUAGE plpgsql AS $$
