@@ -78,16 +78,16 @@ Public Class AyurvedaBLL
         If OldToTime <> Nothing Then
             Diff = DateDiff(DateInterval.Minute, OldToTime, ToTime)
         End If
-        ' The data-layer check runs only when ToTime is later than OldToTime. For example, an old
-        ' end of 10:30 and a new end of 11:00 give Diff 30. With no OldToTime, Diff stays Nothing
-        ' and no check is made.
-        If Diff > 0 Then
+        ' The data-layer check runs for a new booking (no OldToTime) and for an edit whose ToTime
+        ' is later than OldToTime. For example, an old end of 10:30 and a new end of 11:00 give
+        ' Diff 30. An edit that keeps or shortens the end is not checked: its own row would clash.
+        If OldToTime = Nothing OrElse Diff > 0 Then
             _Result = _CssdDal.CheckRadiologyTimeDuplication(EQ_Code.Trim, FrmTime, ToTime, "", EditMode)
         End If
 
         ' Codes 1 to 6 from the data layer separate exact and overlapping clashes with
         ' appointments, blocks and breaks. Any other value falls to Case Else.
-        Select Case _Result
+        Select Case Val(_Result)
             Case 1
                 Return ("Appoinment Already Exists For The Time Slot")
             Case 2
