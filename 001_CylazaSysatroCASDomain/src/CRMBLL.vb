@@ -135,7 +135,7 @@ Public Class CrmBLL
     End Function
 
     Public Function LabortortTatReportData(ByVal PTNO As String, Optional ByVal MHCode As String = "") As DataTable
-        Return _crmdal.LabortortTatReportData(PTNO, "")
+        Return _crmdal.LabortortTatReportData(PTNO, MHCode)
     End Function
 
     Public Function LoadPendingBills(Optional ByVal PT_NO As String = "", Optional ByVal MHCode As String = "") As DataTable
