@@ -22,7 +22,8 @@ Partial Public Class CareDeskBLL
             If result.Rows.Count > 0 Then
                 ' Takes the latest EditTime across all rows, not the first row's. The heading
                 ' can then show when the list last changed.
-                _EntryDate = CType(result.Compute("MAX(EditTime)", ""), DateTime)
+                Dim maxEditTime As Object = result.Compute("MAX(EditTime)", "")
+                If Not IsDBNull(maxEditTime) Then _EntryDate = CType(maxEditTime, DateTime)
                 If Not IsDBNull(result.Rows(0)("USERNAME")) Then
                     ' UserName comes from the first row only, so it depends on the row order
                     ' LoadERMedications returns.
@@ -265,9 +266,9 @@ Partial Public Class CareDeskBLL
             ' panels are still built.
             If dtnursassessment.Rows.Count > 0 Then
                 ' The heading shows the edit date plus the author when username is present,
-                ' and the date alone when only NAD_EDTDATE is present. When both are null, no
-                ' heading is written.
-                If Not IsDBNull(dtnursassessment.Rows(0)("username")) Then
+                ' and the date alone when only NAD_EDTDATE is present. When NAD_EDTDATE is null,
+                ' no heading is written.
+                If Not IsDBNull(dtnursassessment.Rows(0)("username")) AndAlso Not IsDBNull(dtnursassessment.Rows(0)("NAD_EDTDATE")) Then
                     sbHtml.AppendLine("<div style='clear:both;'><h3 class='SubText'>" + CDate(dtnursassessment.Rows(0)("NAD_EDTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "<label> By:" + HttpUtility.HtmlEncode(dtnursassessment.Rows(0)("username").ToString()) + " </label></h3></div>")
                 ElseIf Not IsDBNull(dtnursassessment.Rows(0)("NAD_EDTDATE")) Then
                     sbHtml.AppendLine("<div style='clear:both;'><h3 class='SubText'>" + CDate(dtnursassessment.Rows(0)("NAD_EDTDATE")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "</h3></div>")
@@ -301,7 +302,7 @@ Partial Public Class CareDeskBLL
                     sbHtml.AppendLine("<tr><td class='PrintSubTitle' style='margin-left:0px;'>ALLERGY</td></tr>")
                     sbHtml.AppendLine("<tr><td>" & HttpUtility.HtmlEncode(CStr(dtnursassessment.Rows(0)("NAC_ALLERGY"))) & " </td></tr>")
                 End If
-                sbHtml.AppendLine("</table></div>")
+                sbHtml.AppendLine("</table></div></div>")
 
             End If
             Dim _StrVitalsInfoForVitalHistoryPanel As New StringBuilder
@@ -333,7 +334,7 @@ Partial Public Class CareDeskBLL
                     _StrVitalsInfoForVitalHistoryPanel.AppendLine("<div class='W40 FLM10  LGBorder LGShadow'>")
                     _StrVitalsInfoForVitalHistoryPanel.AppendLine("<table style='width:100%;border:none;' cellspacing='0' cellpadding='0'>")
                     _StrVitalsInfoForVitalHistoryPanel.AppendLine("<tr style='height: 26px;'><td  class='PrintSubTitle' style='margin-left:0px;'>Vitals Information </td><td>" + spant + "</td></tr>")
-                    _StrVitalsInfoForVitalHistoryPanel.AppendLine("<tr><td colspan='2'><table style='border:1px solid #999494;' cellspacing='0' cellpadding='0' >" + sVitInfoOneByOne + "<table></td></tr></table>")
+                    _StrVitalsInfoForVitalHistoryPanel.AppendLine("<tr><td colspan='2'><table style='border:1px solid #999494;' cellspacing='0' cellpadding='0' >" + sVitInfoOneByOne + "</table></td></tr>")
                     _StrVitalsInfoForVitalHistoryPanel.AppendLine("</table>")
                     _StrVitalsInfoForVitalHistoryPanel.AppendLine("</div>")
                     sVitInfoOneByOne = String.Empty
