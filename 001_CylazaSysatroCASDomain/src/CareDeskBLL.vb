@@ -91,7 +91,7 @@ Partial Public Class CareDeskBLL
 
     Public Function GetERNursesNotes(ByVal NaSlno As Integer, Optional ByVal PrevData As String = "", Optional ByVal PtNo As String = "", Optional ByVal DoCode As String = "") As DataTable
         Dim _CareDeskDAL As New CareDeskDAL
-        Return _CareDeskDAL.GetERNursesNotes(NaSlno, "", "", "")
+        Return _CareDeskDAL.GetERNursesNotes(NaSlno, PrevData, PtNo, DoCode)
     End Function
 
     Public Function GetPainAssessments(ByVal NaSlNo As Integer) As DataTable
