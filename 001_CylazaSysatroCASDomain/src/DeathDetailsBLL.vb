@@ -73,7 +73,7 @@ Public Class DeathDetailsBLL
                     DeathDetaildto.BedCode = _tbPatient.Rows(0)("bedcode").ToString().Trim()
                 End If
                 If IsDBNull(_tbPatient.Rows(0)("NextOfKin")) = False Then
-                    DeathDetaildto.Relative = _tbPatient.Rows(0)("NextOfKin")
+                    DeathDetaildto.Relative = _tbPatient.Rows(0)("NextOfKin").ToString().Trim()
                 End If
                 If IsDBNull(_tbPatient.Rows(0)("ADMITDATE")) = False Then
                     DeathDetaildto.DRDAdmitDate = _tbPatient.Rows(0)("ADMITDATE")
