@@ -391,17 +391,18 @@ Public Class DialysisBLL
             Result = DateDiff(DateInterval.Minute, OldToTime, ToTime)
         End If
 
-        ' The data-layer duplication check runs only when the new end time is a whole minute
-        ' or more later than the old one. When no old end time was given, Result stays
-        ' Nothing, and this late-bound comparison treats it as 0, so the test is false.
-        If Result > 0 Then
+        ' The data-layer duplication check runs for a new booking (no old end time given) and
+        ' when the new end time is a whole minute or more later than the old one. An edit that
+        ' does not move the end later is not checked, as the data layer would find the booking
+        ' itself at its end time.
+        If Result Is Nothing OrElse Result > 0 Then
 
             Message = dal.CheckDialTimeDuplication(EQ_Code.Trim, FrmTime, ToTime, , EditMode)
         End If
         ' The data layer reports a clash as a code. Codes 1 and 2 are existing appointments, 3
         ' and 4 are blocks, and 5 and 6 are breaks. The odd code of each pair means the same
         ' slot and the even one means an overlap.
-        Select Case Message
+        Select Case Val(Message)
             Case 1
                 Return "Appoinment Already Exists For The Time Slot"
             Case 2
