@@ -71,7 +71,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
 
         Try
             ' These strings hold headings and parts for the Initial Visit / Reassessment combined
-            ' rows. They are cleared only here, once per call.
+            ' rows. They are cleared here and again for each save point.
             _ICPhysicalNo = 0 : _CCPStrtt = "" : _DescriptionROG = "" : _RowCard = "" : _RowMu = ""
             _LocationsP = 0 : _OtherRemarksP = 0
             _CCPAscites = ""
@@ -274,10 +274,18 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                 _dtPageData = _oBLL.GetSavedPageData(_oDto, False)
                 ' Save points with no saved rows add no table and no user line.
                 If _dtPageData.Rows.Count > 0 Then
-                    ' Per-save-point state is reset here. The Initial Visit strings and flags set
-                    ' at the top are not, so they carry values from earlier save points within
-                    ' this call.
+                    ' Per-save-point state is reset here, including the Initial Visit strings and
+                    ' flags set at the top.
                     _rowCountU = 1
+                    _ICPhysicalNo = 0 : _CCPStrtt = "" : _DescriptionROG = "" : _RowCard = "" : _RowMu = ""
+                    _CCPAscites = ""
+                    _ICPhysical = "" : _ICPhysicalRR = "" : _ICPhysicalNN = "" : _ICPhysicalExamination = "" : _ICPhysicalER = "" : _ICPhysicalSD = "" : _ADPInvestigation = "" : _NonMCH = ""
+                    _NonMCSH = "" : _NonMPR = "" : _NonMPSH = "" : _NonMD = ""
+                    _TimeAge = "" : _DescriptionAge = "" : _DescriptionAgeR = "" : _DescriptionAgeL = ""
+                    _ICPhNA = 0
+                    _ADPOutComeY = "" : _ADPRefBefore = "" : _ADPRefBeforeY = "" : _ICPhysicalRectalY = "" : _ICTableDY = "" : _NonCommon = ""
+                    _NonFluidCollect = "" : _DescriptionT = "" : _DescriptionM = "" : _CCBandL = "" : _CCTotalL = "" : _CCPartialL = ""
+                    _rowCountUP = 0 : _rowCountUT = 0 : _rowCountUB = 0 : _rowCountUC = 0 : _rowCountUF = 0
                     IpChiefComp = False
                     _CCSubHead = False
                     _HisCleanC = 0
@@ -641,7 +649,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                                 ' in either order, and the flags are then reset so
                                                 ' the next pair starts fresh. A part that is not
                                                 ' "<T>" keeps its earlier value, because these
-                                                ' strings are cleared only at the start of the call.
+                                                ' strings are cleared only at the start of each save point.
                                                 ' Example: heading "H", with only 10353 checked and
                                                 ' labeled "A", gives "H : A:  Yes" followed by
                                                 ' spaces. When neither part is set, a row with an
@@ -753,8 +761,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                                         _Table.Controls.Add(CreateNewTableRow(_rowCountU, "", _CCPAscites, False, False, ""))
                                                     End If
                                                     ' Once 10135 is checked, 10136-10138 render as blank
-                                                    ' rows for the rest of the call, including later
-                                                    ' save points.
+                                                    ' rows for the rest of that save point.
                                                     If (_dr("EDN_SLNO") = "10135" And _dr("ICC_DATA") = "<T>") Then
                                                         _ICPhNA = 1
                                                     End If
@@ -1304,8 +1311,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         If (Not IsNothing(_dr)) Then
                                             If Not String.IsNullOrEmpty(_dr("ICC_DATA").ToString.Replace("_", " ")) Then
                                                 ' Outside Initial Visit / Reassessment, this control
-                                                ' adds no row in table mode, yet the counter still
-                                                ' advances. 10357 gets " visits" appended. 10446
+                                                ' adds a plain row. 10357 gets " visits" appended. 10446
                                                 ' only stores its value and label for DROPDOWN
                                                 ' 10447.
                                                 If (_DivLabelHead = "Initial Visit / Reassessment") Then
@@ -1320,6 +1326,8 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
 
                                                     End If
 
+                                                Else
+                                                    _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), _dr("ICC_DATA").ToString.Replace("_", " "), False, False, ""))
                                                 End If
                                                 _rowCountU = _rowCountU + 1
                                             End If
@@ -1337,14 +1345,11 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                             ' row, 10352 the 10353/10354 row, and 10262 the row
                                             ' added for 10263/10264. Each must come before its
                                             ' consumers in design order. Otherwise the heading is
-                                            ' empty or still holds a value from an earlier save
-                                            ' point.
+                                            ' empty.
                                             If (_DivLabelHead = "Initial Visit / Reassessment") Then
                                                 ' Ids 10256 and 10259 render as a blank row once
                                                 ' checkbox 10253 has been checked earlier in this
-                                                ' call, and as their own text otherwise. That flag
-                                                ' is never cleared within the call, so later save
-                                                ' points get blank rows too.
+                                                ' save point, and as their own text otherwise.
                                                 If (_dr("EDN_SLNO") = "10256" Or _dr("EDN_SLNO") = "10259") Then ' 10256-Immediate No & 10259-Blood transfusion
                                                     If (_ICPhysicalNo = 1) Then
                                                         _Table.Controls.Add(CreateNewTableRow(_rowCountU, "", "", False, False, ""))
