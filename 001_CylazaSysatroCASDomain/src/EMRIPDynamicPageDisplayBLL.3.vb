@@ -151,9 +151,11 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
             ' All remaining labels follow in their original order.
             For Each drmasterList As DataRow In dtMasterList.Rows
                 If drmasterList("PageLabel") <> "History" And drmasterList("PageLabel") <> "Subjective" And drmasterList("PageLabel") <> "Assessment & Plan" And drmasterList("PageLabel") <> "Initial Visit / Reassessment" Then
-                    For Each dr1 As DataRow In dtMasterList.[Select]("PageLabel='" & drmasterList("PageLabel") & "'")
-                        dtMasterListtoBeUsed.ImportRow(dr1)
-                    Next
+                    If dtMasterListtoBeUsed.[Select]("PageLabel='" & drmasterList("PageLabel") & "'").Count = 0 Then
+                        For Each dr1 As DataRow In dtMasterList.[Select]("PageLabel='" & drmasterList("PageLabel") & "'")
+                            dtMasterListtoBeUsed.ImportRow(dr1)
+                        Next
+                    End If
                 End If
             Next
 
