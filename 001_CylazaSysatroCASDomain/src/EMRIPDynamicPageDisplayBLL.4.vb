@@ -209,7 +209,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         ' "<T>" is the stored checked state, and any other value
                                         ' is read as No. The No sentence goes only into the stack,
                                         ' not into divContents.
-                                        If drvValue("ICC_DATA") = "<T>" Then
+                                        If drvValue("ICC_DATA").ToString() = "<T>" Then
                                             divContents = divContents & drpg("Labeled") & ":Yes. "
                                             stkTextData.Push(drpg("Labeled") & ":Yes. ")
                                         Else
@@ -220,7 +220,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                 Case "NORMALCHECKBOX"
                                     drvValue = dtIpdynamicDataRow.Select("EDN_SLNO=" & drpg("EDN_SLNO")).FirstOrDefault()
                                     If Not IsNothing(drvValue) Then
-                                        If drvValue("ICC_DATA") = "<T>" Then
+                                        If drvValue("ICC_DATA").ToString() = "<T>" Then
                                             divContents = divContents & drpg("Labeled") & ":Yes. "
                                             stkTextData.Push(drpg("Labeled") & ":Yes. ")
                                         Else
@@ -303,7 +303,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                 Case "OPTION"
                                     drvValue = dtIpdynamicDataRow.Select("EDN_SLNO=" & drpg("EDN_SLNO")).FirstOrDefault()
                                     If Not IsNothing(drvValue) Then
-                                        If drvValue("ICC_DATA") = "<T>" Then
+                                        If drvValue("ICC_DATA").ToString() = "<T>" Then
                                             divContents = divContents & drpg("Labeled") & ":" & "True. "
                                             stkTextData.Push(drpg("Labeled") & ":" & "True. ")
                                         End If
@@ -417,7 +417,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                 Case "DBLTEXTAREA"
                                     drvValue = dtIpdynamicDataRow.Select("EDN_SLNO=" & drpg("EDN_SLNO")).FirstOrDefault()
                                     If Not IsNothing(drvValue) Then
-                                        If Not String.IsNullOrEmpty(drvValue("ICC_DATA")) Then
+                                        If Not String.IsNullOrEmpty(drvValue("ICC_DATA").ToString()) Then
                                             ' A bare ">" means both halves are empty and is
                                             ' skipped. Otherwise ">" becomes a comma. Example:
                                             ' "a>b" gives "Label:a,b" with no closing period.
