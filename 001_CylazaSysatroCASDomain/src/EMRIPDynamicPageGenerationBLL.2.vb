@@ -86,11 +86,11 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     ' A row with no control type and the description "PageStartFor_<type>" holds
                     ' page-level CSS in EDC_CONTROLSTYLE. It is collected as is, minus one
                     ' trailing "|", and renders no field.
-                    If IsDBNull(dtDynTree.Rows(i)("EDC_CONTROLTYPE")) And dtDynTree.Rows(i)("EDC_DESC") = "PageStartFor_" & dtDynTree.Rows(i)("EDN_TYPE").ToString.Trim AndAlso Not IsDBNull(dtDynTree.Rows(i)("EDC_CONTROLSTYLE")) Then
+                    If IsDBNull(dtDynTree.Rows(i)("EDC_CONTROLTYPE")) AndAlso dtDynTree.Rows(i)("EDC_DESC").ToString() = "PageStartFor_" & dtDynTree.Rows(i)("EDN_TYPE").ToString.Trim AndAlso Not IsDBNull(dtDynTree.Rows(i)("EDC_CONTROLSTYLE")) Then
                         Dim javaScriptCodetext As String = dtDynTree.Rows(i)("EDC_CONTROLSTYLE").ToString()
                         If javaScriptCodetext.Trim.Length > 0 Then
                             If javaScriptCodetext.Trim().Substring(javaScriptCodetext.Trim().Length - 1, 1) = "|" Then
-                                javaScriptCodetext = javaScriptCodetext.Remove(javaScriptCodetext.Trim().Length - 1, 1)
+                                javaScriptCodetext = javaScriptCodetext.Remove(javaScriptCodetext.TrimEnd().Length - 1, 1)
                             End If
                         End If
                         javascriptCode = javascriptCode & javaScriptCodetext & vbNewLine
@@ -247,7 +247,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                                     End If
 
 
-                                    stb.AppendLine("<span>" & control & "<span>")
+                                    stb.AppendLine("<span>" & control & "</span>")
                                     stb.AppendLine("</div>")
                                     stb.AppendLine("<div class='RightDiv'>")
 
@@ -600,7 +600,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                                         ' EMC_TYPE "I" maps to IP and "O" to OP. Null or any other
                                         ' value maps to "OR", which loads no patient data in the
                                         ' nested call.
-                                        Dim OPIP As String = IIf(IsDBNull(_dtPriorControls.Rows(0)("EMC_TYPE")), "OR", IIf(_dtPriorControls.Rows(0)("EMC_TYPE") = "I", "IP", IIf(_dtPriorControls.Rows(0)("EMC_TYPE") = "O", "OP", "OR")))
+                                        Dim OPIP As String = If(IsDBNull(_dtPriorControls.Rows(0)("EMC_TYPE")), "OR", If(_dtPriorControls.Rows(0)("EMC_TYPE").ToString() = "I", "IP", If(_dtPriorControls.Rows(0)("EMC_TYPE").ToString() = "O", "OP", "OR")))
                                         Dim EMRIPDynDto As New EMRIPDynamicPageGenerationDto
                                         EMRIPDynDto.EdnType = EdnType
                                         EMRIPDynDto.DoctorCode = _EMRIPDynDto.DoctorCode
