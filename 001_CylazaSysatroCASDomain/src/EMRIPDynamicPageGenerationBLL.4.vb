@@ -216,6 +216,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                         If (DtDiagnosis.Rows.Count > 0) Or _VisitData.IPOthrDiagnosis.Trim.Length > 0 Then
                             _Diagnosis += "<div class='TSDashBoard W98 LGBorder LGShadow'>"
                             _Diagnosis += "<h4>" + "Diagnosis " + "</h4>"
+                            _Diagnosis += "<div class='DashContent' style='margin-bottom: 0px;' >"
                             Dim _blnHasPrincipal As Boolean = False
                             For Each _drloopDiagnosis In DtDiagnosis.Select("", "ICD_LEVEL")
                                 If _drloopDiagnosis("ICD_LEVEL") = 2 And _blnHasSecondly = False Then
@@ -649,6 +650,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                             _MedicationList &= "<td class='TableData'>" & IIf(IsDBNull(activityItem("Route")), "", activityItem("Route")) & "</td>"
                             _MedicationList &= "<td class='TableData' style='text-align:center'>" & IIf(IsDBNull(activityItem("Period")), "", activityItem("Period")) & " day(s)</td>"
                             _MedicationList &= "<td class='TableData'>" & HttpUtility.HtmlEncode(Convert.ToString(activityItem("Remarks"))) & "</td>"
+                            _AdvStatus = ""
                             If (activityItem("ADV_STATUS") = 1) Then
                                 _AdvStatus = "Stop"
                             ElseIf (activityItem("ADV_STATUS") = 2) Then
@@ -1021,11 +1023,12 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
 
                         Next
 
-                        _CarePlan += "</table>"
-
+                        If (DtCarePlan.Select("IRC_DIET is not null or irn_painscore<>0 or irc_nutrition  is not null or irc_posted  is not null or irc_desired  is not null", "").Length > 0) Then
+                            _CarePlan += "</table>"
+                        End If
 
                     End If
-                    If DtCarePlan.Rows.Count > 0 Then
+                    If (DtCarePlan.Select("IRC_DIET is not null or irn_painscore<>0 or irc_nutrition  is not null or irc_posted  is not null or irc_desired  is not null", "").Length > 0) Then
                         _CarePlan += "</div>"
                         _CarePlan += "</div>"
                     End If
@@ -1175,6 +1178,8 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
             End If
             Return _sdata
         Catch ex As Exception
+            Dim _AppSettings As New SqlDataLayer.AppSettings
+            _AppSettings.SaveTextToFile("getCovertedDataIP:" + ex.Message)
             Return _sdata
         End Try
 
