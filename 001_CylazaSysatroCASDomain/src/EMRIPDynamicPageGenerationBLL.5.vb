@@ -122,7 +122,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                 objcriteria.Clear()
                 objcriteria.Add("DoCode", "=", _DoCode, "")
                 objDocDto = objDoc.Retrieve(objcriteria).ElementAtOrDefault(0)
-                If IsNothing(objDocDto.DocName) = False Then
+                If objDocDto IsNot Nothing AndAlso IsNothing(objDocDto.DocName) = False Then
                     _sdata = _sdata.Replace("[DoctorName]", objDocDto.DocName)
                     _sdata = _sdata.Replace("[Qualification]", objDocDto.DocQualification)
                     _sdata = _sdata.Replace("[Speciality]", objDocDto.Speciality)
@@ -355,7 +355,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
 
                     If (ib = 1 Or id = 1) Then
-                        If Val(drVital.Item("SBP")) < Val(drVital.Item("SBP_PANIC_MIN")) Or Val(drVital.Item("SBP")) > Val(drVital.Item("SBP_PANIC_MAX")) Or Val(drVital.Item("DBP")) < Val(drVital.Item("DBP_PANIC_MIN")) Or Val(drVital.Item("DBP")) > Val(drVital.Item("DBP_PANIC_MAX")) Then
+                        If (ib = 1 AndAlso (Val(drVital.Item("SBP")) < Val(drVital.Item("SBP_PANIC_MIN")) Or Val(drVital.Item("SBP")) > Val(drVital.Item("SBP_PANIC_MAX")))) Or (id = 1 AndAlso (Val(drVital.Item("DBP")) < Val(drVital.Item("DBP_PANIC_MIN")) Or Val(drVital.Item("DBP")) > Val(drVital.Item("DBP_PANIC_MAX")))) Then
                             tempString += If(Val(drVital.Item("SBP")) <> 0, "<td style='color:red;'>  <b> " & drVital.Item("SBP") & "-" & drVital.Item("DBP") & " mm Hg </b></td>", "")
                         Else
                             tempString += If(Val(drVital.Item("SBP")) <> 0, "<td>  <b> " & drVital.Item("SBP") & "-" & drVital.Item("DBP") & " mm Hg </b></td>", "")
@@ -572,15 +572,15 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     othcount = othcount + 1
                 Next
 
+                If otherAlgyDt.Rows.Count > 0 Then
+                    tempString += " </table>"
+                End If
                 If objOpConsultDto.OtherAllergy.Length > 0 Then
                     tempString += " <table class='TableData' style='width:100%;'>"
                     tempString += "    <tr>"
                     tempString += "    <td  class='PrintSubTitle'>Other Allergies</td>"
                     tempString += "    </tr>"
                     tempString += "    <tr><td colspan='2' style='white-space:normal;color: rgb(255, 68, 68);'>" & HttpUtility.HtmlEncode(objOpConsultDto.OtherAllergy) & "</td></tr>"
-                    tempString += " </table>"
-                End If
-                If otherAlgyDt.Rows.Count > 0 Then
                     tempString += " </table>"
                 End If
                 If tempString <> "" Then
@@ -636,12 +636,12 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                 Dim headvalue As Boolean = False
 
                 dt = objEmrItemBll.LoadCompExam(VisitKey, "5", "", "", "", "", 0)
+                headvalue = True
+                tempString += " <table class='TableData' style='width:100%;'>"
                 If dt.Rows.Count > 0 Then
-                    headvalue = True
-                    tempString += " <table class='TableData' style='width:100%;'>"
                     tempString += "<tr><td  class='PrintSubTitle'>Review of systems</td><td>&nbsp;</td></tr>"
                     For Each drow In dt.Rows
-                        tempString += "<td align='left' style='white-space:normal;'>" & HttpUtility.HtmlEncode(drow("DESCRIPTION").ToString) & "</td>"
+                        tempString += "<tr><td align='left' style='white-space:normal;'>" & HttpUtility.HtmlEncode(drow("DESCRIPTION").ToString) & "</td>"
                         tempString += "<td align='left' style='white-space:normal;'>" & HttpUtility.HtmlEncode(drow("REMARKS").ToString) & "</td></tr>"
                     Next
                 Else
