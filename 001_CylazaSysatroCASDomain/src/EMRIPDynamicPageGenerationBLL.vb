@@ -30,7 +30,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
                     ' To Save IP Consult Data
                     If objIpCoonsultDto.OpnKey = 0 Then
-                        objIpCoonsultDto.VisitSlNo = _EMRIPdynDto.IpNo
+                        objIpCoonsultDto.VisitSlNo = If(IsNothing(_EMRIPdynDto.IpNo), _EMRIPdynDto.VisitSlNo, _EMRIPdynDto.IpNo)
                         objIpCoonsultDto.PatientNo = _EMRIPdynDto.PtNo
                         objIpCoonsultDto.DoctorCode = _EMRIPdynDto.DoctorCode
                         objIpCoonsultDto.USCode = _EMRIPdynDto.UserCode
