@@ -176,7 +176,7 @@ Public Class FAInterfaceBLL
         Dim _Dal As FAInterfaceDAL = Nothing
         Try
             _Dal = New Cylaza.Sysatro.CAS.SqlDataLayer.FAInterfaceDAL
-            Return _Dal.GetIPMapping(HospitalCode, bPendingOnly, "", "", alltype, strSearchKeywd)
+            Return _Dal.GetIPMapping(HospitalCode, bPendingOnly, ProcCategoryCode, OutletCode, alltype, strSearchKeywd)
         Finally
         End Try
 
@@ -186,7 +186,7 @@ Public Class FAInterfaceBLL
         Dim _Dal As FAInterfaceDAL = Nothing
         Try
             _Dal = New Cylaza.Sysatro.CAS.SqlDataLayer.FAInterfaceDAL
-            Return _Dal.GetLabMapping(HospitalCode, bPendingOnly, "", OutletCode, alltype, strKeywd)
+            Return _Dal.GetLabMapping(HospitalCode, bPendingOnly, ProcCategoryCode, OutletCode, alltype, strKeywd)
         Finally
         End Try
     End Function
