@@ -22,14 +22,14 @@ Public Class HospitalGroupBLL
         End If
         ' Address, phone, email and website have only an upper limit, so empty values pass.
         If hGroupdto.GroupAddress1.Trim.Length > 100 Then
-            Throw New Exception("Address2 length exceeds [" & hGroupdto.GroupAddress1.Trim.Length & "] the limit of 100 characters.")
+            Throw New Exception("Address1 length exceeds [" & hGroupdto.GroupAddress1.Trim.Length & "] the limit of 100 characters.")
         End If
         If hGroupdto.GroupAddress2.Trim.Length > 100 Then
-            Throw New Exception("Address3 length exceeds [" & hGroupdto.GroupAddress2.Trim.Length & "] the limit of 100 characters.")
+            Throw New Exception("Address2 length exceeds [" & hGroupdto.GroupAddress2.Trim.Length & "] the limit of 100 characters.")
         End If
 
         If hGroupdto.GroupAddress3.Trim.Length > 100 Then
-            Throw New Exception("Address4 length exceeds [" & hGroupdto.GroupAddress3.Trim.Length & "] the limit of 100 characters.")
+            Throw New Exception("Address3 length exceeds [" & hGroupdto.GroupAddress3.Trim.Length & "] the limit of 100 characters.")
         End If
         If hGroupdto.GroupPhone.Trim.Length > 50 Then
             Throw New Exception("Phone length exceeds [" & hGroupdto.GroupPhone.Trim.Length & "] the limit of 50 characters.")
