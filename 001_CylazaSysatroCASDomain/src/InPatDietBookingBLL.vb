@@ -19,7 +19,7 @@ Public Class InPatDietBookingBLL
     End Function
     Public Function GetExtraFoodTypeList(Optional ByVal Foodword As String = "", Optional ByVal Fcode As String = "", Optional ByVal dgcode As String = "", Optional ByVal cs_code As String = "") As DataTable
         Dim dietBookedDeptMaster As InPatDietBookingDAL = New InPatDietBookingDAL
-        Return dietBookedDeptMaster.GetExtraFoodTypeList(Foodword, "", dgcode, cs_code)
+        Return dietBookedDeptMaster.GetExtraFoodTypeList(Foodword, Fcode, dgcode, cs_code)
     End Function
     ''' <summary>
     ''' Books the diet one day at a time from BookedDate to BookedToDate. On a day that already has
@@ -58,6 +58,7 @@ Public Class InPatDietBookingBLL
                     _dietBookedDto.DietList.Add(di.ShallowCopy)
                 Next
                 _dietBookedDtoNew = _dietBookedDto.ShallowCopy()
+                _dietBookedDtoNew.DietList = New List(Of DietItem)(_dietBookedDto.DietList)
                 ' Each per-day DTO covers exactly one day. For example, 1st to 3rd gives cnt = 2
                 ' and three DTOs, one each for the 1st, 2nd and 3rd.
                 _dietBookedDtoNew.BookedDate = startDate.AddDays(i)
@@ -134,6 +135,8 @@ Public Class InPatDietBookingBLL
             Return _dietBookDto
 
         Catch ex As Exception
+            Dim appSet As New AppSettings
+            appSet.SaveTextToFile("InPatDietBookingBLL CheckDietEntry:" & ex.Message, Nothing, "", "")
             Return Nothing
         End Try
     End Function
@@ -205,7 +208,7 @@ Public Class InPatDietBookingBLL
 
     Public Function getDietPendingList(Optional ByVal PatientNo As String = "", Optional ByVal IpNo As String = "") As DataTable
         Dim _dietBookDAL As New InPatDietBookingDAL
-        Return _dietBookDAL.getDietPendingList(PatientNo, "")
+        Return _dietBookDAL.getDietPendingList(PatientNo, IpNo)
     End Function
 
     Public Function UpdateDietPendingList(ByVal lstPatientDiet As List(Of DietItem)) As Boolean
