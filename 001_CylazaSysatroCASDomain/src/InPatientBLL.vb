@@ -270,8 +270,8 @@ Public Class InPatientBLL
     End Function
 
     ''' <summary>
-    ''' Each bed is released in turn, and only the result of the last DAL call is returned, because
-    ''' earlier results are overwritten. An empty list makes no calls and returns False.
+    ''' Each bed is released in turn, and True is returned only when every DAL call succeeded. An
+    ''' empty list makes no calls and returns False.
     ''' </summary>
     Public Function SaveBedRelease(ByVal ReleaseBeds As List(Of BedAllocationDto), Optional ByVal _MultiOccup As String = "", Optional ByVal ByStanderDto As BedAllocationDto = Nothing) As Boolean
         Dim _InPatientDal As New InPatientDAL
@@ -281,6 +281,7 @@ Public Class InPatientBLL
         Dim list As New List(Of BedAllocationDto)
         Dim _GetOccupiedBedstatus As New DataTable
         Dim _Retval As Boolean
+        Dim _Failed As Boolean = False
         For Each bedAllocationdto In ReleaseBeds
             Dim currentBed As BedAllocationDto = bedAllocationdto
             Dim _Count As Integer
@@ -329,10 +330,11 @@ Public Class InPatientBLL
             Else
                 _Retval = _InPatientDal.SaveBedRelease(bedAllocationdto, list, _GetOccupiedBedstatus, _MultiOccup, ByStanderDto)
             End If
+            If Not _Retval Then _Failed = True
 
 
         Next
-        Return _Retval
+        Return _Retval AndAlso Not _Failed
 
     End Function
 
@@ -527,14 +529,16 @@ Public Class InPatientBLL
             BedShiftReqDto.IpAppStatus = "P"
         End If
         Dim result = ValidateRequest(BedShiftReqDto.PatientNo, BedShiftReqDto.IpNumber, BedShiftReqDto.MultiHospitalCode, BedShiftReqDto.EditMode, BedShiftReqDto.CancelMode)
-        ' ValidateRequest returns a Boolean for every code except 1, so a False result also
-        ' reaches the save. Only "Pending Request Exists" is returned instead of saving.
-        If TypeOf (result) Is Boolean Then
+        ' ValidateRequest returns a Boolean for every code except 1. Only a True result reaches
+        ' the save; a False result returns "Error", and "Pending Request Exists" is returned as is.
+        If TypeOf (result) Is Boolean AndAlso CBool(result) Then
             If _InPatientDal.SaveBedShiftRequest(BedShiftReqDto) Then
                 Return "Success"
             Else
                 Return "Error"
             End If
+        ElseIf TypeOf (result) Is Boolean Then
+            Return "Error"
         Else
             Return result
         End If
