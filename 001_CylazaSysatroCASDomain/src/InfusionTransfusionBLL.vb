@@ -34,6 +34,8 @@ Public Class InfusionTransfusionBLL
         Try
             Return _InfusionTransfusionDAL.Update_InTrans_Fusion(_InfustionTransfustionDto)
         Catch ex As Exception
+            Dim _AppSettings As New SqlDataLayer.AppSettings
+            _AppSettings.SaveTextToFile("InfusionTransfusionBLL ; Method Name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return False
         End Try
     End Function
