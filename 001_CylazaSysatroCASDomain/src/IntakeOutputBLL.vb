@@ -178,8 +178,8 @@ Public Class IntakeOutputBLL
                                          + _IntakeOutputDto.OUTBLADDER_SUM
 
 
-        ' Unlike the insert methods, this loop leaves INSLNO and INDATE as they are. The derived
-        ' day only feeds the cutoff.
+        ' Unlike the insert methods, this loop leaves INSLNO and INDATE as they are. The cutoff
+        ' is taken from the record's INDATE, not from the derived day.
         For Each _item As IntakeOuttakeItemsClass In _IntakeOutputDto.InOutItem
 
             Dim _EveningDateString As String
@@ -205,7 +205,7 @@ Public Class IntakeOutputBLL
                 _item.IN_ENTRYDT = DateTime.Now.Date
             End If
 
-            _MaxDateString = _MaxDate.AddDays(+1).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00 AM"
+            _MaxDateString = _IntakeOutputDto.INDATE.AddDays(+1).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00 AM"
             objclgdb.ConvertToDate(_MaxDateString, _MaxDate, "dd/MM/yyyy hh:mm tt")
 
             ' This is thrown outside any Try, so the validation error reaches the caller and the
