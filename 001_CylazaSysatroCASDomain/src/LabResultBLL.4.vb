@@ -187,7 +187,7 @@ Partial Public Class LabResultBLL
                 End If
                 If Not IsDBNull(PtInfoTB.Rows(0).Item("PTC_LOADD2")) Then
 
-                    strHTMl &= "<td class='PatientDetails'><strong>" & WebUtility.HtmlEncode(Convert.ToString(PtInfoTB.Rows(0).Item("PTC_LOADD2"))) & IIf(PtInfoTB.Rows(0).Item("PTC_LOADD3") = "", "", ",<br />" & WebUtility.HtmlEncode(Convert.ToString(PtInfoTB.Rows(0).Item("PTC_LOADD3"))) & "") & "</strong></td>"
+                    strHTMl &= "<td class='PatientDetails'><strong>" & WebUtility.HtmlEncode(Convert.ToString(PtInfoTB.Rows(0).Item("PTC_LOADD2"))) & IIf(Convert.ToString(PtInfoTB.Rows(0).Item("PTC_LOADD3")) = "", "", ",<br />" & WebUtility.HtmlEncode(Convert.ToString(PtInfoTB.Rows(0).Item("PTC_LOADD3"))) & "") & "</strong></td>"
                 Else
 
                     strHTMl &= "<td><strong></strong></td>"
@@ -205,7 +205,7 @@ Partial Public Class LabResultBLL
                     If dtAdmInfo IsNot Nothing AndAlso dtAdmInfo.Rows.Count > 0 Then
                         If Not IsDBNull(dtAdmInfo.Rows(0)("AdmitDate")) Then
                             ' This uses a 12-hour clock with an AM/PM marker.
-                            sAdmDate = cfunc.GetDateString(dtAdmInfo.Rows(0)("AdmitDate"), "dd/MM/yyyy hh:m:ss tt")
+                            sAdmDate = cfunc.GetDateString(dtAdmInfo.Rows(0)("AdmitDate"), "dd/MM/yyyy hh:mm:ss tt")
                         End If
                         If Not IsDBNull(dtAdmInfo.Rows(0)("BedNo")) Then
                             sBedno = dtAdmInfo.Rows(0)("BedNo")
