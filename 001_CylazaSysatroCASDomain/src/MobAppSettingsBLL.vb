@@ -6,7 +6,7 @@ Public Class MobAppSettingsBLL
         Return New SqlDataLayer.MobAppSettingsDAL().InsertAppToken(AppID, AppToken, UserCode)
     End Function
     Public Function VerifyAppToken(AppID As String, ByVal AppToken As String, ByVal sVerificationMode As String, Optional ByVal UserCode As String = "") As Boolean
-        Return New SqlDataLayer.MobAppSettingsDAL().VerifyAppToken(AppID, AppToken, sVerificationMode, "")
+        Return New SqlDataLayer.MobAppSettingsDAL().VerifyAppToken(AppID, AppToken, sVerificationMode, UserCode)
     End Function
     Public Function RemoveUserToken(ByVal AppID As String, ByVal UserToken As String, ByVal UserCode As String) As Boolean
         Return New SqlDataLayer.MobAppSettingsDAL().RemoveUserToken(AppID, UserToken, UserCode)
