@@ -154,7 +154,7 @@ Partial Public Class OnlinePaymentBLL
                                     _Advfees = Val(dtfees.Rows(i).Item("FEE"))
                                 Else
                                     _AdvCode = ""
-                                    _Advfees = ""
+                                    _Advfees = 0
                                 End If
                             End If
                             If dtfees.Rows(i).Item("TYP") = "CN" Then
@@ -189,7 +189,7 @@ Partial Public Class OnlinePaymentBLL
                                                 _ConDisc = Val(dtfees.Rows(i).Item("FEE")) - CDec(Convert.ToDecimal(FormatStr(0)) * Convert.ToDecimal(FormatStr(1)) / 100)
                                                 discFormat = FormatNumber(FormatStr(1), 2)
                                                 _discount = FormatNumber(Convert.ToDecimal(FormatStr(0)) * Convert.ToDecimal(FormatStr(1)) / 100, 2)
-                                                _ConFees = Val(dtfees.Rows(i).Item("FEE")) - _discount
+                                                _ConFees = Val(dtfees.Rows(i).Item("FEE"))
                                             End If
                                         Else
                                             ' A non-zero flat discount in part 7 takes precedence
@@ -220,7 +220,7 @@ Partial Public Class OnlinePaymentBLL
                                     End If
                                 Else
                                     _conCode = ""
-                                    _ConFees = ""
+                                    _ConFees = "0"
                                 End If
                             End If
 
@@ -230,7 +230,7 @@ Partial Public Class OnlinePaymentBLL
                                     _regFees = Val(dtfees.Rows(i).Item("FEE"))
                                 Else
                                     _regCode = ""
-                                    _regFees = ""
+                                    _regFees = "0"
                                 End If
                             End If
                         Next
