@@ -233,7 +233,7 @@ Partial Public Class OnlinePaymentBLL         'Online payment Class
             Dim ExDatefg As Date
 
             If Not rDate = Nothing Then
-                ExDatefg = CDate(rDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
+                ExDatefg = rDate.Date
             End If
 
             RcptLine.Clear()
