@@ -250,7 +250,7 @@ Partial Public Class OnlinePaymentBLL
             patientName = IIf((IsDBNull(dtPatient.Rows(0)("PTC_PTNAME"))), "", dtPatient.Rows(0)("PTC_PTNAME"))
             salutationCode = IIf((IsDBNull(dtPatient.Rows(0)("SalutationCode"))), "", dtPatient.Rows(0)("SalutationCode"))
             If renewalDate <> Date.MinValue Then
-                reg_hidden_ToDate = renewalDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)
+                reg_hidden_ToDate = renewalDate.Date
             End If
             lstReceipt.Clear()
 
