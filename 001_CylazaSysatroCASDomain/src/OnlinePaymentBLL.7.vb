@@ -49,6 +49,11 @@ Partial Public Class OnlinePaymentBLL
                 dtToken = objregBLL.CheckTokenDuplicate(docdate, docode, sessioncode, TokenNo, Pt_no, mhcode)
                 While (dtToken.Rows(0)("TokenStatus").ToString() = "Y")
                     TokenNo = CDbl(TokenNo) + 1
+                    dtblockcheck = blockVisit.CheckTokenBlock(docdate, docode, sessioncode, TokenNo, "", mhcode, False)
+                    While (dtblockcheck.Rows(0)("TokenStatus").ToString() = "Y")
+                        TokenNo = CDbl(TokenNo) + 1
+                        dtblockcheck = blockVisit.CheckTokenBlock(docdate, docode, sessioncode, TokenNo, "", mhcode, False)
+                    End While
                     dtToken = objregBLL.CheckTokenDuplicate(docdate, docode, sessioncode, TokenNo, Pt_no, mhcode)
                 End While
             End If
