@@ -79,7 +79,8 @@ Partial Public Class OpConsultBLL
             tblER = oER.LoadERMedications(nOpnKey)
             If tblER.Rows.Count > 0 Then
                 ' The entry date is the latest EditTime across all rows, not the first row's.
-                _EntryDate = tblER.Compute("MAX(EditTime)", "")
+                Dim oMaxEditTime As Object = tblER.Compute("MAX(EditTime)", "")
+                If Not IsDBNull(oMaxEditTime) Then _EntryDate = oMaxEditTime
                 ' UserName comes from the first row only, even when rows were edited by different
                 ' users.
                 If Not IsDBNull(tblER.Rows(0)("USERNAME")) Then UserName = tblER.Rows(0)("USERNAME").ToString()
