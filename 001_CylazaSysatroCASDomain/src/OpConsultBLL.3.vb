@@ -85,12 +85,13 @@ Partial Public Class OpConsultBLL
                 Dim isDBPNormal As Integer = IIf(Not IsDBNull(dtRow("DBP")) AndAlso Val(dtRow("DBP")) > 0 AndAlso Val(dtRow("DBP_PANIC_MIN")) > 0 AndAlso Val(dtRow("DBP_PANIC_MAX")) > 0, 1, 0)
 
                 ' Or on two Integer flags is a bitwise Or, so the range test below runs when
-                ' either pressure has usable bounds. Once it runs, it tests both pressures.
+                ' either pressure has usable bounds. Once it runs, it tests each pressure that
+                ' has usable bounds.
                 If isSBPNormal Or isDBPNormal Then
                     ' The row turns red when either pressure lies outside its own range. The
                     ' bounds are exclusive, so with SBP bounds of 90 and 160, a reading of
                     ' 160/80 stays plain and 161/80 turns red.
-                    If Val(dtRow("SBP")) < Val(dtRow("SBP_PANIC_MIN")) Or Val(dtRow("SBP")) > Val(dtRow("SBP_PANIC_MAX")) Or (Val(dtRow("DBP")) < Val(dtRow("DBP_PANIC_MIN")) Or Val(dtRow("DBP")) > Val(dtRow("DBP_PANIC_MAX"))) Then
+                    If (isSBPNormal = 1 AndAlso (Val(dtRow("SBP")) < Val(dtRow("SBP_PANIC_MIN")) Or Val(dtRow("SBP")) > Val(dtRow("SBP_PANIC_MAX")))) Or (isDBPNormal = 1 AndAlso (Val(dtRow("DBP")) < Val(dtRow("DBP_PANIC_MIN")) Or Val(dtRow("DBP")) > Val(dtRow("DBP_PANIC_MAX")))) Then
                         ' The row is shown only when SBP is nonzero. DBP is printed beside it
                         ' as it stands, with no check of its own.
                         sbPrint.AppendLine(IIf(Val(dtRow("SBP")) <> 0, "<tr><td >Blood Pressure</td><td style='color:red;'>  <b> " & dtRow("SBP") & "/" & dtRow("DBP") & " mm Hg </b></td></tr>", ""))
