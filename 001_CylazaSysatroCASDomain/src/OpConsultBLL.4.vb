@@ -53,18 +53,18 @@ Partial Public Class OpConsultBLL
                 ' The Integer flags are OR-ed and read as a Boolean, so the range test runs
                 ' when either SBP or DBP has a usable reading and limits.
                 If (sbpvalue Or dbpvalue) Then
-                    ' Once the test runs, all four limit comparisons are made, so either
+                    ' Once the test runs, each usable reading is compared with its limits, so either
                     ' reading outside its range colors the shared SBP/DBP cell red.
-                    If (Val(dtRow("SBP")) < Val(dtRow("SBP_PANIC_MIN")) Or Val(dtRow("SBP")) > Val(dtRow("SBP_PANIC_MAX")) Or Val(dtRow("DBP")) < Val(dtRow("DBP_PANIC_MIN")) Or Val(dtRow("DBP")) > Val(dtRow("DBP_PANIC_MAX"))) Then 'Defect 2274 take either SBP or DBP beyond its panic values and color red
+                    If ((sbpvalue = 1 AndAlso (Val(dtRow("SBP")) < Val(dtRow("SBP_PANIC_MIN")) Or Val(dtRow("SBP")) > Val(dtRow("SBP_PANIC_MAX")))) Or (dbpvalue = 1 AndAlso (Val(dtRow("DBP")) < Val(dtRow("DBP_PANIC_MIN")) Or Val(dtRow("DBP")) > Val(dtRow("DBP_PANIC_MAX"))))) Then 'Defect 2274 take either SBP or DBP beyond its panic values and color red
 
                         ' SBP and DBP share one cell shown as "SBP/DBP", and that cell is
                         ' written only once, whichever branch is taken.
-                        objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP"), "") & "</td>")
                     Else
-                        objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP"), "") & "</td>")
                     End If
                 Else
-                    objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP") & "</td>", ""))
+                    objStrbldr.AppendLine("<td class='TableData Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SBP")) <> 0, dtRow("SBP") & "/" & dtRow("DBP"), "") & "</td>")
                 End If
 
                 ' This is the pattern for every colored vital: a missing or non-positive
@@ -74,12 +74,12 @@ Partial Public Class OpConsultBLL
                     ' Val reads only the leading number of the text, so a non-numeric value
                     ' counts as 0 and is treated as absent.
                     If (Val(dtRow("Pulse")) < Val(dtRow("PULSE_PANIC_MIN")) Or Val(dtRow("Pulse")) > Val(dtRow("PULSE_PANIC_MAX"))) Then
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse"), "") & "</td>")
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse"), "") & "</td>")
                     End If
                 Else
-                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse") & "</td>", ""))
+                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Pulse")) <> 0, dtRow("Pulse"), "") & "</td>")
                 End If
 
                 ' Only the exact value "F" selects the FarenHeat column; any other setting,
@@ -90,46 +90,46 @@ Partial Public Class OpConsultBLL
                     ' unit.
                     If Not ((IsDBNull(dtRow("FarenHeat")) OrElse (Val(dtRow("FarenHeat")) <= 0) OrElse (Val(dtRow("TEMP_PANIC_MIN")) <= 0) OrElse (Val(dtRow("TEMP_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("FarenHeat")) < Val(dtRow("TEMP_PANIC_MIN")) Or Val(dtRow("FarenHeat")) > Val(dtRow("TEMP_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat"), "") & "</td>")
 
                         Else
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat"), "") & "</td>")
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("FarenHeat")) <> 0, dtRow("FarenHeat"), "") & "</td>")
                     End If
                 Else
                     If Not ((IsDBNull(dtRow("Temperature")) OrElse (Val(dtRow("Temperature")) <= 0) OrElse (Val(dtRow("TEMP_PANIC_MIN")) <= 0) OrElse (Val(dtRow("TEMP_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("Temperature")) < Val(dtRow("TEMP_PANIC_MIN")) Or Val(dtRow("Temperature")) > Val(dtRow("TEMP_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature"), "") & "</td>")
 
                         Else
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature"), "") & "</td>")
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Temperature")) <> 0, dtRow("Temperature"), "") & "</td>")
                     End If
                 End If
 
                 If Not ((IsDBNull(dtRow("Respiration")) OrElse (Val(dtRow("Respiration")) <= 0) OrElse (Val(dtRow("RESP_PANIC_MIN")) <= 0) OrElse (Val(dtRow("RESP_PANIC_MAX")) <= 0))) Then
                     If (Val(dtRow("Respiration")) < Val(dtRow("RESP_PANIC_MIN")) Or Val(dtRow("Respiration")) > Val(dtRow("RESP_PANIC_MAX"))) Then
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration"), "") & "</td>")
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration"), "") & "</td>")
                     End If
                 Else
-                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration") & "</td>", ""))
+                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("Respiration")) <> 0, dtRow("Respiration"), "") & "</td>")
                 End If
 
                 If Not ((IsDBNull(dtRow("VTN_WEIGHT")) OrElse (Val(dtRow("VTN_WEIGHT")) <= 0) OrElse (Val(dtRow("WEIGHT_PANIC_MIN")) <= 0) OrElse (Val(dtRow("WEIGHT_PANIC_MAX")) <= 0))) Then
                     If (Val(dtRow("VTN_WEIGHT")) < Val(dtRow("WEIGHT_PANIC_MIN")) Or Val(dtRow("VTN_WEIGHT")) > Val(dtRow("WEIGHT_PANIC_MAX"))) Then
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT"), "") & "</td>")
 
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT"), "") & "</td>")
                     End If
                 Else
-                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT") & "</td>", ""))
+                    objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_WEIGHT")) <> 0, dtRow("VTN_WEIGHT"), "") & "</td>")
                 End If
 
                 'Defect 2450
@@ -151,13 +151,13 @@ Partial Public Class OpConsultBLL
                         ' SPO2 uses the same Hidevitalcol and flagclass classes as the SBP/DBP
                         ' cell, unlike the pulse, temperature, respiration, weight and height
                         ' cells.
-                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2"), "") & "</td>")
                     Else
-                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2"), "") & "</td>")
 
                     End If
                 Else
-                    objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2") & "</td>", ""))
+                    objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("SPO2")) <> 0, dtRow("SPO2"), "") & "</td>")
 
                 End If
                 ' PCO2, CVP, ETCO2, HCO3, PH and FHS have no panic limits. They are written
