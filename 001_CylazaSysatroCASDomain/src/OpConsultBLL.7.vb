@@ -21,6 +21,7 @@ Partial Public Class OpConsultBLL
         Dim objGenFunction As New AppSettings
         dtNotes = New DataTable
         Dim strHideType As String = ""
+        Dim blnOuterTable As Boolean = False
         strBuilder.Append("")
         Try
             dt = objAntenatal.LoadPrevPregnancyDetails(OPNKey, PatientNo, "SUMMARY")
@@ -30,6 +31,7 @@ Partial Public Class OpConsultBLL
             If dt IsNot Nothing Then
                 If dt.Rows.Count > 0 Then
                     strBuilder.AppendLine("<table class='W100  LGBorder' style='width:100%;'>")
+                    blnOuterTable = True
                     strBuilder.AppendLine("<tr>")
                     strBuilder.AppendLine("<td>")
                     strBuilder.AppendLine("<div class='TSDashBoard ThirtyPerW LGBorder  W98'>")
@@ -58,6 +60,8 @@ Partial Public Class OpConsultBLL
                                 strBuilder.AppendLine("<td class='TableData'>Female</td>")
                             ElseIf drPreg("PP_GENDER") = "M" Then
                                 strBuilder.AppendLine("<td class='TableData'>Male</td>")
+                            Else
+                                strBuilder.AppendLine("<td class='TableData'></td>")
                             End If
                         Else
                             strBuilder.AppendLine("<td class='TableData'></td>")
@@ -93,7 +97,7 @@ Partial Public Class OpConsultBLL
                     If oOpConsultDto.OtherDiagnosis.Trim <> "" Then
                         strBuilder.AppendLine("<div class='TSDashBoard ThirtyPerW LGBorder  W98' style='box-sizing: border-box;'>")
                         strBuilder.AppendLine("<h4>Diagnosis<img src='../img/maximize16.png' border='0'   class='DocMaximize FLR' title='Maximize View'></h4>")
-                        strBuilder.AppendLine("<div class='DashContent' style='margin-bottom: 0px;white-space:pre-wrap;word-break:break-word;padding:8px;'>" + oOpConsultDto.OtherDiagnosis + "")
+                        strBuilder.AppendLine("<div class='DashContent' style='margin-bottom: 0px;white-space:pre-wrap;word-break:break-word;padding:8px;'>" + System.Web.HttpUtility.HtmlEncode(oOpConsultDto.OtherDiagnosis) + "")
                         strBuilder.AppendLine("</div>")
                         strBuilder.AppendLine("</div>")
                     End If
@@ -410,7 +414,9 @@ Partial Public Class OpConsultBLL
                 End If
                 strBuilder.AppendLine("</table>")
 
-                strBuilder.AppendLine("</div>")
+                If strDiet.ToString <> "" Then
+                    strBuilder.AppendLine("</div>")
+                End If
 
                 strBuilder.AppendLine("</td>")
                 strBuilder.AppendLine("</tr>")
@@ -1559,7 +1565,7 @@ Partial Public Class OpConsultBLL
                 End If
             End If
             If dt IsNot Nothing Then
-                If dt.Rows.Count > 0 Then
+                If blnOuterTable Then
                     strBuilder.AppendLine("</table>")
                 End If
             End If
