@@ -8,7 +8,7 @@ Public Class OpVisitSummaryBLL
 
     Public Function GetOpSumTemp(ByVal DpCode As String, Optional ByVal _sFilter As String = "", Optional ByVal type As String = "", Optional ByVal Predesc As String = "") As DataTable
         Dim OpVisitSummaryDAL As New OpVisitSummaryDAL
-        Return OpVisitSummaryDAL.GetOpSumTemp(DpCode)
+        Return OpVisitSummaryDAL.GetOpSumTemp(DpCode, _sFilter, type, Predesc)
 
     End Function
 
