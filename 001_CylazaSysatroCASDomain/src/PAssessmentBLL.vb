@@ -248,8 +248,9 @@ Public Class PAssessmentBLL
         ' For 1234.56 this gives 56, which a recursive call spells out below.
         dval = (Num - Dollars) * 100
         iLevel = 0
-        ' A zero whole part returns "Zero" before the fraction is read, so 0.75 also gives "Zero".
-        If Dollars = 0 Then Return "Zero"
+        ' A zero amount returns "Zero"; a zero whole part with a fraction starts with "Zero ".
+        If Dollars = 0 AndAlso dval = 0 Then Return "Zero"
+        If Dollars = 0 Then sb.Append("Zero ")
         ' Splits the amount into Indian groups. siValues(0) holds the last three digits,
         ' siValues(1) thousands, siValues(2) lakhs and siValues(3) crores. For 123456789 this
         ' gives 12, 34, 56, 789 from index 3 down to 0.
@@ -262,8 +263,8 @@ Public Class PAssessmentBLL
         siValues(3) = CType(Math.Floor(Paisa / 10000000), Integer)
         siValues(2) = CType(Math.Floor(CType(siValues(2) - (100 * siValues(3)), Decimal)), Integer)
 
-        ' Finds the highest non-zero group. One always exists, because the whole part is non-zero
-        ' by this point.
+        ' Finds the highest non-zero group. When the whole part is zero none exists, and iLevel
+        ' stays 0.
         For iCtr = 3 To 0 Step -1
             If siValues(iCtr) <> 0 Then
                 iLevel = iCtr
@@ -299,10 +300,11 @@ Public Class PAssessmentBLL
                         sb.Append(Tens1(iOnes - 2) & Ones(tens))
                     End If
 
-                    ' iCtr values 1, 2 and 3 map to Thousand, Lakh and Crore. The last three
-                    ' digits get no group name.
-                    If iCtr <> 0 Then sb.Append(sDollars(iCtr - 1))
                 End If
+
+                ' iCtr values 1, 2 and 3 map to Thousand, Lakh and Crore. The last three
+                ' digits get no group name.
+                If iCtr <> 0 Then sb.Append(sDollars(iCtr - 1))
             End If
         Next
         centtext = ""
