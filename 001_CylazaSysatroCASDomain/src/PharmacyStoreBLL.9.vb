@@ -140,7 +140,7 @@ Partial Public Class PharmacyStoreBLL
     End Function
     Function GetReorderLevelItemForPO(ByVal ReorderLevel As String, ByVal MhCode As String, ByVal StCode As String, ByVal sucode As String, Optional ByVal validityDays As Integer = 0)
         Dim _Dal As New PharmacyStoreDAL()
-        Return _Dal.GetReorderLevelItemForPO(ReorderLevel, MhCode, StCode, sucode, 0)
+        Return _Dal.GetReorderLevelItemForPO(ReorderLevel, MhCode, StCode, sucode, validityDays)
     End Function
 
     Function checkPendingPoBasedOnReorderLevel(ByVal stcode As String, ByVal sucode As String, ByVal mhcode As String) As Integer
