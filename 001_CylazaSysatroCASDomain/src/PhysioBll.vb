@@ -189,9 +189,10 @@ Public Class PhysioBLL
             ' end of 10:45 give 15.
             time = DateDiff(DateInterval.Minute, OldToTime, ToTime)
         End If
-        ' The DAL check runs only when the new end time is later than the old one. Shortening or
-        ' keeping the slot gives 0 or less and skips the check.
-        If time > 0 Then
+        ' Without a previous end time the DAL check always runs. With one, it runs only when the
+        ' new end time is later than the old one. Shortening or keeping the slot gives 0 or less
+        ' and skips the check.
+        If OldToTime = Nothing OrElse time > 0 Then
             ' The equipment code is trimmed so that padded codes still match stored ones. The edit
             ' mode is forwarded so the DAL can treat the booking being edited differently.
             _Status = PhyDAL.CheckPhyTimeDuplication(EQ_Code.Trim, FrmTime, ToTime, "", EditMode)
