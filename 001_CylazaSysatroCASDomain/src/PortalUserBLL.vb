@@ -734,11 +734,11 @@ Public Class PortalUserBLL
     End Function
 
     ''' <summary>
-    ''' Passes 1 as the second argument to CheckAppTimeDuplication regardless of NewAppFlag. The
+    ''' Passes NewAppFlag as the second argument to CheckAppTimeDuplication. The
     ''' codes it returns are the same ones GenerateCancelledAppointment reacts to.
     ''' </summary>
     Public Function chkappduplication(ByVal apDto As AppointmentDto, Optional ByVal NewAppFlag As Integer = 1, Optional ByVal MoveAppointment As Boolean = False, Optional ByVal MHCODE As String = "") As Integer
-        Return New AppointmentDAL().CheckAppTimeDuplication(apDto, 1, MoveAppointment, MHCODE)
+        Return New AppointmentDAL().CheckAppTimeDuplication(apDto, NewAppFlag, MoveAppointment, MHCODE)
     End Function
 
     Public Function GetLastConsultedToken(ByVal DoCode As String, ByVal CSCode As String, ByVal MHCode As String) As String
