@@ -111,7 +111,7 @@ Public Class ServiceEntryBLL
                             sSetlDtls = pbll.getInPatientInsurNo(_ServiceEntryDto.IP_No, "")
                         End If
                         _ServiceEntryDto.INS_Slno = sSetlDtls
-                        If _ServiceEntryDto.INS_Slno.Length <= 0 Then
+                        If _ServiceEntryDto.INS_Slno.Length > 0 AndAlso _ServiceEntryDto.INS_Slno <> "0" Then
 
                             Dim dtIns As DataTable
 
@@ -130,7 +130,7 @@ Public Class ServiceEntryBLL
                             ElseIf _ServiceEntryDto.IP_CoPayPercnt <> 0 And copaybasedon = "G" Then
                                 _ServiceEntryDto.IP_coPayamt = (iSvcRate * _ServiceEntryDto.IP_CoPayPercnt) / 100.0
                             End If 'If copaybasedon = "N"
-                        End If 'If _ServiceEntryDto.INS_Slno.Length <= 0 Then
+                        End If 'If _ServiceEntryDto.INS_Slno.Length > 0 Then
                     End If 'If _ServiceEntryDto.IsInsured Then
                 End If
             Next
