@@ -59,7 +59,7 @@ Public Class TVDisplaySystemBLL
     End Function
 
     Public Function GetRadEquipments(ByVal HoCode As String, Optional ByVal SearchVal As String = "", Optional ByVal SelEquipmentCode As String = "") As DataTable
-        Return _tvDiplaySystemDAL.GetRadEquipments(HoCode, SearchVal, "")
+        Return _tvDiplaySystemDAL.GetRadEquipments(HoCode, SearchVal, SelEquipmentCode)
     End Function
 
     ''' <summary>
