@@ -2,8 +2,8 @@ Option Strict On
 Option Explicit On
 
 ''' <summary>
-''' Cancellation record for an external admission. The constructor gives PT_NO, VisitNo, EXTSLNO and
-''' DO_CODE empty-string starting values.
+''' Cancellation record for an external admission. The constructor gives PT_NO, VisitNo, EXTSLNO,
+''' RefDoCode and DO_CODE empty-string starting values.
 ''' </summary>
 Public Class ExternalAdmissionCancel
 
@@ -21,7 +21,7 @@ Public Class ExternalAdmissionCancel
         PT_NO = ""
         VisitNo = ""
         EXTSLNO = ""
-        RefDoCode = "'"
+        RefDoCode = ""
         DO_CODE = ""
 
     End Sub
