@@ -295,6 +295,7 @@ Public Class AccidentRegWoundCertificateDAL
         Dim Slno As Integer = 1
         Dim rtn As Boolean
         Dim isDataExist As Boolean = False
+        Dim trans As OleDbTransaction = Nothing
         Try
             sClinicalUser = objAppSettings.GetClinicalUser
             conn.ConnectionString = objAppSettings.GetConnectionString
@@ -395,6 +396,10 @@ Public Class AccidentRegWoundCertificateDAL
 
 
             Else
+                trans = conn.BeginTransaction()
+                cmd.Transaction = trans
+                cmd.CommandText = "LOCK TABLE " & sClinicalUser & "Accidentreg IN EXCLUSIVE MODE"
+                cmd.ExecuteNonQuery()
                 strSQL = "select max(ar_slno)+1 as max from " & sClinicalUser & "Accidentreg"
                 cmd.CommandText = strSQL
                 Slno = IIf(IsDBNull(cmd.ExecuteScalar), 1, cmd.ExecuteScalar)
@@ -475,6 +480,7 @@ Public Class AccidentRegWoundCertificateDAL
             End If
             cmd.CommandText = strSQL
             cmd.ExecuteNonQuery()
+            If trans IsNot Nothing Then trans.Commit()
             rtn = True
             Return rtn
         Catch ex As Exception
@@ -517,6 +523,7 @@ Public Class AccidentRegWoundCertificateDAL
             End Using
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw
         Finally
             cmd.Dispose()
             conn.Dispose()
