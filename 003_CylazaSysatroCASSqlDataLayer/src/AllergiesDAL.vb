@@ -107,7 +107,7 @@ Public Class AllergiesDAL
 
             Return 1
         Catch ex As Exception
-            _Tx.Rollback()
+            If _Tx IsNot Nothing Then _Tx.Rollback()
 
             _app.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' A violation of the UN_PATIENTALLERGIES constraint gets its own message. Both
