@@ -188,6 +188,9 @@ Partial Public Class AntenatalDAL
                        For Each Obstetrics As ObstetricsRemarks In .ObsterticsRemarksList
                            With Obstetrics
                                If Not .Removed Then
+                                   sWrSql = "LOCK TABLE " & sClinicalUser & " OBSTETRICSREMARKS IN EXCLUSIVE MODE"
+                                   sqlCmd.CommandText = sWrSql
+                                   sqlCmd.ExecuteNonQuery()
                                    sWrSql = "select nvl(max(ORN_SLNO),0)+1 ORN_SLNO  from " & sClinicalUser & " OBSTETRICSREMARKS"
                                    sqlCmd.CommandText = sWrSql
                                    Dim lnextSlNo As Double = sqlCmd.ExecuteScalar
@@ -197,7 +200,7 @@ Partial Public Class AntenatalDAL
                                    sWrSql = sWrSql & " VALUES("
                                    sWrSql = sWrSql & "" & lnextSlNo & ",'" & OpconsultDto.OpnKey & "','" & Replace(OpconsultDto.PatientNo, "'", "''") & "','" & Replace(OpconsultDto.VisitSlNo, "'", "''") & "','" & Replace(OpconsultDto.DoctorCode, "'", "''") & "','" & HttpContext.Current.Session("HoCode") & "','" & HttpContext.Current.Session("UserCode") & "',"
                                    sWrSql = sWrSql & "sysdate,TO_DATE('" & .ORD_DATE.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & Replace(.ORC_BLOODGROUP, "'", "''") & "','" & Replace(.ORC_HAEMOGLOBIN, "'", "''") & "','" & Replace(.ORC_URINE, "'", "''") & "','" & Replace(.ORC_RBS, "'", "''") & "','" & Replace(.ORC_GCT, "'", "''") & "','" & Replace(.ORC_GTT, "'", "''") & "','" & Replace(.ORC_HBSAG, "'", "''") & "',"
-                                   sWrSql = sWrSql & "'" & Replace(.ORC_HIV, "'", "''") & " ','" & Replace(.ORC_VRDL, "'", "''") & "','" & Replace(.ORC_TSH, "'", "''") & "','" & Replace(.ORC_PLATELET, "'", "''") & "','" & Replace(.ORC_HCV, "'", "''") & "','" & Replace(.ORC_HBA1C, "'", "''") & "','" & Replace(.ORC_FBS, "'", "''") & "','" & Replace(.ORC_PPBS, "'", "''") & "')"
+                                   sWrSql = sWrSql & "'" & Replace(.ORC_HIV, "'", "''") & "','" & Replace(.ORC_VRDL, "'", "''") & "','" & Replace(.ORC_TSH, "'", "''") & "','" & Replace(.ORC_PLATELET, "'", "''") & "','" & Replace(.ORC_HCV, "'", "''") & "','" & Replace(.ORC_HBA1C, "'", "''") & "','" & Replace(.ORC_FBS, "'", "''") & "','" & Replace(.ORC_PPBS, "'", "''") & "')"
                                    sqlCmd.CommandText = sWrSql
                                    sqlCmd.ExecuteNonQuery()
 
