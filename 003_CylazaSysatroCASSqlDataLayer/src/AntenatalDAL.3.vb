@@ -163,6 +163,9 @@ Partial Public Class AntenatalDAL
                 If CourseDto.ObsterticsRemarksList.Count > 0 Then
                     Dim slno2 As Integer = 1
                     Dim dbORN_SLNO As Double
+                    sTransactionname = "LOCK TABLE " & sClinicalUser & " OBSTETRICSREMARKS IN EXCLUSIVE MODE"
+                    ocmdSelect.CommandText = sTransactionname
+                    ocmdSelect.ExecuteNonQuery()
                     For Each dtoOR As ObstetricsRemarks In CourseDto.ObsterticsRemarksList
                         With dtoOR
                             If Not .Removed Then
