@@ -24,7 +24,7 @@ Partial Public Class AntenatalDAL
     Public Function SaveAntenatalNotes(ByVal OpconsultDTO As OpConsultDto, ByVal _AntenatalNotes As AntenatalDTO) As Boolean
         Dim sqlCon As New OleDbConnection
         Dim cmd As New OleDbCommand
-        Dim trans As OleDbTransaction
+        Dim trans As OleDbTransaction = Nothing
         Dim oAppSett As New AppSettings()
         Dim OpConsultDall As OpConsultDAL
         Dim OpConsult As New OpConsultDto()
@@ -414,7 +414,7 @@ Partial Public Class AntenatalDAL
         Catch ex As Exception
             ' Rollback also undoes a consultation saved earlier in this call, so a failed
             ' antenatal write never leaves a new visit row behind.
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             ' The log entry includes the request URL, which again needs HttpContext. The
             ' exception object goes to the logger along with the message.
             oAppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
@@ -428,7 +428,7 @@ Partial Public Class AntenatalDAL
             ' Finally runs on both the True and False returns, so the command, transaction and
             ' connection are always disposed.
             cmd.Dispose()
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             sqlCon.Dispose()
         End Try
     End Function
