@@ -349,7 +349,7 @@ Partial Public Class AntenatalDAL
             ' StartOPnkey is an Integer, so it is concatenated without quotes.
             sqlStatement = sqlStatement & " WHERE NOTES.ANN_STARTOPNKEY=" & StartOPnkey & ""
             sqlStatement = sqlStatement & " AND ANTENATALCOURSE.OPN_KEY=NOTES.OPN_KEY"
-            sqlStatement = sqlStatement & " AND NOTES.PT_NO='" & Replace(PatientNo, "'", "''") & "' ORDER BY AC_DATE DESC"
+            sqlStatement = sqlStatement & " AND NOTES.PT_NO='" & Replace(PatientNo, "'", "''") & "' ORDER BY ACDATE DESC"
             oDbCommand.CommandText = sqlStatement
             Using oDr = oDbCommand.ExecuteReader
                 oDt.Load(oDr)
