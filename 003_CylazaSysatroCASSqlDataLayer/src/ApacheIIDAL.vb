@@ -98,6 +98,10 @@ Public Class ApacheIIDAL
             ' The key lookup and the insert run in one transaction and are committed together.
             transaction = newcon.BeginTransaction()
             newcmd.Transaction = transaction
+            ' The table lock is held until commit or rollback, so concurrent inserts take turns
+            ' and each one reads the maximum key only after the previous insert is stored.
+            newcmd.CommandText = "LOCK TABLE " & StrUser & "APACHE_II IN EXCLUSIVE MODE"
+            newcmd.ExecuteNonQuery()
 
             ' StrUser is joined directly to the table name, so any schema prefix it holds must
             ' carry its own separator. NVL gives 1 when the table is empty. Otherwise the key
