@@ -11,6 +11,8 @@ Public Class AppSettings
 
     Private _HoCode As String
 
+    Private Shared ReadOnly _LogLock As New Object
+
     Public Function GetConnectionString() As String
 
         Try
@@ -276,12 +278,14 @@ Public Class AppSettings
                 FullPath = HttpContext.Current.Server.MapPath("~") + "/ErrorLog/Errorlog.txt"
 
             End If
-            objReader = New System.IO.StreamWriter(FullPath, True)
+            SyncLock _LogLock
+                objReader = New System.IO.StreamWriter(FullPath, True)
 
-            ' The time uses a 12-hour clock with an AM/PM marker, formatted with the invariant
-            ' culture so the output is the same on every server locale.
-            objReader.WriteLine(DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " : " & GetClientIPAddress() & " :" & strData & _FormattedString)
-            objReader.Close()
+                ' The time uses a 12-hour clock with an AM/PM marker, formatted with the invariant
+                ' culture so the output is the same on every server locale.
+                objReader.WriteLine(DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " : " & GetClientIPAddress() & " :" & strData & _FormattedString)
+                objReader.Close()
+            End SyncLock
             bAns = True
         Catch e1 As Exception
             ErrInfo = e1.Message
