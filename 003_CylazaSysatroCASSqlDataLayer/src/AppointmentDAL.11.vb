@@ -90,10 +90,11 @@ Partial Public Class AppointmentDAL
 
             If updateAppTypAndHrsOnly Then
                 For Each ls In dat
-                    strPatName = " update  HOSPITAL set HOC_CASAPPSLOTTIMEFORMAT =?"
+                    strPatName = " update  HOSPITAL set HOC_CASAPPSLOTTIMEFORMAT =? where HO_CODE=?"
                     cmdSQL.CommandText = strPatName
                     cmdSQL.Parameters.Clear()
                     cmdSQL.Parameters.AddWithValue("HOC_CASAPPSLOTTIMEFORMAT", If(ls.timeFormat, ""))
+                    cmdSQL.Parameters.AddWithValue("HO_CODE", If(ls.hocode, ""))
                     cmdSQL.ExecuteNonQuery()
 
                     strPatName = " update  OPPARAM set OPC_TOKEN_CHK =?"
@@ -158,7 +159,7 @@ etx:
 
         Catch ex As Exception
 
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
 
             GenSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -398,7 +399,7 @@ etx:
             cmdSQL.Connection = cnSQL
 
             strPatName = "select PTC_NAME ApBk_PtName,SALUTATION.SAC_ALIAS,PTC_ADD1,PT_NO ApBk_PtNo,CSESSION.CSC_DESC,nvl(ADVBOOKBLCK.PTC_MOBILE,' ') ApBk_PtMobile ,nvl(PTC_EMAIL,' ') ApBk_PtEmail from ADVBOOKBLCK,CSESSION,SALUTATION "
-            If _filter.Length > 0 Then strPatName = strPatName & " where  " & _filter & "  CSESSION.CS_CODE=ADVBOOKBLCK.CS_CODE AND ADVBOOKBLCK.PT_NO IS NULL AND SALUTATION.SA_CODE=ADVBOOKBLCK.SA_CODE"
+            strPatName = strPatName & " where  " & _filter & "  CSESSION.CS_CODE=ADVBOOKBLCK.CS_CODE AND ADVBOOKBLCK.PT_NO IS NULL AND SALUTATION.SA_CODE=ADVBOOKBLCK.SA_CODE"
             cmdSQL.CommandText = strPatName
             Using myReader As OleDbDataReader = cmdSQL.ExecuteReader
                 dtPatient.Load(myReader)
