@@ -317,7 +317,7 @@ Partial Public Class AppointmentDAL
             objDbConnection.Open()
             objDbCommand.Connection = objDbConnection
 
-            sqlcmd = " SELECT IPADMISS.IPD_DATE,IPD_DISC, "
+            sqlcmd = " SELECT * FROM ( SELECT IPADMISS.IPD_DATE,IPD_DISC, "
             sqlcmd += "  DOCTOR.DOC_NAME,  NVL(MULTIHOSPITAL.MHC_ALIAS,'') MHC_ALIAS,  NVL(MULTIHOSPITAL.MHC_DESC,'') MHC_DESC "
             sqlcmd += " FROM IPADMISS, "
             sqlcmd += "  DOCTOR,MULTIHOSPITAL "
@@ -325,8 +325,8 @@ Partial Public Class AppointmentDAL
             objDbCommand.Parameters.AddWithValue("@PtNo", If(ptno, String.Empty))
             sqlcmd += "  AND IPADMISS.IPC_MHCODE =MULTIHOSPITAL.MH_CODE "
             sqlcmd += " AND IPADMISS.DO_CODE   =DOCTOR.DO_CODE(+) "
-            sqlcmd += " AND rownum             <5 "
             sqlcmd += " ORDER BY IPD_DATE DESC"
+            sqlcmd += " ) WHERE rownum             <5 "
             objDbCommand.CommandText = sqlcmd
             Using reader As OleDbDataReader = objDbCommand.ExecuteReader
                 objDataTable.Load(reader)
