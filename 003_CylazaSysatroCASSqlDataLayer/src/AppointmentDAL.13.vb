@@ -51,7 +51,7 @@ Partial Public Class AppointmentDAL
             If IsNothing(dtPortalParams) Then
                 Throw New Exception("Parameter is not set in OPParam_Multi")
             End If
-            If IsNothing(dtPortalParams.Rows.Count = 0) Then
+            If dtPortalParams.Rows.Count = 0 Then
                 Throw New Exception("Parameter is not set in OPParam_Multi")
             End If
             ' PatientType must be filled before the fee queries, which bind it. It falls back to
