@@ -219,7 +219,7 @@ Partial Public Class AppointmentDAL
         End Try
     End Function
     ''' <summary>
-    ''' Lists a patient's bookings that are not cancelled and are due now or later, with doctor
+    ''' Lists a patient's bookings that are not cancelled and are due today or later, with doctor
     ''' name, token and time.
     ''' </summary>
     Public Function GetFutureAppointment(ByVal PTNO As String) As DataTable
@@ -242,9 +242,9 @@ Partial Public Class AppointmentDAL
             strQuery += " WHERE doctor.do_code               =ADVBOOKBLCK.do_code "
             ' A null cancel flag counts as not cancelled.
             strQuery += " AND NVL(Advbookblck.Adc_Cancel,'N')='N' "
-            ' SYSDATE includes the current time. A PTD_DATE stored at midnight today therefore
-            ' compares lower, and today's bookings drop out.
-            strQuery += " AND Advbookblck.Ptd_Date          >= SYSDATE "
+            ' SYSDATE includes the current time, so TRUNC drops it. A PTD_DATE stored at midnight
+            ' today therefore still qualifies, and today's bookings stay in.
+            strQuery += " AND Advbookblck.Ptd_Date          >= TRUNC(SYSDATE) "
             strQuery += " AND Advbookblck.Pt_No              =? "
             Command.CommandText = strQuery
             ' A Nothing PTNO throws at Trim, and the caller gets Nothing.
