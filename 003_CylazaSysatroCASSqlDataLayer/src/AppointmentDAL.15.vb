@@ -455,7 +455,7 @@ Partial Public Class AppointmentDAL
             Tran.Commit()
             Return True
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             clsAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
