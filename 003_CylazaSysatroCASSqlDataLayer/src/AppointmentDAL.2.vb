@@ -137,10 +137,10 @@ Partial Public Class AppointmentDAL
 
             sSql = sSql.Replace("@PTC_ADD1", "'" & Replace(apDto.ApBk_PtAddress, "'", "''") & "'")
 
-            sSql = sSql.Replace("@PTC_MOBILE", "'" & apDto.ApBk_PtMobile & "'")
-            sSql = sSql.Replace("@PTC_CONTACT", "'" & apDto.ApBk_PtMobile & "'")
+            sSql = sSql.Replace("@PTC_MOBILE", "'" & Replace(apDto.ApBk_PtMobile, "'", "''") & "'")
+            sSql = sSql.Replace("@PTC_CONTACT", "'" & Replace(apDto.ApBk_PtMobile, "'", "''") & "'")
             sSql = sSql.Replace("@PTC_EMAIL", "'" & Replace(apDto.ApBk_PtEmail, "'", "''") & "'")
-            sSql = sSql.Replace("@PTC_LOPHONE", "'" & apDto.ApBk_PtPhone & "'")
+            sSql = sSql.Replace("@PTC_LOPHONE", "'" & Replace(apDto.ApBk_PtPhone, "'", "''") & "'")
 
             If apDto.ApBk_AppStandBy = "Y" Then
                 If apDto.ApBk_AppToken < 749 Then
@@ -243,19 +243,19 @@ Partial Public Class AppointmentDAL
             sSql = sSql.Replace("@ADC_CONSULTYPE", "'" & apDto.ApcDocConsType & "'")
             sSql = sSql.Replace("@ADC_CREATEDUSER", "'" & CType(apDto, DTO).UserCode & "'")
             sSql = sSql.Replace("@REALTIMESTATUS", "'" & apDto.ApBk_EnableTokenStatus & "'")
-            sSql = sSql.Replace("@PTC_BYSTANDERMOBILE", "'" & apDto.ApBk_ByStanderContact & "'")
+            sSql = sSql.Replace("@PTC_BYSTANDERMOBILE", "'" & Replace(apDto.ApBk_ByStanderContact, "'", "''") & "'")
 
             If apDto.ApcReceiptSlno.Length > 0 Then
-                sSql = sSql.Replace("@RPC_SLNO", "'" & apDto.ApcReceiptSlno & "'")
-                sSql = sSql.Replace("@ADC_PGTRANSID", "'" & apDto.ApcReceiptSlno & "'")
+                sSql = sSql.Replace("@RPC_SLNO", "'" & Replace(apDto.ApcReceiptSlno, "'", "''") & "'")
+                sSql = sSql.Replace("@ADC_PGTRANSID", "'" & Replace(apDto.ApcReceiptSlno, "'", "''") & "'")
             Else
                 sSql = sSql.Replace("@RPC_SLNO", "''")
                 sSql = sSql.Replace("@ADC_PGTRANSID", "''")
             End If
-            sSql = sSql.Replace("@ADC_TELECONSULT", "'" & apDto.ApBk_Appteleconsultation & "'")
+            sSql = sSql.Replace("@ADC_TELECONSULT", "'" & Replace(apDto.ApBk_Appteleconsultation, "'", "''") & "'")
 
             If apDto.OPC_KEY.Trim.Length > 0 Then
-                sSql = sSql.Replace("@OPC_KEY", "'" & apDto.OPC_KEY.ToString.Trim & "'")
+                sSql = sSql.Replace("@OPC_KEY", "'" & Replace(apDto.OPC_KEY.ToString.Trim, "'", "''") & "'")
             Else
                 sSql = sSql.Replace("@OPC_KEY", "''")
             End If
@@ -313,8 +313,8 @@ Partial Public Class AppointmentDAL
             'Updating  PateientAppDto personal details  as per contact details.
             If UpdateContact = "Y" Then
                 sSql = " UPDATE PATIENT "
-                sSql = sSql & "   SET PTC_MOBILE = '" & apDto.ApBk_PtMobile & "', PTC_LOPHONE = '" & apDto.ApBk_PtPhone & "',PTC_EMAIL='" & Replace(apDto.ApBk_PtEmail, "'", "''") & "' "
-                sSql = sSql & " WHERE PT_NO = '" & apDto.ApBk_PtNo & "' "
+                sSql = sSql & "   SET PTC_MOBILE = '" & Replace(apDto.ApBk_PtMobile, "'", "''") & "', PTC_LOPHONE = '" & Replace(apDto.ApBk_PtPhone, "'", "''") & "',PTC_EMAIL='" & Replace(apDto.ApBk_PtEmail, "'", "''") & "' "
+                sSql = sSql & " WHERE PT_NO = '" & Replace(apDto.ApBk_PtNo, "'", "''") & "' "
                 oCmd.CommandText = sSql
                 oCmd.ExecuteNonQuery()
             End If
@@ -410,8 +410,8 @@ Partial Public Class AppointmentDAL
                         sSql = sSql & "             '" & CType(apDto.ReceiptMastDto, DTO).UserCode & "', "
                         sSql = sSql & "             " & Val(.RPNCARD) & ", "
                         sSql = sSql & "             '" & CType(apDto.ReceiptMastDto, DTO).MultiHospitalCode & "', "
-                        sSql = sSql & "             '" & .RPCNAME & "', "
-                        sSql = sSql & "             '" & .RPCACCNO & "', "
+                        sSql = sSql & "             '" & Replace(.RPCNAME, "'", "''") & "', "
+                        sSql = sSql & "             '" & Replace(.RPCACCNO, "'", "''") & "', "
                         If .RPDCHQDATE.Ticks > 0 Then
                             sSql = sSql & "        TO_DATE('" & New ClassDbFunctions().GetDateString(.RPDCHQDATE, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                         Else
@@ -438,7 +438,7 @@ Partial Public Class AppointmentDAL
                         sSql = sSql & "             '" & .RPCOSUSER & "', "
                         sSql = sSql & "             '" & .RPCMODULE & "', "
                         sSql = sSql & "             SYSDATE, "
-                        sSql = sSql & "             '" & .RPCCARDNAME & "', "
+                        sSql = sSql & "             '" & Replace(.RPCCARDNAME, "'", "''") & "', "
                         sSql = sSql & "             '" & .BKCCODE & "', "
                         sSql = sSql & "             '" & .BPCODE & "', "
                         sSql = sSql & "             '" & .SWCODE & "', "
@@ -534,8 +534,8 @@ Partial Public Class AppointmentDAL
 
         Catch appexp As Exception
             Try
-                oTrans.Rollback()
-                aCon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & appexp.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, appexp, "", "")
+                If oTrans IsNot Nothing Then oTrans.Rollback()
+                aCon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & appexp.Message & " Exception Path : " & If(System.Web.HttpContext.Current IsNot Nothing, System.Web.HttpContext.Current.Request.RawUrl, "") & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, appexp, "", "")
             Catch _ex As Exception
 
             End Try
