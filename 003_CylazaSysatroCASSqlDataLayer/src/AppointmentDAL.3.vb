@@ -247,7 +247,7 @@ Partial Public Class AppointmentDAL
             CN.Close()
             blnRet = True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             blnRet = False
         Finally
