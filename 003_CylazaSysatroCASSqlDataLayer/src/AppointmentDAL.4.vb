@@ -63,7 +63,7 @@ Partial Public Class AppointmentDAL
             Else
                 sqlQuery = sqlQuery.Replace("@PTC_STANDBY", "'N'")
             End If
-            If apDto.ApBk_AppStandBy.Length > 0 Then
+            If Not String.IsNullOrEmpty(apDto.ApBk_OPDCode) Then
                 sqlQuery = sqlQuery.Replace("@OPDC_CODE", "'" & Replace(apDto.ApBk_OPDCode, "'", "''") & "'")
             Else
                 sqlQuery = sqlQuery.Replace("@OPDC_CODE", "''")
@@ -128,7 +128,7 @@ Partial Public Class AppointmentDAL
             oleConnection.Close()
             Return apDto
         Catch exp As Exception
-            trnUpdate.Rollback()
+            If trnUpdate IsNot Nothing Then trnUpdate.Rollback()
             appSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & exp.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, exp, "", "")
             Return Nothing
         Finally
@@ -164,6 +164,8 @@ Partial Public Class AppointmentDAL
                 Throw New Exception(apDto.ApBk_PtName.Trim & " was consulted with doctor.")
             ElseIf sArrivedStatus = "O" Then
                 Throw New Exception(apDto.ApBk_PtName.Trim & "'s bills are generated.")
+            ElseIf sArrivedStatus = "NV" Then
+                Throw New Exception("Visit status of " & apDto.ApBk_PtName.Trim & " could not be verified.")
             End If
 
             sqlQuery = " UPDATE ADVBOOKBLCK  "
