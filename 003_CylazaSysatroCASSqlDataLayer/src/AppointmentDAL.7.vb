@@ -38,7 +38,7 @@ Partial Public Class AppointmentDAL
             Cqty += " select ADVBOOKBLCK.PTD_DATE, To_date(to_char(ADVBOOKBLCK.PTD_DATE,'dd/MM/yyyy') || ' ' || to_char(ptd_datetime,'hh24:mi') || ':00','dd/MM/yyyy hh24:mi:ss') ptd_datetime ,DOC_NAME ,decode(PTC_MARK,'Y','Visited',decode( adc_cancel,'Y','Cancelled',decode(sign(trunc(ADVBOOKBLCK.PTD_DATE)-trunc(sysdate)),-1,'Not Visited','Pending'))) Status ,ptc_remarks, "
             ' APPSTATUS is 'R' while the end time is still after the database's current time, and
             ' 'O' otherwise.
-            Cqty += " decode(PTC_MARK,'Y',1,decode( adc_cancel,'C',1,0)) val , CASE WHEN PTD_TODATETIME>sysdate THEN 'R' ELSE 'O' END AS  APPSTATUS, "
+            Cqty += " decode(PTC_MARK,'Y',1,decode( adc_cancel,'Y',1,0)) val , CASE WHEN PTD_TODATETIME>sysdate THEN 'R' ELSE 'O' END AS  APPSTATUS, "
             Cqty += " ADVBOOKBLCK.PT_NO, Initcap(Patient.PTC_PTNAME) PatientName, "
             Cqty += " DON_TOKEN TOKEN,(SELECT CSESSION.CSC_DESC FROM CSESSION WHERE CSESSION.CS_CODE = ADVBOOKBLCK.CS_CODE ) SESSIONNAME,CS_CODE SESSIONCODE,ADVBOOKBLCK.DO_CODE,ADVBOOKBLCK.MH_CODE,BK_SLNO,ADVBOOKBLCK.LH_CODE,APN_SERIALNO SERIALNO,MULTIHOSPITAL.MHC_ALIAS,MULTIHOSPITAL.MHC_DESC,  "
             Cqty += " ADVBOOKBLCK.RPC_SLNO "
