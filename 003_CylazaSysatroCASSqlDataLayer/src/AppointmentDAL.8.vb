@@ -35,7 +35,7 @@ Partial Public Class AppointmentDAL
             gSelectQuery = gSelectQuery & "A.MH_CODE ApBk_AppHospitalCode,A.SA_CODE ApBk_PtSalutationCode,INITCAP(replace(I.SAC_ALIAS,'.','') || '. ' || A.PTC_NAME) ApBk_PtName,nvl(A.PTC_ADD1,' ') ApBk_PtAddress,nvl(A.PTC_EMAIL,' ') ApBk_PtEmail,  "
             gSelectQuery = gSelectQuery & "nvl(A.PTC_MOBILE,'') ApBk_PtMobile,nvl(A.PTC_CONTACT,'') ApBk_PtPhone, nvl(A.PTC_REMARKS,'') ApBk_AppRemarks, "
             gSelectQuery = gSelectQuery & "nvl(A.ADD_DATE,A.DOD_EDDATE) ApBk_AppCreatedOn,A.US_CODE ApBk_AppUserCode,nvl(A.PTC_STANDBY,'N') ApBk_AppStandBy,nvl(A.PTC_CONFIRM,'N') ApBk_AppConfirm, nvl(A.ADC_CANCEL,'N') ApBk_AppCancel,  "
-            gSelectQuery = gSelectQuery & " A.ADC_CANCELEDUSER ApBk_CancelledUser,to_char(A.ADC_CANCELEDDATE,'dd/MM/yyyy HH:mi:ss') ApBk_CancelledDate, "
+            gSelectQuery = gSelectQuery & " A.ADC_CANCELEDUSER ApBk_CancelledUser,to_char(A.ADC_CANCELEDDATE,'dd/MM/yyyy HH24:mi:ss') ApBk_CancelledDate, "
             gSelectQuery = gSelectQuery & "A.ADV_CANCELREMARK ApBk_AppCancelRemark,nvl(A.PTC_MARK,'N') ApBk_AppArrivalMark, A.ADV_FROM ApBk_AppFromModule, A.ADV_EDDATE EditDate , "
             ' Any sex code other than M, F or T maps to 'Other'.
             gSelectQuery = gSelectQuery & "INITCAP ((select sac_alias from salutation where salutation.sa_code  = B.sa_code) || ' ' || B.DOC_NAME ) DOC_NAME,INITCAP(C.SPC_DESC) SPC_DESC, INITCAP(D.CSC_DESC) CSC_DESC,E.MHC_DESC AppHospital,F.MHC_DESC LocalHosiptal,INITCAP(nvl(G.USC_NAME,'')) EditedBy,decode(H.PTC_SEX,'M','Male','F','Female','T','Transgender','O','Other','Other') Sex, H.PTD_DOB Dob, "
@@ -123,8 +123,8 @@ Partial Public Class AppointmentDAL
             gSelectQuery = gSelectQuery & " A.SA_CODE ApBk_PtSalutationCode,INITCAP(replace(I.SAC_ALIAS,'.','') || '. ' || A.PTC_NAME) ApBk_PtName,nvl(A.PTC_ADD1,' ') ApBk_PtAddress,nvl(A.PTC_EMAIL,' ') ApBk_PtEmail,  "
             gSelectQuery = gSelectQuery & " nvl(A.PTC_MOBILE,'') ApBk_PtMobile,nvl(A.PTC_CONTACT,'') ApBk_PtPhone, nvl(A.PTC_REMARKS,'') ApBk_AppRemarks, "
             ' The creation time falls back to DOD_EDDATE when ADD_DATE is NULL.
-            gSelectQuery = gSelectQuery & " to_char(nvl(A.ADD_DATE,A.DOD_EDDATE),'dd/MM/yyyy HH:mi:ss') ApBk_AppCreatedOn,A.US_CODE ApBk_AppUserCode,nvl(A.PTC_STANDBY,'N') ApBk_AppStandBy,nvl(A.PTC_CONFIRM,'N') ApBk_AppConfirm, nvl(A.ADC_CANCEL,'N') ApBk_AppCancel,  "
-            gSelectQuery = gSelectQuery & " A.ADC_CANCELEDUSER ApBk_CancelledUser,to_char(A.ADC_CANCELEDDATE,'dd/MM/yyyy HH:mi:ss') ApBk_CancelledDate, "
+            gSelectQuery = gSelectQuery & " to_char(nvl(A.ADD_DATE,A.DOD_EDDATE),'dd/MM/yyyy HH24:mi:ss') ApBk_AppCreatedOn,A.US_CODE ApBk_AppUserCode,nvl(A.PTC_STANDBY,'N') ApBk_AppStandBy,nvl(A.PTC_CONFIRM,'N') ApBk_AppConfirm, nvl(A.ADC_CANCEL,'N') ApBk_AppCancel,  "
+            gSelectQuery = gSelectQuery & " A.ADC_CANCELEDUSER ApBk_CancelledUser,to_char(A.ADC_CANCELEDDATE,'dd/MM/yyyy HH24:mi:ss') ApBk_CancelledDate, "
             gSelectQuery = gSelectQuery & " A.ADV_CANCELREMARK ApBk_AppCancelRemark,nvl(A.PTC_MARK,'N') ApBk_AppArrivalMark, A.ADV_FROM ApBk_AppFromModule, A.ADV_EDDATE EditDate , "
             gSelectQuery = gSelectQuery & " INITCAP(D.CSC_DESC) CSC_DESC, "
             ' Each user-name subquery gives NULL when the code has no match, and must find at
@@ -321,16 +321,16 @@ Partial Public Class AppointmentDAL
             ' sent as a string.
             Dim gJsonData As String = ""
             gJsonData = "{"
-            gJsonData = gJsonData & """PatientName"" : """ & gPatientName & ""","
-            gJsonData = gJsonData & """AppDate"" : """ & gAppDate & ""","
+            gJsonData = gJsonData & """PatientName"" : """ & JsonEscape(gPatientName) & ""","
+            gJsonData = gJsonData & """AppDate"" : """ & JsonEscape(gAppDate) & ""","
             gJsonData = gJsonData & """Token"" : """ & Trim(Str(gToken)) & ""","
-            gJsonData = gJsonData & """Time"" : """ & gSlotTime & ""","
-            gJsonData = gJsonData & """Approxtime"" : """ & gApproxTime & ""","
-            gJsonData = gJsonData & """Drsalutation"" : """ & gSMSDrSalutation & ""","
-            gJsonData = gJsonData & """Doctor"" : """ & gDoctor & ""","
-            gJsonData = gJsonData & """Hospital"" : """ & gHospitalName & ""","
-            gJsonData = gJsonData & """Department"" : """ & gDepartment & ""","
-            gJsonData = gJsonData & """Speciality"" : """ & gSpeciality & """"
+            gJsonData = gJsonData & """Time"" : """ & JsonEscape(gSlotTime) & ""","
+            gJsonData = gJsonData & """Approxtime"" : """ & JsonEscape(gApproxTime) & ""","
+            gJsonData = gJsonData & """Drsalutation"" : """ & JsonEscape(gSMSDrSalutation) & ""","
+            gJsonData = gJsonData & """Doctor"" : """ & JsonEscape(gDoctor) & ""","
+            gJsonData = gJsonData & """Hospital"" : """ & JsonEscape(gHospitalName) & ""","
+            gJsonData = gJsonData & """Department"" : """ & JsonEscape(gDepartment) & ""","
+            gJsonData = gJsonData & """Speciality"" : """ & JsonEscape(gSpeciality) & """"
             gJsonData = gJsonData & "}"
 
             gQuery = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS,MH_CODE,SMC_JSONDATA ) "
@@ -359,6 +359,11 @@ Partial Public Class AppointmentDAL
             CmdAppointment.Dispose()
             ConnAppointment.Dispose()
         End Try
+    End Function
+
+    Private Function JsonEscape(ByVal value As String) As String
+        If value Is Nothing Then Return ""
+        Return value.Replace("\", "\\").Replace("""", "\""")
     End Function
 
 End Class
