@@ -55,7 +55,7 @@ Partial Public Class AppointmentDAL
 
             strSQL = "select OPC_TOKEN_CHK from vw_opparam WHERE MH_CODE='" & Replace(gHospitalCode, "'", "''") & "'"
             cmd.CommandText = strSQL
-            RequestFrom = cmd.ExecuteScalar()
+            RequestFrom = Convert.ToString(cmd.ExecuteScalar())
 
             strSQL = "Select INITCAP(DOC_NAME) DOC_NAME,NVL(SALUTATION.SAC_ALIAS,'Dr') SAC_ALIAS,dpc_desc,spc_desc from doctor,SALUTATION,Speciality,Department where"
             strSQL = strSQL & " doctor.sp_code=speciality.sp_code and speciality.dp_code=department.dp_code and DOCTOR.SA_CODE = SALUTATION.SA_CODE(+) AND  Do_Code='" & Replace(gDoctorCode, "'", "''") & "'"
@@ -161,16 +161,16 @@ Partial Public Class AppointmentDAL
 
             Json = ""
             Json = "{"
-            Json = Json & """PatientName"" : """ & gPatientName & ""","
-            Json = Json & """AppDate"" : """ & gAppDate & ""","
+            Json = Json & """PatientName"" : """ & JsonEscape(gPatientName) & ""","
+            Json = Json & """AppDate"" : """ & JsonEscape(gAppDate) & ""","
             Json = Json & """Token"" : """ & Trim(Str(gToken)) & ""","
-            Json = Json & """Time"" : """ & gSlotTime & ""","
-            Json = Json & """Approxtime"" : """ & gApproxTime & ""","
-            Json = Json & """Drsalutation"" : """ & Salutation & ""","
-            Json = Json & """Doctor"" : """ & DocName & ""","
-            Json = Json & """Hospital"" : """ & Hospitalname & ""","
-            Json = Json & """Department"" : """ & Dept & ""","
-            Json = Json & """Speciality"" : """ & Spec & """"
+            Json = Json & """Time"" : """ & JsonEscape(gSlotTime) & ""","
+            Json = Json & """Approxtime"" : """ & JsonEscape(gApproxTime) & ""","
+            Json = Json & """Drsalutation"" : """ & JsonEscape(Salutation) & ""","
+            Json = Json & """Doctor"" : """ & JsonEscape(DocName) & ""","
+            Json = Json & """Hospital"" : """ & JsonEscape(Hospitalname) & ""","
+            Json = Json & """Department"" : """ & JsonEscape(Dept) & ""","
+            Json = Json & """Speciality"" : """ & JsonEscape(Spec) & """"
             Json &= "}"
 
             strSQL = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS,MH_CODE,SMC_JSONDATA ) "
@@ -178,7 +178,7 @@ Partial Public Class AppointmentDAL
             cmd.CommandText = strSQL
             cmd.ExecuteNonQuery()
 
-            Return False
+            Return True
         Catch ex As Exception
             clsAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -247,6 +247,11 @@ Partial Public Class AppointmentDAL
             strQry = " Select A.DO_CODE,B.DOC_NAME,A.DO_DATE,A.CS_CODE,C.CSC_DESC,C.CSN_STIME, C.CSN_ETIME from  "
             strQry &= "docleave A, Doctor B, Csession C where A.DO_CODE=B.DO_CODE and A.CS_CODE=C.CS_CODE "
             strQry &= " and A.DO_CODE in(" & sDoctorCode & ") "
+            strQry &= " and A.DO_DATE between to_date('" & dFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+            strQry &= " and to_date('" & dTodate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+            If sHospitalCode.Trim.Length > 0 Then
+                strQry &= " and A.DOC_MHCODE='" & Replace(sHospitalCode, "'", "''") & "' "
+            End If
             strQry &= "order by B.DOC_NAME,A.DO_DATE,C.CSN_STIME "
 
             cmd.CommandText = strQry
