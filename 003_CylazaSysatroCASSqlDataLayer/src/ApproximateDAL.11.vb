@@ -814,10 +814,10 @@ Partial Public Class ApproximateDAL
                        "  Nvl(Mretdetl.Mrn_Disamt,0) Discount, " & _
                        "  Nvl(Mretdetl.Mrn_Amount,0) " & _
                        "                                - Nvl(Mretdetl.Mrn_Disamt,0) Netamount, " & _
-                       "  Decode(Nvl(Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0) - Nvl(Mretdetl.Mrn_Disamt,0)),Nvl(Mretdetl.Rpn_Rtcopayment,0)) Ptpay, " & _
-                       "  Decode(Nvl(Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0) - Nvl(Mretdetl.Mrn_Disamt,0)),0) Noninsurd, " & _
-                       "  Decode(Nvl(Rpc_Scheme,'N'),'Y',Nvl(Mretdetl.Rpn_Rtcopayment,0),0) Copay, " & _
-                       "  Nvl(Rpc_Scheme,'N') Rpc_Scheme,Nvl(Txn_Salper,0) Taxper,Nvl(Mrn_Saletax,0) Tottax,Nvl(Mrn_Tottaxch,0) Tottaxch,Nvl(Mrn_Tottaxcr,0) Tottaxcr, " & _
+                       "  Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0) - Nvl(Mretdetl.Mrn_Disamt,0)),Nvl(Mretdetl.Rpn_Rtcopayment,0)) Ptpay, " & _
+                       "  Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0) - Nvl(Mretdetl.Mrn_Disamt,0)),0) Noninsurd, " & _
+                       "  Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'Y',Nvl(Mretdetl.Rpn_Rtcopayment,0),0) Copay, " & _
+                       "  Nvl(Mretdetl.Rpc_Scheme,'N') Rpc_Scheme,Nvl(Mretdetl.Txn_Salper,0) Taxper,Nvl(Mrn_Saletax,0) Tottax,Nvl(Mrn_Tottaxch,0) Tottaxch,Nvl(Mrn_Tottaxcr,0) Tottaxcr, " & _
                        "  Pbilldetl.Pk_Code " & _
                        "From Pbillmast, " & _
                        "  Pbilldetl, " & _
