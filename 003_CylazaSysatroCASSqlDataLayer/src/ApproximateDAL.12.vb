@@ -230,6 +230,8 @@ Partial Public Class ApproximateDAL
                 Else
                     Return False
                 End If
+            Else
+                Return False
             End If
 
             ' Falls back to the Hospital table name when the configured short name is blank.
