@@ -245,7 +245,7 @@ Partial Public Class ApproximateDAL
             oCon.ConnectionString = _appSettings.GetConnectionString()
             oCon.Open()
             oCmd.Connection = oCon
-            _query = "  Pharmacy, SELECT PBILLMAST.BM_NO,    "
+            _query = "  SELECT PBILLMAST.BM_NO,    "
             _query = _query & "         PBILLMAST.BMD_DATE,    "
             _query = _query & "         DOCTOR.DOC_NAME,    "
             _query = _query & "         bmn_netamt - nvl(BMN_MRETAMTIP,0) ,  "
@@ -289,25 +289,25 @@ Partial Public Class ApproximateDAL
             _query = _query & "            where mretdetl.MRC_CANCEL= 'N' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) noninstaxRET, "
 
             _query = _query & "            (select sum(decode(nvl(RPC_SCHEME,'N'),'N',nvl(MRN_CESS,0),0)) from mretdetl  "
-            _query = _query & "            where mretdetl.MRC_CANCEL= ''N'' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) noninsCESSRET, "
+            _query = _query & "            where mretdetl.MRC_CANCEL= 'N' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) noninsCESSRET, "
 
             _query = _query & "            (select sum(decode(nvl(RPC_SCHEME,'N'),'Y', nvl(MRN_SALETAX,0),0)) from mretdetl  "
-            _query = _query & "            where mretdetl.MRC_CANCEL= ''N'' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) instaxRET, "
+            _query = _query & "            where mretdetl.MRC_CANCEL= 'N' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) instaxRET, "
 
             _query = _query & "            (select sum(decode(nvl(RPC_SCHEME,'N'),'Y', nvl(MRN_CESS,0),0)) from mretdetl  "
             _query = _query & "            where mretdetl.MRC_CANCEL= 'N' and mretdetl.MRC_CACR='I' and mretdetl.bmc_slno=PBILLMAST.bmc_slno) insCESSRET, "
 
-            _query = _query & "            nvl((select sum(nvl(BDN_AMOUNT,0)) from pbilldetl where PBC_IPOPPAKAGE='Y'' and "
+            _query = _query & "            nvl((select sum(nvl(BDN_AMOUNT,0)) from pbilldetl where PBC_IPOPPAKAGE='Y' and "
             _query = _query & "             pbilldetl.bmc_slno = PBILLMAST.bmc_slno),0) pkamount, "
 
-            _query = _query & "           nvl((select sum(nvl(MRN_AMOUNT,0) - nvl(MRN_DISAMT,0) ) from mretdetl where MRC_IPOPPACKAGE=''Y'' and "
-            _query = _query & "         mretdetl.bmc_slno = PBILLMAST.bmc_slno and MRC_CANCEL=''N'' and MRC_CACR=''I' ),0) pkretamount "
+            _query = _query & "           nvl((select sum(nvl(MRN_AMOUNT,0) - nvl(MRN_DISAMT,0) ) from mretdetl where MRC_IPOPPACKAGE='Y' and "
+            _query = _query & "         mretdetl.bmc_slno = PBILLMAST.bmc_slno and MRC_CANCEL='N' and MRC_CACR='I' ),0) pkretamount "
 
             _query = _query & "    FROM PBILLMAST, DOCTOR   "
             _query = _query & "   WHERE ( DOCTOR.DO_CODE = PBILLMAST.DO_CODE ) and   "
             _query = _query & "         ( ( PBILLMAST.IP_NO = ? ) AND   "
             _query = _query & "         ( PBILLMAST.BMC_CANCEL = 'N' ) AND   "
-            _query = _query & "         ( PBILLMAST.BMC_CACR = 'I' ) ) and nvl(pbillmast.dmc_slno, '') = '' and  "
+            _query = _query & "         ( PBILLMAST.BMC_CACR = 'I' ) ) and nvl(pbillmast.dmc_slno, ' ') = ' ' and  "
             _query = _query & "       trunc(pbillmast.bmd_Date) <= TO_DATE('" & billdate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh24:mi:ss') "
             Dim _slnoMarks As New List(Of String)
             Dim _slnoValues As New List(Of String)
