@@ -34,10 +34,10 @@ Partial Public Class ApproximateDAL
 
             Sqlstrg1 = Sqlstrg1 & "         BILLMAST.bmc_slno    , "
             Sqlstrg1 = Sqlstrg1 & "            prodescription.pdc_desc, nvl(billdetl.pdn_qty,'0') pdn_qty, "
-            ' Net quantity and net amount subtract the refund without NVL, so a null refund gives
-            ' a null result. For example, a quantity of 5 with a refund of 2 gives 3.
-            Sqlstrg1 = Sqlstrg1 & "            (billdetl.pdn_qty - billdetl.bdn_refund) pdn_qty1,     nvl(billdetl.pdn_rate,'0')pdn_rate,nvl(billdetl.BDN_REFUNDAMT,'0') BDN_REFUNDAMT,   "
-            Sqlstrg1 = Sqlstrg1 & "            billdetl.bmn_disamt, (billdetl.BMN_NETAMT - (billdetl.BDN_REFUNDAMT)) BMN_NETAMT1,nvl(billdetl.RPN_COPAYMENT,0)RPN_COPAYMENT1,  "
+            ' Net quantity and net amount subtract the refund, with a null refund counting as 0.
+            ' For example, a quantity of 5 with a refund of 2 gives 3.
+            Sqlstrg1 = Sqlstrg1 & "            (billdetl.pdn_qty - nvl(billdetl.bdn_refund,0)) pdn_qty1,     nvl(billdetl.pdn_rate,'0')pdn_rate,nvl(billdetl.BDN_REFUNDAMT,'0') BDN_REFUNDAMT,   "
+            Sqlstrg1 = Sqlstrg1 & "            billdetl.bmn_disamt, (billdetl.BMN_NETAMT - nvl(billdetl.BDN_REFUNDAMT,0)) BMN_NETAMT1,nvl(billdetl.RPN_COPAYMENT,0)RPN_COPAYMENT1,  "
             Sqlstrg1 = Sqlstrg1 & "            procategory.pcc_desc, procategory.pc_Code , "
             Sqlstrg1 = Sqlstrg1 & "            (nvl(BMN_GROAMT,0) ) BMN_NETAMT, "
 
@@ -268,9 +268,9 @@ Partial Public Class ApproximateDAL
             Sqlstrg1 = Sqlstrg1 & "  decode(nvl(INS_SLNO,'N'),'N','N','Y')insured,IPC_MHCODE,Decode(Nvl(Customer.cu_code,'N'),'N',(Select Cuc_Name From Customer Where Cu_Code = Ipadmiss.Cu_Code),Customer.Cuc_Name) CUC_NAME ,DOCTOR.DOC_NAME, "
             ' Balance and AdvReq are fixed strings, not computed here.
             Sqlstrg1 = Sqlstrg1 & "   '0.00' Balance, '0.00' AdvReq,NURSTATION.NSC_DESC Nurstation, "
-            ' A row whose refund is null makes its difference null, and SUM skips that row. With
-            ' no qualifying advances the total falls back to '0'.
-            Sqlstrg1 = Sqlstrg1 & "      (SELECT  nvl(sum(IPADVANCE.ARN_AMOUNT -  IPADVANCE.ARN_REFUND),'0') "
+            ' A row whose refund is null counts that refund as 0, so the row still adds to SUM.
+            ' With no qualifying advances the total falls back to '0'.
+            Sqlstrg1 = Sqlstrg1 & "      (SELECT  nvl(sum(IPADVANCE.ARN_AMOUNT -  nvl(IPADVANCE.ARN_REFUND,0)),'0') "
             Sqlstrg1 = Sqlstrg1 & "  FROM IPADVANCE  WHERE   ( IPADVANCE.ARC_CANCEL is Null )   and nvl(ipadvance.dmc_slno,'0') = '0'   "
             Sqlstrg1 = Sqlstrg1 & "         AND( IPADVANCE.IP_NO = ? )) AdvanceAmount,Nvl(Ipc_Taxreq,'N') Ipc_Taxreq,PTC_MObile,'' PTC_EMAIL, "
             sqlCommand1.Parameters.AddWithValue("?", If(ipno, String.Empty))
@@ -301,7 +301,7 @@ Partial Public Class ApproximateDAL
                 ' Only the exact value "Y", read from the first HOSPITAL row, adds the two HoCode
                 ' filters and their two positional parameters. With any other value the view
                 ' filters on the admission's MH code alone.
-                If hocentral = "Y" Then
+                If Convert.ToString(hocentral) = "Y" Then
                     Sqlstrg1 = Sqlstrg1 & "   AND PATINSURANCE.PTC_MHCODE= ? "
                     ' Session("HoCode") must be set. If it is missing, ToString throws, and the
                     ' method logs the error and returns Nothing.
