@@ -507,12 +507,12 @@ Partial Public Class ApproximateDAL
             strsql = "SELECT IP_NO, "
             strsql &= "  to_char(ARD_DATE,'dd/MM/yyyy')ARD_DATE, "
             strsql &= "  ARC_DESCRIPTION, "
-            ' Codes 'C' and 'R' become Cash and Credit; null and unlisted codes become 'OP
-            ' Credit'.
+            ' Codes 'C', 'R' and 'M' become Cash, Credit and Complementary; null and unlisted
+            ' codes become 'OP Credit'.
             strsql &= "  ARN_AMOUNT, case "
             strsql &= "   when ARC_TYPE ='C'  then 'Cash' "
             strsql &= "   when ARC_TYPE ='R'  then 'Credit' "
-            strsql &= "   when ARC_TYPE =' m'  then 'Complementary'  "
+            strsql &= "   when ARC_TYPE ='M'  then 'Complementary'  "
             strsql &= "   else 'OP Credit' "
             strsql &= "   end as ARC_TYPE ,"
             ' Each group yields one net figure, amount less refund. For example, 5000 paid and
