@@ -262,7 +262,7 @@ Partial Public Class ApproximateDAL
             If sWithPack = "Y" Then
                 strSql &= ",Pk_Code "
             End If
-            strSql &= "Order By Bmd_Date Asc "
+            strSql &= "Order By To_Date(To_Char(Bmd_Date,'dd/MM/yyyy'),'dd/MM/yyyy') Asc "
 
             objOleDbCommand.CommandText = strSql
 
