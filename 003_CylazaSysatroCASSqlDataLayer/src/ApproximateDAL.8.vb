@@ -26,13 +26,13 @@ Partial Public Class ApproximateDAL
             Cn.ConnectionString = obj.GetConnectionString
             Cn.Open()
             Cm.Connection = Cn
-            ' Every charge column below repeats the same date, hospital and IP number filters as
-            ' the outer query, so all columns cover one window. A new filter has to go into all
-            ' seven places or the columns stop agreeing.
+            ' Every charge column below reads the row's own surgery (SR_SLNO) and repeats the same
+            ' date, hospital and IP number filters as the outer query, so all columns cover one
+            ' window. A new filter has to go into all seven places or the columns stop agreeing.
             Strsql = "SELECT " & _
                      "  (SELECT PCC_DESC FROM PROCATEGORY WHERE PC_CODE=(SELECT IPC_OPER FROM IPPARAM WHERE MH_CODE='" & mhcode & "')) Operdesc,  "
 
-            Strsql = Strsql & "  (SELECT NVL (SRN_OPERATION, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+            Strsql = Strsql & "  (SELECT NVL (SRN_OPERATION, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             ' A Date parameter left as Nothing holds Date.MinValue, so "<> Nothing" means a start
             ' date was given. Passing Date.MinValue on purpose also drops the lower bound.
@@ -48,7 +48,7 @@ Partial Public Class ApproximateDAL
                         "  AND (IP_NO                   = '" & ipno & "') " & _
                         "  ) operamount,"
 
-            Strsql = Strsql & "  (SELECT NVL (SRN_OPERCOPAYAMT, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+            Strsql = Strsql & "  (SELECT NVL (SRN_OPERCOPAYAMT, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             If ApproxStartDate <> Nothing Then
                 Strsql = Strsql & " and srd_date>=to_date('" & ApproxStartDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') "
@@ -59,7 +59,7 @@ Partial Public Class ApproximateDAL
                               "   AND (IP_NO                   = '" & ipno & "') " & _
                         "   ) opercopayamount,"
 
-            Strsql = Strsql & "   (SELECT NVL (srn_operdis, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+            Strsql = Strsql & "   (SELECT NVL (srn_operdis, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             If ApproxStartDate <> Nothing Then
                 Strsql = Strsql & " and srd_date>=to_date('" & ApproxStartDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') "
@@ -70,7 +70,7 @@ Partial Public Class ApproximateDAL
                         "   AND (IP_NO                   = '" & ipno & "')" & _
                         "   ) operdisc," & _
                         "  (SELECT PCC_DESC FROM PROCATEGORY WHERE PC_CODE=(SELECT IPC_THER  FROM IPPARAM WHERE MH_CODE='" & mhcode & "')) Theatredesc," & _
-                        "  (SELECT NVL (SRN_THEATER, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+                        "  (SELECT NVL (SRN_THEATER, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             If ApproxStartDate <> Nothing Then
                 Strsql = Strsql & " and srd_date>=to_date('" & ApproxStartDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') "
@@ -81,7 +81,7 @@ Partial Public Class ApproximateDAL
                         "  AND (IP_NO                   = '" & ipno & "') " & _
                          "   ) theateramount,"
 
-            Strsql = Strsql & "   (SELECT NVL (SRN_THERCOPAYAMT, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+            Strsql = Strsql & "   (SELECT NVL (SRN_THERCOPAYAMT, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             If ApproxStartDate <> Nothing Then
                 Strsql = Strsql & " and srd_date>=to_date('" & ApproxStartDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') "
@@ -92,7 +92,7 @@ Partial Public Class ApproximateDAL
                         "  AND (IP_NO                   = '" & ipno & "') " & _
                         "  ) theatercopayamount,"
 
-            Strsql = Strsql & "  (SELECT NVL (srn_theardis, 0) FROM patsurgery WHERE patsurgery.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = '' "
+            Strsql = Strsql & "  (SELECT NVL (srn_theardis, 0) FROM patsurgery ps WHERE ps.SR_SLNO = patsurgery.SR_SLNO AND ps.SRC_CANCEL IS NULL AND NVL (dmc_slno, ' ')      = ' ' "
 
             If ApproxStartDate <> Nothing Then
                 Strsql = Strsql & " and srd_date>=to_date('" & ApproxStartDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/mm/yyyy hh24:mi:ss') "
