@@ -404,6 +404,9 @@ Partial Public Class ApproximateDAL
       cmd.CommandText = cmdstring
       Dim releasedate As Date
       Dim ipn_roomrentbasehr = cmd.ExecuteScalar
+      If ipn_roomrentbasehr Is Nothing OrElse IsDBNull(ipn_roomrentbasehr) Then
+        ipn_roomrentbasehr = "0"
+      End If
       cmd.Parameters.Clear()
       ' The base hour is bound twice because each ? is positional. The value '0' gives 23:59:59
       ' tomorrow. Any other value gives that hour tomorrow, padded to two digits, so 9 becomes
