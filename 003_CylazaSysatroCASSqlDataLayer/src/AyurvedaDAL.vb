@@ -366,7 +366,7 @@ Public Class AyurvedaDAL
             _sqlstmt = _sqlstmt & " EQUIPMENTS.EQ_NAME , "
             _sqlstmt = _sqlstmt & " DECODE(AYURBOOKING.PTC_MARK ,'Y','Visited',DECODE( AYURBOOKING.BOOK_CANCEL,'Y','Cancelled',DECODE(sign(trunc(AYURBOOKING.BOOK_DATE)-trunc(sysdate)),-1,'Not Visited','Pending'))) Status ,  "
             _sqlstmt = _sqlstmt & " AYURBOOKING.REMARKS PTC_REMARKS,  "
-            _sqlstmt = _sqlstmt & " DECODE(AYURBOOKING.PTC_MARK,'Y',1,DECODE( AYURBOOKING.BOOK_CANCEL,'C',1,0)) val , CASE WHEN AYURBOOKING.BOOK_TOTIME >sysdate THEN 'Reserved' ELSE 'Previous Appointments' END AS  APPSTATUS,  "
+            _sqlstmt = _sqlstmt & " DECODE(AYURBOOKING.PTC_MARK,'Y',1,DECODE( AYURBOOKING.BOOK_STATUS,'C',1,0)) val , CASE WHEN AYURBOOKING.BOOK_TOTIME >sysdate THEN 'Reserved' ELSE 'Previous Appointments' END AS  APPSTATUS,  "
             _sqlstmt = _sqlstmt & " AYURBOOKING.PT_NO, INITCAP(PATIENT.PTC_PTNAME) PATIENTNAME  "
             _sqlstmt = _sqlstmt & " FROM AYURBOOKING, EQUIPMENTS,PATIENT "
             _sqlstmt = _sqlstmt & " WHERE EQUIPMENTS.EQ_CODE =AYURBOOKING.EQ_CODE AND AYURBOOKING.PT_NO=PATIENT.PT_NO   "
@@ -587,6 +587,8 @@ Public Class AyurvedaDAL
 
 
             If AyurAppDTO.EditMode <> "E" Then
+                _DBCommand.CommandText = "LOCK TABLE AYURBOOKING IN EXCLUSIVE MODE"
+                _DBCommand.ExecuteNonQuery()
                 _sqlstmt = "SELECT NVL (MAX (BK_SLNO) + 1, 1) AS MAXSLNO FROM AYURBOOKING"
                 _DBCommand.CommandText = _sqlstmt
                 AyurAppDTO.BK_SlNo = _DBCommand.ExecuteScalar()
@@ -683,7 +685,7 @@ Public Class AyurvedaDAL
                 _sqlstmt = _sqlstmt & " DO_CODE='" & SqlText(AyurAppDTO.DoCode) & "',"
                 _sqlstmt = _sqlstmt & " REF_APPMT='" & SqlText(AyurAppDTO.Reference) & "',"
                 _sqlstmt = _sqlstmt & " PTC_SEX='" & AyurAppDTO.Gender & "',"
-                _sqlstmt = _sqlstmt & " PTC_DOB=TO_DATE('" & AyurAppDTO.DOB & "','dd/MM/yyyy'), "
+                _sqlstmt = _sqlstmt & " PTC_DOB=TO_DATE('" & AyurAppDTO.DOB.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                 _sqlstmt = _sqlstmt & "PTN_DAYAGE='" & AyurAppDTO.DayAge & "', "
                 _sqlstmt = _sqlstmt & "PTN_MONTHAGE='" & AyurAppDTO.MonthAge & "', "
                 _sqlstmt = _sqlstmt & "PTN_YEARAGE='" & AyurAppDTO.YearAge & "', "
@@ -832,6 +834,7 @@ Public Class AyurvedaDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw New Exception(ex.Message, ex)
 
         Finally
             _DBCommand.Dispose()
@@ -1056,7 +1059,7 @@ Public Class AyurvedaDAL
 
 
         Catch ex As Exception
-            _DBTransaction.Rollback()
+            If _DBTransaction IsNot Nothing Then _DBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 
