@@ -930,7 +930,7 @@ Public Class BedshiftListDAL
             oConnection.ConnectionString = objAppsettings.GetConnectionString()
             oConnection.Open()
             oCommand.Connection = oConnection
-            sSqlString += " select FN_GETFINYEAR(to_date('" & DateTime.Today & "','dd/MM/yyyy')) from dual"
+            sSqlString += " select FN_GETFINYEAR(to_date('" & DateTime.Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')) from dual"
             oCommand.CommandText = sSqlString
             iRes = oCommand.ExecuteScalar()
             Return iRes
@@ -1106,7 +1106,9 @@ Public Class BedshiftListDAL
             Return True
         Catch ex As Exception
             objAppsettings.SaveTextToFile(("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name), ex, "", "")
-            trans.Rollback()
+            If trans IsNot Nothing Then
+                trans.Rollback()
+            End If
             Return False
         Finally
             oCommand.Dispose()
@@ -1294,6 +1296,7 @@ Public Class BedshiftListDAL
             Return Nothing
         Finally
             ocommand.Dispose()
+            oConnection.Dispose()
         End Try
     End Function
 
@@ -1335,6 +1338,7 @@ Public Class BedshiftListDAL
             Return Nothing
         Finally
             ocommand.Dispose()
+            oConnection.Dispose()
         End Try
     End Function
 
