@@ -19,8 +19,9 @@ Public Class BillPettyCashDAL
             command.CommandText = sql
             AddParameter(command, ouCode)
             AddParameter(command, mhCode)
-            If IsDBNull(command.ExecuteScalar) = False Then
-                result = command.ExecuteScalar
+            Dim workDate As Object = command.ExecuteScalar
+            If workDate IsNot Nothing AndAlso IsDBNull(workDate) = False Then
+                result = workDate
             Else
                 command.Parameters.Clear()
                 sql = "Select To_Char(Sysdate,'dd/MM/yyyy') Phd_Wdate From Dual"
