@@ -241,7 +241,7 @@ Public Class BillRefundDAL
             End If
             sqlQuery = sqlQuery & "  and receiptdetl.rpn_netamt -  nvl(receiptdetl.rpn_refund,0)  > 0 "
             sqlQuery = sqlQuery & "  and RECEIPTDETL.RPC_TAXCODE=TAX.TX_CODE(+) "
-            sqlQuery = sqlQuery & "  and RECEIPTDETL.DO_CODE=DOCTOR_MULTI.DO_CODE(+) and DOCTOR_MULTI.MH_CODE=RECEIPTDETL.MH_CODE  "
+            sqlQuery = sqlQuery & "  and RECEIPTDETL.DO_CODE=DOCTOR_MULTI.DO_CODE(+) and DOCTOR_MULTI.MH_CODE(+)=RECEIPTDETL.MH_CODE  "
             cmd.CommandText = sqlQuery
 
             Using dr As OleDbDataReader = cmd.ExecuteReader()
@@ -340,6 +340,9 @@ Public Class BillRefundDAL
                     result = GetReceiptRefundslNo(Date.Now.Year, .MH_CODE).Remove(0, 2).Insert(0, .MH_CODE)
                     .RFC_SLNO = result
                     .RF_NO = GetReceiptRefundNo(.BL_CODE, .RFC_CACR, Web.HttpContext.Current.Session("HoCode").ToString())
+                    If .RF_NO Is Nothing Then
+                        Throw New InvalidOperationException("Refund number could not be generated")
+                    End If
 
                     sqlQuery = " INSERT INTO ""REFUNDRECEIPTMAST"" ( ""BL_CODE"", ""RFC_CACR"", ""RFC_SLNO"", ""RPC_SLNO"", ""CN_CODE"", ""RFN_GROAMT"",  "
                     sqlQuery = sqlQuery & """RFN_DISAMT"", ""RFN_NETAMT"", ""RFC_FINYEAR"", ""RFC_PATIENT"", ""RFC_CANCEL"", ""US_CODE"", ""RF_NO"", ""RFD_DATE"", "
