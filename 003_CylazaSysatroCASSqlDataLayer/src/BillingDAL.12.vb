@@ -79,7 +79,7 @@ Partial Public Class BillingDAL
         Dim funCall As New ClassDbFunctions()
 
         Try
-            Select Case chk.ToString() <> ""
+            Select Case True
                 Case chk = "OP"
                     sOPCondition = " AND 'O'='O' "
                     sIPCondition = " AND 'I'='O' "
