@@ -77,13 +77,13 @@ Partial Public Class BillingDAL
 
             cmdtext = " update BILLMAST "
             cmdtext &= "set BMD_CANDATE = SYSDATE," + "BMC_CANREMARKS = '" + Replace(Left(remarks, 100), "'", "''") + "',BMC_CANCEL='C',BMC_CANUSCODE='" + usercode + "' "
-            cmdtext &= "where BMC_SLNO='" + bmc_slno + " ' "
+            cmdtext &= "where BMC_SLNO='" + bmc_slno + "' "
             myOleDbCommand.CommandText = cmdtext
             value = myOleDbCommand.ExecuteNonQuery
 
             cmdtext = " update BILLDETL "
             cmdtext &= "set BMC_CANCEL='C' "
-            cmdtext &= "where BMC_SLNO='" + bmc_slno + " ' "
+            cmdtext &= "where BMC_SLNO='" + bmc_slno + "' "
             myOleDbCommand.CommandText = cmdtext
             value = myOleDbCommand.ExecuteNonQuery
             cmdtext = " UPDATE OPBILLADV SET OAC_CANCEL = 'Y' WHERE OPC_SLNO IN ('" & bmc_slno & "') AND OAC_MODULE = 'BIL'"
@@ -189,7 +189,7 @@ Partial Public Class BillingDAL
             myOleDbCommand.CommandText = cmdtext
             value = myOleDbCommand.ExecuteNonQuery()
 
-            If sccode <> " " And insslno = " " Then
+            If Trim(sccode) <> "" And Trim(insslno) = "" Then
                 discptno = ptno
             Else
                 discptno = ""
@@ -216,7 +216,7 @@ Partial Public Class BillingDAL
 
             Return value
         Catch ex As Exception
-            mySQLTransaction.Rollback()
+            If mySQLTransaction IsNot Nothing Then mySQLTransaction.Rollback()
             AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + _
                                            " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + _
                                            System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
