@@ -21,10 +21,11 @@ Partial Public Class BillingDAL
             sSql = " select NVL(PAC_REJECT,'N')PAC_REJECT "
             sSql += "  from "
             sSql += "  PATPROCDREQDET "
-            sSql += "where  PD_CODE =? and pr_slno in('" & prslno & "') "
+            sSql += "where  PD_CODE =? and pr_slno in(?) "
 
             cmdREad.CommandText = sSql
             cmdREad.Parameters.AddWithValue("@pdcode", If(pdcode, ""))
+            cmdREad.Parameters.AddWithValue("@prslno", If(prslno, ""))
 
             Using dtrRead As OleDbDataReader = cmdREad.ExecuteReader
                 rsMain.Load(dtrRead)
