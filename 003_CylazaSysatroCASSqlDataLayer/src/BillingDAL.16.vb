@@ -76,8 +76,12 @@ Partial Public Class BillingDAL
             sSql = sSql + " where SCHEMEMAST.SC_CODE =VISITKEY.SC_CODE   "
             sSql = sSql + " and PATINSURANCE.INS_SLNO =VISITKEY.INS_SLNO   "
 
-            sSql = sSql & "AND VISITKEY.SC_CODE= ? "
-            sSql = sSql & "AND VISITKEY.ins_slno= ? "
+            If sccode <> "" Then
+                sSql = sSql & "AND VISITKEY.SC_CODE= ? "
+            End If
+            If insslno <> "" Then
+                sSql = sSql & "AND VISITKEY.ins_slno= ? "
+            End If
 
 
             sSql = sSql & " and VISITKEY.VSD_DATE <= TO_DATE('" & dtString.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')    "
@@ -86,8 +90,12 @@ Partial Public Class BillingDAL
             sSql = sSql & " and VISITKEY.pt_no = ? and vsc_mhcode = ? and scc_status ='Y'  "
 
             oCmd.CommandText = sSql
-            oCmd.Parameters.AddWithValue("?", sccode & "")
-            oCmd.Parameters.AddWithValue("?", insslno & "")
+            If sccode <> "" Then
+                oCmd.Parameters.AddWithValue("?", sccode & "")
+            End If
+            If insslno <> "" Then
+                oCmd.Parameters.AddWithValue("?", insslno & "")
+            End If
             oCmd.Parameters.AddWithValue("?", ptno & "")
             oCmd.Parameters.AddWithValue("?", mhcode & "")
 
@@ -292,7 +300,7 @@ Partial Public Class BillingDAL
             If filter.Length > 0 Then
                 strSQL &= filter
             End If
-            strSQL &= " ORDER BY RFD_DATE DESC "
+            strSQL &= " ORDER BY REFUNDREQMAST.RFD_DATE DESC "
 
             oCmd.CommandText = strSQL
 
