@@ -114,7 +114,7 @@ Partial Public Class BillingDAL
     ''' <summary>
     ''' This  method  is for  loading refund 
     ''' </summary>
-    ''' <param name="Filter">additional where clause; when empty the first 200 rows are loaded</param>
+    ''' <param name="Filter">additional where clause; when empty the latest 200 rows are loaded</param>
     ''' <returns>DataTable</returns>
     Public Function SearchLabRefund(ByVal Filter As String) As DataTable
         Dim strSql As String = ""
@@ -153,7 +153,9 @@ Partial Public Class BillingDAL
             strSql += "   WHERE     REFUNDBILLMAST.bmc_slno = BILLMAST.bmc_slno "
             strSql += "         AND salutation.sa_code = billmast.sa_code "
             If Filter.Length <= 0 Then
-                strSql += " And ROWNUM <= 200 "
+                strSql += " And REFUNDBILLMAST.RFC_SLNO IN (SELECT RFC_SLNO FROM (SELECT REFUNDBILLMAST.RFC_SLNO FROM REFUNDBILLMAST, salutation, billmast "
+                strSql += " WHERE REFUNDBILLMAST.bmc_slno = BILLMAST.bmc_slno AND salutation.sa_code = billmast.sa_code "
+                strSql += " ORDER BY REFUNDBILLMAST.rfd_date DESC) WHERE ROWNUM <= 200) "
             Else
                 strSql += Filter
             End If
