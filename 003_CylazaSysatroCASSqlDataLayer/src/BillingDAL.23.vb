@@ -95,10 +95,16 @@ Partial Public Class BillingDAL
             oDBCommand.Connection = oDBConnection
 
 
-            strSQLString = "Select Ou_Code,Bcc_Desc From Billcounter Where Nvl(Bcc_Status,'N') = 'Y' and MH_CODE = ?  Order By Bcc_Desc"
+            strSQLString = "Select Ou_Code,Bcc_Desc From Billcounter Where Nvl(Bcc_Status,'N') = 'Y'"
+
+            If Mh_Code <> "" Then
+                strSQLString += " and MH_CODE = ?"
+                oDBCommand.Parameters.AddWithValue("?", Mh_Code)
+            End If
+
+            strSQLString += "  Order By Bcc_Desc"
 
             oDBCommand.CommandText = strSQLString
-            oDBCommand.Parameters.AddWithValue("?", If(Mh_Code, String.Empty))
 
             Using oDataReader As OleDbDataReader = oDBCommand.ExecuteReader
                 oDataset.Load(oDataReader)
