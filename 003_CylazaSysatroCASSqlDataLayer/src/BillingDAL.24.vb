@@ -41,10 +41,10 @@ Partial Public Class BillingDAL
                         sqlText = sqlText + " PACKAGEDETAIL_OP.PD_CODE ProcedureCode,   "
                         sqlText = sqlText + " nvl(PACKAGEDETAIL_OP.PKN_QTY,'1') Units ,   "
                         sqlText = sqlText + " nvl(PACKAGEDETAIL_OP.PKN_RATE,0) Rate  ,NVL(PKN_INTERVAL,0)  PKN_INTERVAL, NVL(PKN_ACTIVATIONDAYS,0) PKN_ACTIVATIONDAYS, "
-                        ' NetAmt multiplies the raw columns, not the defaulted Units and Rate. If
+                        ' NetAmt multiplies the same defaulted values shown as Units and Rate. If
                         ' PKN_QTY is null and PKN_RATE is 250, the row shows Units 1 and Rate 250
-                        ' but NetAmt is null.
-                        sqlText = sqlText + " PACKAGEDETAIL_OP.PKN_QTY * PACKAGEDETAIL_OP.PKN_RATE NetAmt , PACKAGEDETAIL_OP.DO_CODE,'' sc_code "
+                        ' and NetAmt is 250.
+                        sqlText = sqlText + " nvl(PACKAGEDETAIL_OP.PKN_QTY,1) * nvl(PACKAGEDETAIL_OP.PKN_RATE,0) NetAmt , PACKAGEDETAIL_OP.DO_CODE,'' sc_code "
                         sqlText = sqlText + " FROM VW_PRODESCRIPTION PRODESCRIPTION, "
                         sqlText = sqlText + "  PROGROUP, "
                         sqlText = sqlText + "  PROCATEGORY, "
@@ -158,7 +158,7 @@ Partial Public Class BillingDAL
                     ' Rate. Units is not defaulted, so callers reading these rows must handle a
                     ' null quantity and the different column name.
                     sqlText = sqlText + "  PACKAGEDETAIL_SCHEME.PKN_RATE , "
-                    sqlText = sqlText + "  PKN_INTERVAL, PKN_ACTIVATIONDAYS ,NVL(PKN_INTERVAL,0)  PKN_INTERVAL, NVL(PKN_ACTIVATIONDAYS,0) PKN_ACTIVATIONDAYS	, "
+                    sqlText = sqlText + "  NVL(PKN_INTERVAL,0)  PKN_INTERVAL, NVL(PKN_ACTIVATIONDAYS,0) PKN_ACTIVATIONDAYS	, "
                     sqlText = sqlText + "  PACKAGEDETAIL_SCHEME.PKN_QTY *  PACKAGEDETAIL_SCHEME.PKN_RATE NetAmt ,DO_CODE,PACKAGEDETAIL_SCHEME.sc_code  "
                     sqlText = sqlText + " FROM VW_PRODESCRIPTION PRODESCRIPTION, "
                     sqlText = sqlText + "  PROGROUP, "
