@@ -147,8 +147,8 @@ Partial Public Class BillingDAL
             oConnection.Open()
             oCommand.Connection = oConnection
 
-            ' Slno restarts at 1 for each Bmn_Slno.
-            sbQuery = "Select Row_Number() Over (Partition By Bmn_Slno Order By Bmn_Slno Desc) Slno, Bmn_Slno,Bmd_Date,Pt_No,Salutation.Sac_Alias,Initcap(Ptc_Name) Ptname, Bmc_Loadd1 Address1,Bmc_Loadd2 Address2, Decode(Ptc_Sex,'M','Male','F','Female','O','Other','T','Transgender') Gender,Decode(Nvl(Ptn_Yearage,0),0,'',Ptn_Yearage || 'Y ' ) ||  Decode(Nvl(Ptn_Monthage,0),0,'',Ptn_Monthage || 'M ') || Decode(Nvl(Ptn_Dayage,0),0,'',Ptn_Dayage || 'D ') As Ptage From Billmast_Hold, Salutation Where Billmast_Hold.Sa_Code = Salutation.Sa_Code(+) And Billmast_Hold.Ou_Code = ? "
+            ' Slno numbers the held bills in order, from the highest Bmn_Slno down.
+            sbQuery = "Select Row_Number() Over (Order By Bmn_Slno Desc) Slno, Bmn_Slno,Bmd_Date,Pt_No,Salutation.Sac_Alias,Initcap(Ptc_Name) Ptname, Bmc_Loadd1 Address1,Bmc_Loadd2 Address2, Decode(Ptc_Sex,'M','Male','F','Female','O','Other','T','Transgender') Gender,Decode(Nvl(Ptn_Yearage,0),0,'',Ptn_Yearage || 'Y ' ) ||  Decode(Nvl(Ptn_Monthage,0),0,'',Ptn_Monthage || 'M ') || Decode(Nvl(Ptn_Dayage,0),0,'',Ptn_Dayage || 'D ') As Ptage From Billmast_Hold, Salutation Where Billmast_Hold.Sa_Code = Salutation.Sa_Code(+) And Billmast_Hold.Ou_Code = ? "
             ' This parameter is added before the optional filter's parameter because its
             ' placeholder comes first in the text.
             oCommand.Parameters.AddWithValue("?", If(ouCode, ""))
@@ -263,7 +263,7 @@ Partial Public Class BillingDAL
                 oCommand.Parameters.AddWithValue("?", If(mhCode, ""))
             End If
             If ipNo <> "" Then
-                sbQuery = sbQuery & " Where Sc_Code In (Select Sc_Code From Ipadmiss Where Ip_No = ? And Ipc_Mhcode = ?)"
+                sbQuery = sbQuery & If(vscSlno <> "", " Or", " Where") & " Sc_Code In (Select Sc_Code From Ipadmiss Where Ip_No = ? And Ipc_Mhcode = ?)"
                 oCommand.Parameters.AddWithValue("?", ipNo)
                 oCommand.Parameters.AddWithValue("?", If(mhCode, ""))
             End If
