@@ -71,7 +71,7 @@ Partial Public Class BillingDAL
                 strSql = strSql & "And Patinsurance.Ins_Slno  = ? "
                 oledbCmd.Parameters.AddWithValue("pInsSlno", If(insSlno, ""))
 
-                If Hurcentral = "Y" Then
+                If Convert.ToString(Hurcentral) = "Y" Then
                     strSql = strSql & "And Patinsurance.Ptc_Mhcode = ? "
                     ' A missing "Hocode" session value throws on ToString, which ends in the catch
                     ' and returns Nothing.
