@@ -219,9 +219,9 @@ Partial Public Class BillingDAL
                 If procdure.ProcedureCode = "" Then
                     sSql = " UPDATE PATPROCDREQDET SET PAC_MARK ='Y', "
                     sSql = sSql & " BMC_SLNO ='', "
-                    ' This adds the full ordered quantity to any earlier cancellation. For
-                    ' example, Prn_Qty 3 with Prn_Cancelqty 1 becomes 4.
-                    sSql = sSql & " PRN_CANCELQTY  = NVL(PRN_CANCELQTY,0) + NVL(PRN_QTY,0) , "
+                    ' This sets the cancelled quantity to the full ordered quantity. For
+                    ' example, Prn_Qty 3 with Prn_Cancelqty 1 becomes 3.
+                    sSql = sSql & " PRN_CANCELQTY  = NVL(PRN_QTY,0) , "
                     sSql = sSql & " PRC_CANCELUSCODE= ?"
                     sSql = sSql & " where PR_SLNO=? "
 
@@ -319,7 +319,7 @@ Partial Public Class BillingDAL
             Return returnValue
 
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             objEx.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
