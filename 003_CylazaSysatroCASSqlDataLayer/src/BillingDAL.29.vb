@@ -102,6 +102,9 @@ Partial Public Class BillingDAL
             Return DtDetails
         Catch ex As Exception
             ModApp.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
+        Finally
+            Sqlcmd.Dispose()
+            SqlCon.Dispose()
         End Try
         Return Nothing
     End Function
