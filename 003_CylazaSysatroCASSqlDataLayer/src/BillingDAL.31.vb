@@ -742,7 +742,7 @@ Partial Public Class BillingDAL
 
             sSQL = sSQL + " Union All"
             sSQL = sSQL + " Select 'OP' Type,Prodescription.Pd_Code Pc_Code,Prodescription.Pdc_Desc Pcc_Desc,"
-            sSQL = sSQL + " (Nvl(Receiptdetl.Rpn_Netamt,0) + Nvl(Receiptdetl.Rpn_Disamt,0)) Grossamt,0 Discount,"
+            sSQL = sSQL + " (Nvl(Receiptdetl.Rpn_Netamt,0) + Nvl(Receiptdetl.Rpn_Disamt,0)) Grossamt,Nvl(Receiptdetl.Rpn_Disamt,0) Discount,"
             sSQL = sSQL + " (Nvl(Receiptdetl.Rpn_Tottax,0)) Taxamt,"
             sSQL = sSQL + " 0 Billcredit,0 Billdiscount,"
             sSQL = sSQL + " patient.ptc_ptname,patient.pt_no,speciality.spc_desc,doctor.doc_name,doctor.do_code,Receiptmast.vsc_slno visitNo,Receiptmast.RP_NO billno,Receiptmast.RPD_DATE billdate "
