@@ -255,6 +255,12 @@ Partial Public Class BillingDAL
                         sModalityCode = dtModality.Rows(0).Item("PG_CODE").ToString
                         sPCCode = dtModality.Rows(0).Item("PC_CODE").ToString
                     End If
+                Else
+                    Query = "select pc_code from progroup where pg_code=?"
+                    cmdToExecute.CommandText = Query
+                    cmdToExecute.Parameters.Clear()
+                    cmdToExecute.Parameters.AddWithValue("?", sModalityCode)
+                    sPCCode = cmdToExecute.ExecuteScalar & ""
                 End If
 
                 ' The new code is taken before the insert and is also stored as PDC_ALIAS.
