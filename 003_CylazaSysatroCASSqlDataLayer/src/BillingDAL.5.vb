@@ -159,8 +159,10 @@ Partial Public Class BillingDAL
                 sSQL &= "and VW_PRODESCRIPTION.PDC_STATUS = 'Y'  "
                 sSQL &= "and VW_PRODESCRIPTION.PDC_REQINBILLSCRN = 'Y'  "
                 sSQL &= "and  SCHEMEDETl.PD_CODE(+)= VW_PRODESCRIPTION.PD_CODE   "
-                ' This branch binds four parameters before the outlet filter: the scheme code
-                ' twice, then mhcode twice. The outpatient branch binds five.
+                sSQL &= "and SCHEMEDETl.SC_CODE(+) = ? "
+                cmd.Parameters.AddWithValue("?", If(schemecode, ""))
+                ' This branch binds five parameters before the outlet filter: the scheme code
+                ' three times, then mhcode twice. The outpatient branch binds four.
                 If schemecode <> "" And schemeonly = "Y" Then
                     sSQL &= "and vw_SCHEMEIP.SC_CODE = ? "
                 Else
