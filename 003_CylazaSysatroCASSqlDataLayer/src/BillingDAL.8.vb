@@ -247,7 +247,7 @@ Partial Public Class BillingDAL
             ' The date is written with the invariant culture and read back with the same
             ' dd/MM/yyyy mask, so the server's culture cannot swap day and month. The patient
             ' number is the only placeholder and binds to the first argument.
-            msSQL = "SELECT PTWISE_DISCCHECK(?," & p_prevdisc & "," & p_curdisc & ", to_date('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')) FROM DUAL"
+            msSQL = "SELECT PTWISE_DISCCHECK(?," & p_prevdisc.ToString(CultureInfo.InvariantCulture) & "," & p_curdisc.ToString(CultureInfo.InvariantCulture) & ", to_date('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')) FROM DUAL"
             dbCommand.CommandText = msSQL
             dbCommand.Parameters.AddWithValue("?", p_patno & "")
             OldNetAmtdis = dbCommand.ExecuteScalar & ""
@@ -279,7 +279,7 @@ Partial Public Class BillingDAL
             dbCommand.Connection = dbConnection
             ' The time is written on a 24-hour clock to match hh24, then trunc drops it, so
             ' DISC_CHECK sees only the day of p_transdt.
-            msSQL = "SELECT DISC_CHECK(?," & p_prevdisc & "," & p_curdisc & ", trunc(TO_DATE('" & p_transdt.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh24:mi:ss'))) FROM DUAL"
+            msSQL = "SELECT DISC_CHECK(?," & p_prevdisc.ToString(CultureInfo.InvariantCulture) & "," & p_curdisc.ToString(CultureInfo.InvariantCulture) & ", trunc(TO_DATE('" & p_transdt.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh24:mi:ss'))) FROM DUAL"
             dbCommand.CommandText = msSQL
             dbCommand.Parameters.AddWithValue("?", p_patno & "")
             DiscStr = dbCommand.ExecuteScalar & ""
