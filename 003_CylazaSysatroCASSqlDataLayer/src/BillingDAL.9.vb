@@ -59,10 +59,10 @@ Partial Public Class BillingDAL
             ' Only lines whose originating outlet is some hospital's lab outlet are counted.
             ' Hospitals with no lab outlet are filtered out of the list.
             strSQL = strSQL & "AND BILLDETL.ORIGINAL_OUCODE         IN ( "
-            strSQL = strSQL & "  (SELECT NVL (LABOUTLET, 'N') "
+            strSQL = strSQL & "  SELECT NVL (LABOUTLET, 'N') "
             strSQL = strSQL & "  FROM MULTIHOSPITAL "
             strSQL = strSQL & "  WHERE NVL (LABOUTLET, 'N') <> 'N' "
-            strSQL = strSQL & "  ))"
+            strSQL = strSQL & "  )"
 
             dbCommand.CommandText = strSQL
             ' COUNT always yields one row, so the text is a number such as "0" or "3".
