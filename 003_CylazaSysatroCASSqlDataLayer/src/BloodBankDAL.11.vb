@@ -116,7 +116,7 @@ Partial Public Class BloodBankDAL
                 sqlstr = sqlstr & "BBCM_IGGANTIBODIES='" & Replace(_BloodBankCrossMatchEntryDto.IgGAntibodies, "'", "''") & "', "
                 sqlstr = sqlstr & "BBCM_Doctor='" & Replace(_BloodBankCrossMatchEntryDto.Doctor, "'", "''") & "', "
                 sqlstr = sqlstr & "BBCM_CROSSMATCHREMARKS='" & Replace(_BloodBankCrossMatchEntryDto.CrossMatchRemarks, "'", "''") & "', "
-                sqlstr = sqlstr & "BCSH_ProcessDate=to_date('" & _BloodBankCrossMatchEntryDto.ProcessedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & Date.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
+                sqlstr = sqlstr & "BBCM_ProcessedDate=to_date('" & _BloodBankCrossMatchEntryDto.ProcessedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & Date.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
                 sqlstr = sqlstr & "BBCM_ProcessedBy='" & Replace(_BloodBankCrossMatchEntryDto.ProcessedBy, "'", "''") & "'"
                 sqlstr = sqlstr & "where "
                 sqlstr = sqlstr & "BBCM_CrossMatchCode='" & Replace(editCode.ToString, "'", "''") & "' and MH_CODE='" & Replace(MHCODE, "'", "''") & "'"
@@ -134,7 +134,7 @@ Partial Public Class BloodBankDAL
             If InStr(UCase(exp.Message), "ORA-00001", CompareMethod.Text) > 0 Then
                 If InStr(UCase(exp.Message), "BBCM_pk", CompareMethod.Text) > 0 Then
                     _Settings.SaveTextToFile("Blood Bank DAL - Cross Match Entry Save Error : Tried to resolve with incrementing Doc#", Nothing, "", "")
-                    Call InsertCrossMatchEntry(_BloodBankCrossMatchEntryDto, "", MHCODE)
+                    Return InsertCrossMatchEntry(_BloodBankCrossMatchEntryDto, "", MHCODE)
                 End If
             End If
             Return False
@@ -157,7 +157,7 @@ Partial Public Class BloodBankDAL
             Connection.ConnectionString = _Settings.GetConnectionString()
             Connection.Open()
             Command.Connection = Connection
-            sqlstr = "select SUBSTR(TRIM (XMLAGG(XMLELEMENT(E,TRIM(decode(BC.BCC_COMPONENTNAME,'R001',BC.BCC_COMPONENTNAME||'('||trim(T.BRT_TYPENAME)||')',BC.BCC_COMPONENTNAME) || ' - ' || COUNT( BBCM_COMPONENTCODE)),',').EXTRACT('//text()'))) , 1, INSTR(TRIM (XMLAGG(XMLELEMENT(E,TRIM(decode(BC.BCC_COMPONENTNAME,'R001',BC.BCC_COMPONENTNAME||'('||trim(T.BRT_TYPENAME)||')',BC.BCC_COMPONENTNAME) || ' - ' || COUNT(DISTINCT BBCM_COMPONENTCODE)),',').EXTRACT('//text()'))) , ',', -1)-1) ComponentName "
+            sqlstr = "select SUBSTR(TRIM (XMLAGG(XMLELEMENT(E,TRIM(decode(BC.BCC_COMPONENTNAME,'R001',BC.BCC_COMPONENTNAME||'('||trim(T.BRT_TYPENAME)||')',BC.BCC_COMPONENTNAME) || ' - ' || COUNT( BBCM_COMPONENTCODE)),',').EXTRACT('//text()'))) , 1, INSTR(TRIM (XMLAGG(XMLELEMENT(E,TRIM(decode(BC.BCC_COMPONENTNAME,'R001',BC.BCC_COMPONENTNAME||'('||trim(T.BRT_TYPENAME)||')',BC.BCC_COMPONENTNAME) || ' - ' || COUNT( BBCM_COMPONENTCODE)),',').EXTRACT('//text()'))) , ',', -1)-1) ComponentName "
             sqlstr = sqlstr & " from BloodBankCrossMatch C, bloodcomponent BC, BloodRBCTypes T where C.BBCM_COMPONENTCODE=BC.BC_CODE and C.BBCM_COMPONENTTYPE=T.BRT_TYPECODE(+)"
             If RequestCode.Trim.Length > 0 Then
                 sqlstr = sqlstr & " and C.BBCM_REQUESTCODE='" & Replace(RequestCode.Trim, "'", "''") & "'"
