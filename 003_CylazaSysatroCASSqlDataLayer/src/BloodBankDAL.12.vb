@@ -121,7 +121,7 @@ Partial Public Class BloodBankDAL
                     ' parameter. HH is the 24-hour format, to match hh24, and the invariant
                     ' culture keeps "/" and ":" fixed. This leaves six ? marks in SET and
                     ' three in WHERE, and AddParam must follow that order.
-                    Fields = Fields & "BBCM_TimeOfAction=" & IIf(obj.TimeOfAction = Nothing, obj.TimeOfAction, "to_date('" & obj.TimeOfAction.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')")
+                    Fields = Fields & "BBCM_TimeOfAction=" & IIf(obj.TimeOfAction = Nothing, "NULL", "to_date('" & obj.TimeOfAction.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')")
                     Fields = Fields & " where BBCM_RequestCode=? and BBCM_BagNo=? and MH_CODE=?"
 
                     cmd.CommandText = Fields
@@ -192,7 +192,7 @@ Partial Public Class BloodBankDAL
                     Fields = Fields & "BBCM_Remarks=?, "
                     Fields = Fields & "BBCM_BillNo=?, "
                     Fields = Fields & "NR_SLNO=?,"
-                    Fields = Fields & "BBCM_TimeOfAction=" & IIf(obj.TimeOfAction = Nothing, obj.TimeOfAction, "to_date('" & obj.TimeOfAction.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')")
+                    Fields = Fields & "BBCM_TimeOfAction=" & IIf(obj.TimeOfAction = Nothing, "NULL", "to_date('" & obj.TimeOfAction.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')")
                     Fields = Fields & " where BBCM_RequestCode=? and BBCM_BagNo=? and MH_CODE=?"
 
                     cmd.CommandText = Fields
@@ -216,11 +216,12 @@ Partial Public Class BloodBankDAL
                     ' SYSDATE, the database clock.
                     Fields = Fields & "BCSC_DISCARDDATE =  TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',  " & "'dd/MM/yyyy hh24:mi:ss'),"
                     Fields = Fields & "BCSD_ISSUEDSTATUS ='Y' "
-                    Fields = Fields & " WHERE BCSD_FINALBAGNO = ? "
+                    Fields = Fields & " WHERE BCSD_FINALBAGNO = ? and MH_CODE=? "
 
                     cmd.CommandText = Fields
                     AddParam(Trim(HttpContext.Current.Session("UserCode")))
                     AddParam(UCase(Trim(obj.BagNo)))
+                    AddParam(MHCODE)
                     cmd.ExecuteNonQuery()
 
 
@@ -319,6 +320,7 @@ Partial Public Class BloodBankDAL
                                     Dim geneverservno As String = cmd.ExecuteScalar
 
                                     cmd.Parameters.Clear()
+                                    Dim RateText As String = If(IsDBNull(_dttableLab.Rows(i)("PDN_RATE")), "NULL", Convert.ToString(_dttableLab.Rows(i)("PDN_RATE"), System.Globalization.CultureInfo.InvariantCulture))
                                     Fields = "INSERT INTO PATSERVICE (SV_SLNO, "
                                     Fields = Fields & "IP_NO, "
                                     Fields = Fields & "SVD_DATE, "
@@ -357,7 +359,7 @@ Partial Public Class BloodBankDAL
                                     ' The rate is written into the text and used twice, for
                                     ' SVN_RATE and SVN_HOSPITALRATE. Quantity is fixed at 1
                                     ' and the discount at 0.
-                                    Fields = Fields & _dttableLab.Rows(i)("PDN_RATE") & ", "
+                                    Fields = Fields & RateText & ", "
                                     Fields = Fields & "0, "
                                     Fields = Fields & "0, "
                                     Fields = Fields & "?, "
@@ -370,7 +372,7 @@ Partial Public Class BloodBankDAL
                                     Fields = Fields & "0, "
                                     Fields = Fields & "0, "
                                     Fields = Fields & "'IP Rate', "
-                                    Fields = Fields & _dttableLab.Rows(i)("PDN_RATE") & ", "
+                                    Fields = Fields & RateText & ", "
                                     Fields = Fields & "'N', "
                                     Fields = Fields & "'Frm BloodBank Cross Match', "
                                     Fields = Fields & "'Frm BloodBank Cross Match', "
@@ -406,14 +408,16 @@ Partial Public Class BloodBankDAL
 
                 ElseIf obj.PartialIssue = "Y" Then
                     cmd.Parameters.Clear()
-                    ' The prefix match counts the parent bag together with every child split
-                    ' from it. For example, "B7", "B7-1" and "B7-2" give RCDCOUNT 3 and MAXNO
-                    ' "B7-2". COUNT(*) with no GROUP BY always returns exactly one row, so
-                    ' only MAXNO can be DBNull, and only when nothing matched.
-                    Fields = "SELECT COUNT(*) RCDCOUNT,MAX(BLOODCOMPONENTSTOCKDETAIL.BCSD_FINALBAGNO) MAXNO FROM BLOODCOMPONENTSTOCKDETAIL" & _
-                          " WHERE BCSD_FINALBAGNO LIKE ? || '%' and MH_CODE=?"
+                    ' The match counts the parent bag together with every child split from
+                    ' it. For example, "B7", "B7-1" and "B7-2" give RCDCOUNT 3 and MAXNO
+                    ' "B7-2"; a longer number ranks higher, so "B7-10" is above "B7-9".
+                    ' COUNT(*) with no GROUP BY always returns exactly one row, so only MAXNO
+                    ' can be DBNull, and only when nothing matched.
+                    Fields = "SELECT COUNT(*) RCDCOUNT,SUBSTR(MAX(TO_CHAR(LENGTH(BLOODCOMPONENTSTOCKDETAIL.BCSD_FINALBAGNO),'FM0000') || BLOODCOMPONENTSTOCKDETAIL.BCSD_FINALBAGNO), 5) MAXNO FROM BLOODCOMPONENTSTOCKDETAIL" & _
+                          " WHERE (BCSD_FINALBAGNO = ? OR BCSD_FINALBAGNO LIKE ? || '-%') and MH_CODE=?"
 
                     cmd.CommandText = Fields
+                    AddParam(obj.BagNo)
                     AddParam(obj.BagNo)
                     AddParam(MHCODE)
 
@@ -435,13 +439,12 @@ Partial Public Class BloodBankDAL
                     If RcdCount = 1 Then
                         NewBagNo = obj.BagNo & "-1"
                     Else
-                        ' Only the last character of the highest existing suffix is read and
+                        ' The whole numeric suffix of the highest existing child is read and
                         ' incremented. For example, a parent "B7" whose highest child is
                         ' "B7-2" gives a new bag "B7-3". When nothing matched, MaxRowBagNo is
-                        ' the parent's own number, so the suffix comes from that number's last
-                        ' character.
-                        Dim LastChar As Char = MaxRowBagNo.Last
-                        Dim Incrementor As Integer = Val(LastChar) + 1
+                        ' the parent's own number, so the suffix starts at 1.
+                        Dim Suffix As String = If(MaxRowBagNo.StartsWith(obj.BagNo & "-"), MaxRowBagNo.Substring(obj.BagNo.Length + 1), "0")
+                        Dim Incrementor As Integer = Val(Suffix) + 1
                         NewBagNo = obj.BagNo & "-" & Incrementor
 
                     End If
@@ -468,7 +471,7 @@ Partial Public Class BloodBankDAL
                     ' Because the volume comes from a parameter and not from the parent, it
                     ' does not matter that the parent was already reduced above. The
                     ' parameters bind in this order: new bag number, volume, MHCODE, parent
-                    ' bag number.
+                    ' bag number, MHCODE.
                     Fields = " INSERT INTO BLOODCOMPONENTSTOCKDETAIL (BCSD_HeaderCode, "
                     Fields = Fields & "                                       BCSD_SortOrder, "
                     Fields = Fields & "                                       BCSD_Component, "
@@ -504,12 +507,13 @@ Partial Public Class BloodBankDAL
                     Fields = Fields & "           BCSH_OSOBScreening, "
                     Fields = Fields & "           BCSD_BLEEDDATE,'Y','Y',?  "
                     Fields = Fields & "     FROM BLOODCOMPONENTSTOCKDETAIL "
-                    Fields = Fields & "    WHERE BCSD_FINALBAGNO = ? "
+                    Fields = Fields & "    WHERE BCSD_FINALBAGNO = ? and MH_CODE=? "
                     cmd.CommandText = Fields
                     AddParam(NewBagNo)
                     cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, obj.Volume)
                     AddParam(MHCODE)
                     AddParam(obj.BagNo)
+                    AddParam(MHCODE)
 
                     RowInserted = cmd.ExecuteNonQuery()
                     Fields = ""
