@@ -210,7 +210,7 @@ Partial Public Class BloodBankDAL
                 Querystr = "select SUBSTR(TRIM(XMLAGG(XMLELEMENT(E,TRIM(D.BCSD_FINALBAGNO),',').EXTRACT('//text()'))) , 1, INSTR(TRIM(XMLAGG(XMLELEMENT(E,TRIM(D.BCSD_FINALBAGNO),',').EXTRACT('//text()'))) , ',', -1)-1) Bags from BloodComponentStockHeader H, BloodComponentStockDetail D" &
                     " where H.BCSH_PROCESSCODE=D.BCSD_HEADERCODE and H.BCSH_BLEEDCODE in (" & bleedingList & ") and H.MH_CODE=? and D.MH_CODE=?"
                 cmd.CommandText = Querystr
-                objTemp = CStr(cmd.ExecuteScalar)
+                objTemp = Convert.ToString(cmd.ExecuteScalar)
                 If objTemp.Length > 0 Then
                     cmd.Parameters.Clear()
                     AddTextParameter(cmd, "BagStatus", BagStatus.Trim())
@@ -220,7 +220,7 @@ Partial Public Class BloodBankDAL
                     Dim tempList As String = AddInListParameters(cmd, "BagNo", UCase(objTemp).Split(","c))
                     AddTextParameter(cmd, "MHCODE", MHCODE)
                     Querystr = "update BloodComponentStockDetail set BCSD_ISSUEDSTATUS=?, BCSD_REMARKS=?,BCSC_DISCARDUSCODE=?, BCSC_DISCARDDATE =" &
-                        "TO_DATE (?,  'dd/MM/yyyy hh24:mi:ss')  where BCSD_FINALBAGNO in (" & tempList & ") and MH_CODE=?"
+                        "TO_DATE (?,  'dd/MM/yyyy hh24:mi:ss')  where upper(trim(BCSD_FINALBAGNO)) in (" & tempList & ") and MH_CODE=?"
                     cmd.CommandText = Querystr
                     cmd.ExecuteNonQuery()
                 End If
