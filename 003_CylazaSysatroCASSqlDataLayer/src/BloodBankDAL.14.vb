@@ -243,25 +243,25 @@ Partial Public Class BloodBankDAL
             cmd.Connection = cn
             If SrchDT = Nothing Then
                 ' A request counts as pending when it has cross-matches and its issued
-                ' cross-match count differs from Sum(BRD_PINTS). Both aggregates run over the
-                ' joined cross-match and detail rows, grouped per request. The union all half
+                ' cross-match count differs from Sum(BRD_PINTS). The issued count runs over the
+                ' request's cross-match rows and the pints sum over its detail rows. The union all half
                 ' below adds same-day requests whose BR_CROSSMATCH is null.
                 scmd = "select count(PendingRequests.BR_CODE) PendingRequests from  " &
-                            "(select BRH.BR_CODE from BloodRequestHDR BRH, BloodBankCrossMatch BBCM, BloodRequestDTL BRD  " &
+                            "(select BRH.BR_CODE from BloodRequestHDR BRH, BloodBankCrossMatch BBCM  " &
                                 "where BBCM.MH_CODE=? and BRH.MH_CODE=? and BRH.BR_CODE =BBCM.BBCM_REQUESTCODE " &
-                                    "and BBCM.BBCM_CROSSMATCHCODE is not NULL and BRD.BRD_BRCODE=BRH.BR_CODE  " &
+                                    "and BBCM.BBCM_CROSSMATCHCODE is not NULL  " &
                                         "and trunc(BRH.BR_REQUESTEDDT )=trunc(sysdate)  group by BRH.BR_CODE  " &
-                                            "having count(case when upper(BBCM.BBCM_ISSUE)='T' then 1 end) <> Sum(BRD.BRD_PINTS)"
+                                            "having count(case when upper(BBCM.BBCM_ISSUE)='T' then 1 end) <> (select Sum(BRD.BRD_PINTS) from BloodRequestDTL BRD where BRD.BRD_BRCODE=BRH.BR_CODE)"
                 scmd += " union all "
                 scmd = scmd & "select BRH2.BR_CODE from BloodRequestHDR BRH2 where BRH2.BR_CROSSMATCH is NULL  and BRH2.MH_CODE=? " &
                                 "and trunc(BRH2.BR_REQUESTEDDT )=trunc(sysdate) ) PendingRequests"
             Else
                 scmd = "select count(PendingRequests.BR_CODE) PendingRequests from  " &
-                            "(select BRH.BR_CODE from BloodRequestHDR BRH, BloodBankCrossMatch BBCM, BloodRequestDTL BRD  " &
+                            "(select BRH.BR_CODE from BloodRequestHDR BRH, BloodBankCrossMatch BBCM  " &
                                 "where BBCM.MH_CODE=? and BRH.MH_CODE=? and BRH.BR_CODE =BBCM.BBCM_REQUESTCODE " &
-                                    "and BBCM.BBCM_CROSSMATCHCODE is not NULL and BRD.BRD_BRCODE=BRH.BR_CODE  " &
+                                    "and BBCM.BBCM_CROSSMATCHCODE is not NULL  " &
                                         "and trunc(BRH.BR_REQUESTEDDT)=to_date('" & SrchDT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','DD/MM/YYYY')  group by BRH.BR_CODE  " &
-                                            "having count(case when upper(BBCM.BBCM_ISSUE)='T' then 1 end) <> Sum(BRD.BRD_PINTS)"
+                                            "having count(case when upper(BBCM.BBCM_ISSUE)='T' then 1 end) <> (select Sum(BRD.BRD_PINTS) from BloodRequestDTL BRD where BRD.BRD_BRCODE=BRH.BR_CODE)"
                 scmd += " union all "
                 scmd = scmd & "select BRH2.BR_CODE from BloodRequestHDR BRH2 where BRH2.BR_CROSSMATCH is NULL  and BRH2.MH_CODE=? " &
                                 "and trunc(BRH2.BR_REQUESTEDDT )=to_date('" & SrchDT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','DD/MM/YYYY') ) PendingRequests"
