@@ -350,7 +350,7 @@ Partial Public Class BloodBankDAL
                 ' ExecuteScalar gives Nothing when the bag has no header row under this
                 ' MH_CODE. Len(Nothing) is 0, so the bleed step is skipped and only the audit
                 ' row follows.
-                bleedcode = objcommand.ExecuteScalar
+                bleedcode = Convert.ToString(objcommand.ExecuteScalar)
 
                 If Len(bleedcode) = 0 Then
                     bleedcode = ""
@@ -423,7 +423,7 @@ Partial Public Class BloodBankDAL
                 objcommand.Parameters.Clear()
                 objcommand.Parameters.AddWithValue("BagNo", If(_BloodBankReScreeningDto.BagNo, ""))
                 objcommand.Parameters.AddWithValue("MHCODE", If(MHCODE, ""))
-                bleedcode = objcommand.ExecuteScalar
+                bleedcode = Convert.ToString(objcommand.ExecuteScalar)
 
                 If Len(bleedcode) = 0 Then
                     bleedcode = ""
