@@ -303,7 +303,7 @@ Public Class BloodBankDAL
                 & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message _
                 & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl _
                 & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
-            oTrx.Rollback()
+            If oTrx IsNot Nothing Then oTrx.Rollback()
             oConnection.Close()
             Return False
         Finally
