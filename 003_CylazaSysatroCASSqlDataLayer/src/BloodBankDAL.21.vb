@@ -304,7 +304,7 @@ Partial Public Class BloodBankDAL
             ' DISTINCT lists an outlet once even when it has several billing counters with status
             ' 'Y'.
             strQuery = "select distinct outlet.ou_code,OUC_DESC from outlet , billcounter where BILLCOUNTER.OU_CODE=OUTLET.OU_CODE and BCC_STATUS='Y' AND MH_CODE=?  order by OUC_DESC"
-            Command.Parameters.AddWithValue("?", HO_CODE.Trim)
+            Command.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(MHCODE), HO_CODE.Trim, MHCODE))
             Command.CommandText = strQuery
             Using objReader As OleDbDataReader = Command.ExecuteReader()
                 dt.Load(objReader)
