@@ -178,7 +178,7 @@ Partial Public Class BloodBankDAL
             Con.Open()
             Cmd.Connection = Con
             CommandText = "select B.BT_CODE, B.BTC_NAME from  BLOODBAGTYPE  B where B.BTC_STATUS='Y'"
-            If Len(sWord.Length) > 0 Then
+            If sWord.Length > 0 Then
                 ' Matching is a case-insensitive "contains" match, because both sides are
                 ' upper-cased.
                 CommandText = CommandText + " and upper(B.BTC_NAME) like '%' || ? || '%'"
@@ -454,6 +454,11 @@ numbermade:
             If ProcessCode.Length > 0 Then
                 CommandText = CommandText + " and upper(CD.BCSD_HEADERCODE) like '%' || ? || '%'"
                 Cmd.Parameters.AddWithValue("?", ProcessCode.Trim().ToUpper())
+            End If
+
+            If BleedCode.Length > 0 Then
+                CommandText = CommandText + " and upper(CH.BCSH_BLEEDCODE) like '%' || ? || '%'"
+                Cmd.Parameters.AddWithValue("?", BleedCode.Trim().ToUpper())
             End If
 
             If BloodGroup.Length > 0 Then
