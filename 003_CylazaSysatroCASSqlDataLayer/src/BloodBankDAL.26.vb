@@ -280,12 +280,12 @@ Partial Public Class BloodBankDAL
             cmd.CommandText = _errorMsg
 
             ' COUNT(*) always returns exactly one row, so the scalar is never null here. On
-            ' failure Return Nothing gives 0 for an Integer, the same as no stock.
+            ' failure the error is logged and rethrown, so it is not mistaken for no stock.
             Return CInt(cmd.ExecuteScalar)
 
         Catch er As Exception
             ReportAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & er.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, er, "", "")
-            Return Nothing
+            Throw
         Finally
             cmd.Dispose()
             sqlConnection1.Dispose()
