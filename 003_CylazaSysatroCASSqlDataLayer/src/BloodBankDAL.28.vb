@@ -283,7 +283,11 @@ Partial Public Class BloodBankDAL
                         l_sqlQry = l_sqlQry & "  '" & L_objTable.Rows(0).Item("NSRemarks").ToString.Replace("'", "''") & "'   , "
 
                         l_sqlQry = l_sqlQry & "  SYSDATE   , "
-                        l_sqlQry = l_sqlQry & "  " & L_objTable.Rows(0).Item("BRN_WASTAGEQTY") & " ) "
+                        If Not IsDBNull(L_objTable.Rows(0).Item("BRN_WASTAGEQTY")) Then
+                            l_sqlQry = l_sqlQry & "  " & L_objTable.Rows(0).Item("BRN_WASTAGEQTY") & " ) "
+                        Else
+                            l_sqlQry = l_sqlQry & "  NULL ) "
+                        End If
 
 
                         L_oleCmd.CommandText = l_sqlQry
@@ -298,7 +302,9 @@ Partial Public Class BloodBankDAL
             Return True
 
         Catch ex As Exception
-            L_objOleDbTransaction.Rollback()
+            If L_objOleDbTransaction IsNot Nothing Then
+                L_objOleDbTransaction.Rollback()
+            End If
             L_objAppsett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             L_oleCmd.Dispose()
