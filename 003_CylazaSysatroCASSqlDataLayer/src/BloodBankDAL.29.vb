@@ -431,7 +431,9 @@ Partial Public Class BloodBankDAL
             con.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then
+                trans.Rollback()
+            End If
             clsAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
