@@ -312,6 +312,7 @@ Partial Public Class BloodBankDAL
         sqlCommand.Transaction = sqlTransaction
         Try
             If editCode > 0 Then  'update
+                _id = editCode
                 sSQLstring = "update BloodBankBleedingDetails set "
                 sSQLstring = sSQLstring & "BBBD_ScreenedCode=?, "
                 sqlCommand.Parameters.AddWithValue("?", If(_BloodBankBleedingInfoDto.ScreeningCode, ""))
@@ -344,6 +345,8 @@ Partial Public Class BloodBankDAL
             ElseIf editCode = 0 Then 'insert
                 ' Takes the numeric maximum, so codes '9' and '10' give 11, and an empty table
                 ' gives 1. This runs inside the same transaction.
+                sqlCommand.CommandText = "lock table BloodBankBleedingDetails in exclusive mode"
+                sqlCommand.ExecuteNonQuery()
                 sSQLstring = "select (nvl(max(to_number(BBBD_BleededCode)),0)+1) NextID from BloodBankBleedingDetails "
                 sqlCommand.CommandText = sSQLstring
                 _id = sqlCommand.ExecuteScalar()
@@ -381,16 +384,6 @@ Partial Public Class BloodBankDAL
                 sqlCommand.Parameters.AddWithValue("?", If(_BloodBankBleedingInfoDto.CPDA, ""))
             End If
             Dim result As Boolean = False
-            ' Uses And, not AndAlso, so _ReagentItemConsumptionDto is read even when editing and
-            ' must not be Nothing. Reagent use is logged only for new donations that have a
-            ' consumption code. A failed save throws, so the donation is rolled back.
-            If editCode = 0 And _ReagentItemConsumptionDto.ReAgConspOuCode <> "" Then
-                Dim _objIndentDAL As New IndentDAL()
-                result = _objIndentDAL.InsertReagentItemConsumption(_ReagentItemConsumptionDto)
-                If Not result Then
-                    Throw New Exception("Failed to save consumption..")
-                End If
-            End If
             sqlCommand.CommandText = sSQLstring
             ' A negative editCode builds no statement, and this guard keeps an empty command from
             ' running.
@@ -408,6 +401,16 @@ Partial Public Class BloodBankDAL
             sqlCommand.CommandText = sSQLstring
             sqlCommand.ExecuteNonQuery()
             sSQLstring = ""
+            ' Uses And, not AndAlso, so _ReagentItemConsumptionDto is read even when editing and
+            ' must not be Nothing. Reagent use is logged only for new donations that have a
+            ' consumption code. A failed save throws, so the donation is rolled back.
+            If editCode = 0 And _ReagentItemConsumptionDto.ReAgConspOuCode <> "" Then
+                Dim _objIndentDAL As New IndentDAL()
+                result = _objIndentDAL.InsertReagentItemConsumption(_ReagentItemConsumptionDto)
+                If Not result Then
+                    Throw New Exception("Failed to save consumption..")
+                End If
+            End If
             sqlTransaction.Commit()
             sqlConnection.Close()
             Return True
