@@ -152,8 +152,8 @@ Partial Public Class BloodBankDAL
 
         Catch ex As Exception
             objDb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' Nothing becomes 0 for an Integer, so a failure looks the same as zero expiry days.
-            Return Nothing
+            ' The failure goes on to the caller, so it is not mistaken for zero expiry days.
+            Throw
         Finally
             cmd.Dispose()
             dbConn.Dispose()
@@ -185,15 +185,15 @@ Partial Public Class BloodBankDAL
             End Using
 
             If dt.Rows.Count > 0 Then
-                ' A null NextBagNo makes CStr throw, and the catch then gives the caller "0". If
-                ' no row comes back, the result is Nothing.
+                ' A null NextBagNo makes CStr throw, and the catch passes the error on to the
+                ' caller. If no row comes back, the result is Nothing.
                 NextBagNo = CStr(dt.Rows(0)("NextBagNo"))
             End If
             Return NextBagNo
 
         Catch ex As Exception
             objDb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmd.Dispose()
             dbConn.Dispose()
@@ -304,7 +304,7 @@ Partial Public Class BloodBankDAL
             ' The new number is the highest stored BCSD_BagNo plus one, padded with zeros and cut
             ' to its last five characters. For example, 41 gives "00042" and an empty table gives
             ' "00001". Above 99999 only the last five digits remain, so 123456 gives "23456". A
-            ' non-numeric BCSD_BagNo makes to_number fail, and the method then returns "0".
+            ' non-numeric BCSD_BagNo makes to_number fail, and the error goes on to the caller.
             strSql = "select substr('0000000'||to_char(nvl(max(to_number(BCSD_BagNo)),0)+1),-5) NextBagNo from BloodComponentStockDetail"
 
             cmd.CommandText = strSql
@@ -319,7 +319,7 @@ Partial Public Class BloodBankDAL
 
         Catch ex As Exception
             objDb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmd.Dispose()
             dbConn.Dispose()
@@ -397,8 +397,8 @@ Partial Public Class BloodBankDAL
 
         Catch ex As Exception
             objDb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' Integer 0 converts to False, so a failed check reads as "not found".
-            Return 0
+            ' A failed check goes on to the caller rather than reading as "not found".
+            Throw
         Finally
             cmd.Dispose()
             dbConn.Dispose()
