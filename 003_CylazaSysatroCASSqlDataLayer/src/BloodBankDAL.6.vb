@@ -511,9 +511,10 @@ Partial Public Class BloodBankDAL
                             sqlstr = sqlstr & "       BCSD_BLEEDDATE =  TO_DATE('" & univItem.BleededDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                             sqlstr = sqlstr & "       BCSH_OSOBScreening = ?"
                             AddSqlTextParameter(Command, univItem.OSOBScreening)
-                            sqlstr = sqlstr & " WHERE    MH_CODE = ? and BCSD_HeaderCode=?"
+                            sqlstr = sqlstr & " WHERE    MH_CODE = ? and BCSD_HeaderCode=? and BCSD_FinalBagNo=?"
                             AddSqlTextParameter(Command, MHCODE)
                             AddSqlTextParameter(Command, editCode.ToString)
+                            AddSqlTextParameter(Command, univItem.FinalBagNo_org)
 
                             Command.CommandText = sqlstr
                             Command.ExecuteNonQuery()
@@ -596,7 +597,8 @@ Partial Public Class BloodBankDAL
                     appset.SaveTextToFile("Blood Bank DAL - BloodComponentsSeperated Save Error : Tried to resolve with incrementing Doc#", Nothing, "", "")
                     ' A header key clash is retried as a new record with an empty editCode.
                     ' That generates a fresh process code and writes it into the DTO.
-                    InsertBloodComponentsSeperated(_BloodBankComponentSeperationHEADERDto, "", Category, AddMasterID, MasterID, MasterBag, SeperationFinished, MHCODE)
+                    returnValue = InsertBloodComponentsSeperated(_BloodBankComponentSeperationHEADERDto, "", Category, AddMasterID, MasterID, MasterBag, SeperationFinished, MHCODE)
+                    Return returnValue
                 End If
 
                 ' A detail key clash means the bag number already exists, so the message
