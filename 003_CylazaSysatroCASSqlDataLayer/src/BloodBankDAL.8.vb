@@ -9,6 +9,8 @@ Partial Public Class BloodBankDAL
 
 #Region "Add & Delete Component"
 
+    <ThreadStatic()> Private Shared _lastFailedReqNo As String
+
     ''' <summary>
     ''' Saves one procedure request in a single transaction: the header comes from _patreqdto and
     ''' the line rows from _ListProcedure. Returns True once committed and False after a logged
@@ -383,10 +385,16 @@ Partial Public Class BloodBankDAL
             End If
             ' An error naming PR_PATPROCDREQMST reruns the whole save from the start on a new
             ' connection. The rollback above has undone every row, so nothing is written twice,
-            ' and every number is fetched again. This repeats for as long as the error keeps
-            ' naming PR_PATPROCDREQMST.
-            If ex.Message.Contains("PR_PATPROCDREQMST") Then
-                Return SaveProcedureRequest(_patreqdto, _ListProcedure, EntryFrom)
+            ' and every number is fetched again. This repeats while the error keeps naming
+            ' PR_PATPROCDREQMST and each attempt gets a number different from the previous one.
+            If ex.Message.Contains("PR_PATPROCDREQMST") AndAlso newreqno <> _lastFailedReqNo Then
+                oleconnection.Close()
+                _lastFailedReqNo = newreqno
+                Try
+                    Return SaveProcedureRequest(_patreqdto, _ListProcedure, EntryFrom)
+                Finally
+                    _lastFailedReqNo = Nothing
+                End Try
             Else
                 ' This log line reads HttpContext.Current, so the method expects to run inside an
                 ' ASP.NET request.
