@@ -169,6 +169,7 @@ Partial Public Class BloodBankDAL
                 strSQL = strSQL & "BR_Emergency=?, "
                 strSQL = strSQL & "BR_GroupTestLab=?, "
                 strSQL = strSQL & "BR_RequestType=?, "
+                strSQL = strSQL & "BR_COMMONREMARKS='" & Replace(_BloodBankBloodRequestDto.commonremark, "'", "''") & "',"
                 strSQL = strSQL & "BR_SampleCollected=?, "
                 strSQL = strSQL & "brc_diagnosis='" & Replace(_BloodBankBloodRequestDto.Diagnosis, "'", "''") & "', "
                 strSQL = strSQL & "brc_bloodborn='" & Replace(_BloodBankBloodRequestDto.Bloodborn, "'", "''") & "', "
@@ -232,7 +233,7 @@ Partial Public Class BloodBankDAL
             If InStr(UCase(ex.Message), "ORA-00001", CompareMethod.Text) > 0 Then
                 If InStr(UCase(ex.Message), "BloodRequestHDR_pk", CompareMethod.Text) > 0 Then
                     objAppSettings.SaveTextToFile("Blood Bank DAL - InsertBloodRequisition Save Error : Tried to resolve with incrementing Doc#", Nothing, "", "")
-                    InsertBloodRequisition(_BloodBankBloodRequestDto, "", MHCODE)
+                    Return InsertBloodRequisition(_BloodBankBloodRequestDto, "", MHCODE)
                 End If
             End If
             Return ""
