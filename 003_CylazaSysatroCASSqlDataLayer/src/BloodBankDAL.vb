@@ -117,6 +117,10 @@ Partial Public Class BloodBankDAL
             ElseIf editCode = 0 Then
                 ' The next id is the largest id across all hospitals plus one, because there
                 ' is no MH_CODE filter. An empty table gives 1, and a maximum of 41 gives 42.
+                ' The table lock is held until the commit or rollback below, so only one save
+                ' at a time reads the maximum and inserts the next id.
+                cmd.CommandText = "LOCK TABLE BloodBankCamps IN EXCLUSIVE MODE"
+                cmd.ExecuteNonQuery()
                 strSQLQuery = "select (nvl(max(CampN_ID),0)+1) NextID from BloodBankCamps "
                 cmd.CommandText = strSQLQuery
                 Dim strCampID As Integer = 0
