@@ -200,7 +200,7 @@ Public Class CAAdmissionReqDAL
             Return True
         Catch ex As Exception
             ' Any failing row undoes the earlier rows in the batch, and the method returns False.
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
