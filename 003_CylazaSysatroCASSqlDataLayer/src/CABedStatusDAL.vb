@@ -134,7 +134,7 @@ Public Class CABedStatusDAL
                         " select ipadmiss.ip_no,PATIENT.ptc_sex,decode(nvl(PATIENT.ptn_Yearage,0),0,decode(nvl(PATIENT.ptn_monthage,0),0, " &
                         "to_char(PATIENT.PTN_DAYAGE)||' Day',to_char(PATIENT.ptn_monthage)||' Months'),to_char(PATIENT.ptn_Yearage)||' Year') age, " &
                         "SCC_DESC, " &
-                        "''ipnumber,PATIENT.PTC_PTNAME PTC_PTNAME,PATIENT.PTC_LOADD1 PTC_LOADD1,PATIENT. PTC_LOADD1 PTC_LOADD1, " &
+                        "''ipnumber,PATIENT.PTC_PTNAME PTC_PTNAME,PATIENT.PTC_LOADD1 PTC_LOADD1,PATIENT.PTC_LOADD2 PTC_LOADD2, " &
                         "decode(nvl(PATIENT.PTC_LOPHONE,'N') ,PATIENT.PTC_LOPHONE, 'Ph. '|| PATIENT.PTC_LOPHONE) PTC_LOPHONE,PATIENT.PTC_LOADD3 PTC_LOADD3,BDC_NO,bed.bd_code, " &
                         "PATIENT.pt_no pt_no,ipd_date,'' Occuptype,nvl(ipadmiss.IPC_STATUS,'0') IPC_STATUS " &
                         "from ipadmiss,schememast,bed,ROOMBLOCKING,PATIENT " &
