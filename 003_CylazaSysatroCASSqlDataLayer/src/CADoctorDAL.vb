@@ -30,7 +30,7 @@ Public Class CADoctorDAL
 
             str = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _OleDbCommand.CommandText = str
-            Dim scalar As Object = _OleDbCommand.ExecuteScalar()
+            Dim scalar As Object = Convert.ToString(_OleDbCommand.ExecuteScalar())
             If scalar = "Y" Then
                 sSql = sSql & ",DOCTOR_MULTI"
             End If
