@@ -22,10 +22,11 @@ Public Class CANewRegistrationDAL
         Dim _OPC_PATNOGENMODE As String
         Dim _OPC_PTNOCHARLAST As String
 
+        Dim cmd As New OleDbCommand
+        Dim cn As New OleDbConnection
+
         Try
             Dim u As New AppSettings
-            Dim cmd As New OleDbCommand
-            Dim cn As New OleDbConnection
             Dim sQry As String
             Dim sOpno As String
 
@@ -125,6 +126,26 @@ Public Class CANewRegistrationDAL
                 End If
             End If
 
+            If _opc_chartroomwise Then
+
+                sQry = " select     count(*)  from chartnoallocation  where "
+                sQry &= _opn_laopno & " between ctc_from and ctc_to  and ct_Code = '" & SqlText(_CtCode) & "' "
+                cmd.CommandText = sQry
+                Dim allocNum As Integer = cmd.ExecuteScalar
+                If allocNum = 0 Then
+                    sQry = " select ctc_from from chartnoallocation       where  ctc_from >=" & _
+                            _opn_laopno & "  and ct_Code ='" & SqlText(_CtCode) & "'  "
+                    cmd.CommandText = sQry
+                    Dim sAllocNo As String = cmd.ExecuteScalar & ""
+                    If sAllocNo = "" Then
+                        Throw New Exception("Patient ID Generation Failed.Patient Allocation Not Found")
+                    Else
+                        _opn_laopno = Val(sAllocNo)
+                    End If
+                End If
+
+            End If
+
             If _opc_char Then
 
                 If _OPC_FIRST = "" Then
@@ -152,26 +173,6 @@ Public Class CANewRegistrationDAL
                     sOpno = _OPC_FIRST & _opn_laopno.ToString.PadLeft(9, "0")
                 Else
                     sOpno = _opn_laopno.ToString.PadLeft(10, "0")
-                End If
-
-            End If
-
-            If _opc_chartroomwise Then
-
-                sQry = " select     count(*)  from chartnoallocation  where "
-                sQry &= _opn_laopno & " between ctc_from and ctc_to  and ct_Code = '" & SqlText(_CtCode) & "' "
-                cmd.CommandText = sQry
-                Dim allocNum As Integer = cmd.ExecuteScalar
-                If allocNum = 0 Then
-                    sQry = " select ctc_from from chartnoallocation       where  ctc_from >=" & _
-                            _opn_laopno & "  and ct_Code ='" & SqlText(_CtCode) & "'  "
-                    cmd.CommandText = sQry
-                    Dim sAllocNo As String = cmd.ExecuteScalar & ""
-                    If sAllocNo = "" Then
-                        Throw New Exception("Patient ID Generation Failed.Patient Allocation Not Found")
-                    Else
-                        _opn_laopno = Val(sAllocNo)
-                    End If
                 End If
 
             End If
@@ -295,6 +296,9 @@ Public Class CANewRegistrationDAL
             Dim appSet As New AppSettings
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
     End Function
 
@@ -873,7 +877,7 @@ Public Class CANewRegistrationDAL
             sqlQuery &= " rg_code = '" & SqlText(_patientDto.PtRegionCode) & "',"
             sqlQuery &= " pt_code = '" & SqlText(Trim(_patientDto.PatientType)) & "', ptc_loadd1 = '" & SqlText(Trim(_patientDto.PtAddress1)) & "', ptc_loadd3 = '" & SqlText(Trim(_patientDto.PtAddress3)) & "', ptc_loadd4 = '" & SqlText(Trim(_patientDto.PtAddress4)) & "', ptc_lopin = '" & SqlText(Trim(_patientDto.PtPinCode)) & "', PTD_EDDATE = SYSDATE, "
             sqlQuery &= " NC_CODE = '" & SqlText(_patientDto.PtNationalityCode) & "', PTC_NATIONALITY = '" & SqlText(Trim(_patientDto.PtNationality)) & "', "
-            sqlQuery &= " IN_CODE = 'NULL', "
+            sqlQuery &= " IN_CODE = NULL, "
             sqlQuery &= "  PTC_TYPE='" & SqlText(_patientDto.Ptc_Type) & "',"
             sqlQuery &= " US_CODE = '" & SqlText(Trim(_patientDto.UserCode)) & "', PTC_MLC=  '" & SqlText(Trim(_patientDto.ptmlc)) & "',"
             sqlQuery &= " LASTNAME = '" & SqlText(Trim(_patientDto.PtMiddleName)) & "',"
@@ -947,7 +951,7 @@ Public Class CANewRegistrationDAL
                 sqlQuery &= CStr(_patientDto.YearAge) & "," & CStr(_patientDto.MonthAge) & "," & CStr(_patientDto.DayAge) & ",'" & SqlText(_patientDto.SalutationCode) & "',"
                 sqlQuery &= "'" & SqlText(Trim(_patientDto.PtAddress1)) & "', '" & SqlText(Trim(_patientDto.PtAddress3)) & "',"
                 sqlQuery &= "'" & SqlText(Trim(_patientDto.PtAddress4)) & "',"
-                sqlQuery &= "'" & SqlText(Trim(_patientDto.PtAddress4)) & "', '" & SqlText(Trim(_patientDto.PtHomePhone)) & "', '" & SqlText(_patientDto.PrPhone) & "',"
+                sqlQuery &= "'" & SqlText(Trim(_patientDto.PtCity)) & "', '" & SqlText(Trim(_patientDto.PtHomePhone)) & "', '" & SqlText(_patientDto.PrPhone) & "',"
                 sqlQuery &= "'" & SqlText(_patientDto.PtNationality) & "', '" & SqlText(_patientDto.PtNationalityCode) & "',"
                 sqlQuery &= "'" & SqlText(Trim(_patientDto.PtEmail)) & "', '" & SqlText(Trim(_patientDto.PtMobile)) & "',"
                 sqlQuery &= "'" & SqlText(Trim(_patientDto.PtFax)) & "', '" & SqlText(Trim(_patientDto.PtRegionCode)) & "',"
@@ -1075,6 +1079,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return result
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -1098,7 +1105,7 @@ Public Class CANewRegistrationDAL
             Return sValid
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return result
+            Throw New Exception("Failed ", ex)
         End Try
 
     End Function
@@ -1128,6 +1135,7 @@ Public Class CANewRegistrationDAL
 
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw New Exception("Failed ", ex)
         End Try
         Return dt
     End Function
@@ -1200,6 +1208,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return result
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -1251,6 +1262,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return result
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -1276,6 +1290,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return result
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
     End Function
     ''' <summary>
