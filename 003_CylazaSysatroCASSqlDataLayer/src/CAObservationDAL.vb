@@ -269,7 +269,7 @@ Public Class CAObservationDAL
         Catch ex As Exception
             ' Rollback undoes every write made so far, so the entry, visit and beds are left as
             ' they were before the call.
-            objTrans.Rollback()
+            If objTrans IsNot Nothing Then objTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                                                                   " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                                                   " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
@@ -388,18 +388,15 @@ Public Class CAObservationDAL
                 objCmd.ExecuteNonQuery()
 
 
-                ' Exactly one of the two bed updates runs. When the visit has no ward bed, the
-                ' observation bed is marked occupied again; otherwise the ward bed is marked
-                ' blocked ('B') again.
-                If Bedcode = "0" Then
-                    strSql = ""
-                    strSql = "UPDATE BEDOP SET BDC_OCCUPIED='Y', BDD_EDDATE=sysdate "
-                    strSql = strSql & " WHERE BD_CODE=? "
-                    objCmd.CommandText = strSql
-                    objCmd.Parameters.Clear()
-                    AddParameter(objCmd, rdVISIT.Rows(0).Item("VSC_BDCODE"))
-                    objCmd.ExecuteNonQuery()
-                End If
+                ' The observation bed is always marked occupied again, as SaveDischarge freed it.
+                ' When the visit has a ward bed, that bed is also marked blocked ('B') again.
+                strSql = ""
+                strSql = "UPDATE BEDOP SET BDC_OCCUPIED='Y', BDD_EDDATE=sysdate "
+                strSql = strSql & " WHERE BD_CODE=? "
+                objCmd.CommandText = strSql
+                objCmd.Parameters.Clear()
+                AddParameter(objCmd, rdVISIT.Rows(0).Item("VSC_BDCODE"))
+                objCmd.ExecuteNonQuery()
 
                 If Bedcode <> "0" Then
                     strSql = "UPDATE BED SET BDC_OCCUP='B',BDD_EDDATE=sysdate"
@@ -418,7 +415,7 @@ Public Class CAObservationDAL
                 Return "Failed"
             End If
         Catch ex As Exception
-            objTrans.Rollback()
+            If objTrans IsNot Nothing Then objTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                                  " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                  " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
