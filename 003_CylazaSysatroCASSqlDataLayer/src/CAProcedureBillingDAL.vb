@@ -590,6 +590,7 @@ Public Class CAProcedureBillingDAL
       Dim iResult As String
       Dim _RPSLNO As String = ""
       Dim disAmt As String = ""
+      Dim newDisAmt As Double = 0
       Dim strsql As String = ""
       Dim iResult1 As String
       Try
@@ -600,12 +601,14 @@ Public Class CAProcedureBillingDAL
 
 			_dbTransaction = _Connection.BeginTransaction()
 			_Command.Transaction = _dbTransaction
-			' The old discount has to be read before the UPDATE below overwrites RPN_DISAMT,
-			' because it is the amount reversed through DISC_CHECK. Only an uncancelled bill with
+			' The old discount has to be read before the DELETE below removes the lines, because
+			' it is the amount reversed through DISC_CHECK. It is the sum over the lines with
+			' RPC_SCHEME = 'N', as counted by SaveProcedureBill. Only an uncancelled bill with
 			' this serial is read.
 			If crdLmtPntNo <> "" Then
 				_Command.Parameters.Clear()
-				insertQuery = "SELECT NVL(RPN_DISAMT,'') AS RPN_DISAMT FROM RECEIPTMAST WHERE RECEIPTMAST.RPC_SLNO =? AND NVL(RPC_CANCEL,'N') = 'N'"
+				insertQuery = "SELECT NVL(SUM(RECEIPTDETL.RPN_DISAMT),0) AS RPN_DISAMT FROM RECEIPTDETL WHERE RECEIPTDETL.RP_NO = ? AND RECEIPTDETL.RPC_SLNO = ? AND RECEIPTDETL.RPC_SCHEME = 'N' AND EXISTS (SELECT 1 FROM RECEIPTMAST WHERE RECEIPTMAST.RP_NO = RECEIPTDETL.RP_NO AND RECEIPTMAST.RPC_SLNO = RECEIPTDETL.RPC_SLNO AND NVL(RECEIPTMAST.RPC_CANCEL,'N') = 'N')"
+				AddParameter(_Command, RPNO)
 				AddParameter(_Command, RPSLNO)
 				_Command.CommandText = insertQuery
 				disAmt = _Command.ExecuteScalar()
@@ -656,7 +659,7 @@ Public Class CAProcedureBillingDAL
 
 				_Command.Parameters.Clear()
 				insertQuery = " INSERT INTO RECEIPTDETL (PD_CODE, "
-				insertQuery += "                         DO_CODE, "
+				insertQuery += "                         DO_CODE,PT_NO, "
 				insertQuery += "                         RPN_QTY, "
 				insertQuery += "                         RPN_RATE, "
 				insertQuery += "                         RPN_DISPER, "
@@ -682,8 +685,9 @@ Public Class CAProcedureBillingDAL
 				insertQuery += "                         MH_CODE) "
 				insertQuery += "     VALUES (?, "
 				AddParameter(_Command, _BillDetailDto.PD_CODE)
-				insertQuery += "             ?, "
+				insertQuery += "             ?,? ,"
 				AddParameter(_Command, _BillDetailDto.DO_CODE)
+				AddParameter(_Command, _ProcedureDto.PtNo)
 				insertQuery += "             ?, "
 				AddParameter(_Command, _BillDetailDto.RPN_QTY)
 				insertQuery += "             ?, "
@@ -731,17 +735,20 @@ Public Class CAProcedureBillingDAL
 				AddParameter(_Command, _BillDetailDto.MH_CODE)
 				_Command.CommandText = insertQuery
 				iResult = _Command.ExecuteNonQuery()
+				If _BillDetailDto.RPC_SCHEME = "N" Then
+					newDisAmt = newDisAmt + Convert.ToDouble(_BillDetailDto.RPN_DISAMT)
+				End If
 			Next
-			' The new discount is applied from the header total RPN_DISAMT rather than from a sum
-			' over the lines.
-			If crdLmtPntNo <> "" AndAlso _ProcedureDto.RPN_DISAMT <> 0 Then
+			' The new discount is applied from the sum over the lines with RPC_SCHEME = "N", as in
+			' SaveProcedureBill.
+			If crdLmtPntNo <> "" AndAlso newDisAmt <> 0 Then
 				_Command.Parameters.Clear()
 				strsql = " declare"
 				strsql += "  result number;"
 				strsql += "  begin"
 				strsql += "  result := DISC_CHECK(?,0,?,to_date('" & Date.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
 				AddParameter(_Command, crdLmtPntNo)
-				AddParameter(_Command, _ProcedureDto.RPN_DISAMT)
+				AddParameter(_Command, newDisAmt)
 				strsql += "  end;"
 				_Command.CommandText = strsql
 				Dim iResult2 As String = _Command.ExecuteNonQuery()
@@ -813,10 +820,17 @@ Public Class CAProcedureBillingDAL
          _Command.ExecuteNonQuery()
 
          _Command.Parameters.Clear()
-         ' Detail lines are matched by RPC_SLNO alone. RPC_CANCELFROM 'CA' records where the
-         ' cancel came from.
-         _strSql = "UPDATE RECEIPTDETL SET RPC_CANCEL='C' ,RPC_CANCELFROM='CA' WHERE RPC_SLNO=?"
-         AddParameter(_Command, procedureBillDTO.RPC_SLNO)
+         ' Detail lines are matched to the bills selected above by RP_NO and RPC_SLNO.
+         ' RPC_CANCELFROM 'CA' records where the cancel came from.
+         _strSql = "UPDATE RECEIPTDETL SET RPC_CANCEL='C' ,RPC_CANCELFROM='CA' WHERE (RP_NO, RPC_SLNO) IN (SELECT RP_NO, RPC_SLNO FROM RECEIPTMAST WHERE mh_code = ? AND cn_code = ? AND PT_NO = ?"
+         AddParameter(_Command, HttpContext.Current.Session("hoCode"))
+         AddParameter(_Command, procedureBillDTO.CN_CODE)
+         AddParameter(_Command, procedureBillDTO.PtNo)
+         If procedureBillDTO.RPC_SLNO <> "" Then
+            _strSql = _strSql + " AND RPC_SLNO = ?"
+            AddParameter(_Command, procedureBillDTO.RPC_SLNO)
+         End If
+         _strSql = _strSql + ")"
          _Command.CommandText = _strSql
          _Command.ExecuteNonQuery()
          _Command.Parameters.Clear()
