@@ -351,7 +351,7 @@ Public Class CAProcedureRefundDAL
 
         Catch ex As Exception
             ' Undoes the master, the lines and the credit check together.
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then OleDbTran.Rollback()
             oApp.SaveTextToFile(("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name), ex, "", "")
             Throw New Exception("Failed to Save SaveProcedureBill", ex)
         Finally
@@ -551,7 +551,7 @@ Public Class CAProcedureRefundDAL
             sSQL += "         REFUNDRECEIPTMAST.RFC_CANCEL,    "
             sSQL += "         REFUNDRECEIPTMAST.US_CODE,    "
             sSQL += "            RECEIPTMAST.PT_NO,    "
-            sSQL += "         decode(length(RECEIPTMAST.PT_NO),0,RECEIPTMAST.PTC_NAME,patient.ptc_ptname) ptc_name,    "
+            sSQL += "         decode(nvl(length(RECEIPTMAST.PT_NO),0),0,RECEIPTMAST.PTC_NAME,patient.ptc_ptname) ptc_name,    "
             sSQL += "         RECEIPTMAST.DO_CODE , "
             sSQL += "            REFUNDRECEIPTMAST.RF_NO,    "
             sSQL += "         REFUNDRECEIPTMAST.RFD_DATE,    "
@@ -716,7 +716,7 @@ Public Class CAProcedureRefundDAL
             OleDbCon.Close()
             Return True
         Catch ex As Exception
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then OleDbTran.Rollback()
             oApp.SaveTextToFile(("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name), ex, "", "")
             Throw New Exception("Failed to Cancel RefundBill", ex)
         Finally
