@@ -353,7 +353,7 @@ Public Class CAProceduresDAL
             StrProc = StrProc & "        FROM RECEIPTDETL,VW_PRODESCRIPTION,DOCTOR,DISCOUNTAUTHORITY         "
             StrProc = StrProc & "        WHERE ( RECEIPTDETL.RPC_SLNO = '" & Replace(RPC_SLNO, "'", "''") & "' ) "
             StrProc = StrProc & "   AND RECEIPTDETL.PD_CODE=VW_PRODESCRIPTION.PD_CODE"
-            StrProc = StrProc & "   AND RECEIPTDETL.DO_CODE=DOCTOR.DO_CODE"
+            StrProc = StrProc & "   AND RECEIPTDETL.DO_CODE=DOCTOR.DO_CODE(+)"
             StrProc = StrProc & "   AND NVL(RECEIPTDETL.DA_CODE,'N')  = DISCOUNTAUTHORITY.DA_CODE(+)"
 
             cmd.CommandText = StrProc
@@ -407,7 +407,7 @@ Public Class CAProceduresDAL
             StrProc = StrProc & "       SCHEMEMAST.SCC_DESC "
             StrProc = StrProc & "  FROM patient ,salutation,pattype,SCHEMEMAST "
             StrProc = StrProc & " WHERE SALUTATION.SA_CODE =PATIENT.SA_CODE  and PATTYPE.PT_CODE(+) =PATIENT.PT_CODE "
-            StrProc = StrProc & "  and SCHEMEMAST.SC_CODE(+) =PATIENT.SC_CODE  and PATTYPE.PTC_STATUS ='Y' "
+            StrProc = StrProc & "  and SCHEMEMAST.SC_CODE(+) =PATIENT.SC_CODE  and PATTYPE.PTC_STATUS(+) ='Y' "
             StrProc = StrProc & "   and patient.PT_NO = '" & Replace(ptno, "'", "''") & "'  "
 
             cmd.CommandText = StrProc
