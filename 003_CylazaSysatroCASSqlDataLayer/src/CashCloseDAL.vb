@@ -351,7 +351,7 @@ Public Class CashCloseDAL
         Catch ex As Exception
             ' The rollback undoes the master row, the bill rows, the denomination rows and any
             ' shift update made so far.
-            _Transaction.Rollback()
+            If _Transaction IsNot Nothing Then _Transaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If ex.Message.ToUpper.IndexOf("PK_CASHCLOSEMAST") > 0 Then
                 retaray = retaray + 1
@@ -599,7 +599,7 @@ Public Class CashCloseDAL
     ''' <summary>
     ''' Marks a closing as verified and stores a receipt number and the web server's current
     ''' time. The receipt number is produced by GenerateReceiptSerial on its own connection
-    ''' before this transaction opens. Any failure is logged and reported as False instead of
+    ''' once this transaction holds a lock on CASHCLOSEMAST. Any failure is logged and reported as False instead of
     ''' thrown.
     ''' </summary>
     Public Function UpdateVerification(ByVal Vuser As String, ByVal VslNo As String, ByVal Vstatus As String, Optional ByVal MHCode As String = "") As Boolean
@@ -616,10 +616,14 @@ Public Class CashCloseDAL
         Try
             _conn.ConnectionString = _AppSettings.GetConnectionString()
             _conn.Open()
-            Sreceipt = GenerateReceiptSerial(MHCode)
             _Cmd.Connection = _conn
             _Transaction = _conn.BeginTransaction()
             _Cmd.Transaction = _Transaction
+            ' The table lock holds other verifications back until this one commits, so each
+            ' reads a maximum that includes the receipt numbers already stored.
+            _Cmd.CommandText = "LOCK TABLE CASHCLOSEMAST IN EXCLUSIVE MODE"
+            _Cmd.ExecuteNonQuery()
+            Sreceipt = GenerateReceiptSerial(MHCode)
             Dim currentDate As DateTime = DateTime.Now
 
             SDate = "update CASHCLOSEMAST set "
@@ -641,7 +645,7 @@ Public Class CashCloseDAL
             UpdateVerification = True
 
         Catch ex As Exception
-            _Transaction.Rollback()
+            If _Transaction IsNot Nothing Then _Transaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             UpdateVerification = False
         Finally
@@ -1231,7 +1235,7 @@ Public Class CashCloseDAL
             Return True
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _Transaction.Rollback()
+            If _Transaction IsNot Nothing Then _Transaction.Rollback()
             Return False
         Finally
             _Cmd.Dispose()
