@@ -214,18 +214,17 @@ Public Class CssdBLL
         If OldToTime <> Nothing Then
             TimeDuration = DateDiff(DateInterval.Minute, OldToTime, ToTime)
         End If
-        ' The data-layer duplication check runs only when the minute difference from OldToTime
-        ' to ToTime is positive. For example, OldToTime 10:00 and ToTime 10:30 give 30 and the
-        ' check runs. ToTime 09:45 gives -15 and it is skipped. When TimeDuration stays
-        ' Nothing the comparison is done late-bound.
-        If TimeDuration > 0 Then
+        ' The data-layer duplication check runs for a new booking (no OldToTime) and when the
+        ' minute difference from OldToTime to ToTime is positive. For example, OldToTime 10:00
+        ' and ToTime 10:30 give 30 and the check runs. ToTime 09:45 gives -15 and it is skipped.
+        If OldToTime = Nothing OrElse TimeDuration > 0 Then
             returnValue = _ADO.CheckRadiologyTimeDuplication(EQ_Code.Trim, FrmTime, ToTime, "", EditMode)
         End If
 
         ' Codes 1 to 6 from the data layer are appointment, overlapped appointment, block,
         ' overlapped block, break and overlapped break. Any other numeric code becomes Boolean
         ' True.
-        Select Case returnValue
+        Select Case Val(returnValue)
             Case 1
                 Return "Appoinment Already Exists For The Time Slot"
             Case 2
