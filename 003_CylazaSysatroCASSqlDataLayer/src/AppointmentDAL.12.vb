@@ -41,10 +41,10 @@ Partial Public Class AppointmentDAL
             ' day 12. Status checks the arrival mark first, so a visited booking never shows as
             ' cancelled; otherwise a past day gives Not Visited and today or later gives Pending.
             sqlcmd += " select ADVBOOKBLCK.PTD_DATE, To_date(to_char(ADVBOOKBLCK.PTD_DATE,'dd/MM/yyyy') || ' ' || to_char(ptd_datetime,'hh24:mi') || ':00','dd/MM/yyyy hh24:mi:ss') ptd_datetime ,DOC_NAME ,decode(PTC_MARK,'Y','Visited',decode( adc_cancel,'Y','Cancelled',decode(sign(trunc(ADVBOOKBLCK.PTD_DATE)-trunc(sysdate)),-1,'Not Visited','Pending'))) Status ,ptc_remarks, "
-            ' val is 1 for visited bookings or those with adc_cancel 'C', otherwise 0. APPSTATUS
+            ' val is 1 for visited bookings or those with adc_cancel 'Y', otherwise 0. APPSTATUS
             ' is R while the booking's end time is still ahead of the database clock and O once it
             ' has passed.
-            sqlcmd += " decode(PTC_MARK,'Y',1,decode( adc_cancel,'C',1,0)) val , CASE WHEN PTD_TODATETIME>sysdate THEN 'R' ELSE 'O' END AS  APPSTATUS, "
+            sqlcmd += " decode(PTC_MARK,'Y',1,decode( adc_cancel,'Y',1,0)) val , CASE WHEN PTD_TODATETIME>sysdate THEN 'R' ELSE 'O' END AS  APPSTATUS, "
             sqlcmd += " ADVBOOKBLCK.PT_NO, ADVBOOKBLCK.PTC_NAME PatientName, "
             sqlcmd += " DON_TOKEN TOKEN,(SELECT CSESSION.CSC_DESC FROM CSESSION WHERE CSESSION.CS_CODE = ADVBOOKBLCK.CS_CODE ) SESSIONNAME,CS_CODE SESSIONCODE,ADVBOOKBLCK.DO_CODE,ADVBOOKBLCK.MH_CODE,BK_SLNO,ADVBOOKBLCK.LH_CODE,APN_SERIALNO SERIALNO,MULTIHOSPITAL.MHC_ALIAS,MULTIHOSPITAL.MHC_DESC "
             sqlcmd += " from ADVBOOKBLCK,doctor,MULTIHOSPITAL where doctor.do_code=ADVBOOKBLCK.do_code  and ADVBOOKBLCK.MH_CODE = MULTIHOSPITAL.MH_CODE and "

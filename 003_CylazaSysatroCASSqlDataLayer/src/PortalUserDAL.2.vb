@@ -378,7 +378,7 @@ Partial Public Class PortalUserDAL
             sqlQuery = sqlQuery + "                          'Pending'))) "
             sqlQuery = sqlQuery + "                    STATUS, "
             sqlQuery = sqlQuery + "                 PTC_REMARKS, "
-            sqlQuery = sqlQuery + "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+            sqlQuery = sqlQuery + "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
             sqlQuery = sqlQuery + "                 CASE WHEN PTD_TODATETIME > SYSDATE THEN 'R' ELSE 'O' END "
             sqlQuery = sqlQuery + "                    AS APPSTATUS, "
             sqlQuery = sqlQuery + "                 ADVBOOKBLCK.PT_NO, "

@@ -130,7 +130,7 @@ Partial Public Class PortalUserDAL
             qry = qry + "         END"
             qry = qry + "         STATUS, "
             qry = qry + "                 PTC_REMARKS,ADV_CANCELREMARK, "
-            qry = qry + "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+            qry = qry + "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
             ' 'R' while PTD_TODATETIME is still after now, else 'O'.
             qry = qry + "                 CASE WHEN PTD_TODATETIME > SYSDATE THEN 'R' ELSE 'O' END "
             qry = qry + "                    AS APPSTATUS, "

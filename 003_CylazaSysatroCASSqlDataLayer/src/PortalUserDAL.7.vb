@@ -195,9 +195,9 @@ Partial Public Class PortalUserDAL
                 strSQL &= "                          'Pending'))) "
                 strSQL &= "                    STATUS, "
                 strSQL &= "                 PTC_REMARKS,ADV_CANCELREMARK, "
-                ' VAL is 1 only when PTC_MARK is 'Y' or ADC_CANCEL is 'C'. Any other combination
+                ' VAL is 1 only when PTC_MARK is 'Y' or ADC_CANCEL is 'Y'. Any other combination
                 ' gives 0.
-                strSQL &= "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+                strSQL &= "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
                 ' APPSTATUS uses the full end time, not the day. It is 'R' until PTD_TODATETIME
                 ' passes and 'O' after that, so a booking from earlier today can be 'O' while
                 ' STATUS still says 'Pending'.
@@ -269,7 +269,7 @@ Partial Public Class PortalUserDAL
                 strSQL &= "                           'Pending'))) "
                 strSQL &= "                     STATUS, "
                 strSQL &= "                  PTC_REMARKS,ADV_CANCELREMARK, "
-                strSQL &= "                  DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+                strSQL &= "                  DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
                 strSQL &= "                  CASE WHEN PTD_TODATETIME > SYSDATE THEN 'R' ELSE 'O' END "
                 strSQL &= "                     AS APPSTATUS, "
                 strSQL &= "                  ADVBOOKBLCK.PT_NO, "
@@ -334,7 +334,7 @@ Partial Public Class PortalUserDAL
                 strSQL &= "         END"
                 strSQL &= "                     STATUS, "
                 strSQL &= "                  PTC_REMARKS,ADV_CANCELREMARK, "
-                strSQL &= "                  DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+                strSQL &= "                  DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
                 strSQL &= "                  CASE WHEN PTD_TODATETIME > SYSDATE THEN 'R' ELSE 'O' END "
                 strSQL &= "                     AS APPSTATUS, "
                 strSQL &= "                  ADVBOOKBLCK.PT_NO, "
@@ -391,7 +391,7 @@ Partial Public Class PortalUserDAL
                 strSQL &= "         END"
                 strSQL &= "                    STATUS, "
                 strSQL &= "                 PTC_REMARKS,ADV_CANCELREMARK, "
-                strSQL &= "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'C', 1, 0)) VAL, "
+                strSQL &= "                 DECODE (PTC_MARK, 'Y', 1, DECODE (ADC_CANCEL, 'Y', 1, 0)) VAL, "
                 strSQL &= "                 CASE WHEN PTD_TODATETIME > SYSDATE THEN 'R' ELSE 'O' END "
                 strSQL &= "                    AS APPSTATUS, "
                 strSQL &= "                 ADVBOOKBLCK.PT_NO, "
