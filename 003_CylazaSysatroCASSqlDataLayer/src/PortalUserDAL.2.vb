@@ -316,7 +316,7 @@ Partial Public Class PortalUserDAL
             sqlQuery = sqlQuery + "'AdvanceBooking ' Procedure, PT_NO ,ADVBOOKBLCK.DO_CODE Doctor, "
             sqlQuery = sqlQuery + " DON_TOKEN  Token,DOCTOR.DOC_NAME ,MULTIHospital.MHC_DESC HospitalName "
             sqlQuery = sqlQuery + " from ADVBOOKBLCK, DOCTOR,MULTIHospital"
-            sqlQuery = sqlQuery + " where ADVBOOKBLCK.DO_CODE = DOCTOR.DO_CODE  AND PTD_DATE >= sysdate and ADVBOOKBLCK.mh_code = MULTIHospital.mh_code and  PT_NO =  ?  AND ADVBOOKBLCK.MH_CODE = ?"
+            sqlQuery = sqlQuery + " where ADVBOOKBLCK.DO_CODE = DOCTOR.DO_CODE  AND PTD_DATE >= trunc(sysdate) and ADVBOOKBLCK.mh_code = MULTIHospital.mh_code and  PT_NO =  ?  AND ADVBOOKBLCK.MH_CODE = ?"
             objSqlCommand.Parameters.AddWithValue("PatientNo1", PatientNo)
             objSqlCommand.Parameters.AddWithValue("HospitalCode1", HospitalCode)
             sqlQuery = sqlQuery + " Union All "
