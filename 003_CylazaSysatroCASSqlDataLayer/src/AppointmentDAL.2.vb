@@ -33,6 +33,8 @@ Partial Public Class AppointmentDAL
                     Throw New Exception(_oldAppDto.ApBk_PtName.Trim & " was consulted with doctor.")
                 ElseIf _ArrivedStatus = "O" Then
                     Throw New Exception(_oldAppDto.ApBk_PtName.Trim & "'s bills are generated.")
+                ElseIf _ArrivedStatus = "NV" Then
+                    Throw New Exception("Visit status of " & _oldAppDto.ApBk_PtName.Trim & " could not be verified.")
                 End If
 
             End If
