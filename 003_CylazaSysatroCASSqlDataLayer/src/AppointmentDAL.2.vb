@@ -506,7 +506,7 @@ Partial Public Class AppointmentDAL
 
                 If apDto.ApcIsRenewal Then
                     sSql = ""
-                    sSql = "UPDATE PATIENT SET PTD_OLDRNW = PTD_RENW,PTD_RENW = TRUNC(SYSDATE) WHERE PT_NO = '" & apDto.ApBk_PtNo & "'"
+                    sSql = "UPDATE PATIENT SET PTD_OLDRNW = PTD_RENW,PTD_RENW = TRUNC(SYSDATE) WHERE PT_NO = '" & Replace(apDto.ApBk_PtNo, "'", "''") & "'"
                     oCmd.CommandText = sSql
                     Dim _OLdRenwal As Integer = oCmd.ExecuteNonQuery
 
