@@ -453,10 +453,12 @@ Public Class AppSettings
 
                 FullPath = HttpContext.Current.Server.MapPath("~") + "/ErrorLog/DebugLog.txt"
 
-                objReader = New System.IO.StreamWriter(FullPath, True)
+                SyncLock _LogLock
+                    objReader = New System.IO.StreamWriter(FullPath, True)
 
-                objReader.WriteLine("--" + DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) + "  " + MethodName + "  :   " + vbCrLf + sQuery)
-                objReader.Close()
+                    objReader.WriteLine("--" + DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) + "  " + MethodName + "  :   " + vbCrLf + sQuery)
+                    objReader.Close()
+                End SyncLock
             Catch ex As Exception
                 ' A failed debug write is recorded in the error log instead.
                 Me.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex)
