@@ -1,4 +1,6 @@
+Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -6,6 +8,7 @@ Imports Xunit
 ''' <summary>
 ''' AppointmentBLL.Create books into ADVBOOKBLCK (and logs to APPLOG) after IsValid, the user's
 ''' appointment-entry right and the clash check; GetAppointmentForDoctor reads the bookings back.
+''' Update saves an edit (its OPD code too); saveCasPArameters saves each clinic's slot time format.
 ''' </summary>
 Public Class AppointmentTests
 
@@ -78,6 +81,29 @@ Public Class AppointmentTests
 
         Assert.StartsWith("Appointment is already Existing/Overlapping", refused.Message)
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM advbookblck").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EditWithoutAStandbyFlagSavesTheOpdCode()
+        TestDb.StartPage()
+        PutRights(1)
+        Dim booked = New AppointmentBLL().Create(Booking(1, 10))
+        booked.ApBk_AppStandBy = ""
+        booked.ApBk_OPDCode = "OPD1"
+
+        Assert.NotNull(New AppointmentBLL().Update(booked))
+        Assert.Equal("OPD1", TestDb.Rows("SELECT opdc_code FROM advbookblck").Rows(0)(0).ToString())
+    End Sub
+
+    <Fact>
+    Public Sub SlotTimeFormatsOfSeveralClinicsAreSavedEachToItsOwnHospital()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "opparam", "opparam_multi")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name, hoc_casappslottimeformat) VALUES ('01', 'GENERAL HOSPITAL', 'N'), ('02', 'CITY CLINIC', 'N')")
+        Dim clinics As New List(Of CasParameters) From {New CasParameters With {.hocode = "01", .timeFormat = "Y"}, New CasParameters With {.hocode = "02", .timeFormat = "N"}}
+
+        Assert.Equal(True, New AppointmentBLL().saveCasPArameters(clinics, True))
+        Assert.Equal({"Y", "N"}, TestDb.Rows("SELECT hoc_casappslottimeformat FROM hospital ORDER BY ho_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
 End Class

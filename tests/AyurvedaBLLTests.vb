@@ -8,8 +8,9 @@ Imports Xunit
 ''' <summary>
 ''' AyurvedaBLL.SaveRadiologyBooking books a patient on a therapy machine (AYURBOOKING, with its
 ''' procedures in AYURPROCEDURES and the IP number of a current admission); GetAppointmentForMachine
-''' shows the machine's bookings. An edit that stretches a booking into the machine's next booking
-''' or into a block is refused and the booking keeps its time.
+''' shows the machine's bookings. A new booking into a booked slot, or an edit that stretches a
+''' booking into the machine's next booking or into a block, is refused and the booking keeps its
+''' time; an edit in place is saved.
 ''' </summary>
 Public Class AyurvedaBLLTests
 
@@ -73,6 +74,28 @@ Public Class AyurvedaBLLTests
         Assert.Equal("Overlapped Appointment Exists For The Time Slot ", New AyurvedaBLL().SaveRadiologyBooking(first))
         Assert.Equal("Overlapped Block Exists For The Time Slot", New AyurvedaBLL().SaveRadiologyBooking(second))
         Assert.Equal({Day.AddHours(10.5), Day.AddHours(11.5)}, TestDb.Rows("SELECT book_totime FROM ayurbooking ORDER BY bk_slno").Rows.Cast(Of DataRow).Select(Function(r) CDate(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub NewBookingIntoABookedSlotIsRefusedAndAnEditInPlaceIsSavedWithItsDateOfBirth()
+        TestDb.StartPage()
+        PutMachine()
+        Call New AyurvedaBLL().SaveRadiologyBooking(Booking())
+        Dim overlapping = Booking()
+        overlapping.FromTime = Day.AddHours(10.25)
+        overlapping.ToTime = Day.AddHours(10.75)
+        Dim edit = Booking()
+        edit.EditMode = "E"
+        edit.BK_SlNo = 1
+        edit.OldToTime = edit.ToTime
+        edit.Remarks = "WITH OIL"
+
+        Assert.Equal("Overlapped Appointment Exists For The Time Slot ", New AyurvedaBLL().SaveRadiologyBooking(overlapping))
+        Assert.Equal("Success", New AyurvedaBLL().SaveRadiologyBooking(edit))
+        Dim saved As DataTable = TestDb.Rows("SELECT remarks, to_char(ptc_dob::timestamp, 'dd/MM/yyyy') FROM ayurbooking")
+        Assert.Equal(1, saved.Rows.Count)
+        Assert.Equal("WITH OIL", saved.Rows(0)(0))
+        Assert.Equal("01/03/1970", saved.Rows(0)(1))
     End Sub
 
     <Fact>

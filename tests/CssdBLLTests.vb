@@ -9,7 +9,8 @@ Imports Xunit
 ''' (CSSDSTERILIZATIONMAST) under the next document number, its kits (CSSDSTERILIZATIONDETL), the
 ''' booking marked as loaded and the kits' batches as sent ('S'); the run's header and kits and
 ''' the process-start grid read it back. An outlet's damage request is saved under the number
-''' GetDamageRequestSlNo offers and listed by GetDamageRequest.
+''' GetDamageRequestSlNo offers and listed by GetDamageRequest. A new radiology booking into a
+''' booked slot is refused.
 ''' </summary>
 Public Class CssdBLLTests
 
@@ -50,6 +51,18 @@ Public Class CssdBLLTests
         Assert.Equal(14D, grid.Rows(0)("TotalItems"))
         Assert.Equal("Y", TestDb.Rows("SELECT csc_itemadded FROM cssdbooking WHERE csn_slno = 5").Rows(0)(0))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM productionmast WHERE pmc_cssdstatus = 'S'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub NewRadiologyBookingIntoABookedSlotIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("radiologybooking", "equipmentblock", "equipments")
+        Dim day = Date.Today.AddDays(2)
+        TestDb.Exec("INSERT INTO radiologybooking (bk_slno, eq_code, book_date, book_frmtime, book_totime, book_cancel) VALUES (1, 'EQ01', $1, $2, $3, 'N')", day, day.AddHours(10), day.AddHours(10.5))
+        Dim booking As New RadiologyDTO With {.EquipmentCode = "EQ01", .FromTime = day.AddHours(10.25), .ToTime = day.AddHours(10.75)}
+
+        Assert.Equal("Overlapped Appoinment Exists For The Time Slot ", New CssdBLL().SaveRadiologyBooking(booking))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM radiologybooking").Rows(0)(0))
     End Sub
 
     <Fact>
