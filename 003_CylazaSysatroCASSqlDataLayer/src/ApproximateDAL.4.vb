@@ -49,7 +49,7 @@ Partial Public Class ApproximateDAL
                 cmd.Parameters.AddWithValue("?", If(ipno, ""))
                 ' Only when the first HOSPITAL row holds "Y" are both the policy and the patient
                 ' insurance rows narrowed to mhcode.
-                If maincenter = "Y" Then
+                If Convert.ToString(maincenter) = "Y" Then
                     strSql &= " AND POLICYMASTER.MH_CODE = ? "
                     cmd.Parameters.AddWithValue("?", If(mhcode, ""))
                     strSql &= " AND PATINSURANCE.PTC_MHCODE = ? "

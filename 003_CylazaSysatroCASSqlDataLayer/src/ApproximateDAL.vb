@@ -174,7 +174,7 @@ Partial Public Class ApproximateDAL
                 ' vsitecode is HOC_CENTRALHOSPITAL from the first HOSPITAL row. Only "Y" adds
                 ' the HoCode filters on patient insurance and policy; otherwise insurance rows
                 ' from any site can match this admission.
-                If vsitecode = "Y" Then
+                If Convert.ToString(vsitecode) = "Y" Then
                     str &= "   AND PATINSURANCE.PTC_MHCODE= ? "
                     cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString().Trim)
                     str &= "AND POLICYMASTER.MH_CODE    = ? "
@@ -378,7 +378,7 @@ Partial Public Class ApproximateDAL
                 str &= "AND Decode(Nvl(Patinsurance.Tp_Code,'N'),'N',Insurancemaster.Cu_Code,Tpamaster.Cu_Code) = Customer.Cu_Code "
                 str &= "AND ipadmiss.IPC_MHCODE    = ? "
                 cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString().Trim)
-                If vsitecode = "Y" Then
+                If Convert.ToString(vsitecode) = "Y" Then
                     str &= "   AND PATINSURANCE.PTC_MHCODE= ? "
                     cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString().Trim)
                     str &= "AND POLICYMASTER.MH_CODE    = ? "
