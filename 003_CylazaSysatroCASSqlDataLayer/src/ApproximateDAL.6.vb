@@ -518,7 +518,7 @@ Partial Public Class ApproximateDAL
             ' Each group yields one net figure, amount less refund. For example, 5000 paid and
             ' 1000 refunded gives 4000.00 as text with leading blanks. Rows equal in every grouped
             ' column are merged into one sum.
-            strsql &= "  to_char(NVL(sum(IPADVANCE.ARN_AMOUNT - IPADVANCE.ARN_REFUND),'0'),'9999999999.99') AdvanceAmount, case "
+            strsql &= "  to_char(NVL(sum(IPADVANCE.ARN_AMOUNT - NVL(IPADVANCE.ARN_REFUND,0)),'0'),'9999999999.99') AdvanceAmount, case "
             ' Decode inverts the flag: ARC_DISBILLONLY 'Y' gives 'No', while 'N', null or any
             ' other value gives 'Yes'.
             strsql &= "   when Decode(NVL(IPADVANCE.ARC_DISBILLONLY,'N'),'Y','N','Y') ='Y'  then 'Yes'  "

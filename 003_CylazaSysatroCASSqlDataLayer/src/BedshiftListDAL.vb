@@ -953,10 +953,10 @@ Public Class BedshiftListDAL
             oConnection.ConnectionString = objAppsettings.GetConnectionString()
             oConnection.Open()
             oCommand.Connection = oConnection
-            sSqlString += "SELECT AR_NO, ARC_DESCRIPTION, ARD_DATE, (arn_amount-arn_refund) totadvamnt, AR_SLNO, DMC_SLNO "
+            sSqlString += "SELECT AR_NO, ARC_DESCRIPTION, ARD_DATE, (arn_amount-nvl(arn_refund,0)) totadvamnt, AR_SLNO, DMC_SLNO "
             sSqlString += "FROM ipadvance "
             sSqlString += "WHERE IP_NO                  ='" & Replace(ipno, "'", "''") & "' "
-            sSqlString += "AND (arn_amount-arn_refund) <> 0 "
+            sSqlString += "AND (arn_amount-nvl(arn_refund,0)) <> 0 "
             sSqlString += "AND IAC_MHCODE               ='" & Replace(mhcode, "'", "''") & "' "
             sSqlString += "AND ARC_CANCEL IS NULL"
             oCommand.CommandText = sSqlString

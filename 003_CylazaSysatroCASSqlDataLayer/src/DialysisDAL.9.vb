@@ -390,7 +390,7 @@ Partial Public Class DialysisDAL
                 oleCmd.Parameters.AddWithValue("?", PatientNo.Trim())
                 oleCmd.Parameters.AddWithValue("?", If(CStr(HttpContext.Current.Session("HoCode")), ""))
             Else
-                _sSql = " SELECT (NVL(SUM(ARN_AMOUNT - ARN_REFUND), 0)) ADVANCEAMOUNT "
+                _sSql = " SELECT (NVL(SUM(ARN_AMOUNT - NVL(ARN_REFUND,0)), 0)) ADVANCEAMOUNT "
                 _sSql = _sSql & "  FROM IPADVANCE "
                 _sSql = _sSql & " WHERE IP_NO = ? and nvl(ARC_CANCEL,'Y')<>'C' "
                 oleCmd.Parameters.AddWithValue("?", IpNo)
