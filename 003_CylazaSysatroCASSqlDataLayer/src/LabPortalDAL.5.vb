@@ -290,7 +290,7 @@ Partial Public Class LabPortalDAL
             ' Today comes from the web server clock, while the count methods above use SYSDATE
             ' from the database, so near midnight the two can name different days. TRUNC drops the
             ' time so any hour of the day matches.
-            strSQL &= "   AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today & "','DD/MM/YYYY') "
+            strSQL &= "   AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','DD/MM/YYYY') "
             strSQL &= "  GROUP BY PRODESCRIPTION.PDC_DESC, "
             strSQL &= "    PRODESCRIPTION.PD_CODE, "
             strSQL &= "    PRODESCRIPTION.PDC_ALIAS, "
@@ -314,7 +314,7 @@ Partial Public Class LabPortalDAL
             strSQL &= "  AND TESTRESULT.PD_CODE                  = PRODESCRIPTION.PD_CODE "
             strSQL &= " AND BILLMAST.RH_CODE          =? "
             strSQL &= "  AND TESTRESULT.PD_CODE                  =BILLDETL.PD_CODE "
-            strSQL &= "   AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today & "','DD/MM/YYYY') "
+            strSQL &= "   AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','DD/MM/YYYY') "
             ' Pending means neither entered nor printed. A result that is entered but not yet
             ' printed falls in neither branch.
             strSQL &= "  AND NVL(TESTRESULT.TSC_ENTERED,'N')     = 'N' "
@@ -386,7 +386,7 @@ Partial Public Class LabPortalDAL
             strSQL &= "AND TESTRESULT.PD_CODE         = PRODESCRIPTION.PD_CODE "
             strSQL &= " AND BILLMAST.RH_CODE          =? "
             strSQL &= "AND TESTRESULT.PD_CODE         =BILLDETL.PD_CODE "
-            strSQL &= " AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today & "','DD/MM/YYYY') "
+            strSQL &= " AND TRUNC(BILLMAST.BMD_DATE) = TO_DATE('" & Today.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','DD/MM/YYYY') "
             strSQL &= " AND NVL(TESTRESULT.TSC_SMPACCEPTED,'N')  = 'Y' "
             strSQL &= " AND NVL(TESTRESULT.TSC_ENTERED,'N') = 'N' "
             strSQL &= " AND NVL(TESTRESULT.TSC_PRINTED,'N')='N' "
