@@ -19,8 +19,9 @@ Public Class PhPettyCashDAL
             cmdAppDB.CommandText = sSql
             cmdAppDB.Parameters.AddWithValue("?", If(ouCode, ""))
             cmdAppDB.Parameters.AddWithValue("?", If(mhCode, ""))
-            If Not IsDBNull(cmdAppDB.ExecuteScalar) Then
-                sWorkDate = cmdAppDB.ExecuteScalar()
+            Dim workDate As Object = cmdAppDB.ExecuteScalar
+            If workDate IsNot Nothing AndAlso Not IsDBNull(workDate) Then
+                sWorkDate = workDate
             Else
                 sSql = "Select To_Char(Sysdate,'dd/MM/yyyy') Phd_Wdate From Dual"
                 cmdAppDB.CommandText = sSql
