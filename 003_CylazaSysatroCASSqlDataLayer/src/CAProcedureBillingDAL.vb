@@ -45,7 +45,7 @@ Public Class CAProcedureBillingDAL
          strsql += "  FROM patient ,salutation,pattype,SCHEMEMAST,visitdetl,doctor  "
          strsql += "  WHERE SALUTATION.SA_CODE =PATIENT.SA_CODE  and PATTYPE.PT_CODE(+) =PATIENT.PT_CODE  "
          strsql += "  and patient.pt_no=visitdetl.pt_no and visitdetl.do_code=doctor.do_code "
-         strsql += "  and SCHEMEMAST.SC_CODE(+) =PATIENT.SC_CODE  and PATTYPE.PTC_STATUS ='Y'  "
+         strsql += "  and SCHEMEMAST.SC_CODE(+) =PATIENT.SC_CODE  and PATTYPE.PTC_STATUS(+) ='Y'  "
          strsql += "   and patient.PT_NO = ? order by visitdetl.vsd_date desc "
          AddParameter(_Command, ptno)
          _Command.CommandText = strsql
