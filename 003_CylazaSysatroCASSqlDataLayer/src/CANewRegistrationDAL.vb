@@ -1106,6 +1106,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
 
     End Function
@@ -1136,6 +1139,9 @@ Public Class CANewRegistrationDAL
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
         Return dt
     End Function
@@ -1237,6 +1243,9 @@ Public Class CANewRegistrationDAL
             cn.Close()
         Catch ex As Exception
             appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
         Return dt
     End Function
