@@ -214,6 +214,30 @@ Partial Public Class RegistrationDAL
                     _AddtionalCharacter = Chr(Asc(_FirstChar) + 1)
                 End If
             End If
+            ' In chart-room-wise mode the counter must fall inside one of the chart room's
+            ' chartnoallocation ranges. If no range holds it, the counter moves to a range start
+            ' at or above it. If no such start exists, generation fails with an exception. The
+            ' number goes into the SQL as literal text because it is a Long, and only ct_Code is
+            ' bound.
+            If (bolCh_ChrWise_PtNoGen) Then
+                _sSql = " select     count(*)  from chartnoallocation  where " & _EffectiveFromNo & " between ctc_from and ctc_to  and ct_Code = ? "
+                oDbCommand.CommandText = _sSql
+                oDbCommand.Parameters.Clear()
+                oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
+                Dim inOrder As Integer = oDbCommand.ExecuteScalar()
+                If (inOrder = 0) Then
+                    _sSql = " select ctc_from from chartnoallocation       where  ctc_from >=" & _EffectiveFromNo & "  and ct_Code = ?  "
+                    oDbCommand.CommandText = _sSql
+                    oDbCommand.Parameters.Clear()
+                    oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
+                    Dim Pno As String = oDbCommand.ExecuteScalar() & ""
+                    If (Pno = "") Then
+                        Throw New Exception("Patient ID generation failed.Patient allocation not found")
+                    End If
+                    _EffectiveFromNo = Val(Pno)
+                End If
+            End If
+
             ' Number layouts, using 42 as the counter. With no prefix letters it is the two-digit
             ' year, a dash and 7 digits ("yy-0000042"), or the category code and 8 digits
             ' ("P00000042") when the hospital is grouped and has a category code. A two-letter
@@ -279,30 +303,6 @@ Partial Public Class RegistrationDAL
                     d = Date.Today
                     _PatientNo = sPno & d.ToString("yy", System.Globalization.CultureInfo.InvariantCulture)
 
-                End If
-            End If
-
-            ' In chart-room-wise mode the counter must fall inside one of the chart room's
-            ' chartnoallocation ranges. If no range holds it, the counter moves to a range start
-            ' at or above it. If no such start exists, generation fails with an exception. The
-            ' number goes into the SQL as literal text because it is a Long, and only ct_Code is
-            ' bound.
-            If (bolCh_ChrWise_PtNoGen) Then
-                _sSql = " select     count(*)  from chartnoallocation  where " & _EffectiveFromNo & " between ctc_from and ctc_to  and ct_Code = ? "
-                oDbCommand.CommandText = _sSql
-                oDbCommand.Parameters.Clear()
-                oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
-                Dim inOrder As Integer = oDbCommand.ExecuteScalar()
-                If (inOrder = 0) Then
-                    _sSql = " select ctc_from from chartnoallocation       where  ctc_from >=" & _EffectiveFromNo & "  and ct_Code = ?  "
-                    oDbCommand.CommandText = _sSql
-                    oDbCommand.Parameters.Clear()
-                    oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
-                    Dim Pno As String = oDbCommand.ExecuteScalar() & ""
-                    If (Pno = "") Then
-                        Throw New Exception("Patient ID generation failed.Patient allocation not found")
-                    End If
-                    _EffectiveFromNo = Val(Pno)
                 End If
             End If
 

@@ -763,6 +763,22 @@ Public Class VisitDAL
         End Using
         nOpCounter = nOpCounter + 1
 
+        If bOPChartSplitted = True Then
+            sQuery = " select     count(*)  from chartnoallocation  where " & nOpCounter & " between ctc_from and ctc_to  and ct_Code = '" & sCTCODE & "' "
+            _oleDbCommand.CommandText = sQuery
+            Dim count As Integer = _oleDbCommand.ExecuteScalar
+            If count = 0 Then
+                sQuery = " select ctc_from from chartnoallocation       where  ctc_from >=" & nOpCounter & "  and ct_Code ='" & sCTCODE & "'  "
+                _oleDbCommand.CommandText = sQuery
+                Dim sFrom As String = _oleDbCommand.ExecuteScalar & ""
+                If sFrom = "" Then
+                    Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
+                Else
+                    nOpCounter = Val(sFrom)
+                End If
+            End If
+        End If
+
         If bOPPTNoStrPre = True Then
             If sCurCharCode = "" Then
                 If (bOPNoYearPre = True) Then
@@ -787,22 +803,6 @@ Public Class VisitDAL
         Else
             sPatNo = nOpCounter.ToString.PadLeft(10, "0")
 
-        End If
-
-        If bOPChartSplitted = True Then
-            sQuery = " select     count(*)  from chartnoallocation  where " & nOpCounter & " between ctc_from and ctc_to  and ct_Code = '" & sCTCODE & "' "
-            _oleDbCommand.CommandText = sQuery
-            Dim count As Integer = _oleDbCommand.ExecuteScalar
-            If count = 0 Then
-                sQuery = " select ctc_from from chartnoallocation       where  ctc_from >=" & nOpCounter & "  and ct_Code ='" & sCTCODE & "'  "
-                _oleDbCommand.CommandText = sQuery
-                Dim sFrom As String = _oleDbCommand.ExecuteScalar & ""
-                If sFrom = "" Then
-                    Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
-                Else
-                    nOpCounter = Val(sFrom)
-                End If
-            End If
         End If
 
 re:
