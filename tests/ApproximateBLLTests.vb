@@ -113,4 +113,51 @@ Public Class ApproximateBLLTests
         Assert.Equal("0.00", New ApproximateBLL().GetPatientRommRentAmount("R1", "B", "IP1", "01"))
     End Sub
 
+    <Fact>
+    Public Sub PharmacyBillsOfTheStayAreListedByDateAndSummedPerBill()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "mretdetl", "doctor", "ipparam")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, do_code, bmc_cancel, bmc_cacr, ip_no, bmn_netamt, bmn_outcoll) VALUES " &
+                    "('B1', '11', '2024-05-02 10:00', 'D001', 'N', 'I', 'IP1', 500, 0), ('B2', '12', '2024-06-01 10:00', 'D001', 'N', 'I', 'IP1', 300, 100)")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bdn_amount) VALUES ('B1', 500), ('B2', 300)")
+
+        Dim byDate As DataTable = New ApproximateBLL().GetPharmacyDetails("IP1", "01", New Date(2024, 6, 30))
+        Dim summary As DataTable = New ApproximateBLL().GetSummaryPharmacyBillDetails("IP1", New Date(2024, 6, 30), "'B1','B2'")
+
+        Assert.Equal({"02/05/2024 500", "01/06/2024 300"}, byDate.Rows.Cast(Of DataRow).Select(Function(r) r("Bmd_Date") & " " & CDec(r("Amount")).ToString("0")).ToArray())
+        Assert.Equal({"B1 500", "B2 200"}, summary.Rows.Cast(Of DataRow).Select(Function(r) r("bmc_slno") & " " & CDec(r("net")).ToString("0")).OrderBy(Function(x) x).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EachSurgeryCarriesItsOwnOperationAndTheatreCharges()
+        TestDb.StartPage()
+        TestDb.Empty("patsurgery", "surmast", "ipparam")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('S1', 'APPENDICECTOMY'), ('S2', 'HERNIA REPAIR')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, sr_code, ip_no, srd_date, ptc_mhcode, srn_operation, srn_theater) VALUES " &
+                    "('SR1', 'S1', 'IP1', '2024-05-03 10:00', '01', 8000, 2000), ('SR2', 'S2', 'IP1', '2024-05-04 10:00', '01', 6000, 1500)")
+
+        Dim surgeries As DataTable = New ApproximateBLL().GetMainSurgeryDetails("IP1", "01", New Date(2024, 6, 30))
+
+        Assert.Equal({"APPENDICECTOMY 8000 2000", "HERNIA REPAIR 6000 1500"},
+                     surgeries.Rows.Cast(Of DataRow).Select(Function(r) r("SRC_DESC") & " " & CDec(r("operamount")).ToString("0") & " " & CDec(r("theateramount")).ToString("0")).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ItemWiseBillShowsAPharmacyReturnWithItsSchemeAndTax()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "mretdetl", "pharmacy", "meddesc", "ipparam")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, ip_no, bmc_cacr, ou_code) VALUES ('B1', 'IP9', 'I', 'OU1')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, rpc_scheme, txn_salper) VALUES ('B1', 'IT1', 'G1', 'G', '1', 'Y', 12)")
+        TestDb.Exec("INSERT INTO mretdetl (bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, mrd_date, mrc_cacr, mrn_qty, mrn_amount, mrn_disamt, rpc_scheme, txn_salper) VALUES " &
+                    "('B1', 'IT1', 'G1', 'G', '1', '2024-05-03 10:00', 'I', 2, 120, 20, 'N', 5)")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code, phc_name) VALUES ('OU1', 'MAIN PHARMACY')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT1', 'PARACETAMOL 500')")
+
+        Dim lines As DataTable = New ApproximateBLL().ItemWiseDetailPrint(New Date(2024, 6, 30), "IP9", "", "N", "I")
+
+        Dim back = lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Bfrom")) = "Refund")
+        Assert.Equal({"Paracetamol 500", "N", "100", "100", "5"}, {back("Pdc_Desc"), back("Rpc_Scheme"), CDec(back("Netamount")).ToString("0"), CDec(back("Ptpay")).ToString("0"), CDec(back("Taxper")).ToString("0")})
+    End Sub
+
 End Class

@@ -121,4 +121,20 @@ Public Class BillRefundBLLTests
         Assert.Equal("0/0/0", refundedOp())
     End Sub
 
+    <Fact>
+    Public Sub LinesWithoutADoctorOfTheHospitalCanStillBeRefunded()
+        TestDb.StartPage()
+        PutReceipt()
+        TestDb.Empty("receiptdetl", "prodescription", "progroup", "procategory", "doctor_multi")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, mh_code, rpn_netamt) VALUES ('R1', '1', 'PD1', 'D1', '01', 600), ('R1', '2', 'PD2', NULL, '01', 400)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('PD1', 'ECG', 'G1'), ('PD2', 'ECHO', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code) VALUES ('D1', '02')")
+
+        Dim lines As DataTable = New BillRefundBLL().GetItemDetails("R1", "")
+
+        Assert.Equal({"ECG", "ECHO"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDC_DESC"))).OrderBy(Function(x) x).ToArray())
+    End Sub
+
 End Class

@@ -95,4 +95,23 @@ Public Class CANewRegistrationBLLTests
         Assert.Equal({"Y", "N"}, {New CANewRegistrationBLL().ChekSalutaionGenderMatch("MS", "F"), New CANewRegistrationBLL().ChekSalutaionGenderMatch("MS", "M")})
     End Sub
 
+    <Fact>
+    Public Sub NewPatientsCityIsSavedAndAnEditClearsTheInsurer()
+        TestDb.StartPage()
+        PutMasters()
+        Dim patient As New CANewRegPatientDto With {.PtNo = "P0002", .PtFullName = "ravi varma", .PtFirstName = "ravi", .PtGender = "M", .PtDOB = New Date(1980, 1, 5),
+            .YearAge = 44, .SalutationCode = "MR", .PtAddress1 = "ROSE VILLA", .PtAddress3 = "MG ROAD", .PtAddress4 = "ERNAKULAM", .PtCity = "KOCHI", .UserCode = "ADMN",
+            .mhcode = "01", .Ptc_Patient = "N", .ptmlc = "N"}
+        Dim visit As New CANewRegVisitDto With {.HospitalCode = "01", .DoctorCode = "D001", .cs_Code = "MOR", .vsn_Token = 6, .cn_Code = "CN1", .us_Code = "ADMN",
+            .VisitDate = Date.Today.AddHours(10)}
+
+        Assert.True(New CANewRegistrationBLL().SaveVisit(visit, True, patient, Nothing, Nothing, Nothing))
+        TestDb.Exec("UPDATE patient SET in_code = 'I1' WHERE pt_no = 'P0002'")
+        Assert.True(New CANewRegistrationBLL().UpdatePatDemography(patient))
+
+        Dim saved = TestDb.Rows("SELECT ptc_loadd2, ptc_loadd4, in_code FROM patient WHERE pt_no = 'P0002'").Rows(0)
+        Assert.Equal({"KOCHI", "ERNAKULAM"}, {saved("ptc_loadd2"), saved("ptc_loadd4")})
+        Assert.Equal(DBNull.Value, saved("in_code"))
+    End Sub
+
 End Class

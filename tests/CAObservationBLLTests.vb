@@ -58,4 +58,19 @@ Public Class CAObservationBLLTests
         Assert.Equal({"OBS 2"}, New CAObservationBLL().GetObservationBedDetails("01", "OP").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Bed_Number"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub CancelledDischargeOfAPatientWithAWardBedTakesTheObservationBedBackToo()
+        TestDb.StartPage()
+        PutObservation()
+        TestDb.Exec("UPDATE visitdetl SET bd_code = 'W1' WHERE vsc_slno = 'V1'")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_occup, bdc_mhcode) VALUES ('W1', 'B', '01')")
+        Call New CAObservationBLL().SaveDischarge(Discharge())
+
+        Dim result = New CAObservationBLL().CancelDischarge(Discharge())
+
+        Assert.Equal("Success", result)
+        Assert.Equal({"OBS 2"}, New CAObservationBLL().GetObservationBedDetails("01", "OP").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Bed_Number"))).ToArray())
+        Assert.Equal("B", TestDb.Rows("SELECT bdc_occup FROM bed WHERE bd_code = 'W1'").Rows(0)(0))
+    End Sub
+
 End Class

@@ -51,4 +51,43 @@ Public Class CAProcedureBillingBLLTests
         Assert.Equal("P1", detail(1)("pt_no"))
     End Sub
 
+
+    Private Function Line(ByVal pdCode As String, ByVal cnt As String, ByVal amount As Decimal, ByVal discount As Decimal, ByVal scheme As String) As CAProcedureBillDetlsDto
+        Return New CAProcedureBillDetlsDto With {.PD_CODE = pdCode, .DO_CODE = "D001", .RPN_QTY = 1, .RPN_RATE = amount, .RPN_DISAMT = discount, .RPN_NETAMT = amount - discount,
+            .RPN_GROAMT = amount, .RPD_DATE = New Date(2024, 6, 5, 15, 40, 0), .RPC_CNT = cnt, .RPC_CACR = "C", .RPC_CODE = "PR", .BL_CODE = "PB", .RPC_SCHEME = scheme, .MH_CODE = "01"}
+    End Function
+
+    <Fact>
+    Public Sub EditedBillKeepsItsPatientOnTheLinesAndBooksOnlyTheChangeOfItsOwnDiscount()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "patient")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, disc_bal) VALUES ('P1', 'JOHN MATHEW', 1000)")
+        Dim bill As New CAProcedureBillingDto With {.BL_CODE = "PB", .RpcType = "P", .PtNo = "P1", .RPCCACR = "C", .DO_CODE = "D001", .RPN_GROAMT = 700, .RPN_DISAMT = 80,
+            .RPN_NETAMT = 620, .RPD_DATE = New Date(2024, 6, 5, 15, 40, 0), .CN_CODE = "CN1", .RPC_PATIENT = "Y", .RPC_CANCEL = "N", .MH_CODE = "01"}
+        Dim slno = New CAProcedureBillingBLL().SaveProcedureBill(bill, New List(Of CAProcedureBillDetlsDto) From {Line("PD1", "1", 500, 50, "N"), Line("PD2", "2", 200, 30, "Y")}, "P1")
+        Dim rpNo = CStr(TestDb.Rows("SELECT rp_no FROM receiptmast WHERE rpc_slno = $1", slno).Rows(0)(0))
+        bill.RPN_DISAMT = 100
+
+        Call New CAProcedureBillingBLL().UpdateProcedureBill(bill, New List(Of CAProcedureBillDetlsDto) From {Line("PD1", "1", 500, 60, "N"), Line("PD2", "2", 200, 40, "Y")}, rpNo, slno, "P1")
+
+        Assert.Equal(940D, CDec(TestDb.Rows("SELECT disc_bal FROM patient WHERE pt_no = 'P1'").Rows(0)(0)))
+        Assert.Equal({"P1", "P1"}, TestDb.Rows("SELECT pt_no FROM receiptdetl WHERE rpc_slno = $1 ORDER BY rpc_cnt", slno).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CancellingThePatientsBillsAtTheCounterCancelsTheirLines()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "applog")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, pt_no, cn_code, mh_code) VALUES ('S1', '5', 'P1', 'CN1', '01'), ('S2', '6', 'P1', 'CN1', '01'), ('S3', '9', 'P2', 'CN1', '01')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rp_no, rpc_cnt, pd_code) VALUES ('S1', '5', '1', 'PD1'), ('S2', '6', '1', 'PD1'), ('S3', '9', '1', 'PD2')")
+        Dim cancel As New CAProcedureBillingDto With {.PtNo = "P1", .CN_CODE = "CN1", .RPC_SLNO = "S1", .RP_NO = "5", .RPD_DATE = New Date(2024, 6, 5)}
+        Dim cancelled = Function() TestDb.Rows("SELECT rp_no FROM receiptdetl WHERE rpc_cancel = 'C' ORDER BY rp_no").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
+
+        Assert.True(New CAProcedureBillingBLL().CancelBills(cancel))
+        Assert.Equal({"5"}, cancelled())
+        cancel.RPC_SLNO = ""
+        Assert.True(New CAProcedureBillingBLL().CancelBills(cancel))
+        Assert.Equal({"5", "6"}, cancelled())
+    End Sub
+
 End Class

@@ -45,4 +45,14 @@ Public Class DoctorTests
         Assert.Equal({"D002"}, doctors.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DoCode"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ListsTheDoctorsWhenTheCentralHospitalFlagIsNotSet()
+        TestDb.StartPage()
+        PutDoctors(Nothing)
+
+        Dim doctors As DataTable = New CADoctorBLL().GetDoctors()
+
+        Assert.Equal({"D001", "D002"}, doctors.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DoCode"))).ToArray())
+    End Sub
+
 End Class
