@@ -818,7 +818,7 @@ Public Class MedicineReturnDAL
             sSql = sSql + "nvl(MRETMAST.MRC_CANCEL,'N') MRC_CANCEL , MRETMAST.MRC_RECVBY,initcap(users.usc_name)usc_name    "
             sSql = sSql + "FROM MRETMAST ,users,Salutation  where MRETMAST.us_code = users.us_code  and MRETMAST.sa_code=Salutation.sa_code(+)  "
             If Filter.Length <= 0 Then
-                sSql = sSql & " And ROWNUM <= 200 "
+                sSql = sSql & " And MRETMAST.MRC_SLNO IN (SELECT MRC_SLNO FROM (SELECT MRETMAST.MRC_SLNO FROM MRETMAST, users WHERE MRETMAST.us_code = users.us_code ORDER BY MRETMAST.MRD_DATE DESC) WHERE ROWNUM <= 200) "
             Else
                 sSql = sSql & Filter
             End If
