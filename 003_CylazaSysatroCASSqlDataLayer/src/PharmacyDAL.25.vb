@@ -112,11 +112,11 @@ Partial Public Class PharmacyDAL
             con.Open()
             cmd.Connection = con
 
-            ' Slno restarts at 1 for each Pbn_Slno. Ptage skips zero or missing parts, so 5 years,
+            ' Slno numbers the held bills from the highest Pbn_Slno down. Ptage skips zero or missing parts, so 5 years,
             ' 0 months and 3 days gives "5Y 3D " with a trailing space. Gender is null for any
             ' code other than M, F, O or T. Salutation is outer joined here, so bills without one
             ' still appear.
-            strQry = "Select Row_Number() Over (Partition By Pbn_Slno Order By Pbn_Slno Desc) Slno, Pbn_Slno," & _
+            strQry = "Select Row_Number() Over (Order By Pbn_Slno Desc) Slno, Pbn_Slno," & _
                        "Bmd_Date,Pt_No,Salutation.Sac_Alias,Initcap(Hoc_Ptname) Ptname, Nvl(Bmc_Loadd1,'') Address1,Nvl(Bmc_Loadd2,'') Address2, " & _
                        "Decode(Ptc_Sex,'M','Male','F','Female','O','Other','T','Transgender') Gender," & _
                         "Decode(Nvl(Bmn_Yearage,0),0,'',Bmn_Yearage || 'Y ' ) || " & _
