@@ -199,7 +199,7 @@ Partial Public Class BillingDAL
                 cmdtext = " declare"
                 cmdtext &= "  result number;"
                 cmdtext &= "  begin"
-                cmdtext &= "  result := DISC_CHECK('" & discptno & "'," & ptprevDiscAmt & "," & ptcurrentDiscamt & ",to_date('" & System.DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
+                cmdtext &= "  result := DISC_CHECK('" & discptno & "'," & ptprevDiscAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & ptcurrentDiscamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",to_date('" & System.DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
                 cmdtext &= "  end;"
                 myOleDbCommand.CommandText = cmdtext
                 sqlstring = myOleDbCommand.ExecuteNonQuery

@@ -904,7 +904,7 @@ Public Class IPIssuetoPatientsDAL
                     cmdText = " declare"
                     cmdText += "  result number;"
                     cmdText += "  begin"
-                    cmdText += "  result := DISC_CHECK(?," & bmDisAmt & ",0,to_date('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "','dd/MM/yyyy'));"
+                    cmdText += "  result := DISC_CHECK(?," & bmDisAmt.ToString(CultureInfo.InvariantCulture) & ",0,to_date('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "','dd/MM/yyyy'));"
                     cmdText += "  end;"
                     cmd.CommandText = cmdText
                     SetParameters(cmd, crdLmtPntNo)

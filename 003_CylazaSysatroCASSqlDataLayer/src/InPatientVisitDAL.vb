@@ -435,7 +435,7 @@ Public Class InPatientVisitDAL
           strSql = " declare"
           strSql &= "  result number;"
           strSql &= "  begin"
-          strSql &= "  result := DISC_CHECK('" & SqlText(creditLmtPntNo) & "'," & OldDiscAmt & ",0,to_date('" & Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
+          strSql &= "  result := DISC_CHECK('" & SqlText(creditLmtPntNo) & "'," & CDec(OldDiscAmt).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0,to_date('" & Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
           strSql &= "  end;"
           oleDbCmd.CommandText = strSql
           cnt = oleDbCmd.ExecuteNonQuery()
@@ -626,7 +626,7 @@ Public Class InPatientVisitDAL
         strSql = " declare"
         strSql &= "  result number;"
         strSql &= "  begin"
-        strSql &= "  result := DISC_CHECK('" & SqlText(creditLmtPntNo) & "'," & OldDiscAmt & ",?,to_date('" & Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
+        strSql &= "  result := DISC_CHECK('" & SqlText(creditLmtPntNo) & "'," & CDec(OldDiscAmt).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",?,to_date('" & Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'));"
         strSql &= "  end;"
         oleDbCmd.CommandText = strSql
         oleDbCmd.Parameters.AddWithValue("?", DbValue(InPatVisitDto.DiscountAmount))

@@ -276,7 +276,7 @@ Partial Public Class TheaterDAL
             cn.ConnectionString = Ac.GetConnectionString
             cn.Open()
             cmd.Connection = cn
-            strsql = " select PTWISE_DISCCHECK(?," & PrevAmount & "," & CurrentDiscAmount & ",to_date('" & New ClassDbFunctions().GetDateString(SurgDate, "dd/MM/yyyy") & "','dd/MM/yyyy')) from dual "
+            strsql = " select PTWISE_DISCCHECK(?," & PrevAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & CurrentDiscAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",to_date('" & New ClassDbFunctions().GetDateString(SurgDate, "dd/MM/yyyy") & "','dd/MM/yyyy')) from dual "
             cmd.Parameters.AddWithValue("PtNo", PtNo.Trim)
 
             cmd.CommandText = strsql
