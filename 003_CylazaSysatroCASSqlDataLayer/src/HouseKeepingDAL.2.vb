@@ -46,7 +46,7 @@ Partial Public Class HouseKeepingDAL
                     Dim centalHospitalName
 
                     _OleDbCommand.CommandText = sqlCenter
-                    centalHospitalName = _OleDbCommand.ExecuteScalar
+                    centalHospitalName = Convert.ToString(_OleDbCommand.ExecuteScalar)
 
                     ' sql to retrieve dta from dutypaln master
                     sSql = " SELECT distinct(DP_SLNO)"
@@ -217,7 +217,7 @@ Partial Public Class HouseKeepingDAL
                         Dim centalHospitalName
 
                         _OleDbCommand.CommandText = sqlCenter
-                        centalHospitalName = _OleDbCommand.ExecuteScalar
+                        centalHospitalName = Convert.ToString(_OleDbCommand.ExecuteScalar)
 
                         ' sql to retrieve dta from dutypaln master
                         sSql = "  SELECT HK_DUTYPLANMAST.DP_SLNO, "
@@ -361,7 +361,7 @@ Partial Public Class HouseKeepingDAL
                         Dim centalHospitalName
 
                         _OleDbCommand.CommandText = sqlCenter
-                        centalHospitalName = _OleDbCommand.ExecuteScalar
+                        centalHospitalName = Convert.ToString(_OleDbCommand.ExecuteScalar)
 
                         ' sql to retrieve dta from dutypaln master
                         sSql = "  SELECT HK_DUTYPLANMAST.DP_SLNO, "

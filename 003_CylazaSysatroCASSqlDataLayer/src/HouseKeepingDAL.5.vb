@@ -291,7 +291,7 @@ Partial Public Class HouseKeepingDAL
                 Dim oSql As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
 
                 _OleDbCommand.CommandText = oSql
-                CentralHospParam = _OleDbCommand.ExecuteScalar()
+                CentralHospParam = Convert.ToString(_OleDbCommand.ExecuteScalar())
 
                 sSql = "SELECT N.NSC_DESC,N.NS_CODE FROM NURSTATION N where "
                 If CentralHospParam <> "Y" Then

@@ -504,9 +504,9 @@ Partial Public Class InsuranceDAL
             oCmd.CommandText = strSql
             ' The scalar query runs on this same command before any parameter is added, because it
             ' has no placeholder. The serial number is added only afterwards. The first row
-            ' returned decides the flag. With no row, Flag is Nothing and the branch filter below
+            ' returned decides the flag. With no row or a null flag, Flag is empty and the filter below
             ' is skipped.
-            Flag = oCmd.ExecuteScalar
+            Flag = Convert.ToString(oCmd.ExecuteScalar)
             ' OLE DB binds "?" by position, so this must be the first parameter added. It matches
             ' the INS_SLNO placeholder, which comes before the optional PTC_MHCODE one.
             oCmd.Parameters.AddWithValue("?", InsuranceSerialNo)

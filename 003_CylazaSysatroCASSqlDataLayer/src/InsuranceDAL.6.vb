@@ -44,7 +44,7 @@ Partial Public Class InsuranceDAL
             com.Connection = con
             strSQLstring = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             com.CommandText = strSQLstring
-            Dim Centralhospital As Object = com.ExecuteScalar()
+            Dim Centralhospital As Object = Convert.ToString(com.ExecuteScalar())
             ' SearchMode "PC" lists checked bills of any verification level and adds Mailstatus.
             ' Any other value lists only fully verified ones. "BP" also drops each branch's
             ' cancellation and positive-credit conditions and splits claim status rows on

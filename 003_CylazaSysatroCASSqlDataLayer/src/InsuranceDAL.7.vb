@@ -45,7 +45,7 @@ Partial Public Class InsuranceDAL
             sqlcmd = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
 
             cmd.CommandText = sqlcmd
-            Dim ret As Object = cmd.ExecuteScalar
+            Dim ret As Object = Convert.ToString(cmd.ExecuteScalar)
             ' SearchMode "PC" wraps the union to add checklist status, "BC" keeps only bills
             ' with a fully verified checklist, and "BP" lists claims already linked to a
             ' submission. Any other value gives the plain credit search.

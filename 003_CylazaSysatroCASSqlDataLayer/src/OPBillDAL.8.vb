@@ -27,7 +27,7 @@ Partial Public Class OPBillDAL
 
             cmdCounterDetails.CommandText = sQLSelectCmd
 
-            DocMulti = cmdCounterDetails.ExecuteScalar
+            DocMulti = Convert.ToString(cmdCounterDetails.ExecuteScalar)
 
             sQLSelectCmd = " SELECT  DOCTOR.DO_CODE, " & _
                            " DOCTOR.DOC_NAME    "

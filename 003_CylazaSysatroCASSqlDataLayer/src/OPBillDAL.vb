@@ -76,7 +76,7 @@ Partial Public Class OPBillDAL
             strSQL = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             Cmd.CommandText = strSQL
             ' The statement has no filter, so only the first row's value is used.
-            Dim sta As Object = Cmd.ExecuteScalar
+            Dim sta As Object = Convert.ToString(Cmd.ExecuteScalar)
 
             strSQL = " select   /*+ rule  IND_VISITFIND */ VISITKEY.VSC_SLNO,SAC_ALIAS||' '|| patient.PTC_PTNAME PTC_NAME, "
             strSQL = strSQL & " decode(patient.PTC_SEX,'M','Male','F','Female','T','Transgender','O','Other','Other')PTC_SEX, "

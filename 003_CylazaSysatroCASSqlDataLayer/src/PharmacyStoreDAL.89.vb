@@ -54,7 +54,7 @@ Partial Public Class PharmacyStoreDAL
             _OleDbCommand.Connection = _sqlCon
             Dim cmdText1 As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _OleDbCommand.CommandText = cmdText1
-            HospitalType = _OleDbCommand.ExecuteScalar()
+            HospitalType = Convert.ToString(_OleDbCommand.ExecuteScalar())
             cmdtext = "SELECT OUTLET.OUC_DESC, "
             cmdtext = cmdtext & " OUTLET.OU_CODE, "
             cmdtext = cmdtext & " OUTLET.OUC_ALIAS, "
@@ -168,7 +168,7 @@ Partial Public Class PharmacyStoreDAL
             _OleDbCommand.Connection = _sqlCon
             Dim cmdText1 As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _OleDbCommand.CommandText = cmdText1
-            HospitalType = _OleDbCommand.ExecuteScalar()
+            HospitalType = Convert.ToString(_OleDbCommand.ExecuteScalar())
             cmdtext = "SELECT pstparam.psc_desc ouc_desc, "
             cmdtext = cmdtext & " pstparam.st_code ou_code, "
             cmdtext = cmdtext & " pstparam.psc_desc ouc_alias, "

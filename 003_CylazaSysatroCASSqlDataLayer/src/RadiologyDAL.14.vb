@@ -121,7 +121,7 @@ Partial Public Class RadiologyDAL
             Dim oCntHoResult
             strSQL = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = strSQL
-            oCntHoResult = cmd.ExecuteScalar
+            oCntHoResult = Convert.ToString(cmd.ExecuteScalar)
             ' Only the exact value Y picks the multi-hospital query, which filters doctors by
             ' HoCode through DOCTOR_MULTI. Any other value uses the second query, where HoCode is
             ' not used at all.

@@ -205,7 +205,7 @@ Partial Public Class RegistrationDAL
             ' ExecuteScalar takes the first column of the first row of HOSPITAL.
             Dim centralhc = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             oSqlCommand.CommandText = centralhc
-            Dim chc = oSqlCommand.ExecuteScalar()
+            Dim chc = Convert.ToString(oSqlCommand.ExecuteScalar())
             ' A missing "Multi" setting counts as "N".
             Dim multi = ConfigurationManager.AppSettings("Multi")
             If IsNothing(multi) Then

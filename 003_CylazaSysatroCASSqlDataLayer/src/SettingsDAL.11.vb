@@ -275,7 +275,7 @@ Partial Public Class SettingsDAL
             cmd.CommandText = sSQLStr
             Dim Centrallock As Object
 
-            Centrallock = cmd.ExecuteScalar()
+            Centrallock = Convert.ToString(cmd.ExecuteScalar())
             sSQLStr = " SELECT WEBRIGHTS.NADD, "
             sSQLStr += "       WEBRIGHTS.NEDIT, "
             sSQLStr += "       WEBRIGHTS.NDELETE, "

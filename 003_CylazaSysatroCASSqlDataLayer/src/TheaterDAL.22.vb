@@ -31,7 +31,7 @@ Partial Public Class TheaterDAL
             _oleDbCommand.Connection = _oleDbConnection
             _oleDbCommand.CommandText = "select HOC_CENTRALHOSPITAL from HOSPITAL WHERE HO_CODE=? "
             _oleDbCommand.Parameters.AddWithValue("?", MHCode.Trim)
-            FFM_HO_TPALINK = _oleDbCommand.ExecuteScalar
+            FFM_HO_TPALINK = Convert.ToString(_oleDbCommand.ExecuteScalar)
             ' The parameter for the hospital lookup must go before the main query binds its own,
             ' or the positions would shift.
             _oleDbCommand.Parameters.Clear()

@@ -351,7 +351,7 @@ Partial Public Class TheaterDAL
             strsql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             OraCommand.CommandText = strsql
             Dim RetVal As Object
-            RetVal = OraCommand.ExecuteScalar
+            RetVal = Convert.ToString(OraCommand.ExecuteScalar)
             If RetVal = "Y" Then
                 strsql = "SELECT DOCTOR.DO_CODE,INITCAP(NVL(SALUTATION.SAC_ALIAS,'Dr.')) ||' ' || INITCAP(DOCTOR.DOC_NAME) DOC_NAME,INITCAP(SPECIALITY.SPC_DESC) SPECIALITY,DOCTOR.DOC_MOBILE "
                 strsql = strsql & "  FROM  DOCTOR,SPECIALITY,DOCTOR_MULTI ,SALUTATION "
