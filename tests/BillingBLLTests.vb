@@ -13,6 +13,10 @@ Imports Xunit
 ''' number, GetLabToken gives the day's next lab token, and Bl_BillCancel of a credit bill gives its
 ''' credit back to the customer's and the patient's limits.
 ''' BL_BilledDetails numbers a bill's lines and shows their sample pickup time.
+''' Cancelling a scheme bill gives its discount back to the patient; a whole-request cancel marks the
+''' request cancelled. A package line without a quantity is priced at the one unit it shows, a new
+''' procedure is filed under its group's category, the sales invoice shows an OP credit receipt's
+''' discount, and a visit's and an admission's schemes are listed together.
 ''' </summary>
 Public Class BillingBLLTests
 
@@ -197,6 +201,32 @@ Public Class BillingBLLTests
     End Sub
 
     <Fact>
+    Public Sub CancelledSchemeBillGivesItsDiscountBackToThePatient()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("patient", "applog")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, sc_code, bmc_cacr, bmn_disamt, bmd_date, ou_code, mh_code) VALUES ('B9', '000050', 'P1', 'S1', 'C', 100, $1, 'OU1', '01')", Date.Now)
+        TestDb.Exec("INSERT INTO patient (pt_no, disc_bal) VALUES ('P1', 400)")
+
+        Call New BillingBLL().Bl_BillCancel("B9", "ADMN", "WRONG ENTRY", "P1", 100, 0, sccode:="S1", insslno:=" ", billno:="000050")
+
+        Assert.Equal(500D, CDec(TestDb.Rows("SELECT disc_bal FROM patient").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub WholeRequestCancelMarksTheRequestCancelledThoughALineWasPartlyCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "applog")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no) VALUES ('PR1', 'P1')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code, prn_qty, prn_cancelqty) VALUES ('PR1', 'PD1', 3, 1), ('PR1', 'PD2', 2, NULL)")
+
+        Call New BillingBLL().CancelPendingProceduresFromBilling(New List(Of InvestigationDto) From {New InvestigationDto With {.ProcedureCode = "", .PRSlno = "PR1"}}, "P1", "PATIENT LEFT")
+
+        Assert.Equal({3D, 2D}, TestDb.Rows("SELECT prn_cancelqty FROM patprocdreqdet ORDER BY pd_code").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+        Assert.Equal("C", TestDb.Rows("SELECT prc_cancel FROM patprocdreqmst").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub BilledLinesAreNumberedWithTheirSamplePickup()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "salutation", "doctor", "prodescription", "prodescription_multi", "progroup", "outlet", "users")
@@ -215,6 +245,71 @@ Public Class BillingBLLTests
         Assert.Equal({"CBC", "LIPID PROFILE"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Procedure"))).ToArray())
         Assert.Equal({1D, 2D}, lines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Itemslno"))).OrderBy(Function(n) n).ToArray())
         Assert.Equal("05/06/2024 02:30:00 PM", lines.Rows(0)("Bdc_Pickupdate"))
+    End Sub
+
+    <Fact>
+    Public Sub PackageLineWithoutAQuantityIsPricedAsTheOneUnitItShows()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory", "packagemaster", "packagedetail_op", "billcounter")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_status, pdc_reqinbillscrn) VALUES ('PD1', 'CBC', 'G1', 'Y', 'Y'), ('PD2', 'ESR', 'G1', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01'), ('PD2', '01')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('C1', 'LAB')")
+        TestDb.Exec("INSERT INTO packagemaster (pk_code, pkc_desc) VALUES ('PK1', 'HEALTH CHECK')")
+        TestDb.Exec("INSERT INTO packagedetail_op (pk_code, pd_code, pkn_rate, pkc_billatfirst) VALUES ('PK1', 'PD1', 250, 'N'), ('PK1', 'PD2', 80, 'Y')")
+
+        Dim pending = New BillingBLL().GetPackageDetlsPending("01", "PK1", isPendingList:="Y").Rows(0)
+        Dim atFirst = New BillingBLL().GetPackageDetlsPending("01", "PK1").Rows(0)
+
+        Assert.Equal({1D, 250D, 250D}, {CDec(pending("Units")), CDec(pending("Rate")), CDec(pending("NetAmt"))})
+        Assert.Equal(80D, CDec(atFirst("NetAmt")))
+    End Sub
+
+    <Fact>
+    Public Sub NewProcedureOfAKnownModalityIsFiledUnderItsGroupsCategory()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc, pc_code) VALUES ('G1', 'CT', 'C2')")
+
+        Dim pdCode = New BillingBLL().GetValidProcedure("CT Brain", "01", "ct", "OU1", "ADMN")
+
+        Dim saved = TestDb.Rows("SELECT pdc_desc, pg_code, pc_code FROM prodescription WHERE pd_code = $1", pdCode).Rows(0)
+        Assert.Equal({"CT BRAIN", "G1", "C2"}, {saved("pdc_desc"), saved("pg_code"), saved("pc_code")})
+    End Sub
+
+    <Fact>
+    Public Sub SalesInvoiceOfAnOPCreditReceiptShowsTheDiscountItsGrossAddsBack()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "opbillmast", "prodescription", "progroup", "procategory", "faparam", "doctor", "speciality", "patient", "department", "apimastermap")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpc_cacr, pt_no, do_code, mh_code, rpd_date) VALUES ('R1', '000070', 'O', 'P1', 'D001', '01', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, opc_slno, pd_code, rpn_netamt, rpn_disamt) VALUES ('R1', 'OB1', 'PD1', 450, 50)")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, opc_cacr, mh_code, opd_date) VALUES ('OB1', 'C', '01', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('PD1', 'CONSULTATION', 'G1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO faparam (mh_code, pac_opipcrposting) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'S1')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('S1', 'DP1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO department (dp_code) VALUES ('DP1')")
+        TestDb.Exec("INSERT INTO apimastermap (apc_mapcode, apc_mediwaremastercode) VALUES ('V1', 'DP1')")
+
+        Dim line = New BillingBLL().GetSalesInvoce(Date.Today, Date.Today, "01", "V1").Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Type")) = "OP")
+
+        Assert.Equal({500D, 50D}, {CDec(line("Grossamt")), CDec(line("Discount"))})
+    End Sub
+
+    <Fact>
+    Public Sub SchemesOfAVisitAndOfAnAdmissionAreListedTogether()
+        TestDb.StartPage()
+        TestDb.Empty("schememast", "visitkey", "ipadmiss")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('S1', 'STAFF'), ('S2', 'CORPORATE'), ('S3', 'SENIOR')")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, sc_code, vsc_mhcode) VALUES ('V1', 'S1', '01')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, sc_code, ipc_mhcode) VALUES ('IP1', 'S2', '01')")
+
+        Dim schemes As DataTable = New BillingBLL().SchemeDetailsForPatient("V1", "IP1", "01")
+
+        Assert.Equal({"S1", "S2"}, schemes.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Sc_Code"))).OrderBy(Function(c) c).ToArray())
     End Sub
 
 End Class
