@@ -181,6 +181,8 @@ Partial Public Class BloodBankDAL
         End If
 
       ElseIf editCode = 0 Then
+        cmdSql.CommandText = "lock table BloodScreeningTests in exclusive mode"
+        cmdSql.ExecuteNonQuery()
         Query = "select (nvl(max(to_number(BST_CODE)),0)+1) NextID from BloodScreeningTests "
         cmdSql.CommandText = Query
         nextInfID = cmdSql.ExecuteScalar()

@@ -382,7 +382,7 @@ Retry:
         Catch ex As Exception
             ' Rollback undoes every bag written so far in this call, which is what lets the full
             ' list be rerun from Retry.
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             ' Only these two constraint names trigger a retry, matched as text in the provider's
             ' message. Retries continue for as long as one of them keeps occurring. Any other
             ' error is logged and False is returned.
