@@ -10,7 +10,9 @@ Imports Xunit
 ''' GetDonorDetailsWithID shows the donor. With yearly donor ids the id is prefix, year and the
 ''' year's next number. InsertBloodRequisition saves a request with its components in order.
 ''' A segment number in stock is reported taken; GetCrossMatchedComponents counts a request's
-''' crossmatched components into one line.
+''' crossmatched components into one line. Cross-matched bags go back to stock or out without a time
+''' of action; edits of a cross match, of one supplier stock component and of a donation write what
+''' they name; a rescreening discards a bag whose stock has no bleed code.
 ''' </summary>
 Public Class BloodBankBLLTests
 
@@ -146,6 +148,73 @@ Public Class BloodBankBLLTests
                                            0, New ReagentConsumptionDto(), "01"))
 
         Assert.Equal({"00042", "00043"}, {first, bll.GetNextWholeBloodBagNo("01")})
+    End Sub
+
+    <Fact>
+    Public Sub CrossMatchedBagsGoBackToStockOrOutWithoutATimeOfActionInTheirOwnHospital()
+        TestDb.StartPage()
+        TestDb.Empty("bloodcomponentstockdetail", "bloodbankcrossmatch", "crossmatchedbagret", "bloodrequesthdr", "bloodbankparameter")
+        TestDb.Exec("INSERT INTO bloodcomponentstockdetail (bcsd_finalbagno, mh_code, bcsd_issuedstatus) VALUES ('BAG1', '01', 'A'), ('BAG2', '01', 'A'), ('BAG2', '02', 'A')")
+        TestDb.Exec("INSERT INTO bloodbankcrossmatch (bbcm_crossmatchcode, bbcm_requestcode, bbcm_bagno, mh_code) VALUES ('1', '1', 'BAG1', '01'), ('2', '1', 'BAG2', '01')")
+        Dim status As New BloodBankCrossMatchedBagsStatusDto With {.RequestCode = "1", .EndRequest = "T", .ListForStatusUpdation = New List(Of BloodBankCrossMatchedBagsStatusDetailsDto) From {
+            New BloodBankCrossMatchedBagsStatusDetailsDto With {.RequestCode = "1", .BagNo = "BAG1", .ReturnStock = "T"},
+            New BloodBankCrossMatchedBagsStatusDetailsDto With {.RequestCode = "1", .BagNo = "BAG2", .Issue = "T"}}}
+
+        Assert.True(New BloodBankBLL().UpdateCrossMatchedBagStatus(status, "01"))
+
+        Dim stock = TestDb.Rows("SELECT bcsd_issuedstatus FROM bloodcomponentstockdetail ORDER BY bcsd_finalbagno, mh_code")
+        Assert.Equal({"N", "Y", "A"}, {stock.Rows(0)(0), stock.Rows(1)(0), stock.Rows(2)(0)})
+    End Sub
+
+    <Fact>
+    Public Sub EditedCrossMatchEntryTakesItsNewProcessedDate()
+        TestDb.StartPage()
+        TestDb.Empty("bloodbankcrossmatch")
+        TestDb.Exec("INSERT INTO bloodbankcrossmatch (bbcm_crossmatchcode, bbcm_requestcode, bbcm_bagno, bbcm_processeddate, mh_code) VALUES ('5', '1', 'BAG1', '2024-03-01', '01')")
+        Dim entry As New BloodBankCrossMatchEntryDto With {.SalineMajor = "COMPATIBLE", .ProcessedDate = New Date(2024, 3, 5), .ProcessedBy = "LT1"}
+
+        Assert.True(New BloodBankBLL().InsertCrossMatchEntry(entry, "5", "01"))
+
+        Assert.Equal(New Date(2024, 3, 5), CDate(TestDb.Rows("SELECT bbcm_processeddate FROM bloodbankcrossmatch").Rows(0)(0)).Date)
+    End Sub
+
+    <Fact>
+    Public Sub EditingOneComponentOfASupplierStockLeavesTheOthers()
+        TestDb.StartPage()
+        TestDb.Empty("donorlist", "bloodbankbleedingdetails", "bloodcomponentstockdetail")
+        TestDb.Exec("INSERT INTO bloodcomponentstockdetail (bcsd_headercode, bcsd_finalbagno, bcsd_bloodvolume, mh_code) VALUES ('5', 'C1', '250', '01'), ('5', 'C2', '250', '01')")
+        Dim stock As New BloodBankComponentSeperationHEADERDto With {.BleedCode = "", .ProcessBy = "", .ComponentList = New List(Of BloodBankComponentSeperationDETAILDto) From {
+            New BloodBankComponentSeperationDETAILDto With {.FinalBagNo_org = "C1", .BloodVolume = 200, .ExpiryDate = Date.Today, .BleededDate = Date.Today, .editmode = "1"}}}
+
+        Assert.True(CBool(New BloodBankBLL().InsertBloodComponentsSeperated(stock, "5", "BS", MHCODE:="01")))
+
+        Dim volumes = TestDb.Rows("SELECT bcsd_bloodvolume FROM bloodcomponentstockdetail ORDER BY bcsd_finalbagno")
+        Assert.Equal({"200", "250"}, {volumes.Rows(0)(0), volumes.Rows(1)(0)})
+    End Sub
+
+    <Fact>
+    Public Sub EditedDonationStaysLinkedToItsScreening()
+        TestDb.StartPage()
+        TestDb.Empty("bloodbankbleedingdetails", "bloodscreeningtests")
+        TestDb.Exec("INSERT INTO bloodbankbleedingdetails (bbbd_bleededcode, bbbd_bagno, mh_code) VALUES ('5', '00041', '01')")
+        TestDb.Exec("INSERT INTO bloodscreeningtests (bst_code, bst_bleedingcode, mh_code) VALUES ('S5', '5', '01')")
+
+        Assert.True(New BloodBankBLL().InsertBleedingInfo(New BloodBankBleedingInfoDto With {.ScreeningCode = "S5", .DonorID = "7", .BloodBagNo = "00041", .BleededDate = Now, .User = "ADMN"},
+                                                         5, New ReagentConsumptionDto(), "01"))
+
+        Assert.Equal("5", TestDb.Rows("SELECT bst_bleedingcode FROM bloodscreeningtests").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BagOfAStockWithoutBleedCodeIsDiscardedOnRescreening()
+        TestDb.StartPage()
+        TestDb.Empty("bloodcomponentstockheader", "bloodcomponentstockdetail", "bloodbankrescreening")
+        TestDb.Exec("INSERT INTO bloodcomponentstockheader (bcsh_processcode, mh_code) VALUES ('PC1', '01')")
+        TestDb.Exec("INSERT INTO bloodcomponentstockdetail (bcsd_headercode, bcsd_finalbagno, bcsd_issuedstatus, mh_code) VALUES ('PC1', 'C1', 'N', '01')")
+
+        Assert.True(New BloodBankBLL().InsertReScreeningInfo(New BloodBankReScreeningDto With {.BagNo = "C1", .ScreenDate = Date.Today, .User = "ADMN", .ScreenedStatus = "U"}, "", "01"))
+
+        Assert.Equal("U", TestDb.Rows("SELECT bcsd_issuedstatus FROM bloodcomponentstockdetail").Rows(0)(0))
     End Sub
 
 End Class
