@@ -350,7 +350,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         If (Not IsNothing(_dr)) Then
                                             ' "<T>" is the stored form of a checked box; any other
                                             ' stored value reads "No".
-                                            If (_dr("ICC_DATA") = "<T>") Then
+                                            If (_dr("ICC_DATA").ToString() = "<T>") Then
 
                                                 _CCData = _CCData & _drPageDesignForType("Labeled") & ":Yes. "
                                             Else
@@ -363,7 +363,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         Dim _dr As DataRow
                                         _dr = _dtPageData.Select("EDN_SLNO=" & _drPageDesignForType("EDN_SLNO")).FirstOrDefault
                                         If (Not IsNothing(_dr)) Then
-                                            If (_dr("ICC_DATA") = "<T>") Then
+                                            If (_dr("ICC_DATA").ToString() = "<T>") Then
 
                                                 _CCData = _CCData & _drPageDesignForType("Labeled") & ":Yes. "
 
@@ -456,7 +456,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                             ' The group is marked as having data even when the
                                             ' option is not "<T>", so an unselected option alone
                                             ' still causes the group sentence to be written.
-                                            If (_dr("ICC_DATA") = "<T>") Then
+                                            If (_dr("ICC_DATA").ToString() = "<T>") Then
                                                 _CCData = _CCData & _drPageDesignForType("Labeled") & ":" & "True. "
                                             End If
                                             _CCSubHead = True
@@ -629,7 +629,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         Dim _dr As DataRow
                                         _dr = _dtPageData.Select("EDN_SLNO=" & _drPageDesignForType("EDN_SLNO")).FirstOrDefault
                                         If (Not IsNothing(_dr)) Then
-                                            If (_dr("ICC_DATA") = "<T>") Then
+                                            If (_dr("ICC_DATA").ToString() = "<T>") Then
                                                 _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), "Yes", False, False, ""))
                                             Else
                                                 _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), "No", False, False, ""))
@@ -929,7 +929,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                                 ' checkbox gives a Yes or No row, with "<T>" meaning
                                                 ' Yes.
                                                 If (Not IsNothing(_dr)) Then
-                                                    If (_dr("ICC_DATA") = "<T>") Then
+                                                    If (_dr("ICC_DATA").ToString() = "<T>") Then
                                                         _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), "Yes", False, False, ""))
                                                     Else
                                                         _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), "No", False, False, ""))
@@ -1033,7 +1033,7 @@ Partial Public Class EMRIPDynamicPageDisplayBLL
                                         Dim _dr As DataRow
                                         _dr = _dtPageData.Select("EDN_SLNO=" & _drPageDesignForType("EDN_SLNO")).FirstOrDefault
                                         If (Not IsNothing(_dr)) Then
-                                            If (_dr("ICC_DATA") = "<T>") Then
+                                            If (_dr("ICC_DATA").ToString() = "<T>") Then
 
                                                 _Table.Controls.Add(CreateNewTableRow(_rowCountU, _drPageDesignForType("Labeled"), "True", False, False, ""))
 
