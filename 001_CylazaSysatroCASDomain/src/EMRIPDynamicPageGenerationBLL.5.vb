@@ -681,6 +681,8 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
             End If
             Return _sdata
         Catch ex As Exception
+            Dim _AppSettings As New AppSettings
+            _AppSettings.SaveTextToFile("getCovertedData:" + ex.Message)
             Return _sdata
         End Try
     End Function
