@@ -373,11 +373,13 @@ Partial Public Class CrmDAL
 			Sql += "  AND NVL(TESTRESULT.TSC_SMPACCEPTED,'N')='Y' "
 			' PTNO is matched with LIKE, so % and _ in it act as wildcards.
 			Sql += "  AND billmast.PT_NO LIKE ? "
+			If Not String.IsNullOrEmpty(MHCode) Then Sql += "  AND billmast.MH_CODE = ? "
 			Sql += "  ORDER BY BMD_DATE DESC "
 			Sql += "  )"
 
 			_OleDbCommand.CommandText = Sql
 			_OleDbCommand.Parameters.AddWithValue("?", If(PTNO, ""))
+			If Not String.IsNullOrEmpty(MHCode) Then _OleDbCommand.Parameters.AddWithValue("?", MHCode)
 
 			Using reader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader()
 
