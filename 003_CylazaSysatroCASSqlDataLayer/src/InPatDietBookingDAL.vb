@@ -1821,7 +1821,7 @@ Public Class InPatDietBookingDAL
 
 
         ' Billed, active, unmarked diet rows with patient name, sex and age, sorted by supply
-        ' time. IPNumber is not used, and an empty PatientNumber lists every patient. The inner
+        ' time. An empty PatientNumber or IPNumber adds no filter on it. The inner
         ' joins drop rows that lack a diet type, supply time, salutation or admission.
         Dim objErrorHandlingDAL As New AppSettings
         Dim objOleComm As New OleDbCommand
@@ -1869,6 +1869,10 @@ Public Class InPatDietBookingDAL
             sqlQueryString = sqlQueryString + "     and DIETBOOKINGDETL.DBC_MARK is null"
             If PatientNumber.Length > 0 Then
                 sqlQueryString = sqlQueryString + "   and DIETBOOKINGMAST.PT_NO='" & SqlText(PatientNumber) & "' "
+            End If
+            If Not String.IsNullOrEmpty(IPNumber) Then
+                sqlQueryString = sqlQueryString + "   and DIETBOOKINGMAST.IP_NO=? "
+                objOleComm.Parameters.AddWithValue("?", IPNumber)
             End If
 
             sqlQueryString = sqlQueryString + "    ORDER BY CANSUPPLYTIME.CSN_TIME"
