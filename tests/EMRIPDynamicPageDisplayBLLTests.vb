@@ -51,4 +51,23 @@ Public Class EMRIPDynamicPageDisplayBLLTests
         Assert.Equal("      HISTORY", design.Rows(1)("LABELED"))
     End Sub
 
+    <Fact>
+    Public Sub SavedListValueIsShownBesideAnEmptyCheckbox()
+        TestDb.StartPage()
+        TestDb.Empty("ipcomplaintexam", "doctor", "users", "salutation", "emr_datamast", "webmenu")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO webmenu (nsubmenu_name, cmodule, nmenu_order) VALUES ('Progress Notes', 'WI', 1)")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_desc, edn_parentslno, edn_order, edn_active, edc_controltype, edc_repkey, edc_displaytype, emc_type) VALUES " &
+                    "(1, 7, 'PROGRESS', NULL, 1, 1, NULL, 'Progress Notes', 'O', 'I'), (2, 7, 'PAIN', 1, 1, 1, 'DROPDOWNLISTS', NULL, NULL, 'I'), (3, 7, 'FEVER', 1, 2, 1, 'NORMALCHECKBOX', NULL, NULL, 'I')")
+        TestDb.Exec("INSERT INTO ipcomplaintexam (ip_no, edn_type, opn_key, icn_slno, edn_slno, icc_data, do_code, us_code, icd_entdate) VALUES " &
+                    "('IP1', '7', 11, 1, 2, 'MILD_PAIN', 'D001', 'ADMN', '2024-03-05 09:15'), ('IP1', '7', 11, 1, 3, NULL, 'D001', 'ADMN', '2024-03-05 09:15')")
+
+        Dim html As New IO.StringWriter()
+        Call New EMRIPDynamicPageDisplayBLL().GetHTMLDataForDynamicDisplay("IP1", "IP", New Date(2024, 3, 5)).RenderControl(New System.Web.UI.HtmlTextWriter(html))
+
+        Assert.Contains(">MILD PAIN<", html.ToString())
+        Assert.Contains(">No<", html.ToString())
+    End Sub
+
 End Class

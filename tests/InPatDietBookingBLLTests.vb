@@ -60,6 +60,18 @@ Public Class InPatDietBookingBLLTests
     End Sub
 
     <Fact>
+    Public Sub FirstDayIsBookedInFullWhenTheLastDayIsBookedAlready()
+        PutMasters()
+        Dim tomorrow = NewBooking()
+        tomorrow.BookedDate = Date.Today.AddDays(1)
+        Call New InPatDietBookingBLL().InsertDietRequest(tomorrow)
+
+        Assert.True(New InPatDietBookingBLL().InsertDietRequest(NewBooking()))
+
+        Assert.Equal(4L, TestDb.Rows("SELECT count(*) FROM dietbookingdetl").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub DietRestartIsRecordedWithThePreviousDiet()
         TestDb.StartPage()
         TestDb.Empty("specialdiet", "dietbookingmast", "dietbookingdetl")

@@ -80,4 +80,19 @@ Public Class IntakeOutputBLLTests
         Assert.Equal("RL", lines.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("INSLNO")) = "2")("ITEM_PAR"))
     End Sub
 
+    <Fact>
+    Public Sub CorrectionTimedAfterTheChartDayIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("inoutsum", "intakeouttake")
+        Call New IntakeOutputBLL().InsertInOutputEntry(Entry(Day.AddHours(10), 200, 0, 150))
+        Dim late = Entry(Day.AddHours(10), 200, 0, 150)
+        late.SLNO = CStr(TestDb.Rows("SELECT slno FROM inoutsum").Rows(0)(0))
+        late.InOutItem(0).INSLNO = "1"
+        late.InOutItem(0).INTIME = Day.AddDays(1).AddHours(7)
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New IntakeOutputBLL().UpdateIntakeOutputEntry(late))
+
+        Assert.Equal("Invalid date time selection.Maxium allowed time is 05/03/2026 06:00 AM", refused.Message)
+    End Sub
+
 End Class
