@@ -213,7 +213,7 @@ Partial Public Class LabResultBLL
                         ' This cell is appended only when admission details are found. With no
                         ' admission, the address row ends after the two local address cells.
                         If Not IsDBNull(dtAdmInfo.Rows(0)("address2")) Then
-                            strHTMl &= "<td class='PatientDetails'><strong>" & WebUtility.HtmlEncode(Convert.ToString(dtAdmInfo.Rows(0)("address2"))) & IIf(dtAdmInfo.Rows(0)("address3") = "", "", ",<br />" & WebUtility.HtmlEncode(Convert.ToString(dtAdmInfo.Rows(0)("address3"))) & "") & "</strong></td>"
+                            strHTMl &= "<td class='PatientDetails'><strong>" & WebUtility.HtmlEncode(Convert.ToString(dtAdmInfo.Rows(0)("address2"))) & IIf(Convert.ToString(dtAdmInfo.Rows(0)("address3")) = "", "", ",<br />" & WebUtility.HtmlEncode(Convert.ToString(dtAdmInfo.Rows(0)("address3"))) & "") & "</strong></td>"
                         Else
                             strHTMl &= "<td><strong></strong></td>"
                         End If
