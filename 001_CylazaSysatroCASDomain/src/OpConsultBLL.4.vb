@@ -136,13 +136,13 @@ Partial Public Class OpConsultBLL
                 If callFrom = "" Then
                     If Not ((IsDBNull(dtRow("VTN_HEIGHT")) OrElse (Val(dtRow("VTN_HEIGHT")) <= 0) OrElse (Val(dtRow("HEIGHT_PANIC_MIN")) <= 0) OrElse (Val(dtRow("HEIGHT_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("VTN_HEIGHT")) < Val(dtRow("HEIGHT_PANIC_MIN")) Or Val(dtRow("VTN_HEIGHT")) > Val(dtRow("HEIGHT_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT"), "") & "</td>")
 
                         Else
-                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT"), "") & "</td>")
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData' style='text-align:center'> " & If(Val(dtRow("VTN_HEIGHT")) <> 0, dtRow("VTN_HEIGHT"), "") & "</td>")
                     End If
                 End If
 
@@ -196,13 +196,13 @@ Partial Public Class OpConsultBLL
                 If callFrom = "" Then
                     If Not ((IsDBNull(dtRow("VTN_HC")) OrElse (Val(dtRow("VTN_HC")) <= 0) OrElse (Val(dtRow("HEADC_PANIC_MIN")) <= 0) OrElse (Val(dtRow("HEADC_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("VTN_HC")) < Val(dtRow("HEADC_PANIC_MIN")) Or Val(dtRow("VTN_HC")) > Val(dtRow("HEADC_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC"), "") & "</td>")
                         Else
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC"), "") & "</td>")
 
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_HC")) <> 0, dtRow("VTN_HC"), "") & "</td>")
 
                     End If
                 End If
@@ -222,25 +222,25 @@ Partial Public Class OpConsultBLL
                     ' the readings come from the VTN_ columns.
                     If Not ((IsDBNull(dtRow("VTN_APGAR")) OrElse (Val(dtRow("VTN_APGAR")) <= 0) OrElse (Val(dtRow("VNN_APGAR_PANIC_MIN")) <= 0) OrElse (Val(dtRow("VNN_APGAR_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("VTN_APGAR")) < Val(dtRow("VNN_APGAR_PANIC_MIN")) Or Val(dtRow("VTN_APGAR")) > Val(dtRow("VNN_APGAR_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR"), "") & "</td>")
                         Else
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR"), "") & "</td>")
 
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_APGAR")) <> 0, dtRow("VTN_APGAR"), "") & "</td>")
 
                     End If
 
                     If Not ((IsDBNull(dtRow("VTN_ABDOMGIRTH")) OrElse (Val(dtRow("VTN_ABDOMGIRTH")) <= 0) OrElse (Val(dtRow("VNN_ABDOMGIRTH_PANIC_MIN")) <= 0) OrElse (Val(dtRow("VNN_ABDOMGIRTH_PANIC_MAX")) <= 0))) Then
                         If (Val(dtRow("VTN_ABDOMGIRTH")) < Val(dtRow("VNN_ABDOMGIRTH_PANIC_MIN")) Or Val(dtRow("VTN_ABDOMGIRTH")) > Val(dtRow("VNN_ABDOMGIRTH_PANIC_MAX"))) Then
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center;color:red;'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH"), "") & "</td>")
                         Else
-                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH") & "</td>", ""))
+                            objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH"), "") & "</td>")
 
                         End If
                     Else
-                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH") & "</td>", ""))
+                        objStrbldr.AppendLine("<td class='TableData  Hidevitalcol flagclass' style='text-align:center'> " & If(Val(dtRow("VTN_ABDOMGIRTH")) <> 0, dtRow("VTN_ABDOMGIRTH"), "") & "</td>")
 
                     End If
 
