@@ -224,7 +224,7 @@ Partial Public Class OpConsultBLL
                 If _OpConsultDto.OtherDiagnosis.Trim.Length > 0 Then
                     _strHtml.AppendLine("<div class='SubText' style='background-color:#DADADA;color:black;'> Other Diagnosis </div><br/>")
                     _strHtml.AppendLine("<article>")
-                    _strHtml.AppendLine(_OpConsultDto.OtherDiagnosis.Trim)
+                    _strHtml.AppendLine(System.Web.HttpUtility.HtmlEncode(_OpConsultDto.OtherDiagnosis.Trim))
                     _strHtml.AppendLine("</article>")
                 End If
 

@@ -72,7 +72,7 @@ Partial Public Class OpConsultBLL
                         strBuilder.AppendLine("<td class='TableData'>" & drPreg("PP_BIRTHPLACE") & "</td>")
                         strBuilder.AppendLine("<td class='TableData'>" & drPreg("PP_DURATION") & "</td>")
                         strBuilder.AppendLine("<td class='TableData'>" & drPreg("PPC_CURRSTATUS") & "</td>")
-                        strBuilder.AppendLine("<td class='TableData' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>" & drPreg("PP_COMMENTS") & "</td>")
+                        strBuilder.AppendLine("<td class='TableData' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>" & System.Web.HttpUtility.HtmlEncode(drPreg("PP_COMMENTS").ToString) & "</td>")
                         strBuilder.AppendLine("</tr>")
                         SNo = SNo + 1
                     Next
@@ -176,7 +176,7 @@ Partial Public Class OpConsultBLL
                                 strBuilder.AppendLine("<td class='TableData' style='text-align:center;'>" & drow("AC_SIGN") & "</td>")
                                 strBuilder.AppendLine("<td class='TableData'>" & drow("AC_HRISK") & "</td>")
                             End If
-                            strBuilder.AppendLine("<td class='TableData' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>" & drow("AC_COMM") & "</td>")
+                            strBuilder.AppendLine("<td class='TableData' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>" & System.Web.HttpUtility.HtmlEncode(drow("AC_COMM").ToString) & "</td>")
 
                             strBuilder.AppendLine("</tr>")
 
@@ -475,14 +475,14 @@ Partial Public Class OpConsultBLL
                         If Not IsDBNull(dr.Item("ANC_MENSTRUALHIST")) Then
                             strBuilder.AppendLine("<tr  class='clsNewFormat'>")
                             strBuilder.AppendLine("<td>Menstrual History</td>")
-                            strBuilder.AppendLine("<td colspan='3'>: " & dr.Item("ANC_MENSTRUALHIST") & "</td>")
+                            strBuilder.AppendLine("<td colspan='3'>: " & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_MENSTRUALHIST").ToString) & "</td>")
                             strBuilder.AppendLine("</tr>")
                         End If
 
                         If Not IsDBNull(dr.Item("ANC_MARITALHIST")) Then
                             strBuilder.AppendLine("<tr>")
                             strBuilder.AppendLine("<td>Marital History</td>")
-                            strBuilder.AppendLine("<td colspan='3'>: " & dr.Item("ANC_MARITALHIST") & "</td>")
+                            strBuilder.AppendLine("<td colspan='3'>: " & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_MARITALHIST").ToString) & "</td>")
                             strBuilder.AppendLine("</tr>")
                         End If
                         If Not IsDBNull(dr.Item("ANC_INFERTTREATMENT")) Then
@@ -500,7 +500,7 @@ Partial Public Class OpConsultBLL
                         If Not IsDBNull(dr.Item("ANC_FAMILYHIST")) Then
                             strBuilder.AppendLine("<tr>")
                             strBuilder.AppendLine("<td>Family History</td>")
-                            strBuilder.AppendLine("<td colspan='3'>: " & dr.Item("ANC_FAMILYHIST") & "</td>")
+                            strBuilder.AppendLine("<td colspan='3'>: " & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_FAMILYHIST").ToString) & "</td>")
                             strBuilder.AppendLine("</tr>")
                         End If
                         If Not IsDBNull(dr.Item("ANC_CONGENITAL")) Then
@@ -591,7 +591,7 @@ Partial Public Class OpConsultBLL
                         If Not IsDBNull(dr.Item("ANC_MEDICALHIST")) Then
                             strBuilder.AppendLine("<tr>")
                             strBuilder.AppendLine("<td>Medical History</td>")
-                            strBuilder.AppendLine("<td colspan='3'>: " & dr.Item("ANC_MEDICALHIST") & "</td>")
+                            strBuilder.AppendLine("<td colspan='3'>: " & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_MEDICALHIST").ToString) & "</td>")
                             strBuilder.AppendLine("</tr>")
                         End If
                         If Not IsDBNull(dr.Item("ANC_AANEMIA")) Then
@@ -979,7 +979,7 @@ Partial Public Class OpConsultBLL
                             If Not IsDBNull(dr.Item("US_COMMENTS")) Then
                                 strBuilder.AppendLine("<tr>")
                                 strBuilder.AppendLine("<td>Comments</td>")
-                                strBuilder.AppendLine("<td colspan='3' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>: " & dr.Item("US_COMMENTS") & "</td>")
+                                strBuilder.AppendLine("<td colspan='3' style='word-wrap: break-word; text-overflow: ellipsis;white-space: pre-wrap;word-break: break-all;'>: " & System.Web.HttpUtility.HtmlEncode(dr.Item("US_COMMENTS").ToString) & "</td>")
                                 strBuilder.AppendLine("</tr>")
                             End If
                             If Not IsDBNull(dr.Item("US_GENDER")) Then
@@ -1465,7 +1465,7 @@ Partial Public Class OpConsultBLL
                         GynaeStr += "                          <td>"
                         GynaeStr += "                              Diagnosis"
                         GynaeStr += "                          </td>"
-                        GynaeStr += "                          <td>" & dr.Item("ANC_GYNDIAGNOSIS").ToString & "</td>"
+                        GynaeStr += "                          <td>" & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_GYNDIAGNOSIS").ToString) & "</td>"
                         GynaeStr += "                      </tr>"
                     End If
                     If dr.Item("ANC_GYNSPCOMMENTS").ToString.Trim <> "" Then
@@ -1473,7 +1473,7 @@ Partial Public Class OpConsultBLL
                         GynaeStr += "                          <td>"
                         GynaeStr += "                              Special Comments"
                         GynaeStr += "                          </td>"
-                        GynaeStr += "                          <td>" & dr.Item("ANC_GYNSPCOMMENTS").ToString & "</td>"
+                        GynaeStr += "                          <td>" & System.Web.HttpUtility.HtmlEncode(dr.Item("ANC_GYNSPCOMMENTS").ToString) & "</td>"
                         GynaeStr += "                      </tr>"
                     End If
 
