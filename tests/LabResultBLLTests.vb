@@ -317,4 +317,16 @@ Public Class LabResultBLLTests
             CDec(r("TSN_FROM_NORM")) & "-" & CDec(r("TSN_TO_NORM")) & " " & r("TSC_ABNORMAL")))
     End Sub
 
+    <Fact>
+    Public Sub PatientInfoIsShownForAPatientWithoutAThirdAddressLine()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "hospital", "ipadmiss")
+        TestDb.Exec("INSERT INTO hospital (ho_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_loadd1, ptc_loadd2) VALUES ('P0001', 'ANNA JOSEPH', 'ROSE VILLA', 'MG ROAD')")
+
+        Dim info As String = New LabResultBLL().generateOPPatientInfo("P0001")
+
+        Assert.Contains("<strong>MG ROAD</strong>", info)
+    End Sub
+
 End Class

@@ -69,4 +69,14 @@ Public Class PAssessmentBLLTests
         Assert.Equal(saved.ADMNSLNO, TestDb.Rows("SELECT pac_vrq_slno FROM patientassessment WHERE pt_no = 'P0001'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub AmountInWordsKeepsPaiseOnlyAmountsAndHundredsOfCrores()
+        TestDb.StartPage()
+        TestDb.Empty("hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, currancy, coinnotation) VALUES ('01', 'Rupees', 'Paise')")
+
+        Assert.Equal("Zero Rupees and Seventy Five Paise Only", New PAssessmentBLL().NumberToWords(0.75D))
+        Assert.Equal("One Hundred Crore Five ", New PAssessmentBLL().NumberToWords(1000000005D))
+    End Sub
+
 End Class

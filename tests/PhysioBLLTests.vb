@@ -66,4 +66,17 @@ Public Class PhysioBLLTests
         Assert.Equal("ADMN", New PhysioBLL().GetBlockDatatable("EQ_BLOCK_NO = 5").Rows(0)("US_CODE"))
     End Sub
 
+    <Fact>
+    Public Sub NewBookingOverABookedSlotOfTheMachineIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("physiobooking", "applog", "equipments", "equipmentblock")
+        TestDb.Exec("INSERT INTO physiobooking (bk_slno, eq_code, pt_no, ptc_name, book_date, book_frmtime, book_totime, book_cancel) VALUES (7, 'EQ1', 'P0009', 'OLD PATIENT', $1, $2, $3, 'N')",
+                    Day, Day.AddHours(10), Day.AddHours(11))
+        Dim booking As New PhysioDTO With {.EquipmentCode = "EQ1", .PatientNo = "P0001", .PatientName = "ANNA JOSEPH", .BookDate = Day,
+                                           .FromTime = Day.AddHours(10), .ToTime = Day.AddHours(11), .UserCode = "ADMN", .MultiHospitalCode = "01", .EditMode = ""}
+
+        Assert.Equal("Appoinment Already Exists For The Time Slot", New PhysioBLL().SavePhysioBooking(booking))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM physiobooking").Rows(0)(0))
+    End Sub
+
 End Class

@@ -87,4 +87,22 @@ Public Class ServiceEntryBLLTests
         Assert.Equal("Credit limit exceeded: limit Rs. 1000, given Rs. 900, available Rs. 100", bll.CreditLimit("S", "IP100", "", "01", "150", "0"))
     End Sub
 
+    <Fact>
+    Public Sub InsuredPatientsEquipmentServiceCarriesTheCoPaymentOfThePolicy()
+        TestDb.StartPage()
+        TestDb.Empty("patservice", "disbillmast", "ipcreditlimit", "ipadmiss", "schememast", "patinsurance", "schemeip")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sc_code, ins_slno) VALUES ('IP100', 'P0001', 'SC1', 'INS1')")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('SC1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, ip_copaymentper, ip_coperbasedon) VALUES ('INS1', 20, 'N')")
+        TestDb.Exec("INSERT INTO schemeip (sc_code, pd_code, rc_code, scc_mhcode, scn_iprate, scn_discountper) VALUES ('SC1', 'X1', 'GEN', '01', 500, 10)")
+        Dim service = Me.Service("X1", 2, 0, 0)
+        service.IsInsured = True : service.svc_package = "N" : service.ScCode = "SC1" : service.RPC_Scheme = "Y" : service.Service_Equip = "Y"
+
+        Assert.Equal("True", New ServiceEntryBLL().InsertEquipServiceEntry(New List(Of ServiceEntryDto) From {service}))
+
+        Dim saved = TestDb.Rows("SELECT svn_rate, svn_disamt, ip_copaymentper, ip_copayment, ins_slno FROM patservice").Rows(0)
+        Assert.Equal({500D, 100D, 20D, 180D}, {CDec(saved(0)), CDec(saved(1)), CDec(saved(2)), CDec(saved(3))})
+        Assert.Equal("INS1", saved(4))
+    End Sub
+
 End Class
