@@ -47,7 +47,7 @@ Public Class CashCloseBLLTests
         TestDb.Empty("cashclosemast", "cashclosedetl", "cashclosedenomdetl", "users", "hospital", "billmast", "receiptmast", "refundbillmast")
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('CASH1', 'LATHA')")
         TestDb.Exec("INSERT INTO hospital (ho_code, hoc_centralhospital) VALUES ('01', 'N')")
-        Dim at = Date.Today.AddHours(9)
+        Dim at = Date.Today.AddSeconds(1)
         TestDb.Exec("INSERT INTO billmast (bmc_slno, us_code, mh_code, bmd_date, bmn_cash, bmn_card, bmc_cancel) VALUES " &
                     "('B0101', 'CASH1', '01', $1, 1000, 0, NULL), ('B0102', 'CASH1', '01', $1, 400, 250, 'N'), ('B0103', 'CASH1', '01', $1, 700, 0, 'Y'), " &
                     "('B0104', 'OTHER', '01', $1, 900, 0, NULL), ('B0001', 'CASH1', '01', $2, 50, 0, NULL)", at, Date.Today.AddDays(-2))
