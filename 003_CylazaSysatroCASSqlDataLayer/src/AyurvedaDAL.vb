@@ -1366,7 +1366,7 @@ Public Class AyurvedaDAL
             ' checks whether the central hospital entry is Y
             _sqlstmt1 = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _DBCommand.CommandText = _sqlstmt1
-            _CentralHospital = _DBCommand.ExecuteScalar
+            _CentralHospital = Convert.ToString(_DBCommand.ExecuteScalar)
             If _CentralHospital = "Y" Then
                 _sqlstmt = _sqlstmt & ",VW_DOCTOR DM"
             End If

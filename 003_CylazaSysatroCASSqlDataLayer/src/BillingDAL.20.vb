@@ -112,7 +112,7 @@ Partial Public Class BillingDAL
             cmdToExecute.CommandText = str
             ' This runs before any parameter is added, so it binds nothing. Only the first
             ' row's flag is used.
-            Dim scCnt = cmdToExecute.ExecuteScalar
+            Dim scCnt = Convert.ToString(cmdToExecute.ExecuteScalar)
             ' UNION ALL takes column names from this half and pairs the refund half by
             ' position, so both SELECT lists must keep the same count and order. Refund values
             ' end up under these names. For example, RF_NO sits under BM_NO, the refund date

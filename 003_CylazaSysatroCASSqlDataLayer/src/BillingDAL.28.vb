@@ -345,12 +345,12 @@ Partial Public Class BillingDAL
             oCommand1.Connection = oConn
 
 
-            ' Only the first row's value is used. With no row it is Nothing and the extra
+            ' Only the first row's value is used. With no row or a null flag it is empty and the extra
             ' hospital filter below is skipped.
             sQuery = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             oCommand1.CommandText = sQuery
             Dim centerMul As Object
-            centerMul = oCommand1.ExecuteScalar()
+            centerMul = Convert.ToString(oCommand1.ExecuteScalar())
 
             Dim strCenter As String
             ' A missing "Multi" setting behaves as "N".

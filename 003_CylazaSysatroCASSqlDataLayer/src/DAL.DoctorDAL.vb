@@ -272,7 +272,7 @@ Partial Public Class DoctorDAL
 
             sSqlString1 = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmConn.CommandText = sSqlString1
-            Dim SettingsKey As Object = cmConn.ExecuteScalar()
+            Dim SettingsKey As Object = Convert.ToString(cmConn.ExecuteScalar())
 
             sSqlString = "SELECT A.DO_CODE DoCode, initcap(DOC_NAME) DocName, DOC_ALIAS DocShortName, B.SPC_ALIAS SP_ShortName, A.SP_CODE SpCode, initcap(B.SPC_DESC) DocSpeciality,nvl(E.SAC_ALIAS,'Dr') SalutAlias, "
             sSqlString &= " initcap(DOC_QUAL) DocQualification, initcap(DOC_CADD1) DocAddress1, initcap(DOC_CADD2) DocAddress2, initcap(DOC_CADD3) DocAddress3, initcap(DOC_CADD4) DocAddress4, "

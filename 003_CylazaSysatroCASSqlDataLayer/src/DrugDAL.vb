@@ -1453,7 +1453,7 @@ Public Class DrugDAL
             oSqlCmd.Connection = sqlConn
             sSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             oSqlCmd.CommandText = sSql
-            Dim uModel As Object = oSqlCmd.ExecuteScalar
+            Dim uModel As Object = Convert.ToString(oSqlCmd.ExecuteScalar)
 
 
             sSql = " SELECT WEBRIGHTS.NADD, "

@@ -218,7 +218,7 @@ Partial Public Class HouseKeepingDAL
                 Dim sHoMaster As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
 
                 _OleDbCommand.CommandText = sHoMaster
-                olddr = _OleDbCommand.ExecuteScalar
+                olddr = Convert.ToString(_OleDbCommand.ExecuteScalar)
 
                 sSql = "SELECT DECODE(HK_CLEANING.HL_CODE,NULL,  NURSTATION.NSC_DESC||' - '|| BED.BDC_NO,   HK_LOCATIONS.HLC_LOCATION) AS LOCATIONTOCLEAN, "
                 sSql = sSql & "    DECODE(HK_CLEANING.HL_CODE,NULL,HK_CLEANING.BD_CODE,HK_LOCATIONS.HL_CODE) AS Locno, "

@@ -296,7 +296,7 @@ Partial Public Class HouseKeepingDAL
                 Dim value1
                 Dim s1 As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
                 _OleDbCommand.CommandText = s1
-                value1 = _OleDbCommand.ExecuteScalar
+                value1 = Convert.ToString(_OleDbCommand.ExecuteScalar)
                 sSql = " SELECT BED.BDC_NO, BED.BD_CODE, BED.NS_CODE,BED.BDC_OCCUP,NSC_DESC "
                 sSql += "  FROM BED,HK_USERGROUPRIGHTS,NURSTATION WHERE BED.BDC_STATUS = 'Y'  and BED.NS_CODE=NURSTATION.NS_CODE "
                 sSql += " and    HK_USERGROUPRIGHTS.BD_CODE = BED.BD_CODE "

@@ -253,7 +253,7 @@ Partial Public Class HouseKeepingDAL
                 Dim ObjValHKCentral As Object
                 Dim UserGrSql As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
                 _OleDbCmd.CommandText = UserGrSql
-                ObjValHKCentral = _OleDbCmd.ExecuteScalar
+                ObjValHKCentral = Convert.ToString(_OleDbCmd.ExecuteScalar)
 
                 Sql = " SELECT BED.BDC_NO ,BED.BD_CODE,NURSTATION.NS_CODE,NURSTATION.BUILD_CODE,NURSTATION.FLOOR_CODE"
                 Sql += "  FROM NURSTATION, "

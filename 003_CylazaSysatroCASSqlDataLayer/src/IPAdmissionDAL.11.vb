@@ -162,7 +162,7 @@ Partial Public Class IPAdmissionDAL
             ' When the hospital row is flagged "Y", policies are limited to the branch held in
             ' Session("HoCode"). If that session value is missing, ToString throws, the catch
             ' runs, and the method returns Nothing.
-            If SqlCommand.ExecuteScalar = "Y" Then
+            If Convert.ToString(SqlCommand.ExecuteScalar) = "Y" Then
                 strSql = strSql + "   AND PATINSURANCE.PTC_MHCODE= ? "
                 SqlCommand.Parameters.AddWithValue("?", System.Web.HttpContext.Current.Session("HoCode").ToString().Trim())
             End If

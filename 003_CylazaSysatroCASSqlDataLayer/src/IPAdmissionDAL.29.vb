@@ -206,7 +206,7 @@ Partial Public Class IPAdmissionDAL
                 .Connection = con
                 ssql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
                 .CommandText = ssql
-                Dim CenterlHo = .ExecuteScalar
+                Dim CenterlHo = Convert.ToString(.ExecuteScalar)
                 Dim multi As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
                 If IsNothing(multi) Then
                     multi = "N"

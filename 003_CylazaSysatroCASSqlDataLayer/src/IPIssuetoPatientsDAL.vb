@@ -1058,7 +1058,7 @@ Public Class IPIssuetoPatientsDAL
             cmd.Connection = connnection
             cmdTextCombo = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = cmdTextCombo
-            Dim CentralCode As Object = cmd.ExecuteScalar()
+            Dim CentralCode As Object = Convert.ToString(cmd.ExecuteScalar())
 
             ' A central hospital reads its settings per hospital from MULTIHOSPITAL, using the
             ' session hospital code. The nil tax description is outer-joined, so it is null when

@@ -159,7 +159,7 @@ Public Class IPSurgeryRequestDAL
             ' and uses DOCTOR's own status.
             strSelectCmd = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = strSelectCmd
-            Dim retVal As Object = cmd.ExecuteScalar
+            Dim retVal As Object = Convert.ToString(cmd.ExecuteScalar)
             If retVal = "Y" Then
                 strSelectCmd = "SELECT  DOCTOR.DO_CODE, DOC_NAME,SPC_TYPE  "
                 strSelectCmd += "  FROM  DOCTOR,SPECIALITY,DOCTOR_MULTI  "

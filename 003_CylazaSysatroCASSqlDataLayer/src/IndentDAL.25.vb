@@ -222,7 +222,7 @@ Partial Public Class IndentDAL
 
             strsql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = strsql
-            Dim res = cmd.ExecuteScalar
+            Dim res = Convert.ToString(cmd.ExecuteScalar)
             ' For a central hospital the group comes per clinic from USERCLINICS, keyed by
             ' MH_CODE. Otherwise it comes from the single group in USERS.
             If res = "Y" Then

@@ -34,7 +34,7 @@ Partial Public Class InsuranceDAL
             ' parts are filtered the same way. The command has no parameters yet at this
             ' point, because the branch parameters are added later while the main query is
             ' built.
-            Dim hkk As Object = sqlcmd.ExecuteScalar()
+            Dim hkk As Object = Convert.ToString(sqlcmd.ExecuteScalar())
 
 
             ' The outer query groups on every column except the amount and the inner sl

@@ -52,7 +52,7 @@ Partial Public Class InsuranceDAL
             Dim ssql As String
             ssql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = ssql
-            Dim obj As Object = cmd.ExecuteScalar
+            Dim obj As Object = Convert.ToString(cmd.ExecuteScalar)
             If obj = "Y" Then
                 If Mhcode = "" Then
                     Sql = Sql & "      AND RECPCOLLECTIONMAST.MH_CODE=? "

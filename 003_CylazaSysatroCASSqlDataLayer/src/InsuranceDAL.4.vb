@@ -32,7 +32,7 @@ Partial Public Class InsuranceDAL
             objDB.CommandText = sSql1
 
             Dim isHo As Object
-            isHo = objDB.ExecuteScalar()
+            isHo = Convert.ToString(objDB.ExecuteScalar())
             ' At the central hospital, payers are limited to those linked through CUSTOMER_MULTI
             ' to the session's HoCode. A missing HoCode makes ToString throw, which ends in the
             ' Catch.
@@ -143,7 +143,7 @@ Partial Public Class InsuranceDAL
             objDB.CommandText = sSql1
 
             Dim isHo As Object
-            isHo = objDB.ExecuteScalar()
+            isHo = Convert.ToString(objDB.ExecuteScalar())
             If isHo = "Y" Then
                 sSQL += "SELECT * "
                 sSQL += "FROM "

@@ -42,7 +42,7 @@ Partial Public Class InsuranceDAL
             Cmd.CommandText = sMulti
             ' Only the first column of the first HOSPITAL row is read. A value of "Y" switches
             ' every branch to the hospital-code filters below.
-            Dim MultiRes As Object = Cmd.ExecuteScalar
+            Dim MultiRes As Object = Convert.ToString(Cmd.ExecuteScalar)
             '''''''''''''''''''''''''''''''''''''''
 
             'Master Query: Pending claim items

@@ -118,7 +118,7 @@ Partial Public Class InsuranceDAL
             qry = "Select Hoc_Centralhospital From Hospital"
             oCmd.CommandText = qry
             ' ExecuteScalar reads only the first column of the first row.
-            Dim val As Object = oCmd.ExecuteScalar
+            Dim val As Object = Convert.ToString(oCmd.ExecuteScalar)
             ' If the central-hospital flag is 'Y', the branches are listed. Otherwise the hospital
             ' rows are listed. Both queries alias their columns to Mh_Code and Mhc_Desc, so
             ' callers bind to the same names either way.

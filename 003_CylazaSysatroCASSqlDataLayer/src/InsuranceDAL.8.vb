@@ -54,7 +54,7 @@ Partial Public Class InsuranceDAL
             ' ExecuteScalar takes only the first column of the first row.
             strHoSLNo = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             OleDbCmd.CommandText = strHoSLNo
-            sqlhoSLno = OleDbCmd.ExecuteScalar()
+            sqlhoSLno = Convert.ToString(OleDbCmd.ExecuteScalar())
 
             If SearchMode = "PC" Then
                 ' Outer select over the union (ListedClaims) joined to INS_CHECKEDBILL

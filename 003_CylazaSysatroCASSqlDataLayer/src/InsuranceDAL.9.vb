@@ -58,7 +58,7 @@ Partial Public Class InsuranceDAL
             ' ExecuteScalar reads the first column of the first row.
             sqlStr = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             comODBC.CommandText = sqlStr
-            Dim CentralHospitalYes As Object = comODBC.ExecuteScalar()
+            Dim CentralHospitalYes As Object = Convert.ToString(comODBC.ExecuteScalar())
 
             sqlStr = ""
 

@@ -93,7 +93,7 @@ Partial Public Class IpDischargeBillDAL
             cmd.Connection = con
             strSQLCenTral = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = strSQLCenTral
-            HospitalCen = cmd.ExecuteScalar()
+            HospitalCen = Convert.ToString(cmd.ExecuteScalar())
 
             ' A missing "Multi" setting is treated as a single-branch setup.
             Dim hosType As String = System.Configuration.ConfigurationManager.AppSettings("Multi")

@@ -244,7 +244,7 @@ Partial Public Class IpDischargeBillDAL
             sSQL1 = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             oCommand.CommandText = sSQL1
             ' ExecuteScalar returns the first column of the first HOSPITAL row only.
-            Dim ssinglemultiyn As Object = oCommand.ExecuteScalar()
+            Dim ssinglemultiyn As Object = Convert.ToString(oCommand.ExecuteScalar())
             Dim ismulti As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             ' A missing "Multi" setting counts as "N". Any other value, including lowercase "n",
             ' takes the union branch below.

@@ -332,7 +332,7 @@ Partial Public Class LabResultDAL
 
 
             oOleDbCommand.CommandText = strSQLQuery
-            Dim isrel = oOleDbCommand.ExecuteScalar
+            Dim isrel = Convert.ToString(oOleDbCommand.ExecuteScalar)
 
 
             ' Only a value of exactly "Y" takes the clinic path. ExecuteScalar reads just the

@@ -397,7 +397,7 @@ Partial Public Class LabResultDAL
                     Dim CentralHospital As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
 
                     cmd.CommandText = CentralHospital
-                    CentralHoospitalvalue = cmd.ExecuteScalar()
+                    CentralHoospitalvalue = Convert.ToString(cmd.ExecuteScalar())
 
                     If CentralHoospitalvalue <> "Y" Then
                         strSql = strSql & " AND PROGROUP.PG_CODE = USERGROUP_PGS.PG_CODE AND USERGROUP_PGS.GRP_KEY = (SELECT GRP_KEY FROM USERS WHERE US_CODE=?) and USERGROUP_PGS.CMODULE='LR' "
@@ -423,7 +423,7 @@ Partial Public Class LabResultDAL
                     Dim CentralHoospitalvalue As Object
                     Dim CentralHospital As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL "
                     cmd.CommandText = CentralHospital
-                    CentralHoospitalvalue = cmd.ExecuteScalar()
+                    CentralHoospitalvalue = Convert.ToString(cmd.ExecuteScalar())
                     If CentralHoospitalvalue <> "Y" Then
                         strSql = strSql & " AND PROGROUP.PG_CODE = USERGROUP_PGS.PG_CODE AND USERGROUP_PGS.GRP_KEY = (SELECT GRP_KEY FROM USERS WHERE US_CODE=?) and USERGROUP_PGS.CMODULE='RD' "
                         cmd.Parameters.AddWithValue("US_CODE", uscode)

@@ -248,7 +248,7 @@ Partial Public Class LabResultDAL
 
             sSqlQuery = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             objOleDbCommand.CommandText = sSqlQuery
-            Dim ASDL As Object = objOleDbCommand.ExecuteScalar
+            Dim ASDL As Object = Convert.ToString(objOleDbCommand.ExecuteScalar)
 
             If ASDL = "Y" Then
                 sSqlQuery = "SELECT DOCTOR.DO_CODE,INITCAP(NVL(SALUTATION.SAC_ALIAS,'Dr.')) ||' ' || INITCAP(DOCTOR.DOC_NAME) DOC_NAME,INITCAP(SPECIALITY.SPC_DESC) SPECIALITY,DOCTOR.DOC_MOBILE "

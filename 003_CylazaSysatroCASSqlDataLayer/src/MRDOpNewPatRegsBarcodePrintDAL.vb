@@ -511,7 +511,7 @@ Public Class MRDOpNewPatRegsBarcodePrintDAL
                 ' with no bound values.
                 strCentralhospital = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
                 objOleDbCommand.CommandText = strCentralhospital
-                Dim CentralHOS As Object = objOleDbCommand.ExecuteScalar
+                Dim CentralHOS As Object = Convert.ToString(objOleDbCommand.ExecuteScalar)
                 objOleDbCommand.Parameters.AddWithValue("?", If(_ptno, ""))
                 ' When the flag is "Y", both the policy and the insurance row must belong to the
                 ' session hospital. Session("HoCode") must then be set, because ToString is called

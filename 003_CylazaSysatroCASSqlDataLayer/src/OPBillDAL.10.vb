@@ -194,7 +194,7 @@ Partial Public Class OPBillDAL
             m_cmd.Parameters.Clear()
             strSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             m_cmd.CommandText = strSql
-            Dim master As Object = m_cmd.ExecuteScalar()
+            Dim master As Object = Convert.ToString(m_cmd.ExecuteScalar())
 
             strSql = "    SELECT ""VISITKEY"".""VSC_SLNO"", ""VISITKEY"".""VSD_DATE"",TO_CHAR(trunc(VISITKEY.VSD_DATE), 'dd/MM/yyyy')Vsdate,""VISITKEY"".""PT_NO"",SAC_ALIAS||' '|| patient.PTC_PTNAME PTC_PTNAME, decode(patient.PTC_SEX,'M','Male','F','Female','T','Transgender','O','Other','Other')PTC_SEX,    "
             strSql += "         nvl(patient.PTN_YEARAGE,0) ||' Yrs,  ' ||nvl(patient.PTN_MONTHAGE,0)||' Months,  ' ||nvl(patient.PTN_DAYAGE,0)||' Days ' ages,opbillmast.op_no, "

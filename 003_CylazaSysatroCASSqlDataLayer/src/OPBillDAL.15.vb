@@ -53,7 +53,7 @@ Partial Public Class OPBillDAL
 
             sql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             adocomm.CommandText = sql
-            multicheck = adocomm.ExecuteScalar
+            multicheck = Convert.ToString(adocomm.ExecuteScalar)
 
             sql = "SELECT " & _
                      "opbillmast.op_no, " & _

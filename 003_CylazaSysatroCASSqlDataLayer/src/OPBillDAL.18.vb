@@ -234,7 +234,7 @@ Partial Public Class OPBillDAL
             cmd.CommandText = SQL
             ' ExecuteScalar reads only the first row's HOC_CENTRALHOSPITAL. In single mode,
             ' "Y" limits the list to this hospital's patient and policy records.
-            Dim hochk As Object = cmd.ExecuteScalar()
+            Dim hochk As Object = Convert.ToString(cmd.ExecuteScalar())
             If dsval = "N" Then
 
                 ' In single mode, TPAMASTER is outer-joined (+), so policies without a TPA

@@ -207,7 +207,7 @@ Partial Public Class OPBillDAL
                     Qry = "Select Hoc_Centralhospital From Hospital"
                     cmmd.Parameters.Clear()
                     cmmd.CommandText = Qry
-                    Dim isCentralHospital = cmmd.ExecuteScalar()
+                    Dim isCentralHospital = Convert.ToString(cmmd.ExecuteScalar())
 
                     If (multipleInsAllow = "N") Then
 
@@ -311,7 +311,7 @@ Partial Public Class OPBillDAL
                     Qry = "Select Hoc_Centralhospital From Hospital"
                     cmmd.Parameters.Clear()
                     cmmd.CommandText = Qry
-                    Dim isCentralHospital = cmmd.ExecuteScalar()
+                    Dim isCentralHospital = Convert.ToString(cmmd.ExecuteScalar())
 
                     If (multipleInsAllow = "N") Then
 

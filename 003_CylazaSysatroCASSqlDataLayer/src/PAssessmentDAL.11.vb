@@ -436,7 +436,7 @@ Partial Public Class PAssessmentDAL
             querysting = " select hospital.HOC_CENTRALHOSPITAL FROM hospital"
             oledbCommand.CommandText = querysting
             Dim sCentralHoCode As String = ""
-            sCentralHoCode = CStr(oledbCommand.ExecuteScalar)
+            sCentralHoCode = Convert.ToString(oledbCommand.ExecuteScalar)
             If sCentralHoCode = "Y" Then
                 If mhCode.Trim.Length > 0 Then
                     querysting = "SELECT MHC_DEFASSESSMENTROOMCATEGORY, "

@@ -39,7 +39,7 @@ Partial Public Class PharmacyDAL
             cmd.CommandText = sqlstr
             ' ExecuteScalar reads only the first column of the first row, so if HOSPITAL has
             ' several rows, just one of them decides the mhcode filter.
-            OuCode = cmd.ExecuteScalar
+            OuCode = Convert.ToString(cmd.ExecuteScalar)
 
             '******************************************************************************
             '** Revision History 

@@ -429,7 +429,7 @@ Partial Public Class PharmacyStoreDAL
             ADOCmd.CommandText = SQL
             ' This query has no parameters. The ones added below apply only to the GRP_KEY query,
             ' and only the first HOSPITAL row is read.
-            Dim HOC_CENTRALHOSPITAL As Object = ADOCmd.ExecuteScalar()
+            Dim HOC_CENTRALHOSPITAL As Object = Convert.ToString(ADOCmd.ExecuteScalar())
             If HOC_CENTRALHOSPITAL = "Y" Then
                 SQL = "SELECT GRP_KEY FROM USERCLINICS WHERE US_CODE=? AND MH_CODE=?"
                 ADOCmd.Parameters.AddWithValue("UserCode", If(UserCode, ""))

@@ -27,7 +27,7 @@ Partial Public Class RegistrationDAL
             Dim CheckMulti As Object
             Dim checkMultiSql As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             objOleDbCommand.CommandText = checkMultiSql
-            CheckMulti = objOleDbCommand.ExecuteScalar()
+            CheckMulti = Convert.ToString(objOleDbCommand.ExecuteScalar())
 
 
             '---------------------- DoctorMulti 26/03/2019 Ends-----------------------

@@ -28,7 +28,7 @@ Partial Public Class RegistrationDAL
             Dim sCHFlag As Object
             Dim sqlCH As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = sqlCH
-            sCHFlag = cmd.ExecuteScalar
+            sCHFlag = Convert.ToString(cmd.ExecuteScalar)
             sMulti = ConfigurationManager.AppSettings("Multi")
             If IsNothing(sMulti) Then
                 sMulti = "N"
@@ -180,7 +180,7 @@ Partial Public Class RegistrationDAL
             Dim sCHFlag As Object
             Dim sqlCH As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = sqlCH
-            sCHFlag = cmd.ExecuteScalar
+            sCHFlag = Convert.ToString(cmd.ExecuteScalar)
             sMulti = ConfigurationManager.AppSettings("Multi")
             If IsNothing(sMulti) Then
                 sMulti = "N"

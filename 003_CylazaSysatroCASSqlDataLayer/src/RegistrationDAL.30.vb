@@ -240,7 +240,7 @@ Partial Public Class RegistrationDAL
             ' HOSPITAL rows only one flag is read.
             sSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _poCommand.CommandText = sSql
-            sQuery = _poCommand.ExecuteScalar
+            sQuery = Convert.ToString(_poCommand.ExecuteScalar)
             ' A missing "Multi" app setting counts as "N". The multi-hospital query runs only when
             ' this setting and the hospital flag are both exactly "Y".
             sMultiHosp = ConfigurationManager.AppSettings.Item("Multi")

@@ -294,7 +294,7 @@ Partial Public Class RegistrationDAL
             ' whether the single-site query is narrowed to the session's hospital code.
             sWebCash = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             command.CommandText = sWebCash
-            Dim oCentralHo As Object = command.ExecuteScalar
+            Dim oCentralHo As Object = Convert.ToString(command.ExecuteScalar)
             ' A missing "Multi" app setting is treated as "N".
             sMulti = System.Configuration.ConfigurationManager.AppSettings("Multi")
             If IsNothing(sMulti) = True Then

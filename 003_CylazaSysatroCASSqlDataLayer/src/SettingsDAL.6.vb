@@ -163,7 +163,7 @@ Partial Public Class SettingsDAL
             ' restricted through DOCTOR_MULTI.
             sSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             cmd.CommandText = sSql
-            sHosapCode = cmd.ExecuteScalar()
+            sHosapCode = Convert.ToString(cmd.ExecuteScalar())
 
             ' A user with no default doctor is compared as 'N', so DEFADOCTOR is 'N' on every row.
             ' A doctor with no salutation alias gets 'Dr.' through the outer join.

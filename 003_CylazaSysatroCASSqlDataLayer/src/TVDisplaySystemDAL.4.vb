@@ -251,7 +251,7 @@ Partial Public Class TVDisplaySystemDAL
             _sqlCmd.Connection = _sqlCon
             sSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             _sqlCmd.CommandText = sSql
-            Dim isCentral = _sqlCmd.ExecuteScalar
+            Dim isCentral = Convert.ToString(_sqlCmd.ExecuteScalar)
             ' Only "Y" selects the multi-clinic query filtered by HoCode. Every other value uses
             ' the single-site query, which never binds HoCode.
             If isCentral = "Y" Then

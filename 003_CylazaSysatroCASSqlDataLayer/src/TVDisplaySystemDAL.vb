@@ -489,7 +489,7 @@ Partial Public Class TVDisplaySystemDAL
             oleDbCmd.CommandText = strQuery
             ' ExecuteScalar returns the first column of the first HOSPITAL row only. That
             ' value decides how the user's groups are found below.
-            Dim CentralHospitalVisibility As Object = oleDbCmd.ExecuteScalar
+            Dim CentralHospitalVisibility As Object = Convert.ToString(oleDbCmd.ExecuteScalar)
 
             strQuery = "SELECT TVDISPLAYDEVICE.TDN_SLNO,TDC_TYPE, "
             strQuery = strQuery & "  TVDISPLAYDEVICE.TDC_DESC, "

@@ -260,7 +260,7 @@ Partial Public Class TheaterDAL
             ' their order.
             Dim sSql As String = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             Cmd.CommandText = sSql
-            sHo = Cmd.ExecuteScalar
+            sHo = Convert.ToString(Cmd.ExecuteScalar)
             Str += "               SELECT OTTABLES.OTC_DESC,"
             Str += "         OTTABLES.OT_CODE,"
             Str += "         THEATRE.THC_DESC,"

@@ -178,7 +178,7 @@ Partial Public Class TheaterDAL
         Try
             Con.ConnectionString = Obj.GetConnectionString() : Con.Open()
             Cmd.Connection = Con : strSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
-            Cmd.CommandText = strSql : Dim Result As Object = Cmd.ExecuteScalar
+            Cmd.CommandText = strSql : Dim Result As Object = Convert.ToString(Cmd.ExecuteScalar)
             ' Only the first value ExecuteScalar returns is checked. "Y" takes the group per
             ' clinic from USERCLINICS; anything else takes the user's single group from USERS.
             If Result = "Y" Then

@@ -335,7 +335,7 @@ Partial Public Class TheaterDAL
 
             Cmd.CommandText = sSql
 
-            Dim tempCHM As Object = Cmd.ExecuteScalar()
+            Dim tempCHM As Object = Convert.ToString(Cmd.ExecuteScalar())
             ' "Y" selects the query that joins DOCTOR_MULTI and limits doctors to the session
             ' hospital; any other value uses the plain DOCTOR query. The two branches return
             ' different columns (SPECIALITY and DOC_MOBILE against SPC_TYPE), so callers must

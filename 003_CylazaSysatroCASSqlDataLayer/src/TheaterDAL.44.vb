@@ -23,7 +23,7 @@ Partial Public Class TheaterDAL
             strSql = "select HOC_CENTRALHOSPITAL from hospital "
 
             odbCmd.CommandText = strSql
-            Dim dbvalue As Object = odbCmd.ExecuteScalar()
+            Dim dbvalue As Object = Convert.ToString(odbCmd.ExecuteScalar())
             ' ExecuteScalar reads the first column of the first row. Only "Y" selects the
             ' per-hospital query; any other value uses the unfiltered one.
             If dbvalue = "Y" Then
@@ -310,7 +310,7 @@ Partial Public Class TheaterDAL
             strSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             odbCmd.CommandText = strSql
 
-            Dim dbvalue As Object = odbCmd.ExecuteScalar()
+            Dim dbvalue As Object = Convert.ToString(odbCmd.ExecuteScalar())
 
             If dbvalue = "Y" Then
                 strSql = "SELECT DOCTOR.DO_CODE, "

@@ -149,7 +149,7 @@ Partial Public Class TheaterDAL
             ' filters by the current unit.
             strSQLstring = "Select Hoc_Centralhospital From Hospital"
             ObjOledbCommand.CommandText = strSQLstring
-            Dim objtotal As Object = ObjOledbCommand.ExecuteScalar
+            Dim objtotal As Object = Convert.ToString(ObjOledbCommand.ExecuteScalar)
             ' A missing "Multi" setting counts as "N", which selects the single query with an
             ' outer join to Tpamaster.
             Dim Issinglemultimhcode As String = ConfigurationManager.AppSettings("Multi")
