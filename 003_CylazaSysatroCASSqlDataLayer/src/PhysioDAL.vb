@@ -146,6 +146,9 @@ Public Class PhysioDAL
             _OleDbConnection.Open()
             _OleDbCommand.Connection = _OleDbConnection
             sSql = "select EM_Code, EMC_Name from EMPMASTER"
+            If sFilter <> "" Then
+                sSql += " where UPPER(EMC_Name) LIKE '%" & SqlText(sFilter.ToUpper) & "%' "
+            End If
             sSql += " order by EMC_Name  "
             _OleDbCommand.CommandText = sSql
             Using reader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader()
@@ -448,6 +451,8 @@ Public Class PhysioDAL
         _OleDbCommand.Transaction = _OleDbTransaction
         Try
             If Mode = "" Then
+                _OleDbCommand.CommandText = "LOCK TABLE cssdbooking IN EXCLUSIVE MODE"
+                _OleDbCommand.ExecuteNonQuery()
                 sSql = "Select NVL(Max(CSN_SLNO)+1,1) NextDocNo from cssdbooking"
                 _OleDbCommand.CommandText = sSql
                 NeXTSLNO = _OleDbCommand.ExecuteScalar
@@ -533,7 +538,7 @@ Public Class PhysioDAL
             sSql = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
             _OleDbCommand.CommandText = sSql
             Name = _OleDbCommand.ExecuteScalar
-            If Name.Length <= 0 Then
+            If String.IsNullOrEmpty(Name) Then
                 Name = ""
             End If
             _OleDbConnection.Close()
@@ -925,7 +930,7 @@ Public Class PhysioDAL
             _OleDbConnection.Close()
             Return _PhyDTO
         Catch ex As Exception
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             _OleDbCommand.Dispose()
@@ -1174,6 +1179,8 @@ Public Class PhysioDAL
         _Table = New DataTable
         Try
             If PhyDTO.EditMode <> "E" Then
+                _OleDbCommand.CommandText = "LOCK TABLE PHYSIOBOOKING IN EXCLUSIVE MODE"
+                _OleDbCommand.ExecuteNonQuery()
                 sSql = "SELECT NVL (MAX (BK_SLNO) + 1, 1) AS MAXSLNO FROM PHYSIOBOOKING"
                 _OleDbCommand.CommandText = sSql
                 PhyDTO.BK_SlNo = _OleDbCommand.ExecuteScalar()
@@ -1344,8 +1351,8 @@ Public Class PhysioDAL
             If PhyDTO.EditMode = "" Then
                 sSql = "SELECT COUNT(*)"
                 sSql += " FROM PHYSIOBOOKING "
-                sSql += " WHERE BOOK_FRMTIME=TO_DATE('" & PhyDTO.FromTime & "','dd/MM/yyyy hh24:mi:ss') "
-                sSql += " AND BOOK_DATE=TO_DATE('" & PhyDTO.BookDate & "','dd/MM/yyyy') "
+                sSql += " WHERE BOOK_FRMTIME=TO_DATE('" & PhyDTO.FromTime.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss') "
+                sSql += " AND BOOK_DATE=TO_DATE('" & PhyDTO.BookDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
                 sSql += " AND PT_NO='" & SqlText(PhyDTO.PatientNo) & "' "
                 sSql += " AND BOOK_CANCEL='N'"
                 _OleDbCommand.CommandText = sSql
@@ -1360,6 +1367,11 @@ Public Class PhysioDAL
             End If
 
         Catch ex As Exception
+            _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw
+        Finally
+            _OleDbCommand.Dispose()
+            _OleDbConnection.Dispose()
         End Try
     End Function
     Public Function CheckPhyTimeDuplication(ByVal EQ_Code As String, ByVal FrmTime As Date, ByVal ToTime As Date, Optional ByVal EQType_Code As String = "", Optional ByVal EditMode As String = "") As Integer
@@ -1378,8 +1390,9 @@ Public Class PhysioDAL
             If EditMode = "" Then
                 sSql = "SELECT COUNT (*) "
                 sSql += " FROM PHYSIOBOOKING "
-                sSql += " WHERE TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
+                sSql += " WHERE (TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
                 sSql += "  AND BOOK_TOTIME "
+                sSql += "  OR BOOK_FRMTIME BETWEEN TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') AND TO_DATE ('" & ToTime.AddSeconds(-1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM')) "
                 sSql += "AND EQ_CODE = '" & SqlText(EQ_Code.Trim) & "' AND BOOK_CANCEL='N'"
                 _OleDbCommand.CommandText = sSql
                 Number = _OleDbCommand.ExecuteScalar
@@ -1446,6 +1459,7 @@ Public Class PhysioDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw
         Finally
             _OleDbCommand.Dispose()
             _OleDbConnection.Dispose()
@@ -2088,7 +2102,7 @@ Public Class PhysioDAL
             sSql += "   WHERE     PATIENT.PT_NO = PHYSIOTHERAPY.PT_NO "
             sSql += "         AND PHYSIOTHERAPY.IP_NO = IPADMISS.IP_NO(+) "
             sSql += "         AND PHYSIOTHERAPY.DO_CODE = DOCTOR.DO_CODE "
-            sSql += "         AND PHYSIOTHERAPY.PHYSIO_DOCODE = PHYDOC.DO_CODE "
+            sSql += "         AND PHYSIOTHERAPY.PHYSIO_DOCODE = PHYDOC.DO_CODE(+) "
             sSql += "         AND PHYSIOTHERAPY.PHYSIOCODE = '" + SqlText(PhyCode.Trim) + "' "
             sSql += "         AND PHYSIOTHERAPY.REQ_STATUS = 'Y' "
             sSql += "ORDER BY PHYSIOTHERAPY.PHY_REQDATE desc, REQDOCTOR, PTC_PTNAME "
