@@ -399,7 +399,7 @@ Public Class PhysiothrapyScheduleDAL
             sSQL &= "             d.PSC_DESC sessionName,1 saved FROM "
             sSQL &= "             " & sClinicalUser & "PHYSIOTHERAPY_PROCEDURE a," & sClinicalUser & "PHYSIOTHERAPYRESULT b," & sClinicalUser & "PHYSIOTHERAPY c," & sClinicalUser & "PhysioShiftMst d  "
             sSQL &= "               WHERE  a.PHYSIOCODE=c.PHYSIOCODE and  "
-            sSQL &= "     a.PHYSIOCODE=b.physiocode(+) and a.PHY_DATE=b.phy_date(+) AND a.PSN_SLNO    =d.PSN_SLNO(+) and"
+            sSQL &= "     a.PHYSIOCODE=b.physiocode(+) and a.PHY_DATE=b.phy_date(+) AND a.PSN_SLNO=b.PSN_SLNO(+) AND a.PSN_SLNO    =d.PSN_SLNO(+) and"
             sSQL &= "             a.physiocode = '" & Replace(physiocode, "'", "''") & "' and nvl(C.REQ_STATUS,'N')='Y' "
             sSQL &= "                 AND a.pt_no = '" & Replace(ptno, "'", "''") & "'"
             sSQL &= "                AND a.ppc_mhcode = '" & Replace(HttpContext.Current.Session("hoCode"), "'", "''") & "' "
@@ -510,7 +510,7 @@ Public Class PhysiothrapyScheduleDAL
             sSQL &= "                       WHERE   "
             sSQL &= "            a.pd_code=Prodescription.pd_code(+)"
             sSQL &= "                   and a.PHYSIOCODE=b.PHYSIOCODE(+)"
-            sSQL &= "         and trunc(a.phy_date)=trunc(b.phy_date)"
+            sSQL &= "         and trunc(a.phy_date)=trunc(b.phy_date(+))"
             sSQL &= "             and a.physiocode = '" & Replace(physiocode, "'", "''") & "'"
             sSQL &= "   and  (TRUNC (a.phy_date) = TO_DATE ('" & pdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')) "
             ' Session keys are case-insensitive, so "HoCode" reads the same entry as "hoCode".
