@@ -52,7 +52,7 @@ Partial Public Class PortalUserDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -118,6 +118,8 @@ Partial Public Class PortalUserDAL
             ' transaction as the insert. For example, codes 7 and 12 give 13, and an empty
             ' DONORLIST gives 1. Any DNC_CODE that TO_NUMBER cannot parse raises an error, which
             ' rolls back and returns False.
+            oCmd.CommandText = " LOCK TABLE DONORLIST IN EXCLUSIVE MODE "
+            oCmd.ExecuteNonQuery()
             strSql = " SELECT (NVL(MAX(TO_NUMBER(DNC_CODE)),0)+1) NEXTID FROM DONORLIST "
             oCmd.CommandText = strSql
             strDonorCode = oCmd.ExecuteScalar()
@@ -212,7 +214,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -428,6 +430,8 @@ Partial Public Class PortalUserDAL
                 ' Member serials count within one account only, as the highest PPN_MEMBERSLNO for
                 ' this PUN_SLNO plus one. For example, members 1, 2 and 4 give 5, and an account
                 ' with no members gets 1.
+                oCmd.CommandText = " LOCK TABLE PORTALPATIENTS IN EXCLUSIVE MODE "
+                oCmd.ExecuteNonQuery()
                 strSQL = " SELECT (NVL(MAX(TO_NUMBER(PPN_MEMBERSLNO)),0)+1) NEXT_MEMBERSLNO FROM PORTALPATIENTS WHERE PUN_SLNO=?"
                 oCmd.CommandText = strSQL
                 oCmd.Parameters.Clear()
@@ -502,7 +506,7 @@ Partial Public Class PortalUserDAL
             ' therefore check what kind of value they got back.
             Return strMemberID
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally
