@@ -127,7 +127,7 @@ Partial Public Class PortalUserDAL
             Next
 
             strCodes = strCodes.TrimEnd(",")
-            strStatCode = (From R In PackageSettingsDto Select R.PackageCode).Distinct()(0).ToString
+            strStatCode = Convert.ToString((From R In PackageSettingsDto Select R.PackageCode).Distinct()(0))
 
             ' Commit must come before the connection is closed. Finally disposes the command and
             ' connection on every path.
@@ -136,7 +136,7 @@ Partial Public Class PortalUserDAL
 
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -275,7 +275,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -343,7 +343,7 @@ Partial Public Class PortalUserDAL
 
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
