@@ -159,7 +159,7 @@ Partial Public Class PortalUserDAL
       End With
 
     Catch ex As Exception
-      Trans.Rollback()
+      If Trans IsNot Nothing Then Trans.Rollback()
       appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
       Return False
     Finally
@@ -279,7 +279,7 @@ Partial Public Class PortalUserDAL
 
 
     Catch ex As Exception
-      Trans.Rollback()
+      If Trans IsNot Nothing Then Trans.Rollback()
       appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
       Return False
     Finally
@@ -402,11 +402,13 @@ Partial Public Class PortalUserDAL
 
       Dim idPlaceholders As New List(Of String)
       For Each sId As String In If(SelIds, "").Split(","c)
+        If sId.Trim() = "" Then Continue For
         idPlaceholders.Add("?")
         cmdOledb.Parameters.AddWithValue("PHY_SLNO" & idPlaceholders.Count, sId.Trim())
       Next
 
-      sSql += "  WHERE PHY_STATUS = 'Y' AND PHY_SLNO NOT IN (" & String.Join(",", idPlaceholders) & ") "
+      sSql += "  WHERE PHY_STATUS = 'Y' "
+      If idPlaceholders.Count > 0 Then sSql += "  AND PHY_SLNO NOT IN (" & String.Join(",", idPlaceholders) & ") "
       sSql += "  AND UPPER(PHY_DESC) LIKE '%' || ? || '%' "
       cmdOledb.Parameters.AddWithValue("PHY_DESC", sFilter.ToUpper)
 
