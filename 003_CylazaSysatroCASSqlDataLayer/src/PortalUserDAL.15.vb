@@ -30,6 +30,8 @@ Partial Public Class PortalUserDAL
             oleCmd.Transaction = supctlTran
 
             'get max slno 
+            oleCmd.CommandText = "LOCK TABLE advbookblck IN EXCLUSIVE MODE"
+            oleCmd.ExecuteNonQuery()
             sqlstr = "select nvl(max(BK_SLNO),0)+1 MaxSlNo from advbookblck WHERE LH_CODE='" & Replace(apDto.ApBk_LocalHospitalCode, "'", "''") & "'"
             oleCmd.CommandText = sqlstr
 
@@ -193,6 +195,9 @@ Partial Public Class PortalUserDAL
             End If
             cSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oleCmd.Dispose()
+            oleConn.Dispose()
         End Try
 
 
