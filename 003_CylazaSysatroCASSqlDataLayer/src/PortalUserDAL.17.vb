@@ -91,7 +91,7 @@ Partial Public Class PortalUserDAL
             sql = sql & " NVL(MSC_TREATMENTSUMMARYENABLED,'Y') MSC_TREATMENTSUMMARYENABLED, NVL(MSC_FEEDBACKFORMENABLED,'Y') MSC_FEEDBACKFORMENABLED,"
             sql = sql & " NVL(MSC_DOCUMENTSENABLED,'Y') MSC_DOCUMENTSENABLED,MSC_TOKENTRACKING,MSC_EMERGENCYLABEL,msc_chatbotSendURL,Msc_Msgurl,"
             sql = sql & " nvl(msc_IPINVESTIGATIONENABLED,'N') MSC_IPINVESTIGATIONENABLED,NVL(MSC_MULTIPLEAPPOINMENTENABLED,'Y') MSC_MULTIPLEAPPOINMENTENABLED, "
-            sql = sql & " NVL(MSC_ENABLETOKENUMBER,'Y') MSC_ENABLETOKENUMBER , NVL(MSC_SIGNUPEMAILMANDATORY,'Y'), MSC_SIGNUPEMAILMANDATORY, NVL(MSC_SHOWDISCHARGESUMMARY,'Y') MSC_SHOWDISCHARGESUMMARY"
+            sql = sql & " NVL(MSC_ENABLETOKENUMBER,'Y') MSC_ENABLETOKENUMBER , NVL(MSC_SIGNUPEMAILMANDATORY,'Y') MSC_SIGNUPEMAILMANDATORY, NVL(MSC_SHOWDISCHARGESUMMARY,'Y') MSC_SHOWDISCHARGESUMMARY"
             sql = sql & " ,NVL(MSC_SHOWVITALS,'Y') MSC_SHOWVITALS, NVL(MSC_ENABLEDOCTORLEAVELIST,'N') MSC_ENABLEDOCTORLEAVELIST, MSC_DOCTORLISTURL"
             sql = sql & " ,NVL(MSC_HIDEAPPOINTMENT,'N') MSC_HIDEAPPOINTMENT"
             sql = sql & " ,NVL(MSC_HEALTHPACKAGENABLE,'N') MSC_HEALTHPACKAGENABLE"
@@ -112,7 +112,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
     End Function
     Function GetSalutationListForAPI() As DataTable
@@ -140,7 +141,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
@@ -204,7 +206,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
@@ -272,7 +275,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -347,7 +351,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
@@ -418,7 +423,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
