@@ -62,6 +62,8 @@ Partial Public Class PortalUserDAL
             ' an ASP.NET request.
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            connDoctor.Close()
         End Try
     End Function
 
@@ -284,6 +286,8 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            connDoctor.Close()
         End Try
 
     End Function
@@ -387,6 +391,8 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            connDoctor.Close()
         End Try
     End Function
 
@@ -430,6 +436,8 @@ Partial Public Class PortalUserDAL
             If objTran IsNot Nothing Then objTran.Rollback()
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            connDoctor.Close()
         End Try
     End Function
 
@@ -479,6 +487,8 @@ Partial Public Class PortalUserDAL
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' A database error also returns False, indistinguishable from an unknown token.
             Return False
+        Finally
+            connDoctor.Close()
         End Try
     End Function
     ''' <summary>
@@ -516,6 +526,8 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            connDoctor.Close()
         End Try
     End Function
     Public Function VerifySaCode(sSaCode As String) As Boolean
@@ -554,6 +566,8 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            connDoctor.Close()
         End Try
     End Function
     ''' <summary>
@@ -586,6 +600,8 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""
+        Finally
+            connDoctor.Close()
         End Try
     End Function
 
