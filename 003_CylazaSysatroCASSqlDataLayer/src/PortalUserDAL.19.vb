@@ -36,6 +36,9 @@ Partial Public Class PortalUserDAL
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             loRes = Nothing
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return loRes
     End Function
@@ -75,6 +78,9 @@ Partial Public Class PortalUserDAL
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             loRes = Nothing
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return loRes
     End Function
@@ -113,6 +119,9 @@ Partial Public Class PortalUserDAL
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             loRes = Nothing
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return loRes
     End Function
@@ -161,12 +170,15 @@ Partial Public Class PortalUserDAL
                 bRes = True
             End With
         Catch ex As Exception
-            objTrxn.Rollback()
+            If objTrxn IsNot Nothing Then objTrxn.Rollback()
 
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bRes = False
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return bRes
     End Function
@@ -221,12 +233,15 @@ Partial Public Class PortalUserDAL
                 bRes = True
             End With
         Catch ex As Exception
-            objTrxn.Rollback()
+            If objTrxn IsNot Nothing Then objTrxn.Rollback()
 
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bRes = False
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return bRes
     End Function
@@ -260,6 +275,9 @@ Partial Public Class PortalUserDAL
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             loRes = Nothing
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return loRes
     End Function
@@ -293,6 +311,9 @@ Partial Public Class PortalUserDAL
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                  System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             loRes = Nothing
+        Finally
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
         Return loRes
     End Function
@@ -393,6 +414,10 @@ Partial Public Class PortalUserDAL
 
                 .Transaction = objTrxn
 
+                sSql = "LOCK TABLE PORTALUSER IN EXCLUSIVE MODE"
+                .CommandText = sSql
+                .ExecuteNonQuery()
+
                 sSql = "SELECT COUNT(*) FROM PORTALUSER WHERE PUC_EMAIL=?"
                 .CommandText = sSql
                 .Parameters.Clear()
@@ -436,7 +461,7 @@ Partial Public Class PortalUserDAL
                 End If
             End With
         Catch ex As Exception
-            objTrxn.Rollback()
+            If objTrxn IsNot Nothing Then objTrxn.Rollback()
 
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                  MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
