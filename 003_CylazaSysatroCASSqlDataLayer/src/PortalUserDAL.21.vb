@@ -74,7 +74,7 @@ Partial Public Class PortalUserDAL
             Return CInt(objcount)
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Return 1
         Finally
             cmDC.Dispose()
             cnDC.Dispose()
@@ -103,7 +103,7 @@ Partial Public Class PortalUserDAL
             Return True
         Catch ex As Exception
             ' Rollback undoes the update; the error is then logged and False returned.
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -164,7 +164,7 @@ Partial Public Class PortalUserDAL
             cnDC.Close()
             Return True
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -202,7 +202,7 @@ Partial Public Class PortalUserDAL
             cnDc.Close()
             Return dtable
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -236,7 +236,7 @@ Partial Public Class PortalUserDAL
             cnDc.Close()
             Return dtable
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -273,7 +273,7 @@ Partial Public Class PortalUserDAL
             cnDc.Close()
             Return dtable
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -325,7 +325,7 @@ Partial Public Class PortalUserDAL
             cnDC.Close()
             Return True
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -370,7 +370,7 @@ Partial Public Class PortalUserDAL
             cnDc.Close()
             Return dtable
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -400,7 +400,7 @@ Partial Public Class PortalUserDAL
             cnDC.Close()
             Return True
         Catch ex As Exception
-            trnDc.Rollback()
+            If trnDc IsNot Nothing Then trnDc.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
