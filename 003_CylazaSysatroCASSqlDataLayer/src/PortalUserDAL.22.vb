@@ -25,7 +25,7 @@ Partial Public Class PortalUserDAL
 
             Return scnt1
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
             + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -62,7 +62,7 @@ Partial Public Class PortalUserDAL
 
             Return scnt1
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
             + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -222,7 +222,7 @@ Partial Public Class PortalUserDAL
 
             objcmd.CommandText = sSQL
             objcmd.ExecuteNonQuery()
-            Return False
+            Return True
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Failed to SendSMSForgotpatientID : " & ex.Message, Nothing, "", "")
@@ -259,7 +259,7 @@ Partial Public Class PortalUserDAL
             Return cntTokenNumber
 
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
             + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -291,7 +291,7 @@ Partial Public Class PortalUserDAL
 
             Return scnt1
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
             + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -399,7 +399,8 @@ Partial Public Class PortalUserDAL
             CheckUserNameAvailability = Nothing
             Exit Function
         Finally
-
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
     End Function
     Public Function userlogin(ByVal userName As String, ByVal password As String) As DataTable
@@ -455,7 +456,8 @@ Partial Public Class PortalUserDAL
             userlogin = Nothing
             Exit Function
         Finally
-
+            objcmd.Dispose()
+            objcon.Dispose()
         End Try
 
     End Function
