@@ -81,6 +81,8 @@ Partial Public Class PortalUserDAL
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
@@ -98,8 +100,8 @@ Partial Public Class PortalUserDAL
             oCmd.Connection = oCon
 
             SqlStr += "SELECT 'API' "
-            SqlStr += "  ||TO_CHAR(sysdate,'yyyymmddhhmmss') "
-            SqlStr += "  || ROUND(dbms_random.value(100000,999999),0) Tok "
+            SqlStr += "  ||TO_CHAR(sysdate,'yyyymmddhh24miss') "
+            SqlStr += "  || '" & GetSecureSixDigits() & "' Tok "
             SqlStr += "FROM dual"
 
             oCmd.CommandText = SqlStr
@@ -116,6 +118,14 @@ Partial Public Class PortalUserDAL
         Finally
         End Try
 
+    End Function
+
+    Private Function GetSecureSixDigits() As String
+        Dim bytes(3) As Byte
+        Using rng As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
+            rng.GetBytes(bytes)
+        End Using
+        Return (100000UI + BitConverter.ToUInt32(bytes, 0) Mod 900000UI).ToString()
     End Function
 
     Public Function GeneratingOtp() As DataTable
@@ -179,6 +189,7 @@ Partial Public Class PortalUserDAL
             oCmd.CommandText = SqlStr
             oCmd.ExecuteNonQuery()
             sTrans.Commit()
+            sTrans = Nothing
 
             If strValue = "0" Then
                 SqlStr = "select ppc_otp,ppd_otpgentime from portalpatients where pun_slno='" & sSlno.Replace("'", "''") & "'"
@@ -199,10 +210,14 @@ Partial Public Class PortalUserDAL
             End If
 
         Catch ex As Exception
-            sTrans.Rollback()
+            If sTrans IsNot Nothing Then
+                sTrans.Rollback()
+            End If
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
@@ -233,6 +248,8 @@ Partial Public Class PortalUserDAL
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
@@ -271,7 +288,7 @@ Partial Public Class PortalUserDAL
 
     End Function
 
-    Public Function UserSignUpVerification(ByVal mobNo As String, ByVal email As String, ByVal name As String, dateOfBirth As String, gender As String, ByVal userName As String, ByVal password As String, ByVal address1 As String, ByVal address2 As String, ByVal address3 As String, ByVal address4 As String, ByVal pinCode As String, ByVal saCode As String, Optional ByVal mrdno As String = "null") As String
+    Public Function UserSignUpVerification(ByVal mobNo As String, ByVal email As String, ByVal name As String, dateOfBirth As String, gender As String, ByVal userName As String, ByVal password As String, ByVal address1 As String, ByVal address2 As String, ByVal address3 As String, ByVal address4 As String, ByVal pinCode As String, ByVal saCode As String, Optional ByVal mrdno As String = "") As String
 
         Dim _AppSettingDAL As New AppSettings()
 
@@ -296,6 +313,7 @@ Partial Public Class PortalUserDAL
         Dim strval As String = ""
         Dim strval1 As String = ""
         Dim result As String = ""
+        If mrdno = "null" Then mrdno = ""
         Try
 
 
