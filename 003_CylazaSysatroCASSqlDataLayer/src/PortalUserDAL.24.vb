@@ -131,7 +131,12 @@ Partial Public Class PortalUserDAL
             End If
             Return CompleteResult
         Catch ex As Exception
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then
+                Try
+                    OleDbTran.Rollback()
+                Catch
+                End Try
+            End If
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -185,10 +190,17 @@ Partial Public Class PortalUserDAL
             Return CompleteResult
 
         Catch ex As Exception
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then
+                Try
+                    OleDbTran.Rollback()
+                Catch
+                End Try
+            End If
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
 
@@ -232,6 +244,8 @@ Partial Public Class PortalUserDAL
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
 
@@ -293,6 +307,8 @@ Partial Public Class PortalUserDAL
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
 
@@ -386,6 +402,8 @@ EndHere1:
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
 
     End Function
@@ -418,6 +436,8 @@ EndHere1:
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
 End Class
