@@ -37,6 +37,7 @@ Partial Public Class PortalUserDAL
             ' callers must check for both.
             Return Nothing
         Finally
+            obConnection.Close()
         End Try
     End Function
 
@@ -403,6 +404,8 @@ Partial Public Class PortalUserDAL
                 strSql &= " and pu.puc_email=ps.ptc_email AND pu.pun_slno = ps.pun_slno and PU.puc_email = ? and pu.pun_slno=?"
                 obCommand.Parameters.AddWithValue("@puc_email", sEmailId.Trim)
                 obCommand.Parameters.AddWithValue("@pun_slno", sUserid.Trim)
+            Else
+                strSql &= " and 1=0"
             End If
 
 
