@@ -16,7 +16,8 @@ Partial Public Class PortalUserDAL
         Dim coraConnection As New OleDbConnection()
         Dim coraCmd As New OleDbCommand()
         Dim dt As New DataTable
-        Dim Transaction As OleDbTransaction
+        Dim Transaction As OleDbTransaction = Nothing
+        Dim nRows As Integer = 0
         Dim sSql As String = ""
         Try
             coraConnection.ConnectionString = cAppSettings.GetConnectionString()
@@ -29,21 +30,22 @@ Partial Public Class PortalUserDAL
 
             Using dr As OleDbDataReader = coraCmd.ExecuteReader
                 dt.Load(dr)
+                nRows = dr.RecordsAffected
             End Using
 
             'Return result
             Transaction.Commit()
             coraConnection.Close()
-            Return True
+            Return nRows > 0
 
         Catch ex As Exception
 
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             cAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
@@ -75,7 +77,7 @@ Partial Public Class PortalUserDAL
             Return Nothing
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
@@ -199,7 +201,7 @@ Partial Public Class PortalUserDAL
             Return Nothing
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
@@ -310,7 +312,7 @@ Partial Public Class PortalUserDAL
             Return Nothing
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
@@ -456,7 +458,7 @@ Partial Public Class PortalUserDAL
             Return Nothing
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
@@ -488,7 +490,7 @@ Partial Public Class PortalUserDAL
             Return Nothing
 
         Finally
-
+            coraConnection.Close()
         End Try
 
     End Function
