@@ -64,6 +64,8 @@ Partial Public Class PortalUserDAL
 
             Return False
         Finally
+            OleDbCommand.Dispose()
+            OleDbConnection.Dispose()
         End Try
     End Function
     Public Function AddPatientToAccountForApi(ByVal userId As String, ByVal sName As String, ByVal MobileNumber As String, ByVal MRDNumber As String, _
@@ -183,6 +185,8 @@ Partial Public Class PortalUserDAL
 
             Return False
         Finally
+            OleDbCommand.Dispose()
+            OleDbConnection.Dispose()
         End Try
     End Function
 
@@ -251,6 +255,8 @@ Partial Public Class PortalUserDAL
                        HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            OleDbCommand.Dispose()
+            OleDbConnection.Dispose()
         End Try
     End Function
 
@@ -307,6 +313,8 @@ Partial Public Class PortalUserDAL
                        HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            OleDbCommand.Dispose()
+            OleDbConnection.Dispose()
         End Try
     End Function
 
@@ -380,6 +388,8 @@ Partial Public Class PortalUserDAL
                        HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            OleDbCommand.Dispose()
+            OleDbConnection.Dispose()
         End Try
     End Function
 
