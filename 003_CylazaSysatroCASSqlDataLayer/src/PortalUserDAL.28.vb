@@ -108,7 +108,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            sqlconCAS.Close()
         End Try
     End Function
 
@@ -128,7 +128,7 @@ Partial Public Class PortalUserDAL
             strSql = " select * FROM (SELECT  n.pt_no, n.non_slno, n.noc_title, n.noc_description, n.noc_eddate, n.noc_important,"
             strSql += " n.noc_entitytype,n.noc_entityid,n.noc_read, PP.PUN_SLNO,PP.PPN_MEMBERSLNO from NOTIFICATIONS N ,  portalpatients pp where"
             strSql += " n.pt_no=pp.pt_no and  N.PT_NO IN (" & (PATID) & ")"
-            strSql += "   and n.noc_status = 'Y' AND PP.PUN_SLNO =  " & userid.Trim.Replace("'", "''")
+            strSql += "   and n.noc_status = 'Y' AND PP.PUN_SLNO =  '" & userid.Trim.Replace("'", "''") & "'"
 
             If context = "unread" Then
                 strSql += " and n.noc_read='N'"
@@ -158,6 +158,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("" & Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
+            sqlconCAS.Close()
         End Try
 
     End Function
@@ -218,7 +219,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            sqlconCAS.Close()
         End Try
 
     End Function
@@ -324,7 +325,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            sqlconCAS.Close()
         End Try
 
     End Function
@@ -362,10 +363,11 @@ Partial Public Class PortalUserDAL
             sqlconCAS.Close()
             Return True
         Catch ex As Exception
-            sqlTrans.Rollback()
+            If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             objAppSettings.SaveTextToFile("" & Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return False
         Finally
+            sqlconCAS.Close()
         End Try
     End Function
 
@@ -381,7 +383,7 @@ Partial Public Class PortalUserDAL
             sqlconCAS.Open()
             sqlcmdCAS.Connection = sqlconCAS
 
-            strSql = "select  count(*) cnt from notifications where PT_NO IN ('" & PATID & "') AND noc_read ='N' and  NOC_STATUS = 'Y'"
+            strSql = "select  count(*) cnt from notifications where PT_NO IN ('" & PATID.Replace("'", "''") & "') AND noc_read ='N' and  NOC_STATUS = 'Y'"
 
 
             sqlcmdCAS.CommandText = strSql
@@ -415,7 +417,7 @@ Partial Public Class PortalUserDAL
             sqlconCAS.Open()
             sqlcmdCAS.Connection = sqlconCAS
 
-            strSql = "select  count(*) cnt from notifications where   NOC_ENTITYTYPE IN ('lab_result','radiology') and NOC_STATUS = 'Y' and   PT_NO IN ('" & PATID & "') AND noc_read ='N'"
+            strSql = "select  count(*) cnt from notifications where   NOC_ENTITYTYPE IN ('lab_result','radiology') and NOC_STATUS = 'Y' and   PT_NO IN ('" & PATID.Replace("'", "''") & "') AND noc_read ='N'"
 
 
             sqlcmdCAS.CommandText = strSql
