@@ -118,7 +118,8 @@ Partial Public Class PortalUserDAL
                                        " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
         Finally
-
+            objCommand.Dispose()
+            objcn.Dispose()
         End Try
     End Function
 
@@ -224,7 +225,7 @@ Partial Public Class PortalUserDAL
 
             Return sbusy
         Catch ex As Exception
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                                        " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                        " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -285,7 +286,7 @@ Partial Public Class PortalUserDAL
             objcn.Close()
             Return True
         Catch ex As Exception
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                                        " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                        " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -380,7 +381,8 @@ Partial Public Class PortalUserDAL
                                        " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
         Finally
-
+            objCommand.Dispose()
+            objcn.Dispose()
         End Try
     End Function
 
@@ -412,7 +414,9 @@ Partial Public Class PortalUserDAL
             sSQLString += " from TESTRESULT , PRODESCRIPTION where TESTRESULT.TSC_PDCODESUB = PRODESCRIPTION.PD_CODE AND  TESTRESULT.TSC_CHECKED = 'Y' "
             sSQLString += " AND TESTRESULT.PT_NO = '" & PATID.Trim().Replace("'", "''") & "'"
             sSQLString += " AND TESTRESULT.TSC_NORMTYPE = 'N'"
-            sSQLString += " AND TESTRESULT.TSC_PDCODESUB = '" & chartId.Trim().Replace("'", "''") & "'"
+            If chartId <> "" Then
+                sSQLString += " AND TESTRESULT.TSC_PDCODESUB = '" & chartId.Trim().Replace("'", "''") & "'"
+            End If
             ' The date range applies only when startDate is given, and endDate is then required
             ' too. Both must match 'yyyy/mm/dd hh24:mi:ss'. BETWEEN includes both ends.
             If startDate <> "" Then
@@ -434,7 +438,8 @@ Partial Public Class PortalUserDAL
                                        " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
         Finally
-
+            objCommand.Dispose()
+            objcn.Dispose()
         End Try
     End Function
 
@@ -472,13 +477,14 @@ Partial Public Class PortalUserDAL
             objcn.Close()
             Return True
         Catch ex As Exception
-            objTrans.Rollback()
+            If objTrans IsNot Nothing Then objTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                                       " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                       " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-
+            objCommand.Dispose()
+            objcn.Dispose()
         End Try
     End Function
     Public Function GetDoctorReviewListForApi(sUserId As String, sHospitalCode As String, sDoctorCode As String, spageId As String, sSort As String) As DataTable
@@ -546,6 +552,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("" & Me.GetType().Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
+            objcmd.Dispose()
+            objcn.Dispose()
         End Try
     End Function
     Public Function GetFeedBackListForApi() As DataTable
@@ -584,6 +592,8 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("" & Me.GetType().Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
+            objcmd.Dispose()
+            objcn.Dispose()
         End Try
     End Function
 #End Region
