@@ -87,7 +87,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            conn.Close()
         End Try
     End Function
     Function GetDoctorDetails(ByVal PATID As String, ByVal consultationId As String) As DataTable
@@ -118,7 +118,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile(Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
-
+            conn.Close()
         End Try
     End Function
     Function CheckUSerExists(ByVal nUSerId As String) As DataTable
@@ -148,7 +148,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile(Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
-
+            conn.Close()
         End Try
     End Function
 
@@ -182,7 +182,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile(Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
-
+            conn.Close()
         End Try
     End Function
 
@@ -275,7 +275,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile(Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return False
         Finally
-
+            conn.Close()
         End Try
     End Function
     Function GetOtpForMember(ByVal sUserid As String, ByVal sMemberId As String) As DataTable
@@ -310,7 +310,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            conn.Close()
         End Try
     End Function
     Function UpdateMemeber(ByVal sUserId As String, ByVal memberId As String, ByVal sMobNo As String, ByVal sEmail As String) As Boolean
