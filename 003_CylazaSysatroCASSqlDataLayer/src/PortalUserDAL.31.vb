@@ -36,7 +36,8 @@ Partial Public Class PortalUserDAL
             ' token, so both cases need a check.
             Return Nothing
         Finally
-
+            cmddb.Dispose()
+            conndb.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -68,12 +69,13 @@ Partial Public Class PortalUserDAL
             conndb.Close()
             Return True
         Catch ex As Exception
-            ttn.Rollback()
+            If ttn IsNot Nothing Then ttn.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , " + _
                                                       "Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-
+            cmddb.Dispose()
+            conndb.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -95,7 +97,7 @@ Partial Public Class PortalUserDAL
             cmddb.Connection = conndb
             ' Both values must be non-empty before any query runs, so a missing number or mobile
             ' returns False without touching the database.
-            If sMrdNumber <> "" And sMobNo <> "" Then
+            If sMrdNumber <> "" And Trim(sMobNo) <> "" Then
                 sQueryString = "SELECT P.PT_NO from patient P"
 
                 If sMrdNumber.Trim.Length <> 0 Then
@@ -160,6 +162,8 @@ Partial Public Class PortalUserDAL
                                                       "Exception: " & ex.Message & " " & "Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            cmddb.Dispose()
+            conndb.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -201,7 +205,7 @@ Partial Public Class PortalUserDAL
             ttn.Commit()
             conndb.Close()
         Catch ex As Exception
-            ttn.Rollback()
+            If ttn IsNot Nothing Then ttn.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , " & _
                                                       "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -246,7 +250,7 @@ Partial Public Class PortalUserDAL
             ttn.Commit()
             conndb.Close()
         Catch ex As Exception
-            ttn.Rollback()
+            If ttn IsNot Nothing Then ttn.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , " & _
                                                       "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -279,12 +283,13 @@ Partial Public Class PortalUserDAL
             ttn.Commit()
             conndb.Close()
         Catch ex As Exception
-            ttn.Rollback()
+            If ttn IsNot Nothing Then ttn.Rollback()
             objAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , " + _
                                                       "Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            cmddb.Dispose()
+            conndb.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -489,7 +494,7 @@ Partial Public Class PortalUserDAL
             ttn.Commit()
             conndb.Close()
         Catch ex As Exception
-            ttn.Rollback()
+            If ttn IsNot Nothing Then ttn.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , " & _
                                                       "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
