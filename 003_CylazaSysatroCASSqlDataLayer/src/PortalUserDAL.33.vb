@@ -401,11 +401,12 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             appSettings.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-
+            MyCommand.Dispose()
+            MyConnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -442,7 +443,7 @@ Partial Public Class PortalUserDAL
             'PATIENT CHECKING CONDITION
 
 
-            If mobNo <> "" Then
+            If Trim(mobNo) <> "" Then
                 sqlstring = "SELECT PU.PUC_MOBILE from portaluser PU"
 
                 If mobNo.Trim.Length <> 0 Then
@@ -482,7 +483,7 @@ Partial Public Class PortalUserDAL
             End If
 
             ' An empty mrdno skips the patient lookup and reports "Existing".
-            If mrdno <> "" Then
+            If Trim(mrdno) <> "" Then
 
                 sqlstring = "SELECT P.PT_NO from patient P"
 
