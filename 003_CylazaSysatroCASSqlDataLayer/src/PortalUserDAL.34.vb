@@ -100,13 +100,17 @@ Partial Public Class PortalUserDAL
             strSearchQry += "         AND NVL (SCANRESULT.SCAN_ENTERED, 'N') = 'Y' "
             strSearchQry += "         AND SCANRESULT.TSC_PDCODESUB IS NULL "
             strSearchQry += "         AND SCANRESULT.BMC_SLNO = ? "
-            strSearchQry += "         AND BILLMAST.MH_CODE = ? "
+            If mhcode <> "" Then
+                strSearchQry += "         AND BILLMAST.MH_CODE = ? "
+            End If
             strSearchQry += "       ORDER BY BILLMAST.BMD_DATE DESC, BILLMAST.BM_NO, PRODESCRIPTION.PDC_DESC "
             objOleDbCommand.CommandText = strSearchQry
-            ' OLE DB binds ? placeholders by position, not by name. These two must stay in the
-            ' order of the placeholders: BillNo, which matches BMC_SLNO, then mhcode.
+            ' OLE DB binds ? placeholders by position, not by name. These must stay in the
+            ' order of the placeholders: BillNo, which matches BMC_SLNO, then mhcode when given.
             objOleDbCommand.Parameters.AddWithValue("@BillNo", If(BillNo, ""))
-            objOleDbCommand.Parameters.AddWithValue("@MhCode", If(mhcode, ""))
+            If mhcode <> "" Then
+                objOleDbCommand.Parameters.AddWithValue("@MhCode", If(mhcode, ""))
+            End If
             Using dataReader As OleDbDataReader = objOleDbCommand.ExecuteReader()
                 dt.Load(dataReader)
             End Using
