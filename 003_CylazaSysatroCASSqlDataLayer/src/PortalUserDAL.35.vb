@@ -128,7 +128,7 @@ Partial Public Class PortalUserDAL
                                     "    AND DISBILLMAST.US_CODE =USERS.US_CODE (+) AND DISBILLMAST.DMD_DATE >= trunc(sysdate)-30 " & _
                                     "    AND DISBILLMAST.DMC_CACR   IN ( 'C','R')  AND DMC_CANCEL             IS NULL  " & _
                                     "    AND DISBILLMAST.CN_CODE     =IPCOUNTER.CN_CODE AND DMN_FINALPTPAYABLE      > 0  " & _
-                                    "    AND (NVL(DMN_CHRECVD,0)+(NVL(DMN_CHRECVD,0)+ NVL(DMN_SALESTAXCHCOLL,0)+ NVL(DMN_CESSCHCOLL,0))      < abs(Dmn_Finalptpayable))  "
+                                    "    AND ((NVL(DMN_CHRECVD,0)+ NVL(DMN_SALESTAXCHCOLL,0)+ NVL(DMN_CESSCHCOLL,0))      < abs(Dmn_Finalptpayable))  "
 
             If (PortalUser.Length > 0) Then
                 strQuery = strQuery & "    AND DISBILLMAST.PT_NO in (Select pt_no from portalpatients where PUN_SLNO=" & Val(PortalUser) & " and pt_no is not null) "
