@@ -70,6 +70,8 @@ Partial Public Class PortalUserDAL
             dbo.SaveTextToFile(vbNewLine & Me.GetType.Name & " - Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source)
             Return Nothing
         Finally
+            dbocmd.Dispose()
+            dboconnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -144,6 +146,8 @@ Partial Public Class PortalUserDAL
             dbo.SaveTextToFile(vbNewLine & Me.GetType.Name & " - Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source)
             Return Nothing
         Finally
+            dbocmd.Dispose()
+            dboconnection.Dispose()
         End Try
     End Function
     Public Function GetHospitalMail() As String
@@ -235,6 +239,8 @@ Partial Public Class PortalUserDAL
             dbo.SaveTextToFile(vbNewLine & Me.GetType.Name & " - Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source)
             Return Nothing
         Finally
+            dbocmd.Dispose()
+            dboconnection.Dispose()
         End Try
     End Function
     Public Function GetBlockedTokens(ByVal DoCode As String, ByVal MHCode As String, ByVal cs_code As String, Optional ByVal APDDate As String = "") As DataTable
@@ -250,7 +256,7 @@ Partial Public Class PortalUserDAL
             ' Each row is one blocked token range, from APN_FROMTOKEN to APN_TOTOKEN. Only blocks
             ' with APC_Canceled = 'N' are included.
             sSQL = "select APN_FROMTOKEN,APN_TOTOKEN from APPBLOCK where MH_CODE= '" & Replace(MHCode, "'", "''") & "' and DO_CODE='" & Replace(DoCode, "'", "''") & "'"
-            If APDDate IsNot String.Empty Then
+            If APDDate <> "" Then
                 ' An explicit date must be in DD-MM-YYYY. TRUNC drops the time on APD_DATE so any
                 ' block on that day matches.
                 sSQL += " and TRUNC(APD_DATE) = TO_DATE('" & Replace(APDDate, "'", "''") & "', 'DD-MM-YYYY') and cs_code = '" & Replace(cs_code, "'", "''") & "' and APC_Canceled='N'"
