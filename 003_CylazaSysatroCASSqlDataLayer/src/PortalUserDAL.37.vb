@@ -41,7 +41,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return dtDoctor
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -364,7 +364,7 @@ Partial Public Class PortalUserDAL
 
             CMDSTR = CMDSTR + "  ORDER BY CUSTOMER.CUC_NAME    ASC   "
             CMDSTR = CMDSTR & " )"
-            If ListCount = -1 And PageNumber = -1 Then
+            If (ListCount = "" OrElse ListCount = -1) And (PageNumber = "" OrElse PageNumber = -1) Then
                 CMDSTR = CMDSTR & " "
             Else
                 CMDSTR = CMDSTR & "  where  RowNumber between " & ((PageNumber - 1) * ListCount) + 1 & "   and " & (PageNumber * ListCount)
