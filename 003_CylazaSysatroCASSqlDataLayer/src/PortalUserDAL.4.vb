@@ -2,6 +2,8 @@ Imports Cylaza.Sysatro.CAS.Core
 Imports System.Data.OleDb
 Partial Public Class PortalUserDAL
   Public Function AddPatientToAccount(ByVal _portalUserDto As PortalUserDto) As Boolean
+    Dim objBaseCon As New OleDbConnection
+    Dim objBaseTran As OleDbTransaction = Nothing
 
     Dim objAppSettings As New AppSettings
     Dim objclassDBFunctions As ClassDbFunctions
@@ -19,6 +21,8 @@ Partial Public Class PortalUserDAL
       objoleCmd.Connection = objoleCon
       objOleTran = objoleCon.BeginTransaction()
       objoleCmd.Transaction = objOleTran
+      objoleCmd.CommandText = " LOCK TABLE PORTALPATIENTS IN EXCLUSIVE MODE "
+      objoleCmd.ExecuteNonQuery()
       strQuery = " SELECT (NVL(MAX(TO_NUMBER(PPN_MEMBERSLNO)),0)+1) NEXT_MEMBERSLNO FROM PORTALPATIENTS WHERE PUN_SLNO=? "
       objoleCmd.CommandText = strQuery
       objoleCmd.Parameters.Clear()
@@ -34,19 +38,17 @@ Partial Public Class PortalUserDAL
       objoleCmd.Parameters.AddWithValue("?", _portalUserDto.SubPatientNo)
       objoleCmd.Parameters.AddWithValue("?", _nextmemberID)
       objoleCmd.ExecuteNonQuery()
-      objOleTran.Commit()
-      objoleCon.Close()
 
       Dim _basedb As String = ""
       If _basedb.Trim.Length = 0 Then _basedb = System.Configuration.ConfigurationManager.AppSettings("ConnString").ToString()
       If objAppSettings.GetConnectionString().Equals(_basedb) = False Then
 
         '''''''''''Base DB'''''''''''''''
-        objoleCon.ConnectionString = _basedb
-        objoleCon.Open()
-        objoleCmd.Connection = objoleCon
-        objOleTran = objoleCon.BeginTransaction()
-        objoleCmd.Transaction = objOleTran
+        objBaseCon.ConnectionString = _basedb
+        objBaseCon.Open()
+        objoleCmd.Connection = objBaseCon
+        objBaseTran = objBaseCon.BeginTransaction()
+        objoleCmd.Transaction = objBaseTran
         strQuery = " INSERT INTO PORTALPATIENTS (PUN_SLNO, PT_NO, PPN_ACTIVE, PPN_ADDDATE, PPC_REGMODE, PPC_CREATEDBY,PPN_MEMBERSLNO) "
 
         strQuery = strQuery & "VALUES (?,?,1,SYSDATE,'W',NULL,?) "
@@ -56,18 +58,24 @@ Partial Public Class PortalUserDAL
         objoleCmd.Parameters.AddWithValue("?", _portalUserDto.SubPatientNo)
         objoleCmd.Parameters.AddWithValue("?", _nextmemberID)
         objoleCmd.ExecuteNonQuery()
-        objOleTran.Commit()
-        objoleCon.Close()
       End If
+      If objBaseTran IsNot Nothing Then
+        objBaseTran.Commit()
+        objBaseCon.Close()
+      End If
+      objOleTran.Commit()
+      objoleCon.Close()
       Return True
     Catch ex As Exception
-      If objOleTran IsNot Nothing Then objOleTran.Rollback()
+      If objBaseTran IsNot Nothing AndAlso objBaseTran.Connection IsNot Nothing Then objBaseTran.Rollback()
+      If objOleTran IsNot Nothing AndAlso objOleTran.Connection IsNot Nothing Then objOleTran.Rollback()
       objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
       Return False
     Finally
       objoleCmd.Dispose()
       objoleCon.Dispose()
+      objBaseCon.Dispose()
     End Try
   End Function
   Public Function InactiveActivePatientFromAccount(ByVal _portalUserDto As PortalUserDto) As Boolean
