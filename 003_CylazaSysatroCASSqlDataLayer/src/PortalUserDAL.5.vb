@@ -216,7 +216,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            objOledbTransaction.Rollback()
+            If objOledbTransaction IsNot Nothing Then objOledbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -270,7 +270,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            objOledbTransaction.Rollback()
+            If objOledbTransaction IsNot Nothing Then objOledbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -474,7 +474,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            objOledbTransaction.Rollback()
+            If objOledbTransaction IsNot Nothing Then objOledbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -522,7 +522,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            objOledbTransaction.Rollback()
+            If objOledbTransaction IsNot Nothing Then objOledbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
