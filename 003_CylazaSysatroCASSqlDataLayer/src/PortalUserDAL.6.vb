@@ -40,7 +40,7 @@ Partial Public Class PortalUserDAL
             cnOLE.Close()
             Return True
         Catch ex As Exception
-            trns.Rollback()
+            If trns IsNot Nothing Then trns.Rollback()
             ' The log line reads HttpContext.Current.Request.RawUrl, so this path expects to run
             ' within an ASP.NET request.
             Apps.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -398,6 +398,9 @@ Partial Public Class PortalUserDAL
 
             ' The next serial number is read inside the same transaction as the insert. An empty
             ' PORTALFUND gives 1, and a highest PFN_SLNO of 41 gives 42.
+            Sql = "LOCK TABLE PORTALFUND IN EXCLUSIVE MODE"
+            cmOLE.CommandText = Sql
+            cmOLE.ExecuteNonQuery()
             Sql = "SELECT NVL(MAX(PFN_SLNO),0) + 1 FROM  PORTALFUND "
             cmOLE.CommandText = Sql
             slNo = cmOLE.ExecuteScalar()
@@ -424,7 +427,7 @@ Partial Public Class PortalUserDAL
             cnOLE.Close()
             Return True
         Catch ex As Exception
-            trns.Rollback()
+            If trns IsNot Nothing Then trns.Rollback()
             Apps.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
