@@ -223,7 +223,7 @@ Partial Public Class PortalUserDAL
                 ' The (+) keeps bookings whose doctor code has no DOCTOR row, with DOC_NAME null.
                 ' The second half of the union uses a plain join and drops such bookings.
                 strSQL &= "           WHERE  DOCTOR.DO_CODE(+) = ADVBOOKBLCK.DO_CODE   "
-                strSQL &= "       AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE"
+                strSQL &= "       AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE(+)"
                 strSQL &= "                 AND ADVBOOKBLCK.PT_NO = PATIENT.PT_NO(+) "
 
                 If FutureApp = True Then
@@ -409,7 +409,7 @@ Partial Public Class PortalUserDAL
                 strSQL &= "            FROM ADVBOOKBLCK, DOCTOR, PATIENT ,SALUTATION C, SALUTATION D"
                 strSQL &= "           WHERE     DOCTOR.DO_CODE(+) = ADVBOOKBLCK.DO_CODE "
                 strSQL &= "                 AND ADVBOOKBLCK.PT_NO = PATIENT.PT_NO(+) "
-                strSQL &= "     AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE"
+                strSQL &= "     AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE(+)"
                 If FutureApp = True Then
                     strSQL &= "                 AND ADVBOOKBLCK.PTD_DATE >= TRUNC (SYSDATE) AND "
                 Else
