@@ -31,7 +31,7 @@ Partial Public Class PortalUserDAL
 
             If apDto.ApBk_AppStandBy = "N" Then
 
-                selectQStr = "select F_APPOINT_EXISTS(To_DATE('" + appFromTime + "','dd/MM/yyyy hh24:mi:ss'),  To_DATE('" + appToTime + "','dd/MM/yyyy hh24:mi:ss'), '" & Replace(apDto.ApBk_DoctorCode, "'", "''") & "'," + Str(NewAppFlag) + ", " & Str(apDto.ApBk_AppToken) & ",,'" & Replace(apDto.ApBk_SessionCode, "'", "''") & "') as ReType from dual"
+                selectQStr = "select F_APPOINT_EXISTS(To_DATE('" + appFromTime + "','dd/MM/yyyy hh24:mi:ss'),  To_DATE('" + appToTime + "','dd/MM/yyyy hh24:mi:ss'), '" & Replace(apDto.ApBk_DoctorCode, "'", "''") & "'," + Str(NewAppFlag) + ", " & Str(apDto.ApBk_AppToken) & ",null,null,null,null,'" & Replace(apDto.ApBk_SessionCode, "'", "''") & "') as ReType from dual"
 
             Else
                 ''if stand by appoint 
@@ -54,7 +54,7 @@ Partial Public Class PortalUserDAL
 
             ClsConnection.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
               System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            retType = Nothing
+            Throw
         Finally
             selectCmd.Dispose()
             objConnection.Dispose()
@@ -107,7 +107,9 @@ Partial Public Class PortalUserDAL
             insertQstr = insertQstr.Replace("@DO_CODE", "'" & Replace(apDto.ApBk_DoctorCode, "'", "''") & "'")
 
             If apDto.ApBk_AppMode = Core.HospitalSettingsDto.AppointmentModes.Slot Then
-                insertQstr = insertQstr.Replace("@CS_CODE", "'" & GetSessionID(apDto.ApBk_AppFrom.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture)) & "'")
+                Dim slotSessionID As String = GetSessionID(apDto.ApBk_AppFrom.ToString("HH:mm", System.Globalization.CultureInfo.InvariantCulture))
+                If slotSessionID Is Nothing Then slotSessionID = Replace(apDto.ApBk_SessionCode, "'", "''")
+                insertQstr = insertQstr.Replace("@CS_CODE", "'" & slotSessionID & "'")
             Else
                 insertQstr = insertQstr.Replace("@CS_CODE", "'" & Replace(apDto.ApBk_SessionCode, "'", "''") & "'")
             End If
