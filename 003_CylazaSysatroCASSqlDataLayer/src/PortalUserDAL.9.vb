@@ -353,15 +353,15 @@ Partial Public Class PortalUserDAL
             Dim gJSONMsg As String = ""
 
             gJSONMsg = "{"
-            gJSONMsg = gJSONMsg + """PatientName"" : """ & gPatientName & ""","
-            gJSONMsg = gJSONMsg + """AppDate"" : """ & gAppDate & ""","
+            gJSONMsg = gJSONMsg + """PatientName"" : """ & JsonEscape(gPatientName) & ""","
+            gJSONMsg = gJSONMsg + """AppDate"" : """ & JsonEscape(gAppDate) & ""","
             gJSONMsg = gJSONMsg + """Token"" : """ & Trim(Str(gToken)) & ""","
-            gJSONMsg = gJSONMsg + """Time"" : """ & gSlotTime & ""","
-            gJSONMsg = gJSONMsg + """Approxtime"" : """ & gSlotTime & ""","
+            gJSONMsg = gJSONMsg + """Time"" : """ & JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Approxtime"" : """ & JsonEscape(gSlotTime) & ""","
 
-            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & gSalutation & ""","
-            gJSONMsg = gJSONMsg + """Doctor"" : """ & gDoctorName & ""","
-            gJSONMsg = gJSONMsg + """Hospital"" : """ & gHospiatlName & """"
+            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & JsonEscape(gSalutation) & ""","
+            gJSONMsg = gJSONMsg + """Doctor"" : """ & JsonEscape(gDoctorName) & ""","
+            gJSONMsg = gJSONMsg + """Hospital"" : """ & JsonEscape(gHospiatlName) & """"
             gJSONMsg &= "}"
 
 
@@ -375,7 +375,7 @@ Partial Public Class PortalUserDAL
             oDBCmd.Parameters.AddWithValue("?", If(gHospitalCode, ""))
             oDBCmd.Parameters.AddWithValue("?", gJSONMsg)
             oDBCmd.ExecuteNonQuery()
-            oRet = False
+            oRet = True
         Catch ex As Exception
 
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -490,6 +490,14 @@ Partial Public Class PortalUserDAL
 
         Return strRetVal
 
+    End Function
+
+    ''' <summary>
+    ''' Escapes a backslash and a double quote, so that a name holding either still gives valid
+    ''' JSON text in SMC_JSONDATA; any other text is kept as it is.
+    ''' </summary>
+    Private Shared Function JsonEscape(ByVal sText As String) As String
+        Return Replace(Replace(sText, "\", "\\"), """", "\""")
     End Function
 
 End Class
