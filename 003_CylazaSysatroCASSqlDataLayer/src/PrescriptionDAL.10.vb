@@ -232,10 +232,10 @@ Partial Public Class PrescriptionDAL
                 sSql = sSql & "        AND A.PT_NO       =:PtNo"
                 oOracleCommand.Parameters.AddWithValue("PtNo", PtNo)
             End If
-            sSql = sSql & "         AND F.FTN_CODE  = A.FTN_CODE (+) "
+            sSql = sSql & "         AND F.FTN_CODE (+) = A.FTN_CODE "
             sSql = sSql & "         AND A.US_CODE = U.US_CODE(+) "
             sSql = sSql & "         AND A.EFC_ORDERBY = G.DO_CODE(+) "
-            sSql = sSql & "        AND A.MH_CODE  =:HoCode"
+            sSql = sSql & "        AND A.MH_CODE  =:HoCode "
             ' ASP.NET session keys are case-insensitive, so HoCode, hoCode and HOCODE in this
             ' class all read the same entry.
             oOracleCommand.Parameters.AddWithValue("HoCode", If(CStr(HttpContext.Current.Session("HoCode")), ""))
@@ -362,7 +362,7 @@ Partial Public Class PrescriptionDAL
             oOleDbTransaction = OleDbConnection.BeginTransaction()
             oOleDbCommand.Transaction = oOleDbTransaction
 
-            sSql = "SELECT DS_CODE FROM " & sClinicalUser & "DOSAGEMAST WHERE DSC_ALIAS=?"
+            sSql = "SELECT DS_CODE FROM " & sClinicalUser & "DOSAGEMAST WHERE UPPER(DSC_ALIAS)=?"
             oOleDbCommand.CommandText = sSql
             oOleDbCommand.Parameters.AddWithValue("DSC_ALIAS", frequency.ToUpper)
             ' When no alias matches, ExecuteScalar returns Nothing, which becomes 0 in an
@@ -458,7 +458,7 @@ Partial Public Class PrescriptionDAL
 
         Catch ex As Exception
 
-            oOleDbTransaction.Rollback()
+            If oOleDbTransaction IsNot Nothing Then oOleDbTransaction.Rollback()
 
             oAppSett.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & _
                 MethodInfo.GetCurrentMethod().Name & " , Exception: " & _
