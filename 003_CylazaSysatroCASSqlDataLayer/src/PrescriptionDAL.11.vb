@@ -421,6 +421,8 @@ Partial Public Class PrescriptionDAL
         Finally
             cmd.Dispose()
             conn.Dispose()
+            cmdR.Dispose()
+            connR.Dispose()
         End Try
 
     End Function
