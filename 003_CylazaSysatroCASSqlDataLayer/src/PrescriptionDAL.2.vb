@@ -91,7 +91,7 @@ Partial Public Class PrescriptionDAL
             If SchemeCode.Length > 0 Then
                 ' A medicine with no active matching scheme row gets 'N'. Otherwise it gets 'I'
                 ' when Insured, else 'Y'.
-                sSQL += "      ,decode(Schememedicine.sc_CODE,null,'N'," & IIf(Insured = True, "'I'", "'Y'") & ") Scheme "
+                sSQL += "      ,decode(Schememedicine.sc_CODE,null,'N'," & IIf(IsInsured(Insured), "'I'", "'Y'") & ") Scheme "
             Else
                 sSQL += "     ,'N' Scheme "
             End If
@@ -185,7 +185,7 @@ Partial Public Class PrescriptionDAL
                 sSQL += "           NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME,DOCTOR.DOC_NAME,nvl(salutation.sac_alias,'Dr.') as DocSalutAlias,A.RM_CODE RemarkCode, "
                 sSQL += "         E.ITC_CAT_TYPE CATAGORY, 'N' DISCMEDICINE,1 Approval,A.VSN_ORDER,'' EP_CODE,'N' OMC_DRAFT  "
                 If SchemeCode.Length > 0 Then
-                    sSQL += "      ,decode(Schememedicine.sc_CODE,null,'N'," & IIf(Insured = True, "'I'", "'Y'") & ") Scheme "
+                    sSQL += "      ,decode(Schememedicine.sc_CODE,null,'N'," & IIf(IsInsured(Insured), "'I'", "'Y'") & ") Scheme "
                 Else
                     sSQL += "     ,'N' Scheme "
                 End If
@@ -424,6 +424,8 @@ Partial Public Class PrescriptionDAL
         Finally
             myCommanddb.Dispose()
             myConndb.Dispose()
+            myCommandfunc.Dispose()
+            myConnfunc.Dispose()
         End Try
     End Function
 
@@ -439,5 +441,13 @@ Partial Public Class PrescriptionDAL
         End If
         cmdDb.Parameters.AddWithValue("?", value)
         Return "?"
+    End Function
+
+    Private Function IsInsured(ByVal value As String) As Boolean
+        Dim flag As Boolean
+        Dim num As Double
+        If Boolean.TryParse(value, flag) Then Return flag
+        If Double.TryParse(value, num) Then Return num <> 0
+        Return String.Equals(value, "Y", StringComparison.OrdinalIgnoreCase)
     End Function
 End Class
