@@ -253,7 +253,7 @@ Partial Public Class PrescriptionDAL
                     ' Bound in text order: IP number, favourites doctor, then pharmacy when
                     ' filtering by stock.
                     cmd.Parameters.AddWithValue("@IpNo", OpId)
-                    cmd.Parameters.AddWithValue("@DoCode", Do_Code.Trim())
+                    cmd.Parameters.AddWithValue("@DoCode", If(Do_Code, "").Trim())
                     If pharmcywisemed = True Then
                         cmd.Parameters.AddWithValue("@PhCode", If(PharmacyCode, ""))
                     End If
