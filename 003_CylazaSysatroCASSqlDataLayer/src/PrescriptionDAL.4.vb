@@ -260,7 +260,7 @@ Partial Public Class PrescriptionDAL
             sSQL = sSQL & "         " & sClinicalUser & "FLUIDTYPEMAST F,  "
             sSQL += "          USERS U , DOCTOR G "
             sSQL = sSQL & "   WHERE      A.OPN_KEY = " & OpnKey
-            sSQL += "         AND F.FTN_CODE  = A.FTN_CODE (+) "
+            sSQL += "         AND A.FTN_CODE = F.FTN_CODE(+) "
             sSQL += "         AND A.US_CODE = U.US_CODE(+) "
             sSQL += "         AND A.EFC_ORDERBY = G.DO_CODE(+) "
             sSQL += "ORDER BY A.VSN_ORDER  "
