@@ -235,7 +235,7 @@ Partial Public Class PrescriptionDAL
                 sSql = sSql & "        AND A.PT_NO       =:PtNo"
                 oOdbcCommand.Parameters.AddWithValue("PtNo", PtNo)
             End If
-            sSql = sSql & "         AND F.FTN_CODE  = A.FTN_CODE (+) "
+            sSql = sSql & "         AND A.FTN_CODE  = F.FTN_CODE (+) "
             sSql = sSql & "         AND A.US_CODE = U.US_CODE(+) "
             sSql = sSql & "         AND A.EFC_ORDERBY = G.DO_CODE(+) " 'Added on 17.9.2019
             ' Only infusions for the hospital code held in session are returned.
@@ -348,6 +348,7 @@ Partial Public Class PrescriptionDAL
 
             ' Commit runs only after every row has been updated.
             oTransaction.Commit()
+            Return True
 
         Catch ex As Exception
             ' The transaction is Nothing if the failure happened before BeginTransaction, for
@@ -439,6 +440,7 @@ Partial Public Class PrescriptionDAL
             Next
 
             oTransaction.Commit()
+            Return True
 
         Catch ex As Exception
             If oTransaction IsNot Nothing Then oTransaction.Rollback()
