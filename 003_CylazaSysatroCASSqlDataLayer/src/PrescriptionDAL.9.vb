@@ -287,7 +287,7 @@ Partial Public Class PrescriptionDAL
             Return _dataset_Master
         Catch ex As Exception
             _with1.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw New Exception("Failed to Load CheckItewiseItem", ex)
         Finally
             oleDBCmd.Dispose()
             oleDBConn.Dispose()
@@ -352,7 +352,7 @@ Partial Public Class PrescriptionDAL
             Return _dataset_Master
         Catch ex As Exception
             _with1.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw New Exception("Failed to Load LoadERInfusions", ex)
         Finally
             oraDbCmd.Dispose()
             oraDbConn.Dispose()
