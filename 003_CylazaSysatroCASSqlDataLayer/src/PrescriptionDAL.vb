@@ -211,8 +211,11 @@ Partial Public Class PrescriptionDAL
             myList1 = _ERMedList
 
             For Each Dto In myList1
+                If Dto.Removed OrElse Dto.ItemCode = "" OrElse sortedList.Any(Function(s) s.ItemCode = Dto.ItemCode) Then
+                    Continue For
+                End If
                 Dim myList As New List(Of ERMedicationDto)
-                myList = myList1.Where(Function(a) a.Removed = False) _
+                myList = myList1.Where(Function(a) a.Removed = False AndAlso a.ItemCode = Dto.ItemCode) _
                     .OrderBy(Function(x) x.ItemCode) _
                     .Select(Function(a) _
                                 a) _
@@ -412,6 +415,7 @@ Partial Public Class PrescriptionDAL
 
             optrans.Commit()
             cn.Close()
+            Return True
 
 
         Catch ex As Exception
