@@ -356,7 +356,7 @@ Public Class ProcedureScheduleDAL
             Return True
         Catch ex As Exception
             ApplicationSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            InsertTransaction.Rollback()
+            If InsertTransaction IsNot Nothing Then InsertTransaction.Rollback()
             Return False
         Finally
             MyCommand.Dispose()
@@ -446,7 +446,7 @@ Public Class ProcedureScheduleDAL
             Return True
         Catch ex As Exception
             ApplicationSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            InsertTransaction.Rollback()
+            If InsertTransaction IsNot Nothing Then InsertTransaction.Rollback()
             Return False
         Finally
             MyCommand.Dispose()
@@ -654,7 +654,7 @@ Public Class ProcedureScheduleDAL
             Return True
         Catch ex As Exception
             ApplicationSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            InsertTransaction.Rollback()
+            If InsertTransaction IsNot Nothing Then InsertTransaction.Rollback()
             Return False
         Finally
             MyCommand.Dispose()
