@@ -401,6 +401,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("" & Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
+            sqlconCAS.Close()
         End Try
 
     End Function
@@ -435,6 +436,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("" & Me.GetType.Name & " - MethodName : " & System.Reflection.MethodBase.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Return Nothing
         Finally
+            sqlconCAS.Close()
         End Try
 
     End Function
@@ -482,7 +484,7 @@ Partial Public Class PortalUserDAL
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-
+            sqlconCAS.Close()
         End Try
 
     End Function
