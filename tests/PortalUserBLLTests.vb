@@ -132,6 +132,33 @@ Public Class PortalUserBLLTests
     End Sub
 
     <Fact>
+    Public Sub AccountActivationIsReportedOnlyForAMobileNumberThatHasAnAccount()
+        TestDb.StartPage()
+        TestDb.Empty("portaluser")
+        TestDb.Exec("INSERT INTO portaluser (pun_slno, puc_name, puc_mobile, pun_active) VALUES (3, 'ANNA.JOSEPH', '9847000002', 0)")
+
+        Assert.False(New PortalUserBLL().AccountActivate("9847000009"))
+        Assert.True(New PortalUserBLL().AccountActivate("9847000002"))
+
+        Dim user = TestDb.Rows("SELECT pun_active, puc_mobilenoverified FROM portaluser WHERE pun_slno = 3").Rows(0)
+        Assert.Equal(1D, user("pun_active"))
+        Assert.Equal("Y", user("puc_mobilenoverified"))
+    End Sub
+
+    <Fact>
+    Public Sub LabResultChartListWithoutAChartIdListsThePatientsResults()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "prodescription")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN'), ('GLU', 'GLUCOSE')")
+        TestDb.Exec("INSERT INTO testresult (pt_no, tsc_pdcodesub, tsc_checked, tsc_normtype, tsn_result, tsd_checkdate) VALUES " &
+                    "('P0001', 'GLU', 'Y', 'N', 98, '2024-03-05 09:00'), ('P0001', 'HB', 'Y', 'N', 13.5, '2024-03-01 09:00'), ('P0002', 'HB', 'Y', 'N', 11, '2024-03-02 09:00')")
+
+        Dim chart As DataTable = New PortalUserBLL().GetLabResultChartList("P0001", "", "")
+
+        Assert.Equal({"HB 2024-03-01", "GLU 2024-03-05"}, chart.Rows.Cast(Of DataRow).Select(Function(r) r("TSC_PDCODESUB") & " " & r("TSD_CHECKDATE")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PortalDoctorsAreNumberedOneAfterAnother()
         TestDb.StartPage()
         TestDb.Empty("portalmultidoctor")
