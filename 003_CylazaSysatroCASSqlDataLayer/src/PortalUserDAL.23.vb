@@ -116,6 +116,8 @@ Partial Public Class PortalUserDAL
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
@@ -156,6 +158,8 @@ Partial Public Class PortalUserDAL
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
+            oCmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
