@@ -240,7 +240,7 @@ Partial Public Class PortalUserDAL
             Return True
 
         Catch ex As Exception
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then OleDbTran.Rollback()
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -432,7 +432,7 @@ EndHere1:
             oConn.Close()
             Return True
         Catch ex As Exception
-            OleDbTran.Rollback()
+            If OleDbTran IsNot Nothing Then OleDbTran.Rollback()
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message() + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl.ToString() + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
