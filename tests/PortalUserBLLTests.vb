@@ -118,6 +118,25 @@ Public Class PortalUserBLLTests
     End Sub
 
     <Fact>
+    Public Sub SignUpWithoutAPatientNumberIsNotRefusedForIt()
+        TestDb.StartPage()
+        TestDb.Empty("portaluser", "patient")
+
+        Assert.Equal("NotExisting", New PortalUserBLL().UserSignUpVerification("9847000005", "new@example.com", "NEW USER", "", "Male", "new.user", "Secret12", "", "", "", "", "", "MR"))
+    End Sub
+
+    <Fact>
+    Public Sub OtpLookupByMobileAndEmailWithoutUserIdGivesNoOtherPatientsPasscode()
+        TestDb.StartPage()
+        TestDb.Empty("portaluser", "portalpatients", "salutation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MS', 'MS.')")
+        TestDb.Exec("INSERT INTO portaluser (pun_slno, puc_name, puc_mobile, puc_email, pun_active) VALUES (1, 'ANNA', '9847000002', 'anna@example.com', 1), (2, 'BINU', '9847000009', 'binu@example.com', 1)")
+        TestDb.Exec("INSERT INTO portalpatients (pun_slno, ptc_mobile, ptc_email, sa_code, ppc_otp) VALUES (1, '9847000002', 'anna@example.com', 'MS', '111111'), (2, '9847000009', 'binu@example.com', 'MS', '222222')")
+
+        Assert.Null(New PortalUserBLL().GetUserAndOtp("9847000002", Nothing, "anna@example.com"))
+    End Sub
+
+    <Fact>
     Public Sub PackageBookingIsNumbered()
         TestDb.StartPage()
         TestDb.Empty("portalpackagebookings")
