@@ -78,7 +78,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return dtDoctor
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -131,7 +131,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return dtFeedBack
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -164,7 +164,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return True
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -210,7 +210,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return dtFeedBack
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -250,7 +250,7 @@ Partial Public Class PortalUserDAL
             con.Close()
             Return dtReceipts
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appLog.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -303,7 +303,7 @@ Partial Public Class PortalUserDAL
             Return _ApplogDTO
 
         Catch ex As Exception
-            cnTrans.Rollback()
+            If cnTrans IsNot Nothing Then cnTrans.Rollback()
             appSetting.SaveTextToFile("PortalUserDAL ; Method Name : " & Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
         Finally
             CMD.Dispose()
