@@ -439,7 +439,7 @@ Partial Public Class PortalUserDAL
             cmd.Connection = cn
             '======= Check mrdNo and mobilno
 
-            If mrdno <> "" And mobNo <> "" Then
+            If Trim(mrdno) <> "" And mobNo <> "" Then
                 strSql = "SELECT P.PT_NO,P.PTD_DOB from patient P"
                 If mrdno.Trim.Length <> 0 Then
                     strSql = strSql & " where P.PT_NO = '" & mrdno.Trim.Replace("'", "''") & "'"
@@ -466,7 +466,7 @@ Partial Public Class PortalUserDAL
                     Return iCount
                 End If
             End If
-            If mrdno <> "" And mobNo <> "" Then
+            If Trim(mrdno) <> "" And mobNo <> "" Then
                 strSql = "SELECT P.PT_NO from patient P"
                 If mrdno.Trim.Length <> 0 Then
                     strSql = strSql & " where P.PT_NO = '" & mrdno.Trim.Replace("'", "''") & "'"

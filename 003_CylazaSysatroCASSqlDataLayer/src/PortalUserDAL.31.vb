@@ -97,7 +97,7 @@ Partial Public Class PortalUserDAL
             cmddb.Connection = conndb
             ' Both values must be non-empty before any query runs, so a missing number or mobile
             ' returns False without touching the database.
-            If sMrdNumber <> "" And Trim(sMobNo) <> "" Then
+            If Trim(sMrdNumber) <> "" And Trim(sMobNo) <> "" Then
                 sQueryString = "SELECT P.PT_NO from patient P"
 
                 If sMrdNumber.Trim.Length <> 0 Then
