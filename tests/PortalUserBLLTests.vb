@@ -209,6 +209,58 @@ Public Class PortalUserBLLTests
     End Sub
 
     <Fact>
+    Public Sub PartlyPaidDischargeBillStaysAmongThePendingPayments()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("billmast", "pbillmast", "disbillmast", "paymentrequest", "ipcounter")
+        TestDb.Exec("INSERT INTO portalpatients (pun_slno, pt_no) VALUES (7, 'P0001')")
+        TestDb.Exec("INSERT INTO ipcounter (cn_code, cnc_desc) VALUES ('C1', 'MAIN COUNTER')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dm_no, pt_no, ip_no, dmc_cacr, dmd_date, cn_code, mh_code, dmn_netamt, dmn_finalptpayable, dmn_chrecvd) VALUES ('DS1', 'DB1', 'P0001', 'IP1', 'C', $1, 'C1', '01', 1000, 1000, 600)", Date.Today)
+
+        Dim pending = New PortalUserBLL().GetPendingPayments("7").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("DischargeBill", pending("PRC_REQTYPE"))
+        Assert.Equal(400D, CDec(pending("PRN_REQAMOUNT")))
+    End Sub
+
+    <Fact>
+    Public Sub RadiologyResultsOfABillAreListedWithoutAHospitalCode()
+        TestDb.StartPage()
+        TestDb.Empty("scanresult", "billmast", "billdetl", "prodescription", "patient")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, pt_no, ptc_name, mh_code) VALUES ('B1', 'BN1', $1, 'P0001', 'ANNA JOSEPH', '01')", Date.Today)
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bdc_radorderno) VALUES ('B1', '1', 'XR1', 'RO1')")
+        TestDb.Exec("INSERT INTO scanresult (bmc_slno, bmc_cnt, pd_code, pt_no, scan_no, scan_entered) VALUES ('B1', '1', 'XR1', 'P0001', 5, 'Y')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('XR1', 'CHEST X-RAY')")
+
+        Dim results As DataTable = New PortalUserBLL().GetRadiologyResultBills("B1")
+
+        Assert.Equal("Chest X-Ray", results.Rows.Cast(Of DataRow).Single()("PDC_DESC"))
+    End Sub
+
+    <Fact>
+    Public Sub InsuranceCompaniesAreListedWithoutPaging()
+        TestDb.StartPage()
+        TestDb.Empty("customer", "customer_multi")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name, cuc_status) VALUES ('CU1', 'DAMAN', 'Y'), ('CU2', 'AXA', 'Y')")
+        TestDb.Exec("INSERT INTO customer_multi (cu_code, mh_code, cuc_status) VALUES ('CU1', '01', 'Y'), ('CU2', '01', 'Y')")
+
+        Dim listed As DataTable = New PortalUserBLL().GetInsuranceList("", "01")
+
+        Assert.Equal({"AXA", "DAMAN"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("CUC_NAME"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TodaysBlockedTokensAreListedWhenNoDateIsGiven()
+        TestDb.StartPage()
+        TestDb.Empty("appblock")
+        TestDb.Exec("INSERT INTO appblock (mh_code, do_code, cs_code, apd_date, apc_canceled, apn_fromtoken, apn_totoken) VALUES ('01', 'D001', 'CS1', $1, 'N', 3, 5)", Date.Today.AddHours(9))
+
+        Dim blocked As DataTable = New PortalUserBLL().GetBlockedTokens("D001", "01", "CS1", Nothing)
+
+        Assert.Equal(5D, CDec(blocked.Rows.Cast(Of DataRow).Single()("APN_TOTOKEN")))
+    End Sub
+
+    <Fact>
     Public Sub FirstFreeRunOfSlotsAfterThePreferredTimeIsOffered()
         TestDb.StartPage()
         TestDb.Empty("docappschedulemast", "advbookblck", "appblock")
