@@ -435,6 +435,7 @@ Partial Public Class PortalUserDAL
         Dim PwdRet As DataTable
         Dim Ptoldinp As New DataTable
         Dim Ptnoreg As New DataTable
+        If mrdno = "null" Then mrdno = ""
         Try
             MyConnection.ConnectionString = appSettings.GetConnectionString()
             MyConnection.Open()
