@@ -90,6 +90,71 @@ Public Class PortalUserBLLTests
     End Sub
 
     <Fact>
+    Public Sub PortalBookingMadeWhileAnotherIsBeingSavedTakesTheNextNumber()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "users", "webmenu", "submenu", "webrights", "userclinics", "advbookblck", "applog", "appblock")
+        TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital) VALUES ('GENERAL HOSPITAL', 'N')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, grp_key) VALUES ('ADMN', 'ADMIN', 1)")
+        TestDb.Exec("INSERT INTO submenu (cmodule, nmain_menu, submenu_name, entry_report, cmenu_type) VALUES ('WP', '1', 'APPOINTMENTS', 'E', 'PM')")
+        TestDb.Exec("INSERT INTO webmenu (cmodule, nmain_menu, nsubmenu_id, cmenu_uniqueid) VALUES ('WP', '1', '1', 'APPOINTMENT ENTRY')")
+        TestDb.Exec("INSERT INTO webrights (cmodule, nsubmenu_id, grp_key, nadd, nedit) VALUES ('WP', '1', 1, 1, 1)")
+        Dim day = Date.Today.AddDays(1)
+        Dim booking As New AppointmentDto With {.UserCode = "ADMN", .ApBk_LocalHospitalCode = "01", .ApBk_AppHospitalCode = "01", .ApBk_DoctorCode = "D001",
+            .ApBk_AppMode = HospitalSettingsDto.AppointmentModes.Token, .ApBk_SessionCode = "MOR", .ApBk_AppToken = 1, .ApBk_AppDate = day,
+            .ApBk_AppFrom = day.AddHours(10), .ApBk_AppTo = day.AddHours(10), .ApBk_PtSalutationCode = "MR", .ApBk_PtName = "JOHN MATHEW", .ApBk_PtMobile = "9847000001", .ApBk_AppStandBy = "N"}
+
+        ' Another counter is saving booking 1 of the same hospital and commits a moment later.
+        Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
+            other.Open()
+            Dim saving = other.BeginTransaction()
+            Call New Npgsql.NpgsqlCommand("INSERT INTO advbookblck (bk_slno, lh_code, mh_code, do_code, ptd_date, don_token, adc_cancel) VALUES (1, '01', '01', 'D002', CURRENT_DATE + 1, 1, 'N')", other, saving).ExecuteNonQuery()
+            Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
+                                                                  System.Threading.Thread.Sleep(1500)
+                                                                  saving.Commit()
+                                                              End Sub)
+            Dim booked = New PortalUserBLL().GenerateCancelledAppointment(booking)
+            commitLater.Wait()
+
+            Assert.NotNull(booked)
+            Assert.Equal(2L, booked.ApBk_SLNO)
+        End Using
+        Assert.Equal({"1 D002", "2 D001"}, TestDb.Rows("SELECT bk_slno || ' ' || do_code FROM advbookblck ORDER BY bk_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ApiSignUpWhileTheSameEmailIsBeingRegisteredIsRefused()
+        TestDb.StartPage()
+        PutTables()
+
+        ' The same e-mail is being registered on another connection, committed a moment later.
+        Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
+            other.Open()
+            Dim saving = other.BeginTransaction()
+            Call New Npgsql.NpgsqlCommand("INSERT INTO portaluser (pun_slno, puc_name, puc_email, pun_active) VALUES (4, 'ANNA', 'anna@example.com', 0)", other, saving).ExecuteNonQuery()
+            Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
+                                                                  System.Threading.Thread.Sleep(1500)
+                                                                  saving.Commit()
+                                                              End Sub)
+            Dim registered = New PortalUserBLL().RegisterUserFromAPI(Account())
+            commitLater.Wait()
+
+            Assert.Equal("Email Id already Exists.", registered)
+        End Using
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM portaluser WHERE puc_email = 'anna@example.com'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub MobileAppSettingsMakeTheSignUpEmailMandatoryUnlessSetOtherwise()
+        TestDb.StartPage()
+        TestDb.Empty("mobappsettings")
+        TestDb.Exec("INSERT INTO mobappsettings (msc_appid, msc_applogintype) VALUES ('PatientApp', 'phoneAuth')")
+
+        Dim settings As DataTable = New PortalUserBLL().GetMobAppSettings()
+
+        Assert.Equal("Y", settings.Rows.Cast(Of DataRow).Single()("MSC_SIGNUPEMAILMANDATORY"))
+    End Sub
+
+    <Fact>
     Public Sub PortalFeedBackAndApiCallsAreWritten()
         TestDb.StartPage()
         TestDb.Empty("pfbmaster", "pfbdetl", "fbgroup", "fbsubgroup", "pfgrouprights", "useremplink", "mobapptransactionlog")
