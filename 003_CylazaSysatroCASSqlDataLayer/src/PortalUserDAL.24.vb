@@ -31,6 +31,8 @@ Partial Public Class PortalUserDAL
             oCmd.Connection = oConn
             OleDbTran = oConn.BeginTransaction()
             oCmd.Transaction = OleDbTran
+            oCmd.CommandText = "LOCK TABLE PORTALUSER IN EXCLUSIVE MODE"
+            oCmd.ExecuteNonQuery()
             SqlStr = " select nvl(max(pun_slno),0)+1 pun_slno from portaluser"
             oCmd.CommandText = SqlStr
             Using oReader As OleDbDataReader = oCmd.ExecuteReader

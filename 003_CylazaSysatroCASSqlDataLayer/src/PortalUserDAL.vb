@@ -100,6 +100,8 @@ Partial Public Class PortalUserDAL
             cmd.Connection = con
             trans = con.BeginTransaction()
             cmd.Transaction = trans
+            cmd.CommandText = "LOCK TABLE PORTALUSER IN EXCLUSIVE MODE"
+            cmd.ExecuteNonQuery()
             sql = "SELECT COUNT(*) FROM PORTALUSER WHERE PUC_EMAIL=?"
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("?", If(_portalUserDto.EMail, ""))
