@@ -1665,7 +1665,7 @@ Public Class PhysioDAL
             End If
 
         Catch ex As Exception
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             _OleDbCommand.Dispose()

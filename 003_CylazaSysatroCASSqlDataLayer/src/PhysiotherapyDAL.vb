@@ -111,7 +111,7 @@ Public Class PhysiotherapyDAL
             _oleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _tPhysioData.Rollback()
+            If _tPhysioData IsNot Nothing Then _tPhysioData.Rollback()
             Call _appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                              MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                                              ex.Message & " Exception Path : " & Current.Request.RawUrl _
@@ -895,7 +895,7 @@ Public Class PhysiotherapyDAL
             _oleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _tPhysioData.Rollback()
+            If _tPhysioData IsNot Nothing Then _tPhysioData.Rollback()
             Call _appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                              MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                                              ex.Message & " Exception Path : " & Current.Request.RawUrl _
