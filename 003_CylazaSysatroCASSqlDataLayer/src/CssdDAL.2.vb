@@ -377,6 +377,8 @@ Partial Public Class CssdDAL
             ' equipment stay as they are.
             If Mode = "" Then
 
+                SqlCmd.CommandText = "LOCK TABLE cssdbooking IN EXCLUSIVE MODE"
+                SqlCmd.ExecuteNonQuery()
                 ' NVL gives 1 when the table is empty, so the first booking is number 1.
                 SQLString = "Select NVL(Max(CSN_SLNO)+1,1) NextDocNo from cssdbooking"
 

@@ -231,7 +231,8 @@ Partial Public Class CssdDAL
     End Function
 
     ''' <summary>
-    ''' Returns every staff code and name, sorted by name. Returns Nothing on error.
+    ''' Returns the staff codes and names whose name contains sFilter (all when it is empty), sorted by
+    ''' name. Returns Nothing on error.
     ''' </summary>
     Function GetStaff(Optional ByVal sFilter As String = "") As DataTable
 
@@ -248,6 +249,10 @@ Partial Public Class CssdDAL
             cmd.Connection = cn
 
             sCmd = "select EM_Code, EMC_Name from EMPMASTER"
+            If sFilter <> "" Then
+                sCmd = sCmd + " where UPPER(EMC_Name) LIKE ? "
+                cmd.Parameters.AddWithValue("?", "%" & sFilter.ToUpper & "%")
+            End If
 
             'order by 
             sCmd = sCmd + " order by EMC_Name  "
