@@ -79,4 +79,28 @@ Public Class PhysioBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM physiobooking").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub NewBookingOverAShorterBookingOfTheMachineIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("physiobooking", "applog", "equipments", "equipmentblock")
+        TestDb.Exec("INSERT INTO physiobooking (bk_slno, eq_code, pt_no, ptc_name, book_date, book_frmtime, book_totime, book_cancel) VALUES (7, 'EQ1', 'P0009', 'OLD PATIENT', $1, $2, $3, 'N')",
+                    Day, Day.AddHours(10.5), Day.AddHours(11))
+        Dim booking As New PhysioDTO With {.EquipmentCode = "EQ1", .PatientNo = "P0001", .PatientName = "ANNA JOSEPH", .BookDate = Day,
+                                           .FromTime = Day.AddHours(10), .ToTime = Day.AddHours(12), .UserCode = "ADMN", .MultiHospitalCode = "01", .EditMode = ""}
+
+        Assert.Equal("Overlapped Appoinment Exists For The Time Slot ", New PhysioBLL().SavePhysioBooking(booking))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM physiobooking").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub PatientBookedOnAnotherMachineAtTheSameTimeIsReported()
+        TestDb.StartPage()
+        TestDb.Empty("physiobooking")
+        TestDb.Exec("INSERT INTO physiobooking (bk_slno, eq_code, pt_no, ptc_name, book_date, book_frmtime, book_totime, book_cancel) VALUES (7, 'EQ2', 'P0001', 'ANNA JOSEPH', $1, $2, $3, 'N')",
+                    Day, Day.AddHours(10), Day.AddHours(11))
+        Dim booking As New PhysioDTO With {.EquipmentCode = "EQ1", .PatientNo = "P0001", .BookDate = Day, .FromTime = Day.AddHours(10), .ToTime = Day.AddHours(11), .EditMode = ""}
+
+        Assert.True(New PhysioBLL().CheckMultiDevice(booking))
+    End Sub
+
 End Class

@@ -72,4 +72,30 @@ Public Class PhysiotherapyScheduleBLLTests
         Assert.Equal("Y", TestDb.Rows("SELECT phy_resultstatus FROM physiotherapyresult WHERE physiocode = 12").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub EachSessionOfADayIsListedWithItsOwnResultStatus()
+        TestDb.StartPage()
+        TestDb.Empty("physiotherapy", "physiotherapy_procedure", "physiotherapyresult", "physioshiftmst")
+        TestDb.Exec("INSERT INTO physiotherapy (physiocode, pt_no, req_status, phy_mhcode) VALUES (12, 'P0001', 'Y', '01')")
+        TestDb.Exec("INSERT INTO physioshiftmst (psn_slno, psc_desc, psc_status) VALUES (1, 'MORNING', 'Y'), (2, 'EVENING', 'Y')")
+        TestDb.Exec("INSERT INTO physiotherapy_procedure (physiocode, pt_no, phy_date, psn_slno, pd_code, ppc_mhcode) VALUES (12, 'P0001', $1, 1, 'PD1', '01'), (12, 'P0001', $1, 2, 'PD1', '01')", New Date(2024, 6, 4))
+        TestDb.Exec("INSERT INTO physiotherapyresult (physiocode, pt_no, phy_date, psn_slno, phy_resultstatus) VALUES (12, 'P0001', $1, 1, 'Y'), (12, 'P0001', $1, 2, 'N')", New Date(2024, 6, 4))
+
+        Dim dates As DataTable = New PhysiotherapyScheduleBLL().GetprevScheduledates("P0001", "12")
+
+        Assert.Equal({"EVENING:N", "MORNING:Y"}, dates.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("sessionName")) & ":" & CStr(r("PHY_RESULTSTATUS"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ProceduresOfADayWithoutAResultRowAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("physiotherapy_procedure", "physiotherapyresult", "prodescription")
+        TestDb.Exec("INSERT INTO physiotherapy_procedure (physiocode, pt_no, phy_date, psn_slno, pd_code, ppc_mhcode) VALUES (12, 'P0001', $1, 1, 'PD1', '01')", New Date(2024, 6, 4))
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'IFT')")
+
+        Dim procedures As DataTable = New PhysiotherapyScheduleBLL().getprevprocedures("12", New Date(2024, 6, 4), "1")
+
+        Assert.Equal({"IFT"}, procedures.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("pdc_desc"))).ToArray())
+    End Sub
+
 End Class
