@@ -757,8 +757,9 @@ Public Class AyurvedaDAL
                 _sqlstmt = "SELECT COUNT (*) "
                 _sqlstmt &= " FROM AYURBOOKING "
 
-                _sqlstmt = _sqlstmt & " WHERE TO_DATE ('" & (FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
+                _sqlstmt = _sqlstmt & " WHERE (TO_DATE ('" & (FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
                 _sqlstmt = _sqlstmt & "  AND BOOK_TOTIME "
+                _sqlstmt = _sqlstmt & "  OR BOOK_FRMTIME BETWEEN TO_DATE ('" & (FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)) & "', 'dd/MM/yyyy HH12:MI:SS AM') AND TO_DATE ('" & (ToTime.AddSeconds(-1).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)) & "', 'dd/MM/yyyy HH12:MI:SS AM')) "
                 _sqlstmt = _sqlstmt & "AND EQ_CODE = '" & SqlText(EQ_Code.Trim) & "' AND BOOK_CANCEL='N'"
                 _DBCommand.CommandText = _sqlstmt
                 nTimeFromAppCount = _DBCommand.ExecuteScalar()

@@ -194,8 +194,9 @@ Partial Public Class CssdDAL
             If EditMode = "" Then
                 SQLCmd = "SELECT COUNT (*) "
                 SQLCmd = SQLCmd + " FROM RADIOLOGYBOOKING "
-                SQLCmd = SQLCmd + " WHERE TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
+                SQLCmd = SQLCmd + " WHERE (TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN BOOK_FRMTIME "
                 SQLCmd = SQLCmd + "  AND BOOK_TOTIME "
+                SQLCmd = SQLCmd + "  OR BOOK_FRMTIME BETWEEN TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') AND TO_DATE ('" & ToTime.AddSeconds(-1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM')) "
                 SQLCmd = SQLCmd + "AND EQ_CODE = ? AND BOOK_CANCEL='N'"
                 cmdSQL.Parameters.Clear()
                 cmdSQL.Parameters.AddWithValue("?", EQ_Code.Trim)

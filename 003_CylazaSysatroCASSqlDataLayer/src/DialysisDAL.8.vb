@@ -189,8 +189,9 @@ Partial Public Class DialysisDAL
                 ' includes both bounds. For example, a new session from 11:00 to 13:00 is tested
                 ' at 11:00:01 and 12:59:59. So it does not clash with a booking that ends at 11:00
                 ' or one that starts at 13:00.
-                str = str & " WHERE TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN DBD_BOOKFRMTIME "
+                str = str & " WHERE (TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') BETWEEN DBD_BOOKFRMTIME "
                 str = str & "  AND DBD_BOOKTOTIME "
+                str = str & "  OR DBD_BOOKFRMTIME BETWEEN TO_DATE ('" & FrmTime.AddSeconds(1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM') AND TO_DATE ('" & ToTime.AddSeconds(-1).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy HH12:MI:SS AM')) "
                 ' Only bookings not cancelled (DBC_BOOKCANCEL='N') count. The code is trimmed before
                 ' quoting.
                 str = str & "AND EQ_CODE = '" & EQ_Code.Trim().Replace("'", "''") & "' AND DBC_BOOKCANCEL='N'"
