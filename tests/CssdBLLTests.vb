@@ -66,6 +66,18 @@ Public Class CssdBLLTests
     End Sub
 
     <Fact>
+    Public Sub NewRadiologyBookingOverAShorterBookingIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("radiologybooking", "equipmentblock", "equipments")
+        Dim day = Date.Today.AddDays(2)
+        TestDb.Exec("INSERT INTO radiologybooking (bk_slno, eq_code, book_date, book_frmtime, book_totime, book_cancel) VALUES (1, 'EQ01', $1, $2, $3, 'N')", day, day.AddHours(10.25), day.AddHours(10.5))
+        Dim booking As New RadiologyDTO With {.EquipmentCode = "EQ01", .FromTime = day.AddHours(10), .ToTime = day.AddHours(11)}
+
+        Assert.Equal("Overlapped Appoinment Exists For The Time Slot ", New CssdBLL().SaveRadiologyBooking(booking))
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM radiologybooking").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub BlockOfTheMachineIsSavedUnderTheNextNumberAndShown()
         TestDb.StartPage()
         TestDb.Empty("equipmentblock")

@@ -192,4 +192,16 @@ Public Class DialysisBLLTests
         Assert.Equal(day.AddHours(12), TestDb.Rows("SELECT dbd_bookfrmtime FROM dialysisbooking WHERE pt_no = 'P002'").Rows.Cast(Of DataRow).Single()(0))
     End Sub
 
+    <Fact>
+    Public Sub NewBookingOverAShorterBookingOnTheMachineIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("dialysisbooking", "equipmentblock", "equipments", "dialysisvisit")
+        Dim day As New Date(2024, 3, 11)
+        TestDb.Exec("INSERT INTO dialysisbooking (dbn_slno, eq_code, pt_no, dbd_bookfrmtime, dbd_booktotime, dbc_bookcancel) VALUES (1, 'EQ1', 'P001', $1, $2, 'N')", day.AddHours(10), day.AddHours(11))
+        Dim booking As New DialAppoinment With {.EQ_CODE = "EQ1", .EQ_TYPE_CODE = "", .PT_NO = "P002", .DBC_PTSEX = "M"c, .DBC_CONFIRM = "N"c,
+            .DBD_BOOKDATE = day, .DBD_BOOKFRMTIME = day.AddHours(9), .DBD_BOOKTOTIME = day.AddHours(12), .UserCode = "ADMN"}
+
+        Assert.Equal("Overlapped Appoinment Exists For The Time Slot ", New DialysisBLL().SaveDialBooking(booking))
+    End Sub
+
 End Class
