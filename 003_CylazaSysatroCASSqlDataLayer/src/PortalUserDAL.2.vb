@@ -332,7 +332,7 @@ Partial Public Class PortalUserDAL
             sqlQuery = sqlQuery + " select 'Vaccination' Type,  to_char(Decode(IMMUNIZATION_CHART.PT_NO,'',Nvl(Due_DATE,nvl2(DURATION,(SELECT PTD_DOB FROM PATIENT WHERE pt_no= ? )+no_days,'')),Due_DATE),'dd/mm/yyyy') Due_DATE,"
             objSqlCommand.Parameters.AddWithValue("PatientNo3", PatientNo)
             sqlQuery = sqlQuery + " VACCINATION Procedure,immunization_chart.pt_no PT_NO  ,'' Doctor,0 Token,'' DOC_NAME , '' HospitalName "
-            sqlQuery = sqlQuery + " from  immunization,prodescription,immunization_chart,MULTIHospital WHERE immunization.imm_slno = prodescription.pd_code AND  IMMUNIZATION.IMM_SLNO = IMMUNIZATION_CHART.IMM_SLNO(+) AND IMMUNIZATION.STATUS = 'Y'  AND Due_DATE > = sysdate And  PT_NO =  ?"
+            sqlQuery = sqlQuery + " from  immunization,prodescription,immunization_chart WHERE immunization.imm_slno = prodescription.pd_code AND  IMMUNIZATION.IMM_SLNO = IMMUNIZATION_CHART.IMM_SLNO(+) AND IMMUNIZATION.STATUS = 'Y'  AND Due_DATE > = sysdate And  PT_NO =  ?"
             objSqlCommand.Parameters.AddWithValue("PatientNo4", PatientNo)
 
             objSqlCommand.CommandText = sqlQuery
