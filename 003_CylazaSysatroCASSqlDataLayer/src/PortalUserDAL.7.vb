@@ -358,7 +358,7 @@ Partial Public Class PortalUserDAL
                     strSQL &= "                 AND ADVBOOKBLCK.PTD_DATE >= To_Date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')  "
                 End If
                 strSQL &= "                  AND ADVBOOKBLCK.PUN_SLNO = " & Punslno & ""
-                strSQL &= "     AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE"
+                strSQL &= "     AND ADVBOOKBLCK.SA_CODE=C.SA_CODE AND PATIENT.SA_CODE = D.SA_CODE(+)"
                 strSQL &= "                  AND ADVBOOKBLCK.PPN_MEMBERSLNO =" & CInt(removefirstchar) & " "
 
             Else
