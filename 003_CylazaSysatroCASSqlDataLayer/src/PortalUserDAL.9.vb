@@ -131,17 +131,17 @@ Partial Public Class PortalUserDAL
             Dim gJSONMsg As String = ""
 
             ' This JSON copy of the placeholder values is stored with the message in SMC_JSONDATA.
-            ' It is built by plain concatenation.
+            ' It is built by concatenation, each text value passed through JsonEscape.
             gJSONMsg = "{"
-            gJSONMsg = gJSONMsg + """PatientName"" : """ & gPatientName & ""","
-            gJSONMsg = gJSONMsg + """AppDate"" : """ & gAppDate & ""","
+            gJSONMsg = gJSONMsg + """PatientName"" : """ & JsonEscape(gPatientName) & ""","
+            gJSONMsg = gJSONMsg + """AppDate"" : """ & JsonEscape(gAppDate) & ""","
             gJSONMsg = gJSONMsg + """Token"" : """ & Trim(Str(gToken)) & ""","
-            gJSONMsg = gJSONMsg + """Time"" : """ & gSlotTime & ""","
-            gJSONMsg = gJSONMsg + """Approxtime"" : """ & gSlotTime & ""","
+            gJSONMsg = gJSONMsg + """Time"" : """ & JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Approxtime"" : """ & JsonEscape(gSlotTime) & ""","
 
-            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & gSalutation & ""","
-            gJSONMsg = gJSONMsg + """Doctor"" : """ & gDoctorName & ""","
-            gJSONMsg = gJSONMsg + """Hospital"" : """ & gHospiatlName & """"
+            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & JsonEscape(gSalutation) & ""","
+            gJSONMsg = gJSONMsg + """Doctor"" : """ & JsonEscape(gDoctorName) & ""","
+            gJSONMsg = gJSONMsg + """Hospital"" : """ & JsonEscape(gHospiatlName) & """"
             gJSONMsg &= "}"
 
             strQry = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS,SMC_JSONDATA ) "
