@@ -48,6 +48,54 @@ Public Class PortalUserBLLTests
     End Sub
 
     <Fact>
+    Public Sub PortalBookingOfATakenSlotIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("users", "advbookblck", "appblock")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'SUPERVISOR')")
+        Dim day = Date.Today.AddDays(1)
+        TestDb.Exec("INSERT INTO advbookblck (bk_slno, lh_code, pt_no, do_code, cs_code, don_token, ptd_date, ptd_datetime, ptd_todatetime, adc_cancel, ptc_standby) VALUES (1, '01', 'P0001', 'D001', 'MOR', 1, $1, $2, $2, 'N', 'N')", day, day.AddHours(10))
+        Dim booking As New PortalNewPatientDTO With {.UserCode = "ADMN", .ApBk_LocalHospitalCode = "01", .ApBk_AppHospitalCode = "01", .ApBk_DoctorCode = "D001", .ApBk_SessionCode = "MOR",
+            .ApBk_AppToken = 1, .ApBk_AppDate = day, .ApBk_AppFrom = day.AddHours(10), .ApBk_AppTo = day.AddHours(10), .ApBk_AppStandBy = "N", .ApBk_PtNo = "P0002", .PtName = "JOHN MATHEW"}
+
+        Dim refused = Assert.Throws(Of Exception)(Function() New PortalUserBLL().Create(booking))
+
+        Assert.Equal("Appointment is already Existing/Overlapping with another slot.  Please try Again", refused.Message)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM advbookblck").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BookingHistoryKeepsBookingsWithoutAPatientRow()
+        TestDb.StartPage()
+        TestDb.Empty("advbookblck", "portalpatients", "patient", "salutation", "doctor", "multihospital")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO portalpatients (pun_slno, pt_no, ppn_memberslno, ppn_active) VALUES (7, 'P0009', 1, 1), (7, NULL, 2, 1)")
+        Dim day = Date.Today.AddDays(1)
+        TestDb.Exec("INSERT INTO advbookblck (bk_slno, lh_code, pt_no, pun_slno, ppn_memberslno, do_code, sa_code, ptc_name, don_token, ptd_date, ptd_datetime, ptd_todatetime) VALUES " &
+                    "(1, '01', 'P0009', NULL, NULL, 'D001', 'MR', 'JOHN MATHEW', 1, $1, $2, $2), (2, '01', NULL, 7, 2, 'D001', 'MR', 'JOSEPH MATHEW', 2, $1, $3, $3)", day, day.AddHours(10), day.AddHours(11))
+        Dim bll As New PortalUserBLL
+
+        Dim all As DataTable = bll.GetAppointmentHistory(Date.Today, 0, 7, "All", True)
+        Dim patient As DataTable = bll.GetAppointmentHistory(Date.Today, 0, 7, "P0009", True)
+        Dim member As DataTable = bll.GetAppointmentHistory(Date.Today, 0, 7, "M2", True)
+
+        Assert.Equal({"Mr. John Mathew", "Mr. Joseph Mathew"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PATIENTNAME"))).OrderBy(Function(n) n).ToArray())
+        Assert.Equal("Mr. John Mathew", patient.Rows.Cast(Of DataRow).Single()("PATIENTNAME"))
+        Assert.Equal("Mr. Joseph Mathew", member.Rows.Cast(Of DataRow).Single()("PATIENTNAME"))
+    End Sub
+
+    <Fact>
+    Public Sub AttachmentFoldersAreAllOfferedWhenNoneIsSelected()
+        TestDb.StartPage()
+        TestDb.Empty("phycategorymast")
+        TestDb.Exec("INSERT INTO phycategorymast (phy_slno, phy_desc, phy_status) VALUES (1, 'SCAN REPORTS', 'Y'), (2, 'DISCHARGE SUMMARY', 'Y'), (3, 'OLD FILES', 'N')")
+
+        Dim offered As DataTable = New PortalUserBLL().GetFileNames("", "")
+
+        Assert.Equal({"DISCHARGE SUMMARY", "SCAN REPORTS"}, offered.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PHY_DESC"))).OrderBy(Function(n) n).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AccountIsRefusedForATakenEmailAndLoginWaitsForActivation()
         TestDb.StartPage()
         PutTables()
