@@ -339,7 +339,7 @@ Partial Public Class PrescriptionDAL
             sqlString &= "         " & sClinicalUser & "FLUIDTYPEMAST F,  "
             sqlString &= "          USERS U , DOCTOR G "
             sqlString &= "   WHERE      A.OPN_KEY = " & OpnKey
-            sqlString &= "         AND F.FTN_CODE  = A.FTN_CODE (+) "
+            sqlString &= "         AND A.FTN_CODE  = F.FTN_CODE (+) "
             sqlString &= "         AND A.US_CODE = U.US_CODE(+) "
             sqlString &= "         AND A.EFC_ORDERBY = G.DO_CODE(+) "
             sqlString &= "ORDER BY A.VSN_ORDER  "
