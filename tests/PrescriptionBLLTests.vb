@@ -80,4 +80,83 @@ Public Class PrescriptionBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM erfluidmedicine WHERE opn_key = 7002").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub PrescriptionUnderASchemeShowsWhichMedicinesItCovers()
+        TestDb.StartPage()
+        TestDb.Empty("opmedicinepresc", "opmedicine_approval", "patdrgreqmst", "patdrgreqdet", "dosagemast", "remarks", "uom", "medroute",
+                     "meddesc", "extmedicine", "pharmacy", "users", "doctor", "salutation", "drmedicine", "schememedicine")
+        TestDb.Exec("INSERT INTO meddesc (it_code, cm_code) VALUES ('IT10', 'G10'), ('IT20', 'G20')")
+        TestDb.Exec("INSERT INTO schememedicine (sc_code, it_code, sc_status, scc_mhcode) VALUES ('SC1', 'IT10', 'Y', '01')")
+        TestDb.Exec("INSERT INTO opmedicinepresc (opn_key, vsn_order, vsc_slno, do_code, it_code, cm_code, brand_name, vsn_number, itn_mrp) " &
+                    "VALUES (9101, 1, 'V300', 'D001', 'IT10', 'G10', 'DOLO 650', 10, 2), (9101, 2, 'V300', 'D001', 'IT20', 'G20', 'PAN 40', 5, 4)")
+
+        Dim loaded As DataTable = New PrescriptionBLL().LoadPrescription(9101, SchemeCode:="SC1")
+
+        Assert.Equal({"Y", "N"}, loaded.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Scheme"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ERMedicationOfTwoItemsSendsARequestLineForEach()
+        TestDb.StartPage()
+        TestDb.Empty("ermedicine", "patdrgreqmst", "patdrgreqdet", "meddesc", "pharmacysettings")
+        TestDb.Exec("INSERT INTO meddesc (it_code, cm_code, un_code, itn_mrp, itc_mrptype) VALUES ('IT10', 'G10', 'TAB', 2, 'N'), ('IT20', 'G20', 'TAB', 4, 'N')")
+        Dim meds As New List(Of ERMedicationDto) From {
+            New ERMedicationDto With {.OpnKey = 8001, .SlNo = 1, .VisitSlNo = "V200", .PatientNo = "P0002", .Docode = "D001", .ItemCode = "IT10", .GenericCode = "G10",
+                                      .GenericName = "PARACETAMOL", .MedicineName = "DOLO 650", .Dosage = 1, .OrderDate = New Date(2024, 3, 5), .OrderTime = New Date(2024, 3, 5, 10, 15, 0)},
+            New ERMedicationDto With {.OpnKey = 8001, .SlNo = 2, .VisitSlNo = "V200", .PatientNo = "P0002", .Docode = "D001", .ItemCode = "IT20", .GenericCode = "G20",
+                                      .GenericName = "ONDANSETRON", .MedicineName = "EMESET 4", .Dosage = 2, .OrderDate = New Date(2024, 3, 5), .OrderTime = New Date(2024, 3, 5, 10, 15, 0)}}
+
+        Assert.True(New PrescriptionBLL().SaveERMedication(meds, "8001", New Date(2024, 3, 5)))
+
+        Dim lines = TestDb.Rows("SELECT it_code, drn_qty FROM patdrgreqdet WHERE drc_module = 'ER' ORDER BY it_code").Rows
+        Assert.Equal({"IT10", "IT20"}, lines.Cast(Of DataRow).Select(Function(r) CStr(r("it_code"))).ToArray())
+        Assert.Equal({1D, 2D}, lines.Cast(Of DataRow).Select(Function(r) CDec(r("drn_qty"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PendingInfusionsStayListedUntilTheNurseMarksThemGiven()
+        TestDb.StartPage()
+        TestDb.Empty("erfluidmedicine", "fluidtypemast", "users", "doctor")
+        TestDb.Exec("INSERT INTO fluidtypemast (ftn_code, ftc_desc) VALUES (1, 'NORMAL SALINE')")
+        TestDb.Exec("INSERT INTO erfluidmedicine (opn_key, vsn_order, ftn_code, mh_code, efc_givenby, efc_checkedby) " &
+                    "VALUES (7101, 1, 1, '01', NULL, NULL), (7101, 2, 9, '01', NULL, NULL), (7101, 3, 1, '01', 'NURSE1', 'NURSE2')")
+
+        Dim pending As DataTable = New PrescriptionBLL().LoadPendingERInfusion("7101")
+        Assert.Equal({"1", "2"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).OrderBy(Function(x) x).ToArray())
+
+        Dim given As New List(Of ERInfusionDto) From {
+            New ERInfusionDto With {.OpnKey = 7101, .SlNo = "1", .GivenBY = "NURSE1", .CheckedBy = "NURSE2", .StartTime = New Date(2024, 3, 5, 10, 30, 0)}}
+        Assert.True(New PrescriptionBLL().SaveERGivenInfusion(given, "7101"))
+
+        pending = New PrescriptionBLL().LoadPendingERInfusion("7101")
+        Assert.Equal({"2"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InfusionHistoryKeepsAFluidMissingFromTheMaster()
+        TestDb.StartPage()
+        TestDb.Empty("erfluidmedicine", "fluidtypemast", "users", "doctor")
+        TestDb.Exec("INSERT INTO fluidtypemast (ftn_code, ftc_desc) VALUES (1, 'NORMAL SALINE')")
+        TestDb.Exec("INSERT INTO erfluidmedicine (opn_key, vsn_order, ftn_code) VALUES (7201, 1, 1), (7201, 2, 9)")
+
+        Dim found As DataTable = New PrescriptionBLL().LoadERInfusions(7201)
+
+        Assert.Equal({"1", "2"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+        Assert.Equal("Normal Saline", found.Rows(0)("FluidName"))
+        Assert.True(IsDBNull(found.Rows(1)("FluidName")))
+    End Sub
+
+    <Fact>
+    Public Sub FrequencyTypedInLowerCaseIsFoundAgainNotAddedTwice()
+        TestDb.StartPage()
+        TestDb.Empty("dosagemast", "drdosage", "doctor", "speciality", "department", "salutation")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+
+        Dim first = New PrescriptionBLL().SaveFrequency("Twice daily", "D001", 2)
+        Dim second = New PrescriptionBLL().SaveFrequency("Twice daily", "D001", 2)
+
+        Assert.Equal(first, second)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM dosagemast").Rows(0)(0))
+    End Sub
+
 End Class
