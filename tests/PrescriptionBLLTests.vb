@@ -114,7 +114,7 @@ Public Class PrescriptionBLLTests
     End Sub
 
     <Fact>
-    Public Sub PendingInfusionsStayListedUntilTheNurseMarksThemGiven()
+    Public Sub PendingInfusionsMoveToTheGivenListOnceTheNurseMarksThem()
         TestDb.StartPage()
         TestDb.Empty("erfluidmedicine", "fluidtypemast", "users", "doctor")
         TestDb.Exec("INSERT INTO fluidtypemast (ftn_code, ftc_desc) VALUES (1, 'NORMAL SALINE')")
@@ -130,6 +130,8 @@ Public Class PrescriptionBLLTests
 
         pending = New PrescriptionBLL().LoadPendingERInfusion("7101")
         Assert.Equal({"2"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+        Dim done As DataTable = New PrescriptionBLL().LoadGivenERInfusion("7101", "N")
+        Assert.Equal({"1", "3"}, done.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).OrderBy(Function(x) x).ToArray())
     End Sub
 
     <Fact>

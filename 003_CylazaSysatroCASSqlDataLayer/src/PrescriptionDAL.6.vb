@@ -241,7 +241,7 @@ Partial Public Class PrescriptionDAL
             ' Only infusions for the hospital code held in session are returned.
             ' Convert.ToString turns a missing session entry into an empty string rather than
             ' throwing.
-            sSql = sSql & "        AND A.MH_CODE  =:HoCode"
+            sSql = sSql & "        AND A.MH_CODE  =:HoCode "
             oOdbcCommand.Parameters.AddWithValue("HoCode", Convert.ToString(System.Web.HttpContext.Current.Session("HoCode")))
             sSql = sSql & "ORDER BY A.OPN_KEY "
             oOdbcCommand.CommandText = sSql
