@@ -361,7 +361,7 @@ Partial Public Class AppointmentDAL
         End Try
     End Function
 
-    Private Function JsonEscape(ByVal value As String) As String
+    Friend Shared Function JsonEscape(ByVal value As String) As String
         If value Is Nothing Then Return ""
         Return value.Replace("\", "\\").Replace("""", "\""")
     End Function

@@ -133,15 +133,15 @@ Partial Public Class PortalUserDAL
             ' This JSON copy of the placeholder values is stored with the message in SMC_JSONDATA.
             ' It is built by concatenation, each text value passed through JsonEscape.
             gJSONMsg = "{"
-            gJSONMsg = gJSONMsg + """PatientName"" : """ & JsonEscape(gPatientName) & ""","
-            gJSONMsg = gJSONMsg + """AppDate"" : """ & JsonEscape(gAppDate) & ""","
+            gJSONMsg = gJSONMsg + """PatientName"" : """ & AppointmentDAL.JsonEscape(gPatientName) & ""","
+            gJSONMsg = gJSONMsg + """AppDate"" : """ & AppointmentDAL.JsonEscape(gAppDate) & ""","
             gJSONMsg = gJSONMsg + """Token"" : """ & Trim(Str(gToken)) & ""","
-            gJSONMsg = gJSONMsg + """Time"" : """ & JsonEscape(gSlotTime) & ""","
-            gJSONMsg = gJSONMsg + """Approxtime"" : """ & JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Time"" : """ & AppointmentDAL.JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Approxtime"" : """ & AppointmentDAL.JsonEscape(gSlotTime) & ""","
 
-            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & JsonEscape(gSalutation) & ""","
-            gJSONMsg = gJSONMsg + """Doctor"" : """ & JsonEscape(gDoctorName) & ""","
-            gJSONMsg = gJSONMsg + """Hospital"" : """ & JsonEscape(gHospiatlName) & """"
+            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & AppointmentDAL.JsonEscape(gSalutation) & ""","
+            gJSONMsg = gJSONMsg + """Doctor"" : """ & AppointmentDAL.JsonEscape(gDoctorName) & ""","
+            gJSONMsg = gJSONMsg + """Hospital"" : """ & AppointmentDAL.JsonEscape(gHospiatlName) & """"
             gJSONMsg &= "}"
 
             strQry = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS,SMC_JSONDATA ) "
@@ -353,15 +353,15 @@ Partial Public Class PortalUserDAL
             Dim gJSONMsg As String = ""
 
             gJSONMsg = "{"
-            gJSONMsg = gJSONMsg + """PatientName"" : """ & JsonEscape(gPatientName) & ""","
-            gJSONMsg = gJSONMsg + """AppDate"" : """ & JsonEscape(gAppDate) & ""","
+            gJSONMsg = gJSONMsg + """PatientName"" : """ & AppointmentDAL.JsonEscape(gPatientName) & ""","
+            gJSONMsg = gJSONMsg + """AppDate"" : """ & AppointmentDAL.JsonEscape(gAppDate) & ""","
             gJSONMsg = gJSONMsg + """Token"" : """ & Trim(Str(gToken)) & ""","
-            gJSONMsg = gJSONMsg + """Time"" : """ & JsonEscape(gSlotTime) & ""","
-            gJSONMsg = gJSONMsg + """Approxtime"" : """ & JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Time"" : """ & AppointmentDAL.JsonEscape(gSlotTime) & ""","
+            gJSONMsg = gJSONMsg + """Approxtime"" : """ & AppointmentDAL.JsonEscape(gSlotTime) & ""","
 
-            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & JsonEscape(gSalutation) & ""","
-            gJSONMsg = gJSONMsg + """Doctor"" : """ & JsonEscape(gDoctorName) & ""","
-            gJSONMsg = gJSONMsg + """Hospital"" : """ & JsonEscape(gHospiatlName) & """"
+            gJSONMsg = gJSONMsg + """Drsalutation"" : """ & AppointmentDAL.JsonEscape(gSalutation) & ""","
+            gJSONMsg = gJSONMsg + """Doctor"" : """ & AppointmentDAL.JsonEscape(gDoctorName) & ""","
+            gJSONMsg = gJSONMsg + """Hospital"" : """ & AppointmentDAL.JsonEscape(gHospiatlName) & """"
             gJSONMsg &= "}"
 
 
@@ -490,14 +490,6 @@ Partial Public Class PortalUserDAL
 
         Return strRetVal
 
-    End Function
-
-    ''' <summary>
-    ''' Escapes a backslash and a double quote, so that a name holding either still gives valid
-    ''' JSON text in SMC_JSONDATA; any other text is kept as it is.
-    ''' </summary>
-    Private Shared Function JsonEscape(ByVal sText As String) As String
-        Return Replace(Replace(sText, "\", "\\"), """", "\""")
     End Function
 
 End Class
