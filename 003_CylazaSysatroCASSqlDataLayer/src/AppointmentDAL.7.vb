@@ -246,8 +246,6 @@ Partial Public Class AppointmentDAL
             cmd.CommandText = CQty
             Using rdrUserGroup As OleDbDataReader = cmd.ExecuteReader
                 rdrUserGroup.Read()
-                ' The catch also returns 0, so a function result of 0 and a failure look the same
-                ' to the caller.
                 Return CInt(rdrUserGroup.GetValue(0))
 
             End Using
@@ -258,7 +256,7 @@ Partial Public Class AppointmentDAL
                             System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                             " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            Return 0
+            Throw
 
         Finally
             cmd.Dispose()

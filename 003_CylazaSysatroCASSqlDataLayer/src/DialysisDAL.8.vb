@@ -265,6 +265,7 @@ Partial Public Class DialysisDAL
             End If
         Catch ex As Exception
             app.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw
         Finally
             cm.Dispose()
             cn.Dispose()
