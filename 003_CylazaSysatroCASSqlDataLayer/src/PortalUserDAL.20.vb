@@ -23,6 +23,8 @@ Partial Public Class PortalUserDAL
             cmd.Connection = cn
             trn = cn.BeginTransaction
             cmd.Transaction = trn
+            cmd.CommandText = " LOCK TABLE PORTALPATIENTS IN EXCLUSIVE MODE "
+            cmd.ExecuteNonQuery()
 
             With PatDto
 
@@ -197,6 +199,8 @@ Partial Public Class PortalUserDAL
             cmd.Connection = cn
             trn = cn.BeginTransaction
             cmd.Transaction = trn
+            cmd.CommandText = " LOCK TABLE PORTALPATIENTS IN EXCLUSIVE MODE "
+            cmd.ExecuteNonQuery()
 
             ' This uses the same numbering as AddNewPatientToAccountFromAPI. The aggregate always
             ' returns one row, and NVL turns its NULL into 0, so an empty account gets 1.

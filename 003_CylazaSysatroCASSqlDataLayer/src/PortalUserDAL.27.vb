@@ -86,6 +86,8 @@ Partial Public Class PortalUserDAL
             OleDbCommand.Connection = OleDbConnection
             OleDbTransaction = OleDbConnection.BeginTransaction
             OleDbCommand.Transaction = OleDbTransaction
+            OleDbCommand.CommandText = " LOCK TABLE PORTALPATIENTS IN EXCLUSIVE MODE "
+            OleDbCommand.ExecuteNonQuery()
 
             Sql = " SELECT (NVL(MAX(TO_NUMBER(PPN_MEMBERSLNO)),0)+1) NEXT_MEMBERSLNO FROM PORTALPATIENTS WHERE PUN_SLNO="
 
