@@ -226,7 +226,7 @@ Partial Public Class AntenatalDAL
             ' The transaction is Nothing if the failure came before BeginTransaction, for
             ' example on the lookup or on opening the connection.
             If Sqltranse IsNot Nothing Then
-                Sqltranse.Rollback()
+                If Sqltranse IsNot Nothing Then Sqltranse.Rollback()
             End If
             Config.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -340,7 +340,7 @@ Partial Public Class AntenatalDAL
             ' The transaction is Nothing when the failure came before BeginTransaction, for
             ' example in the lookup or in Open, so there is nothing to roll back.
             If transaction IsNot Nothing Then
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Failures are logged and reported as False, not thrown, so callers must check the

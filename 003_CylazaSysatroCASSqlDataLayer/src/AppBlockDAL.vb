@@ -101,7 +101,7 @@ Public Class AppBlockDAL
 
         Catch ex As Exception
 
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
 
 
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -191,7 +191,7 @@ Public Class AppBlockDAL
 
         Catch ex As Exception
 
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
 
 
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

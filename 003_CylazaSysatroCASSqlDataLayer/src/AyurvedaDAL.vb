@@ -465,7 +465,7 @@ Public Class AyurvedaDAL
             Return _RadiologyAppDTO
 
         Catch ex As Exception
-            _DBTransaction.Rollback()
+            If _DBTransaction IsNot Nothing Then _DBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
         Finally

@@ -1107,7 +1107,7 @@ Public Class BedshiftListDAL
         Catch ex As Exception
             objAppsettings.SaveTextToFile(("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name), ex, "", "")
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             Return False
         Finally

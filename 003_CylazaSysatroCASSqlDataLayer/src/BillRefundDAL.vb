@@ -654,7 +654,7 @@ Public Class BillRefundDAL
             Return result
         Catch ex As Exception
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""

@@ -300,7 +300,7 @@ Partial Public Class BillingDAL
 
         Catch ex As Exception
             If oDBTransaction IsNot Nothing Then
-                oDBTransaction.Rollback()
+                If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             End If
             oAppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -173,7 +173,7 @@ Partial Public Class BillingDAL
 
         Catch ex As Exception
             If mTxn IsNot Nothing Then
-                mTxn.Rollback()
+                If mTxn IsNot Nothing Then mTxn.Rollback()
             End If
             appSettingObject.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

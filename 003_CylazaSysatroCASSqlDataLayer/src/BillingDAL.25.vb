@@ -97,7 +97,7 @@ Partial Public Class BillingDAL
         Catch ex As Exception
             ''Rollback pending updates in case of any exceptions
             If objOleDbTransaction IsNot Nothing Then
-                objOleDbTransaction.Rollback()
+                If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
             System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & _

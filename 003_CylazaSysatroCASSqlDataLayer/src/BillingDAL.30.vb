@@ -253,7 +253,7 @@ Partial Public Class BillingDAL
             ' The transaction is null only if the failure came before BeginTransaction, so there
             ' is nothing to roll back then.
             If thisTransaction IsNot Nothing Then
-                thisTransaction.Rollback()
+                If thisTransaction IsNot Nothing Then thisTransaction.Rollback()
             End If
             oCloseSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & SqlExcep.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, SqlExcep, "", "")
             Return "false"

@@ -303,7 +303,7 @@ Partial Public Class BloodBankDAL
 
         Catch ex As Exception
             If L_objOleDbTransaction IsNot Nothing Then
-                L_objOleDbTransaction.Rollback()
+                If L_objOleDbTransaction IsNot Nothing Then L_objOleDbTransaction.Rollback()
             End If
             L_objAppsett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally

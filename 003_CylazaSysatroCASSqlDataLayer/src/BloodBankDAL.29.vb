@@ -432,7 +432,7 @@ Partial Public Class BloodBankDAL
             Return True
         Catch ex As Exception
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             clsAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

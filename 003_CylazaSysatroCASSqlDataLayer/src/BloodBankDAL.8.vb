@@ -381,7 +381,7 @@ Partial Public Class BloodBankDAL
             ' sqlTransaction is still Nothing if the connection fails to open, so the rollback is
             ' skipped in that case.
             If sqlTransaction IsNot Nothing Then
-                sqlTransaction.Rollback()
+                If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             End If
             ' An error naming PR_PATPROCDREQMST reruns the whole save from the start on a new
             ' connection. The rollback above has undone every row, so nothing is written twice,

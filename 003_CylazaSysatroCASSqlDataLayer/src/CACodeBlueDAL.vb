@@ -203,7 +203,7 @@ Public Class CACodeBlueDAL
             SaveCodeBlueCall = True
         Catch ex As Exception
             If _OleDbTransaction IsNot Nothing Then
-                _OleDbTransaction.Rollback()
+                If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             End If
             _CoreAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save CodeBlue ", ex)

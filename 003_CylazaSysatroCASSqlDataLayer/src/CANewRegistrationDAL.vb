@@ -1775,7 +1775,7 @@ Public Class CANewRegistrationDAL
             Return True
         Catch ex As Exception
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             u.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -699,7 +699,7 @@ Public Class CASettingsDAL
             ' tran is Nothing if the failure came before BeginTransaction, such as on Open, so
             ' there is nothing to roll back then.
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             Dim oSettings As AppSettings
             oSettings = objAppSettings

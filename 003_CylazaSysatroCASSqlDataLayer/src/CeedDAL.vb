@@ -202,7 +202,7 @@ Public Class CeedDAL
                 End Using
 
             Catch ex As Exception
-                cn.Rollback()
+                If cn IsNot Nothing Then cn.Rollback()
 
                 _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 Generate_CeedXML = "Failed to Generate Request for CEED." & ex.Message
@@ -249,7 +249,7 @@ Public Class CeedDAL
 
             SaveCEEDLog = True
         Catch ex As Exception
-            cn.Rollback()
+            If cn IsNot Nothing Then cn.Rollback()
 
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on SaveCEEDLog", ex)
@@ -474,7 +474,7 @@ Public Class CeedDAL
                 End Using
 
             Catch ex As Exception
-                cn.Rollback()
+                If cn IsNot Nothing Then cn.Rollback()
 
                 _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 Generate_AWMEREMedXML = "Failed to Generate_AWMEREMedXML ." & ex.Message
@@ -529,7 +529,7 @@ Public Class CeedDAL
             Generate_Icds = StrArr.ToArray
 
         Catch ex As Exception
-            cn.Rollback()
+            If cn IsNot Nothing Then cn.Rollback()
 
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
@@ -584,7 +584,7 @@ Public Class CeedDAL
 
 
         Catch ex As Exception
-            cn.Rollback()
+            If cn IsNot Nothing Then cn.Rollback()
 
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
@@ -1055,7 +1055,7 @@ Public Class CeedDAL
                 End Using
 
             Catch ex As Exception
-                cn.Rollback()
+                If cn IsNot Nothing Then cn.Rollback()
 
                 _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 Generate_eAuthorization = "Failed to Generate Request for eAuthorization." & ex.Message

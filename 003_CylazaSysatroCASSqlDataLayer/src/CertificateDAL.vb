@@ -198,7 +198,7 @@ Public Class CertificateDAL
 
         Catch ex As Exception
 
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oApp.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & _
                           " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
                       Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
@@ -357,7 +357,7 @@ Public Class CertificateDAL
             Return True
 
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oApp.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & _
                           " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
                       Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")

@@ -144,7 +144,7 @@ Public Class ChartmovementDAL
 
             Return True
         Catch ex As Exception
-            tmpTran.Rollback()
+            If tmpTran IsNot Nothing Then tmpTran.Rollback()
             st.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' A message naming the PR_CHARTMOVEMENT constraint is reported as a primary-key
             ' violation. Every other failure is wrapped with the generic message. Both are
@@ -644,7 +644,7 @@ Public Class ChartmovementDAL
 
             Return True
         Catch ex As Exception
-            tmpTran.Rollback()
+            If tmpTran IsNot Nothing Then tmpTran.Rollback()
             st.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If ex.Message.Contains("PR_CHARTMOVEMENT") Then
                 Throw New Exception("Primary Key Violation Found.", ex)
@@ -1495,7 +1495,7 @@ Public Class ChartmovementDAL
 
             Return True
         Catch ex As Exception
-            tmpTran.Rollback()
+            If tmpTran IsNot Nothing Then tmpTran.Rollback()
             st.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False

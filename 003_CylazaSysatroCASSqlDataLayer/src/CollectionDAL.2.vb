@@ -92,7 +92,7 @@ Partial Public Class CollectionDAL
         Catch ex As Exception
 
             If TRAN IsNot Nothing Then
-                TRAN.Rollback()
+                If TRAN IsNot Nothing Then TRAN.Rollback()
             End If
             obj.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -244,7 +244,7 @@ Partial Public Class CollectionDAL
             Transaction.Commit()
             isSaved = True
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Dim args(9) As String
             With dba
                 args(0) = "Method : "
@@ -299,7 +299,7 @@ Partial Public Class CollectionDAL
             Transaction.Commit()
             isSaved = True
         Catch ex As Exception
-            Transaction.Rollback()
+            If Transaction IsNot Nothing Then Transaction.Rollback()
             Dim args(9) As String
             With dba
                 args(0) = "Method : "

@@ -300,7 +300,7 @@ Partial Public Class CollectionDAL
         Catch ex As Exception
             ' _Tr is Nothing when the connection failed to open, so there is nothing to roll back.
             If _Tr IsNot Nothing Then
-                _Tr.Rollback()
+                If _Tr IsNot Nothing Then _Tr.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             result = Nothing

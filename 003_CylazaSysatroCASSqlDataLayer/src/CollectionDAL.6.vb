@@ -643,7 +643,7 @@ Partial Public Class CollectionDAL
             ' The transaction is Nothing when the connection string or Open fails before
             ' BeginTransaction. In that case there is nothing to roll back.
             If sqltrxCollction IsNot Nothing Then
-                sqltrxCollction.Rollback()
+                If sqltrxCollction IsNot Nothing Then sqltrxCollction.Rollback()
             End If
             ' The log entry holds the class and method name, the exception message and the raw URL
             ' of the current web request, and the exception itself is passed along.

@@ -472,7 +472,7 @@ Partial Public Class CollectionDAL
             Return _usColDto.COL_DUCSLNO
 
         Catch ex As System.Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             _appSett.SaveTextToFile("Method : " + _
                                     System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
                                     System.Reflection.MethodBase.GetCurrentMethod().Name + _

@@ -124,7 +124,7 @@ Public Class ContactsManagementDAL
             Return k
 
         Catch ex As Exception
-            transact.Rollback()
+            If transact IsNot Nothing Then transact.Rollback()
             dbAccess.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -349,7 +349,7 @@ Partial Public Class CrmDAL
             oledbTransaction.Commit()
             Return True
         Catch ex As Exception
-            oledbTransaction.Rollback()
+            If oledbTransaction IsNot Nothing Then oledbTransaction.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Return False
         Finally

@@ -51,7 +51,7 @@ Partial Public Class CssdDAL
 
             cAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' This undoes the single booking update when any step after BeginTransaction fails.
-            sTx.Rollback()
+            If sTx IsNot Nothing Then sTx.Rollback()
             Return False
 
         Finally
@@ -546,7 +546,7 @@ Partial Public Class CssdDAL
             cAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             ' This rolls back only the transaction opened for the entry that failed.
-            sTx.Rollback()
+            If sTx IsNot Nothing Then sTx.Rollback()
             Return False
 
         Finally

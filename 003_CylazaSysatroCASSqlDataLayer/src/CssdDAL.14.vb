@@ -42,7 +42,7 @@ Partial Public Class CssdDAL
             Return _RadiologyAppDTO
         Catch ex As Exception
             If dbTrans IsNot Nothing Then
-                dbTrans.Rollback()
+                If dbTrans IsNot Nothing Then dbTrans.Rollback()
             End If
             appSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

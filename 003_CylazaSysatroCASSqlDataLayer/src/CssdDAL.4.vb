@@ -57,7 +57,7 @@ Partial Public Class CssdDAL
             ' while opening the connection. A Nothing remark or user fails on Trim after the
             ' transaction starts and is rolled back.
             If dbTrans IsNot Nothing Then
-                dbTrans.Rollback()
+                If dbTrans IsNot Nothing Then dbTrans.Rollback()
             End If
             ' Logging reads the current request's URL, so these methods expect to run inside
             ' an ASP.NET request.

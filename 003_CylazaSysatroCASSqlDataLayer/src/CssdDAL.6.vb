@@ -249,7 +249,7 @@ Partial Public Class CssdDAL
             End If
 
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             oAppSettings.SaveTextToFile("Method : " & (System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name) & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -119,7 +119,7 @@ Public Class DTNutritionAssesPaediatricsDAL
             End If
 
         Catch ex As Exception
-            mTransaction.Rollback()
+            If mTransaction IsNot Nothing Then mTransaction.Rollback()
             Common.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -173,7 +173,7 @@ Public Class DTNutritionAssesPaediatricsDAL
             conn.Close()
             Return True
         Catch ex As Exception
-            mTransaction.Rollback()
+            If mTransaction IsNot Nothing Then mTransaction.Rollback()
             Common.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

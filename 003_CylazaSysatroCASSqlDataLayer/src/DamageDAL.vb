@@ -220,7 +220,7 @@ Public Class DamageDAL
             Return True
         Catch ex As Exception
             Objappsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             Return False
         Finally
             _dbCommand.Dispose()
@@ -401,7 +401,7 @@ Public Class DamageDAL
             Return True
         Catch ex As Exception
             Objappsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             Return False
         Finally
             _dbCommand.Dispose()

@@ -283,7 +283,7 @@ Public Class DeathDetailsDAL
             MyConnection.Close()
             Return True
         Catch ex As Exception
-            myTransaction.Rollback()
+            If myTransaction IsNot Nothing Then myTransaction.Rollback()
             Call myAppset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Death", ex)
         End Try
@@ -392,7 +392,7 @@ Public Class DeathDetailsDAL
             Return True
 
         Catch ex As Exception
-            myTransaction.Rollback()
+            If myTransaction IsNot Nothing Then myTransaction.Rollback()
             Call myAppset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Delete Patient Death Entry", ex)
         End Try

@@ -151,7 +151,7 @@ Public Class DeliveryEntryDAL
             _dbconn.Close()
             bSqlStatus = True
         Catch ex As Exception
-            _objTrans.Rollback()
+            If _objTrans IsNot Nothing Then _objTrans.Rollback()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                          System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bSqlStatus = False
@@ -283,7 +283,7 @@ Public Class DeliveryEntryDAL
             _dbconn.Close()
             bSqlStatus = True
         Catch ex As Exception
-            _objTrans.Rollback()
+            If _objTrans IsNot Nothing Then _objTrans.Rollback()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                          System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bSqlStatus = False
@@ -333,7 +333,7 @@ Public Class DeliveryEntryDAL
             _dbconn.Close()
             bSqlStatus = True
         Catch ex As Exception
-            _objTrans.Rollback()
+            If _objTrans IsNot Nothing Then _objTrans.Rollback()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                          System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bSqlStatus = False

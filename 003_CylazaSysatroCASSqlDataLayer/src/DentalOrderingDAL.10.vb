@@ -169,7 +169,7 @@ Partial Public Class DentalOrderingDAL
 
         Catch ex As Exception
             ' Rolling back also undoes a consultation created earlier in this call.
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' A duplicate is detected by the constraint name in the database message. The original
             ' exception is kept as the inner exception.

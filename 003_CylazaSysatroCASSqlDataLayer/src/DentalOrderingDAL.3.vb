@@ -217,7 +217,7 @@ Partial Public Class DentalOrderingDAL
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             ' Tranaction stays Nothing when the failure happens before BeginTransaction.
             If Tranaction IsNot Nothing Then
-                Tranaction.Rollback()
+                If Tranaction IsNot Nothing Then Tranaction.Rollback()
             End If
             Return False
         Finally

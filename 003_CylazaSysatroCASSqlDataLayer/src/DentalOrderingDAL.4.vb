@@ -277,7 +277,7 @@ Partial Public Class DentalOrderingDAL
 
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If myTrans IsNot Nothing Then
-                myTrans.Rollback()
+                If myTrans IsNot Nothing Then myTrans.Rollback()
             End If
             Return False
 

@@ -366,7 +366,7 @@ Partial Public Class DentalOrderingDAL
             ' visit lookup or a connection that would not open. Then there is nothing to roll
             ' back.
             If myTrans IsNot Nothing Then
-                myTrans.Rollback()
+                If myTrans IsNot Nothing Then myTrans.Rollback()
             End If
             lnew = False
         Finally

@@ -1023,7 +1023,7 @@ b:
         Catch ex As Exception
             clsAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name + " , " + "Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If result Then
-                _oleDbTrans.Rollback()
+                If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             End If
 
             blnRtn = False

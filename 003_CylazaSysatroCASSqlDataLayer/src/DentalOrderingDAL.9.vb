@@ -245,7 +245,7 @@ Partial Public Class DentalOrderingDAL
     Catch ex As Exception
       _AppSet.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
       If oleTrans IsNot Nothing Then
-        oleTrans.Rollback()
+        If oleTrans IsNot Nothing Then oleTrans.Rollback()
       End If
       Return False
     Finally

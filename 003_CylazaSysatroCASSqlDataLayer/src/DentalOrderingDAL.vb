@@ -91,7 +91,7 @@ Partial Public Class DentalOrderingDAL
             ' The log message reads HttpContext.Current.Request, so these methods expect to
             ' run inside an ASP.NET request.
             CamsSettingsLogs.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             InsertDentalOrders = False
         Finally
             oleDbCmd.Dispose()
@@ -126,7 +126,7 @@ Partial Public Class DentalOrderingDAL
             RemoveDentalItems = True
         Catch ex As Exception
             CamsSettingsLogs.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             RemoveDentalItems = False
         Finally
             oleDbCmd.Dispose()
@@ -320,7 +320,7 @@ Partial Public Class DentalOrderingDAL
             InsertDentalItems = True
         Catch ex As Exception
             CamsSettingsLogs.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             InsertDentalItems = False
         Finally
             oleDbCmd.Dispose()
@@ -356,7 +356,7 @@ Partial Public Class DentalOrderingDAL
             UploadDentalImage = True
         Catch ex As Exception
             CamsSettingsLogs.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             UploadDentalImage = False
         Finally
             oleDbCmd.Dispose()

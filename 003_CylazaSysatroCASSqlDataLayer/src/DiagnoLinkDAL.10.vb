@@ -329,7 +329,7 @@ Partial Public Class DiagnoLinkDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Return False
         Finally
             cmdGet.Dispose()
@@ -403,7 +403,7 @@ Partial Public Class DiagnoLinkDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             Return False
         Finally
             cmdGet.Dispose()

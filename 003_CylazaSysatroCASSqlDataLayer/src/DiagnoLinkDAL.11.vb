@@ -227,7 +227,7 @@ Partial Public Class DiagnoLinkDAL
             ' The log entry records the class, the method, the exception message and the
             ' requested URL, so a failure can be traced back to its page.
             AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             ' These run on every path, including after the Return statements, so the

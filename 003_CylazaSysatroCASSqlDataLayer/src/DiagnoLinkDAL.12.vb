@@ -180,7 +180,7 @@ Partial Public Class DiagnoLinkDAL
             Return True
         Catch ex As Exception
             ObjAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            otrans.Rollback()
+            If otrans IsNot Nothing Then otrans.Rollback()
             Return False
         Finally
             oComm.Dispose()

@@ -379,7 +379,7 @@ Partial Public Class DiagnoLinkDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The failure is logged before the rollback.
-            _OleDBTransaction.Rollback()
+            If _OleDBTransaction IsNot Nothing Then _OleDBTransaction.Rollback()
             Return False
         Finally
             _OleDbCommand.Dispose()

@@ -170,7 +170,7 @@ Partial Public Class DiagnoLinkDAL
             ' Sqltrans is Nothing when the connection fails to open, so there is nothing to roll
             ' back.
             If Sqltrans IsNot Nothing Then
-                Sqltrans.Rollback()
+                If Sqltrans IsNot Nothing Then Sqltrans.Rollback()
             End If
             result = False
         Finally

@@ -197,7 +197,7 @@ Partial Public Class DiagnoLinkDAL
         Catch Ex As Exception
             appln.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             Return False
         Finally

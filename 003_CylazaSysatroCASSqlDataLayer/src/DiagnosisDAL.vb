@@ -172,7 +172,7 @@ Public Class DiagnosisDAL
             OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             ' Logging reads HttpContext.Current.Request, so this path needs a live web request.
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             ' The message is matched on the OPDIAGNOSIS_ICD constraint name, so the caller can
@@ -507,7 +507,7 @@ Public Class DiagnosisDAL
             OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Diagnosis Favourite.", ex)
         Finally
@@ -853,7 +853,7 @@ Public Class DiagnosisDAL
         Catch ex As Exception
             ' On failure the error is logged and the function ends without a Return, so the caller
             ' gets False rather than an exception.
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
         Finally
             OleDbCommand.Dispose()

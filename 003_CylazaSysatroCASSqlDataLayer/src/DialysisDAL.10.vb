@@ -186,7 +186,7 @@ Partial Public Class DialysisDAL
             Return True
         Catch ex As Exception
             If _Tran IsNot Nothing Then
-                _Tran.Rollback()
+                If _Tran IsNot Nothing Then _Tran.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod.Name + " , Exception: " + ex.Message() + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -91,7 +91,7 @@ Partial Public Class DialysisDAL
             Cn.Close()
             Return True
         Catch ex As Exception
-            Tx.Rollback()
+            If Tx IsNot Nothing Then Tx.Rollback()
             objAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -483,7 +483,7 @@ Partial Public Class DialysisDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            Tx.Rollback()
+            If Tx IsNot Nothing Then Tx.Rollback()
             objAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -247,7 +247,7 @@ Partial Public Class DialysisDAL
 
             Return True
         Catch ex As Exception
-            _Txn.Rollback()
+            If _Txn IsNot Nothing Then _Txn.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
            System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -325,7 +325,7 @@ Partial Public Class DialysisDAL
             Return _Status
 
         Catch ex As Exception
-            _OleTransaction.Rollback()
+            If _OleTransaction IsNot Nothing Then _OleTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

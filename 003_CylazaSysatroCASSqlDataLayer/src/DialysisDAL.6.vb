@@ -191,7 +191,7 @@ Partial Public Class DialysisDAL
             adocn.Close()
             Return nRtn
         Catch ex As Exception
-            adotran.Rollback()
+            If adotran IsNot Nothing Then adotran.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         End Try
@@ -491,7 +491,7 @@ Partial Public Class DialysisDAL
             adocn.Close()
             Return bRtn
         Catch ex As Exception
-            adotrans.Rollback()
+            If adotrans IsNot Nothing Then adotrans.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         End Try

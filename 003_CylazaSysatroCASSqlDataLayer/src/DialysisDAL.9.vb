@@ -257,7 +257,7 @@ Partial Public Class DialysisDAL
             End If
 
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             cls.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 

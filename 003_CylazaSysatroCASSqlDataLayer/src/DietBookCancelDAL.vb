@@ -300,7 +300,7 @@ Public Class DietBookCancelDAL
             dbCon.Close()
             Return True
         Catch ex As Exception
-            tMyTrans.Rollback()
+            If tMyTrans IsNot Nothing Then tMyTrans.Rollback()
 
             AppSetings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name &
                                          " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -513,7 +513,7 @@ Public Class DietBookCancelDAL
             dbCon.Close()
             Return Updateflg
         Catch ex As Exception
-            tMyTrans.Rollback()
+            If tMyTrans IsNot Nothing Then tMyTrans.Rollback()
             AppSetings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name &
                                          " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)

@@ -411,7 +411,7 @@ Public Class DietMarkDAL
             ' If the failure happens before BeginTransaction, Trans is still Nothing and only the
             ' logging runs.
             If Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans IsNot Nothing Then Trans.Rollback()
             End If
             Dim st As StackTrace = New StackTrace(True)
             st = New StackTrace(ex, True)
@@ -628,7 +628,7 @@ Public Class DietMarkDAL
             Return True
         Catch ex As Exception
             If Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans IsNot Nothing Then Trans.Rollback()
             End If
             pSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

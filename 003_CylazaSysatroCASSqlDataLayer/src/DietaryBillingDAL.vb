@@ -634,7 +634,7 @@ Public Class DietaryBillingDAL
             Return True
 
         Catch ex As Exception
-            o_OleDbTransaction.Rollback()
+            If o_OleDbTransaction IsNot Nothing Then o_OleDbTransaction.Rollback()
             o_AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                          System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -66,7 +66,7 @@ Partial Public Class DietaryCrBillCollectionDAL
             Return True
         Catch ex As Exception
             If obj_tran IsNot Nothing Then
-                obj_tran.Rollback()
+                If obj_tran IsNot Nothing Then obj_tran.Rollback()
             End If
             obj_settings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name _
                                          & " , Exception: " & ex.Message & " Exception Path : " _

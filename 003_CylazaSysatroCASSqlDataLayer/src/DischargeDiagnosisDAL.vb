@@ -402,7 +402,7 @@ Public Class DischargeDiagnosisDAL
             Return True
 
         Catch ex As Exception
-            transact.Rollback()
+            If transact IsNot Nothing Then transact.Rollback()
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -1189,7 +1189,7 @@ Public Class DischargeEntryDAL
             Return True
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
         End Try
@@ -1455,7 +1455,7 @@ Public Class DischargeEntryDAL
         Catch ex As Exception
             ' No log line is written here, unlike the read methods. The inner exception carries
             ' the cause.
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
         End Try
     End Function

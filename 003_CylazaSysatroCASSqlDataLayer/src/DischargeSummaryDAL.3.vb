@@ -236,7 +236,7 @@ Partial Public Class DischargeSummaryDAL
             con.Close()
             Return True
         Catch _Exp As Exception
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & _Exp.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, _Exp, "", "")
             Return False
         Finally

@@ -283,7 +283,7 @@ Public Class DischargeSummaryDAL
             Return True
         Catch ex As Exception
             If _oledbTrans IsNot Nothing Then
-                _oledbTrans.Rollback()
+                If _oledbTrans IsNot Nothing Then _oledbTrans.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -366,7 +366,7 @@ Public Class DischargeSummaryDAL
             Return False
         Catch ex As Exception
             If _oledbTrans IsNot Nothing Then
-                _oledbTrans.Rollback()
+                If _oledbTrans IsNot Nothing Then _oledbTrans.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

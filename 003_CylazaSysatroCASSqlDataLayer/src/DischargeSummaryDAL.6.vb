@@ -467,7 +467,7 @@ Partial Public Class DischargeSummaryDAL
             Return True
         Catch ex As Exception
             ' Undoes the delete as well, so a failed insert leaves the earlier settings in place.
-            writeTransaction.Rollback()
+            If writeTransaction IsNot Nothing Then writeTransaction.Rollback()
             appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex)
             Return False
         Finally

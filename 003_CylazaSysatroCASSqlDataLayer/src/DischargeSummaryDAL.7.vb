@@ -138,7 +138,7 @@ Partial Public Class DischargeSummaryDAL
             _OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _tran.Rollback()
+            If _tran IsNot Nothing Then _tran.Rollback()
             ' The log message reads Request.RawUrl, so these methods expect to run inside an
             ' ASP.NET request.
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -491,7 +491,7 @@ Partial Public Class DischargeSummaryDAL
             Return True
 
         Catch ex As Exception
-            _tran.Rollback()
+            If _tran IsNot Nothing Then _tran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Failure is rethrown with the original exception inside, unlike SaveDoctor, which
             ' returns False.
@@ -548,7 +548,7 @@ Partial Public Class DischargeSummaryDAL
             _OleDbConnection.Close()
             Return CStr(iDSl)
         Catch ex As Exception
-            _tran.Rollback()
+            If _tran IsNot Nothing Then _tran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Load Patient File.", ex)
         Finally
@@ -582,7 +582,7 @@ Partial Public Class DischargeSummaryDAL
             _OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _tran.Rollback()
+            If _tran IsNot Nothing Then _tran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Delete Patient File.", ex)
         Finally

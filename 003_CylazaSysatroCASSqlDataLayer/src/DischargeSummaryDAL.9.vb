@@ -166,7 +166,7 @@ Partial Public Class DischargeSummaryDAL
             bSaveDischargeTemplates = True
         Catch ex As Exception
 
-            transToExecute.Rollback()
+            If transToExecute IsNot Nothing Then transToExecute.Rollback()
             datMan.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bSaveDischargeTemplates = False
         Finally
@@ -357,7 +357,7 @@ Partial Public Class DischargeSummaryDAL
             bTransferDischargeTemplates = True
         Catch ex As Exception
 
-            transToExecute.Rollback()
+            If transToExecute IsNot Nothing Then transToExecute.Rollback()
             datMan.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             bTransferDischargeTemplates = False
         Finally
@@ -475,7 +475,7 @@ Partial Public Class DischargeSummaryDAL
             connToExecute.Close()
             Return CPC_DISDATAEDITHRS
         Catch ex As Exception
-            transToExecute.Rollback()
+            If transToExecute IsNot Nothing Then transToExecute.Rollback()
             datMan.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Load discharge hour.", ex)
         Finally

@@ -399,7 +399,7 @@ Partial Public Class DoctorDAL
             ' oTrans stays Nothing when the connection fails to open or the transaction cannot
             ' start. This check keeps the rollback from throwing inside the handler.
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
    MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -459,7 +459,7 @@ Partial Public Class DoctorDAL
             Return True
         Catch ex As Exception
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
    MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

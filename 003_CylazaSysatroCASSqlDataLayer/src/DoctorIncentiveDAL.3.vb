@@ -1048,7 +1048,7 @@ Partial Public Class DoctorIncentiveDAL
         Catch ex As Exception
 
             If oleTransaction IsNot Nothing Then
-                oleTransaction.Rollback()
+                If oleTransaction IsNot Nothing Then oleTransaction.Rollback()
             End If
             settings.SaveTextToFile(sSql, Nothing, "", "")
 

@@ -247,7 +247,7 @@ Public Class DrugDAL
             Return True
         Catch ex As Exception
             oAppSetting.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dbTrans.Rollback()
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()
@@ -832,7 +832,7 @@ Public Class DrugDAL
             Return True
         Catch ex As Exception
             oAppSetting.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dbTrans.Rollback()
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()
@@ -1146,7 +1146,7 @@ Public Class DrugDAL
             Return True
         Catch ex As Exception
             oAppSetting.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dbTrans.Rollback()
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()
@@ -1274,7 +1274,7 @@ Public Class DrugDAL
             Return True
         Catch ex As Exception
             oAppSetting.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dbTrans.Rollback()
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()

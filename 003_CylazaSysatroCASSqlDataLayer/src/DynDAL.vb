@@ -651,7 +651,7 @@ Public Class DynDAL
             AddForm = True
 
         Catch Exp As Exception
-            objOleDBTransaction.Rollback()
+            If objOleDBTransaction IsNot Nothing Then objOleDBTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save AddForm.", Exp)
         Finally
@@ -703,7 +703,7 @@ Public Class DynDAL
             AddGroup = True
 
         Catch Exp As Exception
-            objOleDBTransaction.Rollback()
+            If objOleDBTransaction IsNot Nothing Then objOleDBTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save AddGroup.", Exp)
         Finally
@@ -769,7 +769,7 @@ Public Class DynDAL
             Return _DynDtoMast.IncSlno
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save SaveDynamicForm.", Exp)
         Finally
@@ -859,7 +859,7 @@ Public Class DynDAL
             SaveDynamicFormOra = _DynDtoMast.IncSlno
 
         Catch Exp As Exception
-            objOraTransaction.Rollback()
+            If objOraTransaction IsNot Nothing Then objOraTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save SaveDynamicForm.", Exp)
         Finally
@@ -968,7 +968,7 @@ Public Class DynDAL
             SaveDynamicForm1OLD = _DynDtoMast.IncSlno
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save SaveDynamicForm.", Exp)
         Finally
@@ -1158,11 +1158,11 @@ Public Class DynDAL
 
         Catch Exp As Exception
             If Exp.Message.IndexOf("PK_IPCHECKLISTMST") > 0 Then
-                objTransaction.Rollback()
+                If objTransaction IsNot Nothing Then objTransaction.Rollback()
                 _DynDtoMast.IncSlno = 0
                 SaveDynamicForm1 = SaveDynamicForm1(_DynDtoMast, _DynDtoMastDet)
             Else
-                objTransaction.Rollback()
+                If objTransaction IsNot Nothing Then objTransaction.Rollback()
                 appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
                 Throw New Exception("Failed to Save SaveDynamicForm.", Exp)
             End If
@@ -1281,7 +1281,7 @@ Public Class DynDAL
             AddItem = True
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Save AddItem.", Exp)
         Finally
@@ -1318,7 +1318,7 @@ Public Class DynDAL
             DeleteGroup = True
 
         Catch Exp As Exception
-            objOleDBTransaction.Rollback()
+            If objOleDBTransaction IsNot Nothing Then objOleDBTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Delete DeleteGroup.", Exp)
         Finally
@@ -1355,7 +1355,7 @@ Public Class DynDAL
             DeleteItem = True
 
         Catch Exp As Exception
-            objOleDBTransaction.Rollback()
+            If objOleDBTransaction IsNot Nothing Then objOleDBTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Throw New Exception("Failed to Delete DeleteItem.", Exp)
         Finally
@@ -1714,7 +1714,7 @@ Public Class DynDAL
             objConnection.Close()
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Return ""
         Finally
@@ -1793,7 +1793,7 @@ Public Class DynDAL
             objConnection.Close()
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Return ""
         Finally
@@ -1846,7 +1846,7 @@ Public Class DynDAL
             objConnection.Close()
 
         Catch Exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             appSett.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Exp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Exp, "", "")
             Return ""
         Finally

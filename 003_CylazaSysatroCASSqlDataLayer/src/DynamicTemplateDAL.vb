@@ -360,7 +360,7 @@ Public Class DynamicTemplateDAL
             Return True
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oledbtransaction.Rollback()
+            If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
         End Try
     End Function
@@ -396,7 +396,7 @@ Public Class DynamicTemplateDAL
             Return True
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oledbtransaction.Rollback()
+            If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
         End Try
     End Function
@@ -456,7 +456,7 @@ Public Class DynamicTemplateDAL
             Return _dyntempDto
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oledbtransaction.Rollback()
+            If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return Nothing
         End Try
     End Function
@@ -534,7 +534,7 @@ Public Class DynamicTemplateDAL
                 Return True
             Catch ex As Exception
                 objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-                oledbtransaction.Rollback()
+                If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
                 Return False
             End Try
         Finally
@@ -632,7 +632,7 @@ Public Class DynamicTemplateDAL
                 Return True
             Catch ex As Exception
                 objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-                oledbtransaction.Rollback()
+                If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
                 Return False
             End Try
         Finally
@@ -716,7 +716,7 @@ Public Class DynamicTemplateDAL
             Return _dyntempDtoList
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oledbtransaction.Rollback()
+            If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return Nothing
         End Try
     End Function
@@ -806,7 +806,7 @@ Public Class DynamicTemplateDAL
             Return True
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oledbtransaction.Rollback()
+            If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
         End Try
     End Function

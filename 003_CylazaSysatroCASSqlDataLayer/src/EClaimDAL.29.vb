@@ -767,7 +767,7 @@ Partial Public Class EClaimDAL
             ' The failure is logged before the rollback, so the log keeps the message even if the
             ' rollback itself throws.
             oAppsettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            GcTrans.Rollback()
+            If GcTrans IsNot Nothing Then GcTrans.Rollback()
             SavePayment = 0
         Finally
             ' Dispose also closes the connection when the success path's Close was not reached.

@@ -2015,7 +2015,7 @@ Public Class EMRAppDAL
             SqlConnection.Close()
             Return objDataTable
         Catch ex As System.Exception
-            objTrans.Rollback()
+            If objTrans IsNot Nothing Then objTrans.Rollback()
             UConfig.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType().Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -390,7 +390,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -453,7 +453,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -622,7 +622,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -720,7 +720,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -824,7 +824,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcon.Close()
@@ -909,7 +909,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -1034,7 +1034,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -1212,7 +1212,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
             End If
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -1494,7 +1494,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return 0
         Finally
             _sqlcmd.Dispose()
@@ -1576,7 +1576,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
             End If
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()
@@ -1620,7 +1620,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
             End If
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _transaction.Rollback()
+            If _transaction IsNot Nothing Then _transaction.Rollback()
             Return False
         Finally
             _sqlcmd.Dispose()

@@ -676,7 +676,7 @@ Public Class EMRItemDAL
             Return True
 
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             clsSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If ex.Message.Contains("PR_COMPLAINTEXAM") Then
                 Throw New Exception("Primary Key Violation Found.", ex)
@@ -1412,7 +1412,7 @@ Public Class EMRItemDAL
             conn.Close()
             Return True
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             clsSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -1456,7 +1456,7 @@ Public Class EMRItemDAL
             Return True
 
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             clsSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -1686,7 +1686,7 @@ Public Class EMRItemDAL
             Return True
 
         Catch ex As Exception
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             clsSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             cmd.Dispose()

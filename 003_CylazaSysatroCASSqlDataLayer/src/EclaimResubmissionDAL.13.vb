@@ -273,7 +273,7 @@ Partial Public Class EclaimResubmissionDAL
             ' The transaction is Nothing when the failure comes before BeginTransaction, for
             ' example when the connection cannot open.
             If oledbTrans IsNot Nothing Then
-                oledbTrans.Rollback()
+                If oledbTrans IsNot Nothing Then oledbTrans.Rollback()
             End If
             errMessage = ex.Message
             If Not errMessage = "" Then

@@ -168,7 +168,7 @@ Partial Public Class FAInterfaceDAL
                 Catch ex As Exception
                     appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                     If remConnection.State = ConnectionState.Open Then
-                        sqlLTran.Rollback()
+                        If sqlLTran IsNot Nothing Then sqlLTran.Rollback()
                     End If
                     If ex.Message.IndexOf("ORA-") >= 0 Then
                         Throw

@@ -63,7 +63,7 @@ Public Class FAInterfaceDAL
             ' request.
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " " & "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex)
             If oleconn.State = ConnectionState.Open Then
-                _Transaction.Rollback()
+                If _Transaction IsNot Nothing Then _Transaction.Rollback()
             End If
             ' Oracle errors (the message contains "ORA-") are rethrown unchanged. Every other
             ' error is wrapped with the message "INVALID" and the original as the inner exception.
@@ -152,7 +152,7 @@ Public Class FAInterfaceDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " " & "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex)
             If oleconn.State = ConnectionState.Open Then
-                _Transaction.Rollback()
+                If _Transaction IsNot Nothing Then _Transaction.Rollback()
             End If
             If ex.Message.IndexOf("ORA-") >= 0 Then
                 Throw

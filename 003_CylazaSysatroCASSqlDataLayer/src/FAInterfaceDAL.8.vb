@@ -264,7 +264,7 @@ Partial Public Class FAInterfaceDAL
             oConnection.Close()
             Return True
         Catch ex As Exception
-            oTransact.Rollback()
+            If oTransact IsNot Nothing Then oTransact.Rollback()
             oAppsettings.SaveTextToFile("FAInterfaceDAL SaveOPMarking:" & ex.Message, Nothing, "", "")
             oAppsettings.SaveTextToFile(_str, Nothing, "", "")
             Return False

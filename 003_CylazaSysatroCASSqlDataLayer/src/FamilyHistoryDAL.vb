@@ -395,7 +395,7 @@ Public Class FamilyHistoryDAL
             Return True
         Catch ex As Exception
             If oleDbTrans IsNot Nothing Then
-                oleDbTrans.Rollback()
+                If oleDbTrans IsNot Nothing Then oleDbTrans.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                         & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _

@@ -203,7 +203,7 @@ Public Class FrequencyDAL
 
         Catch ex As Exception
             If transaction IsNot Nothing Then
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Unlike the read methods, a save failure is rolled back and rethrown, so callers

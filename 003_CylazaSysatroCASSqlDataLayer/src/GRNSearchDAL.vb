@@ -433,7 +433,7 @@ Public Class GRNSearchDAL
             ' The transaction is Nothing if Open or BeginTransaction failed, so there is nothing
             ' to roll back in that case.
             If _Otransaction IsNot Nothing Then
-                _Otransaction.Rollback()
+                If _Otransaction IsNot Nothing Then _Otransaction.Rollback()
             End If
             Return False
         Finally

@@ -1262,7 +1262,7 @@ Partial Public Class GraphicalRadiologyDAL
             Save = True
         Catch ex As Exception
             If IsTransactionStartedHere = True Then
-                _oleDbTrans.Rollback()
+                If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             End If
             Dim _AppSettings1 As AppSettings = _AppSettings
             _AppSettings1.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -850,7 +850,7 @@ Partial Public Class GraphicalRadiologyDAL
             ' the caller. The exception is not rethrown, so callers learn of a failure only from
             ' the return value.
             If trnflg Then
-                _oleDbTrans.Rollback()
+                If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " _
                                           & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

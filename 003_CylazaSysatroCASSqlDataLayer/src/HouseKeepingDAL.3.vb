@@ -173,7 +173,7 @@ Partial Public Class HouseKeepingDAL
 
         Catch ex As Exception
             If logintransation IsNot Nothing Then
-                logintransation.Rollback()
+                If logintransation IsNot Nothing Then logintransation.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Cancel Duty Plan.", ex)
@@ -399,7 +399,7 @@ Partial Public Class HouseKeepingDAL
             Return True
         Catch ex As Exception
             If logintransation IsNot Nothing Then
-                logintransation.Rollback()
+                If logintransation IsNot Nothing Then logintransation.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

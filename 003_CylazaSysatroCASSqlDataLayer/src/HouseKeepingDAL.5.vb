@@ -148,7 +148,7 @@ Partial Public Class HouseKeepingDAL
             Return True
         Catch ex As Exception
             If DBtrans IsNot Nothing Then
-                DBtrans.Rollback()
+                If DBtrans IsNot Nothing Then DBtrans.Rollback()
             End If
             Config.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -64,7 +64,7 @@ Partial Public Class HouseKeepingDAL
             _OleConn.Close()
             Return pResult
         Catch ex As Exception
-            Otrans.Rollback()
+            If Otrans IsNot Nothing Then Otrans.Rollback()
             _ObjAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + "", ex, "", "")
             Return False
         Finally

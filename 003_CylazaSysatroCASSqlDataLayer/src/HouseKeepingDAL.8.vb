@@ -188,7 +188,7 @@ Partial Public Class HouseKeepingDAL
             End If
         Catch ex As Exception
 
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             _OleConn.Close()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

@@ -116,7 +116,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             ' The log entry reads HttpContext.Current.Request, so these methods assume they run
             ' within an ASP.NET request.
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
@@ -260,7 +260,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -492,7 +492,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -618,7 +618,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -741,7 +741,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -855,7 +855,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -968,7 +968,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1077,7 +1077,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1204,7 +1204,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1355,7 +1355,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1605,7 +1605,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
             Return False
         Finally
@@ -1759,7 +1759,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1831,7 +1831,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False
@@ -1949,7 +1949,7 @@ Public Class ICUVitalSignsDAL
             Return True
         Catch ex As Exception
             'if there was an error rollback the transaction
-            theSqlTransaction.Rollback()
+            If theSqlTransaction IsNot Nothing Then theSqlTransaction.Rollback()
             appsettingsTemp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex)
 
             Return False

@@ -168,7 +168,7 @@ Partial Public Class IPAdmissionDAL
             ' trn stays Nothing if Open or BeginTransaction failed, and then there is nothing to
             ' roll back.
             If trn IsNot Nothing Then
-                trn.Rollback()
+                If trn IsNot Nothing Then trn.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             strresult = "Cannot delete admission : " & ex.Message

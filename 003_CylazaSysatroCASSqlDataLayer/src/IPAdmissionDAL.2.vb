@@ -283,7 +283,7 @@ Partial Public Class IPAdmissionDAL
             ' Rollback undoes both updates. The error is then logged and rethrown wrapped, so
             ' callers see the failure.
             If dbtrans IsNot Nothing Then
-                dbtrans.Rollback()
+                If dbtrans IsNot Nothing Then dbtrans.Rollback()
             End If
             appset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Discharge entry", ex)

@@ -198,7 +198,7 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             Appset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If objTransaction IsNot Nothing Then
-                objTransaction.Rollback()
+                If objTransaction IsNot Nothing Then objTransaction.Rollback()
             End If
             Return Nothing
         Finally

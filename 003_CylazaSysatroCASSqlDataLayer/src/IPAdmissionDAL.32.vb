@@ -336,7 +336,7 @@ Partial Public Class IPAdmissionDAL
             Return ReqSlno
         Catch ex As Exception
             ' Rolling back undoes both the request row and the ipadmiss link.
-            objOledbTrans.Rollback()
+            If objOledbTrans IsNot Nothing Then objOledbTrans.Rollback()
             objSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""
         Finally
@@ -437,7 +437,7 @@ Partial Public Class IPAdmissionDAL
             ' The key is returned even when no row had that key.
             Return ReqSlno
         Catch ex As Exception
-            objOledbTrans.Rollback()
+            If objOledbTrans IsNot Nothing Then objOledbTrans.Rollback()
             objSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""
         Finally

@@ -84,7 +84,7 @@ Public Class IPDiagnosisDAL
                 _oleDbConnection.Close()
                 Return True
             Catch _Exception As Exception
-                _oleDbTransaction.Rollback()
+                If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
                 _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & _Exception.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, _Exception, "", "")
                 If _Exception.Message.Contains("IPDIAGNOSIS_ICD") Then
                     Throw New Exception("Primary Key Violation Found.", _Exception)
@@ -315,7 +315,7 @@ Public Class IPDiagnosisDAL
                 _oleDbConnection.Close()
                 Return True
             Catch _Exception As Exception
-                _oleDbTransaction.Rollback()
+                If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
                 _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & _Exception.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, _Exception, "", "")
                 Throw New Exception("Failed to Save Diagnosis Favourite.", _Exception)
             End Try
@@ -499,7 +499,7 @@ Public Class IPDiagnosisDAL
                 _oleDbConnection.Close()
                 Return True
             Catch _Exception As Exception
-                _oleDbTransaction.Rollback()
+                If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
                 _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & _Exception.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, _Exception, "", "")
                 If _Exception.Message.Contains("IPDIAGNOSIS_ICD") Then
                     Throw New Exception("Primary Key Violation Found.", _Exception)

@@ -294,7 +294,7 @@ Partial Public Class IPDischargeDAL
             cnApp.Close()
             Return (dt)
         Catch ex As Exception
-            trns.Rollback()
+            If trns IsNot Nothing Then trns.Rollback()
             Dis.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -161,7 +161,7 @@ Partial Public Class IPDischargeDAL
 
 
         Catch Ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             retVal = False
         Finally
@@ -250,7 +250,7 @@ Partial Public Class IPDischargeDAL
 
 
         Catch Ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             Return Nothing
         Finally
@@ -330,7 +330,7 @@ Partial Public Class IPDischargeDAL
 
 
         Catch Ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             Return Nothing
         Finally

@@ -489,7 +489,7 @@ Partial Public Class IPDischargeDAL
             Return dsUserdata
         Catch ex As Exception
             ' Undoes a claim or release that ran before the failure.
-            objOleTrans.Rollback()
+            If objOleTrans IsNot Nothing Then objOleTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -169,7 +169,7 @@ Partial Public Class IPDischargeDAL
         Catch ex As Exception
             App.SaveTextToFile(("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name), ex, "", "")
             If _oleTrans IsNot Nothing Then
-                _oleTrans.Rollback()
+                If _oleTrans IsNot Nothing Then _oleTrans.Rollback()
             End If
             _result = False
         Finally

@@ -614,7 +614,7 @@ Public Class IPIssuetoPatientsDAL
 
             DeleteIssueToPatient = "True"
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             appset.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             DeleteIssueToPatient = "Nothing"
         Finally
@@ -1035,7 +1035,7 @@ Public Class IPIssuetoPatientsDAL
             End If
             Return ans
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             appset.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -502,7 +502,7 @@ Public Class IPMedicineRequestDAL
 
         Catch ex As Exception
             If ex.Message.IndexOf("PR_PATDRGREQMAST") > 0 Then
-                trnTransaction.Rollback()
+                If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
                 If intReTryCounter <= 10 Then
                     IpMedReqMast.ReqNo = IpMedReqMast.ReqNo.Substring(0, 2) + (Val(IpMedReqMast.ReqNo.Substring(2)) + 1).ToString.PadLeft(8, "0")
                     _AppSetting.SaveTextToFile("IPMedicineRequestDAL ; Method Name : " + MethodBase.GetCurrentMethod().Name + _
@@ -520,7 +520,7 @@ Public Class IPMedicineRequestDAL
                                      ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + _
                                      " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            trnTransaction.Rollback()
+            If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
             Return "False"
 
 
@@ -1370,7 +1370,7 @@ Public Class IPMedicineRequestDAL
 
         Catch ex As Exception
             If ex.Message.IndexOf("PR_PATDRGREQMAST") > 0 Then
-                trnTransaction.Rollback()
+                If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
                 If intReTryCounter <= 10 Then
                     _IpMedReqMast.ReqNo = _IpMedReqMast.ReqNo.Substring(0, 2) + (Val(_IpMedReqMast.ReqNo.Substring(2)) + 1).ToString.PadLeft(8, "0")
                     _AppSetting.SaveTextToFile("IPMedicineRequestDAL ; Method Name : " + MethodBase.GetCurrentMethod().Name + _
@@ -1389,7 +1389,7 @@ Public Class IPMedicineRequestDAL
                                      ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + _
                                      " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            trnTransaction.Rollback()
+            If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
 
 
             Return "False"
@@ -1560,7 +1560,7 @@ Public Class IPMedicineRequestDAL
                                     ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + _
                                     " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            trnTransaction.Rollback()
+            If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
 
             If intReTryCounter <= 10 Then
                 _IpMedReqMast.ReqNo = _IpMedReqMast.ReqNo.Substring(0, 2) + (Val(_IpMedReqMast.ReqNo.Substring(2)) + 1).ToString.PadLeft(8, "0")

@@ -203,7 +203,7 @@ Public Class IPVerbalOrderDAL
             oOleDbConnection.Close()
             Return IpverbalDto.VON_SLNO.ToString
         Catch Ex As Exception
-            oledbTran.Rollback()
+            If oledbTran IsNot Nothing Then oledbTran.Rollback()
             oAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & Ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, Ex, "", "")
             Return "False"
         Finally
@@ -440,7 +440,7 @@ Public Class IPVerbalOrderDAL
             oOleDbConnection.Close()
             Return AffectedRows
         Catch ex As Exception
-            oledbTran.Rollback()
+            If oledbTran IsNot Nothing Then oledbTran.Rollback()
             oAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return 0
         Finally

@@ -207,7 +207,7 @@ Public Class IPVitalSignsDAL
             conDitinToSave.Close()
             Return True
         Catch ex As Exception
-            trsWard.Rollback()
+            If trsWard IsNot Nothing Then trsWard.Rollback()
 
             oClinicalSetupDAL.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " _
                                              & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -1532,7 +1532,7 @@ Public Class IPcreditnoteDAL
    result = "saved"
   Catch ex As Exception
    If MyTransaction IsNot Nothing Then
-    MyTransaction.Rollback()
+    If MyTransaction IsNot Nothing Then MyTransaction.Rollback()
    End If
    MyConnection.Close()
    MyAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -2495,7 +2495,7 @@ Public Class IPcreditnoteDAL
    Return True
   Catch ex As Exception
    If MyTransaction IsNot Nothing Then
-    MyTransaction.Rollback()
+    If MyTransaction IsNot Nothing Then MyTransaction.Rollback()
    End If
    MyAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
    Return False
@@ -2532,7 +2532,7 @@ Public Class IPcreditnoteDAL
    Return True
   Catch ex As Exception
    If MyTransaction IsNot Nothing Then
-    MyTransaction.Rollback()
+    If MyTransaction IsNot Nothing Then MyTransaction.Rollback()
    End If
    MyAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
    Return False

@@ -627,7 +627,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
         Finally
             objOleComm.Dispose()
@@ -976,7 +976,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
         Finally
             objOleComm.Dispose()
@@ -1032,7 +1032,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
         Finally
             objOleComm.Dispose()
@@ -1453,7 +1453,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return "Error"
         Finally
             objOleComm.Dispose()
@@ -1942,7 +1942,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
 
         Finally
@@ -2233,7 +2233,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
         Finally
             objOleComm.Dispose()
@@ -2432,7 +2432,7 @@ Public Class InPatDietBookingDAL
                                             & " , Exception: " & ex.Message _
                                               & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                               & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objtrans.Rollback()
+            If objtrans IsNot Nothing Then objtrans.Rollback()
             Return False
         Finally
             objOleComm.Dispose()

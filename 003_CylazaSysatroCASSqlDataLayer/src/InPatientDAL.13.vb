@@ -395,7 +395,7 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             ' Any failure undoes every statement in this save, including a serial number or
             ' assessment key already used within it.
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Clsset.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name() + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name(), ex, "", "")
             Return False
         Finally
@@ -461,7 +461,7 @@ Partial Public Class InPatientDAL
             pConnection.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Clsset.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name() + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name(), ex, "", "")
             Return False
         Finally

@@ -137,7 +137,7 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If objOleDbTransaction IsNot Nothing Then
-                objOleDbTransaction.Rollback()
+                If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             End If
             Return False
         Finally
@@ -175,7 +175,7 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If objOleDbTransaction IsNot Nothing Then
-                objOleDbTransaction.Rollback()
+                If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             End If
             Return False
         Finally

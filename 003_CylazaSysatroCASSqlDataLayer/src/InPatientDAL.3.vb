@@ -302,7 +302,7 @@ Partial Public Class InPatientDAL
             Return "True"
 
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             AppSetting.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return "False"
         Finally

@@ -467,7 +467,7 @@ Partial Public Class InPatientDAL
             ' oTx stays Nothing when opening the connection or beginning the transaction
             ' fails, so there is nothing to roll back.
             If oTx IsNot Nothing Then
-                oTx.Rollback()
+                If oTx IsNot Nothing Then oTx.Rollback()
             End If
             ' HttpContext.Current is read here, so this method must run within an ASP.NET
             ' request. Without one, the logging throws from inside the Catch.

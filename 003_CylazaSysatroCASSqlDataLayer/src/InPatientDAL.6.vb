@@ -473,7 +473,7 @@ Partial Public Class InPatientDAL
             ' trnC is Nothing if the connection failed before BeginTransaction, so no rollback
             ' is attempted in that case.
             If trnC IsNot Nothing Then
-                trnC.Rollback()
+                If trnC IsNot Nothing Then trnC.Rollback()
             End If
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, Ex, "", "")
             Return False

@@ -250,7 +250,7 @@ Partial Public Class InPatientDAL
             dataConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' If Open or BeginTransaction failed there is nothing to roll back.
             If oratransaction IsNot Nothing Then
-                oratransaction.Rollback()
+                If oratransaction IsNot Nothing Then oratransaction.Rollback()
             End If
             Return False
         Finally

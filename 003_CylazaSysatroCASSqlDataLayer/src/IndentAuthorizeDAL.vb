@@ -217,7 +217,7 @@ Public Class IndentAuthorizeDAL
             _oleDbCon.Close()
             Return True
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             tmpSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -554,7 +554,7 @@ Public Class IndentAuthorizeDAL
             _oleDbCon.Close()
             Return True
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             tmpSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False
@@ -841,7 +841,7 @@ Public Class IndentAuthorizeDAL
             Return True
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
         Finally
             _OleDbCommand.Dispose()

@@ -233,7 +233,7 @@ Partial Public Class IndentDAL
                                 " : " & MethodBase.GetCurrentMethod().Name & _
                                 " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & _
                                 " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             cmd.Dispose()
@@ -277,7 +277,7 @@ Partial Public Class IndentDAL
                                 " : " & MethodBase.GetCurrentMethod().Name & _
                                 " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & _
                                 " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             cmd.Dispose()
@@ -318,7 +318,7 @@ Partial Public Class IndentDAL
                                 " : " & MethodBase.GetCurrentMethod().Name & _
                                 " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & _
                                 " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             cmd.Dispose()
@@ -361,7 +361,7 @@ Partial Public Class IndentDAL
                                 " : " & MethodBase.GetCurrentMethod().Name & _
                                 " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & _
                                 " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             cmd.Dispose()

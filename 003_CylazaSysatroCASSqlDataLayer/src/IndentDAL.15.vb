@@ -45,7 +45,7 @@ Partial Public Class IndentDAL
             Return True
         Catch _Exception As Exception
             ' Rollback transaction 
-            _Oledbtran.Rollback()
+            If _Oledbtran IsNot Nothing Then _Oledbtran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " + _Exception.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, _Exception, "", "")
             Return False
         Finally
@@ -349,7 +349,7 @@ Partial Public Class IndentDAL
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The rollback comes after logging, so the log entry is written even if the
             ' rollback itself fails.
-            _Oledbtran.Rollback()
+            If _Oledbtran IsNot Nothing Then _Oledbtran.Rollback()
             Return False
         Finally
             cmd.Dispose()
@@ -442,7 +442,7 @@ Partial Public Class IndentDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _Oledbtran.Rollback()
+            If _Oledbtran IsNot Nothing Then _Oledbtran.Rollback()
             Return False
         Finally
             cmd.Dispose()

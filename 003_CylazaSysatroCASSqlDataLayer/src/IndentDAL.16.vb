@@ -81,7 +81,7 @@ Partial Public Class IndentDAL
             Return dt
         Catch ex As Exception
             aSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return Nothing
         Finally
             cmd.Dispose()
@@ -110,7 +110,7 @@ Partial Public Class IndentDAL
             Return iExp
         Catch ex As Exception
             aSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return 0
         Finally
             cmd.Dispose()

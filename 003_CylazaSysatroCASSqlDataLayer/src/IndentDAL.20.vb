@@ -332,7 +332,7 @@ Partial Public Class IndentDAL
                 objAppSettings.SaveTextToFile(exMessage, ex, "", "")
                 ' Any failure in the loop is logged and rolled back, and the caller gets False
                 ' rather than an exception.
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
                 Return False
             End Try
 

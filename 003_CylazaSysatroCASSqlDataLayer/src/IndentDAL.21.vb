@@ -120,7 +120,7 @@ Partial Public Class IndentDAL
 
         Catch ex As Exception
             Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            oledbTrans.Rollback()
+            If oledbTrans IsNot Nothing Then oledbTrans.Rollback()
             Return False
         Finally
             Cmd.Dispose()
@@ -388,7 +388,7 @@ Partial Public Class IndentDAL
 
         Catch ex As Exception
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            oledbTrans.Rollback()
+            If oledbTrans IsNot Nothing Then oledbTrans.Rollback()
             Return False
         Finally
             Cmd.Dispose()

@@ -196,7 +196,7 @@ Partial Public Class IndentDAL
             ' tran is still Nothing if Open or BeginTransaction failed, so there is nothing to
             ' roll back.
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             Return False
         Finally
@@ -391,7 +391,7 @@ Partial Public Class IndentDAL
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             Return False
         Finally

@@ -257,7 +257,7 @@ Partial Public Class IndentDAL
 
             appset.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message.ToString() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If SQLTransaction IsNot Nothing Then
-                SQLTransaction.Rollback()
+                If SQLTransaction IsNot Nothing Then SQLTransaction.Rollback()
             End If
             Return False
         Finally

@@ -388,7 +388,7 @@ Partial Public Class IndentDAL
             DeleteUsersOutletMarking = True
         Catch ex As Exception
             If ltrans IsNot Nothing Then
-                ltrans.Rollback()
+                If ltrans IsNot Nothing Then ltrans.Rollback()
             End If
             objdb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             DeleteUsersOutletMarking = False

@@ -424,7 +424,7 @@ Partial Public Class IndentDAL
         Catch ex As Exception
             setting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If transaction IsNot Nothing Then
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
             End If
             Return False
         Finally

@@ -234,7 +234,7 @@ Partial Public Class IndentDAL
             Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The transaction is rolled back here, so none of the lines from this call stay saved.
             If Transaction IsNot Nothing Then
-                Transaction.Rollback()
+                If Transaction IsNot Nothing Then Transaction.Rollback()
             End If
             Return ex.Message
         Finally

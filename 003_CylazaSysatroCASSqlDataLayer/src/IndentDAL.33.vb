@@ -306,7 +306,7 @@ Partial Public Class IndentDAL
             _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' transaction is still Nothing when the connection or BeginTransaction failed.
             If transaction IsNot Nothing Then
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
             End If
             Return Nothing
 

@@ -280,7 +280,7 @@ Partial Public Class IndentDAL
             oleConnection.Close()
             Return True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             objCore.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

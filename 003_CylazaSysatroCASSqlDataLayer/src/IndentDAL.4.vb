@@ -194,7 +194,7 @@ Partial Public Class IndentDAL
             ' myTrans stays Nothing when the connection fails to open, so Rollback is only
             ' attempted after BeginTransaction has run.
             If myTrans IsNot Nothing Then
-                myTrans.Rollback()
+                If myTrans IsNot Nothing Then myTrans.Rollback()
             End If
             Return False
         Finally
@@ -411,7 +411,7 @@ Partial Public Class IndentDAL
             Return True
         Catch ex As Exception
             If myTrans IsNot Nothing Then
-                myTrans.Rollback()
+                If myTrans IsNot Nothing Then myTrans.Rollback()
             End If
             mySettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

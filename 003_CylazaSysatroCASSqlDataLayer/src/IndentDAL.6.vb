@@ -209,7 +209,7 @@ Partial Public Class IndentDAL
         Catch ex As Exception
             Dim _AppSetException As AppSettings = _AppSettings
             _AppSetException.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _DbTransaction.Rollback()
+            If _DbTransaction IsNot Nothing Then _DbTransaction.Rollback()
             InsertReturnRequest = Nothing
         Finally
             _DbCommand.Dispose()
@@ -445,7 +445,7 @@ Partial Public Class IndentDAL
         Catch ex As Exception
             Dim _AppSetException As AppSettings = _AppSettings
             _AppSetException.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            _DbTransaction.Rollback()
+            If _DbTransaction IsNot Nothing Then _DbTransaction.Rollback()
             UpdateRequisitionRequest = False
         Finally
             _DbCommand.Dispose()

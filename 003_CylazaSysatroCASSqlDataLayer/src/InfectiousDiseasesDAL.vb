@@ -279,7 +279,7 @@ Public Class InfectiousDiseasesDAL
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The transaction is Nothing if the failure happened before BeginTransaction.
             If _OleDbTransaction IsNot Nothing Then
-                _OleDbTransaction.Rollback()
+                If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             End If
             Return False
         Finally

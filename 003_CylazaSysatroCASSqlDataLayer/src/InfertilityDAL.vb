@@ -148,7 +148,7 @@ Public Class InfertilityDAL
             oleDBConnection.Close()
             result = True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             result = False
         Finally
@@ -271,7 +271,7 @@ Public Class InfertilityDAL
             oleDBConnection.Close()
             result = True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             result = False
         Finally

@@ -139,7 +139,7 @@ Public Class InfusionTransfusionDAL
             ' ASP.NET request. The log entry is written before the rollback.
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If Transaction IsNot Nothing Then
-                Transaction.Rollback()
+                If Transaction IsNot Nothing Then Transaction.Rollback()
             End If
             Return False
         Finally
@@ -315,7 +315,7 @@ Public Class InfusionTransfusionDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If Transaction IsNot Nothing Then
-                Transaction.Rollback()
+                If Transaction IsNot Nothing Then Transaction.Rollback()
             End If
             Return False
         Finally
@@ -358,7 +358,7 @@ Public Class InfusionTransfusionDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If Transaction IsNot Nothing Then
-                Transaction.Rollback()
+                If Transaction IsNot Nothing Then Transaction.Rollback()
             End If
             Return False
         Finally

@@ -185,7 +185,7 @@ Partial Public Class InsuranceDAL
 
         Catch ex As Exception
 
-            asapp_Transaction.Rollback()
+            If asapp_Transaction IsNot Nothing Then asapp_Transaction.Rollback()
             ' The log entry reads the request URL from HttpContext, so it also assumes a
             ' current web request.
             obj_AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -340,7 +340,7 @@ Partial Public Class InsuranceDAL
 
             ' Any failure above undoes the limit update as well as the request update, so
             ' neither is kept alone.
-            asapp_Transaction.Rollback()
+            If asapp_Transaction IsNot Nothing Then asapp_Transaction.Rollback()
             obj_AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             cmd.Dispose()
@@ -486,7 +486,7 @@ Partial Public Class InsuranceDAL
 
             ' Undoes both the outpatient limit update and the request update; the method then
             ' returns False.
-            asapp_Transaction.Rollback()
+            If asapp_Transaction IsNot Nothing Then asapp_Transaction.Rollback()
             obj_AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             cmd.Dispose()

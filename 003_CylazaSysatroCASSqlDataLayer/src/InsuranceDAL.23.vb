@@ -64,7 +64,7 @@ Partial Public Class InsuranceDAL
             _sqlConn.Close()
             Return True
         Catch ex As Exception
-            _sqlTran.Rollback()
+            If _sqlTran IsNot Nothing Then _sqlTran.Rollback()
             _AppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             _sqlCmd.Dispose()
@@ -107,7 +107,7 @@ Partial Public Class InsuranceDAL
             _sqlConn.Close()
             Return True
         Catch ex As Exception
-            _sqlTran.Rollback()
+            If _sqlTran IsNot Nothing Then _sqlTran.Rollback()
 
             _AppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -186,7 +186,7 @@ Partial Public Class InsuranceDAL
             _sqlConn.Close()
             Return True
         Catch ex As Exception
-            _sqlTran.Rollback()
+            If _sqlTran IsNot Nothing Then _sqlTran.Rollback()
 
             _AppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally

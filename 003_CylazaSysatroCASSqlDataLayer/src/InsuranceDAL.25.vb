@@ -235,7 +235,7 @@ Partial Public Class InsuranceDAL
 
             Catch ex As Exception
                 'handle exception
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
                 exe.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                 ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
@@ -409,7 +409,7 @@ Partial Public Class InsuranceDAL
 
             Catch ex As Exception
                 'handle exception
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
                 exe.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                 ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _

@@ -123,7 +123,7 @@ Partial Public Class InsuranceDAL
             dbConnection.Close()
 
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
 
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally

@@ -390,7 +390,7 @@ Partial Public Class InsuranceDAL
             DBConnection.Close()
             bln = True
         Catch oExp As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & oExp.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, oExp, "", "")
             bln = False
         Finally

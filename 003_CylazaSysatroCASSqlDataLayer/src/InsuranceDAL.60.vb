@@ -321,7 +321,7 @@ Partial Public Class InsuranceDAL
             End If
         Catch ex As Exception
             ' Undoes the insert and all updates made in this call.
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
 
             objAppData.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -346,7 +346,7 @@ Partial Public Class InsuranceDAL
             Return "Success"
         Catch ex As Exception
             If objOdbcTrans IsNot Nothing Then
-                objOdbcTrans.Rollback()
+                If objOdbcTrans IsNot Nothing Then objOdbcTrans.Rollback()
             End If
             ' The exception is logged and not rethrown, so in this case the function returns
             ' Nothing.

@@ -439,7 +439,7 @@ Partial Public Class InsuranceDAL
             Return _InsHospitalDto
         Catch ex As Exception
             If myTrans IsNot Nothing Then
-                myTrans.Rollback()
+                If myTrans IsNot Nothing Then myTrans.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

@@ -174,7 +174,7 @@ Public Class IntakeOutputDAL
             Return True
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             cmd.Dispose()
@@ -572,7 +572,7 @@ Public Class IntakeOutputDAL
             Return _IntakeOutputDto
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return Nothing
         Finally
 

@@ -277,7 +277,7 @@ Partial Public Class InvestigationDAL
             Return _bool
         Catch ex As Exception
             If _SavingTrans IsNot Nothing Then
-                _SavingTrans.Rollback()
+                If _SavingTrans IsNot Nothing Then _SavingTrans.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name _
                                         & " : " + Reflection.MethodInfo.GetCurrentMethod().Name + " , Exception: " _

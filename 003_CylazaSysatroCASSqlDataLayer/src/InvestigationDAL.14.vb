@@ -127,7 +127,7 @@ Partial Public Class InvestigationDAL
             Return "Success"
         Catch ex As Exception
             If objTrans IsNot Nothing Then
-                objTrans.Rollback()
+                If objTrans IsNot Nothing Then objTrans.Rollback()
             End If
             objset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "Failed"

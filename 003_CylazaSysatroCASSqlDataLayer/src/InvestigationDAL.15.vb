@@ -390,7 +390,7 @@ Partial Public Class InvestigationDAL
         Catch ex As Exception
             ' Rollback discards the request row and any studies already inserted in this call. The
             ' caller only sees False.
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             oApp.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -184,7 +184,7 @@ Partial Public Class InvestigationDAL
             ' Any failure rolls back every statement of the save, then is logged and rethrown
             ' wrapped. A message naming PR_TESTRESULT becomes "Primary Key Violation Found.".
             ' Callers get True or an exception, never False.
-            otran.Rollback()
+            If otran IsNot Nothing Then otran.Rollback()
             oConfig.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             'handle exception here
 
@@ -300,7 +300,7 @@ Partial Public Class InvestigationDAL
             End If
             bRet = True
         Catch ex As Exception
-            otran.Rollback()
+            If otran IsNot Nothing Then otran.Rollback()
             oConfig.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             'handle exception here
             If ex.Message.Contains("CK_SCANRESULT_OUCODE") Then

@@ -404,7 +404,7 @@ Public Class InvestigationtPackageDAL
             ' Rollback runs only once the transaction has begun. A failure in Open or in the
             ' visit lookup leaves it Nothing.
             If _OleDbTransaction IsNot Nothing Then
-                _OleDbTransaction.Rollback()
+                If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' This matches Oracle's unique-constraint message by the constraint name it

@@ -247,7 +247,7 @@ Partial Public Class IpDischargeBillDAL
             myresult = strResult
             Return myresult
         Catch ex As Exception
-            OledbTran.Rollback()
+            If OledbTran IsNot Nothing Then OledbTran.Rollback()
             appS.SaveTextToFile("Method : " & GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , " & "Exception: " & ex.Message _
                             & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return Nothing

@@ -290,7 +290,7 @@ Partial Public Class IpDischargeBillDAL
             ' then rethrown, wrapped, so callers see "Failed to Save billing" with the database
             ' error as InnerException.
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            objOleDbTrans.Rollback()
+            If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             Throw New Exception("Failed to Save billing", ex)
         End Try
 

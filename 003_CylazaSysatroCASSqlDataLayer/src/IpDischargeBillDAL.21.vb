@@ -105,7 +105,7 @@ Partial Public Class IpDischargeBillDAL
             ' Nothing when Open or BeginTransaction failed, in which case there is nothing to
             ' roll back.
             If thisTransaction IsNot Nothing Then
-                thisTransaction.Rollback()
+                If thisTransaction IsNot Nothing Then thisTransaction.Rollback()
             End If
             ArTables.SaveTextToFile("Method : " + _
                 (System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name + (" : " + System.Reflection.MethodBase.GetCurrentMethod.Name)) & " , Exception: " & ex.Message & _

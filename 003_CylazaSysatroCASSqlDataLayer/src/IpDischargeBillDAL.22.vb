@@ -358,7 +358,7 @@ Partial Public Class IpDischargeBillDAL
             Return sRes
 
         Catch ex As Exception
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                                      ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -438,7 +438,7 @@ Partial Public Class IpDischargeBillDAL
             oTran.Commit()
             Return True
         Catch ex As Exception
-            oTran.Rollback()
+            If oTran IsNot Nothing Then oTran.Rollback()
             appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " &
                                       ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -353,7 +353,7 @@ Partial Public Class IpDischargeBillDAL
             strMessage = "True"
             Return strMessage
         Catch ex1 As Exception
-            ECLTrans.Rollback()
+            If ECLTrans IsNot Nothing Then ECLTrans.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , " & "Exception: " & ex1.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex1, "", "")
             ' The exception is wrapped and rethrown, so callers never receive a failure
             ' string. They only get "True" or an exception.

@@ -104,7 +104,7 @@ Public Class IpLocationShiftDAL
             ' The transaction is Nothing when the failure came before BeginTransaction, for
             ' example when Open failed.
             If objOleDbTrans IsNot Nothing Then
-                objOleDbTrans.Rollback()
+                If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             End If
             Return False
         Finally
@@ -145,7 +145,7 @@ Public Class IpLocationShiftDAL
         Catch ex As Exception
             objAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             If objOleDbTrans IsNot Nothing Then
-                objOleDbTrans.Rollback()
+                If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             End If
             Return False
         Finally
@@ -176,7 +176,7 @@ Public Class IpLocationShiftDAL
         Catch ex As Exception
             objAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             If objOleDbTrans IsNot Nothing Then
-                objOleDbTrans.Rollback()
+                If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             End If
             Return False
         Finally

@@ -286,7 +286,7 @@ Public Class IpPatientRoundsDAL
         Catch ex As Exception
             ' Undoes the consultation insert, the delete, the insert and the cross visit update
             ' together.
-            oTransaction.Rollback()
+            If oTransaction IsNot Nothing Then oTransaction.Rollback()
             DbAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Detected by the constraint name appearing in the database message text.
             If ex.Message.Contains("PR_IPPATIENTROUNDS") Then

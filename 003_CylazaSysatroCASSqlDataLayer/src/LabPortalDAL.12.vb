@@ -619,7 +619,7 @@ Partial Public Class LabPortalDAL
 
         Catch ex As Exception
             If trnx IsNot Nothing AndAlso trnx.Connection IsNot Nothing Then
-                trnx.Rollback()
+                If trnx IsNot Nothing Then trnx.Rollback()
             End If
             Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             SaveAcceptSample = False

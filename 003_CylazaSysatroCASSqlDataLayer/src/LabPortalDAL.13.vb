@@ -54,7 +54,7 @@ Partial Public Class LabPortalDAL
             Return True
         Catch ex As Exception
             If sqlTransact IsNot Nothing Then
-                sqlTransact.Rollback()
+                If sqlTransact IsNot Nothing Then sqlTransact.Rollback()
             End If
             ' Logging reads HttpContext.Current.Request, so this must run inside an HTTP
             ' request; outside one, the catch block itself throws.
@@ -158,7 +158,7 @@ Partial Public Class LabPortalDAL
             Return True
         Catch ex As Exception
             If sqlTransact IsNot Nothing Then
-                sqlTransact.Rollback()
+                If sqlTransact IsNot Nothing Then sqlTransact.Rollback()
             End If
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                         System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -205,7 +205,7 @@ Partial Public Class LabPortalDAL
 
         Catch ex As Exception
             If sqlTransact IsNot Nothing Then
-                sqlTransact.Rollback()
+                If sqlTransact IsNot Nothing Then sqlTransact.Rollback()
             End If
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -308,7 +308,7 @@ Partial Public Class LabPortalDAL
             Return True
         Catch ex As Exception
             If olTran IsNot Nothing Then
-                olTran.Rollback()
+                If olTran IsNot Nothing Then olTran.Rollback()
             End If
             ConfigSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -411,7 +411,7 @@ Partial Public Class LabPortalDAL
             Return True
         Catch ex As Exception
             If olTran IsNot Nothing Then
-                olTran.Rollback()
+                If olTran IsNot Nothing Then olTran.Rollback()
             End If
             ConfigSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -262,7 +262,7 @@ Partial Public Class LabResultDAL
             objconn.Close()
             Return True
         Catch ex As Exception
-            objtransaction.Rollback()
+            If objtransaction IsNot Nothing Then objtransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
         Finally

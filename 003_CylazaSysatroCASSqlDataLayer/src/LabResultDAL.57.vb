@@ -177,7 +177,7 @@ Partial Public Class LabResultDAL
             Return True
 
         Catch ex As Exception
-            oDBTransaction.Rollback()
+            If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                        System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

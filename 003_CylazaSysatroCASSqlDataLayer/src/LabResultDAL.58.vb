@@ -88,7 +88,7 @@ Partial Public Class LabResultDAL
 		Catch ex As Exception
 			' Rollback undoes the update when the log insert fails. Callers only see False; the
 			' reason is written to the log file.
-			sTrans.Rollback()
+			If sTrans IsNot Nothing Then sTrans.Rollback()
 			ObjAppSetting.SaveTextToFile("Method : " & _
 									  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
 									  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _
@@ -336,7 +336,7 @@ Partial Public Class LabResultDAL
 			Return True
 
 		Catch ex As Exception
-			sTrans.Rollback()
+			If sTrans IsNot Nothing Then sTrans.Rollback()
 			ObjAppSetting.SaveTextToFile("Method : " & _
 									  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
 									  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _
@@ -460,7 +460,7 @@ Partial Public Class LabResultDAL
 			Return True
 
 		Catch ex As Exception
-			sTrans.Rollback()
+			If sTrans IsNot Nothing Then sTrans.Rollback()
 			ObjAppSetting.SaveTextToFile("Method : " & _
 									  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
 									  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _

@@ -141,7 +141,7 @@ Partial Public Class LabResultDAL
             Return "T"
         Catch ex As Exception
             If dbTransaction IsNot Nothing Then
-                dbTransaction.Rollback()
+                If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             End If
             appConfig.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "F"

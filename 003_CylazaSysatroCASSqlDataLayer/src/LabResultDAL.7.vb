@@ -101,7 +101,7 @@ Partial Public Class LabResultDAL
             Return True
         Catch ex As Exception
             If objOleDbTransaction IsNot Nothing Then
-                objOleDbTransaction.Rollback()
+                If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -306,7 +306,7 @@ Partial Public Class LabResultDAL
          oConnection.Close()
          Return True
       Catch ex As Exception
-         oTran.Rollback()
+         If oTran IsNot Nothing Then oTran.Rollback()
          appset.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
          Return False
       Finally

@@ -468,7 +468,7 @@ TryAgain:
             Return True
         Catch ex As Exception
             appSett.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            otrans.Rollback()
+            If otrans IsNot Nothing Then otrans.Rollback()
             Return False
         Finally
             ocm.Dispose()

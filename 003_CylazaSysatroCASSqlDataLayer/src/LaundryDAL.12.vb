@@ -38,7 +38,7 @@ Partial Public Class LaundryDAL
             Return True
         Catch ex As Exception
             appStets.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return False
         Finally
             Cmd.Dispose()

@@ -452,7 +452,7 @@ Partial Public Class LaundryDAL
                 objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 ' Undoes the remark, flag and stock changes for every item in the list, not
                 ' just the failing one.
-                objTran.Rollback()
+                If objTran IsNot Nothing Then objTran.Rollback()
                 Return False
             End Try
         Finally

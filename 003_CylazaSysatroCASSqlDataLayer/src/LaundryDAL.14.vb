@@ -105,7 +105,7 @@ Partial Public Class LaundryDAL
             Return True
         Catch ex As Exception
             appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             _Cmd.Dispose()

@@ -238,7 +238,7 @@ Partial Public Class LaundryDAL
             Return True
         Catch ex As Exception
             appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            OraTrans.Rollback()
+            If OraTrans IsNot Nothing Then OraTrans.Rollback()
             'Reports ITEM ISSUED when a request whose item was already handed over to the user gets modified/deleted
             If ex.Message.Contains("ORA-02292: integrity constraint (SYSATRO.FK_LL_UI_URDTL_DPCODE)") Then
                 Return "Item Issued"

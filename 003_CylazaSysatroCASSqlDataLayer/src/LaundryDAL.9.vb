@@ -148,7 +148,7 @@ Partial Public Class LaundryDAL
             ' The log line reads HttpContext.Current.Request, so this must run inside an ASP.NET
             ' request.
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()
@@ -478,7 +478,7 @@ Partial Public Class LaundryDAL
 
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            sqlTransaction.Rollback()
+            If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()

@@ -112,7 +112,7 @@ Public Class LeadManagementDAL
             myConnection.Close()
             Return True
         Catch ex As Exception
-            oDBTransaction.Rollback()
+            If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadStatus", ex)
         End Try
@@ -151,7 +151,7 @@ Public Class LeadManagementDAL
             myConnection.Close()
             Return True
         Catch ex As Exception
-            oDBTransaction.Rollback()
+            If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadStatus", ex)
         End Try
@@ -216,7 +216,7 @@ Public Class LeadManagementDAL
             myConnection.Close()
             Return True
         Catch ex As Exception
-            oDBTransaction.Rollback()
+            If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadCommunication", ex)
         End Try

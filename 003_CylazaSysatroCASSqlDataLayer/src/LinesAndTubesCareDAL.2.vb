@@ -253,7 +253,7 @@ Partial Public Class LinesAndTubesCareDAL
             ' OleTrans is still Nothing if the failure happened before BeginTransaction, such
             ' as when the connection would not open.
             If OleTrans IsNot Nothing Then
-                OleTrans.Rollback()
+                If OleTrans IsNot Nothing Then OleTrans.Rollback()
             End If
             _AppSettings.SaveTextToFile("LinesAndTubesCareDAL ; Method Name : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + ", Exception Name: " + ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             ' Callers see an empty string for any failure. The message is only logged.

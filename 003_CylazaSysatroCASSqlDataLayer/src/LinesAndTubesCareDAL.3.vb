@@ -361,7 +361,7 @@ Partial Public Class LinesAndTubesCareDAL
             ' serial generated above is not returned, because LcnSlno is passed ByVal.
             Return FormSlno
         Catch ex As Exception
-            dbTran.Rollback()
+            If dbTran IsNot Nothing Then dbTran.Rollback()
             AppSet.SaveTextToFile("LinesAndTubesCareDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             ' An empty string signals failure to the caller. The error text is written through
             ' SaveTextToFile.

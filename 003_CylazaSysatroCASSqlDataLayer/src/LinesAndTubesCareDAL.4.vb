@@ -386,7 +386,7 @@ Partial Public Class LinesAndTubesCareDAL
             ' The transaction is Nothing if the failure came before BeginTransaction, for example
             ' while opening the connection.
             If _OleDbTransaction IsNot Nothing Then
-                _OleDbTransaction.Rollback()
+                If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             End If
             _AppSettings.SaveTextToFile("LinesAndTubesCareDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
             Rtrn = ""

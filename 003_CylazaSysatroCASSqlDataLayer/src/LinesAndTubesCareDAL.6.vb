@@ -224,7 +224,7 @@ Partial Public Class LinesAndTubesCareDAL
             ' oTransaction is Nothing if the failure happened before BeginTransaction, for example
             ' while opening the connection.
             If oTransaction IsNot Nothing Then
-                oTransaction.Rollback()
+                If oTransaction IsNot Nothing Then oTransaction.Rollback()
             End If
             _AppSettings.SaveTextToFile("LinesAndTubesCareDAL ; " & _
                                     "Method Name : " & _

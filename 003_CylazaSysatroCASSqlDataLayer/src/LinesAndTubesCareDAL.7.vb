@@ -311,7 +311,7 @@ Partial Public Class LinesAndTubesCareDAL
             ' oledbTran is Nothing when the failure happens before BeginTransaction, for
             ' example when the connection cannot open.
             If oledbTran IsNot Nothing Then
-                oledbTran.Rollback()
+                If oledbTran IsNot Nothing Then oledbTran.Rollback()
             End If
             _AppSettings.SaveTextToFile("LinesAndTubesCareDAL ; Method Name : " + System.Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return ""

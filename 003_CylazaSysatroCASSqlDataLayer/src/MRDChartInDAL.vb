@@ -234,7 +234,7 @@ Public Class MRDChartInDAL
             ' trans is still Nothing when the failure happens before BeginTransaction, for
             ' example while reading the serial.
             If Not trans Is Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -338,7 +338,7 @@ Public Class MRDChartInDAL
 
         Catch ex As Exception
             If Not trans Is Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

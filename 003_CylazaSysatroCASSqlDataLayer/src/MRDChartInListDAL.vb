@@ -200,7 +200,7 @@ Public Class MRDChartInListDAL
         Catch ex As Exception
             ' _trans is still Nothing when the failure happens before BeginTransaction.
             If _trans IsNot Nothing Then
-                _trans.Rollback()
+                If _trans IsNot Nothing Then _trans.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' PR_CHARTIN in the message marks a duplicate check-in key.
@@ -308,7 +308,7 @@ Public Class MRDChartInListDAL
             End If
         Catch ex As Exception
             If _trans IsNot Nothing Then
-                _trans.Rollback()
+                If _trans IsNot Nothing Then _trans.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             _checkchartin = False

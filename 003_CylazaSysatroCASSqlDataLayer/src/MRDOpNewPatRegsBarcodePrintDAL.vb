@@ -669,7 +669,7 @@ Public Class MRDOpNewPatRegsBarcodePrintDAL
 
             Return True
         Catch ex As Exception
-            objOleDbTransaction.Rollback()
+            If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 
@@ -710,7 +710,7 @@ Public Class MRDOpNewPatRegsBarcodePrintDAL
 
             Return True
         Catch ex As Exception
-            objOleDbTransaction.Rollback()
+            If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 

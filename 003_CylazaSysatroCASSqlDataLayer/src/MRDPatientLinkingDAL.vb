@@ -248,7 +248,7 @@ Public Class MRDPatientLinkingDAL
         Catch ex As Exception
             ' Any failure undoes every delete, insert and update made in this call. After
             ' logging, the function returns False, the default value of a Boolean.
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
 
 
             appSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _

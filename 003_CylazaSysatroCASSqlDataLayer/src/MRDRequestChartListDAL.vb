@@ -1018,7 +1018,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Pending Request Chartissue", ex)
@@ -1091,7 +1091,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1143,7 +1143,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1205,7 +1205,7 @@ Public Class MRDRequestChartListDAL
 
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1243,7 +1243,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1325,7 +1325,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1368,7 +1368,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
@@ -1691,7 +1691,7 @@ Public Class MRDRequestChartListDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

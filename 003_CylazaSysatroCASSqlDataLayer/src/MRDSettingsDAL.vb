@@ -124,7 +124,7 @@ Public Class MRDSettingsDAL
             ' _Tran is still Nothing if opening the connection or starting the transaction failed,
             ' and then there is nothing to roll back.
             If _Tran IsNot Nothing Then
-                _Tran.Rollback()
+                If _Tran IsNot Nothing Then _Tran.Rollback()
             End If
             M_Appsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The error is logged and rethrown, so callers see a failure instead of False. True is
@@ -348,7 +348,7 @@ Public Class MRDSettingsDAL
 
         Catch ex As Exception
             If _Tran IsNot Nothing Then
-                _Tran.Rollback()
+                If _Tran IsNot Nothing Then _Tran.Rollback()
             End If
             M_Appsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save OutletDoctorMarking", ex)

@@ -99,7 +99,7 @@ Public Class MRD_EmrRequestApprovalDAL
 			objcon.Close()
 			Return True
 		Catch ex As Exception
-			Otrans.Rollback()
+			If Otrans IsNot Nothing Then Otrans.Rollback()
 			logger.SaveTextToFile("Method : " & _
 			   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
 						 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _

@@ -565,7 +565,7 @@ Public Class MedProductionDAL
             Return ProdNo
 
         Catch Ex As Exception
-            oDbTransaction.Rollback()
+            If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
 
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                        System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & _
@@ -724,7 +724,7 @@ Public Class MedProductionDAL
             Return True
 
         Catch Ex As Exception
-            oDbTransaction.Rollback()
+            If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
 
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                        System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & _

@@ -537,7 +537,7 @@ Partial Public Class MedicineDAL
             conn.Close()
             Result = True
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Configs.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & _
             MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save SaveFavouriteMedicine.", ex)

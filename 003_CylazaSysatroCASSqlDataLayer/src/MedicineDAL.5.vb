@@ -134,7 +134,7 @@ Partial Public Class MedicineDAL
         Catch ex As Exception
             ' Undoes every delete and insert of the batch before logging and rethrowing, so a
             ' caller sees either all items saved or none.
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
 
             oApp.SaveTextToFile("Method : " & _
                             System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
@@ -212,7 +212,7 @@ Partial Public Class MedicineDAL
             Return True
         Catch ex As Exception
             ' Undoes every update of the batch before logging and rethrowing.
-            oTrans.Rollback()
+            If oTrans IsNot Nothing Then oTrans.Rollback()
 
             oApp.SaveTextToFile("Method : " & _
                             System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _

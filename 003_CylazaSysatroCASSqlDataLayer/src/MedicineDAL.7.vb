@@ -433,7 +433,7 @@ Partial Public Class MedicineDAL
             Return True
 
         Catch Ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             ClsAppSettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             Return False
 

@@ -1113,7 +1113,7 @@ Public Class MedicineReturnDAL
             Return True
 
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " &
                                     System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message &
                                     " Exception Path : " &

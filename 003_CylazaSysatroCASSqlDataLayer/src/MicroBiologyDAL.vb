@@ -284,7 +284,7 @@ Public Class MicroBiologyDAL
             objConn.Close()
             SaveMicroBiorequest = True
         Catch ex As Exception
-            objtxn.Rollback()
+            If objtxn IsNot Nothing Then objtxn.Rollback()
 
             Dim sMessage As String = "Method : " & _
                                   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
@@ -357,7 +357,7 @@ Public Class MicroBiologyDAL
             objConn.Close()
             DeleteMicroBiorequest = True
         Catch ex As Exception
-            objtxn.Rollback()
+            If objtxn IsNot Nothing Then objtxn.Rollback()
 
             Dim sMessage As String = "Method : " & _
                                   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
@@ -493,7 +493,7 @@ Public Class MicroBiologyDAL
             objConn.Close()
             Return CInt(strId)
         Catch ex As Exception
-            objtxn.Rollback()
+            If objtxn IsNot Nothing Then objtxn.Rollback()
             Dim sMessage As String = "Method : " & _
                                  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
@@ -577,7 +577,7 @@ Public Class MicroBiologyDAL
             objConn.Close()
             Return True
         Catch ex As Exception
-            objtxn.Rollback()
+            If objtxn IsNot Nothing Then objtxn.Rollback()
             Dim sMessage As String = "Method : " & _
                                  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _

@@ -33,7 +33,7 @@ Public Class MobAppSettingsDAL
 			oconnection.Close()
 			Return True
 		Catch ex As Exception
-			oTrans.Rollback()
+			If oTrans IsNot Nothing Then oTrans.Rollback()
 			logger.SaveTextToFile("Method : " & _
 			   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
 						 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
@@ -107,7 +107,7 @@ Public Class MobAppSettingsDAL
 			oconnection.Close()
 			Return True
 		Catch ex As Exception
-			oTrans.Rollback()
+			If oTrans IsNot Nothing Then oTrans.Rollback()
 			logger.SaveTextToFile("Method : " & _
 			   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
 						 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _

@@ -163,7 +163,7 @@ Public Class NSBloodTransfusionMonitoringDAL
 
         Catch ex As Exception
             If sqltxn IsNot Nothing Then
-                sqltxn.Rollback()
+                If sqltxn IsNot Nothing Then sqltxn.Rollback()
             End If
             Cmd.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Save = False

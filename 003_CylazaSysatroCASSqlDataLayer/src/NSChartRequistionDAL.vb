@@ -108,7 +108,7 @@ Public Class NSChartRequistionDAL
             Return True
         Catch Exception As Exception
             If oOleDbTrans IsNot Nothing Then
-                oOleDbTrans.Rollback()
+                If oOleDbTrans IsNot Nothing Then oOleDbTrans.Rollback()
             End If
             ' The log text reads the current request URL, so logging relies on
             ' HttpContext.Current.

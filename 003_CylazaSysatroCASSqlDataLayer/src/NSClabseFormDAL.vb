@@ -396,7 +396,7 @@ Public Class NSClabseFormDAL
             ' oraTrans is Nothing if opening the connection or starting the transaction failed, so
             ' there is nothing to roll back.
             If oraTrans IsNot Nothing Then
-                oraTrans.Rollback()
+                If oraTrans IsNot Nothing Then oraTrans.Rollback()
             End If
             ' The log line reads HttpContext.Current.Request, and the save reads the session
             ' codes, so these methods expect to run inside a web request.
@@ -576,7 +576,7 @@ Public Class NSClabseFormDAL
             Return True
         Catch ex As Exception
             If oraTrans IsNot Nothing Then
-                oraTrans.Rollback()
+                If oraTrans IsNot Nothing Then oraTrans.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -151,7 +151,7 @@ Public Class NSPatientTrackingEntryDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oDbTransaction.Rollback()
+            If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
             Return False
         Finally
             oDbCommand.Dispose()
@@ -240,7 +240,7 @@ Public Class NSPatientTrackingEntryDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oDbTransaction.Rollback()
+            If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
             Return False
         Finally
             oDbCommand.Dispose()
@@ -277,7 +277,7 @@ Public Class NSPatientTrackingEntryDAL
             Return True
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            oDbTransaction.Rollback()
+            If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
             Return False
         Finally
             oDbCommand.Dispose()

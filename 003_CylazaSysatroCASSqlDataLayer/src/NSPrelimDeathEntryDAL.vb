@@ -125,7 +125,7 @@ Public Class NSPrelimDeathEntryDAL
 
             Return True
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objAppSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Preliminary Death Info", ex)
         End Try
@@ -219,7 +219,7 @@ Public Class NSPrelimDeathEntryDAL
             objconnection.Close()
             Return isRecordsSaved
         Catch ex As Exception
-            objTran.Rollback()
+            If objTran IsNot Nothing Then objTran.Rollback()
             objappsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
         Finally

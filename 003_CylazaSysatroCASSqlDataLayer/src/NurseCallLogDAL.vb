@@ -64,7 +64,7 @@ Public Class NurseCallLogDAL
 
         Catch ex As Exception
 
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
 
             clsAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save SaveCallLog", ex)
@@ -283,7 +283,7 @@ Public Class NurseCallLogDAL
 
         Catch ex As Exception
 
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
 
             clsAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save NursingHandover", ex)
@@ -339,7 +339,7 @@ Public Class NurseCallLogDAL
 
         Catch ex As Exception
 
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
 
             clsAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save ApprovalMarkingNursingHandover", ex)

@@ -234,7 +234,7 @@ Public Class OPAdvanceDAL
             Return oDatatable
         Catch ex As Exception
             If olditrans IsNot Nothing Then
-                olditrans.Rollback()
+                If olditrans IsNot Nothing Then olditrans.Rollback()
             End If
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return Nothing

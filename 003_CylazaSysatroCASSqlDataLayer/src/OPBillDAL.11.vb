@@ -62,7 +62,7 @@ Partial Public Class OPBillDAL
 
         Catch ex As Exception
             If ObjDbTrans IsNot Nothing Then
-                ObjDbTrans.Rollback()
+                If ObjDbTrans IsNot Nothing Then ObjDbTrans.Rollback()
             End If
             ObjSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

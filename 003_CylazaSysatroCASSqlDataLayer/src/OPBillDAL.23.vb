@@ -200,7 +200,7 @@ Partial Public Class OPBillDAL
 
             ' On any failure the print-count update is undone, the error is logged, and Nothing is
             ' returned rather than a partial table.
-            tnGetOpBillprint.Rollback()
+            If tnGetOpBillprint IsNot Nothing Then tnGetOpBillprint.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
             Return Nothing
         Finally

@@ -89,7 +89,7 @@ Partial Public Class OPBillDAL
             ' otraTrana is still Nothing when Open or BeginTransaction fails, so there is nothing
             ' to roll back in that case.
             If otraTrana IsNot Nothing Then
-                otraTrana.Rollback()
+                If otraTrana IsNot Nothing Then otraTrana.Rollback()
             End If
             ' Logging reads HttpContext.Current.Request, so these methods expect to run inside a
             ' web request.

@@ -644,7 +644,7 @@ Partial Public Class OPBillDAL
             ' The exception text becomes the return value, so callers get it in place of "True".
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If trnTmp IsNot Nothing Then
-                trnTmp.Rollback()
+                If trnTmp IsNot Nothing Then trnTmp.Rollback()
             End If
             rtnvalue = ex.Message
         End Try

@@ -198,7 +198,7 @@ Public Class OPChartInDAL
             ' The transaction is Nothing when opening the connection failed, so there is
             ' nothing to roll back.
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             appset.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                           MethodBase.GetCurrentMethod().Name & " , Exception: " & _

@@ -283,7 +283,7 @@ Public Class OPChartIssueDAL
 
         Catch ex As Exception
             If TRAN IsNot Nothing Then
-                TRAN.Rollback()
+                If TRAN IsNot Nothing Then TRAN.Rollback()
             End If
             _appSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " & Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -341,7 +341,7 @@ Public Class OPMediwareSessionLockDAL
             If trn IsNot Nothing Then
                 ' trn is Nothing only when the failure came before BeginTransaction, such as
                 ' while opening the connection.
-                trn.Rollback()
+                If trn IsNot Nothing Then trn.Rollback()
             End If
             Dim strProcedureName As String = System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name
             _appSettings.SaveTextToFile("Method : " & strProcedureName & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -179,7 +179,7 @@ Public Class OPPettyCashDAL
             _dbcon.Close()
             Return True
         Catch ex As Exception
-            _dbTransaction.Rollback()
+            If _dbTransaction IsNot Nothing Then _dbTransaction.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -278,7 +278,7 @@ Public Class OPPettyCashDAL
             _dbcon.Close()
             Return True
         Catch ex As Exception
-            _dbTransaction.Rollback()
+            If _dbTransaction IsNot Nothing Then _dbTransaction.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -177,7 +177,7 @@ Public Class OPReopenDAL
 			' txn stays Nothing when the failure happens before BeginTransaction, for example
 			' when Open fails.
 			If txn IsNot Nothing Then
-				txn.Rollback()
+				If txn IsNot Nothing Then txn.Rollback()
 			End If
 			AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 			Return False

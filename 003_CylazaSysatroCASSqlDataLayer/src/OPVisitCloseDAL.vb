@@ -416,7 +416,7 @@ Public Class OPVisitCloseDAL
             _OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -493,7 +493,7 @@ Public Class OPVisitCloseDAL
             _OleDbConnection.Close()
             Return True
         Catch ex As Exception
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

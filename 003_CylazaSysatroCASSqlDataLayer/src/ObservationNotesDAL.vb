@@ -226,7 +226,7 @@ Public Class ObservationNotesDAL
             If oTrx IsNot Nothing Then
                 ' Undoes the insert or update, so a failed save leaves no partial change. The
                 ' caller sees False.
-                oTrx.Rollback()
+                If oTrx IsNot Nothing Then oTrx.Rollback()
             End If
 
 

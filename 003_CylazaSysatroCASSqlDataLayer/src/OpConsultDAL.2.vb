@@ -222,7 +222,7 @@ Partial Public Class OpConsultDAL
             Connection.Close()
             Assignroom = True
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Appsettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Assignroom = False
         Finally
@@ -325,7 +325,7 @@ Partial Public Class OpConsultDAL
             Connection.Close()
             AssignroomConsulted = True
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Appsettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             AssignroomConsulted = False
         Finally
@@ -378,7 +378,7 @@ Partial Public Class OpConsultDAL
             Connection.Close()
             Releaseroom = "Success"
         Catch ex As Exception
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Appsettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Releaseroom = "Failed"
         Finally

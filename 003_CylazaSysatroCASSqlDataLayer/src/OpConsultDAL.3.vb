@@ -411,7 +411,7 @@ Partial Public Class OpConsultDAL
         Catch ex As Exception
             ' On failure, the work is rolled back on the same transaction that would have been
             ' committed, including one supplied by the caller.
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

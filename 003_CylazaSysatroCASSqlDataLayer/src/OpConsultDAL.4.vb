@@ -335,7 +335,7 @@ Partial Public Class OpConsultDAL
 
         Catch ex As Exception
             If oleDbTransaction IsNot Nothing Then
-                oleDbTransaction.Rollback()
+                If oleDbTransaction IsNot Nothing Then oleDbTransaction.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                           System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _

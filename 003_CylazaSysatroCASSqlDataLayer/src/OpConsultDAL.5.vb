@@ -243,7 +243,7 @@ Partial Public Class OpConsultDAL
 
         Catch ex As Exception
             If _trans IsNot Nothing Then
-                _trans.Rollback()
+                If _trans IsNot Nothing Then _trans.Rollback()
             End If
             _AppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             blnResult = False

@@ -208,7 +208,7 @@ Partial Public Class OpConsultDAL
             Return True
         Catch ex As Exception
             If oOleDbTransaction IsNot Nothing Then
-                oOleDbTransaction.Rollback()
+                If oOleDbTransaction IsNot Nothing Then oOleDbTransaction.Rollback()
             End If
             oAppSettings.SaveTextToFile(("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " + ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name), ex)
             Return False
@@ -246,7 +246,7 @@ Partial Public Class OpConsultDAL
             Return True
         Catch ex As Exception
             If oOleDbTransaction IsNot Nothing Then
-                oOleDbTransaction.Rollback()
+                If oOleDbTransaction IsNot Nothing Then oOleDbTransaction.Rollback()
             End If
             oAppSettings.SaveTextToFile(("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " + ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name), ex)
             Return False

@@ -263,7 +263,7 @@ Partial Public Class OpConsultDAL
         Catch ex As Exception
             ' The rollback also undoes the delete, so a failed edit leaves the previously saved
             ' rows in place.
-            objOleDbTrans.Rollback()
+            If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl.ToString() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -425,7 +425,7 @@ Partial Public Class OpConsultDAL
             Tran.Commit()
             Return True
         Catch ex As Exception
-            Tran.Rollback()
+            If Tran IsNot Nothing Then Tran.Rollback()
             objAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl.ToString() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

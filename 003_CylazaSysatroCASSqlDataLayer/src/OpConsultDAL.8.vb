@@ -67,7 +67,7 @@ Partial Public Class OpConsultDAL
             Return _opConsultDto
         Catch ex As Exception
             If CloseConnection Then
-                _oleDbTrans.Rollback()
+                If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             End If
             settings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save OpConsultation.", ex)
@@ -138,7 +138,7 @@ Partial Public Class OpConsultDAL
             Return _opConsultDto
         Catch ex As Exception
             If CloseConnection Then
-                _oraTrans.Rollback()
+                If _oraTrans IsNot Nothing Then _oraTrans.Rollback()
             End If
             settings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save OpConsultation.", ex)

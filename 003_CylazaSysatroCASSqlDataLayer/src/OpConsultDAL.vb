@@ -353,7 +353,7 @@ Partial Public Class OpConsultDAL
             End If
             Return _opConsultDto
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             settings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Update OpConsultation.", ex)
         Finally

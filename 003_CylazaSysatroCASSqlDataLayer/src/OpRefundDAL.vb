@@ -275,7 +275,7 @@ Public Class OpRefundDAL
             RefundDetails = dt
         Catch ex As Exception
             If tr IsNot Nothing Then
-                tr.Rollback()
+                If tr IsNot Nothing Then tr.Rollback()
             End If
             config.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

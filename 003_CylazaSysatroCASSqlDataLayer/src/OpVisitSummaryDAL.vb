@@ -216,7 +216,7 @@ Public Class OpVisitSummaryDAL
             oleCmd.Close()
             Return True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             With styConString
                 .SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             End With
@@ -441,7 +441,7 @@ Public Class OpVisitSummaryDAL
             oleCmd.Close()
             Return True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             With styConString
                 .SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             End With
@@ -615,7 +615,7 @@ Public Class OpVisitSummaryDAL
             oleConn.Close()
             Return True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             With styConString
                 .SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             End With
@@ -665,7 +665,7 @@ Public Class OpVisitSummaryDAL
             oleConn.Close()
             Return True
         Catch ex As Exception
-            oleTrans.Rollback()
+            If oleTrans IsNot Nothing Then oleTrans.Rollback()
             With styConString
                 .SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             End With

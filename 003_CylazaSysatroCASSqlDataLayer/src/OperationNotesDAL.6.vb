@@ -184,7 +184,7 @@ Partial Public Class OperationNotesDAL
         Catch ex As Exception
             ' Rollback undoes the main insert or update together with every child delete and
             ' insert done so far.
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             ' Logs the class, method, exception message and request URL. The method then returns
             ' 0, so callers must treat 0 as a failure.
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

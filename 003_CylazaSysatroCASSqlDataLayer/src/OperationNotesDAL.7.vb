@@ -398,7 +398,7 @@ Partial Public Class OperationNotesDAL
             Return True
         Catch ex As Exception
             ' Rollback covers every delete run so far in this call.
-            dbTrans.Rollback()
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

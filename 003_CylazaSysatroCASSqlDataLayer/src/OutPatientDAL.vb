@@ -778,7 +778,7 @@ Public Class OutPatientDAL
             MyConn.Close()
             res = True
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             MyConn.Dispose()
             myOleDbCommand.Dispose()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -1052,7 +1052,7 @@ Public Class OutPatientDAL
             MyConn.Close()
             blnRowsAffected = True
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             MyConn.Dispose()
             myOleDbCommand.Dispose()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -1113,7 +1113,7 @@ Public Class OutPatientDAL
             MyConn.Close()
             blnRowsAffected = True
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             MyConn.Dispose()
             myOleDbCommand.Dispose()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -1209,7 +1209,7 @@ Public Class OutPatientDAL
             MyConn.Close()
             blnRowsAffected = True
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             MyConn.Dispose()
             myOleDbCommand.Dispose()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -1256,7 +1256,7 @@ Public Class OutPatientDAL
             MyConn.Close()
             blnRowsAffected = True
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             MyConn.Dispose()
             myOleDbCommand.Dispose()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -1618,7 +1618,7 @@ Public Class OutPatientDAL
             msg = "Displayed on TV"
             Return msg
         Catch ex As Exception
-            TRNS.Rollback()
+            If TRNS IsNot Nothing Then TRNS.Rollback()
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             msg = ""
             Return msg

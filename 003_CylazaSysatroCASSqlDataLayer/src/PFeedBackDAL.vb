@@ -103,7 +103,7 @@ Public Class PFeedBackDAL
             oConn.Close()
             Return True
         Catch ex As Exception
-            oTx.Rollback()
+            If oTx IsNot Nothing Then oTx.Rollback()
             dbBIMData.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -457,7 +457,7 @@ Public Class PFeedBackDAL
             oTx.Commit()
             oConn.Close()
         Catch ex As Exception
-            oTx.Rollback()
+            If oTx IsNot Nothing Then oTx.Rollback()
             dbBIMData.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             oCmd.Dispose()

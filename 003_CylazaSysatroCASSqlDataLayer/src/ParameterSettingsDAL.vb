@@ -359,7 +359,7 @@ Public Class ParameterSettingsDAL
             Return True
         Catch ex As Exception
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -314,7 +314,7 @@ Public Class PatientAppDAL
             ' transaction is still Nothing if the failure happened before BeginTransaction,
             ' for example in con.Open, so there is nothing to roll back.
             If transaction IsNot Nothing Then
-                transaction.Rollback()
+                If transaction IsNot Nothing Then transaction.Rollback()
             End If
             Call appConfig.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

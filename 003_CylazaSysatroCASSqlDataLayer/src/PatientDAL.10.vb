@@ -443,7 +443,7 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             ' After a rollback the function ends without a Return, so a failed update yields
             ' False.
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             command.Dispose()

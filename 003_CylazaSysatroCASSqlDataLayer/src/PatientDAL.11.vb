@@ -549,7 +549,7 @@ Partial Public Class PatientDAL
             ' stn is Nothing only when the failure came before BeginTransaction, e.g. the
             ' connection did not open.
             If stn IsNot Nothing Then
-                stn.Rollback()
+                If stn IsNot Nothing Then stn.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -122,7 +122,7 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             If _oledbTransaction IsNot Nothing Then
                 ' The transaction is Nothing when opening the connection failed.
-                _oledbTransaction.Rollback()
+                If _oledbTransaction IsNot Nothing Then _oledbTransaction.Rollback()
             End If
             _apps.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -175,7 +175,7 @@ Partial Public Class PatientDAL
             ' The log line reads HttpContext.Current.Request, so this path expects to run
             ' inside an ASP.NET request. The original exception is kept as the inner exception
             ' of the one rethrown.
-            objTx.Rollback()
+            If objTx IsNot Nothing Then objTx.Rollback()
             objCommon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
         End Try
@@ -272,7 +272,7 @@ Partial Public Class PatientDAL
             Return True
 
         Catch ex As Exception
-            objTx.Rollback()
+            If objTx IsNot Nothing Then objTx.Rollback()
             objCommon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
         End Try

@@ -149,7 +149,7 @@ Partial Public Class PatientDAL
 
         Catch ex As Exception
             If oOleTransaction IsNot Nothing Then
-                oOleTransaction.Rollback()
+                If oOleTransaction IsNot Nothing Then oOleTransaction.Rollback()
             End If
             oPatientBAL.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

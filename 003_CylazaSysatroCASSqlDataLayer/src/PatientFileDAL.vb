@@ -204,7 +204,7 @@ Public Class PatientFileDAL
             sqlcon.Close()
             Return True
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
 
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Save failures are rolled back, logged and rethrown wrapped, unlike the load methods.
@@ -343,7 +343,7 @@ Public Class PatientFileDAL
             sqlcon.Close()
             Return True
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient File.", ex)
         Finally
@@ -402,7 +402,7 @@ Public Class PatientFileDAL
             sqlcon.Close()
             Return True
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Delete Patient File.", ex)
         Finally
@@ -482,7 +482,7 @@ Public Class PatientFileDAL
             sqlcon.Close()
             Return True
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
 
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient File.", ex)

@@ -170,7 +170,7 @@ Public Class PatientMessageDAL
             Return True
         Catch ex As Exception
             If objSqlTran IsNot Nothing Then
-                objSqlTran.Rollback()
+                If objSqlTran IsNot Nothing Then objSqlTran.Rollback()
             End If
 
             _AppSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " +

@@ -218,7 +218,7 @@ Public Class PendingRequsetDAL
 
         Catch ex As Exception
             If rootTrans IsNot Nothing Then
-                rootTrans.Rollback()
+                If rootTrans IsNot Nothing Then rootTrans.Rollback()
             End If
             oApp.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

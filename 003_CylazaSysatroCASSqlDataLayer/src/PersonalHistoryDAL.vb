@@ -256,7 +256,7 @@ Public Class PersonalHistoryDAL
 
 
         Catch ex As Exception
-            Transcation.Rollback()
+            If Transcation IsNot Nothing Then Transcation.Rollback()
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -355,7 +355,7 @@ Public Class PersonalHistoryDAL
 
 
         Catch ex As Exception
-            Transcation.Rollback()
+            If Transcation IsNot Nothing Then Transcation.Rollback()
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

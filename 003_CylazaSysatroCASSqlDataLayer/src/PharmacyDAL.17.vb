@@ -145,7 +145,7 @@ Partial Public Class PharmacyDAL
         Catch ex As Exception
             ' Rollback the transaction.
             If trSavePrescriptionDetails IsNot Nothing Then
-                trSavePrescriptionDetails.Rollback()
+                If trSavePrescriptionDetails IsNot Nothing Then trSavePrescriptionDetails.Rollback()
             End If
             clsAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
@@ -311,7 +311,7 @@ Partial Public Class PharmacyDAL
         Catch ex As Exception
             ' Rollback the transaction.
             If trSavePrescriptionDetails IsNot Nothing Then
-                trSavePrescriptionDetails.Rollback()
+                If trSavePrescriptionDetails IsNot Nothing Then trSavePrescriptionDetails.Rollback()
             End If
             clsAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

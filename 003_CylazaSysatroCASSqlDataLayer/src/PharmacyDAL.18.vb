@@ -460,7 +460,7 @@ Partial Public Class PharmacyDAL
                 ' tran is still Nothing if the failure happened before BeginTransaction, for
                 ' example while opening the connection. In that case there is nothing to roll
                 ' back.
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             cm.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

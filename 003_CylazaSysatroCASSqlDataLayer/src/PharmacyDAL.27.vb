@@ -330,7 +330,7 @@ Partial Public Class PharmacyDAL
             ' oledbTransaction is still Nothing if the failure happened before
             ' BeginTransaction. In that case there is nothing to roll back.
             If oledbTransaction IsNot Nothing Then
-                oledbTransaction.Rollback()
+                If oledbTransaction IsNot Nothing Then oledbTransaction.Rollback()
             End If
             appSett.SaveTextToFile("Method : " & _
               System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name() & " : " & _

@@ -209,7 +209,7 @@ Partial Public Class PharmacyDAL
 
         Catch ex As Exception
             aAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            transaction.Rollback()
+            If transaction IsNot Nothing Then transaction.Rollback()
             cn.Close()
             Return Nothing
 

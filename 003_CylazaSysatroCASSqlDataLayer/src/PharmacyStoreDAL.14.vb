@@ -448,7 +448,7 @@ Partial Public Class PharmacyStoreDAL
             Return True
         Catch ex As Exception
             If objSqlTransaction IsNot Nothing Then
-                objSqlTransaction.Rollback()
+                If objSqlTransaction IsNot Nothing Then objSqlTransaction.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                     & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _

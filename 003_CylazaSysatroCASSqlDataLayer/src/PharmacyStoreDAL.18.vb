@@ -290,7 +290,7 @@ Partial Public Class PharmacyStoreDAL
         Catch ex As Exception
             ' Any failure undoes every insert and update of the batch, and Nothing is
             ' returned.
-            sqlSecTrans.Rollback()
+            If sqlSecTrans IsNot Nothing Then sqlSecTrans.Rollback()
             cAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
@@ -359,7 +359,7 @@ Partial Public Class PharmacyStoreDAL
             sqlSecCon.Close()
             Return PrintCode
         Catch ex As Exception
-            sqlSecTrans.Rollback()
+            If sqlSecTrans IsNot Nothing Then sqlSecTrans.Rollback()
             cAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""
         Finally
@@ -413,7 +413,7 @@ Partial Public Class PharmacyStoreDAL
             ' True is returned whatever DeleteStatus holds, and a failure returns Nothing.
             Return True
         Catch ex As Exception
-            sqlSecTrans.Rollback()
+            If sqlSecTrans IsNot Nothing Then sqlSecTrans.Rollback()
             cAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -453,7 +453,7 @@ Partial Public Class PharmacyStoreDAL
         Catch ex As Exception
             ' Any exception undoes every statement in the transaction; the error is logged and
             ' Nothing is returned.
-            OleDbTransaction.Rollback()
+            If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             objAppSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally

@@ -490,7 +490,7 @@ Partial Public Class PharmacyStoreDAL
             ' oleDBtran is still Nothing when the failure comes before BeginTransaction, for
             ' example when Open fails, and the rollback is skipped then.
             If oleDBtran IsNot Nothing Then
-                oleDBtran.Rollback()
+                If oleDBtran IsNot Nothing Then oleDBtran.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

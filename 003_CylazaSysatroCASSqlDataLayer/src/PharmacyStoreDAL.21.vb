@@ -111,7 +111,7 @@ Partial Public Class PharmacyStoreDAL
             Return True
         Catch tex As Exception
             If sqlTransaction IsNot Nothing Then
-                sqlTransaction.Rollback()
+                If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & tex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, tex, "", "")
             Return False
@@ -219,7 +219,7 @@ Partial Public Class PharmacyStoreDAL
             Return True
         Catch tex As Exception
             If sqlTransaction IsNot Nothing Then
-                sqlTransaction.Rollback()
+                If sqlTransaction IsNot Nothing Then sqlTransaction.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & tex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, tex, "", "")
             Return False

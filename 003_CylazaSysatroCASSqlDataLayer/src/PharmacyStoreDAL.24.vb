@@ -325,7 +325,7 @@ Partial Public Class PharmacyStoreDAL
                 Return "Store Issue Already Marked"
             End If
         Catch ex As Exception
-            _OleDbTrans.Rollback()
+            If _OleDbTrans IsNot Nothing Then _OleDbTrans.Rollback()
             _LocalAppSetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

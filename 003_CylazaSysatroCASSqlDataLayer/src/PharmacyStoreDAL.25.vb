@@ -260,7 +260,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
         Catch ex As Exception
-            OleDbTrans.Rollback()
+            If OleDbTrans IsNot Nothing Then OleDbTrans.Rollback()
             _appSettings.SaveTextToFile("Method : " & _
                                         System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & _
                                         ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -188,7 +188,7 @@ Partial Public Class PharmacyStoreDAL
 
         Catch ex As Exception
             ' Any exception undoes every statement above and is logged with the request URL.
-            oledbTrans.Rollback()
+            If oledbTrans IsNot Nothing Then oledbTrans.Rollback()
             ObjStr.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -176,7 +176,7 @@ Partial Public Class PharmacyStoreDAL
             ' that, any error, including an empty issue or store lookup, undoes both cancel
             ' updates.
             If _sqlTrans IsNot Nothing Then
-                _sqlTrans.Rollback()
+                If _sqlTrans IsNot Nothing Then _sqlTrans.Rollback()
             End If
 
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

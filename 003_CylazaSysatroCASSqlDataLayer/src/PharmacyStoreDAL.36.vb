@@ -305,7 +305,7 @@ Partial Public Class PharmacyStoreDAL
             Return QutDTO
         Catch ex As Exception
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.
                                     Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & "" & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")

@@ -365,7 +365,7 @@ Partial Public Class PharmacyStoreDAL
             ' oTrans is still Nothing when the failure comes before BeginTransaction, for example
             ' when Open fails.
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             Return False
         Finally

@@ -199,7 +199,7 @@ Partial Public Class PharmacyStoreDAL
             Return True
         Catch Exp As Exception
             ' The rollback undoes the cancel flag, the log row and the reprocessing together.
-            oTransaction.Rollback()
+            If oTransaction IsNot Nothing Then oTransaction.Rollback()
             settings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " _
                               & "Exception: " & Exp.Message & " " _
                               & "Exception Path : " & HttpContext.Current.Request.RawUrl & " - " _

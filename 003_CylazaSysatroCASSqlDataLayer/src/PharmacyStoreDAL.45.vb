@@ -406,7 +406,7 @@ Partial Public Class PharmacyStoreDAL
             ' sqlTran is still Nothing if opening the connection or starting the transaction
             ' failed.
             If sqlTran IsNot Nothing Then
-                sqlTran.Rollback()
+                If sqlTran IsNot Nothing Then sqlTran.Rollback()
             End If
 
             _appSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

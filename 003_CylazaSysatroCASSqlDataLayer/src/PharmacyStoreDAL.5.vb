@@ -104,7 +104,7 @@ Partial Public Class PharmacyStoreDAL
 
             Return True
         Catch ex As Exception
-            _oleDbTransaction.Rollback()
+            If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + _
                     System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + _
                     ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + _
@@ -234,7 +234,7 @@ Partial Public Class PharmacyStoreDAL
 
             Return True
         Catch ex As Exception
-            _oleDbTransaction.Rollback()
+            If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + _
                     System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + _
                     ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + _
@@ -322,7 +322,7 @@ Partial Public Class PharmacyStoreDAL
 
             Return True
         Catch ex As Exception
-            _oleDbTransaction.Rollback()
+            If _oleDbTransaction IsNot Nothing Then _oleDbTransaction.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + _
                     System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + _
                     ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + _
@@ -519,7 +519,7 @@ Partial Public Class PharmacyStoreDAL
 
         Catch ex As Exception
 
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " + _
                         System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + _
                         ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + _

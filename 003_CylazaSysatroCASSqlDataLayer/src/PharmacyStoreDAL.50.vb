@@ -428,7 +428,7 @@ Partial Public Class PharmacyStoreDAL
             Return mastDTO.CrSlno
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Trans.Rollback()
+            If Trans IsNot Nothing Then Trans.Rollback()
             Return "False"
         Finally
             _OleDbCommand.Dispose()

@@ -206,7 +206,7 @@ Partial Public Class PharmacyStoreDAL
             ' sqlTran is still Nothing when the failure happens before BeginTransaction, for
             ' example in Open.
             If sqlTran IsNot Nothing Then
-                sqlTran.Rollback()
+                If sqlTran IsNot Nothing Then sqlTran.Rollback()
             End If
             Return False
         Finally

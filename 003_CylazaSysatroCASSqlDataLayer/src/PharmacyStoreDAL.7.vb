@@ -239,7 +239,7 @@ Partial Public Class PharmacyStoreDAL
         Catch ex As Exception
             ' Any exception undoes the header and all lines together, logs the request URL and
             ' returns "False".
-            _OleTrans.Rollback()
+            If _OleTrans IsNot Nothing Then _OleTrans.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "False"
         Finally

@@ -374,7 +374,7 @@ Partial Public Class PharmacyStoreDAL
         Catch ex As Exception
             ' After logging, the function returns Nothing, which callers must treat apart from
             ' "T…" and "I".
-            ObjSqlTransaction.Rollback()
+            If ObjSqlTransaction IsNot Nothing Then ObjSqlTransaction.Rollback()
             objSettings.SaveTextToFile("Method : " _
                                                + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " _
                                                + Reflection.MethodBase.GetCurrentMethod().Name _

@@ -388,7 +388,7 @@ Partial Public Class PharmacyStoreDAL
             UpdatePOMultiLevelApproval = True
         Catch ex As Exception
             AppSettings.SaveTextToFile(("Method : " & (MethodBase.GetCurrentMethod.DeclaringType.Name & (" : " & (MethodBase.GetCurrentMethod.Name & (" , Exception: " & (ex.Message & (" Exception Path : " & (HttpContext.Current.Request.RawUrl & (" - " & MethodBase.GetCurrentMethod.DeclaringType.Name))))))))), ex, "", "")
-            myTrans.Rollback()
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             UpdatePOMultiLevelApproval = False
         Finally
             SqlCmd.Dispose()

@@ -446,7 +446,7 @@ Partial Public Class PharmacyStoreDAL
             Return "T"
 
         Catch e As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & e.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, e, "", "")
 
             Return "F"

@@ -41,7 +41,7 @@ Partial Public Class PharmacyStoreDAL
             oSqlCon.Close()
             Return True
         Catch ex As Exception
-            _SqlTrans.Rollback()
+            If _SqlTrans IsNot Nothing Then _SqlTrans.Rollback()
             oAppSettings.SaveTextToFile("Method : " & _
                                                      System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & _
                                                      " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & _

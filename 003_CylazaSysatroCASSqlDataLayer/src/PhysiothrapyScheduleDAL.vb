@@ -1196,7 +1196,7 @@ Public Class PhysiothrapyScheduleDAL
             End If
         Catch ex As Exception
             If ObjOleDbTransaction IsNot Nothing Then
-                ObjOleDbTransaction.Rollback()
+                If ObjOleDbTransaction IsNot Nothing Then ObjOleDbTransaction.Rollback()
             End If
             ObjAppSettings.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

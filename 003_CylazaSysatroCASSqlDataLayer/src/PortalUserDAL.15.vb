@@ -191,7 +191,7 @@ Partial Public Class PortalUserDAL
 
         Catch ex As Exception
             If supctlTran IsNot Nothing Then
-                supctlTran.Rollback()
+                If supctlTran IsNot Nothing Then supctlTran.Rollback()
             End If
             cSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

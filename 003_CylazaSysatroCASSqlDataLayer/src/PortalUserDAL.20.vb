@@ -108,7 +108,7 @@ Partial Public Class PortalUserDAL
         Catch ex As Exception
             ' The log entry reads the current HTTP request, so these methods expect to run inside
             ' an ASP.NET request.
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
                                  & " , Exception: " & ex.Message _
@@ -163,7 +163,7 @@ Partial Public Class PortalUserDAL
             End If
 
         Catch ex As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
                                  & " , Exception: " & ex.Message _
@@ -265,7 +265,7 @@ Partial Public Class PortalUserDAL
             FRes = patientNo
 
         Catch ex As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
                                  & " , Exception: " & ex.Message _
@@ -314,7 +314,7 @@ Partial Public Class PortalUserDAL
             Dim Result1 As Object = cmd.ExecuteScalar
             FRes = Result1
         Catch ex As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
                                  & " , Exception: " & ex.Message _
@@ -387,7 +387,7 @@ Partial Public Class PortalUserDAL
             cn.Close()
             FRes = True
         Catch ex As Exception
-            trn.Rollback()
+            If trn IsNot Nothing Then trn.Rollback()
             appsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name _
                                  & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
                                  & " , Exception: " & ex.Message _

@@ -215,7 +215,7 @@ Partial Public Class PortalUserDAL
 
         Catch ex As Exception
             If sTrans IsNot Nothing Then
-                sTrans.Rollback()
+                If sTrans IsNot Nothing Then sTrans.Rollback()
             End If
             _AppSettingDAL.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing

@@ -55,7 +55,7 @@ Partial Public Class PortalUserDAL
             End If
         Catch ex As Exception
             If OleDbTransaction IsNot Nothing AndAlso OleDbTransaction.Connection IsNot Nothing Then
-                OleDbTransaction.Rollback()
+                If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             End If
             AppSettings.SaveTextToFile("Method : " &
                         Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " &
@@ -142,7 +142,7 @@ Partial Public Class PortalUserDAL
             Return sMemberId
         Catch ex As Exception
             If OleDbTransaction IsNot Nothing AndAlso OleDbTransaction.Connection IsNot Nothing Then
-                OleDbTransaction.Rollback()
+                If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             End If
             AppSettings.SaveTextToFile("Method : " &
                         Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " &
@@ -178,7 +178,7 @@ Partial Public Class PortalUserDAL
             Return True
         Catch ex As Exception
             If OleDbTransaction IsNot Nothing AndAlso OleDbTransaction.Connection IsNot Nothing Then
-                OleDbTransaction.Rollback()
+                If OleDbTransaction IsNot Nothing Then OleDbTransaction.Rollback()
             End If
             AppSettings.SaveTextToFile("Method : " &
                         Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " &

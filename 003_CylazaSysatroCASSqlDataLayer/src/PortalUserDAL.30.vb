@@ -401,7 +401,7 @@ Partial Public Class PortalUserDAL
             If objTrans IsNot Nothing Then
                 ' The rollback runs before logging, so an update that failed part way leaves no
                 ' change behind.
-                objTrans.Rollback()
+                If objTrans IsNot Nothing Then objTrans.Rollback()
             End If
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -371,7 +371,7 @@ Partial Public Class PortalUserDAL
             ' The transaction is Nothing only when the failure happened before
             ' BeginTransaction. In that case there is nothing to roll back.
             If objOleDbTransaction IsNot Nothing Then
-                objOleDbTransaction.Rollback()
+                If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             End If
             oAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

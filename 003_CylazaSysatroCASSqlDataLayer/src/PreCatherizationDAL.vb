@@ -413,7 +413,7 @@ Public Class PreCatherizationDAL
             ' sqlTrans is still Nothing when the failure comes before BeginTransaction, such
             ' as when the connection cannot open.
             If sqlTrans IsNot Nothing Then
-                sqlTrans.Rollback()
+                If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             End If
             appSetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name(), ex, "", "")
             ' Returns False after logging. Because of the rollback above, no partial save

@@ -165,7 +165,7 @@ Partial Public Class PrescriptionDAL
                     ' The transaction is Nothing when the failure came before BeginTransaction,
                     ' for example when the connection did not open.
                     If TransactionStart IsNot Nothing Then
-                        TransactionStart.Rollback()
+                        If TransactionStart IsNot Nothing Then TransactionStart.Rollback()
                     End If
                     AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                     Return "E"
@@ -502,7 +502,7 @@ Partial Public Class PrescriptionDAL
                     Return True
                 Catch ex As Exception
                     If TransactionStart IsNot Nothing Then
-                        TransactionStart.Rollback()
+                        If TransactionStart IsNot Nothing Then TransactionStart.Rollback()
                     End If
                     AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 End Try

@@ -423,7 +423,7 @@ Partial Public Class PrescriptionDAL
             ' optrans is Nothing when opening the connection or starting the transaction fails, so
             ' a rollback is attempted only once a transaction exists.
             If optrans IsNot Nothing Then
-                optrans.Rollback()
+                If optrans IsNot Nothing Then optrans.Rollback()
             End If
             If ex.Message.Contains("PR_PATDRGREQMAST") = True _
             Or ex.Message.Contains("PR_OPMEDICINE_APPROVAL") = True _

@@ -110,7 +110,7 @@ Partial Public Class RadiologyDAL
 
         Catch ex As Exception
             If _OleDbTransaction IsNot Nothing Then
-                _OleDbTransaction.Rollback()
+                If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             End If
             _AppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False

@@ -95,7 +95,7 @@ Partial Public Class RadiologyDAL
         Catch ex As Exception
             ' The transaction is still Nothing if the connection failed before BeginTransaction.
             If objOLEDBTrans IsNot Nothing Then
-                objOLEDBTrans.Rollback()
+                If objOLEDBTrans IsNot Nothing Then objOLEDBTrans.Rollback()
             End If
             _Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " & _
                                             System.Reflection.MethodBase.GetCurrentMethod().Name + " , " & "Exception: " & ex.Message & " Exception Path : " + Current.Request.RawUrl & " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

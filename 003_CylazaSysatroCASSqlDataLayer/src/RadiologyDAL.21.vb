@@ -116,7 +116,7 @@ Partial Public Class RadiologyDAL
                cnCommon.Close()
                Return True
            Catch ex As Exception
-               tran.Rollback()
+               If tran IsNot Nothing Then tran.Rollback()
                objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                Return False
            Finally
@@ -191,7 +191,7 @@ Partial Public Class RadiologyDAL
                cnCommon.Close()
                Return True
            Catch ex As Exception
-               tran.Rollback()
+               If tran IsNot Nothing Then tran.Rollback()
                objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                Return False
            Finally

@@ -42,7 +42,7 @@ Partial Public Class RadiologyDAL
 
             ' The rollback runs before the error is logged, so the log write sees no open
             ' transaction.
-            mytran.Rollback()
+            If mytran IsNot Nothing Then mytran.Rollback()
             cSysData.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " " & "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex)
             savePriorityRadiology = False
         Finally
@@ -365,7 +365,7 @@ Public Class RadiologyRequestFormDAL
             cSysData.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " " & "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex)
             ' Here the error is logged first and the rollback comes after it, undoing the
             ' deletes and any inserts already run.
-            mytran.Rollback()
+            If mytran IsNot Nothing Then mytran.Rollback()
             SaveRequest = False
         End Try
 

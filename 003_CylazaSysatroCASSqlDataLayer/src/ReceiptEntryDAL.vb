@@ -1401,7 +1401,7 @@ Public Class ReceiptEntryDAL
         Catch ex As Exception
             ' Undoes every step this transaction wrote before the failure, so none of the partial
             ' changes are kept.
-            trans1.Rollback()
+            If trans1 IsNot Nothing Then trans1.Rollback()
             '**  Save Error Log
             str_Conn.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Dim cancelflag As String = "False"

@@ -354,7 +354,7 @@ Partial Public Class RegistrationDAL
             sqlConn.Close()
             Return isDeleted
         Catch ex As Exception
-            sqlTrans.Rollback()
+            If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             appSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " +
                                     System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
@@ -423,7 +423,7 @@ Partial Public Class RegistrationDAL
             sqlConn.Close()
             Return If(nErr = 0, False, True)
         Catch ex As Exception
-            sqlTrans.Rollback()
+            If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             appSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
                         System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)

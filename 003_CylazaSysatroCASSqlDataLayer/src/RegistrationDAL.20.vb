@@ -483,7 +483,7 @@ Partial Public Class RegistrationDAL
 
         Catch ex As Exception
             ' This undoes the patient row and any visit rows inserted so far.
-            _Transtorsave.Rollback()
+            If _Transtorsave IsNot Nothing Then _Transtorsave.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
         Finally

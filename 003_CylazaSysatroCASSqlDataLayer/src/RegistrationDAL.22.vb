@@ -217,7 +217,7 @@ Partial Public Class RegistrationDAL
             _DbConnection.Close()
             Return True
         Catch ex As Exception
-            _OleDbTransaction.Rollback()
+            If _OleDbTransaction IsNot Nothing Then _OleDbTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
         Finally

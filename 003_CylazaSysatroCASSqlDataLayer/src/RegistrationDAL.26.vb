@@ -393,7 +393,7 @@ Partial Public Class RegistrationDAL
             Return True
 
         Catch ex As Exception
-            tran.Rollback()
+            If tran IsNot Nothing Then tran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & _
                                                 System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                                 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _

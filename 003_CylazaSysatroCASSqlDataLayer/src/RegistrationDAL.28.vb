@@ -159,7 +159,7 @@ Partial Public Class RegistrationDAL
             ' DbTransaction is still Nothing if opening the connection failed, so rollback is only
             ' tried once a transaction exists.
             If DbTransaction IsNot Nothing Then
-                DbTransaction.Rollback()
+                If DbTransaction IsNot Nothing Then DbTransaction.Rollback()
             End If
 
             config.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name() + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name() + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name(), ex, "", "")

@@ -106,7 +106,7 @@ Partial Public Class RegistrationDAL
             SqlConn.Close()
             Return True
         Catch Ex As Exception
-            SqlTxn.Rollback()
+            If SqlTxn IsNot Nothing Then SqlTxn.Rollback()
             ' Logging reads HttpContext.Current, so these methods expect to run inside a web
             ' request.
             cSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & MethodBase.GetCurrentMethod.Name + " , Exception: " + Ex.Message() + " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " + MethodBase.GetCurrentMethod.DeclaringType.Name, Ex, "", "")

@@ -384,7 +384,7 @@ Partial Public Class RegistrationDAL
             ocon.Close()
             Return True
         Catch ex As Exception
-            oTran.Rollback()
+            If oTran IsNot Nothing Then oTran.Rollback()
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save MLC Entry SaveMlcEntry", ex)
         End Try

@@ -399,7 +399,7 @@ Partial Public Class RegistrationDAL
                     oTransaction.Commit()
 
                 Catch ex As Exception
-                    oTransaction.Rollback()
+                    If oTransaction IsNot Nothing Then oTransaction.Rollback()
                     oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
 
                     If ex.Message.Contains("VISITKEY_PK") Or ex.Message.Contains("CON_RPUNIKEY") Or ex.Message.Contains("PR_RPCSLNO") Or ex.Message.Contains("PK_INSSLNO") Or ex.Message.Contains("SYS_C00510215") _
@@ -446,7 +446,7 @@ Partial Public Class RegistrationDAL
             Return IsTransactionSuccess
         Catch ex As Exception
             If oTransaction IsNot Nothing Then
-                oTransaction.Rollback()
+                If oTransaction IsNot Nothing Then oTransaction.Rollback()
             End If
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " + ex.Message + " Exception Path : " + Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
 

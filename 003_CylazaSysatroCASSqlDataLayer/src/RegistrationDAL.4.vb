@@ -197,7 +197,7 @@ Partial Public Class RegistrationDAL
             ' Trans is Nothing when the connection never opened, so there is nothing to roll back.
             ' Otherwise the rollback undoes the print mark when the update fails.
             If Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans IsNot Nothing Then Trans.Rollback()
             End If
             objpat.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' The original error is kept as the InnerException.

@@ -62,7 +62,7 @@ Public Class SRMarkingDAL
         Catch ex As Exception
             ' The transaction is Nothing if the failure came before BeginTransaction.
             If ObjTransaction IsNot Nothing Then
-                ObjTransaction.Rollback()
+                If ObjTransaction IsNot Nothing Then ObjTransaction.Rollback()
             End If
             ObjAppSetting.SaveTextToFile("Method : " + System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name + " : " + _
                                          System.Reflection.MethodBase.GetCurrentMethod.Name + " , Exception: " + ex.Message + " Exception Path : " + _

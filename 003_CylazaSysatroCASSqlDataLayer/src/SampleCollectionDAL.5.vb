@@ -210,7 +210,7 @@ Partial Public Class SampleCollectionDAL
             ' trans is still Nothing if opening the connection or starting the transaction failed,
             ' so the rollback is skipped in that case.
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             ' This logging call reads HttpContext.Current.Request, so it needs a current HTTP
             ' request.
@@ -718,7 +718,7 @@ Partial Public Class SampleCollectionDAL
 
         Catch ex As Exception
             If trans IsNot Nothing Then
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
             End If
             appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 

@@ -182,7 +182,7 @@ Partial Public Class SettingsDAL
             oleDbTransaction.Commit()
             Return "True"
         Catch ex As Exception
-            oleDbTransaction.Rollback()
+            If oleDbTransaction IsNot Nothing Then oleDbTransaction.Rollback()
             objSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "False"
         Finally
@@ -323,7 +323,7 @@ Partial Public Class SettingsDAL
             oleDbTransaction.Commit()
             Return True
         Catch ex As Exception
-            oleDbTransaction.Rollback()
+            If oleDbTransaction IsNot Nothing Then oleDbTransaction.Rollback()
             objSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -460,7 +460,7 @@ Partial Public Class SettingsDAL
             oleDbConnection.Close()
             Return True
         Catch ex As Exception
-            oleDbTransaction.Rollback()
+            If oleDbTransaction IsNot Nothing Then oleDbTransaction.Rollback()
             objSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

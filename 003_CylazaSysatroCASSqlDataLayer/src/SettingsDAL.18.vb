@@ -91,7 +91,7 @@ Partial Public Class SettingsDAL
             dbConnection.Close()
             Return True
         Catch ex As Exception
-            OleDbTransact.Rollback()
+            If OleDbTransact IsNot Nothing Then OleDbTransact.Rollback()
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
              & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' False means nothing from this call was committed.

@@ -129,7 +129,7 @@ Partial Public Class SettingsDAL
             ' tran is still Nothing if the failure happened before BeginTransaction, for example
             ' when Open fails.
             If tran IsNot Nothing Then
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
             End If
             ' The error is logged and only False reaches the caller. Logging reads
             ' HttpContext.Current.Request.

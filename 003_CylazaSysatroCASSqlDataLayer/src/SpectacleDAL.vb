@@ -164,7 +164,7 @@ Public Class SpectacleDAL
 
     Catch ex As Exception
       If bool Then
-        oTrans.Rollback()
+        If oTrans IsNot Nothing Then oTrans.Rollback()
       End If
       App.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & _
                    " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -173,7 +173,7 @@ Public Class TemplateDAL
             Return _TemplateDto.TemplateId
         Catch ex As Exception
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             ' A violation of the UK_CERT_TEMPLATES constraint is reported as "Duplicate", so
             ' callers can tell it apart; it is not written to the text log.
@@ -448,7 +448,7 @@ Public Class TemplateDAL
             Return _TemplateDto.TemplateId
         Catch ex As Exception
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans IsNot Nothing Then oTrans.Rollback()
             End If
             If ex.Message.Contains("UK_CERT_TEMPLATES") Then
                 Throw New Exception("Duplicate", ex)

@@ -114,7 +114,7 @@ Public Class TemplateMappingDAL
         Catch ex As Exception
             ' The delete and all inserts share one transaction, so a failure restores the previous
             ' mappings and the caller gets False.
-            objOleDbTransaction.Rollback()
+            If objOleDbTransaction IsNot Nothing Then objOleDbTransaction.Rollback()
             oAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
 

@@ -176,7 +176,7 @@ Partial Public Class TheaterDAL
         Catch ex As Exception
             ' This rolls back whichever transaction is open when the error occurs: the approval
             ' writes before 77, or only the status updates after it.
-            OleDbTrans.Rollback()
+            If OleDbTrans IsNot Nothing Then OleDbTrans.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
                                         System.Reflection.MethodBase.GetCurrentMethod().Name & _
                                         " , Exception: " & ex.Message & _

@@ -487,7 +487,7 @@ Partial Public Class TheaterDAL
             Return Visitkey
 
         Catch ex As Exception
-            ObjOledbtransaction.Rollback()
+            If ObjOledbtransaction IsNot Nothing Then ObjOledbtransaction.Rollback()
             ObjAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return ""
         Finally

@@ -355,7 +355,7 @@ Partial Public Class TheaterDAL
                 Return False
             End If
         Catch ex As Exception
-            objDBTran.Rollback()
+            If objDBTran IsNot Nothing Then objDBTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         End Try

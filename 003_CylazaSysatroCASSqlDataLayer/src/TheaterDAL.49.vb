@@ -533,7 +533,7 @@ Public Function SaveRevertReason_InsideTheatre(ByVal PtNo As String, ByVal Rever
             oCon.Close()
             Return results
         Catch ex As Exception
-            tranSactions.Rollback()
+            If tranSactions IsNot Nothing Then tranSactions.Rollback()
             objTheatre.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return 0D

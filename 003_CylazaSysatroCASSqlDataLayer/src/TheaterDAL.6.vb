@@ -977,7 +977,7 @@ Partial Public Class TheaterDAL
             objOleDbConnection.Close()
             Return True
         Catch exp As Exception
-            objTransaction.Rollback()
+            If objTransaction IsNot Nothing Then objTransaction.Rollback()
             objAppSettings.SaveTextToFile(("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & exp.Message + " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name), exp, "", "")
             Return False
         Finally

@@ -320,7 +320,7 @@ Partial Public Class TheaterDAL
 
         Catch ex As Exception
             If Oratransaction IsNot Nothing Then
-                Oratransaction.Rollback()
+                If Oratransaction IsNot Nothing Then Oratransaction.Rollback()
             End If
             appsetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             DeleteSurgeryRequest = False

@@ -110,7 +110,7 @@ Public Class UTIEntryDAL
             ' txn is Nothing if the failure happened before BeginTransaction, for example when the
             ' connection could not be opened.
             If txn IsNot Nothing Then
-                txn.Rollback()
+                If txn IsNot Nothing Then txn.Rollback()
             End If
             ' Failures are logged and reported as False, not thrown. Callers must check the
             ' result.
@@ -413,7 +413,7 @@ Public Class UTIEntryDAL
             ' The rollback runs before logging, so the partial save is undone even if the logging
             ' fails.
             If txn IsNot Nothing Then
-                txn.Rollback()
+                If txn IsNot Nothing Then txn.Rollback()
             End If
             With CAS
                 .SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _

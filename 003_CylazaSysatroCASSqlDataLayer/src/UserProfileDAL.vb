@@ -572,7 +572,7 @@ Public Class UserProfileDAL
             Return True
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -667,7 +667,7 @@ Public Class UserProfileDAL
             Return True
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -736,7 +736,7 @@ Public Class UserProfileDAL
             End If
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -786,7 +786,7 @@ Public Class UserProfileDAL
             Return True
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -825,7 +825,7 @@ Public Class UserProfileDAL
             Return True
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -865,7 +865,7 @@ Public Class UserProfileDAL
             Return True
 
         Catch ex As Exception
-            tn.Rollback()
+            If tn IsNot Nothing Then tn.Rollback()
             dbConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally

@@ -536,7 +536,7 @@ Public Class VisitDAL
             cnLocal.Close()
             Return True
         Catch ex As Exception
-            TransLocal.Rollback()
+            If TransLocal IsNot Nothing Then TransLocal.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " _
                                         & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                                         & " Exception Path : " & _
@@ -630,7 +630,7 @@ Public Class VisitDAL
             cnLocal.Close()
             Return True
         Catch ex As Exception
-            TransLocal.Rollback()
+            If TransLocal IsNot Nothing Then TransLocal.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " _
                                         & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                                         & " Exception Path : " & _
@@ -695,7 +695,7 @@ Public Class VisitDAL
             cnLocal.Close()
             Return True
         Catch ex As Exception
-            TransLocal.Rollback()
+            If TransLocal IsNot Nothing Then TransLocal.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " _
                                         & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                                         & " Exception Path : " & _
@@ -1238,7 +1238,7 @@ ByVal tokenNo As String, ByVal ptNo As String, ByVal mhCode As String, Optional 
             GoTo ConnClose
 
         Catch ex As Exception
-            TransLocal.Rollback()
+            If TransLocal IsNot Nothing Then TransLocal.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " _
                                         & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                                         & " Exception Path : " & _
@@ -1290,7 +1290,7 @@ ConnClose:
             Return True
 
         Catch ex As Exception
-            TransLocal.Rollback()
+            If TransLocal IsNot Nothing Then TransLocal.Rollback()
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " _
                                         & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
                                         & " Exception Path : " & _

@@ -871,7 +871,7 @@ Public Class VitalsDAL
         Catch ex As Exception
             ' Rolling back undoes the delete as well, so a failed save leaves the previous
             ' rows in place.
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
 
             appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Callers get an exception, never False. The method either returns True or throws.
@@ -921,7 +921,7 @@ Public Class VitalsDAL
             Return True
 
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Create VitalRange.", ex)
         Finally
@@ -2202,7 +2202,7 @@ Public Class VitalsDAL
             dbConnection.Close()
             Return True
         Catch ex As Exception
-            dbTransaction.Rollback()
+            If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
             appSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
         Finally
             dbCommand.Dispose()

@@ -1142,7 +1142,7 @@ Public Class CareDeskDAL
             _Conn.Close()
             Return True
         Catch ex As Exception
-            _Trans.Rollback()
+            If _Trans IsNot Nothing Then _Trans.Rollback()
             _Db.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -1175,7 +1175,7 @@ Public Class CareDeskDAL
             _Conn.Close()
             Return True
         Catch ex As Exception
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             Return False
         Finally
             _Command.Dispose()
@@ -1603,7 +1603,7 @@ SaveResult:
             _Conn.Close()
             Return True
         Catch ex As Exception
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             _Db.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -1666,7 +1666,7 @@ SaveResult:
             _Conn.Close()
             Return "Success"
         Catch ex As Exception
-            _trans.Rollback()
+            If _trans IsNot Nothing Then _trans.Rollback()
             _Db.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "Failed"
         Finally

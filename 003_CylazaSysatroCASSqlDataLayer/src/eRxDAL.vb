@@ -473,7 +473,7 @@ Public Class eRxDAL
                 Return "NO-DATA"
             End If
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Return "Failed to Download eRx to Pharmacy." & ex.Message
@@ -718,7 +718,7 @@ Public Class eRxDAL
 
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Load SaveERxUpload", ex)
@@ -1066,7 +1066,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on CancelUploadedeRx", ex)
@@ -1170,7 +1170,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on UpdateERxAuthID", ex)
@@ -1269,7 +1269,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on UpdateERxClaimSubmission", ex)
@@ -1435,7 +1435,7 @@ Public Class eRxDAL
             cn.Close()
             If sMH_CODE.Length > 0 Then Return True Else Return False
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on Save_eRx_PriorAuthApproval", ex)
@@ -1555,7 +1555,7 @@ Public Class eRxDAL
             cn.Close()
             If nUploadId > 0 Then Return True Else Return False
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on Save_eRx_Authorization", ex)
@@ -1815,7 +1815,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on Cancellation of ERx Authurization", ex)
@@ -1914,7 +1914,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on SaveERxLog", ex)
@@ -1985,7 +1985,7 @@ Public Class eRxDAL
             cn.Close()
             Return True
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on UpdateERxLog", ex)
@@ -2045,7 +2045,7 @@ Public Class eRxDAL
                 Return False
             End If
         Catch ex As Exception
-            trans.Rollback()
+            If trans IsNot Nothing Then trans.Rollback()
             Dim CurrentMethod As System.Reflection.MethodBase = System.Reflection.MethodInfo.GetCurrentMethod
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on SaveERxLog", ex)
