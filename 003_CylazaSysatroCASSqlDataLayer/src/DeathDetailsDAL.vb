@@ -286,6 +286,9 @@ Public Class DeathDetailsDAL
             If myTransaction IsNot Nothing Then myTransaction.Rollback()
             Call myAppset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Death", ex)
+        Finally
+            myCmd.Dispose()
+            MyConnection.Dispose()
         End Try
 
     End Function
@@ -395,6 +398,9 @@ Public Class DeathDetailsDAL
             If myTransaction IsNot Nothing Then myTransaction.Rollback()
             Call myAppset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Delete Patient Death Entry", ex)
+        Finally
+            myCmd.Dispose()
+            MyConnection.Dispose()
         End Try
 
     End Function

@@ -97,6 +97,9 @@ Public Class DiatryDAL
 
         Catch ex As Exception
 
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
         Return cn
     End Function
@@ -142,6 +145,9 @@ Public Class DiatryDAL
             Return dt
         Catch ex As Exception
 
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
     ''' <summary>

@@ -401,6 +401,9 @@ Partial Public Class DischargeSummaryDAL
         Catch ex As Exception
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return 0
+        Finally
+            cmd.Dispose()
+            cn.Dispose()
         End Try
     End Function
 

@@ -362,6 +362,9 @@ Public Class DynamicTemplateDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
+        Finally
+            oledbcommand_Renamed.Dispose()
+            oledbconnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -398,6 +401,9 @@ Public Class DynamicTemplateDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
+        Finally
+            oledbcommand_Renamed.Dispose()
+            oledbconnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -458,6 +464,9 @@ Public Class DynamicTemplateDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return Nothing
+        Finally
+            oledbcommand_Renamed.Dispose()
+            oledbconnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -718,6 +727,9 @@ Public Class DynamicTemplateDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return Nothing
+        Finally
+            oledbcommand_Renamed.Dispose()
+            oledbconnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -808,6 +820,9 @@ Public Class DynamicTemplateDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If oledbtransaction IsNot Nothing Then oledbtransaction.Rollback()
             Return False
+        Finally
+            oledbcommand_Renamed.Dispose()
+            oledbconnection.Dispose()
         End Try
     End Function
 End Class

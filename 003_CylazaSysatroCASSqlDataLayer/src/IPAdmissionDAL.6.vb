@@ -114,6 +114,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             appsetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
     End Function
     Function GetPatientDetails(ByVal ptno As String) As DataTable
@@ -183,6 +186,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             appsetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
     End Function
     Function GetBlockedBed(ByVal ptno As String) As DataTable

@@ -483,6 +483,9 @@ Public Class IPVerbalOrderDAL
         Catch ex As Exception
             oAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return ""
+        Finally
+            oOleDbCommand.Dispose()
+            oOleDbConnection.Dispose()
         End Try
     End Function
 

@@ -208,6 +208,9 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            cmCommand.Dispose()
+            cnConnection.Dispose()
         End Try
 
     End Function
@@ -235,6 +238,9 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            cmCommand.Dispose()
+            cnConnection.Dispose()
         End Try
 
     End Function
@@ -303,6 +309,9 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            cmCommand.Dispose()
+            cnConnection.Dispose()
         End Try
 
     End Function
@@ -380,6 +389,9 @@ Partial Public Class InPatientDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            cmCommand.Dispose()
+            cnConnection.Dispose()
         End Try
 
     End Function

@@ -100,6 +100,9 @@ Partial Public Class InsuranceDAL
         Catch ex As Exception
             mAppSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
 

@@ -137,7 +137,8 @@ Partial Public Class LabPortalDAL
             ' Callers get only the message text; the full exception goes to the log.
             Throw New Exception(ex.Message)
         Finally
-
+            com.Dispose()
+            cnsql.Dispose()
         End Try
     End Function
 #End Region

@@ -41,6 +41,8 @@ Public Class MobAppSettingsDAL
 			  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 			Return False
 		Finally
+			oconnection.Dispose()
+			oCommand.Dispose()
 		End Try
 	End Function
 	Public Function VerifyAppToken(ByVal AppID As String, ByVal AppToken As String, ByVal sVerificationMode As String, Optional ByVal UserCode As String = "") As Boolean
@@ -115,6 +117,8 @@ Public Class MobAppSettingsDAL
 			  System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 			Return False
 		Finally
+			oconnection.Dispose()
+			oCommand.Dispose()
 		End Try
 	End Function
 	Public Function GetHospitalList(ByVal sUserCode As String, Optional ByVal sHospitalCode As String = "", Optional ByVal ListCount As Integer = 100) As DataTable

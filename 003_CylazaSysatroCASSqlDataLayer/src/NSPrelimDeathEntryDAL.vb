@@ -128,6 +128,9 @@ Public Class NSPrelimDeathEntryDAL
             If objTran IsNot Nothing Then objTran.Rollback()
             objAppSetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Preliminary Death Info", ex)
+        Finally
+            objCommand.Dispose()
+            objConnection.Dispose()
         End Try
     End Function
 

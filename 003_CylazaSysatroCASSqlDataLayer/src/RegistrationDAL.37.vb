@@ -387,6 +387,9 @@ Partial Public Class RegistrationDAL
             If oTran IsNot Nothing Then oTran.Rollback()
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save MLC Entry SaveMlcEntry", ex)
+        Finally
+            oCmd.Dispose()
+            ocon.Dispose()
         End Try
 
 

@@ -65,6 +65,9 @@ Partial Public Class RegistrationDAL
         Catch ex As Exception
             oDbFunctions.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return 0
+        Finally
+            cmd.Dispose()
+            oCon.Dispose()
         End Try
     End Function
     Function CheckAdvanceAmtPatient(ByVal Pt_No As String, ByVal mhcode As String, ByVal sModule As String) As String
@@ -158,6 +161,9 @@ Partial Public Class RegistrationDAL
             If oDbTransaction IsNot Nothing Then oDbTransaction.Rollback()
             oDbFunctions.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            cmd.Dispose()
+            oCon.Dispose()
         End Try
 
     End Function
