@@ -79,6 +79,9 @@ Partial Public Class CssdDAL
             GetEoRecord = oDatatable
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            cmd.Dispose()
+            con.Dispose()
         End Try
     End Function
     Public Function GetEoRecordPrint(ByVal RepID As String, ByVal MHCode As String) As DataTable
@@ -111,6 +114,9 @@ Partial Public Class CssdDAL
             GetEoRecordPrint = oDatatable
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            cmd.Dispose()
+            con.Dispose()
         End Try
     End Function
     Public Function GetBookingList(Optional ByVal filter As String = "") As DataTable
@@ -152,6 +158,9 @@ Partial Public Class CssdDAL
             GetBookingList = oDatatable
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            cmd.Dispose()
+            con.Dispose()
         End Try
     End Function
 

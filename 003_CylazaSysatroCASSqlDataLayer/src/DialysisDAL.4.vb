@@ -329,6 +329,9 @@ Partial Public Class DialysisDAL
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & _
 System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            _OleCmd.Dispose()
+            _Connection.Dispose()
         End Try
     End Function
 

@@ -82,6 +82,9 @@ Public Class DietaryCrBillCollectionDAL
                                       & HttpContext.Current.Request.RawUrl _
                                       & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            ObjCmd.Dispose()
+            obj_con.Dispose()
         End Try
 
     End Function

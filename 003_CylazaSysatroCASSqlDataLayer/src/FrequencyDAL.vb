@@ -125,6 +125,8 @@ Public Class FrequencyDAL
         Finally
             SqlCmd.Dispose()
             SqlConn.Dispose()
+            OraCmd.Dispose()
+            OraConn.Dispose()
         End Try
     End Function
 

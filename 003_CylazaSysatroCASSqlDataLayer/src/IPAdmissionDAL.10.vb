@@ -41,6 +41,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return 0
+        Finally
+            OleDbcmd.Dispose()
+            OleDbcon.Dispose()
         End Try
     End Function
 
@@ -239,6 +242,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            OleDbcmd.Dispose()
+            OleDbcon.Dispose()
         End Try
     End Function
 

@@ -47,6 +47,9 @@ Partial Public Class IPAdmissionDAL
             ' an ASP.NET request.
             objSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return 0
+        Finally
+            cmd.Dispose()
+            sqlconn.Dispose()
         End Try
     End Function
 

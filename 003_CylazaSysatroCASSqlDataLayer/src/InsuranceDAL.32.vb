@@ -1239,6 +1239,8 @@ Partial Public Class InsuranceDAL
             ' rethrowing. This call also reads HttpContext.Current.
             _setings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            OleCon.Close()
         End Try
     End Function
 

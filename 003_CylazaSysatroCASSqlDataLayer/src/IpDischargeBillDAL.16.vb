@@ -292,6 +292,9 @@ Partial Public Class IpDischargeBillDAL
             objAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If objOleDbTrans IsNot Nothing Then objOleDbTrans.Rollback()
             Throw New Exception("Failed to Save billing", ex)
+        Finally
+            objOleDbCmd.Dispose()
+            objOleDbCon.Dispose()
         End Try
 
     End Function

@@ -92,6 +92,9 @@ Partial Public Class LabResultDAL
             ' Every failure returns Nothing after logging, so callers must check for Nothing
             ' before using the result.
             Return Nothing
+        Finally
+            ocmd.Dispose()
+            oconn.Dispose()
         End Try
     End Function
     Public Function GetRadiologyResultGroup(ByVal sPtno As String, Optional ByVal dFromDate As Date = #12:00:00 AM#, Optional ByVal dTodate As Date = #12:00:00 AM#) As DataTable
@@ -130,6 +133,9 @@ Partial Public Class LabResultDAL
         Catch ex As Exception
             appDAL.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            ocmd.Dispose()
+            oconn.Dispose()
         End Try
     End Function
     ''' <summary>

@@ -234,6 +234,7 @@ Partial Public Class LabResultDAL
         Finally
             command.Dispose()
             Cn.Dispose()
+            newConection.Dispose()
         End Try
     End Function
 #End Region

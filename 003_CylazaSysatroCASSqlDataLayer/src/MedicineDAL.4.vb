@@ -217,6 +217,8 @@ Partial Public Class MedicineDAL
 		Finally
 			cmd.Dispose()
 			conn.Dispose()
+			cmd1.Dispose()
+			conn1.Dispose()
 		End Try
 	End Function
 

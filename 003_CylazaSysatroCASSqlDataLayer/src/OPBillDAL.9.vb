@@ -647,6 +647,8 @@ Partial Public Class OPBillDAL
                 If trnTmp IsNot Nothing Then trnTmp.Rollback()
             End If
             rtnvalue = ex.Message
+        Finally
+            cnTmp.Close()
         End Try
 EndProc:
         DeleteOPConsoleBill = rtnvalue

@@ -201,6 +201,9 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Remarks", ex)
+        Finally
+            Cmd.Dispose()
+            cn.Dispose()
         End Try
     End Function
 

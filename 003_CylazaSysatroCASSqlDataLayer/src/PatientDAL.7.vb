@@ -154,6 +154,9 @@ Partial Public Class PatientDAL
             oPatientBAL.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False
+        Finally
+            oOleCommand.Dispose()
+            oOleConnection.Dispose()
         End Try
     End Function
 
@@ -189,6 +192,9 @@ Partial Public Class PatientDAL
             oPatientBAL.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False
+        Finally
+            oOleCommand.Dispose()
+            oOleConnection.Dispose()
         End Try
     End Function
 

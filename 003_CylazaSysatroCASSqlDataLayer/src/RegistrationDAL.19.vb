@@ -76,6 +76,9 @@ Partial Public Class RegistrationDAL
             With oAppset
                 .SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             End With
+        Finally
+            pcSql.Dispose()
+            pCon.Dispose()
         End Try
     End Function
 

@@ -472,6 +472,9 @@ Public Class SurgeryRequestDAL
             If Tran IsNot Nothing Then Tran.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             CancelSurgeryReleaseRequest = False
+        Finally
+            cmd.Dispose()
+            Conn.Dispose()
         End Try
     End Function
 

@@ -119,6 +119,9 @@ Public Class TreatmentBoardDAL
         Catch ex As Exception
             AppSettingsLocal.SaveTextToFile("TreatmentBoardDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
 
@@ -197,6 +200,9 @@ Public Class TreatmentBoardDAL
         Catch ex As Exception
             AppSettingsLocal.SaveTextToFile("TreatmentBoardDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
 
@@ -313,6 +319,9 @@ Public Class TreatmentBoardDAL
         Catch ex As Exception
             AppSettingsLocal.SaveTextToFile("TreatmentBoardDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
 
@@ -384,6 +393,9 @@ Public Class TreatmentBoardDAL
         Catch ex As Exception
             AppSettingsLocal.SaveTextToFile("TreatmentBoardDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
 
@@ -447,6 +459,9 @@ Public Class TreatmentBoardDAL
         Catch ex As Exception
             AppSettingsLocal.SaveTextToFile("TreatmentBoardDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message + " Exception Source : " + ex.Source, Nothing, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            conn.Dispose()
         End Try
     End Function
 

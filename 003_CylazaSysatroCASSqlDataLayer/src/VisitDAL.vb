@@ -542,6 +542,9 @@ Public Class VisitDAL
                                         & " Exception Path : " & _
                                         HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Visit", ex)
+        Finally
+            cmdLocal.Dispose()
+            cnLocal.Dispose()
         End Try
 
     End Function
@@ -636,6 +639,9 @@ Public Class VisitDAL
                                         & " Exception Path : " & _
                                         HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
+        Finally
+            cmdLocal.Dispose()
+            cnLocal.Dispose()
         End Try
     End Function
 
@@ -701,6 +707,9 @@ Public Class VisitDAL
                                         & " Exception Path : " & _
                                         HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
+        Finally
+            cmdLocal.Dispose()
+            cnLocal.Dispose()
         End Try
     End Function
 
