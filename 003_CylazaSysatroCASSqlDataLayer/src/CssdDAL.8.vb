@@ -263,6 +263,9 @@ Partial Public Class CssdDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            oCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
@@ -341,6 +344,9 @@ Partial Public Class CssdDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            oCommand.Dispose()
+            objConnection.Dispose()
         End Try
 
     End Function
@@ -386,6 +392,9 @@ Partial Public Class CssdDAL
         Catch ex As Exception
 
 
+        Finally
+            oDBCommand.Dispose()
+            oDBConnection.Dispose()
         End Try
     End Function
 #End Region

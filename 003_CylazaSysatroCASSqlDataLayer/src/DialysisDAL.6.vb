@@ -194,6 +194,9 @@ Partial Public Class DialysisDAL
             If adotran IsNot Nothing Then adotran.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            adocmd.Dispose()
+            adocn.Dispose()
         End Try
     End Function
 
@@ -494,6 +497,9 @@ Partial Public Class DialysisDAL
             If adotrans IsNot Nothing Then adotrans.Rollback()
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            adocmd.Dispose()
+            adocn.Dispose()
         End Try
     End Function
 End Class

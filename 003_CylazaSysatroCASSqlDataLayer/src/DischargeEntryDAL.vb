@@ -1276,6 +1276,9 @@ Public Class DischargeEntryDAL
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return IsPatBill
+        Finally
+            _sqlCon.Dispose()
+            _oleDbCommand.Dispose()
         End Try
     End Function
 
@@ -1306,6 +1309,9 @@ Public Class DischargeEntryDAL
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Return DischargeIpNo
+        Finally
+            _sqlCon.Dispose()
+            _oleDbCommand.Dispose()
         End Try
     End Function
 

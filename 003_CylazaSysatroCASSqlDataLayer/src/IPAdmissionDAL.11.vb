@@ -37,6 +37,9 @@ Partial Public Class IPAdmissionDAL
             AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' A failure also yields 0, the same value as a package with no matching rooms.
             Return 0
+        Finally
+            SqlCommand.Dispose()
+            SqlConnection.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -278,6 +281,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            SqlCommand.Dispose()
+            SqlConnection.Dispose()
         End Try
     End Function
     ''' <summary>

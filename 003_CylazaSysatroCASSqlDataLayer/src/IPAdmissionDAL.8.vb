@@ -320,6 +320,9 @@ Partial Public Class IPAdmissionDAL
             dbHandle.SaveTextToFile("Method : " & [MethodBase].GetCurrentMethod().DeclaringType.Name & " : " & [MethodBase].GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & [MethodBase].GetCurrentMethod().DeclaringType.Name, ex, "", "")
             countint = 0
             Return countint
+        Finally
+            oledbCmd1.Dispose()
+            OleDbConn1.Dispose()
         End Try
     End Function
     Public Function ValidPatientCountByPatientStatus(ByVal Pt_No As String, ByVal mhcode As String) As Integer
@@ -352,6 +355,9 @@ Partial Public Class IPAdmissionDAL
             dbHandle.SaveTextToFile("Method : " & [MethodBase].GetCurrentMethod().DeclaringType.Name & " : " & [MethodBase].GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & [MethodBase].GetCurrentMethod().DeclaringType.Name, ex, "", "")
             countint = 0
             Return countint
+        Finally
+            oledbCmd1.Dispose()
+            OleDbConn1.Dispose()
         End Try
 
     End Function
@@ -425,6 +431,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             dbHandle.SaveTextToFile("Method : " & [MethodBase].GetCurrentMethod().DeclaringType.Name & " : " & [MethodBase].GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & [MethodBase].GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oledbCmd1.Dispose()
+            OleDbConn1.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -498,6 +507,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             dbHandle.SaveTextToFile("Method : " & [MethodBase].GetCurrentMethod().DeclaringType.Name & " : " & [MethodBase].GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & [MethodBase].GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oledbCmd1.Dispose()
+            OleDbConn1.Dispose()
         End Try
 
     End Function

@@ -852,6 +852,9 @@ Public Class IPConsultDAL
             ' On failure this returns Date.MinValue instead of throwing, so callers must test
             ' for it.
             Return Date.MinValue
+        Finally
+            sqlCom.Dispose()
+            sqlCon.Dispose()
         End Try
     End Function
 

@@ -64,7 +64,8 @@ Partial Public Class InsuranceDAL
                 Return Nothing
             End If
         Finally
-
+            SqlCmd.Dispose()
+            SqlConn.Dispose()
         End Try
     End Function
 

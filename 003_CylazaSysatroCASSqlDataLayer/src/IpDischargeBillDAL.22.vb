@@ -443,6 +443,9 @@ Partial Public Class IpDischargeBillDAL
                                       ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False
+        Finally
+            oCom.Dispose()
+            oDbcon.Dispose()
         End Try
     End Function
 

@@ -265,6 +265,8 @@ Partial Public Class MedicineDAL
         Finally
             cmdSysatro.Dispose()
             cnSysatro.Dispose()
+            ocm.Dispose()
+            ocn.Dispose()
         End Try
         Return _return
     End Function

@@ -136,6 +136,8 @@ Partial Public Class MedicineDAL
         Finally
             objOleCmd.Dispose()
             objOleConn.Dispose()
+            objOrCmd.Dispose()
+            objOracleConn.Dispose()
         End Try
     End Function
 
@@ -343,6 +345,8 @@ Partial Public Class MedicineDAL
         Finally
             objOleCmd.Dispose()
             objOleConn.Dispose()
+            objOraCmd.Dispose()
+            objOraConn.Dispose()
         End Try
     End Function
 #End Region

@@ -219,6 +219,8 @@ Partial Public Class MedicineDAL
         Finally
             cmdSelect.Dispose()
             dbConnection.Dispose()
+            cmdOraCommand.Dispose()
+            dbOraConnection.Dispose()
         End Try
 
 

@@ -233,7 +233,8 @@ Public Class ObservationNotesDAL
             _AppSetting.SaveTextToFile("Method : " & GetCurrentMethod().DeclaringType.Name & " : " & GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-
+            cmd.Dispose()
+            oConn.Close()
         End Try
 
     End Function

@@ -516,6 +516,8 @@ Partial Public Class PharmacyDAL
             objCommon.SaveTextToFile(("Method : " & (System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name + (" : " & (System.Reflection.MethodInfo.GetCurrentMethod().Name + (" , Exception: " _
                                     + (ex.Message + (" Exception Path : " + (System.Web.HttpContext.Current.Request.RawUrl + (" - " + System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name))))))))), ex, "", "")
             Return False
+        Finally
+            Cmd.Dispose() : Cn.Dispose()
         End Try
     End Function
 

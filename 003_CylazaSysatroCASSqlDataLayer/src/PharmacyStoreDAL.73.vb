@@ -151,6 +151,9 @@ Partial Public Class PharmacyStoreDAL
             ' Errors are logged and the function returns Nothing. A result with no rows is an
             ' empty list, not Nothing.
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            _OleDbCommand.Dispose()
+            _sqlCon.Dispose()
         End Try
 
     End Function
@@ -234,6 +237,9 @@ Partial Public Class PharmacyStoreDAL
 
         Catch ex As Exception
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            _OleDbCommand.Dispose()
+            _sqlCon.Dispose()
         End Try
 
     End Function

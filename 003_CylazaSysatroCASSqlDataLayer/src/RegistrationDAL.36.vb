@@ -319,6 +319,9 @@ Partial Public Class RegistrationDAL
         Catch ex As Exception
             clsAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            cmd.Dispose()
+            Con.Dispose()
         End Try
     End Function
     ''' <summary>

@@ -38,6 +38,9 @@ Partial Public Class TVDisplaySystemDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            cmd.Dispose()
+            Hoconn.Dispose()
         End Try
     End Function
 
