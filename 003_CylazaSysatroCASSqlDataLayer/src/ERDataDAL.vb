@@ -340,6 +340,9 @@ Public Class ERDataDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            objCmd.Dispose()
+            objCon.Dispose()
         End Try
     End Function
     Public Function GetPatientVisits(ByVal PatientNo As String, ByVal DoCode As String) As DataTable
@@ -440,6 +443,9 @@ Public Class ERDataDAL
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
+        Finally
+            objCmd.Dispose()
+            objCon.Dispose()
         End Try
     End Function
 End Class

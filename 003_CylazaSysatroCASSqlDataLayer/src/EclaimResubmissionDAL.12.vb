@@ -340,6 +340,9 @@ Partial Public Class EclaimResubmissionDAL
             Ac.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & _
                  " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
+        Finally
+            OdbCmd.Dispose()
+            OdbCon.Dispose()
         End Try
     End Function
 

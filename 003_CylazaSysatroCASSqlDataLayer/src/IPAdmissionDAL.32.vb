@@ -217,6 +217,9 @@ Partial Public Class IPAdmissionDAL
         Catch ex As Exception
             objSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            cn.Dispose()
+            oCn.Dispose()
         End Try
     End Function
     ''' <summary>

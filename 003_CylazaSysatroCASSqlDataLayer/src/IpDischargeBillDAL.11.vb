@@ -62,6 +62,7 @@ Partial Public Class IpDischargeBillDAL
         dbFunctions = New ClassDbFunctions
         Dim OledbTran As OleDb.OleDbTransaction
         Dim paymntmode As String
+        Dim cnPastry As New OleDbConnection
 
         Try
             cnTemp.ConnectionString = appS.GetConnectionString()
@@ -111,7 +112,6 @@ Partial Public Class IpDischargeBillDAL
             If blpastry = "Y" Then
                 ' The pastry update uses its own connection and is not enlisted in OledbTran, so a
                 ' later rollback does not restore DMC_SLNO on PSBILLHDR.
-                Dim cnPastry As New OleDbConnection
                 Dim cmdsqlPastry As New OleDbCommand
                 cnPastry.ConnectionString = appS.GetConnectionStringPastry()
                 cnPastry.Open()
@@ -254,6 +254,7 @@ Partial Public Class IpDischargeBillDAL
         Finally
             cmdTemp.Dispose()
             cnTemp.Dispose()
+            cnPastry.Dispose()
         End Try
     End Function
     ''' <summary>

@@ -69,6 +69,8 @@ Partial Public Class LabPortalDAL
             ' type and stack trace are in the logged entry.
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            objDBConnection.Close()
         End Try
 
     End Function
@@ -119,6 +121,8 @@ Partial Public Class LabPortalDAL
         Catch ex As Exception
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            objDBConnection.Close()
         End Try
 
     End Function
@@ -236,6 +240,8 @@ Partial Public Class LabPortalDAL
         Catch ex As Exception
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            objDBConnection.Close()
         End Try
 
     End Function
@@ -350,6 +356,8 @@ Partial Public Class LabPortalDAL
         Catch ex As Exception
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            objDBConnection.Close()
         End Try
 
     End Function
@@ -406,6 +414,8 @@ Partial Public Class LabPortalDAL
         Catch ex As Exception
             objSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            objDBConnection.Close()
         End Try
 
     End Function

@@ -144,6 +144,8 @@ Partial Public Class LabPortalDAL
             ' Callers receive a plain Exception that carries only the message. The original
             ' exception and its stack trace go only to the log.
             Throw New Exception(ex.Message)
+        Finally
+            oConnection.Close()
         End Try
 
     End Function
@@ -374,6 +376,8 @@ Partial Public Class LabPortalDAL
                                     GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                     Current.Request.RawUrl & " - " & GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            oConnection.Close()
         End Try
 
     End Function

@@ -342,6 +342,9 @@ Partial Public Class LabResultDAL
         Catch ex As Exception
             appsetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            tmpOleDbConnection.Dispose()
+            tmpOleDbCommand.Dispose()
         End Try
     End Function
 

@@ -1482,6 +1482,9 @@ Public Class MRDRequestChartListDAL
             Dim objLog As AppSettings = oDB
             objLog.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
     End Function
     ''' <summary>

@@ -249,7 +249,7 @@ Partial Public Class OpConsultDAL
             blnResult = False
             Return blnResult
         Finally
-
+            _cnn.Dispose()
         End Try
 
     End Function

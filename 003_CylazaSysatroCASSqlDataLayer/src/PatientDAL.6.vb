@@ -178,6 +178,9 @@ Partial Public Class PatientDAL
             If objTx IsNot Nothing Then objTx.Rollback()
             objCommon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
+        Finally
+            objCmd.Dispose()
+            objConn.Dispose()
         End Try
     End Function
 
@@ -275,6 +278,9 @@ Partial Public Class PatientDAL
             If objTx IsNot Nothing Then objTx.Rollback()
             objCommon.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient SavePatientRegistration", ex)
+        Finally
+            objCmd.Dispose()
+            objConn.Dispose()
         End Try
     End Function
 

@@ -127,6 +127,9 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             OasisConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            oleDbSelectCmd.Dispose()
+            oleDbCon.Dispose()
         End Try
 
     End Function
@@ -157,6 +160,9 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             OasisConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            oleDbInsertCmd.Dispose()
+            oleDbCon.Dispose()
         End Try
 
     End Function
@@ -194,6 +200,9 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             OasisConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
+        Finally
+            oleDbDeleteCmd.Dispose()
+            oleDbCon.Dispose()
         End Try
 
     End Function
@@ -468,6 +477,9 @@ Partial Public Class PatientDAL
         Catch ex As Exception
             OasisConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return 0
+        Finally
+            oleDbSelectCmd.Dispose()
+            oleDbCon.Dispose()
         End Try
 
     End Function

@@ -367,6 +367,9 @@ Public Class RadiologyRequestFormDAL
             ' deletes and any inserts already run.
             If mytran IsNot Nothing Then mytran.Rollback()
             SaveRequest = False
+        Finally
+            oCmd.Dispose()
+            oConn.Dispose()
         End Try
 
     End Function

@@ -351,6 +351,9 @@ Partial Public Class RegistrationDAL
 
             appset.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
+        Finally
+            cmdTrans.Dispose()
+            cnn.Dispose()
         End Try
 
     End Function
@@ -411,6 +414,9 @@ Partial Public Class RegistrationDAL
 
             appset.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
+        Finally
+            cmdTrans.Dispose()
+            cnn.Dispose()
         End Try
 
     End Function
@@ -454,6 +460,9 @@ Partial Public Class RegistrationDAL
 
             appset.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
+        Finally
+            cmdTrans.Dispose()
+            cnn.Dispose()
         End Try
 
     End Function

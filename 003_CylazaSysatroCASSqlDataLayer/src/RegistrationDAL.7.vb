@@ -471,6 +471,9 @@ Partial Public Class RegistrationDAL
             ' blank-HospCode path likewise reads Session.
             objErrSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed ", ex)
+        Finally
+            oDbCommand.Dispose()
+            oDbConnection.Dispose()
         End Try
     End Function
 

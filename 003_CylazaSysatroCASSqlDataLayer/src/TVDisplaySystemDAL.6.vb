@@ -544,6 +544,9 @@ Partial Public Class TVDisplaySystemDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            ocmd.Dispose()
+            sqlcon.Dispose()
         End Try
 
     End Function
@@ -570,6 +573,9 @@ Partial Public Class TVDisplaySystemDAL
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            ocmd.Dispose()
+            ocon.Dispose()
         End Try
     End Function
 

@@ -358,6 +358,9 @@ Partial Public Class TheaterDAL
             If objDBTran IsNot Nothing Then objDBTran.Rollback()
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
+        Finally
+            objDBCommand.Dispose()
+            objDBConn.Dispose()
         End Try
     End Function
 
