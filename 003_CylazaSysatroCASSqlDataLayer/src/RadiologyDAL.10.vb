@@ -16,17 +16,18 @@ Partial Public Class RadiologyDAL
         Dim Cmd As New OleDbCommand
         Dim sSql As String = ""
 
-        Con.ConnectionString = ObjSettings.GetConnectionString()
-        Con.Open()
-        Cmd.Connection = Con
-
         ' One transaction covers the cancel row, the status reset, the linked-scan reset and the
         ' audit row for every item, so a failure on the last item also undoes the earlier ones.
-        Dim OleTran As OleDbTransaction
-        OleTran = Con.BeginTransaction
-        Cmd.Transaction = OleTran
+        Dim OleTran As OleDbTransaction = Nothing
 
         Try
+            Con.ConnectionString = ObjSettings.GetConnectionString()
+            Con.Open()
+            Cmd.Connection = Con
+
+            OleTran = Con.BeginTransaction
+            Cmd.Transaction = OleTran
+
             For Each CancelData As RadiologyResultCancelDTO In LstCancelData
 
                 With CancelData
@@ -172,7 +173,7 @@ Partial Public Class RadiologyDAL
 
         Catch ex As Exception
             ' The rollback covers every statement run so far for all items in the list.
-            OleTran.Rollback()
+            If OleTran IsNot Nothing Then OleTran.Rollback()
             ObjSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
