@@ -67,6 +67,10 @@ Partial Public Class RadiologyDAL
                 ' Takes the next serial as the highest RAN_SLNO plus one, and 1 when the table is
                 ' empty. With a current maximum of 41 the new row gets 42. It runs inside the same
                 ' transaction as the insert, so a failure rolls both back together.
+                ' The table lock is held until commit or rollback, so uploads read and use the
+                ' serial one at a time.
+                cmd.CommandText = "LOCK TABLE RADIOLOGYATTACHMENTS IN EXCLUSIVE MODE"
+                cmd.ExecuteNonQuery()
                 strSQL = " SELECT NVL(MAX(RAN_SLNO),0) + 1  FROM RADIOLOGYATTACHMENTS"
                 cmd.CommandText = strSQL
                 Dim oResult = cmd.ExecuteScalar
