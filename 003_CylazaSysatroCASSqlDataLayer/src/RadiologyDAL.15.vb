@@ -309,7 +309,7 @@ Partial Public Class RadiologyDAL
                             Case "System.DateTime" 'DateTime
                                 ' The date is sent as a quoted text literal in dd/MMM/yyyy form.
                                 ' Oracle converts it to a date implicitly.
-                                ls = ls & " " & filter.Operators & " '" & CDate(filter.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "'"
+                                ls = ls & " " & filter.Operators & " '" & CDate(filter.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
                         End Select
                 End Select
                 If ls.Length > 0 Then
@@ -403,6 +403,8 @@ Partial Public Class RadiologyDAL
                 ' conditions. The (+) outer join keeps patients with no salutation row. Only
                 ' admissions whose IPC_STATUS is null or a single space are returned.
                 sCmdString &= " where  (" & sFilterConditions & " )AND A.SA_CODE=B.SA_CODE(+) AND A.PT_NO=C.PT_NO AND NVL(C.IPC_STATUS,' ') = ' '  "
+            Else
+                sCmdString &= " where A.SA_CODE=B.SA_CODE(+) AND A.PT_NO=C.PT_NO AND NVL(C.IPC_STATUS,' ') = ' '  "
             End If
             ' Column 6 of the select list is PtFullName, so rows are sorted by full name.
             ' Reordering the select list changes the sort.
