@@ -257,11 +257,10 @@ Partial Public Class RadiologyDAL
                     SqlStr = SqlStr & "  PATPROCDREQDET.REMARKS,NVL(BILLMAST.BMC_IPOP,'O') BMC_IPOP,BILLDETL.BDD_RCOMPLETEDDATE,"
                     SqlStr = SqlStr & " (BILLDETL.BDD_RCOMPLETEDDATE - BILLMAST.BMD_DATE) * 24 COMPLETEDUR,'' BDC_NO,'' NSC_DESC, '' RDN_TOKEN,  "
                     SqlStr = SqlStr & " Nvl(Procedure_Priority,'N') Rbc_Priority, "
-                    ' This is a scalar subquery, so at most one booking may match the bill line's
-                    ' procedure, count and serial. More than one makes Oracle raise a single-row
-                    ' subquery error, and the whole call returns Nothing. No match, or only
-                    ' bookings entered today, gives null.
-                    SqlStr = SqlStr & "(Select Book_Frmtime "
+                    ' This is a scalar subquery. Max keeps it to one value when several bookings
+                    ' match the bill line's procedure, count and serial, giving the latest booked
+                    ' time. No match, or only bookings entered today, gives null.
+                    SqlStr = SqlStr & "(Select Max(Book_Frmtime) "
                     SqlStr = SqlStr & "From Radiologybooking "
                     SqlStr = SqlStr & "Where Radiologybooking.Pd_Code = Billdetl.Pd_Code "
                     SqlStr = SqlStr & "And Radiologybooking.Bmc_Cnt = Billdetl.Bmc_Cnt "
@@ -360,7 +359,7 @@ Partial Public Class RadiologyDAL
                     SqlStr = SqlStr & "  PATPROCDREQDET.REMARKS,NVL(BILLMAST.BMC_IPOP,'O') BMC_IPOP,BILLDETL.BDD_RCOMPLETEDDATE,"
                     SqlStr = SqlStr & " (BILLDETL.BDD_RCOMPLETEDDATE - BILLMAST.BMD_DATE) * 24 COMPLETEDUR,BED.BDC_NO,NURSTATION.NSC_DESC, '' RDN_TOKEN,  "
                     SqlStr = SqlStr & " Nvl(Procedure_Priority,'N') Rbc_Priority, "
-                    SqlStr = SqlStr & "(Select Book_Frmtime "
+                    SqlStr = SqlStr & "(Select Max(Book_Frmtime) "
                     SqlStr = SqlStr & "From Radiologybooking "
                     SqlStr = SqlStr & "Where Radiologybooking.Pd_Code = Billdetl.Pd_Code "
                     SqlStr = SqlStr & "And Radiologybooking.Bmc_Cnt = Billdetl.Bmc_Cnt "
