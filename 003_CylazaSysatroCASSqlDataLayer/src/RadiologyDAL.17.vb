@@ -325,6 +325,10 @@ Partial Public Class RadiologyDAL
             ' The screen then has at most one active "RE" row per equipment and room.
             If ds_Patient.Rows.Count > 0 Then
                 _OleDbCommand.Parameters.Clear()
+                ' Held until commit so that concurrent callers take PCN_SLNO values one at a time.
+                _sqlQuery = "LOCK TABLE TVPATCALLING IN EXCLUSIVE MODE"
+                _OleDbCommand.CommandText = _sqlQuery
+                _OleDbCommand.ExecuteNonQuery()
                 _sqlQuery = " UPDATE TVPATCALLING "
                 _sqlQuery = _sqlQuery & "   SET PCC_STATUS = 'N' "
                 _sqlQuery = _sqlQuery & " WHERE EQ_CODE = ? "
