@@ -71,7 +71,7 @@ Partial Public Class RadiologyDAL
             End If
             query += "AND billmast.bmc_cancel                 IS NULL "
             query += "AND (NVL (billdetl.BDC_RADACCEPTED, 'N') = 'Y') "
-            If _Filter.Trim.Length > 0 Then query += _Filter.Trim
+            If _Filter.Trim.Length > 0 Then query += _Filter.Trim + " "
 
             query += "ORDER BY billdetl.bmd_date DESC, "
             query += "  billmast.bm_no, "
