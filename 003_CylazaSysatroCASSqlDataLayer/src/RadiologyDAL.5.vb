@@ -234,7 +234,9 @@ Partial Public Class RadiologyDAL
             ' Every other value in this statement is written into the text, so these are the only
             ' "?" markers and their order matches the order the parameters were added. A new "?"
             ' placed earlier in the text needs its parameter added before this call.
-            sSQL += "         AND scanresult.pd_code IN (" & AddOleDbInParameters(ocmd, "@pd_code", pdcode) & ")"
+            If pdcode IsNot Nothing AndAlso pdcode.Trim() <> "" Then
+                sSQL += "         AND scanresult.pd_code IN (" & AddOleDbInParameters(ocmd, "@pd_code", pdcode) & ")"
+            End If
             sSQL += " AND RC.DO_CODE(+) =BILLMAST.BMC_DOCODE "
             sSQL += " and rh.RH_CODE(+) =BILLMAST.RH_CODE "
 
