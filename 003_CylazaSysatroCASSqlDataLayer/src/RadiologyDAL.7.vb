@@ -40,23 +40,23 @@ Partial Public Class RadiologyDAL
         Try
 
             If sPdCode <> "" Then
-                strBmcslnoToUpdate = sPdCode.Split(",")
+                strBmcslnoToUpdate = sPdCode.Replace("'", "''").Split(",")
             Else
                 sPdCode = RadResultEntryDTo.PdCode
-                strBmcslnoToUpdate = sPdCode.Split(",")
+                strBmcslnoToUpdate = sPdCode.Replace("'", "''").Split(",")
             End If
 
             If sBmcSlno <> "" Then
-                strSLinkedBmcslnoToUpdate = sBmcSlno.Split(",")
+                strSLinkedBmcslnoToUpdate = sBmcSlno.Replace("'", "''").Split(",")
             Else
                 sBmcSlno = RadResultEntryDTo.BmcNo
-                strSLinkedBmcslnoToUpdate = sBmcSlno.Split(",")
+                strSLinkedBmcslnoToUpdate = sBmcSlno.Replace("'", "''").Split(",")
             End If
             If sBmcCnt <> "" Then
-                strBmcCntToUpdate = sBmcCnt.Split(",")
+                strBmcCntToUpdate = sBmcCnt.Replace("'", "''").Split(",")
             Else
                 sBmcCnt = RadResultEntryDTo.BmcCnt
-                strBmcCntToUpdate = sBmcCnt.Split(",")
+                strBmcCntToUpdate = sBmcCnt.Replace("'", "''").Split(",")
             End If
             If (strBmcslnoToUpdate.Length > 1) Then
                 RadResultEntryDTo.ScanNo = 0
@@ -94,6 +94,9 @@ Partial Public Class RadiologyDAL
                         End If
                     End If
                     If .ScanNo = 0 Then
+                        sSql = "LOCK TABLE scanresult IN EXCLUSIVE MODE"
+                        sSQLCommand.CommandText = sSql
+                        sSQLCommand.ExecuteNonQuery()
                         sSql = "SELECT NVL(MAX(scan_no), 0)+1  MaxSlNo  FROM scanresult"
                         sSQLCommand.CommandText = sSql
                         .ScanNo = sSQLCommand.ExecuteScalar
@@ -166,7 +169,7 @@ Partial Public Class RadiologyDAL
                                     sSql = sSql & "             '" & .RadOrderNo & "', "
                                     sSql = sSql & "             " & .ScanNo & ", "
                                     sSql = sSql & "             sysdate, "
-                                    sSql = sSql & "             '" & ContrastRow.PdCode & "','" & ContrastRow.Reaction & "','" & .UsCode & "') "
+                                    sSql = sSql & "             '" & ContrastRow.PdCode & "','" & (ContrastRow.Reaction & "").Replace("'", "''") & "','" & .UsCode & "') "
                                     sSQLCommand.CommandText = sSql
                                     Dim nNum2 As Integer = sSQLCommand.ExecuteNonQuery
                                     ContrastDetl = ContrastDetl + " ,  " + ContrastRow.PdDesc
@@ -193,6 +196,7 @@ Partial Public Class RadiologyDAL
                                     sSQLCommand.CommandText = sSql
                                     Dim nNum2 As Integer = sSQLCommand.ExecuteNonQuery
                                     FilmDetl = FilmDetl + " , " + FilmRow.FlDesc
+                                    FilmRow.Saved = True
                                 End If
                             Next
 
@@ -212,14 +216,14 @@ Partial Public Class RadiologyDAL
                                     sSql = sSql & "             '" & .RadOrderNo & "', "
                                     sSql = sSql & "             " & .ScanNo & ", "
                                     sSql = sSql & "             sysdate, "
-                                    sSql = sSql & "             '" & ContrastRow.PdCode & "','" & ContrastRow.Reaction & "','" & .UsCode & "') "
+                                    sSql = sSql & "             '" & ContrastRow.PdCode & "','" & (ContrastRow.Reaction & "").Replace("'", "''") & "','" & .UsCode & "') "
                                     sSQLCommand.CommandText = sSql
                                     Dim nNum2 As Integer = sSQLCommand.ExecuteNonQuery
                                     ContrastDetl = ContrastDetl + " ,  " + ContrastRow.PdDesc
                                 ElseIf ContrastRow.Removed = False Then
                                     sSql = " UPDATE radiologycontrastdetl "
                                     sSql = sSql & "   SET rcd_entrydate =sysdate"
-                                    sSql = sSql & "  ,rcc_reaction='" & ContrastRow.Reaction & "',us_code='" & .UsCode & "' "
+                                    sSql = sSql & "  ,rcc_reaction='" & (ContrastRow.Reaction & "").Replace("'", "''") & "',us_code='" & .UsCode & "' "
                                     sSql = sSql & " WHERE     bmc_slno = '" & .BmcSlno & "' "
                                     sSql = sSql & "       AND scan_no = '" & .ScanNo & "' "
                                     sSql = sSql & "       AND rcc_contrastpdcode = '" & ContrastRow.PdCode & "' "
@@ -257,6 +261,7 @@ Partial Public Class RadiologyDAL
                                     sSQLCommand.CommandText = sSql
                                     Dim nNum2 As Integer = sSQLCommand.ExecuteNonQuery
                                     FilmDetl = FilmDetl + " , " + FilmRow.FlDesc
+                                    FilmRow.Saved = True
                                 ElseIf FilmRow.Removed = False Then
                                     sSql = " UPDATE radiologyfilmdetl "
                                     sSql = sSql & "   SET fln_used =" & FilmRow.FilmUsed & ""
@@ -390,7 +395,7 @@ Partial Public Class RadiologyDAL
                         sSQLCommand.CommandText = sSql
                         sSQLCommand.ExecuteNonQuery()
                         Dim strassignedDoctorCode() As String
-                        strassignedDoctorCode = sAssignedDoctors.Split(",")
+                        strassignedDoctorCode = sAssignedDoctors.Replace("'", "''").Split(",")
                         Dim j = 0
                         For j = 0 To strassignedDoctorCode.Length - 1
                             Dim docSlNo As Object
@@ -449,6 +454,9 @@ Partial Public Class RadiologyDAL
                                 With dto
                                     If dto.Saved = False Then
                                         sSql = ""
+                                        sSql = " LOCK TABLE RADIOLOGY_MEDICATION IN EXCLUSIVE MODE"
+                                        sSQLCommand.CommandText = sSql
+                                        sSQLCommand.ExecuteNonQuery()
                                         sSql = " SELECT NVL(MAX(RMN_SLNO),0) + 1  FROM RADIOLOGY_MEDICATION"
                                         sSQLCommand.CommandText = sSql
                                         .Slno = sSQLCommand.ExecuteScalar
@@ -465,6 +473,7 @@ Partial Public Class RadiologyDAL
                                         par11.Value = .Remarks
                                         sSQLCommand.Parameters.Add(par11)
                                         Dim num6 As Integer = sSQLCommand.ExecuteNonQuery
+                                        dto.Saved = True
                                     ElseIf dto.Removed = False Then
                                         sSql = ""
                                         sSql = " UPDATE  RADIOLOGY_MEDICATION SET  "
