@@ -232,6 +232,7 @@ Partial Public Class RadiologyDAL
 
             For Each reportRow In LstReportReturn
                 With reportRow
+                    oleCmd.Parameters.Clear()
                     If reportRow.FlCode.Trim().Length > 0 Then
                         strSql = ""
                         strSql = " UPDATE RADIOLOGYFILMDETL "
@@ -430,7 +431,7 @@ Partial Public Class RadiologyDAL
                 End Select
             End If
             If sFilter.Trim.Length > 0 Then
-                strSql += sFilter.Trim()
+                strSql += sFilter.Trim() & " "
             End If
             strSql += "ORDER BY bmd_date DESC, bm_no "
             oleCmd.CommandText = strSql
