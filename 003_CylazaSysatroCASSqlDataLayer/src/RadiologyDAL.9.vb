@@ -105,9 +105,9 @@ Partial Public Class RadiologyDAL
                     strSQL = "Select gen_rad_orderno (?,?) RadSerial from dual"
                     cmSQL.CommandText = strSQL
                     cmSQL.Parameters.Clear()
-                    ' This call passes the current calendar year, while GetNextOrderNo and the
-                    ' counter row below use baseYear.
-                    cmSQL.Parameters.AddWithValue("?", Now.Year)
+                    ' This call passes baseYear, as GetNextOrderNo and the counter row below
+                    ' also do.
+                    cmSQL.Parameters.AddWithValue("?", baseYear)
                     cmSQL.Parameters.AddWithValue("?", If(baseHospital, ""))
                     ' The replacement serial is the prefix followed by the trimmed function
                     ' result, and it is written back onto the DTO. The billdetl update and the
