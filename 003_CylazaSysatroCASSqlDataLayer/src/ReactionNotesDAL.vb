@@ -60,6 +60,10 @@ Public Class ReactionNotesDAL
                     ' The next serial number is the highest existing one plus 1, read inside this
                     ' transaction on the same connection. NVL makes an empty table start at 1; for
                     ' example, a highest value of 41 gives 42.
+                    ' The table lock is held until commit or rollback, so no other session can
+                    ' read the same highest value before this insert is committed.
+                    oCmd.CommandText = "LOCK TABLE TRANSFUSIONNOTE IN EXCLUSIVE MODE"
+                    oCmd.ExecuteNonQuery()
                     c_String1 = " SELECT NVL (MAX (TRANSFUSIONNOTE.TFN_SLNO), 0) + 1 FROM TRANSFUSIONNOTE "
                     oCmd.CommandText = c_String1
 
@@ -433,7 +437,7 @@ Public Class ReactionNotesDAL
             cmdString &= "       TRANSFUSIONNOTE.TFC_NOTES, "
             ' The entry date comes back as text on a 12-hour clock with an AM/PM marker, not as a
             ' date.
-            cmdString &= "      TO_CHAR( TRANSFUSIONNOTE.TFD_ENTDATE , 'dd/MM/yyy hh:mi:ss AM') TFD_ENTDATE, "
+            cmdString &= "      TO_CHAR( TRANSFUSIONNOTE.TFD_ENTDATE , 'dd/MM/yyyy hh:mi:ss AM') TFD_ENTDATE, "
             cmdString &= "       TRANSFUSIONNOTE.BR_CODE, "
             cmdString &= "       TRANSFUSIONNOTE.US_CODE, "
             cmdString &= "       USERS.USC_NAME, "
