@@ -111,7 +111,7 @@ Partial Public Class ReferenceDAL
             objCmd.Connection = objCon
             strQry = "  SELECT   "
             strQry += "   DISTINCT A.VRQ_SLNO VREQSLNO, to_char(A.VRD_DATE,'dd/MM/yyyy') VREQBYDATE, A.PT_NO PTNO,   "
-            strQry += "   A.DO_CODE VREQTODOCODE, A.VRC_REQBY VREQTODOCODE, A.VRC_REMARKS VISITREMARKS,   "
+            strQry += "   A.DO_CODE VREQTODOCODE, A.VRC_REQBY VREQBYDOCODE, A.VRC_REMARKS VISITREMARKS,   "
             strQry += "   to_char(A.VRD_VISITDATE,'dd/MM/yyyy') VREQTODATE, A.VSC_TYPE VISITTYPE, A.VRC_CANCEL VREQCANCEL,   "
             strQry += "   A.VRC_CLOSE VREQCLOSE, A.VSC_SLNO VISITSLNO, A.EDDATE EDITDATE,   "
             strQry += "   A.US_CODE USERCODE, A.VRC_CLOSEDUSCODE VREQCLOSEDUSERCODE, A.VRD_CLOSEDDATE VREQCLOSEDDATE,   "
@@ -251,6 +251,7 @@ Partial Public Class ReferenceDAL
                         objPendingReferenceRequestDto.VscSlNo = ""
                     End If
 
+                    sPrescAppReq = "N"
                     If HospitalSetting.AutoReqConversion = True And item.VisitType = "I" Or item.AutoVisitConversion = "Y" And item.VisitType = "V" Then
                         sPrescAppReq = "Y"
                     End If
@@ -526,8 +527,9 @@ Partial Public Class ReferenceDAL
             If objDt.Rows.Count <= 0 Then
                 Return False
             End If
-            sVsc = objDt.Rows(0).Item("VscSlno")
-            sDoCode = objDt.Rows(0).Item("DoCode")
+            sVsc = objDt.Rows(0).Item("VscSlno") & ""
+            sDoCode = objDt.Rows(0).Item("DoCode") & ""
+            objDt = New DataTable
 
             If Not IsDBNull(sVsc) Then
                 If Not String.IsNullOrEmpty(sVsc) Then
@@ -575,7 +577,9 @@ Partial Public Class ReferenceDAL
 
             strQry = " DELETE FROM PATCROSSVISIT"
             strQry += " WHERE CVC_VRQSLNO='" & SqlText(VscReqCode) & "' "
-            If OpIp = "O" Then
+            If sVsc = "" Then
+                strQry += If(OpIp = "O", " AND PATCROSSVISIT.CV_SLNO IS NULL", " AND PATCROSSVISIT.IP_NO IS NULL")
+            ElseIf OpIp = "O" Then
                 strQry += " AND PATCROSSVISIT.CV_SLNO ='" & SqlText(sVsc) & "'"
             Else
                 strQry += " AND PATCROSSVISIT.IP_NO ='" & SqlText(sVsc) & "'"
@@ -754,12 +758,12 @@ Partial Public Class ReferenceDAL
             strQry += "       AND IPADMISS.PT_NO = PATIENT.PT_NO "
             strQry += "       AND  PATCROSSVISIT.DO_CODE = Doctor.do_code "
             strQry += "       AND IPADMISS.SA_CODE = SALUTATION.SA_CODE "
-            strQry += "       AND PATCROSSVISIT.DO_CODE in ('" + DoCode + "') "
+            strQry += "       AND PATCROSSVISIT.DO_CODE in (" + SqlInList(DoCode) + ") "
             strQry += "       AND ipadmiss.bd_code = bed.bd_code "
             strQry += "       AND ipadmiss.rs_code = ADMNREASON.rs_code "
             strQry += "       AND bed.ns_code = NURSTATION.ns_code "
             If nsCode <> "" Then
-                strQry += "      And NURSTATION.ns_code in ('" + nsCode + "') "
+                strQry += "      And NURSTATION.ns_code in (" + SqlInList(nsCode) + ") "
             End If
             If sAlert = "Y" Then
                 strQry += "       AND CVD_CLOSEDDATE is null "
@@ -830,7 +834,7 @@ Partial Public Class ReferenceDAL
 
         Catch ex As Exception
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dt = objDt
+            Throw New Exception("Failed to check reference.", ex)
         Finally
             objCon.Close()
             objCmd.Dispose()
@@ -1056,7 +1060,7 @@ Partial Public Class ReferenceDAL
                 strQry += " AND visittypecode ='B'"
                 strQry += " AND vrc_externaltype <> 'E' "
                 If VReqSlNo.Trim.Length > 0 Then
-                    strQry += " AND vreqslno in (" + VReqSlNo + ")  "
+                    strQry += " AND vreqslno in (" + SqlInList(VReqSlNo) + ")  "
                 End If
             Else
                 If VReqSlNo.Trim.Length > 0 Then
@@ -1115,7 +1119,7 @@ Partial Public Class ReferenceDAL
 
         Catch ex As Exception
             AppSet.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            dt = objDt
+            Throw New Exception("Failed to check duplicate reference.", ex)
         Finally
             objCon.Close()
             objCmd.Dispose()
@@ -1167,6 +1171,15 @@ Partial Public Class ReferenceDAL
     ' Doubles single quotes so a value can sit inside an Oracle string literal.
     Private Shared Function SqlText(ByVal value As String) As String
         Return If(value, "").Replace("'", "''")
+    End Function
+
+    ' Builds a comma separated list of quoted Oracle string literals for an IN clause.
+    Private Shared Function SqlInList(ByVal value As String) As String
+        Dim parts As String() = If(value, "").Split(","c)
+        For i As Integer = 0 To parts.Length - 1
+            parts(i) = "'" & SqlText(parts(i).Trim().Trim("'"c)) & "'"
+        Next
+        Return String.Join(",", parts)
     End Function
 
 End Class
