@@ -257,7 +257,7 @@ Partial Public Class RegistrationDAL
             sSQLString = sSQLString & " A.PTC_PRADD3 PTC_PRADD3, "
             sSQLString = sSQLString & " A.PTC_PRADD4 PTC_PRADD4, "
             sSQLString = sSQLString & " A.PTC_PRPIN PRPIN, "
-            sSQLString = sSQLString & " PTC_LOADD1 || decode(PTC_PRADD1,null,'',', ') || PTC_PRADD2 ||decode(PTC_PRADD2,null,'',', ')|| PTC_PRADD3 ||decode(PTC_PRADD3,null,'',', ')|| PTC_PRADD4 PtAddress, "
+            sSQLString = sSQLString & " PTC_PRADD1 || decode(PTC_PRADD1,null,'',', ') || PTC_PRADD2 ||decode(PTC_PRADD2,null,'',', ')|| PTC_PRADD3 ||decode(PTC_PRADD3,null,'',', ')|| PTC_PRADD4 PtAddress, "
             sSQLString = sSQLString & " PTC_LOADD1 || decode(PTC_LOADD1,null,'',', ') || PTC_LOADD2 ||decode(PTC_LOADD2,null,'',', ')|| PTC_LOADD3 ||decode(PTC_LOADD3,null,'',', ')|| PTC_LOADD4 PtLocalAddress, "
             sSQLString = sSQLString & " A.PTC_FAX FAX, A.NC_CODE NATIONALCODE,A.OR_CODE ORGANISATIONCODE,A.PTC_MHCODE, "
             sSQLString = sSQLString & " A.PTC_PRPHONE PRPHONE, A.RL_CODE RELIGIONCODE,A.RG_CODE REGIONCODE, "
@@ -287,6 +287,9 @@ Partial Public Class RegistrationDAL
             sSQLString = sSQLString & " and V1.VSC_CANCEL= 'N' "
             sSQLString = sSQLString & " and V1.VSC_ENT= 'V' "
             sSQLString = sSQLString & " and V2.VSC_FIRST = 'R' "
+            sSQLString = sSQLString & " and V1.PT_NO = A.PT_NO "
+            sSQLString = sSQLString & " and V2.VSC_SLNO = V1.VSC_SLNO "
+            sSQLString = sSQLString & " and A.PTC_MHCODE = E.HO_CODE(+) "
 
             If sFilterConditions.Trim.Length > 0 Then
                 sSQLString = sSQLString & "AND " & sFilterConditions.Trim
@@ -350,8 +353,10 @@ Partial Public Class RegistrationDAL
             sSQLString = sSQLString & " RECEIPTMAST.RP_NO RP_NO, decode(VISITMAST.ins_slno, NULL, 'N', 'Y') AS SCHEME ,VISITMAST.ins_slno,  VISITMAST.RPC_SLNO  FROM PATIENT,patinsurance  , VISITMAST,  users ,VISITDETL,DOCTOR,RECEIPTMAST,SALUTATION  "
             sSQLString = sSQLString & " WHERE  VISITDETL.VSC_SLNO=VISITMAST.VSC_SLNO AND  patinsurance.ins_slno(+) = visitmast.ins_slno AND  VISITMAST.PT_NO = PATIENT.PT_NO(+) AND RECEIPTMAST.RPC_SLNO(+)= VISITMAST.RPC_SLNO AND "
             sSQLString = sSQLString & " DOCTOR.DO_CODE =VISITDETL.DO_CODE AND users.us_code=VISITMAST.us_code and VISITMAST.VSC_ent In ('V','C') and SALUTATION.SA_CODE= PATIENT.SA_CODE and "
-            sSQLString = sSQLString & " VISITMAST.MH_code = ? and "
-            sSQLString = sSQLString & sFilterConditions
+            sSQLString = sSQLString & " VISITMAST.MH_code = ? "
+            If sFilterConditions.Trim.Length > 0 Then
+                sSQLString = sSQLString & " and " & sFilterConditions
+            End If
             sSQLString = sSQLString & " ORDER BY VISITMAST.VSD_DATE desc, VISITMAST.VS_NO ASC  "
 
 
