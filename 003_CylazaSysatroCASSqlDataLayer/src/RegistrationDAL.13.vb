@@ -311,9 +311,9 @@ Partial Public Class RegistrationDAL
             oSqlConnection.ConnectionString = oAppSettings.GetConnectionString
             oSqlConnection.Open()
             oSqlCommand.Connection = oSqlConnection
-            ' insurefrom is turned into text with the current thread culture, while to_date reads
-            ' it as dd/mm/yyyy, so the two formats must agree.
-            sSqlCommand = " select add_months ( to_date('" & insurefrom & "','dd/mm/YYYY') , 12 ) from dual  "
+            ' insurefrom is turned into text with the invariant culture in the dd/mm/yyyy form
+            ' that to_date reads, so the two formats always agree.
+            sSqlCommand = " select add_months ( to_date('" & insurefrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/YYYY') , 12 ) from dual  "
             oSqlCommand.CommandText = sSqlCommand
             ' The result passes through text before becoming a Date, so this conversion also
             ' depends on the thread culture.
@@ -349,10 +349,10 @@ Partial Public Class RegistrationDAL
                 oSqlCommand.Parameters.AddWithValue("@filter", filter.ToUpper)
             End If
             ' Zero or a negative nRows means no row limit.
-            If nRows > 0 Then
-                sSqlCommand = sSqlCommand & "And Rownum <= " & nRows
-            End If
             sSqlCommand += " ORDER BY SCHEMEMAST.SCC_DESC"
+            If nRows > 0 Then
+                sSqlCommand = "select * from (" & sSqlCommand & ") where Rownum <= " & nRows
+            End If
             oSqlCommand.CommandText = sSqlCommand
             Using oSqlDR As OleDbDataReader = oSqlCommand.ExecuteReader()
                 oDatatable.Load(oSqlDR)
