@@ -371,10 +371,12 @@ Partial Public Class RegistrationDAL
             ' description.
             oCmd.Parameters.AddWithValue("?", "%" & searchval & "%")
 
-            ' The doctor filter is applied on every call, including when docode is left at its
-            ' default.
-            sSQL = sSQL + " and DOCAPPSCHEDULEDETL.DO_CODE=? "
-            oCmd.Parameters.AddWithValue("?", If(docode, ""))
+            ' The doctor filter is applied only when docode is given; left at its default, rooms
+            ' for all doctors are returned.
+            If docode <> "" Then
+                sSQL = sSQL + " and DOCAPPSCHEDULEDETL.DO_CODE=? "
+                oCmd.Parameters.AddWithValue("?", If(docode, ""))
+            End If
 
             oCmd.CommandText = sSQL
             Using oReader As OleDbDataReader = oCmd.ExecuteReader()
