@@ -45,9 +45,9 @@ Partial Public Class RegistrationDAL
             sqlStr = sqlStr & "        AND VSC_TYPE <> 'A' and VRC_REQTOMHCODE=? "
             cmd.Parameters.AddWithValue("@hocode", Convert.ToString(System.Web.HttpContext.Current.Session("HoCode")))
 
-            sqlStr &= "        and DOCTOR.DO_CODE =VISITREQMAST.do_code(+) "
-            sqlStr &= "        and      SPECIALITY.SP_CODE=  DOCTOR.SP_CODE (+) "
-            sqlStr &= "        and DEPARTMENT.DP_CODE = SPECIALITY.DP_CODE (+) "
+            sqlStr &= "        and DOCTOR.DO_CODE(+) =VISITREQMAST.do_code "
+            sqlStr &= "        and      SPECIALITY.SP_CODE (+)=  DOCTOR.SP_CODE "
+            sqlStr &= "        and DEPARTMENT.DP_CODE (+)= SPECIALITY.DP_CODE "
 
             sqlStr &= "        AND VISITREQMAST.VRC_CLOSE IS NULL  "
             sqlStr &= "        AND (VISITREQMAST.VRC_CANCEL IS NULL OR VISITREQMAST.VRC_CANCEL = 'P' )"
