@@ -237,7 +237,7 @@ Partial Public Class RegistrationDAL
                 _OleDbCommand.Parameters.AddWithValue("?", Trim(_PatientDto.Foreigner))
                 _OleDbCommand.Parameters.AddWithValue("?", Trim(_PatientDto.NextOfKin))
                 sQuery = sQuery & "ptc_lophone=?, rg_code = ?, rl_code = ?,"
-                _OleDbCommand.Parameters.AddWithValue("?", Trim(_PatientDto.PtWorkPhone))
+                _OleDbCommand.Parameters.AddWithValue("?", Trim(_PatientDto.PtHomePhone))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.PtRegionCode, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.PtReligionCode, ""))
                 sQuery = sQuery & "oc_code=?, or_code = ?, ms_code = ?,"
@@ -330,7 +330,7 @@ Partial Public Class RegistrationDAL
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.Foreigner, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.CountryCode, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.VisitSlno, ""))
-                sQuery = sQuery & ",?,'','N',? )"
+                sQuery = sQuery & ",?,'N',? )"
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.BloodGorup, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", Trim(_PatientDto.PtCivilCardNo))
             End If
