@@ -115,7 +115,7 @@ Partial Public Class RegistrationDAL
                 strsql = strsql & " And REFHOSP.RHC_DESC like ?"
                 cmd.Parameters.AddWithValue("?filter", "%" & filter.ToUpper() & "%")
             End If
-            strsql = strsql & "ORDER BY REFHOSP.RHC_DESC "
+            strsql = strsql & " ORDER BY REFHOSP.RHC_DESC "
             cmd.CommandText = strsql
             dtrefhosp.Clear()
             Using dr As OleDbDataReader = cmd.ExecuteReader
@@ -304,16 +304,18 @@ Partial Public Class RegistrationDAL
                 If idValue.Length >= 2 AndAlso idValue.StartsWith("'") AndAlso idValue.EndsWith("'") Then
                     idValue = idValue.Substring(1, idValue.Length - 2).Replace("''", "'")
                 End If
+                If idValue.Length = 0 Then Continue For
                 If idIndex > 0 Then
                     idPlaceholders = idPlaceholders & ","
                 End If
-                ' One placeholder per list item, so the count of ? marks always equals the count
-                ' of parameters added in this loop.
+                ' One placeholder per non-empty list item, so the count of ? marks always equals
+                ' the count of parameters added in this loop.
                 idPlaceholders = idPlaceholders & "?"
                 cmd.Parameters.AddWithValue("?idsel" & idIndex.ToString(CultureInfo.InvariantCulture), idValue)
                 idIndex += 1
             Next
-            strsql = " select ID_CODE,IDC_DESC from idproofs where IDC_STATUS ='Y' and IDC_APPMODULE IN('AL','IP') and ID_CODE NOT IN(" & idPlaceholders & ") "
+            strsql = " select ID_CODE,IDC_DESC from idproofs where IDC_STATUS ='Y' and IDC_APPMODULE IN('AL','IP') "
+            If idPlaceholders.Length > 0 Then strsql = strsql & "and ID_CODE NOT IN(" & idPlaceholders & ") "
             ' The UniqueID parameter is added after all the list parameters, which matches its
             ' position after the NOT IN list in the text.
             If UniqueID <> "" Then
