@@ -458,9 +458,10 @@ Partial Public Class RegistrationDAL
          End Using
          Return dt
       Catch ex As Exception
-         ' Unlike the methods above, a failure here is neither logged nor rethrown. The caller
-         ' gets the table as filled so far, so an empty table can mean either no rows or an error.
-         Return dt
+         ' As in the methods above, a failure is logged and rethrown, so an empty table means no
+         ' rows.
+         Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+         Throw New Exception("Failed ", ex)
       Finally
          cmd.Dispose()
          con.Dispose()
@@ -497,9 +498,10 @@ Partial Public Class RegistrationDAL
          End Using
          Return dt
       Catch ex As Exception
-         ' Failures are swallowed as in GetUserCashClose, so an empty table may mean an unknown
-         ' MhCode or a failed query.
-         Return dt
+         ' Failures are logged and rethrown as in GetUserCashClose, so an empty table means an
+         ' unknown MhCode.
+         Appset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+         Throw New Exception("Failed ", ex)
       Finally
          cmd.Dispose()
          con.Dispose()
