@@ -339,9 +339,9 @@ Partial Public Class RegistrationDAL
                     cmd.Parameters.Clear()
                     tmp = CType(cmd.ExecuteScalar, String)
                     Dim rcptrecdt As Date = CType(dtblReceiptMast.Rows(0)("Rpd_Date"), Date)
-                    ' A receipt dated on or before the last FA posting date is treated as posted,
-                    ' for both edit and delete.
-                    If rcptrecdt <= dtFaPost Then
+                    ' When Faparam blocks posted data, a receipt dated on or before the last FA
+                    ' posting date is treated as posted, for both edit and delete.
+                    If tmp = "Y" AndAlso rcptrecdt <= dtFaPost Then
                         If mode = "E" Then
                             MessageFlag = "Cannot edit,Bill Already Posted into FA"
                         ElseIf mode = "D" Then
