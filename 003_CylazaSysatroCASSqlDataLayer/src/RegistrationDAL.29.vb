@@ -70,8 +70,8 @@ Partial Public Class RegistrationDAL
                 & "And Nvl(Visitkey.Vsd_Billgenerated,'N') ='N' " _
                 & "And Visitkey.Pt_No = ? " _
                 & "And Visitkey.Vsc_Mhcode = ? " _
-                & "And Visitkey.Vsd_Date between To_Date( '" + dataLayer.GetDateString(CType(dtStart.Rows(0)("Opd_Wdate"), Date), "dd/MM/yyyy") + "','dd/MM/yyyy') " _
-                & "And To_Date( '" + dataLayer.GetDateString(CType(dtStart.Rows(0)("Opd_Wdate"), Date), "dd/MM/yyyy") + " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                & "And Visitkey.Vsd_Date between To_Date( '" + dataLayer.GetDateString(dtmStartDate, "dd/MM/yyyy") + "','dd/MM/yyyy') " _
+                & "And To_Date( '" + dataLayer.GetDateString(dtmStartDate, "dd/MM/yyyy") + " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
 
                 dtOpAccount.Clear()
                 ' The date range covers the whole working day, from midnight to 23:59:59 of
