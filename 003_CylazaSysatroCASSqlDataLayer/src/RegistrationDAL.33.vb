@@ -193,9 +193,8 @@ Partial Public Class RegistrationDAL
                                         System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & _
                                         System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            ' Unlike the other methods, failure returns the table instead of throwing, so callers
-            ' cannot tell an error from no match.
-            Return objDataTable
+            ' The exception is logged and then wrapped, so callers still see the failure.
+            Throw New Exception("Failed ", ex)
 
         Finally
 
