@@ -233,6 +233,8 @@ Partial Public Class RegistrationDAL
                     Dim receipt As New ReceiptDTO
 12:
                     If Not IsError Then
+                        token = 0
+                        advSessionCode = ""
                         If visitdto.App_BkSlno > 0 Then
                             Dim csCriteria As New Criteria
                             Dim objAppoDAL As New AppointmentDAL
@@ -246,10 +248,10 @@ Partial Public Class RegistrationDAL
                     Else
                         If ErrorTyperr = "CON_VDTOKEN" Then
 13:
-                            token = receipt.tokenno
                             token = token + 1
-                            receipt.tokenno = token
                         End If
+                        receipt.tokenno = token
+                        receipt.sessioncode = advSessionCode
                     End If
 
 14:
@@ -397,6 +399,8 @@ Partial Public Class RegistrationDAL
                     End If
 16:
                     oTransaction.Commit()
+                    IsError = False
+                    ErrorTyperr = ""
 
                 Catch ex As Exception
                     If oTransaction IsNot Nothing Then oTransaction.Rollback()
@@ -432,8 +436,12 @@ Partial Public Class RegistrationDAL
                             ErrorTyperr = "CON_VDTOKEN"
                         End If
 17:
-                        IsError = True
-                        GoTo 1
+                        If ErrorTyperr = "VISITKEY_PK" Or ErrorTyperr = "PR_VSNO" Or ErrorTyperr = "CON_VSUNIQUE" Or ErrorTyperr = "CON_VDTOKEN" Then
+                            IsError = True
+                            GoTo 1
+                        End If
+                        IsTransactionSuccess = False
+                        Return IsTransactionSuccess
                     Else
                         IsTransactionSuccess = False
                         Return IsTransactionSuccess
