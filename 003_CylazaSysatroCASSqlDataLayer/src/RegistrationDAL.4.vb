@@ -55,7 +55,7 @@ Partial Public Class RegistrationDAL
                 query = query + " NVL (receiptmast.rpn_credit, 0) rpn_credit,NVL (receiptdetl.rpc_scheme, 0) rpc_scheme,NVL (receiptmast.rpn_totdeduct, 0) rpn_totdeduct, "
                 query = query + " receiptmast.sc_code, INITCAP (currancy), INITCAP (cnc_desc)cnc_desc,INITCAP (usc_name)USC_ALIAS, vsn_token, vsd_apptime, receiptmast.cu_code, "
                 query = query + "  INITCAP (doc_name)doc_name,doctor.doc_qual,VSN_SERIALNO,PTC_STANDBY,OPC_TOKEN_CHK,visitdetl.vsc_roomcode,NVL(patient.ptc_mlc,'N') ptc_mlc,pattype.ptc_desc,rpc_no,rpc_cardno, "
-                query = query + " nvl(receiptmast.RPN_CASH,0)RPN_CASH,nvl(receiptmast.RPN_CHEQUE,0)RPN_CHEQUE,nvl(receiptmast.RPN_CARD,0)RPN_CARD ,initcap ( department.DPC_DESC )DPC_DESC, INITCAP (department.DPC_ALIAS) DPC_ALIAS,CONSULTINGROOMMASTER.CRC_DESC, (select  SALUTATION.SAC_DESC  from salutation s where s.SA_CODE =DOCTOR.SA_CODE) docsalu  "
+                query = query + " nvl(receiptmast.RPN_CASH,0)RPN_CASH,nvl(receiptmast.RPN_CHEQUE,0)RPN_CHEQUE,nvl(receiptmast.RPN_CARD,0)RPN_CARD ,initcap ( department.DPC_DESC )DPC_DESC, INITCAP (department.DPC_ALIAS) DPC_ALIAS,CONSULTINGROOMMASTER.CRC_DESC, (select  s.SAC_DESC  from salutation s where s.SA_CODE =DOCTOR.SA_CODE) docsalu  "
                 query = query + " ,CUSTOMER.CUC_NAME ,   receiptmast.RPC_COLLPRINT, SCHEMEMAST.scc_desc,receiptdetl.RPC_CODE,NVL(receiptmast.rpn_printcopy,1) rpn_printcopy,Nvl(Opadvance.Arn_Amount,0) Advance,Tax.Txc_Desc,Nvl(receiptdetl.Rpn_Tottax,0) Tottax,visitmast.vsc_ent, "
                 query = query + " (select CSC_DESC from csession where cs_code=visitdetl.cs_code) sessionName,nvl(receiptmast.rpn_advamount,0) rpn_advamount,visitmast.VSC_USERREMARKS UserRemarks,visitmast.vsd_date, "
                 query = query + "Patient.Ptc_Empid EmployeeID,receiptmast.rpc_billnoprefix, "
@@ -95,7 +95,7 @@ Partial Public Class RegistrationDAL
                 query = query + " NVL (receiptmast.rpn_credit, 0) rpn_credit,NVL (receiptdetl.rpc_scheme, 0) rpc_scheme,NVL (receiptmast.rpn_totdeduct, 0) rpn_totdeduct, "
                 query = query + " receiptmast.sc_code, INITCAP (currancy), INITCAP (cnc_desc)cnc_desc,INITCAP (usc_name)USC_ALIAS, vsn_token, vsd_apptime, receiptmast.cu_code, "
                 query = query + "  INITCAP (doc_name)doc_name,doctor.doc_qual,VSN_SERIALNO,PTC_STANDBY,VW_OPPARAM.OPC_TOKEN_CHK,visitdetl.vsc_roomcode,NVL(patient.ptc_mlc,'N') ptc_mlc,pattype.ptc_desc,rpc_no,rpc_cardno, "
-                query = query + " nvl(receiptmast.RPN_CASH,0)RPN_CASH,nvl(receiptmast.RPN_CHEQUE,0)RPN_CHEQUE,nvl(receiptmast.RPN_CARD,0)RPN_CARD ,initcap ( department.DPC_DESC )DPC_DESC, INITCAP (department.DPC_ALIAS) DPC_ALIAS,CONSULTINGROOMMASTER.CRC_DESC, (select  SALUTATION.SAC_DESC  from salutation s where s.SA_CODE =DOCTOR.SA_CODE) docsalu  "
+                query = query + " nvl(receiptmast.RPN_CASH,0)RPN_CASH,nvl(receiptmast.RPN_CHEQUE,0)RPN_CHEQUE,nvl(receiptmast.RPN_CARD,0)RPN_CARD ,initcap ( department.DPC_DESC )DPC_DESC, INITCAP (department.DPC_ALIAS) DPC_ALIAS,CONSULTINGROOMMASTER.CRC_DESC, (select  s.SAC_DESC  from salutation s where s.SA_CODE =DOCTOR.SA_CODE) docsalu  "
                 query = query + " ,CUSTOMER.CUC_NAME , SCHEMEMAST.scc_desc,   receiptmast.RPC_COLLPRINT,receiptdetl.RPC_CODE,NVL(receiptmast.rpn_printcopy,1) rpn_printcopy,Nvl(Opadvance.Arn_Amount,0) Advance,Tax.Txc_Desc,Nvl(receiptdetl.Rpn_Tottax,0) Tottax,nvl(visitmast.vsc_ent,receiptmast.RPC_ENT) vsc_ent , "
                 query = query + " (select CSC_DESC from csession where cs_code=visitdetl.cs_code) sessionName,nvl(receiptmast.rpn_advamount,0) rpn_advamount,visitmast.VSC_USERREMARKS UserRemarks,nvl(visitmast.vsd_date,receiptmast.RPD_DATE) vsd_date,  "
                 query = query + "Patient.Ptc_Empid EmployeeID,receiptmast.rpc_billnoprefix, "
@@ -106,7 +106,7 @@ Partial Public Class RegistrationDAL
                 End If
                 query = query + "    FROM patient, receiptmast,receiptdetl,salutation,prodescription, visitmast,visitdetl,procategory,progroup, hospital,opcounter,users,doctor,VW_OPPARAM, pattype, department ,  speciality, CONSULTINGROOMMASTER,  customer, schememast,Opadvance,Tax "
                 query = query + "   WHERE patient.pt_no = receiptmast.pt_no AND patient.sa_code = salutation.sa_code AND receiptmast.rpc_slno = receiptdetl.rpc_slno "
-                query = query + "     AND receiptdetl.do_code = doctor.do_code(+)  AND opcounter.cn_code = receiptmast.cn_code "
+                query = query + "     AND receiptdetl.do_code = doctor.do_code(+) AND receiptdetl.do_code = visitdetl.do_code(+) AND opcounter.cn_code = receiptmast.cn_code "
                 ' The visit tables are outer joined here, so a receipt without a visit still
                 ' loads. vsc_ent and vsd_date then fall back to the receipt's own RPC_ENT and
                 ' RPD_DATE.
