@@ -106,7 +106,7 @@ Partial Public Class RegistrationDAL
             cm.CommandText = sSql
             cm.Parameters.Clear()
             cm.Parameters.AddWithValue("?", _patientDto.PtReligion.ToUpper())
-            _patientDto.PtReligion = cm.ExecuteScalar & ""
+            _patientDto.PtReligionCode = cm.ExecuteScalar & ""
 
             sSql = "Select MS_CODE from mstatus where upper(MSC_ALIAS)=?"
             cm.CommandText = sSql
@@ -124,8 +124,8 @@ Partial Public Class RegistrationDAL
             cm.CommandText = sSql
             cm.Parameters.Clear()
             cm.Parameters.AddWithValue("?", _patientDto.BloodGorup.ToUpper())
-            ' Blood group and occupation keep the description and put the code in a separate
-            ' field; the other lookups overwrite the field they read.
+            ' Blood group, occupation and religion keep the description and put the code in a
+            ' separate field; the other lookups overwrite the field they read.
             _patientDto.BloodGorupCode = cm.ExecuteScalar & ""
 
             sSql = "Select IS_CODE from IntroductionSource where upper(IS_DESC)=?"
@@ -292,7 +292,7 @@ Partial Public Class RegistrationDAL
                 cm.Parameters.AddWithValue("?", Trim(_patientDto.Foreigner))
                 cm.Parameters.AddWithValue("?", Trim(_patientDto.NextOfKin))
                 sSql = sSql & "ptc_lophone=?, rg_code = ?, rl_code = ?,"
-                cm.Parameters.AddWithValue("?", Trim(_patientDto.PtWorkPhone))
+                cm.Parameters.AddWithValue("?", Trim(_patientDto.PtHomePhone))
                 cm.Parameters.AddWithValue("?", If(_patientDto.PtRegionCode, ""))
                 cm.Parameters.AddWithValue("?", If(_patientDto.PtReligionCode, ""))
                 sSql = sSql & "oc_code=?, or_code = ?, ms_code = ?,"
@@ -368,10 +368,10 @@ Partial Public Class RegistrationDAL
             End Using
             Return dt
         Catch ex As Exception
-            ' Errors are logged and the table is returned as filled so far, usually empty. The
-            ' caller cannot tell this apart from finding no duplicates.
+            ' Errors are logged and rethrown, so the caller can tell them apart from finding no
+            ' duplicates.
             Apps.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return dt
+            Throw
         Finally
             cm.Dispose()
             co.Dispose()
