@@ -38,7 +38,7 @@ Partial Public Class RegistrationDAL
             Call objDatabase.SaveTextToFile(("Method : " + (((Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : ") _
                             + (Reflection.MethodBase.GetCurrentMethod().Name + (" , Exception: " + (ex.Message + (" Exception Path : " _
                             + (Web.HttpContext.Current.Request.RawUrl + (" - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name))))))))), ex, "", "")
-            Return dtOLs
+            Throw New Exception("Failed ", ex)
         Finally
             cmdOLs.Dispose()
             cnOLs.Dispose()
@@ -68,7 +68,7 @@ Partial Public Class RegistrationDAL
             Call objDatabase.SaveTextToFile(("Method : " + (((Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : ") _
                             + (Reflection.MethodBase.GetCurrentMethod().Name + (" , Exception: " + (ex.Message + (" Exception Path : " _
                             + (Web.HttpContext.Current.Request.RawUrl + (" - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name))))))))), ex, "", "")
-            Return dtOLs
+            Throw New Exception("Failed ", ex)
         Finally
             cmdOLs.Dispose()
             cnOLs.Dispose()
@@ -222,6 +222,8 @@ Partial Public Class RegistrationDAL
         cm.Transaction = tran
         Dim spcType As String = ""
         Try
+            cm.CommandText = " LOCK TABLE EDITLOGMAST IN EXCLUSIVE MODE "
+            cm.ExecuteNonQuery()
             sSql = " Select nvl(Max ( EDN_SLNO ),'0') From EDITLOGMAST   "
             cm.CommandText = sSql
             Dim slnoEditmast As String = cm.ExecuteScalar + 1
