@@ -351,7 +351,7 @@ Partial Public Class RegistrationDAL
             strsql = strsql + "       NVL (RECEIPTDETL.RPN_REFUND, 0) AS RPN_REFUND, "
             strsql = strsql + "       RECEIPTDETL.RPC_CANCEL, "
             strsql = strsql + "       DOCTOR.DOC_NAME, "
-            strsql = strsql + "       NVL (RECEIPTDETL.RPN_COPAYMENTPER, 0) AS RPN_COPAYMENTPER, "
+            strsql = strsql + "       NVL (RECEIPTDETL.OPN_DEDUCTPER, 0) AS OPN_DEDUCTPER, "
             strsql = strsql + "       NVL (RECEIPTDETL.RPN_COPAYMENTPER, 0) AS RPN_COPAYMENTPER, "
             strsql = strsql + "       RECEIPTDETL.MH_CODE, "
             strsql = strsql + "       CSESSION.CSC_DESC, "
