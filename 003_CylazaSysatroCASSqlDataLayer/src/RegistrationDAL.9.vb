@@ -375,7 +375,7 @@ Partial Public Class RegistrationDAL
             strsql = "Select chk_renw (TO_DATE('" & p_renw.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'), TO_DATE('" & p_today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
             ' p_period is placed into the SQL text as a number, so the only bound value is p_type
             ' for the single "?". The result is "True" when chk_renw returns a value above zero.
-            strsql = strsql & p_period & ",?) from dual"
+            strsql = strsql & p_period.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",?) from dual"
 
             cmd.CommandText = strsql
             cmd.Parameters.AddWithValue("?", If(p_type, ""))
