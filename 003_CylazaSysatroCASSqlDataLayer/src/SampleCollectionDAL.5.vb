@@ -665,7 +665,7 @@ Partial Public Class SampleCollectionDAL
 
 
                         Dim objsmctlog As Object = Comm.ExecuteScalar
-                        If intCount = 0 Then
+                        If objsmctlog = 0 Then
                             strQuery = ""
 
                             strQuery = " INSERT INTO SAMPLECOLLECTIONLOG (SMC_SLNO, "
