@@ -182,13 +182,13 @@ Partial Public Class SampleCollectionDAL
             Dim _newArray = SamplcollectionArray.Select(Function(Z) Z.SampleType).Distinct()
             For Each SampleTypeEach In _newArray
 
-                Dim getTestCode = SamplcollectionArray.Select(Function(Z) Z.PdCode).Distinct()
+                Dim getTestCode = SamplcollectionArray.Where(Function(Z) Object.Equals(Z.SampleType, SampleTypeEach)).Select(Function(Z) Z.PdCode).Distinct()
                 StrSql = ""
-                Dim _billSlno As String
+                Dim _billSlno As String = SamplcollectionArray.Select(Function(Z) Z.BillSlno).Distinct().ElementAtOrDefault(0).ToString
                 Dim ListLabSlno As New List(Of SampleCollectionDto)()
                 For Each _testCode In getTestCode
                     ' Holds every item with this test code; each one gets the same sample number.
-                    ListLabSlno = SamplcollectionArray.Where(Function(z) z.PdCode = _testCode).Select(Function(Z) Z).ToList()
+                    ListLabSlno = SamplcollectionArray.Where(Function(z) z.PdCode = _testCode AndAlso Object.Equals(z.SampleType, SampleTypeEach)).Select(Function(Z) Z).ToList()
                     ' CurrentYear is an Integer, so concatenating it into the SQL adds only
                     ' digits.
                     StrSql = "SELECT " & " GEN_SMCSLNO_NEW(?,?," & CurrentYear & ",?,?) FROM DUAL"
@@ -330,8 +330,8 @@ Partial Public Class SampleCollectionDAL
                 StrSql = " SELECT PD_CODE,BMC_CNT FROM TESTRESULT WHERE SMC_SLNO IS NULL AND BMC_SLNO=? AND LABOUTLET=?"
                 objCmd.CommandText = StrSql
                 objCmd.Parameters.Clear()
-                ' The current sample-type value is bound to BMC_SLNO here and in the reset below.
-                objCmd.Parameters.AddWithValue("?", ToDbValue(SampleTypeEach))
+                ' The bill number is bound to BMC_SLNO here and in the reset below.
+                objCmd.Parameters.AddWithValue("?", ToDbValue(_billSlno))
                 objCmd.Parameters.AddWithValue("?", ToDbValue(BilLabOutLet))
                 Using rs As OleDbDataReader = objCmd.ExecuteReader
                     dtCollection.Load(rs)
@@ -345,7 +345,7 @@ Partial Public Class SampleCollectionDAL
                     objCmd.CommandText = StrSql
                     objCmd.Parameters.Clear()
                     objCmd.Parameters.AddWithValue("?", ToDbValue(row("PD_CODE").ToString()))
-                    objCmd.Parameters.AddWithValue("?", ToDbValue(SampleTypeEach))
+                    objCmd.Parameters.AddWithValue("?", ToDbValue(_billSlno))
                     objCmd.Parameters.AddWithValue("?", ToDbValue(row("BMC_CNT").ToString()))
                     rtn = objCmd.ExecuteNonQuery
                 Next
