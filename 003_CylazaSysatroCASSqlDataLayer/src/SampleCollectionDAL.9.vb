@@ -32,10 +32,6 @@ Partial Public Class SampleCollectionDAL
         Try
 
 
-            sSql = " DELETE FROM  DOSDETLPRINTLIST  "
-
-            oCommand.CommandText = sSql
-            Dim intCmd As Integer = oCommand.ExecuteNonQuery()
             Dim rdm As New Random()
             Dim rdmintValue As Integer
             rdmintValue = rdm.Next(10000)
@@ -44,6 +40,13 @@ Partial Public Class SampleCollectionDAL
                                               Select samplecoll.TSC_PDCODESUB).Distinct.ToList
 
             lstrPrintcode = lstSerNo(0).ToString & rdmintValue & Date.Now.ToString("hhmmss").Trim
+
+            sSql = " DELETE FROM  DOSDETLPRINTLIST WHERE DPC_PRINTCODE = ? "
+
+            oCommand.CommandText = sSql
+            oCommand.Parameters.Clear()
+            oCommand.Parameters.AddWithValue("?", lstrPrintcode & "")
+            Dim intCmd As Integer = oCommand.ExecuteNonQuery()
 
             '************ Save the Print List *****************************************
 
