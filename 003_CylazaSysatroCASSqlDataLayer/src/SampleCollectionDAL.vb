@@ -124,7 +124,7 @@ Partial Public Class SampleCollectionDAL
           ' The patient number filter is added only when the trimmed value is exactly 10
           ' characters long. Any other length is ignored without an error.
           If PatientNo.Trim.Length = 10 Then
-            sSql = sSql + "                 AND  BILLMAST.PT_NO='" & PatientNo.Replace("'", "''") & "'  "
+            sSql = sSql + "                 AND  BILLMAST.PT_NO='" & PatientNo.Trim.Replace("'", "''") & "'  "
           End If
         End If
         If BmNo.Trim.Length <> 0 Then
@@ -237,7 +237,7 @@ Partial Public Class SampleCollectionDAL
         End If
         If PatientNo.Trim.Length <> 0 Then
           If PatientNo.Trim.Length = 10 Then
-            sSql = sSql + "                  AND BILLMAST.PT_NO='" & PatientNo.Replace("'", "''") & "'  "
+            sSql = sSql + "                  AND BILLMAST.PT_NO='" & PatientNo.Trim.Replace("'", "''") & "'  "
           End If
         End If
         If BmNo.Trim.Length <> 0 Then
