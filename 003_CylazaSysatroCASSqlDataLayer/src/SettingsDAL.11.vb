@@ -135,7 +135,7 @@ Partial Public Class SettingsDAL
             cmd.Connection = dbConn
             ''if updateval is not found then insert else update record in sql ip
             If String.IsNullOrEmpty(_DocSettingDto.ApacheAsnSlno) Then
-                sSQLStr = " select nvl(max(ASN_SLNO),'1') from " & sClinicalUser & "APACHEII_SETTINGS "
+                sSQLStr = " select nvl(max(ASN_SLNO),0)+1 from " & sClinicalUser & "APACHEII_SETTINGS "
                 cmd.CommandText = sSQLStr
                 _DocSettingDto.ApacheAsnSlno = cmd.ExecuteScalar()
 
@@ -420,7 +420,7 @@ Partial Public Class SettingsDAL
             dbConn.ConnectionString = objAppSettings.GetConnectionString()
             dbConn.Open()
             cmd.Connection = dbConn
-            sSQLStr = "select count(*)+1 from DynFormUser"
+            sSQLStr = "select nvl(max(DFN_SLNO),0)+1 from DynFormUser"
             cmd.CommandText = sSQLStr
             scntrlsno = cmd.ExecuteScalar()
             Clientmachine = objAppSettings.GetClientIPAddress
