@@ -100,6 +100,9 @@ Partial Public Class SettingsDAL
 
             ' The next serial is one above the current highest, so an empty table gives 1 and
             ' a highest of 41 gives 42. It runs inside the transaction opened above.
+            sbSQL = "LOCK TABLE COMMONFILES IN EXCLUSIVE MODE"
+            com.CommandText = sbSQL
+            com.ExecuteNonQuery()
             sbSQL = "select NVL(MAX(CFN_SLNO),0)+1 from COMMONFILES"
             com.CommandText = sbSQL
             CflSlno = com.ExecuteScalar
@@ -522,7 +525,7 @@ Partial Public Class SettingsDAL
 
         Try
             con.ConnectionString = appset.GetConnectionString()
-            ' No transaction is opened, so statements that ran before a failure stay written.
+            ' Each new message commits on its own, so statements that ran before a failure stay written.
             con.Open()
             com.Connection = con
 
@@ -536,6 +539,12 @@ Partial Public Class SettingsDAL
                     com.Parameters.AddWithValue("@ChatTimeID", SqlParamValue(chatHistory.ChatTimeID))
                     com.ExecuteNonQuery()
                 Else
+                    trans = con.BeginTransaction()
+                    com.Transaction = trans
+                    sbSQL = "LOCK TABLE USERCHATDETL IN EXCLUSIVE MODE"
+                    com.CommandText = sbSQL
+                    com.Parameters.Clear()
+                    com.ExecuteNonQuery()
                     ' This is read again for every inserted message, so with a highest UC_SLNO
                     ' of 100, two new messages get 101 and 102. Clearing the parameters here
                     ' leaves the collection empty for the insert below.
@@ -561,6 +570,8 @@ Partial Public Class SettingsDAL
                     ' entry.
                     com.Parameters.AddWithValue("@HoCode", SqlParamValue(System.Web.HttpContext.Current.Session.Item("HoCode")))
                     com.ExecuteNonQuery()
+                    trans.Commit()
+                    com.Transaction = Nothing
                 End If
             Next
             ' Returns the serial of the last inserted message. It returns "0" when the list is
@@ -598,7 +609,7 @@ Partial Public Class SettingsDAL
             ' Only unviewed messages sent to this user under the given MH code are listed.
             ' Reading does not mark them viewed, so they keep coming back until UCC_VIEWED is
             ' set to 'Y'.
-            sbSQL = sbSQL & " UCC_TOUSCODE=? and MH_CODE=? and nvl(UCC_VIEWED,'N')='N' order by UCD_DATE"
+            sbSQL = sbSQL & " UCC_TOUSCODE=? and MH_CODE=? and nvl(UCC_VIEWED,'N')='N' order by userchatdetl.UCD_DATE"
             com.CommandText = sbSQL
             com.Parameters.AddWithValue("@UserCode", SqlParamValue(sUserCode))
             com.Parameters.AddWithValue("@MhCode", SqlParamValue(MhCode))
