@@ -113,9 +113,7 @@ Partial Public Class SettingsDAL
               sQueryString = sQueryString + " NVL(A.psc_DrwisePatsearch,'N') AS DoctrWisePatientSearch, "
               sQueryString = sQueryString + " nvl(A.PSC_MARKMLC, 'N') MrakMlc  "
               sQueryString = sQueryString + ",nvl(A.PSC_ALLERGYALERT, 'N') PSC_ALLERGYALERT "
-              ' PSC_ORDERBYTOKEN has no NVL and is read at ordinal 82 with GetString and no null
-              ' check. The row must hold a value here, because a NULL ends in the Catch and the
-              ' call returns Nothing.
+              ' PSC_ORDERBYTOKEN has no NVL and is null-checked at ordinal 82.
               sQueryString = sQueryString + ",PSC_ORDERBYTOKEN "
               sQueryString = sQueryString + ",PSC_ERPHCODE, "
               sQueryString = sQueryString + "nvl(A.PSC_OPPRESCUOMNONMAND, 'N') OPPRESCUOMNONMAND,"
@@ -178,7 +176,7 @@ Partial Public Class SettingsDAL
                   ' the last row read wins. With no rows, the loop never runs and the DTO keeps
                   ' its defaults.
                   While dtrReader.Read
-                      ' Nullable columns (ordinals 0, 15, 57, 83 and 94 to 101) are guarded with
+                      ' Nullable columns (ordinals 0, 15, 57, 82, 83 and 94 to 101) are guarded with
                       ' IsDBNull. When one is NULL, its property keeps the DTO default.
                       If Not dtrReader.IsDBNull(0) Then dtoSettings.Pharmacy = dtrReader.GetString(0)
                       dtoSettings.DoCode = dtrReader.GetString(1)
@@ -286,7 +284,7 @@ Partial Public Class SettingsDAL
 
                       dtoSettings.DisableAllergyAlert = IIf((dtrReader.GetString(81) = "Y"), True, False)
 
-                      dtoSettings.OrderByToken = dtrReader.GetString(82)
+                      If Not dtrReader.IsDBNull(82) Then dtoSettings.OrderByToken = dtrReader.GetString(82)
 
 
                       If Not dtrReader.IsDBNull(83) Then dtoSettings.ERPharmacy = dtrReader.GetString(83)
