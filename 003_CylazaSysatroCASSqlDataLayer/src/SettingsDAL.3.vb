@@ -72,7 +72,7 @@ Partial Public Class SettingsDAL
                     strQuery &= "   psc_PrevPrescAlert,PSC_BEINGSEENMANDAT,PSC_SHOWALLINVGST,PSC_LABRESULTSINRIGHTPANEL,PSC_VITALSINRIGHTPANEL,PSC_DUPLICATEPRESC,CONSULT_TYPE_NEWOLD,PSC_SIGNIFICANTSHOWNKA,PSC_DISABLEOPPHARMACYREQ,PSC_GENERICPRESCALERT,PSC_SHOWINVESTREQUEST,PSC_MARKMLC,PSC_ALLERGYALERT,"
                     strQuery &= " PSC_ORDERBYTOKEN,PSC_ERPHCODE,PSC_OPPRESCUOMNONMAND,PSC_OPPRESCROUTENONMAND,PSC_OPPRESCPERIODNONMAND,PSC_AutoRefVisit,PSC_SHOWALLFREQUENCY,"
                     strQuery &= " PSC_NOTNEEDDEFAULTPHARMACY,PSC_ALRGYALRTNONCONSULT,PSC_VITALDRSPECIFIC,PSN_OPNOTEFORMAT,PSC_HIDELABRESULTSUMMARY,PSC_EXTLABREQUEST,PSC_EXTPHARMACYREQUEST,PSC_DEFAULTHISTORY,PSC_HISTORYALLDEPT,PSC_SHOWALLPHSTOCK,PSC_OPPRESCREMARKSNONMAND,PSC_APPTIMEPATIENTLIST,PSN_OPNOTEVIEWFORMAT,PSC_SHOWNSVERBALORDERINIP,PSC_DEFAULTSEL_DIGITAL_SIGN,PSC_HIDELABRESULTSUMMARYPRINT,PSC_ENABLEBROGHTDRUG, "
-                    strQuery &= " PSC_UNHIDEVISITANDPRESC,PSC_CONSULTWEIGHTAGE)"
+                    strQuery &= " PSC_UNHIDEVISITANDPRESC,PSC_CONSULTWEIGHTAGE,DIGITAL_SIGN_NEEDED,HIDE_VISIT_HOSHEADER,HIDE_VISIT_DOCHEADER,HIDE_PRESC_HOSHEADER,HIDE_PRESC_DOCHEADER,psc_ShowSummaryinTS,psc_showHistoryinTS,psc_showIPNOTESinTS,psc_showDISCHARGESUMMARYinTS)"
 
                     ' The VALUES list must match the column list above one for one. Literal
                     ' values and "?" placeholders are mixed together, so adding or moving a
@@ -229,6 +229,15 @@ Partial Public Class SettingsDAL
                     addParameter(.EnableBroughtDrugIp)
                     addParameter(.UnhideVisitAndPres)
                     addParameter(.Showconsultweightage)
+                    strQuery &= ",'" & IIf(.DigitalSignNeeded, "Y", "N") & "',?,?,?,?,?,?,?,?"
+                    addParameter(.HideTreatmentSummHospitalHead)
+                    addParameter(.HideTreatmentSummDrHead)
+                    addParameter(.HidePrescHospitalHead)
+                    addParameter(.HidePrescDrHead)
+                    addParameter(.ShowSummaryinTS)
+                    addParameter(.ShowHistoryinTS)
+                    addParameter(.ShowIpNotesinTS)
+                    addParameter(.ShowDischargeSummaryinTS)
                     strQuery &= ")"
                 End With
 
@@ -264,10 +273,8 @@ Partial Public Class SettingsDAL
                     strQuery &= "       PSC_OTHERDIAGMANDATORY =?,"
                     addParameter(.OtherDiagMandatory)
 
-                    ' These columns are missing from the INSERT column list, and so are
-                    ' DIGITAL_SIGN_NEEDED, the header-hiding columns, DISP_DSOP_OP and the
-                    ' treatment summary columns. This method writes them only when the row
-                    ' already exists.
+                    ' These columns are missing from the INSERT column list, and so is
+                    ' DISP_DSOP_OP. This method writes them only when the row already exists.
                     strQuery &= "       PSC_IPADVICESELECTION='" & IIf(.AutoPrescSelection, "Y", "N") & "',"
                     strQuery &= "       PSC_DRUGMARKWITHOUTTIME='" & IIf(.DrugMarkWithoutTime, "Y", "N") & "',"
                     strQuery &= "       PSC_NSLISTSELECT='" & IIf(.NsListSelect, "Y", "N") & "',"
