@@ -121,6 +121,7 @@ Partial Public Class SettingsDAL
             ' CLINICALPARAM has no row for that hospital. In that case every B column is null and
             ' the NVL defaults in the SELECT take effect.
             sQuery += " b.MH_CODE(+)=C.MH_CODE "
+            sQuery += " AND A.HO_CODE=C.MH_CODE "
             ' Both branches add the same SQL text; only the source of the bound value differs. An
             ' empty HospitalCode falls back to the session's hoCode.
             If HospitalCode.Length > 0 Then
