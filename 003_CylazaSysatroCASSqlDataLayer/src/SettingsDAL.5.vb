@@ -48,12 +48,12 @@ Partial Public Class SettingsDAL
             ' before the next statement is built.
             _Dbcommand.Parameters.Clear()
 
-            ' Zero rows means this hospital has no settings row yet. Any nonzero count,
-            ' including duplicates, takes the UPDATE path, which writes every row with that
-            ' MH_CODE.
+            ' Zero rows means this hospital has no settings row yet, so the key row is
+            ' inserted first. The UPDATE below then runs in every case and writes every row
+            ' with that MH_CODE, including duplicates.
             If dtSettings.Rows.Count() = 0 Then
-                ' On a first save, only the key is inserted here. The clinical columns are not
-                ' written in this branch, and neither are PACS_USNAME and PACS_PWD.
+                ' On a first save, only the key is inserted here. The clinical columns,
+                ' PACS_USNAME and PACS_PWD are written by the updates that follow.
                 SqlQuery = "INSERT INTO  " & sClinicalUser & "CLINICALPARAM (mh_code) VALUES(?)  "
                 AddSettingParameter(_Dbcommand, "mh_code", HttpContext.Current.Session.Item("hoCode"))
                 _Dbcommand.CommandText = SqlQuery
@@ -69,7 +69,8 @@ Partial Public Class SettingsDAL
                 AddSettingParameter(_Dbcommand, "HO_CODE", HttpContext.Current.Session.Item("hoCode"))
                 _Dbcommand.CommandText = SqlQuery
                 _Dbcommand.ExecuteNonQuery()
-            Else
+                _Dbcommand.Parameters.Clear()
+            End If
 
                 SqlQuery = "UPDATE  " & sClinicalUser & "CLINICALPARAM" & " SET  "
                 ' Boolean options are stored as 'Y' or 'N' literals. Only the "?" columns are
@@ -162,8 +163,6 @@ Partial Public Class SettingsDAL
                 AddSettingParameter(_Dbcommand, "HO_CODE", HttpContext.Current.Session.Item("hoCode"))
                 _Dbcommand.CommandText = SqlQuery
                 _Dbcommand.ExecuteNonQuery()
-
-            End If
 
             HospitalSettingsDto = Nothing
             _DbTransaction.Commit()
