@@ -41,7 +41,7 @@ Public Class SpecialCareInstructionsDAL
                 cmd.Parameters.AddWithValue("SCCode", _SCCode)
             End If
             If Not String.IsNullOrEmpty(_ScDesc) Then
-                _Query = _Query & " AND SPECIALCAREINSTRUCTION.SCN_CODE like '%' || ? || '%'"
+                _Query = _Query & " AND SPECIALCAREINSTRUCTION.SCC_DESC like '%' || ? || '%'"
                 cmd.Parameters.AddWithValue("SCDesc", _ScDesc)
             End If
             If templatecode <> "" Then
@@ -191,7 +191,13 @@ Public Class SpecialCareInstructionsDAL
                     ' again after the branch.
                     cmd.CommandText = sccslno
                     cmd.Parameters.AddWithValue("MhCode", If(_Dto.MultiHospitalCode, ""))
-                    _Dto.SccSlNo = CType(cmd.ExecuteScalar(), String)
+                    Dim _slno As Object = cmd.ExecuteScalar()
+                    If Not IsDBNull(_slno) Then
+                        _Dto.SccSlNo = CType(_slno, String)
+                    Else
+                        Dim _yr As Integer = Microsoft.VisualBasic.Right(Now.Date.Year, 4)
+                        _Dto.SccSlNo = _yr & "000001"
+                    End If
                     cmd.Parameters.Clear()
 
                     _Query = " INSERT INTO SPECIALCAREDETL (SCC_SLNO, "
