@@ -40,13 +40,13 @@ Public Class SpecialityDAL
             Using reader As OleDbDataReader = command.ExecuteReader
                 While (reader.Read())
                     Dim orderDcValue As New SpecialityDto
-                    ' Each column is read with a typed getter, which throws on DBNull, so every
-                    ' selected column must hold a value.
+                    ' Each column is read with a typed getter, which throws on DBNull; the alias and
+                    ' status columns are checked for DBNull first.
                     orderDcValue.SpCode = CStr(reader.GetDecimal(0))
                     orderDcValue.SpName = reader.GetString(1)
-                    orderDcValue.SpShortName = reader.GetString(2)
+                    orderDcValue.SpShortName = If(reader.IsDBNull(2), Nothing, reader.GetString(2))
                     ' Only the exact value "Y" counts as active. Any other status maps to False.
-                    orderDcValue.Active = CBool(IIf(reader.GetString(3) = "Y", True, False))
+                    orderDcValue.Active = CBool(IIf(Not reader.IsDBNull(3) AndAlso reader.GetString(3) = "Y", True, False))
                     orderDcValue.SpUserCode = Convert.ToInt64(reader.GetDecimal(4))
                     orderDcValue.EditDate = reader.GetDateTime(5)
                     oList.Add(orderDcValue)
@@ -137,8 +137,8 @@ Public Class SpecialityDAL
                     ' Wraps the value in % so LIKE matches it anywhere in the column.
                     oParameters.Add(New OleDbParameter("?", "%" & CStr(oItem.FieldValue) & "%"))
                 Case Else
-                    ' Picks the case by the value's runtime type name. A type not listed here adds
-                    ' no parameter.
+                    ' Picks the case by the value's runtime type name. A type not listed here is
+                    ' passed as it is.
                     Select Case oItem.FieldValue.GetType.ToString
                         Case "System.String"
                             sFilterCondition = sFilterCondition & " " & sOperator & " ?"
@@ -146,7 +146,13 @@ Public Class SpecialityDAL
                         Case "System.Decimal", "System.Int64"
                             sFilterCondition = sFilterCondition & " " & sOperator & " ?"
                             oParameters.Add(New OleDbParameter("?", oItem.FieldValue))
-                        Case "System.Datetime"
+                        Case "System.DateTime"
+                            sFilterCondition = sFilterCondition & " " & sOperator & " ?"
+                            oParameters.Add(New OleDbParameter("?", oItem.FieldValue))
+                        Case "System.Boolean"
+                            sFilterCondition = sFilterCondition & " " & sOperator & " ?"
+                            oParameters.Add(New OleDbParameter("?", If(CBool(oItem.FieldValue), "Y", "N")))
+                        Case Else
                             sFilterCondition = sFilterCondition & " " & sOperator & " ?"
                             oParameters.Add(New OleDbParameter("?", oItem.FieldValue))
                     End Select
@@ -189,7 +195,7 @@ Public Class SpecialityDAL
 
             If sFilterConditions.Length > 0 Then
                 ' Joins the caller's filter to the status check with AND.
-                sCommandText = sCommandText & " and " & sFilterConditions
+                sCommandText = sCommandText & " and (" & sFilterConditions & ")"
             End If
             sCommandText += " order by SPC_DESC,SPC_ALIAS"
             command.CommandText = sCommandText
