@@ -57,6 +57,8 @@ Public Class SpectacleDAL
             oDbConnection.Close()
             oDbConnection.Open()
             oDbCommand.Connection = oDbConnection
+            oTrans = oDbConnection.BeginTransaction()
+            oDbCommand.Transaction = oTrans
           End If
 
         End If
@@ -153,9 +155,7 @@ Public Class SpectacleDAL
         sExists = sExists & "EYE_CODE='" & SqlText(_spDto.eye_code) & "'"
         oDbCommand.CommandText = sExists
         oDbCommand.ExecuteNonQuery()
-        If bool Then
-          oTrans.Commit()
-        End If
+        oTrans.Commit()
         oDbConnection.Close()
         Return True
       Else
