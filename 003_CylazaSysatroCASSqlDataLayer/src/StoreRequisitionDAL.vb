@@ -164,6 +164,7 @@ Public Class StoreRequisitionDAL
             ' The filters are added in the same order as their parameters. Each is applied only
             ' when non-blank. All three fields must be non-null strings, or Trim throws and the
             ' catch returns Nothing.
+            If _storeReqDto IsNot Nothing Then
             If _storeReqDto.outletCode.Trim.Length > 0 Then
                 SQL = SQL & " AND STRMEDMAST.OU_CODE=? "
                 cmd.Parameters.AddWithValue("@outlet", _storeReqDto.outletCode.Trim)
@@ -176,6 +177,7 @@ Public Class StoreRequisitionDAL
             If _storeReqDto.StoreReqSlno.Trim.Length > 0 Then
                 SQL = SQL & " AND STRMEDMAST.SRC_SLNO=?"
                 cmd.Parameters.AddWithValue("@slno", _storeReqDto.StoreReqSlno.Trim)
+            End If
             End If
             ' Cancelled and closed requests are hidden. A null flag counts as open.
             SQL = SQL & " AND nvl(STRMEDMAST.SRC_CANCEL,'N')='N'"
