@@ -119,7 +119,8 @@ Public Class SurgicalSiteInfectionDAL
             _oleDbCommand.Parameters.AddWithValue("@IpNo", If(IpNo, ""))
             _oleDbCommand.Parameters.AddWithValue("@DoCode", If(DoCode, ""))
             _oleDbCommand.CommandText = strSql
-            slno = _oleDbCommand.ExecuteScalar()
+            Dim maxSlno As Object = _oleDbCommand.ExecuteScalar()
+            slno = If(maxSlno Is Nothing OrElse IsDBNull(maxSlno), "", CStr(maxSlno))
             Return slno
         Catch ex As Exception
             ac.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, ex)
