@@ -33,9 +33,9 @@ Public Class SysatroSessionLockDAL
             orderno = orderno & "  (select usc_alias from users where us_code=disbillmast.us_code) uscalias,  "
             orderno = orderno & "dmc_slno VSC_SLNOUNIQ,TRD_DATE ops_processdt,disbillmast.pt_no,disbillmast.dm_no op_no,trc_screen,TRC_WEBSESSIONID  "
             orderno = orderno & "from transblckIPlog,disbillmast "
-            ' Only the advance (IPRA) branch of this UNION ALL is filtered by mhcode.
-            ' Discharge-bill (IPRD) rows come back for every mhcode.
-            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRD' and trc_notrelease ='N'     "
+            ' Both the discharge-bill (IPRD) and advance (IPRA) branches of this UNION ALL are
+            ' filtered by mhcode.
+            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRD' and MH_CODE = ? and trc_notrelease ='N'     "
             orderno = orderno & " union all   "
             ' UNION ALL needs the same column count and order in both branches. The '' literals
             ' fill columns that advances do not have.
@@ -46,7 +46,8 @@ Public Class SysatroSessionLockDAL
             orderno = orderno & " "
             cmd.CommandText = orderno
             ' A Nothing mhcode is sent as ''. Oracle treats '' as NULL, so the comparison is never
-            ' true and that branch returns no rows.
+            ' true and neither branch returns rows.
+            cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
