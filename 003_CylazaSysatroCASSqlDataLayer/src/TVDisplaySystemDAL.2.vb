@@ -486,6 +486,12 @@ Partial Public Class TVDisplaySystemDAL
 
                 Else
                     cmd1.Parameters.Clear()
+                    ' The table lock is held until commit or rollback, so inserts run one at a
+                    ' time and each one reads the maximum after the previous insert.
+                    sSql = "LOCK TABLE TVDISPLAYDEVICE IN EXCLUSIVE MODE"
+                    cmd1.CommandText = sSql
+                    cmd1.ExecuteNonQuery()
+
                     sSql = "select NVL(MAX(TDN_SLNO),0) from TVDISPLAYDEVICE"
 
                     cmd1.CommandText = sSql
