@@ -179,6 +179,10 @@ Partial Public Class TVDisplaySystemDAL
             If (_tvMessages.Tsn_SLNO = 0) Then
                 ' A new serial is the current maximum plus one. An empty table gives 1, and a
                 ' maximum of 41 gives 42.
+                ' The table lock is held until commit or rollback, so concurrent saves take turns.
+                strQry = "LOCK TABLE TVDISPLAYSchedule IN EXCLUSIVE MODE"
+                _OleDbCommand.CommandText = strQry
+                _OleDbCommand.ExecuteNonQuery()
                 strQry = "select NVL(MAX(TSN_SLNO),0) from TVDISPLAYSchedule"
                 _OleDbCommand.CommandText = strQry
                 Dim TsnSlno As Integer = _OleDbCommand.ExecuteScalar + 1
