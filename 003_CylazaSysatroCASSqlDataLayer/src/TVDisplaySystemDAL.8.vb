@@ -194,6 +194,8 @@ Partial Public Class TVDisplaySystemDAL
         Try
             ' The serial number is the highest over the whole table plus one, not per day or per
             ' type.
+            _DbCommand.CommandText = "LOCK TABLE Tvautotokens IN EXCLUSIVE MODE"
+            _DbCommand.ExecuteNonQuery()
             _query += "Select Nvl(Max(Tvautotokens.Ttn_Slno),0)+1 From Tvautotokens "
             _DbCommand.CommandText = _query
             _MaxSlno = CInt(_DbCommand.ExecuteScalar)
