@@ -115,9 +115,9 @@ Partial Public Class TVDisplaySystemDAL
             If Not IsNothing(SelRoomCode) And SelRoomCode <> "" Then
                 ' Rooms already selected by the caller are excluded from the list.
                 strSQL = strSQL & "  AND TVDispRoomMapping.TRN_SLNO NOT IN (" & AddRoomCodeListParameters(_OleDbCommand, SelRoomCode) & ") "
-                strSQL = strSQL & " and TVDISPROOMMAPPING.MH_CODE=?"
-                _OleDbCommand.Parameters.AddWithValue("MH_CODE", If(MhCode, ""))
             End If
+            strSQL = strSQL & " and TVDISPROOMMAPPING.MH_CODE=?"
+            _OleDbCommand.Parameters.AddWithValue("MH_CODE", If(MhCode, ""))
 
             _OleDbCommand.CommandText = strSQL
             Using rdr As System.Data.OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader
