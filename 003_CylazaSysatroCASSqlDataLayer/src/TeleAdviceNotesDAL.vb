@@ -242,6 +242,11 @@ Public Class TeleAdviceNotesDAL
 
             sClinicalUser = objsettings.GetClinicalUser()
 
+            ' The table lock is held until the commit below, so concurrent saves take keys in turn.
+            objCommand.Transaction = objconnection.BeginTransaction()
+            objCommand.CommandText = "LOCK TABLE " + sClinicalUser + "OPMEDICINE_ENTRY IN EXCLUSIVE MODE"
+            objCommand.ExecuteNonQuery()
+
             ' Gives one more than the largest existing key, or 1 when the table is empty. For
             ' a largest key of 41 the new row gets 42. The key is written back into the DTO,
             ' so the caller sees it after the call.
@@ -287,6 +292,7 @@ Public Class TeleAdviceNotesDAL
             ' GetPtTeleAdviceDt for that session.
             objCommand.Parameters.AddWithValue("?", If(_TeleAdvDto.MultiHospitalCode, ""))
             objCommand.ExecuteNonQuery()
+            objCommand.Transaction.Commit()
             objconnection.Close()
             objCommand.Dispose()
             Return True
