@@ -24,6 +24,10 @@ Public Class TemplateDAL
             oConn.Open()
             oTrans = oConn.BeginTransaction
             myCommand.Transaction = oTrans
+            ' Both tables are locked until commit or rollback so the max-plus-one ids read below
+            ' cannot be read by another save at the same time.
+            myCommand.CommandText = "LOCK TABLE " & sClinicalUser & "CERT_TEMPLATES, " & sClinicalUser & "CERT_TEMPLATES_LOG IN EXCLUSIVE MODE"
+            myCommand.ExecuteNonQuery()
 
             sSql = "SELECT DP_CODE FROM doctor , speciality WHERE doctor.SP_CODE = speciality.SP_CODE "
             sSql = sSql & " AND DO_CODE = ?"
@@ -115,6 +119,7 @@ Public Class TemplateDAL
 
             'Save Log
             'get LogId
+            myCommand.Parameters.Clear()
             sSql = "Select * from " & sClinicalUser & "CERT_TEMPLATES_LOG "
             ' Loaded only to get the log table's schema for the new row.
             Dim dtTemplatesLog As New DataTable("dtTemplatesLog")
@@ -378,6 +383,9 @@ Public Class TemplateDAL
             oConn.Open()
             oTrans = oConn.BeginTransaction
             myCommand.Transaction = oTrans
+            ' Locked in the same order as in SaveTemplate so the max-plus-one LOGID is not shared.
+            myCommand.CommandText = "LOCK TABLE " & sClinicalUser & "CERT_TEMPLATES, " & sClinicalUser & "CERT_TEMPLATES_LOG IN EXCLUSIVE MODE"
+            myCommand.ExecuteNonQuery()
 
 
             ' With no positive TemplateId nothing is updated or logged; the empty transaction
