@@ -458,6 +458,13 @@ Public Class TestMappingDAL
 
                 sSQl = sSQl & "   ORDER BY ORGANISM.ORC_DESC  "
                 dbCommand.Parameters.AddWithValue("?", If(Eqcode, ""))
+            Else
+                sSQl = " Select   ? eq_code, an_code ITEM_CODE, "
+                sSQl = sSQl & "   ANC_DESC ITEM_DESC,' ' ITEM_MAPCODE "
+                sSQl = sSQl & "   from ANTIBIOTICS  "
+
+                sSQl = sSQl & "   ORDER BY ANTIBIOTICS.ANC_DESC  "
+                dbCommand.Parameters.AddWithValue("?", If(Eqcode, ""))
             End If
 
             dbCommand.CommandText = sSQl
