@@ -1167,7 +1167,7 @@ Partial Public Class TheaterDAL
                                 _Query = _Query + "  FROM ( "
                                 If operationfee <> "" Then
                                     _Query = _Query + "                         SELECT nvl ( ( ( '" & operationfee & "' * NVL (SRN_3RDASSTPER, 0))"
-                                    _Query = _Query + "         / 100)/ " & Linq.Enumerable.Count(_dtSurgen.Select("SurgTypeCode='ASTSURG03'")) & "" & ",0)"
+                                    _Query = _Query + "         / 100)/ " & Linq.Enumerable.Count(_dtSurgen.Select("SurgTypeCode='ASTSURG03' and removed<>1 ")) & "" & ",0)"
                                     _Query = _Query + "           AS PercentageAmount,"
                                 Else
                                     _Query = _Query + "                         SELECT nvl ( ( ( (SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0)"
@@ -1176,7 +1176,7 @@ Partial Public Class TheaterDAL
                                     _Query = _Query + "                    AND SUROPERATIONSCHEME.RC_CODE = '" + (RmCat.ToString.Trim) + "'"
                                     _Query = _Query + "                    AND SUROPERATIONSCHEME.SRC_MHCODE = '" + Mh_code.Trim + "' and  SUROPERATIONSCHEME.sc_code='" & ScCode.Trim & "')"
                                     _Query = _Query + "           * NVL (SRN_3RDASSTPER, 0))"
-                                    _Query = _Query + "         / 100)/ " & Linq.Enumerable.Count(_dtSurgen.Select("SurgTypeCode='ASTSURG03'")) & "" & ",0)"
+                                    _Query = _Query + "         / 100)/ " & Linq.Enumerable.Count(_dtSurgen.Select("SurgTypeCode='ASTSURG03' and removed<>1 ")) & "" & ",0)"
                                     _Query = _Query + "           AS PercentageAmount,"
                                 End If
                                 ' SRN_OPPER and the fixed Amount are split among the ASTSURG03
