@@ -178,7 +178,7 @@ Partial Public Class TheaterDAL
                         strsql += "       ( (( NVL (TRNS_PKSURCHARGE.PK_OPERATIONAMT, 0)"
                         strsql += "          * NVL (TRNS_PKSURCHARGE.PK_ANESTHESIAPER, 0) )/100) "
                         strsql = strsql & "        / " & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & ") "
-                        strsql += "          AS anesthPercentAmount, "
+                        strsql += "          AS anesthOpPercentAmount, "
                         strsql += "       (NVL (TRNS_PKSURCHARGE.PK_ANESTHESIAAMT, 0) "
                         strsql = strsql & "        / " & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & ") "
                         strsql += "          AS AnesthAmount, "
@@ -242,7 +242,7 @@ Partial Public Class TheaterDAL
                             drtx("do_code") = dr("do_code")
                             drtx("doc_name") = dr("Doc_Name")
 
-                            drtx("SRN_OPPER") = dt_Antheoperation.Rows(0)("anesthPercent")
+                            drtx("SRN_OPPER") = dt_Antheoperation.Rows(0)("SRN_OPPER")
 
                             drtx("SRN_GROSS") = dt_Antheoperation.Rows(0)("SRN_GROSS")
                             ' A discount percentage on the input row wins over an entered amount,
@@ -381,14 +381,14 @@ Partial Public Class TheaterDAL
                         Else
                             ' Scalar subquery: it must match at most one SUROPERATIONSCHEME row,
                             ' or Oracle raises an error. With no match it yields NULL, which the
-                            ' inner NVL does not catch, so the percentage amount becomes NULL.
-                            strsql += "       ( (( (SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0) "
+                            ' outer NVL turns into zero.
+                            strsql += "       ( (( NVL((SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0) "
                             strsql += "              FROM SUROPERATIONSCHEME "
                             strsql = strsql & "             WHERE     SUROPERATIONSCHEME.SR_CODE = ? "
                             dbCmd.Parameters.AddWithValue("?", SurgCode.Trim())
                             strsql = strsql & "                   AND SUROPERATIONSCHEME.RC_CODE = ? "
                             dbCmd.Parameters.AddWithValue("?", RcCode.ToString().Trim())
-                            strsql = strsql & "                   AND SUROPERATIONSCHEME.SRC_MHCODE = ? and SUROPERATIONSCHEME.sc_code=?) "
+                            strsql = strsql & "                   AND SUROPERATIONSCHEME.SRC_MHCODE = ? and SUROPERATIONSCHEME.sc_code=?), 0) "
                             dbCmd.Parameters.AddWithValue("?", Mh_code.Trim())
                             dbCmd.Parameters.AddWithValue("?", Sc_Code.Trim())
                             strsql += "          * NVL (SURANESTHscheme.SRN_PER, 0))/100) "
@@ -439,8 +439,8 @@ Partial Public Class TheaterDAL
                         ' The discount is taken at SRN_DISCOUNTPER percent. Its base is the fixed
                         ' amount when the scheme share is zero and the percentage amount
                         ' otherwise.
-                        strsql = strsql & "          0, ( ((NVL (SRN_AMOUNT, 0)/ " & _dtAntheDoc.Rows.Count & " ) * NVL (SRN_DISCOUNTPER, 0)) / 100), "
-                        strsql += "          ( ( ( ( ((SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0) "
+                        strsql = strsql & "          0, ( ((NVL (SRN_AMOUNT, 0)/ " & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & " ) * NVL (SRN_DISCOUNTPER, 0)) / 100), "
+                        strsql += "          ( ( ( ( (NVL((SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0) "
                         strsql += "                     FROM SUROPERATIONSCHEME "
                         strsql = strsql & "                    WHERE SUROPERATIONSCHEME.SR_CODE = ? "
                         dbCmd.Parameters.AddWithValue("?", SurgCode.Trim())
@@ -448,10 +448,10 @@ Partial Public Class TheaterDAL
                         dbCmd.Parameters.AddWithValue("?", RcCode.Trim())
                         strsql = strsql & "                          AND SUROPERATIONSCHEME.SRC_MHCODE = ?"
                         dbCmd.Parameters.AddWithValue("?", Mh_code.Trim())
-                        strsql = strsql & "                          AND SUROPERATIONSCHEME.SC_CODE = ?) "
+                        strsql = strsql & "                          AND SUROPERATIONSCHEME.SC_CODE = ?), 0) "
                         dbCmd.Parameters.AddWithValue("?", Sc_Code.Trim())
                         strsql += "                 * NVL (SURANESTHscheme.SRN_PER, 0))/100) "
-                        strsql = strsql & "               / " & _dtAntheDoc.Rows.Count & ") "
+                        strsql = strsql & "               / " & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & ") "
                         strsql += "             * NVL (SRN_DISCOUNTPER, 0)) "
                         strsql += "           / 100)) "
                         strsql += "          DiscAmount, "
@@ -646,7 +646,7 @@ Partial Public Class TheaterDAL
                         strsql += "      DicPercent SRN_DISPER,do_code "
                         strsql += "  FROM ( "
                         strsql += " SELECT (NVL (suranesth.SRN_PER, 0) "
-                        strsql = strsql & "        /" & _dtAntheDoc.Select("AnesthType <> 'NONE'").CopyToDataTable.Rows.Count & ") "
+                        strsql = strsql & "        /" & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & ") "
                         strsql += "          AS anesthPercent, "
                         If operationFee <> "" Then
                             strsql = strsql & "                       nvl(  ( ( ?  * NVL (suranesth.SRN_PER, 0)) "
