@@ -386,13 +386,18 @@ Partial Public Class TheaterDAL
                 Sql = Sql & "                  AND THEATBOOKRESOURCESDETL.MH_CODE = theatbook.tbc_mhcode "
                 Sql = Sql & "                  AND NVL (THEATBOOKRESOURCESDETL.TBC_RESOURCETYPE, 'NONE') <> "
                 Sql = Sql & "                         'NONE'),0,0, "
-                ' The discount follows the pricing path. When SRN_PER is zero, it is SRN_AMOUNT
-                ' times SRN_DISCOUNTPER over 100. Otherwise it is taken from the per-anaesthetist
-                ' percentage amount. Example: 2500 at SRN_DISCOUNTPER 10 gives a DiscAmount of 250
-                ' and a net of 2250.
+                ' The discount follows the pricing path. When SRN_PER is zero, it is the
+                ' per-anaesthetist share of SRN_AMOUNT times SRN_DISCOUNTPER over 100. Otherwise it
+                ' is taken from the per-anaesthetist percentage amount. Example: 2500 at
+                ' SRN_DISCOUNTPER 10 gives a DiscAmount of 250 and a net of 2250.
                 Sql = Sql & "       DECODE ( "
                 Sql = Sql & "          NVL (SURANESTHscheme.SRN_PER, 0), "
-                Sql = Sql & "          0, ( (NVL (SRN_AMOUNT, 0) * NVL (SRN_DISCOUNTPER, 0)) / 100), "
+                Sql = Sql & "          0, ( ( (NVL (SRN_AMOUNT, 0) * NVL (SRN_DISCOUNTPER, 0)) / 100) "
+                Sql = Sql & "               / (SELECT COUNT (*) COUNT "
+                Sql = Sql & "                    FROM theatbookresourcesdetl "
+                Sql = Sql & "                   WHERE THEATBOOKRESOURCESDETL.TBC_TYPE = 'AN' "
+                Sql = Sql & "                         AND THEATBOOKRESOURCESDETL.tb_slno = theatbook.tb_slno "
+                Sql = Sql & "                         AND THEATBOOKRESOURCESDETL.MH_CODE = theatbook.tbc_mhcode and nvl(THEATBOOKRESOURCESDETL.TBC_RESOURCETYPE,'NONE')<>'NONE' )), "
                 Sql = Sql & "          ( ( ( (( (SELECT NVL (SUROPERATIONSCHEME.SRN_AMOUNT, 0) "
                 Sql = Sql & "                     FROM SUROPERATIONSCHEME "
                 Sql = Sql & "                    WHERE SUROPERATIONSCHEME.SR_CODE = THEATBOOK.SR_CODE "
