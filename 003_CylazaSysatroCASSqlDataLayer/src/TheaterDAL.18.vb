@@ -843,7 +843,7 @@ Partial Public Class TheaterDAL
                                     ' subquery is null, and the outer NVL turns the percentage
                                     ' share into 0 rather than null. More than one matching
                                     ' scheme row makes Oracle raise an error.
-                                    sqs = sqs & "                         SELECT nvl ( ( ( ( (SELECT NVL (opsuroperationscheme.SRN_AMOUNT, 0)"
+                                    sqs = sqs & "                         SELECT nvl ( ( ( (SELECT NVL (opsuroperationscheme.SRN_AMOUNT, 0)"
                                     sqs = sqs & "               FROM opsuroperationscheme"
                                     sqs = sqs & "              WHERE     opsuroperationscheme.SR_CODE = '" & EscapeSqlText(SurgCode.Trim()) & "'"
                                     sqs = sqs & "                    AND opsuroperationscheme.OSC_MHCODE = '" & EscapeSqlText(MH_CODE.Trim) & "' and opsuroperationscheme.sc_code='" & EscapeSqlText(ScCode.Trim) & "')"
@@ -977,7 +977,7 @@ Partial Public Class TheaterDAL
                                 Else
                                     ' Scheme amount lookup for the first assistant. A missing
                                     ' scheme row gives a share of 0 through the outer NVL.
-                                    sqs = sqs & "                         SELECT nvl ( ( ( ( (SELECT NVL (opsuroperationscheme.SRN_AMOUNT, 0)"
+                                    sqs = sqs & "                         SELECT nvl ( ( ( (SELECT NVL (opsuroperationscheme.SRN_AMOUNT, 0)"
                                     sqs = sqs & "               FROM opsuroperationscheme"
                                     sqs = sqs & "              WHERE     opsuroperationscheme.SR_CODE = '" & EscapeSqlText(SurgCode.Trim()) & "'"
                                     sqs = sqs & "                    AND opsuroperationscheme.OSC_MHCODE = '" & EscapeSqlText(MH_CODE.Trim) & "' and opsuroperationscheme.sc_code='" & EscapeSqlText(ScCode.Trim) & "')"
