@@ -18,9 +18,8 @@ Partial Public Class TheaterDAL
         Dim AppGeneral As New AppSettings
         Dim strSQL As String = ""
         Dim dtSurgerdetl As New DataTable
-        ' These are declared once for the whole call, not once per item. Insurance values read
-        ' for one booking therefore stay in place for later items in the list unless a later
-        ' row overwrites them.
+        ' These are declared once for the whole call, not once per item. The insurance values
+        ' are reset for each new booking before its surgery request is read.
         Dim dtSurgeryStatus As Char = "N"
         Dim dtuscode As String = ""
         Dim dtremark As String = ""
@@ -79,6 +78,13 @@ Partial Public Class TheaterDAL
                         Dim IPNO As String = ""
                         Dim PatType As String = ""
                         Dim VisitKey As String = ""
+                        dtSurgeryStatus = "N"
+                        dtuscode = ""
+                        dtremark = ""
+                        dtdatetime = Nothing
+                        dtapproved_uscode = ""
+                        dtapproved_remark = ""
+                        dtapproved_datetime = Nothing
 
                         ' An inpatient number takes priority over a visit key. With neither
                         ' present, IP_NO and PAT_TYPE are sent as empty strings.
@@ -97,6 +103,7 @@ Partial Public Class TheaterDAL
                             cmd.Parameters.Clear()
                             AddSqlTextParameter(cmd, .SR_SLNO.Trim)
                             Using Sdrsurgerydetl As OleDbDataReader = cmd.ExecuteReader
+                                dtSurgerdetl.Clear()
                                 dtSurgerdetl.Load(Sdrsurgerydetl)
                             End Using
 
