@@ -286,13 +286,13 @@ Partial Public Class TheaterDAL
                     strsql += "                  AND THEATBOOKRESOURCESDETL.tb_slno = theatbook.tb_slno "
                     strsql += "                  AND THEATBOOKRESOURCESDETL.MH_CODE = theatbook.tbc_mhcode)) "
                     strsql += "          AS anesthPercent, "
-                    ' The operation amount comes from the OPSUROPERATIONscheme row with SC_CODE
-                    ' 'B001', whatever scCode is passed. If that row is missing, the outer nvl
+                    ' The operation amount comes from the OPSUROPERATIONscheme row with the same
+                    ' SC_CODE as the scheme rate row. If that row is missing, the outer nvl
                     ' turns the whole share into 0.
                     strsql += "       nvl( ( ( (SELECT NVL (OPSUROPERATIONscheme.SRN_AMOUNT, 0) "
                     strsql += "                FROM OPSUROPERATIONscheme "
                     strsql += "               WHERE OPSUROPERATIONscheme.SR_CODE = THEATBOOK.SR_CODE "
-                    strsql += "                     AND OPSUROPERATIONscheme.OSC_MHCODE = THEATBOOK.TBC_MHCODE    AND OPSUROPERATIONSCHEME.SC_CODE = 'B001' ) "
+                    strsql += "                     AND OPSUROPERATIONscheme.OSC_MHCODE = THEATBOOK.TBC_MHCODE    AND OPSUROPERATIONSCHEME.SC_CODE = opsuranesthscheme.SC_CODE ) "
                     strsql += "            * NVL (opsuranesthscheme.SRN_PER, 0)) "
                     strsql += "          / 100) "
                     strsql += "        / (SELECT COUNT (*) COUNT "
@@ -331,7 +331,8 @@ Partial Public Class TheaterDAL
                     strsql += "          SpecialityCode, "
                     ' DiscAmount is 0 when the discount percent is zero or null. Otherwise it
                     ' applies that percent to SRN_AMOUNT when SRN_PER is zero, or to the
-                    ' percentage amount. Example: 10 percent of an SRN_AMOUNT of 3000 gives 300.
+                    ' percentage amount, split by the same row count as the share. Example: 10
+                    ' percent of an SRN_AMOUNT of 3000 with one row gives 300.
                     strsql += "       NVL (SRN_DISCOUNTPER, 0) DicPercent, "
                     strsql += "       DECODE ( "
                     strsql += "          NVL (SRN_DISCOUNTPER, 0), "
@@ -345,10 +346,15 @@ Partial Public Class TheaterDAL
                     strsql += "WHERE OPSUROPERATIONscheme.SR_CODE = THEATBOOK.SR_CODE "
                     strsql += "                              AND OPSUROPERATIONscheme.OSC_MHCODE = "
                     strsql += "                                     THEATBOOK.TBC_MHCODE "
-                    strsql += "                              AND OPSUROPERATIONSCHEME.SC_CODE = 'B001') "
+                    strsql += "                              AND OPSUROPERATIONSCHEME.SC_CODE = opsuranesthscheme.SC_CODE) "
                     strsql += "                     * NVL (opsuranesthscheme.SRN_PER, 0)) "
                     strsql += "                   / 100))) "
-                    strsql += "           / 100)) "
+                    strsql += "           / 100) "
+                    strsql += "        / (SELECT COUNT (*) COUNT "
+                    strsql += "             FROM theatbookresourcesdetl "
+                    strsql += "            WHERE     THEATBOOKRESOURCESDETL.TBC_TYPE = 'AN' "
+                    strsql += "                  AND THEATBOOKRESOURCESDETL.tb_slno = theatbook.tb_slno "
+                    strsql += "                  AND THEATBOOKRESOURCESDETL.MH_CODE = theatbook.tbc_mhcode)) "
                     strsql += "          DiscAmount, "
 
                     ' Insurance takes precedence over scheme copay. An insured patient gets
