@@ -38,9 +38,14 @@ Partial Public Class TheaterDAL
                 If .IPOP = "I" Then
 
 
-                    SqlStr = "select nvl(srn_amount ,0) from SUROPERATION    where sr_code = '" & .SurgeryCode.Trim() & "' and rc_code = '" & .RoomCatCode.Trim() & "' and SRC_MHCODE='" & .MultiHospitalCode.Trim() & "' "
+                    SqlStr = "select nvl(srn_amount ,0) from SUROPERATION    where sr_code = ? and rc_code = ? and SRC_MHCODE= ? "
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .RoomCatCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     HosOtRate = cmd.ExecuteScalar
+                    cmd.Parameters.Clear()
 
                     If HosOtRate <= 0 Then
                         HosOtRate = .OperationRate
@@ -215,11 +220,11 @@ Partial Public Class TheaterDAL
                     SqlStr += " SRN_OPERTOTTAXCR , SRC_THEATTAXCODE , SRN_THEATTAXPER , SRN_THEATTOTTAX , SRN_THEATTOTTAXCH , SRN_THEATTOTTAXCR , SRC_TAXONNET ,    "
                     SqlStr += " SRN_OPERTAXSPLIT1 , SRN_OPERTAXSPLIT2 , SRN_OPERTAXSPLIT1CH , SRN_OPERTAXSPLIT2CH , SRN_OPERTAXSPLIT1CR , SRN_OPERTAXSPLIT2CR , SRN_OPERTAXSPLITPER ,   "
                     SqlStr += " SRN_THEATTAXSPLIT1 , SRN_THEATTAXSPLIT2 , SRN_THEATTAXSPLIT1CH , SRN_THEATTAXSPLIT2CH , SRN_THEATTAXSPLIT1CR , SRN_THEATTAXSPLIT2CR , SRN_THEATTAXSPLITPER )    "
-                    SqlStr += "   VALUES('" & .SR_SLNO & "','" & .IpNo & "',to_date('" & .SurgeryDate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM')," & .Surghours & ",'" & .RoomCatCode & "','" & .BedCode & "',"
-                    SqlStr += " '" & .SurgeryCode & "','" & .UserCode & "','" & .TheatreCode & "' ,'" & .OuCode.Trim() & "' ,"
-                    SqlStr += " '" & .AnesthesiaType & "'," & .OperationRate & "," & .TheterGrossAmount & "," & .OperationDiscountAmount & "," & .TheterDiscAmount & ","
-                    SqlStr += " '" & .TbSlNo & "','" & .IPOP & "','" & .PatientNo & "',"
-                    SqlStr += " '" & .Visitkey & "','" & .InsSlno & "','" & .ScCode & "',"
+                    SqlStr += "   VALUES('" & .SR_SLNO & "',?,to_date('" & .SurgeryDate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM')," & .Surghours & ",?,?,"
+                    SqlStr += " ?,?,? ,? ,"
+                    SqlStr += " ?," & .OperationRate & "," & .TheterGrossAmount & "," & .OperationDiscountAmount & "," & .TheterDiscAmount & ","
+                    SqlStr += " ?,?,?,"
+                    SqlStr += " ?,?,?,"
                     SqlStr += " " & .OperCoPayPercent & "," & .OperCoPayAmount & ", " & .TheterCopayPercent & "," & .TheterCopayAmount & ",'" & .OperInsured & "',"
                     SqlStr += " '" & .Theterinsured & "'," & .OperationDiscountPercent & ", " & .TheterDiscPercent & " ,'" & .MultiHospitalCode & "'," & .HosOperationRate & ","
                     SqlStr += " " & .HosThaterRate & "," & .HosAnesthRate & " ,'" & .SurgeonChiefInsured & "'," & .SurgeonChiefCopayPercent & " ," & .SurgeonChiefCopayAmount & ", "
@@ -244,10 +249,25 @@ Partial Public Class TheaterDAL
 
                     cmd.CommandText = SqlStr
                     cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", .IpNo & "")
+                    cmd.Parameters.AddWithValue("?", .RoomCatCode & "")
+                    cmd.Parameters.AddWithValue("?", .BedCode & "")
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode & "")
+                    cmd.Parameters.AddWithValue("?", .UserCode & "")
+                    cmd.Parameters.AddWithValue("?", .TheatreCode & "")
+                    cmd.Parameters.AddWithValue("?", .OuCode.Trim() & "")
+                    cmd.Parameters.AddWithValue("?", .AnesthesiaType & "")
+                    cmd.Parameters.AddWithValue("?", .TbSlNo & "")
+                    cmd.Parameters.AddWithValue("?", .IPOP & "")
+                    cmd.Parameters.AddWithValue("?", .PatientNo & "")
+                    cmd.Parameters.AddWithValue("?", .Visitkey & "")
+                    cmd.Parameters.AddWithValue("?", .InsSlno & "")
+                    cmd.Parameters.AddWithValue("?", .ScCode & "")
                     Dim RemarksParam As OleDbParameter = New OleDbParameter("?", OleDbType.VarChar)
                     RemarksParam.Value = .Remarks.Trim
                     cmd.Parameters.Add(RemarksParam)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
 
 
 
@@ -287,7 +307,6 @@ Partial Public Class TheaterDAL
                         SqlStr += "  result number;"
                         SqlStr += "  begin"
                         SqlStr += "  result := DISC_CHECK('" & .DiscPatientNo & "','" & Math.Round(.PrevDiscountAmount, 2) & "','" & Math.Round(.CurrentDiscAmount, 2) & "',to_date('" & New ClassDbFunctions().GetDateString(.SurgeryDate, "dd/MM/yyyy") & "','dd/MM/yyyy'));"
-                        SqlStr += " commit;"
                         SqlStr += "  end;"
                         cmd.CommandText = SqlStr
                         Dim Diresult As String = cmd.ExecuteNonQuery
@@ -336,25 +355,25 @@ Partial Public Class TheaterDAL
                     End If
 
                     SqlStr = " update patsurgery set                            "
-                    SqlStr = SqlStr & " IP_NO                    = '" & .IpNo & "' ,  "
+                    SqlStr = SqlStr & " IP_NO                    = ? ,  "
                     SqlStr = SqlStr & " SRN_HOURS                = " & .Surghours & " ,  "
-                    SqlStr = SqlStr & " RC_CODE                  = '" & .RoomCatCode & "' ,  "
-                    SqlStr = SqlStr & " BD_CODE                  = '" & .BedCode & "' ,  "
-                    SqlStr = SqlStr & " SR_CODE                  = '" & .SurgeryCode & "' ,  "
-                    SqlStr = SqlStr & " US_CODE                  = '" & .UserCode & "' ,  "
-                    SqlStr = SqlStr & " TH_CODE                  = '" & .TheatreCode & "' ,  "
-                    SqlStr = SqlStr & " OU_CODE                  = '" & .OutletCode & "' ,  "
-                    SqlStr = SqlStr & " AN_CODE                  = '" & .AnesthesiaType & "' ,  "
+                    SqlStr = SqlStr & " RC_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " BD_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " SR_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " US_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " TH_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " OU_CODE                  = ? ,  "
+                    SqlStr = SqlStr & " AN_CODE                  = ? ,  "
                     SqlStr = SqlStr & " SRN_OPERATION            = " & .OperationRate & " ,  "
                     SqlStr = SqlStr & " SRN_THEATER              = " & .TheterGrossAmount & " ,  "
                     SqlStr = SqlStr & " SRN_OPERDIS              = " & .OperationDiscountAmount & ",  "
                     SqlStr = SqlStr & " SRN_THEARDIS             = " & .TheterDiscAmount & " ,  "
-                    SqlStr = SqlStr & " TB_SLNO                  = '" & .TbSlNo & "' ,  "
-                    SqlStr = SqlStr & " SRC_TYPE                 = '" & .IPOP & "' ,   "
-                    SqlStr = SqlStr & " PT_NO                    = '" & .PatientNo & "' ,   "
-                    SqlStr = SqlStr & " VSC_SLNO                 = '" & .Visitkey & "' ,   "
-                    SqlStr = SqlStr & " INS_SLNO                 = '" & .InsSlno & "' ,  "
-                    SqlStr = SqlStr & " SC_CODE                  = '" & .ScCode & "' ,  "
+                    SqlStr = SqlStr & " TB_SLNO                  = ? ,  "
+                    SqlStr = SqlStr & " SRC_TYPE                 = ? ,   "
+                    SqlStr = SqlStr & " PT_NO                    = ? ,   "
+                    SqlStr = SqlStr & " VSC_SLNO                 = ? ,   "
+                    SqlStr = SqlStr & " INS_SLNO                 = ? ,  "
+                    SqlStr = SqlStr & " SC_CODE                  = ? ,  "
                     SqlStr = SqlStr & " SRN_OPERCOPAYPER         = " & .OperCoPayPercent & " ,  "
                     SqlStr = SqlStr & " SRN_OPERCOPAYAMT         = " & .OperCoPayAmount & " ,  "
                     SqlStr = SqlStr & " SRN_THERCOPAYPER         = " & .TheterCopayPercent & " ,  "
@@ -435,10 +454,25 @@ Partial Public Class TheaterDAL
                     SqlStr = SqlStr & " WHERE SR_SLNO            = '" & .SR_SLNO & "'  "
                     cmd.CommandText = SqlStr
                     cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", .IpNo & "")
+                    cmd.Parameters.AddWithValue("?", .RoomCatCode & "")
+                    cmd.Parameters.AddWithValue("?", .BedCode & "")
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode & "")
+                    cmd.Parameters.AddWithValue("?", .UserCode & "")
+                    cmd.Parameters.AddWithValue("?", .TheatreCode & "")
+                    cmd.Parameters.AddWithValue("?", .OutletCode & "")
+                    cmd.Parameters.AddWithValue("?", .AnesthesiaType & "")
+                    cmd.Parameters.AddWithValue("?", .TbSlNo & "")
+                    cmd.Parameters.AddWithValue("?", .IPOP & "")
+                    cmd.Parameters.AddWithValue("?", .PatientNo & "")
+                    cmd.Parameters.AddWithValue("?", .Visitkey & "")
+                    cmd.Parameters.AddWithValue("?", .InsSlno & "")
+                    cmd.Parameters.AddWithValue("?", .ScCode & "")
                     Dim RemarksParam As OleDbParameter = New OleDbParameter("?", OleDbType.VarChar)
                     RemarksParam.Value = .Remarks.Trim
                     cmd.Parameters.Add(RemarksParam)
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
 
 
                     For Each ObjOd As SurgeryEntryOperationChargesDTO In .ListOperationChargesDTO
@@ -527,7 +561,6 @@ Partial Public Class TheaterDAL
                         SqlStr += "  result number;"
                         SqlStr += "  begin"
                         SqlStr += "  result := DISC_CHECK('" & .DiscPatientNo & "','" & Math.Round(.PrevDiscountAmount, 2) & "','" & Math.Round(.CurrentDiscAmount, 2) & "',to_date('" & New ClassDbFunctions().GetDateString(.SurgeryDate, "dd/MM/yyyy") & "','dd/MM/yyyy'));"
-                        SqlStr += " commit;"
                         SqlStr += "  end;"
                         cmd.CommandText = SqlStr
                         Dim Diresult As String = cmd.ExecuteNonQuery
