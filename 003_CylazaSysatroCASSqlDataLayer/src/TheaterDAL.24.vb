@@ -79,7 +79,7 @@ Partial Public Class TheaterDAL
             strSql &= "       NVL (SRN_THEARDISPER, 0) SRN_THEARDISPER, "
             strSql &= "       PTC_MHCODE, "
             strSql &= "       NVL (SRN_HOSRATEOPERATION, 0) SRN_HOSRATEOPERATION, "
-            strSql &= "       NVL (SRN_HOSRATETHEATER, 0) SRN_HOSRATEOPERATION, "
+            strSql &= "       NVL (SRN_HOSRATETHEATER, 0) SRN_HOSRATETHEATER, "
             strSql &= "       NVL (SRN_HOSRATEANTEST, 0) SRN_HOSRATEANTEST, "
             strSql &= "       NVL (SRN_CHIEFSCHEME, 'N') SRN_CHIEFSCHEME, "
             strSql &= "       NVL (SRN_CHIEFCOPAYPER, 0) SRN_CHIEFCOPAYPER, "
