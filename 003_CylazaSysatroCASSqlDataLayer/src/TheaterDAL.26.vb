@@ -207,7 +207,7 @@ Partial Public Class TheaterDAL
                     query &= "      WHERE pd_Code = PRODESCRIPTION.PD_CODE "
                     query &= "      AND rc_code   =IPSUROTHR.RC_CODE"
                     query &= "      AND sc_code   =?"
-                    myOracleCommand.Parameters.AddWithValue("?", ScCode)
+                    myOracleCommand.Parameters.AddWithValue("?", ScCode.Trim)
                     query &= "      AND SCC_MHCODE=IPSUROTHR.SRC_MHCODE"
                     query &= "    ),NVL(PRODESCRIPTION.PDN_RATE,0)), "
                 Else
@@ -252,7 +252,7 @@ Partial Public Class TheaterDAL
                     query &= "                                        AND SUROPERATIONSCHEME.SRC_MHCODE = "
                     query &= "                                               IPSUROTHR.SRC_MHCODE "
                     query &= "                                        AND SUROPERATIONSCHEME.SC_CODE = "
-                    query &= "                                               ? and IPSUROTHR.RC_CODE = SUROPERATIONSCHEME.RC_CODE  ),0) ) "
+                    query &= "                                               ? and IPSUROTHR.RC_CODE = SUROPERATIONSCHEME.RC_CODE  ),0) "
                     myOracleCommand.Parameters.AddWithValue("?", ScCode.Trim)
                 End If
                 query &= "                            / 100)) "
