@@ -264,7 +264,7 @@ Partial Public Class TheaterDAL
                     mstrQuery = mstrQuery & "                                        AND OPSUROPERATIONSCHEME.OSC_MHCODE = "
                     mstrQuery = mstrQuery & "                                               SUROTHR.SRC_MHCODE "
                     mstrQuery = mstrQuery & "                                        AND OPSUROPERATIONSCHEME.SC_CODE = "
-                    mstrQuery = mstrQuery & "                                               '" & ScCode.Trim.Replace("'", "''") & "'),0)) "
+                    mstrQuery = mstrQuery & "                                               '" & ScCode.Trim.Replace("'", "''") & "'),0) "
                 End If
                 mstrQuery = mstrQuery & "                            / 100) ) "
                 mstrQuery = mstrQuery & "                     END "
