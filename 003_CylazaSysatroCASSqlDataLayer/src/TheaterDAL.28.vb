@@ -345,15 +345,15 @@ Partial Public Class TheaterDAL
             Dim CountBookings As Object = _Command.ExecuteScalar()
 
             ' Bookings are checked before blocked periods, so a clash with a booking wins over a
-            ' clash with a block. 1 means both ends fall inside bookings, or exactly one booking
+            ' clash with a block. 1 means both ends fall inside bookings, or at least one booking
             ' lies wholly inside the range. 2 means only one end falls inside a booking. 3 and 4
             ' mean the same for blocked periods, and 0 means no clash was found. The counts are
             ' objects, so these comparisons are late-bound.
-            If (CountFrom >= 1 AndAlso CountTo >= 1) Or CountBookings = 1 Then
+            If (CountFrom >= 1 AndAlso CountTo >= 1) Or CountBookings >= 1 Then
                 Return 1
             ElseIf (CountFrom = 0 AndAlso CountTo >= 1) Or (CountFrom >= 1 AndAlso CountTo = 0) Then
                 Return 2
-            ElseIf (CountBlockFrom >= 1 AndAlso CountBlockTo >= 1) Or CountBlock = 1 Then
+            ElseIf (CountBlockFrom >= 1 AndAlso CountBlockTo >= 1) Or CountBlock >= 1 Then
                 Return 3
             ElseIf (CountBlockFrom = 0 AndAlso CountBlockTo >= 1) Or (CountBlockFrom >= 1 AndAlso CountBlockTo = 0) Then
                 Return 4
