@@ -387,7 +387,7 @@ Partial Public Class TheaterDAL
             oledbcomm.Connection = oledbconnection
             strsql = " SELECT PSTPARAM.ST_CODE, PSTPARAM.PSC_DESC FROM PSTPARAM  "
             If Len(Trim(Searchval)) > 0 Then
-                strsql = strsql & " where PSTPARAM.PSC_DESC like '%' || ? || '%' "
+                strsql = strsql & " where UPPER(PSTPARAM.PSC_DESC) like '%' || ? || '%' "
                 oledbcomm.Parameters.AddWithValue("?", UCase(Trim(Searchval)))
             End If
             strsql = strsql & " order by PSC_DESC "
