@@ -330,9 +330,9 @@ Partial Public Class TheaterDAL
 
             'Get from the Appn table to make the log Entry
             Dim dtAppn As New DataTable
-            ' The log details are read by TB_SLNO only. If no row comes back, Rows(0) below throws
+            ' The log details are read with the same match as the update. If no row comes back, Rows(0) below throws
             ' and the cancellation is rolled back with the insert.
-            sSql = "SELECT TH_CODE,SR_CODE,OT_CODE,TBD_DATE FROM THEATBOOK WHERE TB_SLNO=? "
+            sSql = "SELECT TH_CODE,SR_CODE,OT_CODE,TBD_DATE FROM THEATBOOK WHERE nvl(TB_SLNOUQ,TB_SLNO)=? "
             cmd.CommandText = sSql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("TB_SLNO", If(BookSlno, ""))
