@@ -236,7 +236,7 @@ Partial Public Class TheaterDAL
             ' theatre and table passed in.
             cmd.Parameters.AddWithValue("?", " (TH-" & dtthbk.Rows(0)("TH_CODE") & "SR-" & dtthbk.Rows(0)("OT_CODE") & ")")
             cmd.Parameters.AddWithValue("?", " (TH-" & Theatre & "TB-" & Table & ")")
-            cmd.Parameters.AddWithValue("?", Convert.ToString(dtthbk.Rows(0)("SR_CODE")))
+            cmd.Parameters.AddWithValue("?", Convert.ToString(dtthbk.Rows(0)("pt_no")))
             cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("UserCode")))
             cmd.Parameters.AddWithValue("?", UsCode)
             cmd.ExecuteNonQuery()
@@ -263,6 +263,12 @@ Partial Public Class TheaterDAL
                     Dim RS_CODE As String = ""
 
                     sSQL = ""
+
+                    ' The table lock is held until commit or rollback, so concurrent reschedules
+                    ' read the maximum one at a time.
+                    sSQL = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
+                    cmd.CommandText = sSQL
+                    cmd.ExecuteNonQuery()
 
                     ' On an empty PATIENTASSESSMENT table, NVL makes the first PAN_CODE 1.
                     sSQL = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT "
