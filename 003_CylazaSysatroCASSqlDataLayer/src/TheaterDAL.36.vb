@@ -37,7 +37,8 @@ Partial Public Class TheaterDAL
             sSql &= "            FROM THEATBOOKRESOURCESDETL, THEATBOOK "
             sSql &= "           WHERE THEATBOOKRESOURCESDETL.TB_SLNO = THEATBOOK.TB_SLNO "
             ' A booking clashes when the new start or the new end falls within its TBD_DATE to
-            ' TBD_ENDDATE range. Both bounds are inclusive, so a booking ending at exactly 09:30
+            ' TBD_ENDDATE range, or when it lies wholly within the new slot. Both bounds are
+            ' inclusive, so a booking ending at exactly 09:30
             ' clashes with a slot starting at 09:30. The .NET pattern and the Oracle mask describe
             ' the same 12-hour layout with AM/PM and must change together. Neither carries
             ' seconds.
@@ -50,7 +51,9 @@ Partial Public Class TheaterDAL
             sSql &= "                             THEATBOOK.TBD_DATE "
             sSql &= "                          AND TO_DATE ('" & New ClassDbFunctions().GetDateString(ToDate, "dd/MM/yyyy hh:mm tt") & "', "
             sSql &= "                                       'dd/MM/yyyy HH12:MI AM') <= "
-            sSql &= "                                 THEATBOOK.TBD_ENDDATE)) "
+            sSql &= "                                 THEATBOOK.TBD_ENDDATE) "
+            sSql &= "                 OR (THEATBOOK.TBD_DATE >= TO_DATE ('" & New ClassDbFunctions().GetDateString(dFromDate, "dd/MM/yyyy hh:mm tt") & "', 'dd/MM/yyyy HH12:MI AM') "
+            sSql &= "                          AND THEATBOOK.TBD_ENDDATE <= TO_DATE ('" & New ClassDbFunctions().GetDateString(ToDate, "dd/MM/yyyy hh:mm tt") & "', 'dd/MM/yyyy HH12:MI AM'))) "
             ' Type picks which resource column is compared with the resources the booking holds
             ' under that same Type: doctors for SR and AN, equipment for EQ, nurses for CN and SN.
             ' Any other value adds no resource filter, so every overlapping booking in the
@@ -116,8 +119,10 @@ Partial Public Class TheaterDAL
             ObjOleDbConnection.ConnectionString = ObjAppSettings.GetConnectionString()
             ObjOleDbConnection.Open()
             ObjOleDbCommand.Connection = ObjOleDbConnection
-            ' Calls get_Packageitem once through DUAL to get a single scalar. The quantities are
-            ' inserted unquoted as integer literals.
+            ' Calls get_Packageitem once through DUAL to get a single scalar. The item is sent
+            ' empty, so the package is checked for the surgery SrCode, as ServiceEntryDAL sends an
+            ' empty surgery to check an item. The quantities are inserted unquoted as integer
+            ' literals.
             sSql = "select  get_Packageitem('" & Replace(Type, "'", "''") & "','" & Replace(PkCode, "'", "''") & "','" & Replace(IpNoOrVistNo.Trim(), "'", "''") & "','',"
             sSql &= NewQty & ","
             sSql &= oldQty & ",'" & Replace(SrCode.Trim, "'", "''") & "') from dual"
