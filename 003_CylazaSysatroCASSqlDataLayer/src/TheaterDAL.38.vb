@@ -51,6 +51,8 @@ Partial Public Class TheaterDAL
                             str = "NR_SLNO"
                         ElseIf item.TBC_TYPE = "EQ" Then
                             str = "EQ_CODE"
+                        ElseIf item.TBC_TYPE = "OT" Then
+                            str = "US_CODE"
                         End If
 
                         lsql = " update theatbookresourcesdetl SET TBC_APPROVED=?, TBC_APPROVEDBY =?"
@@ -59,7 +61,8 @@ Partial Public Class TheaterDAL
                         lsql += "and TBC_TYPE =? "
                         ' Column names cannot be bound as parameters, so the column chosen above
                         ' is spliced into the text. Doctor types match DO_CODE, nurse types
-                        ' NR_SLNO and equipment EQ_CODE, each against User_CODE.
+                        ' NR_SLNO, equipment EQ_CODE and other staff US_CODE, each against
+                        ' User_CODE.
                         lsql += "and " & str & " =? "
                         OleDbcommand1.CommandText = lsql
                         OleDbcommand1.Parameters.Clear()
