@@ -79,9 +79,9 @@ Partial Public Class TheaterDAL
             Conn.Open()
             Cmd.Connection = Conn
 
-            ' A booking row matches only when both the start and the end of booking
-            ' TheatBookingSlNo lie inside its TBD_DATE to TBD_ENDDATE window, bounds included.
-            ' For example, a 10:00 to 11:00 booking matches a row spanning 09:00 to 12:00.
+            ' A booking row matches when its TBD_DATE to TBD_ENDDATE window overlaps that of
+            ' booking TheatBookingSlNo, bounds included.
+            ' For example, a 10:00 to 11:00 booking matches a row spanning 10:30 to 12:00.
             ' Cancelled bookings are left out. The given booking itself also matches when it
             ' holds this doctor.
             sSql = "  SELECT THEATBOOKRESOURCESDETL.DO_CODE, " & _
@@ -117,12 +117,10 @@ Partial Public Class TheaterDAL
                         "         AND THEATBOOK.SR_CODE = SURMAST.SR_CODE        " & _
                         "         AND (SELECT THEATBOOK.TBD_DATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO = ?) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO = ?) <= THEATBOOK.TBD_ENDDATE " & _
                         "         AND (SELECT THEATBOOK.TBD_ENDDATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO = ?) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO = ?) >= THEATBOOK.TBD_DATE " & _
                         "         AND THEATBOOKRESOURCESDETL.DO_CODE = ? " & _
                         " AND MH_CODE=? "
             ' OleDb binds "?" markers by position, not by name. These four values must stay in
@@ -202,12 +200,10 @@ Partial Public Class TheaterDAL
                         "         AND THEATBOOK.SR_CODE = SURMAST.SR_CODE " & _
                         "         AND (SELECT THEATBOOK.TBD_DATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO = ? ) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO = ? ) <= THEATBOOK.TBD_ENDDATE " & _
                         "         AND (SELECT THEATBOOK.TBD_ENDDATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO = ? ) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO = ? ) >= THEATBOOK.TBD_DATE " & _
                         "         AND THEATBOOKRESOURCESDETL.EQ_CODE = ?  " & _
                         "         AND MH_CODE = ? "
             ' Positional binding: the booking number twice, then the equipment code, then the
@@ -283,12 +279,10 @@ Partial Public Class TheaterDAL
                         "         AND THEATBOOK.SR_CODE = SURMAST.SR_CODE " & _
                         "         AND (SELECT THEATBOOK.TBD_DATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO =  ?) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO =  ?) <= THEATBOOK.TBD_ENDDATE " & _
                         "         AND (SELECT THEATBOOK.TBD_ENDDATE " & _
                         "                FROM THEATBOOK " & _
-                        "               WHERE TB_SLNO =  ?) BETWEEN THEATBOOK.TBD_DATE " & _
-                        "                                                 AND THEATBOOK.TBD_ENDDATE " & _
+                        "               WHERE TB_SLNO =  ?) >= THEATBOOK.TBD_DATE " & _
                         "         AND THEATBOOKRESOURCESDETL.NR_SLNO = ? " & _
                          "         AND MH_CODE = ? "
             ' Positional binding: the booking number twice, then the nurse number, then the
