@@ -94,8 +94,8 @@ Partial Public Class TheaterDAL
             SMSTemplate = Replace(SMSTemplate, "<date>", gSurgDate.ToString("dd/MM/yyyy hh:mm tt", System.Globalization.CultureInfo.InvariantCulture))
 
             ''<surgery>
-            SMSTemplate = Replace(SMSTemplate, "<SURGERY>", Trim(Str(SurgeryName)))
-            SMSTemplate = Replace(SMSTemplate, "<surgery>", Trim(Str(SurgeryName)))
+            SMSTemplate = Replace(SMSTemplate, "<SURGERY>", Trim(SurgeryName))
+            SMSTemplate = Replace(SMSTemplate, "<surgery>", Trim(SurgeryName))
 
             ''<Hospital>
             SMSTemplate = Replace(SMSTemplate, "<HOSPITAL>", HospName)
@@ -206,8 +206,8 @@ Partial Public Class TheaterDAL
             SMSTemplate = Replace(SMSTemplate, "<date>", gSurgDate.ToString("dd/MM/yyyy hh:mm tt", System.Globalization.CultureInfo.InvariantCulture))
 
             ''<surgery>
-            SMSTemplate = Replace(SMSTemplate, "<SURGERY>", Trim(Str(SurgeryName)))
-            SMSTemplate = Replace(SMSTemplate, "<surgery>", Trim(Str(SurgeryName)))
+            SMSTemplate = Replace(SMSTemplate, "<SURGERY>", Trim(SurgeryName))
+            SMSTemplate = Replace(SMSTemplate, "<surgery>", Trim(SurgeryName))
 
             ''<Hospital>
             SMSTemplate = Replace(SMSTemplate, "<HOSPITAL>", HospName)
