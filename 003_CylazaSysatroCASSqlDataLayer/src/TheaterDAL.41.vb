@@ -148,7 +148,8 @@ Partial Public Class TheaterDAL
             cnn.ConnectionString = objAppSettings.GetConnectionString()
             cnn.Open()
             myCmd.Connection = cnn
-            Sqlstring = "select nvl(HOSPITAL.HON_DECIMAL,0) from hospital"
+            Sqlstring = "select nvl(HOSPITAL.HON_DECIMAL,0) from hospital where HOSPITAL.HO_CODE = ?"
+            myCmd.Parameters.AddWithValue("?", If(MhCode, ""))
             myCmd.CommandText = Sqlstring
             Dim roundoff As String
             roundoff = myCmd.ExecuteScalar
