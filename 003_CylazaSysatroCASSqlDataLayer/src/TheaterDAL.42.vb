@@ -442,7 +442,7 @@ Partial Public Class TheaterDAL
             Cmd.Parameters.AddWithValue("@APC_DOCNO", SrSlno)
             Cmd.Parameters.AddWithValue("@APC_BEFORE", " ( " & Dt.Rows(0).Item("PTC_PTNAME").ToString & " ) ")
             Cmd.Parameters.AddWithValue("@APC_AFTER", " ( " & Dt.Rows(0).Item("PTC_PTNAME").ToString & "  ) ")
-            Cmd.Parameters.AddWithValue("@PT_NO", SrSlno)
+            Cmd.Parameters.AddWithValue("@PT_NO", Dt.Rows(0).Item("PT_NO").ToString)
             ' US_CODE is the user of the current session; CREATED_US_CODE is the user stored on
             ' the surgery row.
             Cmd.Parameters.AddWithValue("@US_CODE", Convert.ToString(HttpContext.Current.Session("UserCode")))
