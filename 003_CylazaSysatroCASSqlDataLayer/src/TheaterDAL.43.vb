@@ -302,11 +302,12 @@ Partial Public Class TheaterDAL
             cn.Open()
             cmd.Connection = cn
             strsql = "SELECT SURTYPE.ST_CODE, "
-            strsql &= "  (SELECT REPLACE (NVL (SALUTATION.SAC_ALIAS, 'DR'), '.', '') "
+            strsql &= "  (SELECT REPLACE (NVL (RQSAL.SAC_ALIAS, 'DR'), '.', '') "
             strsql &= "    || '. ' "
             strsql &= "    || DOCTOR.DOC_NAME "
-            strsql &= "  FROM DOCTOR "
+            strsql &= "  FROM DOCTOR, SALUTATION RQSAL "
             strsql &= "  WHERE PATSURREQMAST.RQ_DOCODE=DOCTOR.DO_CODE(+) "
+            strsql &= "  AND DOCTOR.SA_CODE = RQSAL.SA_CODE(+) "
             strsql &= "  ) ""Reqdoc_Name"", "
             strsql &= "  SURTYPE.STC_DESC, "
             strsql &= "  nvl(SURMAST.SRC_DESC,PATSURREQMAST.PRC_SURGERYNAME) SRC_DESC , "
