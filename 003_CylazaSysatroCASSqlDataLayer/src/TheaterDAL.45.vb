@@ -47,7 +47,7 @@ Partial Public Class TheaterDAL
                 sSQL &= "       AND SURDETL.SR_CODE = ? "
                 ' OleDb binds "?" markers by position, not by name. That is why each AddWithValue
                 ' sits right next to the marker it fills. If a SQL fragment moves without its
-                ' parameter, or the reverse, every later value shifts. This branch binds 17 values
+                ' parameter, or the reverse, every later value shifts. This branch binds 22 values
                 ' in all.
                 _cmd.Parameters.AddWithValue("?", sRoomSurCode.Trim)
                 sSQL &= "       AND SURDETL.RC_CODE = ? "
@@ -183,8 +183,10 @@ Partial Public Class TheaterDAL
                 sSQL &= "                      FROM SURGEONFEE, SUROPERATION, SUROPERATIONSCHEME"
                 sSQL &= "                     WHERE     SURGEONFEE.SR_CODE = SUROPERATION.SR_CODE"
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
-                sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE"
-                sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE"
+                sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
+                sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sSQL &= "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "                    UNION ALL"
                 sSQL &= "                    SELECT DECODE ("
                 sSQL &= "                              NVL (SURGEONFEE.SRN_1STASSTPER, 0),"
@@ -207,6 +209,8 @@ Partial Public Class TheaterDAL
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sSQL &= "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "                    UNION ALL"
                 sSQL &= "                    SELECT DECODE ("
                 sSQL &= "                              NVL (SURGEONFEE.SRN_2NDASSTPER, 0),"
@@ -229,6 +233,8 @@ Partial Public Class TheaterDAL
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sSQL &= "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "                    UNION ALL"
                 sSQL &= "                    SELECT DECODE ("
                 sSQL &= "                              NVL (SURGEONFEE.SRN_3RDASSTPER, 0),"
@@ -251,6 +257,8 @@ Partial Public Class TheaterDAL
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sSQL &= "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "                    UNION ALL"
                 sSQL &= "                    SELECT DECODE ("
                 sSQL &= "                              NVL (SURGEONFEE.SRN_GUESTPER, 0),"
@@ -273,6 +281,8 @@ Partial Public Class TheaterDAL
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sSQL &= "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sSQL &= "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sSQL &= "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "                           ) AMOUNTTAB"
                 ' These filters sit outside the UNION ALL, so they apply to all five role rows at
                 ' once.
@@ -282,7 +292,7 @@ Partial Public Class TheaterDAL
                 _cmd.Parameters.AddWithValue("?", sRoomCatCode.Trim)
                 sSQL &= "                   AND SRC_MHCODE = ?"
                 _cmd.Parameters.AddWithValue("?", mh_code.Trim)
-                sSQL &= "                   AND SC_CODE = ?"
+                sSQL &= "                   AND (SC_CODE = ? OR SC_CODE IS NULL)"
                 _cmd.Parameters.AddWithValue("?", ScheCode.Trim)
                 sSQL &= "          GROUP BY SR_CODE,"
                 sSQL &= "                   RC_CODE,"
@@ -290,7 +300,7 @@ Partial Public Class TheaterDAL
                 sSQL &= "                   SC_CODE) AMOUNTSUMTAB) "
             Else
                 ' Base-rate form of the same total: the same four parts without the scheme tables.
-                ' This branch binds 10 values.
+                ' This branch binds 11 values.
                 sSQL = " SELECT nvl(SUM (AMOUNT),0) AMT "
                 sSQL &= "  FROM (SELECT SUM (NVL (SRN_AMOUNT, 0)) AMOUNT "
                 sSQL &= "          FROM SURDETL "
@@ -330,9 +340,10 @@ Partial Public Class TheaterDAL
                 sSQL &= "  WHERE     SO.SR_CODE = SP.SR_CODE"
                 sSQL &= "        AND SO.RC_CODE = SP.RC_CODE"
                 sSQL &= "        AND SO.PD_CODE = PD.PD_CODE"
-                sSQL &= "        AND PD.PD_CODE = PDD.PD_CODE"
-                sSQL &= "        AND SO.RC_CODE = PDD.RC_CODE"
-                sSQL &= "        AND PD.MH_CODE = PDD.PDC_MHCODE(+)"
+                sSQL &= "        AND SO.PD_CODE = PDD.PD_CODE(+)"
+                sSQL &= "        AND SO.RC_CODE = PDD.RC_CODE(+)"
+                sSQL &= "        AND PDD.PDC_MHCODE(+) = ?"
+                _cmd.Parameters.AddWithValue("?", mh_code.Trim)
                 sSQL &= "        AND SP.RC_CODE =? "
                 _cmd.Parameters.AddWithValue("?", If(sRoomCatCode, ""))
                 sSQL &= "        AND SO.SR_CODE = ? "
