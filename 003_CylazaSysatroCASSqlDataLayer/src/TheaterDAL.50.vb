@@ -10,8 +10,8 @@ Partial Public Class TheaterDAL
 #Region "Get Patient Booking table"
     ''' <summary>
     ''' Counts the patient's surgery requests dated from today's midnight onward whose status is not
-    ''' C or P. It returns 0 both when there are none and when the query fails, so callers cannot
-    ''' tell the two apart.
+    ''' C or P. It returns 0 when there are none. When the query fails, the error is logged and
+    ''' rethrown.
     ''' </summary>
     Public Function GetPatientSurgeryRequest(ByVal ptNo As String) As Integer
         Dim theatreDTO As New AppSettings
@@ -45,7 +45,7 @@ Partial Public Class TheaterDAL
             ' ASP.NET request.
             theatreDTO.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " _
             & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             sqlCommand.Dispose()
             SqlConnection.Dispose()
