@@ -88,6 +88,9 @@ Partial Public Class RadiologyDAL
                Dim trnno As Object
                tran = cnCommon.BeginTransaction()
                cmdCommand.Transaction = tran
+               ' Held until commit or rollback, so numbers are read and used one save at a time.
+               cmdCommand.CommandText = "LOCK TABLE TagRadiology IN EXCLUSIVE MODE"
+               cmdCommand.ExecuteNonQuery()
                If tagname.Trim <> "" Then
                    ' Numbers come from the current maximum plus one, read inside this
                    ' transaction, so each read sees the rows already inserted here. For example,
