@@ -338,7 +338,7 @@ Public Class RadiologyResultDAL
                 sqlCommand.CommandText = sqlStr
                 Dim _peCode As String = sqlCommand.ExecuteScalar
 
-                sqlStr = " SELECT PO_CODE FROM PROORGANSMAST WHERE POC_DESC = '" & RadiologyItem.OrganCode.Replace("'", "''") & "'"
+                sqlStr = " SELECT PO_CODE FROM PROORGANSMAST WHERE POC_STATUS='Y' AND POC_DESC = '" & RadiologyItem.OrganCode.Replace("'", "''") & "'"
                 sqlCommand.CommandText = sqlStr
                 Dim _poCode As String = sqlCommand.ExecuteScalar
 
@@ -493,12 +493,11 @@ Public Class RadiologyResultDAL
             sClinicalUser = _appSettings.GetClinicalUser
             sqlCommand.Connection = sqlConnect
 
-            sqlStr = " SELECT POC_DESC,PO_CODE FROM PROORGANSMAST WHERE POC_STATUS='Y'"
+            sqlStr = " SELECT * FROM (SELECT POC_DESC,PO_CODE FROM PROORGANSMAST WHERE POC_STATUS='Y'"
             sqlStr = sqlStr & " AND UPPER(POC_DESC) like '%" & sWord.Trim.ToUpper.Replace("'", "''") & "%' "
-            ' Oracle applies ROWNUM before ORDER BY, so at most 49 matching rows are picked first
-            ' and only those are sorted. The rows returned need not be the alphabetically first 49
-            ' matches.
-            sqlStr = sqlStr & "AND rownum < 50 " & " ORDER BY PROORGANSMAST.POC_DESC ASC "
+            ' The matches are sorted in the inner query first, and ROWNUM then keeps the
+            ' alphabetically first 49 of them.
+            sqlStr = sqlStr & " ORDER BY PROORGANSMAST.POC_DESC ASC) WHERE rownum < 50 "
 
             sqlCommand.CommandText = sqlStr
             Using Reader As System.Data.OleDb.OleDbDataReader = sqlCommand.ExecuteReader()
@@ -532,11 +531,10 @@ Public Class RadiologyResultDAL
             sClinicalUser = _appSettings.GetClinicalUser
             sqlCommand.Connection = sqlConnect
 
-            sqlStr = " SELECT PDC_DESC,PD_CODE FROM prodescription WHERE PDC_STATUS='Y'"
+            sqlStr = " SELECT * FROM (SELECT PDC_DESC,PD_CODE FROM prodescription WHERE PDC_STATUS='Y'"
             sqlStr = sqlStr & " AND UPPER(PDC_DESC) like '%" & sWord.Trim.ToUpper.Replace("'", "''") & "%' "
-            ' The same ROWNUM rule as the organ list applies: up to 49 rows are chosen, then
-            ' sorted.
-            sqlStr = sqlStr & "AND rownum < 50 " & "ORDER BY prodescription.PDC_DESC ASC "
+            ' As in the organ list, the matches are sorted first and ROWNUM keeps the first 49.
+            sqlStr = sqlStr & " ORDER BY prodescription.PDC_DESC ASC) WHERE rownum < 50 "
 
             sqlCommand.CommandText = sqlStr
             Using Reader As System.Data.OleDb.OleDbDataReader = sqlCommand.ExecuteReader()
