@@ -1318,7 +1318,7 @@ Public Class ReceiptEntryDAL
                         ' The arguments are, in order: the row's Ip_No (held in RetUsCode), 0,
                         ' lmtMode, then the amount written into the PL/SQL text. For example,
                         ' Irn_Amount 700 gives Proc_Collcash_Upd(ip_no,0,'B',700).
-                        strSQLQuery = "Begin Proc_Collcash_Upd(?,0,?," & pamt & ");End;"
+                        strSQLQuery = "Begin Proc_Collcash_Upd(?,0,?," & pamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ");End;"
                         cmd.CommandText = strSQLQuery
                         cmd.Parameters.Clear()
                         AddParameter(cmd, RetUsCode)
@@ -1328,7 +1328,7 @@ Public Class ReceiptEntryDAL
                         ' This is the mirror of the "B" layout. The amount moves to the second
                         ' argument, the mode is fixed as 'B' and the last argument is 0. For
                         ' example, Irn_Balance 250 gives Proc_Collcash_Upd(ip_no,250,'B',0).
-                        strSQLQuery = "Begin Proc_Collcash_Upd(?," & pamt & ",'B',0);End;"
+                        strSQLQuery = "Begin Proc_Collcash_Upd(?," & pamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'B',0);End;"
                         cmd.CommandText = strSQLQuery
                         cmd.Parameters.Clear()
                         AddParameter(cmd, RetUsCode)
