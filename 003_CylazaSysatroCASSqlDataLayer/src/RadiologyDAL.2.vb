@@ -273,7 +273,7 @@ Partial Public Class RadiologyDAL
             If OrderAcceptenceRequired = "Y" Then
                 strSql += "  AND (NVL (billdetl.BDC_RADACCEPTED, 'N') = 'Y')"
             End If
-            If _Filter.Trim.Length > 0 Then strSql += _Filter.Trim
+            If _Filter.Trim.Length > 0 Then strSql += " " + _Filter.Trim
             strSql += "    ORDER BY billdetl.bmd_date DESC,"
             strSql += "             billmast.bm_no,"
             strSql += "             billdetl.PD_CODE,"
