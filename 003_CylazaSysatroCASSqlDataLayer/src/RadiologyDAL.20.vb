@@ -32,6 +32,9 @@ Partial Public Class RadiologyDAL
                 If varver <> 0 Then .ScanNo = varver
 
                 If .ScanNo = 0 Then
+                    sSql = "LOCK TABLE scanresult IN EXCLUSIVE MODE"
+                    cmd.CommandText = sSql
+                    cmd.ExecuteNonQuery()
                     sSql = "SELECT NVL(MAX(scan_no), 0)+1  MaxSlNo  FROM scanresult"
                     cmd.CommandText = sSql
 
