@@ -81,4 +81,50 @@ Public Class RadiologyBLLTests
         Assert.Equal("000001", radiology.GetNextOrderNo(Date.Today.Year + 1, "01").Rows(0)("RadSerial"))
     End Sub
 
+
+    <Fact>
+    Public Sub ReportOfTwoLinkedProceduresStoresItsFilmAndMedicationOnce()
+        PutBill()
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bdc_oncall) VALUES ('B100', '2', 'R02', 'N')")
+        Dim entry As RadiologyResultMainDTO = Report("NORMAL STUDY")
+        entry.ListFilimDTO.Add(New RadiologyResultFilimDetailsDTO With {.FlCode = "F1", .FlDesc = "8X10", .FilmUsed = 2})
+        entry.ListMedDTO.Add(New RadiologyMedicationDTO With {.BmcSlno = "B100", .ItemCode = "IT01", .Remarks = "ORAL CONTRAST", .IsMedgiven = "Y", .UserCode = "ADMN"})
+
+        Call New RadiologyBLL().SaveResultEntry(entry, "", "R01,R02", "B100,B100", "1,2")
+
+        Assert.Equal(2, TestDb.Rows("SELECT scan_no FROM scanresult WHERE bmc_slno = 'B100'").Rows.Count)
+        Assert.Equal(1, TestDb.Rows("SELECT fl_code FROM radiologyfilmdetl WHERE bmc_slno = 'B100'").Rows.Count)
+        Assert.Equal(1, TestDb.Rows("SELECT rmn_slno FROM radiology_medication WHERE bmc_slno = 'B100'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PrintHeaderWithoutProcedureListIsRead()
+        PutBill()
+        TestDb.Exec("UPDATE billmast SET sa_code = 'MS' WHERE bmc_slno = 'B100'")
+        TestDb.Exec("INSERT INTO scanresult (scan_no, bmc_slno, pd_code, bmc_cnt) VALUES (42, 'B100', 'R01', '1')")
+
+        Dim header As DataTable = New RadiologyBLL().GetPatientInfoInPrint("B100", "1")
+
+        Assert.Equal(1, header.Rows.Count)
+        Assert.Equal("OP/100", header.Rows(0)("BM_NO"))
+        Assert.Equal("Ms.", header.Rows(0)("SAC_ALIAS"))
+    End Sub
+
+    <Fact>
+    Public Sub AcceptingAnOrderWhoseNumberIsTakenRenumbersItFromTheBaseYearsCounter()
+        TestDb.StartPage()
+        TestDb.Empty("billdetl", "lastslnobilyearly", "radiologyfilmdetl")
+        Dim nextYear As Integer = Date.Today.Year + 1
+        TestDb.Exec("INSERT INTO lastslnobilyearly (lnc_module, lnc_trans, la_year, mh_code, lan_lastslno) VALUES ('RAD', 'RWL', $1, '01', 41), ('RAD', 'RWL', $2, '01', 7)", CStr(Date.Today.Year), CStr(nextYear))
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bdc_radorderno) VALUES ('B099', '1', 'R01', 'R000007'), ('B100', '1', 'R01', NULL)")
+        Dim order As New RadiologyOrderAcceptanceDTO With {.BmcSlno = "B100", .BmcCnt = "1", .pdcode = "R01", .SerialNo = "R000007", .PrefixChar = "R", .User = "ADMN"}
+
+        Dim accepted As Boolean = New RadiologyBLL().UpdateOrderAcceptance(New List(Of RadiologyOrderAcceptanceDTO) From {order}, "000007", nextYear, "01")
+
+        Assert.True(accepted)
+        Assert.Equal("R000008", TestDb.Rows("SELECT bdc_radorderno FROM billdetl WHERE bmc_slno = 'B100'").Rows(0)(0))
+        Assert.Equal(8D, CDec(TestDb.Rows("SELECT lan_lastslno FROM lastslnobilyearly WHERE la_year = $1", CStr(nextYear)).Rows(0)(0)))
+        Assert.Equal(41D, CDec(TestDb.Rows("SELECT lan_lastslno FROM lastslnobilyearly WHERE la_year = $1", CStr(Date.Today.Year)).Rows(0)(0)))
+    End Sub
+
 End Class
