@@ -67,4 +67,19 @@ Public Class ReferenceBLLTests
         Assert.Equal("TYPHOID(A01),MEASLES(B05)", patients.Rows(0)("Diagnosis"))
     End Sub
 
+
+    <Fact>
+    Public Sub CancellingAReferenceWhoseCrossVisitHasNoSerialRemovesIt()
+        TestDb.StartPage()
+        TestDb.Empty("visitreqmast", "patcrossvisit")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no, do_code, vrc_reqby, vrc_mhcode) VALUES ('0124000007', 'P0001', 'D002', 'D001', '01')")
+        TestDb.Exec("INSERT INTO patcrossvisit (cvc_vrqslno, cvc_mhcode, do_code, ip_no) VALUES ('0124000007', '01', 'D002', 'IP0003')")
+
+        Dim cancelled As Boolean = New ReferenceBLL().ReferedPatientConsultedCancel("P0001", "0124000007", Date.Today, "O")
+
+        Assert.True(cancelled)
+        Assert.Equal("Y", TestDb.Rows("SELECT vrc_cancel FROM visitreqmast WHERE vrq_slno = '0124000007'").Rows(0)(0))
+        Assert.Equal(0, TestDb.Rows("SELECT do_code FROM patcrossvisit WHERE cvc_vrqslno = '0124000007'").Rows.Count)
+    End Sub
+
 End Class
