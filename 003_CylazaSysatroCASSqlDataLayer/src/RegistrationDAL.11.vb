@@ -398,6 +398,7 @@ Partial Public Class RegistrationDAL
                     sqlCmd.Parameters.AddWithValue("?", If(.VISITDTLSLNO, ""))
                     sqlCmd.CommandText = sSQL
                     nErr = sqlCmd.ExecuteNonQuery()
+                    If nErr <> 0 Then nResult = True
 
                     If nErr = 1 Then
                         sSQL = " INSERT INTO APPLOG ( APC_MODULE , APD_DATE , APC_DOCNO , APD_DOCDATE , APC_TYPE ,  "
@@ -421,7 +422,7 @@ Partial Public Class RegistrationDAL
             Next
             sqlTrans.Commit()
             sqlConn.Close()
-            Return If(nErr = 0, False, True)
+            Return nResult
         Catch ex As Exception
             If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             appSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
