@@ -171,7 +171,7 @@ Partial Public Class RegistrationDAL
             AddRegistrationParameter(_command, _patientDto.DO_CODE)
             AddRegistrationParameter(_command, _patientDto.DistEmiratesCode)
             AddRegistrationParameter(_command, _patientDto.ptc_lgcode)
-            AddRegistrationParameter(_command, _patientDto.RefClinicMRNNo.Trim)
+            AddRegistrationParameter(_command, Trim(_patientDto.RefClinicMRNNo))
             AddRegistrationParameter(_command, _patientDto.ptc_cncode)
 
             _command.CommandText = strSql
