@@ -296,7 +296,7 @@ Partial Public Class RegistrationDAL
             sSql += " LG_CODE='" & EscapeSqlLiteral(_patientDto.PtLanguage) & "', "
             sSql += " PTC_CIVILCARDNO='" & EscapeSqlLiteral(_patientDto.PtCivilCardNo) & "', "
             sSql += " pt_code='" & EscapeSqlLiteral(_patientDto.PatientType) & "', "
-            sSql += " PTC_REFCLINICPTNO  = '" & EscapeSqlLiteral(_patientDto.RefClinicMRNNo.Trim) & "', "
+            sSql += " PTC_REFCLINICPTNO  = '" & EscapeSqlLiteral(Trim(_patientDto.RefClinicMRNNo)) & "', "
             sSql += "  PTC_FOREIGNER = '" & EscapeSqlLiteral(Trim(_patientDto.Foreigner)) & "' "
 
             sSql += " WHERE PT_NO='" & EscapeSqlLiteral(_patientDto.PtNo) & "' "
