@@ -20,6 +20,9 @@ Partial Public Class RegistrationDAL
             _dbCommand.Connection = _DbConnection
             _OleDbTransaction = _DbConnection.BeginTransaction()
             _dbCommand.Transaction = _OleDbTransaction
+            SQL = " LOCK TABLE EDITLOGMAST IN EXCLUSIVE MODE "
+            _dbCommand.CommandText = SQL
+            _dbCommand.ExecuteNonQuery()
             SQL = " Select nvl(Max ( EDN_SLNO ),'0') From EDITLOGMAST   "
             _dbCommand.CommandText = SQL
             CFormeditnum = _dbCommand.ExecuteScalar() + 1
@@ -31,7 +34,7 @@ Partial Public Class RegistrationDAL
                 SQL &= "                           ""EDD_DATE"", "
                 SQL &= "                           ""EDC_REMARK"") "
                 SQL &= "     VALUES ('" & CFormeditnum & "', "
-                SQL &= "             '" & _patientDto.PtNo & "', "
+                SQL &= "             '" & Replace(_patientDto.PtNo, "'", "''") & "', "
                 SQL &= "             '" & "PATIENT" & "', "
                 SQL &= "             '" & _patientDto.UserCode & "', "
                 SQL &= "             TO_DATE('" & _dbFunctions.GetDateString(System.DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
@@ -119,9 +122,9 @@ Partial Public Class RegistrationDAL
             SQL &= "Ptc_Prdtcode = '" & _patientDto.Ptc_Prdtcode & "',"
             SQL &= "Ptc_Prstcode = '" & _patientDto.Ptc_Prstcode & "',"
             SQL &= "Ptc_Kincontactno = '" & _patientDto.Ptc_Kincontactno & "',"
-            SQL &= "Ptc_Guardian = '" & _patientDto.Ptc_Guardian & "',"
+            SQL &= "Ptc_Guardian = '" & Replace(_patientDto.Ptc_Guardian, "'", "''") & "',"
             SQL &= "Ptc_Guard_Recode = '" & _patientDto.Ptc_Guard_Recode & "',"
-            SQL &= "Ptc_Spouse = '" & _patientDto.Ptc_Spouse & "',"
+            SQL &= "Ptc_Spouse = '" & Replace(_patientDto.Ptc_Spouse, "'", "''") & "',"
             SQL &= "Ptc_Retired = '" & _patientDto.Ptc_Retired & "',"
             SQL &= "Ptc_Empid = '" & _patientDto.Ptc_Empid & "',"
             SQL &= "Srm_Ed_Vc_Relation = '" & _patientDto.Srm_Ed_Vc_Relation & "',"
@@ -139,7 +142,7 @@ Partial Public Class RegistrationDAL
             SQL &= "Ptd_Custapprovaldt = to_date('" & _patientDto.Ptd_Custapprovaldt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),"
             SQL &= "Ptc_Offempid = '" & _patientDto.Ptc_Offempid & "',"
             SQL &= "ptc_foreigner = '" & _patientDto.Foreigner & "'"
-            SQL &= " Where Pt_No = '" & Trim(_patientDto.PtNo) & "'"
+            SQL &= " Where Pt_No = '" & Trim(_patientDto.PtNo).Replace("'", "''") & "'"
             _dbCommand.CommandText = SQL
             _dbCommand.ExecuteScalar()
             If _patienteditDto.CformList.Count > 0 Then
@@ -153,7 +156,7 @@ Partial Public Class RegistrationDAL
                 SQL &= "                           ""EDD_DATE"", "
                 SQL &= "                           ""EDC_REMARK"") "
                 SQL &= "     VALUES ('" & CFormeditnum & "', "
-                SQL &= "             '" & _patientDto.PtNo & "', "
+                SQL &= "             '" & Replace(_patientDto.PtNo, "'", "''") & "', "
                 SQL &= "             '" & "CFORM" & "', "
                 SQL &= "             '" & _patientDto.UserCode & "', "
                 SQL &= "             TO_DATE('" & _dbFunctions.GetDateString(System.DateTime.Now, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
@@ -184,7 +187,7 @@ Partial Public Class RegistrationDAL
                 SQL &= " CFD_DOCEXPIRY = TO_DATE('" & _patientDto.DocExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
                 SQL &= " CFC_DOCISSUE = '" & Trim(_patientDto.IssuesDetails.Replace("'", "''")) & "',CFC_REMARKS = '" & Trim(_patientDto.PassRemarks.Replace("'", "''")) & "', CFC_DOCNO ='" & Trim(_patientDto.DocNo.Replace("'", "''")) & "', "
                 SQL &= " CFD_EDDATE= SYSDATE "
-                SQL &= " where pt_no='" & Trim(_patientDto.PtNo) & "'"
+                SQL &= " where pt_no='" & Trim(_patientDto.PtNo).Replace("'", "''") & "'"
                 _dbCommand.CommandText = SQL
                 _dbCommand.ExecuteScalar()
             ElseIf _patientDto.Foreigner = "Y" Then
@@ -192,7 +195,7 @@ Partial Public Class RegistrationDAL
                 SQL &= "(PT_NO,CFC_NATIONALTY, CFC_PASSPORTNO, CFC_ISSUEPLACE,CFD_ISSUEDDATE,"
                 SQL &= "CFD_PASSPORTEXPIRY,CFC_DOCNO,CFC_DOCISSUE,CFD_DOCDATE,"
                 SQL &= " CFD_DOCEXPIRY, CFC_REMARKS, CFD_EDDATE)"
-                SQL &= " VALUES ('" & Trim(_patientDto.PtNo) & "','" & Trim(_patientDto.FNationality) & "','" & Trim(_patientDto.PassportNo.Replace("'", "''"))
+                SQL &= " VALUES ('" & Trim(_patientDto.PtNo).Replace("'", "''") & "','" & Trim(_patientDto.FNationality) & "','" & Trim(_patientDto.PassportNo.Replace("'", "''"))
                 SQL &= "','" & Trim(_patientDto.IssuePlace.Replace("'", "''")) & "',TO_DATE('" & _patientDto.PassIssueDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
                 SQL &= " TO_DATE('" & _patientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy') , '" & Trim(_patientDto.DocNo.Replace("'", "''")) & "', '" & _patientDto.IssuesDetails.Replace("'", "''") & "',"
                 SQL &= " TO_DATE('" & _patientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'), "
@@ -207,8 +210,8 @@ Partial Public Class RegistrationDAL
                     SQL = " INSERT INTO APPLOG ( APC_MODULE , APD_DATE , APC_DOCNO , APD_DOCDATE , APC_TYPE ,  "
                     SQL &= "APC_BEFORE , APC_ACTION , APC_AFTER , PT_NO , US_CODE , APC_REASON , CREATED_US_CODE  "
                     SQL &= ", apc_mhcode, APC_MACHINE , APC_OSUSER , APC_MODULEFROM  ) VALUES ( '" & .APC_MODULE & "' , SYSDATE ,  "
-                    SQL &= "'" & .APC_DOCNO & "' ,to_date('" & .APD_DOCDATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), '" & .APC_TYPE & "' , '" & .APC_BEFORE & "' , '" & .APC_ACTION & "' , '" & .APC_AFTER & "' ,  "
-                    SQL &= "'" & .PT_NO & "' , '" & .US_CODE & "' , '" & .APC_REASON & "' , '" & .CREATED_US_CODE & "' , '" & .apc_mhcode & "','" & .APC_MACHINE & "','" & .APC_OSUSER & "','" & .APC_MODULEFROM & "')  "
+                    SQL &= "'" & .APC_DOCNO & "' ,to_date('" & .APD_DOCDATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'), '" & .APC_TYPE & "' , '" & Replace(.APC_BEFORE, "'", "''") & "' , '" & .APC_ACTION & "' , '" & Replace(.APC_AFTER, "'", "''") & "' ,  "
+                    SQL &= "'" & .PT_NO & "' , '" & .US_CODE & "' , '" & Replace(.APC_REASON, "'", "''") & "' , '" & .CREATED_US_CODE & "' , '" & .apc_mhcode & "','" & .APC_MACHINE & "','" & .APC_OSUSER & "','" & .APC_MODULEFROM & "')  "
                     _dbCommand.CommandText = SQL
                     _dbCommand.ExecuteNonQuery()
                 End With
