@@ -260,4 +260,48 @@ Public Class RegistrationBLLTests
         Assert.Equal("N", bll.GetReceiptDetailsForDeletion("P2", New Date(2024, 5, 2), "N"))
     End Sub
 
+    <Fact>
+    Public Sub PatientEditWithAnApostropheInTheGuardiansNameIsSavedAndLogged()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "editlogmast", "editlogdetl", "applog", "cform")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, firstname, ptc_guardian) VALUES ('P0001', 'JOHN', 'JOHN', 'MATHEW')")
+        Dim edits As New patienteditlog()
+        edits.pateditdetlist.Add(New patienteditdetllog With {.EDC_COLUMN = "PTC_GUARDIAN", .EDC_VALUEOLD = "MATHEW", .EDC_VALUENEW = "D'SOUZA", .EDC_COLUMNDESC = "Guardian"})
+        Dim log As New ApplogDto With {.APC_MODULE = "OP", .APC_DOCNO = "P0001", .APD_DOCDATE = New Date(2024, 5, 2, 10, 0, 0), .APC_TYPE = "PATIENT EDIT", .APC_BEFORE = "MATHEW",
+                                       .APC_ACTION = "E", .APC_AFTER = "D'SOUZA", .PT_NO = "P0001", .US_CODE = "ADMN", .APC_REASON = "GUARDIAN'S NAME CORRECTED", .CREATED_US_CODE = "ADMN", .apc_mhcode = "01"}
+
+        Assert.True(New RegistrationBLL().Editpatient(New PatientDto With {.PtNo = "P0001", .PtFirstName = "John", .Ptc_Guardian = "D'SOUZA", .UserCode = "ADMN"}, edits, log))
+
+        Assert.Equal("D'SOUZA", TestDb.Rows("SELECT ptc_guardian FROM patient WHERE pt_no = 'P0001'").Rows(0)(0))
+        Assert.Equal({"D'SOUZA", "GUARDIAN'S NAME CORRECTED"}, TestDb.Rows("SELECT apc_after, apc_reason FROM applog WHERE pt_no = 'P0001'").Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub PendingVisitRequisitionWithoutADoctorIsFound()
+        TestDb.StartPage()
+        TestDb.Empty("visitreqmast", "patient", "doctor", "speciality", "department")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no, vsc_type, vrc_reqtomhcode, do_code) VALUES ('VR1', 'P0001', 'N', '01', NULL)")
+
+        Dim found As DataTable = New RegistrationBLL().GetPendingvistRequisition("VR1")
+
+        Assert.Equal("John Mathew", found.Rows.Cast(Of DataRow).Single()("PTC_PTNAME"))
+    End Sub
+
+    <Fact>
+    Public Sub PatientUpdatedThroughTheApiKeepsItsReligionCodeAndHomePhone()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "religion", "salutation", "mstatus", "region", "bloodgroup", "introductionsource", "occupation", "organisation", "pattype")
+        TestDb.Exec("INSERT INTO religion (rl_code, rlc_desc) VALUES ('HIN', 'HINDU')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MS', 'MS.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_lophone, ptc_prphone) VALUES ('P0001', 'ANNA MATHEW', '0484-2400001', '0484-2800001')")
+        Dim updated As New PatientDto With {.PtNo = "P0001", .SalutationCode = "Ms.", .PtFullName = "ANNA MATHEW", .PtFirstName = "ANNA", .PtGender = "F", .PtDOB = New Date(1990, 6, 15), .YearAge = 33,
+                                            .PtReligion = "Hindu", .PtHomePhone = "0484-2400001", .PtWorkPhone = "0484-2800002", .HospitalCode = "01"}
+
+        Assert.Equal("P0001", New RegistrationBLL().CreatePatientAPI(updated))
+
+        Assert.Equal({"HIN", "0484-2400001", "0484-2800002"}, TestDb.Rows("SELECT rl_code, ptc_lophone, ptc_prphone FROM patient WHERE pt_no = 'P0001'").Rows(0).ItemArray)
+    End Sub
+
 End Class
