@@ -404,12 +404,15 @@ Partial Public Class RegistrationDAL
         Dim clsFunctions As New ClassDbFunctions
         Dim dblAutoSlno As String = ""
         Dim StrValue As String = ""
+        Dim trans As OleDbTransaction = Nothing
         Try
             Dim oSlno As Object
             con.ConnectionString = clsAppSettings.GetConnectionString
             con.Open()
             sClinicalUser = clsAppSettings.GetClinicalUser
             cmd.Connection = con
+            trans = con.BeginTransaction()
+            cmd.Transaction = trans
             sQuery = " DELETE FROM  PATDOCUMENTDETL WHERE PT_NO=? "
             cmd.CommandText = sQuery
             cmd.Parameters.Clear()
@@ -452,8 +455,10 @@ Partial Public Class RegistrationDAL
                     cmd.ExecuteNonQuery()
                 Next
             End With
+            trans.Commit()
             Return True
         Catch ex As Exception
+            If trans IsNot Nothing Then trans.Rollback()
             clsAppSettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
