@@ -491,13 +491,12 @@ Partial Public Class RegistrationDAL
                 sSql = sSql & "And Taluk.Tkc_Desc Like '%' || ? || '%' "
                 _poCommand.Parameters.AddWithValue("@filter", filter.ToUpper)
             End If
-            ' Oracle applies Rownum before Order By, so the cap keeps the first nRows rows found
-            ' and sorts only those, not the first nRows alphabetically. Zero or a negative count
-            ' means no cap.
-            If nRows > 0 Then
-                sSql = sSql & "And Rownum <= " & CStr(nRows)
-            End If
+            ' The rows are sorted before the cap, so it keeps the first nRows alphabetically. Zero
+            ' or a negative count means no cap.
             sSql = sSql & " Order By Taluk.Tkc_Desc"
+            If nRows > 0 Then
+                sSql = "select * from (" & sSql & ") where Rownum <= " & CStr(nRows)
+            End If
             _poCommand.CommandText = sSql
 
             Using _poDataReader As OleDb.OleDbDataReader = _poCommand.ExecuteReader

@@ -432,11 +432,10 @@ Partial Public Class RegistrationDAL
             sSql &= "And State.Stc_Status(+) = 'Y' "
 
             ' An nRows of 0 or less means no row cap.
-            If nRows > 0 Then
-                sSql &= "And Rownum <= " & nRows
-            End If
-
             sSql &= " Order By Rgc_Desc"
+            If nRows > 0 Then
+                sSql = "select * from (" & sSql & ") where Rownum <= " & nRows
+            End If
 
             ocm.CommandText = sSql
             Using dtrd As OleDbDataReader = ocm.ExecuteReader()
@@ -484,11 +483,10 @@ Partial Public Class RegistrationDAL
                 sSql &= "And Upper(District.Dt_Desc) Like'%" + Replace(filter.ToUpper(), "'", "''") + "%' "
             End If
 
-            If nRows > 0 Then
-                sSql &= "And Rownum <= " & nRows
-            End If
-
             sSql &= " Order By District.Dt_Desc"
+            If nRows > 0 Then
+                sSql = "select * from (" & sSql & ") where Rownum <= " & nRows
+            End If
 
             ocm.CommandText = sSql
             Using dtrd As OleDbDataReader = ocm.ExecuteReader()

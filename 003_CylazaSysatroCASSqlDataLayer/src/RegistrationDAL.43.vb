@@ -232,12 +232,12 @@ Partial Public Class RegistrationDAL
                 strSQL = strSQL & " And Upper(Region.Rgc_Desc) Like ? "
                 cmd.Parameters.AddWithValue("Rgc_Desc", "%" & sWord.ToUpper() & "%")
             End If
-            If nRows > 0 Then
-                ' Rownum is applied before Order By, so this caps the rows fetched rather than
-                ' picking the first nRows alphabetically. A value of 0 or less means no cap.
-                strSQL = strSQL & "And Rownum <= " & nRows
-            End If
             strSQL = strSQL & " Order By Rgc_Desc"
+            If nRows > 0 Then
+                ' The rows are sorted before the cap, so it keeps the first nRows alphabetically.
+                ' A value of 0 or less means no cap.
+                strSQL = "select * from (" & strSQL & ") where Rownum <= " & nRows
+            End If
             cmd.CommandText = strSQL
             Using redValues As Data.OleDb.OleDbDataReader = cmd.ExecuteReader
 
