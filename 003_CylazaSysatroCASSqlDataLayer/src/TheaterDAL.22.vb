@@ -332,7 +332,7 @@ Partial Public Class TheaterDAL
 
             ' SelStaffID holds IDs joined by "','", so "U1','U2','U3" gives three IDs. Each ID
             ' gets its own placeholder and parameter, keeping the values out of the SQL text.
-            Dim _staffIds As String() = If(SelStaffID, "").Split(New String() {"','"}, StringSplitOptions.None)
+            Dim _staffIds As String() = If(SelStaffID, "").Split(New String() {"','"}, StringSplitOptions.RemoveEmptyEntries)
             Dim _staffPlaceholders As String = ""
             For _i As Integer = 0 To _staffIds.Length - 1
                 If _i > 0 Then
@@ -341,8 +341,11 @@ Partial Public Class TheaterDAL
                 _staffPlaceholders = _staffPlaceholders & "?"
             Next
             ' The number of placeholders must equal _staffIds.Length, and the parameters below are
-            ' added in the same order.
-            _Sql = _Sql & " AND USERS.US_CODE NOT IN (" & _staffPlaceholders & ") "
+            ' added in the same order. With no ID the filter is left out, as NOT IN with an empty
+            ' ID (bound as NULL) would exclude every row.
+            If _staffIds.Length > 0 Then
+                _Sql = _Sql & " AND USERS.US_CODE NOT IN (" & _staffPlaceholders & ") "
+            End If
             ' Both sides are upper-cased, so the match is case-insensitive. A "%" or "_" typed in
             ' SearchVal acts as a LIKE wildcard.
             _Sql = _Sql & " AND UPPER (USERS.USC_NAME) LIKE '%' || ? || '%' "
