@@ -332,7 +332,7 @@ Partial Public Class TheaterDAL
             Dim dtAppn As New DataTable
             ' The log details are read with the same match as the update. If no row comes back, Rows(0) below throws
             ' and the cancellation is rolled back with the insert.
-            sSql = "SELECT TH_CODE,SR_CODE,OT_CODE,TBD_DATE FROM THEATBOOK WHERE nvl(TB_SLNOUQ,TB_SLNO)=? "
+            sSql = "SELECT TH_CODE,SR_CODE,OT_CODE,TBD_DATE,PT_NO FROM THEATBOOK WHERE nvl(TB_SLNOUQ,TB_SLNO)=? "
             cmd.CommandText = sSql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("TB_SLNO", If(BookSlno, ""))
@@ -373,7 +373,7 @@ Partial Public Class TheaterDAL
             cmd.Parameters.AddWithValue("APC_DOCNO", If(BookSlno, ""))
             cmd.Parameters.AddWithValue("APC_BEFORE", " (TH-" & dtAppn.Rows(0)("TH_CODE") & "SR-" & dtAppn.Rows(0)("OT_CODE") & ")")
             cmd.Parameters.AddWithValue("APC_AFTER", " (TH-" & dtAppn.Rows(0)("TH_CODE") & "TB-" & dtAppn.Rows(0)("OT_CODE") & ")")
-            cmd.Parameters.AddWithValue("PT_NO", "" & dtAppn.Rows(0)("SR_CODE"))
+            cmd.Parameters.AddWithValue("PT_NO", "" & dtAppn.Rows(0)("PT_NO"))
             cmd.Parameters.AddWithValue("US_CODE", "" & System.Web.HttpContext.Current.Session("UserCode"))
             cmd.Parameters.AddWithValue("APC_REASON", Remark)
             cmd.Parameters.AddWithValue("CREATED_US_CODE", User)
