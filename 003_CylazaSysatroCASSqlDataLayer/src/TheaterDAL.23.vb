@@ -50,12 +50,16 @@ Partial Public Class TheaterDAL
                     If HosOtRate <= 0 Then
                         HosOtRate = .OperationRate
                     End If
-                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per 	from  SURTHEATER  where sr_code ='" & .SurgeryCode & "' and rc_code ='" & .RoomCatCode.Trim() & "' and SRC_MHCODE='" & .MultiHospitalCode & "' "
+                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per 	from  SURTHEATER  where sr_code = ? and rc_code = ? and SRC_MHCODE= ? "
 
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .RoomCatCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     Using rd As OleDbDataReader = cmd.ExecuteReader
                         dt.Load(rd)
                     End Using
+                    cmd.Parameters.Clear()
                     If dt.Rows.Count > 0 Then
                         If dt.Rows(0)("srn_per") > 0 Then
                             HosThrRate = (HosOtRate * dt.Rows(0)("srn_per")) / 100
@@ -73,11 +77,16 @@ Partial Public Class TheaterDAL
 
 
                     dt = New DataTable
-                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per from  SURANESTH  where sr_code = '" & .SurgeryCode.Trim() & "' and rc_code ='" & .RoomCatCode.Trim() & "'	and AN_CODE='" & .AnesthesiaType.Trim() & "' AND SRC_MHCODE='" & .MultiHospitalCode.Trim() & "'"
+                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per from  SURANESTH  where sr_code = ? and rc_code = ?	and AN_CODE= ? AND SRC_MHCODE= ?"
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .RoomCatCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .AnesthesiaType.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     Using rdAnth As OleDbDataReader = cmd.ExecuteReader
                         dt.Load(rdAnth)
                     End Using
+                    cmd.Parameters.Clear()
                     If dt.Rows.Count > 0 Then
                         If dt.Rows(0)("srn_per") > 0 Then
                             AnesRte = (HosOtRate * dt.Rows(0)("srn_per")) / 100
@@ -93,18 +102,24 @@ Partial Public Class TheaterDAL
 
                 Else
 
-                    SqlStr = "select nvl(srn_amount ,0) from opSUROPERATION    where sr_code = '" & .SurgeryCode.Trim() & "'  and OPSUROPERATION.OSC_MHCODE='" & .MultiHospitalCode.Trim() & "' "
+                    SqlStr = "select nvl(srn_amount ,0) from opSUROPERATION    where sr_code = ?  and OPSUROPERATION.OSC_MHCODE= ? "
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     HosOtRate = cmd.ExecuteScalar
+                    cmd.Parameters.Clear()
 
                     If HosOtRate <= 0 Then
                         HosOtRate = .OperationRate
                     End If
-                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per 	from  OPSURTHEATER  where sr_code ='" & .SurgeryCode & "'  and TSC_MHCODE='" & .MultiHospitalCode & "' "
+                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per 	from  OPSURTHEATER  where sr_code = ?  and TSC_MHCODE= ? "
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     Using rd As OleDbDataReader = cmd.ExecuteReader
                         dt.Load(rd)
                     End Using
+                    cmd.Parameters.Clear()
                     If dt.Rows.Count > 0 Then
                         If dt.Rows(0)("srn_per") > 0 Then
                             HosThrRate = (HosOtRate * dt.Rows(0)("srn_per")) / 100
@@ -120,11 +135,15 @@ Partial Public Class TheaterDAL
                         HosThrRate = .TheterGrossAmount
                     End If
                     dt = New DataTable
-                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per from  OPSURANESTH  where sr_code = '" & .SurgeryCode.Trim() & "' and  AN_CODE='" & .AnesthesiaType.Trim() & "' AND ASC_MHCODE='" & .MultiHospitalCode.Trim() & "'"
+                    SqlStr = "select nvl(srn_amount ,0) srn_amount,nvl(srn_per ,0) srn_per from  OPSURANESTH  where sr_code = ? and  AN_CODE= ? AND ASC_MHCODE= ?"
                     cmd.CommandText = SqlStr
+                    cmd.Parameters.AddWithValue("?", .SurgeryCode.Trim())
+                    cmd.Parameters.AddWithValue("?", .AnesthesiaType.Trim())
+                    cmd.Parameters.AddWithValue("?", .MultiHospitalCode.Trim())
                     Using rdAnth As OleDbDataReader = cmd.ExecuteReader
                         dt.Load(rdAnth)
                     End Using
+                    cmd.Parameters.Clear()
                     If dt.Rows.Count > 0 Then
                         If dt.Rows(0)("srn_per") > 0 Then
                             AnesRte = (HosOtRate * dt.Rows(0)("srn_per")) / 100
