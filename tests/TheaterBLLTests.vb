@@ -77,6 +77,66 @@ Public Class TheaterBLLTests
     End Sub
 
     <Fact>
+    Public Sub ABlockOverTwoWholeBookingsIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("blocktheatre", "theatbook")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, th_code, ot_code, tbc_mhcode, tbd_date, tbd_enddate) VALUES ('T1', 'TH1', 'OT1', '01', $1, $2), ('T2', 'TH1', 'OT1', '01', $3, $4)",
+                    SurgeryDay, SurgeryDay.AddHours(1), SurgeryDay.AddHours(1.5), SurgeryDay.AddHours(2.5))
+
+        Dim result = New TheaterBLL().BlockUnblockTable(New TheatreBlockDTO With {.Mode = "N", .ThCode = "TH1", .TabCode = "OT1", .BkFrom = SurgeryDay.AddHours(-0.5), .BkTo = SurgeryDay.AddHours(3),
+            .BkRemarks = "MAINTENANCE", .UserCode = "ADMN", .MultiHospitalCode = "01"})
+
+        Assert.Equal("Appointment already exists for the time slot", result)
+        Assert.Equal(0, TestDb.Rows("SELECT blk_slno FROM blocktheatre").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ABookingOfTwoSurgeriesIsCancelledByItsUniqueSerial()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook", "applog")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, tb_slnouq, sr_code, pt_no, th_code, ot_code, tbc_mhcode, tbd_date) VALUES ('T1', 'TB1', 'SR1', 'P1', 'TH1', 'OT1', '01', $1), ('T2', 'TB1', 'SR2', 'P1', 'TH1', 'OT1', '01', $1)",
+                    SurgeryDay)
+
+        Dim cancelled = New TheaterBLL().CancelBooking("TB1", "PATIENT UNFIT", "ADMN")
+
+        Assert.Equal(True, cancelled)
+        Assert.Equal({"Y", "Y"}, TestDb.Rows("SELECT tb_cancel FROM theatbook ORDER BY tb_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Dim log = TestDb.Rows("SELECT apc_docno, pt_no FROM applog").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"TB1", "P1"}, log.ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub OtherStaffAreListedWhenNoneIsSelected()
+        TestDb.StartPage()
+        TestDb.Empty("users", "userclinics", "salutation")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, usc_realname, usc_status, sa_code) VALUES ('U1', 'ANITHA', 'ANITHA JOSE', 'Y', 'MS'), ('U2', 'BINDU', 'BINDU RAJ', 'Y', 'MS')")
+        TestDb.Exec("INSERT INTO userclinics (us_code, mh_code, grp_key) VALUES ('U1', '01', 3), ('U2', '01', 3)")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MS', 'Ms.')")
+
+        Dim all = New TheaterBLL().GetOtherStaffs()
+        Dim others = New TheaterBLL().GetOtherStaffs("", "U1")
+
+        Assert.Equal({"U1", "U2"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("US_CODE"))).ToArray())
+        Assert.Equal("Ms. Bindu Raj", others.Rows.Cast(Of DataRow).Single()("REALNAME"))
+    End Sub
+
+    <Fact>
+    Public Sub SchemeProceduresOfASurgeryArePricedFromTheSchemesOperationFee()
+        TestDb.StartPage()
+        TestDb.Empty("ipsurothr", "prodescription", "prodescription_multi", "prdescdetl", "schemeip", "suroperationscheme")
+        TestDb.Exec("INSERT INTO ipsurothr (sr_code, pd_code, rc_code, src_mhcode, srn_qty, srn_operper) VALUES ('SR1', 'PD1', 'RC1', '01', 1, 10)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'ASSISTANT SURGEON')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01')")
+        TestDb.Exec("INSERT INTO suroperationscheme (sr_code, src_mhcode, sc_code, rc_code, srn_amount) VALUES ('SR1', '01', 'SC1', 'RC1', 20000)")
+
+        Dim procedures = New TheaterBLL().GetOtherProceduresDetailsIP("SR1", "RC1", "01", "SC1", "", "")
+
+        Dim line = procedures.Rows.Cast(Of DataRow).Single()
+        Assert.Equal("ASSISTANT SURGEON", line("PROCEDURENAME"))
+        Assert.Equal(2000D, CDec(line("Amount")))
+    End Sub
+
+    <Fact>
     Public Sub SurgeryNamesOfABookingAndOfARequestAreJoined()
         TestDb.StartPage()
         TestDb.Empty("theatbook", "patsurreqmast", "surmast")
