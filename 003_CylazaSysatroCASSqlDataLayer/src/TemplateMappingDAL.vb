@@ -28,6 +28,10 @@ Public Class TemplateMappingDAL
             objOleDbCommand.Connection = objOleDbConnection
             objOleDbTransaction = objOleDbConnection.BeginTransaction()
             objOleDbCommand.Transaction = objOleDbTransaction
+            ' The table is locked for the rest of this transaction, so only one save at a time
+            ' reads the highest DTN_SLNO and numbers its rows from it.
+            objOleDbCommand.CommandText = "LOCK TABLE DRTEMPLATES IN EXCLUSIVE MODE"
+            objOleDbCommand.ExecuteNonQuery()
             ' Except when copying, this first removes the doctor's existing mappings for this
             ' type. Mode "G" clears the group rows, which have no TMN_SLNO. Any other mode clears
             ' the single-template rows, which have no TGN_SLNO. A copy only adds rows to what is
@@ -46,10 +50,12 @@ Public Class TemplateMappingDAL
                 objOleDbCommand.ExecuteNonQuery()
             End If
 
-            ' GetSLNO returns the current highest DTN_SLNO, or 0 when the table is empty. Each
-            ' inserted row takes the next number. If the max is 41 and three new rows are
-            ' inserted, they get 42, 43 and 44.
-            slno = GetSLNO()
+            ' This reads the current highest DTN_SLNO inside the transaction, or 0 when the table
+            ' is empty. Each inserted row takes the next number. If the max is 41 and three new
+            ' rows are inserted, they get 42, 43 and 44.
+            objOleDbCommand.Parameters.Clear()
+            objOleDbCommand.CommandText = "Select nvl(max(DTN_SLNO),0) from DRTEMPLATES"
+            slno = CInt(objOleDbCommand.ExecuteScalar())
             _mapdto.SLNO = slno
             For Each row In _templateMap
                 ' Only rows marked "Y" are saved. Rows that are not selected stay deleted after
