@@ -537,12 +537,15 @@ Partial Public Class TVDisplaySystemDAL
             ocmd.Parameters.AddWithValue("?", Trim(_Room))
             ocmd.Parameters.AddWithValue("?", If(TokenSlno, ""))
             ocmd.ExecuteNonQuery()
-            ' Both updates commit together; if either fails the method returns False without
-            ' logging and nothing is committed.
+            ' Both updates commit together; if either fails the method logs the error, returns
+            ' False and nothing is committed.
             otran.Commit()
             sqlcon.Close()
             Return True
         Catch ex As Exception
+            _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
+                                        & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl _
+                                        & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             ocmd.Dispose()
