@@ -6,7 +6,7 @@ Partial Public Class TVDisplaySystemDAL
 
     ''' <summary>
     ''' Marks a token as arrived, which drops it from the call lists. Returns True when the update
-    ''' ran, even if no token matched. Any failure returns False with no error detail.
+    ''' ran, even if no token matched. Any failure is logged and returns False.
     ''' </summary>
     Public Function UpdateArrival(ByVal TokenSlno As String) As Boolean
         Dim objAppSettings As New AppSettings
@@ -37,6 +37,7 @@ Partial Public Class TVDisplaySystemDAL
 
             Return True
         Catch ex As Exception
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             cmd.Dispose()
