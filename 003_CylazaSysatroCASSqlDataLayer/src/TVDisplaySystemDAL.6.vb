@@ -575,6 +575,9 @@ Partial Public Class TVDisplaySystemDAL
             ocmd.ExecuteNonQuery()
             Return True
         Catch ex As Exception
+            _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name _
+                                        & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl _
+                                        & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             ocmd.Dispose()
