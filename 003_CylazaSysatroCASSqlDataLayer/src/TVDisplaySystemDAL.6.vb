@@ -75,6 +75,8 @@ Partial Public Class TVDisplaySystemDAL
         Try
             ' The serial is numbered per hospital: NVL turns an empty table into 0, so the first
             ' token gets 1, and if the current max for MH_CODE is 41 the new row gets 42.
+            ocmd.CommandText = "LOCK TABLE tvautotokens IN EXCLUSIVE MODE"
+            ocmd.ExecuteNonQuery()
             SqlStr = SqlStr & "  SELECT NVL(MAX(tvautotokens.TTN_SLNO),0)+1   FROM tvautotokens WHERE MH_CODE=? "
             ocmd.CommandText = SqlStr
             ocmd.Parameters.AddWithValue("?", If(mh_code, ""))
