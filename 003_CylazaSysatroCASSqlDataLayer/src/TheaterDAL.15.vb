@@ -655,14 +655,14 @@ Partial Public Class TheaterDAL
                             strsql += "           AS anesthPercentAmount,"
                         Else
                             ' Same scalar subquery rule as the scheme branch: at most one
-                            ' SUROPERATION row, and NULL when none matches.
-                            strsql += "       ( (( (SELECT NVL (SUROPERATION.SRN_AMOUNT, 0) "
+                            ' SUROPERATION row, and zero through the outer NVL when none matches.
+                            strsql += "       ( (( NVL((SELECT NVL (SUROPERATION.SRN_AMOUNT, 0) "
                             strsql += "              FROM SUROPERATION "
                             strsql = strsql & "             WHERE     SUROPERATION.SR_CODE = ? "
                             dbCmd.Parameters.AddWithValue("?", SurgCode.Trim())
                             strsql = strsql & "                   AND SUROPERATION.RC_CODE = ? "
                             dbCmd.Parameters.AddWithValue("?", RcCode.ToString().Trim())
-                            strsql = strsql & "                   AND SUROPERATION.SRC_MHCODE = ?) "
+                            strsql = strsql & "                   AND SUROPERATION.SRC_MHCODE = ?), 0) "
                             dbCmd.Parameters.AddWithValue("?", Mh_code.Trim())
                             strsql += "          * NVL (suranesth.SRN_PER, 0))/100) "
                             strsql = strsql & "        / " & _dtAntheDoc.Select("AnesthType <> 'NONE' and Removed<>1").CopyToDataTable.Rows.Count & ") "
