@@ -88,6 +88,21 @@ Public Class TVDisplaySystemBLLTests
     End Sub
 
     <Fact>
+    Public Sub DisplayRoomsAreThoseOfTheHospital()
+        TestDb.StartPage()
+        PutHospital()
+        TestDb.Empty("tvdisproommapping", "equipments")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('02', 'TOWN CLINIC')")
+        TestDb.Exec("INSERT INTO tvpatcallrooms (trn_slno, mh_code, trc_desc, trc_displayname) VALUES (1, '01', 'X-RAY', 'ROOM 1'), (2, '02', 'SCAN', 'ROOM 2')")
+        TestDb.Exec("INSERT INTO equipments (eq_code, eq_name) VALUES ('E1', 'X-RAY UNIT')")
+        TestDb.Exec("INSERT INTO tvdisproommapping (tmn_slno, trn_slno, mh_code, eq_code) VALUES (1, 1, '01', 'E1'), (2, 2, '02', 'E1')")
+
+        Dim rooms As DataTable = New TVDisplaySystemBLL().GetDisplayRoom("01")
+
+        Assert.Equal({"ROOM 1"}, rooms.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TRC_DISPLAYNAME"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub DeletedRoomLeavesTheList()
         TestDb.StartPage()
         PutHospital()
