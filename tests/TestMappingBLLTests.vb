@@ -34,4 +34,17 @@ Public Class TestMappingBLLTests
         Assert.Equal("BUN", New TestMappingBLL().GetEquipmentProcedureMapping("E2").Rows.Cast(Of DataRow).Single()("EPC_PDCODE"))
     End Sub
 
+    <Fact>
+    Public Sub AntibioticsAreListedForMapping()
+        TestDb.StartPage()
+        TestDb.Empty("antibiotics")
+        TestDb.Exec("INSERT INTO antibiotics (an_code, anc_desc) VALUES ('A2', 'VANCOMYCIN'), ('A1', 'AMIKACIN')")
+
+        Dim found As DataTable = New TestMappingBLL().LoadAllOrganismsForItemMapping("E1")
+
+        Assert.Equal({"AMIKACIN", "VANCOMYCIN"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEM_DESC"))).ToArray())
+        Assert.Equal({"A1", "A2"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEM_CODE"))).ToArray())
+        Assert.Equal("E1", found.Rows(0)("EQ_CODE"))
+    End Sub
+
 End Class
