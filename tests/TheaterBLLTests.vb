@@ -52,6 +52,34 @@ Public Class TheaterBLLTests
     End Sub
 
     <Fact>
+    Public Sub PackageAnaesthesiaShareIsSplitAmongTheAnaesthetists()
+        TestDb.StartPage()
+        TestDb.Empty("trns_pksurcharge", "surmast_multi", "tax", "doctor", "speciality")
+        TestDb.Exec("INSERT INTO trns_pksurcharge (sr_code, pkc_ipop, pk_opukslnooripno, pk_code, pk_operationamt, pk_anesthesiaper, pk_anesthesiaamt) VALUES ('SR1', 'I', 'IP1', 'PK1', 20000, 20, 0)")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'MEERA NAIR')")
+        Dim anaesthetists As New DataTable
+        For Each name In {"AnesthType", "AnesthTypeName", "do_code", "Doc_Name", "SRN_OPPER", "SRN_GROSS", "SRN_NETAMOUNT", "SRN_INCENTPER", "insured", "Saved",
+                          "TAXDESC", "TAXCODE", "TAXPER", "TOTTAX", "TOTTAXCH", "TOTTAXCR", "SRN_TAXSPLITPER"}
+            anaesthetists.Columns.Add(name)
+        Next
+        anaesthetists.Columns.Add("Removed", GetType(Integer))
+        anaesthetists.Columns.Add("DicPercent", GetType(Decimal))
+        anaesthetists.Columns.Add("DiscAmount", GetType(Decimal))
+        For Each doctor In {({"FIRSTANAS", "First Anaesthesiologist", "D001", "ANIL KUMAR"}), ({"SECONDANAS", "Second Anaesthesiologist", "D002", "MEERA NAIR"})}
+            Dim row = anaesthetists.NewRow()
+            row("AnesthType") = doctor(0) : row("AnesthTypeName") = doctor(1) : row("do_code") = doctor(2) : row("Doc_Name") = doctor(3)
+            row("Removed") = 0 : row("DicPercent") = 0D : row("DiscAmount") = 0D
+            anaesthetists.Rows.Add(row)
+        Next
+
+        Dim fees As DataTable = New TheaterBLL().GetAnesthetiologistIPFeeDetailsEdit(anaesthetists, "SR1", "IP1", "01", "AN1", "RC1", "", pkCode:="PK1")
+
+        Assert.Equal({10D, 10D}, fees.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SRN_OPPER"))).ToArray())
+        Assert.Equal({2000D, 2000D}, fees.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SRN_GROSS"))).ToArray())
+        Assert.Equal({2000D, 2000D}, fees.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SRN_NETAMOUNT"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub BlockRescheduleAndSurgeryTakeTheYearsNextSerials()
         TestDb.StartPage()
         TestDb.Empty("blocktheatre", "theatbook", "theatbookresourcesdetl", "patsurgpostreq", "applog", "patsurgery")
