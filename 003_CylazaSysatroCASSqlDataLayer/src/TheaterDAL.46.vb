@@ -63,7 +63,6 @@ Partial Public Class TheaterDAL
                 strSQLstring = strSQLstring & "       AND SO.SR_CODE = SOS.SR_CODE(+)  "
                 strSQLstring = strSQLstring & "      AND ST.RC_CODE=STS.RC_CODE(+)  "
                 strSQLstring = strSQLstring & "      AND ST.SR_CODE=STS.SR_CODE(+)  "
-                strSQLstring = strSQLstring & "   and   SOS.SC_CODE=STS.SC_CODE    "
                 strSQLstring = strSQLstring & "    AND SO.RC_CODE=ST.RC_CODE  "
                 strSQLstring = strSQLstring & "    AND SO.SR_CODE=ST.SR_CODE  "
                 strSQLstring = strSQLstring & "        AND  SO.SR_CODE = ?  "
