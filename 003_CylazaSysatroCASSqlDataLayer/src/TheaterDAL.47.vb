@@ -149,7 +149,7 @@ Partial Public Class TheaterDAL
                 strSql += "                        AND THEATBOOK.PT_NO = IPADMISS.PT_NO "
             End If
             strSql += "                        AND THEATBOOK.SR_CODE = SURMAST.SR_CODE(+) "
-            strSql += "                        AND IPD_DISC IS NULL  AND IPADMISS.IPC_MHCODE = THEATBOOK.TBC_MHCODE "
+            strSql += "                        AND IPD_DISC IS NULL  AND IPADMISS.IPC_MHCODE = THEATBOOK.TBC_MHCODE(+) "
             strSql += "                        AND IPADMISS.IPC_MHCODE = '" & Replace(MhCode, "'", "''") & "' "
             strSql += "                        AND IPC_STATUS IS NULL "
             strSql += "                 UNION ALL "
@@ -241,7 +241,7 @@ Partial Public Class TheaterDAL
                 strSql += "                        AND THEATBOOK.PT_NO = PATIENT.PT_NO "
             End If
             strSql += "                        AND THEATBOOK.IP_NO IS NULL "
-            strSql += "                        AND THEATBOOK.SR_CODE = SURMAST.SR_CODE(+)  AND  VISITMAST.MH_CODE  = THEATBOOK.TBC_MHCODE "
+            strSql += "                        AND THEATBOOK.SR_CODE = SURMAST.SR_CODE(+)  AND  VISITMAST.MH_CODE  = THEATBOOK.TBC_MHCODE(+) "
             strSql += "                        AND VISITMAST.MH_CODE = '" & Replace(MhCode, "'", "''") & "' "
             strSql += "                 ORDER BY 4 DESC), "
             strSql += "             DISPLAYSTAUS "
