@@ -179,4 +179,40 @@ Public Class TheaterBLLTests
         Assert.Equal({"Hernia Repair", "Skin Biopsy"}, requested.Split(","c).OrderBy(Function(n) n).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ADoctorsBookingThatOverlapsOnlyPartOfAnotherIsFoundAsAClash()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook", "theatbookresourcesdetl", "patient", "salutation", "surmast", "doctor")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW'), ('P2', 'ANNA JOSEPH')")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('SR1', 'HERNIA REPAIR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, pt_no, sr_code, tbd_date, tbd_enddate) VALUES ('T1', 'P1', 'SR1', $1, $2), ('T2', 'P2', 'SR1', $3, $4)",
+                    SurgeryDay, SurgeryDay.AddHours(2), SurgeryDay.AddHours(1), SurgeryDay.AddHours(3))
+        TestDb.Exec("INSERT INTO theatbookresourcesdetl (tb_slno, tbc_type, do_code, mh_code) VALUES ('T1', 'SR', 'D001', '01'), ('T2', 'SR', 'D001', '01')")
+
+        Dim bookings = New TheaterBLL().GetDocAvailability("T2", "D001")
+
+        Assert.Equal({"P1", "P2"}, bookings.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PT_NO"))).OrderBy(Function(n) n).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AnInPatientWithoutATheatreBookingIsListedWhenAllAreShown()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "patient", "salutation", "admnreason", "bed", "nurstation", "doctor", "theatbook", "surmast", "visitmast", "visitdetl", "pat_dis_status", "thdisplaystatus")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'SURGERY')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, rs_code, bd_code, do_code, ipd_date, ipc_mhcode) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'MR', 'R1', 'B1', 'D001', $1, '01')",
+                    Date.Today)
+
+        Dim patients = New TheaterBLL().GetPatientList("", "01", True)
+
+        Dim row = patients.Rows.Cast(Of DataRow).Single()
+        Assert.Equal("IP1", row("IP_NO"))
+        Assert.True(IsDBNull(row("TB_SLNO")))
+    End Sub
+
 End Class
