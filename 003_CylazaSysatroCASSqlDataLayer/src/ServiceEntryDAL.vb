@@ -121,8 +121,10 @@ Public Class ServiceEntryDAL
                 _SqlQueryString &= "         AND SCHEMEDETl.PD_CODE(+) = VW_PRODESCRIPTION.PD_CODE "
                 _SqlQueryString = _SqlQueryString & "         AND SCHEMEDETl.SC_CODE = " & Bind(_OleDbCommand, ScCode.Trim) & " "
                 _SqlQueryString = _SqlQueryString & "         AND SCHEMEIP.SCC_mhCODE(+) = " & Bind(_OleDbCommand, Hoc_Code.Trim) & " "
+                _SqlQueryString &= "         AND SCHEMEIP.PD_CODE(+) = VW_PRODESCRIPTION.PD_CODE "
+                _SqlQueryString = _SqlQueryString & "         AND SCHEMEIP.SC_CODE(+) = " & Bind(_OleDbCommand, ScCode.Trim) & " "
                 _SqlQueryString &= "         AND NVL (SCHEMEIP.SC_STATUS, 'Y') = 'Y' "
-                _SqlQueryString = _SqlQueryString & "         AND SCHEMEIP.RC_CODE = " & Bind(_OleDbCommand, RcCode.Trim) & " "
+                _SqlQueryString = _SqlQueryString & "         AND SCHEMEIP.RC_CODE(+) = " & Bind(_OleDbCommand, RcCode.Trim) & " "
                 _SqlQueryString &= "  AND (NVL (VW_PRODESCRIPTION.PDC_RESULTENTRY, 'N') = 'N')"
                 _SqlQueryString &= "ORDER BY DECODE (NVL (SCHEMEDETl.SCHEME_DESC, '0'), "
                 _SqlQueryString &= "                 '0', VW_PRODESCRIPTION.PDC_DESC, "
@@ -340,7 +342,7 @@ Public Class ServiceEntryDAL
             _OleDbConnection.ConnectionString = appSetting.GetConnectionString
             _OleDbConnection.Open()
             _OleDbCommand.Connection = _OleDbConnection
-            _SqlQueryString = " SELECT "
+            _SqlQueryString = " SELECT * FROM( SELECT "
             _SqlQueryString = _SqlQueryString & " PK.PD_CODE ProCode,"
             _SqlQueryString = _SqlQueryString & " VW_PRODESCRIPTION.PDC_DESC ProDesc,"
             _SqlQueryString = _SqlQueryString & " VW_PRODESCRIPTION.PDC_ALIAS ProAlias,"
@@ -380,12 +382,12 @@ Public Class ServiceEntryDAL
                 _SqlQueryString = _SqlQueryString & " AND (VW_PRODESCRIPTION.PDC_DESC like '%' || " & Bind(_OleDbCommand, ProcedureName.ToUpper) & " || '%'"
                 _SqlQueryString = _SqlQueryString & "  OR VW_PRODESCRIPTION.PDC_ALIAS like '%' || " & Bind(_OleDbCommand, ProcedureName.ToUpper) & " || '%') "
             End If
-            _SqlQueryString = _SqlQueryString & " AND ROWNUM                          < 50"
             _SqlQueryString = _SqlQueryString & " AND PK.PD_CODE=VW_PRODESCRIPTION.PD_CODE"
             _SqlQueryString = _SqlQueryString & " AND PK_OPUKSLNOORIPNO=" & Bind(_OleDbCommand, IPNO)
             _SqlQueryString = _SqlQueryString & " AND PK_CODE          =" & Bind(_OleDbCommand, PkCode)
             _SqlQueryString = _SqlQueryString & " AND PKC_IPOP       ='I'"
             _SqlQueryString = _SqlQueryString & " ORDER BY VW_PRODESCRIPTION.PDC_DESC ASC "
+            _SqlQueryString = _SqlQueryString & " )where rownum < 50 "
 
             _OleDbCommand.CommandText = _SqlQueryString
             Using _OleDbDataReader = _OleDbCommand.ExecuteReader
@@ -793,6 +795,8 @@ Public Class ServiceEntryDAL
                         _sqlQueryString &= "'')"
                     End If
 
+                    _NewValue = 0
+
                     If Not IsNothing(_ServiceEntryDto.RPC_Scheme) Then
 
                         Dim _RpcSchemeFlag As String = If(IsDBNull(_ServiceEntryDto.RPC_Scheme), "N", _ServiceEntryDto.RPC_Scheme)
@@ -878,6 +882,8 @@ Public Class ServiceEntryDAL
                     End If
                     _sqlQueryString &= " WHERE SV_SLNO = " & Bind(_OleDbCommand, _ServiceEntryDto.ServiceSlno)
 
+                    _EditNewValue = 0
+
                     If Not IsNothing(_ServiceEntryDto.RPC_Scheme) Then
 
                         Dim _RpcSchemeFlag As String = If(IsDBNull(_ServiceEntryDto.RPC_Scheme), "N", _ServiceEntryDto.RPC_Scheme)
@@ -894,9 +900,13 @@ Public Class ServiceEntryDAL
 
                 ElseIf _serviceCancel = "C" And Not (_ServiceEntryDto.ServiceSlno = "NIL") Then
 
-                    CancelServiceEntry(_ServiceEntryDto)
+                    _OleDbCommand.Parameters.Clear()
+                    _sqlQueryString = "UPDATE PATSERVICE SET SVC_CANCEL = 'C' " & _
+                                      "WHERE SV_SLNO = " & Bind(_OleDbCommand, _ServiceEntryDto.ServiceSlno) & " "
 
                     _Slno = _ServiceEntryDto.IP_No
+
+                    _OldValue = 0
 
                     If Not IsNothing(_ServiceEntryDto.RPC_Scheme) Then
 
