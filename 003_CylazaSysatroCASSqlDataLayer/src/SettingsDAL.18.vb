@@ -290,7 +290,8 @@ Partial Public Class SettingsDAL
              & " Exception Path : " & HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-            OleDbTransact.Dispose()
+            If OleDbTransact IsNot Nothing Then OleDbTransact.Dispose()
+            readerCommand.Dispose()
             dbConnection.Dispose()
         End Try
     End Function
