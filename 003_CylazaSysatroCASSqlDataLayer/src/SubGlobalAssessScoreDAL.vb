@@ -176,8 +176,10 @@ Public Class SubGlobalAssessScoreDAL
             Sqlstr = Sqlstr & "  SAN_PRESENCEOEDEMA"
             Sqlstr = Sqlstr & " FROM "
             Sqlstr = Sqlstr & " SubGlobalAssessScore"
-            Sqlstr = Sqlstr & " WHERE "
-            Sqlstr = Sqlstr & "" & sFilter.Trim & ""
+            If sFilter.Trim <> "" Then
+                Sqlstr = Sqlstr & " WHERE "
+                Sqlstr = Sqlstr & "" & sFilter.Trim & ""
+            End If
 
             oCommand.CommandText = Sqlstr
             Using oReader As OleDb.OleDbDataReader = oCommand.ExecuteReader
