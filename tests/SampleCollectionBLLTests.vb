@@ -13,6 +13,7 @@ Imports Xunit
 ''' year's next sample number (GEN_SMCSLNO_NEW, stored back by PROC_GEN_SMCSLNO_UPDATE), a
 ''' SAMPLECOLLECTION row, its TESTRESULT row the number and collection time and its BILLDETL row
 ''' 'collected'; a test of the bill left without a sample at the lab is marked not collected.
+''' GenerateMutliSampleNumber does the same for a batch of several sample types, each item once.
 ''' ExecuteLabProcedure gives a bill's lab tests their result rows with the patient's normal range.
 ''' </summary>
 Public Class SampleCollectionBLLTests
@@ -76,6 +77,27 @@ Public Class SampleCollectionBLLTests
         Assert.True(IsDBNull(results(2)("smc_slno")))
         Assert.Equal({"Y", "Y", "N"}, TestDb.Rows("SELECT bmc_scoll FROM billdetl ORDER BY bmc_cnt").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal(43D, CDec(TestDb.Rows("SELECT lan_lastslno FROM lastslnobilyearly WHERE lnc_module = 'LAB' AND lnc_trans = 'SMC'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub TestsOfTwoSampleTypesAreEachCollectedOnce()
+        TestDb.StartPage()
+        TestDb.Empty("samplecollection", "testresult", "billdetl", "billcounter", "hospital", "lastslnobilyearly")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_centralhospital) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, sampleno_generation) VALUES ('LAB', 'N')")
+        TestDb.Exec("INSERT INTO lastslnobilyearly (la_year, lnc_module, lnc_trans, lan_lastslno) VALUES ($1, 'LAB', 'SMC', 41)", CStr(Date.Now.Year))
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet) VALUES ('B100', '001', 'L01', 'L01', 'LAB'), ('B100', '002', 'L02', 'L02', 'LAB'), ('B100', '003', 'L03', 'L03', 'LAB')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmc_scoll) VALUES ('B100', '001', 'L01', NULL), ('B100', '002', 'L02', NULL), ('B100', '003', 'L03', 'Y')")
+        Dim items = {"L01 BLOOD", "L02 URINE"}.Select(Function(item, i) New SampleCollectionDto With {
+            .BillSlno = "B100", .BillCnt = "00" & (i + 1), .PdCode = item.Split(" "c)(0), .MainPdCode = item.Split(" "c)(0), .SubPdCode = item.Split(" "c)(0), .SampleType = item.Split(" "c)(1),
+            .Marked = "Y", .UserCode = "ADMN", .MultiHospitalCode = "01", .billLabOutLet = "LAB", .OutSideTestDestinationOutlet = "LAB", .DestinationOutlet = "LAB",
+            .OutsideTest = "N", .AppName = "CAS", .MachineName = "PC1", .UserDomainName = "LAB1"}).ToList()
+
+        Dim generated = New SampleCollectionBLL().GenerateMutliSampleNumber(items)
+
+        Assert.True(generated)
+        Assert.Equal({"L01", "L02"}, TestDb.Rows("SELECT smc_tscpdcode FROM samplecollection ORDER BY smc_tscpdcode").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"Y", "Y", "N"}, TestDb.Rows("SELECT bmc_scoll FROM billdetl ORDER BY bmc_cnt").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
     <Fact>
