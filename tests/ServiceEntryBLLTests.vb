@@ -12,6 +12,8 @@ Imports Xunit
 ''' GetPackageItemAvail tells whether the admission's package still covers an item (GET_PACKAGEITEM).
 ''' getProcServiceRate prices a service for a room category; CreditLimit checks the insured amount
 ''' against the admission's credit limit.
+''' InsertEquipServiceEntry adds only the scheme services of a batch to the admission's credit given;
+''' GetEquipProListByProDesc lists a scheme's equipment once each, insured where the scheme covers it.
 ''' </summary>
 Public Class ServiceEntryBLLTests
 
@@ -103,6 +105,42 @@ Public Class ServiceEntryBLLTests
         Dim saved = TestDb.Rows("SELECT svn_rate, svn_disamt, ip_copaymentper, ip_copayment, ins_slno FROM patservice").Rows(0)
         Assert.Equal({500D, 100D, 20D, 180D}, {CDec(saved(0)), CDec(saved(1)), CDec(saved(2)), CDec(saved(3))})
         Assert.Equal("INS1", saved(4))
+    End Sub
+
+    <Fact>
+    Public Sub OnlySchemeServicesOfABatchAddToTheCreditGiven()
+        TestDb.StartPage()
+        TestDb.Empty("patservice", "disbillmast", "ipcreditlimit", "hospital", "prodescription", "prodescription_multi", "prdescdetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_decimal) VALUES ('01', 2)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('X1', 'VENTILATOR'), ('X2', 'MONITOR')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('X1', '01', 120), ('X2', '01', 80)")
+        TestDb.Exec("INSERT INTO ipcreditlimit (ip_no, credit_limit, credit_given) VALUES ('IP100', 1000, 100)")
+        Dim scheme = Service("X1", 1, 0, 0), own = Service("X2", 1, 0, 0)
+        scheme.RPC_Scheme = "Y"
+        For Each item In {scheme, own}
+            item.svc_package = "N" : item.Service_Equip = "Y"
+        Next
+
+        Assert.Equal("True", New ServiceEntryBLL().InsertEquipServiceEntry(New List(Of ServiceEntryDto) From {scheme, own}))
+
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM patservice").Rows(0)(0))
+        Assert.Equal(220D, CDec(TestDb.Rows("SELECT credit_given FROM ipcreditlimit WHERE ip_no = 'IP100'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub SchemeEquipmentIsListedOnceWithItsOwnInsuredFlag()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "procategory", "progroup", "schemedetl", "schemeip")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('EQ')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('EQG', 'EQ')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, equipment, pdc_status) VALUES ('X1', 'MONITOR', 'EQG', 'Y', 'Y'), ('X2', 'VENTILATOR', 'EQG', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('X1', '01', 120), ('X2', '01', 80)")
+        TestDb.Exec("INSERT INTO schemedetl (sc_code, pd_code) VALUES ('SC1', 'X1'), ('SC1', 'X2')")
+        TestDb.Exec("INSERT INTO schemeip (sc_code, pd_code, rc_code, scc_mhcode, sc_status) VALUES ('SC1', 'X1', 'GEN', '01', 'Y'), ('SC1', 'X9', 'GEN', '01', 'Y')")
+
+        Dim listed As DataTable = New ServiceEntryBLL().GetEquipProListByProDesc("", "SC1", "GEN", "01")
+
+        Assert.Equal({"MONITOR Y", "VENTILATOR N"}, listed.Rows.Cast(Of DataRow).Select(Function(r) r("ProDesc") & " " & r("insured")).ToArray())
     End Sub
 
 End Class
