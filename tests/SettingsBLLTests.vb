@@ -8,6 +8,7 @@ Imports Xunit
 ''' SettingsBLL.SaveUsersDoctorMarking sets the doctors a user works for in a hospital (USERDRLINK,
 ''' replacing the earlier marking) and the user's default doctor (USERS.DO_CODE, DEFAULTUSER_CLINIC);
 ''' GetMarkedDoctors lists the user's active marked doctors with the default one flagged.
+''' SaveHospitalSettings writes the hospital's clinical settings (CLINICALPARAM, HOSPITAL), also on its first save.
 ''' </summary>
 Public Class SettingsBLLTests
 
@@ -35,6 +36,22 @@ Public Class SettingsBLLTests
         Assert.Equal({"N", "I", "Prof."}, {CStr(meera("DEFADOCTOR")), CStr(meera("UserOpIp")), CStr(meera("DocSalutAlias"))})
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM userdrlink WHERE us_code = 'NUR1' AND ud_mhcode = '02'").Rows(0)(0))
         Assert.Equal("D001", TestDb.Rows("SELECT do_code FROM defaultuser_clinic WHERE us_code = 'NUR1' AND mh_code = '01'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub FirstSaveOfHospitalSettingsKeepsTheChosenSettings()
+        TestDb.StartPage()
+        TestDb.Empty("clinicalparam", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        Dim settings As New HospitalSettingsDto With {.EnableInvgstRequest = True, .DefaultUnitOfTemp = "F", .IdleTimoutMinutesCareDesk = 15, .PacsUserName = "PACSUSER",
+                                                     .ConsultReqToMRD = "False", .Docwisepatremarks = "False"}
+
+        Assert.True(New SettingsBLL().SaveHospitalSettings(settings))
+
+        Dim saved = TestDb.Rows("SELECT invgst_request, unit_temp, cpn_caredeskidle FROM clinicalparam WHERE mh_code = '01'").Rows
+        Assert.Equal(1, saved.Count)
+        Assert.Equal({"Y", "F", "15"}, {saved(0)(0).ToString(), saved(0)(1).ToString(), saved(0)(2).ToString()})
+        Assert.Equal("PACSUSER", TestDb.Rows("SELECT pacs_usname FROM hospital WHERE ho_code = '01'").Rows(0)(0))
     End Sub
 
 End Class
