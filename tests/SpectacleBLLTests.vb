@@ -7,6 +7,7 @@ Imports Xunit
 ''' SpectacleBLL.Create writes a spectacle prescription (EYE_EXAMINATION, status 'P') for an
 ''' out-patient visit, opening the doctor's consultation first when there is none;
 ''' GetSpectaclePrescription reads it back for this hospital. A blank patient number is refused.
+''' Save writes a changed prescription, also when it comes from the care desk (page CD).
 ''' </summary>
 Public Class SpectacleBLLTests
 
@@ -85,6 +86,20 @@ Public Class SpectacleBLLTests
         Assert.Equal("ANIL KUMAR", CStr(row("doc_name")).TrimStart("."c))
         Dim opened = TestDb.Rows("SELECT opn_key FROM oppatientconsult WHERE vsc_slno = 'V0001' AND do_code = 'D001'")
         Assert.Equal(opened.Rows(0)("opn_key").ToString(), row("opn_key").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PrescriptionChangedFromTheCareDeskIsSaved()
+        TestDb.StartPage()
+        PutVisit()
+        Dim written = Prescription("P0001")
+        Assert.True(New SpectacleBLL().Create(written, Consult()))
+        written.Advice = "READING ONLY"
+
+        Dim saved = New SpectacleBLL().Save(written, Consult(), "", "CD")
+
+        Assert.True(saved)
+        Assert.Equal("READING ONLY", New SpectacleBLL().GetSpectaclePrescription("pt_no = 'P0001'").Rows(0)("eec_advice"))
     End Sub
 
 End Class
