@@ -187,7 +187,7 @@ Partial Public Class PatientDAL
                             Case "System.Int32", "System.Int64", "System.Decimal"
                                 sFilter = sFilter & " " & _CriteriaCollection.Current.Operators & " " & _CriteriaCollection.Current.FieldValue & ""
                             Case "System.DateTime"
-                                sFilter = sFilter & " " & _CriteriaCollection.Current.Operators & " '" & CDate(_CriteriaCollection.Current.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "'"
+                                sFilter = sFilter & " " & _CriteriaCollection.Current.Operators & " '" & CDate(_CriteriaCollection.Current.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
                         End Select
 
                 End Select
