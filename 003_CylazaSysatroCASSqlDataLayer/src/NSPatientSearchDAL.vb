@@ -58,7 +58,7 @@ Public Class NSPatientSearchDAL
                         Case "System.Decimal", "System.Int64", "System.Int32"
                             sClause = sClause & " " & vitm.Operators & " " & vitm.FieldValue & ""
                         Case "System.DateTime"
-                            sClause = sClause & " " & vitm.Operators & " '" & (CDate(vitm.FieldValue)).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "'"
+                            sClause = sClause & " " & vitm.Operators & " '" & (CDate(vitm.FieldValue)).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
                     End Select
             End Select
             If sClause.Length > 0 Then
