@@ -897,7 +897,7 @@ Public Class CareDeskDAL
                                 Case GetType(Decimal).ToString, GetType(Long).ToString, GetType(Integer).ToString
                                     strCondition = strCondition & " " & .Operators & " " & .FieldValue & ""
                                 Case GetType(DateTime).ToString
-                                    strCondition = strCondition & " " & .Operators & " '" & CDate(.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "'"
+                                    strCondition = strCondition & " " & .Operators & " '" & CDate(.FieldValue).ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
                             End Select
                     End Select
