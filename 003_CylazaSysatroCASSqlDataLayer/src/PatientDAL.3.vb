@@ -41,7 +41,7 @@ Partial Public Class PatientDAL
             strSql = strSql & " A.PTC_PRADD3 PTC_PRADD3, "
             strSql = strSql & " A.PTC_PRADD4 PTC_PRADD4, "
             strSql = strSql & " A.PTC_PRPIN PRPIN, "
-            strSql = strSql & " PTC_LOADD1 || decode(PTC_PRADD1,null,'',', ') || PTC_PRADD2 ||decode(PTC_PRADD2,null,'',', ')|| PTC_PRADD3 ||decode(PTC_PRADD3,null,'',', ')|| PTC_PRADD4 PtAddress, "
+            strSql = strSql & " PTC_PRADD1 || decode(PTC_PRADD1,null,'',', ') || PTC_PRADD2 ||decode(PTC_PRADD2,null,'',', ')|| PTC_PRADD3 ||decode(PTC_PRADD3,null,'',', ')|| PTC_PRADD4 PtAddress, "
             strSql = strSql & " PTC_LOADD1 || decode(PTC_LOADD1,null,'',', ') || PTC_LOADD2 ||decode(PTC_LOADD2,null,'',', ')|| PTC_LOADD3 ||decode(PTC_LOADD3,null,'',', ')|| PTC_LOADD4 PtLocalAddress, "
             strSql = strSql & " A.PTC_FAX FAX, A.NC_CODE NATIONALCODE,A.OR_CODE ORGANISATIONCODE, "
             strSql = strSql & " A.PTC_PRPHONE PRPHONE, A.RL_CODE RELIGIONCODE,A.RG_CODE REGIONCODE, "
