@@ -66,7 +66,7 @@ Partial Public Class PatientDAL
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.Foreigner))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.NextOfKin))
                 strQuery = strQuery & "ptc_lophone= ?, rg_code = ?, rl_code = ?,"
-                objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtWorkPhone))
+                objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtHomePhone))
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtRegionCode, ""))
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtReligionCode, ""))
                 strQuery = strQuery & "oc_code= ?, or_code = ?, ms_code = ?,"
