@@ -76,6 +76,20 @@ Public Class RegistrationBLLTests
     End Sub
 
     <Fact>
+    Public Sub HomePhoneChangedOnAnUpdateIsKept()
+        TestDb.StartPage()
+        TestDb.Empty("patient")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_lophone, ptc_prphone) VALUES ('P0001', 'JOHN MATHEW', '0484000001', '0484000009')")
+        Dim patient As New PatientDto With {.PtNo = "P0001", .PtFullName = "JOHN MATHEW", .PtDOB = New Date(1980, 5, 1), .PtHomePhone = "0484000002", .PtWorkPhone = "0484000009"}
+
+        Assert.True(New RegistrationBLL().SavePatientRegistration(patient))
+
+        Dim saved = TestDb.Rows("SELECT ptc_lophone, ptc_prphone FROM patient WHERE pt_no = 'P0001'").Rows(0)
+        Assert.Equal("0484000002", saved("ptc_lophone"))
+        Assert.Equal("0484000009", saved("ptc_prphone"))
+    End Sub
+
+    <Fact>
     Public Sub ReceiptWhoseTotalDoesNotMatchItsLinesIsRefused()
         PutTables()
 
