@@ -128,7 +128,7 @@ Partial Public Class SampleCollectionDAL
           End If
         End If
         If BmNo.Trim.Length <> 0 Then
-          sSql = sSql + "                AND   BILLMAST.BM_NO='" & BmNo.Replace("'", "''") & "'  "
+          sSql = sSql + "                AND   BILLMAST.BM_NO='" & BmNo.Trim.Replace("'", "''") & "'  "
         End If
         If (PatientName.Trim.Length > 0) Then
           ' Matching is a case-insensitive substring search. Only quotes are escaped, so % or _
@@ -241,7 +241,7 @@ Partial Public Class SampleCollectionDAL
           End If
         End If
         If BmNo.Trim.Length <> 0 Then
-          sSql = sSql + "                AND   BILLMAST.BM_NO='" & BmNo.Replace("'", "''") & "'  "
+          sSql = sSql + "                AND   BILLMAST.BM_NO='" & BmNo.Trim.Replace("'", "''") & "'  "
         End If
         If (NS_CODES.Trim.Length > 0) Then
           Dim sNsPlaceholders As String = ""
