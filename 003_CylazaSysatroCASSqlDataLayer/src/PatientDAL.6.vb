@@ -124,9 +124,9 @@ Partial Public Class PatientDAL
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtAddress1))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtAddress3))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtAddress4))
-                objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtAddress4, ""))
+                objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtAddress2, ""))
                 strQuery = strQuery & ",?, ?, ?, ?, "
-                objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtAddress2))
+                objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtHomePhone))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PtPhone))
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtNationality, ""))
                 objCmd.Parameters.AddWithValue("?", If(_PatientDto.PtNationalityCode, ""))
