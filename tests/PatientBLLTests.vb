@@ -60,4 +60,18 @@ Public Class PatientBLLTests
         Assert.Equal(33D, row("ptn_yearage"))
     End Sub
 
+    <Fact>
+    Public Sub NewPatientKeepsItsSecondAddressLineAndHomePhone()
+        TestDb.StartPage()
+        TestDb.Empty("patient")
+        Dim registered As New PatientDto With {
+            .PtNo = "", .PtFullName = "ANNA MATHEW", .PtDOB = New Date(1990, 6, 15), .PtAddress2 = "MG ROAD", .PtAddress4 = "KOCHI",
+            .PtHomePhone = "0484000002", .PtPhone = "0484000009"}
+
+        Assert.True(New PatientBLL().SavePatientRegistration(registered))
+
+        Dim row = TestDb.Rows("SELECT ptc_loadd2, ptc_loadd4, ptc_lophone, ptc_prphone FROM patient WHERE ptc_ptname = 'ANNA MATHEW'").Rows(0)
+        Assert.Equal({"MG ROAD", "KOCHI", "0484000002", "0484000009"}, {row("ptc_loadd2"), row("ptc_loadd4"), row("ptc_lophone"), row("ptc_prphone")})
+    End Sub
+
 End Class
