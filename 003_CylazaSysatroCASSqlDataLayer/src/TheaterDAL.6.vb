@@ -419,6 +419,9 @@ Partial Public Class TheaterDAL
                         rs_code = ""
                         strsql = ""
                         '**************** Get the Max PAN_CODE from PATIENTASSESSMENT ***********************************
+                        strsql = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
+                        objOleDbCommand.CommandText = strsql
+                        objOleDbCommand.ExecuteNonQuery()
                         strsql = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT "
                         objOleDbCommand.CommandText = strsql
                         PAN_CODE = objOleDbCommand.ExecuteScalar()
@@ -823,6 +826,9 @@ Partial Public Class TheaterDAL
                         objOleDbCommand.CommandText = strsql
                         PAN_CODE = objOleDbCommand.ExecuteScalar()
                         If PAN_CODE = 0 Then '' INSERT OTHER PARAMETERS IN PATIENTASSESSMENT TABLE
+                            strsql = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
+                            objOleDbCommand.CommandText = strsql
+                            objOleDbCommand.ExecuteNonQuery()
                             strsql = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT WHERE MH_CODE='" + context.MultiHospitalCode + "'"
                             objOleDbCommand.CommandText = strsql
                             PAN_CODE = objOleDbCommand.ExecuteScalar()
