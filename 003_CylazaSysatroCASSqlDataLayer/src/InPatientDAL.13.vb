@@ -171,6 +171,9 @@ Partial Public Class InPatientDAL
                                 ' the missing maximum into 0. This runs inside the save
                                 ' transaction, so the key is only kept if the whole save
                                 ' commits.
+                                tmpString = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
+                                pCommand.CommandText = tmpString
+                                pCommand.ExecuteNonQuery()
                                 tmpString = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT WHERE MH_CODE=?"
                                 pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(.MultiHospitalCode, "")
                                 pCommand.CommandText = tmpString
