@@ -27,6 +27,8 @@ Partial Public Class PAssessmentDAL
                 Dim bNew As Boolean = .AssessmentCode = 0
                 If bNew Then
                     _OleDbCommand.Parameters.Clear()
+                    _OleDbCommand.CommandText = "LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE"
+                    _OleDbCommand.ExecuteNonQuery()
                     _OleDbCommand.CommandText = "SELECT NVL(MAX(PAN_CODE),0) + 1 FROM PATIENTASSESSMENT"
                     .AssessmentCode = CLng(_OleDbCommand.ExecuteScalar())
                 End If
