@@ -164,8 +164,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "              AND PD.MH_CODE(+) = ?"
                 ocmd.Parameters.AddWithValue("MH_CODE", mh_code.Trim)
                 ' Surgeon and assistant fees are built per role, then summed per surgery, room
-                ' category, mh_code and scheme key. All four keys are bound below, so this
-                ' part gives at most one row, or none when nothing matches.
+                ' category, mh_code and scheme key. The keys are bound below, so this part gives
+                ' at most a row for the scheme and one for fees without a scheme row.
                 sql = sql & "        UNION ALL "
                 sql = sql & "                  Select AMOUNT"
                 sql = sql & "    FROM (  SELECT SUM (AMOUNT) AMOUNT,"
@@ -193,14 +193,15 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                           SURGEONFEE.RC_CODE,"
                 sql = sql & "                           SURGEONFEE.SRC_MHCODE,"
                 sql = sql & "                           SUROPERATIONSCHEME.SC_CODE"
-                ' Only the chief-surgeon part joins SUROPERATIONSCHEME without (+). Chief fees
-                ' count only when a scheme row exists, while the assistant and guest parts
-                ' also keep rows without one.
+                ' Every role part outer-joins this scheme's SUROPERATIONSCHEME row, so a fee with no
+                ' scheme row is still counted, on the base operation amount.
                 sql = sql & "                      FROM SURGEONFEE, SUROPERATION, SUROPERATIONSCHEME"
                 sql = sql & "                     WHERE     SURGEONFEE.SR_CODE = SUROPERATION.SR_CODE"
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
-                sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE"
-                sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE"
+                sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
+                sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sql = sql & "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "                    UNION ALL"
                 sql = sql & "                    SELECT DECODE ("
                 sql = sql & "                              NVL (SURGEONFEE.SRN_1STASSTPER, 0),"
@@ -223,6 +224,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sql = sql & "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "                    UNION ALL"
                 sql = sql & "                    SELECT DECODE ("
                 sql = sql & "                              NVL (SURGEONFEE.SRN_2NDASSTPER, 0),"
@@ -245,6 +248,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sql = sql & "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "                    UNION ALL"
                 sql = sql & "                    SELECT DECODE ("
                 sql = sql & "                              NVL (SURGEONFEE.SRN_3RDASSTPER, 0),"
@@ -267,6 +272,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sql = sql & "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "                    UNION ALL"
                 sql = sql & "                    SELECT DECODE ("
                 sql = sql & "                              NVL (SURGEONFEE.SRN_GUESTPER, 0),"
@@ -289,6 +296,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATION.RC_CODE"
                 sql = sql & "                           AND SURGEONFEE.RC_CODE = SUROPERATIONSCHEME.RC_CODE(+)"
                 sql = sql & "                           AND SURGEONFEE.SR_CODE = SUROPERATIONSCHEME.SR_CODE(+)"
+                sql = sql & "                           AND SUROPERATIONSCHEME.SC_CODE(+) = ?"
+                ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "                           ) AMOUNTTAB"
                 sql = sql & "             WHERE     SR_CODE = ?"
                 ocmd.Parameters.AddWithValue("SR_CODE", sRoomSurCode.Trim)
@@ -297,8 +306,8 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "                   AND SRC_MHCODE = ?"
                 ocmd.Parameters.AddWithValue("SRC_MHCODE", mh_code.Trim)
                 ' This filter sits outside the joins, so fee rows whose SC_CODE is null,
-                ' meaning no scheme row was found, are excluded from the scheme total.
-                sql = sql & "                   AND SC_CODE = ?"
+                ' meaning no scheme row was found, are kept at their base amount.
+                sql = sql & "                   AND (SC_CODE = ? OR SC_CODE IS NULL)"
                 ocmd.Parameters.AddWithValue("SC_CODE", ScheCode.Trim)
                 sql = sql & "          GROUP BY SR_CODE,"
                 sql = sql & "                   RC_CODE,"
@@ -347,15 +356,15 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "        SUROPERATION SP,"
                 sql = sql & "        vw_PRODESCRIPTION PD,"
                 sql = sql & "        PRDESCDETL PDD"
-                ' These joins are inner. An item counts only if it has an operation row, a
-                ' product row and a PRDESCDETL row for the same room category; only the
-                ' mh_code match on PRDESCDETL is outer.
+                ' An item counts only if it has an operation row and a product row; a missing
+                ' PRDESCDETL row for the room category and mh_code falls back to the product amount.
                 sql = sql & "  WHERE     SO.SR_CODE = SP.SR_CODE"
                 sql = sql & "        AND SO.RC_CODE = SP.RC_CODE"
                 sql = sql & "        AND SO.PD_CODE = PD.PD_CODE"
-                sql = sql & "        AND PD.PD_CODE = PDD.PD_CODE"
-                sql = sql & "        AND SO.RC_CODE = PDD.RC_CODE"
-                sql = sql & "        AND PD.MH_CODE = PDD.PDC_MHCODE(+)"
+                sql = sql & "        AND SO.PD_CODE = PDD.PD_CODE(+)"
+                sql = sql & "        AND SO.RC_CODE = PDD.RC_CODE(+)"
+                sql = sql & "        AND PDD.PDC_MHCODE(+) = ?"
+                ocmd.Parameters.AddWithValue("PDC_MHCODE", mh_code.Trim)
                 sql = sql & "        AND SP.RC_CODE =? "
                 ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, ""))
                 sql = sql & "        AND SO.SR_CODE = ? "
