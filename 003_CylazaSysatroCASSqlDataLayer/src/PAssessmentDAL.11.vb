@@ -46,7 +46,6 @@ Partial Public Class PAssessmentDAL
                 sSql += "       AND SO.SR_CODE = SOS.SR_CODE(+)  "
                 sSql += "      AND ST.RC_CODE=STS.RC_CODE(+)  "
                 sSql += "      AND ST.SR_CODE=STS.SR_CODE(+)  "
-                sSql += "   and   SOS.SC_CODE=STS.SC_CODE    "
                 sSql += "    AND SO.RC_CODE=ST.RC_CODE  "
                 sSql += "    AND SO.SR_CODE=ST.SR_CODE  "
                 sSql += "        AND  SO.SR_CODE = ?  "
