@@ -70,6 +70,21 @@ Public Class PAssessmentBLLTests
     End Sub
 
     <Fact>
+    Public Sub SurgeryAmountKeepsFeesAndConsumablesWithoutSchemeOrPriceRows()
+        TestDb.StartPage()
+        TestDb.Empty("surdetl", "surdetlscheme", "suroperation", "suroperationscheme", "surgeonfee", "ipsurothr", "schemeip", "prodescription", "prodescription_multi", "prdescdetl")
+        TestDb.Exec("INSERT INTO suroperation (sr_code, rc_code, src_mhcode, srn_amount) VALUES ('SR1', 'GEN', '01', 10000)")
+        TestDb.Exec("INSERT INTO surgeonfee (sr_code, rc_code, src_mhcode, srn_chiefper) VALUES ('SR1', 'GEN', '01', 20)")
+        TestDb.Exec("INSERT INTO ipsurothr (sr_code, rc_code, pd_code, srn_operper, srn_qty) VALUES ('SR1', 'GEN', 'PD1', 0, 2)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdn_amount) VALUES ('PD1', 150)")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('PD1', '01')")
+
+        ' Operation 10000, chief surgeon 20% of it, and two consumables at the product price of 150.
+        Assert.Equal(12300D, CDec(New PAssessmentBLL().GetSurgeryAmt("SR1", "GEN", "SC1", "01").Rows(0)("AMT")))
+        Assert.Equal(12300D, CDec(New PAssessmentBLL().GetSurgeryAmt("SR1", "GEN", "", "01").Rows(0)("AMT")))
+    End Sub
+
+    <Fact>
     Public Sub AmountInWordsKeepsPaiseOnlyAmountsAndHundredsOfCrores()
         TestDb.StartPage()
         TestDb.Empty("hospital")
