@@ -80,7 +80,7 @@ Partial Public Class TheaterDAL
 
                         If GetEmergencyStatusByTbSlno(.TheatBookSlNo) = "Y" Then
                             Dim drParamForSmsAlert As DataTable = GetParamForSmsAlert()
-                            If Not IsNothing(drParamForSmsAlert) And drParamForSmsAlert.Rows.Count > 0 Then
+                            If Not IsNothing(drParamForSmsAlert) AndAlso drParamForSmsAlert.Rows.Count > 0 Then
                                 Dim dtBook As DataTable = GetBookingDetailsWithTbslno("'" & .TheatBookSlNo & "'", .HoCode, "", "", "")
                                 If (.ResourceType = "SR" And drParamForSmsAlert.Rows(0)("SMSSURGEON") = "Y") Or (.ResourceType = "AN" And drParamForSmsAlert.Rows(0)("SMSANAES") = "Y") Then
                                     Dim dtDoctor As DataTable = GetDoctorByID(.DocCode)
@@ -93,7 +93,7 @@ Partial Public Class TheaterDAL
                                     Dim dtDoctor As DataTable = GetNursesByID(.NurseSlNo)
                                     If dtDoctor.Rows.Count > 0 And dtBook.Rows.Count > 0 Then
                                         If Not IsDBNull(dtDoctor.Rows(0)("NRC_MOBILE")) Then
-                                            AddedDetail = CheckAndSendSMSOnResourceAssignment(dtDoctor.Rows(0)("NRC_MOBILE"), dtDoctor.Rows(0)("nr_name"), dtBook.Rows(0)("TBD_DATE"), .DocCode, dtBook.Rows(0)("SugeryName"))
+                                            AddedDetail = CheckAndSendSMSOnResourceAssignment(dtDoctor.Rows(0)("NRC_MOBILE"), dtDoctor.Rows(0)("nr_name"), dtBook.Rows(0)("TBD_DATE"), .NurseSlNo, dtBook.Rows(0)("SugeryName"))
                                         End If
                                     End If
                                 End If
@@ -143,7 +143,7 @@ Partial Public Class TheaterDAL
 
                         If GetEmergencyStatusByTbSlno(.TheatBookSlNo) = "Y" Then
                             Dim drParamForSmsAlert As DataTable = GetParamForSmsAlert()
-                            If Not IsNothing(drParamForSmsAlert) And drParamForSmsAlert.Rows.Count > 0 Then
+                            If Not IsNothing(drParamForSmsAlert) AndAlso drParamForSmsAlert.Rows.Count > 0 Then
                                 Dim dtBook As DataTable = GetBookingDetailsWithTbslno("'" & .TheatBookSlNo & "'", .HoCode, "", "", "")
                                 If (.ResourceType = "SR" And drParamForSmsAlert.Rows(0)("SMSSURGEON") = "Y") Or (.ResourceType = "AN" And drParamForSmsAlert.Rows(0)("SMSANAES") = "Y") Then
                                     Dim dtDoctor As DataTable = GetDoctorByID(.DocCode)
