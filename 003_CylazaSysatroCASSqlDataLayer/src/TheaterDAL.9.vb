@@ -89,10 +89,10 @@ Partial Public Class TheaterDAL
             StrSql &= "  AND EQUIPMENT_TYPES.CATEGORY = ? "
             StrSql &= "  AND EQUIPMENTS.EQC_MHCODE = ? "
             ' Excludes the code passed in SelEquipmentCode, bound as a single value.
-            StrSql &= "  AND EQ_CODE NOT IN (?) "
+            StrSql &= "  AND LNNVL (EQ_CODE = ?) "
             ' The search value is concatenated into a substring pattern, so it matches
             ' anywhere in the upper-cased name.
-            StrSql &= "  AND UPPER (EQ_NAME) LIKE '%' || ? || '%' "
+            StrSql &= "  AND UPPER (EQ_NAME) LIKE '%' || UPPER (?) || '%' "
             StrSql &= "  ORDER BY EQ_NAME ASC "
 
             objOleDbCommand.CommandText = StrSql
