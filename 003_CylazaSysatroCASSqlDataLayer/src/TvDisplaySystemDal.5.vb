@@ -565,7 +565,7 @@ Partial Public Class TVDisplaySystemDAL
 
 
             sSql = sSql & "  AND UPPER (OUTLET.OUC_DESC) LIKE '%' || ? || '%' "
-            _OleDbCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
+            _OleDbCommand.Parameters.AddWithValue("?", If(SearchVal, "").ToUpper)
             sSql = sSql & "    AND rownum <=50 "
             sSql = sSql & "  ORDER BY OUC_DESC ASC "
 
@@ -615,7 +615,7 @@ Partial Public Class TVDisplaySystemDAL
             sSql = sSql & "  AND UPPER (PHCOUNTER.PCC_DESC) LIKE '%' || ? || '%' "
             ' SearchVal is bound before HoCode because the LIKE placeholder comes before
             ' pcc_mhcode in the SQL.
-            _OleDbCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
+            _OleDbCommand.Parameters.AddWithValue("?", If(SearchVal, "").ToUpper)
             sSql = sSql & "    AND pcc_mhcode=?)"
             _OleDbCommand.Parameters.AddWithValue("?", If(HoCode, ""))
 
