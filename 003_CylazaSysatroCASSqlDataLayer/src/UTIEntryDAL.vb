@@ -60,12 +60,13 @@ Public Class UTIEntryDAL
             With _procMapDto
                 If dtProc.Rows.Count > 0 Then
                     If _procMapDto.CancelVal = "C" Then
-                        sSql = " Delete from UTIPROCEDUREMAPPING Where PD_CODE = ? "
+                        sSql = " Delete from UTIPROCEDUREMAPPING Where PD_CODE = ? And MH_CODE = ? "
                         cmd.CommandText = sSql
                         ' Clear the SELECT's two parameters before binding new ones. Otherwise
                         ' they would stay first in the list and shift every positional value.
                         cmd.Parameters.Clear()
                         AddTextParameter(cmd, .ProCode)
+                        AddTextParameter(cmd, HttpContext.Current.Session("HoCode"))
                         cmd.ExecuteNonQuery()
                     Else
                         ' The SQL text and its parameters are built side by side, one marker per
@@ -77,8 +78,9 @@ Public Class UTIEntryDAL
                         sSql = sSql + " US_CODE = ?,MH_CODE = ?, "
                         AddTextParameter(cmd, HttpContext.Current.Session("UserCode"))
                         AddTextParameter(cmd, HttpContext.Current.Session("HoCode"))
-                        sSql = sSql + " UPD_EDDATE = sysdate Where PD_CODE = ? "
+                        sSql = sSql + " UPD_EDDATE = sysdate Where PD_CODE = ? And MH_CODE = ? "
                         AddTextParameter(cmd, .ProCode)
+                        AddTextParameter(cmd, HttpContext.Current.Session("HoCode"))
                     End If
                 Else
                     ' Each row is keyed by PD_CODE and stamped with the session user, hospital
@@ -200,6 +202,10 @@ Public Class UTIEntryDAL
                 With _UTIEntryDto
                     ' The new serial is read inside the same transaction as the insert. An empty
                     ' table gives nvl(NULL,0)+1 = 1, and a current maximum of 41 gives 42.
+                    ' The table lock is held until commit, so concurrent saves read the serial
+                    ' one after another.
+                    cmd.CommandText = "LOCK TABLE UTIENTRYFORM IN EXCLUSIVE MODE"
+                    cmd.ExecuteNonQuery()
                     sSql = "Select nvl(MAX(UEN_SLNO),0)+1 MaxSlno from UTIENTRYFORM "
                     cmd.CommandText = sSql
                     .UTSlNo = cmd.ExecuteScalar()
@@ -378,30 +384,59 @@ Public Class UTIEntryDAL
 
                 'Save Anti Biogram 
                 For Each dto As UTIEntryDTO In _UTIEntrylistDto
-                    cmd.Parameters.Clear()
-                    sSql = "UPDATE UTIANTIBIOGRAM SET UAC_NAME = ?,"
-                    AddTextParameter(cmd, Trim(dto.AntibioName))
-                    ' When a date is Nothing its SET clause is left out, so the stored start or
-                    ' stop date keeps its previous value rather than being cleared.
-                    If Not dto.AntibioStart = Nothing Then
-                        sSql = sSql + " UAD_STARTDATE = to_date(?,'dd/MM/yyyy hh24:mi:ss'), "
-                        AddTextParameter(cmd, dto.AntibioStart.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
-                    End If
-                    If Not dto.AntibioStop = Nothing Then
-                        sSql = sSql + " UAD_STOPDATE = to_date(?,'dd/MM/yyyy hh24:mi:ss'), "
-                        AddTextParameter(cmd, dto.AntibioStop.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
-                    End If
-                    sSql = sSql + " UAC_DAYS = ? Where UEN_SLNO = ? And UAN_CNT = ?"
-                    AddTextParameter(cmd, Trim(dto.AntibioDays))
-                    AddTextParameter(cmd, sUTIEntrySlno)
-                    ' List position n updates the row whose UAN_CNT is n. An UPDATE that matches
-                    ' no row changes nothing, so extra list items do not add antibiogram rows
-                    ' here.
-                    AddTextParameter(cmd, nCntC40)
+                    ' Rows with both name and days empty are skipped, as in the insert above.
+                    If dto.AntibioName <> String.Empty Or dto.AntibioDays <> String.Empty Then
+                        cmd.Parameters.Clear()
+                        sSql = "UPDATE UTIANTIBIOGRAM SET UAC_NAME = ?,"
+                        AddTextParameter(cmd, Trim(dto.AntibioName))
+                        ' When a date is Nothing its SET clause is left out, so the stored start or
+                        ' stop date keeps its previous value rather than being cleared.
+                        If Not dto.AntibioStart = Nothing Then
+                            sSql = sSql + " UAD_STARTDATE = to_date(?,'dd/MM/yyyy hh24:mi:ss'), "
+                            AddTextParameter(cmd, dto.AntibioStart.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+                        End If
+                        If Not dto.AntibioStop = Nothing Then
+                            sSql = sSql + " UAD_STOPDATE = to_date(?,'dd/MM/yyyy hh24:mi:ss'), "
+                            AddTextParameter(cmd, dto.AntibioStop.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+                        End If
+                        sSql = sSql + " UAC_DAYS = ? Where UEN_SLNO = ? And UAN_CNT = ?"
+                        AddTextParameter(cmd, Trim(dto.AntibioDays))
+                        AddTextParameter(cmd, sUTIEntrySlno)
+                        ' The nth non-empty item updates the row whose UAN_CNT is n. When no such
+                        ' row exists, the item is inserted under that UAN_CNT.
+                        AddTextParameter(cmd, nCntC40)
 
-                    cmd.CommandText = sSql
-                    cmd.ExecuteNonQuery()
-                    nCntC40 = nCntC40 + 1
+                        cmd.CommandText = sSql
+                        If cmd.ExecuteNonQuery() = 0 Then
+                            cmd.Parameters.Clear()
+                            sSql = " INSERT INTO UTIANTIBIOGRAM(UEN_SLNO,UAN_CNT,UAC_NAME,"
+                            If Not dto.AntibioStart = Nothing Then
+                                sSql = sSql + " UAD_STARTDATE,"
+                            End If
+                            If Not dto.AntibioStop = Nothing Then
+                                sSql = sSql + " UAD_STOPDATE,"
+                            End If
+                            sSql = sSql + " UAC_DAYS)"
+                            sSql = sSql + " VALUES(?,?,?,"
+                            AddTextParameter(cmd, sUTIEntrySlno)
+                            AddTextParameter(cmd, nCntC40)
+                            AddTextParameter(cmd, Trim(dto.AntibioName))
+                            If Not dto.AntibioStart = Nothing Then
+                                sSql = sSql + " to_date(?,'dd/MM/yyyy hh24:mi:ss'),"
+                                AddTextParameter(cmd, dto.AntibioStart.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+                            End If
+                            If Not dto.AntibioStop = Nothing Then
+                                sSql = sSql + " to_date(?,'dd/MM/yyyy hh24:mi:ss'),"
+                                AddTextParameter(cmd, dto.AntibioStop.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+                            End If
+                            sSql = sSql + " ?)"
+                            AddTextParameter(cmd, Trim(dto.AntibioDays))
+
+                            cmd.CommandText = sSql
+                            cmd.ExecuteNonQuery()
+                        End If
+                        nCntC40 = nCntC40 + 1
+                    End If
                 Next
             End If
             ' Commit only after the form and every antibiogram row have been written, so a failure
@@ -640,7 +675,7 @@ Public Class UTIEntryDAL
 
             sClinicalUser = CAS.GetClinicalUser()
 
-            sSql = "SELECT A.PD_CODE, A.PDC_DESC,B.TSD_ENTDATE,B.TSC_RESULT,B.TSN_RESULT,B.TSC_UNITS "
+            sSql = "SELECT * FROM (SELECT A.PD_CODE, A.PDC_DESC,B.TSD_ENTDATE,B.TSC_RESULT,B.TSN_RESULT,B.TSC_UNITS "
             sSql = sSql + " FROM UTIPROCEDUREMAPPING A,testresult B,Prodescription C "
 
             ' Only results marked TSC_CHECKED = 'Y' for procedures present in the mapping table
@@ -648,10 +683,9 @@ Public Class UTIEntryDAL
             sSql = sSql + " Where B.PD_CODE = A.PD_CODE AND C.PD_CODE = A.PD_CODE AND B.PT_NO= ? AND B.IP_NO =? "
             AddTextParameter(cmd, PtNo)
             AddTextParameter(cmd, IpNo)
-            ' Oracle applies ROWNUM before ORDER BY. This keeps up to ten matching rows and then
-            ' sorts only those, so they are not necessarily the first ten by UPN_ORDER and entry
-            ' date.
-            sSql = sSql + " AND B.TSC_CHECKED = 'Y' AND C.PDC_REPTYPE in ('I','N','X') AND ROWNUM <= 10 ORDER BY A.UPN_ORDER,B.TSD_ENTDATE "
+            ' Oracle applies ROWNUM before ORDER BY, so the rows are sorted in an inner query and
+            ' the outer ROWNUM keeps the first ten by UPN_ORDER and entry date.
+            sSql = sSql + " AND B.TSC_CHECKED = 'Y' AND C.PDC_REPTYPE in ('I','N','X') ORDER BY A.UPN_ORDER,B.TSD_ENTDATE) WHERE ROWNUM <= 10 "
 
             cmd.CommandText = sSql
             Using dr1 As OleDbDataReader = cmd.ExecuteReader()
