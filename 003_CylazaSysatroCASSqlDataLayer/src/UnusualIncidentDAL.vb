@@ -33,6 +33,10 @@ Public Class UnusualIncidentDAL
             trn = con.BeginTransaction
             cmd.Transaction = trn
 
+            ' The table lock is held until commit or rollback, so a second save waits here
+            ' instead of reading the same maximum.
+            cmd.CommandText = " LOCK TABLE unusualincident IN EXCLUSIVE MODE "
+            cmd.ExecuteNonQuery()
             ' The next serial is the highest existing one plus one. On an empty table nvl
             ' turns the null max into 0, so the first report gets 1.
             SQl = " select nvl(max(UIN_SLNO),0)+1 MaxSlNo from unusualincident "
