@@ -217,12 +217,15 @@ Public Class UserGroupDAL
                 Case Else
 
                     ' The value's runtime type decides quoting: strings are quoted with
-                    ' doubled inner quotes, while Decimal and Int64 are written bare.
+                    ' doubled inner quotes, Decimal, Int64 and Int32 are written bare, and
+                    ' Boolean is written as the stored 'Y' or 'N'.
                     Select Case (op.FieldValue).[GetType]().ToString()
                         Case "System.String"
                             dbcolname = dbcolname & " " & op.Operators & " '" & Replace(CStr(op.FieldValue), "'", "''") & "'"
-                        Case "System.Decimal", "System.Int64"
+                        Case "System.Decimal", "System.Int64", "System.Int32"
                             dbcolname = dbcolname & " " & op.Operators & " " & op.FieldValue & ""
+                        Case "System.Boolean"
+                            dbcolname = dbcolname & " " & op.Operators & " '" & IIf(CBool(op.FieldValue), "Y", "N") & "'"
                         Case "System.Datetime"
                             dbcolname = dbcolname & " " & op.Operators & " " & op.FieldValue & ""
                     End Select
