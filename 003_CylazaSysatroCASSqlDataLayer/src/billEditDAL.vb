@@ -120,7 +120,7 @@ Public Class billEditDAL
             ssql = ssql & "       PATINSURANCE, "
             ssql = ssql & "       policymaster "
             ssql = ssql & " WHERE     SALUTATION.SA_CODE = IPADMISS.SA_CODE "
-            ssql = ssql & "       AND IPADMISS.DO_CODE(+) = DOCTOR.DO_CODE "
+            ssql = ssql & "       AND IPADMISS.DO_CODE = DOCTOR.DO_CODE(+) "
             ssql = ssql & "       AND IPADMISS.BD_CODE = BED.BD_CODE "
             ssql = ssql & "       AND IPADMISS.RC_CODE = ROOMCATEGORY.RC_CODE "
             ' Customer, package, insurance and policy are outer joins, so an admission without
