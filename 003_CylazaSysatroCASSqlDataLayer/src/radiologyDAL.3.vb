@@ -383,7 +383,7 @@ Partial Public Class RadiologyDAL
             sqlstr &= "Where Sub.Bmc_Slno = Testresultdelivery.Bmc_Slno "
             sqlstr &= "And Sub.Bmc_Cnt = Testresultdelivery.Bmc_Cnt "
             sqlstr &= "And Sub.Pd_Code = Testresultdelivery.Pd_Code "
-            sqlstr &= "And Sub.Tsc_Pdcodesub = Testresultdelivery.Tsc_Pdcodesub) "
+            sqlstr &= "And (Sub.Tsc_Pdcodesub = Testresultdelivery.Tsc_Pdcodesub Or (Sub.Tsc_Pdcodesub Is Null And Testresultdelivery.Tsc_Pdcodesub Is Null))) "
             sqlstr &= "And Prodescription.Pg_Code In (" & BindPgCodeList(OleDBCom, PgCode) & ") "
             sqlstr &= "And Nvl(Scanresult.Src_Repstatus,'N') ='I' "
             sqlstr &= "And Billdetl.Bmd_Date >= To_Date('" & Fdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
