@@ -27,7 +27,7 @@ Partial Public Class TheaterDAL
             Dim context As SurgeryRequestDto
             Dim hoCode As String = SurgeryRequestList.Select(Function(c) c.MultiHospitalCode).Distinct.ElementAtOrDefault(0).ToString
             Dim existlist As New List(Of SurgeryRequestDto)
-            existlist = SurgeryRequestList.Where(Function(c1) c1.ReqNo IsNot "").OrderByDescending(Function(c) c.MultiHospitalCode).Select(Function(c) c).ToList
+            existlist = SurgeryRequestList.Where(Function(c1) c1.ReqNo <> "").OrderByDescending(Function(c) c.MultiHospitalCode).Select(Function(c) c).ToList
             Dim newSurgeryRequest As New List(Of SurgeryRequestDto)
             newSurgeryRequest = SurgeryRequestList.OrderByDescending(Function(c) c.ReqNo).Select(Function(c) c).ToList
             '------------------------------------------------------------------------
@@ -54,15 +54,15 @@ Partial Public Class TheaterDAL
                     Dim Context1 As SurgeryRequestDto
                     Context1 = context
                     If Context1.PatType = "I" Then
-                        strQuery = "SELECT FIND_PATIENTSTATUS('" & Context1.PatientNo & "') FROM DUAL"
+                        strQuery = "SELECT FIND_PATIENTSTATUS('" & EscapeSurReqText(Context1.PatientNo) & "') FROM DUAL"
                         objOleDbCommand.CommandText = strQuery
                         pStatus = objOleDbCommand.ExecuteScalar.ToString
                         If pStatus = " " Or pStatus = "N" Then
-                            strQuery = "SELECT VALD_PTNO('" & Context1.PatientNo & "') FROM DUAL"
+                            strQuery = "SELECT VALD_PTNO('" & EscapeSurReqText(Context1.PatientNo) & "') FROM DUAL"
                             objOleDbCommand.CommandText = strQuery
                             noOfclin = objOleDbCommand.ExecuteScalar.ToString()
                             If noOfclin <> " " Then
-                                strQuery = "SELECT FIND_ADMIT_IPNO('" & Context1.PatientNo & "','" & HttpContext.Current.Session("HoCode") & "') FROM DUAL"
+                                strQuery = "SELECT FIND_ADMIT_IPNO('" & EscapeSurReqText(Context1.PatientNo) & "','" & HttpContext.Current.Session("HoCode") & "') FROM DUAL"
                                 objOleDbCommand.CommandText = strQuery
                                 Dim strIPNo As String
                                 strIPNo = objOleDbCommand.ExecuteScalar.ToString
@@ -71,7 +71,7 @@ Partial Public Class TheaterDAL
                                 'GET REQUEST NO
                                 '-----------------------------------------------------------------------
                                 strYear = Date.Now.Year
-                                strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & Context1.MultiHospitalCode & "') FROM DUAL"
+                                strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSurReqText(Context1.MultiHospitalCode) & "') FROM DUAL"
                                 objOleDbCommand.CommandText = strQuery
                                 strRequestNo = objOleDbCommand.ExecuteScalar.ToString
                                 If String.IsNullOrEmpty(Context1.OuCode.Trim) Then
@@ -87,7 +87,7 @@ Partial Public Class TheaterDAL
                                 If Context1.OuCode = "" Then
                                     Context1.OuCode = "(Select ou_code from outlet where OUC_DESC='CLINICAL')"
                                 Else
-                                    Context1.OuCode = "'" + Context1.OuCode + "'"
+                                    Context1.OuCode = "'" + EscapeSurReqText(Context1.OuCode) + "'"
                                 End If
                                 strQuery = "INSERT INTO  PATSURREQMAST("
                                 strQuery = strQuery & "   SR_CODE,RQ_SURDATE,RQ_DOCODE,SRC_PRIORITY,AN_CODE,IP_NO,"
@@ -97,28 +97,28 @@ Partial Public Class TheaterDAL
                                 strQuery = strQuery & "  SRC_ASSTREQUIRED,SRC_ISOLATIONROOM,SRC_PREANAESTHAPP,SRC_BLOODREQUIRED,SRN_BLOODREQUNITS,SRC_BLOODREQTYPE,"
                                 strQuery = strQuery & "  SRC_BLOODINVESTIGATION,SRC_SIGMEDICALPROB ,SS_CODE,PRC_OTHERDIAG,PRN_PRIORITYSLNO,PRN_STOPMEDICINEDAYS,"
                                 strQuery = strQuery & "  PRC_ANTICOAGMEDICATION,PRC_MEDICINES,PRC_SURGERYNAME,PRC_PRIMARY,PRC_PREOPINSTRUCT ) "
-                                strQuery = strQuery & "   VALUES ('" & Context1.SurgeryCode & "',"
-                                strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & Context1.ReqDocCode & "',"
-                                strQuery = strQuery & "'" & Context1.SurPriority & "',"
+                                strQuery = strQuery & "   VALUES ('" & EscapeSurReqText(Context1.SurgeryCode) & "',"
+                                strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSurReqText(Context1.ReqDocCode) & "',"
+                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurPriority) & "',"
 
 
-                                strQuery = strQuery & "   '" & Context1.AnsTypeCode & "',"
-                                strQuery = strQuery & "'" & Context1.IpNo & "',"
+                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.AnsTypeCode) & "',"
+                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.IpNo) & "',"
                                 strQuery = strQuery & Context1.OuCode & ","
 
                                 strQuery = strQuery & "'" & strRequestNo & "',"
                                 strQuery = strQuery & "SYSDATE,"
-                                strQuery = strQuery & "'" & Context1.UserCode & "',"
-                                strQuery = strQuery & "   '" & Context1.SurTypeCode & "', "
-                                strQuery = strQuery & "   '" & "','" & "R',?,'" & context.MultiHospitalCode & "','" & strRequestNo1 & "','" & Context1.PatientNo & "','" & Context1.WoundLevel & "',"
+                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.UserCode) & "',"
+                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurTypeCode) & "', "
+                                strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSurReqText(context.MultiHospitalCode) & "','" & EscapeSurReqText(strRequestNo1) & "','" & EscapeSurReqText(Context1.PatientNo) & "','" & EscapeSurReqText(Context1.WoundLevel) & "',"
 
-                                strQuery = strQuery & "" & Context1.SurDuration & ",'" & Context1.SurPaymentType & "','" & Context1.SurReschedule & "',"
-                                strQuery = strQuery & "   '" & Context1.SurMedical & "','" & Context1.SurSurgical & "','" & Context1.SurObs & "','" & Context1.SurOther & "','" & Context1.SurOtherDet & "','" & Context1.SurAccType & "','" & Context1.SurSite & "','" & Context1.SurSide & "',"
+                                strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSurReqText(Context1.SurPaymentType) & "','" & EscapeSurReqText(Context1.SurReschedule) & "',"
+                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurMedical) & "','" & EscapeSurReqText(Context1.SurSurgical) & "','" & EscapeSurReqText(Context1.SurObs) & "','" & EscapeSurReqText(Context1.SurOther) & "','" & EscapeSurReqText(Context1.SurOtherDet) & "','" & EscapeSurReqText(Context1.SurAccType) & "','" & EscapeSurReqText(Context1.SurSite) & "','" & EscapeSurReqText(Context1.SurSide) & "',"
 
-                                strQuery = strQuery & " '" & Context1.SurAssistReq & "','" & Context1.SurIsolationRoom & "','" & Context1.SurPreAnesApp & "','" & Context1.SurBloodReq & "','" & Context1.SurBloodReqUnits & "',"
+                                strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurAssistReq) & "','" & EscapeSurReqText(Context1.SurIsolationRoom) & "','" & EscapeSurReqText(Context1.SurPreAnesApp) & "','" & EscapeSurReqText(Context1.SurBloodReq) & "','" & EscapeSurReqText(Context1.SurBloodReqUnits) & "',"
 
-                                strQuery = strQuery & "'" & Context1.SurBloodReqType & "','" & Context1.SurBloodInvest & "',?,'" & Context1.SurPosition & "','" & Context1.OtherDiagnosis & "'," & Context1.PrioritySlno & ","
-                                strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & Context1.Prc_Anticoagmedication & "','" & Context1.Prc_Medicines & "','" & Context1.SurgeryFreeText & "','" & Context1.PrimarySurgery & "','" & Context1.PreOperativeInstruct & "')"
+                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurBloodReqType) & "','" & EscapeSurReqText(Context1.SurBloodInvest) & "',?,'" & EscapeSurReqText(Context1.SurPosition) & "','" & EscapeSurReqText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
+                                strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSurReqText(Context1.Prc_Anticoagmedication) & "','" & EscapeSurReqText(Context1.Prc_Medicines) & "','" & EscapeSurReqText(Context1.SurgeryFreeText) & "','" & EscapeSurReqText(Context1.PrimarySurgery) & "','" & EscapeSurReqText(Context1.PreOperativeInstruct) & "')"
                                 objOleDbCommand.CommandText = strQuery
                                 objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
                                 objOleDbParameter.Value = Context1.Remarks
@@ -258,9 +258,11 @@ Partial Public Class TheaterDAL
                         If Context1.OuCode = "" Then
                             strQuery = "select CPC_OUCODE from " + SysParam_clin + "clinicalparam where MH_CODE='" & System.Web.HttpContext.Current.Session("HoCode") & "'"
                             objOleDbCommand.CommandText = strQuery
-                            Context1.OuCode = "'" & objOleDbCommand.ExecuteScalar & "" & "'"
+                            Context1.OuCode = objOleDbCommand.ExecuteScalar & ""
                             If Context1.OuCode = "" Then
                                 Context1.OuCode = "(Select ou_code from outlet where OUC_DESC='CLINICAL')"
+                            Else
+                                Context1.OuCode = "'" + Context1.OuCode + "'"
                             End If
                         Else
                             Context1.OuCode = "'" + Context1.OuCode + "'"
@@ -543,24 +545,17 @@ Partial Public Class TheaterDAL
                                 Exit For
 
                             ElseIf resource1.DoctorType = "ASTSURG01" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG01" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG02" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG03" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
-                            Else
-                                DO_CODE = ""
-                                Exit For
                             End If
                         Next
                         strQuery = " SELECT MHC_DEFASSESSMENTROOMCATEGORY from MULTIHOSPITAL WHERE MH_CODE='" & HttpContext.Current.Session("HoCode") & "'  "
@@ -618,25 +613,25 @@ Partial Public Class TheaterDAL
                 Else
 
                     strQuery = "UPDATE  PATSURREQMAST SET "
-                    strQuery = strQuery & " RQ_SURDATE=To_DATE('" & New ClassDbFunctions().GetDateString(context.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),SRC_PRIORITY='" & context.SurPriority & "',"
+                    strQuery = strQuery & " RQ_SURDATE=To_DATE('" & New ClassDbFunctions().GetDateString(context.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),SRC_PRIORITY='" & EscapeSurReqText(context.SurPriority) & "',"
 
 
-                    strQuery = strQuery & " AN_CODE='" & context.AnsTypeCode & "',IP_NO='" & context.IpNo & "',OU_CODE='" & context.OuCode & "',"
-                    strQuery = strQuery & " US_CODE='" & context.UserCode & "',SR_CODE='" & context.SurgeryCode & "',SRC_TYPE='" & context.SurTypeCode & "',"
+                    strQuery = strQuery & " AN_CODE='" & EscapeSurReqText(context.AnsTypeCode) & "',IP_NO='" & EscapeSurReqText(context.IpNo) & "',OU_CODE='" & EscapeSurReqText(context.OuCode) & "',"
+                    strQuery = strQuery & " US_CODE='" & EscapeSurReqText(context.UserCode) & "',SR_CODE='" & EscapeSurReqText(context.SurgeryCode) & "',SRC_TYPE='" & EscapeSurReqText(context.SurTypeCode) & "',"
 
-                    strQuery = strQuery & " SW_CODE = '" & context.WoundLevel & "',SRC_REMARKS=?, "
-                    strQuery = strQuery & " SRN_HOURS = '" & context.SurDuration & "',SP_PTCODE='" & context.SurPaymentType & "',SRC_RESCHEDULE='" & context.SurReschedule & "', "
-                    strQuery = strQuery & " SRC_MEDICAL = '" & context.SurMedical & "',SRC_SURGICAL ='" & context.SurSurgical & "',SRC_OBS ='" & context.SurObs & "', "
-                    strQuery = strQuery & " SRC_OTHER = '" & context.SurOther & "',SRC_OTHERDETAILS='" & context.SurOtherDet & "',SRC_ACCOMODATIONTYPE='" & context.SurAccType & "', "
-                    strQuery = strQuery & " SRC_SITE = '" & context.SurSite & "',SRC_SIDE ='" & context.SurSide & "',SRC_ASSTREQUIRED='" & context.SurAssistReq & "', "
-                    strQuery = strQuery & " SRC_ISOLATIONROOM = '" & context.SurIsolationRoom & "',SRC_PREANAESTHAPP='" & context.SurPreAnesApp & "',SRC_BLOODREQUIRED='" & context.SurBloodReq & "', "
-                    strQuery = strQuery & " SRN_BLOODREQUNITS = '" & context.SurBloodReqUnits & "',SRC_BLOODREQTYPE='" & context.SurBloodReqType & "',SRC_BLOODINVESTIGATION='" & context.SurBloodInvest & "', "
-                    strQuery = strQuery & " SRC_SIGMEDICALPROB  = ?,SS_CODE ='" & context.SurPosition & "',PRC_OTHERDIAG='" & context.OtherDiagnosis & "',PRN_PRIORITYSLNO=" & context.PrioritySlno & ", "
-                    strQuery = strQuery & " PRN_STOPMEDICINEDAYS = " & context.Prn_Stopmedicinedays & ",PRC_ANTICOAGMEDICATION = '" & context.Prc_Anticoagmedication & "',"
-                    strQuery = strQuery & " PRC_MEDICINES = '" & context.Prc_Medicines & "',PRC_SURGERYNAME = '" & context.SurgeryFreeText & "',PRC_PRIMARY = '" & context.PrimarySurgery & "' ,SR_SLNOUQ = '" & strRequestNo1 & "',"
-                    strQuery = strQuery & " PRC_PREOPINSTRUCT = '" & context.PreOperativeInstruct & "' "
+                    strQuery = strQuery & " SW_CODE = '" & EscapeSurReqText(context.WoundLevel) & "',SRC_REMARKS=?, "
+                    strQuery = strQuery & " SRN_HOURS = '" & EscapeSurReqText(context.SurDuration) & "',SP_PTCODE='" & EscapeSurReqText(context.SurPaymentType) & "',SRC_RESCHEDULE='" & EscapeSurReqText(context.SurReschedule) & "', "
+                    strQuery = strQuery & " SRC_MEDICAL = '" & EscapeSurReqText(context.SurMedical) & "',SRC_SURGICAL ='" & EscapeSurReqText(context.SurSurgical) & "',SRC_OBS ='" & EscapeSurReqText(context.SurObs) & "', "
+                    strQuery = strQuery & " SRC_OTHER = '" & EscapeSurReqText(context.SurOther) & "',SRC_OTHERDETAILS='" & EscapeSurReqText(context.SurOtherDet) & "',SRC_ACCOMODATIONTYPE='" & EscapeSurReqText(context.SurAccType) & "', "
+                    strQuery = strQuery & " SRC_SITE = '" & EscapeSurReqText(context.SurSite) & "',SRC_SIDE ='" & EscapeSurReqText(context.SurSide) & "',SRC_ASSTREQUIRED='" & EscapeSurReqText(context.SurAssistReq) & "', "
+                    strQuery = strQuery & " SRC_ISOLATIONROOM = '" & EscapeSurReqText(context.SurIsolationRoom) & "',SRC_PREANAESTHAPP='" & EscapeSurReqText(context.SurPreAnesApp) & "',SRC_BLOODREQUIRED='" & EscapeSurReqText(context.SurBloodReq) & "', "
+                    strQuery = strQuery & " SRN_BLOODREQUNITS = '" & EscapeSurReqText(context.SurBloodReqUnits) & "',SRC_BLOODREQTYPE='" & EscapeSurReqText(context.SurBloodReqType) & "',SRC_BLOODINVESTIGATION='" & EscapeSurReqText(context.SurBloodInvest) & "', "
+                    strQuery = strQuery & " SRC_SIGMEDICALPROB  = ?,SS_CODE ='" & EscapeSurReqText(context.SurPosition) & "',PRC_OTHERDIAG='" & EscapeSurReqText(context.OtherDiagnosis) & "',PRN_PRIORITYSLNO=" & context.PrioritySlno & ", "
+                    strQuery = strQuery & " PRN_STOPMEDICINEDAYS = " & context.Prn_Stopmedicinedays & ",PRC_ANTICOAGMEDICATION = '" & EscapeSurReqText(context.Prc_Anticoagmedication) & "',"
+                    strQuery = strQuery & " PRC_MEDICINES = '" & EscapeSurReqText(context.Prc_Medicines) & "',PRC_SURGERYNAME = '" & EscapeSurReqText(context.SurgeryFreeText) & "',PRC_PRIMARY = '" & EscapeSurReqText(context.PrimarySurgery) & "' ,SR_SLNOUQ = '" & EscapeSurReqText(strRequestNo1) & "',"
+                    strQuery = strQuery & " PRC_PREOPINSTRUCT = '" & EscapeSurReqText(context.PreOperativeInstruct) & "' "
 
-                    strQuery = strQuery & " WHERE SR_SLNO='" & context.ReqNo & "'"
+                    strQuery = strQuery & " WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     objOleDbCommand.Parameters.Clear()
                     objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
@@ -649,10 +644,10 @@ Partial Public Class TheaterDAL
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
                     objOleDbCommand.Parameters.Clear()
                     '------------------------------------------------------------------------------------------------------------------------------
-                    strQuery = "DELETE FROM PATSURREQRESOURCEDETL WHERE SR_SLNO='" & context.ReqNo & "'"
+                    strQuery = "DELETE FROM PATSURREQRESOURCEDETL WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
-                    strQuery = "DELETE FROM SURGDIAGNOSIS WHERE SR_SLNO='" & context.ReqNo & "'"
+                    strQuery = "DELETE FROM SURGDIAGNOSIS WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
                     '------------------------Insert Resource------------------------------------------
@@ -829,7 +824,7 @@ Partial Public Class TheaterDAL
                             strsql = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
                             objOleDbCommand.CommandText = strsql
                             objOleDbCommand.ExecuteNonQuery()
-                            strsql = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT WHERE MH_CODE='" + context.MultiHospitalCode + "'"
+                            strsql = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT "
                             objOleDbCommand.CommandText = strsql
                             PAN_CODE = objOleDbCommand.ExecuteScalar()
                             strsql = ""
@@ -908,24 +903,17 @@ Partial Public Class TheaterDAL
                                 Exit For
 
                             ElseIf resource1.DoctorType = "ASTSURG01" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG01" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG02" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
                             ElseIf resource1.DoctorType = "ASTSURG03" Then
-                                DO_CODE = resource1.DoCode
-                                Exit For
+                                If DO_CODE = "" Then DO_CODE = resource1.DoCode
 
-                            Else
-                                DO_CODE = ""
-                                Exit For
                             End If
                         Next
                         strQuery = " SELECT MHC_DEFASSESSMENTROOMCATEGORY from MULTIHOSPITAL WHERE MH_CODE='" & HttpContext.Current.Session("HoCode") & "'  "
@@ -990,6 +978,10 @@ Partial Public Class TheaterDAL
             objOleDbCommand.Dispose()
             objOleDbConnection.Dispose()
         End Try
+    End Function
+
+    Private Shared Function EscapeSurReqText(ByVal value As Object) As String
+        Return CStr(value & "").Replace("'", "''")
     End Function
 #End Region
 
