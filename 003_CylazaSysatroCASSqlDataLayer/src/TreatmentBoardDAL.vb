@@ -48,7 +48,7 @@ Public Class TreatmentBoardDAL
                 SqlStr += " max(S.SPC_desc) speciality,max(A.VSD_DATE) Visitdate,'OP' OPIP,max(C.VSD_DATE) VisitTime, "
                 ' This scalar subquery must find at most one consult per patient, doctor and
                 ' visit, or Oracle fails the whole query.
-                SqlStr += "(select  opn_key from " + sClinicalUser + "oppatientconsult where pt_no=A.pt_no and do_code=A.do_code and vsc_slno=A.vsc_slno) opnkey "
+                SqlStr += "(select  opn_key from " + sClinicalUser + "oppatientconsult where pt_no=max(A.pt_no) and do_code=A.do_code and vsc_slno=max(A.vsc_slno)) opnkey "
                 SqlStr += " from visitdetl A,Doctor D,Speciality S,VISITMAST C  "
                 SqlStr += " where "
                 SqlStr += " A.do_code = D.do_code"
@@ -848,7 +848,7 @@ Public Class TreatmentBoardDAL
             SqlStr += "          C.PGC_DESC,"
             SqlStr += "          DECODE (A.PROCNAME,'LAB', 1,'RADIOLOGY', 2,'TREATMENT', 4, 'PROCEDURE', 3,'GRAPHICAL',5) Type,"
             SqlStr += " 'true' FUTUREREQUEST,to_char(A.FUTURE_DATE,'dd/MM/yyyy'),"
-            SqlStr += " to_char(requested_date,'dd/MM/yyyy hh:mm:ss AM') RequestedDate"
+            SqlStr += " to_char(requested_date,'dd/MM/yyyy hh:mi:ss AM') RequestedDate"
             SqlStr += " ,DOCTOR.DOC_NAME,NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME,nvl(SALUTATION.SAC_ALIAS,'Dr') as DocSalutAlias,B.MH_CODE,"
             SqlStr += " B.PDC_REPTYPE REPORTTYPE,DECODE(NVL(A.FIC_APPReqRequest,'N'),'N',NVL(Exam.PEC_APPReqRequest,'N'),'Y','Y','C','C') OPC_APPReqRequest "
             SqlStr += ", nvl(A.FIC_PRIORITY,'L') PRO_PRIORITY "
@@ -961,7 +961,7 @@ Public Class TreatmentBoardDAL
             AddParam(cmd, PatientNo)
             SqlStr += " nvl(oppatientinvgst.opn_qty,1)Qty,oppatientinvgst.OPC_toothno Tooth,prodescription.cpt_code CPT,oppatientinvgst.remarks,NULL FutureDate,  "
             SqlStr += " VISITMAST.VSD_DATE Visittime,OPPATIENTCONSULT.CONSULT_START_DATE CONSULTTIME ,DOCTOR.DOC_NAME,nvl(SALUTATION.SAC_ALIAS,'Dr') as DocSalutAlias,OPPATIENTCONSULT.vsc_slno,oppatientinvgst.VSN_ORDER procorder "
-            SqlStr += " from patprocdreqmst, patprocdreqdet, prodescription, billmast, testresult, "
+            SqlStr += " from patprocdreqmst, patprocdreqdet, prodescription, billmast, "
             SqlStr += "" & sClinicalUser & "oppatientinvgst,"
             SqlStr += "" & sClinicalUser & "OPPATIENTCONSULT, "
             SqlStr += " VISITMAST,DOCTOR,SALUTATION "
@@ -976,8 +976,6 @@ Public Class TreatmentBoardDAL
             SqlStr += " and oppatientinvgst.vsn_order  = patprocdreqdet.PRN_ITEMSLNO"
             SqlStr += " and patprocdreqmst.bmc_slno = billmast.bmc_slno(+)  "
             SqlStr += " and patprocdreqmst.pt_no =billmast.pt_no(+)"
-            SqlStr += " and patprocdreqdet.bmc_slno =testresult.bmc_slno(+)"
-            SqlStr += " and patprocdreqdet.pd_code = testresult.tsc_pdcodesub(+)"
             ' Only requests with no pk_code are listed.
             SqlStr += " and patprocdreqmst.pk_code is null "
             SqlStr += " and patprocdreqmst.pt_no =?  "
@@ -1007,7 +1005,7 @@ Public Class TreatmentBoardDAL
             AddParam(cmd, PatientNo)
             SqlStr += " nvl(FUTUREINVGSTREQ.FIN_QTY,1)Qty,FUTUREINVGSTREQ.FIC_TOOTHNO Tooth,prodescription.cpt_code CPT,FUTUREINVGSTREQ.FIC_REMARKS,FUTURE_DATE FutureDate,  "
             SqlStr += " VISITMAST.VSD_DATE Visittime,OPPATIENTCONSULT.CONSULT_START_DATE CONSULTTIME ,DOCTOR.DOC_NAME,nvl(SALUTATION.SAC_ALIAS,'Dr') as DocSalutAlias,OPPATIENTCONSULT.vsc_slno,FUTUREINVGSTREQ.FIN_ORDER procorder "
-            SqlStr += " from patprocdreqmst, patprocdreqdet, prodescription, billmast, testresult, "
+            SqlStr += " from patprocdreqmst, patprocdreqdet, prodescription, billmast, "
             SqlStr += "" & sClinicalUser & "FUTUREINVGSTREQ,"
             SqlStr += "" & sClinicalUser & "OPPATIENTCONSULT, "
             SqlStr += " VISITMAST,DOCTOR,SALUTATION "
@@ -1020,8 +1018,6 @@ Public Class TreatmentBoardDAL
             SqlStr += " and FUTUREINVGSTREQ.Fin_order  = patprocdreqdet.PRN_ITEMSLNO"
             SqlStr += " and patprocdreqmst.bmc_slno = billmast.bmc_slno(+)  "
             SqlStr += " and patprocdreqmst.pt_no =billmast.pt_no(+)"
-            SqlStr += " and patprocdreqdet.bmc_slno =testresult.bmc_slno(+)"
-            SqlStr += " and patprocdreqdet.pd_code = testresult.tsc_pdcodesub(+)"
             SqlStr += " and patprocdreqmst.pk_code is null "
             SqlStr += " and patprocdreqmst.pt_no =?  "
             AddParam(cmd, PatientNo)
