@@ -128,8 +128,9 @@ Public Class VisitDAL
             cmdLocal.Connection = cnLocal
 
 
-            sQuery = "gen_visitkey(to_date('" & VisitDate.ToString("dd/mm/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'))vsc_slnouniq from where 1=1"
+            sQuery = " Select gen_visitkey(to_date('" & VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),?)vsc_slnouniq from dual"
             cmdLocal.CommandText = sQuery
+            cmdLocal.Parameters.AddWithValue("?", HttpContext.Current.Session.Item("HoCode") & "")
             sVKEY = cmdLocal.ExecuteScalar
             cnLocal.Close()
             Return sVKEY
@@ -578,7 +579,7 @@ Public Class VisitDAL
                 sQuery += "ptc_email='" & SqlText(Trim(_PatientDto.PtEmail)) & "', ptc_fax = '" & SqlText(Trim(_PatientDto.PtFax)) & "', ptc_language = '" & SqlText(Trim(_PatientDto.PtLanguage)) & "',"
                 sQuery += "ptc_pradd2='" & SqlText(Trim(_PatientDto.PrAdd2)) & "', ptc_pradd1 = '" & SqlText(Trim(_PatientDto.PrAdd1)) & "', ptc_pradd3 = '" & SqlText(Trim(_PatientDto.PrAdd3)) & "',"
                 sQuery += "ptc_prphone='" & SqlText(Trim(_PatientDto.PtWorkPhone)) & "', PTC_FOREIGNER = '" & SqlText(Trim(_PatientDto.Foreigner)) & "', ptc_relation = '" & SqlText(Trim(_PatientDto.NextOfKin)) & "',"
-                sQuery += "ptc_lophone='" & SqlText(Trim(_PatientDto.PtWorkPhone)) & "', rg_code = '" & SqlText(_PatientDto.PtRegionCode) & "', rl_code = '" & SqlText(_PatientDto.PtReligionCode) & "',"
+                sQuery += "ptc_lophone='" & SqlText(Trim(_PatientDto.PtPhone)) & "', rg_code = '" & SqlText(_PatientDto.PtRegionCode) & "', rl_code = '" & SqlText(_PatientDto.PtReligionCode) & "',"
                 sQuery += "oc_code='" & SqlText(_PatientDto.OccupationCode) & "', or_code = '" & SqlText(_PatientDto.Organisation) & "', ms_code = '" & SqlText(_PatientDto.MartalStatus) & "',"
                 sQuery += "re_code='" & SqlText(_PatientDto.KinRelation) & "',"
                 sQuery += "IS_CODE='" & SqlText(_PatientDto.SourceInfoCode) & "',"
@@ -673,7 +674,7 @@ Public Class VisitDAL
                 sQuery += " CFD_ISSUEDDATE = TO_DATE('" & _PatientDto.PassIssueDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy') ,"
                 sQuery += " CFD_PASSPORTEXPIRY = TO_DATE('" & _PatientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
                 sQuery += " CFD_DOCDATE = TO_DATE('" & _PatientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
-                sQuery += " CFD_DOCEXPIRY = TO_DATE('" & _PatientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
+                sQuery += " CFD_DOCEXPIRY = TO_DATE('" & _PatientDto.DocExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'),"
                 sQuery += " CFC_DOCISSUE = '" & SqlText(Trim(_PatientDto.IssuesDetails)) & "',CFC_REMARKS = '" & SqlText(Trim(_PatientDto.PassRemarks)) & "', CFC_DOCNO ='" & SqlText(Trim(_PatientDto.DocNo)) _
                           & "', "
                 sQuery += " CFD_EDDATE= SYSDATE "
@@ -687,7 +688,7 @@ Public Class VisitDAL
                 & "','" & SqlText(Trim(_PatientDto.PassportNo))
 
                 sQuery += "','" & SqlText(Trim(_PatientDto.IssuePlace))
-                sQuery += "',TO_DATE('" & _PatientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
+                sQuery += "',TO_DATE('" & _PatientDto.PassIssueDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
                 sQuery += " TO_DATE('" & _PatientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy') , '" _
                 & SqlText(Trim(_PatientDto.DocNo)) & "', '" & SqlText(_PatientDto.IssuesDetails) & "',"
                 sQuery += " TO_DATE('" & _PatientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'), "
@@ -832,14 +833,14 @@ re:
             If Trim(asFrom) <> "" Then
                 If bOPPTNoStrPre = True Then
                     If sCurCharCode = "" Then
-                        nOpCounter = Val(Right(sPatNo, 7)) + 1
+                        nOpCounter = Val(Right(asFrom, 7)) + 1
                     ElseIf Len(sCurCharCode) = 2 Then
-                        nOpCounter = Val(Right(sPatNo, 8)) + 1
+                        nOpCounter = Val(Right(asFrom, 8)) + 1
                     Else
-                        nOpCounter = Val(Right(sPatNo, 9)) + 1
+                        nOpCounter = Val(Right(asFrom, 9)) + 1
                     End If
                 Else
-                    nOpCounter = Val(sPatNo) + 1
+                    nOpCounter = Val(asFrom) + 1
 
                 End If
 
@@ -875,10 +876,11 @@ re:
                             Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
                         Else
                             nOpCounter = Val(sFrom)
+                            sPatNo = FormatPatientNo(nOpCounter, bOPPTNoStrPre, bOPNoYearPre, sCurCharCode, asPREFIX)
                         End If
                     End If
                 End If
-
+                GoTo re
 
             End If
         Else
@@ -989,7 +991,7 @@ re:
             & "','" & SqlText(Trim(_patientDto.PassportNo))
 
             sQuery += "','" & SqlText(Trim(_patientDto.IssuePlace))
-            sQuery += "',TO_DATE('" & _patientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
+            sQuery += "',TO_DATE('" & _patientDto.PassIssueDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
             sQuery += " TO_DATE('" & _patientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy') , '" _
             & SqlText(Trim(_patientDto.DocNo)) & "', '" & SqlText(_patientDto.IssuesDetails) & "',"
             sQuery += " TO_DATE('" & _patientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'), "
@@ -1025,7 +1027,7 @@ re:
                 End If
             Else
                 If searchVal.Length > 0 Then
-                    sQuery = sQuery & "WHERE VSC_NILCONSULTFEE='N' AND VSC_DESC like '%" & SqlText(searchVal.ToUpper) & "%' "
+                    sQuery = sQuery & " WHERE VSC_NILCONSULTFEE='N' AND VSC_DESC like '%" & SqlText(searchVal.ToUpper) & "%' "
                 Else
                     sQuery = sQuery & " WHERE VSC_NILCONSULTFEE='N'"
                 End If
@@ -1406,6 +1408,22 @@ ConnClose:
             cnLocal.Dispose()
         End Try
 
+    End Function
+
+    ' Builds the patient number text for the given counter value.
+    Private Function FormatPatientNo(ByVal nOpCounter As Long, ByVal bOPPTNoStrPre As Boolean, ByVal bOPNoYearPre As Boolean, ByVal sCurCharCode As String, ByVal asPREFIX As String) As String
+        If bOPPTNoStrPre = True Then
+            If sCurCharCode = "" Then
+                If bOPNoYearPre = True AndAlso asPREFIX <> "" Then
+                    Return asPREFIX & nOpCounter.ToString.PadLeft(8, "0")
+                End If
+                Return System.DateTime.Today.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & nOpCounter.ToString.PadLeft(7, "0")
+            ElseIf Len(sCurCharCode) = 2 Then
+                Return sCurCharCode & nOpCounter.ToString.PadLeft(8, "0")
+            End If
+            Return sCurCharCode & nOpCounter.ToString.PadLeft(9, "0")
+        End If
+        Return nOpCounter.ToString.PadLeft(10, "0")
     End Function
 
     ' Doubles single quotes so that a value stays inside its SQL string literal.
