@@ -589,12 +589,14 @@ Public Class VitalsDAL
                 sql += " ag_code is null "
             End If
 
-            ' With an empty AgrGroupCode, saving 'M' or 'F' deletes the row that has no
+            ' With an empty AgrGroupCode, saving 'M' or 'F' keeps the row that has no
             ' AG_CODE and gender 'B'. That is the default row the read methods fall back to
             ' when no age group fits.
             If _VitalSettingsDto.Gender <> "" Then
                 If _VitalSettingsDto.Gender = "B" Then
                     sql += " AND (VNC_gender='M' or VNC_gender='F')"
+                ElseIf _VitalSettingsDto.AgrGroupCode = "" AndAlso (_VitalSettingsDto.Gender = "M" Or _VitalSettingsDto.Gender = "F") Then
+                    sql += " AND VNC_gender='M' AND VNC_gender='F'"
                 ElseIf _VitalSettingsDto.Gender = "M" Or _VitalSettingsDto.Gender = "F" Then
                     sql += " AND VNC_gender='B'"
                 End If
@@ -1874,13 +1876,16 @@ Public Class VitalsDAL
             NaSlno = dbCommand.ExecuteScalar.ToString()
 
             dbCommand.Parameters.Clear()
-            ' The BMI query always filters on VisitNo as well. With followup "Y", a row comes
-            ' back only when the latest NA_SLNO found above belongs to this visit.
-            sql = "SELECT NVL(BMI,'0') AS BMI FROM " & sClinicalUser & "NURSE_ASSESSMENT WHERE PT_NO=? AND DO_CODE=? AND VSC_SLNO=? AND NA_SLNO=?"
+            ' The BMI query filters on VisitNo only in the visit-specific form. With followup
+            ' "Y", the latest NA_SLNO found above may belong to any of the doctor's visits.
+            sql = "SELECT NVL(BMI,'0') AS BMI FROM " & sClinicalUser & "NURSE_ASSESSMENT WHERE PT_NO=? AND DO_CODE=? AND NA_SLNO=?"
             AddParam(dbCommand, "?", PtNo)
             AddParam(dbCommand, "?", DoCode)
-            AddParam(dbCommand, "?", VisitNo)
             AddParam(dbCommand, "?", NaSlno)
+            If followup <> "Y" Then
+                sql = sql & " AND VSC_SLNO=?"
+                AddParam(dbCommand, "?", VisitNo)
+            End If
             dbCommand.CommandText = sql
             dbDataReader = dbCommand.ExecuteReader
             Using dbDataReader
