@@ -531,7 +531,7 @@ Public Class CareDeskDAL
             cmdText = "select  ROW_NUMBER() OVER (ORDER BY NA_CODE,NA_SLNO) slno,NR.*,USC_NAME as username,to_char(NR.NRD_DATE,'dd/MM/yyyy hh24:mi') nrdDate from " & user & " NURSINGREPORT NR,USERS "
 
             If PrevData = "Previous" Then
-                cmdText = cmdText & " where NA_SLNO = " & PrevNASlno & " AND NR.MH_CODE = '" & HttpContext.Current.Session("HoCode") & "' "
+                cmdText = cmdText & " where NA_SLNO = " & Val(PrevNASlno) & " AND NR.MH_CODE = '" & HttpContext.Current.Session("HoCode") & "' "
             Else
                 cmdText = cmdText & " where NA_SLNO = " & NaSlno & " AND NR.MH_CODE = '" & HttpContext.Current.Session("HoCode") & "' "
             End If
@@ -1176,6 +1176,7 @@ Public Class CareDeskDAL
             Return True
         Catch ex As Exception
             If _trans IsNot Nothing Then _trans.Rollback()
+            _Db.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             _Command.Dispose()
@@ -1537,7 +1538,7 @@ Public Class CareDeskDAL
                 _rs.Load(_drdt1)
             End Using
 
-            If _rs.Rows.Count = 0 Then GoTo SaveResult
+            If _rs.Rows.Count = 0 Then Throw New Exception("Visit details not found.")
 
             cmdText = "SELECT * FROM " & user & "opdisentry " & _
                  "WHERE PT_NO='" & SqlText(_ERDisSummarydto.Ptno) & "' AND VSC_SLNO='" & SqlText(_ERDisSummarydto.Vistno) & "' AND DO_CODE='" & SqlText(_ERDisSummarydto.Docode) & "'  "
