@@ -238,7 +238,7 @@ Public Class eRxDAL
             sSql = sSql & "?,"
             Dim sEmailId As String
             Try
-                sEmailId = objPt.SelectSingleNode("EMAILID").InnerText
+                sEmailId = objPt.SelectSingleNode("Email").InnerText
                 sSql = sSql & "?,"
             Catch ex As Exception
                 sEmailId = Nothing
@@ -320,6 +320,8 @@ Public Class eRxDAL
                         l_strFrequency = "M"
                     Case "YEAR"
                         l_strFrequency = "Y"
+                    Case Else
+                        l_strFrequency = ""
                 End Select
                 sSql = sSql & " '" & l_strFrequency & "', "
                 If dtTemp.Rows.Count > 0 Then
@@ -540,6 +542,8 @@ Public Class eRxDAL
             Dim RECEIVERPHARMACY As String = ""
 
             Dim lngerxupid As Long
+            cmd.CommandText = " LOCK TABLE ERXUPLOADMAST IN EXCLUSIVE MODE "
+            cmd.ExecuteNonQuery()
             sSql = " SELECT NVL(MAX(ERXUPID)+1,1)  FROM ERXUPLOADMAST "
             cmd.CommandText = sSql
             lngerxupid = cmd.ExecuteScalar
@@ -630,8 +634,8 @@ Public Class eRxDAL
 
             Dim sItemCode As String = ""
             If _dtDiagnosis.Select("ICD_LEVEL = 1").Length > 0 Then
-                If Not IsDBNull(_dtDiagnosis.Rows(0)("ICD_LEVEL")) Then _diaLevel = _dtDiagnosis.Rows(0)("ICD_LEVEL")
-                If Not IsDBNull(_dtDiagnosis.Rows(0)("ICD_CODE")) Then sItemCode = _dtDiagnosis.Rows(0)("ICD_CODE").ToString.Trim
+                If Not IsDBNull(_dtDiagnosis.Select("ICD_LEVEL = 1")(0)("ICD_LEVEL")) Then _diaLevel = _dtDiagnosis.Select("ICD_LEVEL = 1")(0)("ICD_LEVEL")
+                If Not IsDBNull(_dtDiagnosis.Select("ICD_LEVEL = 1")(0)("ICD_CODE")) Then sItemCode = _dtDiagnosis.Select("ICD_LEVEL = 1")(0)("ICD_CODE").ToString.Trim
                 sSql = " INSERT INTO ERXDIAGNOSIS  "
                 sSql = sSql & " (ERXUPID, DIA_TYPE, DIA_CODE)  "
                 sSql = sSql & "VALUES ( " & lngerxupid & ", "
@@ -691,14 +695,14 @@ Public Class eRxDAL
                 sSql = sSql & " " & dcHours & ", "
                 sSql = sSql & " 0, "
                 sSql = sSql & " '" & IIf(IsDBNull(dr("ROA_CODE")), "", dr("ROA_CODE")) & "', "
-                sSql = sSql & " '" & IIf(IsDBNull(dr("Remarks")), "", dr("Remarks")) & "', "
+                sSql = sSql & " '" & IIf(IsDBNull(dr("Remarks")), "", dr("Remarks")).ToString.Replace("'", "''") & "', "
                 sSql = sSql & " " & IIf(IsDBNull(dr("Dosage")), 0, Val(dr("Dosage"))) & ", "
                 sSql = sSql & " " & IIf(IsDBNull(dcMultiDosageQty), 0, dcMultiDosageQty) & ", "
                 sSql = sSql & " '" & dr("PeriodType") & "',  "
                 sSql = sSql & " '" & dr("ItemCode") & "',  "
-                sSql = sSql & " '" & dr("MedicineName") & "',  "
+                sSql = sSql & " '" & dr("MedicineName").ToString.Replace("'", "''") & "',  "
                 sSql = sSql & " '" & dr("GenericCode") & "',  "
-                sSql = sSql & " '" & dr("GenericName") & "','" & HttpContext.Current.Session("HoCode") & "')  "
+                sSql = sSql & " '" & dr("GenericName").ToString.Replace("'", "''") & "','" & HttpContext.Current.Session("HoCode") & "')  "
                 cmd.CommandText = sSql
                 cmd.ExecuteNonQuery()
 
@@ -834,7 +838,7 @@ Public Class eRxDAL
                     sErxUpID = sErxResonseID
                     eRxUploadId = sErxResonseID
                 Else
-                    sErxUpID = "OK" & _opConsultDto.OpnKey & "VS" & _opConsultDto.VisitSlNo.Trim() & "_" & Date.Now.ToString("yyyyMMddhhmmss")
+                    sErxUpID = "OK" & _opConsultDto.OpnKey & "VS" & _opConsultDto.VisitSlNo.Trim() & "_" & Date.Now.ToString("yyyyMMddHHmmss")
                     eRxUploadId = sErxUpID
                 End If
                 writer.WriteElementString("ID", sErxUpID)
@@ -938,6 +942,7 @@ Public Class eRxDAL
                             dcHours = dr("Period") * 365
                             sPeriodType = "Year"
                         Case Else
+                            dcHours = dr("Period")
                             sPeriodType = "Once"
                     End Select
                     writer.WriteElementString("Duration", dcHours)
@@ -1274,7 +1279,7 @@ Public Class eRxDAL
             c.SaveTextToFile("Method : " & CurrentMethod.DeclaringType.Name & " : " & CurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & CurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed on UpdateERxClaimSubmission", ex)
         Finally
-            dtData.Dispose()
+            If dtData IsNot Nothing Then dtData.Dispose()
             cmd.Dispose()
             cn.Dispose()
         End Try
@@ -1856,7 +1861,8 @@ Public Class eRxDAL
                     sSql = sSql & "   ERX_AUTH_IDPAYER, ERX_AUTH_COMMENTS, ERX_AUTH_DENIALCODE, ECLAIMDENIALCODE.DENIAL_DESCR AS DENIAL_DESCR "
                     sSql = sSql & "FROM ERXUPLOADMAST, ECLAIMDENIALCODE "
                     sSql = sSql & "WHERE  ERXUPLOADMAST.ERX_AUTH_DENIALCODE=ECLAIMDENIALCODE.DENIAL_CODE(+) "
-                    sSql = sSql & "AND ERXREFNO=" & eRxRefNo
+                    sSql = sSql & "AND ERXREFNO=? "
+                    cmd.Parameters.AddWithValue("ERXREFNO", eRxRefNo)
                 Case "ACTION"
 
                     sSql = " SELECT  "
@@ -1870,7 +1876,8 @@ Public Class eRxDAL
                     sSql = sSql & "   DR_SLNO, ERX_AUTH_DENIALCODE, ECLAIMDENIALCODE.DENIAL_DESCR AS DENIAL_DESCR "
                     sSql = sSql & "FROM ERXUPLOADDETL, ECLAIMDENIALCODE "
                     sSql = sSql & "WHERE ERXUPLOADDETL.ERX_AUTH_DENIALCODE =ECLAIMDENIALCODE.DENIAL_CODE(+) "
-                    sSql = sSql & "AND  ERXUPID = (SELECT DISTINCT ERXUPID FROM ERXUPLOADMAST WHERE  ERXREFNO= " & eRxRefNo & ") "
+                    sSql = sSql & "AND  ERXUPID = (SELECT DISTINCT ERXUPID FROM ERXUPLOADMAST WHERE  ERXREFNO= ?) "
+                    cmd.Parameters.AddWithValue("ERXREFNO", eRxRefNo)
             End Select
             cmd.CommandText = sSql
             Using rd As OleDb.OleDbDataReader = cmd.ExecuteReader
@@ -1945,7 +1952,7 @@ Public Class eRxDAL
             If DoCode <> "" Then sSql = sSql & " and DHPO_LOG.DLC_DOCODE='" & DoCode & "' "
             If VscSlno <> "" Then sSql = sSql & " and DHPO_LOG.DLC_VSCSLNO='" & VscSlno & "' "
             If FromDate <> Nothing And ToDate <> Nothing Then sSql = sSql & " and DHPO_LOG.DLD_VSDDATE between TO_DATE('" & FromDate.ToString("dd/MM/yyy") & "','dd/MM/yyyy') and TO_DATE('" & ToDate.ToString("dd/MM/yyy") & "','dd/MM/yyyy') "
-            If PtName.Trim <> "" Then sSql = sSql & " and upper(Ptc_PtName) like '" & PtName.ToUpper & "%' "
+            If PtName.Trim <> "" Then sSql = sSql & " and upper(Ptc_PtName) like '" & PtName.ToUpper.Replace("'", "''") & "%' "
             sSql = sSql & " Order by DLD_EDTDATE DESC,DLC_Ptno "
             cmd.CommandText = sSql
             Using rd As OleDb.OleDbDataReader = cmd.ExecuteReader
