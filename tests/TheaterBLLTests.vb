@@ -51,6 +51,72 @@ Public Class TheaterBLLTests
         Assert.Equal("K40.9", TestDb.Rows("SELECT ic_code FROM surgdiagnosis WHERE sr_slno = $1", reqNo).Rows(0)(0))
     End Sub
 
+    Private Function Request(ByVal patType As String, ParamArray surgeons() As ResourceDetailDTO) As SurgeryRequestDto
+        Return New SurgeryRequestDto With {.PatientNo = "P1", .IpNo = "", .PatType = patType, .SurTypeCode = "ST1", .SurgeryCode = "SR1", .SurPriority = "N", .AnsTypeCode = "AN1",
+            .ReqDocCode = "D001", .SurDate = SurgeryDay, .OuCode = "OT1", .ReqNo = "", .UserCode = "ADMN", .MultiHospitalCode = "01", .SurDuration = 2, .PrioritySlno = 1,
+            .SurDoctorCode = surgeons.ToList(), .AnaesDoctorCode = New List(Of ResourceDetailDTO), .EquipmentList = New List(Of ResourceDetailDTO),
+            .SurDiagnosis = New List(Of SurgeryDignosisDTO)}
+    End Function
+
+    Private Function Surgeon(ByVal doCode As String, ByVal doctorType As String) As ResourceDetailDTO
+        Return New ResourceDetailDTO With {.DoCode = doCode, .DocType = "S", .Order = 1, .DoctorType = doctorType, .UserCode = "ADMN"}
+    End Function
+
+    Private Sub PutAssessmentSetting(ByVal enabled As String)
+        TestDb.Empty("patsurreqmast", "patsurreqresourcedetl", "surgdiagnosis", "ipparam", "multihospital", "patient", "ipadmiss", "visitkey", "patientassessment", "ass_surgery")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_enable_patassessment) VALUES ('01', $1)", enabled)
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_defassessmentroomcategory) VALUES ('01', 'RC1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+    End Sub
+
+    <Fact>
+    Public Sub OutPatientRequestWithoutOutletTakesTheClinicalOutlet()
+        TestDb.StartPage()
+        PutAssessmentSetting("N")
+        TestDb.Empty("clinicalparam", "outlet")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('CL1', 'CLINICAL')")
+        Dim noOutlet = Request("O") : noOutlet.OuCode = ""
+
+        Assert.Equal(True, New TheaterBLL().SaveSurgeryRequest(New List(Of SurgeryRequestDto) From {noOutlet}))
+        Assert.Equal("CL1", TestDb.Rows("SELECT ou_code FROM patsurreqmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub InPatientRequestKeepsItsTextAndAssessesUnderTheChiefSurgeon()
+        TestDb.StartPage()
+        PutAssessmentSetting("Y")
+        Dim admitted = Request("I", Surgeon("D003", "ASTSURG01"), Surgeon("D002", "CHEIFSURG")) : admitted.Prc_Medicines = "ST JOHN'S WORT"
+
+        Assert.Equal(True, New TheaterBLL().SaveSurgeryRequest(New List(Of SurgeryRequestDto) From {admitted}))
+        Assert.Equal("ST JOHN'S WORT", TestDb.Rows("SELECT prc_medicines FROM patsurreqmast").Rows(0)(0))
+        Assert.Equal("D002", TestDb.Rows("SELECT do_code FROM ass_surgery").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EditedRequestKeepsItsTextAndAnotherHospitalsAssessment()
+        TestDb.StartPage()
+        PutAssessmentSetting("Y")
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, mh_code, pt_no) VALUES ('R1', '01', 'P1')")
+        TestDb.Exec("INSERT INTO patientassessment (pan_code, mh_code, pt_no) VALUES (1, '02', 'P9')")
+        TestDb.Exec("INSERT INTO ass_surgery (as_slno, pan_code, sr_code) VALUES (1, 1, 'SR9')")
+        Dim edited = Request("O", Surgeon("D002", "CHEIFSURG")) : edited.ReqNo = "R1" : edited.Prc_Medicines = "ST JOHN'S WORT"
+
+        Assert.Equal(True, New TheaterBLL().SaveSurgeryRequest(New List(Of SurgeryRequestDto) From {edited}))
+        Assert.Equal({"ST JOHN'S WORT", "2"}, TestDb.Rows("SELECT prc_medicines, pan_code FROM patsurreqmast").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"1 SR9", "2 SR1"}, TestDb.Rows("SELECT pan_code || ' ' || sr_code FROM ass_surgery ORDER BY pan_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub NewRequestSavedWithAnEditedOneTakesItsNumber()
+        TestDb.StartPage()
+        PutAssessmentSetting("N")
+        Dim added = Request("O") : added.ReqNo = Nothing
+        Dim edited = Request("O") : edited.ReqNo = "R1"
+
+        Assert.Equal(True, New TheaterBLL().SaveSurgeryRequest(New List(Of SurgeryRequestDto) From {added, edited}))
+        Assert.Equal("R1", TestDb.Rows("SELECT sr_slnouq FROM patsurreqmast").Rows(0)(0))
+    End Sub
+
     <Fact>
     Public Sub PackageAnaesthesiaShareIsSplitAmongTheAnaesthetists()
         TestDb.StartPage()
