@@ -146,6 +146,31 @@ Public Class TheaterBLLTests
     End Sub
 
     <Fact>
+    Public Sub ACancelledRequestWithoutAdmissionReadsAsOneWithAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("patsurreqmast", "patsurreqresourcedetl", "ipadmiss", "patient", "ipparam")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, pt_no, mh_code, rq_status, rq_surdate) VALUES ('Q1', 'P1', '01', 'C', $1)", SurgeryDay)
+
+        Dim request = New TheaterBLL().GetSurgeryPendingRequesition().Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("Cancelled", request("Staus"))
+        Assert.Equal("N", request("SRC_RESCHEDULE"))
+    End Sub
+
+    <Fact>
+    Public Sub EquipmentIsFoundByLowerCaseTextWithOrWithoutOneSelected()
+        TestDb.StartPage()
+        TestDb.Empty("equipments", "equipment_types")
+        TestDb.Exec("INSERT INTO equipment_types (eq_type_code, eq_type, category) VALUES ('T1', 'MONITORS', 'OT')")
+        TestDb.Exec("INSERT INTO equipments (eq_code, eq_name, eq_type_code, eqc_mhcode) VALUES ('E1', 'CARDIAC MONITOR', 'T1', '01'), ('E2', 'PATIENT MONITOR', 'T1', '01')")
+        Dim theatre As New TheaterBLL
+
+        Assert.Equal(2, theatre.GetEquipmentsByType("OT", "01").Rows.Count)
+        Assert.Equal({"E2"}, theatre.GetEquipmentsByType("OT", "01", "E1", "monitor").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("EQ_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub BlockRescheduleAndSurgeryTakeTheYearsNextSerials()
         TestDb.StartPage()
         TestDb.Empty("blocktheatre", "theatbook", "theatbookresourcesdetl", "patsurgpostreq", "applog", "patsurgery")
