@@ -45,6 +45,19 @@ Public Class TVDisplaySystemBLLTests
     End Sub
 
     <Fact>
+    Public Sub OutletsAndCountersAreFoundByLowerCaseText()
+        TestDb.StartPage()
+        TestDb.Empty("outlet", "pharmacy", "phcounter")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status, ouc_mhcode) VALUES ('OU1', 'MAIN PHARMACY', 'Y', '01')")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code) VALUES ('OU1')")
+        TestDb.Exec("INSERT INTO phcounter (pc_cntrcode, pcc_desc, pcc_status, pcc_mhcode) VALUES ('C1', 'COUNTER ONE', 'Y', '01')")
+        Dim tv As New TVDisplaySystemBLL
+
+        Assert.Equal("OU1", tv.GetOutlet("01", "main").Rows.Cast(Of DataRow).Single()("OU_CODE"))
+        Assert.Equal("C1", tv.GetPharmacyCounter("01", "counter").Rows.Cast(Of DataRow).Single()("CN_CODE"))
+    End Sub
+
+    <Fact>
     Public Sub AnotherRoomOfTheSameDescriptionIsFound()
         TestDb.StartPage()
         PutHospital()
