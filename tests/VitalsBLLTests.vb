@@ -59,4 +59,27 @@ Public Class VitalsBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM nurse_assessment").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub MaleLimitsWithoutAgeGroupKeepTheDefaultRange()
+        TestDb.StartPage()
+        PutPatient()
+        TestDb.Exec("INSERT INTO vital_normvalue (ag_code, vnc_gender, pulse_norm_min, pulse_norm_max) VALUES (NULL, 'B', 60, 100)")
+
+        Assert.True(New VitalsBLL().UpdateVitalsRange(New VitalSettingsDto With {.AgrGroupCode = "", .Gender = "M", .PulseNormalValMin = 55, .PulseNormalValMax = 95, .UserCode = "ADMN"}))
+
+        Assert.Equal(100D, CDec(New VitalsBLL().GetVitalsRange("").Rows.Cast(Of DataRow).Single()("PULSE_NORM_MAX")))
+        Assert.Equal(95D, CDec(New VitalsBLL().GetVitalsRange("", "", "M", "Settings").Rows.Cast(Of DataRow).Single()("PULSE_NORM_MAX")))
+    End Sub
+
+    <Fact>
+    Public Sub FollowUpBmiComesFromTheDoctorsEarlierVisit()
+        TestDb.StartPage()
+        PutPatient()
+        TestDb.Exec("INSERT INTO nurse_assessment (na_slno, pt_no, do_code, vsc_slno, bmi) VALUES (1, 'P1', 'D001', 'V0001', 24.5)")
+
+        Dim bmi As DataTable = New VitalsBLL().GetBMIDetails("P1", "V0002", "D001", "Y")
+
+        Assert.Equal(24.5D, CDec(bmi.Rows.Cast(Of DataRow).Single()("BMI")))
+    End Sub
+
 End Class
