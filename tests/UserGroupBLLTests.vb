@@ -57,4 +57,18 @@ Public Class UserGroupBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM user_group").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub GroupsAreFoundByAnIntegerKeyAndABooleanActiveFlag()
+        TestDb.StartPage()
+        TestDb.Empty("user_group")
+        TestDb.Exec("INSERT INTO user_group (grp_key, user_group, active) VALUES (4, 'BILLING', 'Y'), (5, 'NURSES', 'N'), (6, 'DOCTORS', 'Y')")
+        Dim byKey As New Criteria
+        byKey.Add("GroupCode", "=", 5, "")
+        Dim active As New Criteria
+        active.Add("Active", "=", True, "")
+
+        Assert.Equal("NURSES", New UserGroupBLL().Retrieve(byKey).Single().GroupName)
+        Assert.Equal({4L, 6L}, New UserGroupBLL().Retrieve(active).Select(Function(g) g.GroupCode).OrderBy(Function(k) k).ToArray())
+    End Sub
+
 End Class
