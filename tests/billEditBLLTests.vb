@@ -64,4 +64,19 @@ Public Class billEditBLLTests
         Assert.Equal("From Dischage Bill", TestDb.Rows("SELECT bmc_recedited FROM billmast").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub AdmissionWithoutDoctorStillGivesItsHeader()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "salutation", "doctor", "bed", "roomcategory", "customer", "packagemaster", "patinsurance", "policymaster")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B01', '101-A')")
+        TestDb.Exec("INSERT INTO roomcategory (rc_code, rcc_desc) VALUES ('GEN', 'GENERAL WARD')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sa_code, ptc_ptname, bd_code, rc_code, ipd_date) VALUES ('IP1', 'P1', 'MR', 'JOHN MATHEW', 'B01', 'GEN', $1)", Date.Today)
+
+        Dim header As DataTable = New billEditBLL().GetBillEditPatientData("IP1")
+
+        Assert.Equal("JOHN MATHEW", header.Rows.Cast(Of DataRow).Single()("ptc_ptname"))
+        Assert.Equal("101-A", header.Rows(0)("BDC_NO"))
+    End Sub
+
 End Class
