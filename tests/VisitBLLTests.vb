@@ -65,4 +65,38 @@ Public Class VisitBLLTests
         Assert.Equal("N", status("8", "P0002"))
     End Sub
 
+    <Fact>
+    Public Sub NewPatientTakesTheNumberPastBlockedRangesAndKeepsItsPassportIssueDate()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "clinicalparam", "opparam", "opparam_multi", "outlet", "doctor", "csession", "docsession", "opcounter", "chartroom", "blockpatientno",
+                     "patient", "cform", "visitkey", "visit_doctors", "visitmast", "visitdetl", "insurancedetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name, hon_fmonth, hoc_centralhospital) VALUES ('01', 'GENERAL HOSPITAL', 4, 'N')")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, opcounter_cncode) VALUES ('01', 'CN1')")
+        TestDb.Exec("INSERT INTO opparam (opc_token_chk, opc_char, opc_chartroomwise) VALUES ('N', 'N', 'N')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_laopno) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO opcounter (cn_code, ct_code) VALUES ('CN1', 'CR1')")
+        TestDb.Exec("INSERT INTO chartroom (ct_code, ctn_lastno) VALUES ('CR1', 0)")
+        TestDb.Exec("INSERT INTO blockpatientno (bpc_from, bpc_to) VALUES ('0000000005', '0000000010'), ('0000000011', '0000000012')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_contype) VALUES ('D001', 'ANIL KUMAR', 'C')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csn_stime, csn_etime) VALUES ('MOR', '2020-01-01 08:00', '2020-01-01 13:00')")
+        TestDb.Exec("INSERT INTO docsession (do_code, cs_code, ssc_mhcode) VALUES ('D001', 'MOR', '01')")
+        Dim patient As New PatientDto With {.PtFullName = "JOHN MATHEW", .PassportNo = "K1234567", .PassIssueDate = New Date(2020, 1, 15), .DocIssuedDate = New Date(2023, 6, 1)}
+
+        Assert.True(New VisitBLL().SaveVisit(New VisitDto With {.DoctorCode = "D001", .HospitalCode = "01", .VisitDate = VisitTime, .UserCode = "ADMN"}, True, patient))
+        Assert.Equal("0000000013", patient.PtNo)
+        Assert.Equal(New Date(2020, 1, 15), TestDb.Rows("SELECT cfd_issueddate FROM cform WHERE pt_no = '0000000013'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub VisitTypesAreSearchedByDescription()
+        TestDb.StartPage()
+        TestDb.Empty("visittype")
+        TestDb.Exec("INSERT INTO visittype (vsc_type, vsc_desc, vsc_nilconsultfee) VALUES ('F', 'FOLLOW UP', 'N'), ('G', 'GENERAL', 'N'), ('R', 'GENERAL REVIEW', 'Y')")
+
+        Dim found As DataTable = New VisitBLL().GetVisitTypeForRegistration("gen")
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("G", found.Rows(0)("vsc_type"))
+    End Sub
+
 End Class
