@@ -100,4 +100,26 @@ Public Class CareDeskBLLTests
         Assert.Equal("B", TestDb.Rows("SELECT vsc_status FROM visitdetl WHERE vsc_slno = 'V1'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub PreviousERNotesOfAPatientWithoutAnEarlierAssessmentAreEmpty()
+        TestDb.StartPage()
+        PutVisit()
+
+        Dim reports As DataTable = New CareDeskBLL().GetERNursesNotes(0, "Previous", "P1", "D001")
+
+        Assert.NotNull(reports)
+        Assert.Equal(0, reports.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ERDischargeSummaryOfAVisitNotFoundIsNotSaved()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "opdisentry", "visitmast", "visitdetl")
+        Dim summary As New ERDischargeSummary With {.Ptno = "P1", .Vistno = "V1", .Docode = "D001", .VisitDate = New Date(2024, 6, 5), .DischargeTime = New Date(2024, 6, 5, 14, 0, 0)}
+        Dim consult As New OpConsultDto With {.VisitSlNo = "V1", .PatientNo = "P1", .DoctorCode = "D001", .VisitDate = New Date(2024, 6, 5)}
+
+        Assert.False(New CareDeskBLL().SaveERDischargeSummary(summary, consult))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM oppatientconsult").Rows(0)(0))
+    End Sub
+
 End Class
