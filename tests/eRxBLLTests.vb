@@ -56,4 +56,78 @@ Public Class eRxBLLTests
         Assert.Equal("90017", TestDb.Rows("SELECT erxrefno FROM opmedicinepresc WHERE opn_key = 5").Rows(0)(0))
     End Sub
 
+    ' A consultation with a secondary diagnosis stored before the principal one, a drug for 5 days
+    ' with an instruction holding an apostrophe and a drug of period type 'T' (to be continued).
+    Private Function GivenTwoDrugConsult() As OpConsultDto
+        TestDb.StartPage()
+        TestDb.Empty("erxuploadmast", "erxuploaddetl", "erxdiagnosis", "eclaimdenialcode", "patient", "doctor", "opdiagnosis", "icdscodes", "visitdetl", "users",
+                     "poamaster", "opmedicinepresc", "meddesc", "dosagemast", "medroute", "pharmacy", "nurse_assessment")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptd_date, sa_code, ptc_ptname, ptd_dob) VALUES ('P1', $1, 'MR', 'JOHN MATHEW', $2)", New Date(2020, 1, 1), New Date(1980, 5, 17))
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_alias, sp_code, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'ANIL', 'S1', 'DHA-P-0012345')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date) VALUES ('V1', 'P1', 'D001', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_version, icc_desc) VALUES ('J06.9', 'ICD10', 'ACUTE UPPER RESPIRATORY INFECTION'), ('E11.9', 'ICD10', 'TYPE 2 DIABETES')")
+        TestDb.Exec("INSERT INTO opdiagnosis (opn_key, vsc_slno, pt_no, do_code, icd_code, icc_version, ""primary"") VALUES (5, 'V1', 'P1', 'D001', 'E11.9', 'ICD10', 2), (5, 'V1', 'P1', 'D001', 'J06.9', 'ICD10', 1)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, cm_code, itc_desc, itc_drgcode) VALUES ('M1', 'C1', 'CALPOL 500', 'DRG-0001'), ('M2', 'C2', 'GLUCOPHAGE 500', 'DRG-0002')")
+        TestDb.Exec("INSERT INTO dosagemast (ds_code, qty) VALUES ('OD', 1)")
+        TestDb.Exec("INSERT INTO opmedicinepresc (opn_key, vsn_order, do_code, vsc_slno, vsc_medicine, cm_code, brand_name, it_code, vsn_qty, ds_code, vsn_days, vsn_number, period_type, remarks) " &
+                    "VALUES (5, 1, 'D001', 'V1', 'PARACETAMOL', 'C1', 'CALPOL 500', 'M1', 1, 'OD', 5, 5, 'D', 'DON''T CRUSH'), (5, 2, 'D001', 'V1', 'METFORMIN', 'C2', 'GLUCOPHAGE 500', 'M2', 1, 'OD', 30, 30, 'T', NULL)")
+        Return New OpConsultDto With {.OpnKey = 5, .PatientNo = "P1", .DoctorCode = "D001", .VisitSlNo = "V1", .InsuranceSlNo = ""}
+    End Function
+
+    <Fact>
+    Public Sub UploadKeepsThePrincipalDiagnosisAndAnInstructionWithAnApostrophe()
+        Dim consult = GivenTwoDrugConsult()
+
+        Assert.True(New eRxBLL().SaveERxUpload(New PatientDto, consult, New HospitalDto With {.HospitalSenderID = "MF1234"}, "T", 90018, "ERX-0002", "ERX-0002.xml"))
+
+        Assert.Equal("1 J06.9", TestDb.Rows("SELECT dia_type || ' ' || dia_code FROM erxdiagnosis").Rows.Cast(Of DataRow).Single()(0))
+        Assert.Equal("DON'T CRUSH", TestDb.Rows("SELECT act_instructions FROM erxuploaddetl WHERE act_code = 'DRG-0001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub PrescriptionXmlGivesAToBeContinuedDrugItsOwnDuration()
+        Dim consult = GivenTwoDrugConsult()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "erx-duration.xml")
+        Dim uploadId As String = ""
+
+        Dim xml = New Xml.XmlDocument()
+        xml.LoadXml(New eRxBLL().GenDHAEPrescriptionXML(New PatientDto, consult, New HospitalDto With {.HospitalSenderID = "MF1234"}, file, "T", uploadId))
+
+        Assert.Equal("30", xml.SelectSingleNode("//Activity[Code='DRG-0002']/Duration").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub ExternalPrescriptionKeepsThePatientEmailAndEachActivityFrequency()
+        TestDb.StartPage()
+        TestDb.Empty("erxuploadmast", "erxuploaddetl", "erxdiagnosis", "doctor", "meddesc")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'DHA-P-0012345')")
+        Dim activity = "<Activity><ID>{0}</ID><Type>5</Type><Code>DRG-000{0}</Code><Quantity>10</Quantity><Duration>5</Duration><Refills>0</Refills><RoutOfAdmin>PO</RoutOfAdmin>" &
+                       "<Instructions></Instructions><Frequency><UnitPerFrequency>1</UnitPerFrequency><FrequencyValue>2</FrequencyValue><FrequencyType>{1}</FrequencyType></Frequency></Activity>"
+        Dim sXml = "<eRx.Request><Header><SenderID>MF9999</SenderID><ReceiverID>MF1234</ReceiverID><TransactionDate>05/03/2024 10:30</TransactionDate></Header>" &
+                   "<Prescription><ID>EXT-1</ID><Type>eRxRequest</Type><PayerID>SelfPay</PayerID><Clinician>DHA-P-0012345</Clinician>" &
+                   "<Patient><MemberID>SelfPay</MemberID><EmiratesIDNumber>784-1980-1234567-1</EmiratesIDNumber><DateOfBirth>17/05/1980</DateOfBirth><Weight>72</Weight><Email>john@example.org</Email></Patient>" &
+                   "<Encounter><FacilityID>MF9999</FacilityID><Type>1</Type></Encounter>" & String.Format(activity, 1, "Day") & String.Format(activity, 2, "Once") & "</Prescription></eRx.Request>"
+
+        Dim upId = New eRxBLL().Save_ExternaleRx_pharmacy("SelfPay", "90019", sXml, "EXT-1.xml")
+
+        Assert.Equal("1", upId)
+        Assert.Equal("john@example.org", TestDb.Rows("SELECT emailid FROM erxuploadmast").Rows(0)(0))
+        Dim freq = TestDb.Rows("SELECT coalesce(freq_frequencytype, '-') FROM erxuploaddetl ORDER BY act_id")
+        Assert.Equal({"D", "-"}, freq.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub LogIsFoundByAPatientNameWithAnApostrophe()
+        TestDb.StartPage()
+        TestDb.Empty("dhpo_log", "patient", "doctor", "salutation")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname) VALUES ('P2', 'MR', 'O''BRIEN')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        Call New eRxBLL().SaveERxLog(New OpConsultDto With {.PatientNo = "P2", .DoctorCode = "D001", .VisitSlNo = "V2", .VisitDate = Date.Today}, "UPLOAD FAILED")
+
+        Dim found = New eRxBLL().GetERxLog(PtName:="o'bri")
+
+        Assert.Equal("P2", found.Rows.Cast(Of DataRow).Single()("DLC_PTNO"))
+    End Sub
+
 End Class
