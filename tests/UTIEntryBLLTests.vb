@@ -69,4 +69,35 @@ Public Class UTIEntryBLLTests
         Assert.Equal({"NITROFURANTOIN", "AMIKACIN"}, courses.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub EditedFormKeepsItsCoursesPastAnEmptyLineAndAddsANewOne()
+        TestDb.StartPage()
+        Empty()
+        Dim entry = Form("CAUTI")
+        Call New UTIEntryBLL().SaveUTIFormEntry(entry, Given())
+        Dim edited = Form("CAUTI")
+        edited.NewPageMode = entry.UTSlNo
+        Dim courses = Given()
+        courses.Add(New UTIEntryDTO With {.AntibioName = "MEROPENEM", .AntibioDays = "7"})
+
+        Assert.True(New UTIEntryBLL().SaveUTIFormEntry(edited, courses))
+
+        Dim found = TestDb.Rows("SELECT uan_cnt || ' ' || uac_name FROM utiantibiogram ORDER BY uan_cnt")
+        Assert.Equal({"1 CEFTRIAXONE", "2 AMIKACIN", "3 MEROPENEM"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MappingIsEditedAndCancelledOnlyInTheCurrentHospital()
+        TestDb.StartPage("01")
+        TestDb.Empty("utiproceduremapping")
+        TestDb.Exec("INSERT INTO utiproceduremapping (pd_code, pdc_desc, upn_order, mh_code) VALUES " &
+                    "('URC', 'URINE CULTURE', 1, '01'), ('URC', 'URINE CULTURE', 1, '02'), ('URE', 'URINE ROUTINE', 2, '01'), ('URE', 'URINE ROUTINE', 2, '02')")
+
+        Assert.True(New UTIEntryBLL().InsertMappedProcedures(New UTIProcedureMapDTO With {.ProCode = "URC", .ProDesc = "CULTURE AND SENSITIVITY", .OrderNo = "3"}))
+        Assert.True(New UTIEntryBLL().InsertMappedProcedures(New UTIProcedureMapDTO With {.ProCode = "URE", .CancelVal = "C"}))
+
+        Dim found = TestDb.Rows("SELECT mh_code || ' ' || pd_code || ' ' || pdc_desc FROM utiproceduremapping ORDER BY mh_code, pd_code")
+        Assert.Equal({"01 URC CULTURE AND SENSITIVITY", "02 URC URINE CULTURE", "02 URE URINE ROUTINE"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class
