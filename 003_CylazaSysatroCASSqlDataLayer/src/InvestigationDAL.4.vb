@@ -179,7 +179,7 @@ Partial Public Class InvestigationDAL
            ' The future date is returned as dd/MM/yyyy text because it is bound back as
            ' pFutureDate and parsed in that same format.
            sQuery &= " 'true' FUTUREREQUEST,to_char(A.FUTURE_DATE,'dd/MM/yyyy'),"
-           sQuery &= " to_char(requested_date,'dd/MM/yyyy hh:mm:ss AM') RequestedDate"
+           sQuery &= " to_char(requested_date,'dd/MM/yyyy hh:mi:ss AM') RequestedDate"
            sQuery &= " ,DOCTOR.DOC_NAME,NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME,nvl(SALUTATION.SAC_ALIAS,'Dr') as DocSalutAlias,B.MH_CODE,"
            sQuery &= " B.PDC_REPTYPE REPORTTYPE,DECODE(NVL(A.FIC_APPReqRequest,'N'),'N',NVL(Exam.PEC_APPReqRequest,'N'),'Y','Y','C','C') OPC_APPReqRequest "
            sQuery &= ", nvl(A.FIC_PRIORITY,'L') PRO_PRIORITY "
@@ -259,7 +259,7 @@ Partial Public Class InvestigationDAL
                sQuery &= " 6 Type,"
                sQuery &= "'false' FUTUREREQUEST,"
                sQuery &= "   '' FUTURE_DATE,"
-               sQuery &= "  TO_CHAR(pod_date,'dd/MM/yyyy hh:mm:ss AM') RequestedDate ,"
+               sQuery &= "  TO_CHAR(pod_date,'dd/MM/yyyy hh:mi:ss AM') RequestedDate ,"
                sQuery &= "DOCTOR.DOC_NAME,"
                sQuery &= "NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME,"
                sQuery &= " NVL(SALUTATION.SAC_ALIAS,'Dr') AS DocSalutAlias,"
@@ -617,7 +617,7 @@ Partial Public Class InvestigationDAL
                If CProw("IsFutureRequest") = "true" Then
                    ClsDb.ConvertToDate(r("RequestedDate"), DtOrder, "dd/MM/yyyy hh:mm:ss tt")
 
-                   sQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.IND_ORDERED_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
+                   sQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.IND_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
                    sQuery &= " where INSPROCREQMST.INC_SLNO=INSPROCREQDETL.INC_SLNO and INSPROCREQMST.PT_NO=:pPtNo and INSPROCREQDETL.PD_CODE=:pPdCode  and INSPROCREQDETL.PRN_ITEMSLNO=:pItemSlno  AND  "
                    ' The future date is widened to cover the whole day, from 00:00:00 to
                    ' 23:59:59.
@@ -659,7 +659,7 @@ Partial Public Class InvestigationDAL
                        End While
                    End Using
                Else
-                   sQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.INS_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
+                   sQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.INS_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
                    sQuery &= " where INSPROCREQMST.INC_SLNO=INSPROCREQDETL.INC_SLNO and INSPROCREQMST.PT_NO=:pPtNo and INSPROCREQDETL.PD_CODE=:pPdCode and INSPROCREQDETL.PRN_ITEMSLNO=:pItemSlno "
                    ' The approval master is keyed by the visit's unique serial, while the
                    ' procedure master below is keyed by VSC_SLNO.
@@ -697,7 +697,7 @@ Partial Public Class InvestigationDAL
 
                If CProw("IsFutureRequest") = "true" Then
                    ClsDb.ConvertToDate(r("RequestedDate"), FTrDate, "dd/MM/yyyy hh:mm:ss tt")
-                   sQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.PAC_MARK,'N') PAC_MARK,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited,nvl(prn_billqty,0)prn_billqty,nvl(prn_cancelqty,0)prn_cancelqty From PATPROCDREQMST,PATPROCDREQDET  "
+                   sQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.PAC_MARK,'N') PAC_MARK,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited,nvl(prn_billqty,0)prn_billqty,nvl(prn_cancelqty,0)prn_cancelqty From PATPROCDREQMST,PATPROCDREQDET  "
                    sQuery &= "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=:pPtNo and PATPROCDREQDET.PD_CODE=:pPdCode  and PATPROCDREQDET.PRN_ITEMSLNO=:pItemSlno  AND  "
                    sQuery &= " PATPROCDREQMST.PRD_DATE between TO_DATE(:pFutureDate || ' 00:00:00','dd/MM/yyyy hh24:mi:ss')   "
                    sQuery &= " and TO_DATE(:pFutureDate || ' 23:59:59','dd/MM/yyyy hh24:mi:ss')   "
@@ -736,7 +736,7 @@ Partial Public Class InvestigationDAL
                        End While
                    End Using
                Else
-                   sQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.PAC_MARK,'N') PAC_MARK,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE,nvl(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited,nvl(prn_billqty,0)prn_billqty,nvl(prn_cancelqty,0)prn_cancelqty From PATPROCDREQMST,PATPROCDREQDET  "
+                   sQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.PAC_MARK,'N') PAC_MARK,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE,nvl(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited,nvl(prn_billqty,0)prn_billqty,nvl(prn_cancelqty,0)prn_cancelqty From PATPROCDREQMST,PATPROCDREQDET  "
                    sQuery &= "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=:pPtNo and PATPROCDREQDET.PD_CODE=:pPdCode  and PATPROCDREQDET.PRN_ITEMSLNO=:pItemSlno "
                    sQuery &= "                    AND PATPROCDREQMST.VISIT_SLNO = :pVscSlno "
                    sQuery &= "                    and DO_CODE=:pRowDoCode AND PRD_ORDERED_DATE IS NULL "
