@@ -51,7 +51,7 @@ Partial Public Class InvestigationDAL
                 "  DECODE (dischargeinvgstreq.PROCNAME,'LAB', 1,'RADIOLOGY', 2,'TREATMENT', 4, 'PROCEDURE', 3) Type," + _
                 "  'true' FUTUREREQUEST," + _
                 " TO_CHAR(dischargeinvgstreq.DPD_DATE,'dd/MM/yyyy') FUTURE_DATE," + _
-                " TO_CHAR(requested_date,'dd/MM/yyyy hh:mm:ss AM') RequestedDate ," + _
+                " TO_CHAR(requested_date,'dd/MM/yyyy hh:mi:ss AM') RequestedDate ," + _
                 " DOCTOR.DOC_NAME," + _
                 " NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME," + _
                 " NVL(SALUTATION.SAC_ALIAS,'Dr') AS DocSalutAlias," + _
@@ -371,7 +371,7 @@ Partial Public Class InvestigationDAL
 
                     Dim futuredate As DateTime
                     Objclsdbfx.ConvertToDate(row("RequestedDate"), futuredate, "dd/MM/yyyy hh:mm:ss tt")
-                    strQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.IND_ORDERED_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
+                    strQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.IND_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
                     strQuery += " where INSPROCREQMST.INC_SLNO=INSPROCREQDETL.INC_SLNO and INSPROCREQMST.PT_NO=? and INSPROCREQDETL.PD_CODE=?  AND  "
                     ' A future request must match the master date exactly, at midnight of
                     ' FUTURE_DATE, and the ordered date on the requested day.
@@ -420,7 +420,7 @@ Partial Public Class InvestigationDAL
 
 
                 Else
-                    strQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.INS_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
+                    strQuery = " select INSPROCREQDETL.INC_SLNO,nvl(INSPROCREQDETL.INS_MARK,'N') INS_MARK,INSPROCREQDETL.PR_SLNO,nvl(INSPROCREQDETL.REMARKS,'') REMARKS,nvl(INSPROCREQMST.INS_PRIORITY,'L') PRIORITY,nvl(INC_CLOSE,'N') CLOSE,to_char(INSPROCREQMST.INS_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE from INSPROCREQMST,INSPROCREQDETL  "
                     strQuery += " where INSPROCREQMST.INC_SLNO=INSPROCREQDETL.INC_SLNO and INSPROCREQMST.PT_NO=? and INSPROCREQDETL.PD_CODE=?  AND  "
                     ' This bounds the whole calendar day of VSD_DATE, from 00:00:00 through
                     ' 23:59:59, so any time on that day matches.
@@ -464,7 +464,7 @@ Partial Public Class InvestigationDAL
 
                     Dim FrDate As DateTime
                     Objclsdbfx.ConvertToDate(row("RequestedDate"), FrDate, "dd/MM/yyyy hh:mm:ss tt")
-                    strQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited From PATPROCDREQMST,PATPROCDREQDET  "
+                    strQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited From PATPROCDREQMST,PATPROCDREQDET  "
                     strQuery += "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=? and PATPROCDREQDET.PD_CODE=?  AND  "
                     strQuery += "                    PATPROCDREQMST.PRD_DATE = TO_DATE(? ,'dd/mm/yyyy') and  "
                     strQuery += String.Concat("                   PATPROCDREQMST.PRD_ORDERED_DATE= TO_DATE('", FrDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "','dd/MM/yyyy') and DO_CODE=? ")
@@ -497,7 +497,7 @@ Partial Public Class InvestigationDAL
                     End Using
 
                 Else
-                    strQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mm:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited From PATPROCDREQMST,PATPROCDREQDET  "
+                    strQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited From PATPROCDREQMST,PATPROCDREQDET  "
                     strQuery += "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=? and PATPROCDREQDET.PD_CODE=?  AND  "
                     ' This uses the same whole-day window as the approval lookup, applied here
                     ' to the procedure request date.
