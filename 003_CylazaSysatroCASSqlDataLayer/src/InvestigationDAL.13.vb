@@ -94,7 +94,7 @@ Partial Public Class InvestigationDAL
             ' Rows are the patient's bill lines for this procedure, newest first, so row 0 is the
             ' latest bill. A missing repeat duration comes back as 0, and the bill date comes back
             ' as text, not a date.
-            sCmd = " Select nvl(PDN_REPEATDURATION,0) PDN_REPEATDURATION ,to_char(BILLDETL.BMD_DATE,'dd/MM/yyyy hh:mm:ss AM') Billdate "
+            sCmd = " Select nvl(PDN_REPEATDURATION,0) PDN_REPEATDURATION ,to_char(BILLDETL.BMD_DATE,'dd/MM/yyyy hh:mi:ss AM') Billdate "
             sCmd = sCmd + ",PRODESCRIPTION.PD_CODE,PRODESCRIPTION.PDC_DESC "
             sCmd = sCmd + " " + " From" + " " + "PRODESCRIPTION,BILLMAST,BILLDETL  "
             sCmd = sCmd + " Where billmast.bmc_slno = billdetl.bmc_slno "
