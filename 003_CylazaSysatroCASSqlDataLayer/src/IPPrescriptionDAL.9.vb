@@ -336,7 +336,7 @@ Partial Public Class IPPrescriptionDAL
 
             ' OLE DB binds '?' by position, so the parameter name is ignored and the order of
             ' AddWithValue calls must match the placeholders.
-            strQuery = " SELECT ADVICE,TO_CHAR(VSD_DATE,'dd/MM/yyyy hh:mm:ss AM') ADVICEDATE FROM " & sClinicalUser & "IPPATIENTCONSULT WHERE VSC_SLNO=?"
+            strQuery = " SELECT ADVICE,TO_CHAR(VSD_DATE,'dd/MM/yyyy hh:mi:ss AM') ADVICEDATE FROM " & sClinicalUser & "IPPATIENTCONSULT WHERE VSC_SLNO=?"
             strQuery = strQuery & " AND ADVICE IS NOT NULL    "
             strQuery = strQuery & " AND TRUNC(VSD_DATE)<>trunc(sysdate)"
             strQuery = strQuery & " ORDER BY OPN_KEY DESC"
