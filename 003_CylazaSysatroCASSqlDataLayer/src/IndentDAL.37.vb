@@ -24,7 +24,7 @@ Partial Public Class IndentDAL
             oleCommand.Connection = oleConnection
 
             sSqlQuery = " SELECT STRMEDMAST.OU_CODE,OUTLET.OUC_DESC, SRC_PHACODE    ,   "
-            sSqlQuery &= "         to_char(STRMEDMAST.SRD_DATE,'dd/MM/yyyy hh:mm:ss AM') SRD_DATE,    "
+            sSqlQuery &= "         to_char(STRMEDMAST.SRD_DATE,'dd/MM/yyyy hh:mi:ss AM') SRD_DATE,    "
             sSqlQuery &= "         STRMEDMAST.SR_NO,    "
             sSqlQuery &= "         STRMEDMAST.SRC_SLNO,    "
             sSqlQuery &= "         initcap(STRMEDMAST.SRC_REQUEST) SRC_REQUEST ,''ch, 'Y' typ,''DOC_NAME,''SPC_DESC,'N' print, "
