@@ -438,7 +438,7 @@ Public Class OutPatientDAL
             sQuery &= "         PTC_CARETYPE, "
             sQuery &= "         ptc_alert, "
             sQuery &= "         visitdetl.vsc_first, "
-            sQuery &= "         to_char(visitmast.VSD_DATE,'dd/mm/yyyy hh:mm:ss am') as VSD_DATE, "
+            sQuery &= "         to_char(visitmast.VSD_DATE,'dd/mm/yyyy hh:mi:ss am') as VSD_DATE, "
             sQuery &= "         Patient.PTC_MOBILE, "
             sQuery &= "         patient.PTC_LOPHONE, "
             sQuery &= "         lower(patient.PTC_EMAIL) PTC_EMAIL, "
