@@ -29,7 +29,7 @@ Partial Public Class SettingsDAL
             ' breaking ties. On any exception the function returns Nothing.
             sQuery = " Select * from ( "
             sQuery = sQuery + "   Select uc_slno, UCC_ID, row_number() over (order by UCD_DATE desc) rownumber, userchatdetl.US_CODE, UCC_TOUSCODE, UCC_MESSAGE, UCC_GROUPCHAT,  "
-            sQuery = sQuery + "   to_char(UCD_DATE,'dd/mm/yyyy hh:mm:ss AM') UCD_DATE ,userchatdetl.MH_CODE, nvl(UCC_VIEWED,'N') UCC_VIEWED,nvl(users.USC_REALNAME,users.USC_NAME) USC_NAME  "
+            sQuery = sQuery + "   to_char(UCD_DATE,'dd/mm/yyyy hh:mi:ss AM') UCD_DATE ,userchatdetl.MH_CODE, nvl(UCC_VIEWED,'N') UCC_VIEWED,nvl(users.USC_REALNAME,users.USC_NAME) USC_NAME  "
             sQuery = sQuery + "   from userchatdetl,users WHERE userchatdetl.US_CODE=users.us_code and "
             ' Single quotes are doubled before the values are embedded in the SQL text. Every
             ' other quoted value in this class does the same.
