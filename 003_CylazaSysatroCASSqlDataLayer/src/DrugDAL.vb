@@ -2080,7 +2080,7 @@ Public Class DrugDAL
             sSql += " nvl(MEDGENCOMB.CM_CODE,EXTMEDICINE.EMC_GEN_CODE) CM_CODE,nvl(MEDGENCOMB.CM_CODE,EXTMEDICINE.EMC_GEN_CODE) GenericCode,nvl(MEDDESC.ITC_DESC,EXTMEDICINE.EMC_MED_DESC || DECODE (EXTMEDICINE.EMC_PACKINGSIZE, NULL, '', ' - ' || EXTMEDICINE.EMC_PACKINGSIZE))  MedName,"
             sSql += " nvl(PatDrugSchMast.it_code,EXTMEDICINE.EMN_CODE) MedCode,MEDDESC.ITC_CAT_TYPE MedCateg,PatDrugSchMast.PDC_STRENGTH MedStrength,"
             sSql += " PDN_DOSAGE Qty,PDC_UNCODE QtyUomCode,UOM.UNC_ALIAS QtyUom,DSC_ALIAS Dosage,PatDrugSchMast.FM_CODE DosageCode,PatDrugSchMast.ds_code DosageDSCode,"
-            sSql += " '' DosageTime,dosagemast.QTY DosageQty,MR_DESC Route,PatDrugSchMast.MR_CODE RouteCode,to_char(PDD_DATE,'hh:mm AM') Time,rmc_desc Remarks,"
+            sSql += " '' DosageTime,dosagemast.QTY DosageQty,MR_DESC Route,PatDrugSchMast.MR_CODE RouteCode,to_char(PDD_DATE,'hh:mi AM') Time,rmc_desc Remarks,"
             sSql += " PDN_RMCODE RemarksCode,PDN_DAYS Day,PDC_PERIODTYPE PeriodType,PDN_QTY Total,'Continue' Status,'true' Mark,"
             sSql += " 'false' External,'false' OnceOnly,PDC_BROUGHTDRUG BroughDrug,decode(nvl(PDC_REJECT,'False'),'False','False','True') Reject,PDC_REJECTREMARKS RejectRemarks,nvl(PDC_Verify,'N') Verify "
             sSql += " from PatDrugSchMast,meddesc,medgencomb,uom," & sClinicalUser & "remarks," & sClinicalUser & "dosagemast,medroute,EXTMEDICINE where"
@@ -2178,7 +2178,7 @@ Public Class DrugDAL
 
                 oIpFreqTime.Clear()
                 oIpFreqTime.Reset()
-                sSql = "select to_char(FMN_TIME,'hh:mm AM') FreqTime from PatDrugSchDetl where pdc_slno='" & dr("PdcSlno") & "' and ip_no='" & IP_no & "' order by FMN_TIME"
+                sSql = "select to_char(FMN_TIME,'hh:mi AM') FreqTime from PatDrugSchDetl where pdc_slno='" & dr("PdcSlno") & "' and ip_no='" & IP_no & "' order by FMN_TIME"
 
                 sqlCMD.CommandText = sSql
 
