@@ -102,6 +102,25 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub FutureOrderShowsTheMinutesItWasRequestedAt()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "oppatientinvgst", "futureinvgstreq", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription", "prodescription_multi",
+                     "progroup", "procategory", "doctor", "users", "salutation", "drprocedure", "tax", "patprocdreqexamdetl", "radiologyinvgstchecklist", "schemeop", "testgroup")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date) VALUES ('V1', 'P1', $1)", New Date(2024, 3, 1, 10, 0, 0))
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('CBC', '01')")
+        TestDb.Exec("INSERT INTO futureinvgstreq (opn_key, vsc_slno, pt_no, do_code, pd_code, fin_order, procname, rate, future_date, requested_date) VALUES (77, 'V1', 'P1', 'DR1', 'CBC', 1, 'LAB', 350, $1, $2)",
+                    New Date(2024, 3, 8), New Date(2024, 3, 1, 10, 25, 40))
+
+        Dim row = CType(New InvestigationBLL().LoadInvestigations(77), DataTable).Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("01/03/2024 10:25:40 AM", row("RequestedDate"))
+        Assert.Equal("01/03/2024 10:25:40 AM", row("ORDER_DATE"))
+    End Sub
+
+    <Fact>
     Public Sub DischargeOrdersAreSavedRequestedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("dischargeinvgstreq", "clinicalparam", "outlet", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription",
