@@ -233,7 +233,7 @@ Partial Public Class PatientDAL
                 strQuery = strQuery + " CFD_DOCDATE = TO_DATE(?,'dd/mm/yyyy'),"
                 objCmd.Parameters.AddWithValue("?", _PatientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 strQuery = strQuery + " CFD_DOCEXPIRY = TO_DATE(?,'dd/mm/yyyy'),"
-                objCmd.Parameters.AddWithValue("?", _PatientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
+                objCmd.Parameters.AddWithValue("?", _PatientDto.DocExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 strQuery = strQuery + " CFC_DOCISSUE = ?,CFC_REMARKS = ?, CFC_DOCNO =?, "
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.IssuesDetails))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.PassRemarks))
@@ -254,7 +254,7 @@ Partial Public Class PatientDAL
                 strQuery = strQuery + ",?"
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.IssuePlace))
                 strQuery = strQuery + ",TO_DATE(?, 'dd/mm/yyyy'),"
-                objCmd.Parameters.AddWithValue("?", _PatientDto.DocIssuedDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
+                objCmd.Parameters.AddWithValue("?", _PatientDto.PassIssueDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 strQuery = strQuery + " TO_DATE(?,'dd/mm/yyyy') , ?, ?,"
                 objCmd.Parameters.AddWithValue("?", _PatientDto.PassExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                 objCmd.Parameters.AddWithValue("?", Trim(_PatientDto.DocNo))
