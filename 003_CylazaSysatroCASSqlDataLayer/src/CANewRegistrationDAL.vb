@@ -213,6 +213,24 @@ Public Class CANewRegistrationDAL
                         _opn_laopno = Val(sOpno) + 1
                     End If
 
+                    If _opc_chartroomwise Then
+                        sQry = " select     count(*)  from chartnoallocation  where "
+                        sQry &= _opn_laopno & " between ctc_from and ctc_to  and ct_Code = '" & SqlText(_CtCode) & "' "
+                        cmd.CommandText = sQry
+                        Dim allocNum As Integer = cmd.ExecuteScalar
+                        If allocNum = 0 Then
+                            sQry = " select ctc_from from chartnoallocation       where  ctc_from >=" & _
+                                    _opn_laopno & "  and ct_Code ='" & SqlText(_CtCode) & "'  "
+                            cmd.CommandText = sQry
+                            Dim sAllocNo As String = cmd.ExecuteScalar & ""
+                            If sAllocNo = "" Then
+                                Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
+                            Else
+                                _opn_laopno = Val(sAllocNo)
+                            End If
+                        End If
+                    End If
+
                     If _opc_char Then
                         If _OPC_FIRST = "" Then
                             If _HospGroup Then
@@ -239,25 +257,7 @@ Public Class CANewRegistrationDAL
                         End If
                     End If
 
-                    If _opc_chartroomwise Then
-                        sQry = " select     count(*)  from chartnoallocation  where "
-                        sQry &= _opn_laopno & " between ctc_from and ctc_to  and ct_Code = '" & SqlText(_CtCode) & "' "
-                        cmd.CommandText = sQry
-                        Dim allocNum As Integer = cmd.ExecuteScalar
-                        If allocNum = 0 Then
-                            sQry = " select ctc_from from chartnoallocation       where  ctc_from >=" & _
-                                    _opn_laopno & "  and ct_Code ='" & SqlText(_CtCode) & "'  "
-                            cmd.CommandText = sQry
-                            Dim sAllocNo As String = cmd.ExecuteScalar & ""
-                            If sAllocNo = "" Then
-                                Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
-                            Else
-                                _opn_laopno = Val(sAllocNo)
-                            End If
-                        End If
-                    End If
-
-                    Exit While
+                    Continue While
                 End If
 
                 _opn_laopno = _opn_laopno + 1
@@ -975,7 +975,7 @@ Public Class CANewRegistrationDAL
                 sqlQuery &= "CFD_PASSPORTEXPIRY,CFC_DOCNO,CFC_DOCISSUE,CFD_DOCDATE,"
                 sqlQuery &= " CFD_DOCEXPIRY, CFC_REMARKS, CFD_EDDATE)"
                 sqlQuery &= " VALUES ('" & SqlText(Trim(_patientDto.PtNo)) & "','" & SqlText(Trim(_patientDto.FNationality)) & "','" & SqlText(Trim(_patientDto.PassportNo)) & "','" & SqlText(Trim(_patientDto.IssuePlace))
-                sqlQuery &= "',TO_DATE('" & _patientDto.DocIssuedDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
+                sqlQuery &= "',TO_DATE('" & _patientDto.PassIssueDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy'),"
                 sqlQuery &= " TO_DATE('" & _patientDto.PassExpiryDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/mm/yyyy') , '" & SqlText(Trim(_patientDto.DocNo)) & "', '" & SqlText(_patientDto.IssuesDetails) & "',"
                 sqlQuery &= " TO_DATE('" & _patientDto.DocIssuedDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/mm/yyyy'), "
                 sqlQuery &= " TO_DATE('" & _patientDto.DocExpiryDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/mm/yyyy') ,"
