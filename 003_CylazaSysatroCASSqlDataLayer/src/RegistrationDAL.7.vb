@@ -310,7 +310,7 @@ Partial Public Class RegistrationDAL
             ' Each pass checks the current candidate. If a patient already has it, the number goes
             ' up by one and is rebuilt in the same format. If it is free but lies inside an
             ' uncancelled block (BMC_CANCEL null), the candidate jumps to the block's end and then
-            ' to the number after it, and the loop ends there. A free, unblocked number ends the
+            ' to the number after it, which is checked again. A free, unblocked number ends the
             ' loop as it is.
             While (1 = 1)
 
@@ -361,6 +361,25 @@ Partial Public Class RegistrationDAL
                             _EffectiveFromNo = Val(_PatientNo) + 1
                         End If
 
+                        If (bolCh_ChrWise_PtNoGen) Then
+                            _sSql = " select     count(*)  from chartnoallocation  where " & _EffectiveFromNo & " between ctc_from and ctc_to  and ct_Code = ? "
+                            oDbCommand.CommandText = _sSql
+                            oDbCommand.Parameters.Clear()
+                            oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
+                            Dim inOrder As Integer = oDbCommand.ExecuteScalar()
+                            If (inOrder = 0) Then
+                                _sSql = " select ctc_from from chartnoallocation       where  ctc_from >=" & _EffectiveFromNo & "  and ct_Code = ?  "
+                                oDbCommand.CommandText = _sSql
+                                oDbCommand.Parameters.Clear()
+                                oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
+                                Dim Pno As String = oDbCommand.ExecuteScalar() & ""
+                                If (Pno = "") Then
+                                    Throw New Exception("Patient ID generation failed. Patient allocation not found")
+                                End If
+                                _EffectiveFromNo = Val(Pno)
+                            End If
+                        End If
+
                         If (bolCh_PatNoCatagWise) Then
                             If (_AddtionalCharacter = "") Then
                                 If (bolHospitalGroup) Then
@@ -398,27 +417,6 @@ Partial Public Class RegistrationDAL
                             End If
                         End If
 
-
-                        If (bolCh_ChrWise_PtNoGen) Then
-                            _sSql = " select     count(*)  from chartnoallocation  where " & _EffectiveFromNo & " between ctc_from and ctc_to  and ct_Code = ? "
-                            oDbCommand.CommandText = _sSql
-                            oDbCommand.Parameters.Clear()
-                            oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
-                            Dim inOrder As Integer = oDbCommand.ExecuteScalar()
-                            If (inOrder = 0) Then
-                                _sSql = " select ctc_from from chartnoallocation       where  ctc_from >=" & _EffectiveFromNo & "  and ct_Code = ?  "
-                                oDbCommand.CommandText = _sSql
-                                oDbCommand.Parameters.Clear()
-                                oDbCommand.Parameters.AddWithValue("ct_Code", _ChartRoomCode & "")
-                                Dim Pno As String = oDbCommand.ExecuteScalar() & ""
-                                If (Pno = "") Then
-                                    Throw New Exception("Patient ID generation failed. Patient allocation not found")
-                                End If
-                                _EffectiveFromNo = Val(Pno)
-                            End If
-                        End If
-
-                        Exit While
                     End If
                 Else
                     ' A used number is followed by the next one. The format rules are the same as
