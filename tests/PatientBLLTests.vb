@@ -74,4 +74,20 @@ Public Class PatientBLLTests
         Assert.Equal({"MG ROAD", "KOCHI", "0484000002", "0484000009"}, {row("ptc_loadd2"), row("ptc_loadd4"), row("ptc_lophone"), row("ptc_prphone")})
     End Sub
 
+    <Fact>
+    Public Sub ForeignerKeepsItsPassportIssueDateAndDocumentExpiry()
+        TestDb.StartPage()
+        TestDb.Empty("cform")
+        Dim foreigner As New PatientDto With {.PtNo = "P0001", .PassportNo = "K1234567", .PassIssueDate = New Date(2020, 1, 15), .PassExpiryDate = New Date(2030, 1, 14),
+            .DocIssuedDate = New Date(2023, 6, 1), .DocExpiryDate = New Date(2025, 5, 31)}
+
+        Assert.True(New PatientBLL().SaveForeigner(foreigner))
+        Dim issued = TestDb.Rows("SELECT cfd_issueddate FROM cform WHERE pt_no = 'P0001'").Rows(0)(0)
+        foreigner.DocExpiryDate = New Date(2026, 5, 31)
+        Assert.True(New PatientBLL().SaveForeigner(foreigner))
+
+        Assert.Equal(New Date(2020, 1, 15), issued)
+        Assert.Equal(New Date(2026, 5, 31), TestDb.Rows("SELECT cfd_docexpiry FROM cform WHERE pt_no = 'P0001'").Rows(0)(0))
+    End Sub
+
 End Class
