@@ -101,6 +101,18 @@ Public Class RegistrationBLLTests
     End Sub
 
     <Fact>
+    Public Sub NewPatientNumberStepsPastAdjoiningBlockedRanges()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "opparam", "opparam_multi", "blockpatientno", "patient")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO opparam (opc_char, opc_chartroomwise) VALUES ('N', 'N')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_laopno) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO blockpatientno (bpc_from, bpc_to) VALUES ('0000000005', '0000000010'), ('0000000011', '0000000012')")
+
+        Assert.Equal("0000000013", New RegistrationBLL().GeneratePatientNo())
+    End Sub
+
+    <Fact>
     Public Sub RevisitJoinsTheDaysVisitKeyAndTakesTheAdvance()
         PutTables()
         Dim key = "01" & Yy & "000003"
