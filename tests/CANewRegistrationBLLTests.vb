@@ -96,6 +96,28 @@ Public Class CANewRegistrationBLLTests
     End Sub
 
     <Fact>
+    Public Sub NewPatientsNumberStepsPastBlockedRangesAndItsPassportIssueDateIsKept()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("chartroom", "blockpatientno")
+        TestDb.Exec("UPDATE opcounter SET ct_code = 'CR1'")
+        TestDb.Exec("INSERT INTO chartroom (ct_code) VALUES ('CR1')")
+        TestDb.Exec("INSERT INTO opparam (opc_char, opc_chartroomwise) VALUES ('N', 'N')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_laopno) VALUES ('01', 4)")
+        TestDb.Exec("INSERT INTO blockpatientno (bpc_from, bpc_to) VALUES ('0000000005', '0000000010'), ('0000000011', '0000000012')")
+        Dim patient As New CANewRegPatientDto With {.PtFullName = "ravi varma", .PtFirstName = "ravi", .PtGender = "M", .PtDOB = New Date(1980, 1, 5), .YearAge = 44,
+            .UserCode = "ADMN", .mhcode = "01", .Ptc_Patient = "N", .ptmlc = "N", .PassportNo = "K1234567", .PassIssueDate = New Date(2020, 1, 15), .DocIssuedDate = New Date(2023, 6, 1)}
+        Dim visit As New CANewRegVisitDto With {.HospitalCode = "01", .DoctorCode = "D001", .cs_Code = "MOR", .vsn_Token = 7, .cn_Code = "CN1", .us_Code = "ADMN",
+            .VisitDate = Date.Today.AddHours(11)}
+
+        patient.PtNo = New CANewRegistrationBLL().GeneratePatientNo("CN1")
+        Assert.True(New CANewRegistrationBLL().SaveVisit(visit, True, patient, Nothing, Nothing, Nothing))
+
+        Assert.Equal("0000000013", patient.PtNo)
+        Assert.Equal(New Date(2020, 1, 15), TestDb.Rows("SELECT cfd_issueddate FROM cform WHERE pt_no = '0000000013'").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub NewPatientsCityIsSavedAndAnEditClearsTheInsurer()
         TestDb.StartPage()
         PutMasters()
