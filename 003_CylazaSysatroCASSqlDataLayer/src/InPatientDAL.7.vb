@@ -533,11 +533,10 @@ Partial Public Class InPatientDAL
             sqlstr += "  PICKUPTIME.PPC_DESC,"
             sqlstr += "  PICKUPTIME.PPC_TIME"
             sqlstr += "  FROM  PICKUPTIME "
-            ' Only the description is upper-cased, so a description match needs Searchval in upper
-            ' case, while the code match stays case-sensitive.
+            ' The description is matched in any case, while the code match stays case-sensitive.
             sqlstr += " WHERE ((UPPER(PICKUPTIME.PPC_DESC) LIKE '%' || ? || '%') OR (PICKUPTIME. PP_CODE LIKE '%' || ? || '%')) " & _
                       "AND (PICKUPTIME.PPC_STATUS='Y') "
-            sqlComm.Parameters.Add(New OleDb.OleDbParameter("PPC_DESC", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty)
+            sqlComm.Parameters.Add(New OleDb.OleDbParameter("PPC_DESC", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty).ToUpper
             sqlComm.Parameters.Add(New OleDb.OleDbParameter("PP_CODE", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty)
             sqlstr += "  ORDER BY  PICKUPTIME.PPC_DESC ASC "
 
