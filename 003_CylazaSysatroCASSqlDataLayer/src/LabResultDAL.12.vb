@@ -16,8 +16,7 @@ Partial Public Class LabResultDAL
 #End Region
 
     ''' <summary>
-    ''' Lists the trimmed units of one procedure whose upper-cased text contains sFilter. The filter
-    ''' itself is not upper-cased, so letters in it only match when they are passed in upper case.
+    ''' Lists the trimmed units of one procedure whose text contains sFilter, in any case.
     ''' </summary>
     Public Function GetProcedureUnits(ByVal PD_code As String, Optional ByVal sFilter As String = "") As DataTable
         Dim cSettings As New AppSettings : Dim Dt_Units As New DataTable : Dim cmd As New OleDbCommand : Dim cn As New OleDbConnection : Dim sql, sUnits, sActCode As String : sql = "" : sUnits = "" : sActCode = ""
@@ -30,7 +29,7 @@ Partial Public Class LabResultDAL
             sql = sql & " WHERE PD_CODE = ? AND (UPPER(PDC_UNIT) LIKE '%' || ? || '%')"
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("?", If(PD_code, ""))
-            cmd.Parameters.AddWithValue("?", If(sFilter, ""))
+            cmd.Parameters.AddWithValue("?", If(sFilter, "").ToUpper)
             Using dReader As OleDbDataReader = cmd.ExecuteReader()
                 Dt_Units.Load(dReader)
             End Using
