@@ -155,7 +155,7 @@ Partial Public Class LabResultDAL
             sSQL = sSQL & "       AND IMMUNOLOGYNORMVALUE.PD_CODE = ?  AND(UPPER(NVL_DESC) LIKE '%' || ? || '%')"
 
             cmd.Parameters.Add("?", OleDbType.VarChar).Value = If(PdCode, "")
-            cmd.Parameters.Add("?", OleDbType.VarChar).Value = If(sFilter, "")
+            cmd.Parameters.Add("?", OleDbType.VarChar).Value = If(sFilter, "").ToUpper
             cmd.CommandText = sSQL
             Using dr As OleDbDataReader = cmd.ExecuteReader()
                 OutDT.Load(dr)
