@@ -137,7 +137,7 @@ Partial Public Class PharmacyStoreDAL
                         Dim GrnParameters As DataTable = New DataTable()
                         ' The store settings are read again for every detail line.
                         GrnParameters = GetGRNbasedParameters(.StoreCode.Trim())
-                        If Not IsNothing(GrnParameters) And GrnParameters.Rows.Count > 0 Then
+                        If Not IsNothing(GrnParameters) AndAlso GrnParameters.Rows.Count > 0 Then
                             If GrnParameters.Rows(0).Item("PSC_BARCODE") = "Y" Then
                                 _Strsql = " SELECT  PSTMEDSTOCK.ITD_EXPDATE ,      "
                                 _Strsql += "        PSTMEDSTOCK.IT_CODE ,          "
