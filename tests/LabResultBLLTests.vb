@@ -155,6 +155,19 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
+        TestDb.StartPage()
+        TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
+        TestDb.Exec("INSERT INTO prodescunit (pd_code, pdc_unit) VALUES ('GLU', 'mg/dL'), ('GLU', 'mmol/L')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_normtype) VALUES ('GTT', 'GLUCOSE TOLERANCE TEST', 'N')")
+        TestDb.Exec("INSERT INTO immunologynormvalue (pd_code, nvl_desc, nvl_type, nrn_val_from, nrn_val_to) VALUES ('GTT', 'Fasting', 'F', 70, 110), ('GTT', '1 Hour', 'H', 110, 180)")
+        Dim bll As New LabResultBLL()
+
+        Assert.Equal({"mg/dL"}, bll.GetProcedureUnits("GLU", "mg").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDC_UNIT"))).ToArray())
+        Assert.Equal({"Fasting"}, bll.GetGttDataForProcedure("GTT", "fast").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("NVL_DESC"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
