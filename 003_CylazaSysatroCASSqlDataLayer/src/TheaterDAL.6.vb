@@ -250,7 +250,7 @@ Partial Public Class TheaterDAL
                         'GET REQUEST NO
                         '-----------------------------------------------------------------------
                         strYear = Date.Now.Year
-                        strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & context.MultiHospitalCode & "') FROM DUAL"
+                        strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSurReqText(context.MultiHospitalCode) & "') FROM DUAL"
                         objOleDbCommand.CommandText = strQuery
                         strRequestNo = objOleDbCommand.ExecuteScalar.ToString
 
@@ -265,7 +265,7 @@ Partial Public Class TheaterDAL
                                 Context1.OuCode = "'" + Context1.OuCode + "'"
                             End If
                         Else
-                            Context1.OuCode = "'" + Context1.OuCode + "'"
+                            Context1.OuCode = "'" + EscapeSurReqText(Context1.OuCode) + "'"
                         End If
 
 
@@ -277,26 +277,26 @@ Partial Public Class TheaterDAL
                         strQuery = strQuery & "  SRC_ASSTREQUIRED,SRC_ISOLATIONROOM,SRC_PREANAESTHAPP,SRC_BLOODREQUIRED,SRN_BLOODREQUNITS,SRC_BLOODREQTYPE,SRC_BLOODINVESTIGATION,"
                         strQuery = strQuery & "  SRC_SIGMEDICALPROB ,SS_CODE,SRC_VSC_SLNOUNIQ,PRC_OTHERDIAG,PRN_PRIORITYSLNO,PRN_STOPMEDICINEDAYS,"
                         strQuery = strQuery & "  PRC_ANTICOAGMEDICATION,PRC_MEDICINES,PRC_SURGERYNAME,PRC_PRIMARY,PRC_PREOPINSTRUCT ) "
-                        strQuery = strQuery & "   VALUES ('" & Context1.SurgeryCode & "',"
-                        strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & Context1.ReqDocCode & "',"
-                        strQuery = strQuery & "'" & Context1.SurPriority & "',"
+                        strQuery = strQuery & "   VALUES ('" & EscapeSurReqText(Context1.SurgeryCode) & "',"
+                        strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSurReqText(Context1.ReqDocCode) & "',"
+                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurPriority) & "',"
 
 
-                        strQuery = strQuery & "   '" & Context1.AnsTypeCode & "',"
-                        strQuery = strQuery & "'" & Context1.IpNo & "',"
+                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.AnsTypeCode) & "',"
+                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.IpNo) & "',"
                         strQuery = strQuery & Context1.OuCode & ","
                         strQuery = strQuery & "'" & strRequestNo & "',"
                         strQuery = strQuery & "SYSDATE,"
-                        strQuery = strQuery & "'" & Context1.UserCode & "',"
-                        strQuery = strQuery & "   '" & Context1.SurTypeCode & "', "
-                        strQuery = strQuery & "   '" & "','" & "R',?,'" & context.MultiHospitalCode & "','" & strRequestNo1 & "','" & Context1.PatientNo & "','" & Context1.WoundLevel & "',"
+                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.UserCode) & "',"
+                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurTypeCode) & "', "
+                        strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSurReqText(context.MultiHospitalCode) & "','" & EscapeSurReqText(strRequestNo1) & "','" & EscapeSurReqText(Context1.PatientNo) & "','" & EscapeSurReqText(Context1.WoundLevel) & "',"
 
-                        strQuery = strQuery & "" & Context1.SurDuration & ",'" & Context1.SurPaymentType & "','" & Context1.SurReschedule & "',"
-                        strQuery = strQuery & "   '" & Context1.SurMedical & "','" & Context1.SurSurgical & "','" & Context1.SurObs & "','" & Context1.SurOther & "','" & Context1.SurOtherDet & "','" & Context1.SurAccType & "','" & Context1.SurSite & "','" & Context1.SurSide & "',"
+                        strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSurReqText(Context1.SurPaymentType) & "','" & EscapeSurReqText(Context1.SurReschedule) & "',"
+                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurMedical) & "','" & EscapeSurReqText(Context1.SurSurgical) & "','" & EscapeSurReqText(Context1.SurObs) & "','" & EscapeSurReqText(Context1.SurOther) & "','" & EscapeSurReqText(Context1.SurOtherDet) & "','" & EscapeSurReqText(Context1.SurAccType) & "','" & EscapeSurReqText(Context1.SurSite) & "','" & EscapeSurReqText(Context1.SurSide) & "',"
 
-                        strQuery = strQuery & " '" & Context1.SurAssistReq & "','" & Context1.SurIsolationRoom & "','" & Context1.SurPreAnesApp & "','" & Context1.SurBloodReq & "','" & Context1.SurBloodReqUnits & "',"
-                        strQuery = strQuery & " '" & Context1.SurBloodReqType & "','" & Context1.SurBloodInvest & "',?,'" & Context1.SurPosition & "','" & Context1.Vsc_Slno & "','" & Context1.OtherDiagnosis & "'," & Context1.PrioritySlno & ","
-                        strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & Context1.Prc_Anticoagmedication & "','" & Context1.Prc_Medicines & "','" & Context1.SurgeryFreeText & "','" & Context1.PrimarySurgery & "','" & Context1.PreOperativeInstruct & "')"
+                        strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurAssistReq) & "','" & EscapeSurReqText(Context1.SurIsolationRoom) & "','" & EscapeSurReqText(Context1.SurPreAnesApp) & "','" & EscapeSurReqText(Context1.SurBloodReq) & "','" & EscapeSurReqText(Context1.SurBloodReqUnits) & "',"
+                        strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurBloodReqType) & "','" & EscapeSurReqText(Context1.SurBloodInvest) & "',?,'" & EscapeSurReqText(Context1.SurPosition) & "','" & Context1.Vsc_Slno & "','" & EscapeSurReqText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
+                        strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSurReqText(Context1.Prc_Anticoagmedication) & "','" & EscapeSurReqText(Context1.Prc_Medicines) & "','" & EscapeSurReqText(Context1.SurgeryFreeText) & "','" & EscapeSurReqText(Context1.PrimarySurgery) & "','" & EscapeSurReqText(Context1.PreOperativeInstruct) & "')"
                         objOleDbCommand.CommandText = strQuery
                         objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
                         objOleDbParameter.Value = Context1.Remarks
