@@ -280,7 +280,7 @@ Partial Public Class TheaterDAL
             _Query += "      DECODE (NVL (rq_status, 'R'), "
             _Query += "              'R', 'Requested', "
             _Query += "              'A', 'Acknowledged', "
-            _Query += "              'C', 'Canceled', "
+            _Query += "              'C', 'Cancelled', "
             _Query += "              'S', 'Scheduled') "
             _Query += "         Staus, "
             _Query += "      NVL (PTC_SEX, 'O') PTC_SEX, "
