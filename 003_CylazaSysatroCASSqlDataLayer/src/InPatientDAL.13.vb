@@ -165,17 +165,16 @@ Partial Public Class InPatientDAL
                         If GetAssessmentEnabled() = "Y" Then
                             If .AssestStatus = "P" Then
                                 tmpString = ""
-                                ' The next assessment key is the highest PAN_CODE for this
-                                ' hospital plus one. For example, a maximum of 41 gives 42,
-                                ' and a hospital with no assessments gets 1 because NVL turns
-                                ' the missing maximum into 0. This runs inside the save
+                                ' The next assessment key is the highest PAN_CODE of all
+                                ' hospitals plus one. For example, a maximum of 41 gives 42,
+                                ' and an empty table gives 1 because NVL turns the missing
+                                ' maximum into 0. This runs inside the save
                                 ' transaction, so the key is only kept if the whole save
                                 ' commits.
                                 tmpString = " LOCK TABLE PATIENTASSESSMENT IN EXCLUSIVE MODE "
                                 pCommand.CommandText = tmpString
                                 pCommand.ExecuteNonQuery()
-                                tmpString = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT WHERE MH_CODE=?"
-                                pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(.MultiHospitalCode, "")
+                                tmpString = " SELECT NVL(MAX(PAN_CODE) ,0)+1 AS LASTID FROM PATIENTASSESSMENT "
                                 pCommand.CommandText = tmpString
                                 Dim assLstId As Object = pCommand.ExecuteScalar()
 
