@@ -51,6 +51,26 @@ Public Class TheaterBLLTests
         Assert.Equal("K40.9", TestDb.Rows("SELECT ic_code FROM surgdiagnosis WHERE sr_slno = $1", reqNo).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub ACancelledRequestWithoutAdmissionIsReportedAsOneWithAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("patsurreqmast", "patient")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, pt_no, mh_code, rq_status, rq_surdate) VALUES ('Q1', 'P1', '01', 'C', $1)", SurgeryDay)
+
+        Assert.Equal("Cancelled", New TheaterBLL().GetSurgeryPendingReportData().Rows.Cast(Of DataRow).Single()("Staus"))
+    End Sub
+
+    <Fact>
+    Public Sub OutPatientRequestKeepsAQuoteInItsText()
+        TestDb.StartPage()
+        PutAssessmentSetting("N")
+        Dim visit = Request("O") : visit.Prc_Medicines = "ST JOHN'S WORT"
+
+        Assert.Equal(True, New TheaterBLL().SaveSurgeryRequest(New List(Of SurgeryRequestDto) From {visit}))
+        Assert.Equal("ST JOHN'S WORT", TestDb.Rows("SELECT prc_medicines FROM patsurreqmast").Rows(0)(0))
+    End Sub
+
     Private Function Request(ByVal patType As String, ParamArray surgeons() As ResourceDetailDTO) As SurgeryRequestDto
         Return New SurgeryRequestDto With {.PatientNo = "P1", .IpNo = "", .PatType = patType, .SurTypeCode = "ST1", .SurgeryCode = "SR1", .SurPriority = "N", .AnsTypeCode = "AN1",
             .ReqDocCode = "D001", .SurDate = SurgeryDay, .OuCode = "OT1", .ReqNo = "", .UserCode = "ADMN", .MultiHospitalCode = "01", .SurDuration = 2, .PrioritySlno = 1,
