@@ -41,6 +41,19 @@ Public Class InPatientBLLTests
     End Sub
 
     <Fact>
+    Public Sub ABedShiftAssessmentTakesTheNextKeyOverAllHospitals()
+        TestDb.StartPage()
+        TestDb.Empty("bedshiftrequest", "ipparam", "patientassessment")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_enable_patassessment) VALUES ('01', 'Y')")
+        TestDb.Exec("INSERT INTO patientassessment (pan_code, mh_code, pt_no) VALUES (1, '02', 'P9')")
+
+        Assert.Equal("Success", New InPatientBLL().SaveBedShiftRequest(New BedShiftRequestDto With {.PatientNo = "P1", .IpNumber = "IP1", .CurrentBDCode = "B1",
+            .CurrentRCategoryCode = "RC1", .RequiredRCategoryCode = "RC2", .RoomICU = "N", .AllocationType = "P", .UserCode = "ADMN", .MultiHospitalCode = "01"}))
+        Assert.Equal({"1 02", "2 01"}, TestDb.Rows("SELECT pan_code || ' ' || mh_code FROM patientassessment ORDER BY pan_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal(2D, TestDb.Rows("SELECT pan_code FROM bedshiftrequest").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub BedShiftRequestsAreNumbered()
         TestDb.StartPage()
         TestDb.Empty("bedshiftrequest")
