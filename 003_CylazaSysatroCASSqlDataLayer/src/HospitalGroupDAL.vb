@@ -278,7 +278,7 @@ Public Class HospitalGroupDAL
                         Case "System.String"
                             sFilterCondition = sFilterCondition & " " & item.Operators & " ?"
                             filterParameters.Add(New OleDbParameter With {.Value = item.FieldValue})
-                        Case "System.Decimal", "System.Int64"
+                        Case "System.Decimal", "System.Int64", "System.Int32"
                             ' Numeric values go into the SQL text instead of being bound, so they
                             ' add nothing to filterParameters. Placeholders and parameters stay in
                             ' the same order.
