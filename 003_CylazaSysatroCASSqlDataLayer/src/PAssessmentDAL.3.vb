@@ -191,7 +191,7 @@ Partial Public Class PAssessmentDAL
                 Case Else
                     Select Case _Item.FieldValue.GetType().ToString
                         Case "System.String" : _where = _where & " " & _Item.Operators & " '" & Convert.ToString(_Item.FieldValue).Replace("'", "''") & "'"
-                        Case "System.Decimal", "System.Int64" : _where = _where & " " & _Item.Operators & " " & _Item.FieldValue & ""
+                        Case "System.Decimal", "System.Int64", "System.Int32" : _where = _where & " " & _Item.Operators & " " & _Item.FieldValue & ""
                         Case "System.Datetime" : _where = _where & " " & _Item.Operators & " " & _Item.FieldValue & ""
                     End Select
             End Select
