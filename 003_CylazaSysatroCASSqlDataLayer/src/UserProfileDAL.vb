@@ -289,8 +289,10 @@ Public Class UserProfileDAL
                     Select Case (item.FieldValue.GetType.ToString)
                         Case "System.String"
                             sTableField = sTableField & " " & item.Operators & " '" & Convert.ToString(item.FieldValue).Replace("'", "''") & "'"
-                        Case "System.Decimal", "System.Int64"
+                        Case "System.Decimal", "System.Int64", "System.Int32"
                             sTableField = sTableField & " " & item.Operators & " " & item.FieldValue & ""
+                        Case "System.Boolean"
+                            sTableField = sTableField & " " & item.Operators & " '" & IIf(CBool(item.FieldValue), "Y", "N") & "'"
                         Case "System.Datetime"
                             sTableField = sTableField & " " & item.Operators & " " & item.FieldValue & ""
                     End Select
