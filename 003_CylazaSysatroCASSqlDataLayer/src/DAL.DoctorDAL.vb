@@ -238,6 +238,8 @@ Partial Public Class DoctorDAL
                             sCondition &= " " & crtitem.Operators & " '" & Replace(CStr(crtitem.FieldValue), "'", "''") & "'"
                         Case "System.Decimal", "System.Int64", "System.Int32"
                             sCondition &= " " & crtitem.Operators & " " & crtitem.FieldValue & ""
+                        Case "System.Boolean"
+                            sCondition &= " " & crtitem.Operators & " '" & IIf(CBool(crtitem.FieldValue), "Y", "N") & "'"
                         Case "System.Datetime"
                             sCondition &= " " & crtitem.Operators & " " & crtitem.FieldValue & ""
                     End Select
