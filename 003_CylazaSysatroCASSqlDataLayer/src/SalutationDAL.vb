@@ -251,6 +251,8 @@ Public Class SalutationDAL
                             strCriteria &= " " + item.Operators & " '" & Replace(CStr(item.FieldValue), "'", "''") & "'"
                         Case "System.Decimal", "System.Int64"
                             strCriteria &= " " + item.Operators & " " & item.FieldValue & ""
+                        Case "System.Boolean"
+                            strCriteria &= " " + item.Operators & " '" & IIf(CBool(item.FieldValue), "Y", "N") & "'"
                         Case "System.Datetime"
                             strCriteria &= " " + item.Operators & " " & item.FieldValue & ""
                     End Select
