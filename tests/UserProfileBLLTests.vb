@@ -48,4 +48,19 @@ Public Class UserProfileBLLTests
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM users").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub UsersAreFoundByAnIntegerGroupKeyAndABooleanActiveFlag()
+        TestDb.StartPage()
+        TestDb.Empty("users", "designation")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, usc_alias, usc_status, grp_key, last_eddate) VALUES " &
+                    "('J004', 'JAMES', 'JAMES', 'Y', 3, now()), ('A009', 'ANIL', 'ANIL', 'N', 3, now()), ('M002', 'MEERA', 'MEERA', 'Y', 4, now())")
+        Dim inGroup As New Criteria
+        inGroup.Add("GroupCode", "=", 3, "")
+        Dim active As New Criteria
+        active.Add("Active", "=", True, "")
+
+        Assert.Equal({"A009", "J004"}, New UserProfileBLL().Retrieve(inGroup).Select(Function(u) u.UserCode).OrderBy(Function(c) c).ToArray())
+        Assert.Equal({"J004", "M002"}, New UserProfileBLL().Retrieve(active).Select(Function(u) u.UserCode).OrderBy(Function(c) c).ToArray())
+    End Sub
+
 End Class
