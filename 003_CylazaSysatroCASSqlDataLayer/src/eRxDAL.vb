@@ -198,6 +198,8 @@ Public Class eRxDAL
             cmd.Transaction = trans
 
             Dim lngerxupid As Long
+            cmd.CommandText = " LOCK TABLE ERXUPLOADMAST IN EXCLUSIVE MODE "
+            cmd.ExecuteNonQuery()
             sSql = " SELECT NVL(MAX(ERXUPID)+1,1)  FROM ERXUPLOADMAST "
             cmd.CommandText = sSql
             lngerxupid = cmd.ExecuteScalar
