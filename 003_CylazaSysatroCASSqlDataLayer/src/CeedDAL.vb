@@ -877,7 +877,7 @@ Public Class CeedDAL
                         eAuthId = _opConsultDto.eAuthID
                         sSubmittedeAuthId = eAuthId
                     Else
-                        sSubmittedeAuthId = _HospitalDto.HospitalSenderID + "-OK" + _opConsultDto.OpnKey.ToString + "VS" + _opConsultDto.VisitSlNo.Trim + "-" + DateTime.Now.ToString("yyyyMMddhhmmss")
+                        sSubmittedeAuthId = _HospitalDto.HospitalSenderID + "-OK" + _opConsultDto.OpnKey.ToString + "VS" + _opConsultDto.VisitSlNo.Trim + "-" + DateTime.Now.ToString("yyyyMMddHHmmss")
                         eAuthId = sSubmittedeAuthId
                     End If
 
