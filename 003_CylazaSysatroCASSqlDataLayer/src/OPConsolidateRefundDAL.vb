@@ -1275,7 +1275,7 @@ Public Class OPConsolidateRefundDAL
             Query += "       AND billcounter.ou_code = refundbilldetl.ou_code "
             Query += "       AND prodescription.pg_code = progroup.pg_code "
             Query += "       AND progroup.pc_code = procategory.pc_code "
-            Query += "       AND opbillmast.DO_CODE(+) = doctor.DO_CODE "
+            Query += "       AND opbillmast.DO_CODE = doctor.DO_CODE(+) "
             Query += "       AND salutation.SA_CODE = patient.SA_CODE(+) "
             Query += "       AND users.US_CODE = refundbillmast.US_CODE(+) "
             ' With flag "TC" the customer shown is the one recorded for the copay/deduct split
