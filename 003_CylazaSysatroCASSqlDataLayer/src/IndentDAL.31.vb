@@ -296,8 +296,8 @@ Partial Public Class IndentDAL
             End Select
             ' Only requisitions with no SRC_REQSTCODE are counted.
             sqlstring += "  AND STRMEDMAST.SRC_REQSTCODE        IS NULL "
-            sqlstring += "  ) "
-            sqlstring += "WHERE ROWNUM <= 10 ORDER BY SRN_QTY DESC"
+            sqlstring += "  ORDER BY SRN_QTY DESC) "
+            sqlstring += "WHERE ROWNUM <= 10"
             oledbcommand.CommandText = sqlstring
             Using odrRdr As OleDbDataReader = oledbcommand.ExecuteReader
 
