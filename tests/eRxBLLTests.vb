@@ -85,6 +85,47 @@ Public Class eRxBLLTests
     End Sub
 
     <Fact>
+    Public Sub UploadWithApostrophesIsDownloadedToThePharmacy()
+        Dim consult = GivenTwoDrugConsult()
+        TestDb.Empty("oppatientconsult", "patdrgreqmst", "patdrgreqdet", "erxpreauthdiagnosis")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key) VALUES (5)")
+        TestDb.Exec("UPDATE patient SET ptc_email = 'sean.o''neill@example.ie'")
+        Assert.True(New eRxBLL().SaveERxUpload(New PatientDto, consult, New HospitalDto With {.HospitalSenderID = "MF1234"}, "T", 90018, "ERX-0002", "ERX-0002.xml"))
+        TestDb.Exec("UPDATE erxuploadmast SET cancelled = 'N'") ' the column's default in Oracle; the schema here has none
+        TestDb.Exec("UPDATE opmedicinepresc SET itn_mrp = 2.5")
+        Dim sXml = "<eRx.Request><Header><ReceiverID>MF1234</ReceiverID></Header><Prescription><PayerID>SelfPay</PayerID><Clinician>DHA-P-0012345</Clinician>" &
+                   "<Patient><MemberID>SelfPay</MemberID><EmiratesIDNumber>784-1980-1234567-1</EmiratesIDNumber><DateOfBirth>17/05/1980</DateOfBirth><Weight>72</Weight></Patient>" &
+                   "<Encounter><FacilityID>MF1234</FacilityID><Type>1</Type></Encounter><Activity><ID>1ACT1</ID><Type>5</Type><Code>DRG-0001</Code><Duration>5</Duration></Activity></Prescription></eRx.Request>"
+
+        Call New eRxBLL().Save_eRx_pharmacy("SelfPay", "90018", sXml, "ERX-0002.xml")
+
+        Assert.Equal("sean.o'neill@example.ie", TestDb.Rows("SELECT emailid FROM erxuploadmast").Rows(0)(0))
+        Assert.Equal("DON'T CRUSH", TestDb.Rows("SELECT remarks FROM patdrgreqdet").Rows.Cast(Of DataRow).Single()(0))
+    End Sub
+
+    <Fact>
+    Public Sub ExternalPrescriptionWithAnApostropheIsDownloadedToThePharmacy()
+        TestDb.StartPage()
+        TestDb.Empty("erxuploadmast", "erxuploaddetl", "erxdiagnosis", "doctor", "meddesc", "medgencomb", "patdrgreqmst", "patdrgreqdet", "erxpreauthdiagnosis")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'DHA-P-0012345')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, cm_code, itc_desc, itc_drgcode, itc_status) VALUES ('M1', 'C1', 'HARTMANN 500ML', 'DRG-0001', 'Y')")
+        TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc) VALUES ('C1', 'HARTMANN''S SOLUTION')")
+        Dim sXml = "<eRx.Request><Header><SenderID>MF9999</SenderID><ReceiverID>MF1234</ReceiverID><TransactionDate>05/03/2024 10:30</TransactionDate></Header>" &
+                   "<Prescription><ID>EXT-1</ID><Type>eRxRequest</Type><PayerID>SelfPay</PayerID><Clinician>DHA-P-0012345</Clinician>" &
+                   "<Patient><MemberID>SelfPay</MemberID><EmiratesIDNumber>784-1980-1234567-1</EmiratesIDNumber><DateOfBirth>17/05/1980</DateOfBirth><Weight>72</Weight></Patient>" &
+                   "<Encounter><FacilityID>MF9999</FacilityID><Type>1</Type></Encounter><Activity><ID>1</ID><Type>5</Type><Code>DRG-0001</Code><Quantity>10</Quantity><Duration>5</Duration>" &
+                   "<Refills>0</Refills><RoutOfAdmin>IV</RoutOfAdmin><Instructions>DON'T MIX</Instructions><Frequency><UnitPerFrequency>1</UnitPerFrequency><FrequencyValue>2</FrequencyValue>" &
+                   "<FrequencyType>Day</FrequencyType></Frequency></Activity></Prescription></eRx.Request>"
+
+        Dim upId = New eRxBLL().Save_ExternaleRx_pharmacy("SelfPay", "90019", sXml, "EXT-1.xml")
+        TestDb.Exec("UPDATE erxuploadmast SET cancelled = 'N'")
+        Call New eRxBLL().UpdateExternalErx(upId)
+
+        Assert.Equal("HARTMANN'S SOLUTION", TestDb.Rows("SELECT cmc_desc FROM erxuploaddetl").Rows(0)(0))
+        Assert.Equal("DON'T MIX", TestDb.Rows("SELECT remarks FROM patdrgreqdet").Rows.Cast(Of DataRow).Single()(0))
+    End Sub
+
+    <Fact>
     Public Sub PrescriptionXmlGivesAToBeContinuedDrugItsOwnDuration()
         Dim consult = GivenTwoDrugConsult()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "erx-duration.xml")
