@@ -50,4 +50,29 @@ Public Class OPConsolidateRefundBLLTests
         Assert.Equal({"CARDIOLOGY", CObj(450D), CObj(50D), CObj(400D)}, {byCategory.Rows(0)("PCC_DESC"), byCategory.Rows(0)("OPGRO"), byCategory.Rows(0)("OPDIS"), byCategory.Rows(0)("TOTREFUND")})
     End Sub
 
+    <Fact>
+    Public Sub RefundPrintoutKeepsTheBillLinesOfABillWithoutADoctor()
+        TestDb.StartPage()
+        TestDb.Empty("opbillrefundmast", "opbillmast", "refundbillmast", "refundbilldetl", "billmast", "billcounter", "refundreceiptmast", "refundreceiptdetl",
+                     "patient", "salutation", "doctor", "users", "customer", "hospital", "prodescription", "progroup", "procategory")
+        TestDb.Exec("INSERT INTO hospital (hoc_name) VALUES ('GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_alias) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, pt_no, opc_cacr) VALUES ('OPC1', '55', 'P0001', 'C')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, ro_no, roc_cacr, opc_slno) VALUES ('R1', '9', 'C', 'OPC1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('C1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('P1', 'CBC', 'G1')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB', 'LAB COUNTER')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, pt_no) VALUES ('B1', 'P0001')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, bmc_slno, roc_slno, us_code, rf_no) VALUES ('RB1', 'B1', 'R1', 'ADMN', '7')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, pd_code, ou_code, rfn_qty, pdn_rate, rfn_netamt) VALUES ('RB1', 'P1', 'LAB', 1, 300, 300)")
+
+        Dim printout As DataTable = New OPConsolidateRefundBLL().ConsolidatedRefundDetails("R1")
+
+        Assert.Equal("P1", printout.Rows.Cast(Of DataRow).Single()("PD_CODE"))
+    End Sub
+
 End Class
