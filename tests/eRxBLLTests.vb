@@ -91,7 +91,6 @@ Public Class eRxBLLTests
         TestDb.Exec("INSERT INTO oppatientconsult (opn_key) VALUES (5)")
         TestDb.Exec("UPDATE patient SET ptc_email = 'sean.o''neill@example.ie'")
         Assert.True(New eRxBLL().SaveERxUpload(New PatientDto, consult, New HospitalDto With {.HospitalSenderID = "MF1234"}, "T", 90018, "ERX-0002", "ERX-0002.xml"))
-        TestDb.Exec("UPDATE erxuploadmast SET cancelled = 'N'") ' the column's default in Oracle; the schema here has none
         TestDb.Exec("UPDATE opmedicinepresc SET itn_mrp = 2.5")
         Dim sXml = "<eRx.Request><Header><ReceiverID>MF1234</ReceiverID></Header><Prescription><PayerID>SelfPay</PayerID><Clinician>DHA-P-0012345</Clinician>" &
                    "<Patient><MemberID>SelfPay</MemberID><EmiratesIDNumber>784-1980-1234567-1</EmiratesIDNumber><DateOfBirth>17/05/1980</DateOfBirth><Weight>72</Weight></Patient>" &
@@ -118,7 +117,6 @@ Public Class eRxBLLTests
                    "<FrequencyType>Day</FrequencyType></Frequency></Activity></Prescription></eRx.Request>"
 
         Dim upId = New eRxBLL().Save_ExternaleRx_pharmacy("SelfPay", "90019", sXml, "EXT-1.xml")
-        TestDb.Exec("UPDATE erxuploadmast SET cancelled = 'N'")
         Call New eRxBLL().UpdateExternalErx(upId)
 
         Assert.Equal("HARTMANN'S SOLUTION", TestDb.Rows("SELECT cmc_desc FROM erxuploaddetl").Rows(0)(0))

@@ -6396,7 +6396,7 @@ CREATE TABLE IF NOT EXISTS erxuploaddetl (
     preauthact_payshare text
 );
 CREATE TABLE IF NOT EXISTS erxuploadmast (
-    cancelled text,
+    cancelled text DEFAULT 'N', -- eRxDAL.vb:225/:592 leave it unset, :40/:395 list 'N'
     clinician text,
     dob timestamp,
     do_code text,
