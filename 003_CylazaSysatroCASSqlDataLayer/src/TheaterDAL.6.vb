@@ -54,15 +54,15 @@ Partial Public Class TheaterDAL
                     Dim Context1 As SurgeryRequestDto
                     Context1 = context
                     If Context1.PatType = "I" Then
-                        strQuery = "SELECT FIND_PATIENTSTATUS('" & EscapeSurReqText(Context1.PatientNo) & "') FROM DUAL"
+                        strQuery = "SELECT FIND_PATIENTSTATUS('" & EscapeSqlText(Context1.PatientNo) & "') FROM DUAL"
                         objOleDbCommand.CommandText = strQuery
                         pStatus = objOleDbCommand.ExecuteScalar.ToString
                         If pStatus = " " Or pStatus = "N" Then
-                            strQuery = "SELECT VALD_PTNO('" & EscapeSurReqText(Context1.PatientNo) & "') FROM DUAL"
+                            strQuery = "SELECT VALD_PTNO('" & EscapeSqlText(Context1.PatientNo) & "') FROM DUAL"
                             objOleDbCommand.CommandText = strQuery
                             noOfclin = objOleDbCommand.ExecuteScalar.ToString()
                             If noOfclin <> " " Then
-                                strQuery = "SELECT FIND_ADMIT_IPNO('" & EscapeSurReqText(Context1.PatientNo) & "','" & HttpContext.Current.Session("HoCode") & "') FROM DUAL"
+                                strQuery = "SELECT FIND_ADMIT_IPNO('" & EscapeSqlText(Context1.PatientNo) & "','" & HttpContext.Current.Session("HoCode") & "') FROM DUAL"
                                 objOleDbCommand.CommandText = strQuery
                                 Dim strIPNo As String
                                 strIPNo = objOleDbCommand.ExecuteScalar.ToString
@@ -71,7 +71,7 @@ Partial Public Class TheaterDAL
                                 'GET REQUEST NO
                                 '-----------------------------------------------------------------------
                                 strYear = Date.Now.Year
-                                strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSurReqText(Context1.MultiHospitalCode) & "') FROM DUAL"
+                                strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSqlText(Context1.MultiHospitalCode) & "') FROM DUAL"
                                 objOleDbCommand.CommandText = strQuery
                                 strRequestNo = objOleDbCommand.ExecuteScalar.ToString
                                 If String.IsNullOrEmpty(Context1.OuCode.Trim) Then
@@ -87,7 +87,7 @@ Partial Public Class TheaterDAL
                                 If Context1.OuCode = "" Then
                                     Context1.OuCode = "(Select ou_code from outlet where OUC_DESC='CLINICAL')"
                                 Else
-                                    Context1.OuCode = "'" + EscapeSurReqText(Context1.OuCode) + "'"
+                                    Context1.OuCode = "'" + EscapeSqlText(Context1.OuCode) + "'"
                                 End If
                                 strQuery = "INSERT INTO  PATSURREQMAST("
                                 strQuery = strQuery & "   SR_CODE,RQ_SURDATE,RQ_DOCODE,SRC_PRIORITY,AN_CODE,IP_NO,"
@@ -97,28 +97,28 @@ Partial Public Class TheaterDAL
                                 strQuery = strQuery & "  SRC_ASSTREQUIRED,SRC_ISOLATIONROOM,SRC_PREANAESTHAPP,SRC_BLOODREQUIRED,SRN_BLOODREQUNITS,SRC_BLOODREQTYPE,"
                                 strQuery = strQuery & "  SRC_BLOODINVESTIGATION,SRC_SIGMEDICALPROB ,SS_CODE,PRC_OTHERDIAG,PRN_PRIORITYSLNO,PRN_STOPMEDICINEDAYS,"
                                 strQuery = strQuery & "  PRC_ANTICOAGMEDICATION,PRC_MEDICINES,PRC_SURGERYNAME,PRC_PRIMARY,PRC_PREOPINSTRUCT ) "
-                                strQuery = strQuery & "   VALUES ('" & EscapeSurReqText(Context1.SurgeryCode) & "',"
-                                strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSurReqText(Context1.ReqDocCode) & "',"
-                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurPriority) & "',"
+                                strQuery = strQuery & "   VALUES ('" & EscapeSqlText(Context1.SurgeryCode) & "',"
+                                strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSqlText(Context1.ReqDocCode) & "',"
+                                strQuery = strQuery & "'" & EscapeSqlText(Context1.SurPriority) & "',"
 
 
-                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.AnsTypeCode) & "',"
-                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.IpNo) & "',"
+                                strQuery = strQuery & "   '" & EscapeSqlText(Context1.AnsTypeCode) & "',"
+                                strQuery = strQuery & "'" & EscapeSqlText(Context1.IpNo) & "',"
                                 strQuery = strQuery & Context1.OuCode & ","
 
                                 strQuery = strQuery & "'" & strRequestNo & "',"
                                 strQuery = strQuery & "SYSDATE,"
-                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.UserCode) & "',"
-                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurTypeCode) & "', "
-                                strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSurReqText(context.MultiHospitalCode) & "','" & EscapeSurReqText(strRequestNo1) & "','" & EscapeSurReqText(Context1.PatientNo) & "','" & EscapeSurReqText(Context1.WoundLevel) & "',"
+                                strQuery = strQuery & "'" & EscapeSqlText(Context1.UserCode) & "',"
+                                strQuery = strQuery & "   '" & EscapeSqlText(Context1.SurTypeCode) & "', "
+                                strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSqlText(context.MultiHospitalCode) & "','" & EscapeSqlText(strRequestNo1) & "','" & EscapeSqlText(Context1.PatientNo) & "','" & EscapeSqlText(Context1.WoundLevel) & "',"
 
-                                strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSurReqText(Context1.SurPaymentType) & "','" & EscapeSurReqText(Context1.SurReschedule) & "',"
-                                strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurMedical) & "','" & EscapeSurReqText(Context1.SurSurgical) & "','" & EscapeSurReqText(Context1.SurObs) & "','" & EscapeSurReqText(Context1.SurOther) & "','" & EscapeSurReqText(Context1.SurOtherDet) & "','" & EscapeSurReqText(Context1.SurAccType) & "','" & EscapeSurReqText(Context1.SurSite) & "','" & EscapeSurReqText(Context1.SurSide) & "',"
+                                strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSqlText(Context1.SurPaymentType) & "','" & EscapeSqlText(Context1.SurReschedule) & "',"
+                                strQuery = strQuery & "   '" & EscapeSqlText(Context1.SurMedical) & "','" & EscapeSqlText(Context1.SurSurgical) & "','" & EscapeSqlText(Context1.SurObs) & "','" & EscapeSqlText(Context1.SurOther) & "','" & EscapeSqlText(Context1.SurOtherDet) & "','" & EscapeSqlText(Context1.SurAccType) & "','" & EscapeSqlText(Context1.SurSite) & "','" & EscapeSqlText(Context1.SurSide) & "',"
 
-                                strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurAssistReq) & "','" & EscapeSurReqText(Context1.SurIsolationRoom) & "','" & EscapeSurReqText(Context1.SurPreAnesApp) & "','" & EscapeSurReqText(Context1.SurBloodReq) & "','" & EscapeSurReqText(Context1.SurBloodReqUnits) & "',"
+                                strQuery = strQuery & " '" & EscapeSqlText(Context1.SurAssistReq) & "','" & EscapeSqlText(Context1.SurIsolationRoom) & "','" & EscapeSqlText(Context1.SurPreAnesApp) & "','" & EscapeSqlText(Context1.SurBloodReq) & "','" & EscapeSqlText(Context1.SurBloodReqUnits) & "',"
 
-                                strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurBloodReqType) & "','" & EscapeSurReqText(Context1.SurBloodInvest) & "',?,'" & EscapeSurReqText(Context1.SurPosition) & "','" & EscapeSurReqText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
-                                strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSurReqText(Context1.Prc_Anticoagmedication) & "','" & EscapeSurReqText(Context1.Prc_Medicines) & "','" & EscapeSurReqText(Context1.SurgeryFreeText) & "','" & EscapeSurReqText(Context1.PrimarySurgery) & "','" & EscapeSurReqText(Context1.PreOperativeInstruct) & "')"
+                                strQuery = strQuery & "'" & EscapeSqlText(Context1.SurBloodReqType) & "','" & EscapeSqlText(Context1.SurBloodInvest) & "',?,'" & EscapeSqlText(Context1.SurPosition) & "','" & EscapeSqlText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
+                                strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSqlText(Context1.Prc_Anticoagmedication) & "','" & EscapeSqlText(Context1.Prc_Medicines) & "','" & EscapeSqlText(Context1.SurgeryFreeText) & "','" & EscapeSqlText(Context1.PrimarySurgery) & "','" & EscapeSqlText(Context1.PreOperativeInstruct) & "')"
                                 objOleDbCommand.CommandText = strQuery
                                 objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
                                 objOleDbParameter.Value = Context1.Remarks
@@ -250,7 +250,7 @@ Partial Public Class TheaterDAL
                         'GET REQUEST NO
                         '-----------------------------------------------------------------------
                         strYear = Date.Now.Year
-                        strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSurReqText(context.MultiHospitalCode) & "') FROM DUAL"
+                        strQuery = "SELECT GEN_SUR_REQ_SLNO(" & strYear & ",'" & EscapeSqlText(context.MultiHospitalCode) & "') FROM DUAL"
                         objOleDbCommand.CommandText = strQuery
                         strRequestNo = objOleDbCommand.ExecuteScalar.ToString
 
@@ -265,7 +265,7 @@ Partial Public Class TheaterDAL
                                 Context1.OuCode = "'" + Context1.OuCode + "'"
                             End If
                         Else
-                            Context1.OuCode = "'" + EscapeSurReqText(Context1.OuCode) + "'"
+                            Context1.OuCode = "'" + EscapeSqlText(Context1.OuCode) + "'"
                         End If
 
 
@@ -277,26 +277,26 @@ Partial Public Class TheaterDAL
                         strQuery = strQuery & "  SRC_ASSTREQUIRED,SRC_ISOLATIONROOM,SRC_PREANAESTHAPP,SRC_BLOODREQUIRED,SRN_BLOODREQUNITS,SRC_BLOODREQTYPE,SRC_BLOODINVESTIGATION,"
                         strQuery = strQuery & "  SRC_SIGMEDICALPROB ,SS_CODE,SRC_VSC_SLNOUNIQ,PRC_OTHERDIAG,PRN_PRIORITYSLNO,PRN_STOPMEDICINEDAYS,"
                         strQuery = strQuery & "  PRC_ANTICOAGMEDICATION,PRC_MEDICINES,PRC_SURGERYNAME,PRC_PRIMARY,PRC_PREOPINSTRUCT ) "
-                        strQuery = strQuery & "   VALUES ('" & EscapeSurReqText(Context1.SurgeryCode) & "',"
-                        strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSurReqText(Context1.ReqDocCode) & "',"
-                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.SurPriority) & "',"
+                        strQuery = strQuery & "   VALUES ('" & EscapeSqlText(Context1.SurgeryCode) & "',"
+                        strQuery = strQuery & "To_DATE('" & New ClassDbFunctions().GetDateString(Context1.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),'" & EscapeSqlText(Context1.ReqDocCode) & "',"
+                        strQuery = strQuery & "'" & EscapeSqlText(Context1.SurPriority) & "',"
 
 
-                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.AnsTypeCode) & "',"
-                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.IpNo) & "',"
+                        strQuery = strQuery & "   '" & EscapeSqlText(Context1.AnsTypeCode) & "',"
+                        strQuery = strQuery & "'" & EscapeSqlText(Context1.IpNo) & "',"
                         strQuery = strQuery & Context1.OuCode & ","
                         strQuery = strQuery & "'" & strRequestNo & "',"
                         strQuery = strQuery & "SYSDATE,"
-                        strQuery = strQuery & "'" & EscapeSurReqText(Context1.UserCode) & "',"
-                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurTypeCode) & "', "
-                        strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSurReqText(context.MultiHospitalCode) & "','" & EscapeSurReqText(strRequestNo1) & "','" & EscapeSurReqText(Context1.PatientNo) & "','" & EscapeSurReqText(Context1.WoundLevel) & "',"
+                        strQuery = strQuery & "'" & EscapeSqlText(Context1.UserCode) & "',"
+                        strQuery = strQuery & "   '" & EscapeSqlText(Context1.SurTypeCode) & "', "
+                        strQuery = strQuery & "   '" & "','" & "R',?,'" & EscapeSqlText(context.MultiHospitalCode) & "','" & EscapeSqlText(strRequestNo1) & "','" & EscapeSqlText(Context1.PatientNo) & "','" & EscapeSqlText(Context1.WoundLevel) & "',"
 
-                        strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSurReqText(Context1.SurPaymentType) & "','" & EscapeSurReqText(Context1.SurReschedule) & "',"
-                        strQuery = strQuery & "   '" & EscapeSurReqText(Context1.SurMedical) & "','" & EscapeSurReqText(Context1.SurSurgical) & "','" & EscapeSurReqText(Context1.SurObs) & "','" & EscapeSurReqText(Context1.SurOther) & "','" & EscapeSurReqText(Context1.SurOtherDet) & "','" & EscapeSurReqText(Context1.SurAccType) & "','" & EscapeSurReqText(Context1.SurSite) & "','" & EscapeSurReqText(Context1.SurSide) & "',"
+                        strQuery = strQuery & "" & Context1.SurDuration & ",'" & EscapeSqlText(Context1.SurPaymentType) & "','" & EscapeSqlText(Context1.SurReschedule) & "',"
+                        strQuery = strQuery & "   '" & EscapeSqlText(Context1.SurMedical) & "','" & EscapeSqlText(Context1.SurSurgical) & "','" & EscapeSqlText(Context1.SurObs) & "','" & EscapeSqlText(Context1.SurOther) & "','" & EscapeSqlText(Context1.SurOtherDet) & "','" & EscapeSqlText(Context1.SurAccType) & "','" & EscapeSqlText(Context1.SurSite) & "','" & EscapeSqlText(Context1.SurSide) & "',"
 
-                        strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurAssistReq) & "','" & EscapeSurReqText(Context1.SurIsolationRoom) & "','" & EscapeSurReqText(Context1.SurPreAnesApp) & "','" & EscapeSurReqText(Context1.SurBloodReq) & "','" & EscapeSurReqText(Context1.SurBloodReqUnits) & "',"
-                        strQuery = strQuery & " '" & EscapeSurReqText(Context1.SurBloodReqType) & "','" & EscapeSurReqText(Context1.SurBloodInvest) & "',?,'" & EscapeSurReqText(Context1.SurPosition) & "','" & Context1.Vsc_Slno & "','" & EscapeSurReqText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
-                        strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSurReqText(Context1.Prc_Anticoagmedication) & "','" & EscapeSurReqText(Context1.Prc_Medicines) & "','" & EscapeSurReqText(Context1.SurgeryFreeText) & "','" & EscapeSurReqText(Context1.PrimarySurgery) & "','" & EscapeSurReqText(Context1.PreOperativeInstruct) & "')"
+                        strQuery = strQuery & " '" & EscapeSqlText(Context1.SurAssistReq) & "','" & EscapeSqlText(Context1.SurIsolationRoom) & "','" & EscapeSqlText(Context1.SurPreAnesApp) & "','" & EscapeSqlText(Context1.SurBloodReq) & "','" & EscapeSqlText(Context1.SurBloodReqUnits) & "',"
+                        strQuery = strQuery & " '" & EscapeSqlText(Context1.SurBloodReqType) & "','" & EscapeSqlText(Context1.SurBloodInvest) & "',?,'" & EscapeSqlText(Context1.SurPosition) & "','" & Context1.Vsc_Slno & "','" & EscapeSqlText(Context1.OtherDiagnosis) & "'," & Context1.PrioritySlno & ","
+                        strQuery = strQuery & "" & Context1.Prn_Stopmedicinedays & ",'" & EscapeSqlText(Context1.Prc_Anticoagmedication) & "','" & EscapeSqlText(Context1.Prc_Medicines) & "','" & EscapeSqlText(Context1.SurgeryFreeText) & "','" & EscapeSqlText(Context1.PrimarySurgery) & "','" & EscapeSqlText(Context1.PreOperativeInstruct) & "')"
                         objOleDbCommand.CommandText = strQuery
                         objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
                         objOleDbParameter.Value = Context1.Remarks
@@ -613,25 +613,25 @@ Partial Public Class TheaterDAL
                 Else
 
                     strQuery = "UPDATE  PATSURREQMAST SET "
-                    strQuery = strQuery & " RQ_SURDATE=To_DATE('" & New ClassDbFunctions().GetDateString(context.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),SRC_PRIORITY='" & EscapeSurReqText(context.SurPriority) & "',"
+                    strQuery = strQuery & " RQ_SURDATE=To_DATE('" & New ClassDbFunctions().GetDateString(context.SurDate, "dd/MM/yyyy hh:mm tt") & "','dd/MM/yyyy HH12:MI AM'),SRC_PRIORITY='" & EscapeSqlText(context.SurPriority) & "',"
 
 
-                    strQuery = strQuery & " AN_CODE='" & EscapeSurReqText(context.AnsTypeCode) & "',IP_NO='" & EscapeSurReqText(context.IpNo) & "',OU_CODE='" & EscapeSurReqText(context.OuCode) & "',"
-                    strQuery = strQuery & " US_CODE='" & EscapeSurReqText(context.UserCode) & "',SR_CODE='" & EscapeSurReqText(context.SurgeryCode) & "',SRC_TYPE='" & EscapeSurReqText(context.SurTypeCode) & "',"
+                    strQuery = strQuery & " AN_CODE='" & EscapeSqlText(context.AnsTypeCode) & "',IP_NO='" & EscapeSqlText(context.IpNo) & "',OU_CODE='" & EscapeSqlText(context.OuCode) & "',"
+                    strQuery = strQuery & " US_CODE='" & EscapeSqlText(context.UserCode) & "',SR_CODE='" & EscapeSqlText(context.SurgeryCode) & "',SRC_TYPE='" & EscapeSqlText(context.SurTypeCode) & "',"
 
-                    strQuery = strQuery & " SW_CODE = '" & EscapeSurReqText(context.WoundLevel) & "',SRC_REMARKS=?, "
-                    strQuery = strQuery & " SRN_HOURS = '" & EscapeSurReqText(context.SurDuration) & "',SP_PTCODE='" & EscapeSurReqText(context.SurPaymentType) & "',SRC_RESCHEDULE='" & EscapeSurReqText(context.SurReschedule) & "', "
-                    strQuery = strQuery & " SRC_MEDICAL = '" & EscapeSurReqText(context.SurMedical) & "',SRC_SURGICAL ='" & EscapeSurReqText(context.SurSurgical) & "',SRC_OBS ='" & EscapeSurReqText(context.SurObs) & "', "
-                    strQuery = strQuery & " SRC_OTHER = '" & EscapeSurReqText(context.SurOther) & "',SRC_OTHERDETAILS='" & EscapeSurReqText(context.SurOtherDet) & "',SRC_ACCOMODATIONTYPE='" & EscapeSurReqText(context.SurAccType) & "', "
-                    strQuery = strQuery & " SRC_SITE = '" & EscapeSurReqText(context.SurSite) & "',SRC_SIDE ='" & EscapeSurReqText(context.SurSide) & "',SRC_ASSTREQUIRED='" & EscapeSurReqText(context.SurAssistReq) & "', "
-                    strQuery = strQuery & " SRC_ISOLATIONROOM = '" & EscapeSurReqText(context.SurIsolationRoom) & "',SRC_PREANAESTHAPP='" & EscapeSurReqText(context.SurPreAnesApp) & "',SRC_BLOODREQUIRED='" & EscapeSurReqText(context.SurBloodReq) & "', "
-                    strQuery = strQuery & " SRN_BLOODREQUNITS = '" & EscapeSurReqText(context.SurBloodReqUnits) & "',SRC_BLOODREQTYPE='" & EscapeSurReqText(context.SurBloodReqType) & "',SRC_BLOODINVESTIGATION='" & EscapeSurReqText(context.SurBloodInvest) & "', "
-                    strQuery = strQuery & " SRC_SIGMEDICALPROB  = ?,SS_CODE ='" & EscapeSurReqText(context.SurPosition) & "',PRC_OTHERDIAG='" & EscapeSurReqText(context.OtherDiagnosis) & "',PRN_PRIORITYSLNO=" & context.PrioritySlno & ", "
-                    strQuery = strQuery & " PRN_STOPMEDICINEDAYS = " & context.Prn_Stopmedicinedays & ",PRC_ANTICOAGMEDICATION = '" & EscapeSurReqText(context.Prc_Anticoagmedication) & "',"
-                    strQuery = strQuery & " PRC_MEDICINES = '" & EscapeSurReqText(context.Prc_Medicines) & "',PRC_SURGERYNAME = '" & EscapeSurReqText(context.SurgeryFreeText) & "',PRC_PRIMARY = '" & EscapeSurReqText(context.PrimarySurgery) & "' ,SR_SLNOUQ = '" & EscapeSurReqText(strRequestNo1) & "',"
-                    strQuery = strQuery & " PRC_PREOPINSTRUCT = '" & EscapeSurReqText(context.PreOperativeInstruct) & "' "
+                    strQuery = strQuery & " SW_CODE = '" & EscapeSqlText(context.WoundLevel) & "',SRC_REMARKS=?, "
+                    strQuery = strQuery & " SRN_HOURS = '" & EscapeSqlText(context.SurDuration) & "',SP_PTCODE='" & EscapeSqlText(context.SurPaymentType) & "',SRC_RESCHEDULE='" & EscapeSqlText(context.SurReschedule) & "', "
+                    strQuery = strQuery & " SRC_MEDICAL = '" & EscapeSqlText(context.SurMedical) & "',SRC_SURGICAL ='" & EscapeSqlText(context.SurSurgical) & "',SRC_OBS ='" & EscapeSqlText(context.SurObs) & "', "
+                    strQuery = strQuery & " SRC_OTHER = '" & EscapeSqlText(context.SurOther) & "',SRC_OTHERDETAILS='" & EscapeSqlText(context.SurOtherDet) & "',SRC_ACCOMODATIONTYPE='" & EscapeSqlText(context.SurAccType) & "', "
+                    strQuery = strQuery & " SRC_SITE = '" & EscapeSqlText(context.SurSite) & "',SRC_SIDE ='" & EscapeSqlText(context.SurSide) & "',SRC_ASSTREQUIRED='" & EscapeSqlText(context.SurAssistReq) & "', "
+                    strQuery = strQuery & " SRC_ISOLATIONROOM = '" & EscapeSqlText(context.SurIsolationRoom) & "',SRC_PREANAESTHAPP='" & EscapeSqlText(context.SurPreAnesApp) & "',SRC_BLOODREQUIRED='" & EscapeSqlText(context.SurBloodReq) & "', "
+                    strQuery = strQuery & " SRN_BLOODREQUNITS = '" & EscapeSqlText(context.SurBloodReqUnits) & "',SRC_BLOODREQTYPE='" & EscapeSqlText(context.SurBloodReqType) & "',SRC_BLOODINVESTIGATION='" & EscapeSqlText(context.SurBloodInvest) & "', "
+                    strQuery = strQuery & " SRC_SIGMEDICALPROB  = ?,SS_CODE ='" & EscapeSqlText(context.SurPosition) & "',PRC_OTHERDIAG='" & EscapeSqlText(context.OtherDiagnosis) & "',PRN_PRIORITYSLNO=" & context.PrioritySlno & ", "
+                    strQuery = strQuery & " PRN_STOPMEDICINEDAYS = " & context.Prn_Stopmedicinedays & ",PRC_ANTICOAGMEDICATION = '" & EscapeSqlText(context.Prc_Anticoagmedication) & "',"
+                    strQuery = strQuery & " PRC_MEDICINES = '" & EscapeSqlText(context.Prc_Medicines) & "',PRC_SURGERYNAME = '" & EscapeSqlText(context.SurgeryFreeText) & "',PRC_PRIMARY = '" & EscapeSqlText(context.PrimarySurgery) & "' ,SR_SLNOUQ = '" & EscapeSqlText(strRequestNo1) & "',"
+                    strQuery = strQuery & " PRC_PREOPINSTRUCT = '" & EscapeSqlText(context.PreOperativeInstruct) & "' "
 
-                    strQuery = strQuery & " WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
+                    strQuery = strQuery & " WHERE SR_SLNO='" & EscapeSqlText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     objOleDbCommand.Parameters.Clear()
                     objOleDbParameter = New OleDbParameter("", OleDbType.VarChar)
@@ -644,10 +644,10 @@ Partial Public Class TheaterDAL
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
                     objOleDbCommand.Parameters.Clear()
                     '------------------------------------------------------------------------------------------------------------------------------
-                    strQuery = "DELETE FROM PATSURREQRESOURCEDETL WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
+                    strQuery = "DELETE FROM PATSURREQRESOURCEDETL WHERE SR_SLNO='" & EscapeSqlText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
-                    strQuery = "DELETE FROM SURGDIAGNOSIS WHERE SR_SLNO='" & EscapeSurReqText(context.ReqNo) & "'"
+                    strQuery = "DELETE FROM SURGDIAGNOSIS WHERE SR_SLNO='" & EscapeSqlText(context.ReqNo) & "'"
                     objOleDbCommand.CommandText = strQuery
                     intInsertStatus = objOleDbCommand.ExecuteNonQuery
                     '------------------------Insert Resource------------------------------------------
@@ -978,10 +978,6 @@ Partial Public Class TheaterDAL
             objOleDbCommand.Dispose()
             objOleDbConnection.Dispose()
         End Try
-    End Function
-
-    Private Shared Function EscapeSurReqText(ByVal value As Object) As String
-        Return CStr(value & "").Replace("'", "''")
     End Function
 #End Region
 

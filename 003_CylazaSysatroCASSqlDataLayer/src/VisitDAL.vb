@@ -844,6 +844,22 @@ re:
 
                 End If
 
+                If bOPChartSplitted = True Then
+                    sQuery = " select     count(*)  from chartnoallocation  where " & nOpCounter & " between ctc_from and ctc_to  and ct_Code = '" & sCTCODE & "' "
+                    _oleDbCommand.CommandText = sQuery
+                    Dim count As Integer = _oleDbCommand.ExecuteScalar
+                    If count = 0 Then
+                        sQuery = " select ctc_from from chartnoallocation       where  ctc_from >=" & nOpCounter & "  and ct_Code ='" & sCTCODE & "'  "
+                        _oleDbCommand.CommandText = sQuery
+                        Dim sFrom As String = _oleDbCommand.ExecuteScalar & ""
+                        If sFrom = "" Then
+                            Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
+                        Else
+                            nOpCounter = Val(sFrom)
+                        End If
+                    End If
+                End If
+
                 If bOPPTNoStrPre = True Then
                     If sCurCharCode = "" Then
                         If (bOPNoYearPre = True) Then
@@ -864,22 +880,6 @@ re:
                     sPatNo = nOpCounter.ToString.PadLeft(10, "0")
                 End If
 
-                If bOPChartSplitted = True Then
-                    sQuery = " select     count(*)  from chartnoallocation  where " & nOpCounter & " between ctc_from and ctc_to  and ct_Code = '" & sCTCODE & "' "
-                    _oleDbCommand.CommandText = sQuery
-                    Dim count As Integer = _oleDbCommand.ExecuteScalar
-                    If count = 0 Then
-                        sQuery = " select ctc_from from chartnoallocation       where  ctc_from >=" & nOpCounter & "  and ct_Code ='" & sCTCODE & "'  "
-                        _oleDbCommand.CommandText = sQuery
-                        Dim sFrom As String = _oleDbCommand.ExecuteScalar & ""
-                        If sFrom = "" Then
-                            Throw New Exception("Patient No Generation Failed.Patient Allocation Not Found")
-                        Else
-                            nOpCounter = Val(sFrom)
-                            sPatNo = FormatPatientNo(nOpCounter, bOPPTNoStrPre, bOPNoYearPre, sCurCharCode, asPREFIX)
-                        End If
-                    End If
-                End If
                 GoTo re
 
             End If
@@ -1408,22 +1408,6 @@ ConnClose:
             cnLocal.Dispose()
         End Try
 
-    End Function
-
-    ' Builds the patient number text for the given counter value.
-    Private Function FormatPatientNo(ByVal nOpCounter As Long, ByVal bOPPTNoStrPre As Boolean, ByVal bOPNoYearPre As Boolean, ByVal sCurCharCode As String, ByVal asPREFIX As String) As String
-        If bOPPTNoStrPre = True Then
-            If sCurCharCode = "" Then
-                If bOPNoYearPre = True AndAlso asPREFIX <> "" Then
-                    Return asPREFIX & nOpCounter.ToString.PadLeft(8, "0")
-                End If
-                Return System.DateTime.Today.ToString("yy", System.Globalization.CultureInfo.InvariantCulture) & "-" & nOpCounter.ToString.PadLeft(7, "0")
-            ElseIf Len(sCurCharCode) = 2 Then
-                Return sCurCharCode & nOpCounter.ToString.PadLeft(8, "0")
-            End If
-            Return sCurCharCode & nOpCounter.ToString.PadLeft(9, "0")
-        End If
-        Return nOpCounter.ToString.PadLeft(10, "0")
     End Function
 
     ' Doubles single quotes so that a value stays inside its SQL string literal.
