@@ -1599,7 +1599,6 @@ Public Class CareDeskDAL
 
             _Command.CommandText = cmdText
             _Command.ExecuteNonQuery()
-SaveResult:
             _trans.Commit()
             _Conn.Close()
             Return True
