@@ -61,7 +61,8 @@ Public Class ClassDbFunctions
                 DbCmd.CommandType = CommandType.StoredProcedure
                 DbCmd.Parameters.Add("l_cursor", OleDbType.IUnknown).Direction = ParameterDirection.ReturnValue
                 Dim drData As OleDbDataReader = DbCmd.ExecuteReader()
-                drData.Read()
+                DSData.Load(drData, LoadOption.OverwriteChanges, Tbname)
+                drData.Close()
             Catch ex As Exception
                 ErrStat = ex.Message
 
@@ -74,6 +75,8 @@ Public Class ClassDbFunctions
 
                 Retstat = ErrStat
             Finally
+                DbCmd.Parameters.Clear()
+                DbCmd.CommandType = CommandType.Text
                 ObjConnection.DbConnectionclose()
             End Try
         End If
