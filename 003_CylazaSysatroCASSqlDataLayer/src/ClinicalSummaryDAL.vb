@@ -32,9 +32,9 @@ Public Class ClinicalSummaryDAL
             sClinicalUser = appsettings.getclinicaluser
             sSqlQuery = "  SELECT * "
             sSqlQuery = sSqlQuery & "    FROM  " + sClinicalUser + "ipclinicalsummary "
-            sSqlQuery = sSqlQuery & "   WHERE     "
+            sSqlQuery = sSqlQuery & "   WHERE 1=1 "
             If IPNo.Length > 0 Then
-                sSqlQuery = sSqlQuery & " IP_NO= ? and do_code=? and pt_no=?"
+                sSqlQuery = sSqlQuery & " and IP_NO= ? and do_code=? and pt_no=?"
                 AddParameter(cmd, IPNo)
                 AddParameter(cmd, DoCode)
                 AddParameter(cmd, PatientNo)
@@ -58,9 +58,9 @@ Public Class ClinicalSummaryDAL
                 cmd.Parameters.Clear()
                 sSqlQuery = "  SELECT * "
                 sSqlQuery = sSqlQuery & "    FROM  " + sClinicalUser + "ipclinicalsummary "
-                sSqlQuery = sSqlQuery & "   WHERE     "
+                sSqlQuery = sSqlQuery & "   WHERE 1=1 "
                 If IPNo.Length > 0 Then
-                    sSqlQuery = sSqlQuery & " IP_NO= ? and do_code=? and pt_no=?"
+                    sSqlQuery = sSqlQuery & " and IP_NO= ? and do_code=? and pt_no=?"
                     AddParameter(cmd, IPNo)
                     AddParameter(cmd, DoCode)
                     AddParameter(cmd, PatientNo)
