@@ -265,6 +265,12 @@ Partial Public Class CollectionDAL
                 ' Both lookups must run before any parameter is added, because the same command
                 ' later carries the insert parameters. The next id is the largest EMID plus one,
                 ' or 1 on an empty table.
+                ' The table lock is held until commit or rollback, so concurrent sends read the
+                ' largest EMID one after another.
+                stSql = " LOCK TABLE EMAILS IN EXCLUSIVE MODE "
+                _command.CommandText = stSql
+                _command.ExecuteNonQuery()
+
                 stSql = " SELECT NVL(MAX(EMID),0)+1 FROM EMAILS "
                 _command.CommandText = stSql
                 sId = _command.ExecuteScalar
