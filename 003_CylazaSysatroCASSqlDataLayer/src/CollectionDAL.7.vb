@@ -133,7 +133,7 @@ Partial Public Class CollectionDAL
             If mdl = "" Or mdl = "OP" Then
                 Dim strfiltercond As String
 
-                If mdl = "OP" And Len(sfiltercondition) > 0 Then
+                If Len(sfiltercondition) > 0 Then
                     strfiltercond = sfiltercondition
                     strfiltercond = strfiltercond.Replace("CN_CODE", "REFUNDRECEIPTMAST.CN_CODE")
                 End If
@@ -252,7 +252,7 @@ Partial Public Class CollectionDAL
             If mdl = "" Or mdl = "LB" Then
                 Dim strfiltercond As String
 
-                If mdl = "LB" And Len(sfiltercondition) > 0 Then
+                If Len(sfiltercondition) > 0 Then
                     strfiltercond = sfiltercondition
                     strfiltercond = strfiltercond.Replace("OU_CODE", "REFUNDBILLMAST.OU_CODE")
                 End If
