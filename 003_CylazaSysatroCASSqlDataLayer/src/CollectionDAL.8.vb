@@ -193,6 +193,11 @@ Partial Public Class CollectionDAL
             Trans = con.BeginTransaction
             cmd.Transaction = Trans
 
+            query = " LOCK TABLE AutomationTemplate IN EXCLUSIVE MODE "
+            cmd.CommandText = query
+            cmd.Parameters.Clear()
+            cmd.ExecuteNonQuery()
+
             query = " Delete FROM AutomationTemplate where CU_CODE=? "
             cmd.CommandText = query
             cmd.Parameters.Clear()
