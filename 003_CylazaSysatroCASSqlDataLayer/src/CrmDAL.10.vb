@@ -39,7 +39,7 @@ Partial Public Class CrmDAL
             ' kept in the log.
             Throw New Exception(ex.Message)
         Finally
-            _OleDbCommand.Dispose()
+            cmd.Dispose()
             sqlCon.Dispose()
         End Try
     End Function
@@ -112,6 +112,8 @@ Partial Public Class CrmDAL
             If _ticketNotes.NotesID = 0 Then
                 isNewNote = True
 
+                sqlCmd.CommandText = "LOCK TABLE CRMNOTES IN EXCLUSIVE MODE"
+                sqlCmd.ExecuteNonQuery()
                 strSQL = "select NVL(MAX(CN_NID),0) from CRMNOTES"
                 sqlCmd.CommandText = strSQL
                 ' The new id is one more than the highest CN_NID, and NVL turns an empty table
@@ -549,8 +551,8 @@ Partial Public Class CrmDAL
         Return bResult
     End Function
     ''' <summary>
-    ''' The stored description is upper-cased but Request is only trimmed, so only upper-case input
-    ''' can match. Failures are logged and rethrown rather than returned as Nothing.
+    ''' The stored description and the trimmed Request are both upper-cased, so the match ignores
+    ''' case. Failures are logged and rethrown rather than returned as Nothing.
     ''' </summary>
     Public Function CheckingRqstTypeDuplication(ByVal Request As String) As DataTable
         Dim _SqlCmd As String = ""
@@ -564,7 +566,7 @@ Partial Public Class CrmDAL
             _OleDbCommand.Parameters.Clear()
             ' Surrounding spaces in the input are ignored, but spaces inside it are compared as
             ' given.
-            _OleDbCommand.Parameters.AddWithValue("?", Request.Trim() & "")
+            _OleDbCommand.Parameters.AddWithValue("?", Request.Trim().ToUpper() & "")
             Using reader As OleDbDataReader = _OleDbCommand.ExecuteReader()
                 CrmRqst.Load(reader)
             End Using
