@@ -21,6 +21,8 @@ Partial Public Class CrmDAL
         _Expected = 0
         Try
             If _ticketattachments.CA_SLNO = 0 Then
+                cmd.CommandText = "LOCK TABLE CRMTICKETATTACHMENTS IN EXCLUSIVE MODE"
+                cmd.ExecuteNonQuery()
                 strActivity = "select NVL(MAX(CA_SLNO),0) from CRMTICKETATTACHMENTS"
                 cmd.CommandText = strActivity
                 _Expected = cmd.ExecuteScalar
@@ -406,7 +408,9 @@ Partial Public Class CrmDAL
             Return dtTicket
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection Is _sqlCon Then
+                _oleDbTrans.Rollback()
+            End If
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
 
