@@ -242,13 +242,13 @@ Partial Public Class CrmDAL
                 sql += " And A.NMAIN_MENU=B.NMAIN_MENU and A.CMODULE='" & sModule & "' AND B.ENTRY_REPORT in ('" & ReportType & "') "
                 sql += " Union All "
                 sql += " Select B.CMODULE Module,B.SUBMENU_NAME MenuGroup,A.RPT_NAME MenuName,A.RPT_SUBID MenuId,'../DynReport/DynReportForm.aspx' MenuUrl, "
-                sql += " B.NMAIN_MENU MenuGroupId,B.NMENU_ORDER MenuGroupOrder,A.RPT_ORDER MenuOrder,RPT_CODE ReportCode, '' CMENU_UNIQUEID,nvl(webrights.NVIEW,0) View From Mmreports A,Submenu B "
+                sql += " B.NMAIN_MENU MenuGroupId,B.NMENU_ORDER MenuGroupOrder,A.RPT_ORDER MenuOrder,RPT_CODE ReportCode, '' CMENU_UNIQUEID,0 View From Mmreports A,Submenu B "
                 sql += " Where A.MODL_CODE=(Select MODL_CODE From Mmdynmodule Where SHT_NAME='" & sModule & "' AND A.NMAIN_MENU=B.NMAIN_MENU)  "
                 If MenuType.Trim.Length > 0 Then
                     sql += " AND B.CMENU_TYPE='" & MenuType.Trim & "' "
                 End If
                 sql += " AND B.CMODULE='" & sModule & "' AND B.ENTRY_REPORT in ('" & ReportType & "')"
-                sql += " ) Menu, webrights where Menu.Module=webrights.CMODULE(+) and Menu.MenuId= webrights.NSUBMENU_ID(+) and  AND nvl(webrights.NVIEW,0) =1 AND nvl(webrights.NVIEW,0) =1 and "
+                sql += " ) Menu, webrights where Menu.Module=webrights.CMODULE(+) and Menu.MenuId= webrights.NSUBMENU_ID(+) AND nvl(webrights.NVIEW,0) =1 AND nvl(webrights.NVIEW,0) =1 and "
 
                 If CentalHoFlg = "N" Then
                     sql += "  webrights.GRP_KEY in (Select nvl(GRP_KEY,99999) from users where us_code='" & UserId & "')"
