@@ -80,6 +80,20 @@ Partial Public Class CrmDAL
                         objCommand.ExecuteNonQuery()
                     Next
                 End If
+                If _crmGroups.CRMAgents.Count > 0 Then
+                    For Each item In _crmGroups.CRMAgents
+                        strSQL = "INSERT INTO CRMSLAESCALATION(SLA_CODE,SG_CODE , "
+
+                        strSQL = strSQL & "    US_CODE,CSC_TYPE  ) "
+                        strSQL = strSQL & "  VALUES ( "
+                        strSQL = strSQL & " " & _crmGroups.SLA_CODE & ", "
+                        strSQL = strSQL & " " & intSGCode & ", "
+                        strSQL = strSQL & " '" & Replace(item.crmAgents, "'", "''") & "', "
+                        strSQL = strSQL & " '" & Replace(item.CSC_TYPE, "'", "''") & "') "
+                        objCommand.CommandText = strSQL
+                        objCommand.ExecuteNonQuery()
+                    Next
+                End If
             Else
                 strSQL = "UPDATE FBSUBGROUP SET SGC_DESC= ?,GR_CODE= ?,SGC_STATUS= ?,"
                 strSQL = strSQL & " US_CODE= '" & Replace(_crmGroups.UserCode, "'", "''") & "',SGD_EDDATE= TO_DATE ('" & _crmGroups.SGD_EDDATE.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')," & _
@@ -98,10 +112,10 @@ Partial Public Class CrmDAL
                     .ExecuteNonQuery()
                 End With
                 strSQL = ""
+                strSQL = "DELETE FROM CRMISSUEMAPPING WHERE CRMISSUEMAPPING.SG_CODE=" & _crmGroups.SG_CODE & " "
+                objCommand.CommandText = strSQL
+                objCommand.ExecuteNonQuery()
                 If _crmGroups.CRMissues.Count > 0 Then
-                    strSQL = "DELETE FROM CRMISSUEMAPPING WHERE CRMISSUEMAPPING.SG_CODE=" & _crmGroups.SG_CODE & " "
-                    objCommand.CommandText = strSQL
-                    objCommand.ExecuteNonQuery()
                     For Each item In _crmGroups.CRMissues
                         strSQL = "INSERT INTO CRMISSUEMAPPING(SG_CODE , "
 
