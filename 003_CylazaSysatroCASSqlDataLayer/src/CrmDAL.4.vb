@@ -183,6 +183,8 @@ Partial Public Class CrmDAL
     Catch ex As Exception
       ' On error the failure is logged and Nothing is returned, since _rtVal is never assigned.
       _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+    Finally
+      _sqlCon.Close()
     End Try
     Return _rtVal
   End Function
@@ -240,6 +242,8 @@ Partial Public Class CrmDAL
       _rtVal = dtldl
     Catch ex As Exception
       _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+    Finally
+      _sqlCon.Close()
     End Try
     Return _rtVal
   End Function
@@ -262,6 +266,9 @@ Partial Public Class CrmDAL
     Try
       ' BH_SLNO of 0 means a new record, and any other value updates the row with that number.
       If _CrmBusHrs.BH_SLNO = 0 Then
+        sbSql = "LOCK TABLE CRMBUSINESSHOURS IN EXCLUSIVE MODE"
+        sqlCmd.CommandText = sbSql
+        sqlCmd.ExecuteNonQuery()
         sbSql = "select NVL(MAX(BH_SLNO),0) from CRMBUSINESSHOURS"
         sqlCmd.CommandText = sbSql
         ' The new key is the current highest BH_SLNO plus one, read inside the same transaction.
@@ -291,7 +298,7 @@ Partial Public Class CrmDAL
         ' rolled back.
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = _CrmBusHrs.BHC_NAME.Trim
         Dim param1 As OleDbParameter = New OleDbParameter("", OleDbType.VarChar)
-        param1.Value = _CrmBusHrs.BHC_DESC
+        param1.Value = If(CObj(_CrmBusHrs.BHC_DESC), DBNull.Value)
         sqlCmd.Parameters.Add(param1)
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(CObj(_CrmBusHrs.BHC_TYPE), DBNull.Value)
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(CObj(_CrmBusHrs.BHC_ACTIVE), DBNull.Value)
@@ -350,7 +357,7 @@ Partial Public Class CrmDAL
         sqlCmd.Parameters.Clear()
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = _CrmBusHrs.BHC_NAME.Trim
         Dim param1 As OleDbParameter = New OleDbParameter("", OleDbType.VarChar)
-        param1.Value = _CrmBusHrs.BHC_DESC
+        param1.Value = If(CObj(_CrmBusHrs.BHC_DESC), DBNull.Value)
         sqlCmd.Parameters.Add(param1)
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(CObj(_CrmBusHrs.BHC_TYPE), DBNull.Value)
         sqlCmd.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(CObj(_CrmBusHrs.BHC_ACTIVE), DBNull.Value)
@@ -509,6 +516,8 @@ Partial Public Class CrmDAL
       _rtVal = dtldl
     Catch ex As Exception
       _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+    Finally
+      _sqlCon.Close()
     End Try
     Return _rtVal
   End Function
