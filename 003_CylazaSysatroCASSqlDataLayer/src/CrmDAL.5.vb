@@ -331,12 +331,11 @@ Partial Public Class CrmDAL
 			Sql += "  TSD_ENTDATE, "
 			Sql += "  TSD_CHECKDATE, "
 			Sql += "  DELIVERYDate, "
-			' Oracle date subtraction gives days, rounded to one decimal before multiplying by 24,
-			' so hours move in steps of 2.4. For example, a delivery 30 hours after the bill is
-			' 1.25 days, which rounds to 1.3 and gives 31.2. With no delivery row the difference
-			' is null and shows as 0. The column name includes the trailing space inside the
-			' quotes.
-			Sql += "  NVL(24 * ROUND(DELIVERYDate-BMD_DATE ,1),0) ""TAT IN HOURS "" "
+			' Oracle date subtraction gives days. They are multiplied by 24 and then rounded to
+			' one decimal hour. For example, a delivery 30 hours after the bill gives 30. With no
+			' delivery row the difference is null and shows as 0. The column name includes the
+			' trailing space inside the quotes.
+			Sql += "  NVL(ROUND(24 * (DELIVERYDate-BMD_DATE) ,1),0) ""TAT IN HOURS "" "
 			Sql += "FROM "
 			Sql += "  (SELECT billmast.BMD_DATE, "
 			Sql += "    TESTRESULT.TSD_SMPACCEPTEDDT, "
