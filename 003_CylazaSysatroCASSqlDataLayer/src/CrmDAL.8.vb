@@ -190,6 +190,8 @@ Partial Public Class CrmDAL
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                         & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            _sqlCon.Close()
         End Try
     End Function
 
@@ -297,7 +299,7 @@ Partial Public Class CrmDAL
             sqlText += " SELECT CTN_SLNO,CTD_POSTDATE,CTC_TASKNAME,"
             sqlText += "   CTC_COMPLETED FROM CRMTASKLIST WHERE US_CODE= ? AND CTD_COMPLETEDON>=TO_DATE('" & fDate & "','dd/MM/yyyy') AND CTC_COMPLETED='Y' "
             ' This value binds the ? in the completed-tasks branch, the second mark in the text.
-            _OleDbCommand.Parameters.AddWithValue("US_CODE2", If(CStr(HttpContext.Current.Session("UserCode")), ""))
+            _OleDbCommand.Parameters.AddWithValue("US_CODE2", If(_dashboard.US_CODE, ""))
             ' This ORDER BY sorts the whole UNION ALL result, not only the second branch.
             sqlText += " ORDER BY CTD_POSTDATE DESC  "
             _OleDbCommand.CommandText = sqlText
@@ -411,11 +413,11 @@ Partial Public Class CrmDAL
             sqlText += "    AND VISITDETL.US_CODE = USERS.US_CODE "
             sqlText += "    AND VISITDETL.PT_NO            = ? "
             _OleDbCommand.Parameters.AddWithValue("PT_NO1", If(ptno, ""))
-            ' fromdate and todate become text through VB's default Date conversion, which follows
-            ' the current culture. TO_DATE reads that text as dd/mm/yyyy. TRUNC drops the visit's
+            ' fromdate and todate are formatted as dd/MM/yyyy text without a time part.
+            ' TO_DATE reads that text as dd/mm/yyyy. TRUNC drops the visit's
             ' time, so any visit on the todate day is kept.
-            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) >= TO_DATE('" & fromdate & "', 'dd/mm/yyyy') "
-            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) <= TO_DATE('" & todate & "', 'dd/mm/yyyy') "
+            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) >= TO_DATE('" & _genFun.GetDateString(fromdate, "dd/MM/yyyy") & "', 'dd/mm/yyyy') "
+            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) <= TO_DATE('" & _genFun.GetDateString(todate, "dd/MM/yyyy") & "', 'dd/mm/yyyy') "
             sqlText += "    AND VISITDETL.mh_code          = ? "
             ' MHCode is always bound in this report. Left empty, it becomes NULL in Oracle and no
             ' rows match.
@@ -543,8 +545,8 @@ Partial Public Class CrmDAL
             sqlText += "    AND ( PBILLMAST.BMC_SLNO = PBILLDETL.BMC_SLNO ) "
             sqlText += "     AND VISITDETL.PT_NO            = ? "
             _OleDbCommand.Parameters.AddWithValue("PT_NO2", If(ptno, ""))
-            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) >= TO_DATE('" & fromdate & "', 'dd/mm/yyyy') "
-            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) <= TO_DATE('" & todate & "', 'dd/mm/yyyy') "
+            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) >= TO_DATE('" & _genFun.GetDateString(fromdate, "dd/MM/yyyy") & "', 'dd/mm/yyyy') "
+            sqlText += "    AND TRUNC(VISITDETL.VSD_DATE) <= TO_DATE('" & _genFun.GetDateString(todate, "dd/MM/yyyy") & "', 'dd/mm/yyyy') "
             sqlText += "    AND (NVL(PBILLMAST.bmc_cancel,'N')='N') "
             sqlText += "    AND (pbillmast.mh_code            =?) "
             _OleDbCommand.Parameters.AddWithValue("MH_CODE2", If(MHCode, ""))
@@ -587,6 +589,8 @@ Partial Public Class CrmDAL
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl _
                                         & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception(ex.Message)
+        Finally
+            _sqlCon.Close()
         End Try
     End Function
 
