@@ -161,7 +161,7 @@ Partial Public Class CrmDAL
                     _StrSql = "UPDATE CRMTICKATTACHMENTS SET CT_SLNO=? "
                     _OleDbCommand.Parameters.Clear()
                     _OleDbCommand.Parameters.Add("?", OleDbType.VarChar).Value = If(.CT_SLNO, "")
-                    If (slno <> "") Then
+                    If (.CA_SLNO <> "") Then
                         Dim placeholders As New System.Collections.Generic.List(Of String)
                         For Each attachmentId As String In .CA_SLNO.Split(","c)
                             placeholders.Add("?")
@@ -282,7 +282,7 @@ Partial Public Class CrmDAL
             End Using
             Return tickets
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection Is _sqlCon Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Throw New Exception(ex.Message)
