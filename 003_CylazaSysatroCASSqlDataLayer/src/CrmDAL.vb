@@ -28,6 +28,8 @@ Partial Public Class CrmDAL
             connection.ConnectionString = _appSetting.GetConnectionString()
             connection.Open()
             command.Connection = connection
+            command.CommandText = "Select  NVL(HOC_STRONGPWD,'N') HOC_STRONGPWD FROM HOSPITAL "
+            Dim StrongPwd As String = command.ExecuteScalar & ""
 
             sqlQuery = "SELECT DISTINCT(A.US_CODE), A.USC_NAME, A.USC_ALIAS,A.DS_CODE, A.USC_EMAIL, A.USC_MOBILENO, USC_PASS,  A.USC_STATUS, A.GRP_KEY,  A.LAST_EDDATE,B.DSG_NAME,A.DO_CODE,A.USC_REALNAME,A.USC_DEFAULT_MODULE,A.USC_DEFAULT_MHCODE "
             sqlQuery += "  FROM USERS A,designation B,CRMAGENTMAPPING C where A.US_CODE=C.US_CODE AND A.DS_CODE=B.DS_CODE(+) AND upper(USC_NAME)='" & UserName.Trim().ToUpper().Replace("'", "''") & "' and USC_STATUS='Y'"
@@ -53,7 +55,7 @@ Partial Public Class CrmDAL
                         UserProfileDto.DefaultHospital = IIf(reader.IsDBNull(14), "", reader.GetValue(14))
                         UserProfileDto.DefaultHospital = IIf(reader.IsDBNull(14), "", reader.GetValue(14))
 
-                        If UserProfileDto.UserPassword.Trim().ToUpper() <> Password.ToUpper() Then Throw New Exception("Invalid Password")
+                        If String.Compare(UserProfileDto.UserPassword.Trim(), Password, StrongPwd <> "Y") <> 0 Then Throw New Exception("Invalid Password")
 
                     End While
                 Else
