@@ -22,7 +22,7 @@ Partial Public Class CrmDAL
             strSQL += "  FROM( "
             strSQL += "  (SELECT tsdate, "
             strSQL += "    tstatus, "
-            strSQL += "    COUNT(*) cntopn, "
+            strSQL += "    SUM(cnt) cntopn, "
             strSQL += "    0 cntclose, "
             strSQL += "    0 cntpend "
             strSQL += "  FROM "
@@ -33,13 +33,13 @@ Partial Public Class CrmDAL
             strSQL += "      CRMTICKETSTATUS, "
             strSQL += "      CRMAGENTMAPPING, "
             strSQL += "      USERS "
-            ' As in every query here, the Date is turned into text by the default VB conversion
+            ' As in every query here, the Date is turned into text with the format dd/MM/yyyy
             ' and read back by TO_DATE with the mask dd/mm/yyyy. That text must come out as
             ' day/month/year, or the bound is read as another date or rejected.
-            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
+            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             ' TRUNC drops the time of day on the column, so the range covers whole days at both
             ' ends. A range from day 1 to day 3 includes a ticket stamped 23:59 on day 3.
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             ' This ? is the first of three, one per branch. OLE DB binds by position, so the
             ' number of ? in the SQL must equal the number of values added below, in the same
             ' order.
@@ -66,7 +66,7 @@ Partial Public Class CrmDAL
             strSQL += "  (SELECT tsdate, "
             strSQL += "    tstatus, "
             strSQL += "    0 cntopn, "
-            strSQL += "    COUNT(*) cntclose, "
+            strSQL += "    SUM(cnt) cntclose, "
             strSQL += "    0 cntpend "
             strSQL += "  FROM "
             strSQL += "    (SELECT TRUNC(CRMTICKETS.TSD_DATE) tsdate, "
@@ -76,8 +76,8 @@ Partial Public Class CrmDAL
             strSQL += "      CRMTICKETSTATUS, "
             strSQL += "      CRMAGENTMAPPING, "
             strSQL += "      USERS "
-            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             strSQL += "    AND Crmtickets.Ctc_Agentuscode=? "
             strSQL += "    AND CRMTICKETS.TSC_ID            = CRMTICKETSTATUS.TSC_ID "
             strSQL += "    AND CRMTICKETS.CTC_AGENTUSCODE   = CRMAGENTMAPPING.US_CODE(+) "
@@ -95,7 +95,7 @@ Partial Public Class CrmDAL
             strSQL += "    tstatus, "
             strSQL += "    0 cntopn, "
             strSQL += "    0 cntclose, "
-            strSQL += "    COUNT(*) cntpend "
+            strSQL += "    SUM(cnt) cntpend "
             strSQL += "  FROM "
             strSQL += "    (SELECT TRUNC(CRMTICKETS.TSD_DATE) tsdate, "
             strSQL += "      CRMTICKETSTATUS.TSC_STATUS tstatus, "
@@ -104,8 +104,8 @@ Partial Public Class CrmDAL
             strSQL += "      CRMTICKETSTATUS, "
             strSQL += "      CRMAGENTMAPPING, "
             strSQL += "      USERS "
-            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    WHERE TRUNC(CRMTICKETS.TSD_DATE)>= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE)  <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             strSQL += "    AND Crmtickets.Ctc_Agentuscode=? "
             strSQL += "    AND CRMTICKETS.TSC_ID            = CRMTICKETSTATUS.TSC_ID "
             strSQL += "    AND CRMTICKETS.CTC_AGENTUSCODE   = CRMAGENTMAPPING.US_CODE(+) "
@@ -138,7 +138,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtstatuscount
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             ' This line reads HttpContext.Current.Request, so the method must run within an
             ' ASP.NET request. The exception object itself goes to the log together with the text.
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -178,7 +178,7 @@ Partial Public Class CrmDAL
             strSQL += "  (SELECT usc_name, "
             strSQL += "    status, "
             strSQL += "    uscode, "
-            strSQL += "    COUNT(*) OPEN, "
+            strSQL += "    SUM(cnt) OPEN, "
             strSQL += "    0 pending, "
             strSQL += "    0 CLOSE "
             strSQL += "  FROM "
@@ -187,7 +187,7 @@ Partial Public Class CrmDAL
             strSQL += "      CRMTICKETS.TSC_ID, "
             strSQL += "      Crmticketstatus.Tsc_Status status, "
             strSQL += "      Users.Usc_Name, "
-            strSQL += "      COUNT(*) "
+            strSQL += "      COUNT(*) cnt "
             strSQL += "    FROM CRMTICKETS, "
             strSQL += "      USERS, "
             strSQL += "      CRMTICKETSTATUS "
@@ -196,8 +196,8 @@ Partial Public Class CrmDAL
             strSQL += "    WHERE Crmtickets.Ctc_Agentuscode=Users.Us_Code "
             strSQL += "    AND Crmtickets.Tsc_Id           =Crmticketstatus.Tsc_Id "
             strSQL += "    AND Crmticketstatus.Tsc_Id      ='OPN' "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             strSQL += "    GROUP BY CRMTICKETS.TSD_DATE, "
             strSQL += "      CRMTICKETS.CTC_AGENTUSCODE, "
             strSQL += "      CRMTICKETS.TSC_ID, "
@@ -213,7 +213,7 @@ Partial Public Class CrmDAL
             strSQL += "    status, "
             strSQL += "    uscode, "
             strSQL += "    0 OPEN, "
-            strSQL += "    COUNT(*) pending, "
+            strSQL += "    SUM(cnt) pending, "
             strSQL += "    0 CLOSE "
             strSQL += "  FROM "
             strSQL += "    (SELECT CRMTICKETS.TSD_DATE, "
@@ -221,15 +221,15 @@ Partial Public Class CrmDAL
             strSQL += "      CRMTICKETS.TSC_ID, "
             strSQL += "      Crmticketstatus.Tsc_Status status, "
             strSQL += "      Users.Usc_Name, "
-            strSQL += "      COUNT(*) "
+            strSQL += "      COUNT(*) cnt "
             strSQL += "    FROM CRMTICKETS, "
             strSQL += "      USERS, "
             strSQL += "      CRMTICKETSTATUS "
             strSQL += "    WHERE Crmtickets.Ctc_Agentuscode=Users.Us_Code "
             strSQL += "    AND Crmtickets.Tsc_Id           =Crmticketstatus.Tsc_Id "
             strSQL += "    AND Crmticketstatus.Tsc_Id      ='PDG' "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             strSQL += "    GROUP BY CRMTICKETS.TSD_DATE, "
             strSQL += "      CRMTICKETS.CTC_AGENTUSCODE, "
             strSQL += "      CRMTICKETS.TSC_ID, "
@@ -246,22 +246,22 @@ Partial Public Class CrmDAL
             strSQL += "    uscode, "
             strSQL += "    0 OPEN, "
             strSQL += "    0 pending, "
-            strSQL += "    COUNT(*) CLOSE "
+            strSQL += "    SUM(cnt) CLOSE "
             strSQL += "  FROM "
             strSQL += "    (SELECT CRMTICKETS.TSD_DATE, "
             strSQL += "      CRMTICKETS.CTC_AGENTUSCODE uscode, "
             strSQL += "      CRMTICKETS.TSC_ID, "
             strSQL += "      Crmticketstatus.Tsc_Status status, "
             strSQL += "      Users.Usc_Name, "
-            strSQL += "      COUNT(*) "
+            strSQL += "      COUNT(*) cnt "
             strSQL += "    FROM CRMTICKETS, "
             strSQL += "      USERS, "
             strSQL += "      CRMTICKETSTATUS "
             strSQL += "    WHERE Crmtickets.Ctc_Agentuscode=Users.Us_Code "
             strSQL += "    AND Crmtickets.Tsc_Id           =Crmticketstatus.Tsc_Id "
             strSQL += "    AND Crmticketstatus.Tsc_Id      ='CLD' "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            strSQL += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             strSQL += "    GROUP BY CRMTICKETS.TSD_DATE, "
             strSQL += "      CRMTICKETS.CTC_AGENTUSCODE, "
             strSQL += "      CRMTICKETS.TSC_ID, "
@@ -284,7 +284,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtstatuscount
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New System.Exception(ex.Message)
         Finally
@@ -309,7 +309,7 @@ Partial Public Class CrmDAL
             ' the range, largest count first.
             Str += "SELECT issno, "
             Str += "  issue, "
-            Str += "  COUNT(cntissue) cnt "
+            Str += "  SUM(cntissue) cnt "
             Str += " FROM "
             Str += "  (SELECT crmtickets.tsd_date dt, "
             Str += "    Crmtickets.Pfop_Slno issno, "
@@ -319,8 +319,8 @@ Partial Public Class CrmDAL
             Str += "    pfoptions "
             ' A ticket whose PFOP_SLNO matches no PFOPTIONS row is dropped by this inner join.
             Str += "  WHERE Crmtickets.Pfop_Slno    =Pfoptions.Pfop_Slno "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  AND Crmtickets.Ctc_Agentuscode=? "
             Str += "  GROUP BY crmtickets.tsd_date, "
             Str += "    Crmtickets.Pfop_Slno, "
@@ -338,7 +338,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtAgentIssue
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New System.Exception(ex.Message)
         Finally
@@ -363,7 +363,7 @@ Partial Public Class CrmDAL
             ' so two codes that share both texts merge into one row.
             Str += "SELECT grdesc, "
             Str += "  gralias, "
-            Str += "  COUNT(cnt) depcnt "
+            Str += "  SUM(cnt) depcnt "
             Str += "FROM "
             Str += "  (SELECT crmtickets.TSD_DATE dt, "
             Str += "    crmtickets.GR_CODE grcode, "
@@ -374,8 +374,8 @@ Partial Public Class CrmDAL
             Str += "    FBGROUP "
             ' A ticket whose GR_CODE is not in FBGROUP does not appear here.
             Str += "  WHERE Crmtickets.Gr_Code      =Fbgroup.Gr_Code "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  AND Crmtickets.Ctc_Agentuscode=? "
             Str += "  GROUP BY crmtickets.TSD_DATE, "
             Str += "    crmtickets.GR_CODE, "
@@ -393,7 +393,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtAgntDept
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New System.Exception(ex.Message)
         Finally
@@ -416,7 +416,7 @@ Partial Public Class CrmDAL
             ' Grouping is by description only, so sub-groups with different SG_CODE but the same
             ' SGC_DESC merge into one row.
             Str += "SELECT sgdesc, "
-            Str += "  COUNT(cnt) cnt "
+            Str += "  SUM(cnt) cnt "
             Str += "FROM "
             Str += "  (SELECT crmtickets.Tsd_Date tdate, "
             Str += "    crmtickets.SG_CODE sgcode, "
@@ -426,8 +426,8 @@ Partial Public Class CrmDAL
             Str += "    FBSUBGROUP "
             ' A ticket whose SG_CODE has no FBSUBGROUP row is left out by this inner join.
             Str += "  WHERE crmtickets.SG_CODE      =FBSUBGROUP.sg_code "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate & "', 'dd/mm/yyyy') "
-            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "    AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  AND Crmtickets.Ctc_Agentuscode=? "
             Str += "  GROUP BY crmtickets.Tsd_Date, "
             Str += "    crmtickets.SG_CODE, "
@@ -443,7 +443,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtAgntGrp
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New System.Exception(ex.Message)
         Finally
@@ -486,8 +486,8 @@ Partial Public Class CrmDAL
             Str += "  WHERE crmtickets.GR_CODE        =FBGROUP.GR_CODE "
             Str += "  AND crmtickets.TSC_ID           =CRMTICKETSTATUS.TSC_ID "
             Str += "  AND Crmticketstatus.Tsc_Id      ='OPN' "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt & "', 'dd/mm/yyyy') "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  GROUP BY crmtickets.GR_CODE, "
             Str += "    FBGROUP.GRC_DESC, "
             Str += "    crmtickets.TSC_ID, "
@@ -507,8 +507,8 @@ Partial Public Class CrmDAL
             Str += "  WHERE crmtickets.GR_CODE        =FBGROUP.GR_CODE "
             Str += "  AND crmtickets.TSC_ID           =CRMTICKETSTATUS.TSC_ID "
             Str += "  AND Crmticketstatus.Tsc_Id      ='PDG' "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt & "', 'dd/mm/yyyy') "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  GROUP BY crmtickets.GR_CODE, "
             Str += "    FBGROUP.GRC_DESC, "
             Str += "    crmtickets.TSC_ID, "
@@ -528,8 +528,8 @@ Partial Public Class CrmDAL
             Str += "  WHERE crmtickets.GR_CODE        =FBGROUP.GR_CODE "
             Str += "  AND crmtickets.TSC_ID           =CRMTICKETSTATUS.TSC_ID "
             Str += "  AND Crmticketstatus.Tsc_Id      ='CLD' "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt & "', 'dd/mm/yyyy') "
-            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) >= TO_DATE ('" & DFromDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
+            Str += "  AND TRUNC(CRMTICKETS.TSD_DATE) <= TO_DATE ('" & DToDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             Str += "  GROUP BY crmtickets.GR_CODE, "
             Str += "    FBGROUP.GRC_DESC, "
             Str += "    crmtickets.TSC_ID, "
@@ -545,7 +545,7 @@ Partial Public Class CrmDAL
             End Using
             Return dtDeptGraphAll
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New System.Exception(ex.Message)
         Finally
