@@ -44,11 +44,11 @@ Partial Public Class CssdDAL
             sSql = sSql & "   AND RECALLEDKITS.RKC_ACTIONTAKEN IS NOT NULL "
             sSql = sSql & "   AND RECALLEDKITS.RKC_ACTUSCODE IS NOT NULL    "
 
-            If Not IsDBNull(itcode) Then
+            If Trim(itcode) <> "" Then
                 sSql = sSql & "   AND RECALLEDKITS.IT_CODE='" & Replace(Trim(itcode), "'", "''") & "' "
             End If
 
-            If Not IsDBNull(batchno) Then
+            If Trim(batchno) <> "" Then
                 sSql = sSql & "   AND RECALLEDKITS.ITC_BATCHNO='" & Replace(Trim(batchno), "'", "''") & "' "
             End If
 
@@ -209,14 +209,13 @@ Partial Public Class CssdDAL
             sSql = sSql & "AND OUTLET.Ou_CODE(+)               =DEPTISSUEDETL.IMC_OUCODE "
             sSql = sSql & "AND RECALLEDKITS.ITC_DOCTYPE        =DEPTISSUEDETL.ITC_DOCTYPE(+) "
             sSql = sSql & "AND RECALLEDKITS.ITC_SLNO           =DEPTISSUEDETL.ITC_SLNO(+) "
-            sSql = sSql & "AND ((SELECT COUNT(DEPTISSUEDETL.ITC_BATCHNO) "
-            sSql = sSql & "  FROM DEPTISSUEDETL, "
-            sSql = sSql & "    RECALLEDKITS "
-            sSql = sSql & "  WHERE DEPTISSUEDETL.IMC_OUCODE=DEPTISSUEDETL.OU_CODE "
-            sSql = sSql & "  AND RECALLEDKITS.ITC_BATCHNO  =DEPTISSUEDETL.ITC_BATCHNO(+) "
-            sSql = sSql & "  AND RECALLEDKITS.ITC_DOCNO    =DEPTISSUEDETL.ITC_DOCNO(+) "
-            sSql = sSql & "  AND RECALLEDKITS.ITC_DOCTYPE  =DEPTISSUEDETL.ITC_DOCTYPE(+) "
-            sSql = sSql & "  AND RECALLEDKITS.ITC_SLNO     =DEPTISSUEDETL.ITC_SLNO(+) )=0)"
+            sSql = sSql & "AND ((SELECT COUNT(DID.ITC_BATCHNO) "
+            sSql = sSql & "  FROM DEPTISSUEDETL DID "
+            sSql = sSql & "  WHERE DID.IMC_OUCODE=DID.OU_CODE "
+            sSql = sSql & "  AND RECALLEDKITS.ITC_BATCHNO  =DID.ITC_BATCHNO "
+            sSql = sSql & "  AND RECALLEDKITS.ITC_DOCNO    =DID.ITC_DOCNO "
+            sSql = sSql & "  AND RECALLEDKITS.ITC_DOCTYPE  =DID.ITC_DOCTYPE "
+            sSql = sSql & "  AND RECALLEDKITS.ITC_SLNO     =DID.ITC_SLNO )=0)"
             sSql = sSql & "AND ((SELECT COUNT(ITC_BATCHNO) "
             sSql = sSql & "FROM phamedstock "
             sSql = sSql & "WHERE OU_CODE NOT IN "
@@ -297,7 +296,7 @@ Partial Public Class CssdDAL
 
             oOleDbCommand.Connection = oOleDbConnection
 
-            sSql &= "  SELECT DISTINCT "
+            sSql &= "  SELECT * FROM (SELECT DISTINCT "
             sSql &= "         (MEDDESC.IT_CODE), "
             sSql &= "         ROW_NUMBER () OVER (PARTITION BY 1 ORDER BY MEDDESC.ITC_DESC) LBLSLNO, "
             sSql &= "         MEDDESC.ITC_ALIAS, "
@@ -306,7 +305,7 @@ Partial Public Class CssdDAL
             sSql &= "         NVL(MEDDESC.ITC_CONSUMABLE,'Y') CONSUMABLE, "
             sSql &= "         MEDDESC.MC_CODE, "
             sSql &= "         INITCAP (MEDCATEGORY.MCC_DESC) MCC_DESC, "
-            sSql &= "         MEDCATEGORY.MC_CODE "
+            sSql &= "         MEDCATEGORY.MC_CODE MC_CODE1 "
             sSql &= "    FROM MEDDESC, PHAMEDSTOCK, MEDCATEGORY "
 
             sSql &= "   WHERE     PHAMEDSTOCK.IT_CODE = MEDDESC.IT_CODE "
@@ -330,14 +329,13 @@ Partial Public Class CssdDAL
             End If
 
             sSql &= "         AND MEDCATEGORY.MC_CODE = MEDDESC.MC_CODE "
-            sSql &= "         AND ROWNUM <= 50 "
 
             sSql &= "GROUP BY MEDDESC.ITC_ALIAS, "
             sSql &= "         MEDDESC.IT_CODE, "
             sSql &= "         MEDDESC.ITC_DESC, "
             sSql &= "         MEDDESC.MC_CODE, "
             sSql &= "         MEDCATEGORY.MCC_DESC , MEDCATEGORY.MC_CODE,MEDDESC.ITC_CONSUMABLE  "
-            sSql &= "ORDER BY MEDDESC "
+            sSql &= "ORDER BY MEDDESC ) WHERE ROWNUM <= 50 "
 
             oOleDbCommand.CommandText = sSql
 
