@@ -81,12 +81,12 @@ Partial Public Class CssdDAL
             If sPeriodFltWhere.Trim().Length = 0 Then
                 sPeriodFltWhere = " AND TRUNC(DRD_DATE) " & sPeriodFilter.Trim()
             End If
+            If DrcSlNo <> "" Then
+                sSQLst += "AND DRC_SLNO              ='" & EscapeSqlLiteral(DrcSlNo) & "' "
+            End If
             If sPeriodFilter <> "" Then
                 sSQLst += sPeriodFltWhere
                 sSQLst += "ORDER BY PHADAREQMAST.DRC_SLNO DESC"
-            End If
-            If DrcSlNo <> "" Then
-                sSQLst += "AND DRC_SLNO              ='" & EscapeSqlLiteral(DrcSlNo) & "' "
             End If
 
             cmd.CommandText = sSQLst
@@ -137,12 +137,12 @@ Partial Public Class CssdDAL
             If sPeriodFltWhere.Trim().Length = 0 Then
                 sPeriodFltWhere = " AND TRUNC(DRD_DATE) " & sPeriodFilter.Trim()
             End If
+            If DrcSlNo <> "" Then
+                sSQLst += "AND DRC_SLNO              ='" & EscapeSqlLiteral(DrcSlNo) & "' "
+            End If
             If sPeriodFilter <> "" Then
                 sSQLst += sPeriodFltWhere
                 sSQLst += "ORDER BY PHADAREQMAST.DRC_SLNO DESC"
-            End If
-            If DrcSlNo <> "" Then
-                sSQLst += "AND DRC_SLNO              ='" & EscapeSqlLiteral(DrcSlNo) & "' "
             End If
 
             cmd.CommandText = sSQLst
