@@ -515,7 +515,7 @@ Partial Public Class CssdDAL
 
             SqlCmd.CommandText = SQLString
 
-            returnval = SqlCmd.ExecuteScalar()
+            returnval = Convert.ToString(SqlCmd.ExecuteScalar())
             ' A missing row gives Nothing, which is turned into "" so callers see an empty
             ' name instead of Nothing.
             If returnval Is Nothing OrElse returnval.Length <= 0 Then
