@@ -159,7 +159,7 @@ Partial Public Class CssdDAL
                 ' Only this branch uses dtfrom, which is set only when FutureApp is False. The
                 ' date is written with the invariant culture so its text always matches the
                 ' 'dd/MM/yyyy' mask given to To_Date.
-                sSql = sSql & " trunc(RADIOLOGYBOOKING.BOOK_DATE) >= To_Date('" & dtfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and "
+                sSql = sSql & "                 AND trunc(RADIOLOGYBOOKING.BOOK_DATE) >= To_Date('" & dtfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and "
             End If
 
             sSql = sSql & "        RADIOLOGYBOOKING.pt_no= ?"
