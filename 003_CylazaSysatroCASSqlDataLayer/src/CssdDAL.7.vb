@@ -51,8 +51,9 @@ Partial Public Class CssdDAL
             sqlstring = sqlstring & " where PRODESCRIPTION.PD_CODE(+)=RADIOLOGYBOOKING.PD_CODE "
             sqlstring = sqlstring & " AND RADIOLOGYBOOKING.SA_CODE = SALUTATION.SA_CODE(+) "
 
+            sqlstring = sqlstring & " and BOOK_CANCEL<>'Y' "
             If Filter.Length > 0 Then
-                sqlstring = sqlstring & " and BOOK_CANCEL<>'Y' " & Filter.Trim()
+                sqlstring = sqlstring & " " & Filter.Trim()
             End If
 
             sqlstring = sqlstring & " order by BOOK_DATE ,BOOK_FRMTIME "
