@@ -481,10 +481,9 @@ Partial Public Class CssdDAL
             sSql += "   AND RECALLEDKITS.RKC_ACTUSCODE IS NOT NULL    "
             sSql += "   AND RECALLEDKITS.OU_CODE=OUTLET.OU_CODE(+)   "
 
-            ' A Date parameter is never DBNull, so this test never holds and the range filter
-            ' below is always added. Called with the defaults, the range covers only recall
-            ' times from midnight of 1 January of year 1 up to the next midnight.
-            If IsDBNull(fromdate) Or IsDBNull(todate) Then
+            ' A date left at its default (Date.MinValue) means no date filter, so the range
+            ' filter below is added only when both dates are given.
+            If fromdate = Date.MinValue Or todate = Date.MinValue Then
 
             Else
 
