@@ -120,7 +120,9 @@ Partial Public Class CssdDAL
                 sCmd = sCmd & "       'MS' SCHEDULEFROM "
                 sCmd = sCmd & "  FROM EQUIPMENTS "
                 sCmd = sCmd & " WHERE EQ_CODE IN (" + EquipmentId + ") "
-                sCmd = sCmd & "       AND EQC_MHCODE = '" + Replace(MhCode, "'", "''") + "' "
+                If MhCode <> "" Then
+                    sCmd = sCmd & "       AND EQC_MHCODE = '" + Replace(MhCode, "'", "''") + "' "
+                End If
                 ' This NOT EXISTS does not look at ESC_CANCEL, so a cancelled day row still
                 ' hides the default hours. A machine whose only rows for the day are cancelled
                 ' returns no rows at all.
@@ -130,7 +132,9 @@ Partial Public Class CssdDAL
                 sCmd = sCmd & "                    WHERE EQUIPMENTSCHEDULE.EQ_CODE = EQUIPMENTS.EQ_CODE "
                 sCmd = sCmd & "                          AND EQUIPMENTSCHEDULE.EQ_CODE IN "
                 sCmd = sCmd & "                                 (" + EquipmentId + ") "
-                sCmd = sCmd & "                          AND MH_CODE = '" + Replace(MhCode, "'", "''") + "' "
+                If MhCode <> "" Then
+                    sCmd = sCmd & "                          AND MH_CODE = '" + Replace(MhCode, "'", "''") + "' "
+                End If
                 sCmd = sCmd & "                          AND TRUNC (ESD_SCHDATE) = TO_DATE('" & New ClassDbFunctions().GetDateString(FromDate, "dd/MM/yyyy") & "','dd/MM/yyyy')) "
                 sCmd = sCmd & "UNION ALL "
                 sCmd = sCmd & "SELECT EQUIPMENTSCHEDULE.EQ_CODE MACHINECODE, "
@@ -146,7 +150,9 @@ Partial Public Class CssdDAL
                 sCmd = sCmd & " WHERE EQUIPMENTSCHEDULE.EQ_CODE = EQUIPMENTS.EQ_CODE "
                 sCmd = sCmd & "       AND EQUIPMENTSCHEDULE.EQ_CODE IN "
                 sCmd = sCmd & "              (" + EquipmentId + ") "
-                sCmd = sCmd & "       AND MH_CODE = '" + Replace(MhCode, "'", "''") + "' "
+                If MhCode <> "" Then
+                    sCmd = sCmd & "       AND MH_CODE = '" + Replace(MhCode, "'", "''") + "' "
+                End If
                 sCmd = sCmd & "                          AND TRUNC (ESD_SCHDATE) = TO_DATE('" & New ClassDbFunctions().GetDateString(FromDate, "dd/MM/yyyy") & "','dd/MM/yyyy') "
                 sCmd = sCmd & " AND NVL(ESC_CANCEL,'N') = 'N' "
                 ' Rows come out by machine name and start time. For equal keys, TS rows sort
