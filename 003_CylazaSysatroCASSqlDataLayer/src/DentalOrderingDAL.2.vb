@@ -447,7 +447,7 @@ Partial Public Class DentalOrderingDAL
                 sqlstring = sqlstring & " and drprocedure.DPC_CONSULTTYPE(+)=?"
                 cmd.Parameters.AddWithValue("?", If(ConsultType, ""))
 
-                If LoadDeptWisePrcd Then
+                If Not (bFavourites) And LoadDeptWisePrcd Then
                     sqlstring = sqlstring & "ORDER BY nvl(deptprocedure.RANK,0),"
                 Else
                     sqlstring = sqlstring & "ORDER BY nvl(DRPROCEDURE.Dr_RANK,0),"
@@ -518,8 +518,10 @@ Partial Public Class DentalOrderingDAL
                     End If
 
                 End If
-                sqlstring = sqlstring & "         AND PDESC.CLINICALPROCCODE = ?  "
-                cmd.Parameters.AddWithValue("?", ProcTypeDesc)
+                If ProcTypeDesc <> "ALL" Then
+                    sqlstring = sqlstring & "         AND PDESC.CLINICALPROCCODE = ?  "
+                    cmd.Parameters.AddWithValue("?", ProcTypeDesc)
+                End If
                 sqlstring = sqlstring & "         AND pdc_status = 'Y'  "
                 sqlstring = sqlstring & "         AND PDESC.PDC_REQINBILLSCRN = 'Y'  "
 
