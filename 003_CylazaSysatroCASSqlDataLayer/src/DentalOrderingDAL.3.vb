@@ -55,6 +55,10 @@ Partial Public Class DentalOrderingDAL
             ' GISlno 0 marks a new exam, which takes the insert path. Any other value updates that
             ' row.
             If _ExmDto.GISlno = 0 Then
+                ' The table lock is held until commit or rollback, so only one new exam at a time
+                ' reads the highest serial and inserts the next one.
+                oraCommand.CommandText = "LOCK TABLE " & sClinicalUser & "periodonticsconsult IN EXCLUSIVE MODE"
+                oraCommand.ExecuteNonQuery()
                 ' The next serial is the highest existing one plus one. With 41 as the highest it
                 ' gives 42, and an empty table gives 1 through nvl.
                 strSql = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
