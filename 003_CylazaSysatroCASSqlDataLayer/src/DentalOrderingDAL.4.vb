@@ -42,6 +42,10 @@ Partial Public Class DentalOrderingDAL
                 Throw New Exception("Failed to Save OpConsultation.")
             End If
 
+            mySql = " LOCK TABLE " & sClinicalUser & "periodonticsconsult IN EXCLUSIVE MODE"
+            myClypy.CommandText = mySql
+            myClypy.ExecuteNonQuery()
+
             mySql = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
             mySql = mySql & " FROM  " & sClinicalUser & " periodonticsconsult   "
 
