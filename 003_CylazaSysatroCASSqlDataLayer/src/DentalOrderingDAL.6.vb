@@ -418,7 +418,7 @@ b:
 
 
                         Dim Sarray() As String = (From T2 In _invDtoList
-                                                  Where (dtoCstdep.pod_date > _OpConsultDto.VisitDate And T2.pod_date = dtoCstdep.pod_date And T2.lb_CODE = dtoCstdep.lb_CODE) Or (dtoCstdep.pod_date <= _OpConsultDto.VisitDate And T2.lb_CODE = dtoCstdep.lb_CODE)
+                                                  Where (dtoCstdep.pod_date > _OpConsultDto.VisitDate And T2.pod_date = dtoCstdep.pod_date And T2.lb_CODE = dtoCstdep.lb_CODE And T2.pd_code = dtoCstdep.pd_code) Or (dtoCstdep.pod_date <= _OpConsultDto.VisitDate And T2.lb_CODE = dtoCstdep.lb_CODE And T2.pd_code = dtoCstdep.pd_code)
                                                   Select T2.Surfaces).Distinct().ToArray()
 
 
@@ -582,7 +582,7 @@ b:
                         strProcPrId = IIf(IsDBNull(objPatientInvGstDto.MaxLimit_OP) = False, objPatientInvGstDto.MaxLimit_OP, "")
                     End If
 
-                    If CDbl(strProcPrId) < CDbl(ExcCredit_Limt) And strProcPrId > 0 Then
+                    If Val(strProcPrId) < CDbl(ExcCredit_Limt) And Val(strProcPrId) > 0 Then
 
                         strSQLQueryString = " SELECT PR_SLNO,to_char(PRD_DATE,'dd/MM/yyyy') PRD_DATE,to_char(PRD_ORDERED_DATE,'dd/MM/yyyy hh24:mi:ss') PRD_ORDERED_DATE "
                         strSQLQueryString = strSQLQueryString & "             FROM patprocdreqmst"
@@ -642,7 +642,7 @@ b:
                                         strSQLQueryString = strSQLQueryString & "  NULL,"
 
                                     End If
-                                    strSQLQueryString = strSQLQueryString & " '" + _OpConsultDto.VisitSlNo + "','" + _OpConsultDto.eAuthFileName + "'"
+                                    strSQLQueryString = strSQLQueryString & " '" + (_OpConsultDto.VisitSlNo & "").Replace("'", "''") + "','" + (_OpConsultDto.eAuthFileName & "").Replace("'", "''") + "'"
 
                                     strSQLQueryString = strSQLQueryString & " )"
                                     _oleDbCmd.CommandText = strSQLQueryString
@@ -864,7 +864,7 @@ b:
                                             End If
 
                                             strSQLQueryString = strSQLQueryString & "'" & HttpContext.Current.Session("hoCode") & "','',"
-                                            strSQLQueryString = strSQLQueryString & " '" & _OpConsultDto.eAuthFileName & "')"
+                                            strSQLQueryString = strSQLQueryString & " '" & (_OpConsultDto.eAuthFileName & "").Replace("'", "''") & "')"
                                             _oleDbCmd.CommandText = strSQLQueryString
                                             _oleDbCmd.ExecuteNonQuery()
                                         End If
