@@ -415,7 +415,7 @@ Partial Public Class DentalOrderingDAL
                 ' This query does not depend on the current order row, so every row gets the same
                 ' InsSlno. If it returns several rows, the last one read wins.
                 strSql = " Select INS_SLNO from visitmast, visitdetl where  "
-                strSql = strSql & "visitmast.VSC_SLNO=visitmast.VSC_SLNO and "
+                strSql = strSql & "visitmast.VSC_SLNO=visitdetl.VSC_SLNO and "
                 strSql = strSql & "visitmast.VSC_SLNO=:VisitNo and "
                 strSql = strSql & "visitdetl.PT_NO=:PtNo and "
                 strSql = strSql & "visitdetl.DO_CODE=:DoCode"
@@ -437,7 +437,7 @@ Partial Public Class DentalOrderingDAL
                 End Using
                 ' VB's And does not short-circuit, so both comparisons are evaluated for every
                 ' row.
-                If drResult("Scheme") = "I" And drResult("InsSlno") <> "" Then
+                If drResult("Scheme") = "I" And drResult("InsSlno").ToString() <> "" Then
                     ' The default is 'N' so that no copay category match means the order is not
                     ' excluded. With several matches, the last row read wins.
                     drResult("ExcludeCreditLimit") = "N"
