@@ -93,11 +93,10 @@ Partial Public Class DentalOrderingDAL
       cmd.Connection = con
 
       Dim sSQL As String = ""
-      sSQL = " SELECT PDC_DESC,PD_CODE FROM VW_PRODESCRIPTION WHERE PDC_STATUS='Y'"
+      sSQL = " SELECT * FROM (SELECT PDC_DESC,PD_CODE FROM VW_PRODESCRIPTION WHERE PDC_STATUS='Y'"
       sSQL += " AND VW_PRODESCRIPTION.MH_CODE = ?"
       sSQL += " AND UPPER(PDC_DESC) like ? "
-      sSQL += " AND ROWNUM <= 50 "
-      sSQL += " ORDER BY VW_PRODESCRIPTION.PDC_DESC ASC "
+      sSQL += " ORDER BY VW_PRODESCRIPTION.PDC_DESC ASC ) WHERE ROWNUM <= 50 "
 
       cmd.CommandText = sSQL
       ' HoCode is added first here because the MH_CODE "?" comes before the LIKE "?".
