@@ -868,7 +868,7 @@ Partial Public Class DiagnoLinkDAL
                 strWith = strWith & " FROM vw_details,Salutation,PATIENT,doctor,DiagnoLinkStatus,Insurancemaster,TPAMASTER,POLICYMASTER,speciality  "
                 strWith = strWith & " WHERE PATIENT.PT_NO(+)=vw_details.PT_NO "
                 strWith = strWith & " AND vw_details.DO_CODE=doctor.DO_CODE"
-                strWith = strWith & " AND Salutation.SA_CODE(+) = PATIENT.SA_CODE "
+                strWith = strWith & " AND Salutation.SA_CODE(+) = vw_details.SAlCODE "
                 strWith = strWith & " AND vw_details.VSC_SLNO IS NOT NULL "
                 strWith = strWith & " AND vw_details.VSC_SLNO=DIAGNOLINKSTATUS.VSC_SLNO(+) "
                 strWith = strWith & " AND vw_details.DO_CODE=DIAGNOLINKSTATUS.do_code(+) "
