@@ -169,7 +169,7 @@ Partial Public Class DiagnoLinkDAL
                 strsql &= " Union all " & _
                 " Select  'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 OPCEILING, " & _
                 "Prodescription.Cpt_Code Cptcode,Prodescription.PDC_DESC Itemdesc,Prodescription.pdc_Alias InternalCode,  " & _
-                "Nvl(RFN_QTY,0) Qty,0 Loose,(Nvl(Refundbilldetl.Rfn_Netamt,0) + Nvl(Refundbilldetl.Rfn_Disamt,0)) * -1 Gross, " & _
+                "Nvl(RFN_QTY,0) * -1 Qty,0 Loose,(Nvl(Refundbilldetl.Rfn_Netamt,0) + Nvl(Refundbilldetl.Rfn_Disamt,0)) * -1 Gross, " & _
                 "Nvl(Refundbilldetl.Rfn_Disamt,0) * -1 Discount,Nvl(Refundbilldetl.Rpn_Rtdeduct,0) * -1 Deduct,0 Copayper, " & _
                 "Nvl(Refundbilldetl.Rpn_Rtcopayment,0) * -1 Copayment,"
 
@@ -216,7 +216,7 @@ Partial Public Class DiagnoLinkDAL
                 "Nvl(Receiptdetl.Rpn_Deduct,0) Deduct,Nvl(RPN_COPAYMENTPER,0) Copayper, " & _
                 "Decode(Receiptmast.Rpc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0,  " & _
                 "Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Receiptdetl.Rpn_Netamt,0)),  " & _
-                "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0)))+ nvl(RECEIPTDETL.RPN_TOTTAXCH,0))),Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Receiptdetl.Rpn_Netamt,0)))) Ptpay, " & _
+                "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0)))+ nvl(RECEIPTDETL.RPN_TOTTAXCH,0))),Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Receiptdetl.Rpn_Netamt,0)))) Ptpay, " & _
                 "Decode(Receiptmast.Rpc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Receiptdetl.Rpn_Netamt,0),  " & _
                 "Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',0, (Nvl(Receiptdetl.Rpn_Netamt,0) -  " & _
                 "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0))))+ nvl(RECEIPTDETL.RPN_TOTTAXCR,0))),0) Claim ,receiptdetl.rp_no as op_no,0 TopupAmt " & _
@@ -330,6 +330,7 @@ Partial Public Class DiagnoLinkDAL
                 " ,Receiptdetl.RPC_ACTIVITYID ACTIVITYID  " & _
                 "From Opbillmast,Receiptmast,Receiptdetl,Refundreceiptdetl,Refundreceiptmast,Doctor,Prodescription,Patinsurance  " & _
                 "Where Opbillmast.Opc_Slno = Receiptdetl.Opc_Slno And Refundreceiptdetl.Rpc_Slno = Receiptdetl.Rpc_Slno  " & _
+                "And Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno  " & _
                 "And Refundreceiptdetl.Rpc_Cnt = Receiptdetl.Rpc_Cnt And Refundreceiptmast.Rfc_Slno = Refundreceiptdetl.Rfc_Slno  " & _
                 "And Opbillmast.Do_Code = Receiptdetl.Do_Code AND Receiptdetl.Do_Code             = Doctor.Do_Code And Refundreceiptdetl.Pd_Code = Prodescription.Pd_Code  " & _
                 "And Nvl(Opbillmast.Opn_Cancel,'N') = 'N' And Nvl(Refundreceiptmast.Rfc_Cancel,'N') = 'N'  " & _
