@@ -59,9 +59,9 @@ Partial Public Class DiagnoLinkDAL
             QueryString &= "From Patservice,Disbillmast,Ipadmiss,Prodescription,Doctor,encountertype  "
             QueryString &= "Where Patservice.Dmc_Slno = Disbillmast.Dmc_Slno And Disbillmast.Ip_No = Ipadmiss.Ip_No  "
             QueryString &= "And Patservice.Do_Code = Doctor.Do_Code And Patservice.Pd_Code = Prodescription.Pd_Code  "
-            ' This branch filters on Svc_Cancel only. Unlike the other branches, it does not test
+            ' This branch filters on Svc_Cancel and, like the other branches, on
             ' Disbillmast.Dmc_Cancel.
-            QueryString &= "And Nvl(Patservice.Svc_Cancel,'N') = 'N'  "
+            QueryString &= "And Nvl(Patservice.Svc_Cancel,'N') = 'N' And Nvl(Disbillmast.Dmc_Cancel,'N') = 'N'  "
             ' Outer join: an admission without a matching encounter type still yields rows, and
             ' encounter then falls back to 'N' through nvl.
             QueryString &= "And encountertype.ec_code(+)=ipadmiss.IPC_ECCODE "
