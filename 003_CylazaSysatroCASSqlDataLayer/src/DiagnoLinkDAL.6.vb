@@ -320,7 +320,7 @@ Public Class DiagnoLinkDAL
                     ssql &= "'' bmc_cnt,'' tsc_pdcodesub,'' pdc_reptype,'' pg_code "
                     ssql &= ", '' Toothno,nvl(PDC_DRGPROC,'N' )DrgProc,'N' appreq,'' reqdoctor,'' reqdocode,nvl(Receiptdetl.Do_code,'') docode,nvl(Opbillmast.sc_code,'') sccode "
                     ssql &= "From Opbillmast,Receiptdetl,Receiptmast,Prodescription,Patinsurance,Refundreceiptdetl,Refundreceiptmast "
-                    ssql &= " Where Opbillmast.Opc_Slno = Receiptdetl.Opc_Slno  "
+                    ssql &= " Where Opbillmast.Opc_Slno = Receiptdetl.Opc_Slno And Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno  "
                     ssql &= "AND Refundreceiptdetl.Rpc_Slno            = Receiptdetl.Rpc_Slno "
                     ssql &= "AND Refundreceiptdetl.Rpc_Cnt             = Receiptdetl.Rpc_Cnt "
                     ssql &= "AND Refundreceiptmast.Rfc_Slno            = Refundreceiptdetl.Rfc_Slno "
@@ -369,6 +369,7 @@ Public Class DiagnoLinkDAL
                     ssql &= " AND billdetl.BMC_cnt = testresult.BMC_cnt(+) "
                     ssql &= "And Billdetl.Pd_Code = Prodescription.Pd_Code  "
                     ssql &= "And Nvl(Opbillmast.Opn_Cancel,'N') = 'N' And Nvl(Billmast.Bmc_Cancel,'N') = 'N'  "
+                    ssql &= "And Nvl(Billdetl.Bmc_Cancel,'N') = 'N'  "
                     ssql &= "And Billmast.Bmc_Cacr = 'O' "
                     ssql &= "And Opbillmast.Opc_Slno =  '" & Trim(ModuleNo) & "'"
                     If ostring = "Y" Then
@@ -439,8 +440,8 @@ Public Class DiagnoLinkDAL
 
                     ssql &= "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0),Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0,  "
                     ssql &= "(Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0),Nvl(Pbilldetl.Rpn_Copayment,0) )- "
-                    ssql &= " Decode(Opc_Cacr,'R',Decode( Nvl(Opbillmast.Sc_Code,'-'),'-',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0)),"
-                    ssql &= "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))-Nvl(Mretdetl.Rpn_Rtcopayment,0))),0,Nvl(Mretdetl.Rpn_Rtcopayment,0)) Claim,"
+                    ssql &= " Decode('" & Topup & "','N',Decode(Opc_Cacr,'R',Decode( Nvl(Opbillmast.Sc_Code,'-'),'-',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0)),"
+                    ssql &= "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))-Nvl(Mretdetl.Rpn_Rtcopayment,0))),0),Nvl(Mretdetl.Rpn_Rtcopayment,0)) Claim,"
                     ssql &= "(Nvl(Pbilldetl.Rpn_Copayment,0)-nvl(Mretdetl.Rpn_Rtcopayment,0)) ClaimTopup,"
                     ssql &= "decode(INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) ApprovalCode,"
                     ssql &= "'' bmc_cnt,'' tsc_pdcodesub,'' pdc_reptype,'' pg_code "
@@ -458,6 +459,7 @@ Public Class DiagnoLinkDAL
                     ssql &= "And Opbillmast.INS_SLNO = Patinsurance.INS_SLNO(+) "
                     ssql &= "And nvl(BDN_QTY,0)-nvl(BDN_RETQTY,0)>0 "
                     ssql &= "And Mretdetl.bmc_slno(+)=pbilldetl.bmc_slno "
+                    ssql &= "And Pbilldetl.It_Code=Mretdetl.it_code(+) "
                     ssql &= "Union All  "
                     'Surgery
                     ssql &= "Select  'SUR' Type,Opbillmast.Op_No,Opbillmast.Opd_Date,'' ItemCode,'' ProcType,'' LabResult,'' RadioResult,'' LabSampleGen,'' lab, "
@@ -799,7 +801,7 @@ Public Class DiagnoLinkDAL
                     If ostring = "Y" Then
                         ssql = ssql & "  AND nvl(Billmast.MH_CODE,'" & System.Web.HttpContext.Current.Session("hoCode") & "') = '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
                     End If
-                    ssql &= " And billdetl.bdc_reqdocode=doctor.do_code  "
+                    ssql &= " And billdetl.bdc_reqdocode=doctor.do_code(+)  "
                     ssql &= " union all "
                     ssql &= "SELECT  'BIL' Type,'BIL' module, "
                     ssql &= "  billdetl.bm_no AS op_no, "
@@ -828,7 +830,7 @@ Public Class DiagnoLinkDAL
                     If ostring = "Y" Then
                         ssql = ssql & "  AND nvl(Billmast.MH_CODE,'" & System.Web.HttpContext.Current.Session("hoCode") & "') = '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
                     End If
-                    ssql &= " And billdetl.bdc_reqdocode=doctor.do_code  "
+                    ssql &= " And billdetl.bdc_reqdocode=doctor.do_code(+)  "
                     ssql &= "Union All  "
                     ssql &= "Select  'BIL' Type, 'OPC' module, Opbillmast.Op_No,"
                     ssql &= "Prodescription.clinicalproccode ProcType,"
