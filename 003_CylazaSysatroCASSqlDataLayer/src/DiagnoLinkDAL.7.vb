@@ -103,15 +103,15 @@ Partial Public Class DiagnoLinkDAL
                 str += " AND Disbillmast.dmd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  "
                 str += " TO_DATE('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             End If
-            str += "And encountertype.ec_code=ipadmiss.IPC_ECCODE(+) "
+            str += "And encountertype.ec_code(+)=ipadmiss.IPC_ECCODE "
             If hologin = "Y" Then
                 ' nvl keeps lines that have no branch code as well as lines of hoCode's branch.
                 str += " AND nvl(Patservice.SVC_MHCODE,'" & hoCode & "') = '" & hoCode & "' "
             End If
 
             str += "union All "
-            str += "SELECT  'RMR' TYPE,RM_SLNO,Disbillmast.Dmd_Date InvDate,Procategory.Pcc_Eclaimcode Cptcode,'' ItemCode,'' ProcType,'N' LabResult,'N' RadioResult,'' LabSampleGen,'' BM_NO,'' lab, "
-            str += "Procategory.Pcc_Desc Itemdesc,Procategory.Pcc_Alias InternalCodeIP, "
+            str += "SELECT  'RMR' TYPE,RM_SLNO,Disbillmast.Dmd_Date InvDate,'' ItemCode,'' ProcType,'N' LabResult,'N' RadioResult,'' LabSampleGen,'' BM_NO,'' lab, "
+            str += "Procategory.Pcc_Eclaimcode Cptcode,Procategory.Pcc_Desc Itemdesc,Procategory.Pcc_Alias InternalCodeIP, "
             str += "RDC_REMARKS Remarks,RDC_MODIFIER Modifier,Disrmrentdetl.RDC_ACTIVITYID ActivityID, "
             ' Room rent rows always carry a claim of 0, so excludezeroclaim = "Y" removes them
             ' all.
@@ -263,6 +263,7 @@ Partial Public Class DiagnoLinkDAL
             str += "From Billdetl,Billmast,Disbillmast,Ipadmiss,Prodescription,Testresult,schemeip,doctor,Refundbilldetl,Refundbillmast  "
             str += "Where Disbillmast.Dmc_Slno = Billmast.Dmc_Slno And Billmast.Bmc_Slno = Billdetl.Bmc_Slno And Billmast.Bmc_Slno = Refundbillmast.Bmc_Slno  "
             str += " AND Refundbilldetl.Bmc_slno=Billdetl.Bmc_slno And Refundbillmast.Rfc_Slno = Refundbilldetl.Rfc_Slno "
+            str += " AND Refundbilldetl.Pd_Code = Billdetl.Pd_Code And Refundbilldetl.BMC_cnt = Billdetl.BMC_cnt "
             str += " AND Refundbilldetl.bmc_slno = testresult.bmc_slno(+) "
             str += " AND Refundbilldetl.pd_code = testresult.TSC_pdcodesub(+) "
             str += " AND Refundbilldetl.BMC_cnt = testresult.BMC_cnt(+) "
