@@ -50,10 +50,10 @@ Partial Public Class DiagnoLinkDAL
 
                 cmd.CommandText = mhCode
                 retValue = cmd.ExecuteNonQuery()
-                ' This is filtered by serial only, so the approval code goes on every line of the
-                ' bill. If more than one line matches, retvalue1 exceeds 1 and no applog row is
-                ' written.
-                mhCode = "UPDATE pbilldetl Set pbilldetl.INS_PHDTLAPPROVALCODE = '" & ApprovalCode.Replace("'", "''") & "' WHERE pbilldetl.Bmc_Slno = '" & Replace(Serial, "'", "''") & "'  "
+                ' This is filtered by serial and activity id, so the approval code goes only on
+                ' this line of the bill. If more than one line matches, retvalue1 exceeds 1 and no
+                ' applog row is written.
+                mhCode = "UPDATE pbilldetl Set pbilldetl.INS_PHDTLAPPROVALCODE = '" & ApprovalCode.Replace("'", "''") & "' WHERE pbilldetl.Bmc_Slno = '" & Replace(Serial, "'", "''") & "' AND BDC_ACTIVITYID = '" & Replace(OPActivity, "'", "''") & "'  "
                 If status = "Y" Then
 
                     mhCode = mhCode & "AND MH_CODE = '" & Replace(CStr(HttpContext.Current.Session("hoCode")), "'", "''") & "' "
