@@ -93,7 +93,7 @@ Partial Public Class DiagnoLinkDAL
                 cmd.CommandText = strTxt
                 cn = cmd.ExecuteNonQuery()
 
-                strTxt = "UPDATE pbilldetl Set pbilldetl.INS_PHDTLAPPROVALCODE = '" + ApprovalCode.Replace("'", "''") + "' WHERE BMC_SLNO='" + Serial + "'  "
+                strTxt = "UPDATE pbilldetl Set pbilldetl.INS_PHDTLAPPROVALCODE = '" + ApprovalCode.Replace("'", "''") + "' WHERE BMC_SLNO='" + Serial + "' AND BDC_ACTIVITYID='" + IPActivity + "'  "
                 If CH = "Y" Then
                     strTxt = strTxt & "AND MH_CODE = '" & HttpContext.Current.Session("hoCode") & "' "
                 End If
