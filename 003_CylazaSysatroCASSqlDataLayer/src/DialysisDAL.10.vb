@@ -26,7 +26,7 @@ Partial Public Class DialysisDAL
             Return _Count
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod.Name + " , Exception: " + ex.Message() + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw
         Finally
             CnToExecute.Close()
             CmdToExecute.Dispose()
