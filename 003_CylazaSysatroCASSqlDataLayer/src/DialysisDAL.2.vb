@@ -195,7 +195,7 @@ Partial Public Class DialysisDAL
                         .FlowSlNo = CLng(IIf(_OleDbDataReader.IsDBNull(0), 0, _OleDbDataReader.GetDecimal(0)))
                         .DvSlno = IIf(_OleDbDataReader.IsDBNull(1), "", _OleDbDataReader.GetValue(1).ToString)
                         ' A null take time leaves TakeTime at its default value.
-                        .TakeTime = IIf(_OleDbDataReader.IsDBNull(2), Nothing, _OleDbDataReader.GetDateTime(2))
+                        If Not _OleDbDataReader.IsDBNull(2) Then .TakeTime = _OleDbDataReader.GetDateTime(2)
                         .SBP = CLng(IIf(_OleDbDataReader.IsDBNull(3), 0, _OleDbDataReader.GetDecimal(3)))
                         .DBP = CLng(IIf(_OleDbDataReader.IsDBNull(4), 0, _OleDbDataReader.GetDecimal(4)))
                         .Pulse = CLng(IIf(_OleDbDataReader.IsDBNull(5), 0, _OleDbDataReader.GetDecimal(5)))
@@ -317,9 +317,9 @@ Partial Public Class DialysisDAL
             _OleDbCommand.Parameters.AddWithValue("?", If(PatNo, ""))
             _OleDbCommand.Parameters.AddWithValue("?", If(DialVisitNo, ""))
             ' The (+) markers make these outer joins, so the visit is still returned when it has
-            ' no prescription, salutation or consult match. The doctor join has no marker, so a
-            ' prescription doctor must match a DOCTOR row.
-            _Sql = _Sql + " AND DP.DP_SLNO(+)=D.DP_SLNO AND T.DO_CODE=DP.DO_CODE AND P.SA_CODE=B.SA_CODE(+) "
+            ' no prescription, salutation or consult match. The doctor join is also marked, so a
+            ' missing prescription doctor does not drop the visit.
+            _Sql = _Sql + " AND DP.DP_SLNO(+)=D.DP_SLNO AND T.DO_CODE(+)=DP.DO_CODE AND P.SA_CODE=B.SA_CODE(+) "
             _Sql = _Sql + " AND OP.OPN_KEY(+) =DP.OPN_KEY"
             _OleDbCommand.CommandText = _Sql
             Using _OleDbDataReader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader
