@@ -217,10 +217,10 @@ Partial Public Class DialysisDAL
             strSQL = strSQL & "               'Pending')))"
             strSQL = strSQL & "                   Status,"
             strSQL = strSQL & "                DIALYSISBOOKING.DBC_REMARKS PTC_REMARKS,"
-            ' VAL is 1 when DBC_MARK is 'Y' or DBC_BOOKCANCEL is 'C', and 0 otherwise.
+            ' VAL is 1 when DBC_MARK is 'Y' or DBC_BOOKSTATUS is 'C' (completed), and 0 otherwise.
             strSQL = strSQL & "                DECODE (DIALYSISBOOKING.DBC_MARK,"
             strSQL = strSQL & "                        'Y', 1,"
-            strSQL = strSQL & "                        DECODE (DIALYSISBOOKING.DBC_BOOKCANCEL, 'C', 1, 0))"
+            strSQL = strSQL & "                        DECODE (DIALYSISBOOKING.DBC_BOOKSTATUS, 'C', 1, 0))"
             strSQL = strSQL & "                   val,"
             ' APPSTATUS compares the full end date-time with SYSDATE, so a booking earlier today
             ' that has already ended is 'Previous Appointments' while its Status is still Pending.
