@@ -556,7 +556,7 @@ Public Class DietApprovalDAL
             sqlstr = sqlstr & "TO_DATE ('" & _FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
             sqlstr = sqlstr & "TO_DATE ('" & _ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             If Not String.IsNullOrEmpty(_Nscode) Then
-                sqlstr = sqlstr & " AND IPADMISS.bd_code IN ( select bed.bd_code from rmall rm,bed where rm.ip_no=ip_no and rm.RMC_OCCUPBY='B' and bed.bd_code=rm.bd_code and bed.ns_code IN(" & AddInListParameters(Cmd, _Nscode, "@NsCode") & ") )"
+                sqlstr = sqlstr & " AND IPADMISS.bd_code IN ( select bed.bd_code from rmall rm,bed where rm.ip_no=IPADMISS.ip_no and rm.RMC_OCCUPBY='B' and bed.bd_code=rm.bd_code and bed.ns_code IN(" & AddInListParameters(Cmd, _Nscode, "@NsCode") & ") )"
             End If
 
             If Not String.IsNullOrEmpty(_PtNo) Then
