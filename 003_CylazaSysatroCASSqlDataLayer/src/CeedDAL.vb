@@ -141,7 +141,7 @@ Public Class CeedDAL
 
                 End If
                 Dim lsFilePrePath = Server.MapPath("..") + "\XML\"
-                filenam = "CEEDReq_" + Format(Now, "dd-MM-yyyy HH-mm-ss") & ".xml"
+                filenam = "CEEDReq_" + Format(Now, "dd-MM-yyyy HH-mm-ss") & "_" & Guid.NewGuid().ToString("N") & ".xml"
 
                 filenam = lsFilePrePath + filenam
                 Dim settings As XmlWriterSettings = New XmlWriterSettings()
@@ -182,7 +182,7 @@ Public Class CeedDAL
 
                         writer.WriteElementString("ID", _Ceed.ProcedureCode)
                         writer.WriteElementString("CodeTerm", "CPT4v2012")
-                        writer.WriteElementString("Start", _Ceed.Start.ToString("dd/MM/yyyy hh:mm", CultureInfo.InvariantCulture))
+                        writer.WriteElementString("Start", _Ceed.Start.ToString("dd/MM/yyyy HH:mm", CultureInfo.InvariantCulture))
                         If _Ceed.InvId <> "" Then
                             writer.WriteElementString("Code", _Ceed.InvId)
                         Else
@@ -231,6 +231,9 @@ Public Class CeedDAL
 
             Dim NextID As Long
             Dim sql As String
+            sql = "LOCK TABLE CEED_LOG IN EXCLUSIVE MODE"
+            cmdInsOLEDB.CommandText = sql
+            cmdInsOLEDB.ExecuteNonQuery()
             sql = "SELECT nvl(MAX(CLN_SLNO),0)+1  MaxSlNo  FROM CEED_LOG "
             cmdInsOLEDB.CommandText = sql
             NextID = cmdInsOLEDB.ExecuteScalar()
@@ -966,7 +969,7 @@ Public Class CeedDAL
                     For Each dr As DataRow In dtActivity.Rows
                         writer.WriteStartElement("Activity")
                         writer.WriteElementString("ID", dr("INC_SLNO") & "-" & dr("PD_CODE"))
-                        writer.WriteElementString("Start", CDate(dr("INS_DATE")).ToString("dd/MM/yyyy hh:mm", CultureInfo.InvariantCulture))
+                        writer.WriteElementString("Start", CDate(dr("INS_DATE")).ToString("dd/MM/yyyy HH:mm", CultureInfo.InvariantCulture))
                         If IsDBNull(dr("PDC_ECLAIMTYPE")) = False Then
                             writer.WriteElementString("Type", dr("PDC_ECLAIMTYPE"))
                         Else
@@ -986,13 +989,15 @@ Public Class CeedDAL
                                     Dim item = ProcFile(i)
                                     If item <> "" Then
                                         filePath2 = Server.MapPath(".") + "\..\Documents\Temp\" + item
-                                        Dim fs As New FileStream(filePath2, FileMode.Create)
-                                        Dim wc As New WebClient()
-                                        wc.Credentials = New NetworkCredential(_HospitalSettings.FtpUserName, _HospitalSettings.FtpPassword)
-                                        Dim imageBytes As Byte() = wc.DownloadData(_HospitalSettings.FtpImagePath + "/" + Proc_Folder + "" + item)
+                                        Using fs As New FileStream(filePath2, FileMode.Create)
+                                            Using wc As New WebClient()
+                                                wc.Credentials = New NetworkCredential(_HospitalSettings.FtpUserName, _HospitalSettings.FtpPassword)
+                                                Dim imageBytes As Byte() = wc.DownloadData(_HospitalSettings.FtpImagePath + "/" + Proc_Folder + "" + item)
 
-                                        fs.Write(imageBytes, 0, imageBytes.Length)
-                                        fs.Close()
+                                                fs.Write(imageBytes, 0, imageBytes.Length)
+                                            End Using
+                                            fs.Close()
+                                        End Using
                                         _appSettings.SaveTextToFile("Attachment start  File name : " & item, Nothing, "", "")
 
                                         filePath = Server.MapPath(".") + "\..\Documents\Temp\" + item
