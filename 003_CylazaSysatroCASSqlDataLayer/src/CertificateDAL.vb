@@ -43,7 +43,7 @@ Public Class CertificateDAL
             sSQL &= "  FROM " & sClinicalUser & "CERTIFICATES "
             ' A null CTC_STATUS counts as active; any other status hides the certificate from this
             ' list.
-            sSQL += " where PT_NO=:PT_NO and nvl(CTC_STATUS,'Y')='Y' "
+            sSQL += " where PATIENTID=:PT_NO and nvl(CTC_STATUS,'Y')='Y' "
             sSQL &= " order by ED_DATE desc "
             oCmd.CommandText = sSQL
             ' A Nothing patient number is sent as an empty string, so the parameter always has a
