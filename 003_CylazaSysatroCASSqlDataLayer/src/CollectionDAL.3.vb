@@ -141,6 +141,8 @@ Partial Public Class CollectionDAL
                 .SaveTextToFile(String.Concat(args), ex, "", "")
                 Return Nothing
             End With
+        Finally
+            command.Dispose() : connection.Dispose()
         End Try
     End Function
     Public Function GetHospitalSettings() As IndentHospitalSettingsDto
