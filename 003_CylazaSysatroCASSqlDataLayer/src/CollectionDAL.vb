@@ -332,10 +332,12 @@ Partial Public Class CollectionDAL
                     ' totals are kept on the DTO but are not included in it.
                     _usColDto.COL_ACTAMT = _usColDto.COL_CASH
                     _mySqlstr = "UPDATE DAILYUSERCOLLECTION "
-                    _mySqlstr = _mySqlstr + "SET DUN_ACTBILLCOUNT=? "
+                    _mySqlstr = _mySqlstr + "SET DUN_ACTAMOUNT=?, "
+                    _mySqlstr = _mySqlstr + " DUN_ACTBILLCOUNT=? "
                     _mySqlstr = _mySqlstr + "WHERE duc_slno=? "
                     _myCommand.CommandText = _mySqlstr
                     _myCommand.Parameters.Clear()
+                    _myCommand.Parameters.AddWithValue("?", _usColDto.COL_ACTAMT)
                     _myCommand.Parameters.AddWithValue("?", _usColDto.COL_BILLCNT)
                     _myCommand.Parameters.AddWithValue("?", _usColDto.COL_DUCSLNO & "")
                     _myCommand.ExecuteNonQuery()
