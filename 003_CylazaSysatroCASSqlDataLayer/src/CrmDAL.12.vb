@@ -101,10 +101,10 @@ Partial Public Class CrmDAL
             End If
             ' trunc drops the time of day, so both bounds are whole, inclusive days. For example,
             ' FromDt = ToDt returns every ticket from that one day. The date is put into the text
-            ' as it is, and TO_DATE reads it as day/month/year.
-            sqlQuery &= " AND trunc(TSD_DATE)>=TO_DATE('" & FromDt & "','dd/MM/yyyy') "
+            ' as day/month/year text, and TO_DATE reads it as day/month/year.
+            sqlQuery &= " AND trunc(TSD_DATE)>=TO_DATE('" & FromDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
 
-            sqlQuery &= " AND trunc(TSD_DATE)<=TO_DATE('" & ToDt & "','dd/MM/yyyy')"
+            sqlQuery &= " AND trunc(TSD_DATE)<=TO_DATE('" & ToDt.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             ' ORDER BY has no leading space and follows directly after the closing parenthesis of
             ' the date condition. Any value other than "S", including the empty default, sorts
             ' newest first.
@@ -385,6 +385,9 @@ Partial Public Class CrmDAL
             With CRMAttachDto
                 sqlStatement = ""
                 ' The next serial is the highest existing one plus one. An empty table gives 1.
+                ' The table lock is held until commit or rollback, so uploads take serials one at a time.
+                _OleDbCommand.CommandText = "LOCK TABLE CRMTICKATTACHMENTS IN EXCLUSIVE MODE"
+                _OleDbCommand.ExecuteNonQuery()
                 sqlStatement = " SELECT NVL(MAX(CA_SLNO),0) + 1  FROM CRMTICKATTACHMENTS"
                 _OleDbCommand.CommandText = sqlStatement
                 slno = CInt(_OleDbCommand.ExecuteScalar())
@@ -511,7 +514,7 @@ Partial Public Class CrmDAL
             _sqlCon.Close()
             Return DT
         Catch ex As Exception
-            oleDbTrans.Rollback()
+            If oleDbTrans IsNot Nothing Then oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Return Nothing
         Finally
@@ -551,7 +554,7 @@ Partial Public Class CrmDAL
             _sqlCon.Close()
             Return DT
         Catch ex As Exception
-            oleDbTrans.Rollback()
+            If oleDbTrans IsNot Nothing Then oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Return Nothing
         Finally
