@@ -455,14 +455,14 @@ Partial Public Class CssdDAL
                                         ' and itn_breakqty are written into the SQL text, not
                                         ' bound. Only the "?" markers count toward the parameter
                                         ' order.
-                                        sSQLString = sSQLString & "  itn_mrp , " & dtmarkingitemsrows.Item("ITN_ACTMRP") & " , itc_mrptype, itn_strip , itn_pack , itc_slno ,  ? , ?,"
+                                        sSQLString = sSQLString & "  itn_mrp , " & If(IsDBNull(dtmarkingitemsrows.Item("ITN_ACTMRP")), "null", dtmarkingitemsrows.Item("ITN_ACTMRP")) & " , itc_mrptype, itn_strip , itn_pack , itc_slno ,  ? , ?,"
                                         scmd.Parameters.AddWithValue("?", dtmarkingitemsrows.Item("MCC_STOCKABLE").ToString)
                                         scmd.Parameters.AddWithValue("?", dtmarkingitemsrows.Item("MCC_BATCHRQD").ToString)
                                         ' idn_qoh records the lot's stock on hand at the moment of
                                         ' issue. idn_loose and idn_retqty start at 0.
                                         sSQLString = sSQLString & "  itc_batchno , itd_expdate ," & nActstock & " ,0,  itn_qty ,   "
-                                        sSQLString = sSQLString & " " & dtmarkingitemsrows.Item("DCN_AMOUNT") & "  , 'N' , su_code  , tx_code  , " & dtmarkingitemsrows.Item("TXN_SALPER") & " , 0 , "
-                                        sSQLString = sSQLString & " itn_originalmrp ," & nLcount & ",?  , " & dtmarkingitemsrows.Item("itn_breakqty") & " "
+                                        sSQLString = sSQLString & " " & If(IsDBNull(dtmarkingitemsrows.Item("DCN_AMOUNT")), "null", dtmarkingitemsrows.Item("DCN_AMOUNT")) & "  , 'N' , su_code  , tx_code  , " & If(IsDBNull(dtmarkingitemsrows.Item("TXN_SALPER")), "null", dtmarkingitemsrows.Item("TXN_SALPER")) & " , 0 , "
+                                        sSQLString = sSQLString & " itn_originalmrp ," & nLcount & ",?  , " & If(IsDBNull(dtmarkingitemsrows.Item("itn_breakqty")), "null", dtmarkingitemsrows.Item("itn_breakqty")) & " "
                                         scmd.Parameters.AddWithValue("?", dtmarkingitemsrows.Item("itc_breakable").ToString)
 
                                         If pharmacysettings.PharmacyCount = 0 Then
