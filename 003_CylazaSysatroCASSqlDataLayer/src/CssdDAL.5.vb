@@ -16,6 +16,8 @@ Partial Public Class CssdDAL
         cmdSQL.Transaction = sqlTransaction
         Try
             If RadDto.EditMode <> "E" Then
+                cmdSQL.CommandText = "LOCK TABLE RADIOLOGYBOOKING IN EXCLUSIVE MODE"
+                cmdSQL.ExecuteNonQuery()
                 sqlInsertCmd = "SELECT NVL (MAX (BK_SLNO) + 1, 1) AS MAXSLNO FROM RADIOLOGYBOOKING"
                 cmdSQL.CommandText = sqlInsertCmd
                 RadDto.BK_SlNo = cmdSQL.ExecuteScalar
@@ -80,10 +82,6 @@ Partial Public Class CssdDAL
                     sqlInsertCmd = sqlInsertCmd + "?," & Val(.RadToken) & ",?)"
                     cmdSQL.Parameters.AddWithValue("?", If(.MultiHospitalCode, ""))
                     cmdSQL.Parameters.AddWithValue("?", IIf(.Priority <> "", .Priority, DBNull.Value))
-
-                    If .Mobile <> "" Then
-                        Me.CheckAndSendSMSOnBooking(.Mobile, .PatientName, .BookDate.ToString("dd/MM/yyyy"), .FromTime.ToString("hh:mm tt", System.Globalization.CultureInfo.InvariantCulture), .ProcCode, .DoCode, .MultiHospitalCode)
-                    End If
                 End With
             Else
                 sqlInsertCmd = "SELECT FIND_ADMIT_IPNO(?,?) FROM DUAL"
@@ -162,6 +160,9 @@ Partial Public Class CssdDAL
 
             sqlTransaction.Commit()
             conSQL.Close()
+            If RadDto.EditMode <> "E" AndAlso RadDto.Mobile <> "" Then
+                Me.CheckAndSendSMSOnBooking(RadDto.Mobile, RadDto.PatientName, RadDto.BookDate.ToString("dd/MM/yyyy"), RadDto.FromTime.ToString("hh:mm tt", System.Globalization.CultureInfo.InvariantCulture), RadDto.ProcCode, RadDto.DoCode, RadDto.MultiHospitalCode)
+            End If
             Return True
         Catch ex As Exception
             sqlTransaction.Rollback()
