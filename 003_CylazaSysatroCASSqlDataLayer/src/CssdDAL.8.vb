@@ -96,8 +96,8 @@ Partial Public Class CssdDAL
             Return nCount
         Catch ex As Exception
             oAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' An error also returns 0, which looks the same as "no duplicate" to the caller.
-            Return 0
+            ' An error is passed on to the caller, so it is not read as "no duplicate".
+            Throw
         Finally
             oDBCommand.Dispose()
             oDBConnection.Dispose()
@@ -180,7 +180,7 @@ Partial Public Class CssdDAL
 #Region "\n* \n* \n* Date Written:  2/7/2017 \n* Date Written:  18/07/2017   \n* Description:   parameter\n* Parameter     :  \n* Returns       :   \n* Changes       :   \n* Modified By   :   \n* Date Modified : \n*"
     ''' <summary>
     ''' This saves the pharmacy counter for one outlet in NURSEPARAM, inserting or updating by
-    ''' outlet code. It returns False on any error, and nothing is logged.
+    ''' outlet code. It returns False on any error, and the error is logged.
     ''' </summary>
     Public Function SaveParameter(ByVal CSSDParameterDto As Core.SaveCSSD) As Boolean
         Dim objConnection As System.Data.OleDb.OleDbConnection
@@ -262,6 +262,7 @@ Partial Public Class CssdDAL
 
             Return True
         Catch ex As Exception
+            oAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             oCommand.Dispose()
@@ -275,7 +276,7 @@ Partial Public Class CssdDAL
     ''' <summary>
     ''' This saves one hospital's approval, sterilization-end and remarks settings in
     ''' MULTIHOSPITAL. The row is created if MH_CODE is absent. It returns False on any error,
-    ''' and nothing is logged.
+    ''' and the error is logged.
     ''' </summary>
     Public Function SaveOtherParameter(ByVal CSSDParameterDto As Core.SaveCSSD) As Boolean
         Dim objConnection As System.Data.OleDb.OleDbConnection
@@ -343,6 +344,7 @@ Partial Public Class CssdDAL
 
             Return True
         Catch ex As Exception
+            oAppsettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             oCommand.Dispose()
@@ -439,10 +441,8 @@ Partial Public Class CssdDAL
             sSql += "LabOutletName, "
             sSql += "N.TC_NEEDTHRATE, "
             sSql += "N.NSN_IDLETIME "
-            ' The pharmacy table P has no join condition, so every outlet row repeats once per
-            ' pharmacy row and DISTINCT folds the repeats back. If pharmacy is empty, the
-            ' result is empty even when outlets and Nurseparam rows exist.
-            sSql += "FROM outlet O, Nurseparam N, pharmacy P "
+            ' DISTINCT folds back any repeated rows.
+            sSql += "FROM outlet O, Nurseparam N "
             sSql += "WHERE     O.OUC_TYPE = 'C' "
             sSql += "AND O.OUC_STATUS = 'Y' "
             sSql += "AND O.OU_CODE = N.OU_CODE "
