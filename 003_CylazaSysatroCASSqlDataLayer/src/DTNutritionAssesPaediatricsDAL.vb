@@ -46,7 +46,8 @@ Public Class DTNutritionAssesPaediatricsDAL
             cmd.CommandText = StrSql
             ' A null result becomes an empty string, which the next check treats as "no number
             ' drawn".
-            Nutri_NO = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+            Dim NutriResult As Object = cmd.ExecuteScalar
+            Nutri_NO = IIf(IsDBNull(NutriResult), "", NutriResult)
 
 
             If Nutri_NO <> "" Then
