@@ -65,9 +65,9 @@ Partial Public Class DentalOrderingDAL
             strQuery = "SELECT OPN_KEY FROM " & sClinicalUser & " periodonticsconsult WHERE OPN_KEY=" & (_opConsultDto.OpnKey) & ""
 
             Command.CommandText = strQuery
-            Dim ckOpn As Integer = Command.ExecuteScalar()
+            Dim ckOpn As Object = Command.ExecuteScalar()
 
-            If IsDBNull(ckOpn) Then
+            If ckOpn Is Nothing OrElse IsDBNull(ckOpn) Then
                 strQuery = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
                 strQuery = strQuery & " FROM  " & sClinicalUser & " periodonticsconsult   "
 
@@ -89,9 +89,12 @@ Partial Public Class DentalOrderingDAL
                 strQuery = strQuery & "    EDIT_DATE) "
                 strQuery = strQuery & " VALUES("
                 strQuery = strQuery & "  " & cntvalue & "," & _opConsultDto.OpnKey & ",'" & _opConsultDto.PatientNo & "','" & _opConsultDto.VisitSlNo & "','" & _opConsultDto.DoctorCode & "',"
-                strQuery = strQuery & " TO_DATE(" & "" & _opConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "" & ",'dd/MM/yyyy'),"
+                strQuery = strQuery & " TO_DATE('" & _opConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
 
                 strQuery = strQuery & " '" & HttpContext.Current.Session("USERCODE") & "',SYSDATE,SYSDATE)"
+
+                Command.CommandText = strQuery
+                Command.ExecuteNonQuery()
 
             End If
 
