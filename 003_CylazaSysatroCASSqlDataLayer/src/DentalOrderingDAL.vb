@@ -250,8 +250,8 @@ Partial Public Class DentalOrderingDAL
             If (bCommit) Then _oleDbTrans.Rollback()
             RemoveDentalOrder = False
         Finally
+            oleDbCmd.Dispose()
             If (bCommit) Then
-                oleDbCmd.Dispose()
                 _OleConn.Dispose()
             End If
         End Try
@@ -284,6 +284,9 @@ Partial Public Class DentalOrderingDAL
             If _DentalOdrDto.ToothSlno = 0 Then
                 ' The next serial is the highest serial in the whole table plus one, starting
                 ' at 1 for an empty table. For example, a highest serial of 41 gives 42.
+                ' The table is locked until commit so that concurrent saves take serials in turn.
+                oleDbCmd.CommandText = " LOCK TABLE PRODENTALDETL IN EXCLUSIVE MODE"
+                oleDbCmd.ExecuteNonQuery()
                 strSql = " SELECT nvl(max(PD_SLNO),0)+1 SLNO"
                 strSql += " FROM PRODENTALDETL  "
                 oleDbCmd.CommandText = strSql
