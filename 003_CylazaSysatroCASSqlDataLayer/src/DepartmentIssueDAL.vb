@@ -96,15 +96,15 @@ Public Class DepartmentIssueDAL
             ' The last ")" closes the subquery opened with "Select * from (". The following WHERE
             ' ROWNUM therefore applies to the outer query. A line is listed if it has either whole
             ' quantity or loose stock.
-            sel += " and ( ( MEDDESC.ITC_STATUS = 'Y' ) ) and phameddetl.ou_code = ? AND" + "(MEDDESC.ITC_DESC LIKE '%' || ? || '%' OR MEDDESC.IT_CODE LIKE '%' || ? || '%' OR MEDDESC.ITC_ALIAS LIKE '%' || ? || '%') And (PHAMEDDETL.itn_qoh > 0 or PHAMEDDETL.ITN_LOSSE>0))"
+            sel += " and ( ( MEDDESC.ITC_STATUS = 'Y' ) ) and phameddetl.ou_code = ? AND" + "(MEDDESC.ITC_DESC LIKE '%' || ? || '%' OR MEDDESC.IT_CODE LIKE '%' || ? || '%' OR MEDDESC.ITC_ALIAS LIKE '%' || ? || '%') And (PHAMEDDETL.itn_qoh > 0 or PHAMEDDETL.ITN_LOSSE>0) ORDER BY MEDDESC.ITC_DESC ASC)"
             AddParam(cmd, PharmCode)
             AddParam(cmd, Searchval)
             AddParam(cmd, Searchval)
             AddParam(cmd, Searchval)
 
 
-            ' ROWNUM is applied to the inner result before the ORDER BY. The sort covers only the
-            ' at most 50 rows kept.
+            ' ROWNUM is applied to the inner result, which is already sorted, so the first 50 rows
+            ' by description are kept.
             sel += " where ROWNUM <= 50"
             sel += " ORDER BY ITC_DESC ASC  "
             cmd.CommandText = sel
@@ -314,12 +314,18 @@ Public Class DepartmentIssueDAL
 
             ' A single failing line rolls back the whole issue, including the master row, and
             ' returns False.
+            Dim IssuedQty As New Dictionary(Of String, Double)
             For Each kk As DepartmentIssueDto In DepIssueDetDto
                 With kk
                     ' ValidateStock opens its own connection outside this transaction. It sees
-                    ' only committed stock, not lines inserted earlier in this loop. An exception
-                    ' thrown there reaches the Catch below and rolls everything back.
-                    If ValidateStock(kk.IDN_QTY, kk.IT_CODE, kk.ITC_BATCHNO, kk.ITC_SLNO, kk.Ou_COde) Then
+                    ' only committed stock, so quantities of earlier lines for the same batch are
+                    ' added to each check. An exception thrown there reaches the Catch below and
+                    ' rolls everything back.
+                    Dim BatchKey As String = kk.IT_CODE & "|" & Trim(kk.ITC_BATCHNO) & "|" & kk.ITC_SLNO & "|" & kk.Ou_COde
+                    Dim PrevQty As Double = 0
+                    IssuedQty.TryGetValue(BatchKey, PrevQty)
+                    IssuedQty(BatchKey) = PrevQty + CDbl(kk.IDN_QTY)
+                    If ValidateStock(IssuedQty(BatchKey), kk.IT_CODE, kk.ITC_BATCHNO, kk.ITC_SLNO, kk.Ou_COde) Then
                         sel = "INSERT INTO DEPTISSUEDETL ("
                         sel += "ITC_BATCHNO,IDN_QTY,IDN_LOOSE,ITN_PRATE,IDN_AMOUNT,IMC_SLNO,"
                         sel += "ITD_EXPDATE,ITC_PURTYPE,IM_NO,IMD_DATE,OUC_STOCK,OU_CODE,"
@@ -515,11 +521,11 @@ Public Class DepartmentIssueDAL
 
             End With
 
-            ' CStr formats IssueDate with the current culture. The mask parses it only when that
-            ' culture gives day/month/year with a 12-hour time and an AM/PM marker.
-            sel = "BEGIN OUT_MED_PROCESSDATE(TO_DATE(?,'dd/MM/yyyy HH12:MI:SS AM'),?);END;"
+            ' IssueDate is sent as invariant day/month/year text with a 24-hour time and parsed
+            ' with the same mask, so the server culture does not matter.
+            sel = "BEGIN OUT_MED_PROCESSDATE(TO_DATE(?,'dd/MM/yyyy HH24:MI:SS'),?);END;"
             cmd.Parameters.Clear()
-            AddParam(cmd, CStr(DepMastDto.IssueDate))
+            AddParam(cmd, DepMastDto.IssueDate.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
             AddParam(cmd, DepMastDto.Ou_COde)
             cmd.CommandText = sel
             cmd.ExecuteNonQuery()
@@ -594,7 +600,7 @@ Public Class DepartmentIssueDAL
             cmd.Connection = Con
             sel = "SELECT IM_NO,"
             sel += "ROW_NUMBER() OVER(ORDER BY IMD_DATE DESC) AS Slno, IT_CODE AS MedCode,(SELECT ITC_DESC FROM MEDDESC WHERE MEDDESC.IT_CODE=DEPTISSUEDETL.IT_CODE) AS MEDDESC,ITC_DOCNO AS BDocNo,ITD_DOCDT AS BDocDt,ITC_DOCTYPE AS BDocType,  "
-            sel += " ITN_PRATE AS BPRate,ITC_PURTYPE AS BPurType, ITN_MRP AS BAmount,ITN_ACTMRP AS BMrp,ITC_MRPTYPE AS BMrpType,ITC_MRPTYPE AS BType,ITN_STRIP AS BStrip,ITN_PACK AS BItnPack,ITC_SLNO AS BItcSlno,MCC_STOCKABLE AS BStockable, "
+            sel += " ITN_PRATE AS BPRate,ITC_PURTYPE AS BPurType, ITN_MRP,ITN_ACTMRP AS BMrp,ITC_MRPTYPE AS BMrpType,ITC_MRPTYPE AS BType,ITN_STRIP AS BStrip,ITN_PACK AS BItnPack,ITC_SLNO AS BItcSlno,MCC_STOCKABLE AS BStockable, "
             sel += " MCC_BATCHRQD AS BBatchRod,ITC_BATCHNO AS BatchCode,TO_CHAR(ITD_EXPDATE,'dd/MM/yyyy') AS BExpDate, IDN_QTY AS Qty,IDN_QTY AS BQty, IDN_LOOSE AS Loose,IDN_LOOSE AS BLoose,IDN_QOH AS BQoH,IDN_AMOUNT  AS BAmount,SU_CODE AS BSUCode,TX_CODE AS BTxCode,TXN_SALPER AS BTxSlaper,(SELECT MEDDESC.ITC_BREAKABLE FROM MEDDESC WHERE MEDDESC.IT_CODE=DEPTISSUEDETL.IT_CODE) AS BREAKABLE,(SELECT MEDDESC.ITN_BREAKQTY FROM MEDDESC WHERE MEDDESC.IT_CODE=DEPTISSUEDETL.IT_CODE) AS BREAKABLEQTY ,  "
             ' These subqueries sit in the select list, ahead of the WHERE clause. Their six
             ' parameters must be added before the three WHERE parameters, nine in all, to keep
