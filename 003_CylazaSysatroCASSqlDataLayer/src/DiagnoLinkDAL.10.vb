@@ -361,6 +361,11 @@ Partial Public Class DiagnoLinkDAL
             Dim paramDOCode As OleDb.OleDbParameter
             paramDOCode = New OleDb.OleDbParameter("?", OleDb.OleDbType.VarChar)
 
+            ' Holds INS_QUERY until commit or rollback, so concurrent senders read the
+            ' maximum one after another and get distinct sequence numbers.
+            cmdGet.CommandText = "LOCK TABLE INS_QUERY IN EXCLUSIVE MODE"
+            cmdGet.ExecuteNonQuery()
+
 
             ' The next sequence is one above the highest stored for this serial among type 'B'
             ' rows. With no rows, NVL yields 0, so the first query gets 1. For example, stored
