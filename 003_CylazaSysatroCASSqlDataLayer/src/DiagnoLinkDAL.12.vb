@@ -220,6 +220,8 @@ Partial Public Class DiagnoLinkDAL
                     sqlStr = sqlStr & "INSURANCEMASTER.INC_RECEIVERID"
                 ElseIf tpain = "T" Then
                     sqlStr = sqlStr & "TPAMASTER.TPC_RECEIVERID"
+                Else
+                    sqlStr = sqlStr & "INSURANCEMASTER.INC_RECEIVERID"
                 End If
             Else
                 sqlStr = sqlStr & "INSURANCEMASTER.INC_RECEIVERID"
