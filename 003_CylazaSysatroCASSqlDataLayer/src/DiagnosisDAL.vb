@@ -51,6 +51,7 @@ Public Class DiagnosisDAL
             If OpConsultDto.OpnKey = 0 Then
                 _opConsultDto = OpConsultDAL.Save(_opConsultDto, OleDbConnection, OleDbTransaction, _datafrom)
             Else
+                OpConsultDto.OtherDiagnosis = _opConsultDto.OtherDiagnosis
                 _opConsultDto = OpConsultDto
             End If
             ' A key of 0 after the lookup or save means no consultation row is available. Throwing
@@ -140,7 +141,7 @@ Public Class DiagnosisDAL
             ' only when ChkCompVal is exactly 1.
             If CallFrom = "InsuranceDL" And Complaints <> "" And ChkCompVal = 1 Then
 
-                sMySql = " SELECT MAX(PCN_SLNO) FROM PATIENTCOMPLAINTS ORDER BY PCN_SLNO "
+                sMySql = " SELECT MAX(PCN_SLNO) FROM PATIENTCOMPLAINTS "
                 OleDbCommand.CommandText = sMySql
 
                 ' MAX over an empty table yields NULL. j then becomes 1 after the increment;
@@ -888,6 +889,7 @@ Public Class DiagnosisDAL
             End If
             sMySql &= " AND A.ICD_CODE = B.IC_CODE "
             sMySql &= " AND A.ICD_CODE = DR.IC_CODE(+) "
+            sMySql &= " AND DR.DO_CODE(+) = " & Param(OleDbCommand, DoCode.Trim) & " "
             ' Only rows saved under the current session's hospital code are returned.
             sMySql &= " AND A.ODC_MHCODE = " & Param(OleDbCommand, HttpContext.Current.Session("hoCode")) & " "
             sMySql &= " And A.PA_CODE=POA.PA_CODE(+) "
