@@ -164,6 +164,11 @@ Partial Public Class DialysisDAL
                             ' inserted earlier in this loop are counted. With a current
                             ' maximum of 41, two new dialysers get 42 and 43. An empty table
                             ' gives 1 through nvl.
+                            ' The table lock is held until commit or rollback, so no other
+                            ' session can read the same maximum meanwhile.
+                            _OleDbCommand.Parameters.Clear()
+                            _OleDbCommand.CommandText = "LOCK TABLE HD_DIALYSERUSAGE IN EXCLUSIVE MODE"
+                            _OleDbCommand.ExecuteNonQuery()
                             _Sql = "select  nvl(max(HD_DIALYSERUSAGE.DU_SLNO),0)+1 from HD_DIALYSERUSAGE "
                             _OleDbCommand.CommandText = _Sql
                             ' The assigned number is written back to the item, so the caller's
@@ -238,6 +243,7 @@ Partial Public Class DialysisDAL
                         Else
                             _Sql = " delete from   HD_DIALYSERUSAGE where  DU_SLNO=" & .DU_SLNO & "  "
                             _OleDbCommand.CommandText = _Sql
+                            _OleDbCommand.Parameters.Clear()
                             Dim RowsAffect As Integer = _OleDbCommand.ExecuteNonQuery()
 
                         End If
