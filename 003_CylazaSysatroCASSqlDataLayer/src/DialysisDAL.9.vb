@@ -26,6 +26,9 @@ Partial Public Class DialysisDAL
         Try
             If _dialDTO.EditMode <> "E" Then
 
+                _sSQl = "LOCK TABLE DIALYSISBOOKING IN EXCLUSIVE MODE"
+                cmd.CommandText = _sSQl
+                cmd.ExecuteNonQuery()
                 _sSQl = "SELECT NVL (MAX (DBN_SLNO) + 1, 1) AS MAXSLNO FROM DIALYSISBOOKING"
                 cmd.CommandText = _sSQl
                 _dialDTO.DBN_SLNO = cmd.ExecuteScalar()
@@ -58,7 +61,7 @@ Partial Public Class DialysisDAL
                                 "?,?,?, " & _
                                 "?,TO_DATE('" & .DBD_PTDOB.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & .DBN_PTDAYAGE & ", " & _
                                 "" & .DBN_PTMONTHAGE & "," & .DBN_PTYEARAGE & ",?, " & _
-                                "?,?,?,TO_DATE('" & .DBD_BOOKDATE.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')," & _
+                                "?,?,?,TO_DATE('" & .DBD_BOOKDATE.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & _
                                 "TO_DATE('" & .DBD_BOOKFRMTIME.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'), TO_DATE('" & .DBD_BOOKTOTIME.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yy HH12:MI:SS AM')," & _
                                 "'',?, "
                     _sSQl = _sSQl & "?,"
