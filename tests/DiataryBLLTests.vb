@@ -9,7 +9,7 @@ Imports Xunit
 ''' DiataryBLL: the dietitian's note on an admitted patient is saved (DIETNOTE) under the next
 ''' serial (getslno); LoadPreviousDietaryList lists the notes of the patient's current admission
 ''' with the admitting doctor and the user's own dietitian. A diet booking (DIETBOOKINGMAST, numbered by
-''' GEN_CANDIETBOOK_SLNO for the year 2015 the DAL sends) is saved and then its items.
+''' GEN_CANDIETBOOK_SLNO for the current year) is saved and then its items.
 ''' </summary>
 Public Class DiataryBLLTests
 
@@ -50,12 +50,12 @@ Public Class DiataryBLLTests
             .DBN_ORDER = "1", .DB_SLNO = booking.DB_SLNO, .DBC_CANCEL = "N", .DDC_MHCODE = "01", .DBC_CHARGEABLE = "Y"}}
         Assert.True(diet.saveorupdatedietdetl(booking))
 
-        Assert.Equal("201501000001", booking.DB_SLNO)
+        Assert.Equal(Date.Today.Year & "01000001", booking.DB_SLNO)
         Dim mast = TestDb.Rows("SELECT ip_no, dbd_todate, dbc_remarks FROM dietbookingmast").Rows(0)
         Assert.Equal(Date.Today.AddDays(2), mast("dbd_todate"))
         Assert.Equal("LOW SALT", mast("dbc_remarks"))
         Dim item = TestDb.Rows("SELECT db_slno, cs_code, dbn_qty FROM dietbookingdetl").Rows.Cast(Of DataRow).Single()
-        Assert.Equal("201501000001", item("db_slno"))
+        Assert.Equal(Date.Today.Year & "01000001", item("db_slno"))
         Assert.Equal("IDLY", item("cs_code"))
         Assert.Equal(2D, item("dbn_qty"))
     End Sub

@@ -144,7 +144,8 @@ Public Class DiatryDAL
             conn.Close()
             Return dt
         Catch ex As Exception
-
+            appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Return Nothing
         Finally
             cmd.Dispose()
             conn.Dispose()
@@ -733,9 +734,11 @@ Public Class DiatryDAL
             cmd.Connection = conn
             str = "SELECT  COUNT (*) from dietbookingdetl, dietbookingmast  WHERE ip_no = '" & SqlText(_dietarydto.IP_NO) & "'"
             For i = 0 To _dietarydto.dietbookingdt.Count - 1
-                str = str & "   And dbc_type = '" & SqlText(_dietarydto.dietbookingdt(i).DBC_TYPE) & "'"
-                str = str & " And cs_code = '" & SqlText(_dietarydto.dietbookingdt(i).CS_CODE) & "'"
+                str = str & If(i = 0, " And ((", " Or (")
+                str = str & "   dbc_type = '" & SqlText(_dietarydto.dietbookingdt(i).DBC_TYPE) & "'"
+                str = str & " And cs_code = '" & SqlText(_dietarydto.dietbookingdt(i).CS_CODE) & "')"
             Next
+            If _dietarydto.dietbookingdt.Count > 0 Then str = str & ")"
             str = str & " AND dietbookingdetl.DB_SLNO = dietbookingmast.DB_SLNO  AND dietbookingdetl.DBC_CANCEL = 'N'"
             str = str & " AND dietbookingmast.DBD_DATE BETWEEN to_date('" & _dietarydto.DBD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
             str = str & " AND  to_date('" & _dietarydto.DBD_TODATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
@@ -775,12 +778,12 @@ Public Class DiatryDAL
             cmd.Connection = conn
             tran = conn.BeginTransaction()
             cmd.Transaction = tran
-            str = "select GEN_CANDIETBOOK_SLNO (2015,'" & SqlText(_dietarydto.MHCode) & "') from dual"
+            str = "select GEN_CANDIETBOOK_SLNO (" & System.DateTime.Today.Year & ",'" & SqlText(_dietarydto.MHCode) & "') from dual"
             cmd.CommandText = str
             slno = cmd.ExecuteScalar()
             With _dietarydto
                 If status = "Y" Then
-                    str = "UPDATE DIETBOOKINGMAST SET PT_NO='" & SqlText(.IP_NO) & "',US_CODE='" & SqlText(.US_CODE) & "',IP_NO='" & SqlText(.IP_NO) & "',DB_SLNO='" & SqlText(.DB_SLNO) & "',OU_CODE='" & SqlText(.OU_CODE) & "',DBC_REMARKS='" & SqlText(.DBC_REMARKS) & "',DBC_DIETTYPE='" & SqlText(.DBC_DIETTYPE) & "'WHERE DB_SLNO='" & SqlText(.DB_SLNO) & "' "
+                    str = "UPDATE DIETBOOKINGMAST SET PT_NO='" & SqlText(.PT_NO) & "',US_CODE='" & SqlText(.US_CODE) & "',IP_NO='" & SqlText(.IP_NO) & "',DB_SLNO='" & SqlText(.DB_SLNO) & "',OU_CODE='" & SqlText(.OU_CODE) & "',DBC_REMARKS='" & SqlText(.DBC_REMARKS) & "',DBC_DIETTYPE='" & SqlText(.DBC_DIETTYPE) & "'WHERE DB_SLNO='" & SqlText(.DB_SLNO) & "' "
                 Else
                     str = " INSERT INTO DIETBOOKINGMAST ( "
                     str = str & "   PT_NO, DBD_DATE, DBD_TODATE, US_CODE, "
@@ -1123,7 +1126,7 @@ Public Class DiatryDAL
             sSql = " UPDATE DIETPARAM SET DPC_AUTOAPPROVAL='" & SqlText(_DTSetting.DPC_AUTOAPPROVAL) & "' ,DPC_MHCODE='" & SqlText(HttpContext.Current.Session("hoCode")) & "',DPC_AUTODIETSCHEDULE='" & SqlText(_DTSetting.DPC_AUTODIETSCHEDULE) & "',"
             sSql = sSql & "DPC_PTDIETCHARGEWITHROOM='" & SqlText(_DTSetting.DPC_PTDIETCHARGEWITHROOM) & "',DPC_DIETARYLINK_PASTRY='" & SqlText(_DTSetting.DPC_DIETARYLINK_PASTRY) & "',"
             sSql = sSql & "DPC_BYSTANDERDIETNPO='" & SqlText(_DTSetting.DPC_BYSTANDERDIETNPO) & "',DPC_APPROVALWITHOUTDIETGROUP='" & SqlText(_DTSetting.DPC_APPROVALWITHOUTDIETGROUP) & "',"
-            sSql = sSql & "DPC_ExtraFoodWithoutMap='" & SqlText(_DTSetting.DPC_ExtraFoodWithoutMap) & "'"
+            sSql = sSql & "DPC_ExtraFoodWithoutMap='" & SqlText(_DTSetting.DPC_ExtraFoodWithoutMap) & "' WHERE DPC_MHCODE='" & SqlText(HttpContext.Current.Session("hoCode")) & "'"
             cmd.CommandText = sSql
             cmd.ExecuteNonQuery()
             sSql = " UPDATE HOSPITAL SET HOC_AUTODIETSCHEDULE='" & SqlText(_DTSetting.DPC_AUTODIETSCHEDULE) & "',HOC_DIETARYLINK_PASTRY ='" & SqlText(_DTSetting.DPC_DIETARYLINK_PASTRY) & "'  WHERE HO_CODE='" & SqlText(HttpContext.Current.Session("hoCode")) & "' "
@@ -1307,8 +1310,8 @@ Public Class DiatryDAL
             sSQLStr = "SELECT count(DIETBOOKINGDETL.cs_code) cnt,csc_desc from DIETBOOKINGDETL, DIETBOOKINGMAST, cansupplytime "
             sSQLStr = sSQLStr & " WHERE DIETBOOKINGMAST.DB_slno = DIETBOOKINGDETL.DB_slno And cansupplytime.cs_code = DIETBOOKINGDETL.cs_code And"
             If Type = "YESTER" Then
-                sSQLStr = sSQLStr & " DBD_DATE BETWEEN TO_DATE ('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
-                sSQLStr = sSQLStr & " AND TO_DATE ('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
+                sSQLStr = sSQLStr & " DBD_DATE BETWEEN TO_DATE ('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
+                sSQLStr = sSQLStr & " AND TO_DATE ('" & DateTime.Today.AddDays(-1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
             ElseIf Type = "WEEKLY" Then
                 sSQLStr = sSQLStr & " DBD_DATE BETWEEN TO_DATE ('" & DateTime.Today.AddDays(-7).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
                 sSQLStr = sSQLStr & " AND TO_DATE ('" & DateTime.Today.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "

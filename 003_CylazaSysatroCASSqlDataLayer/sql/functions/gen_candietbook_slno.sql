@@ -5,6 +5,6 @@
 CREATE OR REPLACE FUNCTION gen_candietbook_slno(p_year text, p_mhcode text)
 RETURNS text LANGUAGE sql AS $$ SELECT next_serial('dietbookingmast', 'db_slno', p_year || coalesce(p_mhcode, '')) $$;
 
--- The year as a number (DiatryDAL saveorupdatedietbookmast/saveorupdatedietdetl send 2015).
+-- The year as a number (DiatryDAL saveorupdatedietbookmast sends the current year, saveorupdatedietdetl 2015).
 CREATE OR REPLACE FUNCTION gen_candietbook_slno(p_year numeric, p_mhcode text)
 RETURNS text LANGUAGE sql AS $$ SELECT gen_candietbook_slno(p_year::text, p_mhcode) $$;
