@@ -434,8 +434,9 @@ Public Class DietBookCancelDAL
                               "  salutation, " &
                               "  users " &
                               "WHERE specialdiet.ip_no= ipadmiss.ip_no " &
+                              "AND dietbookingmast.ip_no(+) = specialdiet.ip_no " &
                               "AND specialdiet.SD_SLNO= " &
-                              "  (SELECT MAX (SD_SLNO) FROM SPECIALDIET WHERE ip_no = dietbookingmast.ip_no " &
+                              "  (SELECT MAX (sd.SD_SLNO) FROM SPECIALDIET sd WHERE sd.ip_no = specialdiet.ip_no " &
                               "  ) " &
                               "AND ipadmiss.pt_no         = patient.PT_NO " &
                               "AND ipadmiss.sa_code       = salutation.sa_code(+) " &
