@@ -67,7 +67,8 @@ Public Class DietaryCrBillCollectionDAL
 
             ObjCmd.CommandText = _strSQL
             ObjCmd.Parameters.AddWithValue("OutletCode", If(HttpContext.Current.Session("OutletCode"), ""))
-            Dim RecNo As String = IIf(IsDBNull(ObjCmd.ExecuteScalar), "", ObjCmd.ExecuteScalar)
+            Dim _scalar As Object = ObjCmd.ExecuteScalar
+            Dim RecNo As String = IIf(IsDBNull(_scalar), "", _scalar)
 
             If (String.IsNullOrEmpty(RecNo)) Then
 
