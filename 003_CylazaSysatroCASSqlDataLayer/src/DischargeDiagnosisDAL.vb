@@ -82,7 +82,7 @@ Public Class DischargeDiagnosisDAL
                 ssql += " ,NVL((SELECT PCC_COMPLAINTS FROM PATIENTCOMPLAINTS "
                 ' Complaints are matched on VSC_SLNO = IP number, the same key
                 ' SaveEditDischargeDiagnosis uses when it writes PATIENTCOMPLAINTS.
-                ssql += " WHERE PATIENTCOMPLAINTS.VSC_SLNO = i.IP_NO AND PATIENTCOMPLAINTS.PT_NO = ?),'') AS Complaints "
+                ssql += " WHERE PATIENTCOMPLAINTS.VSC_SLNO = i.IP_NO AND PATIENTCOMPLAINTS.PT_NO = ? AND ROWNUM = 1),'') AS Complaints "
                 AddParameter(cmd, PatientNo)
             End If
             ssql += "  FROM " & sClinicalUser & "discharge_diagnosis A, ICDSCODES B, Doctor C,ipadmiss i"
@@ -155,6 +155,9 @@ Public Class DischargeDiagnosisDAL
             If mode.Length <= 0 Then
                 ' The new serial is the current maximum plus one, or 1 when the table is empty.
                 ' The same value is then used as DS_SLNO on every diagnosis row inserted below.
+                Sqlstmt = " LOCK TABLE " & sClinicalUser & "dischargesummary IN EXCLUSIVE MODE "
+                _Command.CommandText = Sqlstmt
+                _Command.ExecuteNonQuery()
                 Sqlstmt = " select nvl(max(DS_SLNO),0)+1 from   " & sClinicalUser & "dischargesummary "
                 _Command.CommandText = Sqlstmt
                 _clnno = CStr(_Command.ExecuteScalar)
@@ -365,7 +368,7 @@ Public Class DischargeDiagnosisDAL
                 _Command.Parameters.Clear()
                 ' The next complaint serial is the table's maximum plus one, read inside the same
                 ' transaction.
-                Sqlstmt = " SELECT MAX(PCN_SLNO) FROM PATIENTCOMPLAINTS ORDER BY PCN_SLNO "
+                Sqlstmt = " SELECT NVL(MAX(PCN_SLNO),0) FROM PATIENTCOMPLAINTS "
                 _Command.CommandText = Sqlstmt
                 ComplaintsNo = CInt(_Command.ExecuteScalar)
                 ComplaintsNo = ComplaintsNo + 1
