@@ -241,6 +241,7 @@ Public Class DischargeEntryDAL
             _oleDbCommand.Parameters.AddWithValue("?", If(IpNo, ""))
             _oleDbCommand.Parameters.AddWithValue("?", If(IpNo, ""))
 
+            _dt = New DataTable
             Using reader As OleDbDataReader = _oleDbCommand.ExecuteReader
                 _dt.Load(reader)
             End Using
@@ -804,9 +805,9 @@ Public Class DischargeEntryDAL
             _sqlCon.Open()
             _oleDbCommand.Connection = _sqlCon
 
-            ' This appends to ssql, so the field must be empty on entry. Other methods reset it
-            ' only after a successful read.
-            ssql += "select to_char(PATSURGERY.SRD_DATE,'dd/mm/yyyy hh:mi:ss AM') SRD_DATE,PATSURGERY.SRN_HOURS,PATSURGERY.SRC_CHDOCODE, "
+            ' This assigns ssql anew, so a statement left in it by another method is dropped.
+            ' Other methods reset it only after a successful read.
+            ssql = "select to_char(PATSURGERY.SRD_DATE,'dd/mm/yyyy hh:mi:ss AM') SRD_DATE,PATSURGERY.SRN_HOURS,PATSURGERY.SRC_CHDOCODE, "
             ssql += "PATSURGERY.TH_CODE,surmast.SRC_DESC,PATSURGERY.SR_CODE,PATSURREQMAST.SR_CODE , "
             ssql += "THEATRE.THC_DESC,DOC_NAME,PATSURGERY.SRC_CANCEL "
             ssql += "from PATSURREQMAST,THEATBOOK,surmast,THEATRE,doctor,PATSURGERY  "
@@ -847,8 +848,8 @@ Public Class DischargeEntryDAL
             _sqlCon.Open()
             _oleDbCommand.Connection = _sqlCon
 
-            ' This appends to ssql, so the field must be empty on entry.
-            ssql += "select to_char(PATSURREQMAST.RQ_DATE,'dd/mm/yyyy hh:mi:ss AM') RQ_DATE,PATSURREQMAST.SR_CODE, "
+            ' This assigns ssql anew, so a statement left in it by another method is dropped.
+            ssql = "select to_char(PATSURREQMAST.RQ_DATE,'dd/mm/yyyy hh:mi:ss AM') RQ_DATE,PATSURREQMAST.SR_CODE, "
             ssql += "to_char(PATSURREQMAST.RQ_SURDATE,'dd/mm/yyyy hh:mi:ss AM') RQ_SURDATE,PATSURREQMAST.RQ_DOCODE, "
             ssql += "PATSURREQMAST.RQ_STATUS,PATSURREQMAST.SRC_PRIORITY,OUC_DESC,USC_NAME,nvl(surmast.SRC_DESC,PATSURREQMAST.PRC_SURGERYNAME) SRC_DESC , "
             ssql += "DOC_NAME  "
@@ -1130,8 +1131,9 @@ Public Class DischargeEntryDAL
                 _oleDbCommand.CommandText = ssql
                 _oleDbCommand.Parameters.Clear()
                 _oleDbCommand.Parameters.AddWithValue("?", If(Slno, ""))
-                ' The rows go into the shared _dt, and DataTable.Load adds them to any rows it
-                ' already holds.
+                ' The rows go into a new table in _dt, so rows left by earlier reads are not
+                ' included.
+                _dt = New DataTable
                 Using dr As OleDbDataReader = _oleDbCommand.ExecuteReader
                     _dt.Load(dr)
                 End Using
@@ -1328,6 +1330,7 @@ Public Class DischargeEntryDAL
     ''' </summary>
     Public Function DeleteDischargeEntry(ByVal Uscode As String, ByVal ipno As String, ByVal Slno As String, ByVal bdcode As String, mhcode As String, Optional ByVal ptno As String = "", Optional ByVal _Applog As ApplogDto = Nothing) As Boolean
         Try
+            _oleDbTrans = Nothing
             Dim _genFunction As New ClassDbFunctions
             Dim reqstatus As String = ""
             Dim reqno As String = ""
@@ -1463,6 +1466,8 @@ Public Class DischargeEntryDAL
             ' the cause.
             If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
+        Finally
+            _sqlCon.Dispose()
         End Try
     End Function
 
@@ -1935,7 +1940,7 @@ Public Class DischargeEntryDAL
             ssql &= "            NVL(RMALL.BDC_MINHOUR ,0) BDC_MINHOUR ,BDC_TELEACTIVATED,pk_code,RMC_MHCODE,RMC_REMARKS "
             ssql &= "    FROM RMALL   "
             ssql &= "   WHERE RMALL.IP_NO = ? AND  "
-            ssql &= "            (RMALL.RMC_RELESETYPE = NULL or RMALL.RMC_RELESETYPE = 'D' or (RMALL.RMC_RLNO = '' or RMALL.RMC_RLNO IS NULL) )  "
+            ssql &= "            (RMALL.RMC_RELESETYPE IS NULL or RMALL.RMC_RELESETYPE = 'D' or (RMALL.RMC_RLNO = '' or RMALL.RMC_RLNO IS NULL) )  "
             ssql &= "            and (rmall.rm_slno <> '' OR rmall.rm_slno IS NOT NULL) "
 
             tmp_oleDbCommand.CommandText = ssql
