@@ -412,7 +412,7 @@ Public Class CeedDAL
 
                 End If
                 Dim lsFilePrePath = Server.MapPath("..") + "\XML\"
-                filenam = "CEEDReq_" + Format(Now, "dd-MM-yyyy HH-mm-ss") & ".xml"
+                filenam = "CEEDReq_" + Format(Now, "dd-MM-yyyy HH-mm-ss") & "_" & Guid.NewGuid().ToString("N") & ".xml"
 
                 filenam = lsFilePrePath + filenam
                 Dim settings As XmlWriterSettings = New XmlWriterSettings()
@@ -453,7 +453,7 @@ Public Class CeedDAL
 
                         writer.WriteElementString("ID", _Ceed.ProcedureCode)
                         writer.WriteElementString("CodeTerm", "CPT4v2012")
-                        writer.WriteElementString("Start", _Ceed.Start.ToString("dd/MM/yyyy hh:mm", CultureInfo.InvariantCulture))
+                        writer.WriteElementString("Start", _Ceed.Start.ToString("dd/MM/yyyy HH:mm", CultureInfo.InvariantCulture))
                         writer.WriteElementString("Type", 3)
 
                         If _Ceed.InvId <> "" Then
