@@ -134,7 +134,10 @@ Public Class CertificateDAL
             oCmd.Transaction = oTrans
 
             ' Next CID is the highest existing CID plus one, read inside the transaction; an empty
-            ' table yields 1, and a highest CID of 41 yields 42.
+            ' table yields 1, and a highest CID of 41 yields 42. The table lock, held until commit
+            ' or rollback, makes concurrent saves read it one after another.
+            oCmd.CommandText = "LOCK TABLE " & sClinicalUser & "CERTIFICATES IN EXCLUSIVE MODE"
+            oCmd.ExecuteNonQuery()
             sSQL = "select nvl(max(CID),0)+1 MaxSlNo from " & sClinicalUser & "CERTIFICATES"
             oCmd.CommandText = sSQL
             _certificateDto.CertificateId = CInt(oCmd.ExecuteScalar)
