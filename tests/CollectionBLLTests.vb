@@ -21,6 +21,20 @@ Public Class CollectionBLLTests
         TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN'), ('C001', 'RAJAN PILLAI')")
     End Sub
 
+    <Fact>
+    Public Sub HandoverWithDetailsKeepsTheCashOfItsBillsAsTheActualAmount()
+        TestDb.StartPage()
+        PutUsers()
+        TestDb.Empty("billmast", "dailyusercollectiondetl")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, us_code, mh_code, bmd_date, bmn_cash) VALUES ('B1', 'C001', '01', '2024-03-05 11:00', 600)")
+
+        Dim slno = New CollectionBLL().InsertUserCollectionDetails(Collection(1500), "true")
+
+        Dim row = TestDb.Rows("SELECT dun_actamount, dun_actbillcount FROM dailyusercollection WHERE duc_slno = $1", slno).Rows(0)
+        Assert.Equal(600D, row("dun_actamount"))
+        Assert.Equal(1D, row("dun_actbillcount"))
+    End Sub
+
     Private Function Collection(ByVal amount As Double) As UserCollectionDto
         Return New UserCollectionDto With {.COL_USER = "C001", .COL_DATE = Handover, .COL_AMT = amount, .COL_ACTAMT = amount,
             .COL_REMARKS = "EVENING SHIFT", .COL_FINYEAR = "2024", .COL_MHCODE = "01", .COL_USCODE = "ADMN", .COL_YEAR = "2024"}
