@@ -33,6 +33,19 @@ Public Class CeedBLLTests
     End Sub
 
     <Fact>
+    Public Sub AfternoonActivityStartsInTwentyFourHourForm()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "nurse_assessment", "visitdetl", "encountertype", "opdiagnosis", "doctor")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptd_dob, ptc_sex) VALUES ('P9001', '1980-01-02', 'M')")
+        Dim activity As New List(Of CeedDto) From {New CeedDto With {.ProcedureCode = "99213", .Start = New Date(2024, 3, 5, 14, 30, 0), .Quantity = 1}}
+        Dim ceed As New CeedBLL
+
+        For Each claim In {ceed.Generate_CeedXML("P9001", "V901", "D901", activity), ceed.Generate_AWMEREMedXML("P9001", "V901", "D901", activity)}
+            Assert.Contains("<Start>05/03/2024 14:30</Start>", claim)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ClaimXmlOfAVisitCarriesThePatient()
         TestDb.StartPage()
         TestDb.Empty("patient", "nurse_assessment", "visitdetl", "encountertype", "opdiagnosis", "doctor")
