@@ -18,6 +18,18 @@ Public Class ClinicalSummaryBLLTests
         TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP001', 'P001')")
     End Sub
 
+    <Fact>
+    Public Sub SummaryIsFoundByItsConsultationKeyAlone()
+        TestDb.StartPage()
+        PutAdmission()
+        TestDb.Exec("INSERT INTO ipclinicalsummary (ip_no, pt_no, do_code, opn_key, presentill) VALUES ('IP001', 'P001', 'D001', 7, 'COUGH'), ('IP001', 'P001', 'D001', 8, 'FEVER')")
+
+        Dim found As DataTable = New ClinicalSummaryBLL().GetClinicalSummary("", "", "", "", 8)
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("FEVER", found.Rows(0)("PRESENTILL"))
+    End Sub
+
     Private Function Summary() As ClinicalSummaryDto
         Return New ClinicalSummaryDto With {.IPNO = "IP001", .PatientNo = "P001", .DOCODE = "D001", .UserCode = "ADMN", .EnterDate = New Date(2024, 3, 5, 10, 30, 0)}
     End Function
