@@ -127,10 +127,10 @@ Partial Public Class CrmDAL
                         objCommand.ExecuteNonQuery()
                     Next
                 End If
+                strSQL = "DELETE FROM CRMSLAESCALATION WHERE CRMSLAESCALATION.SG_CODE=" & _crmGroups.SG_CODE & "  "
+                objCommand.CommandText = strSQL
+                objCommand.ExecuteNonQuery()
                 If _crmGroups.CRMAgents.Count > 0 Then
-                    strSQL = "DELETE FROM CRMSLAESCALATION WHERE CRMSLAESCALATION.SG_CODE=" & _crmGroups.SG_CODE & "  "
-                    objCommand.CommandText = strSQL
-                    objCommand.ExecuteNonQuery()
                     For Each item In _crmGroups.CRMAgents
                         strSQL = "INSERT INTO CRMSLAESCALATION(SLA_CODE,SG_CODE , "
 
