@@ -256,7 +256,7 @@ Partial Public Class CrmDAL
             _sqlCon.Open()
 
             _OleDbCommand.Connection = _sqlCon
-            strSQL = "SELECT SG_CODE FROM FBSUBGROUP WHERE UPPER(SGC_DESC)='" & Replace(group.Trim, "'", "''") & "' AND  GR_CODE='" & Replace(dept, "'", "''") & "'"
+            strSQL = "SELECT SG_CODE FROM FBSUBGROUP WHERE UPPER(SGC_DESC)='" & Replace(group.Trim.ToUpper, "'", "''") & "' AND  GR_CODE='" & Replace(dept, "'", "''") & "'"
 
 
             _OleDbCommand.CommandText = strSQL
