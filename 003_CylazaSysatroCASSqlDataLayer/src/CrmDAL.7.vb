@@ -335,6 +335,7 @@ Partial Public Class CrmDAL
             sqlcomm = sqlcomm + "      AND ID_CODE               IN "
             sqlcomm = sqlcomm + "        (SELECT INC_CLAIMIDCODE FROM insuranceparam WHERE MH_CODE=? "
             sqlcomm = sqlcomm + "        ) "
+            sqlcomm = sqlcomm + "      AND ROWNUM                <= 1 "
             sqlcomm = sqlcomm + "      ) sfilepath, "
             ' Surgery requests have no IC_CODE or approval file, so empty values keep the
             ' column list in line with the theatre booking branch.
