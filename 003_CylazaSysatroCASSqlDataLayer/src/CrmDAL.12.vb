@@ -120,7 +120,7 @@ Partial Public Class CrmDAL
             Return _Datatable
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             ' Callers receive only the message text. The full exception is written to the log just
             ' above.
@@ -204,7 +204,7 @@ Partial Public Class CrmDAL
             Return _Datatable
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Throw New Exception(ex.Message)
         Finally
@@ -230,7 +230,7 @@ Partial Public Class CrmDAL
             Return _Datatable
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Throw New Exception(ex.Message)
         Finally
@@ -258,7 +258,7 @@ Partial Public Class CrmDAL
             Return _Datatable
 
         Catch ex As Exception
-            _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "") ' **Exception log
             Throw New Exception(ex.Message)
         Finally
