@@ -122,8 +122,8 @@ Partial Public Class CrmDAL
 			_OleDbCommand.CommandText = sql
 			_OleDbCommand.Parameters.Clear()
 			_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_MHCODE, ""))
-			' The string form of HOD_DATE must be DD/MM/YYYY to satisfy the TO_DATE mask.
-			_OleDbCommand.Parameters.AddWithValue("?", If(CStr(_holiday.HOD_DATE), ""))
+			' HOD_DATE is written as DD/MM/YYYY text, the form the TO_DATE mask reads.
+			_OleDbCommand.Parameters.AddWithValue("?", _holiday.HOD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 
 			Using reader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader()
 				dt.Load(reader)
@@ -167,7 +167,7 @@ Partial Public Class CrmDAL
 				Sql += "?)"
 				_OleDbCommand.CommandText = Sql
 				_OleDbCommand.Parameters.Clear()
-				_OleDbCommand.Parameters.AddWithValue("?", If(CStr(_holiday.HOD_DATE), ""))
+				_OleDbCommand.Parameters.AddWithValue("?", _holiday.HOD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_DESC, ""))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.US_CODE, ""))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_MHCODE, ""))
@@ -187,11 +187,11 @@ Partial Public Class CrmDAL
 				_OleDbCommand.Parameters.Clear()
 				' OleDb binds "?" by position, so these six values must stay in placeholder order:
 				' four SET values, then the two WHERE keys.
-				_OleDbCommand.Parameters.AddWithValue("?", If(CStr(_holiday.HOD_DATE), ""))
+				_OleDbCommand.Parameters.AddWithValue("?", _holiday.HOD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_DESC, ""))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.US_CODE, ""))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_MHCODE, ""))
-				_OleDbCommand.Parameters.AddWithValue("?", If(CStr(_holiday.HOD_DATE), ""))
+				_OleDbCommand.Parameters.AddWithValue("?", _holiday.HOD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_MHCODE, ""))
 				_OleDbCommand.ExecuteNonQuery()
 				Sql = ""
@@ -203,7 +203,7 @@ Partial Public Class CrmDAL
 				Sql += " AND HOC_MHCODE=?  "
 				_OleDbCommand.CommandText = Sql
 				_OleDbCommand.Parameters.Clear()
-				_OleDbCommand.Parameters.AddWithValue("?", If(CStr(_holiday.HOD_DATE), ""))
+				_OleDbCommand.Parameters.AddWithValue("?", _holiday.HOD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 				_OleDbCommand.Parameters.AddWithValue("?", If(_holiday.HOC_MHCODE, ""))
 				_OleDbCommand.ExecuteNonQuery()
 				Sql = ""
