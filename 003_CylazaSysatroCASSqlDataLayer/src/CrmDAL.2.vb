@@ -30,6 +30,8 @@ Partial Public Class CrmDAL
         Try
 
             If _crmGroups.SG_CODE = 0 Then
+                objCommand.CommandText = "LOCK TABLE FBSUBGROUP IN EXCLUSIVE MODE"
+                objCommand.ExecuteNonQuery()
                 strSQL = "select NVL(MAX(SG_CODE),0) from FBSUBGROUP"
                 objCommand.CommandText = strSQL
                 intSGCode = CType(objCommand.ExecuteScalar + 1, Int32)
@@ -332,6 +334,8 @@ Partial Public Class CrmDAL
 
         Try
             If _crmSLAPolicy.SLA_CODE = 0 Then
+                objCommand.CommandText = "LOCK TABLE CRMSLAPOLICYMAST IN EXCLUSIVE MODE"
+                objCommand.ExecuteNonQuery()
                 strSQL = "select NVL(MAX(SLA_CODE),0) from CRMSLAPOLICYMAST"
                 objCommand.CommandText = strSQL
                 intSLACode = CType(objCommand.ExecuteScalar + 1, Int32)

@@ -220,6 +220,8 @@ Partial Public Class CrmDAL
             If (_dashboard.CTN_SLNO = 0) Then
                 ' The next serial is the current maximum plus one. A maximum of 41 gives 42, and
                 ' an empty table gives 1 through NVL.
+                oraCmd.CommandText = "LOCK TABLE CRMTASKLIST IN EXCLUSIVE MODE"
+                oraCmd.ExecuteNonQuery()
                 sqlText = "select NVL(MAX(CTN_SLNO),0) from CRMTASKLIST"
                 oraCmd.CommandText = sqlText
                 retVal = CInt(oraCmd.ExecuteScalar())
