@@ -68,6 +68,8 @@ Partial Public Class DentalOrderingDAL
             Dim ckOpn As Object = Command.ExecuteScalar()
 
             If ckOpn Is Nothing OrElse IsDBNull(ckOpn) Then
+                Command.CommandText = "LOCK TABLE " & sClinicalUser & "periodonticsconsult IN EXCLUSIVE MODE"
+                Command.ExecuteNonQuery()
                 strQuery = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
                 strQuery = strQuery & " FROM  " & sClinicalUser & " periodonticsconsult   "
 

@@ -291,6 +291,8 @@ b:
                                                  dtoCst.poc_pdcode & "", dtoCst.pd_slno & "", dtoCst.pd_code, dtoCst.pon_qty & "", dtoCst.poc_Remarks, InvOrd, dtoCst.Approvalrequired, HttpContext.Current.Session("HoCode") & "", _
                                                  dtoCst.Surfaces & "", dtoCst.ToothNo & "", dtoCst.Coords & "", dtoCst.AppReqrequest & "", dtoCst.Rate & "")
                             If GISlno = 0 Then
+                                _oleDbCmd.CommandText = "LOCK TABLE " & strFuncCode & "periodonticsconsult IN EXCLUSIVE MODE"
+                                _oleDbCmd.ExecuteNonQuery()
                                 strSQLQueryString = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
                                 strSQLQueryString = strSQLQueryString + " FROM  " + strFuncCode + " periodonticsconsult   "
                                 _oleDbCmd.CommandText = strSQLQueryString
@@ -471,6 +473,8 @@ b:
                                              dtoCstdep.poc_pdcode & "", dtoCstdep.pd_slno & "", dtoCstdep.pd_code, dtoCstdep.pon_qty & "", dtoCstdep.poc_Remarks, prdSlno, dtoCstdep.Approvalrequired, HttpContext.Current.Session("HoCode") & "", _
                                              dtoCstdep.Surfaces & "", dtoCstdep.ToothNo & "", dtoCstdep.Coords & "", dtoCstdep.AppReqrequest & "", dtoCstdep.Rate & "")
                         If GISlno = 0 Then
+                            _oleDbCmd.CommandText = "LOCK TABLE " & strFuncCode & "periodonticsconsult IN EXCLUSIVE MODE"
+                            _oleDbCmd.ExecuteNonQuery()
                             strSQLQueryString = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
                             strSQLQueryString = strSQLQueryString + " FROM  " + strFuncCode + " periodonticsconsult   "
                             _oleDbCmd.CommandText = strSQLQueryString

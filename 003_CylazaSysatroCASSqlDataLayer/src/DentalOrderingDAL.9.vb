@@ -177,6 +177,9 @@ Partial Public Class DentalOrderingDAL
       Else
         ' Reads the digits after the prefix of the highest code, adds one and pads to three
         ' digits. For example, max "C007" gives "008", so the new code is "C008".
+        oCmd.Parameters.Clear()
+        oCmd.CommandText = "LOCK TABLE DENTALCATMAST IN EXCLUSIVE MODE"
+        oCmd.ExecuteNonQuery()
         sSQL = " SELECT LPAD(TO_CHAR(TO_NUMBER(SUBSTR(max(DC_CODE),2,3))+1),3,'0') CODE"
         sSQL += " FROM DENTALCATMAST  "
         sSQL += " WHERE SUBSTR(DC_CODE,1,1)=?"

@@ -41,6 +41,8 @@ Partial Public Class DentalOrderingDAL
                 ' code of "M007" gives "008", stored as "M008". max() compares strings, which
                 ' orders correctly only while every code keeps this letter-plus-three-digits
                 ' shape.
+                oleDbCmd.CommandText = " LOCK TABLE PRODENTALMAST IN EXCLUSIVE MODE"
+                oleDbCmd.ExecuteNonQuery()
                 strSql = " SELECT LPAD(TO_CHAR(TO_NUMBER(SUBSTR(max(PD_CODE),2,3))+1),3,'0') CODE"
                 strSql += " FROM PRODENTALMAST  "
                 strSql += " WHERE SUBSTR(PD_CODE,1,1)=?"
