@@ -1032,8 +1032,8 @@ b:
 
             blnRtn = False
         Finally
+            _oleDbCmd.Dispose()
             If result Then
-                _oleDbCmd.Dispose()
                 _OleConn.Dispose()
             End If
         End Try

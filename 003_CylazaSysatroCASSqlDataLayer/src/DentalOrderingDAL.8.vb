@@ -471,8 +471,8 @@ Partial Public Class DentalOrderingDAL
             ' back or commit.
             Return Nothing
         Finally
+            oleDbCmd.Dispose()
             If blnCloseConn Then
-                oleDbCmd.Dispose()
                 _sqlCon.Dispose()
             End If
 
