@@ -79,4 +79,60 @@ Public Class DentalOrderingBLLTests
                      "data-pdCode=""T12"" shape=""poly"" value=""1"" slno=""2"" coords=""5,6"" ondrop=""dropTeeth(event)"" ondragover=""allowDropTeeth(event)"" href=""#"" /> ", html)
     End Sub
 
+    <Fact>
+    Public Sub ProceduresAreListedWithoutADoctorAndForADoctorsFavouritesByDepartment()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory", "billcounter", "dentalprocmapping", "drprocedure", "deptprocedure", "pharmacysettings")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_alias, cpt_code, clinicalproccode, ou_code, pg_code, pdc_status, pdc_reqinbillscrn) " &
+                    "VALUES ('RCT', 'ROOT CANAL', 'RC', 'D3310', 'PROCEDURE', 'DEN', 'G1', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('RCT', '01', 900)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('C1')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('DEN', 'DENTAL')")
+        TestDb.Exec("INSERT INTO dentalprocmapping (pd_code, dc_code) VALUES ('RCT', 'C01')")
+        TestDb.Exec("INSERT INTO drprocedure (do_code, pd_code, dpc_consulttype, dr_rank) VALUES ('D001', 'RCT', 'O', 1)")
+
+        Dim all As DataTable = New DentalOrderingBLL().GetItems()
+        Dim favourites As DataTable = New DentalOrderingBLL().GetItems(DoCode:="D001", DeptWisePrcd:=True)
+
+        Assert.Equal({"RCT:ROOT CANAL:N"}, all.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & r("Description") & ":" & r("favourite")).ToArray())
+        Assert.Equal({"RCT:ROOT CANAL:Y"}, favourites.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & r("Description") & ":" & r("favourite")).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DiagnosisOfANewConsultationOpensItsPeriodontalChart()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "periodonticsconsult", "dentaldiagnosis", "doctor")
+        Dim visited As New Date(2024, 3, 5, 10, 0, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V001', 'P001', $1)", visited)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V001', 'D001', $1, '01')", visited)
+        Dim consult = New OpConsultDto With {.VisitSlNo = "V001", .PatientNo = "P001", .DoctorCode = "D001", .VisitDate = visited, .UserCode = "ADMN"}
+        Dim caries = New DiagnosisDto With {.ICD_Code = "K02.1", .ICD_Version = "10", .Type = 1, .Level = 1, .UserCode = "ADMN", .ToothNo = "36"}
+
+        Assert.True(New DentalOrderingBLL().SaveDentalDiagnosis(New List(Of DiagnosisDto) From {caries}, consult))
+
+        Assert.Equal(1, New DentalOrderingBLL().GetDentalExam("P001", "V001", "D001", 1).Rows.Count)
+        Assert.Equal("K02.1", TestDb.Rows("SELECT icd_code FROM dentaldiagnosis WHERE opn_key = 1").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EachRequestedProcedureKeepsOnlyItsOwnToothSurfaces()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "periodonticsconsult", "patprocdreqmst", "patprocdreqdet", "patdentalorderdetl", "doctor")
+        Dim visited As New Date(2024, 3, 5, 10, 0, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V001', 'P001', $1)", visited)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V001', 'D001', $1, '01')", visited)
+        Dim orders As New List(Of DentalGraphicalDto)
+        For Each order In {"RCT:MO", "XRAY:DO"}
+            orders.Add(New DentalGraphicalDto With {.pd_code = order.Split(":"c)(0), .Surfaces = order.Split(":"c)(1), .lb_CODE = "DEN", .pod_date = visited, .pt_no = "P001", .vsc_slno = "V001",
+                                                   .do_code = "D001", .pon_qty = 1, .poc_Remarks = "", .Approvalrequired = "N", .ToothNo = "36", .po_slno = "", .pr_slno = ""})
+        Next
+        Dim consult = New OpConsultDto With {.VisitSlNo = "V001", .PatientNo = "P001", .DoctorCode = "D001", .VisitDate = visited, .UserCode = "ADMN"}
+
+        Assert.True(New DentalOrderingBLL().SaveDentalOrder(orders, consult, False))
+
+        Dim requested = TestDb.Rows("SELECT pd_code, prc_toothno FROM patprocdreqdet ORDER BY pd_code")
+        Assert.Equal({"RCT:MO", "XRAY:DO"}, requested.Rows.Cast(Of DataRow).Select(Function(r) r("pd_code") & ":" & r("prc_toothno")).ToArray())
+    End Sub
+
 End Class
