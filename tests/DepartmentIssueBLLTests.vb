@@ -94,4 +94,15 @@ Public Class DepartmentIssueBLLTests
         Assert.Equal({40D, 0D}, stock())
     End Sub
 
+    <Fact>
+    Public Sub TwoLinesOfOneBatchTogetherAboveItsStockSaveNothing()
+        TestDb.StartPage()
+        PutStock()
+
+        Assert.False(New DepartmentIssueBLL().SaveDepatmentIssue(Issue("1"), New List(Of DepartmentIssueDto) From {Line("1", 30), Line("1", 30)}))
+
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM deptissuedetl").Rows(0)(0))
+        Assert.Equal(40D, TestDb.Rows("SELECT itn_qty FROM phamedstock WHERE ou_code = 'PH1'").Rows(0)(0))
+    End Sub
+
 End Class
