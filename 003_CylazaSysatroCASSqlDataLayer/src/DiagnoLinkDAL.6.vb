@@ -845,6 +845,7 @@ Public Class DiagnoLinkDAL
                     ssql &= " Where Opbillmast.Opc_Slno = Billdetl.Opc_Slno And Billmast.Bmc_Slno = Billdetl.Bmc_Slno  "
                     ssql &= "And Billdetl.Pd_Code = Prodescription.Pd_Code  "
                     ssql &= "And Nvl(Opbillmast.Opn_Cancel,'N') = 'N' And Nvl(Billmast.Bmc_Cancel,'N') = 'N'  "
+                    ssql &= "And Nvl(Billdetl.Bmc_Cancel,'N') = 'N'  "
                     ssql &= "And Billmast.Bmc_Cacr = 'O' "
                     ssql = ssql & " AND Opbillmast.Opd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and  "
                     ssql = ssql & " TO_DATE('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "

@@ -91,7 +91,7 @@ Partial Public Class DiagnoLinkDAL
             str += "From Patservice,Disbillmast,Ipadmiss,Prodescription,encountertype "
             str += "Where Patservice.Dmc_Slno = Disbillmast.Dmc_Slno And Disbillmast.Ip_No = Ipadmiss.Ip_No  "
             str += "And Patservice.Pd_Code = Prodescription.Pd_Code  "
-            str += "And Nvl(Patservice.Svc_Cancel,'N') = 'N'  "
+            str += "And Nvl(Patservice.Svc_Cancel,'N') = 'N' And Nvl(Disbillmast.Dmc_Cancel,'N') = 'N'  "
             If ModuleNo <> "" Then
                 ' A ModuleNo of only spaces still takes this path. Once trimmed it compares
                 ' against '', which Oracle treats as NULL, so no bill matches.
