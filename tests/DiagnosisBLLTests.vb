@@ -65,4 +65,29 @@ Public Class DiagnosisBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM oppatientconsult").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub SavingAgainStoresTheEditedOtherDiagnosis()
+        TestDb.StartPage()
+        PutVisit()
+        Assert.True(New DiagnosisBLL().Save(New List(Of DiagnosisDto) From {Coded("J06.9", 1)}, Consult()))
+        Dim edited As OpConsultDto = Consult()
+        edited.OtherDiagnosis = "DENGUE FEVER"
+
+        Assert.True(New DiagnosisBLL().Save(New List(Of DiagnosisDto) From {Coded("J06.9", 1)}, edited))
+
+        Assert.Equal("DENGUE FEVER", TestDb.Rows("SELECT opc_diagn FROM oppatientconsult WHERE opn_key = 1").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub TheClaimReviewerSavesTheComplaintWithTheDiagnoses()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Empty("diagnolinkstatus", "patientcomplaints")
+
+        Assert.True(New DiagnosisBLL().Save(New List(Of DiagnosisDto) From {Coded("J06.9", 1)}, Consult(), "", "OPC", "OC001", "InsuranceDL", "COUGH FOR 3 DAYS", 1))
+
+        Dim found As DataTable = New DiagnosisBLL().LoadDiagnosis("P001", 1, "D001", "InsuranceDL")
+        Assert.Equal("COUGH FOR 3 DAYS", found.Rows(0)("Complaints"))
+    End Sub
+
 End Class
