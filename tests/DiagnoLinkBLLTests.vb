@@ -31,4 +31,42 @@ Public Class DiagnoLinkBLLTests
         Assert.Equal(40D, lines.Rows(0)("ClaimTopup"))
     End Sub
 
+    <Fact>
+    Public Sub AnApprovalCodeGoesOnThePharmacyLineItIsSavedFor()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "meddesc", "mretdetl")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_drgcode) VALUES ('M01', 'PARACETAMOL 500MG', 'D-01'), ('M02', 'AMOXICILLIN 250MG', 'D-02')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmc_cacr) VALUES ('PB01', '21', 'R')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bm_no, bmd_date, it_code, bdc_activityid, bdn_qty, bdn_amount) " &
+                    "VALUES ('PB01', '21', $1, 'M01', 'A1', 10, 50), ('PB01', '21', $1, 'M02', 'A2', 15, 90)", New Date(2024, 3, 5))
+
+        Assert.True(New DiagnoLinkBLL().SaveOPRemarks("PBL", "PB01", "AS PRESCRIBED", "", "A1", "PB01", "APR-901"))
+        Dim lines As DataTable = New DiagnoLinkBLL().GetRemarksEntry("PB01", "PBL", "N")
+
+        Assert.Equal("APR-901", lines.Select("ActivityID = 'A1'")(0)("ApprovalCode"))
+        Assert.Equal(DBNull.Value, lines.Select("ActivityID = 'A2'")(0)("ApprovalCode"))
+    End Sub
+
+    <Fact>
+    Public Sub DischargeBillLinesOfAnAdmissionWithoutEncounterTypeAreListedWithTheirCodes()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "disbilldetl", "ipadmiss", "patservice", "prodescription", "encountertype", "disrmrentdetl", "procategory")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP01', 'P001')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dmd_date, dmc_cacr) VALUES ('DB01', 'IP01', $1, 'R')", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code, pdc_alias) VALUES ('P01', 'COMPLETE BLOOD COUNT', '85025', 'CBC')")
+        TestDb.Exec("INSERT INTO patservice (sv_slno, dmc_slno, svd_date, pd_code, svn_qty, svn_rate, svc_activityid) VALUES ('SV01', 'DB01', $1, 'P01', 2, 150, 'A1')", New Date(2024, 3, 4))
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_alias, pcc_eclaimcode) VALUES ('RM', 'ROOM RENT', 'RR', '17-01')")
+        TestDb.Exec("INSERT INTO disrmrentdetl (rm_slno, dmc_slno, pc_code, rdc_activityid) VALUES ('RM01', 'DB01', 'RM', 'A2')")
+        TestDb.Exec("INSERT INTO disbilldetl (dmc_slno, pc_code) VALUES ('DB01', 'RM')")
+
+        Dim lines As DataTable = New DiagnoLinkBLL().GetIPRemarksEntry("DB01")
+
+        Dim service As DataRow = lines.Select("Type = 'SVR'")(0)
+        Assert.Equal("85025", service("Cptcode"))
+        Assert.Equal(300D, service("Claim"))
+        Dim room As DataRow = lines.Select("Type = 'RMR'")(0)
+        Assert.Equal("17-01", room("Cptcode"))
+        Assert.Equal("ROOM RENT", room("Itemdesc"))
+    End Sub
+
 End Class
