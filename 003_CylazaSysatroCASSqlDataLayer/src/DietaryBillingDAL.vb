@@ -452,7 +452,8 @@ Public Class DietaryBillingDAL
             Dim sGetNo As String
             sGetNo = "select GEN_CANBILLNO('" & SqlText(CStr(HttpContext.Current.Session("OutletCode"))) & "') from dual"
             o_OleDbCommand.CommandText = sGetNo
-            sResult = IIf(IsDBNull(o_OleDbCommand.ExecuteScalar), "", o_OleDbCommand.ExecuteScalar)
+            Dim _scalar As Object = o_OleDbCommand.ExecuteScalar
+            sResult = IIf(IsDBNull(_scalar), "", _scalar)
 
             If String.IsNullOrEmpty(sResult) Then
                 sResult = "000001"
