@@ -1194,6 +1194,8 @@ Public Class DischargeEntryDAL
             If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
+        Finally
+            _sqlCon.Dispose()
         End Try
     End Function
 
