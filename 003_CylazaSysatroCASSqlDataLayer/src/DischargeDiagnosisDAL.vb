@@ -829,7 +829,7 @@ Public Class DischargeDiagnosisDAL
             ssql += " ,POA.PAC_DESC PAC_DESC "
             If CallFrom = "InsuranceDL" Then
                 ssql += " ,NVL((SELECT PCC_COMPLAINTS FROM PATIENTCOMPLAINTS "
-                ssql += " WHERE PATIENTCOMPLAINTS.VSC_SLNO = i.IP_NO AND PATIENTCOMPLAINTS.PT_NO = ?),'') AS Complaints "
+                ssql += " WHERE PATIENTCOMPLAINTS.VSC_SLNO = i.IP_NO AND PATIENTCOMPLAINTS.PT_NO = ? AND ROWNUM = 1),'') AS Complaints "
                 AddParameter(cmd, PatientNo)
             End If
 
