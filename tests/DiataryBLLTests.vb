@@ -9,7 +9,8 @@ Imports Xunit
 ''' DiataryBLL: the dietitian's note on an admitted patient is saved (DIETNOTE) under the next
 ''' serial (getslno); LoadPreviousDietaryList lists the notes of the patient's current admission
 ''' with the admitting doctor and the user's own dietitian. A diet booking (DIETBOOKINGMAST, numbered by
-''' GEN_CANDIETBOOK_SLNO for the current year) is saved and then its items.
+''' GEN_CANDIETBOOK_SLNO for the current year) is saved and then its items; checkdiatebookimg finds it again
+''' by any of its items. UpdateParameters changes the DIETPARAM row of the session's hospital.
 ''' </summary>
 Public Class DiataryBLLTests
 
@@ -58,6 +59,47 @@ Public Class DiataryBLLTests
         Assert.Equal(Date.Today.Year & "01000001", item("db_slno"))
         Assert.Equal("IDLY", item("cs_code"))
         Assert.Equal(2D, item("dbn_qty"))
+    End Sub
+
+    <Fact>
+    Public Sub DietBookingOfTwoItemsIsFoundAgainAndKeepsItsPatientWhenUpdated()
+        TestDb.StartPage()
+        TestDb.Empty("dietbookingmast", "dietbookingdetl")
+        Dim diet As New DiataryBLL
+        Dim booking As New Dietarydto With {.PT_NO = "P001", .IP_NO = "IP001", .DBD_DATE = Date.Today, .DBD_TODATE = Date.Today, .US_CODE = "ADMN",
+            .OU_CODE = "01", .DBC_CANCEL = "N", .MHCode = "01", .DBC_DIETTYPE = "S", .DBC_REMARKS = "LOW SALT"}
+        Assert.True(diet.saveorupdatedietbookmast(booking))
+        booking.DB_SLNO = CStr(TestDb.Rows("SELECT db_slno FROM dietbookingmast").Rows(0)(0))
+        booking.dietbookingdt = New List(Of dietbookingdetail) From {
+            New dietbookingdetail With {.DBC_TYPE = "P", .DT_CODE = "BF", .CS_CODE = "BRKF", .DBN_QTY = "1", .DBN_ORDER = "1", .DB_SLNO = booking.DB_SLNO, .DBC_CANCEL = "N", .DDC_MHCODE = "01", .DBC_CHARGEABLE = "Y"},
+            New dietbookingdetail With {.DBC_TYPE = "B", .DT_CODE = "LN", .CS_CODE = "LNCH", .DBN_QTY = "1", .DBN_ORDER = "2", .DB_SLNO = booking.DB_SLNO, .DBC_CANCEL = "N", .DDC_MHCODE = "01", .DBC_CHARGEABLE = "Y"}}
+        Assert.True(diet.saveorupdatedietdetl(booking))
+        booking.DBC_REMARKS = "NO SUGAR"
+        Assert.True(diet.saveorupdatedietbookmast(booking, "Y"))
+
+        Dim found As DataTable = diet.checkdiatebookimg(booking)
+        Assert.Equal(2, CInt(found.Rows(0)(0)))
+        Dim mast = TestDb.Rows("SELECT pt_no, ip_no, dbc_remarks FROM dietbookingmast").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("P001", mast("pt_no"))
+        Assert.Equal("IP001", mast("ip_no"))
+        Assert.Equal("NO SUGAR", mast("dbc_remarks"))
+    End Sub
+
+    <Fact>
+    Public Sub DietParametersAreUpdatedForTheSessionHospitalOnly()
+        TestDb.StartPage("02")
+        TestDb.Empty("dietparam", "hospital", "multihospital")
+        TestDb.Exec("INSERT INTO dietparam (dpc_mhcode, dpc_autoapproval, dpc_autodietschedule) VALUES ('01', 'Y', 'Y'), ('02', 'Y', 'Y')")
+
+        Assert.True(New DiataryBLL().UpdateParameters(New Dietarydto With {.DPC_AUTOAPPROVAL = "N", .DPC_AUTODIETSCHEDULE = "N", .DPC_PTDIETCHARGEWITHROOM = "N",
+            .DPC_DIETARYLINK_PASTRY = "N", .DPC_BYSTANDERDIETNPO = "N", .DPC_APPROVALWITHOUTDIETGROUP = "N", .DPC_ExtraFoodWithoutMap = "N"}))
+
+        Assert.Equal("N", New DiataryBLL().LoadParameters().Rows(0)("DPC_AUTOAPPROVAL"))
+        TestDb.StartPage("01")
+        Dim other As DataTable = New DiataryBLL().LoadParameters()
+        Assert.Equal(1, other.Rows.Count)
+        Assert.Equal("Y", other.Rows(0)("DPC_AUTOAPPROVAL"))
+        Assert.Equal("Y", other.Rows(0)("DPC_AUTODIETSCHEDULE"))
     End Sub
 
 End Class
