@@ -77,4 +77,17 @@ Public Class DischargeEntryBLLTests
         Assert.Equal("Y", bll.GettingBilledStatus("P001", New Date(2024, 3, 5)))
     End Sub
 
+    <Fact>
+    Public Sub DischargeReleasesABedThatHasAReleaseNumberButNoReleaseType()
+        TestDb.StartPage()
+        PutAdmission("JOHN MATHEW")
+        TestDb.Exec("UPDATE rmall SET rmc_rlno = 'RL1'")
+
+        Assert.Equal("IP001", New DischargeEntryBLL().SaveDischargeEntry(New DeathEntryDto, "D", "ADMN", "IP001", "", Discharged, "D001", "B12", "01"))
+
+        Dim bed = TestDb.Rows("SELECT rmd_relesedate, rmc_relesetype FROM rmall").Rows(0)
+        Assert.Equal("D", bed("rmc_relesetype"))
+        Assert.Equal(Discharged, bed("rmd_relesedate"))
+    End Sub
+
 End Class
