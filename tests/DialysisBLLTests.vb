@@ -162,6 +162,35 @@ Public Class DialysisBLLTests
     End Sub
 
     <Fact>
+    Public Sub FlowSheetReadingWithoutTakeTimeIsListed()
+        TestDb.StartPage()
+        TestDb.Empty("hdflowsheet")
+        TestDb.Exec("INSERT INTO hdflowsheet (ds_no, dv_slno, dsn_sbp) VALUES (4, 11, 130)")
+
+        Dim sheet = New DialysisBLL().GetHemoDialysisFlowSheet("11")
+
+        Assert.Equal(1, sheet.Count)
+        Assert.Equal(130, sheet(0).SBP)
+        Assert.Equal(Date.MinValue, sheet(0).TakeTime)
+    End Sub
+
+    <Fact>
+    Public Sub VisitWithoutPrescriptionStillShowsThePatient()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "salutation", "dialysisvisit", "dialysis_prescription", "doctor", "oppatientconsult")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO dialysisvisit (dv_slno, dv_no, pt_no, dvd_date) VALUES (11, '11', 'P001', '2024-03-11')")
+
+        Dim details As DataTable = New DialysisBLL().GetPatientDetails("P001", "11")
+
+        Assert.Equal(1, details.Rows.Count)
+        Assert.Equal("JOHN MATHEW", details.Rows(0)("PTC_PTNAME"))
+        Assert.Equal(DBNull.Value, details.Rows(0)("DOC_NAME"))
+    End Sub
+
+    <Fact>
     Public Sub BookingMovedOverAnotherOnTheMachineIsRefused()
         TestDb.StartPage()
         TestDb.Empty("dialysisbooking", "equipmentblock", "equipments", "dialysisvisit")
