@@ -62,4 +62,22 @@ Public Class DietBookCancelBLLTests
         Assert.Equal(0, New DietBookCancelBLL().LoadDietBookingList("IP001", Today, "DC").Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub NilByMouthPatientWithoutADietBookingIsListed()
+        TestDb.StartPage()
+        TestDb.Empty("specialdiet", "dietbookingmast", "ipadmiss", "patient", "salutation", "bed", "nurstation", "users")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_sex) VALUES ('P001', 'JOHN MATHEW', 'M')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD ONE')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B12', '12', 'N1')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sa_code, bd_code) VALUES ('IP001', 'P001', 'MR', 'B12')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO specialdiet (sd_slno, ip_no, sdd_date, sdc_npo, sdc_restart, us_code) VALUES ('S1', 'IP001', $1, 'Y', 'N', 'ADMN')", Today.AddHours(9))
+
+        Dim npo As DataTable = New DietBookCancelBLL().LoadNpoNofoodList(Today, Today, "Y")
+
+        Assert.Equal(1, npo.Rows.Count)
+        Assert.Equal({"P001", "IP001", "12"}, {npo.Rows(0)("Patient_ID"), npo.Rows(0)("IPNO"), npo.Rows(0)("Bed")})
+    End Sub
+
 End Class
