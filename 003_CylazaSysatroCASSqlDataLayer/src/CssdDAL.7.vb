@@ -475,7 +475,7 @@ Partial Public Class CssdDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmd.Dispose()
             cn.Dispose()
