@@ -6253,7 +6253,7 @@ CREATE TABLE IF NOT EXISTS equipmentschedule (
     esd_from timestamp,
     esd_schdate timestamp,
     esd_to timestamp,
-    esn_duration text,
+    esn_duration numeric,
     mh_code text
 );
 CREATE TABLE IF NOT EXISTS equipment_proceduremapping (
