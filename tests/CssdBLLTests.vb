@@ -78,6 +78,69 @@ Public Class CssdBLLTests
     End Sub
 
     <Fact>
+    Public Sub MachineScheduleAndPatientsRadiologyHistoryAreShownWithTheirDefaults()
+        TestDb.StartPage()
+        TestDb.Empty("equipments", "equipmentschedule", "radiologybooking", "patient", "doctor")
+        Dim day = Date.Today.AddDays(2)
+        TestDb.Exec("INSERT INTO equipments (eq_code, eq_name, sch_time_from, sch_time_to, sch_duration, eqc_mhcode) VALUES ('EQ01', 'CT SCANNER', $1, $2, 15, '01')", day.AddHours(8), day.AddHours(14))
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO radiologybooking (bk_slno, eq_code, pt_no, book_date, book_frmtime, book_totime, book_cancel) VALUES (1, 'EQ01', 'P1', $1, $2, $3, 'N')", Date.Today.AddDays(-5), Date.Today.AddDays(-5).AddHours(10), Date.Today.AddDays(-5).AddHours(10.5))
+
+        Dim schedule As DataTable = New CssdBLL().GetScheduleForMachine("EQ01", day, day)
+        Dim history As DataTable = New CssdBLL().GetRadioAppointmentHistory("P1", Date.Today, 30)
+
+        Assert.Equal({"CT SCANNER", "MS"}, {schedule.Rows.Cast(Of DataRow).Single()("MACHINENAME"), schedule.Rows(0)("SCHEDULEFROM")})
+        Assert.Equal({"Not Visited", "Ct Scanner", "Anil Kumar"}, {history.Rows.Cast(Of DataRow).Single()("Status"), history.Rows(0)("MechName"), history.Rows(0)("PatientName")})
+    End Sub
+
+    <Fact>
+    Public Sub MarkedRecallsAreListedWithoutAFilter()
+        TestDb.StartPage()
+        TestDb.Empty("recalledkits", "meddesc", "outlet")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('K01', 'DRESSING KIT')")
+        TestDb.Exec("INSERT INTO recalledkits (stn_slno, it_code, itc_batchno, ou_code, rkc_recallreason, rkd_recalldate, rkc_actiontaken, rkc_actuscode) VALUES (1, 'K01', 'B1', 'WD1', 'TEST FAILED', $1, 'DESTROYED', 'ADMN')", Date.Now)
+
+        Dim marked As DataTable = New CssdBLL().GetRecallItemMarkingView()
+        Dim forEdit As DataTable = New CssdBLL().GetRecallItemForEdit()
+
+        Assert.Equal("B1", marked.Rows.Cast(Of DataRow).Single()("ITC_BATCHNO"))
+        Assert.Equal("DESTROYED", forEdit.Rows.Cast(Of DataRow).Single()("RKC_ACTIONTAKEN"))
+    End Sub
+
+    <Fact>
+    Public Sub DamageRequestsAreFoundByNumberWithinAPeriod()
+        TestDb.StartPage()
+        TestDb.Empty("phadareqmast", "outlet", "users")
+        TestDb.Exec("INSERT INTO phadareqmast (drc_slno, ou_code, drd_date, drc_description, drc_approved) VALUES ('D1', '01', $1, 'BROKEN VIALS', 'N'), ('D2', '01', $1, 'EXPIRED SWABS', 'Y')", Date.Now)
+
+        Dim requested As DataTable = New CssdBLL().GetDamageRequest("= TRUNC(SYSDATE)", "D1")
+        Dim approved As DataTable = New CssdBLL().GetApprovedDamage("= TRUNC(SYSDATE)", "D2")
+
+        Assert.Equal("BROKEN VIALS", requested.Rows.Cast(Of DataRow).Single()("DRC_DESCRIPTION"))
+        Assert.Equal("EXPIRED SWABS", approved.Rows.Cast(Of DataRow).Single()("DRC_DESCRIPTION"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnedKitInStockIsIssuedBackWithItsLineWhenItHasNoBreakQuantity()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "CS1"
+        TestDb.Empty("hospital", "outlet", "deptissuemast", "deptissuedetl", "deptconsumptionmast", "deptreusableitemdetl", "meddesc", "phamedstock")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('CS1', 'CSSD')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itn_actmrp) VALUES ('K01', 'DRESSING KIT', 50)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_mrp) VALUES ('CS1', 'K01', 'O', 'D1', '1', 'B1', 3, 50)")
+        TestDb.Exec("INSERT INTO deptconsumptionmast (dec_slno, dtc_cssdkitreturn) VALUES ('C1', 'N')")
+        TestDb.Exec("INSERT INTO deptreusableitemdetl (dec_slno, it_code, dcn_qty, dcn_amount, txn_salper, itc_doctype, itc_docno, itc_slno, itc_batchno) VALUES ('C1', 'K01', 1, 50, 0, 'O', 'D1', '1', 'B1')")
+        Dim returned As New CSSDMarkingDetailsDto With {.DEC_SLNO = "C1", .RetOucode = "WD1", .RetUscode = "ADMN", .KitReturn = "Y"c, .DEN_AMOUNT = 50}
+
+        Assert.True(New CssdBLL().SaveReturnMarkedItems(New CSSDReturnKitMarkingDto With {.itemlist = New List(Of CSSDMarkingDetailsDto) From {returned}}))
+
+        Dim line = TestDb.Rows("SELECT it_code, itc_batchno, idn_qty, idn_amount FROM deptissuedetl").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"K01", "B1"}, {line("it_code"), line("itc_batchno")})
+        Assert.Equal({1D, 50D}, {line("idn_qty"), line("idn_amount")})
+    End Sub
+
+    <Fact>
     Public Sub BlockOfTheMachineIsSavedUnderTheNextNumberAndShown()
         TestDb.StartPage()
         TestDb.Empty("equipmentblock")
