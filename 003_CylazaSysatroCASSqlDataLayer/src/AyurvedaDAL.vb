@@ -1226,8 +1226,9 @@ Public Class AyurvedaDAL
             _sqlstmt = _sqlstmt & "   PROC_COMPLETE_REMARKS,PTC_CONFIRM AS CONFIRMAPP,IP_NO,PDC_DESC  "
             _sqlstmt = _sqlstmt & " FROM AYURBOOKING,prodescription "
             _sqlstmt = _sqlstmt & " where PRODESCRIPTION.PD_CODE(+)=AYURBOOKING.PD_CODE "
+            _sqlstmt = _sqlstmt & " and BOOK_CANCEL<>'Y' "
             If Filter.Length > 0 Then
-                _sqlstmt = _sqlstmt & " and BOOK_CANCEL<>'Y' " & Filter.Trim
+                _sqlstmt = _sqlstmt & " " & Filter.Trim
             End If
             _sqlstmt = _sqlstmt & " order by BOOK_DATE ,BOOK_FRMTIME "
             _DBCommand.CommandText = _sqlstmt

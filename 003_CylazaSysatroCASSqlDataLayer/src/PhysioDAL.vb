@@ -537,7 +537,7 @@ Public Class PhysioDAL
 
             sSql = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
             _OleDbCommand.CommandText = sSql
-            Name = _OleDbCommand.ExecuteScalar
+            Name = Convert.ToString(_OleDbCommand.ExecuteScalar)
             If String.IsNullOrEmpty(Name) Then
                 Name = ""
             End If
@@ -1803,8 +1803,9 @@ Public Class PhysioDAL
             sSql += " FROM PHYSIOBOOKING,prodescription "
             sSql += " where PRODESCRIPTION.PD_CODE(+)=PHYSIOBOOKING.PD_CODE "
 
+            sSql += " and BOOK_CANCEL<>'Y' "
             If Filter.Length > 0 Then
-                sSql += " and BOOK_CANCEL<>'Y' " & Filter.Trim
+                sSql += " " & Filter.Trim
             End If
             sSql += " order by BOOK_DATE ,BOOK_FRMTIME "
 
