@@ -390,7 +390,7 @@ Partial Public Class TheaterDAL
             strSql &= "LabOutletName, "
             strSql &= "N.TC_NEEDTHRATE, "
             strSql &= "N.NSN_IDLETIME "
-            strSql &= "FROM outlet O, Nurseparam N, pharmacy P "
+            strSql &= "FROM outlet O, Nurseparam N "
             strSql &= "WHERE     O.OUC_TYPE = 'T' "
             strSql &= "AND O.OUC_STATUS = 'Y' "
             strSql &= "AND O.OU_CODE = N.OU_CODE "
