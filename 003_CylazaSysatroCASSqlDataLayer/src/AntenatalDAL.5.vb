@@ -192,10 +192,9 @@ Partial Public Class AntenatalDAL
                 Else
                     sqlStatement = "select gen_VisitReq_Slno('" & Now.Date.Year & "','" & Replace(CStr(HttpContext.Current.Session("hocode")), "'", "''") & "') from Dual"
                     oDbCommand.CommandText = sqlStatement
-                    ' gen_VisitReq_Slno is executed once for the null check and again to read the
-                    ' value, so it runs twice on this path.
-                    If Not IsDBNull(oDbCommand.ExecuteScalar) Then
-                        sVRQSlno = oDbCommand.ExecuteScalar()
+                    Dim VrqSlnoResult As Object = oDbCommand.ExecuteScalar
+                    If Not IsDBNull(VrqSlnoResult) Then
+                        sVRQSlno = VrqSlnoResult
                     Else
                         Dim dtIPD1 As Date = Now
                         Dim dtD1 As Date = dtIPD1.Date
