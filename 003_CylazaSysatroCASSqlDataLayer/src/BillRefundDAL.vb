@@ -83,8 +83,9 @@ Public Class BillRefundDAL
 
             cmd.CommandText = sqlQuery
 
-            If (Not IsDBNull(cmd.ExecuteScalar())) Then
-                refundno = cmd.ExecuteScalar()
+            Dim RefundNoResult As Object = cmd.ExecuteScalar()
+            If (Not IsDBNull(RefundNoResult)) Then
+                refundno = RefundNoResult
             End If
             Return refundno
         Catch ex As Exception
@@ -113,8 +114,9 @@ Public Class BillRefundDAL
 
             cmd.CommandText = sqlQuery
 
-            If (Not IsDBNull(cmd.ExecuteScalar())) Then
-                refundno = cmd.ExecuteScalar()
+            Dim RfSlnoResult As Object = cmd.ExecuteScalar()
+            If (Not IsDBNull(RfSlnoResult)) Then
+                refundno = RfSlnoResult
             End If
             Return refundno
         Catch ex As Exception
