@@ -37,7 +37,8 @@ Public Class CACodeBlueDAL
                 _OleDbCommand.CommandText = sSql
                 _OleDbCommand.Parameters.Clear()
                 _OleDbCommand.Parameters.AddWithValue("MH_CODE", HttpContext.Current.Session("hoCode") & "")
-                dbSLno = IIf(IsDBNull(_OleDbCommand.ExecuteScalar()), "", _OleDbCommand.ExecuteScalar())
+                Dim SlnoResult As Object = _OleDbCommand.ExecuteScalar()
+                dbSLno = IIf(IsDBNull(SlnoResult), "", SlnoResult)
 
                 If String.IsNullOrEmpty(dbSLno) Then
                     dbSLno = HttpContext.Current.Session("hoCode") & Right(Today.Year, 2) & "000001"
