@@ -247,7 +247,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("hoCode"))
-                    sMaxCanSlno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim CanSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxCanSlno = IIf(IsDBNull(CanSlnoResult), "", CanSlnoResult)
                     If String.IsNullOrEmpty(sMaxCanSlno) Then
                         sMaxCanSlno = CType(HttpContext.Current.Session("hoCode"), String) & Right(DateTime.Today.Year, 2) & "000001"
                     End If
@@ -256,7 +257,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("hoCode"))
-                    sMaxDietMarkslno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim DietMarkSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxDietMarkslno = IIf(IsDBNull(DietMarkSlnoResult), "", DietMarkSlnoResult)
                     If String.IsNullOrEmpty(sMaxDietMarkslno) Then
                         sMaxDietMarkslno = CType(HttpContext.Current.Session("hoCode"), String) & Right(DateTime.Today.Year, 2) & "000001"
                     End If
@@ -266,7 +268,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("OutletCode"))
-                    sMaxcmSlno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim CmSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxcmSlno = IIf(IsDBNull(CmSlnoResult), "", CmSlnoResult)
                     If String.IsNullOrEmpty(sMaxcmSlno) Then
                         sMaxcmSlno = "000001"
                     End If
@@ -550,7 +553,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("hoCode"))
-                    sMaxCanSlno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim CanSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxCanSlno = IIf(IsDBNull(CanSlnoResult), "", CanSlnoResult)
                     If String.IsNullOrEmpty(sMaxCanSlno) Then
                         sMaxCanSlno = CType(HttpContext.Current.Session("hoCode"), String) & Right(DateTime.Today.Year, 2) & "000001"
                     End If
@@ -559,7 +563,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("hoCode"))
-                    sMaxDietMarkslno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim DietMarkSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxDietMarkslno = IIf(IsDBNull(DietMarkSlnoResult), "", DietMarkSlnoResult)
                     If String.IsNullOrEmpty(sMaxDietMarkslno) Then
                         sMaxDietMarkslno = CType(HttpContext.Current.Session("hoCode"), String) & Right(DateTime.Today.Year, 2) & "000001"
                     End If
@@ -569,7 +574,8 @@ Public Class DietMarkDAL
                     cmd.CommandText = sQuery
                     cmd.Parameters.Clear()
                     AddParameter(cmd, HttpContext.Current.Session("OutletCode"))
-                    sMaxcmSlno = IIf(IsDBNull(cmd.ExecuteScalar), "", cmd.ExecuteScalar)
+                    Dim CmSlnoResult As Object = cmd.ExecuteScalar
+                    sMaxcmSlno = IIf(IsDBNull(CmSlnoResult), "", CmSlnoResult)
                     If String.IsNullOrEmpty(sMaxcmSlno) Then
                         sMaxcmSlno = "000001"
                     End If
