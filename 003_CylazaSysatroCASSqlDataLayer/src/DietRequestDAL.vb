@@ -46,7 +46,8 @@ Public Class DietRequestDAL
                 cmd.Parameters.AddWithValue("?", DbValue(System.Web.HttpContext.Current.Session("hoCode")))
                 ' A DBNull result leaves the serial empty, and Save then returns False without
                 ' inserting anything.
-                strslno = IIf(IsDBNull(cmd.ExecuteScalar()), "", cmd.ExecuteScalar())
+                Dim SlnoResult As Object = cmd.ExecuteScalar()
+                strslno = IIf(IsDBNull(SlnoResult), "", SlnoResult)
                 If strslno <> "" Then
                     With DTDietReq
                         ' The parameter left over from the serial-number query must be cleared
