@@ -347,7 +347,8 @@ Public Class InPatDietBookingDAL
                         ' current year and the DTO's hospital.
                         sqlQueryString = "select GEN_CANDIETBOOK_SLNO('" & DateTime.Now.Year & "','" & SqlText(_dietBookedDto.HospitalCode) & "') from dual"
                         objOleComm.CommandText = sqlQueryString
-                        instdbno = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+                        Dim DbnoResult As Object = objOleComm.ExecuteScalar()
+                        instdbno = IIf(IsDBNull(DbnoResult), "", DbnoResult)
 
                         ' The same-day master is dated CpCurdate for both its from and to dates,
                         ' and carries dbc_ReqToday Y and DBC_AutoRepeatReqrd N.
@@ -482,7 +483,8 @@ Public Class InPatDietBookingDAL
                 ' back.
                 sqlQueryString = "select GEN_CANDIETBOOK_SLNO('" & DateTime.Now.Year & "','" & SqlText(_dietBookedDto.HospitalCode) & "') from dual"
                 objOleComm.CommandText = sqlQueryString
-                _dietBookedDto.DietBookSlNo = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+                Dim DietBookSlnoResult As Object = objOleComm.ExecuteScalar()
+                _dietBookedDto.DietBookSlNo = IIf(IsDBNull(DietBookSlnoResult), "", DietBookSlnoResult)
 
                 sqlQueryString = "INSERT INTO DIETBOOKINGMAST "
                 sqlQueryString += "(PT_NO, DBD_DATE, DBD_TODATE, DBD_CANDDATE, US_CODE,"
@@ -566,7 +568,8 @@ Public Class InPatDietBookingDAL
                 ' takes the hospital code.
                 sp_max_sql = " select GEN_SPECIALDIET_SLNO(" & DateTime.Today.Year & ") from dual "
                 objOleComm.CommandText = sp_max_sql
-                sp_slno = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+                Dim SpSlnoResult As Object = objOleComm.ExecuteScalar()
+                sp_slno = IIf(IsDBNull(SpSlnoResult), "", SpSlnoResult)
                 ' This runs inside the open transaction but reads on a separate connection, so the
                 ' bookings inserted above are not yet visible to it. SDC_PREVDIET therefore
                 ' records the diet of the highest booking committed before this call.
@@ -727,7 +730,8 @@ Public Class InPatDietBookingDAL
                         sqlQueryString = "select GEN_CANDIETBOOK_SLNO('" & DateTime.Now.Year & "','" & SqlText(_dietBookedDto.HospitalCode) & "') from dual"
                         objOleComm.CommandText = sqlQueryString
 
-                        dbs = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+                        Dim DbsResult As Object = objOleComm.ExecuteScalar()
+                        dbs = IIf(IsDBNull(DbsResult), "", DbsResult)
 
                         sqlQueryString = "INSERT INTO DIETBOOKINGMAST "
                         sqlQueryString += "(PT_NO, DBD_DATE, DBD_TODATE, DBD_CANDDATE, US_CODE,"
@@ -2192,7 +2196,8 @@ Public Class InPatDietBookingDAL
 
             sp_max_sql = " select GEN_SPECIALDIET_SLNO(" & DateTime.Today.Year & ") from dual "
             objOleComm.CommandText = sp_max_sql
-            sp_slno = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+            Dim SpSlnoResult As Object = objOleComm.ExecuteScalar()
+            sp_slno = IIf(IsDBNull(SpSlnoResult), "", SpSlnoResult)
             ' As in InsertDietRequest, this read goes through its own connection and sees
             ' committed bookings only.
             sp_sql = GetPrevDiet(_NPODto.IP_NO)
@@ -2271,7 +2276,8 @@ Public Class InPatDietBookingDAL
 
             sp_max_sql = " select GEN_SPECIALDIET_SLNO(" & DateTime.Today.Year & ") from dual "
             objOleComm.CommandText = sp_max_sql
-            sp_slno = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+            Dim SpSlnoResult As Object = objOleComm.ExecuteScalar()
+            sp_slno = IIf(IsDBNull(SpSlnoResult), "", SpSlnoResult)
             ' The previous diet is read before the cancel updates below. Because the read uses its
             ' own connection, it would not see those updates even if it ran afterwards, so the
             ' value reflects the bookings as committed before the NPO.
@@ -2368,7 +2374,8 @@ Public Class InPatDietBookingDAL
                             Dim InPatDietBookingDto As New InPatDietBookingDto
                             sp_max_sql = "select GEN_CANDIETBOOK_SLNO('" & DateTime.Now.Year & "','" & SqlText(HttpContext.Current.Session("hoCode")) & "') from dual"
                             objOleComm.CommandText = sp_max_sql
-                            InPatDietBookingDto.DietBookSlNo = IIf(IsDBNull(objOleComm.ExecuteScalar()), "", objOleComm.ExecuteScalar())
+                            Dim DietBookSlnoResult As Object = objOleComm.ExecuteScalar()
+                            InPatDietBookingDto.DietBookSlNo = IIf(IsDBNull(DietBookSlnoResult), "", DietBookSlnoResult)
 
 
                             ' Copies the master under a new serial number with DBC_CANCEL forced
