@@ -324,8 +324,9 @@ Partial Public Class LabPortalDAL
                     strSQL = "SELECT GEN_BILLNO('" & billingDto.OuCode & "','" & billingDto.billType & "','" & "N" & "','" & _
                             billingDto.billMode & "','" & billsrno & "') FROM DUAL"
                     cmd.CommandText = strSQL
-                    If Not (IsDBNull(cmd.ExecuteScalar)) Then
-                        billingDto.BillNo = cmd.ExecuteScalar
+                    Dim BillNoResult As Object = cmd.ExecuteScalar
+                    If Not (IsDBNull(BillNoResult)) Then
+                        billingDto.BillNo = BillNoResult
                     Else
                         billingDto.BillNo = "000001"
                     End If
