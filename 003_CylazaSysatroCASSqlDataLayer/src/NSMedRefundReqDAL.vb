@@ -297,7 +297,8 @@ Public Class NSMedRefundReqDAL
             strSelect = "select  f_mretreqmast_slno (" & SlYear & ",?) from dual"
             objComm.Parameters.AddWithValue("?", If(_mhcode, ""))
             objComm.CommandText = strSelect
-            strRetvalue = IIf(IsDBNull(objComm.ExecuteScalar), "", objComm.ExecuteScalar)
+            Dim SlnoResult As Object = objComm.ExecuteScalar
+            strRetvalue = IIf(IsDBNull(SlnoResult), "", SlnoResult)
             ' When the function returns nothing, numbering starts at 1 for the year. For
             ' example, code "P" and 2025 give "P25000001".
             If String.IsNullOrEmpty(strRetvalue) Then
@@ -328,7 +329,8 @@ Public Class NSMedRefundReqDAL
             strSelect = "select  f_MRETREQ_NO(?) from dual"
             objComm.Parameters.AddWithValue("?", If(_mhcode, ""))
             objComm.CommandText = strSelect
-            strRetvalue = IIf(IsDBNull(objComm.ExecuteScalar), "", objComm.ExecuteScalar)
+            Dim ReqNoResult As Object = objComm.ExecuteScalar
+            strRetvalue = IIf(IsDBNull(ReqNoResult), "", ReqNoResult)
             ' Val reads leading digits and pads to at least six characters, so 42 becomes
             ' "000042". Longer numbers are not truncated.
             strRetvalue = Val(strRetvalue).ToString().PadLeft(6, "0"c)
