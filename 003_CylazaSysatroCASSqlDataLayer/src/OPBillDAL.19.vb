@@ -255,8 +255,9 @@ Partial Public Class OPBillDAL
             command.Connection = connection
             sqlquery = "Select GEN_REFUND_NO( '" & Replace(bmcacr, "'", "''") & "','" & Replace(cncode, "'", "''") & "','" & Replace(blcbillno, "'", "''") & "') from dual"
             command.CommandText = sqlquery
-            If Not IsDBNull(command.ExecuteScalar) Then
-                blcRFNO = command.ExecuteScalar
+            Dim RefundNoResult As Object = command.ExecuteScalar
+            If Not IsDBNull(RefundNoResult) Then
+                blcRFNO = RefundNoResult
             End If
 
 
@@ -305,8 +306,9 @@ Partial Public Class OPBillDAL
             command.Connection = connection
             sqlquery = "Select GEN_RFSLNO( '" & Replace(finyear, "'", "''") & "','" & Replace(mhcode, "'", "''") & "') from dual"
             command.CommandText = sqlquery
-            If Not IsDBNull(command.ExecuteScalar) Then
-                blcRFNO = command.ExecuteScalar
+            Dim RfSlnoResult As Object = command.ExecuteScalar
+            If Not IsDBNull(RfSlnoResult) Then
+                blcRFNO = RfSlnoResult
             End If
 
 
