@@ -24,8 +24,9 @@ Partial Public Class PharmacyDAL
             CmdOlecm.CommandText = strsql
             ' A null code is sent as an empty string, which Oracle receives as NULL.
             CmdOlecm.Parameters.AddWithValue("?", If(HoCode, ""))
-            If Not IsDBNull(CmdOlecm.ExecuteScalar()) Then
-                AdvNo = CmdOlecm.ExecuteScalar()
+            Dim AdvNoResult As Object = CmdOlecm.ExecuteScalar()
+            If Not IsDBNull(AdvNoResult) Then
+                AdvNo = AdvNoResult
             Else
                 AdvNo = ""
             End If
@@ -62,8 +63,9 @@ Partial Public Class PharmacyDAL
             strsql = "Select FIND_OPADVANCE(?) from dual"
             CmdOlecm.CommandText = strsql
             CmdOlecm.Parameters.AddWithValue("?", If(HoCode, ""))
-            If Not IsDBNull(CmdOlecm.ExecuteScalar()) Then
-                AdvNo = CmdOlecm.ExecuteScalar()
+            Dim AdvSlnoResult As Object = CmdOlecm.ExecuteScalar()
+            If Not IsDBNull(AdvSlnoResult) Then
+                AdvNo = AdvSlnoResult
             Else
                 AdvNo = ""
             End If
