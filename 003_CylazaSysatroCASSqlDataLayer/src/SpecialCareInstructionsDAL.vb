@@ -89,8 +89,9 @@ Public Class SpecialCareInstructionsDAL
                 cmd.CommandText = sccslno
                 ' A null DTO field is sent as an empty string, which Oracle stores as NULL.
                 cmd.Parameters.AddWithValue("MhCode", If(_Dto.MultiHospitalCode, ""))
-                If Not IsDBNull(cmd.ExecuteScalar()) Then
-                    _Dto.SccSlNo = CType(cmd.ExecuteScalar(), String)
+                Dim SlnoResult As Object = cmd.ExecuteScalar()
+                If Not IsDBNull(SlnoResult) Then
+                    _Dto.SccSlNo = CType(SlnoResult, String)
                 Else
                     ' Fallback serial: the four-digit year followed by "000001", ten characters in
                     ' all.
