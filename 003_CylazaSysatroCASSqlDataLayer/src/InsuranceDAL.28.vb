@@ -453,7 +453,11 @@ Partial Public Class InsuranceDAL
             If Flag = "M" Then
                 ' EMID is the largest existing EMID plus one, so with 41 as the largest the
                 ' new mail gets 42. On an empty table MAX yields NULL, and the DBNull check
-                ' turns that into 1.
+                ' turns that into 1. The table lock is held until commit or rollback, so
+                ' concurrent sends read the largest EMID one after another.
+                sql = "LOCK TABLE EMAILS IN EXCLUSIVE MODE"
+                dbCommand.CommandText = sql
+                dbCommand.ExecuteNonQuery()
                 sql = "SELECT MAX(nvl(EMID,0))+1 FROM EMAILS "
                 dbCommand.CommandText = sql
                 If Not IsDBNull(dbCommand.ExecuteScalar()) Then
