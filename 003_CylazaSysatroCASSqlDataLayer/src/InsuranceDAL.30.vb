@@ -84,6 +84,10 @@ Partial Public Class InsuranceDAL
                     DBCommand.CommandText = QueryStr
                     DBCommand.ExecuteNonQuery()
                 End If
+                ' Held until commit or rollback, so concurrent saves read the next IQN_SEQUENCE
+                ' below one after another.
+                DBCommand.CommandText = "LOCK TABLE INS_QUERY IN EXCLUSIVE MODE"
+                DBCommand.ExecuteNonQuery()
                 If Flag = "W" Then
                     If Flag = "W" Then
                         QueryStr = "SELECT MAX(IQN_SEQUENCE)IQN_SEQUENCE FROM ( "
