@@ -383,6 +383,9 @@ Partial Public Class DischargeSummaryDAL
             ' refers to it.
             If iDSl = 0 Then
                 _OleDbCommand.Parameters.Clear()
+                sSql = " LOCK TABLE " & sClinicalUser & "dischargesummary IN EXCLUSIVE MODE "
+                _OleDbCommand.CommandText = sSql
+                _OleDbCommand.ExecuteNonQuery()
                 sSql = " select nvl(max(DS_SLNO),0)+1 from   " & sClinicalUser & "dischargesummary "
                 _OleDbCommand.CommandText = sSql
                 iDSl = _OleDbCommand.ExecuteScalar
