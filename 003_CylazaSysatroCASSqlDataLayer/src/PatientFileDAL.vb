@@ -257,6 +257,9 @@ Public Class PatientFileDAL
             ' The new summary and the attachment below share one transaction, so a failed
             ' attachment insert also removes the newly created summary.
             If DSSlno = 0 Then
+                sSqlStr = " LOCK TABLE " & sClinicalUser & "dischargesummary IN EXCLUSIVE MODE "
+                sqlcmd.CommandText = sSqlStr
+                sqlcmd.ExecuteNonQuery()
                 sSqlStr = " select nvl(max(DS_SLNO),0)+1 from   " & sClinicalUser & "dischargesummary "
                 sqlcmd.CommandText = sSqlStr
                 DSSlno = sqlcmd.ExecuteScalar()
