@@ -113,6 +113,9 @@ Partial Public Class IPDischargeDAL
                 ocmd.ExecuteNonQuery()
             Else
                 '---- adding new record to DISCHARGESUMMARY table
+                sSql = " LOCK TABLE " & sClinicalUser & "DISCHARGESUMMARY IN EXCLUSIVE MODE "
+                ocmd.CommandText = sSql
+                ocmd.ExecuteNonQuery()
                 sSql = " SELECT NVL (MAX (DS_SLNO), 0) + 1 MAXNO FROM " & sClinicalUser & "DISCHARGESUMMARY "
                 ocmd.CommandText = sSql
                 iSlno = CLng(ocmd.ExecuteScalar())
