@@ -47,6 +47,9 @@ Partial Public Class IPDischargeDAL
             If mode.Length <= 0 Then
                 ' On an empty table nvl turns the null max into 0, so the first summary gets
                 ' number 1.
+                SqlString = " LOCK TABLE " + sClinicalUser + "dischargesummary IN EXCLUSIVE MODE "
+                oCommand.CommandText = SqlString
+                oCommand.ExecuteNonQuery()
                 SqlString = " select nvl(max(DS_SLNO),0)+1 from   " + sClinicalUser + "dischargesummary "
                 oCommand.CommandText = SqlString
                 dsslno = CStr(oCommand.ExecuteScalar)
