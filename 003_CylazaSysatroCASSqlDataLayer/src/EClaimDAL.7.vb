@@ -71,6 +71,8 @@ Partial Public Class EClaimDAL
                     If _EClaimSaveDto.smodule = "IPC" Then
                         ' The aggregate query always returns one row, and Nvl turns an empty table
                         ' into a first key of 1.
+                        objOleDbcommand.CommandText = "LOCK TABLE Dischargesummary IN EXCLUSIVE MODE"
+                        objOleDbcommand.ExecuteNonQuery()
                         strQuery = "Select Nvl(Max(Ds_Slno),0)+1 PrimKey From Dischargesummary"
                     Else
                         ' Outpatient keys step by 2 from the highest existing key; for example, a
