@@ -78,6 +78,9 @@ Partial Public Class DischargeSummaryDAL
             If Mode.Length = 0 Then
                 ' nvl turns an empty table's max into 0, so the first summary gets serial 1. If
                 ' the current max is 41, the new row gets 42.
+                sSql = " LOCK TABLE " & sClinicalUser & "dischargesummary IN EXCLUSIVE MODE "
+                cmd.CommandText = sSql
+                cmd.ExecuteNonQuery()
                 sSql = " select nvl(max(DS_SLNO),0)  as DSSlNo from " & sClinicalUser & "dischargesummary "
 
                 cmd.CommandText = sSql
