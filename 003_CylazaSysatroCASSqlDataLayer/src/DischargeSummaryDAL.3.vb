@@ -140,6 +140,9 @@ Partial Public Class DischargeSummaryDAL
 
             If (Mode.Length = 0) Then
 
+                sSQL = " LOCK TABLE " & sClinicalUser & "dischargesummary IN EXCLUSIVE MODE "
+                cmd.CommandText = sSQL
+                cmd.ExecuteNonQuery()
                 sSQL = " select nvl(max(DS_SLNO),0)  as DSSlNo from " & sClinicalUser & "dischargesummary "
                 cmd.CommandText = sSQL
                 NewDsSlNo = cmd.ExecuteScalar() + 1
