@@ -74,6 +74,9 @@ Partial Public Class DentalOrderingDAL
             ' The next serial is the highest GI_SLNO plus one, and nvl makes an empty table start
             ' at 1. For example, a highest value of 41 gives 42. It is read inside the
             ' transaction, after the consultation save.
+            sSql = " LOCK TABLE " & sClinicalUser & "periodonticsconsult IN EXCLUSIVE MODE"
+            cmd.CommandText = sSql
+            cmd.ExecuteNonQuery()
             sSql = " SELECT nvl(max(GI_SLNO),0)+1 SLNO"
             sSql = sSql & " FROM  " & sClinicalUser & " periodonticsconsult   "
             cmd.CommandText = sSql
