@@ -242,7 +242,7 @@ Partial Public Class EClaimDAL
                 xmlWriter.WriteStartElement("Activity")
                 xmlWriter.WriteElementString("ID", _CeedDTOItem.ProcedureCode)
                 xmlWriter.WriteElementString("CodeTerm", "CPT4v2012")
-                xmlWriter.WriteElementString("Start", _CeedDTOItem.Start.ToString("dd/MM/yyyy hh:mm", CultureInfo.InvariantCulture))
+                xmlWriter.WriteElementString("Start", _CeedDTOItem.Start.ToString("dd/MM/yyyy HH:mm", CultureInfo.InvariantCulture))
                 ' An item with no InvId gets the same "1" placeholder used for missing database
                 ' values.
                 If _CeedDTOItem.InvId <> "" Then
