@@ -39,7 +39,7 @@ Partial Public Class SampleCollectionDAL
             Dim lstSerNo As List(Of String) = (From samplecoll In ListSampleCollectionDosPrint _
                                               Select samplecoll.TSC_PDCODESUB).Distinct.ToList
 
-            lstrPrintcode = lstSerNo(0).ToString & rdmintValue & Date.Now.ToString("hhmmss").Trim
+            lstrPrintcode = lstSerNo(0).ToString & rdmintValue & Date.Now.ToString("HHmmss").Trim
 
             sSql = " DELETE FROM  DOSDETLPRINTLIST WHERE DPC_PRINTCODE = ? "
 
