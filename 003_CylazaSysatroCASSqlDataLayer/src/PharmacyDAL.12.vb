@@ -183,16 +183,18 @@ Partial Public Class PharmacyDAL
             sSQL += " from OPBillDiagnosis A,ICDSCODES B,DRICD DR "
             sSQL += " where A.PT_NO = ?"
             sSQL += " AND A.ICD_CODE = B.IC_CODE "
-            ' DRICD is outer-joined, so favourite is 'Y' when any DRICD row exists for the code
-            ' and 'N' when none does. DISTINCT folds the duplicates that several DRICD rows would
-            ' create.
+            ' DRICD is outer-joined on the code and the doctor, so favourite is 'Y' when DoCode
+            ' has the code among his favourites and 'N' when he has not. DISTINCT folds the
+            ' duplicates that several DRICD rows would create.
             sSQL += " AND A.ICD_CODE = DR.IC_CODE(+) "
+            sSQL += " AND DR.DO_CODE(+) = ? "
             sSQL += " AND A.ODC_MHCODE = ? "
             ' Rows whose ODN_PRINCIPAL is NULL take level 2 and sort with those holding 2.
             sSQL += " order by ICD_LEVEL "
             cmd.CommandText = sSQL
             cmd.Parameters.AddWithValue("?", If(PatientNo, ""))
             cmd.Parameters.AddWithValue("?", If(PatientNo, ""))
+            cmd.Parameters.AddWithValue("?", If(DoCode, "").Trim)
             ' A missing session value becomes an empty string rather than Nothing.
             cmd.Parameters.AddWithValue("?", CStr(System.Web.HttpContext.Current.Session("hoCode")) & "")
             Using objReader As OleDbDataReader = cmd.ExecuteReader
