@@ -179,7 +179,7 @@ Partial Public Class PharmacyDAL
             sSQL += " B.ICC_DESC ICD_DESC,B.ICC_VERSION ICD_VERSION,decode(DR.do_code,null,'N','Y') favourite,NVL(B.ICC_ICDEXCLUDE,'N') IcdExcluded, "
             ' This subquery's "?" comes first in the text, so the first PatientNo parameter binds
             ' here and the second binds to A.PT_NO.
-            sSQL += " NVL((SELECT OPC_VERIFY FROM " + clincialUser + " OPDIAGNOSIS C WHERE PT_NO = ? AND C.ICD_CODE = A.ICD_CODE),'N') AS OPC_VERIFY "
+            sSQL += " NVL((SELECT OPC_VERIFY FROM " + clincialUser + " OPDIAGNOSIS C WHERE PT_NO = ? AND C.ICD_CODE = A.ICD_CODE AND ROWNUM = 1),'N') AS OPC_VERIFY "
             sSQL += " from OPBillDiagnosis A,ICDSCODES B,DRICD DR "
             sSQL += " where A.PT_NO = ?"
             sSQL += " AND A.ICD_CODE = B.IC_CODE "
