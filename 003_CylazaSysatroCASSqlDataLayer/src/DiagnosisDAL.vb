@@ -331,7 +331,7 @@ Public Class DiagnosisDAL
 
             If CallFrom = "InsuranceDL" Then
                 sMySql &= " ,NVL((SELECT PCC_COMPLAINTS FROM PATIENTCOMPLAINTS "
-                sMySql &= " WHERE PATIENTCOMPLAINTS.VSC_SLNO = D.VSC_SLNO AND PATIENTCOMPLAINTS.PT_NO = " & Param(OleDbCommand, PatientNo) & "),'') AS Complaints "
+                sMySql &= " WHERE PATIENTCOMPLAINTS.VSC_SLNO = D.VSC_SLNO AND PATIENTCOMPLAINTS.PT_NO = " & Param(OleDbCommand, PatientNo) & " AND ROWNUM = 1),'') AS Complaints "
             End If
 
 
