@@ -124,6 +124,21 @@ Public Class PharmacyBLLTests
     End Sub
 
     <Fact>
+    Public Sub BillDiagnosisIsFavouriteOnlyForTheDoctorWhoKeepsIt()
+        TestDb.StartPage()
+        TestDb.Empty("opbilldiagnosis", "icdscodes", "dricd", "opdiagnosis")
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_version, icc_desc) VALUES ('J06.9', '10', 'ACUTE UPPER RESPIRATORY INFECTION'), ('R50.9', '10', 'FEVER, UNSPECIFIED')")
+        TestDb.Exec("INSERT INTO opbilldiagnosis (pt_no, icd_code, odn_principal, odc_mhcode) VALUES ('P001', 'J06.9', 1, '01'), ('P001', 'R50.9', 2, '01')")
+        TestDb.Exec("INSERT INTO dricd (do_code, icc_version, ic_code) VALUES ('D001', '10', 'R50.9'), ('D002', '10', 'J06.9')")
+
+        Dim found As DataTable = New PharmacyBLL().LoadDirectICD("P001", "D001", "OPC", "1", "B1")
+
+        Assert.Equal(2, found.Rows.Count)
+        Assert.Equal("N", found.Select("ICD_CODE = 'J06.9'")(0)("favourite"))
+        Assert.Equal("Y", found.Select("ICD_CODE = 'R50.9'")(0)("favourite"))
+    End Sub
+
+    <Fact>
     Public Sub InsurancePolicyIsNumberedInTheYear()
         TestDb.StartPage()
         TestDb.Empty("patinsurance")
