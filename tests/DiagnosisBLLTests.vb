@@ -90,4 +90,23 @@ Public Class DiagnosisBLLTests
         Assert.Equal("COUGH FOR 3 DAYS", found.Rows(0)("Complaints"))
     End Sub
 
+    <Fact>
+    Public Sub TheClaimReviewerReadsTheDiagnosesOfAVisitWhereTwoDoctorsGaveComplaints()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Empty("diagnolinkstatus", "patientcomplaints")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code) VALUES ('V001', 'P001', 'D002', $1, '01')", Visited)
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D002', 'MEERA NAIR')")
+        Dim second As OpConsultDto = Consult()
+        second.DoctorCode = "D002"
+        Assert.True(New DiagnosisBLL().Save(New List(Of DiagnosisDto) From {Coded("J06.9", 1)}, Consult(), "", "OPC", "OC001", "InsuranceDL", "COUGH FOR 3 DAYS", 1))
+        Assert.True(New DiagnosisBLL().Save(New List(Of DiagnosisDto) From {Coded("R50.9", 1)}, second, "", "OPC", "OC002", "InsuranceDL", "FEVER SINCE MORNING", 1))
+
+        Dim found As DataTable = New DiagnosisBLL().LoadDiagnosis("P001", 1, "D001", "InsuranceDL")
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("J06.9", found.Rows(0)("ICD_CODE"))
+        Assert.Contains(CStr(found.Rows(0)("Complaints")), {"COUGH FOR 3 DAYS", "FEVER SINCE MORNING"})
+    End Sub
+
 End Class
