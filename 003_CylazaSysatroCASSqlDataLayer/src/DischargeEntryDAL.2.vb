@@ -120,6 +120,8 @@ Partial Public Class DischargeEntryDAL
             If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Patient Discharge entry", ex)
+        Finally
+            _sqlCon.Dispose()
         End Try
     End Function
 
