@@ -123,12 +123,11 @@ Partial Public Class CrmDAL
             ' are removed before new ones are added.
             _OleDbCommand.Parameters.Clear()
 
-            ' Only the column is upper-cased. The parameter is trimmed but not upper-cased, so
-            ' a match needs the caller to pass upper-case text. An empty table means no policy
-            ' of that name exists.
+            ' The column and the trimmed parameter are both upper-cased, so the name matches in
+            ' any case. An empty table means no policy of that name exists.
             Str_Query = "SELECT SLA_CODE FROM CRMSLAPOLICYMAST WHERE UPPER(SLC_POLICYNAME)=?"
             ' OLE DB binds ? placeholders by position, not by the name given here.
-            _OleDbCommand.Parameters.AddWithValue("SLC_POLICYNAME", policy.Trim)
+            _OleDbCommand.Parameters.AddWithValue("SLC_POLICYNAME", policy.Trim.ToUpper)
 
             _OleDbCommand.CommandText = Str_Query
             Using Obj_DataReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
