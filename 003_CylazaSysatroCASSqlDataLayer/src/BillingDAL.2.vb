@@ -123,9 +123,9 @@ Partial Public Class BillingDAL
                 End If
                 sqlstr = sqlstr & " (PROCATEGORY.PCC_DESC LIKE '%' || ? || '%')"
                 cmd.Parameters.AddWithValue("?", If(Searchval, ""))
-                ' Caps the category list at 50 rows.
-                sqlstr = sqlstr & " AND ROWNUM <= 50"
                 sqlstr = sqlstr & "  ORDER BY  PROCATEGORY.PCC_DESC ASC "
+                ' Caps the category list at the first 50 rows by description.
+                sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM <= 50"
             End If
             cmd.CommandText = sqlstr
 
