@@ -167,10 +167,8 @@ Partial Public Class CollectionDAL
                     Cmd.Parameters.Add("?", Data.OleDb.OleDbType.VarChar).Value = sWord
                     Cmd.Parameters.Add("?", Data.OleDb.OleDbType.VarChar).Value = sWord
                 End If
-                ' Oracle applies ROWNUM before ORDER BY, so these are any 50 matches sorted by
-                ' name, not the first 50 by name.
-                sSql &= " AND ROWNUM <= 50"
                 sSql &= " ORDER BY INITCAP(DOC_NAME) "
+                sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             Else
                 sSql = " SELECT PT_NO,PTC_PTNAME,PTC_EMAIL,PTC_LOPHONE,PTC_MOBILE FROM PATIENT "
                 sSql &= "  WHERE 1=1 "
@@ -179,8 +177,8 @@ Partial Public Class CollectionDAL
                     Cmd.Parameters.Add("?", Data.OleDb.OleDbType.VarChar).Value = sWord
                     Cmd.Parameters.Add("?", Data.OleDb.OleDbType.VarChar).Value = sWord
                 End If
-                sSql &= " AND ROWNUM <= 50"
                 sSql &= " ORDER BY PT_NO "
+                sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             End If
 
             Cmd.CommandText = sSql
