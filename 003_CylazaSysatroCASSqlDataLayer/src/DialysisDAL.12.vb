@@ -251,10 +251,8 @@ Partial Public Class DialysisDAL
                 ' LIKE.
                 cmd.Parameters.AddWithValue("?", searchVal.ToUpper.Replace(",", " "))
             End If
-            ' Oracle assigns ROWNUM before ORDER BY, so the 50 rows are picked first and only
-            ' then sorted by description.
-            strSql &= " AND ROWNUM <= 50 "
             strSql &= " ORDER BY OUC_DESC Asc"
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             cmd.CommandText = strSql
 
             Using dr As OleDb.OleDbDataReader = cmd.ExecuteReader()
