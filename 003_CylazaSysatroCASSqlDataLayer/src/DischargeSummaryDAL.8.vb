@@ -60,11 +60,8 @@ Partial Public Class DischargeSummaryDAL
             cmd.Connection = cn
             Dim sQry As String = ""
             sQry = " SELECT EM_CODE,EMC_NAME,employmast.DS_CODE DS_CODE,DSC_DESC,employmast.EMC_ALIAS FROM employmast,DesigMAST where "
-            ' Oracle applies ROWNUM before ORDER BY, so at most 49 rows are taken in read order
-            ' and then sorted by name. They are not the first 49 names alphabetically.
-            sQry = sQry & "   rownum < 50 "
             ' The outer join keeps employees without a designation, giving them a null DSC_DESC.
-            sQry = sQry & " AND employmast.DS_CODE=DesigMAST.DS_CODE(+) "
+            sQry = sQry & " employmast.DS_CODE=DesigMAST.DS_CODE(+) "
             If Filter <> "" Then
                 sQry = sQry & " and EMC_NAME LIKE ?"
                 ' Filter "ram" binds "%RAM%". LIKE compares case-sensitively, so only names stored
@@ -78,6 +75,7 @@ Partial Public Class DischargeSummaryDAL
             ' A null EML_ACTIVE counts as inactive.
             sQry = sQry & "  AND NVL(EMPLOYMAST.EML_ACTIVE,'F') <> 'F'"
             sQry = sQry & " ORDER BY  EMC_NAME ASC "
+            sQry = "SELECT * FROM (" & sQry & ") WHERE ROWNUM < 50"
             cmd.CommandText = sQry
             Using dr As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(dr)
