@@ -434,16 +434,15 @@ Partial Public Class EClaimDAL
             cn.Open()
             cmd.Connection = cn
             If Paramtype = "Icd" Then
-                ' At most 50 rows come back. Oracle applies rownum before Order By, so the
-                ' sort orders only those 50 matches. The input is upper-cased and given a
-                ' trailing "%" for a prefix match, and any "%" or "_" the user types also acts
+                ' At most 50 rows come back, the first 50 by code. The input is upper-cased
+                ' and given a trailing "%" for a prefix match, and any "%" or "_" the user types also acts
                 ' as a wildcard.
-                sSql = "select  IC_CODE,Initcap(ICC_DESC) ICC_DESC from Icdscodes where rownum<=50 AND IC_CODE like ? order by IC_CODE "
+                sSql = "select * from (select  IC_CODE,Initcap(ICC_DESC) ICC_DESC from Icdscodes where IC_CODE like ? order by IC_CODE ) where rownum<=50 "
                 cmd.Parameters.AddWithValue("IcCode", Paramval.ToString().ToUpper() & "%")
             ElseIf Paramtype = "Diagnosis" Then
                 ' Both sides are upper-cased here, so the description match ignores case. The
                 ' IC_CODE branch compares the column as stored.
-                sSql = "select  IC_CODE,Initcap(ICC_DESC) ICC_DESC from Icdscodes where rownum<=50 AND upper(ICC_DESC) like ? order by ICC_DESC "
+                sSql = "select * from (select  IC_CODE,Initcap(ICC_DESC) ICC_DESC from Icdscodes where upper(ICC_DESC) like ? order by ICC_DESC ) where rownum<=50 "
                 cmd.Parameters.AddWithValue("IccDesc", Paramval.ToString().ToUpper() & "%")
             End If
             cmd.CommandText = sSql
