@@ -1214,12 +1214,13 @@ Public Class EMRItemDAL
                     sSql += " and upper(TMC_DESC || ' '|| TMC_KEYWORD ) "
                 End If
 
-                sSql = sSql & "like '%" & sSearchWord & "%' AND ROWNUM <= 50 "
+                sSql = sSql & "like '%" & sSearchWord & "%' "
                 If bKeywordOnly Then
                     sSql = sSql & " Order by instr(TMC_KEYWORD,'" & sSearchWord & "'),TMC_KEYWORD ASC"
                 Else
                     sSql = sSql & " Order by instr(TMC_DESC,'" & sSearchWord & "'),TMC_DESC  ASC"
                 End If
+                sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             ElseIf dpCode = "" Then
                 sSql = " select TMN_SLNO,TMC_DESC,TMC_KEYWORD,TMC_STATUS from templatemast where  "
                 sSql = sSql & " TMC_STATUS='Y' "
@@ -1235,12 +1236,13 @@ Public Class EMRItemDAL
                     sSql += " and upper(TMC_DESC || ' '|| TMC_KEYWORD ) "
                 End If
 
-                sSql = sSql & "  like '%" & sSearchWord & "%' AND ROWNUM <= 50 "
+                sSql = sSql & "  like '%" & sSearchWord & "%' "
                 If bKeywordOnly Then
                     sSql = sSql & " Order by instr(TMC_KEYWORD,'" & sSearchWord & "'),TMC_KEYWORD ASC"
                 Else
                     sSql = sSql & " Order by instr(TMC_DESC,'" & sSearchWord & "'),TMC_DESC  ASC"
                 End If
+                sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             Else
 
                 sSql = "SELECT templatemast.TMN_SLNO As TMN_SLNO,"
@@ -1564,7 +1566,7 @@ Public Class EMRItemDAL
             If sFrom <> "Master" Then
                 sSql = sSql & " and TMC_STATUS='Y' "
             End If
-            sSql = sSql & " and (upper(TMC_MAINDESC ) like '%" & sSearchWord & "%') ) where ROWNUM <= 50 Order by TMC_MAINDESC ASC"
+            sSql = sSql & " and (upper(TMC_MAINDESC ) like '%" & sSearchWord & "%') Order by TMC_MAINDESC ASC) where ROWNUM <= 50 "
 
             cmd.CommandText = sSql
             Using dr As OleDbDataReader = cmd.ExecuteReader
