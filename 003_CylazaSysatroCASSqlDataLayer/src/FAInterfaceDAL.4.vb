@@ -297,15 +297,15 @@ Partial Public Class FAInterfaceDAL
             strQuery = strQuery & " and mh_code =?"
             objOleDbCommand.Parameters.AddWithValue("mh_code", Convert.ToString(HttpContext.Current.Session("hoCode")))
             If SearchVal <> "" Then
-                ' ROWNUM is applied before ORDER BY, so a search returns up to 50 matching rows
-                ' picked before sorting, not the first 50 by description. With no search value
-                ' there is no cap.
-                strQuery = strQuery & "  and UPPER(CACC_DESC) like ? and rownum<=50   "
+                ' A search returns the first 50 matching rows by description (the cap is taken
+                ' after the sort below). With no search value there is no cap.
+                strQuery = strQuery & "  and UPPER(CACC_DESC) like ?   "
                 ' Both sides are upper-cased, so the match ignores case; "cash" becomes "%CASH%".
                 ' A % or _ inside SearchVal still acts as a LIKE wildcard.
                 objOleDbCommand.Parameters.AddWithValue("search", "%" & SearchVal.ToUpper & "%")
             End If
             strQuery = strQuery & "  order by  CACC_DESC asc "
+            If SearchVal <> "" Then strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 50"
 
             objOleDbCommand.CommandText = strQuery
 
