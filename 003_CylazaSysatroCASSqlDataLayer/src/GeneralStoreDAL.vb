@@ -186,10 +186,8 @@ Public Class GeneralStoreDAL
                 sql &= " AND MEDDESC.ITC_DESC Like '%' || ? || '%'"
                 cmd.Parameters.AddWithValue("?", MedWord.ToUpper)
             End If
-            ' Oracle assigns ROWNUM before ORDER BY is applied. So at most 20 matching rows
-            ' are taken first, and only those 20 are then sorted by description.
-            sql &= " AND ROWNUM <= 20"
             sql &= " ORDER BY MEDDESC.ITC_DESC ASC"
+            sql = "SELECT * FROM (" & sql & ") WHERE ROWNUM <= 20"
             cmd.CommandText = sql
             Using dr As OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(dr)
@@ -251,10 +249,8 @@ Public Class GeneralStoreDAL
                 sql &= " AND MEDDESC.ITC_DESC like '%' || ? || '%'"
                 cmd.Parameters.AddWithValue("?", MedWord.ToUpper)
             End If
-            ' As in MedStockFromPharmecy, the 20-row cap is applied before the sort by
-            ' description.
-            sql &= " AND ROWNUM <= 20"
             sql &= " ORDER BY MEDDESC.ITC_DESC ASC"
+            sql = "SELECT * FROM (" & sql & ") WHERE ROWNUM <= 20"
 
             cmd.CommandText = sql
             Using dr As OleDbDataReader = cmd.ExecuteReader()
