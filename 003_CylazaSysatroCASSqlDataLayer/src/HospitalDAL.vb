@@ -354,12 +354,13 @@ Public Class HospitalDAL
             sQuery += "txc_alias, "
             sQuery += "NVL (TXC_FREEQTYTAX, 'Y') TXC_FREEQTYTAX "
             sQuery += "FROM TAX "
-            sQuery += "WHERE (TAX.TXC_STATUS = 'Y') and rownum <= 50  "
+            sQuery += "WHERE (TAX.TXC_STATUS = 'Y')  "
             If Len(Trim(SqlQueryString)) > 0 Then
                 sQuery += "AND TAX.TXC_DESC like ? "
                 oOleDbCommand.Parameters.AddWithValue("?", "%" & Trim(SqlQueryString).ToUpper & "%")
             End If
             sQuery += "ORDER BY TAX.TXC_DESC ASC "
+            sQuery = "SELECT * FROM (" & sQuery & ") WHERE ROWNUM <= 50"
 
             oOleDbCommand.CommandText = sQuery
 
