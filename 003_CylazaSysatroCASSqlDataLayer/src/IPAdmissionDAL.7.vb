@@ -503,11 +503,8 @@ Partial Public Class IPAdmissionDAL
                 strsql &= " And DOCTOR.DOC_NAME like '%' || ? || '%'"
                 sqlcmd.Parameters.AddWithValue("DOC_NAME", searchval.ToUpper())
             End If
-            ' Oracle numbers rows with rownum before ORDER BY runs. This therefore keeps at
-            ' most 50 matching doctors in no set order, and only those are then sorted by
-            ' DOC_ORDER and name.
-            strsql &= "     and rownum <= 50 "
             strsql &= "     ORDER BY DOCTOR.DOC_ORDER ,DOCTOR.DOC_NAME ASC "
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 50"
             sqlcmd.Connection = sqlconn
             sqlcmd.CommandText = strsql
             Using dreader As OleDbDataReader = sqlcmd.ExecuteReader
