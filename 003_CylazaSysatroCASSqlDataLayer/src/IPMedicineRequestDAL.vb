@@ -1096,11 +1096,12 @@ Public Class IPMedicineRequestDAL
             strsql += "    MEDGENCOMB WHERE     "
             strsql += "    MEDDESC.IT_CODE = PHAMEDDETL.IT_CODE      AND MEDDESC.ITC_STATUS = 'Y' "
             strsql += "   AND MEDDESC.CM_CODE=MEDGENCOMB.CM_CODE "
-            strsql += "   and PHAMEDDETL.ou_code=(select ou_code from pharmacy where pH_Code='" + SqlText(PharmacyCode) + "')  and rownum<=100"
+            strsql += "   and PHAMEDDETL.ou_code=(select ou_code from pharmacy where pH_Code='" + SqlText(PharmacyCode) + "')  "
             If strSearch <> "" Then
                 strsql += " and (MEDGENCOMB.CM_CODE like '%" & SqlText(strSearch) & "%' or MEDGENCOMB.CMC_DESC like '%" & SqlText(strSearch) & "%') "
             End If
             strsql += "   ORDER BY  MEDGENCOMB.CMC_DESC"
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 100"
             cmdCommand.CommandText = strsql
 
             Using rdrReader As OleDbDataReader = cmdCommand.ExecuteReader
@@ -1706,7 +1707,8 @@ Public Class IPMedicineRequestDAL
             If filter <> "" Then
                 strsql += "  and  itc_desc like '%" & SqlText(filter) & "%'  "
             End If
-            strsql += "and rownum<=100 order by itc_desc asc "
+            strsql += "order by itc_desc asc "
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 100"
             cmdCommand.CommandText = strsql
 
             Using rdrReader As OleDbDataReader = cmdCommand.ExecuteReader
