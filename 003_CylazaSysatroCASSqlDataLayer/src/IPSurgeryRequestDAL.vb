@@ -94,11 +94,6 @@ Public Class IPSurgeryRequestDAL
                 strSelectCmd += "  VW_SURMAST.ST_CODE=? AND "
                 AddParameter(cmd, SurType)
             End If
-            ' Oracle applies ROWNUM before ORDER BY. Without a doctor code you get the first
-            ' 50 rows that match, which are not necessarily the first 50 by description.
-            If docode = "" Then
-                strSelectCmd += " ROWNUM <= 50 AND "
-            End If
             ' Without (+) the doctor condition turns the outer join into an inner join, so
             ' only that doctor's favourites come back.
             If bFavourite = True Then
@@ -119,6 +114,7 @@ Public Class IPSurgeryRequestDAL
             AddParameter(cmd, SearchVal)
 
             strSelectCmd += "  ORDER BY  VW_SURMAST.SRC_DESC ASC "
+            If docode = "" Then strSelectCmd = "SELECT * FROM (" & strSelectCmd & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = strSelectCmd
 
