@@ -32,10 +32,7 @@ Partial Public Class InPatientDAL
             ' OLE DB binds "?" markers by position, not by name. Each Add must happen in the
             ' same order as its marker appears in the finished query text.
             pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(MhCode, "")
-            ' In Oracle, ROWNUM is assigned before ORDER BY runs. The cap therefore keeps the
-            ' first 50 matching rows the database produces and only then sorts them by
-            ' description, so they are not necessarily the first 50 names alphabetically.
-            strQry &= "               AND   ((ROOMTYPE.RT_CODE LIKE '%' || ? || '%') OR ( ROOMTYPE.RTC_DESC LIKE '%' || ? || '%') OR( ROOMCATEGORY.RC_CODE LIKE '%' || ? || '%') OR( ROOMCATEGORY.RCC_DESC LIKE '%' || ? || '%')) AND ROWNUM <= 50"
+            strQry &= "               AND   ((ROOMTYPE.RT_CODE LIKE '%' || ? || '%') OR ( ROOMTYPE.RTC_DESC LIKE '%' || ? || '%') OR( ROOMCATEGORY.RC_CODE LIKE '%' || ? || '%') OR( ROOMCATEGORY.RCC_DESC LIKE '%' || ? || '%'))"
             ' Each marker binds exactly one value, so the same search text is added once for
             ' each of the four LIKE tests.
             pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(Search_Val, "")
@@ -43,6 +40,7 @@ Partial Public Class InPatientDAL
             pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(Search_Val, "")
             pCommand.Parameters.Add("", Data.OleDb.OleDbType.VarChar).Value = If(Search_Val, "")
             strQry &= "               ORDER BY ROOMTYPE.RTC_DESC"
+            strQry = "SELECT * FROM (" & strQry & ") WHERE ROWNUM <= 50"
             pCommand.CommandText = strQry
             Using dr As Data.OleDb.OleDbDataReader = pCommand.ExecuteReader
                 Result.Load(dr)
