@@ -137,10 +137,8 @@ Partial Public Class InPatientDAL
                 sSQLString &= " AND ndd_dutydate >= to_date('" & Date.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture()) & "','dd/MM/yyyy')"
                 sSQLString &= " AND dtl.pt_no     =ipadmiss.pt_no"
             End If
-            If RowLimit = True Then
-                sSQLString &= " AND ROWNUM <= 110 "
-            End If
             sSQLString &= " ORDER BY bdc_no"
+            If RowLimit = True Then sSQLString = "SELECT * FROM (" & sSQLString & ") WHERE ROWNUM <= 110"
             oOleDbCommand.CommandText = sSQLString
 
             oOleDbDataReader = oOleDbCommand.ExecuteReader()
