@@ -279,11 +279,8 @@ Partial Public Class IndentDAL
                 StrTmp = StrTmp & "ITC_BREAKABLE,"
                 StrTmp = StrTmp & "ITN_BREAKQTY,MCC_BATCHRQD , MEDDESC.ITC_MRPLESS_STOCKVAL, MEDDESC.TX_CODE "
                 StrTmp = StrTmp & ") "
-                ' ROWNUM is assigned to the union rows before the outer GROUP BY and ORDER BY run.
-                ' One item can contribute a row from each branch.
-                StrTmp = StrTmp & " WHERE ROWNUM <= 50 "
                 If GetOutletSettings("", "").ZeroStock Then
-                    StrTmp = StrTmp & " AND ( ITN_QOH > 0 or ITN_LOSSE>0 ) "
+                    StrTmp = StrTmp & " WHERE ( ITN_QOH > 0 or ITN_LOSSE>0 ) "
                 End If
                 StrTmp = StrTmp & "GROUP BY IT_CODE,"
                 StrTmp = StrTmp & "ITC_ALIAS,"
@@ -294,6 +291,7 @@ Partial Public Class IndentDAL
                 StrTmp = StrTmp & "ITC_BREAKABLE,"
                 StrTmp = StrTmp & "ITN_BREAKQTY,MCC_BATCHRQD , ITC_MRPLESS_STOCKVAL, TXN_SALPER "
                 StrTmp = StrTmp & "ORDER BY MEDDESC "
+                StrTmp = "SELECT * FROM (" & StrTmp & ") WHERE ROWNUM <= 50"
             Else
                 StrTmp = StrTmp & "  SELECT  "
                 StrTmp = StrTmp & "         (MEDDESC.IT_CODE), "
