@@ -256,10 +256,10 @@ Partial Public Class IndentDAL
             If mode.Length > 0 Then
 
                 sSQL &= " AND (UPPER(MEDDESC.ITC_DESC) like '%" & srchwrd.ToUpper.Replace("'", "''") & "%' OR UPPER(MEDDESC.ITC_ALIAS) like '%" & srchwrd.ToUpper.Replace("'", "''") & "%')"
-                sSQL &= " AND rownum <50  "
 
             End If
             sSQL &= "order by category "
+            If mode.Length > 0 Then sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM < 50"
             cmCommand.CommandText = sSQL
             Using rdrResult As OleDbDataReader = cmCommand.ExecuteReader   'Dr is disposable, and we should dispose of disposable objects!
                 dtResult.Load(rdrResult)
@@ -295,9 +295,6 @@ Partial Public Class IndentDAL
             sSqlStmt &= "AND PROGROUP.PG_CODE=PRODESCRIPTION.PG_CODE "
             sSqlStmt &= "AND NVL(PRODESCRIPTION.PDC_STATUS,'N')='Y' "
             sSqlStmt &= "AND PCC_TYPE IN ('L','R') "
-            If Type.Trim.Length > 0 Then
-                sSqlStmt &= " AND ROWNUM <=50  "
-            End If
             If sWord.Trim.Length > 0 Then
                 sSqlStmt &= " AND (UPPER(PRODESCRIPTION.PD_CODE) LIKE '%" & sWord.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_ALIAS) LIKE '%" & sWord.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_DESC) LIKE '%" & sWord.Replace("'", "''") & "%') "
             End If
@@ -308,6 +305,7 @@ Partial Public Class IndentDAL
                 sSqlStmt &= " AND PROCATEGORY.PC_CODE='" & CatCode.Replace("'", "''") & "'"
             End If
             sSqlStmt &= "ORDER BY  PDC_DESC "
+            If Type.Trim.Length > 0 Then sSqlStmt = "SELECT * FROM (" & sSqlStmt & ") WHERE ROWNUM <= 50"
             cmCommand.CommandText = sSqlStmt
 
             Using rdrResult As OleDbDataReader = cmCommand.ExecuteReader   'Dr is disposable, and we should dispose of disposable objects!
