@@ -81,9 +81,6 @@ Partial Public Class IndentDAL
             safeSql &= "  FROM SUPPLIER "
             ' NVL makes a null status count as 'N', so suppliers with no status are left out.
             safeSql &= "  WHERE NVL(SUPPLIER.SUC_STATUS,'N')='Y' "
-            ' Oracle assigns ROWNUM before ORDER BY, so these fifty rows are not always the
-            ' first fifty by name.
-            safeSql &= "  AND ROWNUM <=50  "
 
             ' An empty or Nothing search word applies no name filter.
             If Not IsNothing(Sword) AndAlso Sword.Length > 0 Then
@@ -95,6 +92,7 @@ Partial Public Class IndentDAL
             End If
 
             safeSql &= "  ORDER BY supplier.suc_name "
+            safeSql = "SELECT * FROM (" & safeSql & ") WHERE ROWNUM <= 50"
             cmd.CommandText = safeSql
             Using dr As OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(dr)
