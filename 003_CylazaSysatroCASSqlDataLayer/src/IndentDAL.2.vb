@@ -259,8 +259,8 @@ Partial Public Class IndentDAL
                     sSql += " AND NVL(PHAMEDDETL.ITN_QOH,0) >0  "
                 End If
             End If
-            sSql += " AND ROWNUM <= 50"
             sSql += " ORDER BY MEDDESC.ITC_DESC ASC"
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
 
 
             Cmd.CommandText = sSql
