@@ -286,11 +286,6 @@ Partial Public Class IndentDAL
             ' A null status counts as inactive. Only categories of type L or R are returned.
             ProCatLSTSql += "NVL(PROCATEGORY.PCC_STATUS,'N')='Y' "
             ProCatLSTSql += "AND PCC_TYPE IN ('L','R') "
-            If Type.Trim.Length > 0 Then
-                ' In Oracle, ROWNUM is applied before ORDER BY. This limit therefore keeps the
-                ' first 50 rows read, not the first 50 by description.
-                ProCatLSTSql += " AND ROWNUM <=50  "
-            End If
             If sWord.Trim.Length > 0 Then
                 ' The columns are upper-cased but sWord is not. Callers must pass the search
                 ' word in upper case for it to match.
@@ -306,6 +301,7 @@ Partial Public Class IndentDAL
                 SQLCommand.Parameters.AddWithValue("?", Code)
             End If
             ProCatLSTSql += "ORDER BY  PCC_DESC "
+            If Type.Trim.Length > 0 Then ProCatLSTSql = "SELECT * FROM (" & ProCatLSTSql & ") WHERE ROWNUM <= 50"
             SQLCommand.CommandText = ProCatLSTSql
             Using wreader As OleDbDataReader = SQLCommand.ExecuteReader
 
