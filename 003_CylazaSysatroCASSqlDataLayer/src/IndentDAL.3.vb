@@ -96,15 +96,13 @@ Partial Public Class IndentDAL
                 sBuilder = sBuilder + " AND PSC_MHCODE=? "
                 oCommand.Parameters.AddWithValue("?", MhCode)
             End If
-            If Mode.Length > 0 Then
-                sBuilder += " AND ROWNUM<=50 "
-            End If
             sBuilder &= " AND ( UPPER(PSTPARAM.ST_CODE) LIKE '%' || ? || '%' OR UPPER(STC_ALIAS) LIKE '%' || ? || '%' OR UPPER(PSC_DESC) LIKE '%' || ? || '%' OR UPPER(STC_DESC) LIKE '%' || ? || '%'  ) "
             oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
             oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
             oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
             oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
             sBuilder &= "ORDER BY PSC_DESC  "
+            If Mode.Length > 0 Then sBuilder = "SELECT * FROM (" & sBuilder & ") WHERE ROWNUM <= 50"
             oCommand.CommandText = sBuilder
             Using oReader As OleDb.OleDbDataReader = oCommand.ExecuteReader()
                 oStoreList.Load(oReader)
@@ -135,12 +133,12 @@ Partial Public Class IndentDAL
             oConnection.Open()
             oCommand.Connection = oConnection
             sBuilder = " SELECT MG_CODE, MGC_DESC FROM MEDGROUP WHERE MGC_STATUS='Y'  "
-            sBuilder &= " and ROWNUM<=50 "
             If Searchval.Length > 0 Then
                 sBuilder &= " AND UPPER(MGC_DESC) like '%' || ? || '%'"
                 oCommand.Parameters.AddWithValue("?", Searchval.ToUpper)
             End If
             sBuilder &= " order by MGC_DESC"
+            sBuilder = "SELECT * FROM (" & sBuilder & ") WHERE ROWNUM <= 50"
             oCommand.CommandText = sBuilder
             Using oReader As OleDb.OleDbDataReader = oCommand.ExecuteReader()
                 oMedGroupitem.Load(oReader)
@@ -172,7 +170,7 @@ Partial Public Class IndentDAL
             oConnection.ConnectionString = oAppSettings.GetConnectionString()
             oConnection.Open()
             oCommand.Connection = oConnection
-            sBuilder = " SELECT IT_CODE, INITCAP(ITC_DESC) ITC_DESC,MEDDESC.MG_CODE,MEDGROUP.MGC_DESC,UPPER(ITC_ALIAS) ITC_ALIAS FROM MEDDESC,MEDGROUP WHERE ITC_STATUS='Y' AND  MEDDESC.MG_CODE=MEDGROUP.MG_CODE and ROWNUM<=50  "
+            sBuilder = " SELECT IT_CODE, INITCAP(ITC_DESC) ITC_DESC,MEDDESC.MG_CODE,MEDGROUP.MGC_DESC,UPPER(ITC_ALIAS) ITC_ALIAS FROM MEDDESC,MEDGROUP WHERE ITC_STATUS='Y' AND  MEDDESC.MG_CODE=MEDGROUP.MG_CODE  "
             If Not IsNothing(mgCode) Then
                 If mgCode.Length > 0 Then
                     sBuilder &= " AND MEDDESC.MG_CODE=?"
@@ -187,6 +185,7 @@ Partial Public Class IndentDAL
                 End If
             End If
             sBuilder &= " order by ITC_DESC "
+            sBuilder = "SELECT * FROM (" & sBuilder & ") WHERE ROWNUM <= 50"
             oCommand.CommandText = sBuilder
             Using oReader As OleDb.OleDbDataReader = oCommand.ExecuteReader()
                 oMedGroupitem.Load(oReader)
@@ -219,16 +218,14 @@ Partial Public Class IndentDAL
             oConnection.Open()
             oCommand.Connection = oConnection
             sBuilder = " SELECT MC_CODE,INITCAP(MCC_DESC) MCC_DESC,MCC_ALIAS FROM MEDCATEGORY "
-            If SelAll.Trim.Length = 0 Then
-                sBuilder &= " WHERE ROWNUM<=50 "
-            End If
             If Not IsNothing(Searchval) Then
                 If Searchval.Length > 0 Then
-                    sBuilder &= If(SelAll.Trim.Length = 0, " AND", " WHERE") & " UPPER(MCC_DESC) like '%' || ? || '%'"
+                    sBuilder &= " WHERE UPPER(MCC_DESC) like '%' || ? || '%'"
                     oCommand.Parameters.AddWithValue("?", Searchval.ToUpper)
                 End If
             End If
             sBuilder &= " order by MCC_DESC"
+            If SelAll.Trim.Length = 0 Then sBuilder = "SELECT * FROM (" & sBuilder & ") WHERE ROWNUM <= 50"
             oCommand.CommandText = sBuilder
             Using oReader As OleDb.OleDbDataReader = oCommand.ExecuteReader()
                 oMedGroupitem.Load(oReader)
