@@ -210,7 +210,6 @@ Partial Public Class IndentDAL
             sSql += "  AND STORE.ST_CODE=PSTPARAM.ST_CODE "
             sSql += "  AND MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE "
             sSql += "  AND MEDDESC.TX_CODE=TAX.TX_CODE "
-            sSql += "  AND ROWNUM <= 50 "
             sSql = sSql & "  AND MEDSTORE.ST_CODE= '" & Store & "' "
 
             If mc_code <> "" Then
@@ -222,6 +221,7 @@ Partial Public Class IndentDAL
             End If
 
             sSql = sSql & " ORDER BY MEDDESC.ITC_DESC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             dbCmd.CommandText = sSql
             dbRead = dbCmd.ExecuteReader()
             Using dbRead
