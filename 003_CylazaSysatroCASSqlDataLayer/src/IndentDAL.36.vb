@@ -342,13 +342,12 @@ Partial Public Class IndentDAL
                 Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord
             End If
 
-            If sFilter = "" Then
-                StrSql = StrSql & " AND ROWNUM <=50 "
-            Else
+            If sFilter <> "" Then
                 StrSql = StrSql + sFilter
             End If
 
             StrSql = StrSql + " ORDER BY MTC_DESC "
+            If sFilter = "" Then StrSql = "SELECT * FROM (" & StrSql & ") WHERE ROWNUM <= 50"
             Sqlcmd.CommandText = StrSql
 
             Using Result_sqlReader As OleDbDataReader = Sqlcmd.ExecuteReader()
