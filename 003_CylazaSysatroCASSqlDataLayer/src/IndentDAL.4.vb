@@ -450,10 +450,8 @@ Partial Public Class IndentDAL
                     Cmd.Parameters.AddWithValue("?", "%" & sWord.ToUpper & "%")
                     Cmd.Parameters.AddWithValue("?", "%" & sWord.ToUpper & "%")
                 End If
-                ' Oracle applies ROWNUM before ORDER BY, so this takes any 50 matching rows and
-                ' then sorts them, not the first 50 by description.
-                sQuery = sQuery & "  AND ROWNUM <= 50 "
                 sQuery = sQuery & " ORDER BY  MULTIHOSPITAL.MHC_DESC  "
+                sQuery = "SELECT * FROM (" & sQuery & ") WHERE ROWNUM <= 50"
             Else
                 ' Columns are aliased to the MULTIHOSPITAL names so callers read MH_CODE, MHC_DESC
                 ' and MHC_ALIAS in either mode. The hospital name serves as both description and
