@@ -74,9 +74,6 @@ Partial Public Class IndentDAL
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 sSqlQuery = sSqlQuery & "OR UPPER(stc_DESC) LIKE '%' || ? || '%') "
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
-                ' Oracle assigns ROWNUM before ORDER BY. The cap therefore keeps whichever 50
-                ' matching rows come first, and the sort orders only those.
-                sSqlQuery = sSqlQuery & "AND ROWNUM <= 50 "
                 sSqlQuery = sSqlQuery & "ORDER BY store.stc_desc"
             ElseIf Cmodule = "BL" Then
                 sSqlQuery = " SELECT OUTLET.OU_CODE, OUTLET.OUC_ALIAS,  initcap(OUTLET.OUC_DESC) OUC_DESC "
@@ -93,7 +90,6 @@ Partial Public Class IndentDAL
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
-                sSqlQuery = sSqlQuery & "         AND ROWNUM <= 50 "
                 If AssignedOutletsOnly = "Y" Then
                     sSqlQuery = sSqlQuery & "AND ASSIGN_OUTLET.US_CODE     = ?"
                     myOleDbCommand.Parameters.AddWithValue("?", If(UserCode, ""))
@@ -120,7 +116,6 @@ Partial Public Class IndentDAL
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
-                sSqlQuery = sSqlQuery & "         AND ROWNUM <= 50 "
                 If AssignedOutletsOnly = "Y" Then
                     sSqlQuery = sSqlQuery & "AND ASSIGN_OUTLET.US_CODE     = ?"
                     myOleDbCommand.Parameters.AddWithValue("?", If(UserCode, ""))
@@ -147,7 +142,6 @@ Partial Public Class IndentDAL
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
                 myOleDbCommand.Parameters.AddWithValue("?", sWord.ToUpper())
-                sSqlQuery = sSqlQuery & "         AND ROWNUM <= 50 "
                 If AssignedOutletsOnly = "Y" Then
                     sSqlQuery = sSqlQuery & "AND ASSIGN_OUTLET.US_CODE     = ?"
                     myOleDbCommand.Parameters.AddWithValue("?", If(UserCode, ""))
@@ -172,6 +166,7 @@ Partial Public Class IndentDAL
                 End If
                 sSqlQuery = sSqlQuery & "ORDER BY  OUTLET.OUC_DESC  "
             End If
+            sSqlQuery = "SELECT * FROM (" & sSqlQuery & ") WHERE ROWNUM <= 50"
 
 
             myOleDbCommand.CommandText = sSqlQuery
