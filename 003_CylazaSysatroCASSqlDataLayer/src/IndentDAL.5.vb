@@ -250,12 +250,12 @@ Partial Public Class IndentDAL
                 sSqlQuery = sSqlQuery & "AND NVL(SIC_CANCEL,'N')='N' "
                 sSqlQuery = sSqlQuery & "AND SIC_MARK = 'Y'   "
                 ' This ROWNUM applies to detail rows before GROUP BY, so at most 100 detail
-                ' lines enter the sums. The outer ROWNUM then keeps at most 50 medicines, and
-                ' only those are ordered.
+                ' lines enter the sums. The wrap below then keeps the first 50 medicines by
+                ' description.
                 sSqlQuery = sSqlQuery & " AND ROWNUM <= 100 "
                 sSqlQuery = sSqlQuery & "  GROUP BY MEDDESC.IT_CODE)"
-                sSqlQuery = sSqlQuery & " where ROWNUM <= 50"
                 sSqlQuery = sSqlQuery & " ORDER BY MedDesc"
+                sSqlQuery = "SELECT * FROM (" & sSqlQuery & ") WHERE ROWNUM <= 50"
             ElseIf Mode = "Y" Then
                 sSqlQuery = "SELECT ROW_NUMBER () OVER (PARTITION BY 1 ORDER BY ITC_DESC) LBLSLNO, "
                 sSqlQuery = sSqlQuery & "  MEDDESC.IT_CODE MedCode, "
