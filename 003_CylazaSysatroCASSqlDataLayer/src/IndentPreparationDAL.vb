@@ -258,12 +258,13 @@ Public Class IndentPreparationDAL
             If sFilter.Length > 0 Then
                 sSQL = sSQL + " AND " + sFilter.Trim()
             End If
-            sSQL = sSQL + ") where  rownum <=50 "
+            sSQL = sSQL + ") "
             If sWord.Trim() <> "" Then
                 sSQL = sSQL + "      Order By instr(upper(ITC_DESC),'" & SqlText(sWord.ToUpper()) & "'),Itc_Desc Asc"
             Else
                 sSQL = sSQL + "      Order By ITC_DESC Asc"
             End If
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             cmd.CommandText = sSQL
             Using dr As OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(dr)
@@ -324,7 +325,7 @@ Public Class IndentPreparationDAL
             If sFilter.Length > 0 Then
                 SqlString = SqlString + " AND " + sFilter.Trim()
             End If
-            SqlString = SqlString + ") "
+            SqlString = SqlString + "ORDER BY SUC_NAME ASC) "
             If sFrom <> "PO" Then
                 SqlString = SqlString + " where rownum <=100 "
             End If
