@@ -332,11 +332,10 @@ Partial Public Class InsuranceDAL
                 sSQL = sSQL & " And TPA_NAME like '%' || ? || '%'"
                 oCmd.Parameters.AddWithValue("?", sFilter.ToUpper())
             End If
-            ' ROWNUM is assigned before ORDER BY is applied, so this returns at most 30 matching
-            ' TPAs and then sorts them. It is not the first 30 by name. The (+) join keeps TPAs
-            ' that have no scheme, with SCHEME left null.
-            sSQL = sSQL & " AND ROWNUM <= 30  AND A.TPA_SCCODE=B.SC_CODE(+)   "
+            ' The (+) join keeps TPAs that have no scheme, with SCHEME left null.
+            sSQL = sSQL & "  AND A.TPA_SCCODE=B.SC_CODE(+)   "
             sSQL = sSQL & " ORDER BY TPA_NAME "
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 30"
 
             oCmd.CommandText = sSQL
             Using oReader As OleDbDataReader = oCmd.ExecuteReader()
@@ -371,14 +370,13 @@ Partial Public Class InsuranceDAL
             sSQL = sSQL & "SCC_ALIAS SCHEMEALIAS,"
             sSQL = sSQL & "SCC_REMARKS SCHEMEREMARKS"
             sSQL = sSQL & " FROM SCHEMEMAST"
-            ' As in GetTPAName, the 30-row cap is taken before sorting, so a broad filter can
-            ' leave out schemes that would sort early.
-            sSQL = sSQL & " WHERE SCHEMEMAST.SCC_STATUS = 'Y' AND ROWNUM <= 30  "
+            sSQL = sSQL & " WHERE SCHEMEMAST.SCC_STATUS = 'Y'  "
             If sFilter.Trim().Length > 0 Then
                 sSQL = sSQL & " And SCC_DESC like '%' || ? || '%'"
                 oCmd.Parameters.AddWithValue("?", sFilter.ToUpper())
             End If
             sSQL = sSQL & " ORDER BY SCC_DESC"
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 30"
             oCmd.CommandText = sSQL
             Using oReader As OleDbDataReader = oCmd.ExecuteReader()
                 oDT.Load(oReader)
