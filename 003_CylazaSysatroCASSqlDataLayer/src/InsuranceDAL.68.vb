@@ -91,9 +91,6 @@ Partial Public Class InsuranceDAL
             sSQL = sSQL & "  SELECT RE_CODE,INITCAP(REC_DESC) REC_DESC,REC_ALIAS,REC_STATUS,REC_RELATIONTYPE "
             sSQL = sSQL & "  FROM RELATION "
             sSQL = sSQL & "  WHERE NVL(REC_STATUS,'N')='Y' "
-            ' ROWNUM is applied before ORDER BY, so when more than 50 relations match, an
-            ' arbitrary 50 are returned and then sorted.
-            sSQL = sSQL & "  AND ROWNUM <=50  "
             If Not IsNothing(Sword) Then
                 If Sword.Length > 0 Then
                     sSQL = sSQL & " AND UPPER(REC_DESC) like ?"
@@ -103,6 +100,7 @@ Partial Public Class InsuranceDAL
                 End If
             End If
             sSQL = sSQL & "  ORDER BY REC_DESC  "
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             myCommand.CommandText = sSQL
             Using reader As OleDbDataReader = myCommand.ExecuteReader
                 dt.Load(reader)
