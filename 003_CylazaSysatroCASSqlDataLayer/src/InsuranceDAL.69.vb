@@ -116,10 +116,8 @@ Partial Public Class InsuranceDAL
                 oleDbCommand.Parameters.AddWithValue("sWord1", sWord)
                 oleDbCommand.Parameters.AddWithValue("sWord2", sWord)
             End If
-            ' Oracle applies ROWNUM before ORDER BY, so the cap takes the first 50 matching
-            ' rows found, and only those are sorted by PT_NO.
-            sSql += " AND ROWNUM <= 50"
             sSql += " ORDER BY PT_NO "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             oleDbCommand.CommandText = sSql
             Using oleDbDataReader As OleDbDataReader = oleDbCommand.ExecuteReader
                 dtPatient.Load(oleDbDataReader)
