@@ -354,10 +354,8 @@ Partial Public Class InvestigationDAL
             oCmd.Parameters.AddWithValue("?", If(System.Web.HttpContext.Current.Session("HoCode"), ""))
             sSql &= "         AND UPPER (PRODESCRIPTION.PDC_DESC) LIKE '%' || ? || '%' "
             oCmd.Parameters.AddWithValue("?", sFilterConditions.ToUpper())
-            ' In Oracle, ROWNUM is applied before ORDER BY. So any 100 matching rows are taken
-            ' first and then sorted; they are not the first 100 alphabetically.
-            sSql &= "         AND ROWNUM < 101 "
             sSql &= "ORDER BY PDC_DESC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM < 101"
             oCmd.CommandText = sSql
             Using oReader As OleDb.OleDbDataReader = oCmd.ExecuteReader()
                 dtTemp.Load(oReader)
