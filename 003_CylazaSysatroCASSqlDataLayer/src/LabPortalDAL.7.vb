@@ -530,9 +530,8 @@ Partial Public Class LabPortalDAL
                 SqlString &= "  AND REFDOCTOR.DO_CODE=?"
                 com.Parameters.AddWithValue("?", DefaultDoctor)
             End If
-            ' Here ROWNUM is applied in the same WHERE as the filters and before ORDER BY, so the
-            ' 50-row cap picks rows first and only those rows are sorted by name.
-            SqlString &= " and rownum <=50  ORDER BY REFDOCTOR.DOC_NAME "
+            SqlString &= "  ORDER BY REFDOCTOR.DOC_NAME "
+            SqlString = "SELECT * FROM (" & SqlString & ") WHERE ROWNUM <= 50"
 
             com.CommandText = SqlString
 
