@@ -226,17 +226,13 @@ Partial Public Class LabResultDAL
             ocmd.Connection = oconn
 
             sSQL = "Select Mc_Code,Initcap(Mcc_Desc) Mcc_Desc,Mcc_Alias From Medcategory Where 1 = 1 "
-            If SelAll.Trim.Length = 0 Then
-                ' Rownum is applied before Order By, so without SelAll the 50 categories returned
-                ' are whichever 50 match first, sorted afterwards.
-                sSQL += "And Rownum <= 50 "
-            End If
             sSQL += "And Mc_Code In (Select Distinct Mc_Code From Meddesc Where It_Code In (Select It_Code From Reagentconsumptionsettings))"
             If Not IsNothing(Searchval) AndAlso Searchval.Length > 0 Then
                 sSQL += " And Upper(Mcc_Desc) Like ? "
                 ocmd.Parameters.AddWithValue("?", "%" & Searchval.ToUpper & "%")
             End If
             sSQL += "Order By Mcc_Desc"
+            If SelAll.Trim.Length = 0 Then sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
 
             ocmd.CommandText = sSQL
             Using oreader As OleDbDataReader = ocmd.ExecuteReader()
