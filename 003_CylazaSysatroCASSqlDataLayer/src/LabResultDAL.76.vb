@@ -347,13 +347,12 @@ Autoincrement:
             sSql += "   WHERE STC_STATUS = 'Y' "
             sSql += "         AND (ST_CODE LIKE '%" & Replace(sWord, "'", "''") & "%' OR STC_ALIAS LIKE '%" & Replace(sWord, "'", "''") & "%' OR STC_DESC LIKE '%" & Replace(sWord, "'", "''") & "%') "
 
-            sSql += "         AND ROWNUM <= 50 "
-
             If Len(SMCode) > 0 Then
                 sSql += "   AND SM_CODE = '" + Replace(SMCode, "'", "''") + "' "
             End If
 
             sSql += " ORDER BY STC_ALIAS ASC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = sSql
             Using dtrTemp As OleDb.OleDbDataReader = cmd.ExecuteReader
