@@ -292,10 +292,8 @@ Partial Public Class LabResultDAL
                 sSql += "    FROM SAMPLETYPE "
                 sSql += "   WHERE     SMC_STATUS = 'Y' "
                 sSql += "         AND (SM_CODE LIKE '%" & sSafeWord & "%' OR SMC_ALIAS LIKE '%" & sSafeWord & "%' OR SMC_DESC LIKE '%" & sSafeWord & "%') "
-                ' Oracle applies ROWNUM before ORDER BY, so 50 matching rows are taken first and
-                ' then sorted by alias.
-                sSql += "         AND ROWNUM <= 50 "
                 sSql += "ORDER BY SMC_ALIAS ASC "
+                sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
 
                 ocmd.CommandText = sSql
                 Using rdr As OleDb.OleDbDataReader = ocmd.ExecuteReader
