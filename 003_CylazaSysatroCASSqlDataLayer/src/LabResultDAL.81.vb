@@ -5,9 +5,9 @@ Partial Public Class LabResultDAL
     ''' </summary>
     Public Function GetDoctorList(Optional ByVal sWord As String = "", Optional ByVal MhCode As String = "") As DataTable
         Try
-            Return LabQueryTable("SELECT DOCTOR.DO_CODE, DOCTOR.DOC_NAME, DOCTOR.DOC_ALIAS FROM DOCTOR, DOCTOR_MULTI WHERE DOCTOR.DO_CODE = DOCTOR_MULTI.DO_CODE " &
+            Return LabQueryTable("SELECT * FROM (SELECT DOCTOR.DO_CODE, DOCTOR.DOC_NAME, DOCTOR.DOC_ALIAS FROM DOCTOR, DOCTOR_MULTI WHERE DOCTOR.DO_CODE = DOCTOR_MULTI.DO_CODE " &
                                  "AND DOCTOR.DOC_STATUS = 'Y' AND DOCTOR_MULTI.DOC_STATUS = 'Y' AND DOCTOR_MULTI.MH_CODE = ? " &
-                                 "AND (UPPER(DOCTOR.DOC_NAME) LIKE ? OR UPPER(DOCTOR.DOC_ALIAS) LIKE ?) AND ROWNUM <= 50 ORDER BY DOCTOR.DOC_NAME",
+                                 "AND (UPPER(DOCTOR.DOC_NAME) LIKE ? OR UPPER(DOCTOR.DOC_ALIAS) LIKE ?) ORDER BY DOCTOR.DOC_NAME) WHERE ROWNUM <= 50",
                                  MhCode & "", "%" & UCase(sWord & "") & "%", "%" & UCase(sWord & "") & "%")
         Catch ex As Exception
             LogLabError(ex, System.Reflection.MethodBase.GetCurrentMethod())
@@ -20,8 +20,8 @@ Partial Public Class LabResultDAL
     ''' </summary>
     Public Function GetNursingStationList(Optional ByVal sWord As String = "", Optional ByVal MhCode As String = "") As DataTable
         Try
-            Return LabQueryTable("SELECT NS_CODE, NSC_DESC, NSC_ALIAS, OU_CODE FROM NURSTATION WHERE NSC_STATUS = 'Y' AND NSC_MHCODE = ? " &
-                                 "AND (UPPER(NSC_DESC) LIKE ? OR UPPER(NSC_ALIAS) LIKE ?) AND ROWNUM <= 50 ORDER BY NSC_DESC",
+            Return LabQueryTable("SELECT * FROM (SELECT NS_CODE, NSC_DESC, NSC_ALIAS, OU_CODE FROM NURSTATION WHERE NSC_STATUS = 'Y' AND NSC_MHCODE = ? " &
+                                 "AND (UPPER(NSC_DESC) LIKE ? OR UPPER(NSC_ALIAS) LIKE ?) ORDER BY NSC_DESC) WHERE ROWNUM <= 50",
                                  MhCode & "", "%" & UCase(sWord & "") & "%", "%" & UCase(sWord & "") & "%")
         Catch ex As Exception
             LogLabError(ex, System.Reflection.MethodBase.GetCurrentMethod())
