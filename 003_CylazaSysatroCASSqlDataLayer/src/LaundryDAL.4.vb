@@ -18,10 +18,10 @@ Partial Public Class LaundryDAL
         Dim Sqlstr2 As String = ""
         dtEmployee = New DataTable
         Try
-            Sqlstr2 = "select EM_CODE, EMC_NAME,EMC_ALIAS from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') AND ROWNUM<=50 "
+            Sqlstr2 = "select EM_CODE, EMC_NAME,EMC_ALIAS from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') "
             If desig.Length > 0 Then
                 If desig.Trim.ToLower = "hr" Then
-                    Sqlstr2 = "select EM_CODE, EMC_NAME,EMC_ALIAS from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') AND ROWNUM<=50 "
+                    Sqlstr2 = "select EM_CODE, EMC_NAME,EMC_ALIAS from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') "
                 ElseIf desig.Trim.ToLower = "hod" Then
                     Sqlstr2 = "select distinct R.EM_CODE EM_CODE,E.EMC_ALIAS, E.EMC_NAME EMC_NAME from AP_RIGHTS A, reg_user R,  EMPLOYMAST E where A.USID=R.USID and  R.EM_CODE=E.EM_CODE and (upper(E.EML_ACTIVE)='T' or upper(E.EMC_RES_SUS_STATUS)<>'R') "
                 End If
@@ -37,6 +37,7 @@ Partial Public Class LaundryDAL
                 objCommand.Parameters.AddWithValue("?", DeptCode.ToUpper & "%")
             End If
             Sqlstr2 += " order by EMC_NAME"
+            If desig.Trim.ToLower <> "hod" Then Sqlstr2 = "SELECT * FROM (" & Sqlstr2 & ") WHERE ROWNUM <= 50"
             objConnection.ConnectionString = appset.GetPayrollConnectionString
             objConnection.Open()
             objCommand.Connection = objConnection
