@@ -117,14 +117,12 @@ Partial Public Class LaundryDAL
         Dim mytable As New DataTable
         Try
 
-            ' ROWNUM is assigned before ORDER BY in Oracle. The 50 rows are whichever matches come
-            ' first, sorted by name afterwards, not the first 50 names.
-            ssql = "select EM_CODE, EMC_NAME from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') AND ROWNUM<=50 "
+            ssql = "select EM_CODE, EMC_NAME from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') "
             If desig.Length > 0 Then
                 ' The match ignores case and surrounding spaces. An "hr" value builds the same
                 ' text as the default, and any other value keeps the default.
                 If desig.Trim.ToLower = "hr" Then
-                    ssql = "select EM_CODE, EMC_NAME from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') AND ROWNUM<=50 "
+                    ssql = "select EM_CODE, EMC_NAME from EMPLOYMAST  WHERE (UPPER (EML_ACTIVE) <> 'F' AND UPPER (NVL(EMC_RES_SUS_STATUS,'S')) <> 'R') "
                 ElseIf desig.Trim.ToLower = "hod" Then
                     ' This query has no ROWNUM limit, uses DISTINCT, and joins through AP_RIGHTS
                     ' and reg_user. It keeps an employee whose EML_ACTIVE is T or whose status is
@@ -146,6 +144,7 @@ Partial Public Class LaundryDAL
                 mycommand.Parameters.AddWithValue("DP_CODE", DeptCode.ToUpper)
             End If
             ssql = ssql & " order by EMC_NAME"
+            If desig.Trim.ToLower <> "hod" Then ssql = "SELECT * FROM (" & ssql & ") WHERE ROWNUM <= 50"
             ' This method reads from the payroll connection, not the main one. The connection is
             ' opened only after the whole text is built.
             myconnection.ConnectionString = myal.GetPayrollConnectionString()
