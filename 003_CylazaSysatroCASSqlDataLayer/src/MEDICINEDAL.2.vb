@@ -211,9 +211,6 @@ Partial Public Class MedicineDAL
                 If MedcategoryCode.Length > 0 Then
                     sCommand = sCommand & "       and  B.MC_CODE=" & addParam(MedcategoryCode)
                 End If
-                If DispRowCount > 0 Then
-                    sCommand = sCommand & " AND ROWNUM <= " & DispRowCount
-                End If
 
                 If AllergyItemDisplay = False Then
                     sCommand = sCommand & " AND A.CM_CODE not in (select nvl(cm_code,'N') from " & sClinicalUser & "patientallergies where pt_no=" & addParam(pt_no) & " "
@@ -228,6 +225,7 @@ Partial Public Class MedicineDAL
                 sCommand = sCommand & "          AND B.MC_CODE=E.MC_CODE(+)"
 
                 sCommand = sCommand & "          order by B.ITC_DESC "
+                If DispRowCount > 0 Then sCommand = "SELECT * FROM (" & sCommand & ") WHERE ROWNUM <= " & DispRowCount
 
             End If
 
@@ -345,8 +343,6 @@ Partial Public Class MedicineDAL
             sCommand = sCommand & "         UOM D, PBILLMAST E, PBILLDETL F "
             sCommand = sCommand & "   WHERE     A.CM_CODE = B.CM_CODE "
             sCommand = sCommand & "         AND E.BMC_SLNO= F.BMC_SLNO "
-            ' Fixed cap of 50 rows, applied before ORDER BY is evaluated.
-            sCommand = sCommand & "         AND ROWNUM <= 50 "
             sCommand = sCommand & "         AND B.MR_CODE = C.MR_CODE(+) "
             sCommand = sCommand & "         AND F.IT_CODE= B.IT_CODE "
             sCommand = sCommand & "         AND B.UN_CODE_DOSAGE_DEFAULT = D.UN_CODE(+) "
@@ -387,6 +383,8 @@ Partial Public Class MedicineDAL
             End If
 
             sCommand = sCommand & "ORDER BY B.ITC_DESC "
+            ' Fixed cap of the first 50 rows by description.
+            sCommand = "SELECT * FROM (" & sCommand & ") WHERE ROWNUM <= 50"
 
             cmdSysatro.CommandText = sCommand
 
