@@ -44,7 +44,8 @@ Public Class MRDDAL
             If (sFilterConditions.Length > 0) Then
                 _SQLString += " and " + sFilterConditions
             End If
-            _SQLString += " and rownum < 101  ORDER BY PtFullName"
+            _SQLString += "  ORDER BY PtFullName"
+            _SQLString = "SELECT * FROM (" & _SQLString & ") WHERE ROWNUM < 101"
 
             _cmd.CommandText = _SQLString
             Using dr1 As OleDbDataReader = _cmd.ExecuteReader()
