@@ -505,9 +505,8 @@ Public Class MRDPatientLinkingDAL
             sql &= "((( upper(nvl(PATIENT.PTC_LOADD1,'%')) like ?) or"
             sql &= " (upper (NVL(PATIENT.PTC_LOADD2,'%')) like ? )  OR ( upper (NVL(PATIENT.PTC_LOADD3,'%')) like ? ) or "
             sql &= "  (upper( NVL(PATIENT.PTC_LOADD4,'%')) like ?) )) "
-            ' In Oracle, rownum is applied before ORDER BY. At most 49 matching rows are taken
-            ' and then sorted by name among themselves.
-            sql &= "     and rownum <50    ORDER BY PTC_PTNAME  ASC  "
+            sql &= "     ORDER BY PTC_PTNAME  ASC  "
+            sql = "SELECT * FROM (" & sql & ") WHERE ROWNUM < 50"
 
             MyCommand.CommandText = sql
             MyCommand.Parameters.AddWithValue("PtNo", If(PatientNo, ""))
