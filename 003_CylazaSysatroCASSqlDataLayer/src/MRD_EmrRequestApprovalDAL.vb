@@ -52,8 +52,8 @@ Public Class MRD_EmrRequestApprovalDAL
 			If Not String.IsNullOrEmpty(_Mhcode) Then
 				strSql = strSql & "  AND ERC_mhcode = '" & _Mhcode.Replace("'", "''") & "' "
 			End If
-			strSql = strSql & " and rownum < 101 "
 			strSql = strSql & " ORDER BY ERD_REQDATE "
+			strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM < 101"
 			objcommand.CommandText = strSql
 			Using DReader As OleDbDataReader = objcommand.ExecuteReader
 				Dt.Load(DReader)
