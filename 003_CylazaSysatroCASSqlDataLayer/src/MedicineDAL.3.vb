@@ -90,15 +90,16 @@ Partial Public Class MedicineDAL
                 If AllergyDisplay = False Then
                     sSQL = sSQL & " AND A.EMN_CODE not in (select nvl(EmN_code,0) from " & sClinicalUser & "patientallergies where pt_no='" & Replace(pt_no, "'", "''") & "') "
                 End If
-                sSQL = sSQL & "    AND ROWNUM <= 50   AND A.MR_CODE=  E.MR_CODE(+) "
+                sSQL = sSQL & "    AND A.MR_CODE=  E.MR_CODE(+) "
                 sSQL = sSQL & "         AND A.UN_CODE=F.UN_CODE(+)  "
                 sSQL = sSQL & "          order by nvl(C.DR_RANK,0), A.EMC_MED_DESC "
+                sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             Else
                 sSQL = " Select A.EMN_CODE ItemCode, A.EMC_MED_DESC || DECODE (A.EMC_PACKINGSIZE, NULL, '', ' - ' || A.EMC_PACKINGSIZE)  ItemName, A.EMC_GENERIC_DESC GenericName, A.EMC_STRENGTH Strength, A.UN_CODE UOMCode, A.MR_CODE RouteCode, decode(A.EMC_DRG_CODE,null,'N','Y') InDrugList, A.EMC_GEN_CODE , "
                 sSQL = sSQL & "B.MR_DESC Route, C.UNC_ALIAS UOM,'' FREQUENCYCODE,'' FREQUENCY,'D' PERIODTYPE,'' PERIOD,'' MRP,'' DOSAGE,'' REMARKS "
                 sSQL = sSQL & "from EXTMEDICINE A, Medroute B,Uom C where A.EMC_ACTIVE='Y' "
                 sSQL = sSQL & "and A.MR_CODE=B.MR_CODE(+) "
-                sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) and rownum<=50 "
+                sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) "
                 If (sFilter.Length > 0) Then
                     If bAnyWhereSearch = True Then
                         sSQL = sSQL & "       and   upper(decode(A.EMC_DRG_CODE,null,'',A.EMC_DRG_CODE || ' - ') ||  A.EMC_MED_DESC ||  decode(A.EMC_PACKINGSIZE,null,'',' - ' ||A.EMC_PACKINGSIZE) || decode(A.EMC_MANUFACTURER,null,'',' - ' || A.EMC_MANUFACTURER)) like '%" & Replace(sFilter.ToUpper(), "'", "''").Replace(" ", "%' and upper(decode(A.EMC_DRG_CODE,null,'',A.EMC_DRG_CODE || ' - ') ||  A.EMC_MED_DESC ||  decode(A.EMC_PACKINGSIZE,null,'',' - ' ||A.EMC_PACKINGSIZE) || decode(A.EMC_MANUFACTURER,null,'',' - ' || A.EMC_MANUFACTURER)) like '%") & "%' "
@@ -113,6 +114,7 @@ Partial Public Class MedicineDAL
                     sSQL = sSQL & " AND A.EMN_CODE not in (select  nvl(EmN_code,0) from " & sClinicalUser & "patientallergies where pt_no='" & Replace(pt_no, "'", "''") & "') "
                 End If
                 sSQL = sSQL & "order by A.EMC_MED_DESC "
+                sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             End If
 
             If OraConn = "Y" Then
@@ -160,7 +162,7 @@ Partial Public Class MedicineDAL
                 sSQL = sSQL & "B.MR_DESC Route, C.UNC_ALIAS UOM,'' FREQUENCYCODE,'' FREQUENCY,'D' PERIODTYPE,'' PERIOD,'' MRP,'' DOSAGE,'' REMARKS "
                 sSQL = sSQL & "from EXTMEDICINE A, Medroute B,Uom C where A.EMC_ACTIVE='Y' "
                 sSQL = sSQL & "and A.MR_CODE=B.MR_CODE(+) "
-                sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) and rownum<=50 "
+                sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) "
                 If (sFilter.Length > 0) Then
                     If bAnyWhereSearch = True Then
                         sSQL = sSQL & "       and   upper(A.EMC_MED_DESC) like '%" & Replace(sFilter.ToUpper(), "'", "''").Replace(" ", "%' and upper(A.EMC_MED_DESC) like '%") & "%' "
@@ -172,6 +174,7 @@ Partial Public Class MedicineDAL
                     sSQL = sSQL & " AND A.EMN_CODE not in (select  nvl(EmN_code,0) from " & sClinicalUser & "patientallergies where pt_no='" & Replace(pt_no, "'", "''") & "') "
                 End If
                 sSQL = sSQL & "order by A.EMC_MED_DESC "
+                sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             Else
                 If (DoCode.Length > 0) Then
                     sSQL = "   Select ROW_NUMBER () OVER (ORDER BY 2) SLNO,C.DPC_CONSULTTYPE CONSULT_TYPE,"
@@ -207,15 +210,16 @@ Partial Public Class MedicineDAL
                     If AllergyDisplay = False Then
                         sSQL = sSQL & " AND A.EMN_CODE not in (select nvl(EmN_code,0) from " & sClinicalUser & "patientallergies where pt_no='" & Replace(pt_no, "'", "''") & "') "
                     End If
-                    sSQL = sSQL & "    AND ROWNUM <= 50   AND A.MR_CODE=  E.MR_CODE(+) "
+                    sSQL = sSQL & "    AND A.MR_CODE=  E.MR_CODE(+) "
                     sSQL = sSQL & "         AND A.UN_CODE=F.UN_CODE(+)  "
                     sSQL = sSQL & "          order by nvl(C.RANK,0), A.EMC_MED_DESC "
+                    sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
                 Else
                     sSQL = " Select A.EMN_CODE ItemCode, A.EMC_MED_DESC || DECODE (A.EMC_PACKINGSIZE, NULL, '', ' - ' || A.EMC_PACKINGSIZE)  ItemName, A.EMC_GENERIC_DESC GenericName, A.EMC_STRENGTH Strength, A.UN_CODE UOMCode, A.MR_CODE RouteCode, decode(A.EMC_DRG_CODE,null,'N','Y') InDrugList, A.EMC_GEN_CODE , "
                     sSQL = sSQL & "B.MR_DESC Route, C.UNC_ALIAS UOM,'' FREQUENCYCODE,'' FREQUENCY,'D' PERIODTYPE,'' PERIOD,'' MRP,'' DOSAGE,'' REMARKS "
                     sSQL = sSQL & "from EXTMEDICINE A, Medroute B,Uom C where A.EMC_ACTIVE='Y' "
                     sSQL = sSQL & "and A.MR_CODE=B.MR_CODE(+) "
-                    sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) and rownum<=50 "
+                    sSQL = sSQL & "and A.UN_CODE=C.UN_CODE(+) "
                     If (sFilter.Length > 0) Then
                         If bAnyWhereSearch = True Then
                             sSQL = sSQL & "       and   upper(decode(A.EMC_DRG_CODE,null,'',A.EMC_DRG_CODE || ' - ') ||  A.EMC_MED_DESC ||  decode(A.EMC_PACKINGSIZE,null,'',' - ' ||A.EMC_PACKINGSIZE) || decode(A.EMC_MANUFACTURER,null,'',' - ' || A.EMC_MANUFACTURER)) like '%" & Replace(sFilter.ToUpper(), "'", "''").Replace(" ", "%' and upper(decode(A.EMC_DRG_CODE,null,'',A.EMC_DRG_CODE || ' - ') ||  A.EMC_MED_DESC ||  decode(A.EMC_PACKINGSIZE,null,'',' - ' ||A.EMC_PACKINGSIZE) || decode(A.EMC_MANUFACTURER,null,'',' - ' || A.EMC_MANUFACTURER)) like '%") & "%' "
@@ -227,6 +231,7 @@ Partial Public Class MedicineDAL
                         sSQL = sSQL & " AND A.EMN_CODE not in (select  nvl(EmN_code,0) from " & sClinicalUser & "patientallergies where pt_no='" & Replace(pt_no, "'", "''") & "') "
                     End If
                     sSQL = sSQL & "order by A.EMC_MED_DESC "
+                    sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
                 End If
             End If
 
