@@ -262,9 +262,6 @@ Partial Public Class MedicineDAL
             SQLStr = SQLStr & "   FROM EXTMEDICINE A"
 
             SQLStr = SQLStr & "   WHERE  A.EMC_ACTIVE = 'Y'  "
-            ' Oracle assigns ROWNUM before ORDER BY. This cap therefore decides which 50
-            ' matching rows are fetched, and the sort then orders only those.
-            SQLStr = SQLStr & "   AND ROWNUM <= 50   "
 
             If sWord <> "" Then
                 SQLStr = SQLStr & " and EMC_GENERIC_DESC like '%' || ? || '%'"
@@ -273,6 +270,7 @@ Partial Public Class MedicineDAL
             End If
 
             SQLStr = SQLStr & "   ORDER BY GenericName"
+            SQLStr = "SELECT * FROM (" & SQLStr & ") WHERE ROWNUM <= 50"
 
 
             oCmd.CommandText = SQLStr
@@ -326,8 +324,8 @@ Partial Public Class MedicineDAL
             sClinicalUser = oApp.GetClinicalUser()
 
             oCmd.Connection = oConnection
-            ' ROW_NUMBER is computed after the WHERE, including the ROWNUM cap, so SLNO runs
-            ' from 1 to n over the rows actually returned.
+            ' ROW_NUMBER follows the sort by EMC_MED_DESC and the cap keeps the first rows of
+            ' that sort, so SLNO runs from 1 to n over the rows returned.
             SQLStr = SQLStr & "         SELECT   ROW_NUMBER () OVER (ORDER BY A.EMC_MED_DESC) SLNO, A.EMN_CODE ItemCode,"
 
 
@@ -346,8 +344,6 @@ Partial Public Class MedicineDAL
             SQLStr = SQLStr & "  WHERE"
 
             SQLStr = SQLStr & "  A.EMC_ACTIVE = 'Y'"
-            ' As above, the 50-row cap is applied before the ORDER BY.
-            SQLStr = SQLStr & " AND ROWNUM <= 50"
 
             If GenericCode <> "" Then
                 SQLStr = SQLStr & "    and EMC_GEN_CODE = ?"
@@ -380,6 +376,7 @@ Partial Public Class MedicineDAL
 
 
             SQLStr = SQLStr & " ORDER BY EMC_MED_DESC"
+            SQLStr = "SELECT * FROM (" & SQLStr & ") WHERE ROWNUM <= 50"
 
 
             oCmd.CommandText = SQLStr
@@ -460,8 +457,6 @@ Partial Public Class MedicineDAL
                     oCmd.Parameters.AddWithValue("?", PatientNo & "")
                     oCmd.Parameters.AddWithValue("?", PatientNo & "")
                 End If
-                ' As above, the 50-row cap is applied before the ORDER BY.
-                SQLStr = SQLStr & "  AND ROWNUM <= 50"
 
                 SQLStr = SQLStr & "          order by C.CMC_DESC  "
             Else
@@ -485,10 +480,10 @@ Partial Public Class MedicineDAL
                     oCmd.Parameters.AddWithValue("?", PatientNo & "")
                     oCmd.Parameters.AddWithValue("?", PatientNo & "")
                 End If
-                SQLStr = SQLStr & "  AND ROWNUM <= 50"
 
                 SQLStr = SQLStr & "          order by  C.CMC_DESC  "
             End If
+            SQLStr = "SELECT * FROM (" & SQLStr & ") WHERE ROWNUM <= 50"
 
             oCmd.CommandText = SQLStr
 
