@@ -185,9 +185,6 @@ Partial Public Class MedicineDAL
                     sSqlstr = sSqlstr & "       and  B.MC_CODE=?"
                     ocm.Parameters.AddWithValue("?", MedcategoryCode)
                 End If
-                If DispRowCount > 0 Then
-                    sSqlstr = sSqlstr & " AND ROWNUM <= " & DispRowCount & ""
-                End If
                 If AllergyItemDisplay = False Then
                     sSqlstr = sSqlstr & " AND A.CM_CODE not in (select nvl(cm_code,'N') from " & sClinicalUser & "patientallergies where pt_no=? "
                     ocm.Parameters.AddWithValue("?", If(pt_no, ""))
@@ -203,6 +200,7 @@ Partial Public Class MedicineDAL
                 sSqlstr = sSqlstr & "         AND B.ITC_Medicine= 'Y' "
                 sSqlstr = sSqlstr & "          AND B.MC_CODE=E.MC_CODE(+)"
                 sSqlstr = sSqlstr & "          order by B.ITC_DESC "
+                If DispRowCount > 0 Then sSqlstr = "SELECT * FROM (" & sSqlstr & ") WHERE ROWNUM <= " & DispRowCount
 
             End If
             ocm.CommandText = sSqlstr
