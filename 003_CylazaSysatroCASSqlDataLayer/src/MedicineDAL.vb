@@ -392,9 +392,6 @@ Partial Public Class MedicineDAL
                 If MedcategoryCode.Length > 0 Then
                     strQuery = strQuery & "       and  B.MC_CODE='" & EscapeSqlText(MedcategoryCode) & "'"
                 End If
-                If DispRowCount > 0 Then
-                    strQuery = strQuery & " AND ROWNUM <= " & DispRowCount
-                End If
                 If Not AllergyItemDisplay Then
                     strQuery = strQuery & " AND A.CM_CODE not in (select nvl(cm_code,'N') from " & sClinicalUser & "patientallergies where pt_no='" & EscapeSqlText(pt_no) & "' "
                     strQuery = strQuery & " union all select CM_CODE from medcombdetl where ge_code in (SELECT NVL(GE_code,'N')  FROM " & sClinicalUser & "patientallergies where pt_no='" & EscapeSqlText(pt_no) & "'))"
@@ -417,6 +414,7 @@ Partial Public Class MedicineDAL
                     strQuery = strQuery & " AND PHAMEDDETL.it_code = B.it_code    "
                 End If
                 strQuery = strQuery & "          order by B.ITC_DESC "
+                If DispRowCount > 0 Then strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= " & DispRowCount
             End If
             If OraConn = "Y" Then
                 oOraCmd.CommandText = strQuery
