@@ -235,9 +235,6 @@ Partial Public Class MedicineDAL
             sqlstr += "       MEDGENCOMB.CMC_STATUS as CmcStatus "
             sqlstr += "  FROM MEDGENCOMB "
             sqlstr += "WHERE CMC_STATUS='Y' "
-            ' Oracle applies rownum before ORDER BY, so at most 49 rows are picked first and
-            ' only those are sorted.
-            sqlstr += " and  rownum < 50 "
 
             ' A blank search word returns up to 49 active generics with no text filter. A
             ' Nothing word throws on Trim inside Try, so the call returns Nothing.
@@ -246,6 +243,7 @@ Partial Public Class MedicineDAL
             End If
 
             sqlstr += " ORDER BY CmcDesc"
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM < 50"
 
             cmdOleDbCommand.CommandText = sqlstr
 
@@ -289,7 +287,7 @@ Partial Public Class MedicineDAL
             sqlstr = " SELECT MEDDESC.IT_CODE as ItCode, MEDDESC.ITC_DESC ItcDesc, MEDDESC.CM_CODE "
             sqlstr += "  FROM MEDDESC "
             ' A null ITC_BLOCK counts as not blocked.
-            sqlstr += " WHERE ITC_STATUS = 'Y' AND rownum < 50 AND NVL(ITC_BLOCK,'N')='N' "
+            sqlstr += " WHERE ITC_STATUS = 'Y' AND NVL(ITC_BLOCK,'N')='N' "
 
             If Not String.IsNullOrEmpty(sWord.Trim()) Then
                 sqlstr += AddLikeTerms(cmdOleDbCommand, "MEDDESC.ITC_DESC", sWord.ToUpper().Trim())
@@ -303,6 +301,7 @@ Partial Public Class MedicineDAL
             End If
 
             sqlstr += " ORDER BY ITC_DESC "
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM < 50"
 
             cmdOleDbCommand.CommandText = sqlstr
 
@@ -343,7 +342,6 @@ Partial Public Class MedicineDAL
             sqlstr += "       MEDGENCOMB.CMC_STATUS as CmcStatus "
             sqlstr += "  FROM MEDGENCOMB "
             sqlstr += "WHERE CMC_STATUS='Y' "
-            sqlstr += " and  rownum < 50 "
 
             ' With a blank code the query returns up to 49 active generics instead of one.
             If Not String.IsNullOrEmpty(MedCode.Trim()) Then
@@ -352,6 +350,7 @@ Partial Public Class MedicineDAL
             End If
 
             sqlstr += " ORDER BY CmcDesc"
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM < 50"
 
             cmdOleDbCommand.CommandText = sqlstr
 
@@ -399,13 +398,14 @@ Partial Public Class MedicineDAL
 
             ' The MH_CODE value is bound before the like terms because its marker comes first
             ' in the SQL text.
-            sqlstr += " and  rownum < 50 and MH_CODE=? "
+            sqlstr += " and MH_CODE=? "
             AddTextParameter(cmdOleDbCommand, HttpContext.Current.Session("HoCode"))
             If Not String.IsNullOrEmpty(SWord.Trim()) Then
                 sqlstr += AddLikeTerms(cmdOleDbCommand, "PDC_DESC", SWord.ToUpper().Trim())
             End If
 
             sqlstr += " ORDER BY pdcDesc"
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM < 50"
 
             cmdOleDbCommand.CommandText = sqlstr
 
