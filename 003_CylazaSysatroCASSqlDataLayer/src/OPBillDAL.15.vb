@@ -433,9 +433,10 @@ Partial Public Class OPBillDAL
             strsql = " SELECT  DOCTOR.DO_CODE,DOCTOR.DOC_NAME, initcap(DOCTOR.DOC_NAME)doctorname ,DOCTOR.DOC_ALIAS ,DOCTOR_multi.DOC_RENTYPE, " &
             " DOCTOR_multi.DOC_NONCON,DOCTOR_multi.DON_CONFIRST,DOCTOR.DT_CODE,doc_qual,DOCTOR_MULTI.DOC_TAXCODE,TAX.TXC_DESC,TAX.TXN_SALPER,NVL(DOCTOR_MULTI.DON_TAXSPLITPER,0)DON_TAXSPLITPER FROM DOCTOR , DOCTOR_MULTI ,TAX  " &
             "wHERE ( DOCTOR.DO_CODE = DOCTOR_MULTI.DO_CODE )   and  (  DOCTOR.DOC_STATUS = 'Y') and  (  DOCTOR_MULTI.DOC_STATUS = 'Y') " &
-            " AND  DOCTOR_MULTI.DOC_TAXCODE=TAX.TX_CODE(+) AND ROWNUM<=50 "
+            " AND  DOCTOR_MULTI.DOC_TAXCODE=TAX.TX_CODE(+) "
             strsql += Sql
             strsql += "ORDER BY DOCTOR.DOC_ORDER ,DOCTOR.DOC_NAME ASC "
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 50"
             adocomm.CommandText = strsql
             Using dr As OleDbDataReader = adocomm.ExecuteReader
                 adores.Load(dr)
