@@ -70,8 +70,9 @@ Public Class OPPettyCashDAL
             strSql += "DOCTOR.DOC_ALIAS ,DOCTOR_MULTI.DOC_RENTYPE, DOCTOR_MULTI.DOC_NONCON, "
             strSql += "DOCTOR_MULTI.DON_CONFIRST,DOCTOR.DT_CODE,doc_qual FROM DOCTOR , DOCTOR_MULTI   "
             strSql += " wHERE ( DOCTOR.DO_CODE = DOCTOR_MULTI.DO_CODE )  and  (  DOCTOR.DOC_STATUS = 'Y') "
-            strSql += " and  (  DOCTOR_MULTI.DOC_STATUS = 'Y')  and rownum<=50 and " & sql
+            strSql += " and  (  DOCTOR_MULTI.DOC_STATUS = 'Y')  and " & sql
             strSql += " ORDER BY DOCTOR.DOC_ORDER ,DOCTOR.DOC_NAME ASC "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             _dbCommand.CommandText = strSql
             Using rdr As OleDbDataReader = _dbCommand.ExecuteReader
                 _dtItem.Load(rdr)
