@@ -431,12 +431,13 @@ Partial Public Class PAssessmentDAL
             ocmd.Connection = ocn
             sSql = "   SELECT initcap(A.SRC_DESC) SRC_DESC, A.SR_CODE"
             sSql += "        FROM SURMAST A"
-            sSql += "       WHERE A.SRC_STATUS = 'Y' AND ROWNUM < 50"
+            sSql += "       WHERE A.SRC_STATUS = 'Y'"
 
             If _filter.Trim.Length > 0 Then
                 sSql = sSql & _filter.Trim
             End If
             sSql += "    ORDER BY A.SRC_DESC"
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM < 50"
             ocmd.CommandText = sSql
             Using dr As OleDbDataReader = ocmd.ExecuteReader()
                 dt.Load(dr)
@@ -481,8 +482,8 @@ Partial Public Class PAssessmentDAL
                 ocmd.Parameters.AddWithValue("?", sRoomCatCode)
             End If
 
-            sSql += "         AND ROWNUM < 50  "
             sSql += "ORDER BY A.SRC_DESC, B.RCC_DESC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM < 50"
 
             ocmd.CommandText = sSql
             Using dr As OleDbDataReader = ocmd.ExecuteReader()
