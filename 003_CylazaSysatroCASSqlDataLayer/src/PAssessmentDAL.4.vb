@@ -188,9 +188,6 @@ Partial Public Class PAssessmentDAL
                     ' text acts as a LIKE wildcard.
                     sbSQL &= " AND UPPER(A.ANC_DESC) LIKE '%" & sFilterConditions.Trim.ToUpper().Replace("'", "''") & "%' "
                 End If
-                ' Oracle applies ROWNUM before ORDER BY, so the first 99 matching rows are taken
-                ' in no set order and only those rows are then sorted by description.
-                sbSQL &= "         AND ROWNUM < 100 "
                 sbSQL &= "ORDER BY A.ANC_DESC "
             Else
                 sbSQL = " SELECT A.ANC_DESC, "
@@ -240,9 +237,9 @@ Partial Public Class PAssessmentDAL
                     ' row has no matching room category.
                     sbSQL &= "    AND  C.RC_CODE='" & sRoomCatCode.Trim & "' "
                 End If
-                sbSQL &= "         AND ROWNUM < 100 "
                 sbSQL &= "ORDER BY A.ANC_DESC "
             End If
+            sbSQL = "SELECT * FROM (" & sbSQL & ") WHERE ROWNUM < 100"
             cmd.CommandText = sbSQL
             ' Load reads every row before the Using block disposes the reader.
             Using reader As OleDbDataReader = cmd.ExecuteReader()
