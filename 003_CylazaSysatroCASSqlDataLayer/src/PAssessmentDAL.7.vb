@@ -389,7 +389,6 @@ Partial Public Class PAssessmentDAL
                 _StrSql += "       AND SCHEMEIP.SC_CODE(+) = ? "
                 _StrSql += "       AND SCHEMEIP.SCC_MHCODE(+) = ? "
                 _StrSql += "          AND UPPER (PRODESCRIPTION.PDC_DESC) LIKE '%' || ? || '%' "
-                _StrSql += "         AND ROWNUM < 101 "
                 _StrSql += "              ORDER BY PDC_DESC "
                 _SqlCmd.Parameters.AddWithValue("@RC_CODE", If(sRoomCode, String.Empty))
                 _SqlCmd.Parameters.AddWithValue("@PDC_MHCODE", MH_CODE.Trim)
@@ -416,7 +415,6 @@ Partial Public Class PAssessmentDAL
                 _StrSql += "         AND PRODESCRIPTION.PDC_STATUS = 'Y' "
                 _StrSql += "         AND PRDESCDETL.RC_CODE = ? and   PDC_MHCODE=? "
                 _StrSql += "         AND UPPER (PRODESCRIPTION.PDC_DESC) LIKE '%' || ? || '%' "
-                _StrSql += "         AND ROWNUM < 101 "
                 _StrSql += "ORDER BY PDC_DESC "
                 _SqlCmd.Parameters.AddWithValue("@RC_CODE1", If(sRoomCode, String.Empty))
                 _SqlCmd.Parameters.AddWithValue("@PDC_MHCODE1", MH_CODE.Trim)
@@ -426,6 +424,7 @@ Partial Public Class PAssessmentDAL
                 _SqlCmd.Parameters.AddWithValue("@PDC_MHCODE3", MH_CODE.Trim)
                 _SqlCmd.Parameters.AddWithValue("@PDC_DESC", sFilterConditions.ToUpper)
             End If
+            _StrSql = "SELECT * FROM (" & _StrSql & ") WHERE ROWNUM < 101"
 
             _SqlCmd.CommandText = _StrSql
             Using _SqlRdr As OleDbDataReader = _SqlCmd.ExecuteReader
@@ -463,9 +462,10 @@ Partial Public Class PAssessmentDAL
             _StrSql = "SELECT  SURMAST.SR_CODE, SURMAST.SRC_DESC "
             _StrSql += "  FROM  SURMAST,surmast_multi "
             _StrSql += " WHERE "
-            _StrSql += " ROWNUM <= 50 AND SURMAST.SRC_STATUS='Y' and surmast_multi.SR_CODE=SURMAST.SR_CODE and surmast_multi.SRC_MHCODE=? AND " +
+            _StrSql += " SURMAST.SRC_STATUS='Y' and surmast_multi.SR_CODE=SURMAST.SR_CODE and surmast_multi.SRC_MHCODE=? AND " +
                         " (SURMAST.SR_CODE LIKE '%' || ? || '%' OR SURMAST.SRC_DESC LIKE '%' || ? || '%')"
             _StrSql += "  ORDER BY  SURMAST.SRC_DESC ASC "
+            _StrSql = "SELECT * FROM (" & _StrSql & ") WHERE ROWNUM <= 50"
             _SqlCmd.Parameters.AddWithValue("@SRC_MHCODE", MH_CODE.Trim)
             _SqlCmd.Parameters.AddWithValue("@SR_CODE", If(SearchVal, String.Empty))
             _SqlCmd.Parameters.AddWithValue("@SRC_DESC", If(SearchVal, String.Empty))
