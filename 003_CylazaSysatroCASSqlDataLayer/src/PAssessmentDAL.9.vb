@@ -327,8 +327,8 @@ Partial Public Class PAssessmentDAL
             If _filter.Trim.Length > 0 Then
                 sSQL = sSQL & _filter.Trim
             End If
-            sSQL = sSQL & "         and ROWNUM<100 "
             sSQL = sSQL & "order by ICC_DESC asc  "
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM < 100"
             cmdFetch.CommandText = sSQL
 
             Using sdr As OleDbDataReader = cmdFetch.ExecuteReader
@@ -372,8 +372,8 @@ Partial Public Class PAssessmentDAL
             sSQL = sSQL & "   WHERE "
             sSQL = sSQL & "          A.SRC_STATUS = 'Y' "
             sSQL = sSQL & "         AND UPPER(A.SRC_DESC ) LIKE '%" & sFilterConditions.ToUpper.Replace("'", "''") & "%' "
-            sSQL = sSQL & "         AND ROWNUM < 50  "
             sSQL = sSQL & " ORDER BY A.SRC_DESC "
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM < 50"
             cmdFetch.CommandText = sSQL
 
             Using sdr As OleDbDataReader = cmdFetch.ExecuteReader
