@@ -486,9 +486,9 @@ Partial Public Class PharmacyDAL
             sSQL += "  ICC_ICDEXCLUDE "
             sSQL += "FROM ICDSCODES "
             sSQL += "WHERE "
-            ' ROWNUM limits rows before ORDER BY, so the result is up to 50 matches sorted
-            ' afterwards, not the first 50 alphabetically.
-            sSQL += " ROWNUM <= 50"
+            ' 1=1 lets the word filters below start with AND. The wrap after the sort keeps the
+            ' first 50 matches alphabetically.
+            sSQL += " 1=1"
 
             If filter.Length > 0 Then
                 ' Every word must appear, case-insensitively. For example, "acute renal" binds
@@ -513,6 +513,7 @@ Partial Public Class PharmacyDAL
                 sSQL = sSQL & ") "
             End If
             sSQL += " order by ICC_DESC "
+            sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             cmd.CommandText = sSQL
             Using objReader As OleDbDataReader = cmd.ExecuteReader
                 dt.Load(objReader)
@@ -553,8 +554,8 @@ Partial Public Class PharmacyDAL
             strSql += "FROM MEDCATEGORY "
             strSql += "WHERE MCC_STATUS='Y' "
             strSql &= "AND (MCC_ALIAS LIKE ?)"
-            strSql += " AND ROWNUM <= 50"
             strSql += "  ORDER BY MCC_ALIAS ASC "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = strSql
             ' The match here is case-sensitive, unlike the ICD search. An empty or Nothing
