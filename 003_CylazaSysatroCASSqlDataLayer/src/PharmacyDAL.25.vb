@@ -434,10 +434,8 @@ Partial Public Class PharmacyDAL
                 cmd.Parameters.AddWithValue("?", searchVal.ToUpper().Trim())
             End If
 
-            ' Oracle applies Rownum before Order By, so this takes any 50 matching rows and then
-            ' sorts them. It does not return the first 50 by description.
-            strQry += "And Rownum <= 50 "
             strQry += "Order By Cmc_Desc"
+            strQry = "SELECT * FROM (" & strQry & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = strQry
 
