@@ -75,10 +75,9 @@ Partial Public Class PharmacyStoreDAL
             query = query & "         NVL (TXC_FREEQTYTAX, 'Y') TXC_FREEQTYTAX "
             query = query & "    FROM TAX "
             query = query & "   WHERE (TAX.TXC_STATUS = 'Y') "
-            ' Oracle applies ROWNUM before ORDER BY. The result is therefore the first 50 matching
-            ' rows fetched, sorted by description, not necessarily the first 50 alphabetically.
-            query = query & "   And  upper(TAX.TXC_DESC) Like '%' || ? || '%' and rownum <=50 "
+            query = query & "   And  upper(TAX.TXC_DESC) Like '%' || ? || '%' "
             query = query & "  ORDER BY TAX.TXC_DESC ASC "
+            query = "SELECT * FROM (" & query & ") WHERE ROWNUM <= 50"
             cmd.Parameters.AddWithValue("TXC_DESC", SearchVal.ToUpper())
             cmd.CommandText = query
             Using dr As OleDbDataReader = cmd.ExecuteReader()
