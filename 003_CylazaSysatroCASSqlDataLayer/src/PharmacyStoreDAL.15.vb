@@ -69,10 +69,7 @@ Partial Public Class PharmacyStoreDAL
             _strQuery += "MEDCATEGORY.MCC_STOCKABLE, "
             _strQuery += "MEDCATEGORY.MCC_BATCHRQD "
             _strQuery += "FROM MEDCATEGORY "
-            ' ROWNUM is applied before ORDER BY, so the query takes at most 50 active categories
-            ' first and then sorts them. These are not necessarily the first 50 in alphabetical
-            ' order.
-            _strQuery += "WHERE (MEDCATEGORY.MCC_STATUS = 'Y') and rownum <=50 "
+            _strQuery += "WHERE (MEDCATEGORY.MCC_STATUS = 'Y') "
             If Len(Trim(_filter)) > 0 Then
                 _strQuery = _strQuery + "  and  MEDCATEGORY.MCC_DESC like '%' || ? || '%'"
                 ' Oracle LIKE is case-sensitive, so the trimmed, uppercased filter only matches
@@ -81,6 +78,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.Parameters.AddWithValue("?", UCase(Trim(_filter)))
             End If
             _strQuery += "ORDER BY MEDCATEGORY.MCC_DESC ASC "
+            _strQuery = "SELECT * FROM (" & _strQuery & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = _strQuery
             Using objReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
