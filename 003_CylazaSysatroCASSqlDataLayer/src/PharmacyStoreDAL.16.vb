@@ -221,13 +221,14 @@ Partial Public Class PharmacyStoreDAL
             _SqlQuery = _SqlQuery & "         AND pstmeddetl.st_code(+) = ? "
             _SqlQuery = _SqlQuery & "         AND MEDDESC.it_code IN (SELECT medstore.it_code "
             _SqlQuery = _SqlQuery & "                                   FROM medstore "
-            _SqlQuery = _SqlQuery & "                                  WHERE medstore.st_code = ?) " & " and rownum <=100 "
+            _SqlQuery = _SqlQuery & "                                  WHERE medstore.st_code = ?) "
             _OleDbCommand.Parameters.AddWithValue("@StCode", StCode.Trim())
             _OleDbCommand.Parameters.AddWithValue("@StoreCode", StCode.Trim())
             If _filter.Trim.Length > 0 Then
                 _SqlQuery = _SqlQuery & _filter
             End If
             _SqlQuery = _SqlQuery & "ORDER BY MEDDESC.ITC_DESC ASC "
+            _SqlQuery = "SELECT * FROM (" & _SqlQuery & ") WHERE ROWNUM <= 100"
 
             _OleDbCommand.CommandText = _SqlQuery
             Using _OleDbDataReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
@@ -299,7 +300,7 @@ Partial Public Class PharmacyStoreDAL
 
             _SqlQuery = "  SELECT MEDMANUF.MFC_DESC,MEDMANUF.MF_CODE "
             _SqlQuery = _SqlQuery & "          FROM medmanuf "
-            _SqlQuery = _SqlQuery & "         WHERE MEDMANUF.MFC_STATUS='Y' and rownum <=50 "
+            _SqlQuery = _SqlQuery & "         WHERE MEDMANUF.MFC_STATUS='Y' "
 
             If Word.Trim.Length > 0 Then
                 _SqlQuery = _SqlQuery & " and upper(MFC_DESC) like ? "
@@ -307,6 +308,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             _SqlQuery = _SqlQuery & "  order by MEDMANUF.MFC_DESC asc "
+            _SqlQuery = "SELECT * FROM (" & _SqlQuery & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = _SqlQuery
             Using _OleDbDataReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
                 _dt.Load(_OleDbDataReader)
@@ -333,12 +335,13 @@ Partial Public Class PharmacyStoreDAL
 
             _SqlQuery = " SELECT  PODELIVERYHEAD.POC_DESCRIPTION      "
             _SqlQuery = _SqlQuery & "        FROM PODELIVERYHEAD     "
-            _SqlQuery = _SqlQuery & "WHERE NVL(POC_STATUS,'N')='Y'  and rownum <=50 "
+            _SqlQuery = _SqlQuery & "WHERE NVL(POC_STATUS,'N')='Y'  "
             If Word.Trim.Length > 0 Then
                 _SqlQuery = _SqlQuery & " and upper(POC_DESCRIPTION) like ? "
                 _OleDbCommand.Parameters.AddWithValue("@Word", "%" & Word.Trim.ToUpper & "%")
             End If
             _SqlQuery = _SqlQuery & "ORDER BY 1 "
+            _SqlQuery = "SELECT * FROM (" & _SqlQuery & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = _SqlQuery
             Using _OleDbDataReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
