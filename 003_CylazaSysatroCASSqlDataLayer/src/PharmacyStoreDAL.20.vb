@@ -381,9 +381,7 @@ Partial Public Class PharmacyStoreDAL
             Query = Query + "txc_alias, "
             Query = Query + "NVL (TXC_FREEQTYTAX, 'Y') TXC_FREEQTYTAX "
             Query = Query + "FROM TAX "
-            ' Here rownum is applied before ORDER BY. The result is therefore up to 50 matching
-            ' taxes sorted among themselves, not necessarily the first 50 by description.
-            Query = Query + "WHERE (TAX.TXC_STATUS = 'Y') and rownum <= 50  "
+            Query = Query + "WHERE (TAX.TXC_STATUS = 'Y')  "
 
             If Len(Trim(SearchVal)) > 0 Then
                 ' The search text is upper-cased, and Oracle LIKE is case-sensitive, so it matches
@@ -391,6 +389,7 @@ Partial Public Class PharmacyStoreDAL
                 Query = Query + "AND TAX.TXC_DESC like '%" + Replace(Trim(SearchVal).ToUpper, "'", "''") + "%' "
             End If
             Query = Query + "ORDER BY TAX.TXC_DESC ASC "
+            Query = "SELECT * FROM (" & Query & ") WHERE ROWNUM <= 50"
             oleCmd.CommandText = Query
 
             Using reader As OleDbDataReader = oleCmd.ExecuteReader()
