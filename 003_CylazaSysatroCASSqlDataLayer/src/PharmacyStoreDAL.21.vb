@@ -279,7 +279,6 @@ Partial Public Class PharmacyStoreDAL
             StrSql += "         AND PSTMEDDETL.ST_CODE = ? "
             StrSql += "         AND PSTMEDDETL.ST_CODE = ? "
             StrSql += "         AND (UPPER(ITC_DESC) LIKE ? OR UPPER(ITC_ALIAS) LIKE ?) "
-            StrSql += "     and rownum <=50  "
             StrSql += " GROUP BY MEDDESC.ITC_DESC,MEDDESC.ITC_ALIAS, "
             StrSql += "         MEDDESC.IT_CODE, "
             StrSql += "         MEDCATEGORY.MC_CODE, "
@@ -287,6 +286,7 @@ Partial Public Class PharmacyStoreDAL
             StrSql += "         MEDCATEGORY.MCC_STOCKABLE, "
             StrSql += "         MEDCATEGORY.MCC_BATCHRQD "
             StrSql += "ORDER BY MEDDESC.ITC_DESC ASC "
+            StrSql = "SELECT * FROM (" & StrSql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = StrSql
             _OleDbCommand.Parameters.Clear()
@@ -367,10 +367,11 @@ Partial Public Class PharmacyStoreDAL
             StrSql += "         AND PHAMEDSTOCK.ITN_QTY > 0 "
             StrSql += "        AND meddesc.it_code             = phamedstock.it_code "
             StrSql += "         AND medcategory.mc_code         = meddesc.mc_code"
-            StrSql += "         AND (UPPER(PHAMEDSTOCK.ITC_BATCHNO) LIKE ?) and rownum <=50  "
+            StrSql += "         AND (UPPER(PHAMEDSTOCK.ITC_BATCHNO) LIKE ?)  "
             ' Expiry is sorted first so the soonest-expiring batch comes first. Batch number
             ' breaks ties.
             StrSql += " ORDER BY PHAMEDSTOCK.ITD_EXPDATE ASC, PHAMEDSTOCK.ITC_BATCHNO ASC "
+            StrSql = "SELECT * FROM (" & StrSql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = StrSql
             _OleDbCommand.Parameters.Clear()
