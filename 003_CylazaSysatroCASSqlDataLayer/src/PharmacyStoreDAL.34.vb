@@ -419,9 +419,7 @@ Partial Public Class PharmacyStoreDAL
             _sSQL = _sSQL & "decode(CHARGES.CHC_TYPE,'A','Addition','D','Deduction') TYPENAME, "
             _sSQL = _sSQL & "CHARGES.CHC_STATUS,nvl(CHC_EXCLUDESTOCKVAL,'N') EXCLUDESTOCKVAL "
             _sSQL = _sSQL & "FROM CHARGES "
-            ' ROWNUM is applied before ORDER BY. The 50 rows are picked first, and only those are
-            ' sorted by description.
-            _sSQL = _sSQL & "WHERE CHARGES.CHC_STATUS = 'Y' and rownum <= 50 "
+            _sSQL = _sSQL & "WHERE CHARGES.CHC_STATUS = 'Y' "
 
             ' The type filter is appended before the search filter, and its parameter is added
             ' first, to match the marker order.
@@ -441,6 +439,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             _sSQL = _sSQL & "ORDER BY CHARGES.CHC_DESC ASC "
+            _sSQL = "SELECT * FROM (" & _sSQL & ") WHERE ROWNUM <= 50"
 
 
             _OleDbCommand.CommandText = _sSQL
