@@ -209,8 +209,8 @@ Partial Public Class PharmacyStoreDAL
             str += FilterData + ""
             str += "         AND NVL(MEDDESC.ITC_STATUS,'N') = 'Y' "
             str += "         AND NVL(MEDDESC.ITC_BLOCK,'N') = 'N' "
-            str += "AND rownum <=50 "
             str += "ORDER BY MEDDESC.ITC_DESC ASC"
+            str = "SELECT * FROM (" & str & ") WHERE ROWNUM <= 50"
 
             Me._OleDbCommand.CommandText = str
             Using dr As OleDbDataReader = Me._OleDbCommand.ExecuteReader()
