@@ -378,13 +378,13 @@ Partial Public Class PharmacyStoreDAL
             ' Only batches with stock above zero are offered for adjustment.
             strSQLString &= "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
             strSQLString += "         AND PSTMEDSTOCK.ST_CODE = ? "
-            ' Oracle applies ROWNUM before ORDER BY, so this keeps any 50 matching batches and
-            ' then sorts them; they are not necessarily the 50 earliest-expiring. Only the column
-            ' is upper-cased, so lower-case letters in sWord never match. An empty sWord becomes
-            ' NULL in Oracle, the pattern collapses to '%%', and every batch with a non-null batch
+            ' The wrap after the sort keeps the 50 earliest-expiring matching batches. Only the
+            ' column is upper-cased, so lower-case letters in sWord never match. An empty sWord
+            ' becomes NULL in Oracle, the pattern collapses to '%%', and every batch with a non-null batch
             ' number matches.
-            strSQLString &= "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%') and rownum <=50 "
+            strSQLString &= "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%') "
             strSQLString += "ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
+            strSQLString = "SELECT * FROM (" & strSQLString & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = strSQLString
             _OleDbCommand.Parameters.Clear()
             ' The order must follow the placeholders: item, then store, then search word.
