@@ -461,7 +461,7 @@ Partial Public Class PharmacyStoreDAL
 
             _query &= "         AND MEDDESC.it_code IN (SELECT medstore.it_code "
             _query &= "                                   FROM medstore "
-            _query &= "                                  WHERE medstore.st_code = ?) and rownum <=50 "
+            _query &= "                                  WHERE medstore.st_code = ?) "
             _dbCmd.Parameters.AddWithValue("medstore_st_code", Store.Trim())
 
             ' A blank or all-space item code means no item filter is applied.
@@ -474,6 +474,7 @@ Partial Public Class PharmacyStoreDAL
                 _dbCmd.Parameters.AddWithValue("st_code", Store.Trim())
             End If
             _query &= " ORDER BY MEDDESC.ITC_DESC ASC"
+            _query = "SELECT * FROM (" & _query & ") WHERE ROWNUM <= 50"
 
             _dbCmd.CommandText = _query
             Using dtrReader As OleDb.OleDbDataReader = _dbCmd.ExecuteReader
