@@ -367,8 +367,8 @@ Partial Public Class PharmacyStoreDAL
             If sFilter.Length > 0 Then
                 strQuery &= " AND " & sFilter.Trim
             End If
-            strQuery &= " AND ROWNUM<=50 "
             strQuery &= "ORDER BY ITC_DESC ASC "
+            strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = strQuery
             _OleDbCommand.Parameters.Clear()
@@ -404,8 +404,8 @@ Partial Public Class PharmacyStoreDAL
             If sFilter.Length > 0 Then
                 strQuery &= " AND " & sFilter.Trim
             End If
-            strQuery &= " AND ROWNUM<=50 "
             strQuery &= "ORDER BY ITC_ALIAS ASC"
+            strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = strQuery
             _OleDbCommand.Parameters.Clear()
             _OleDbCommand.Parameters.AddWithValue("?", stcode.Trim())
