@@ -260,11 +260,11 @@ Partial Public Class PharmacyStoreDAL
             sql = sql & "         MCC_BATCHRQD "
             sql = sql & "    FROM MEDCATEGORY "
             sql = sql & "   WHERE (MCC_STATUS = 'Y') AND "
-            ' In Oracle, ROWNUM is assigned before ORDER BY, so the 50-row cap picks rows first
-            ' and sorts them afterwards. An empty filter gives '%%', which matches every non-null
-            ' description.
-            sql = sql & "   MCC_DESC LIKE '%' || ? || '%'  and rownum <=50  "
+            ' The wrap after the sort keeps the first 50 categories by description.
+            ' An empty filter gives '%%', which matches every non-null description.
+            sql = sql & "   MCC_DESC LIKE '%' || ? || '%'  "
             sql = sql & "ORDER BY MCC_DESC ASC "
+            sql = "SELECT * FROM (" & sql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = sql
             ' This is a fresh command, so no earlier parameters need clearing.
