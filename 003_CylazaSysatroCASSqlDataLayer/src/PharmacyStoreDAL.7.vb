@@ -278,9 +278,8 @@ Partial Public Class PharmacyStoreDAL
         End Try
     End Function
     ''' <summary>
-    ''' Lists active medicine categories, optionally filtered by alias. Oracle applies rownum before
-    ''' ORDER BY, so up to 50 matching rows are taken first and only those are sorted. They are not
-    ''' the first 50 in alphabetical order.
+    ''' Lists active medicine categories, optionally filtered by alias, at most the first 50
+    ''' by description.
     ''' </summary>
     Public Function GetCategories(Optional ByVal word As String = "") As DataTable
         Dim strSql As String = ""
@@ -299,13 +298,14 @@ Partial Public Class PharmacyStoreDAL
             strSql += "         MEDCATEGORY.MCC_BATCHRQD, "
             strSql += "         MEDCATEGORY.MCC_ALIAS "
             strSql += "    FROM MEDCATEGORY "
-            strSql += "   WHERE (MEDCATEGORY.MCC_STATUS = 'Y') and rownum <=50  "
+            strSql += "   WHERE (MEDCATEGORY.MCC_STATUS = 'Y')  "
             If word.Trim <> String.Empty Then
                 strSql += "         AND (UPPER(MEDCATEGORY.MCC_ALIAS) LIKE (UPPER(?))) "
                 ' Both sides are uppercased, which makes this a case-insensitive "contains" match.
                 _OleDbCommand.Parameters.AddWithValue("?", "%" & word.Trim.ToUpper & "%")
             End If
             strSql += "ORDER BY MEDCATEGORY.MCC_DESC ASC "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = strSql
             Using dtr As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader
                 dtst.Load(dtr)
