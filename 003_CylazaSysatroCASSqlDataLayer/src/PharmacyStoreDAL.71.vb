@@ -178,7 +178,7 @@ Partial Public Class PharmacyStoreDAL
 
             ' Only active groups are returned, and a null status counts as inactive. At most 50
             ' rows come back.
-            sqlstr = " select MGC_DESC,MG_CODE,MGC_ALIAS from medgroup WHERE NVL(MGC_STATUS,'N')='Y'  and rownum <=50  "
+            sqlstr = " select MGC_DESC,MG_CODE,MGC_ALIAS from medgroup WHERE NVL(MGC_STATUS,'N')='Y'  "
 
             ' Text that is empty, whitespace or Nothing applies no filter.
             If Len(Trim(SearchVal)) > 0 Then
@@ -190,6 +190,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             sqlstr += " order by MGC_DESC "
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = sqlstr
 
@@ -219,7 +220,7 @@ Partial Public Class PharmacyStoreDAL
 
             ' Only categories that are both active and stockable are listed, and a null flag
             ' counts as 'N'. At most 50 rows come back.
-            sqlstr = " select MC_CODE,MCC_DESC,MCC_ALIAS from MEDCATEGORY where NVL(MCC_STATUS,'N')='Y' AND NVL(MCC_STOCKABLE,'N')='Y'  and rownum <=50  "
+            sqlstr = " select MC_CODE,MCC_DESC,MCC_ALIAS from MEDCATEGORY where NVL(MCC_STATUS,'N')='Y' AND NVL(MCC_STOCKABLE,'N')='Y'  "
 
             If Len(Trim(SearchVal)) > 0 Then
                 ' The search text is bound twice because each positional "?" needs its own value.
@@ -230,6 +231,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             sqlstr += " order by MCC_DESC "
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = sqlstr
 
@@ -482,8 +484,8 @@ Partial Public Class PharmacyStoreDAL
                 SqlCmd.Parameters.AddWithValue("?", MedCat)
             End If
             ' At most 50 items are returned.
-            sqlStr += " AND ROWNUM <= 50"
             sqlStr += " ORDER BY MEDDESC.ITC_DESC ASC"
+            sqlStr = "SELECT * FROM (" & sqlStr & ") WHERE ROWNUM <= 50"
             SqlCmd.CommandText = sqlStr
             Using dr As OleDbDataReader = SqlCmd.ExecuteReader()
                 DtResult.Load(dr)
