@@ -329,7 +329,7 @@ Partial Public Class PharmacyStoreDAL
             sqlTxt += "         AND pstmeddetl.st_code(+) = '" & stcode.Trim().Replace("'", "''") & "' "
             sqlTxt += "         AND MEDDESC.it_code IN (SELECT medstore.it_code "
             sqlTxt += "                                   FROM medstore "
-            sqlTxt += "                                  WHERE medstore.st_code = '" & stcode.Trim().Replace("'", "''") & "') and rownum <=50 "
+            sqlTxt += "                                  WHERE medstore.st_code = '" & stcode.Trim().Replace("'", "''") & "') "
 
             If dtblpharm.Rows(0)("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
                 sqlTxt = sqlTxt & " and MEDDESC.MF_CODE IN (SELECT MF_CODE FROM SUPDETL WHERE SU_CODE = '" & Trim(SuCode).Replace("'", "''") & "') "
@@ -345,6 +345,7 @@ Partial Public Class PharmacyStoreDAL
                 sqlTxt += " AND " & sFilter.Trim()
             End If
             sqlTxt += " ORDER BY MEDDESC.ITC_DESC ASC"
+            sqlTxt = "SELECT * FROM (" & sqlTxt & ") WHERE ROWNUM <= 50"
 
 
             oCommand.CommandText = sqlTxt
