@@ -293,11 +293,12 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
                 strSql = strSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
-                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || ? || '%')) where rownum <=50   "
+                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || ? || '%'))   "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 ' The outer ORDER BY works on the inline view, so its columns are not
                 ' qualified with a table name.
                 strSql = strSql & "  ORDER BY ITD_EXPDATE ASC, ITC_BATCHNO ASC "
+                strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             Else
                 strSql = " SELECT PSTMEDSTOCK.ITC_BATCHNO, "
                 strSql = strSql & "         PSTMEDSTOCK.ITD_EXPDATE,nvl(MEDCATEGORY.MCC_BATCHRQD,'N') MCC_BATCHRQD, "
@@ -333,9 +334,10 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
                 strSql = strSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
-                strSql = strSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%')    and rownum <=50   "
+                strSql = strSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%')       "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 strSql = strSql & "  ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
+                strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             End If
 
             _OleDbCommand.CommandText = strSql
