@@ -403,9 +403,9 @@ Partial Public Class PharmacyStoreDAL
                 strSQL += " AND " & word & " "
             End If
             strSQL += " AND  PSTPARAM.ST_CODE= ASSIGN_OUTLET.OUC_STCODE  "
-            strSQL += "     and rownum <=50 "
 
             strSQL += "ORDER BY 2 ASC "
+            strSQL = "SELECT * FROM (" & strSQL & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = strSQL
             Using dr As OleDbDataReader = _OleDbCommand.ExecuteReader()
