@@ -62,7 +62,7 @@ Partial Public Class PharmacyStoreDAL
             _cmd.Parameters.AddWithValue("?", stcode.Trim)
             _Str += "         AND MEDDESC.it_code IN (SELECT medstore.it_code "
             _Str += "                                   FROM medstore "
-            _Str += "                                  WHERE medstore.st_code = ?) and rownum <=50 "
+            _Str += "                                  WHERE medstore.st_code = ?) "
             _cmd.Parameters.AddWithValue("?", stcode.Trim)
 
             If sFilter.Length > 0 Then
@@ -70,6 +70,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             _Str += " ORDER BY MEDDESC.ITC_DESC ASC"
+            _Str = "SELECT * FROM (" & _Str & ") WHERE ROWNUM <= 50"
 
             _cmd.CommandText = _Str
 
