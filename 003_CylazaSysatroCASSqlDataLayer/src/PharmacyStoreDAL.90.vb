@@ -73,9 +73,9 @@ Partial Public Class PharmacyStoreDAL
             _OleDbCommand.Connection = _sqlCon
             _OleDbCommand.Parameters.Clear()
 
-            ' rownum is applied before ORDER BY. At most 50 matching racks are taken and only
-            ' those are sorted by description. A null status counts as inactive.
-            sSql = " select RK_CODE,RKC_DESC FROM PSRACKMAST WHERE NVL(RKC_STATUS,'N')='Y'  and rownum <=50  "
+            ' At most the first 50 matching racks by description are returned.
+            ' A null status counts as inactive.
+            sSql = " select RK_CODE,RKC_DESC FROM PSRACKMAST WHERE NVL(RKC_STATUS,'N')='Y'  "
             ' A blank or whitespace-only SearchVal skips the filter entirely.
             If Len(Trim(SearchVal)) > 0 Then
                 sSql = sSql & "AND (upper(RKC_DESC) like ? or upper(RKC_ALIAS) like ? )"
@@ -85,6 +85,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.Parameters.AddWithValue("?", "%" & Trim(SearchVal).ToUpper & "%")
             End If
             sSql = sSql & " order by RKC_DESC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = sSql
             Using dr As OleDbDataReader = _OleDbCommand.ExecuteReader()
