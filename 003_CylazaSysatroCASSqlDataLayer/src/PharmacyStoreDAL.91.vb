@@ -107,9 +107,7 @@ Partial Public Class PharmacyStoreDAL
             _sqlCon.Open()
             _OleDbCommand.Connection = _sqlCon
             _OleDbCommand.Parameters.Clear()
-            ' Oracle applies ROWNUM before ORDER BY, so the 50 rows are chosen first and only
-            ' those are sorted by description.
-            query = "Select Pm_Code,Pmc_Desc From Po_Paymentmast Where Nvl(Pmc_Status,'N') = 'Y' And Rownum <= 50 "
+            query = "Select Pm_Code,Pmc_Desc From Po_Paymentmast Where Nvl(Pmc_Status,'N') = 'Y' "
 
             If Len(Trim(SearchVal)) > 0 Then
                 query = query + "And (Upper(Pmc_Desc) Like ?)"
@@ -118,6 +116,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.Parameters.AddWithValue("?", "%" & Trim(SearchVal).ToUpper() & "%")
             End If
             query += " Order By Pmc_Desc"
+            query = "SELECT * FROM (" & query & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = query
 
             Using _oleDbDataReader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader
