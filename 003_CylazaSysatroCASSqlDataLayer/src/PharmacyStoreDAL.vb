@@ -72,9 +72,9 @@ Partial Public Class PharmacyStoreDAL
                 strsql = strsql & " AND " & word & " "
             End If
 
-            strsql = strsql & "     and rownum <=50 "
 
             strsql &= "ORDER BY 2 ASC "
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = strsql
 
             Using dr As OleDbDataReader = _OleDbCommand.ExecuteReader
