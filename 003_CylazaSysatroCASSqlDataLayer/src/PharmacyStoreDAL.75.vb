@@ -96,8 +96,9 @@ Partial Public Class PharmacyStoreDAL
                 sSQL += "AND (SISMEDDETL.SIN_QTY - NVL (SISMEDDETL.SIN_RETQTY, 0)) > 0 "
                 sSQL += "AND NVL(SIC_CANCEL,'N')='N' "
                 sSQL += "AND SIC_MARK = 'Y'   "
-                sSQL += " AND ROWNUM <= 50 ) "
+                sSQL += " ) "
                 sSQL += " ORDER BY ITC_DESC ASC"
+                sSQL = "SELECT * FROM (" & sSQL & ") WHERE ROWNUM <= 50"
             ElseIf Mode = "Y" Then
                 'Modified on Oct 31st 2012 - Version 1.1.0 
                 sSQL = "SELECT ROW_NUMBER () OVER (PARTITION BY 1 ORDER BY ITC_DESC) LBLSLNO, "
