@@ -391,10 +391,6 @@ Partial Public Class RadiologyDAL
             sQuery = "   SELECT DISTINCT MEDDESC.IT_CODE ITEMCODE, MEDDESC.ITC_DESC ITEMNAME "
             sQuery = sQuery & "    FROM MEDDESC, PBILLMAST, PBILLDETL "
             sQuery = sQuery & "   WHERE     PBILLMAST.BMC_SLNO = PBILLDETL.BMC_SLNO "
-            ' Oracle applies ROWNUM before DISTINCT and ORDER BY, so this caps the joined rows
-            ' read at 50. The list can hold fewer than 50 medicines, and it is not the first
-            ' 50 by name.
-            sQuery = sQuery & "         AND ROWNUM <= 50 "
             sQuery = sQuery & "         AND PBILLDETL.IT_CODE = MEDDESC.IT_CODE "
             sQuery = sQuery & "         AND NVL (PBILLMAST.BMC_CANCEL, 'N') = 'N' "
             sQuery = sQuery & "         AND PBILLMAST.PT_NO = ? "
@@ -411,6 +407,7 @@ Partial Public Class RadiologyDAL
             ' Only the columns are upper-cased, so sFilter must arrive in upper case to match.
             sQuery = sQuery & "         AND (UPPER(MEDDESC.ITC_DESC) LIKE '%' || ? || '%' OR UPPER(MEDDESC.IT_CODE) LIKE '%' || ? || '%') "
             sQuery = sQuery & "ORDER BY MEDDESC.ITC_DESC "
+            sQuery = "SELECT * FROM (" & sQuery & ") WHERE ROWNUM <= 50"
             hsptCalDbCmd.CommandText = sQuery
             ' Parameter order follows the SQL text: patient, doctor, hospital, then the filter
             ' twice.
