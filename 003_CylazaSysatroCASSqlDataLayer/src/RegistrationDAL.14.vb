@@ -476,11 +476,7 @@ Partial Public Class RegistrationDAL
                 sSql += " and   DEPARTMENT.DP_CODE=? "
                 cmd.Parameters.AddWithValue("?", dpcode)
             End If
-            ' "RG" caps the list at 50 rows. Oracle applies ROWNUM before ORDER BY, so these are
-            ' not necessarily the first 50 in doctor order.
-            If sFrom = "RG" Then
-                sSql += " AND ROWNUM <= 50 "
-            ElseIf sFrom = "KR" Then
+            If sFrom = "KR" Then
                 sSql += " AND SPECIALITY.SPC_TYPE NOT IN ('O') "
             End If
             ' "KR" also excludes speciality type 'O'. Both "KR" and "KR2" return only doctors
@@ -489,6 +485,8 @@ Partial Public Class RegistrationDAL
                 sSql += " AND NVL(DOCTOR_MULTI.DOC_SHOWKIOSKREG,'N')='Y' "
             End If
             sSql += "    ORDER BY DOCTOR.DOC_ORDER ,DOCTOR.DOC_NAME     ASC  "
+            ' "RG" caps the list at the first 50 in doctor order.
+            If sFrom = "RG" Then sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             cmd.CommandText = sSql
             Using dr As OleDbDataReader = cmd.ExecuteReader
                 _DataTable.Load(dr)
