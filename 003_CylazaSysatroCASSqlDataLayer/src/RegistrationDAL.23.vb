@@ -540,10 +540,8 @@ Partial Public Class RegistrationDAL
                 ' Commas in the search text are replaced by spaces before matching.
                 cmd.Parameters.AddWithValue("?searchval", "%" & searchVal.ToUpper.Replace(",", " ") & "%")
             End If
-            ' ROWNUM is applied before ORDER BY. The query takes up to 50 matching outlets and
-            ' then sorts them, so the result is not necessarily the alphabetically first 50.
-            strSql = strSql & " AND ROWNUM <= 50 "
             strSql = strSql & "        ORDER BY ""OUTLET"".""OUC_DESC""          ASC   "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             cmd.CommandText = strSql
 
             Using dr As OleDbDataReader = cmd.ExecuteReader()
