@@ -45,11 +45,8 @@ Partial Public Class RegistrationDAL
                 ' so the term matches upper-case text in BCC_DESC.
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            ' Oracle numbers rows with ROWNUM before ORDER BY runs. This keeps up to 50
-            ' matching rows picked in no set order and sorts only those. When more than 50
-            ' rows match, the result is not the first 50 by description.
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "  ORDER BY " & """BILLCOUNTER"".""BCC_DESC""          " & "ASC" & "   "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -102,8 +99,8 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND (BLCOUNTER.CNC_DESC LIKE '%' || ? || '%')"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "ORDER BY CNC_DESC ASC    "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -154,8 +151,8 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND (PRODESCRIPTION.PDC_DESC LIKE '%' || ? || '%')"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "ORDER BY PRODESCRIPTION.PDC_DESC ASC "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -248,8 +245,8 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND BL_CODE=? "
                 loDBCmd.Parameters.AddWithValue("BlCode", BlCode)
             End If
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += " order by BILLSL.BLC_DESC   "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -294,8 +291,8 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND (PHC_NAME LIKE '%' || ? || '%')"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "ORDER BY PHC_NAME "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -341,8 +338,8 @@ Partial Public Class RegistrationDAL
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
             ' The same cap rule as above applies: up to 50 rows are taken before the sort.
-            loSQL += " AND ROWNUM <=50 "
             loSQL += "        ORDER BY " & """PHCOUNTER"".""PCC_DESC""          " & "ASC" & "   "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -388,8 +385,8 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND (PATTYPE.PTC_DESC LIKE '%' || ? || '%')"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "ORDER BY PATTYPE.PTC_DESC ASC   "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
             loDBCmd.CommandText = loSQL
 
@@ -568,8 +565,8 @@ Partial Public Class RegistrationDAL
             End If
             ' As in the other lists, the cap takes up to 50 matching rows before sorting, not
             ' the first 50 by SCC_DESC.
-            loSQL += " AND ROWNUM <= 50 "
             loSQL += "  order by SCC_DESC    "
+            loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
             loDBCmd.CommandText = loSQL
 
             Using oReader As OleDbDataReader = loDBCmd.ExecuteReader()
