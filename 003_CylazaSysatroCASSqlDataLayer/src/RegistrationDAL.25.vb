@@ -49,12 +49,8 @@ Partial Public Class RegistrationDAL
 
          End If
 
-         ' Oracle applies ROWNUM before ORDER BY, so this keeps up to 50 matching rows and then
-         ' sorts them. They are not necessarily the first 50 by description. This must stay inside
-         ' the WHERE clause, after the optional filters and before ORDER BY.
-         strquery += " AND ROWNUM <= 50 "
-
          strquery &= "   ORDER BY PRODESCRIPTION.PDC_DESC ASC"
+         strquery = "SELECT * FROM (" & strquery & ") WHERE ROWNUM <= 50"
 
          command.CommandText = strquery
 
