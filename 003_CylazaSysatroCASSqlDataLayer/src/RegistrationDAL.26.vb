@@ -31,9 +31,8 @@ Partial Public Class RegistrationDAL
                 objCommand.Parameters.AddWithValue("?", "%" & UCase(Trim(Searchval)) & "%")
             End If
 
-            strSql += " AND ROWNUM <= 50 "
-
             strSql += " order by PCC_DESC "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
 
             objCommand.CommandText = strSql
 
@@ -86,9 +85,8 @@ Partial Public Class RegistrationDAL
                 objCommand.Parameters.AddWithValue("?", "%" & UCase(Trim(Searchval)) & "%")
             End If
 
-            strSql += " AND ROWNUM <= 50 "
-
             strSql += " order by CUC_NAME "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
 
             objCommand.CommandText = strSql
 
@@ -141,9 +139,8 @@ Partial Public Class RegistrationDAL
                 objCommand.Parameters.AddWithValue("?", "%" & UCase(Trim(Searchval)) & "%")
             End If
 
-            strSql += " AND ROWNUM <= 50 "
-
             strSql += " order by scc_desc "
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
 
             objCommand.CommandText = strSql
 
