@@ -350,11 +350,6 @@ Partial Public Class SettingsDAL
             sSql = "   SELECT NC_CODE, NCC_NATION, NCC_ALIAS "
             sSql = sSql & "    FROM NATIONALITY "
             sSql = sSql & "  WHERE NCC_ACTIVE = 'Y' "
-            If drop = "T" Then
-                ' Oracle numbers ROWNUM before ORDER BY. The 30 rows are therefore any 30 matches,
-                ' sorted afterwards, not the first 30 by name.
-                sSql = sSql & "AND ROWNUM <= 30  "
-            End If
             If sFilter.Trim.Length > 0 Then
                 sSql = sSql & " And NCC_NATION like '%' || ? || '%'"
                 ' Only the filter is upper-cased, not the column, so the LIKE compares against the
@@ -366,6 +361,7 @@ Partial Public Class SettingsDAL
                 cmd.Parameters.AddWithValue("?", NationCode.ToUpper)
             End If
             sSql = sSql & "  ORDER BY NCC_NATION  "
+            If drop = "T" Then sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 30"
             cmd.CommandText = sSql
             Using dr = cmd.ExecuteReader()
                 dt.Load(dr)
@@ -381,7 +377,7 @@ Partial Public Class SettingsDAL
         End Try
     End Function
     ''' <summary>
-    ''' Active districts matching the filter, always capped at 30 rows before sorting. Returns
+    ''' Active districts matching the filter, always capped at the first 30 by name. Returns
     ''' Nothing on error.
     ''' </summary>
     Public Function GetDistrict(Optional ByVal sFilter As String = "") As DataTable
@@ -396,12 +392,13 @@ Partial Public Class SettingsDAL
             cmd.Connection = cn
             sSql = "SELECT DT_CODE DistrictCode,DT_DESC District,DT_ALIAS DistAlias,ST_CODE StateCode "
             sSql = sSql & " FROM DISTRICT  "
-            sSql = sSql & " WHERE DTC_STATUS = 'Y' AND ROWNUM <= 30 "
+            sSql = sSql & " WHERE DTC_STATUS = 'Y' "
             If sFilter.Trim.Length > 0 Then
                 sSql = sSql & " And DT_DESC like '%' || ? || '%'  "
                 cmd.Parameters.AddWithValue("?", sFilter.ToUpper)
             End If
             sSql = sSql & "ORDER BY DT_DESC ASC"
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 30"
             cmd.CommandText = sSql
             Using dr = cmd.ExecuteReader()
                 dt.Load(dr)
@@ -417,7 +414,7 @@ Partial Public Class SettingsDAL
         End Try
     End Function
     ''' <summary>
-    ''' Active regions. drop "T" caps the result at 30 rows before sorting. Returns Nothing on
+    ''' Active regions. drop "T" caps the result at the first 30 by name. Returns Nothing on
     ''' error.
     ''' </summary>
     Public Function GetRegion(Optional ByVal sFilter As String = "", Optional ByVal drop As String = "T") As DataTable
@@ -433,14 +430,12 @@ Partial Public Class SettingsDAL
             sSql = "SELECT RG_CODE,RGC_DESC,RGC_ALIAS,RGC_PIN"
             sSql = sSql & " FROM REGION"
             sSql = sSql & " WHERE RGC_STATUS = 'Y' "
-            If drop = "T" Then
-                sSql = sSql & "AND ROWNUM <= 30  "
-            End If
             If sFilter.Trim.Length > 0 Then
                 sSql = sSql & " And RGC_DESC like '%' || ? || '%'"
                 cmd.Parameters.AddWithValue("?", sFilter.ToUpper)
             End If
             sSql = sSql & "ORDER BY REGION.RGC_DESC ASC"
+            If drop = "T" Then sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 30"
             cmd.CommandText = sSql
             Using dr = cmd.ExecuteReader()
                 dt.Load(dr)
@@ -497,7 +492,7 @@ Partial Public Class SettingsDAL
         End Try
     End Function
     ''' <summary>
-    ''' Active organisations matching the filter, always capped at 30 rows before sorting. Returns
+    ''' Active organisations matching the filter, always capped at the first 30 by name. Returns
     ''' Nothing on error.
     ''' </summary>
     Public Function GetOrganisation(Optional ByVal sFilter As String = "") As DataTable
@@ -512,12 +507,13 @@ Partial Public Class SettingsDAL
             cmd.Connection = cn
             sSql = "SELECT OR_CODE OrganisationCode, ORC_DESC Organisation,ORC_ALIAS OrganisationAlias"
             sSql = sSql & " FROM ORGANISATION"
-            sSql = sSql & " WHERE ORC_STATUS ='Y' AND ROWNUM <= 30  "
+            sSql = sSql & " WHERE ORC_STATUS ='Y'  "
             If sFilter.Trim.Length > 0 Then
                 sSql = sSql & " And ORC_DESC like '%' || ? || '%'"
                 cmd.Parameters.AddWithValue("?", sFilter.ToUpper)
             End If
             sSql = sSql & " ORDER BY ORC_DESC"
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 30"
             cmd.CommandText = sSql
             Using dr = cmd.ExecuteReader()
                 dt.Load(dr)
