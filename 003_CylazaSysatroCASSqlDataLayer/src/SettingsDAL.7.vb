@@ -22,9 +22,6 @@ Partial Public Class SettingsDAL
             strQuery = "SELECT RL_CODE RELIGIONCODE, RLC_DESC RELIGION,RLC_ALIAS RELIGIONALIAS,DECODE(NVL(RELIGION.RLN_ORDER,99999),0,99999,RLN_ORDER) RRANK"
             strQuery += " FROM RELIGION"
             strQuery += " WHERE RLC_STATUS ='Y' "
-            If drop = "T" Then
-                strQuery += "AND ROWNUM <= 30 "
-            End If
             If sFilter.Trim.Length > 0 Then
                 strQuery += " And RLC_DESC like ?"
                 objCommand.Parameters.AddWithValue("FILTER", "%" & sFilter.ToUpper & "%")
@@ -37,6 +34,7 @@ Partial Public Class SettingsDAL
             Else
                 strQuery += " ORDER BY RLC_DESC ASC"
             End If
+            If drop = "T" Then strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 30"
             objCommand.CommandText = strQuery
             Using objDR As OleDbDataReader = objCommand.ExecuteReader()
                 objDataTable.Load(objDR)
@@ -64,17 +62,14 @@ Partial Public Class SettingsDAL
             objConnection.Open()
             objCommand.Connection = objConnection
             strQuery += "SELECT MH_CODE, MHC_DESC  FROM multihospital "
-            If drop = "T" Then
-                strQuery += "WHERE ROWNUM <= 30 "
-            Else
-                strQuery += "WHERE 1 = 1 "
-            End If
+            strQuery += "WHERE 1 = 1 "
             If sFilter.Trim.Length > 0 Then
                 strQuery += " And MHC_DESC like ? "
                 objCommand.Parameters.AddWithValue("FILTER", "%" & sFilter.ToUpper & "%")
             End If
 
             strQuery += "ORDER BY MHC_DESC ASC"
+            If drop = "T" Then strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 30"
 
             objCommand.CommandText = strQuery
             Using objDR As OleDbDataReader = objCommand.ExecuteReader()
@@ -148,7 +143,7 @@ Partial Public Class SettingsDAL
             objCommand.Connection = objConnection
             strQuery = "SELECT RE_CODE RELATIONCODE, REC_DESC RELATIONSHIP, REC_ALIAS ,DECODE(NVL(RELATION.REN_ORDER,99999),0,99999,REN_ORDER) RELATIONRANK, REC_ALIAS RELATIONALIAS"
             strQuery += " FROM RELATION"
-            strQuery += " WHERE REC_STATUS = 'Y' AND ROWNUM <= 30  "
+            strQuery += " WHERE REC_STATUS = 'Y'  "
             If sFilter.Trim.Length > 0 Then
                 strQuery += " And REC_DESC like ? "
                 objCommand.Parameters.AddWithValue("FILTER", "%" & sFilter.ToUpper & "%")
@@ -161,6 +156,7 @@ Partial Public Class SettingsDAL
             Else
                 strQuery += "ORDER BY RE_CODE ASC"
             End If
+            strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 30"
 
 
             objCommand.CommandText = strQuery
@@ -207,13 +203,14 @@ Partial Public Class SettingsDAL
             strQuery += "         A.TPC_REMARKS TPARemarks, "
             strQuery += "         B.SCC_DESC SCHEME  "
             strQuery += "    FROM TPAMASTER A,SCHEMEMAST B  "
-            strQuery += "   WHERE TPA_STATUS = 'Y' AND ROWNUM <= 30  "
+            strQuery += "   WHERE TPA_STATUS = 'Y'  "
             If sFilter.Trim.Length > 0 Then
                 strQuery += " And TPA_NAME like ? "
                 objCommand.Parameters.AddWithValue("FILTER", "%" & sFilter.ToUpper & "%")
             End If
             strQuery += "  AND A.TPA_SCCODE=B.SC_CODE(+)   "
             strQuery += " ORDER BY TPA_NAME "
+            strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 30"
 
             objCommand.CommandText = strQuery
             Using objDR As OleDbDataReader = objCommand.ExecuteReader()
@@ -254,12 +251,13 @@ Partial Public Class SettingsDAL
             strQuery += "ECLAIMFORMNOREQUIRED InsuranceForm"
             strQuery += " FROM INSURANCEMASTER"
             strQuery += " WHERE (INSURANCEMASTER.INC_STATUS = 'Y')"
-            strQuery += " AND NVL (INSURANCEMASTER.INC_BILLMODE, 'I') IN ('I', 'B') AND ROWNUM <= 30  "
+            strQuery += " AND NVL (INSURANCEMASTER.INC_BILLMODE, 'I') IN ('I', 'B')  "
             If sFilter.Trim.Length > 0 Then
                 strQuery += " And INC_DESC like ? "
                 objCommand.Parameters.AddWithValue("FILTER", "%" & sFilter.ToUpper & "%")
             End If
             strQuery += "ORDER by INC_DESC"
+            strQuery = "SELECT * FROM (" & strQuery & ") WHERE ROWNUM <= 30"
             objCommand.CommandText = strQuery
             Using objDR As OleDbDataReader = objCommand.ExecuteReader()
                 objDataTable.Load(objDR)
