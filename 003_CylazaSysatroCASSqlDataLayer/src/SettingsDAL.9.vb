@@ -112,12 +112,13 @@ Partial Public Class SettingsDAL
             selectSQL = selectSQL + "ORC_DESC ORGANISATION,"
             selectSQL = selectSQL + "ORC_ALIAS ORGANISATIONALIAS"
             selectSQL = selectSQL + " FROM ORGANISATION"
-            selectSQL = selectSQL + " WHERE ORC_STATUS = 'Y' AND ROWNUM <= 30  "
+            selectSQL = selectSQL + " WHERE ORC_STATUS = 'Y'  "
             If sFilter.Trim.Length > 0 Then
                 selectSQL = selectSQL + " And ORC_DESC like ? "
                 cmdSelect.Parameters.AddWithValue("?", "%" & sFilter.ToUpper & "%")
             End If
             selectSQL = selectSQL + "ORDER BY ORC_DESC"
+            selectSQL = "SELECT * FROM (" & selectSQL & ") WHERE ROWNUM <= 30"
 
             cmdSelect.CommandText = selectSQL
             Using rdr As OleDbDataReader = cmdSelect.ExecuteReader
@@ -421,12 +422,13 @@ Partial Public Class SettingsDAL
             selectSQL = selectSQL + "SCC_ALIAS SCHEMEALIAS,"
             selectSQL = selectSQL + "SCC_REMARKS SCHEMEREMARKS"
             selectSQL = selectSQL + " FROM SCHEMEMAST"
-            selectSQL = selectSQL + " WHERE SCHEMEMAST.SCC_STATUS = 'Y' AND ROWNUM <= 30  "
+            selectSQL = selectSQL + " WHERE SCHEMEMAST.SCC_STATUS = 'Y'  "
             If sFilter.Trim.Length > 0 Then
                 selectSQL = selectSQL + " And SCC_DESC like ?"
                 cmdSelect.Parameters.AddWithValue("?", "%" & sFilter.ToUpper & "%")
             End If
             selectSQL = selectSQL + " ORDER BY SCC_DESC"
+            selectSQL = "SELECT * FROM (" & selectSQL & ") WHERE ROWNUM <= 30"
 
             cmdSelect.CommandText = selectSQL
             Using rdr As OleDbDataReader = cmdSelect.ExecuteReader
@@ -524,12 +526,13 @@ Partial Public Class SettingsDAL
 
             selectSQL = "SELECT IS_CODE SorceInfoCode, IS_DESC SorceInformation"
             selectSQL = selectSQL + " FROM IntroductionSource"
-            selectSQL = selectSQL + " WHERE ACTIVE = 'Y' AND ROWNUM <= 30  "
+            selectSQL = selectSQL + " WHERE ACTIVE = 'Y'  "
             If sFilter.Trim.Length > 0 Then
                 selectSQL = selectSQL + " And Upper(IS_DESC) like ? "
                 cmdSelect.Parameters.AddWithValue("?", "%" & sFilter.ToUpper & "%")
             End If
             selectSQL = selectSQL + "ORDER BY IS_DESC "
+            selectSQL = "SELECT * FROM (" & selectSQL & ") WHERE ROWNUM <= 30"
 
             cmdSelect.CommandText = selectSQL
             Using rdr As OleDbDataReader = cmdSelect.ExecuteReader
