@@ -276,10 +276,7 @@ Partial Public Class TVDisplaySystemDAL
                 ' a blank search matches every doctor whose name is not null.
                 sSql = sSql & "          AND (DOC_NAME LIKE '%' || ? || '%')"
                 _sqlCmd.Parameters.AddWithValue("?", If(SearchVal, ""))
-                ' Oracle applies ROWNUM before ORDER BY, so this takes the first 20 matching rows
-                ' the database finds and then sorts those, rather than the first 20 names
-                ' alphabetically.
-                sSql = sSql & " and rownum <= 20 ORDER BY  DOC_NAME ASC "
+                sSql = sSql & "  ORDER BY  DOC_NAME ASC "
             Else
                 sSql = "SELECT  DOCTOR.DO_CODE, INITCAP(NVL(SALUTATION.SAC_ALIAS,'Dr.')) ||' ' || INITCAP(DOCTOR.DOC_NAME) DOC_NAME,SPC_TYPE  "
                 sSql = sSql & "  FROM  DOCTOR,SPECIALITY,TVDISPROOMMAPPING,SALUTATION  "
@@ -291,8 +288,9 @@ Partial Public Class TVDisplaySystemDAL
                 sSql = sSql & "    AND DOCTOR.DO_CODE NOT IN(SELECT TVDISPROOMMAPPING.DO_CODE FROM TVDISPROOMMAPPING WHERE TVDISPROOMMAPPING.DO_CODE is not null)"
                 sSql = sSql & " AND (DOC_NAME LIKE '%' || ? || '%')"
                 _sqlCmd.Parameters.AddWithValue("?", If(SearchVal, ""))
-                sSql = sSql & "and rownum <= 20  ORDER BY  DOC_NAME ASC "
+                sSql = sSql & "  ORDER BY  DOC_NAME ASC "
             End If
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 20"
             _sqlCmd.CommandText = sSql
             Using dr As OleDbDataReader = _sqlCmd.ExecuteReader
                 dtList.Load(dr)
