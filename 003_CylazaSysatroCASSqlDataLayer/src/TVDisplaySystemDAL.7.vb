@@ -327,10 +327,8 @@ Partial Public Class TVDisplaySystemDAL
             strSQL += " WHERE NVL(OUTLET.OUC_STATUS,'N')='Y' "
             ' Only outlets that appear in some room mapping are listed.
             strSQL += "   AND OUTLET.OU_CODE IN(select DISTINCT ou_code from TVDispRoomMapping) "
-            ' rownum is assigned before ORDER BY, so this keeps up to 50 matching outlets and only
-            ' then sorts those by description.
-            strSQL += "    AND rownum <=50 "
             strSQL += "  ORDER BY OUC_DESC ASC "
+            strSQL = "SELECT * FROM (" & strSQL & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = strSQL
 
