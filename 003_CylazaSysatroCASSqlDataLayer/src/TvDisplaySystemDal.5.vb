@@ -566,8 +566,8 @@ Partial Public Class TVDisplaySystemDAL
 
             sSql = sSql & "  AND UPPER (OUTLET.OUC_DESC) LIKE '%' || ? || '%' "
             _OleDbCommand.Parameters.AddWithValue("?", If(SearchVal, "").ToUpper)
-            sSql = sSql & "    AND rownum <=50 "
             sSql = sSql & "  ORDER BY OUC_DESC ASC "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = sSql
 
