@@ -153,9 +153,8 @@ Public Class TestMappingDAL
 
 
             sSQl = "   select  PDC_DESC,PD_CODE,PG_CODE from VW_PRODESCRIPTION where PDC_STATUS='Y' and MH_CODE=? "
-            ' Oracle applies ROWNUM before ORDER BY, so this picks at most 50 matching rows and
-            ' then sorts them. They are not necessarily the first 50 by description.
-            sSQl = sSQl & "  and  upper(PDC_DESC) like  '%' || ? || '%' and ROWNUM <= 50  order by PDC_DESC "
+            sSQl = sSQl & "  and  upper(PDC_DESC) like  '%' || ? || '%'  order by PDC_DESC "
+            sSQl = "SELECT * FROM (" & sSQl & ") WHERE ROWNUM <= 50"
 
 
             dbCommand.CommandText = sSQl
@@ -271,12 +270,13 @@ Public Class TestMappingDAL
             ' either list the same way.
             If TypeCode = "O" Then
                 sSQl = "   select  OR_CODE ITEM_CODE,ORC_DESC ITEM_DESC,ORC_ALIAS ITEM_ALIAS from organism where ORC_STATUS='Y'  "
-                sSQl = sSQl & "  and  upper(ORC_DESC) like  '%' || ? || '%' and ROWNUM <= 50  order by ORC_DESC asc"
+                sSQl = sSQl & "  and  upper(ORC_DESC) like  '%' || ? || '%'  order by ORC_DESC asc"
 
             Else
                 sSQl = "   select  AN_CODE ITEM_CODE,ANC_DESC ITEM_DESC,ANC_ALIAS ITEM_ALIAS from antibiotics where ANC_STATUS='Y'  "
-                sSQl = sSQl & "  and  upper(ANC_DESC) like  '%' || ? || '%' and ROWNUM <= 50  order by ANC_DESC asc"
+                sSQl = sSQl & "  and  upper(ANC_DESC) like  '%' || ? || '%'  order by ANC_DESC asc"
             End If
+            sSQl = "SELECT * FROM (" & sSQl & ") WHERE ROWNUM <= 50"
 
 
             dbCommand.CommandText = sSQl
