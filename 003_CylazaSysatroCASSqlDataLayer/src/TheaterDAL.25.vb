@@ -441,11 +441,8 @@ Partial Public Class TheaterDAL
             ' wildcards. A Nothing value is replaced before binding so the parameter is never a
             ' null reference.
             cmd.Parameters.AddWithValue("?", If(SearchVal, ""))
-            ' Oracle assigns ROWNUM before ORDER BY is applied. This takes up to 50 matching rows
-            ' in whatever order the join yields them, and only then sorts those rows by
-            ' description.
-            strSQL = strSQL & "         AND ROWNUM <= 50 "
             strSQL = strSQL & "ORDER BY PRODESCRIPTION.PDC_DESC ASC "
+            strSQL = "SELECT * FROM (" & strSQL & ") WHERE ROWNUM <= 50"
 
             cmd.CommandText = strSQL
             Using reader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader
