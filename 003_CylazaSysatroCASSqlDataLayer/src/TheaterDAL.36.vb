@@ -418,10 +418,8 @@ Partial Public Class TheaterDAL
             ' Only codes of a version listed in HOSPITAL are offered. With no HOSPITAL row,
             ' nothing matches.
             sSql &= "         AND (ICC_VERSION IN (SELECT HOC_ICD_VERSION FROM HOSPITAL)) "
-            ' Oracle applies ROWNUM before ORDER BY, so this keeps whichever 50 matching rows are
-            ' read first and only then sorts them. It is not the first 50 by description.
-            sSql &= "         AND ROWNUM <= 50 "
             sSql &= "ORDER BY ICC_DESC, IC_CODE "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 50"
             ObjOleDbCommand.CommandText = sSql
             Using Reader = ObjOleDbCommand.ExecuteReader
                 ObjDataTable.Load(Reader)
