@@ -385,9 +385,6 @@ Partial Public Class TheaterDAL
                 strsql = strsql & "          AND (DOC_NAME LIKE '%' || ? || '%')"
                 OraCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
 
-                ' Oracle applies ROWNUM before ORDER BY, so this returns up to 50 arbitrary
-                ' matches, which are then sorted. It does not return the first 50 by name.
-                strsql = strsql & "         AND ROWNUM <= 50 "
                 strsql = strsql & "  ORDER BY  DOC_NAME ASC "
 
             Else
@@ -412,9 +409,9 @@ Partial Public Class TheaterDAL
                 strsql = strsql & " AND (DOC_NAME LIKE '%' || ? || '%')"
                 OraCommand.Parameters.AddWithValue("?", If(SearchVal, ""))
 
-                strsql = strsql & "         AND ROWNUM <= 50 "
                 strsql = strsql & "  ORDER BY  DOC_NAME ASC "
             End If
+            strsql = "SELECT * FROM (" & strsql & ") WHERE ROWNUM <= 50"
             OraCommand.CommandText = strsql
             Using dataReader As OleDbDataReader = OraCommand.ExecuteReader
                 dt.Load(dataReader)
