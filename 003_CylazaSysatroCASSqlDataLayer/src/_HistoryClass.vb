@@ -1086,9 +1086,9 @@ Public Class CareDeskDAL
             If sWord <> "" Then
                 cmdText = cmdText & sWord
             End If
-            cmdText = cmdText & " AND rownum<=" & nRows & ""
 
             cmdText = cmdText & " ORDER BY PDC_DESC ASC"
+            cmdText = "SELECT * FROM (" & cmdText & ") WHERE ROWNUM <= " & nRows
 
             _comm.CommandText = cmdText
             Using _DR As OleDb.OleDbDataReader = _comm.ExecuteReader()
