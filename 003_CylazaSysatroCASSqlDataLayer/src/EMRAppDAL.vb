@@ -1368,8 +1368,9 @@ Public Class EMRAppDAL
             sSql = sSql & "            AND (ROOMMASTER.RM_CODE(+) = BED.RM_CODE) "
             sSql = sSql & "            AND (IPADMISS.DO_CODE = DOCTOR.DO_CODE) "
             sSql = sSql & "            AND (RMALL.RMC_OCCUPBY='P') "
-            sSql = sSql & " AND (SALUTATION.SA_CODE(+)=DOCTOR.SA_CODE )  and rownum <=1 "
+            sSql = sSql & " AND (SALUTATION.SA_CODE(+)=DOCTOR.SA_CODE )  "
             sSql = sSql & " Order By RMD_OCCUPDATE desc "
+            sSql = "SELECT * FROM (" & sSql & ") WHERE ROWNUM <= 1"
             SqlCommand.CommandText = sSql
 
             Using SqlDataReader = SqlCommand.ExecuteReader
