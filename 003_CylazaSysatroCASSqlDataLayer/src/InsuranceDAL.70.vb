@@ -39,13 +39,11 @@ Partial Public Class InsuranceDAL
             qry = qry & "WHERE opcreditlimit.pT_no               =? "
             qry = qry & "AND opcreditlimit.cu_code               =? "
             qry = qry & "AND opcreditlimit.OPC_MHCODE               =? "
-            ' Oracle applies rownum before the ORDER BY, so at most one matching row comes back
-            ' and the sort does not choose which one.
-            qry = qry & "AND rownum                              =1 "
             qry = qry & "AND patient.pt_no                       =opcreditlimit.pt_no "
             ' A null status counts as 'N', so those limits are treated as open.
             qry = qry & "AND NVL(opcreditlimit.CREDIT_STATUS,'N')='N' "
             qry = qry & "ORDER BY from_date DESC"
+            qry = "SELECT * FROM (" & qry & ") WHERE ROWNUM = 1"
 
             m_Command.CommandText = qry
             ' OLE DB matches ? markers by position and ignores these names, so the three values
