@@ -279,10 +279,10 @@ Public Class OutPatientDAL
             sQuery += "  patient "
             sQuery += "WHERE opcreditlimit.pT_no               ='" & SqlText(PatientNo) & "' "
             sQuery += "AND opcreditlimit.cu_code               ='" & SqlText(CustomerCode) & "' "
-            sQuery += "AND rownum                              =1 "
             sQuery += "AND patient.pt_no                       =opcreditlimit.pt_no "
             sQuery += "AND NVL(opcreditlimit.CREDIT_STATUS,'N')='N' "
             sQuery += "ORDER BY from_date DESC"
+            sQuery = "SELECT * FROM (" & sQuery & ") WHERE ROWNUM = 1"
             myOleDbCommand.CommandText = sQuery
             Using MyReader As OleDbDataReader = myOleDbCommand.ExecuteReader
                 MyTable.Load(MyReader)
