@@ -560,9 +560,7 @@ Partial Public Class IndentDAL
                 End If
                 SQLstring = SQLstring & " ) "
             End If
-            ' ROWNUM is assigned before ORDER BY. The outer query takes the first 50 matching
-            ' rows in no set order, and the sort below then ranks only those 50.
-            SQLstring = SQLstring & ") where ROWNUM <= 50"
+            SQLstring = SQLstring & ")"
             If MedWord.Trim.Length > 0 Then
                 If Mode = "" Then
                     ' Items where the word occurs earliest come first, then alphabetically.
@@ -574,6 +572,7 @@ Partial Public Class IndentDAL
                 End If
                 mCmd.Parameters.AddWithValue("?", MedWord.ToUpper)
             End If
+            SQLstring = "SELECT * FROM (" & SQLstring & ") WHERE ROWNUM <= 50"
             mCmd.CommandText = SQLstring
             Using dr As OledbDataReader = mCmd.ExecuteReader()
                 dtStoreData.Load(dr)
