@@ -236,7 +236,7 @@ Partial Public Class PharmacyStoreDAL
             If sFilter.Length > 0 Then
                 sqlStr &= " AND " & sFilter.Trim
             End If
-            sqlStr &= ") where rownum <=50"
+            sqlStr &= ")"
 
             If sWord.Trim <> "" Then
                 sqlStr &= "      Order By instr(upper(ITC_DESC), ?),Itc_Desc Asc"
@@ -244,6 +244,7 @@ Partial Public Class PharmacyStoreDAL
             Else
                 sqlStr &= "      Order By ITC_DESC Asc"
             End If
+            sqlStr = "SELECT * FROM (" & sqlStr & ") WHERE ROWNUM <= 50"
 
             oledbcmd.CommandText = sqlStr
             Using dr As Data.OleDb.OleDbDataReader = oledbcmd.ExecuteReader()
