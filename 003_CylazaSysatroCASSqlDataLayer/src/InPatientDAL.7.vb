@@ -491,10 +491,11 @@ Partial Public Class InPatientDAL
             sqlComm.Parameters.Add(New OleDb.OleDbParameter("PDC_DESC", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty)
             sqlstr += "         OR (PRODESCRIPTION.PDC_ALIAS LIKE '%' || ? || '%')) "
             sqlComm.Parameters.Add(New OleDb.OleDbParameter("PDC_ALIAS", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty)
-            sqlstr += "         ) where ROWNUM <= 50"
+            sqlstr += "         ) "
             ' Ranks by the position of Searchval in the description, e.g. "CBC" gives 1 for "CBC
             ' PANEL" and 6 for "FULL CBC". A row matched only by alias gets 0 and sorts first.
             sqlstr += "     ORDER BY instr(PDC_DESC,?),PDC_DESC ASC "
+            sqlstr = "SELECT * FROM (" & sqlstr & ") WHERE ROWNUM <= 50"
             sqlComm.Parameters.Add(New OleDb.OleDbParameter("ORDER_DESC", OleDb.OleDbType.VarChar)).Value = If(Searchval, String.Empty)
             sqlComm.CommandText = sqlstr
             Using reader As Data.OleDb.OleDbDataReader = sqlComm.ExecuteReader()
