@@ -515,12 +515,8 @@ Partial Public Class CssdDAL
 
             SqlCmd.CommandText = SQLString
 
+            ' A missing row (Nothing) and a null booked-by (DBNull) both read as "".
             returnval = Convert.ToString(SqlCmd.ExecuteScalar())
-            ' A missing row gives Nothing, which is turned into "" so callers see an empty
-            ' name instead of Nothing.
-            If returnval Is Nothing OrElse returnval.Length <= 0 Then
-                returnval = ""
-            End If
             SqlConn.Close()
             Return returnval
         Catch ex As Exception

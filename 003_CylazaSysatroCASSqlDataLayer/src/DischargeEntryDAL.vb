@@ -806,7 +806,6 @@ Public Class DischargeEntryDAL
             _oleDbCommand.Connection = _sqlCon
 
             ' This assigns ssql anew, so a statement left in it by another method is dropped.
-            ' Other methods reset it only after a successful read.
             ssql = "select to_char(PATSURGERY.SRD_DATE,'dd/mm/yyyy hh:mi:ss AM') SRD_DATE,PATSURGERY.SRN_HOURS,PATSURGERY.SRC_CHDOCODE, "
             ssql += "PATSURGERY.TH_CODE,surmast.SRC_DESC,PATSURGERY.SR_CODE,PATSURREQMAST.SR_CODE , "
             ssql += "THEATRE.THC_DESC,DOC_NAME,PATSURGERY.SRC_CANCEL "

@@ -419,8 +419,8 @@ Partial Public Class InPatientDAL
             sqlConn.Open()
             sqlComm.Connection = sqlConn
 
-            ' The inner query exists so ROWNUM can cap the rows. The cap is applied before the
-            ' outer ORDER BY, so the 50 rows are taken first and only those are sorted.
+            ' The outermost query caps the rows after the ORDER BY, so the first 50 in that
+            ' order are returned.
             sqlstr = "  Select * from ( SELECT PRODESCRIPTION.PD_CODE, "
             sqlstr += "                  PRODESCRIPTION.PDC_DESC, "
             sqlstr += "                  PRODESCRIPTION.PDC_ALIAS, "

@@ -534,8 +534,7 @@ Partial Public Class PharmacyDAL
     End Function
 
     ''' <summary>
-    ''' Lists active medicine categories whose alias contains Searchval, capped at 50 rows chosen
-    ''' before sorting.
+    ''' Lists active medicine categories whose alias contains Searchval, the first 50 by alias.
     ''' </summary>
     Public Function GetMedicineListAias(Optional ByVal Searchval As String = "") As DataTable
         Dim objDt As New DataTable

@@ -298,7 +298,6 @@ Partial Public Class PharmacyStoreDAL
                 ' The outer ORDER BY works on the inline view, so its columns are not
                 ' qualified with a table name.
                 strSql = strSql & "  ORDER BY ITD_EXPDATE ASC, ITC_BATCHNO ASC "
-                strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             Else
                 strSql = " SELECT PSTMEDSTOCK.ITC_BATCHNO, "
                 strSql = strSql & "         PSTMEDSTOCK.ITD_EXPDATE,nvl(MEDCATEGORY.MCC_BATCHRQD,'N') MCC_BATCHRQD, "
@@ -337,8 +336,8 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%')       "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 strSql = strSql & "  ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
-                strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
             End If
+            strSql = "SELECT * FROM (" & strSql & ") WHERE ROWNUM <= 50"
 
             _OleDbCommand.CommandText = strSql
             Using _myreader As OleDbDataReader = _OleDbCommand.ExecuteReader()

@@ -538,9 +538,6 @@ Public Class PhysioDAL
             sSql = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
             _OleDbCommand.CommandText = sSql
             Name = Convert.ToString(_OleDbCommand.ExecuteScalar)
-            If String.IsNullOrEmpty(Name) Then
-                Name = ""
-            End If
             _OleDbConnection.Close()
             Return Name
         Catch ex As Exception

@@ -90,7 +90,7 @@ Partial Public Class RegistrationDAL
             loDBConn.Open()
             loDBCmd.Connection = loDBConn
             loSQL = " SELECT CN_CODE,CNC_DESC    "
-            ' The status and mhcode conditions must stay ahead of the optional search and cap,
+            ' The status and mhcode conditions must stay ahead of the optional search,
             ' because each appended fragment starts with AND.
             loSQL += "FROM BLCOUNTER  WHERE CNC_STATUS = 'Y' "
             loSQL += "and bcc_mhcode   =? "
@@ -337,7 +337,6 @@ Partial Public Class RegistrationDAL
                 loSQL += " AND (PHCOUNTER.PCC_DESC LIKE '%' || ? || '%')"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            ' The same cap rule as above applies: up to 50 rows are taken before the sort.
             loSQL += "        ORDER BY " & """PHCOUNTER"".""PCC_DESC""          " & "ASC" & "   "
             loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
 
@@ -547,7 +546,7 @@ Partial Public Class RegistrationDAL
     ''' <returns>DataTable.</returns>
     Public Function GetScheme(Optional ByVal searchVal As String = "") As DataTable
         ' Active SCHEMEMAST rows, at most 50, sorted by SCC_DESC. The AND needs no parentheses
-        ' because this is the only extra condition before the cap.
+        ' because this is the only extra condition.
         Dim appset As New AppSettings
         Dim loDBConn As OleDb.OleDbConnection
         Dim loDBCmd As New OleDb.OleDbCommand
@@ -563,8 +562,6 @@ Partial Public Class RegistrationDAL
                 loSQL += "  AND SCC_DESC LIKE '%' || ? || '%'"
                 loDBCmd.Parameters.AddWithValue("searchVal", searchVal.ToUpper().Replace(",", " "))
             End If
-            ' As in the other lists, the cap takes up to 50 matching rows before sorting, not
-            ' the first 50 by SCC_DESC.
             loSQL += "  order by SCC_DESC    "
             loSQL = "SELECT * FROM (" & loSQL & ") WHERE ROWNUM <= 50"
             loDBCmd.CommandText = loSQL
