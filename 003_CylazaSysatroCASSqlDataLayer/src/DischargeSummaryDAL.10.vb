@@ -85,6 +85,7 @@ Partial Public Class DischargeSummaryDAL
                 selCmd &= " SELECT row_number() over( order by " & orderby & " ) RowNumber, IPADMISS.IPD_DATE,transferdoc.ip_no,INITCAP(DOCTOR.Doc_Name) Doc_Name,transferdoc.tr_crdocode,SPECIALITY.DP_CODE,decode(IPADMISS.ptc_sex,'M','Male','F','Female') ptc_sex ,IPADMISS.ptn_yearage,IPADMISS.ptn_monthage,IPADMISS.ptn_dayage,BED.bdc_no,NURSTATION.nsc_alias , IPADMISS.IPC_STATUS,NVL (IPADMISS.IPD_DISC, to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss'))  IPD_DISC, nvl(trd_date,to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss')) trd_date,'' CV_SLNO,'' cvc_close,transferdoc.tr_slno tr_slno, NURSTATION.NSC_DESC Nsc_Desc,INITCAP(Patient.Ptc_ptname) Ptc_ptname,IPADMISS.PT_No ptno,nvl(Patient.PTD_DOB,to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss')) PTD_DOB,Patient.PTC_MOBILE,  " & _
             " Patient.PTC_PATIENTIMAGENAME PatientPhoto,decode(trd_date,NULL,'Admitted','Transferred') Patstatus,decode(nvl(Ds_Slno,0),0,'N','Y') Disprepaid ,Dissum.DS_SLNO,INITCAP (salutation.sac_alias) sac_alias, " & _
             " Case When Nvl(Ipadmiss.Ins_Slno,'N') <> 'N' Then 'I' Else Case When Nvl(Ipadmiss.Sc_Code,'N') <> 'N' Then 'S' Else 'N' End End Sc_Status,Nvl(Ipadmiss.Cu_Code,'N') Cu_Code  " & _
+            " , doctor.doc_qual,doctor.doc_mobile,doctor.doc_imagepath,doctor.DOC_ALIAS " & _
             " FROM IPADMISS,DOCTOR,SPECIALITY,BED,NURSTATION,transferdoc,Patient,salutation," & sClinicalUser & "dischargesummary Dissum WHERE  transferdoc.tr_crdocode=DOCTOR.DO_CODE  AND  DOCTOR.SP_CODE=SPECIALITY.SP_CODE  and  IPADMISS.bd_code=BED.bd_code and  BED.ns_code=NURSTATION.ns_code and ipadmiss.ip_no = transferdoc.ip_no AND ipadmiss.sa_code = salutation.sa_code(+)  "
                 selCmd &= " AND IPADMISS.Pt_no=Patient.Pt_no  "
                 selCmd &= " And NVL(IPADMISS.IPC_PTFLAG,'N') = 'N' "
@@ -117,6 +118,7 @@ Partial Public Class DischargeSummaryDAL
                 selCmd &= "SELECT row_number() over( order by " & orderby & " ) RowNumber, IPADMISS.IPD_DATE,PATCROSSVISIT.ip_no,INITCAP(DOCTOR.Doc_Name) Doc_Name,PATCROSSVISIT.DO_CODE,SPECIALITY.DP_CODE,decode(IPADMISS.ptc_sex,'M','Male','F','Female') ptc_sex ,IPADMISS.ptn_yearage,IPADMISS.ptn_monthage,IPADMISS.ptn_dayage,BED.bdc_no,NURSTATION.nsc_alias , IPADMISS.IPC_STATUS,NVL (IPADMISS.IPD_DISC, to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss'))  IPD_DISC, nvl(CV_DAte,to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss')) trd_date , PATCROSSVISIT.CV_SLNO,cvc_close,'' tr_slno, NURSTATION.NSC_DESC Nsc_Desc,INITCAP(Patient.Ptc_ptname) Ptc_ptname,IPADMISS.PT_No ptno,nvl(Patient.PTD_DOB,to_date('01/01/8000 23:59:59','dd/MM/yyyy hh24:mi:ss')) PTD_DOB,Patient.PTC_MOBILE,  "
                 selCmd &= " Patient.PTC_PATIENTIMAGENAME PatientPhoto,decode(nvl(cvc_close,'N'),'N','Admitted','Closed') Patstatus,decode(nvl(Ds_Slno,0),0,'N','Y') Disprepaid ,Dissum.DS_SLNO,INITCAP (salutation.sac_alias) sac_alias, "
                 selCmd &= "Case When Nvl(Ipadmiss.Ins_Slno,'N') <> 'N' Then 'I' Else Case When Nvl(Ipadmiss.Sc_Code,'N') <> 'N' Then 'S' Else 'N' End End Sc_Status,Nvl(Ipadmiss.Cu_Code,'N') Cu_Code  "
+                selCmd &= " , doctor.doc_qual,doctor.doc_mobile,doctor.doc_imagepath,doctor.DOC_ALIAS "
                 selCmd &= " From IPADMISS, PATCROSSVISIT, Salutation,bed,DOCTOR,SPECIALITY,NURSTATION,Patient," & sClinicalUser & "dischargesummary Dissum "
                 selCmd &= "  WHERE IPADMISS.IP_NO=PATCROSSVISIT.IP_NO AND "
                 selCmd &= " IPADMISS.SA_CODE=SALUTATION.SA_CODE AND "
@@ -204,6 +206,8 @@ Public Class DischargeTransNotesDAL
             Tran = _OleDbConnection.BeginTransaction
             _OleDbCommand.Transaction = Tran
             If Mode = "N" Then
+                _OleDbCommand.CommandText = " lock table DisTransNote in exclusive mode "
+                _OleDbCommand.ExecuteNonQuery()
                 selCmd = " select nvl  ( max(DNN_SLNO),0) as cnt  from DisTransNote "
                 _OleDbCommand.CommandText = selCmd
                 ' The next serial is the current maximum plus one: 41 gives 42, and an empty table
@@ -277,6 +281,9 @@ Public Class DischargeTransNotesDAL
                     _OleDbCommand.CommandText = selCmd
                     ' When no note matches, ExecuteScalar returns Nothing and Cnt becomes 0.
                     Cnt = _OleDbCommand.ExecuteScalar
+                    If Cnt = 0 Then
+                        Throw New InvalidOperationException("No discharge transfer note matches the doctor, admission and checkout time.")
+                    End If
 
                 End With
                 _OleDbCommand.Parameters.Clear()
