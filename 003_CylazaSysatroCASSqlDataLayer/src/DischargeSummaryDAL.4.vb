@@ -341,7 +341,7 @@ Public Class DischargeSummaryDAL
             _cmdClinic.CommandText = _str
 
             DbPass = _cmdClinic.ExecuteScalar & ""
-            If DbPass Is Nothing Then
+            If DbPass.Trim = "" Then
             Else
                 DbPass = Encript(DbPass.ToString.Trim & "", "D")
 
