@@ -82,6 +82,11 @@ Partial Public Class DischargeSummaryDAL
                 sql &= " and IPADMISS.ipd_disc between to_date('" & DischargeFrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')  and  to_date('" & DischargeTo.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             End If
 
+            ' Each SELECT of the union adds this condition for itself.
+            If Admitpatonly.Trim() = "Y" Then
+                sql &= " AND nvl(ipadmiss.ipc_status,'N')='N'"
+            End If
+
             If DisHour <> 0 Then
                 ' With DisHour set, this branch keeps only discharges at or after now minus
                 ' DisHour hours, and the branch after UNION ALL adds patients still admitted.
@@ -125,11 +130,6 @@ Partial Public Class DischargeSummaryDAL
                 sql &= " AND nvl(ipadmiss.ipc_status,'N')='N'"
             End If
 
-            ' This condition attaches to whichever SELECT was built last, so with DisHour set
-            ' it narrows only the second branch, not the first.
-            If Admitpatonly.Trim() = "Y" Then
-                sql &= " AND nvl(ipadmiss.ipc_status,'N')='N'"
-            End If
             'Admitted Transferd patients
             If showTrnsDisSumList = "Y" Then
                 sql &= " UNION ALL "
@@ -166,6 +166,9 @@ Partial Public Class DischargeSummaryDAL
                 ' Transfer summaries are matched by transfer number only.
                 sql &= " AND transferdoc.tr_slno       =Dissum.tr_slno(+)"
                 sql &= " and cv_slno is null "
+                If Admitpatonly.Trim() = "Y" Then
+                    sql &= " AND nvl(ipadmiss.ipc_status,'N')='N'"
+                End If
 
                 If Not AdmitFrom = Nothing Then
                     sql &= "  and IPADMISS.ipd_date  between to_date('" & AdmitFrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')  and  to_date('" & AdmitTo.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  "
@@ -185,7 +188,7 @@ Partial Public Class DischargeSummaryDAL
                 sql &= "Case When Nvl(Ipadmiss.Ins_Slno,'N') <> 'N' Then 'I' Else Case When Nvl(Ipadmiss.Sc_Code,'N') <> 'N' Then 'S' Else 'N' End End Sc_Status,Nvl(Ipadmiss.Cu_Code,'N') Cu_Code  "
                 sql &= " From IPADMISS, PATCROSSVISIT, Salutation,bed,DOCTOR,SPECIALITY,NURSTATION,Patient," & sClinicalUser & "dischargesummary Dissum "
                 sql &= "  WHERE IPADMISS.IP_NO=PATCROSSVISIT.IP_NO AND "
-                sql &= " IPADMISS.SA_CODE=SALUTATION.SA_CODE AND "
+                sql &= " IPADMISS.SA_CODE=SALUTATION.SA_CODE(+) AND "
                 sql &= " IPADMISS.Pt_no=Patient.Pt_no AND "
                 sql &= "  NVL(IPADMISS.IPC_PTFLAG,'N') = 'N' AND"
                 sql &= " ipadmiss.bd_code=bed.bd_code and  BED.ns_code=NURSTATION.ns_code"
@@ -215,6 +218,9 @@ Partial Public Class DischargeSummaryDAL
                 ' Cross visit summaries are matched by cross visit number only.
                 sql &= " AND PATCROSSVISIT.CV_SLNO=Dissum.CV_SLNO(+) "
                 sql &= " and tr_slno is null "
+                If Admitpatonly.Trim() = "Y" Then
+                    sql &= " AND nvl(ipadmiss.ipc_status,'N')='N'"
+                End If
 
                 If Not AdmitFrom = Nothing Then
                     sql &= "  and IPADMISS.ipd_date  between to_date('" & AdmitFrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')  and  to_date('" & AdmitTo.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  "
