@@ -159,7 +159,7 @@ Partial Public Class DischargeSummaryDAL
 
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
+            Throw
         Finally
             cmd.Dispose()
             conn.Dispose()
