@@ -99,7 +99,7 @@ Partial Public Class DoctorDAL
             End If
 
             _OleDbCommand.CommandText = sCommand
-            sResult = _OleDbCommand.ExecuteScalar
+            sResult = _OleDbCommand.ExecuteScalar & ""
             _OleDbConnection.Close()
             Return sResult
 
@@ -141,7 +141,7 @@ Partial Public Class DoctorDAL
             Return sResult
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return ""
+            Throw New Exception("Failed to get GetDoctorSpeciality.", ex)
         Finally
             _OleDbCommand.Dispose()
             _OleDbConnection.Dispose()
@@ -178,12 +178,12 @@ Partial Public Class DoctorDAL
 
             _OleDbCommand.CommandText = sCommand
             _OleDbCommand.Parameters.AddWithValue("?", If(DocCode, ""))
-            sResult = _OleDbCommand.ExecuteScalar
+            sResult = _OleDbCommand.ExecuteScalar & ""
 
             Return sResult
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return ""
+            Throw New Exception("Failed to get GetDoctorDepartment.", ex)
         Finally
             _OleDbCommand.Dispose()
 
