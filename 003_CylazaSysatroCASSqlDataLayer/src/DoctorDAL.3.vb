@@ -211,6 +211,7 @@ Partial Public Class DoctorDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
                     MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw New Exception("Failed to get department list.", ex)
         Finally
             SqlComd.Dispose()
             ConSql.Dispose()
@@ -260,6 +261,7 @@ Partial Public Class DoctorDAL
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + _
                     MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl + " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw New Exception("Failed to get referral department list.", ex)
         Finally
             SqlComd.Dispose()
             ConSql.Dispose()
