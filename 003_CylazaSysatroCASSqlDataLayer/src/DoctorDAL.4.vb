@@ -490,7 +490,7 @@ Partial Public Class DoctorDAL
             If filter <> "" Then
                 ' This matches the filter anywhere in the description. Single quotes are doubled
                 ' so a quote in the filter is matched literally inside the SQL literal.
-                sSql &= " AND HSC_DESC LIKE '%" & filter.ToUpper.Replace("'", "''") & "%'"
+                sSql &= " AND upper(HSC_DESC) LIKE '%" & filter.ToUpper.Replace("'", "''") & "%'"
             End If
             oCmd.CommandText = sSql
 
