@@ -61,8 +61,9 @@ Partial Public Class DoctorDAL
             con.ConnectionString = appsetting.GetConnectionString
             con.Open()
             cmd.Connection = con
-            Sql = " SELECT COUNT(*) FROM CSESSION WHERE  CSC_STATUS='Y' "
+            Sql = " SELECT COUNT(*) FROM CSESSION WHERE  CSC_STATUS='Y' AND CS_CODE IN (SELECT CS_CODE FROM DOCSESSION WHERE DO_CODE=?) "
             cmd.CommandText = Sql
+            cmd.Parameters.AddWithValue("?", If(Do_code, ""))
             delet = CInt(cmd.ExecuteScalar)
             con.Close()
             Return delet
@@ -248,6 +249,8 @@ Partial Public Class DoctorDAL
                         sSql = "select * from " & sClinicalUser & "laserhremv_TAKENMED where OPN_KEY=:opnkey "
                         cmdTemp.Parameters.Clear()
                         cmdTemp.Parameters.AddWithValue("opnkey", dtstatus.Rows(0)("OPN_KEY").ToString())
+                    Else
+                        Return rsTemp
                     End If
                 End If
             Else
