@@ -63,7 +63,13 @@ Partial Public Class DoctorDAL
 
                 ' The new key is one more than the current highest key. With a maximum of 41,
                 ' lcode becomes 42.
-                sql = "select max(nvl(OPN_KEY,0)) laserno from " & sClinicalUser & "OPPATIENTCONSULT"
+                ' The table stays locked until commit or rollback, so no other save can read
+                ' the same maximum before this key is inserted.
+                sql = "lock table " & sClinicalUser & "OPPATIENTCONSULT in exclusive mode"
+                _oledbcmd.CommandText = sql
+                _oledbcmd.Parameters.Clear()
+                _oledbcmd.ExecuteNonQuery()
+                sql = "select nvl(max(OPN_KEY),0) laserno from " & sClinicalUser & "OPPATIENTCONSULT"
                 _oledbcmd.CommandText = sql
                 _oledbcmd.Parameters.Clear()
                 lcode = _oledbcmd.ExecuteScalar
