@@ -46,16 +46,20 @@ Partial Public Class DoctorDAL
                     ' MAX with no GROUP BY always yields one row, even when nothing matches. The
                     ' row count alone therefore never shows that a key was found; only a non-null
                     ' OPN_KEY does.
+                    query = "Select LHRT_SLNO Slno,to_char(TREATMENT_DATE,'dd/mm/yyyy') TrDate,FLUENCE Fluence,PULSEWIDTH PulseWidth," _
+                              & "" & sClinicalUser & "laserhremv_Treatment.LT_CODE TreatmentCode," & sClinicalUser & "laserhremv_Treatment.LS_CODE SideEffectCode,nvl(initcap(REMARKS),'') Remark,initcap(LS_DESC) SideEffect,initcap(LT_DESC) Treatmentarea  " _
+                              & "from " & sClinicalUser & "laserhremv_Treatment," & sClinicalUser & "LASERTREATMENT," & sClinicalUser & "LASERSIDEEFFECT " _
+                              & " where OPN_KEY=:opnkey AND " & sClinicalUser & "laserhremv_Treatment.LT_CODE=" & sClinicalUser & "LASERTREATMENT.LT_CODE " _
+                              & "AND " & sClinicalUser & "laserhremv_Treatment.LS_CODE=" & sClinicalUser & "LASERSIDEEFFECT.LS_CODE  order by LHRT_SLNO "
                     If Not IsDBNull(dt1.Rows(0)("OPN_KEY")) Then
-                        query = "Select LHRT_SLNO Slno,to_char(TREATMENT_DATE,'dd/mm/yyyy') TrDate,FLUENCE Fluence,PULSEWIDTH PulseWidth," _
-                                  & "" & sClinicalUser & "laserhremv_Treatment.LT_CODE TreatmentCode," & sClinicalUser & "laserhremv_Treatment.LS_CODE SideEffectCode,nvl(initcap(REMARKS),'') Remark,initcap(LS_DESC) SideEffect,initcap(LT_DESC) Treatmentarea  " _
-                                  & "from " & sClinicalUser & "laserhremv_Treatment," & sClinicalUser & "LASERTREATMENT," & sClinicalUser & "LASERSIDEEFFECT " _
-                                  & " where OPN_KEY=:opnkey AND " & sClinicalUser & "laserhremv_Treatment.LT_CODE=" & sClinicalUser & "LASERTREATMENT.LT_CODE " _
-                                  & "AND " & sClinicalUser & "laserhremv_Treatment.LS_CODE=" & sClinicalUser & "LASERSIDEEFFECT.LS_CODE  order by LHRT_SLNO "
                         ' The four lookup parameters are still on the command, so they are cleared
                         ' and only :opnkey is bound to the second query.
                         cmd.Parameters.Clear()
                         cmd.Parameters.AddWithValue("opnkey", dt1.Rows(0)("OPN_KEY").ToString)
+                    Else
+                        ' With no key, :opnkey is bound as NULL, so the query returns no rows.
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("opnkey", DBNull.Value)
                     End If
                 End If
             Else
