@@ -21,12 +21,15 @@ Partial Public Class DoctorDAL
         Dim sSqlStr As String = ""
         Dim sSqlStr1 As String = ""
         Dim sSqlStr2 As String = ""
+        Dim dbTransaction As OleDbTransaction = Nothing
         Dim dt As New DataTable
         Try
             dbConnection.ConnectionString = appSetting.GetConnectionString
             dbConnection.Open()
             dbCommand.Connection = dbConnection
             sClinicalUser = appSetting.GetClinicalUser
+            dbTransaction = dbConnection.BeginTransaction()
+            dbCommand.Transaction = dbTransaction
 
             For Each singleDoctor As DoctorDto In _doCodeListCancel
 
@@ -112,9 +115,16 @@ Partial Public Class DoctorDAL
                 End If
             Next
 
+            dbTransaction.Commit()
             Return True
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            If dbTransaction IsNot Nothing Then
+                Try
+                    dbTransaction.Rollback()
+                Catch
+                End Try
+            End If
             Return False
 
         Finally
@@ -271,6 +281,7 @@ Partial Public Class DoctorDAL
             Return splFee
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            Throw New Exception("Failed to GetSpecialFeeForDoctors.", ex)
         Finally
             dbCommand.Dispose()
             dbConnection.Dispose()
