@@ -23,8 +23,8 @@ Partial Public Class DoctorDAL
             query = "INSERT INTO DOCTOR"
             query = query & " (DOC_NAME, DOC_ALIAS, SP_CODE, DOC_QUAL, DOC_CADD1, DOC_CADD2, DOC_CADD3, DOC_CADD4, DOC_PHONE, "
             query = query & " DOC_MOBILE, DOC_REGNO, DOD_REGDT, DOC_STATUS, DOD_EDDATE, US_CODE) "
-            query = query & " VALUES (@DOC_NAME, @DOC_ALIAS, @SP_CODE, @DOC_QUAL, @DOC_CADD1, @DOC_CADD2, @DOC_CADD3, @DOC_CADD4, @DOC_PHONE, "
-            query = query & " @DOC_MOBILE, @DOC_REGNO, @DOD_REGDT, @DOC_STATUS, Getdate(), @US_CODE) "
+            query = query & " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, "
+            query = query & " ?, ?, ?, ?, Getdate(), ?) "
             command.CommandText = query
 
             command.Parameters.AddWithValue("@DOC_NAME", SqlDbType.VarChar).Value = docDto.DocName
@@ -49,7 +49,7 @@ Partial Public Class DoctorDAL
             command.Parameters.AddWithValue("@US_CODE", SqlDbType.Int).Value = docDto.UserCode
             command.ExecuteNonQuery()
 
-            query = "select IDENT_CURRENT( 'DOCTOR' ) as LastID "
+            query = "select @@IDENTITY as LastID "
             command.CommandText = query
             docDto.DoCode = command.ExecuteScalar
             dataConnection.Close()
@@ -122,12 +122,12 @@ Partial Public Class DoctorDAL
             command.Connection = dataConnection
 
             query = "UPDATE Doctor "
-            query = query & "SET DOC_NAME = @DOC_NAME , DOC_ALIAS = @DOC_ALIAS, SP_CODE =@SP_CODE,"
-            query = query & "DOC_QUAL = @DOC_QUAL, DOC_CADD1 = @DOC_CADD1 , DOC_CADD2 = @DOC_CADD2, "
-            query = query & "DOC_CADD3 = @DOC_CADD3 , DOC_CADD4 = @DOC_CADD4, DOC_PHONE = @DOC_PHONE, "
-            query = query & "DOC_MOBILE = @DOC_MOBILE, DOC_REGNO = @DOC_REGNO, DOD_REGDT = @DOD_REGDT, "
-            query = query & "DOC_STATUS = @DOC_STATUS, DOD_EDDATE = GETDATE(), US_CODE = @US_CODE, DOC_ELOGNAME = @DOC_ELOGNAME, DOC_ELOGPASSWORD=@DOC_ELOGPASSWORD "
-            query = query & "WHERE DO_CODE=@DO_CODE"
+            query = query & "SET DOC_NAME = ? , DOC_ALIAS = ?, SP_CODE =?,"
+            query = query & "DOC_QUAL = ?, DOC_CADD1 = ? , DOC_CADD2 = ?, "
+            query = query & "DOC_CADD3 = ? , DOC_CADD4 = ?, DOC_PHONE = ?, "
+            query = query & "DOC_MOBILE = ?, DOC_REGNO = ?, DOD_REGDT = ?, "
+            query = query & "DOC_STATUS = ?, DOD_EDDATE = GETDATE(), US_CODE = ?, DOC_ELOGNAME = ?, DOC_ELOGPASSWORD=? "
+            query = query & "WHERE DO_CODE=?"
 
             command.CommandText = query
 
@@ -152,10 +152,10 @@ Partial Public Class DoctorDAL
             command.Parameters.AddWithValue("@DOC_STATUS", SqlDbType.VarChar).Value = IIf(docDto.Active, "Y", "N")
             command.Parameters.AddWithValue("@US_CODE", SqlDbType.Int).Value = docDto.UserCode
 
-            command.Parameters.AddWithValue("@DO_CODE", SqlDbType.Int).Value = docDto.DoCode
-
             command.Parameters.AddWithValue("@DOC_ELOGNAME", SqlDbType.Int).Value = docDto.DocELogName
             command.Parameters.AddWithValue("@DOC_ELOGPASSWORD", SqlDbType.Int).Value = docDto.DocELogPassword
+
+            command.Parameters.AddWithValue("@DO_CODE", SqlDbType.Int).Value = docDto.DoCode
 
             command.ExecuteNonQuery()
 
