@@ -262,7 +262,7 @@ Partial Public Class DoctorIncentiveDAL
                             ElseIf dDocAmount > 0 Then
                                 sSql = " Update PATVISIT Set VSN_DOCSHAMT=" & dDocAmount & " "
                             End If
-                            sSql = " Update PATVISIT Set VSN_DOCSHPER=" & dipDocPer & "  Where Nvl(VSC_CANCEL,'N') = 'N'  And Do_Code = '" & sBillNumber & _
+                            sSql = sSql & "  Where Nvl(VSC_CANCEL,'N') = 'N'  And Do_Code = '" & sBillNumber & _
                                    "'  And IVC_MHCODE = '" & ipMhcode & _
                                    "'  AND (PATVISIT.DO_CODE,PATVISIT.IVC_MHCODE,PATVISIT.VS_CODE) IN (  SELECT MISDOCCOM_MAST.DOC_CODE,MISDOCCOM_MAST.MH_CODE,VISITYPE.VS_CODE FROM VISITYPE,MISDOCCOM_MAST    WHERE MISDOCCOM_MAST.PD_CODE=VISITYPE.PD_CODE       AND PATVISIT.IVC_MHCODE=MISDOCCOM_MAST.MH_CODE      AND VISITYPE.PD_CODE = '" & sDocCode & _
                                    "' )    AND DMC_SLNO IN (SELECT DMC_SLNO FROM DISBILLMAST WHERE NVL(DMC_ADMITTYPE,'N')='P')  "
@@ -728,7 +728,7 @@ Partial Public Class DoctorIncentiveDAL
                                 sSql = "Update Patsurother Set src_Docshamt = " & dDocAmount & " "
                             End If
 
-                            sSql = "Update Patsurother Set src_Docshper = " & dDocPer & " Where Nvl(Src_Cancel,'N') = 'N' And pd_code = '" & sDocCode & "'  And Patsurother.POC_MHCODE = '" & ipMhcode & "' "
+                            sSql = sSql & "Where Nvl(Src_Cancel,'N') = 'N' And pd_code = '" & sDocCode & "'  And Patsurother.POC_MHCODE = '" & ipMhcode & "' "
                             sSql = sSql & " And sr_slno in ( select sr_slno from patsurgery where dmc_slno in (select   Dmc_slno from Disbillmast where Nvl(DMC_ADMITTYPE,'N')<>'P')) "
                             sSql = sSql & " And Sr_Slno in(select sr_slno from patsurgery where Src_Chdocode='" & sBillNumber & "') "
                             sSql = sSql & " And Srd_Date >= To_Date('" & Format(Fdate, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') And Srd_Date <= To_Date('" & Format(Tdate, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
@@ -738,11 +738,11 @@ Partial Public Class DoctorIncentiveDAL
 
                         If dipDocPer > 0 Or dDocAmount > 0 Then
                             If dipDocPer > 0 Then
-                                sSql = "Update Patsurother Set src_Docshper = " & dDocPer & " "
+                                sSql = "Update Patsurother Set src_Docshper = " & dipDocPer & " "
                             ElseIf dDocAmount > 0 Then
                                 sSql = "Update Patsurother Set src_Docshamt = " & dDocAmount & " "
                             End If
-                            sSql = "Update Patsurother Set src_Docshper = " & dipDocPer & " Where Nvl(Src_Cancel,'N') = 'N' And pd_code = '" & sDocCode & "'  And Patsurother.POC_MHCODE = '" & ipMhcode & "' "
+                            sSql = sSql & "Where Nvl(Src_Cancel,'N') = 'N' And pd_code = '" & sDocCode & "'  And Patsurother.POC_MHCODE = '" & ipMhcode & "' "
                             sSql = sSql & " And sr_slno in ( select sr_slno from patsurgery where dmc_slno in (select  Dmc_slno from Disbillmast where nvl(DMC_ADMITTYPE,'N') ='P'))"
                             sSql = sSql & " And Sr_Slno in(select sr_slno from patsurgery where Src_Chdocode='" & sBillNumber & "') "
                             sSql = sSql & "And Srd_Date >= To_Date('" & Format(Fdate, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') And Srd_Date <= To_Date('" & Format(Tdate, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
@@ -1001,7 +1001,9 @@ Partial Public Class DoctorIncentiveDAL
                                 oleCommand.CommandText = sSql
                                 oleCommand.ExecuteNonQuery()
                             End If
+                        End If
 
+                        If dipDocPer > 0 Or dDocAmount > 0 Then
                             If dipDocPer > 0 Then
                                 sSql = "Update Billdetl Set Bmn_Raddocshper = " & dipDocPer & " "
                                 sSql = sSql & "Where Nvl(Bmc_Cancel,'N') = 'N' " & _
