@@ -49,6 +49,7 @@ Partial Public Class DoctorIncentiveDAL
             End If
 
             If sType = "R" Or sType = "A" Then
+                strFilterCondition = ""
                 If Not dicFilter("R") = "" Then
                     strFilterCondition = dicFilter("R")
 
@@ -78,6 +79,7 @@ Partial Public Class DoctorIncentiveDAL
             End If
 
             If sType = "O" Or sType = "A" Then
+                strFilterCondition = ""
                 If Not dicFilter("O") = "" Then
                     strFilterCondition = dicFilter("O")
 
@@ -114,6 +116,7 @@ Partial Public Class DoctorIncentiveDAL
             End If
 
             If sType = "LR" Or sType = "A" Then
+                strFilterCondition = ""
                 If Not dicFilter("LR") = "" Then
                     strFilterCondition = dicFilter("LR")
 
@@ -154,6 +157,7 @@ Partial Public Class DoctorIncentiveDAL
             End If
 
             If sType = "OR" Or sType = "A" Then
+                strFilterCondition = ""
                 If Not dicFilter("OR") = "" Then
                     strFilterCondition = dicFilter("OR")
 
@@ -193,6 +197,7 @@ Partial Public Class DoctorIncentiveDAL
             End If
 
             If sType = "S" Or sType = "A" Then
+                strFilterCondition = ""
                 If Not dicFilter("S") = "" Then
                     strFilterCondition = dicFilter("S")
 
