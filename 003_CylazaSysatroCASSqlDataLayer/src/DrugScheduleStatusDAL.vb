@@ -130,7 +130,7 @@ Public Class DrugScheduleStatusDAL
                 sQuery += "       || DECODE (NVL (PTN_MONTHAGE, 0), 0, '', PTN_MONTHAGE || 'M ') "
                 sQuery += "       || DECODE (NVL (PTN_DAYAGE, 0), 0, '', PTN_DAYAGE || 'D ') "
                 sQuery += "          AS Age, "
-                sQuery += "     decode( IPADMISS.PTC_SEX,'F','Female','Male' ) Gender,"
+                sQuery += "     decode( IPADMISS.PTC_SEX, 'M', 'Male',  'F', 'Female', 'T','Transgender','O','Other','' ) Gender,"
                 sQuery += "    IPADMISS.PTD_DOB,"
                 sQuery += "    bed.BDC_NO,"
                 sQuery += "    ipadmiss.ipc_status,ROOMMASTER.RMC_DESC,doctor.doc_name"
@@ -224,7 +224,7 @@ Public Class DrugScheduleStatusDAL
             sQuery += "    and PATDRUGIVEN.it_code=meddesc.it_code(+)"
             sQuery += "    and PATDRUGIVEN.EMN_CODE=EXTMEDICINE.EMN_CODE(+)"
             sQuery += "    and PATDRUGIVEN.DO_CODE=DOCTOR.DO_CODE"
-            sQuery += "    AND meddesc.cm_code=MEDGENCOMB.CM_CODE"
+            sQuery += "    AND meddesc.cm_code=MEDGENCOMB.CM_CODE(+)"
             If status <> "A" Then
                 sQuery += "     and nvl(patdrugiven.ptc_given,'N')=?"
                 AddParam(ocmd, status)
