@@ -397,8 +397,8 @@ Partial Public Class EClaimDAL
     "And Nvl(Billmast.Bmc_Cancel,'N') = 'N' And Billmast.Bmc_Cacr = 'I'  And Iprefunditemdetl.Ric_Cacr = 'R' " & _
 "And Nvl(Iprefunditemdetl.Ric_Cancel,'N') = 'N' And Disbillmast.Dmc_Slno =  '" & slno & "' " & mStrdup & _
 "Union All " & _
-                      "Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbillmast.Bmd_Date Invdate,(Nvl(Rin_Credit,0)+Nvl(RIN_TOTTAXCR,0)) * -1 Qty, " & _
- "Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,Nvl(Rin_Credit,0) * -1 Net, " & _
+                      "Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbillmast.Bmd_Date Invdate,0 Qty, " & _
+ "Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,(Nvl(Rin_Credit,0)+Nvl(RIN_TOTTAXCR,0)) * -1 Net, " & _
                       "(Nvl(Rin_Ptpayable,0)+Nvl(RIN_TOTTAXCH,0)) * -1 Ptpay,Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt," & _
  "Nvl(Rin_Loose,0) * -1 Loose, decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode,Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,pbilldetl.bdc_activityid activityid ,PBILLDETL.PBC_REMARKS  Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero ,'' DrgProc,'' Drg_code,0 Romcode " & _
