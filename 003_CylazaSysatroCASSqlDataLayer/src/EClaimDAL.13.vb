@@ -244,7 +244,7 @@ Partial Public Class EClaimDAL
             "activityid,Patsurdetl.PSC_REMARKS  Remark  ,PATSURDETL.PSC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Patsurgery,Patsurdetl,Procategory,Doctor Where Opbillmast.Opc_Slno = Patsurdetl.Opc_Slno And Patsurgery.Sr_Slno = Patsurdetl.Sr_Slno " & _
             "And Patsurdetl.Pc_Code = Procategory.Pc_Code And Doctor.Do_Code = Patsurgery.Src_Chdocode And Nvl(Opbillmast.Opn_Cancel,'N') = 'N' And Nvl(Patsurgery.Src_Cancel,'N') = 'N' And Nvl(Patsurdetl.Src_Cancel,'N') = 'N' " & _
             "And Opbillmast.Opc_Cacr = 'R' And Opbillmast.Opc_Slno = '" & slno & "' " & condition & " " & _
-            "Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,1 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode, " & _
+            "Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode, " & _
             "(Decode(Opbillrefundmast.Roc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " & _
             "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
             "(Decode(Opbillrefundmast.Roc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))+ " & _
