@@ -63,7 +63,7 @@ Partial Public Class EClaimDAL
                 "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0)))))),0)+ Nvl(Receiptdetl.RPN_TOTTAXCR,0)) Net, " &
                 "(Decode(Receiptmast.Rpc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0, " &
                 "Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',Nvl(Receiptdetl.Rpn_Netamt,0), " &
-                "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0))))))+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, " &
+                "(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, " &
                 "Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias, " &
                 "Prodescription.Pdc_Alias Seralias,NVL(Receiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc,(receiptdetl.rpc_cnt)bmc_cnt, receiptdetl.rpc_activityid  activityid,Receiptdetl.RPC_REMARKS Remark ,Receiptdetl.RPC_MODIFIER  Modifier,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " &
                 "From Receiptmast,Receiptdetl,Prodescription,Doctor,Doctype " &
