@@ -69,8 +69,9 @@ Partial Public Class EClaimDAL
                     Else
                         Strwhere = Strwhere + "And Patinsurance.In_Code = Policymaster.In_Code "
                     End If
-                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In ('" & _EClaimGetinvoiceDto.TPAval & "') "
-                    Strwhere = Strwhere & "And Patinsurance.In_Code In (" & _EClaimGetinvoiceDto.Ttextn & ") "
+                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.TPAval, ""))
+                    Strwhere = Strwhere & "And Patinsurance.In_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.Ttextn) & ") "
                 ElseIf _EClaimGetinvoiceDto.ChkInclude = True And _EClaimGetinvoiceDto.ChkNetwork = True Then
                     If Policytpavalsp = "Y" And _EClaimGetinvoiceDto.Hospmulti = "Y" Then
                         Strwhere = Strwhere & "And Patinsurance.TP_Code = Policymaster.TP_Code " & "AND POLICYMASTER.MH_CODE    = ? "
@@ -78,22 +79,25 @@ Partial Public Class EClaimDAL
                     Else
                         Strwhere = Strwhere + "And Patinsurance.In_Code = Policymaster.In_Code "
                     End If
-                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In ('" & _EClaimGetinvoiceDto.TPAval & "') "
-                    Strwhere = Strwhere & "And Policymaster.Po_Code In (" & _EClaimGetinvoiceDto.sSelected & ") "
+                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.TPAval, ""))
+                    Strwhere = Strwhere & "And Policymaster.Po_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.sSelected) & ") "
                 End If
                 If _EClaimGetinvoiceDto.ChkExclude = True And _EClaimGetinvoiceDto.ChkNetwork = False Then
                     If Policytpavalsp = "Y" And _EClaimGetinvoiceDto.Hospmulti = "Y" Then
                         Strwhere = Strwhere & "AND POLICYMASTER.MH_CODE    = ? "
                         oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.MHCode, ""))
                     End If
-                    Strwhere = Strwhere + "And Patinsurance.Tp_Code Is Null And Patinsurance.In_Code = Policymaster.In_Code And Patinsurance.In_Code In ('" & _EClaimGetinvoiceDto.Insval & "') "
+                    Strwhere = Strwhere + "And Patinsurance.Tp_Code Is Null And Patinsurance.In_Code = Policymaster.In_Code And Patinsurance.In_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.Insval, ""))
                 ElseIf _EClaimGetinvoiceDto.ChkExclude = True And _EClaimGetinvoiceDto.ChkNetwork = True Then
                     If Policytpavalsp = "Y" And _EClaimGetinvoiceDto.Hospmulti = "Y" Then
                         Strwhere = Strwhere & "AND POLICYMASTER.MH_CODE    = ? "
                         oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.MHCode, ""))
                     End If
                     Strwhere = Strwhere + "And Patinsurance.Tp_Code Is Null "
-                    Strwhere = Strwhere + "And Policymaster.In_Code = '" & _EClaimGetinvoiceDto.Insval & "' And Patinsurance.In_Code = Policymaster.In_Code And Policymaster.Po_Code In (" & _EClaimGetinvoiceDto.sSelected & ") "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.Insval, ""))
+                    Strwhere = Strwhere + "And Policymaster.In_Code = ? And Patinsurance.In_Code = Policymaster.In_Code And Policymaster.Po_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.sSelected) & ") "
                 End If
                 strsql = Strwhere & "And Bmd_Date >= To_Date('" & Format(_EClaimGetinvoiceDto.Fdate, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') And Bmd_Date <= To_Date('" & Format(_EClaimGetinvoiceDto.Tdate, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 If _EClaimGetinvoiceDto.ChkTop Then
@@ -152,8 +156,9 @@ Partial Public Class EClaimDAL
                         Strwhere = Strwhere + "And Patinsurance.In_Code = Policymaster.In_Code "
                     End If
 
-                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In ('" & _EClaimGetinvoiceDto.TPAval & "') "
-                    Strwhere = Strwhere & "And Patinsurance.In_Code In (" & _EClaimGetinvoiceDto.Ttextn & ") "
+                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.TPAval, ""))
+                    Strwhere = Strwhere & "And Patinsurance.In_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.Ttextn) & ") "
                 ElseIf _EClaimGetinvoiceDto.ChkInclude = True And _EClaimGetinvoiceDto.ChkNetwork = True Then
                     If Policytpavalsp = "Y" And _EClaimGetinvoiceDto.Hospmulti = "Y" Then
                         Strwhere = Strwhere & "And Patinsurance.TP_Code = Policymaster.TP_Code " & "AND POLICYMASTER.MH_CODE    = ? "
@@ -162,8 +167,9 @@ Partial Public Class EClaimDAL
                         Strwhere = Strwhere + "And Patinsurance.In_Code = Policymaster.In_Code "
                     End If
 
-                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In ('" & _EClaimGetinvoiceDto.TPAval & "') "
-                    Strwhere = Strwhere & "And Policymaster.Po_Code In (" & _EClaimGetinvoiceDto.sSelected & ") "
+                    Strwhere = Strwhere & "And Patinsurance.Tp_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.TPAval, ""))
+                    Strwhere = Strwhere & "And Policymaster.Po_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.sSelected) & ") "
                 End If
 
                 If _EClaimGetinvoiceDto.ChkExclude = True And _EClaimGetinvoiceDto.ChkNetwork = False Then
@@ -171,7 +177,8 @@ Partial Public Class EClaimDAL
                         Strwhere = Strwhere & "AND POLICYMASTER.MH_CODE    = ? "
                         oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.MHCode, ""))
                     End If
-                    Strwhere = Strwhere & "And Patinsurance.Tp_Code Is Null And Patinsurance.In_Code = Policymaster.In_Code And Patinsurance.In_Code In ('" & _EClaimGetinvoiceDto.Insval & "') "
+                    Strwhere = Strwhere & "And Patinsurance.Tp_Code Is Null And Patinsurance.In_Code = Policymaster.In_Code And Patinsurance.In_Code In (?) "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.Insval, ""))
                 ElseIf _EClaimGetinvoiceDto.ChkExclude = True And _EClaimGetinvoiceDto.ChkNetwork = True Then
                     If Policytpavalsp = "Y" And _EClaimGetinvoiceDto.Hospmulti = "Y" Then
                         Strwhere = Strwhere & "AND POLICYMASTER.MH_CODE    = ? "
@@ -179,7 +186,8 @@ Partial Public Class EClaimDAL
 
                     End If
                     Strwhere = Strwhere + "And Patinsurance.Tp_Code Is Null "
-                    Strwhere = Strwhere + "And Policymaster.In_Code = '" & _EClaimGetinvoiceDto.Insval & "' And Patinsurance.In_Code = Policymaster.In_Code And Policymaster.Po_Code In (" & _EClaimGetinvoiceDto.sSelected & ") "
+                    oleDbCmd.Parameters.AddWithValue("?", If(_EClaimGetinvoiceDto.Insval, ""))
+                    Strwhere = Strwhere + "And Policymaster.In_Code = ? And Patinsurance.In_Code = Policymaster.In_Code And Policymaster.Po_Code In (" & AddListParameters(oleDbCmd, _EClaimGetinvoiceDto.sSelected) & ") "
                 End If
 
 
