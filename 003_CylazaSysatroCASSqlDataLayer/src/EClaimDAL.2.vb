@@ -408,14 +408,14 @@ Partial Public Class EClaimDAL
             sSql = "Insert Into Transblcklog (Trc_Module,Trc_Screen,Trc_Pkslno,Trc_Eduscode,Trd_Date) " _
                  & "Values('WM','S'||?,?,?, " _
                  & "To_Date(?,'dd/MM/yyyy hh:mi:ss AM'))"
-            ' The trimmed value is stored. deletetransblcklog does not trim, so callers must pass
-            ' the same trimmed screen code for the delete to find this row.
+            ' The trimmed value is stored. deletetransblcklog trims the screen code the same way,
+            ' so the delete finds this row.
             oOleDbCommand.Parameters.AddWithValue("Trc_Screen", smodule.Trim)
             oOleDbCommand.Parameters.AddWithValue("Trc_Pkslno", If(Slno, ""))
             oOleDbCommand.Parameters.AddWithValue("Trc_Eduscode", If(UserID, ""))
-            ' Format uses the current culture's AM/PM designator for "tt". The Oracle mask only
-            ' parses the string when that designator is AM or PM.
-            oOleDbCommand.Parameters.AddWithValue("Trd_Date", Format(Insdate, "dd/MM/yyyy hh:mm:ss tt"))
+            ' The invariant culture gives "/" separators and AM or PM for "tt", which the Oracle
+            ' mask parses.
+            oOleDbCommand.Parameters.AddWithValue("Trd_Date", Insdate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
             oOleDbCommand.CommandText = sSql
             oOleDbCommand.ExecuteNonQuery()
             sSql = ""
@@ -451,7 +451,7 @@ Partial Public Class EClaimDAL
         Try
             sSql = "Delete From Transblcklog Where Trc_Module = 'WM' " _
                  & "And Trc_Screen = 'S'||? And Trc_Pkslno = ?"
-            oOleDbCommand.Parameters.AddWithValue("Trc_Screen", If(smodule, ""))
+            oOleDbCommand.Parameters.AddWithValue("Trc_Screen", If(smodule, "").Trim)
             oOleDbCommand.Parameters.AddWithValue("Trc_Pkslno", If(Slno, ""))
             oOleDbCommand.CommandText = sSql
             oOleDbCommand.ExecuteNonQuery()
