@@ -110,7 +110,7 @@ Partial Public Class EClaimDAL
                 ' The dates are written into the SQL as text in dd/MM/yyyy form, and TO_DATE reads
                 ' them back with a matching mask. Both must keep the same day-month-year order.
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = BILLMAST.CU_CODE "
                 ' The hospital filter applies only when hosmulti is exactly "Y". Any other value,
                 ' including an empty string, returns every hospital.
@@ -152,7 +152,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = opbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND OPBILLMAST.mh_code=? "
@@ -181,7 +181,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 ' As with OPC, this second IPC branch matches CUSTOMER on DMC_COPAYDED_CUCODE, so
                 ' it adds a second row for the same bills under that customer.
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = opbillmast.OPC_COPAYDED_CUCODE "
@@ -214,7 +214,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = disbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND disbillmast.mh_code=? "
@@ -240,7 +240,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = disbillmast.DMC_COPAYDED_CUCODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND disbillmast.mh_code=? "
@@ -273,7 +273,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = receiptmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND RECEIPTMAST.mh_code=? "
@@ -304,7 +304,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = pbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND pbillmast.mh_code=? "
@@ -330,7 +330,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 ' A second PBL branch that matches CUSTOMER on BMC_COPAYDED_CUCODE.
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = pbillmast.BMC_COPAYDED_CUCODE "
                 If hosmulti = "Y" Then
