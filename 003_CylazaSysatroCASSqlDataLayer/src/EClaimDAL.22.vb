@@ -48,9 +48,9 @@ Partial Public Class EClaimDAL
                 End If
                 ' PAYDATE is compared for exact equality including the time, so pdate must carry
                 ' the stored time; for example 14:30:00 is written as "02:30:00 PM" to fit the
-                ' hh:mi:ss AM mask. The AM/PM designator comes from the installed UI culture and
-                ' has to be one Oracle accepts.
-                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InstalledUICulture()) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                ' hh:mi:ss AM mask. The AM/PM designator comes from the invariant culture so that
+                ' Oracle accepts it.
+                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 ' Every selected column other than the SUM must appear here, or Oracle rejects the
                 ' query; rows differing in any of these columns are summed separately.
                 strSqlQry = strSqlQry & " GROUP BY Eclaimdenial.BILLNO,SALUTATION.SAC_ALIAS,patient.PTC_ptNAME,Eclaimdenial.BILLDATE,Eclaimdenial.PT_NO,BILLMAST.BMC_SLNO,ECLAIMDENIALMAST.PAYDATE,Eclaimdenial.REM_NO,BILLMAST.OU_CODE,BILLMAST.CN_CODE,Eclaimdenial.REFERENCENO "
@@ -70,7 +70,7 @@ Partial Public Class EClaimDAL
                     strSqlQry = strSqlQry & "AND disbillmast.mh_code=? "
                     objCmdSelect.Parameters.AddWithValue("?", If(MHCode, ""))
                 End If
-                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InstalledUICulture()) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 strSqlQry = strSqlQry & " GROUP BY Eclaimdenial.BILLNO,SALUTATION.SAC_ALIAS,patient.PTC_ptNAME,Eclaimdenial.BILLDATE,Eclaimdenial.PT_NO,DISBILLMAST.DMC_SLNO,ECLAIMDENIALMAST.PAYDATE,Eclaimdenial.REM_NO,DISBILLMAST.CN_CODE,Eclaimdenial.REFERENCENO "
             ElseIf Modules = "OPC" Then
                 ' Same layout as the inpatient query, with the OU_CODE lookup taken from
@@ -88,7 +88,7 @@ Partial Public Class EClaimDAL
                     strSqlQry = strSqlQry & "AND opbillmast.mh_code=? "
                     objCmdSelect.Parameters.AddWithValue("?", If(MHCode, ""))
                 End If
-                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InstalledUICulture()) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 strSqlQry = strSqlQry & " GROUP BY Eclaimdenial.BILLNO,SALUTATION.SAC_ALIAS,patient.PTC_ptNAME,Eclaimdenial.BILLDATE,Eclaimdenial.PT_NO,OPBILLMAST.OPC_SLNO,ECLAIMDENIALMAST.PAYDATE,Eclaimdenial.REM_NO,OPBILLMAST.CN_CODE,Eclaimdenial.REFERENCENO "
             ElseIf Modules = "PBL" Then
                 ' Pharmacy bills carry their own OU_CODE, and the contract code is read from
@@ -104,7 +104,7 @@ Partial Public Class EClaimDAL
                     strSqlQry = strSqlQry & "AND pbillmast.mh_code=? "
                     objCmdSelect.Parameters.AddWithValue("?", If(MHCode, ""))
                 End If
-                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InstalledUICulture()) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 strSqlQry = strSqlQry & " GROUP BY Eclaimdenial.BILLNO,SALUTATION.SAC_ALIAS,patient.PTC_ptNAME,Eclaimdenial.BILLDATE,Eclaimdenial.PT_NO,PBILLMAST.BMC_SLNO,ECLAIMDENIALMAST.PAYDATE,Eclaimdenial.REM_NO,PBILLMAST.OU_CODE," _
                            & "   PBILLMAST.PC_CNTRCODE,Eclaimdenial.REFERENCENO "
             ElseIf Modules = "OPR" Then
@@ -121,7 +121,7 @@ Partial Public Class EClaimDAL
                     strSqlQry = strSqlQry & "AND RECEIPTMAST.mh_code=? "
                     objCmdSelect.Parameters.AddWithValue("?", If(MHCode, ""))
                 End If
-                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InstalledUICulture()) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                strSqlQry = strSqlQry & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & pdate.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 strSqlQry = strSqlQry & " GROUP BY Eclaimdenial.BILLNO,SALUTATION.SAC_ALIAS,patient.PTC_ptNAME,Eclaimdenial.BILLDATE,Eclaimdenial.PT_NO,RECEIPTMAST.RPC_SLNO,ECLAIMDENIALMAST.PAYDATE,Eclaimdenial.REM_NO,RECEIPTMAST.CN_CODE,Eclaimdenial.REFERENCENO "
             End If
             ' A Modules value not listed above leaves the query empty, so execution fails and the
