@@ -145,7 +145,7 @@ Partial Public Class EClaimDAL
                     ' must carry the exact stored time of day. A date at midnight matches only
                     ' rows stored at midnight. Fractions of a second are not in the format
                     ' string and are dropped.
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' The grouping includes PT_NO and PAYDATE. When Schkval is True and no date
                 ' filter applies, a bill settled on two pay dates gives two rows.
