@@ -140,10 +140,10 @@ Partial Public Class EClaimDAL
                     ' so it adds no "?" and leaves the parameter order alone. The .NET mask
                     ' dd/MM/yyyy hh:mm:ss tt pairs with Oracle's dd/MM/yyyy hh:mi:ss AM: both use
                     ' a 12-hour clock and a day-half designator, so 14:30:05 is written as
-                    ' 02:30:05 followed by the installed UI culture's designator. The test is
+                    ' 02:30:05 followed by the invariant culture's designator, AM or PM. The test is
                     ' equality to the second, so PayDate1 must carry the exact stored time, not
                     ' just the day.
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' The setting is read from application configuration on every call, and a missing
                 ' key counts as N. Only the exact strings Y and N are tested below. Any other
@@ -236,7 +236,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", If(strferenceno, ""))
                     MyOledbCommand.Parameters.AddWithValue("?", If(remno, ""))
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     ' These join conditions carry no markers, so placing them after the bound
                     ' filters does not affect parameter order.
@@ -336,7 +336,7 @@ Partial Public Class EClaimDAL
                     ' The pay date literal sits before the customer marker but carries no marker
                     ' itself, so it does not change which value binds to which "?".
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & " AND BILLMAST.CU_CODE=? "
                     MyOledbCommand.Parameters.AddWithValue("?", If(cuscode, ""))
@@ -411,7 +411,7 @@ Partial Public Class EClaimDAL
                 strsql = strsql & "                             AND BILLMAST.BM_NO = "
                 strsql = strsql & "                                    SUBSTR (ECLAIMDENIALMAST.BILLNO, 5, 10) "
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Customer and optional hospital close this half's markers; they are the last
                 ' parameters of the BIL statement.
@@ -534,7 +534,7 @@ Partial Public Class EClaimDAL
                 End If
                 ' Pay date literal, placed after the bound filters. It needs no parameter.
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Missing setting counts as N. The same rules as in BIL apply to this branch's
                 ' copay filter.
@@ -611,7 +611,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' The zero-bill setting is read again for this branch and applied with the same
                 ' rules, so both denial branches are filtered alike.
@@ -678,7 +678,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO  "
                     strsql = strsql & "                   AND OPBILLMAST.OP_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10)  "
@@ -724,7 +724,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO  "
                     strsql = strsql & "                   AND OPBILLMAST.OP_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10)  "
@@ -809,7 +809,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO,  "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME,  "
@@ -868,7 +868,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO,  "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME,  "
@@ -937,7 +937,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO,  "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME,  "
@@ -1001,7 +1001,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO,  "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME,  "
@@ -1100,7 +1100,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Missing setting counts as N; only Y and N select a copay condition below.
                 Dim ZeroBill = System.Configuration.ConfigurationManager.AppSettings.Get("Zerobill")
@@ -1166,7 +1166,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strsql = strsql & "                   AND RECEIPTMAST.RP_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -1250,7 +1250,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO, "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME, "
@@ -1316,7 +1316,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO, "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME, "
@@ -1412,7 +1412,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Missing setting counts as N; the same four rules as the other modules follow.
                 Dim ZeroBill = System.Configuration.ConfigurationManager.AppSettings.Get("Zerobill")
@@ -1479,7 +1479,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Read again and applied with the same rules, so both denial branches are filtered
                 ' alike.
@@ -1542,7 +1542,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strsql = strsql & "                   AND PBILLMAST.BM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -1590,7 +1590,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strsql = strsql & "                   AND PBILLMAST.BM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -1675,7 +1675,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO, "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME, "
@@ -1738,7 +1738,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO, "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME, "
@@ -1806,7 +1806,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
 
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO, "
@@ -1869,7 +1869,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO, "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME, "
@@ -1968,7 +1968,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Missing setting counts as N; the usual four rules follow, with rejected-only
                 ' first.
@@ -2031,7 +2031,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 ' Read again and applied with the same rules to the COPAYDED branch.
                 ZeroBill = System.Configuration.ConfigurationManager.AppSettings.Get("Zerobill")
@@ -2091,7 +2091,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strsql = strsql & "                   AND DISBILLMAST.DM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -2137,7 +2137,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strsql = strsql & "                   AND DISBILLMAST.DM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -2218,7 +2218,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO, "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME, "
@@ -2275,7 +2275,7 @@ Partial Public Class EClaimDAL
                         MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                     End If
                     If chkrej = False Then
-                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strsql = strsql & "                    GROUP BY ECLAIMFULLYPAID.BILLNO, "
                     strsql = strsql & "                             ECLAIMFULLYPAID.PTC_PTNAME, "
@@ -2340,7 +2340,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO, "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME, "
@@ -2401,7 +2401,7 @@ Partial Public Class EClaimDAL
                     MyOledbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
                 End If
                 If chkrej = False Then
-                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strsql = strsql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" + PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strsql = strsql & "                    GROUP BY Eclaimdenial.BILLNO, "
                 strsql = strsql & "                             Eclaimdenial.PTC_PTNAME, "
