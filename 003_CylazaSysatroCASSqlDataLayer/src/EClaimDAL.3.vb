@@ -307,6 +307,8 @@ Partial Public Class EClaimDAL
                 strSql = strSql & "TPAMASTER.TPC_RECEIVERID Receiverid,Initcap(TPAMASTER.TPA_NAME) TPA_NAME,C.POC_PAYERID"
             ElseIf tpain = "T" Then
                 strSql = strSql & "TPAMASTER.TPC_RECEIVERID Receiverid,Initcap(TPAMASTER.TPA_NAME) TPA_NAME,B.INC_PAYERID"
+            Else
+                strSql = strSql.TrimEnd(","c)
             End If
 
             strSql = strSql & " From Patinsurance A,Insurancemaster B,Policymaster C "
