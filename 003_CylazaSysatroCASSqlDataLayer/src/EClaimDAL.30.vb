@@ -201,17 +201,17 @@ Partial Public Class EClaimDAL
                         StrSql = " UPDATE Patservice SET SVC_CPTCODE=? "
                         oCmd.Parameters.Clear()
                         oCmd.Parameters.AddWithValue("?", drg.cptCode)
-                    End If
-                    StrSql = StrSql & " WHERE Sv_Slno = ? AND SVC_ACTIVITYID = ?  "
-                    oCmd.Parameters.AddWithValue("?", If(drg.billSlno, ""))
-                    oCmd.Parameters.AddWithValue("?", If(drg.IPActivity, ""))
-                    If hos = "Y" Then
-                        StrSql = StrSql & "AND SVC_MHCODE = ? "
-                        oCmd.Parameters.AddWithValue("?", Convert.ToString(System.Web.HttpContext.Current.Session("hoCode")))
+                        StrSql = StrSql & " WHERE Sv_Slno = ? AND SVC_ACTIVITYID = ?  "
+                        oCmd.Parameters.AddWithValue("?", If(drg.billSlno, ""))
+                        oCmd.Parameters.AddWithValue("?", If(drg.IPActivity, ""))
+                        If hos = "Y" Then
+                            StrSql = StrSql & "AND SVC_MHCODE = ? "
+                            oCmd.Parameters.AddWithValue("?", Convert.ToString(System.Web.HttpContext.Current.Session("hoCode")))
+                        End If
+                        oCmd.CommandText = StrSql
+                        oCmd.ExecuteNonQuery()
                     End If
                 End If
-                oCmd.CommandText = StrSql
-                oCmd.ExecuteNonQuery()
             Next
             ' A null or empty room code skips this update. Each update clears the parameters
             ' first, so values from the loop never carry over.
