@@ -519,6 +519,9 @@ Partial Public Class EClaimDAL
             Using dbdatareadr As OleDbDataReader = DbCom.ExecuteReader
                 credit.Load(dbdatareadr)
             End Using
+            If credit.Rows.Count > 0 AndAlso Not IsDBNull(credit.Rows(0)(0)) Then
+                netamt = Convert.ToDouble(credit.Rows(0)(0))
+            End If
             GetRefundData = netamt
         Catch ex As Exception
             ' The logging uses HttpContext.Current.Request, as the hoCode lookups use its Session.
