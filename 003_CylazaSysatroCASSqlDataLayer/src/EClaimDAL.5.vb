@@ -28,7 +28,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') Between Ind_Subfrom And Ind_Subto "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -39,7 +39,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') Between Ind_Subfrom And Ind_Subto "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -51,7 +51,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where Ind_Subfrom Between To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') And To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -63,7 +63,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where Ind_Subto Between To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') And To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
             selstr = selstr & ")"
@@ -117,7 +117,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') Between CED_SUBFROM And CED_SUBTO "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -127,7 +127,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') Between CED_SUBFROM And CED_SUBTO "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -137,7 +137,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where CED_SUBFROM Between To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') And To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
@@ -147,7 +147,7 @@ Partial Public Class EClaimDAL
                 selstr = selstr & "Where CED_SUBTO Between To_Date('" & Format(fsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') And To_Date('" & Format(tsubdte, "dd/MM/yyyy") & "','dd/MM/yyyy') "
             End If
             If HcentralMul = "Y" Then
-                selstr = selstr & "AND MH_CODE          = ? "
+                selstr = selstr & If(txtsubf <> "" And txtsubt <> "", "AND", "Where") & " MH_CODE          = ? "
                 selcmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
             End If
 
