@@ -43,7 +43,7 @@ Partial Public Class EClaimDAL
                 ' This throws if the session has no HoCode entry; the catch below then logs and
                 ' returns Nothing.
                 sHoCode = HttpContext.Current.Session("HoCode").ToString().Trim()
-                sMH_code = " And Ins_Eclaimsubdetl.MH_CODE=?"
+                sMH_code = " And CEEDECLAIMLOGSUBDETL.MH_CODE=?"
             Else
                 sMH_code = ""
             End If
@@ -151,7 +151,7 @@ Partial Public Class EClaimDAL
             sMultiHosp = GetMultihosp()
             If sMultiHosp = "Y" Then
                 sHoCode = HttpContext.Current.Session("HoCode").ToString().Trim()
-                sMH_code = " And Ins_Eclaimsubdetl.MH_CODE=?"
+                sMH_code = " And CEEDECLAIMLOGSUBDETL.MH_CODE=?"
             Else
                 sMH_code = ""
             End If
