@@ -183,7 +183,8 @@ Partial Public Class EClaimDAL
             Dim filterby As String = GetMultihosp()
             Dim doc2 As String
             If filterby = "Y" Then
-                doc2 = " AND Opbillmast.MH_Code='" & MHcode & "' "
+                doc2 = " AND Opbillmast.MH_Code=? "
+                oraCmd.Parameters.AddWithValue("MHcode", If(MHcode, ""))
             Else
                 doc2 = ""
             End If
@@ -191,7 +192,7 @@ Partial Public Class EClaimDAL
             strSQL = "Select 'O' Type,V.Vsc_Slno,V.Moduleno Slno,V.Billno,V.Billmode,V.Pt_No,V.Vsd_Date StartDate, Decode(Nvl(Patinsurance.Inc_Memberid,'N'),'N',Patinsurance.Ins_Policyno,Patinsurance.Inc_Memberid) Inc_Memberid, Patient.Ptc_Civilcardno, " & _
             "V.Billdate,(Nvl(Opn_Netamt,0)+NVL (opbillmast.OPN_TOTTAX,0)) Net,Nvl(Rpn_Ptpayable,0) Ptpay,Nvl(Opn_Credit,0) Credit,V.Do_Code,Ins_Opapprovalcode,Poc_Payerid,(opbillmast.Opc_Insclame)ClaimFormNo,inc_payerid,a.ECC_VALUE optype,b.ECC_VALUE as opstarttype," & _
             "Nvl(b.ECC_DRGReq,'N') Edrg_req  From Opbillmast,Patient,Vw_Billsdetails V,Patinsurance,Policymaster,insurancemaster, visitdetl , encountertype a ,encountertype b " & _
-            "Where Opbillmast.Opc_Slno =  V.Moduleno "
+            "Where Opbillmast.Opc_Slno =  V.Moduleno " & doc2
 
             If Chktop Then
                 strSQL = strSQL & "And Opbillmast.opc_copayded_insslno = Patinsurance.Ins_Slno "
