@@ -227,9 +227,9 @@ Partial Public Class DischargeSummaryDAL
             sSQL += "DPC_FILETYPE FILETYPE,DPN_FILESIZE FILESIZE,DPC_FTPFILENAME FTPFILENAME,DPD_DOCDATE DOCDATE,'' PHY_DESC,DISCHARGEPATIENTFILES.PHY_SLNO PHYSLNO,DISCHARGEPATIENTFILES.US_CODE FROM " & sClinicalUser & "DISCHARGEPATIENTFILES "
             sSQL += " where PT_NO =? "
             AddSqlParameter(_OleDbCommand, PatientNo)
-            ' "0" lists every file of the patient across summaries. Any other value limits the
-            ' list to that summary.
-            If DsSlno <> "0" Then
+            ' "0" or an empty value lists every file of the patient across summaries. Any other
+            ' value limits the list to that summary.
+            If DsSlno <> "0" AndAlso DsSlno <> "" Then
                 sSQL += " AND DS_SLNO =? "
                 AddSqlParameter(_OleDbCommand, DsSlno)
             End If
