@@ -296,7 +296,7 @@ Partial Public Class DischargeSummaryDAL
             sQuery = sQuery & "   0 EDN_SLNO,'DS' ImageFrom,nvl(DISCHARGEPATIENTFILES.PHY_SLNO,0) PHY_SLNO  "
             sQuery = sQuery & " FROM " & sClinicalUser & "DISCHARGEPATIENTFILES,"
             sQuery = sQuery & "   " & sClinicalUser & "dischargesummary"
-            sQuery = sQuery & " WHERE dischargesummary.IP_NO = DISCHARGEPATIENTFILES.ip_no "
+            sQuery = sQuery & " WHERE dischargesummary.IP_NO = DISCHARGEPATIENTFILES.ip_no AND dischargesummary.DS_SLNO = DISCHARGEPATIENTFILES.DS_SLNO "
             ' upper() makes the file-type match ignore case.
             sQuery = sQuery & " and upper(DPC_FILETYPE)='IMAGE' "
             If ip_no.Length > 0 Then
