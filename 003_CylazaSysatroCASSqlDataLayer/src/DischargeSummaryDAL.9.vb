@@ -218,7 +218,7 @@ Partial Public Class DischargeSummaryDAL
                     ' Matches sort by where sWord first occurs in the name, then by name. For
                     ' "Card", "Cardiac Care" (position 1) comes before "Acute Cardiac"
                     ' (position 7).
-                    sSql = sSql & " Order By instr(dtc_name,:sWord),dtc_name "
+                    sSql = sSql & " Order By instr(upper(dtc_name),upper(:sWord)),dtc_name "
                     cmdQuery.Parameters.Add(New OracleClient.OracleParameter("sWordUpper", OracleClient.OracleType.VarChar)).Value = sWord.ToUpper
                     cmdQuery.Parameters.Add(New OracleClient.OracleParameter("sWord", OracleClient.OracleType.VarChar)).Value = sWord
                 Else
