@@ -91,8 +91,8 @@ Public Class DrugDAL
             sSQL += "         AND PATDRUGSCHMAST.PDC_UNCODE = UOM.UN_CODE(+) "
             sSQL += "       AND MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE(+) "
 
-            If Not String.IsNullOrEmpty(_IpNo) Then sSQL += " AND PATDRUGIVEN.IP_NO='" + _IpNo + "'"
-            sSQL += " AND NURSTATION.OU_CODE='" + _outLet + "'"
+            If Not String.IsNullOrEmpty(_IpNo) Then sSQL += " AND PATDRUGIVEN.IP_NO='" + Replace(_IpNo, "'", "''") + "'"
+            sSQL += " AND NURSTATION.OU_CODE='" + Replace(_outLet, "'", "''") + "'"
             Dim dt As DateTime = DateTime.Now
 
             If Not String.IsNullOrEmpty(_filter) Then
@@ -429,7 +429,7 @@ Public Class DrugDAL
                             sql += "'" & _DrugScheduleMasterDto.DR_SLNO & "',"
                             sql += "'" & _prescMedTemp.ItemCode & "',"
                             sql += "'" & _prescMedTemp.TotalToGive & "',"
-                            sql += "'" & _prescMedTemp.DosageDesc & "',"
+                            sql += "'" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                             sql += "?,"
                             sql += "" & _prescMedTemp.DaysToGive & ","
                             sql += "'" & _prescMedTemp.PeriodType & "',"
@@ -1113,6 +1113,9 @@ Public Class DrugDAL
             dbTrans = sqlConn.BeginTransaction()
             sqlCommand.Transaction = dbTrans
             Dim sSql As String
+            _inPatCode = Replace(_inPatCode, "'", "''")
+            strMedCode = Replace(strMedCode, "'", "''")
+            strPatDrugSchMastSlno = Replace(strPatDrugSchMastSlno, "'", "''")
 
             sSql = "DELETE FROM PatDruGiven "
             sSql += " WHERE IP_NO='" + _inPatCode + "'"
@@ -1223,6 +1226,9 @@ Public Class DrugDAL
             sqlCommand.Transaction = dbTrans
 
 
+            _inPatCode = Replace(_inPatCode, "'", "''")
+            strMedCode = Replace(strMedCode, "'", "''")
+            strPatDrugSchMastSlno = Replace(strPatDrugSchMastSlno, "'", "''")
             sSql = "select count(pdc_slno) from PatDruGiven "
             sSql += " WHERE IP_NO='" + _inPatCode + "'"
             sSql += " AND PDC_SLNO='" + strPatDrugSchMastSlno + "'"
@@ -1479,7 +1485,7 @@ Public Class DrugDAL
             sSql += " and webrights.cmodule=webmenu.cmodule"
             sSql += " and webrights.nsubmenu_id=webmenu.nsubmenu_id"
             sSql += " and  webmenu.CMENU_UNIQUEID='DRUGDOUBLEAUTH'"
-            sSql += " and USERS.US_CODE='" + _UserCode + "' "
+            sSql += " and USERS.US_CODE='" + Replace(_UserCode, "'", "''") + "' "
 
             oSqlCmd.CommandText = sSql
             Using oreader As OleDb.OleDbDataReader = oSqlCmd.ExecuteReader
@@ -1850,11 +1856,15 @@ Public Class DrugDAL
         Dim objIPPrescriptionDAL As New IPPrescriptionDAL
         Dim sqlConn As New OleDb.OleDbConnection
         Dim sqlCommand As New OleDb.OleDbCommand
+        Dim dbTrans As OleDb.OleDbTransaction = Nothing
 
         Try
+            sClinicalUser = oAppSetting.GetClinicalUser()
             sqlConn.ConnectionString = oAppSetting.GetConnectionString
             sqlConn.Open()
             sqlCommand.Connection = sqlConn
+            dbTrans = sqlConn.BeginTransaction()
+            sqlCommand.Transaction = dbTrans
             Dim sSql As String
             sSql = "UPDATE patdrugiven SET PTC_NURSEFINISHDATE=sysdate "
             sSql += " where PDC_SLNO='" & PdcCode & "'"
@@ -1895,9 +1905,11 @@ Public Class DrugDAL
 
             sqlCommand.CommandText = sSql
             sqlCommand.ExecuteNonQuery()
+            dbTrans.Commit()
             Return True
         Catch ex As Exception
             oAppSetting.SaveTextToFile("Method : " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            If dbTrans IsNot Nothing Then dbTrans.Rollback()
             Return False
         Finally
             sqlCommand.Dispose()
