@@ -8,6 +8,7 @@ Imports System.Data.OleDb
 ''' </summary>
 Public Class DynamicTemplateDAL
     Dim sClinicalUser As String
+    Private Shared ReadOnly sharedRandom As New System.Random()
 
     ''' <summary>
     ''' Returns one template type as a depth-first tree. Roots are the rows with a NULL parent, each
@@ -244,7 +245,9 @@ Public Class DynamicTemplateDAL
             If _dyntempDto.EcnSlno = 0 Then
 
                 ' New id is the highest ECN_SLNO + 1, or 1 on an empty table. With ids 1..7 the
-                ' new row gets 8.
+                ' new row gets 8. The table lock holds until commit, so callers read the max in turn.
+                oledbcommand_Renamed.CommandText = "LOCK TABLE EMRCOMMONTEMPLATE IN EXCLUSIVE MODE"
+                oledbcommand_Renamed.ExecuteNonQuery()
                 sqlstring = "SELECT nvl(max(ECN_SLNO)+1,'1') FROM EMRCOMMONTEMPLATE"
                 oledbcommand_Renamed.CommandText = sqlstring
                 _dyntempDto.EcnSlno = Val(oledbcommand_Renamed.ExecuteScalar)
@@ -327,7 +330,7 @@ Public Class DynamicTemplateDAL
                 ' Bound as LongVarChar rather than the type AddWithValue would infer from a
                 ' String, so large control data is sent as long text.
                 Dim param As New OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                param.Value = _dyntempDto.EccControlData
+                param.Value = If(_dyntempDto.EccControlData, "")
                 oledbcommand_Renamed.Parameters.Add(param)
                 oledbcommand_Renamed.ExecuteNonQuery()
             Else
@@ -349,9 +352,10 @@ Public Class DynamicTemplateDAL
                 If _dyntempDto.EccControlType = "HTML" Then
                     sqlstring = " DELETE FROM EMRCOMMONTEMPLATE "
                     sqlstring &= " WHERE ECN_PARENTSLNO=" & _dyntempDto.EcnSlno
+                    oledbcommand_Renamed.Parameters.Clear()
+                    oledbcommand_Renamed.CommandText = sqlstring
+                    oledbcommand_Renamed.ExecuteNonQuery()
                 End If
-                oledbcommand_Renamed.CommandText = sqlstring
-                oledbcommand_Renamed.ExecuteNonQuery()
             End If
             ' Commits only after every statement has succeeded. Any exception before this point
             ' rolls all of them back.
@@ -426,6 +430,8 @@ Public Class DynamicTemplateDAL
             sClinicalUser = objAppSettings.GetClinicalUser()
             oledbtransaction = oledbconnection.BeginTransaction
             oledbcommand_Renamed.Transaction = oledbtransaction
+            oledbcommand_Renamed.CommandText = "LOCK TABLE EMRCOMMONTEMPLATE IN EXCLUSIVE MODE"
+            oledbcommand_Renamed.ExecuteNonQuery()
             sqlstring = "SELECT nvl(max(ECN_SLNO)+1,'1') FROM EMRCOMMONTEMPLATE"
             oledbcommand_Renamed.CommandText = sqlstring
             _dyntempDto.EcnSlno = Val(oledbcommand_Renamed.ExecuteScalar)
@@ -591,7 +597,7 @@ Public Class DynamicTemplateDAL
                 _dynTempDto.EcnType = CInt(dt.Rows(0)("ECN_TYPE"))
                 _dynTempDto.EcnOrder = dt.Rows(0)("ECN_ORDER")
 
-                sqlstring = "select count(*) as Cnt from EMRCOMMONTEMPLATE WHERE ECN_TYPE=" & _dynTempDto.EcnType
+                sqlstring = "select nvl(max(ECN_ORDER),0) as Cnt from EMRCOMMONTEMPLATE WHERE ECN_TYPE=" & _dynTempDto.EcnType
                 If _dynTempDto.EcnParentSlno = 0 Then
                     sqlstring &= " AND ECN_PARENTSLNO is null"
                 Else
@@ -603,11 +609,11 @@ Public Class DynamicTemplateDAL
                 Using dataReader As OleDbDataReader = oledbcommand_Renamed.ExecuteReader()
                     dt_Renamed.Load(dataReader)
                 End Using
-                ' The sibling count comes back as a number and is held as text for the Val
+                ' The highest sibling order comes back as a number and is held as text for the Val
                 ' comparison below.
                 Dim maxcount As String = oledbcommand_Renamed.ExecuteScalar
-                ' The last position is detected by comparing the order with the sibling count, so
-                ' this relies on sibling orders running 1..n with no gaps. With 4 siblings, a
+                ' The last position is detected by comparing the order with the highest sibling
+                ' order, so gaps in the orders do not matter. With siblings at 1, 2 and 4, a
                 ' control at order 4 returns False.
                 If Val(_dynTempDto.EcnOrder.Trim) = Val(maxcount.Trim) Then
                     Return False
@@ -671,10 +677,12 @@ Public Class DynamicTemplateDAL
             oledbtransaction = oledbconnection.BeginTransaction
             oledbcommand_Renamed.Transaction = oledbtransaction
 
-            Dim randno As New System.Random()
+            Dim randno As System.Random = sharedRandom
             ' Random.Next excludes its upper bound, so the key is always six digits, from 100000
             ' to 999998.
-            _dyntempDtoList.RandomTempId = CStr(randno.Next(100000, 999999))
+            SyncLock randno
+                _dyntempDtoList.RandomTempId = CStr(randno.Next(100000, 999999))
+            End SyncLock
             For Each _dyntempDto As DynamicTemplateDto In _dyntempDtoList.DynTempDtoList
                 sqlstring = " INSERT INTO TEMP_EMRCOMMONTEMPLATE ("
                 sqlstring &= " ECN_KEY, "
