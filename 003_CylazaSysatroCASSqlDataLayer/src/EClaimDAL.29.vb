@@ -48,7 +48,7 @@ Partial Public Class EClaimDAL
         Dim denialdate1 As String
         Dim collpamt As Double
         Dim chkpatientgroup As String
-        Dim chkexnegflag As String
+        Dim chkexnegflag As String = If(chkexneg, "Y", "N")
         Dim pd_set As String
         Dim pccode As String
         Dim bmdate As String
@@ -175,6 +175,7 @@ Partial Public Class EClaimDAL
                         ' components.
                         If RcnBalamt = 0 Then
                             SavePayment = "Balance 0"
+                            GcTrans.Commit()
                             Return SavePayment
                         End If
                         ' There are two branches. If the balance exceeds this claim's net, the
@@ -767,7 +768,7 @@ Partial Public Class EClaimDAL
             ' The failure is logged before the rollback, so the log keeps the message even if the
             ' rollback itself throws.
             oAppsettings.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl + " - " + Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            If GcTrans IsNot Nothing Then GcTrans.Rollback()
+            If GcTrans IsNot Nothing AndAlso GcTrans.Connection IsNot Nothing Then GcTrans.Rollback()
             SavePayment = 0
         Finally
             ' Dispose also closes the connection when the success path's Close was not reached.
