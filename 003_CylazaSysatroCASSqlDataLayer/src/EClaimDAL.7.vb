@@ -77,6 +77,10 @@ Partial Public Class EClaimDAL
                     Else
                         ' Outpatient keys step by 2 from the highest existing key; for example, a
                         ' highest Opn_Key of 40 gives 42, and an empty table gives 2.
+                        ' The table lock is held until commit or rollback, so no other save can read
+                        ' the same maximum key before this header is inserted.
+                        objOleDbcommand.CommandText = "Lock Table Oppatientconsult In Exclusive Mode"
+                        objOleDbcommand.ExecuteNonQuery()
                         strQuery = "Select Nvl(Max(Opn_Key),0)+2 PrimKey From Oppatientconsult"
                     End If
 
