@@ -44,7 +44,7 @@ Partial Public Class EClaimDAL
         Dim _document As New XmlDocument()
         _ClassDbFunctions = New ClassDbFunctions
 
-        Dim xmlWriter As XmlTextWriter
+        Dim xmlWriter As XmlTextWriter = Nothing
         Dim root As XmlElement
         Dim childroot As XmlElement
         Dim END000 As XmlElement
@@ -256,6 +256,7 @@ Partial Public Class EClaimDAL
                 xmlWriter.WriteElementString("Clinician", _CeedDTO.DocName)
                 xmlWriter.WriteEndElement()
             Next
+            xmlWriter.WriteEndElement()
 
 
             ' An empty string means success. Callers tell failure apart by non-empty text.
@@ -272,6 +273,7 @@ Partial Public Class EClaimDAL
         Finally
             ' This runs after both return paths, so the connection is closed on success and on
             ' failure.
+            If xmlWriter IsNot Nothing Then xmlWriter.Close()
             _OleDbCommand.Dispose()
             _OleDbConnection.Dispose()
 
@@ -357,9 +359,9 @@ Partial Public Class EClaimDAL
 
                 'Need to read an existing file
                 Dim byteBuffer() As Byte 'to read the data in file
-                ' OpenOrCreate creates a missing source file empty. The buffer then has length 0
-                ' (upper bound -1), and an empty file is uploaded.
-                Using FileStm As New FileStream(SourceFile, FileMode.OpenOrCreate)
+                ' Open requires the source file to exist; a missing file raises an exception
+                ' instead of uploading an empty file.
+                Using FileStm As New FileStream(SourceFile, FileMode.Open)
                     ReDim byteBuffer(FileStm.Length - 1)
                     FileStm.Read(byteBuffer, 0, FileStm.Length)
                     FileStm.Flush()
@@ -368,14 +370,16 @@ Partial Public Class EClaimDAL
                 'we send the contents of bytebuffer
                 FileReq.ContentLength = byteBuffer.Length
                 'Stream stream for filereq 
-                Dim FileStmReq As Stream = FileReq.GetRequestStream()
-                FileStmReq.Write(byteBuffer, 0, byteBuffer.Length)
-                FileStmReq.Flush()
-                FileStmReq.Close()
+                Using FileStmReq As Stream = FileReq.GetRequestStream()
+                    FileStmReq.Write(byteBuffer, 0, byteBuffer.Length)
+                    FileStmReq.Flush()
+                    FileStmReq.Close()
+                End Using
                 ' GetResponse finishes the transfer and raises a WebException if the server
                 ' rejects the upload.
-                Dim resp As FtpWebResponse = FileReq.GetResponse()
-                Return True
+                Using resp As FtpWebResponse = FileReq.GetResponse()
+                    Return True
+                End Using
             Else
                 Return False
             End If
@@ -407,9 +411,9 @@ Partial Public Class EClaimDAL
             Dim resp As FtpWebResponse = DirectCast(ex.Response, FtpWebResponse)
 
             ' A 550 reply to MKD is read as the folder already existing.
-            If resp.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then Return True '-- folder already exists
+            If resp IsNot Nothing AndAlso resp.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then Return True '-- folder already exists
 
-            resp.Close()
+            If resp IsNot Nothing Then resp.Close()
 
             Dim _AppSettings As New AppSettings
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
