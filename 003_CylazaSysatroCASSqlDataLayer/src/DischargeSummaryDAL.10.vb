@@ -121,7 +121,7 @@ Partial Public Class DischargeSummaryDAL
                 selCmd &= " , doctor.doc_qual,doctor.doc_mobile,doctor.doc_imagepath,doctor.DOC_ALIAS "
                 selCmd &= " From IPADMISS, PATCROSSVISIT, Salutation,bed,DOCTOR,SPECIALITY,NURSTATION,Patient," & sClinicalUser & "dischargesummary Dissum "
                 selCmd &= "  WHERE IPADMISS.IP_NO=PATCROSSVISIT.IP_NO AND "
-                selCmd &= " IPADMISS.SA_CODE=SALUTATION.SA_CODE AND "
+                selCmd &= " IPADMISS.SA_CODE=SALUTATION.SA_CODE(+) AND "
                 selCmd &= " IPADMISS.Pt_no=Patient.Pt_no AND "
                 selCmd &= "  NVL(IPADMISS.IPC_PTFLAG,'N') = 'N' AND"
                 selCmd &= " ipadmiss.bd_code=bed.bd_code and  BED.ns_code=NURSTATION.ns_code"
