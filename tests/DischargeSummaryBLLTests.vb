@@ -69,4 +69,70 @@ Public Class DischargeSummaryBLLTests
         Assert.Equal("Surgical Diagnosis", New DischargeSummaryBLL().GetDischargeTemplate("SUR").Rows(0)("DTC_DISPLAYDESCRPT"))
     End Sub
 
+    <Fact>
+    Public Sub DoctorWithoutASignatureCannotSignWithAnEmptyPassword()
+        TestDb.StartPage()
+        TestDb.Empty("dischargesummary", "signature")
+        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, ip_no, do_code) VALUES (1, 'IP001', 'D001')")
+
+        Assert.False(New DischargeSummaryBLL().ValidateUpdateDocPassword("D001", "", "1"))
+
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT dsc_signauth FROM dischargesummary").Rows(0)(0))
+    End Sub
+
+    ''' <summary>IP001 is admitted (no salutation) with a cross visit; IP002 is discharged, with a transfer.</summary>
+    Private Sub Ward()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "doctor", "speciality", "bed", "nurstation", "salutation", "patient", "dischargesummary", "transferdoc", "patcrossvisit")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'S1'), ('D002', 'RAVI', 'S1')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('S1', 'MED')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1'), ('B2', '102', 'N1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('N1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P001', 'JOHN'), ('P002', 'MARY')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, ipd_date, ipc_mhcode) VALUES ('IP001', 'P001', 'D001', 'B1', $1, '01')", New Date(2024, 3, 1))
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, sa_code, ipd_date, ipd_disc, ipc_status, ipc_mhcode) VALUES ('IP002', 'P002', 'D001', 'B2', 'MR', $1, $2, 'D', '01')", New Date(2024, 3, 2), New Date(2024, 3, 9))
+        TestDb.Exec("INSERT INTO patcrossvisit (cv_slno, ip_no, do_code, cvc_ipop, cvc_mhcode, cv_date) VALUES (7, 'IP001', 'D002', 'I', '01', $1)", New Date(2024, 3, 3))
+        TestDb.Exec("INSERT INTO transferdoc (tr_slno, ip_no, tr_crdocode, mh_code, trd_date) VALUES ('T2', 'IP002', 'D002', '01', $1)", New Date(2024, 3, 4))
+    End Sub
+
+    <Fact>
+    Public Sub AdmittedOnlySearchLeavesOutTransfersOfDischargedPatientsAndCrossVisitsNeedNoSalutation()
+        Ward()
+
+        Dim admitted As DataTable = New DischargeSummaryBLL().SearchDischargeSummary("", "", Nothing, Nothing, Nothing, Nothing, "N", "Y", "", 50, 1, 0, "Y")
+        Dim withCrossVisits As DataTable = New DischargeSummaryBLL().SearchDischargeSummary("", "", Nothing, Nothing, Nothing, Nothing, "Y")
+
+        Assert.Equal({"IP001"}, admitted.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ip_no"))).ToArray())
+        Assert.Single(withCrossVisits.Select("CV_SLNO = 7"))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovedSummariesAreListedWithTransfersAndCrossVisits()
+        Ward()
+        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, ip_no, do_code, dsc_approval) VALUES (1, 'IP001', 'D001', 'Y')")
+
+        Dim withTransfers As DataTable = New DischargeSummaryBLL().GetDischargeSummarydtl("", "", Nothing, Nothing, "N", "Y", "01")
+        Dim withCrossVisits As DataTable = New DischargeSummaryBLL().GetDischargeSummarydtl("", "", Nothing, Nothing, "Y", "N", "01")
+
+        Assert.Equal(2, withTransfers.Rows.Count)
+        Assert.Equal("T2", withTransfers.Select("ip_no = 'IP002'")(0)("tr_slno"))
+        Assert.Single(withCrossVisits.Select("CV_SLNO = 7"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAreListedForThePatientAndImagesUnderTheirOwnSummary()
+        TestDb.StartPage()
+        TestDb.Empty("dischargesummary", "dischargepatientfiles", "ipcomplaintexam", "emr_datamast")
+        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, ip_no, do_code, tr_slno) VALUES (1, 'IP001', 'D001', NULL), (2, 'IP001', 'D002', 'T1')")
+        TestDb.Exec("INSERT INTO dischargepatientfiles (dpn_slno, ds_slno, pt_no, ip_no, do_code, dpc_filetype, dpc_ftpfilename, dpd_docdate, dpd_eddate) VALUES " &
+                    "(1, 1, 'P001', 'IP001', 'D001', 'Image', 'XRAY.JPG', $1, $1), (2, 2, 'P001', 'IP001', 'D002', 'Image', 'ECG.JPG', $1, $1)", New Date(2024, 3, 5))
+
+        Dim files As DataTable = New DischargeSummaryBLL().Loadfile("P001")
+        Dim images As DataTable = New DischargeSummaryBLL().GetDischargeImages("IP001")
+
+        Assert.Equal(2, files.Rows.Count)
+        Assert.Equal({"XRAY.JPG"}, images.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ICC_DATA"))).ToArray())
+    End Sub
+
 End Class

@@ -62,4 +62,14 @@ Public Class DischargeTransNotesBllTests
         Assert.Equal("BELONGINGS AND REPORTS HANDED OVER", items.Rows(0)("dnc_values"))
     End Sub
 
+    <Fact>
+    Public Sub EditingANoteThatWasNeverSavedFails()
+        TestDb.StartPage()
+        TestDb.Empty("distransnote", "distransnotedet")
+
+        Assert.False(New DischargeTransNotesBll().SaveEditDischargeTransNotes(Note("BELONGINGS HANDED OVER")))
+
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM distransnotedet").Rows(0)(0))
+    End Sub
+
 End Class
