@@ -339,14 +339,15 @@ Partial Public Class DoctorDAL
                     dt.Load(dreader)
                 End Using
                 If dt.Rows.Count > 0 Then
-                    ' When no key is found, sql and its parameters stay as they are, so the
-                    ' MAX query runs again below and its single NULL row is what gets
-                    ' returned.
+                    ' When no key is found, the empty table is returned without a second
+                    ' query.
                     If Not IsDBNull(dt.Rows(0).Item("OPN_KEY")) Then
                         sql = "Select *  from " & sClinicalUser + _
                               "laserhremv where OPN_KEY=:opnkey "
                         cmd.Parameters.Clear()
                         AddLaserParameter(cmd, "opnkey", CStr(dt.Rows(0).Item("OPN_KEY")))
+                    Else
+                        Return dataTable
                     End If
                 End If
             Else
