@@ -74,4 +74,38 @@ Public Class DoctorBLLTests
         Assert.Equal("300,0", fee(New Date(2024, 3, 8), "V"))
     End Sub
 
+    <Fact>
+    Public Sub NoOtherHiddenDoctorReadsAsNoBlockedDoctors()
+        TestDb.StartPage()
+        TestDb.Empty("doctorhidesettings")
+        TestDb.Exec("INSERT INTO doctorhidesettings (do_code, dp_code, dhc_mhcode) VALUES ('D001', '01', '01')")
+
+        Assert.Equal("", New DoctorBLL().GetBlockedDoctors("D001"))
+    End Sub
+
+    <Fact>
+    Public Sub SessionCountIsOfTheRequestedDoctorOnly()
+        TestDb.StartPage()
+        TestDb.Empty("csession", "docsession")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_desc, csc_status) VALUES ('MOR', 'MORNING', 'Y'), ('EVE', 'EVENING', 'Y'), ('NGT', 'NIGHT', 'N')")
+        TestDb.Exec("INSERT INTO docsession (do_code, cs_code, ssc_mhcode) VALUES ('D001', 'MOR', '01'), ('D001', 'NGT', '01'), ('D002', 'EVE', '01')")
+
+        Assert.Equal(1, New DoctorBLL().DoctorSessionCount("D001"))
+    End Sub
+
+    <Fact>
+    Public Sub FirstLaserVisitIsSavedAndAVisitWithoutOneReadsEmpty()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "laserhremv", "laserhremv_takenmed", "laserhremv_treatment")
+        Dim bll As New DoctorBLL()
+        Dim visit As New LaserHairRemovalDto With {.ptno = "P0001", .docode = "D001", .visitno = "V1", .mhcode = "01", .visitdate = New Date(2024, 3, 5), .usercode = "ADMN"}
+
+        Assert.True(bll.SaveLaserHairRemoval(visit))
+        Assert.Equal(1D, TestDb.Rows("SELECT opn_key FROM oppatientconsult WHERE vsc_slno = 'V1'").Rows(0)(0))
+        Assert.Equal(1, bll.GetLaserTreatmentDetails("D001", "P0001", "V1", "01").Rows.Count)
+        Assert.Equal(0, bll.GetLaserTreatmentDetails("D001", "P0001", "V2", "01").Rows.Count)
+        Assert.Equal(0, bll.GetTreatmentDetails("D001", "P0001", "V2", "01").Rows.Count)
+        Assert.Equal(0, bll.GetMedicineTaken("D001", "P0001", "V2", "01").Rows.Count)
+    End Sub
+
 End Class

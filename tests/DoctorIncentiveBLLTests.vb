@@ -39,4 +39,39 @@ Public Class DoctorIncentiveBLLTests
         Assert.Equal(45.5D, TestDb.Rows("SELECT bmn_docshamt FROM billdetl WHERE bmc_cnt = '1'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub AllBillsListKeepsTheLabFilterToTheLabBills()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "doctor", "users", "patient", "salutation", "scanresult", "receiptmast", "refundbillmast", "refundreceiptmast", "patservice", "ipadmiss")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code) VALUES ('P001', 'MR')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, bmc_ipop, bmc_cacr, pt_no, ptc_name, do_code, us_code, mh_code, bmn_netamt) VALUES " &
+                    "('B100', 'LB/100', '2024-03-05', 'O', 'C', 'P001', 'JOHN MATHEW', 'D001', 'ADMN', '01', 500), ('B101', 'LB/101', '2024-03-05', 'O', 'C', 'P001', 'JOHN MATHEW', 'D001', 'ADMN', '01', 200)")
+        Dim filters As New Dictionary(Of String, String) From {
+            {"L", " And Billmast.Bm_No = 'LB/100' AND"}, {"R", ""}, {"O", ""}, {"LR", ""}, {"OR", ""}, {"S", ""}}
+
+        Dim bills As DataTable = New DoctorIncentiveBLL().GetBillsForIncentiveEdit(filters, "A")
+
+        Assert.Equal(1, bills.Rows.Count)
+        Assert.Equal("LB/100", bills.Rows(0)("BILLNO"))
+    End Sub
+
+    <Fact>
+    Public Sub FixedVisitCommissionIsWrittenForPackageInpatientVisits()
+        TestDb.StartPage()
+        TestDb.Empty("misdoccom_mast", "misdocsurcom_mast", "patvisit", "visitype", "disbillmast")
+        TestDb.Exec("INSERT INTO misdoccom_mast (doc_code, pd_code, commission, ipcommission, commission_amt, mh_code, doc_inc_nreq) VALUES ('D001', 'V01', '0', '0', '150', '01', 'N')")
+        TestDb.Exec("INSERT INTO visitype (vs_code, pd_code) VALUES ('V', 'V01')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dmc_admittype, do_code, mh_code) VALUES ('DM1', 'P', 'D001', '01')")
+        TestDb.Exec("INSERT INTO patvisit (do_code, vs_code, ivc_mhcode, vsd_date, dmc_slno) VALUES ('D001', 'V', '01', '2024-03-05', 'DM1')")
+
+        Dim saved = New DoctorIncentiveBLL().DoctorIncentiveUpdation(New List(Of DoctorShareDto) From {New DoctorShareDto With {.Docode = "'D001'"}},
+                                                                    New Date(2024, 3, 1), New Date(2024, 3, 31), "N")
+
+        Assert.True(saved)
+        Assert.Equal(150D, TestDb.Rows("SELECT vsn_docshamt FROM patvisit").Rows(0)(0))
+    End Sub
+
 End Class
