@@ -476,7 +476,7 @@ Public Class DrugDAL
                     sql += "PDN_DOSAGE='" & _prescMedTemp.Qty & "',"
                     sql += "PDN_QTY= " & _prescMedTemp.TotalToGive & ","
                     sql += "PDN_DAYS= " & _prescMedTemp.DaysToGive & ","
-                    sql += "OTHER_DESC='" & _prescMedTemp.DosageDesc & "',"
+                    sql += "OTHER_DESC='" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                     sql += "PDC_UNCODE='" & _prescMedTemp.MedUomCode & "',"
                     sql += "PDC_STRENGTH='" & _prescMedTemp.MedStrength.Replace("'", "''") & "',"
                     sql += "PDN_RMCODE='" & _prescMedTemp.RemarksCode & "',"
@@ -560,7 +560,7 @@ Public Class DrugDAL
                             sql += "'" & _prescMedTemp.Qty & "',"
                             sql += "" & _prescMedTemp.TotalToGive & ","
                             sql += "" & _prescMedTemp.DaysToGive & ","
-                            sql += "'" & _prescMedTemp.DosageDesc & "',"
+                            sql += "'" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                             sql += "'" & _DrugScheduleMasterDto.DO_CODE & "',"
                             sql += "'" & _DrugScheduleMasterDto.MultiHospitalCode & "',"
                             sql += "'" & _prescMedTemp.MedUomCode & "',"
@@ -640,7 +640,7 @@ Public Class DrugDAL
                                 Else
                                     sql += "'N',"
                                 End If
-                                sql += "'" & _prescMedTemp.DosageDesc & "',"
+                                sql += "'" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                                 sql += "" & _prescMedTemp.MR_CODE & ","
                                 sql += "'" & _DrugScheduleMasterDto.MultiHospitalCode & "',"
                                 sql += "1,"
@@ -733,7 +733,7 @@ Public Class DrugDAL
                                 Else
                                     sql += "'N',"
                                 End If
-                                sql += "'" & _prescMedTemp.DosageDesc & "',"
+                                sql += "'" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                                 sql += "" & _prescMedTemp.MR_CODE & ","
                                 sql += "'" & _DrugScheduleMasterDto.MultiHospitalCode & "',"
                                 sql += "" & IIf(_prescMedTemp.ExternalMedicineCode = 0, "''", _prescMedTemp.ExternalMedicineCode) & ")"
@@ -816,7 +816,7 @@ Public Class DrugDAL
                                 Else
                                     sql += "'N',"
                                 End If
-                                sql += "'" & _prescMedTemp.DosageDesc & "',"
+                                sql += "'" & Replace(_prescMedTemp.DosageDesc, "'", "''") & "',"
                                 sql += "" & _prescMedTemp.MR_CODE & ","
                                 sql += "'" & _DrugScheduleMasterDto.MultiHospitalCode & "',"
                                 sql += "" & IIf(_prescMedTemp.ExternalMedicineCode = 0, "''", _prescMedTemp.ExternalMedicineCode) & ")"
