@@ -1624,8 +1624,8 @@ Public Class DrugDAL
             sSql += " AND BED.NS_CODE=NURSTATION.NS_CODE"
             sSql += " AND PG.PTC_SCHEDULEFROM='D'"
             sSql += "  AND MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE(+)"
-            If Not String.IsNullOrEmpty(_IpNo) Then sSql = sSql + " AND PG.IP_NO='" + _IpNo + "'"
-            sSql += " AND NURSTATION.OU_CODE='" + _outLet + "'"
+            If Not String.IsNullOrEmpty(_IpNo) Then sSql = sSql + " AND PG.IP_NO='" + Replace(_IpNo, "'", "''") + "'"
+            sSql += " AND NURSTATION.OU_CODE='" + Replace(_outLet, "'", "''") + "'"
             Dim dt As DateTime = DateTime.Now
 
             If Not String.IsNullOrEmpty(_filter) Then
@@ -1730,8 +1730,8 @@ Public Class DrugDAL
             sSql += " AND IPADMISS.BD_CODE=BED.BD_CODE "
             sSql += " AND BED.NS_CODE=NURSTATION.NS_CODE"
             sSql += " AND PG.PTC_SCHEDULEFROM='N'"
-            sSql += " AND PG.IP_NO='" + _IpNo + "'"
-            sSql += " AND NURSTATION.OU_CODE='" + _outLet + "'"
+            sSql += " AND PG.IP_NO='" + Replace(_IpNo, "'", "''") + "'"
+            sSql += " AND NURSTATION.OU_CODE='" + Replace(_outLet, "'", "''") + "'"
             If ExtMedicine = "Y" Then
                 sSql += " AND PG.EMN_CODE='" + ItemCode + "'"
             Else
