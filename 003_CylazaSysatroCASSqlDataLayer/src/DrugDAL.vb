@@ -1866,6 +1866,9 @@ Public Class DrugDAL
             dbTrans = sqlConn.BeginTransaction()
             sqlCommand.Transaction = dbTrans
             Dim sSql As String
+            IpNo = Replace(IpNo, "'", "''")
+            PdcCode = Replace(PdcCode, "'", "''")
+            ItemCode = Replace(ItemCode, "'", "''")
             sSql = "UPDATE patdrugiven SET PTC_NURSEFINISHDATE=sysdate "
             sSql += " where PDC_SLNO='" & PdcCode & "'"
             sSql += " and IP_NO='" & IpNo & "'"
