@@ -344,7 +344,7 @@ Public Class DynamicTemplateDAL
                 sqlstring &= " WHERE ECN_SLNO=" & _dyntempDto.EcnSlno
                 oledbcommand_Renamed.CommandText = sqlstring
                 Dim param As New OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                param.Value = _dyntempDto.EccControlData
+                param.Value = If(_dyntempDto.EccControlData, "")
                 oledbcommand_Renamed.Parameters.Add(param)
                 oledbcommand_Renamed.ExecuteNonQuery()
                 ' For an HTML control, the direct children of the row are deleted in the same
@@ -722,7 +722,7 @@ Public Class DynamicTemplateDAL
                 sqlstring &= "             ?) "
                 oledbcommand_Renamed.CommandText = sqlstring
                 Dim param As New OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                param.Value = _dyntempDto.EccControlData
+                param.Value = If(_dyntempDto.EccControlData, "")
                 oledbcommand_Renamed.Parameters.Add(param)
                 oledbcommand_Renamed.CommandText = sqlstring
                 oledbcommand_Renamed.ExecuteNonQuery()
