@@ -36,4 +36,38 @@ Public Class DrugScheduleStatusBLLTests
         Assert.Equal(0, pendingOnFirst.Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub DoseOfExternalMedicineIsListedUnderItsOwnDescription()
+        TestDb.StartPage()
+        TestDb.Empty("patdrugiven", "meddesc", "users", "doctor", "medgencomb", "extmedicine")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO extmedicine (emn_code, emc_med_desc, emc_packingsize) VALUES ('7', 'VITAMIN D DROPS', '10')")
+        TestDb.Exec("INSERT INTO patdrugiven (ip_no, pdc_slno, emn_code, do_code, ptd_date) VALUES ('IP1', '0001', '7', 'D001', '2024-03-01 08:00')")
+
+        Dim all As DataTable = New DrugScheduleStatusBLL().LoadSchedules("IP1", "A", "", "")
+
+        Assert.Equal(1, all.Rows.Count)
+        Assert.Equal("VITAMIN D DROPS - 10", all.Rows(0)("ITC_DESC"))
+        Assert.Equal("N", all.Rows(0)("DOUBLEVERIFY"))
+    End Sub
+
+    <Fact>
+    Public Sub NursingStationSearchListsPatientOnceWithGender()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "bed", "salutation", "roommaster", "patdrugiven", "doctor", "userdrlink", "nurstation", "rmall")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('S1', 'MX.')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, ou_code) VALUES ('NS1', 'W1')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO userdrlink (us_code, do_code) VALUES ('ADMN', 'D001')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, ptc_sex, bd_code, sa_code, do_code, ipc_mhcode) VALUES ('IP1', 'P001', 'ALEX', 'T', 'B1', 'S1', 'D001', '01')")
+        TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmd_relesedate) VALUES ('IP1', 'B1', '2024-03-01 10:00')")
+        TestDb.Exec("INSERT INTO patdrugiven (ip_no, pdc_slno, it_code, do_code, ptd_date) VALUES ('IP1', '0001', 'I01', 'D001', '2024-03-01 08:00')")
+
+        Dim found As DataTable = New DrugScheduleStatusBLL().GetSearchPatients("", "", "", "A", Nothing, Nothing, "NS", "W1")
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal("Transgender", found.Rows(0)("GENDER"))
+    End Sub
+
 End Class

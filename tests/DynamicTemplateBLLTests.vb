@@ -49,6 +49,26 @@ Public Class DynamicTemplateBLLTests
     End Sub
 
     <Fact>
+    Public Sub LastControlStaysLastAfterASiblingIsRemoved()
+        TestDb.StartPage()
+        TestDb.Empty("emrcommontemplate")
+        Dim templates As New DynamicTemplateBLL
+        Dim page = templates.CreateNewTemplate(New DynamicTemplateDto With {.EccUserCode = "ADMN", .EccTemplateDesc = "ADMISSION NOTE"})
+        Dim controls As New List(Of DynamicTemplateDto)
+        For Each d In {"COMPLAINTS", "HISTORY", "EXAMINATION"}
+            controls.Add(New DynamicTemplateDto With {.EcnType = page.EcnType, .EcnParentSlno = page.EcnSlno, .EccDesc = d, .EccControlType = "TEXTBOX",
+                                                      .EccControlData = "<input/>", .EccUserCode = "ADMN", .EccTemplateDesc = "ADMISSION NOTE"})
+            Assert.True(templates.AddControl(controls.Last()))
+        Next
+        Assert.True(templates.RemoveControl(controls(1)))
+
+        Dim moved = templates.MoveControlDown(New DynamicTemplateDto With {.EcnSlno = controls(2).EcnSlno})
+
+        Assert.False(moved)
+        Assert.Equal(3D, TestDb.Rows("SELECT ecn_order FROM emrcommontemplate WHERE ecn_slno = " & controls(2).EcnSlno).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub StagedTemplateIsReadBackAsItsTree()
         TestDb.StartPage()
         TestDb.Empty("temp_emrcommontemplate")
