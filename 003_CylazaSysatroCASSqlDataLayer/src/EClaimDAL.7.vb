@@ -98,13 +98,14 @@ Partial Public Class EClaimDAL
                     End If
                     If _EClaimSaveDto.smodule = "IPC" Then
                         ' The .NET pattern and the Oracle mask must describe the same layout. For
-                        ' example, 14:05 on a 12-hour clock is written as 02:05:00 PM, and the AM
+                        ' example, 14:05 on a 12-hour clock is written as 02:05:00 PM (the invariant
+                        ' culture gives "/" and AM or PM whatever the server culture), and the AM
                         ' in the mask accepts PM as well.
                         strQuery = "Insert Into Dischargesummary (Ds_Slno,Ip_No,Pt_No,Do_Code,Us_Code,Ipd_Date,Ipd_Disc,Ipc_Status, " _
                         & "Datafrom,Edt_Date,Ptn_Yearage,Ptn_Monthage,Ptn_Dayage) Values( " & Opnkey & ",?,?, " _
                         & "?, " _
                         & "?, " _
-                        & IIf(IsDBNull(_dtDia.Rows(0)("Ipd_Date")), "NULL", "To_Date('" & Format(_dtDia.Rows(0)("Ipd_Date"), "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM')") & ", " _
+                        & IIf(IsDBNull(_dtDia.Rows(0)("Ipd_Date")), "NULL", "To_Date('" & String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0:dd/MM/yyyy hh:mm:ss tt}", _dtDia.Rows(0)("Ipd_Date")) & "','dd/MM/yyyy hh:mi:ss AM')") & ", " _
                         & IIf(IsDBNull(_dtDia.Rows(0)("Ipd_Disc")), "NULL", "To_Date('" & Format(_dtDia.Rows(0)("Ipd_Disc"), "dd/MM/yyyy") & "','dd/MM/yyyy')") & ", " _
                         & "'Y','W',Sysdate, " _
                         & IIf(IsDBNull(_dtDia.Rows(0)("Ptn_Yearage")), "NULL", Val(_dtDia.Rows(0)("Ptn_Yearage"))) & ", " _
