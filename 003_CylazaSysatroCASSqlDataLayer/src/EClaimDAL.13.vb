@@ -51,7 +51,7 @@ Partial Public Class EClaimDAL
             "Sum(Net) Net,Sum(Ptpay) Ptpay,claimFormNo,activityid,Remark,Modifier,Labresult,Toothno,Allowzero," & _
             "''Opc_Cacr From ( Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, " & _
             "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))))+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
             "Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype," & _
             "'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
             " Patsurother.src_activityid  activityid, patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
@@ -65,7 +65,7 @@ Partial Public Class EClaimDAL
             "Opbillmast.Opc_Slno = '" & slno & "' " & condition & " " & _
             "Union All Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, " & _
             "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))))+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
             "Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype," & _
             "'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
             " Patsurother.src_activityid  activityid, patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
@@ -80,7 +80,7 @@ Partial Public Class EClaimDAL
             "Union All Select 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,1 Qty, " & _
             "NVL(Receiptdetl.RPC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0),Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',0, (Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0))-(Nvl(Receiptdetl.Rpn_Deduct,0))-(Nvl(Receiptdetl.Rpn_Copayment,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCR,0)) Net, " & _
             "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Receiptdetl.Rpn_Groamt,0) - " & _
-            "Nvl(Receiptdetl.Rpn_Disamt,0)),(Nvl(Receiptdetl.Rpn_Deduct,0))+(Nvl(Receiptdetl.Rpn_Copayment,0))))))+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,(receiptdetl.rpc_cnt) Bmc_Cnt,0 " & _
+            "Nvl(Receiptdetl.Rpn_Disamt,0)),(Nvl(Receiptdetl.Rpn_Deduct,0))+(Nvl(Receiptdetl.Rpn_Copayment,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,(receiptdetl.rpc_cnt) Bmc_Cnt,0 " & _
             "Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias,Prodescription.Pdc_Alias Seralias," & _
             "NVL(Receiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo , " & _
             "receiptdetl.rpc_activityid  activityid,Receiptdetl.RPC_REMARKS Remark ,Receiptdetl.RPC_MODIFIER  Modifier,'' Labresult,'' Toothno,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " & _
@@ -97,7 +97,7 @@ Partial Public Class EClaimDAL
             "Union All Select 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, " & _
             "NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode," & _
             "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+nvl(Refundreceiptdetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))))+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
             "Doctor.Doc_Regno Doc_Moh,(refundreceiptdetl.rpc_cnt) Bmc_Cnt,0 Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias,Prodescription.Pdc_Alias Seralias," & _
             "Nvl(Refundreceiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo , " & _
             "receiptdetl.rpc_activityid  activityid ,Receiptdetl.RPC_REMARKS Remark ,Receiptdetl.RPC_MODIFIER  Modifier,'' Labresult,'' Toothno,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " & _
@@ -107,7 +107,7 @@ Partial Public Class EClaimDAL
             "Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,Nvl(Billdetl.Pdn_Qty,0) Qty, " & _
             "NVL(Billdetl.Bdc_Cptcode,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',(Nvl(Billdetl.Pdn_Qty,0) * " & _
             "Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0), Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',0,((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0))-(Nvl(Billdetl.Bmn_Deduct,0))-(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCR,0)) Net, (Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - " & _
-            "Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Bmn_Deduct,0))+(Nvl(Billdetl.Rpn_Copayment,0))))))+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,Billdetl.Bmc_Cnt,0 " & _
+            "Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Bmn_Deduct,0))+(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,Billdetl.Bmc_Cnt,0 " & _
             "Loose,Billdetl.Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias, " & _
             "NVL(Billdetl.BDC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo , " & _
             "billdetl.bdc_activityid  activityid,billdetl.BDC_REMARKS  Remark,billdetl.BDC_MODIFIER  Modifier,Prodescription.PDC_RESULTREQ_ECLAIM Labresult,Billdetl.BDC_toothno Toothno,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero " & _
@@ -122,7 +122,7 @@ Partial Public Class EClaimDAL
             "Opbillmast.Opc_Slno = '" & slno & "' " & condition & " " & _
             "Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " & _
             "NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- (Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))+ (Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))))+nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))+ (Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
             "Doctor.Doc_Regno Doc_Moh,Refundbilldetl.Bmc_Cnt,0 " & _
             "Loose,Billdetl.Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias," & _
             "Nvl(Billdetl.BDC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
@@ -143,7 +143,7 @@ Partial Public Class EClaimDAL
             "Union All Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Pbilldetl.Bdn_Qty,0) Qty, " & _
             "Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0),Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0, (Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCR,0)) Net, " & _
             "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N', " & _
-            "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))))+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) " & _
+            "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) " & _
             "Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, Itc_Eclaimtype Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Meddesc.Itc_Alias Seralias, " & _
             "Meddesc.Itc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo , " & _
             "pbilldetl.bdc_activityid  activityid,PBILLDETL.PBC_REMARKS  Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Pbillmast,Pbilldetl,Doctor,Meddesc " & _
@@ -152,7 +152,7 @@ Partial Public Class EClaimDAL
             "Union All Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Mretdetl.Mrn_Qty,0) * -1 Qty, " & _
             "Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode," & _
             "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCR,0)) * -1 Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)), (Nvl(Mretdetl.Rpn_Rtcopayment,0))))))+Nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Mrn_Loose,0) * -1  " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)), (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Mrn_Loose,0) * -1  " & _
             "Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, Itc_Eclaimtype Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
             "Pbilldetl.bdc_activityid  activityid,PBILLDETL.PBC_REMARKS  Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Pbillmast,Pbilldetl,Mretdetl,Doctor,Meddesc " & _
             "Where Opbillmast.Opc_Slno = Pbilldetl.Opc_Slno And " & _
@@ -279,7 +279,7 @@ Partial Public Class EClaimDAL
             " Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Pbilldetl.Bdn_Qty,0) Qty, " & _
             "Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0),Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0, (Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCR,0)) Net, " & _
             "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N', " & _
-            "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))))+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+            "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
             "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) " & _
             "Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, " & _
             "Itc_Eclaimtype Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Meddesc.Itc_Alias Seralias, " & _
