@@ -63,7 +63,7 @@ Partial Public Class EClaimDAL
     "Decode(Nvl(Patservice.Rpc_Scheme,'N'),'N',0," & _
     "(Nvl(Patservice.Svn_Qty,0) * Nvl(Patservice.Svn_Rate,0))- Nvl(Patservice.Svn_Disamt,0) - Nvl(Patservice.Ip_Copayment,0)))),0)+Nvl(Patservice.SVN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Patservice.Rpc_Scheme,'N'),'N', " & _
-                      "(Nvl(Patservice.Svn_Qty,0) * Nvl(Patservice.Svn_Rate,0))- Nvl(Patservice.Svn_Disamt,0), Nvl(Patservice.Ip_Copayment,0)))))+Nvl(Patservice.SVN_TOTTAXCH,0)) Ptpay, " & _
+                      "(Nvl(Patservice.Svn_Qty,0) * Nvl(Patservice.Svn_Rate,0))- Nvl(Patservice.Svn_Disamt,0), Nvl(Patservice.Ip_Copayment,0)))),0)+Nvl(Patservice.SVN_TOTTAXCH,0)) Ptpay, " & _
     "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,Patservice.SVC_INSAPPROVALCODE Ins_Approvalcode, " & _
     "Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias,NVL(Patservice.SVC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,Patservice.svc_activityid activityid,Patservice.SVC_REMARKS Remark ,Patservice.SVC_MODIFIER  Modifier ,'' Labresult,'' Toothno,'' Allowzero , " & _
@@ -77,7 +77,7 @@ Partial Public Class EClaimDAL
     " - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
     " - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N', " & _
-    "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))))+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+    "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
     "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,Patsurother.src_activityid  activityid,patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier, '' Labresult,'' Toothno,'' Allowzero, " & _
                       " '' DrgProc,'' Drg_code,0 Romcode " & _
@@ -92,7 +92,7 @@ Partial Public Class EClaimDAL
   " - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
   " - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N', " & _
-  "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))))+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+  "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
   "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,Patsurother.src_activityid  activityid,patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier, '' Labresult,'' Toothno,'' Allowzero , " & _
                       " '' DrgProc,'' Drg_code,0 Romcode " & _
@@ -106,7 +106,7 @@ Partial Public Class EClaimDAL
 " NVL(Billdetl.Bdc_Cptcode,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Disbillmast.Dmc_Cacr,'R', " & _
  "(Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',(Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0),Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',0,((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0))-(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N', " & _
- "((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Rpn_Copayment,0))))))+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+ "((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, " & _
  "Doctor.Doc_Regno Doc_Moh,Billdetl.Bmc_Cnt,0 Loose,Billdetl.Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias," & _
  "NVL(Billdetl.BDC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (disbillmast.Dmc_Insclaim)claimFormNo,billdetl.bdc_activityid activityid,billdetl.BDC_REMARKS  Remark,billdetl.BDC_MODIFIER  Modifier,PRODESCRIPTION.PDC_RESULTREQ_ECLAIM Labresult,Billdetl.BDC_toothno Toothno,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero  ,'' DrgProc,'' Drg_code,0 Romcode " & _
  " From Billdetl,Billmast,Disbillmast,Ipadmiss,Doctor,Prodescription " & _
@@ -122,7 +122,7 @@ Partial Public Class EClaimDAL
     "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( " & _
  "Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N', " & _
-    "(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))))+Nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
+    "(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
  "Doctor.Doc_Regno Doc_Moh,Refundbilldetl.Bmc_Cnt,0 Loose,Billdetl.Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias," & _
  "Nvl(refundbilldetl.RFC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (disbillmast.Dmc_Insclaim)claimFormNo,billdetl.bdc_activityid activityid,billdetl.BDC_REMARKS  Remark,billdetl.BDC_MODIFIER  Modifier, PRODESCRIPTION.PDC_RESULTREQ_ECLAIM Labresult,Billdetl.BDC_toothno Toothno,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero   ,'' DrgProc,'' Drg_code,0 Romcode " & _
  " From Disbillmast,Billmast,Billdetl,Refundbillmast,Refundbilldetl,Ipadmiss,Doctor,Prodescription " & _
@@ -137,7 +137,7 @@ Partial Public Class EClaimDAL
  "(Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0), " & _
     "Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N', " & _
- "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))))+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+ "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
  "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, " & _
  "Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (disbillmast.Dmc_Insclaim)claimFormNo,pbilldetl.bdc_activityid activityid,PBILLDETL.PBC_REMARKS Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero  ,'' DrgProc,'' Drg_code,0 Romcode " & _
  " From Disbillmast,Pbillmast,Pbilldetl,Ipadmiss,Doctor,Meddesc " & _
@@ -152,7 +152,7 @@ Partial Public Class EClaimDAL
     "(Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCR,0)) * - 1 Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( " & _
     "Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N', " & _
-    "(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)),(Nvl(Mretdetl.Rpn_Rtcopayment,0))))))+Nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, " & _
+    "(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)),(Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, " & _
     "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Mrn_Loose,0) * -1 Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, " & _
     "Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (disbillmast.Dmc_Insclaim)claimFormNo,pbilldetl.bdc_activityid activityid,PBILLDETL.PBC_REMARKS Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero  ,'' DrgProc,'' Drg_code,0 Romcode " & _
     " From Disbillmast,Pbillmast,Mretdetl,Ipadmiss,Doctor,Meddesc,pbilldetl " & _
@@ -457,7 +457,7 @@ Partial Public Class EClaimDAL
  "(Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0), " & _
     "Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+nvl(Pbilldetl.BDN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N', " & _
- "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))))+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+ "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
   "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) Loose,decode(pbilldetl.INS_PHDTLAPPROVALCODE,null,pbillmast.INS_PHAPPROVALCODE,pbilldetl.INS_PHDTLAPPROVALCODE) Ins_Approvalcode, " & _
     "Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (disbillmast.Dmc_Insclaim)claimFormNo,pbilldetl.bdc_activityid activityid,PBILLDETL.PBC_REMARKS Remark,PBILLDETL.PBC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero,nvl(Pbilldetl.Rpc_Scheme,'N')Dmc_Cacr ,'' DrgProc,'' Drg_code,0 Romcode  " & _
  " From Disbillmast,Pbillmast,Pbilldetl,Ipadmiss,Doctor,Meddesc " & _
