@@ -111,6 +111,91 @@ Public Class EClaimBLLTests
     End Sub
 
     <Fact>
+    Public Sub ClaimLockIsTakenAndReleasedUnderTheServersCulture()
+        TestDb.StartPage()
+        TestDb.Empty("transblcklog")
+        Dim serverCulture = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("ar-AE")
+        Try
+            Dim taken = New EClaimBLL().InsertTransblklog("OPC ", "OPC71", "ADMN", New Date(2024, 3, 20, 14, 7, 9))
+            Dim held As DataTable = New EClaimBLL().GetLockCount("OPC71", "OPC")
+            Dim released = New EClaimBLL().deletetransblcklog("OPC ", "OPC71")
+
+            Assert.True(taken)
+            Assert.Equal(1D, CDec(held.Rows(0)("LockCount")))
+            Assert.True(released)
+            Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM transblcklog").Rows(0)(0))
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = serverCulture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PolicyDetailsAreReadWithoutAPayerChoice()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance", "insurancemaster", "policymaster")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('I1', 'AXA GULF')")
+        TestDb.Exec("INSERT INTO policymaster (po_code, poc_name, in_code) VALUES ('P9', 'GOLD PLAN', 'I1')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, ins_policyno, inc_memberid, in_code, po_code) VALUES ('S1', 'POL-77', 'M-5', 'I1', 'P9')")
+
+        Dim policy As DataTable = New EClaimBLL().GetPolicyDetails("S1")
+
+        Assert.Equal(1, policy.Rows.Count)
+        Assert.Equal({"POL-77", "Axa Gulf", "Gold Plan"}, {policy.Rows(0)("Ins_Policyno"), policy.Rows(0)("INC_DESC"), policy.Rows(0)("POC_NAME")})
+    End Sub
+
+    <Fact>
+    Public Sub CentralHospitalReadsItsOwnSubmissionsWithoutADateRange()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("CentralHospital") = "Y"
+        TestDb.Empty("ins_eclaimsub", "ceedeclaimlogsubdetl")
+        TestDb.Exec("INSERT INTO ins_eclaimsub (inn_subno, ind_subfrom, ind_subto, mh_code) VALUES ('41', '2024-02-01', '2024-02-29', '01'), ('42', '2024-03-01', '2024-03-31', '01'), ('43', '2024-03-01', '2024-03-31', '02')")
+        TestDb.Exec("INSERT INTO ceedeclaimlogsubdetl (cen_subno, in_code, po_code, mh_code) VALUES (7, 'I1', 'P9', '01'), (7, 'I2', 'P3', '02')")
+
+        Dim submissions As DataTable = New EClaimBLL().Getsubsearch("", "", Date.Today, Date.Today)
+        Dim insurers As DataTable = New EClaimBLL().GetIncodeCeed("7")
+
+        Assert.Equal({"42", "41"}, submissions.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("INN_SUBNO"))).ToArray())
+        Assert.Equal({"I1"}, insurers.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IN_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CreditBillsOfThePeriodAreReadForTheGivenHospitalOnly()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("CentralHospital") = "Y"
+        TestDb.Empty("opbillmast", "vw_billsdetails", "patinsurance", "policymaster", "insurancemaster", "patient", "visitdetl", "encountertype")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, opc_cacr, ins_slno, opn_netamt, opn_credit, opd_date, pt_no, mh_code) VALUES " &
+                    "('OPC71', 'R', 'S1', 300, 300, '2024-03-05', 'P1', '01'), ('OPC72', 'R', 'S1', 200, 200, '2024-03-06', 'P1', '02')")
+        TestDb.Exec("INSERT INTO vw_billsdetails (moduleno, module, vsc_slno, billno, pt_no, do_code) VALUES ('OPC71', 'OPC', 'V1', 'OP/71', 'P1', 'D001'), ('OPC72', 'OPC', 'V2', 'OP/72', 'P1', 'D001')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('I1', 'AXA GULF')")
+        TestDb.Exec("INSERT INTO policymaster (po_code, poc_name, in_code) VALUES ('P9', 'GOLD PLAN', 'I1')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, in_code, po_code) VALUES ('S1', 'I1', 'P9')")
+
+        Dim bills As DataTable = New EClaimBLL().GetOpCommDet(New Date(2024, 3, 1), New Date(2024, 3, 31), False, "01")
+
+        Assert.Equal({"OPC71"}, bills.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Slno"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RefundedLineOfAnOutpatientCreditBillKeepsItsQuantity()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, opc_cacr) VALUES ('OPC71', 'R')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000010', 'O', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (opc_slno, bmc_slno, bmc_cnt, pd_code, pdn_qty, pdn_rate, bmd_date) VALUES ('OPC71', '0124000010', '1', 'PD2', 2, 150, '2024-02-02')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, opc_slno, roc_cacr) VALUES ('RO1', 'OPC71', 'R')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, roc_slno, rfc_cacr) VALUES ('RF1', 'RO1', 'R')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('RF1', '0124000010', '1', 'PD2', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('PD2', 'LIPID PROFILE', '80061')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EClaimBLL().GetOPdetails("OPC71", "N", "01")
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal({2D, 200D}, {CDec(lines.Rows(0)("Qty")), CDec(lines.Rows(0)("Net"))})
+    End Sub
+
+    <Fact>
     Public Sub WriteOffIsPostedPerBillAndLeavesTheList()
         TestDb.StartPage()
         PutRemittance()
