@@ -78,7 +78,7 @@ Partial Public Class EClaimDAL
                     ' branches, so the collected sum and the claimed amounts refer to the same
                     ' settlement. With Schkval True neither filter is applied and settled
                     ' covers every settlement date for the reference.
-                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
 
                 strSql = strSql & "                                  ) settled, "
@@ -192,7 +192,7 @@ Partial Public Class EClaimDAL
                     strSql = strSql & "       AND NVL (Eclaimdenial.copay, 0) = 0   "
                 End If
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS , "
                 strSql = strSql & "                   patient.PTC_PTNAME, "
@@ -237,7 +237,7 @@ Partial Public Class EClaimDAL
                     End If
 
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     ' Joining the master on REM_NO as well as BILLNO ties PAYDATE to the same
                     ' remittance as the fully paid line. A bill that appears in several
@@ -279,7 +279,7 @@ Partial Public Class EClaimDAL
 
 
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strSql = strSql & "                   AND BILLMAST.BM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -331,7 +331,7 @@ Partial Public Class EClaimDAL
 
 
                 If Schkval = False Then
-                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "                                  ) settled, "
 
@@ -384,7 +384,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & " AND OPBILLMAST.CU_CODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMDENIAL.pt_no "
 
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS,  "
                 strSql = strSql & "                   patient.PTC_PTNAME,  "
@@ -425,7 +425,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & " AND OPBILLMAST.OPC_COPAYDED_CUCODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMDENIAL.pt_no "
 
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS,  "
                 strSql = strSql & "                   patient.PTC_PTNAME,  "
@@ -462,7 +462,7 @@ Partial Public Class EClaimDAL
                     End If
 
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
 
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO  "
@@ -501,7 +501,7 @@ Partial Public Class EClaimDAL
                     End If
 
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
 
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO  "
@@ -547,7 +547,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & "                 AND recpcollectiondetl.REM_NO = A.REM_NO "
 
                 If Schkval = False Then
-                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "                                  ) settled, "
 
@@ -592,7 +592,7 @@ Partial Public Class EClaimDAL
                 End If
                 strSql = strSql & " AND RECEIPTMAST.CU_CODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMDENIAL.pt_no "
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS , "
                 strSql = strSql & "                   patient.PTC_PTNAME, "
@@ -627,7 +627,7 @@ Partial Public Class EClaimDAL
                     End If
 
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strSql = strSql & "                   AND RECEIPTMAST.RP_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -669,7 +669,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & "                 AND E_PAYREFERNCENO = '" & strferenceno & "' "
                 strSql = strSql & "                 AND recpcollectiondetl.REM_NO = A.REM_NO "
                 If Schkval = False Then
-                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "                                  ) settled, "
 
@@ -716,7 +716,7 @@ Partial Public Class EClaimDAL
                 End If
                 strSql = strSql & " AND PBILLMAST.CU_CODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMDENIAL.pt_no "
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS ,  "
                 strSql = strSql & "                   patient.PTC_PTNAME, "
@@ -756,7 +756,7 @@ Partial Public Class EClaimDAL
                 End If
                 strSql = strSql & " AND PBILLMAST.BMC_COPAYDED_CUCODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMDENIAL.pt_no "
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS, "
                 strSql = strSql & "                   patient.PTC_PTNAME, "
@@ -790,7 +790,7 @@ Partial Public Class EClaimDAL
                     End If
                     strSql = strSql & " AND PBILLMAST.CU_CODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMFULLYPAID.pt_no "
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strSql = strSql & "                   AND PBILLMAST.BM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -828,7 +828,7 @@ Partial Public Class EClaimDAL
                     End If
                     strSql = strSql & " AND PBILLMAST.BMC_COPAYDED_CUCODE='" & cusCode & "' and patient.pt_no(+)=ECLAIMFULLYPAID.pt_no "
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strSql = strSql & "                   AND PBILLMAST.BM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -874,7 +874,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & "                 AND recpcollectiondetl.REM_NO = A.REM_NO "
 
                 If Schkval = False Then
-                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & "                 AND E_PAYSETTLEMENTDATE =To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "                                  ) settled, "
 
@@ -924,7 +924,7 @@ Partial Public Class EClaimDAL
                 ' separate tokens.
                 strSql = strSql & "and patient.pt_no(+)=ECLAIMDENIAL.pt_no"
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
 
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS , "
@@ -971,7 +971,7 @@ Partial Public Class EClaimDAL
                 strSql = strSql & "and patient.pt_no(+)=ECLAIMDENIAL.pt_no"
 
                 If Schkval = False Then
-                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                    strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                 End If
                 strSql = strSql & "          GROUP BY Eclaimdenial.BILLNO, SALUTATION.SAC_ALIAS , "
                 strSql = strSql & "                   patient.PTC_PTNAME, "
@@ -1005,7 +1005,7 @@ Partial Public Class EClaimDAL
                         strSql = strSql & " AND DISBILLMAST.mh_code='" & smhcode & "' "
                     End If
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
                     strSql = strSql & "                   AND DISBILLMAST.DM_NO = SUBSTR (ECLAIMFULLYPAID.BILLNO, 5, 10) "
@@ -1041,7 +1041,7 @@ Partial Public Class EClaimDAL
                         strSql = strSql & " AND DISBILLMAST.mh_code='" & smhcode & "' "
                     End If
                     If Schkval = False Then
-                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InstalledUICulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
+                        strSql = strSql & " AND (ECLAIMDENIALMAST.PAYDATE) = To_date('" & PayDate1.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & " ' ,'dd/MM/yyyy hh:mi:ss AM') "
                     End If
 
                     strSql = strSql & "                   AND ECLAIMDENIALMAST.REM_NO = ECLAIMFULLYPAID.REM_NO "
