@@ -109,8 +109,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
                 ' The dates are written into the SQL as text in dd/MM/yyyy form, and TO_DATE reads
                 ' them back with a matching mask. Both must keep the same day-month-year order.
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = BILLMAST.CU_CODE "
                 ' The hospital filter applies only when hosmulti is exactly "Y". Any other value,
                 ' including an empty string, returns every hospital.
@@ -151,8 +151,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (opbillmast.opc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = opbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND OPBILLMAST.mh_code=? "
@@ -180,8 +180,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (opbillmast.opc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 ' As with OPC, this second IPC branch matches CUSTOMER on DMC_COPAYDED_CUCODE, so
                 ' it adds a second row for the same bills under that customer.
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = opbillmast.OPC_COPAYDED_CUCODE "
@@ -213,8 +213,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (disbillmast.dmc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = disbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND disbillmast.mh_code=? "
@@ -239,8 +239,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (disbillmast.dmc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = disbillmast.DMC_COPAYDED_CUCODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND disbillmast.mh_code=? "
@@ -272,8 +272,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (receiptmast.rpc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = receiptmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND RECEIPTMAST.mh_code=? "
@@ -303,8 +303,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (pbillmast.bmc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = pbillmast.CU_CODE "
                 If hosmulti = "Y" Then
                     strsql = strsql + "AND pbillmast.mh_code=? "
@@ -329,8 +329,8 @@ Partial Public Class EClaimDAL
                 strsql = strsql + "                   AND SUBSTR (pbillmast.bmc_slno, 1, 4) = "
                 strsql = strsql + "                          SUBSTR (ECLAIMDENIAL.BILLNO, 1, 4) "
                 strsql = strsql + "                   AND Eclaimdenial.PRPC_WRITEOFF = 'N' "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE >=To_Date('" & fdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strsql = strsql + "      And ECLAIMDENIALMAST.PAYDATE <=To_Date('" & tdte.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 ' A second PBL branch that matches CUSTOMER on BMC_COPAYDED_CUCODE.
                 strsql = strsql + "                   AND CUSTOMER.CU_CODE = pbillmast.BMC_COPAYDED_CUCODE "
                 If hosmulti = "Y" Then
