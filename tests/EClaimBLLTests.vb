@@ -219,6 +219,37 @@ Public Class EClaimBLLTests
     End Sub
 
     <Fact>
+    Public Sub DiagnosisCodesAreSavedWithTheServiceCptCode()
+        TestDb.StartPage()
+        TestDb.Empty("patservice")
+        TestDb.Exec("INSERT INTO patservice (sv_slno, svc_activityid, pd_code) VALUES ('SV1', 'A1', 'PD1')")
+        Dim resubmission As New EclaimResubmissionDto
+        resubmission.DiganocisList.Add(New Diganocis With {.ModType = "DIA", .billSlno = "SV1", .IPActivity = "A1"})
+        resubmission.DiganocisList.Add(New Diganocis With {.ModType = "SVR", .cptCode = "85025", .billSlno = "SV1", .IPActivity = "A1"})
+
+        Dim saved = New EClaimBLL().SaveDrgcode(resubmission, "", "IP1", "")
+
+        Assert.True(saved)
+        Assert.Equal("85025", TestDb.Rows("SELECT svc_cptcode FROM patservice WHERE sv_slno = 'SV1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub RefundsAfterTheSubmissionDateAreSummed()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmc_cacr) VALUES ('0124000010', '000042', 'R')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmn_netamt) VALUES ('0124000010', '1', 'PD1', 500), ('0124000010', '2', 'PD2', 300)")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, bmc_slno, rfc_cacr) VALUES ('RF1', '0124000010', 'R')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt, rfd_date) VALUES " &
+                    "('RF1', '0124000010', '1', 'PD1', 40, '2024-02-20'), ('RF1', '0124000010', '2', 'PD2', 100, '2024-03-05')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('PD1', 'CBC'), ('PD2', 'LIPID PROFILE')")
+
+        Dim refunded = New EClaimBLL().GetRefundData("000042", "0124000010", False, "BIL", "5", New Date(2024, 3, 1, 14, 30, 0))
+
+        Assert.Equal(100.0, refunded)
+    End Sub
+
+    <Fact>
     Public Sub InvoiceLinesOfABillAreReadNetOfRefunds()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
