@@ -108,12 +108,12 @@ Partial Public Class EClaimDAL
             objOleDbCommand.Connection = objOleDbConnection
 
             strsql = "Select ACTUAL_AMOUNT,SETTLED_AMOUNT " & _
-                     " From ECLAIMDENIALMAST Where PAYDATE = ?  " & _
+                     " From ECLAIMDENIALMAST Where PAYDATE = " & strpaydate & "  " & _
                      "AND BILLNO = ? AND REM_NO=?"
             objOleDbCommand.CommandText = strsql
-            ' These must be added in the same order as PAYDATE, BILLNO and REM_NO appear in the
-            ' query.
-            objOleDbCommand.Parameters.AddWithValue("?", strpaydate)
+            ' The pay date is SQL text (a To_Date(...) or NULL) put into the query as it comes,
+            ' as the updates of SavePayment use it. These must be added in the same order as
+            ' BILLNO and REM_NO appear in the query.
             objOleDbCommand.Parameters.AddWithValue("?", BillNo)
             objOleDbCommand.Parameters.AddWithValue("?", rmno)
 
