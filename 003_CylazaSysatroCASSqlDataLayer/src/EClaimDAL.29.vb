@@ -411,8 +411,8 @@ Partial Public Class EClaimDAL
                             ds1DUP.Clear()
                             ds.Tables.Add(GetActualsettleamt(transdate, bilno, transferno))
                             If ds.Tables(0).Rows.Count > 0 Then
-                                actualamt = IIf(IsDBNull(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")))
-                                actsetamt = IIf(IsDBNull(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")))
+                                actualamt = If(IsDBNull(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")))
+                                actsetamt = If(IsDBNull(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")))
                             End If
 
                             ' If the denial master is not yet fully settled, this claim's amount
@@ -713,8 +713,8 @@ Partial Public Class EClaimDAL
                             ' branch uses the row's REM_NO.
                             ds.Tables.Add(GetActualsettleamt(transdate, bilno, dtoRcpcollectionDetl.remno))
                             If ds.Tables(0).Rows.Count > 0 Then
-                                remactualamt = IIf(IsDBNull(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")))
-                                remactsetamt = IIf(IsDBNull(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")))
+                                remactualamt = If(IsDBNull(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("ACTUAL_AMOUNT")))
+                                remactsetamt = If(IsDBNull(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")), 0, Val(ds.Tables(0).Rows(0)("SETTLED_AMOUNT")))
                             End If
 
                             ' SETTLED_AMOUNT grows by the balance actually posted, not by the
