@@ -120,9 +120,9 @@ Partial Public Class EClaimDAL
                             ' gives 15-Mar-2020. Oracle's TO_DATE accepts "-" in the value against
                             ' "/" in the mask, because punctuation is matched loosely unless FX is
                             ' used.
-                            denialdate = "To_Date('" + Format(CDate(rclaimamt).AddMonths(Day1), "dd-MM-yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
-                            denialdate1 = "To_Date('" + Format(CDate(rclaimamt).AddMonths(Day2), "dd-MM-yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
-                            rclaimamt = "To_Date('" + Format(CDate(rclaimamt), "dd-MM-yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
+                            denialdate = "To_Date('" + CDate(rclaimamt).AddMonths(Day1).ToString("dd-MM-yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
+                            denialdate1 = "To_Date('" + CDate(rclaimamt).AddMonths(Day2).ToString("dd-MM-yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
+                            rclaimamt = "To_Date('" + CDate(rclaimamt).ToString("dd-MM-yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
                         Else
                             ' "NULL" is concatenated unquoted into the SQL, so a missing bill date
                             ' stores NULL in Billdate and in both report date columns.
@@ -132,7 +132,7 @@ Partial Public Class EClaimDAL
                         End If
                         If Not IsDBNull(ds1.Tables(0).Rows(dscount)("PAYDATE")) Then
                             transdate = ds1.Tables(0).Rows(dscount)("PAYDATE")
-                            transdate = "To_Date('" + Format(CDate(transdate), "dd-MM-yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
+                            transdate = "To_Date('" + CDate(transdate).ToString("dd-MM-yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
                         Else
                             transdate = "NULL"
                         End If
@@ -313,7 +313,7 @@ Partial Public Class EClaimDAL
 
                                         If Not IsDBNull(ds2.Tables(0).Rows(CountPro)("BmDate")) Then
                                             bmdate = ds2.Tables(0).Rows(CountPro)("BmDate")
-                                            bmdate = "To_Date('" + Format(CDate(bmdate), "dd-MM-yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
+                                            bmdate = "To_Date('" + CDate(bmdate).ToString("dd-MM-yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
                                         Else
                                             bmdate = "NULL"
                                         End If
@@ -369,7 +369,7 @@ Partial Public Class EClaimDAL
                             sString = sString & "Rcn_Amount = Nvl(Rcn_Amount,0) + " & Cnamount & ", "
                             sString = sString & "Rcn_Etcamt = Nvl(Rcn_Etcamt,0) + " & collamount & ", "
                             sString = sString & "Rcd_Pendamt = Nvl(Rcd_Pendamt,0) + " & pendamt & ", "
-                            sString = sString & "Rcd_Detlentdate = To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am') "
+                            sString = sString & "Rcd_Detlentdate = To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am') "
                             sString = sString & "Where Rcc_Slno = ? and mh_code=?"
                             cmd.Parameters.Clear()
                             AddOleDbValue(cmd, dtoRcpcollectionDetl.rccslno)
@@ -524,7 +524,7 @@ Partial Public Class EClaimDAL
                             AddOleDbValue(cmd, claimbillno)
                             ' The entered date here comes from the web server clock. The other
                             ' branch uses the database's sysdate.
-                            sString = sString & "0,To_Date('" & Format(DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                            sString = sString & "0,To_Date('" & DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                             sString = sString & "'E'," & pendamt & "," & collamount & ","
                             sString = sString & "'','','','',?,'', "
                             AddOleDbValue(cmd, HttpContext.Current.Session("UserCode").ToString().Trim())
@@ -556,7 +556,7 @@ Partial Public Class EClaimDAL
                                         denialdt = denialdt.PadLeft(6, "0")
                                         If Not IsDBNull(ProCodeDs.Tables(0).Rows(CountPro)("BmDate")) Then
                                             bmdate = ProCodeDs.Tables(0).Rows(CountPro)("BmDate")
-                                            bmdate = "To_Date('" + Format(CDate(bmdate), "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy  hh:mi:ss am')"
+                                            bmdate = "To_Date('" + CDate(bmdate).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy  hh:mi:ss am')"
                                         Else
                                             bmdate = "NULL"
                                         End If
@@ -608,7 +608,7 @@ Partial Public Class EClaimDAL
                                             AddOleDbValue(cmd, pccode)
                                             AddOleDbValue(cmd, pd_set)
                                             AddOleDbValue(cmd, dtoRcpcollectionDetl.MHcode)
-                                            sString = sString & "To_Date('" & Format(DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                                            sString = sString & "To_Date('" & DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                                             sString = sString & "" & denialdate & "," & denialdate1 & ",'N')"
                                             cmd.CommandText = sString
                                             cmd.ExecuteNonQuery()
@@ -649,7 +649,7 @@ Partial Public Class EClaimDAL
                                             AddOleDbValue(cmd, pccode)
                                             AddOleDbValue(cmd, pd_set)
                                             AddOleDbValue(cmd, dtoRcpcollectionDetl.MHcode)
-                                            sString = sString & "To_Date('" & Format(DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                                            sString = sString & "To_Date('" & DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                                             sString = sString & "" & denialdate & "," & denialdate1 & ",'N')"
                                             cmd.CommandText = sString
                                             cmd.ExecuteNonQuery()
@@ -671,7 +671,7 @@ Partial Public Class EClaimDAL
                             sString = sString & "Rcn_Amount = Nvl(Rcn_Amount,0) + " & Cnamount & ", "
                             sString = sString & "Rcn_Etcamt = Nvl(Rcn_Etcamt,0) + " & collamount & ", "
                             sString = sString & "Rcd_Pendamt = Nvl(Rcd_Pendamt,0) + " & pendamt & ", "
-                            sString = sString & "Rcd_Detlentdate = To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am') "
+                            sString = sString & "Rcd_Detlentdate = To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am') "
                             sString = sString & "Where Rcc_Slno = ? and mh_code=?"
                             cmd.Parameters.Clear()
                             AddOleDbValue(cmd, dtoRcpcollectionDetl.rccslno)
