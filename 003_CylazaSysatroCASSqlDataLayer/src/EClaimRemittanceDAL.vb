@@ -962,18 +962,18 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIALMAST(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim,MH_CODE,ecc_xmlBillno  ) " _
                                  & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
                                  & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
-                                 & "To_date('" & Format(System.DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") _
+                                 & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & Format(dpayDate, "dd/MM/yyyy hh:mm:ss tt") _
+                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "') "
 
                             Else
                                 sSql = "insert into ECLAIMDENIALMAST(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim ) " _
                               & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
                               & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
-                              & "To_date('" & Format(System.DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") _
+                              & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                               & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & Format(dpayDate, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
+                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
 
                             End If
 
@@ -991,14 +991,14 @@ Public Class EClaimRemittanceDAL
                             If hosCode = "Y" Then
                                 sSql = "insert into eClaimFullypaid(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno,MH_CODE,efc_xmlBillno  )" _
                                  & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                  & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
                                  & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
                                  & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into eClaimFullypaid(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno )" _
                                  & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), '" _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), '" _
                                  & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
                                  & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
                                  & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "')"
@@ -1045,7 +1045,7 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIAL(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                  & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno,MH_CODE,edc_xmlBillno )" _
                                  & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                  & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
                                  & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
                                  & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
@@ -1053,7 +1053,7 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIAL(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                      & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno)" _
                                      & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                     & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                     & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                      & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
                                      & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
                                      & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "')"
@@ -1546,18 +1546,18 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIALMASTDUMMY(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim,MH_CODE,ecc_xmlBillno  ) " _
                                  & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
                                  & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
-                                 & "To_date('" & Format(System.DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") _
+                                 & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & Format(dpayDate, "dd/MM/yyyy hh:mm:ss tt") _
+                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "') "
 
                             Else
                                 sSql = "insert into ECLAIMDENIALMASTDUMMY(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim ) " _
                               & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
                               & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
-                              & "To_date('" & Format(System.DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") _
+                              & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                               & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & Format(dpayDate, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
+                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
 
                             End If
 
@@ -1575,14 +1575,14 @@ Public Class EClaimRemittanceDAL
                             If hosCode = "Y" Then
                                 sSql = "insert into eClaimFullypaiddummy(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno,MH_CODE,efc_xmlBillno  )" _
                                  & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                  & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
                                  & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
                                  & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into eClaimFullypaiddummy(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno )" _
                                  & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), '" _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), '" _
                                  & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
                                  & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
                                  & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "')"
@@ -1629,7 +1629,7 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIALDUMMY(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                  & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno,MH_CODE,edc_xmlBillno )" _
                                  & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                 & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                 & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                  & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
                                  & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
                                  & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
@@ -1637,7 +1637,7 @@ Public Class EClaimRemittanceDAL
                                 sSql = "insert into ECLAIMDENIALDUMMY(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                      & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno)" _
                                      & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
-                                     & Trim(refbillno) & "',To_date('" & Format(Actenddt, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), " _
+                                     & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
                                      & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
                                      & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
                                      & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "')"
