@@ -145,6 +145,32 @@ Public Class EClaimBLLTests
     End Sub
 
     <Fact>
+    Public Sub ClaimPaymentIsPostedToTheCollectionWithItsServices()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "eclaimdenialmast", "eclaimdenial", "eclaimfullypaid", "recpcollectionmast", "recpcollectiondetl", "recpcollectionprocdetls")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, cu_code, ou_code, cn_code, bmd_date, bmn_credit, mh_code) VALUES ('0124000010', '000042', 'C1', 'OU1', 'CN1', '2024-02-02 09:00', 1000, '01')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bm_no, pd_code, bmn_netamt, bmd_date, bdc_activityid) VALUES ('0124000010', '000042', 'PD1', 1000, '2024-02-02 09:00', 'A1')")
+        TestDb.Exec("INSERT INTO eclaimdenialmast (billno, rem_no, module, paydate) VALUES ('0124000042', 5, 'BIL', $1)", PayDay)
+        TestDb.Exec("INSERT INTO eclaimdenial (billno, rem_no, module, activityid, pt_no, ptc_ptname, referenceno, copay, prpc_collection) VALUES ('0124000042', 5, 'BIL', 'A1', 'P1', 'JOHN MATHEW', 'REF9', 300, 'N')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, rcd_date, rcn_balamt, mh_code) VALUES ('RC1', 'R5', '2024-03-21', 5000, '01')")
+        Dim post As New RecpcollectionDto With {.RequestedComponents = New List(Of RecpcollectionDetlDto) From {
+            New RecpcollectionDetlDto With {.rccslno = "RC1", .rcno = "R5", .Batchno = "R5", .Modules = "BIL", .cuscode = "C1", .PayDate1 = PayDay, .remno = "5", .strferenceno = "REF9", .MHcode = "01"}}}
+
+        Dim result = New EClaimBLL().SavePayment(post, True)
+
+        Assert.Equal("1", result)
+        Dim posted = TestDb.Rows("SELECT rcn_amount, e_paysettlementdate FROM recpcollectiondetl WHERE rcc_slno = 'RC1'").Rows
+        Assert.Equal(1, posted.Count)
+        Assert.Equal({300D, PayDay}, {posted(0)("rcn_amount"), posted(0)("e_paysettlementdate")})
+        Assert.Equal(4700D, TestDb.Rows("SELECT rcn_balamt FROM recpcollectionmast WHERE rcc_slno = 'RC1'").Rows(0)(0))
+        Dim service = TestDb.Rows("SELECT pd_code, rpn_amount FROM recpcollectionprocdetls WHERE rcc_slno = 'RC1'").Rows
+        Assert.Equal(1, service.Count)
+        Assert.Equal({"PD1", 300D}, {service(0)("pd_code"), service(0)("rpn_amount")})
+        Dim claim = TestDb.Rows("SELECT actual_amount, settled_amount FROM eclaimdenialmast").Rows(0)
+        Assert.Equal({300D, 300D}, {claim(0), claim(1)})
+    End Sub
+
+    <Fact>
     Public Sub CentralHospitalReadsItsOwnSubmissionsWithoutADateRange()
         TestDb.StartPage()
         System.Web.HttpContext.Current.Session("CentralHospital") = "Y"
