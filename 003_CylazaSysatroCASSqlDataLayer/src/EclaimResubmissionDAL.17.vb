@@ -60,7 +60,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0, " & _
                                 "(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, " & _
-                                "Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))))+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+                                "Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode,  " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,'' Allowzero " & _
                                 "From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
@@ -76,7 +76,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "Select distinct 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,1 Qty, NVL(Receiptdetl.RPC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0),Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',0, " & _
                                 "(Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0))-(Nvl(Receiptdetl.Rpn_Deduct,0))-(Nvl(Receiptdetl.Rpn_Copayment,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCR,0)) Net, " & _
-                                "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0)),(Nvl(Receiptdetl.Rpn_Deduct,0))+(Nvl(Receiptdetl.Rpn_Copayment,0))))))+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, " & _
+                                "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Receiptdetl.Rpn_Groamt,0) - Nvl(Receiptdetl.Rpn_Disamt,0)),(Nvl(Receiptdetl.Rpn_Deduct,0))+(Nvl(Receiptdetl.Rpn_Copayment,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,Receiptdetl.Rpc_CptCode Doc_Concpt,Doctype.Dtc_Alias,Prodescription.Pdc_Alias Seralias,NVL(Receiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " & _
                                 "From Opbillmast,Receiptdetl,Receiptmast,Doctor,Prodescription,Doctype " & _
@@ -93,7 +93,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "Select distinct 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
-                                "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))))+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
+                                "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,Refundreceiptdetl.Rfc_CptCode Doc_Concpt,Doctype.Dtc_Alias,Prodescription.Pdc_Alias Seralias,Nvl(Refundreceiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " & _
                                 "From Opbillmast,Receiptdetl,Refundreceiptdetl,Refundreceiptmast,Doctor,Prodescription,Doctype " & _
@@ -112,7 +112,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,Nvl(Billdetl.Pdn_Qty,0) Qty, NVL(Billdetl.Bdc_Cptcode,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',(Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0), " & _
                                 "Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',0,((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0))-(Nvl(Billdetl.Bmn_Deduct,0))-(Nvl(Billdetl.Rpn_Copayment,0))))),0)+nvl(Billdetl.BDN_TOTTAXCR,0)) Net, " & _
-                                "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Bmn_Deduct,0))+(Nvl(Billdetl.Rpn_Copayment,0))))))+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+                                "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N',((Nvl(Billdetl.Pdn_Qty,0) * Nvl(Billdetl.Pdn_Rate,0)) - Nvl(Billdetl.Bmn_Disamt,0)),(Nvl(Billdetl.Bmn_Deduct,0))+(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,Billdetl.Bmc_Cnt,0 Loose,Billdetl.Ins_Approvalcode, " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,NVL(Billdetl.BDC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero " & _
                                 "From Opbillmast,Billmast,Billdetl,Doctor,Prodescription " & _
@@ -131,7 +131,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, " & _
                                 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Refundbilldetl.Rfn_Netamt,0)),(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))+ " & _
-                                "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))))+Nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
+                                "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,Refundbilldetl.Bmc_Cnt,0 Loose,Billdetl.Ins_Approvalcode, " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Nvl(refundbilldetl.RFC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero " & _
                                 "From Opbillmast,Billdetl,Billmast,Refundbillmast,Refundbilldetl,Doctor,Prodescription " & _
@@ -152,7 +152,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0),Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Pbilldetl.Bdn_Amount,0))-(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCR,0)) Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N', " & _
-                                "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))))+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
+                                "(Nvl(Pbilldetl.Bdn_Amount,0)),(Nvl(Pbilldetl.Rpn_Copayment,0))))),0)+Nvl(Pbilldetl.BDN_TOTTAXCH,0)) Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Bdn_Loose,0) Loose,'' Ins_Approvalcode, Itc_Eclaimtype Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,'' Allowzero " & _
                                 "From Opbillmast,Pbillmast,Pbilldetl,Doctor,Meddesc " & _
                                 "Where Opbillmast.Opc_Slno = Pbilldetl.Opc_Slno " & _
@@ -168,7 +168,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCR,0)) * -1 Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)), " & _
-                                "(Nvl(Mretdetl.Rpn_Rtcopayment,0))))))+nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, " & _
+                                "(Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+nvl(Mretdetl.MRN_TOTTAXCH,0)) * -1 Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,Nvl(Mrn_Loose,0) * -1 Loose,'' Ins_Approvalcode, " & _
                                 "Itc_Eclaimtype Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,'' Allowzero " & _
                                 "From Opbillmast,Pbillmast,Pbilldetl,Mretdetl,Doctor,Meddesc " & _
