@@ -108,7 +108,7 @@ Partial Public Class EclaimResubmissionDAL
             centralhospital = HttpContext.Current.Session("CentralHospital")
             ' The resubmission time is taken from the web server clock and inlined as text. The
             ' 12-hour format with AM/PM matches the 'hh:mi:ss am' mask.
-            sQuery = "update Eclaimremitance set " & " ERC_RESubUScode  =?," & " ERC_RESubDt=To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), " & " ERC_ResubFilename =? " & "where Rem_no= TO_NUMBER(?) "
+            sQuery = "update Eclaimremitance set " & " ERC_RESubUScode  =?," & " ERC_RESubDt=To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), " & " ERC_ResubFilename =? " & "where Rem_no= TO_NUMBER(?) "
             cmd.Parameters.AddWithValue("?", If(HttpContext.Current.Session("UserCode"), ""))
             ' The file name is stored in upper case. A Genfile of Nothing throws here and the
             ' method returns False.
