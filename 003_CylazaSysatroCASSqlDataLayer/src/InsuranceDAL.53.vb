@@ -384,13 +384,13 @@ Partial Public Class InsuranceDAL
             ' A Date argument left at Nothing holds Date.MinValue, which means no filter. A given
             ' value must match the stored date to the second.
             If rfnddate <> Nothing Then
-                strRec += "AND rfd_date= To_Date('" & Format(rfnddate, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM')"
+                strRec += "AND rfd_date= To_Date('" & rfnddate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
             End If
             If banktrans <> Nothing Then
-                strRec += "AND rcd_neftdate= To_Date('" & Format(banktrans, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM')"
+                strRec += "AND rcd_neftdate= To_Date('" & banktrans.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
             End If
             If chqdate <> Nothing Then
-                strRec += "AND rcd_chqdddate= To_Date('" & Format(chqdate, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM')"
+                strRec += "AND rcd_chqdddate= To_Date('" & chqdate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM')"
             End If
             If deposbank <> "" Then
                 strRec += "AND RCC_HOSBKCCODE   =? "
