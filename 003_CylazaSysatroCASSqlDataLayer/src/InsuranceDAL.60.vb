@@ -144,7 +144,7 @@ Partial Public Class InsuranceDAL
             ' result null.
             sSql = "update RECPCOLLECTIONmast set  Rcn_Balamt=Nvl(Rcn_Balamt,0) - " & dblPaidAmt & ", " &
                    " Rcn_Amount =  Nvl(Rcn_Amount,0) + " & dblExtAmt & ", RCN_ETCAMT=Nvl(Rcn_Etcamt,0) + " & dblExtraAmount & "," &
-                  "RCD_PENDAMT= Nvl(Rcd_Pendamt,0) + " & dblBalanceAmt & ",Rcd_Detlentdate = To_Date('" & Format(DateTime.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am')   where Rcc_Slno='" & EscapeSqlQuote(_receiptDto.RecieptSlno) & "' "
+                  "RCD_PENDAMT= Nvl(Rcd_Pendamt,0) + " & dblBalanceAmt & ",Rcd_Detlentdate = To_Date('" & DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am')   where Rcc_Slno='" & EscapeSqlQuote(_receiptDto.RecieptSlno) & "' "
             oCmd.CommandText = sSql
             oCmd.ExecuteNonQuery()
 
