@@ -309,7 +309,7 @@ Partial Public Class InsuranceDAL
                 ' added), then the receipt number.
                 StrQuery = "Update Recpcollectionmast Set Rcc_Finish = 'F'," & _
                     "Rcc_Finaluscode = ?, " & _
-                    "Rcd_Finaldate = To_Date('" + Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'), " & _
+                    "Rcd_Finaldate = To_Date('" + Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), " & _
                     "Rcc_Finalremarks = ?, "
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("?", _FinalSettlementDto.Sessionid(i).ToString.Trim)
@@ -319,16 +319,16 @@ Partial Public Class InsuranceDAL
                 ' by NEFT no refund column changes.
                 If Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) > 0 Then
                     If rcccashamt > 0 Then
-                        StrQuery = StrQuery & "Rfn_Cash = Nvl(Rfn_Cash,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'), "
+                        StrQuery = StrQuery & "Rfn_Cash = Nvl(Rfn_Cash,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), "
                         cmd.Parameters.AddWithValue("?", _FinalSettlementDto.Sessionid(i).ToString.Trim)
                     ElseIf rccchkamt > 0 Then
-                        StrQuery = StrQuery & "Rfn_Chk = Nvl(Rfn_Chk,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'), "
+                        StrQuery = StrQuery & "Rfn_Chk = Nvl(Rfn_Chk,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), "
                         cmd.Parameters.AddWithValue("?", _FinalSettlementDto.Sessionid(i).ToString.Trim)
                     ElseIf rccddamt > 0 Then
-                        StrQuery = StrQuery & "Rfn_Dd = Nvl(Rfn_Dd,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'), "
+                        StrQuery = StrQuery & "Rfn_Dd = Nvl(Rfn_Dd,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), "
                         cmd.Parameters.AddWithValue("?", _FinalSettlementDto.Sessionid(i).ToString.Trim)
                     ElseIf rcccardamt > 0 Then
-                        StrQuery = StrQuery & "Rfn_Card = Nvl(Rfn_Card,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'), "
+                        StrQuery = StrQuery & "Rfn_Card = Nvl(Rfn_Card,0) + " & Val(_FinalSettlementDto.RefundAmt(i).ToString.Trim) & ",Rfc_User = ?, Rfd_Date = To_Date('" + Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), "
                         cmd.Parameters.AddWithValue("?", _FinalSettlementDto.Sessionid(i).ToString.Trim)
                     End If
                 End If
