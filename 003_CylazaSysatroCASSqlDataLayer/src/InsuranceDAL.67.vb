@@ -62,7 +62,7 @@ Partial Public Class InsuranceDAL
                            Val(billDto.paidamt) - Val(billDto.ExtraAmount) & ", "
                 SQLQuery = SQLQuery & "" & Val(billDto.WriteOff) & ",'" & SqlText(billDto.PatientNo) & "',NULL,'" & billDto.PatientName.Replace("'", "''") & "','N','" & SqlText(billDto.ReciepNo) & "'," & billDto.BillDate & ", "
 
-                SQLQuery = SQLQuery & "" & Val(billDto.Discount) & ",To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                SQLQuery = SQLQuery & "" & Val(billDto.Discount) & ",To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                 SQLQuery = SQLQuery & "'W'," & Val(billDto.RejectedAmount) & "," & _
                           Val(billDto.ExtraAmount) & ", "
 
@@ -70,7 +70,7 @@ Partial Public Class InsuranceDAL
                           SqlText(billDto.rejcatCode.Trim.ToUpper) & "', "
                 SQLQuery = SQLQuery & "'" & HttpContext.Current.Session("UserCode").ToString.Trim & "','" & _
                           billDto.rejreason.Replace("'", "''") & "', "
-                SQLQuery = SQLQuery & "To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'))"
+                SQLQuery = SQLQuery & "To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'))"
 
                 command.CommandText = SQLQuery
                 command.ExecuteNonQuery()
@@ -101,7 +101,7 @@ Partial Public Class InsuranceDAL
                 SQLQuery = SQLQuery & "Rcc_Claimno = '" & SqlText(billDto.ClaimNo) & "'," & _
                                       "Rjc_Code = '" & SqlText(billDto.rejcatCode) & "', Rjc_Reason = '" & billDto.rejreason.Replace("'", "''") & "', " & _
                                       "Us_Codeedit = '" & HttpContext.Current.Session("UserCode").ToString.Trim & "', " & _
-                                      "Rcd_Editdate = To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & _
+                                      "Rcd_Editdate = To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & _
                                       "','dd/MM/yyyy hh:mi:ss AM') " & _
                                       "Where Rcc_Slno = '" & SqlText(billDto.RecieptSlno) & "' " & _
                                       "And Moduleslno = '" & SqlText(billDto.BillSLNO) & "' " & _
@@ -114,13 +114,13 @@ Partial Public Class InsuranceDAL
                 SQLQuery = "Insert Into Applog (Apc_Module,Apd_Date,Apc_Docno,Apd_Docdate,Apc_Type, " & _
                            "Apc_Before,Apc_Action,Apc_After,Us_Code,Created_Us_Code) "
 
-                SQLQuery = SQLQuery & "Values('IN',To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM'), "
+                SQLQuery = SQLQuery & "Values('IN',To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), "
                 SQLQuery = SQLQuery & "'" & SqlText(billDto.RecieptSlno) & "' "
 
                 If billDto.Editdate = Nothing Then
                     SQLQuery = SQLQuery & ",''"
                 Else
-                    SQLQuery = SQLQuery & " ,to_date('" & Format(billDto.Editdate, "dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM') "
+                    SQLQuery = SQLQuery & " ,to_date('" & billDto.Editdate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM') "
                 End If
 
                 SQLQuery = SQLQuery & ",'BILL SETTLEMENT EDIT', '" & SqlText(billDto.Modules) & "/" & SqlText(billDto.RecieptSlno) & "/PA:" & _
@@ -150,7 +150,7 @@ Partial Public Class InsuranceDAL
             ElseIf mode = "D" Then
                 SQLQuery = "Update Recpcollectiondetl Set Rcc_Cancel = 'C'," & _
                                "Us_Codeedit = '" & HttpContext.Current.Session("UserCode").ToString.Trim & "', " & _
-                               "Rcd_Editdate = To_Date('" & Format(Date.Now, "dd/MM/yyyy hh:mm:ss tt") & _
+                               "Rcd_Editdate = To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & _
                                "','dd/MM/yyyy hh:mi:ss AM'), " & _
                                "Rcc_Cancelremark = '" & billDto.Remarks.Replace("'", "''") & "' " & _
                                "Where Rcc_Slno = '" & SqlText(billDto.RecieptSlno) & "' " & _
