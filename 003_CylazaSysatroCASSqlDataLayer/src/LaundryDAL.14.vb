@@ -145,11 +145,11 @@ Partial Public Class LaundryDAL
                 End If
             Else
                 _SQLStr = _SQLStr & " AND "
-                _SQLStr = _SQLStr & "trunc(HDR.DMRD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                _SQLStr = _SQLStr & "trunc(HDR.DMRD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
             If Not RefDate = Nothing Then
                 _SQLStr = _SQLStr & " AND "
-                _SQLStr = _SQLStr & "trunc(HDR.DMRD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                _SQLStr = _SQLStr & "trunc(HDR.DMRD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
             End If
             If Tailor <> "" Then

@@ -253,12 +253,12 @@ Partial Public Class LaundryDAL
                 ' The .NET format string and the To_date mask are both day/month/year, so the
                 ' parts are read in the same order. The trunc call drops the time of day so the
                 ' whole day matches.
-                strSQL = strSQL & "trunc(HDR.DMRD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                strSQL = strSQL & "trunc(HDR.DMRD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If RefDate <> Nothing Then
                 strSQL = strSQL & " AND "
-                strSQL = strSQL & "trunc(HDR.DMRD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                strSQL = strSQL & "trunc(HDR.DMRD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If Tailor <> "" Then
@@ -311,18 +311,18 @@ Partial Public Class LaundryDAL
             ' given, the reference date is not filtered.
             If FRMdate <> Nothing And TOdate = Nothing Then
                 strSQL = strSQL & " AND "
-                strSQL = strSQL & "trunc(DMRD_REFDATE) >= To_date('" & FRMdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                strSQL = strSQL & "trunc(DMRD_REFDATE) >= To_date('" & FRMdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If FRMdate = Nothing And TOdate <> Nothing Then
                 strSQL = strSQL & " AND "
-                strSQL = strSQL & "trunc(DMRD_REFDATE) <= To_date('" & TOdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                strSQL = strSQL & "trunc(DMRD_REFDATE) <= To_date('" & TOdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If FRMdate <> Nothing And TOdate <> Nothing Then
                 strSQL = strSQL & " AND "
                 ' BETWEEN includes both end dates.
-                strSQL = strSQL & "trunc(DMRD_REFDATE) between To_date('" & FRMdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy') and To_date('" & TOdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                strSQL = strSQL & "trunc(DMRD_REFDATE) between To_date('" & FRMdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and To_date('" & TOdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If Tailor.Length > 0 Then

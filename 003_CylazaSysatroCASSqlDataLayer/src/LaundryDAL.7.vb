@@ -224,7 +224,7 @@ Partial Public Class LaundryDAL
 
             Else
                 sSQLQuery += " AND "
-                sSQLQuery += "trunc(HDR.UIRVD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                sSQLQuery += "trunc(HDR.UIRVD_ENTDATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
             End If
 
@@ -240,7 +240,7 @@ Partial Public Class LaundryDAL
 
             If RefDate <> Nothing Then
                 sSQLQuery += " AND "
-                sSQLQuery += "trunc(HDR.UIRVD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                sSQLQuery += "trunc(HDR.UIRVD_REFDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
 
             If docno > 0 Then
@@ -293,7 +293,7 @@ Partial Public Class LaundryDAL
                 End If
             Else
                 sSQLQuery += " AND "
-                sSQLQuery += " trunc(LL_WASHINGREQMAST.WRD_DATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                sSQLQuery += " trunc(LL_WASHINGREQMAST.WRD_DATE) = To_date('" & EntryDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
 
             End If
@@ -305,7 +305,7 @@ Partial Public Class LaundryDAL
             End If
             If RefDate <> Nothing Then
                 sSQLQuery += " AND "
-                sSQLQuery += "trunc(LL_WASHINGREQDETL.WRD_ARDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", CultureInfo.InstalledUICulture) & "','dd/MM/yyyy')"
+                sSQLQuery += "trunc(LL_WASHINGREQDETL.WRD_ARDATE) = To_date('" & RefDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             End If
             If docno > 0 Then
                 sSQLQuery += " AND "

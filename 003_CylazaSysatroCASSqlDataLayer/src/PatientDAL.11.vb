@@ -451,10 +451,10 @@ Partial Public Class PatientDAL
                     ' HOCODE) whose validity covers Validfrom to Validto.
                     sql = "SELECT nvl(PTN_SLNO,0)ptnslno FROM PATIENT_PAYMENTTYPE WHERE PT_NO=? AND SC_CODE=?"
                     sql = sql & " AND NVL(PTC_STATUS,'N')='Y' and MH_CODE=? "
-                    sql = sql & "       AND ( (PTD_VALIDFROM <= TO_DATE ('" & .Validfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "',  'dd/MM/yyyy')  "
-                    sql = sql & "              AND TO_DATE ('" & .Validto.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "',  'dd/MM/yyyy')  <= PTD_VALIDTO) "
-                    sql = sql & "            OR (PTD_VALIDFROM <= TO_DATE ('" & .Validfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "',  'dd/MM/yyyy')  "
-                    sql = sql & "                AND TO_DATE ('" & .Validto.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & "',  'dd/MM/yyyy')  <= PTD_VALIDTO))  "
+                    sql = sql & "       AND ( (PTD_VALIDFROM <= TO_DATE ('" & .Validfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
+                    sql = sql & "              AND TO_DATE ('" & .Validto.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  <= PTD_VALIDTO) "
+                    sql = sql & "            OR (PTD_VALIDFROM <= TO_DATE ('" & .Validfrom.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  "
+                    sql = sql & "                AND TO_DATE ('" & .Validto.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy')  <= PTD_VALIDTO))  "
 
                     sCmd.CommandText = sql
                     sCmd.Parameters.Clear()

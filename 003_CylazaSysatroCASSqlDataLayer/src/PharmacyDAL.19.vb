@@ -223,8 +223,8 @@ Partial Public Class PharmacyDAL
                         "           Advance " & _
                         "  FROM PBILLMAST, SALUTATION, USERS " & _
                         " WHERE " & _
-                                " PBILLMAST.BMD_DATE           >= (TO_DATE ('" & frmVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) " & _
-                                " AND PBILLMAST.BMD_DATE          <= (TO_DATE ('" & toVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) " & _
+                                " PBILLMAST.BMD_DATE           >= (TO_DATE ('" & frmVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) " & _
+                                " AND PBILLMAST.BMD_DATE          <= (TO_DATE ('" & toVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) " & _
                          "       AND (USERS.US_CODE(+) = PBILLMAST.US_CODE) " & _
                           "       AND (PBILLMAST.PC_CNTRCODE   =  '" & Replace(phcounter, "'", "''") & "' )  " & _
                             "       AND (PBILLMAST.OU_CODE   =  '" & Replace(phcode, "'", "''") & "' )  " & _
@@ -257,8 +257,8 @@ Partial Public Class PharmacyDAL
           "                           0  Advance         " & _
           "        FROM MRETMAST, SALUTATION, USERS " & _
           "        WHERE " & _
-                                " MRETMAST.MRD_DATE           >= (TO_DATE ('" & frmVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) " & _
-                                " AND MRETMAST.MRD_DATE          <= (TO_DATE ('" & toVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InstalledUICulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) " & _
+                                " MRETMAST.MRD_DATE           >= (TO_DATE ('" & frmVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) " & _
+                                " AND MRETMAST.MRD_DATE          <= (TO_DATE ('" & toVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) " & _
                               "    AND  ( MRETMAST.PC_CNTRCODE =  '" & Replace(phcounter, "'", "''") & "')  and  ( MRETMAST.OU_CODE =  '" & Replace(phcode, "'", "''") & "') and  " & _
                          "       (SALUTATION.SA_CODE(+) = MRETMAST.SA_CODE) and " & _
                          "       (USERS.US_CODE(+) = MRETMAST.US_CODE) and " & _
