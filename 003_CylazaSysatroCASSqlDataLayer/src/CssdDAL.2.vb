@@ -457,9 +457,9 @@ Partial Public Class CssdDAL
             ' counts. An overlapping booking that starts at a different time is not found. FM
             ' drops the leading zero of the hour, and the second FM keeps MI and SS at two
             ' digits. This matches .NET "h:mm:ss", so 2:05:07 in the afternoon is '2:05:07 PM'
-            ' on both sides. Format uses the current culture, so it must write '/' as the date
-            ' separator and AM/PM as designators.
-            SQLString = "select count(*) from cssdbooking B where B.eq_code=? and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
+            ' on both sides. The invariant culture writes '/' as the date separator and AM/PM
+            ' as designators.
+            SQLString = "select count(*) from cssdbooking B where B.eq_code=? and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & startDTtime.ToString("dd/MM/yyyy h:mm:ss tt", CultureInfo.InvariantCulture) & "'"
             SqlCmd.Parameters.AddWithValue("?", If(MachineCode, ""))
 
 
@@ -509,7 +509,7 @@ Partial Public Class CssdDAL
 
             ' Returns the booker of the first matching row. When there is no booking it
             ' returns "", and on error it returns Nothing.
-            SQLString = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code=? and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
+            SQLString = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code=? and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & startDTtime.ToString("dd/MM/yyyy h:mm:ss tt", CultureInfo.InvariantCulture) & "'"
             SqlCmd.Parameters.AddWithValue("?", If(MachineCode, ""))
 
 

@@ -477,7 +477,7 @@ Partial Public Class IPAdmissionDAL
                 sqlstr += "             SYSDATE, "
                 sqlstr += "             ?, "
                 ' .Date drops the time part, so the document date is stored at 12:00:00 AM.
-                sqlstr += "            to_date( '" + Convert.ToDateTime(_applogDto.APD_DOCDATE).Date.ToString("dd/MM/yyyy hh:mm:ss tt") + "','dd/MM/yyyy hh:mi:ss AM'),"
+                sqlstr += "            to_date( '" + Convert.ToDateTime(_applogDto.APD_DOCDATE).Date.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'),"
                 sqlstr += "             ?, "
                 sqlstr += "             ?, "
                 sqlstr += "             ?, "

@@ -82,7 +82,7 @@ Public Class IpLocationShiftDAL
             SqlQuery = SqlQuery + "             ?, "
             SqlQuery = SqlQuery + "             ?, "
             SqlQuery = SqlQuery + "             ?, "
-            SqlQuery = SqlQuery + "             to_date('" + _ipShiftDto.LocEntrDate.ToString("dd/MM/yyyy hh:m:ss tt") & "','dd/MM/yyyy hh12:mi:ss am'), "
+            SqlQuery = SqlQuery + "             to_date('" + _ipShiftDto.LocEntrDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
             SqlQuery = SqlQuery + "             ?) "
 
             objOleDbCmd.CommandText = SqlQuery

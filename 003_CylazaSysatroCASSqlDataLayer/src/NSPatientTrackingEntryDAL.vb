@@ -118,7 +118,7 @@ Public Class NSPatientTrackingEntryDAL
                 sSql += "             '" & QuoteSql(.IpNo) & "', "
                 sSql += "             '" & QuoteSql(.BedCode) & "', "
                 sSql += "             '" & QuoteSql(.DocCode) & "', "
-                sSql += "             to_date('" & .ShiftMastOutDate.ToString("dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                sSql += "             to_date('" & .ShiftMastOutDate.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                 sSql += "             '" & QuoteSql(.ShiftMastOut) & "', "
                 sSql += "             '" & .ShiftMastOutReason.Replace("'", "''") & "', "
                 sSql += "             '" & QuoteSql(.ShiftMastInOutStatus) & "', "
@@ -175,7 +175,7 @@ Public Class NSPatientTrackingEntryDAL
 
             With _NsShiftDto
                 sSql = " UPDATE IPSHIFTPOSMST "
-                sSql += "   SET SMD_OUTDATE = to_date('" & .ShiftMastOutDate.ToString("dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am'), "
+                sSql += "   SET SMD_OUTDATE = to_date('" & .ShiftMastOutDate.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                 sSql += "       SMC_OUT ='" & QuoteSql(.ShiftMastOut) & "' , "
                 sSql += "       SMC_OUTREASON = '" & .ShiftMastOutReason.Replace("'", "''") & "', "
                 sSql += "       SMC_INOUTSTATUS = '" & QuoteSql(.ShiftMastInOutStatus) & "', "
@@ -268,7 +268,7 @@ Public Class NSPatientTrackingEntryDAL
                 ' carries the out reason on save and the in reason here. The row is picked by
                 ' SMN_SLNO alone.
                 sSql += " SET SMC_INOUTSTATUS = '" & QuoteSql(.ShiftMastInOutStatus) & "',SMC_INREASON='" & QuoteSql(.ShiftMastOutReason) & "',"
-                sSql += " SMD_INDATE = to_date('" & .shiftMastInDate.ToString("dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss am') "
+                sSql += " SMD_INDATE = to_date('" & .shiftMastInDate.ToString("dd/MM/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am') "
                 sSql += " WHERE SMN_SLNO=" & _NsShiftDto.ShiftMastSlNo
             End With
             oDbCommand.CommandText = sSql

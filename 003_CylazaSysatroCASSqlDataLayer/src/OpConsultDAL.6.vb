@@ -181,9 +181,9 @@ Partial Public Class OpConsultDAL
             ' and True is still returned. Matched row counts are not checked.
             If Not String.IsNullOrEmpty(BkSlno) Then
                 ' The meridian mask in to_date accepts AM or PM, so 14:05:09 is sent as 02:05:09
-                ' PM. The .NET string takes its separator and AM/PM marker from the current
-                ' culture, and the mask only matches '/' with AM or PM.
-                sSql = " Update advbookblck set ADC_TELECONSULTID=?,ADD_TELECONSULTTIME=to_date('" & MeetingTime.ToString("dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM') "
+                ' PM. The .NET string takes its separator and AM/PM marker from the invariant
+                ' culture, so it writes the '/' and AM or PM that the mask matches.
+                sSql = " Update advbookblck set ADC_TELECONSULTID=?,ADD_TELECONSULTTIME=to_date('" & MeetingTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM') "
                 sSql = sSql & "where  bk_slno=? and lh_code=? "
                 objCmd.CommandText = sSql
                 objCmd.Parameters.Clear()
@@ -232,7 +232,7 @@ Partial Public Class OpConsultDAL
             objCmd.Connection = oConn
             oOleDbTransaction = oConn.BeginTransaction()
             objCmd.Transaction = oOleDbTransaction
-            sSql = " Update visitdetl set VSD_TELECONSULTSTART=to_date('" & StartTime.ToString("dd/MM/yyyy hh:mm:ss tt") & "','dd/MM/yyyy hh:mi:ss AM') "
+            sSql = " Update visitdetl set VSD_TELECONSULTSTART=to_date('" & StartTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM') "
             ' The null check keeps the first start time. Later calls match no row and still return
             ' True.
             sSql = sSql & "where  vsc_slno=? and do_code=? and VSD_TELECONSULTSTART is null"

@@ -505,7 +505,7 @@ Public Class PhysioDAL
             _OleDbConnection.Open()
             _OleDbCommand.Connection = _OleDbConnection
 
-            sSql = "select count(*) from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
+            sSql = "select count(*) from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & startDTtime.ToString("dd/MM/yyyy h:mm:ss tt", CultureInfo.InvariantCulture) & "'"
             _OleDbCommand.CommandText = sSql
             count = _OleDbCommand.ExecuteScalar
             If count > 0 Then
@@ -535,7 +535,7 @@ Public Class PhysioDAL
             _OleDbConnection.Open()
             _OleDbCommand.Connection = _OleDbConnection
 
-            sSql = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & Format(startDTtime, "dd/MM/yyyy h:mm:ss tt") & "'"
+            sSql = "select initcap(CSC_BOOKEDBY) Result from cssdbooking B where B.eq_code='" & SqlText(MachineCode) & "' and to_char(B.CSD_STARTTIME, 'dd/MM/yyyy FMHH12FM:MI:ss PM')='" & startDTtime.ToString("dd/MM/yyyy h:mm:ss tt", CultureInfo.InvariantCulture) & "'"
             _OleDbCommand.CommandText = sSql
             Name = Convert.ToString(_OleDbCommand.ExecuteScalar)
             _OleDbConnection.Close()
