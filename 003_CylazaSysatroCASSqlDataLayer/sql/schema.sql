@@ -10485,8 +10485,8 @@ CREATE TABLE IF NOT EXISTS laserhremv_takenmed (
     edit_date timestamp,
     it_code text,
     ltc_mhcode text,
-    med_desc timestamp,
-    med_taken timestamp,
+    med_desc text, -- DoctorDAL.7.vb:239 writes the medicine's description
+    med_taken text, -- DoctorDAL.7.vb:240 writes the taken mark, DoctorDAL.8.vb:169 reads NVL(MED_TAKEN,'N')='Y'
     opn_key numeric,
     us_code text
 );
