@@ -108,4 +108,19 @@ Public Class DoctorBLLTests
         Assert.Equal(0, bll.GetMedicineTaken("D001", "P0001", "V2", "01").Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub LaserVisitWithAMedicationLineIsSavedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "laserhremv", "laserhremv_takenmed", "laserhremv_treatment")
+        Dim bll As New DoctorBLL()
+        Dim visit As New LaserHairRemovalDto With {.ptno = "P0001", .docode = "D001", .visitno = "V1", .mhcode = "01", .visitdate = New Date(2024, 3, 5), .usercode = "ADMN"}
+        visit.ListMedication.Add(New MedicationDetails With {.itcode = "IT01", .meddesc = "ISOTRETINOIN 20MG", .medmark = "Y"})
+
+        Assert.True(bll.SaveLaserHairRemoval(visit))
+        Dim meds = bll.GetMedicineTaken("D001", "P0001", "V1", "01")
+        Assert.Equal(1, meds.Rows.Count)
+        Assert.Equal("ISOTRETINOIN 20MG", meds.Rows(0)("MED_DESC"))
+        Assert.Equal("Y", meds.Rows(0)("MED_TAKEN"))
+    End Sub
+
 End Class
