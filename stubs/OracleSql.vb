@@ -291,6 +291,11 @@ Namespace Global.OracleStandIn
                         Dim p = PrevSig(list, i), nx = NextSig(list, i)
                         If t.IsWord("MINUS") Then
                             t.Text = "EXCEPT"
+                        ElseIf t.IsWord("IDENTITY") AndAlso i >= 2 AndAlso list(i - 1).IsOp("@") AndAlso list(i - 2).IsOp("@") Then
+                            ' @@IDENTITY (HospitalGroupDAL: "select @@IDENTITY as LastID"): the last key this session generated
+                            list.RemoveRange(i - 2, 2)
+                            i -= 2
+                            t.Text = "lastval()"
                         ElseIf t.IsWord("DELETE") AndAlso (p < 0 OrElse list(p).IsOp(";")) AndAlso nx >= 0 AndAlso
                             (list(nx).Kind = TK.Word OrElse list(nx).Kind = TK.QIdent) AndAlso Not list(nx).IsWord("FROM") Then
                             t.Text = "DELETE FROM"   ' Oracle takes DELETE t WHERE .. without FROM, PostgreSQL does not
