@@ -30,7 +30,7 @@ Partial Public Class OpConsultDAL
             strPass = cmd.ExecuteScalar & ""
             If Not strPass Is Nothing Then
                 strPass = Encript(strPass.ToString.Trim & "", "D")
-                If strPass.ToUpper <> Password.ToUpper Then
+                If strPass = "" OrElse strPass.ToUpper <> Password.ToUpper Then
                     cnn.Close()
                     Return "P"
                 End If

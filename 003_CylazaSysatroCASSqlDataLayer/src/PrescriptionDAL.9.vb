@@ -185,7 +185,7 @@ Partial Public Class PrescriptionDAL
             oleDBCmd.CommandText = sqlString
             oleDBCmd.Parameters.AddWithValue("?", DoCode & "")
             Pass = IIf(IsDBNull(oleDBCmd.ExecuteScalar), "", oleDBCmd.ExecuteScalar())
-            If Not (Pass Is Nothing) Then
+            If Not (Pass Is Nothing) AndAlso Pass.Trim <> "" Then
                 Pass = Encript((Pass.ToString.Trim & ""), "D")
                 If Pass.ToUpper = Password.ToUpper Then
                     sqlString = "UPDATE " & sClinicalUser & "oppatientconsult SET "
