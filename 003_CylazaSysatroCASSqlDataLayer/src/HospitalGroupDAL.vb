@@ -60,10 +60,10 @@ Public Class HospitalGroupDAL
             ' The eight insert parameters are cleared so the identity query runs with none
             ' attached.
             cmdToExecute.Parameters.Clear()
-            ' The new key is read back with IDENT_CURRENT right after the insert, on the same open
+            ' The new key is read back with @@IDENTITY right after the insert, on the same open
             ' connection, and written into the DTO that was passed in, so the caller gets that
             ' same object back with GroupCode set.
-            SqlToExecute = "select IDENT_CURRENT( 'HOSPITALGROUP' ) as LastID "
+            SqlToExecute = "select @@IDENTITY as LastID "
             cmdToExecute.CommandText = SqlToExecute
             hGroupDto.GroupCode = cmdToExecute.ExecuteScalar
 

@@ -33,7 +33,7 @@ Public Class SalutationDAL
             cmdToExecute.ExecuteNonQuery()
             cmdToExecute.Parameters.Clear()
 
-            strQuery = "select IDENT_CURRENT( 'SALUTATION' ) as LastID "
+            strQuery = "select @@IDENTITY as LastID "
             cmdToExecute.CommandText = strQuery
             salDto.SaCode = CType(cmdToExecute.ExecuteScalar(), String)
 
