@@ -62,6 +62,17 @@ Public Class OpConsultBLLTests
     End Sub
 
     <Fact>
+    Public Sub DoctorWithoutASignatureCannotSignWithAnEmptyPassword()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Empty("signature")
+
+        Assert.Equal("P", New OpConsultBLL().SaveSign("P0001", "V0001", "D001", "", ""))
+
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT vsc_signed FROM visitdetl").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub StopRequestAndRoomOccupancyTakeTheYearsNextSerials()
         TestDb.StartPage()
         TestDb.Empty("appointmentstoprequest", "consultingroommaster", "visitdetl", "oproomoccupancy")

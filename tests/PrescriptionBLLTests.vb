@@ -149,6 +149,18 @@ Public Class PrescriptionBLLTests
     End Sub
 
     <Fact>
+    Public Sub DoctorWithoutASignaturePasswordCannotAuthoriseWithAnEmptyOne()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "signature")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, do_code) VALUES (9201, 'D001')")
+        TestDb.Exec("INSERT INTO signature (do_code, sig_pass) VALUES ('D001', NULL)")
+
+        Assert.False(New PrescriptionBLL().PasswordAuthentication("D001", "", "9201", "Y"))
+
+        Assert.Equal(DBNull.Value, TestDb.Rows("SELECT sign_authorised FROM oppatientconsult").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub FrequencyTypedInLowerCaseIsFoundAgainNotAddedTwice()
         TestDb.StartPage()
         TestDb.Empty("dosagemast", "drdosage", "doctor", "speciality", "department", "salutation")
