@@ -15456,7 +15456,7 @@ CREATE TABLE IF NOT EXISTS patsurgery (
     an_code text,
     bd_code text,
     che_com numeric,
-    chief_opslno numeric,
+    chief_opslno text, -- holds the OP bill number: BillingDAL.31, EClaimDAL.13 and FAInterfaceDAL.10 join it to OPBILLMAST.OPC_SLNO
     commission_amt1stasst numeric,
     commission_amt2stasst numeric,
     commission_amt3stasst numeric,
