@@ -7,7 +7,7 @@ Imports Xunit
 ''' <summary>
 ''' SalutationBLL.RetrieveAsDt lists the active salutations (SALUTATION) by name for the pages'
 ''' pick lists, optionally narrowed by criteria; Create refuses a salutation IsValid rejects.
-''' (Create/Update themselves write with GETDATE() and IDENT_CURRENT, SQL Server calls the Oracle
+''' (Create/Update themselves write with GETDATE() and @@IDENTITY, SQL Server calls the Oracle
 ''' database of this code has not either, so they are not run here.)
 ''' </summary>
 Public Class SalutationBLLTests
