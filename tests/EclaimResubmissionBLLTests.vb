@@ -9,7 +9,8 @@ Imports Xunit
 ''' writes the comment, corrections and save status onto the denied activity (ECLAIMDENIAL, by bill,
 ''' CPT code, remittance and serial) and marks it done; GetDenialDetails lists the saved denials of
 ''' the bill in the date range, leaving out those not saved. UpdateEclaimremitance stamps the
-''' remittance with the resubmitting user, time and file.
+''' remittance with the resubmitting user, time and file. OPRNetAmountCalculation gives a receipt's
+''' claimed net amount and patient share per item, the tax included.
 ''' </summary>
 Public Class EclaimResubmissionBLLTests
 
@@ -99,6 +100,22 @@ Public Class EclaimResubmissionBLLTests
         Dim row = TestDb.Rows("SELECT erc_resubuscode, erc_resubdt, erc_resubfilename FROM eclaimremitance").Rows(0)
         Assert.Equal({"ADMN", "RESUB4.XML"}, {row("erc_resubuscode"), row("erc_resubfilename")})
         Assert.Equal(Date.Today, DirectCast(row("erc_resubdt"), Date).Date)
+    End Sub
+
+    <Fact>
+    Public Sub OpCreditReceiptLineGivesTheInsurerAndPatientTax()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl", "prodescription", "doctor", "doctype")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpc_cacr) VALUES ('0124000009', '19', 'O')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpn_tottaxcr, rpn_tottaxch, rpd_date) VALUES ('0124000009', '1', 'CONS', 'D001', 200, 8, 2, '2024-02-02')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('CONS', 'CONSULTATION', '99213')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno, dt_code) VALUES ('D001', 'ANIL KUMAR', 'MOH123', 'GP')")
+        TestDb.Exec("INSERT INTO doctype (dt_code, dtc_desc, cpt_code) VALUES ('GP', 'GENERAL PRACTITIONER', '99213')")
+
+        Dim lines As DataTable = New EclaimResubmissionBLL().OPRNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000009"}).Tables(0)
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal({8D, 2D}, {CDec(lines.Rows(0)("Net")), CDec(lines.Rows(0)("Ptpay"))})
     End Sub
 
 End Class
