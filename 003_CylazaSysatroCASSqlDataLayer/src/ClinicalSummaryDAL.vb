@@ -152,7 +152,7 @@ Public Class ClinicalSummaryDAL
             cmd.Parameters.Clear()
             Dim sDt As String = ""
             dnow = DateTime.Now
-            sDt = dnow.ToString("dd/MM/yyyy hh:mm:ss tt")
+            sDt = dnow.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
             classDbFunction.ConvertToDate(sDt, cDtnow, "dd/MM/yyyy hh:mm:ss tt")
             If Mode.Length = 0 Then
                 _InsIPConsultDto = _IPConsultDAL.GetIPConsultation(IpClinicalsummdto.IPNO, IpClinicalsummdto.PatientNo, IpClinicalsummdto.DOCODE, Date.Today(), IpClinicalsummdto.CVSLNO, IpClinicalsummdto.TRSLNO, Date.MinValue)

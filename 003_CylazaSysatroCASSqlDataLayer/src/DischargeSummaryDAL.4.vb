@@ -145,7 +145,7 @@ Public Class DischargeSummaryDAL
             sClinicalUser = _appSettings.GetClinicalUser()
             _oledbTrans = _cnClinic.BeginTransaction
             _cmdClinic.Transaction = _oledbTrans
-            _dtStr = Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt")
+            _dtStr = Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)
             _class.ConvertToDate(_dtStr, _dateDtTime, "dd/MM/yyyy hh:mm:ss tt")
             With _dischargeSummaryDto
                 If Mode = "UPDATE" Then
