@@ -49,6 +49,7 @@ Public Class DeathDetailsBLLTests
         Assert.Equal("I21", TestDb.Rows("SELECT ic_code FROM deathicds WHERE dr_slno = $1", row("DR_SLNO")).Rows(0)(0))
         Assert.Equal(died, TestDb.Rows("SELECT deathdate FROM dischargesummary WHERE ip_no = 'IP001'").Rows(0)(0))
         Assert.Equal("DEATH ENTERY", TestDb.Rows("SELECT apc_type FROM applog WHERE pt_no = 'P001'").Rows(0)(0))
+        Assert.Equal(Date.Today, CDate(TestDb.Rows("SELECT apd_date FROM applog WHERE pt_no = 'P001'").Rows(0)(0)).Date)
     End Sub
 
 End Class

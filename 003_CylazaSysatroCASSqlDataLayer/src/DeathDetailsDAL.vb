@@ -89,7 +89,7 @@ Public Class DeathDetailsDAL
 
         ' ServeDate is taken before the connection opens and is written as APD_DATE in the audit
         ' row.
-        clsComm.ConvertToDate(Date.Now.ToString, ServeDate, "dd/MM/yyyy hh:mm:ss tt")
+        clsComm.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), ServeDate, "dd/MM/yyyy hh:mm:ss tt")
         Try
 
             MyConnection.ConnectionString = myAppset.GetConnectionString
@@ -315,7 +315,7 @@ Public Class DeathDetailsDAL
         Dim clsComm As New ClassDbFunctions
         Dim CISDl As New DischargeDiagnosisDAL
 
-        clsComm.ConvertToDate(Date.Now.ToString, ServeDate, "dd/MM/yyyy hh:mm:ss tt")
+        clsComm.ConvertToDate(Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), ServeDate, "dd/MM/yyyy hh:mm:ss tt")
         Try
 
             MyConnection.ConnectionString = myAppset.GetConnectionString
