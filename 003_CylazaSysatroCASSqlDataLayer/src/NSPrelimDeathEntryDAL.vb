@@ -50,7 +50,7 @@ Public Class NSPrelimDeathEntryDAL
         Dim sQuery As String = ""
         Dim sPDNNO As String = ""
         Dim objFunction As New ClassDbFunctions
-        objFunction.ConvertToDate(DateTime.Now.ToString, Cur_date, "dd/MM/yyyy hh:mm:ss tt")
+        objFunction.ConvertToDate(DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), Cur_date, "dd/MM/yyyy hh:mm:ss tt")
         Try
             objConnection.ConnectionString = objAppSetting.GetConnectionString
             objConnection.Open()
