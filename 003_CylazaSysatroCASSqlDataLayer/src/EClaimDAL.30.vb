@@ -195,9 +195,9 @@ Partial Public Class EClaimDAL
             For Each drg As Core.Diganocis In _dto.DiganocisList
                 If drg.ModType = "SVR" Then
                     If drg.cptCode <> "" Then
-                        ' The parameter list is cleared only when a CPT code is present, and the
-                        ' clear must come before the code is added so that it binds to the SET
-                        ' marker ahead of the WHERE markers.
+                        ' A service without a CPT code is left as it is. The clear must come
+                        ' before the code is added so that it binds to the SET marker ahead of
+                        ' the WHERE markers.
                         StrSql = " UPDATE Patservice SET SVC_CPTCODE=? "
                         oCmd.Parameters.Clear()
                         oCmd.Parameters.AddWithValue("?", drg.cptCode)
