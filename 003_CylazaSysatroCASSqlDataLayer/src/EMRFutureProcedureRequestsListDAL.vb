@@ -46,7 +46,7 @@ Public Class EMRFutureProcedureRequestsListDAL
                 strSQL = strSQL & " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
                 strSQL = strSQL & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
-            strSQL = strSQL & "   and C.MH_CODE=?" & "  and A.DO_CODE =?  "
+            strSQL = strSQL & "   and C.MH_CODE(+)=?" & "  and A.DO_CODE =?  "
             ' OLE DB matches placeholders by position, not by name, so these two values must
             ' be added in the same order as the placeholders: hospital code first, then doctor
             ' code. A missing session value is sent as an empty string.
