@@ -118,6 +118,7 @@ Public Class EMRIPDynamicPageDisplayDAL
                     ' Unlike the first query, this keeps seconds and am/pm, so each returned
                     ' row shows when it was saved within the chosen day.
                     stemp = stemp & "       to_char(IPCOMPLAINTEXAM.ICD_ENTDATE,'dd/MM/yyyy hh12:mi:ss am') as IcdEntDate, "
+                    stemp = stemp & "       IPCOMPLAINTEXAM.ICD_ENTDATE as IcdEntDateSort, "
                     stemp = stemp & "       IPCOMPLAINTEXAM.US_CODE "
                     stemp = stemp & "  FROM " & sClinicalUser & "IPCOMPLAINTEXAM,DOCTOR,USERS,SALUTATION "
                     stemp = stemp & " WHERE DOCTOR.DO_CODE=IPCOMPLAINTEXAM.DO_CODE"
@@ -159,7 +160,7 @@ Public Class EMRIPDynamicPageDisplayDAL
                         End If
                     End If
 
-                    stemp = stemp & "  ORDER BY IcdEntDate DESC"
+                    stemp = stemp & "  ORDER BY IcdEntDateSort DESC"
                     ocmd.CommandText = stemp
 
                     Using oDRToSet = ocmd.ExecuteReader()
