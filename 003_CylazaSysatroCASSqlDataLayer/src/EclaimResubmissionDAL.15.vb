@@ -194,7 +194,7 @@ Partial Public Class EclaimResubmissionDAL
                            "Doctor.Doc_Regno Doc_Moh,Nvl(Bdn_Loose,0) Loose,Meddesc.Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc,Doctor.Doc_Name, " &
              "(pbillmast.Bmc_Insclame)claimFormNo From Pbillmast,Pbilldetl,Meddesc,Doctor Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno" &
                            " And Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And " &
-                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbillmast.Bmc_Slno = ?" &
+                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbillmast.Bmc_Slno = ? And Meddesc.Itc_Drgcode = ?" &
                            " Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " &
                            "InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc," &
                            "Meddesc.It_Code Itemcode, Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " &
@@ -209,11 +209,13 @@ Partial Public Class EclaimResubmissionDAL
                            "Pbilldetl.Itc_Slno = Mretdetl.Itc_Slno And Mretdetl.Mrc_Slno = Mretmast.Mrc_Slno And " &
                            "Pbillmast.Do_Code = Doctor.Do_Code And Mretdetl.It_Code = Meddesc.It_Code And " &
                            "Nvl(Mretmast.Mrc_Cancel,'N') = 'N' And Nvl(Mretdetl.Mrc_Cancel,'N') = 'N' And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And " &
-                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbilldetl.Bmc_Slno = ? ) " &
+                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbilldetl.Bmc_Slno = ? And Meddesc.Itc_Drgcode = ? ) " &
                            "Group By Type,Slno,InvDate,Itemdesc,Itemcode,Doc_Moh,Eclaimtype,Seralias,Servdesc,Doc_Name, " &
                            " claimFormNo  Having Sum(Net) <> 0"
                     oCommand.Parameters.AddWithValue("?", If(_dto.Billno, ""))
+                    oCommand.Parameters.AddWithValue("?", If(_dto.CptCode, ""))
                     oCommand.Parameters.AddWithValue("?", If(_dto.Billno, ""))
+                    oCommand.Parameters.AddWithValue("?", If(_dto.CptCode, ""))
                 End If
             End If
 
