@@ -37,10 +37,11 @@ Partial Public Class EclaimResubmissionDAL
                 ' either.
                 If _dto.Hosmulti = "Y" Then
 
-                    ' This text holds a positional '?' that is bound after the 19 Opc_Slno values.
-                    ' That order works only because the text is appended after the last Opc_Slno
-                    ' condition in the statement.
-                    strMHcode = " AND Opbillmast.MH_Code=? "
+                    ' This text holds two positional '?' markers, the bill number and then the
+                    ' hospital code, which are bound after the 19 Opc_Slno values. That order works
+                    ' only because the text is appended after the closing parenthesis of the
+                    ' inline view.
+                    strMHcode = " Where Exists (Select 1 From Opbillmast Where Opbillmast.Opc_Slno = ? AND Opbillmast.MH_Code=?) "
 
                 Else
 
@@ -390,15 +391,15 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Opbillmast.Opc_Slno = ? "
 
 
-                ' The text goes in just before the closing parenthesis of the inline view. It
-                ' therefore becomes part of the WHERE clause of whichever branch comes last in the
-                ' union, and reordering branches moves the condition with them.
-                cn += strMHcode
+                ' The text goes in just after the closing parenthesis of the inline view. It
+                ' therefore applies to the rows of every branch of the union, whatever their
+                ' order.
+                cn += ")" & strMHcode
                 ' Every non-aggregated column must appear in the GROUP BY, and rows merge only
                 ' when all of them match. The HAVING drops a group whose summed Net is exactly 0
                 ' and whose Allowzero is 'N'. For example, a 270 charge and its -270 refund
                 ' disappear, but they stay as a zero row when BDC_ZERORATE is 'Y'.
-                cn += ") Group By Type,Slno,InvDate,Itemdesc,Itemcode,Doc_Moh,Bmc_Cnt,Ins_Approvalcode,Eclaimtype,Seralias,Servdesc,Doc_Concpt,Dtc_Alias,claimFormNo,doc_name,Allowzero  having not  (SUM (Net) = 0 and allowzero='N')"
+                cn += " Group By Type,Slno,InvDate,Itemdesc,Itemcode,Doc_Moh,Bmc_Cnt,Ins_Approvalcode,Eclaimtype,Seralias,Servdesc,Doc_Concpt,Dtc_Alias,claimFormNo,doc_name,Allowzero  having not  (SUM (Net) = 0 and allowzero='N')"
                 objCommand.CommandText = cn
 
                 ' One value for each Opc_Slno condition of the union, in order
@@ -410,9 +411,10 @@ Partial Public Class EclaimResubmissionDAL
                     objCommand.Parameters.AddWithValue("@Slno" & i, If(_dto.Slno, ""))
                 Next
                 If _dto.Hosmulti = "Y" Then
-                    ' This must be added after the loop, because its marker is the last '?' in the
-                    ' statement. When Hosmulti is not "Y" there is no marker, so no parameter is
-                    ' added.
+                    ' These must be added after the loop, because their markers are the last two
+                    ' '?' in the statement. When Hosmulti is not "Y" there are no markers, so no
+                    ' parameter is added.
+                    objCommand.Parameters.AddWithValue("@MHSlno", If(_dto.Slno, ""))
                     objCommand.Parameters.AddWithValue("@MHcode", If(_dto.MHcode, ""))
                 End If
 
