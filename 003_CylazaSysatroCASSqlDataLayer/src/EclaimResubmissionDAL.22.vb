@@ -26,7 +26,7 @@ Partial Public Class EclaimResubmissionDAL
 
             If type = "T" Then
                 If oEclaimResubmissionDto.Hosmulti = "Y" Then
-                    Sqlstring = "select nvl(tpa_correctionactivityreq,'N') tpa_correctionactivityreq from Tpamaster,Tpa_Multi where Tp_code=? AND Tpa_Multi.MH_Code=? AND Tpa_Multi.Tp_code=Tpamaster.Tp_code "
+                    Sqlstring = "select nvl(tpa_correctionactivityreq,'N') tpa_correctionactivityreq from Tpamaster,Tpa_Multi where Tpamaster.Tp_code=? AND Tpa_Multi.MH_Code=? AND Tpa_Multi.Tp_code=Tpamaster.Tp_code "
                     _command.Parameters.AddWithValue("?", If(code, ""))
                     _command.Parameters.AddWithValue("?", If(oEclaimResubmissionDto.MHcode, ""))
                 Else
@@ -35,7 +35,7 @@ Partial Public Class EclaimResubmissionDAL
                 End If
             ElseIf type = "I" Then
                 If oEclaimResubmissionDto.Hosmulti = "Y" Then
-                    Sqlstring = "select nvl(Inc_correctionactivityreq,'N')Inc_correctionactivityreq from Insurancemaster,Insurance_Multi where In_code=? AND Insurance_Multi.MH_Code=? AND Insurance_Multi.In_code=Insurancemaster.In_code "
+                    Sqlstring = "select nvl(Inc_correctionactivityreq,'N')Inc_correctionactivityreq from Insurancemaster,Insurance_Multi where Insurancemaster.In_code=? AND Insurance_Multi.MH_Code=? AND Insurance_Multi.In_code=Insurancemaster.In_code "
                     _command.Parameters.AddWithValue("?", If(code, ""))
                     _command.Parameters.AddWithValue("?", If(oEclaimResubmissionDto.MHcode, ""))
                 Else
