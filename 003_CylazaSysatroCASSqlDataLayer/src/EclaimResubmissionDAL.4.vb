@@ -290,10 +290,13 @@ Partial Public Class EclaimResubmissionDAL
             If dt.Rows.Count > 0 Then
                 Count_Total = Val(dt.Rows(0).Item(0).ToString())
             End If
-            ' Unlike the total count, this count has no genstatus filter.
+            ' This count applies the same genstatus filter as the total count.
             cn = "select count(*)count  from eclaimdenial where substr(billno,5)=? and status='Y'and savestatus='H' " & _
                 "And Billdate>= To_Date('" & Format(_dto.Fdate, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') " & _
     "And Billdate<= To_Date('" & Format(_dto.Tdate, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') and rem_no=?"
+            If _dto.GenerateBill = False Then
+                cn = cn + " AND nvl(genstatus,'N')='N' "
+            End If
             command.Parameters.Clear()
             command.Parameters.AddWithValue("?", If(_dto.Billno, ""))
             command.Parameters.AddWithValue("?", If(_dto.Remno, ""))
