@@ -103,7 +103,7 @@ Partial Public Class EclaimResubmissionDAL
                 ' it. Refund rows are tied to the bill line by bill number, line counter and
                 ' item code. Cancelled refunds are ignored.
                 sQry = sQry + "Union All" & _
-                " Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
+                " Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
                 " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                 " Decode(Refundbillmast.Rfc_Cacr,'R'," & _
                 " (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0)," & _
@@ -191,7 +191,7 @@ Partial Public Class EclaimResubmissionDAL
                 " And Billmast.Bmc_Slno = ?" & _
                 " And Billdetl.pd_code= ? " & _
                 "Union All" & _
-                " Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
+                " Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
                 " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                 " Decode(Refundbillmast.Rfc_Cacr,'R'," & _
                 " (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0)," & _
@@ -250,7 +250,7 @@ Partial Public Class EclaimResubmissionDAL
                 " And Billmast.Bmc_Slno = ?" & _
                 " And Billdetl.pd_code= ? " & _
                 "Union All" & _
-                " Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
+                " Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
                 " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                 " Decode(Refundbillmast.Rfc_Cacr,'R'," & _
                 " (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0)," & _
