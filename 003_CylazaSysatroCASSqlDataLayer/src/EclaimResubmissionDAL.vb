@@ -3,8 +3,8 @@ Imports System.Data.OleDb
 Imports System.Web
 Partial Public Class EclaimResubmissionDAL
     ''' <summary>
-    ''' Every method except GetHospitalDetails opens and disposes its own connection, logs any
-    ''' exception through SaveTextToFile and returns Nothing. Callers must test for Nothing rather
+    ''' Every method opens and disposes its own connection. Every method except GetHospitalDetails
+    ''' also logs any exception through SaveTextToFile and returns Nothing. Callers must test for Nothing rather
     ''' than for an empty table. The log text reads HttpContext.Current.Request, so these methods
     ''' must run inside an ASP.NET request; otherwise the catch block itself throws.
     ''' </summary>
@@ -99,7 +99,7 @@ Partial Public Class EclaimResubmissionDAL
         End Try
     End Function
     ''' <summary>
-    ''' There is no Try block here, so errors reach the caller without being logged. head1 joins the
+    ''' There is no Catch block here, so errors reach the caller without being logged. head1 joins the
     ''' three trimmed address lines with '-', e.g. "A", "B", "C" give "A-B-C".
     ''' </summary>
     Function GetHospitalDetails() As DataSet
@@ -113,6 +113,7 @@ Partial Public Class EclaimResubmissionDAL
         Dim oCommand As New OleDbCommand
         ds = New DataSet
         dtC = New DataTable
+        Try
         oConnection.ConnectionString = oAppSettings.GetConnectionString
         oConnection.Open()
         oCommand.Connection = oConnection
@@ -124,6 +125,10 @@ Partial Public Class EclaimResubmissionDAL
         End Using
         oConnection.Close()
         Return ds
+        Finally
+            oCommand.Dispose()
+            oConnection.Dispose()
+        End Try
     End Function
     ''' <summary>
     ''' Runs sSql exactly as given, with no parameters, on the main connection. The returned DataSet
