@@ -121,7 +121,6 @@ Public Class EmployeeDAL
             sSql = sSql & "  EMPLOYMAST.EMC_NAME, "
             sSql = sSql & "  EMPLOYMAST.EM_CODE, "
             sSql = sSql & "  REG_PROFSKILL.REGID, "
-            sSql = sSql & "  patient.PT_NO, "
             sSql = sSql & "  EMPLOYMAST.EML_ACTIVE "
             sSql = sSql & "UNION ALL "
             sSql = sSql & "SELECT EMPLOYMAST.EMC_ALIAS EMPCODE, "
