@@ -127,13 +127,13 @@ Partial Public Class FAInterfaceDAL
             strSQlQuery += "    GROUP BY "
             strSQlQuery += "      TRUNC(ARD_DATE) "
             strSQlQuery += "    UNION ALL "
-            ' This is the credit leg paired with the daily cash debit. It sums ARN_AMOUNT over
+            ' This is the credit leg paired with the daily cash debit. It sums ARN_CASH over
             ' the same rows, filtered on ARN_CASH > 0 and grouped by day.
             strSQlQuery += "    SELECT "
             strSQlQuery += "      'ADV' TYP, "
             strSQlQuery += "      TRUNC(ARD_DATE) BILDATE, "
             strSQlQuery += "      0 AS DEBIT, "
-            strSQlQuery += "      SUM( ARN_AMOUNT) CREDIT , "
+            strSQlQuery += "      SUM( ARN_CASH) CREDIT , "
             strSQlQuery += "      '' AR_SLNO, "
             strSQlQuery += "      '' BILLNO, "
             strSQlQuery += "      'ADV' ACCTNAME, "
@@ -199,7 +199,7 @@ Partial Public Class FAInterfaceDAL
             strSQlQuery += "      'ADV' TYP, "
             strSQlQuery += "      TRUNC(ARD_DATE) BILDATE, "
             strSQlQuery += "      0 AS DEBIT, "
-            strSQlQuery += "      SUM( ARN_AMOUNT) CREDIT , "
+            strSQlQuery += "      SUM( ARN_CARD) CREDIT , "
             strSQlQuery += "      AR_SLNO, "
             strSQlQuery += "      OPADVANCE.OPC_DISPBILLNO BILLNO, "
             strSQlQuery += "      'ADV' ACCTNAME, "
@@ -272,7 +272,7 @@ Partial Public Class FAInterfaceDAL
             strSQlQuery += "      'ADV' TYP, "
             strSQlQuery += "      TRUNC(ARD_DATE) BILDATE, "
             strSQlQuery += "      0 AS DEBIT, "
-            strSQlQuery += "      SUM( ARN_AMOUNT) CREDIT , "
+            strSQlQuery += "      SUM( ARN_CHEQUE) CREDIT , "
             strSQlQuery += "      AR_SLNO, "
             strSQlQuery += "      OPADVANCE.OPC_DISPBILLNO BILLNO, "
             strSQlQuery += "      'ADV' ACCTNAME, "
