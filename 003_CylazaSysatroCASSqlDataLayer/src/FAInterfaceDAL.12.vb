@@ -411,11 +411,12 @@ Partial Public Class FAInterfaceDAL
             strSql &= "      PATIENT.PT_NO             =OPADVANCE.PT_NO "
             strSql &= "    AND REFUNDOPADVANCE.AR_SLNO = OPADVANCE.AR_SLNO "
             strSql &= "    AND "
-            strSql &= "      ( "
-            ' Either match to BANKMAST is enough. Each bank row that matches yields its own
-            ' line. A cheque refund that matches no bank does not appear.
-            strSql &= "        REFUNDOPADVANCE.RFC_BANK     = BANKMAST.BKC_DESC "
-            strSql &= "      OR REFUNDOPADVANCE.RFC_BKCCODE = BANKMAST.BKC_CODE "
+            strSql &= "      BANKMAST.BKC_CODE = COALESCE( "
+            ' The bank is the one whose code matches, else the lowest-coded bank whose
+            ' description matches, so each refund yields one line. A cheque refund that
+            ' matches no bank does not appear.
+            strSql &= "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDOPADVANCE.RFC_BKCCODE), "
+            strSql &= "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDOPADVANCE.RFC_BANK) "
             strSql &= "      ) "
             strSql &= "    AND BANKMAST.BKN_NACCCODE              = ACC_ACCOUNTS.NACC_CODE(+) "
             strSql &= "    AND OPADVANCE.OPC_CADEPOSIT            ='N' "
