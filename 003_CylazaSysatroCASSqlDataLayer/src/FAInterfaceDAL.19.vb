@@ -311,7 +311,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SVN_QTY * SVN_RATE, 0)-NVL(SVN_DISAMT,0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SVN_QTY * SVN_RATE, 0)-NVL(SVN_DISAMT,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -342,8 +342,8 @@ Partial Public Class FAInterfaceDAL
             sSQL += "              AND DISBILLMAST.DMD_DATE <= TO_DATE('" & oDbF.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
             sSQL += "                'dd/MM/yyyy hh24:mi:ss') "
             sSQL += "              AND DISBILLMAST.DMC_CACR ='C' "
-            ' IPRECEIPT is joined only to test the condition below. No receipt column is selected
-            ' in this branch.
+            ' IPRECEIPT is joined to test the condition below. No receipt column is selected in
+            ' this branch; each source sum is divided by its count of matched receipts.
             sSQL += "              AND IPRECEIPT.DMC_SLNO   = DISBILLMAST.DMC_SLNO "
             sSQL += "              AND IPRECEIPT.PT_NO      = DISBILLMAST.PT_NO "
             sSQL += "              AND DISBILLMAST.PT_NO    = PATIENT.PT_NO "
@@ -372,7 +372,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Each visit counts its rate, with a missing rate counted as 0.
-            sSQL += "                SUM(NVL(VSN_RATE, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(VSN_RATE, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -426,7 +426,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Rent is the daily amount times days less discount, with a missing product counted as
             ' 0. For example, 1500 over 4 days with a 300 discount gives 5700.
-            sSQL += "                SUM(NVL(RDN_AMOUNT * RDN_DAYS, 0)-NVL(RDN_DISAMT,0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(RDN_AMOUNT * RDN_DAYS, 0)-NVL(RDN_DISAMT,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -478,7 +478,7 @@ Partial Public Class FAInterfaceDAL
             ' Both factors default to 0, so a line missing either one adds nothing. For example, 4
             ' nursing days at 250 give 1000. No discount is subtracted for nursing.
             sSQL += "                SUM(NVL(DISROOMDETL.DRN_NURDAYS, 0) * NVL( "
-            sSQL += "                DISROOMDETL.DRN_NURAMT, 0)) GROSSAMT, "
+            sSQL += "                DISROOMDETL.DRN_NURAMT, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -533,7 +533,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' The operation fee is net of its discount. For example, 10000 with 1000 discount
             ' gives 9000.
-            sSQL += "                SUM(NVL(SRN_OPERATION, 0)-NVL(SRN_OPERDIS,0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_OPERATION, 0)-NVL(SRN_OPERDIS,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -588,7 +588,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Net of the theatre discount. For example, 5000 with 500 discount gives 4500.
-            sSQL += "                SUM(NVL(SRN_THEATER, 0)-NVL(SRN_THEARDIS,0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_THEATER, 0)-NVL(SRN_THEARDIS,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -638,7 +638,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_CHIEF, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_CHIEF, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -690,7 +690,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_1STASST, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_1STASST, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -740,7 +740,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_2NDASST, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_2NDASST, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -790,7 +790,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_3RDASST, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_3RDASST, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -840,7 +840,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_GUEST, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_GUEST, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -891,7 +891,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Net of its own discount. For example, 3000 with 300 discount gives 2700.
-            sSQL += "                SUM(NVL(SRN_ANTEST, 0)-NVL(SRN_ANTDIS,0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_ANTEST, 0)-NVL(SRN_ANTDIS,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -941,7 +941,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(SRN_ANTEST2, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(SRN_ANTEST2, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -992,7 +992,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                TRUNC(DISBILLMAST.DMD_DATE) BILLDATE, "
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
-            sSQL += "                SUM(NVL(PATSUROTHER.PDN_AMOUNT, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(PATSUROTHER.PDN_AMOUNT, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -1051,7 +1051,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Detail amount less detail discount, each defaulting to 0. For example, 2500 less 250
             ' gives 2250.
-            sSQL += "                SUM(NVL(PATSURDETL.SRN_AMOUNT, 0)-NVL(SRN_DISCOUNT,0)) GROSSAMT "
+            sSQL += "                SUM(NVL(PATSURDETL.SRN_AMOUNT, 0)-NVL(SRN_DISCOUNT,0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT "
             sSQL += "                , "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
@@ -1106,7 +1106,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' Net amount less the part recorded as collected outside, each defaulting to 0. For
             ' example, 800 less 200 gives 600.
-            sSQL += "                SUM(NVL(CMN_NETAMT, 0) - NVL(CMN_OUTCOLL, 0)) GROSSAMT, "
+            sSQL += "                SUM(NVL(CMN_NETAMT, 0) - NVL(CMN_OUTCOLL, 0)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -1158,7 +1158,7 @@ Partial Public Class FAInterfaceDAL
             sSQL += "                (PROCATEGORY.PC_CODE)  AS PC_CODE, "
             sSQL += "                (PROCATEGORY.PCC_DESC) AS PCC_DESC, "
             ' The stored net amount is taken as is. SUM skips null amounts.
-            sSQL += "                SUM((BILLDETL.BMN_NETAMT)) GROSSAMT, "
+            sSQL += "                SUM((BILLDETL.BMN_NETAMT)) / COUNT(DISTINCT IPRECEIPT.ROWID) GROSSAMT, "
             sSQL += "                DISBILLMAST.DMC_SLNO BMC_SLNO, "
             sSQL += "                DISBILLMAST.DMC_DISPBILLNO BILLNO, "
             sSQL += "                DISBILLMAST.PT_NO PATIENTID, "
@@ -2203,6 +2203,15 @@ Partial Public Class FAInterfaceDAL
             ' Same category-to-account join as the first block, with the same
             ' one-mapping-per-category requirement.
             sSQL += "        HOSPINCOME.PC_CODE = IPDATA.PC_CODE "
+            ' A bill already credited by the first block is not credited again here, and the
+            ' bill needs a card receipt that is not cancelled.
+            sSQL += "        AND NOT EXISTS (SELECT 1 FROM IPRECEIPT RC, DISBILLMAST DB "
+            sSQL += "          WHERE DB.DMC_SLNO = IPDATA.BMC_SLNO AND DB.PT_NO = IPDATA.PATIENTID "
+            sSQL += "          AND RC.DMC_SLNO = DB.DMC_SLNO AND RC.PT_NO = DB.PT_NO "
+            sSQL += "          AND (RC.IRN_AMOUNT > 0 OR DB.DMN_ADVANCE > 0)) "
+            sSQL += "        AND EXISTS (SELECT 1 FROM IPRECEIPT RC "
+            sSQL += "          WHERE RC.DMC_SLNO = IPDATA.BMC_SLNO AND RC.PT_NO = IPDATA.PATIENTID "
+            sSQL += "          AND RC.IRN_CARD > 0 AND NVL(RC.IRC_CANCEL,'N') = 'N') "
             sSQL += "      GROUP BY "
             sSQL += "        CACC_DESC, "
             sSQL += "        BILLDATE, "
@@ -3144,6 +3153,18 @@ Partial Public Class FAInterfaceDAL
             sSQL += "      WHERE "
             ' Same category-to-account join as the first block.
             sSQL += "        HOSPINCOME.PC_CODE = IPDATA.PC_CODE "
+            ' A bill already credited by the first or the card block is not credited again here,
+            ' and the bill needs a cheque receipt that is not cancelled.
+            sSQL += "        AND NOT EXISTS (SELECT 1 FROM IPRECEIPT RC, DISBILLMAST DB "
+            sSQL += "          WHERE DB.DMC_SLNO = IPDATA.BMC_SLNO AND DB.PT_NO = IPDATA.PATIENTID "
+            sSQL += "          AND RC.DMC_SLNO = DB.DMC_SLNO AND RC.PT_NO = DB.PT_NO "
+            sSQL += "          AND (RC.IRN_AMOUNT > 0 OR DB.DMN_ADVANCE > 0)) "
+            sSQL += "        AND NOT EXISTS (SELECT 1 FROM IPRECEIPT RC "
+            sSQL += "          WHERE RC.DMC_SLNO = IPDATA.BMC_SLNO AND RC.PT_NO = IPDATA.PATIENTID "
+            sSQL += "          AND RC.IRN_CARD > 0 AND NVL(RC.IRC_CANCEL,'N') = 'N') "
+            sSQL += "        AND EXISTS (SELECT 1 FROM IPRECEIPT RC "
+            sSQL += "          WHERE RC.DMC_SLNO = IPDATA.BMC_SLNO AND RC.PT_NO = IPDATA.PATIENTID "
+            sSQL += "          AND RC.IRN_CHEQUE > 0 AND NVL(RC.IRC_CANCEL,'N') = 'N') "
             sSQL += "      GROUP BY "
             sSQL += "        CACC_DESC, "
             sSQL += "        BILLDATE, "
