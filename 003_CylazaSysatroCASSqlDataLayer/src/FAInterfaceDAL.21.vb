@@ -102,8 +102,8 @@ Partial Public Class FAInterfaceDAL
                                     ds.Load(dr)
                                 End Using
                                 If ds.Rows.Count > 0 Then
-                                    _bookType = ds(0).Item("cbook_type") & ""
-                                    _grpupToLedgr = ds(0).Item("nacc_code") & ""
+                                    _bookType = ds.Rows(0).Item("cbook_type") & ""
+                                    _grpupToLedgr = ds.Rows(0).Item("nacc_code") & ""
                                 End If
                                 If String.IsNullOrEmpty(_bookType) Then Throw New Exception("Book specified in the voucher is not valid. Voucher [" & idx & "] Ref [" & voucher.ReferenceNo & "]")
                                 If Not _bookType = "C" And Not _bookType = "B" Then Throw New Exception("Book specified in the voucher is not a Cash/Bank book. Voucher [" & idx & "] Ref [" & voucher.ReferenceNo & "]")
