@@ -37,6 +37,9 @@ Public Class FAInterfaceDAL
                     ' unique across the whole table, not per unit. An empty table gives 1 through
                     ' nvl. The read runs in the same transaction, so earlier inserts in this loop
                     ' are counted: with a maximum of 120, two new heads get 121 and 122.
+                    olecmd.CommandText = "LOCK TABLE acc_accounts IN EXCLUSIVE MODE"
+                    olecmd.Parameters.Clear()
+                    olecmd.ExecuteNonQuery()
                     strcmd = " Select nvl(max(nacc_code),0)+1 from acc_accounts"
                     olecmd.CommandText = strcmd
                     olecmd.Parameters.Clear()
@@ -201,7 +204,7 @@ Public Class FAInterfaceDAL
             Return _DtTallyAccounts
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " " & "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex)
-            If oleconn.State = ConnectionState.Open Then
+            If oleconn.State = ConnectionState.Open AndAlso _Transaction IsNot Nothing Then
                 _Transaction.Rollback()
             End If
             If ex.Message.IndexOf("ORA-") >= 0 Then
