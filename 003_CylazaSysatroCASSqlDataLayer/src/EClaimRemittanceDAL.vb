@@ -619,9 +619,9 @@ Public Class EClaimRemittanceDAL
         objDbCommand.Transaction = objDbtransaction
         Try
             If hosCode = "Y" Then
-                sSql = "Select Count(*) Count From EclaimRemitance where Upper(Trim(Filename))='" & _EclaimRemitanceLoadxmlDto.txtfilename.ToUpper() & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & _EclaimRemitanceLoadxmlDto.Ttansdate & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & _EclaimRemitanceLoadxmlDto.SenderID & "' and mh_code= '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
+                sSql = "Select Count(*) Count From EclaimRemitance where Upper(Trim(Filename))='" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename.ToUpper()) & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & SqlText(_EclaimRemitanceLoadxmlDto.Ttansdate) & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & SqlText(_EclaimRemitanceLoadxmlDto.SenderID) & "' and mh_code= '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
             Else
-                sSql = "Select Count(*) Count From EclaimRemitance where Upper(Trim(Filename))='" & _EclaimRemitanceLoadxmlDto.txtfilename.ToUpper() & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & _EclaimRemitanceLoadxmlDto.Ttansdate & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & _EclaimRemitanceLoadxmlDto.SenderID & "' "
+                sSql = "Select Count(*) Count From EclaimRemitance where Upper(Trim(Filename))='" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename.ToUpper()) & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & SqlText(_EclaimRemitanceLoadxmlDto.Ttansdate) & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & SqlText(_EclaimRemitanceLoadxmlDto.SenderID) & "' "
 
             End If
             objDbCommand.CommandText = sSql
@@ -661,9 +661,9 @@ Public Class EClaimRemittanceDAL
                 sSql = "Insert into EclaimRemitance (REM_NO,SENDERID,FILENAME,Trans_Date,Rec_Count,ERC_UScode,MH_CODE) "
                 sSql = sSql & "Values  ("
                 sSql = sSql & RemitNo & ","
-                sSql = sSql & "'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','"
-                sSql = sSql & _EclaimRemitanceLoadxmlDto.txtfilename & "',"
-                sSql = sSql & "To_date('" & Submitdate & "','dd/MM/yyyy hh24:mi:ss'),"
+                sSql = sSql & "'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','"
+                sSql = sSql & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "',"
+                sSql = sSql & "To_date('" & SqlText(Submitdate) & "','dd/MM/yyyy hh24:mi:ss'),"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.RecordCount & ",'"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.UserID & "','"
                 sSql = sSql & System.Web.HttpContext.Current.Session("hoCode") & "')"
@@ -671,9 +671,9 @@ Public Class EClaimRemittanceDAL
                 sSql = "Insert into EclaimRemitance (REM_NO,SENDERID,FILENAME,Trans_Date,Rec_Count,ERC_UScode) "
                 sSql = sSql & "Values  ("
                 sSql = sSql & RemitNo & ","
-                sSql = sSql & "'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','"
-                sSql = sSql & _EclaimRemitanceLoadxmlDto.txtfilename & "',"
-                sSql = sSql & "To_date('" & Submitdate & "','dd/MM/yyyy hh24:mi:ss'),"
+                sSql = sSql & "'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','"
+                sSql = sSql & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "',"
+                sSql = sSql & "To_date('" & SqlText(Submitdate) & "','dd/MM/yyyy hh24:mi:ss'),"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.RecordCount & ",'"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.UserID & "')"
             End If
@@ -724,6 +724,10 @@ Public Class EClaimRemittanceDAL
                     Else
                         refbillno = billsplit(2) & mdmNo
                     End If
+                    refbillno = SqlText(refbillno)
+                    hosid2 = SqlText(hosid2)
+                    mdmNo = SqlText(mdmNo)
+                    mBillno = SqlText(mBillno)
 
                     refbillno = refbillno.Replace(vbCrLf, "")
 
@@ -804,9 +808,9 @@ Public Class EClaimRemittanceDAL
                         If Not rem_no = mdmNo Then
                             UnProcessedstr = 0
                             If hosCode = "Y" Then
-                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMAST  where billno= '" & Trim(refbillno) & "' and MODULE='" & stype & "' and mh_code='" & System.Web.HttpContext.Current.Session("hoCode") & "'"
+                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMAST  where billno= '" & Trim(refbillno) & "' and MODULE='" & SqlText(stype) & "' and mh_code='" & System.Web.HttpContext.Current.Session("hoCode") & "'"
                             Else
-                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMAST  where billno= '" & Trim(refbillno) & "' and MODULE='" & stype & "' "
+                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMAST  where billno= '" & Trim(refbillno) & "' and MODULE='" & SqlText(stype) & "' "
                             End If
 
                             objDbCommand.CommandText = sSql
@@ -1071,10 +1075,10 @@ Public Class EClaimRemittanceDAL
             sSql = "Insert into Remittancelog (REM_NO,SENDERID,FILEID,FILENAME,Trans_Date,Rec_Count,RLC_UScode,RLC_DOWNLOADSTATUS,RLC_REASON,MH_CODE) "
             sSql = sSql & "Values  ("
             sSql = sSql & RemitNo & ","
-            sSql = sSql & "'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','"
+            sSql = sSql & "'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','"
             sSql = sSql & _EclaimRemitanceLoadxmlDto.FileID & "','"
-            sSql = sSql & _EclaimRemitanceLoadxmlDto.txtfilename & "',"
-            sSql = sSql & "To_date('" & Submitdate & "','dd/MM/yyyy hh24:mi:ss'),"
+            sSql = sSql & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "',"
+            sSql = sSql & "To_date('" & SqlText(Submitdate) & "','dd/MM/yyyy hh24:mi:ss'),"
             sSql = sSql & _EclaimRemitanceLoadxmlDto.RecordCount & ",'"
             sSql = sSql & _EclaimRemitanceLoadxmlDto.UserID & "','"
             sSql = sSql & Proclaimval & "','"
@@ -1296,17 +1300,17 @@ Public Class EClaimRemittanceDAL
 
                         '-----------------------------
                         If filehoc = System.Web.HttpContext.Current.Session("hoCode") Then
-                            refbillno = billsplit(2) & billsplit(3)
+                            refbillno = billsplit(2) & mdmNo
                             hosid2 = ""
                         Else
-                            refbillno = System.Web.HttpContext.Current.Session("hoCode") & billsplit(2).Substring(2, 2) & billsplit(3)
-                            hosid2 = billsplit(2) & billsplit(3)
+                            refbillno = System.Web.HttpContext.Current.Session("hoCode") & billsplit(2).Substring(2, 2) & mdmNo
+                            hosid2 = billsplit(2) & mdmNo
                             mBillno = refbillno.Substring(0, 4)
                         End If
 
 
                     Else
-                        refbillno = billsplit(2) & billsplit(3)
+                        refbillno = billsplit(2) & mdmNo
                     End If
 
                     refbillno = refbillno.Replace(vbCrLf, "")
@@ -1755,5 +1759,9 @@ Public Class EClaimRemittanceDAL
             objDbConnection.Dispose()
 
         End Try
+    End Function
+    Private Function SqlText(ByVal sValue As String) As String
+        If sValue Is Nothing Then Return ""
+        Return sValue.Replace("'", "''")
     End Function
 End Class
