@@ -107,7 +107,7 @@ Public Class EMRAppDAL
                     sSql = sSql & "and C.us_code='" & sUserCode.Replace("'", "''") & "'  "
                 End If
 
-                sSql = sSql & " order by A.doc_name ) where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+                sSql = sSql & " order by A.doc_name ) where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             Else
                 sSql = "Select * from ("
                 sSql = sSql & " Select A.doc_name,a.do_code,A.doc_qual Qualification,  "
@@ -170,7 +170,7 @@ Public Class EMRAppDAL
                     sSql = sSql & "and upper(a.NSC_DESC) like '%" & sSearchTerm.ToUpper.Replace("'", "''") & "%' "
                 End If
                 sSql = sSql & "and A.NSC_STATUS='Y'   "
-                sSql = sSql & " order by A.NSC_DESC )  where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+                sSql = sSql & " order by A.NSC_DESC )  where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             Else
                 sSql = " Select * from ( "
                 sSql = sSql & "Select A.NSC_DESC,a.NS_CODE,   "
@@ -335,7 +335,7 @@ Public Class EMRAppDAL
                 sSql = sSql & " and  D.GRP_KEY in ( Select GRP_KEY from userclinics where us_code='" & UserCode.Replace("'", "''") & "' and MH_CODE='" & HospitalCode.Replace("'", "''") & "')"
             End If
             sSql = sSql & "  order by b.Nmenu_order,b.Nmain_menu,a.Nmenu_order,A.NSUBMENU_NAME "
-            sSql = sSql & " ) where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+            sSql = sSql & " ) where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             SqlCommand.CommandText = sSql
             Using SqlDataReader = SqlCommand.ExecuteReader
                 objDataTable.Load(SqlDataReader)
@@ -429,9 +429,9 @@ Public Class EMRAppDAL
                 Case Else
                     strOrderBy = strGroupBy & "IPADMISS.IPD_DATE,IPADMISS.PTC_PTNAME"
             End Select
-            sSql = "Select * from ("
+            sSql = "Select * from (Select row_number() over( order by " & strOrderBy.Replace("doctor.Doc_Name", "Doc_Name").Replace("department.DPC_DESC", "DPC_DESC").Replace("NURSTATION.Nsc_Desc", "Nurstation").Replace("pattype.PTC_DESC", "PTC_DESC").Replace("IPADMISS.IPD_DATE", "IPD_DATE").Replace("IPADMISS.PTC_PTNAME", "ptname").Replace("IPADMISS.ptc_ptname", "ptname") & " ) RowNumber, U.* from ("
             If admitPatient = True Or dischargedPatient = True Then
-                sSql &= "SELECT row_number() over( order by " & strOrderBy & " ) RowNumber,IPADMISS.ip_no, "
+                sSql &= "SELECT IPADMISS.ip_no, "
                 sSql &= "       IPADMISS.pt_no, "
                 sSql &= "       IPADMISS.do_code Docode, "
                 sSql &= "       IPADMISS.IPD_DATE, "
@@ -497,7 +497,7 @@ Public Class EMRAppDAL
                     sSql &= "   And NURSTATION.ns_code in ('" & sNsCodes & "') "
                 End If
                 If Not String.IsNullOrEmpty(sDpCodes) = True Then
-                    sSql &= "   And specialty.dp_code in ('" & sDpCodes & "') "
+                    sSql &= "   And speciality.dp_code in ('" & sDpCodes & "') "
                 End If
                 If Not String.IsNullOrEmpty(sPtCodes) = True Then
                     sSql &= "   And Patient.pt_code in ('" & sPtCodes & "') "
@@ -527,7 +527,7 @@ Public Class EMRAppDAL
                 sSql = sSql & "UNION ALL "
             End If
             If refPatient = True Then
-                sSql &= "SELECT row_number() over( order by " & strOrderBy & " ) RowNumber,IPADMISS.ip_no, "
+                sSql &= "SELECT IPADMISS.ip_no, "
                 sSql &= "       IPADMISS.pt_no, "
                 sSql &= "       IPADMISS.do_code Docode, "
                 sSql &= "       IPADMISS.IPD_DATE, "
@@ -581,7 +581,7 @@ Public Class EMRAppDAL
                 If Dishours <> 0 Then
                     sSql &= "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.AddHours(-Dishours).ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss am')  "
                 Else
-                    sSql &= "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')"
+                    sSql &= "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')  "
                 End If
                 sSql &= "        AND Doctor.sp_code = speciality.sp_code "
                 sSql &= "        AND speciality.dp_code = department.dp_code "
@@ -615,7 +615,7 @@ Public Class EMRAppDAL
                 End If
                 ' CROSSVISIT'S PATIENT
                 sSql = sSql & "UNION ALL "
-                sSql &= "SELECT row_number() over( order by " & strOrderBy & " ) RowNumber, PATCROSSVISIT.ip_no, "
+                sSql &= "SELECT PATCROSSVISIT.ip_no, "
                 sSql &= "       IPADMISS.pt_no, "
                 sSql &= "       IPADMISS.do_code Docode, "
                 sSql &= "       IPADMISS.IPD_DATE, "
@@ -703,7 +703,7 @@ Public Class EMRAppDAL
                     sSql &= "   AND ipadmiss.INS_SLNO IN ('" & InsCode & "') "
                 End If
             End If
-            sSql = sSql & " )"
+            sSql = sSql & " ) U )"
             If ListCount = -1 And PageNumber = -1 Then
                 sSql = sSql & " "
             Else
@@ -752,6 +752,9 @@ Public Class EMRAppDAL
             sSql = sSql & "EM_Code AS UseCode,USERS.USC_NAME AS UseName,NTC_ACTIONPLAN AS Planof_Action,ip_no "
             sSql = sSql & " FROM PATNURSNOTES,USERS "
             sSql = sSql & " WHERE IP_NO='" & IpNo.Replace("'", "''") & "' "
+            If Not String.IsNullOrEmpty(sSearchTerm) Then
+                sSql = sSql & " And lower(NTC_DESC) like '%" & sSearchTerm.Replace("'", "''").ToLower & "%' "
+            End If
             sSql = sSql & " AND PATNURSNOTES.EM_Code=USERS.US_CODE(+) ORDER BY NTD_DATE DESC"
             sSql = sSql & " ) where  RowNumber between " & (PageNumber - 1) * ListCount + 1 & "   and " & PageNumber * ListCount
             SqlCommand.CommandText = sSql
@@ -958,14 +961,14 @@ Public Class EMRAppDAL
             sSql += "  , PDESC.clinicalproccode as clinicalproccode,PDESC.PDC_REPTYPE REPORTTYPE,nvl(PDESC.PDN_REPEATDURATION,0) Duration,'N' Template, "
             sSql += "   '' CoCode , nvl(PGRP.pgc_OrderChecklist,'N') pgc_OrderChecklist,nvl(PGRP.pgc_checklistmandat,'N') pgc_checklistmandat "
             sSql += "   , ( SELECT (nvl(SCN_IPRATE,0) - ( ( nvl(SCN_DISCOUNTPER,0) * NVL (SCN_IPRATE, 0)) / 100))  "
-            sSql += "   FROM schemeip,PRODESCRIPTION  WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "'  "
+            sSql += "   FROM schemeip  WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "'  "
             sSql += "    AND schemeip.pd_code =  PRODESCRIPTION.PD_CODE AND nvl(sc_status,'N')='Y' AND NVL(scc_MHCODE,'" & hospitalCode.Replace("'", "''") & "')='" & hospitalCode.Replace("'", "''") & "')iprate "
-            sSql += "  ,( SELECT NVL (SC_APPROVALREQ, 'N') FROM  schemeip,PRODESCRIPTION WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "'  "
+            sSql += "  ,( SELECT NVL (SC_APPROVALREQ, 'N') FROM  schemeip WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "'  "
             sSql += "   AND schemeip.pd_code =  PRODESCRIPTION.PD_CODE AND nvl(sc_status,'N')='Y' AND NVL(scc_MHCODE,'" & hospitalCode.Replace("'", "''") & "')='" & hospitalCode.Replace("'", "''") & "')ipApproved "
-            sSql += "    ,( SELECT schemeip.pd_code   FROM schemeip,PRODESCRIPTION  WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "' "
+            sSql += "    ,( SELECT schemeip.pd_code   FROM schemeip  WHERE sc_code = '" & SchemeCode.Replace("'", "''") & "' AND rc_code = '" & RoomCode.Replace("'", "''") & "' "
             sSql += "    AND schemeip.pd_code =  PRODESCRIPTION.PD_CODE  "
             sSql += "   and nvl(schemeip.sc_status,'N')='Y' AND NVL(scc_MHCODE,'" & hospitalCode.Replace("'", "''") & "')='" & hospitalCode.Replace("'", "''") & "') IpSchemeCovered "
-            sSql += "   ,(Select (nvl(PRDESCDETL.PDN_AMOUNT, 0)-(NVL(PRDESCDETL.PDN_DISCAMOUNT,0)))   FROM PRDESCDETL,PRODESCRIPTION  "
+            sSql += "   ,(Select (nvl(PRDESCDETL.PDN_AMOUNT, 0)-(NVL(PRDESCDETL.PDN_DISCAMOUNT,0)))   FROM PRDESCDETL  "
             sSql += "   WHERE RC_CODE = ''  AND PRDESCDETL.PD_CODE= PRODESCRIPTION.PD_CODE AND nvl(PRDESCDETL.PDC_MHCODE,'" & hospitalCode.Replace("'", "''") & "')='" & hospitalCode.Replace("'", "''") & "') PDNRATE "
             sSql += "   , '' SchemeCode,'N' ApprovalRequired,'N' Scheme,0 Rate,'' RCCode  "
             sSql += "   , Decode(Nvl(Pickupcontainers.Ppc_Color,'N'),'N',Prodescription.Ppc_Code,       "
@@ -1618,8 +1621,10 @@ Public Class EMRAppDAL
                 sSql = sSql & "         AND SCHEMEDETl.PD_CODE(+) = VW_PRODESCRIPTION.PD_CODE "
                 sSql = sSql & "         AND SCHEMEDETl.SC_CODE = '" & ScCode.Trim.Replace("'", "''") & "' "
                 sSql = sSql & "         AND SCHEMEIP.SCC_mhCODE(+) = '" & Hoc_Code.Trim.Replace("'", "''") & "' "
-                sSql = sSql & "         AND NVL (SCHEMEIP.SC_STATUS, 'Y') = 'Y' "
-                sSql = sSql & "         AND SCHEMEIP.RC_CODE = '" & RcCode.Trim.Replace("'", "''") & "' "
+                sSql = sSql & "         AND SCHEMEIP.PD_CODE(+) = VW_PRODESCRIPTION.PD_CODE "
+                sSql = sSql & "         AND SCHEMEIP.SC_CODE(+) = '" & ScCode.Trim.Replace("'", "''") & "' "
+                sSql = sSql & "         AND NVL (SCHEMEIP.SC_STATUS(+), 'Y') = 'Y' "
+                sSql = sSql & "         AND SCHEMEIP.RC_CODE(+) = '" & RcCode.Trim.Replace("'", "''") & "' "
                 sSql = sSql & "  AND (NVL (VW_PRODESCRIPTION.PDC_RESULTENTRY, 'N') = 'N')"
                 sSql = sSql & "ORDER BY DECODE (NVL (SCHEMEDETl.SCHEME_DESC, '0'), "
                 sSql = sSql & "                 '0', VW_PRODESCRIPTION.PDC_DESC, "
@@ -1703,7 +1708,7 @@ Public Class EMRAppDAL
 
                 sSql = "   select * from ( SELECT  "
                 sSql = sSql & "   ROW_NUMBER ()  OVER (order by   instr(DECODE (NVL (SCHEMEDETl.SCHEME_DESC, '0'), '0',  "
-                sSql = sSql & "   VW_PRODESCRIPTION.PDC_DESC,  VW_PRODESCRIPTION.PDC_DESC) || VW_PRODESCRIPTION.PDC_ALIAS ,''  )  asc) as RowNumber , "
+                sSql = sSql & "   VW_PRODESCRIPTION.PDC_DESC,  VW_PRODESCRIPTION.PDC_DESC) || VW_PRODESCRIPTION.PDC_ALIAS ,'" & ProcedureName.ToUpper.Replace("'", "''") & "'  )  asc) as RowNumber , "
                 sSql = sSql & "   VW_PRODESCRIPTION.PD_CODE ProCode,   "
                 sSql = sSql & "         DECODE (NVL (SCHEMEDETl.SCHEME_DESC, '0'), "
                 sSql = sSql & "         '0', VW_PRODESCRIPTION.PDC_DESC, "
