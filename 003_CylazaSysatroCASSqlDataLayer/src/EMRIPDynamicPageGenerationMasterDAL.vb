@@ -1361,7 +1361,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
             For Each _dyn In _dynMstrList
                 _sqlcmd.Parameters.Clear()
                 Strsql = " UPDATE   " & _clinicalUser & "EMR_DATAMAST SET "
-                Strsql += " EDC_CONTROLSCRIPT = REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(EDC_CONTROLSCRIPT,'#' || ?,'#' || ?),'#divLabel' || ?,'#divLabel' || ?),'#divfor_' || ?,'#divfor_' || ?),'#TextAreaFor_' || ?,'#TextAreaFor_' || ?),'#TextBoxFor_' || ?,'#TextBoxFor_' || ?),'#chkForTextBox_' || ?,'#chkForTextBox_' || ?)  "
+                Strsql += " EDC_CONTROLSCRIPT = REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(EDC_CONTROLSCRIPT,'#' || ? || '([^0-9]|$)','#' || ? || '\1'),'#divLabel' || ? || '([^0-9]|$)','#divLabel' || ? || '\1'),'#divfor_' || ? || '([^0-9]|$)','#divfor_' || ? || '\1'),'#TextAreaFor_' || ? || '([^0-9]|$)','#TextAreaFor_' || ? || '\1'),'#TextBoxFor_' || ? || '([^0-9]|$)','#TextBoxFor_' || ? || '\1'),'#chkForTextBox_' || ? || '([^0-9]|$)','#chkForTextBox_' || ? || '\1')  "
                 ' The six pairs are added old first, then new, matching the '#' || old, '#' || new
                 ' order of each REPLACE in the text, because binding is positional.
                 For _ReplaceCount As Integer = 1 To 6
@@ -1449,10 +1449,10 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
                 ' Only the "WP" module gets a path without the leading "../".
                 If _ModuleCode = "WP" Then
                     Strsql += "?,"
-                    _sqlcmd.Parameters.AddWithValue("MenuUrl", "EMR/EMRIPDynamicPageGeneration.aspx?PageType=" & NewEDN_TYPE & "&Title=" & _dynMstrList(0).EdcRepKey & "&Module=" & _ModuleCode & "&PageAction=" & _PageAction & "&SingleUse=" & _SingleUse & "&Maximise=" & _MaximizeOnLoad & "&PageFor=" & _OPIP)
+                    _sqlcmd.Parameters.AddWithValue("MenuUrl", "EMR/EMRIPDynamicPageGeneration.aspx?PageType=" & NewEDN_TYPE & "&Title=" & HttpUtility.UrlEncode(_dynMstrList(0).EdcRepKey) & "&Module=" & _ModuleCode & "&PageAction=" & _PageAction & "&SingleUse=" & _SingleUse & "&Maximise=" & _MaximizeOnLoad & "&PageFor=" & _OPIP)
                 Else
                     Strsql += "?,"
-                    _sqlcmd.Parameters.AddWithValue("MenuUrl", "../EMR/EMRIPDynamicPageGeneration.aspx?PageType=" & NewEDN_TYPE & "&Title=" & _dynMstrList(0).EdcRepKey & "&Module=" & _ModuleCode & "&PageAction=" & _PageAction & "&SingleUse=" & _SingleUse & "&Maximise=" & _MaximizeOnLoad & "&PageFor=" & _OPIP)
+                    _sqlcmd.Parameters.AddWithValue("MenuUrl", "../EMR/EMRIPDynamicPageGeneration.aspx?PageType=" & NewEDN_TYPE & "&Title=" & HttpUtility.UrlEncode(_dynMstrList(0).EdcRepKey) & "&Module=" & _ModuleCode & "&PageAction=" & _PageAction & "&SingleUse=" & _SingleUse & "&Maximise=" & _MaximizeOnLoad & "&PageFor=" & _OPIP)
                 End If
 
                 Strsql += "99999)"
