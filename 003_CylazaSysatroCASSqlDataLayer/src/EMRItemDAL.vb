@@ -285,7 +285,7 @@ Public Class EMRItemDAL
             sSQL = sSQL & "  FROM REFDOCTOR WHERE DOC_STATUS='Y'"
 
             If sFilter <> "" Then
-                sSQL = sSQL & "  AND DOC_NAME LIKE '" & Replace(sFilter, "'", "''").Trim.ToUpper & " %' "
+                sSQL = sSQL & "  AND DOC_NAME LIKE '" & Replace(sFilter, "'", "''").Trim.ToUpper & "%' "
             End If
 
             cmd.CommandText = sSQL
@@ -1259,7 +1259,7 @@ Public Class EMRItemDAL
                 sSql = sSql & "  AND depwisetempmast.DP_CODE=?"
                 AddParameter(cmd, "DpCode", dpCode)
                 If bKeywordOnly Then
-                    sSql += " and Upper(TMC_KEYWORD ) "
+                    sSql += " and (Upper(TMC_KEYWORD ) "
                 Else
                     sSql += " and (upper(TMC_DESC || ' '|| TMC_KEYWORD ) "
                 End If
