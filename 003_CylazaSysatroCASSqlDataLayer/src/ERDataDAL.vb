@@ -34,6 +34,7 @@ Public Class ERDataDAL
                 objCmd.Parameters.AddWithValue("PT_NO", PatNo)
             End If
             If ERNSlno <> 0 Then
+                If Not ssql.EndsWith("WHERE ") Then ssql = ssql & " AND"
                 ssql = ssql & "  ERN_ERSLNO=" & CStr(ERNSlno) & ""
             End If
             ' Newest first, so row 0 is the latest entry.
@@ -210,6 +211,11 @@ Public Class ERDataDAL
                 Else
                     ' The next key is the highest existing one plus 1, e.g. 41 gives 42. An empty
                     ' table gives 1.
+                    ' The table is held until commit so that no other save reads the same highest key.
+                    ssql = "LOCK TABLE " & sClinicalUser & " ERENTRY IN EXCLUSIVE MODE"
+                    objCmd.Parameters.Clear()
+                    objCmd.CommandText = ssql
+                    objCmd.ExecuteNonQuery()
                     ssql = "SELECT NVL(MAX(ERN_ERSLNO),0)+1 ERSLNO   FROM " & sClinicalUser & " ERENTRY"
                     objCmd.Parameters.Clear()
                     objCmd.CommandText = ssql
@@ -266,23 +272,23 @@ Public Class ERDataDAL
                             For i As Integer = 0 To .lstAllergySymptoms.Count - 1
                                 ' An entry is inserted only when its doctor or triage value is
                                 ' non-zero. Values are bound as Double.
-                                If .lstAllergySymptoms(i).byDoctor <> 0 Or CBool(.lstAllergySymptoms(i).Triage) Then
+                                If Val(.lstAllergySymptoms(i).byDoctor & "") <> 0 Or Val(.lstAllergySymptoms(i).Triage & "") <> 0 Then
                                     ssql = " INSERT INTO " & sClinicalUser & "ERALLERGYVITALS (ERN_ERSLNO,ERC_DESC"
-                                    If .lstAllergySymptoms(i).Triage <> 0 Then
+                                    If Val(.lstAllergySymptoms(i).Triage & "") <> 0 Then
                                         ssql = ssql & ",ERN_TRIAGE"
                                     End If
-                                    If .lstAllergySymptoms(i).byDoctor <> 0 Then
+                                    If Val(.lstAllergySymptoms(i).byDoctor & "") <> 0 Then
                                         ssql = ssql & ",ERN_BYDOCTOR"
                                     End If
                                     ssql = ssql & ")"
                                     ssql = ssql & " VALUES(" & CStr(iERNSlno) & ",?"
                                     objCmd.Parameters.Clear()
                                     objCmd.Parameters.AddWithValue("ERC_DESC", .lstAllergySymptoms(i).ERDescription & "")
-                                    If .lstAllergySymptoms(i).Triage <> 0 Then
+                                    If Val(.lstAllergySymptoms(i).Triage & "") <> 0 Then
                                         ssql = ssql & ",?"
                                         objCmd.Parameters.AddWithValue("ERN_TRIAGE", CDbl(.lstAllergySymptoms(i).Triage))
                                     End If
-                                    If .lstAllergySymptoms(i).byDoctor <> 0 Then
+                                    If Val(.lstAllergySymptoms(i).byDoctor & "") <> 0 Then
                                         ssql = ssql & ",?"
                                         objCmd.Parameters.AddWithValue("ERN_BYDOCTOR", CDbl(.lstAllergySymptoms(i).byDoctor))
                                     End If
