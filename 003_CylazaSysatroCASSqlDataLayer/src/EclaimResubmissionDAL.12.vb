@@ -106,12 +106,14 @@ Partial Public Class EclaimResubmissionDAL
                              + "Icd_Code Orgicd_Code From Opbilldiagnosis,Icdscategory,Icdscodes Where Trim(Icdscodes.It_Code) = Trim(Icdscategory.It_Code (+)) And Trim(Opbilldiagnosis.Icd_Code) = Trim(Icdscodes.Ic_Code) And Modules = '" & Replace(_dto.Modules, "'", "''") & "' And Moduleslno = '" & Replace(_dto.sBillno, "'", "''") & "'"
                 End If
             End If
-            OdbCmd.Connection = OdbCon
-            OdbCmd.CommandText = sSql
-            Using OdbDtr = OdbCmd.ExecuteReader()
+            If Not sSql = "" Then
+                OdbCmd.Connection = OdbCon
+                OdbCmd.CommandText = sSql
+                Using OdbDtr = OdbCmd.ExecuteReader()
 
-                OdoDt.Load(OdbDtr)
-            End Using
+                    OdoDt.Load(OdbDtr)
+                End Using
+            End If
 
             OdbCon.Close()
 
@@ -159,12 +161,14 @@ Partial Public Class EclaimResubmissionDAL
                                + "Icd_Code Orgicd_Code From Opbilldiagnosis,Icdscategory,Icdscodes Where Trim(Icdscodes.It_Code) = Trim(Icdscategory.It_Code (+)) And Trim(Opbilldiagnosis.Icd_Code) = Trim(Icdscodes.Ic_Code) And Modules = '" & Replace(_dto.Modules, "'", "''") & "' And Moduleslno = '" & Replace(_dto.sBillno, "'", "''") & "'"
                 End If
             End If
-            OdbCmd.Connection = OdbCon
-            OdbCmd.CommandText = sSql
-            Using OdbDtr = OdbCmd.ExecuteReader()
+            If Not sSql = "" Then
+                OdbCmd.Connection = OdbCon
+                OdbCmd.CommandText = sSql
+                Using OdbDtr = OdbCmd.ExecuteReader()
 
-                OdoDt.Load(OdbDtr)
-            End Using
+                    OdoDt.Load(OdbDtr)
+                End Using
+            End If
 
             OdbCon.Close()
 
@@ -327,8 +331,10 @@ Partial Public Class EclaimResubmissionDAL
 
                 End Using
 
+                bRecordExists = OdoDt.Rows.Count > 0
                 If bRecordExists = False Then
                     OdbTrans.Rollback()
+                    Return False
                 End If
             End If
 
