@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
@@ -43,6 +44,24 @@ Public Class EMRIPDynamicPageGenerationMasterBLLTests
         Assert.Equal(0D, added("edn_active"))
         Assert.Equal("ADMN", added("edc_usercode"))
         Assert.Equal("I", added("emc_type"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportedFormKeepsItsControlNumbersInScriptsAndItsTitleInTheMenuLink()
+        TestDb.StartPage()
+        TestDb.Empty("emr_datamast", "webmenu", "submenu")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_desc, edc_repkey, emc_type) VALUES (5, 7, 'PageStartFor_7', 'PAIN & COMFORT', 'I'), (50, 7, 'PAIN SCORE', 'PAIN & COMFORT', 'I')")
+        Dim form As New List(Of EMRIPDynamicPageGenerationMasterDto) From {
+            New EMRIPDynamicPageGenerationMasterDto With {.EdnSlno = "5", .EdcDesc = "PageStartFor_7", .EdcRepKey = "PAIN & COMFORT", .EmcPageSetType = "I", .EdcControlScript = ""},
+            New EMRIPDynamicPageGenerationMasterDto With {.EdnSlno = "50", .EdnParentTSlno = "5", .EdcDesc = "PAIN SCORE", .EdcRepKey = "PAIN & COMFORT", .EmcPageSetType = "I",
+                .EdcControlScript = "$('#5').show(); $('#50').val(''); $('#divLabel50').hide();"}}
+
+        Dim newType = New EMRIPDynamicPageGenerationMasterBLL().ImportForm("I", form, SubMenuId:="3", _ModuleName:="IP")
+
+        Assert.Equal(8L, newType)
+        Assert.Equal("$('#51').show(); $('#52').val(''); $('#divLabel52').hide();", TestDb.Rows("SELECT edc_controlscript FROM emr_datamast WHERE edn_slno = 52").Rows(0)(0))
+        Dim link = CStr(TestDb.Rows("SELECT cmenu_url FROM webmenu").Rows(0)(0))
+        Assert.Equal("PAIN & COMFORT", System.Web.HttpUtility.ParseQueryString(link.Substring(link.IndexOf("?"c) + 1))("Title"))
     End Sub
 
 End Class
