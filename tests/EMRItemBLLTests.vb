@@ -46,4 +46,28 @@ Public Class EMRItemBLLTests
         Assert.Equal("7", TestDb.Rows("SELECT vsc_followup FROM visitdetl WHERE vsc_slno = 'V0001'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RequestDoctorSearchFindsNamesStartingWithTheTypedText()
+        TestDb.StartPage()
+        TestDb.Empty("refdoctor")
+        TestDb.Exec("INSERT INTO refdoctor (do_code, doc_name, doc_status) VALUES ('R01', 'ANIL KUMAR', 'Y'), ('R02', 'ANITHA', 'Y'), ('R03', 'SUNIL', 'Y')")
+
+        Dim found As DataTable = New EMRItemBLL().GetRequestDoctor("ani")
+
+        Assert.Equal({"R01", "R02"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).OrderBy(Function(c) c).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DepartmentTemplateSearchByKeywordOnlyFindsTheTemplate()
+        TestDb.StartPage()
+        TestDb.Empty("templatemast", "depwisetempmast")
+        TestDb.Exec("INSERT INTO templatemast (tmn_slno, tmc_desc, tmc_keyword, tmc_status, tmc_type) VALUES (1, 'CHEST PAIN ON EXERTION', 'CARDIAC', 'Y', 'C'), (2, 'HEADACHE', 'NEURO', 'Y', 'C')")
+        TestDb.Exec("INSERT INTO depwisetempmast (dp_code, tmn_slno) VALUES ('01', 1), ('01', 2)")
+
+        Dim found As DataTable = New EMRItemBLL().GetTemplates("C", "card", "01", "", True)
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal(1D, found.Rows(0)("TMN_SLNO"))
+    End Sub
+
 End Class
