@@ -51,4 +51,34 @@ Public Class ERDataBLLTests
         Assert.Equal(DBNull.Value, vitals.Rows(0)("ERN_TRIAGE"))
     End Sub
 
+    <Fact>
+    Public Sub NewNoteWithABlankVitalValueIsSaved()
+        TestDb.StartPage()
+        TestDb.Empty("erentry", "erallergyvitals", "oppatientconsult", "visitmast", "visitdetl", "doctor", "users", "salutation")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date) VALUES ('V0001', 'P0001', localtimestamp)")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code, vsc_status) VALUES ('V0001', 'P0001', 'D001', localtimestamp, '01', 'C')")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, vsc_slno, pt_no, do_code, vsd_date, opc_mhcode, us_code) VALUES (5, 'V0001', 'P0001', 'D001', localtimestamp, '01', 'ADMN')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+
+        Dim saved = New ERDataBLL().Save(Note("ASPIRIN", New ERAllergySymptomsDTO With {.ERDescription = "PULSE", .Triage = "", .byDoctor = "96"}), New OpConsultDto, "WE")
+        Dim vitals As DataTable = New ERDataBLL().GetERAllergyData(1)
+
+        Assert.True(saved)
+        Assert.Equal(1, vitals.Rows.Count)
+        Assert.Equal(96D, vitals.Rows(0)("ERN_BYDOCTOR"))
+        Assert.Equal(DBNull.Value, vitals.Rows(0)("ERN_TRIAGE"))
+    End Sub
+
+    <Fact>
+    Public Sub VisitNoteIsReadByItsNumber()
+        TestDb.StartPage()
+        TestDb.Empty("erentry")
+        TestDb.Exec("INSERT INTO erentry (ern_erslno, vsc_slno, pt_no, do_code, erc_treatment, erd_createdate) VALUES (8, 'V0001', 'P0001', 'D001', 'ORS', localtimestamp), (9, 'V0001', 'P0001', 'D001', 'ASPIRIN', localtimestamp)")
+
+        Dim entry As DataTable = New ERDataBLL().GetERData("V0001", "P0001", "D001", 8)
+
+        Assert.Equal(1, entry.Rows.Count)
+        Assert.Equal("ORS", entry.Rows(0)("ERC_TREATMENT"))
+    End Sub
+
 End Class
