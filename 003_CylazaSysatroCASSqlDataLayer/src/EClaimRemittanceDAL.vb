@@ -964,20 +964,20 @@ Public Class EClaimRemittanceDAL
 
                             If hosCode = "Y" Then
                                 sSql = "insert into ECLAIMDENIALMAST(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim,MH_CODE,ecc_xmlBillno  ) " _
-                                 & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
-                                 & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
+                                 & "values('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) _
+                                 & "','" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "'," _
                                  & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
+                                 & RemitNo & "," & UnProcessedstr & ",'" & SqlText(Trim(stype)) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "') "
 
                             Else
                                 sSql = "insert into ECLAIMDENIALMAST(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim ) " _
-                              & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
-                              & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
+                              & "values('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) _
+                              & "','" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "'," _
                               & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                               & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
+                              & RemitNo & "," & UnProcessedstr & ",'" & SqlText(Trim(stype)) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
 
                             End If
 
@@ -994,18 +994,18 @@ Public Class EClaimRemittanceDAL
                             mpatname = mpatname.Replace("'", "")
                             If hosCode = "Y" Then
                                 sSql = "insert into eClaimFullypaid(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno,MH_CODE,efc_xmlBillno  )" _
-                                 & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values ('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                 & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
-                                 & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
-                                 & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
+                                 & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(mpatno) & "'," _
+                                 & Val(strnetamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
+                                 & Trim(pocode) & "','" & SqlText(Trim(firstpart)) & "','" & runnoflag & "','" & SqlText(sfilesubid) & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into eClaimFullypaid(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno )" _
-                                 & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values ('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), '" _
-                                 & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
-                                 & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
-                                 & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "')"
+                                 & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(mpatno) & "'," _
+                                 & Val(strnetamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
+                                 & Trim(pocode) & "','" & SqlText(Trim(firstpart)) & "','" & runnoflag & "','" & SqlText(sfilesubid) & "')"
                             End If
                             objDbCommand.CommandText = sSql
                             objDbCommand.ExecuteNonQuery()
@@ -1021,7 +1021,7 @@ Public Class EClaimRemittanceDAL
                                     Dim strdeduct As String
                                     strdeduct = Val(Netamt) - Val(copayamt)
 
-                                    If strdeduct > Netamt Then
+                                    If Val(strdeduct) > Val(Netamt) Then
                                         Netamt = Math.Abs(Val(Netamt))
                                     Else
                                         Netamt = Val(Netamt) - Val(copayamt)
@@ -1048,19 +1048,19 @@ Public Class EClaimRemittanceDAL
                             If hosCode = "Y" Then
                                 sSql = "insert into ECLAIMDENIAL(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                  & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno,MH_CODE,edc_xmlBillno )" _
-                                 & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values (" & Sserialno & ",'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                 & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
-                                 & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
-                                 & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
+                                 & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(Trim(DenialCode)) & "','" & SqlText(Trim(mpatno)) & "'," _
+                                 & Netamt & "," & Val(copayamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
+                                 & "'" & Trim(pocode) & "', '" & SqlText(Trim(firstpart)) & "'," & correctionamt & ",'" & runnoflag & "','" & SqlText(sfilesubid) & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into ECLAIMDENIAL(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                      & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno)" _
-                                     & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                     & "values (" & Sserialno & ",'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                      & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                     & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
-                                     & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
-                                     & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "')"
+                                     & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(Trim(DenialCode)) & "','" & SqlText(Trim(mpatno)) & "'," _
+                                     & Netamt & "," & Val(copayamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
+                                     & "'" & Trim(pocode) & "', '" & SqlText(Trim(firstpart)) & "'," & correctionamt & ",'" & runnoflag & "','" & SqlText(sfilesubid) & "')"
                             End If
                             objDbCommand.CommandText = sSql
                             objDbCommand.ExecuteNonQuery()
@@ -1072,6 +1072,7 @@ Public Class EClaimRemittanceDAL
             Next
 
             '----------------------------------------------------------------------------------------------
+            Proclaimval = "Success"
             sSql = "Insert into Remittancelog (REM_NO,SENDERID,FILEID,FILENAME,Trans_Date,Rec_Count,RLC_UScode,RLC_DOWNLOADSTATUS,RLC_REASON,MH_CODE) "
             sSql = sSql & "Values  ("
             sSql = sSql & RemitNo & ","
