@@ -1207,9 +1207,9 @@ Public Class EClaimRemittanceDAL
         objDbCommand.Transaction = objDbtransaction
         Try
             If hosCode = "Y" Then
-                sSql = "Select Count(*) Count From EclaimRemitancedummy where Upper(Trim(Filename))='" & _EclaimRemitanceLoadxmlDto.txtfilename.ToUpper() & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & _EclaimRemitanceLoadxmlDto.Ttansdate & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & _EclaimRemitanceLoadxmlDto.SenderID & "' and mh_code= '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
+                sSql = "Select Count(*) Count From EclaimRemitancedummy where Upper(Trim(Filename))='" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename.ToUpper()) & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & SqlText(_EclaimRemitanceLoadxmlDto.Ttansdate) & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & SqlText(_EclaimRemitanceLoadxmlDto.SenderID) & "' and mh_code= '" & System.Web.HttpContext.Current.Session("hoCode") & "' "
             Else
-                sSql = "Select Count(*) Count From EclaimRemitancedummy where Upper(Trim(Filename))='" & _EclaimRemitanceLoadxmlDto.txtfilename.ToUpper() & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & _EclaimRemitanceLoadxmlDto.Ttansdate & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & _EclaimRemitanceLoadxmlDto.SenderID & "' "
+                sSql = "Select Count(*) Count From EclaimRemitancedummy where Upper(Trim(Filename))='" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename.ToUpper()) & "' and  REC_COUNT = " & _EclaimRemitanceLoadxmlDto.RecordCount & " and  TRANS_DATE =  To_Date('" & SqlText(_EclaimRemitanceLoadxmlDto.Ttansdate) & "','dd/MM/yyyy hh24:mi ') and  SENDERID = '" & SqlText(_EclaimRemitanceLoadxmlDto.SenderID) & "' "
 
             End If
             objDbCommand.CommandText = sSql
@@ -1250,9 +1250,9 @@ Public Class EClaimRemittanceDAL
                 sSql = "Insert into EclaimRemitancedummy (REM_NO,SENDERID,FILENAME,Trans_Date,Rec_Count,ERC_UScode,MH_CODE) "
                 sSql = sSql & "Values  ("
                 sSql = sSql & RemitNo & ","
-                sSql = sSql & "'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','"
-                sSql = sSql & _EclaimRemitanceLoadxmlDto.txtfilename & "',"
-                sSql = sSql & "To_date('" & Submitdate & "','dd/MM/yyyy hh24:mi:ss'),"
+                sSql = sSql & "'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','"
+                sSql = sSql & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "',"
+                sSql = sSql & "To_date('" & SqlText(Submitdate) & "','dd/MM/yyyy hh24:mi:ss'),"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.RecordCount & ",'"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.UserID & "','"
                 sSql = sSql & System.Web.HttpContext.Current.Session("hoCode") & "')"
@@ -1260,9 +1260,9 @@ Public Class EClaimRemittanceDAL
                 sSql = "Insert into EclaimRemitancedummy (REM_NO,SENDERID,FILENAME,Trans_Date,Rec_Count,ERC_UScode) "
                 sSql = sSql & "Values  ("
                 sSql = sSql & RemitNo & ","
-                sSql = sSql & "'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','"
-                sSql = sSql & _EclaimRemitanceLoadxmlDto.txtfilename & "',"
-                sSql = sSql & "To_date('" & Submitdate & "','dd/MM/yyyy hh24:mi:ss'),"
+                sSql = sSql & "'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','"
+                sSql = sSql & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "',"
+                sSql = sSql & "To_date('" & SqlText(Submitdate) & "','dd/MM/yyyy hh24:mi:ss'),"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.RecordCount & ",'"
                 sSql = sSql & _EclaimRemitanceLoadxmlDto.UserID & "')"
             End If
@@ -1313,6 +1313,10 @@ Public Class EClaimRemittanceDAL
                     Else
                         refbillno = billsplit(2) & mdmNo
                     End If
+                    refbillno = SqlText(refbillno)
+                    hosid2 = SqlText(hosid2)
+                    mdmNo = SqlText(mdmNo)
+                    mBillno = SqlText(mBillno)
 
                     refbillno = refbillno.Replace(vbCrLf, "")
 
@@ -1393,9 +1397,9 @@ Public Class EClaimRemittanceDAL
                         If Not rem_no = mdmNo Then
                             UnProcessedstr = 0
                             If hosCode = "Y" Then
-                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMASTDUMMY  where billno= '" & Trim(refbillno) & "' and MODULE='" & stype & "' and mh_code='" & System.Web.HttpContext.Current.Session("hoCode") & "'"
+                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMASTDUMMY  where billno= '" & Trim(refbillno) & "' and MODULE='" & SqlText(stype) & "' and mh_code='" & System.Web.HttpContext.Current.Session("hoCode") & "'"
                             Else
-                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMASTDUMMY  where billno= '" & Trim(refbillno) & "' and MODULE='" & stype & "' "
+                                sSql = "Select  Count(BILLNO) subcount  from   ECLAIMDENIALMASTDUMMY  where billno= '" & Trim(refbillno) & "' and MODULE='" & SqlText(stype) & "' "
                             End If
 
                             objDbCommand.CommandText = sSql
@@ -1549,20 +1553,20 @@ Public Class EClaimRemittanceDAL
 
                             If hosCode = "Y" Then
                                 sSql = "insert into ECLAIMDENIALMASTDUMMY(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim,MH_CODE,ecc_xmlBillno  ) " _
-                                 & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
-                                 & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
+                                 & "values('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) _
+                                 & "','" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "'," _
                                  & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                                 & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
+                                 & RemitNo & "," & UnProcessedstr & ",'" & SqlText(Trim(stype)) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                                  & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "') "
 
                             Else
                                 sSql = "insert into ECLAIMDENIALMASTDUMMY(SENDERID,Filename,SUBMISSIONDATE,billno,REM_NO,INSSUBNO,MODULE,paydate,ECC_TopUpClaim ) " _
-                              & "values('" & _EclaimRemitanceLoadxmlDto.txtsenderID _
-                              & "','" & _EclaimRemitanceLoadxmlDto.txtfilename & "'," _
+                              & "values('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) _
+                              & "','" & SqlText(_EclaimRemitanceLoadxmlDto.txtfilename) & "'," _
                               & "To_date('" & System.DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) _
                               & "','dd/MM/yyyy hh:mi:ss AM'),'" & Trim(refbillno) & "'," _
-                              & RemitNo & "," & UnProcessedstr & ",'" & Trim(stype) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
+                              & RemitNo & "," & UnProcessedstr & ",'" & SqlText(Trim(stype)) & "',To_date('" & dpayDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),'" & runnoflag & "') "
 
                             End If
 
@@ -1579,18 +1583,18 @@ Public Class EClaimRemittanceDAL
                             mpatname = mpatname.Replace("'", "")
                             If hosCode = "Y" Then
                                 sSql = "insert into eClaimFullypaiddummy(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno,MH_CODE,efc_xmlBillno  )" _
-                                 & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values ('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                 & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
-                                 & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
-                                 & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
+                                 & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(mpatno) & "'," _
+                                 & Val(strnetamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
+                                 & Trim(pocode) & "','" & SqlText(Trim(firstpart)) & "','" & runnoflag & "','" & SqlText(sfilesubid) & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into eClaimFullypaiddummy(SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,IDPAYER,NETAMOUNT,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo,Po_code,Activityid,ECC_TopUpClaim,EFC_Activityno )" _
-                                 & "values ('" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values ('" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), '" _
-                                 & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & mpatno & "'," _
-                                 & strnetamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
-                                 & Trim(pocode) & "','" & Trim(firstpart) & "','" & runnoflag & "','" & sfilesubid & "')"
+                                 & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(mpatno) & "'," _
+                                 & Val(strnetamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & ",'" _
+                                 & Trim(pocode) & "','" & SqlText(Trim(firstpart)) & "','" & runnoflag & "','" & SqlText(sfilesubid) & "')"
                             End If
                             objDbCommand.CommandText = sSql
                             objDbCommand.ExecuteNonQuery()
@@ -1606,7 +1610,7 @@ Public Class EClaimRemittanceDAL
                                     Dim strdeduct As String
                                     strdeduct = Val(Netamt) - Val(copayamt)
 
-                                    If strdeduct > Netamt Then
+                                    If Val(strdeduct) > Val(Netamt) Then
                                         Netamt = Math.Abs(Val(Netamt))
                                     Else
                                         Netamt = Val(Netamt) - Val(copayamt)
@@ -1633,19 +1637,19 @@ Public Class EClaimRemittanceDAL
                             If hosCode = "Y" Then
                                 sSql = "insert into ECLAIMDENIALDUMMY(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                  & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno,MH_CODE,edc_xmlBillno )" _
-                                 & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                 & "values (" & Sserialno & ",'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                  & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                 & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
-                                 & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
-                                 & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
+                                 & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(Trim(DenialCode)) & "','" & SqlText(Trim(mpatno)) & "'," _
+                                 & Netamt & "," & Val(copayamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
+                                 & "'" & Trim(pocode) & "', '" & SqlText(Trim(firstpart)) & "'," & correctionamt & ",'" & runnoflag & "','" & SqlText(sfilesubid) & "','" & System.Web.HttpContext.Current.Session("hoCode") & "','" & hosid2 & "')"
                             Else
                                 sSql = "insert into ECLAIMDENIALDUMMY(serialno,SenderId,MODULE,BILLNO,BILLDATE,CPT_CODE,REFERENCENO,DENIALCODE,IDPAYER,NETAMOUNT,copay,REM_NO,PT_NO,PTC_PTNAME,IN_CODE,Tp_code,InssubNo " _
                                      & ",Po_code,Activityid,CORRECTIONCOPAY,ECC_TopUpClaim,EDC_Activityno)" _
-                                     & "values (" & Sserialno & ",'" & _EclaimRemitanceLoadxmlDto.txtsenderID & "','" & Trim(stype) & "','" _
+                                     & "values (" & Sserialno & ",'" & SqlText(_EclaimRemitanceLoadxmlDto.txtsenderID) & "','" & SqlText(Trim(stype)) & "','" _
                                      & Trim(refbillno) & "',To_date('" & Actenddt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), " _
-                                     & "'" & Trim(ProdcptCode) & "','" & Trim(insrefno) & "','" & Trim(DenialCode) & "','" & Trim(mpatno) & "'," _
-                                     & Netamt & "," & copayamt & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
-                                     & "'" & Trim(pocode) & "', '" & Trim(firstpart) & "'," & correctionamt & ",'" & runnoflag & "','" & sfilesubid & "')"
+                                     & "'" & SqlText(Trim(ProdcptCode)) & "','" & SqlText(Trim(insrefno)) & "','" & SqlText(Trim(DenialCode)) & "','" & SqlText(Trim(mpatno)) & "'," _
+                                     & Netamt & "," & Val(copayamt) & "," & RemitNo & ",'" & Trim(zpt) & "','" & Trim(mpatname) & "','" & Trim(incode) & "','" & Trim(tpa) & "'," & UnProcessedstr & "," _
+                                     & "'" & Trim(pocode) & "', '" & SqlText(Trim(firstpart)) & "'," & correctionamt & ",'" & runnoflag & "','" & SqlText(sfilesubid) & "')"
                             End If
                             objDbCommand.CommandText = sSql
                             objDbCommand.ExecuteNonQuery()
