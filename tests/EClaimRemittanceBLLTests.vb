@@ -27,6 +27,22 @@ Public Class EClaimRemittanceBLLTests
             .Ttansdate = "15/03/2024 10:00", .Trdate = New Date(2024, 3, 15), .UserID = "ADMN"}, "")
     End Function
 
+    Private Function LoadFile(ByVal advice As String, ByVal fileName As String) As String
+        Dim xml As New XmlDocument
+        xml.LoadXml(advice)
+        Return New EClaimRemittanceBLL().LoadXMLfile(New EclaimRemitanceLoadxmlDto With {
+            .XMLDoc = xml, .txtfilename = fileName, .txtsenderID = "TPA01", .SenderID = "TPA01", .FileID = "F78", .RecordCount = 1,
+            .Ttansdate = "16/03/2024 10:00", .Trdate = New Date(2024, 3, 16), .UserID = "ADMN"}, "")
+    End Function
+
+    Private Sub PutBill()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimremitance", "eclaimdenialmast", "eclaimfullypaid", "eclaimdenial", "remittancelog", "eclaimdenialcode", "billmast", "patinsurance", "prodescription")
+        TestDb.Exec("INSERT INTO eclaimdenialcode (denial_code, denial_descr) VALUES ('MNEC-004', 'SERVICE NOT CLINICALLY INDICATED')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, ins_slno) VALUES ('0101000005', '5', 'P001', 'JOHN MATHEW', 'S1')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, in_code, tp_code, po_code) VALUES ('S1', 'I1', 'T1', 'P9')")
+    End Sub
+
     <Fact>
     Public Sub RemittanceFileIsLoadedOnceAndListed()
         TestDb.StartPage()
@@ -58,6 +74,31 @@ Public Class EClaimRemittanceBLLTests
         Assert.Equal(0D, paid("REJ"))
         Assert.Equal(200D, rejected("REJ"))
         Assert.Equal("Service Not Clinically Indicated", rejected("DENIALDESC"))
+    End Sub
+
+    <Fact>
+    Public Sub FileNamedWithAnApostropheIsLoadedAndLoggedAsSuccess()
+        PutBill()
+
+        Dim loaded = LoadFile(Advice, "st mary's ra_0316.xml")
+
+        Assert.Null(loaded)
+        Assert.Equal("st mary's ra_0316.xml", TestDb.Rows("SELECT filename FROM eclaimdenialmast WHERE rem_no = 1").Rows(0)(0))
+        Dim logged = TestDb.Rows("SELECT filename, rlc_downloadstatus FROM remittancelog WHERE rem_no = 1").Rows(0)
+        Assert.Equal({"st mary's ra_0316.xml", "Success"}, {logged("filename"), logged("rlc_downloadstatus")})
+    End Sub
+
+    <Fact>
+    Public Sub RecoveredPaymentLeavesTheDeniedNetAsClaimedWhateverItsDigits()
+        PutBill()
+        Dim advice = "<Remittance.Advice><Claim><ID>BIL-X-0101-5</ID><IDPayer>MEM123</IDPayer><PaymentReference>PAY78</PaymentReference><DateSettlement>16/03/2024 10:00</DateSettlement>" &
+            "<Activity><ID>1</ID><Start>05/03/2024 09:00</Start><Code>82947</Code><Net>90</Net><PaymentAmount>-20</PaymentAmount><DenialCode>MNEC-004</DenialCode></Activity>" &
+            "</Claim></Remittance.Advice>"
+
+        Dim loaded = LoadFile(advice, "ra_0316.xml")
+
+        Assert.Null(loaded)
+        Assert.Equal(90D, TestDb.Rows("SELECT netamount FROM eclaimdenial WHERE rem_no = 1").Rows(0)(0))
     End Sub
 
 End Class
