@@ -298,4 +298,21 @@ Public Class EClaimBLLTests
         Assert.Equal("PD2", oneCode.Rows(0)("Itemcode"))
     End Sub
 
+    <Fact>
+    Public Sub RefundOfAReceiptLineDatedApartFromItsReceiptIsNettedOnTheLine()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_cacr, rpd_date) VALUES ('0124000020', 'R', '2024-02-01 09:00')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpd_date) VALUES ('0124000020', '1', 'PD2', 'D001', 300, '2024-02-02 11:00')")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_cacr) VALUES ('RR1', 'R')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, rpc_slno, rpc_cnt, pd_code, rpn_groamt) VALUES ('RR1', '0124000020', '1', 'PD2', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('PD2', 'LIPID PROFILE', '80061')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EClaimBLL().GetOPRInvoiceDetails("0124000020", "N", "01")
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal({1D, 200D}, {CDec(lines.Rows(0)("Qty")), CDec(lines.Rows(0)("Net"))})
+    End Sub
+
 End Class
