@@ -6,9 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' EmployeeBL: the staff directory. GetEmpDatatable lists employees (EMPLOYMAST with department,
 ''' designation, type and grade) with their qualifications and languages gathered into one text
-''' each and their registered dependents counted (a row per dependent, as the query groups by
-''' the dependent); GetEmpDependents lists those dependents
-''' (patients carrying the employee's code).
+''' each and their registered dependents counted (one row per employee); GetEmpDependents lists
+''' those dependents (patients carrying the employee's code).
 ''' </summary>
 Public Class EmployeeBLTests
 
@@ -46,6 +45,23 @@ Public Class EmployeeBLTests
         Assert.Equal(2, dependents.Rows.Count)
         Assert.Equal("MARIA JOSEPH", dependents.Select("PT_NO = 'P101'")(0)("PTC_PTNAME"))
         Assert.Equal("MG ROAD,KOCHI  ", dependents.Select("PT_NO = 'P101'")(0)("ADDR"))
+    End Sub
+
+    <Fact>
+    Public Sub EmployeeWithTwoDependentsIsListedOnceWithBothCounted()
+        TestDb.StartPage()
+        TestDb.Empty("employmast", "deptmast", "emptype", "desigmast", "grademast", "reg_profskill", "temp_quali", "patient")
+        TestDb.Exec("INSERT INTO deptmast (dp_code, dpc_desc) VALUES ('D1', 'NURSING')")
+        TestDb.Exec("INSERT INTO desigmast (ds_code, dsc_desc) VALUES ('S1', 'STAFF NURSE')")
+        TestDb.Exec("INSERT INTO emptype (ty_code, tyc_name) VALUES ('T1', 'PERMANENT')")
+        TestDb.Exec("INSERT INTO grademast (gr_code, grc_desc) VALUES ('G1', 'GRADE A')")
+        TestDb.Exec("INSERT INTO employmast (em_code, emc_alias, emc_name, dp_code, ds_code, ty_code, gr_code, eml_active) VALUES ('1001', 'E01', 'ANNA JOSEPH', 'D1', 'S1', 'T1', 'G1', 'T')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_empid, deppenduniq) VALUES ('P101', 'MARIA JOSEPH', 'E01', 'D1'), ('P102', 'JOHN JOSEPH', 'E01', 'D2')")
+
+        Dim employees As DataTable = New EmployeeBL().GetEmpDatatable(" AND EMPLOYMAST.EMC_ALIAS = 'E01' ")
+
+        Assert.Equal(1, employees.Rows.Count)
+        Assert.Equal(2D, CDec(employees.Rows(0)("DEPNCNT")))
     End Sub
 
 End Class
