@@ -62,7 +62,7 @@ Partial Public Class EclaimResubmissionDAL
                              "From Pbillmast,Pbilldetl,Meddesc,Doctor,Refdoctor Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno " & _
                              "And Pbillmast.Do_Code = Doctor.Do_Code And Pbillmast.Bmc_Eclaimrefdocode = Refdoctor.Do_Code(+) And " & _
                              "Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
-                             "Pbillmast.Bmc_Slno = ? Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
+                             "Pbillmast.Bmc_Slno = ? Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
                              "Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                              "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
                              "Nvl(Mretdetl.Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- " & _
@@ -106,7 +106,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And " & _
                              "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                              "Pbillmast.Bmc_Slno = ? And Meddesc.Itc_Drgcode = ? Union All " & _
-                             "Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
+                             "Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
                              "Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                              "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
                              "Nvl(Mretdetl.Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- " & _
@@ -158,7 +158,7 @@ Partial Public Class EclaimResubmissionDAL
             "(pbillmast.Bmc_Insclame)claimFormNo From Pbillmast,Pbilldetl,Meddesc,Doctor Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno" & _
                            " And Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code And " & _
                            "Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbillmast.Bmc_Slno = ?" & _
-                           " Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " & _
+                           " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " & _
                            "InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc," & _
                            "Meddesc.It_Code Itemcode, Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
                            "Nvl(Mretdetl.Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- " & _
@@ -195,7 +195,7 @@ Partial Public Class EclaimResubmissionDAL
              "(pbillmast.Bmc_Insclame)claimFormNo From Pbillmast,Pbilldetl,Meddesc,Doctor Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno" &
                            " And Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And " &
                            "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And Pbillmast.Bmc_Slno = ? And Meddesc.Itc_Drgcode = ?" &
-                           " Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " &
+                           " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " &
                            "InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc," &
                            "Meddesc.It_Code Itemcode, Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " &
                            "Nvl(Mretdetl.Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- " &

@@ -91,7 +91,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Receiptmast.Rpc_Cacr = 'O' " & _
                                 "And Opbillmast.Opc_Slno = ? " & _
                                 "Union All " & _
-                                "Select distinct 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
+                                "Select 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _
@@ -126,7 +126,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code " & _
                                 "And Opbillmast.Opc_Slno = ? " & _
                                 "Union All " & _
-                                "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
+                                "Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " & _
                                 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " & _
                                 "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
@@ -165,7 +165,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Pbillmast.Bmc_Cacr = 'O' " & _
                                 "And Opbillmast.Opc_Slno = ? " & _
                                 "Union All " & _
-                                "Select distinct 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Mretdetl.Mrn_Qty,0) * -1 Qty, Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
+                                "Select 'PBL' Type,Pbillmast.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Mretdetl.Mrn_Qty,0) * -1 Qty, Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Mretdetl.MRN_TOTTAXCR,0)) * -1 Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mrn_Disamt,0)), " & _
@@ -341,7 +341,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Opbillmast.Opc_Cacr = 'R' " & _
                                 "And Opbillmast.Opc_Slno = ? " & _
                                 "Union All " & _
-                                "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillrefundmast.Roc_Cacr,'R', " & _
+                                "Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillrefundmast.Roc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " & _
                                 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " & _
                                 "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
@@ -367,7 +367,7 @@ Partial Public Class EclaimResubmissionDAL
                                 "And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code " & _
                                 "And Opbillmast.Opc_Slno = ? " & _
                                 "Union All " & _
-                                "Select distinct 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillrefundmast.Roc_Cacr,'R', " & _
+                                "Select 'OPR' Type,Receiptdetl.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillrefundmast.Roc_Cacr,'R', " & _
                                 "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                                 "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
                                 "(Decode(Opbillrefundmast.Roc_Cacr,'R',(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))))+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, " & _

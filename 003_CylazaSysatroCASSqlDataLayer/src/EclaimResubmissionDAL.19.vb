@@ -143,7 +143,7 @@ Partial Public Class EclaimResubmissionDAL
             " And Pbillmast.Bmc_Eclaimrefdocode = Refdoctor.Do_Code(+) And Pbilldetl.It_Code = Meddesc.It_Code" & _
             " And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N'" & _
             " And Pbillmast.Bmc_Slno = ?" & _
-            " Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+            " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
             "Nvl(Mrn_Qty,0) * -1 Qty," & _
             " Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode," & _
             " (Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-'," & _
@@ -181,7 +181,7 @@ Partial Public Class EclaimResubmissionDAL
               " And Pbilldetl.It_Code = Meddesc.It_Code" & _
             " And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N'" & _
             " And Pbillmast.Bmc_Slno = ?" & _
-            " Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+            " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
             "Nvl(Mrn_Qty,0) * -1 Qty," & _
             " Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode," & _
             " (Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-'," & _
