@@ -142,7 +142,7 @@ Partial Public Class EclaimResubmissionDAL
             " Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno And Pbillmast.Do_Code = Doctor.Do_Code" & _
             " And Pbillmast.Bmc_Eclaimrefdocode = Refdoctor.Do_Code(+) And Pbilldetl.It_Code = Meddesc.It_Code" & _
             " And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N'" & _
-            " And Pbillmast.Bmc_Slno = ?" & _
+            " And Pbillmast.Bmc_Slno = ?" & sCon & _
             " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
             "Nvl(Mrn_Qty,0) * -1 Qty," & _
             " Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode," & _
@@ -180,7 +180,7 @@ Partial Public Class EclaimResubmissionDAL
             " Where Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno And Pbillmast.Do_Code = Doctor.Do_Code" & _
               " And Pbilldetl.It_Code = Meddesc.It_Code" & _
             " And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N'" & _
-            " And Pbillmast.Bmc_Slno = ?" & _
+            " And Pbillmast.Bmc_Slno = ?" & sCon & _
             " Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
             "Nvl(Mrn_Qty,0) * -1 Qty," & _
             " Mretdetl.Mrc_Drgcode Itemdesc,Meddesc.It_Code Itemcode," & _
@@ -204,6 +204,7 @@ Partial Public Class EclaimResubmissionDAL
             End If
 
             dbCommand.Parameters.AddWithValue("@Slno", _dto.Slno & "")
+            If sCon <> "" Then dbCommand.Parameters.AddWithValue("@MHcode", _dto.MHcode & "")
             dbCommand.Parameters.AddWithValue("@RetSlno", _dto.Slno & "")
             If sCon <> "" Then dbCommand.Parameters.AddWithValue("@MHcode", _dto.MHcode & "")
             dbCommand.CommandText = sql
