@@ -118,4 +118,76 @@ Public Class EclaimResubmissionBLLTests
         Assert.Equal({8D, 2D}, {CDec(lines.Rows(0)("Net")), CDec(lines.Rows(0)("Ptpay"))})
     End Sub
 
+    <Fact>
+    Public Sub BillWhoseDenialsAreAllHeldIsHeldThoughOneWasGenerated()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimdenial")
+        TestDb.Exec("INSERT INTO eclaimdenial (serialno, rem_no, billno, billdate, denialcode, status, savestatus, genstatus) VALUES " &
+                    "('1', 4, '01015', '2024-03-05 09:00', 'MNEC-004', 'Y', 'H', NULL), ('2', 4, '01015', '2024-03-05 09:00', 'MNEC-004', 'Y', 'H', 'Y')")
+
+        Assert.True(New EclaimResubmissionBLL().GetHoldedBills(New EclaimResubmissionDto With {
+            .Remno = "4", .Billno = "5", .Fdate = New Date(2024, 3, 1), .Tdate = New Date(2024, 3, 31)}))
+    End Sub
+
+    <Fact>
+    Public Sub BillLineRefundedTwiceByEqualRefundsNetsBoth()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000030', 'R', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bdc_activityid, bmd_date) VALUES ('0124000030', '1', 'XRAY', 1, 300, 'A1', '2024-02-02')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_cacr) VALUES ('R1', 'R'), ('R2', 'R')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('R1', '0124000030', '1', 'XRAY', 100), ('R2', '0124000030', '1', 'XRAY', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('XRAY', 'CHEST X-RAY', '71045')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EclaimResubmissionBLL().GetItemActivityBIL(New EclaimResubmissionDto With {.BillSlno = "0124000030", .ActivityId = "A1"})
+
+        Assert.Equal(100D, CDec(lines.Rows.Cast(Of DataRow).Single()("Net")))
+    End Sub
+
+    <Fact>
+    Public Sub PharmacyInvoiceForOneProcedureCodeGivesOnlyThatItem()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "mretmast", "mretdetl", "meddesc", "doctor")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000040', 'R', 'D001')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, bdn_qty, bdn_amount) VALUES ('0124000040', 'PCM', 2, 40), ('0124000040', 'AMX', 1, 90)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_drgcode, itc_desc) VALUES ('PCM', '0001-1111-01', 'PARACETAMOL'), ('AMX', '0002-2222-01', 'AMOXICILLIN')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EclaimResubmissionBLL().GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "PBL", .sBillno = "0124000040", .PdCode = "AMX", .CptCode = "0002-2222-01"})
+
+        Assert.Equal({"AMX"}, lines.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Itemcode"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub OpBillChargesAreReadOnlyForTheBillsOwnHospital()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "billmast", "billdetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, opc_cacr, mh_code) VALUES ('0124000050', 'R', '02')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000051', 'O', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, opc_slno, pd_code, pdn_qty, pdn_rate, bmd_date) VALUES ('0124000051', '1', '0124000050', 'XRAY', 1, 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('XRAY', 'CHEST X-RAY', '71045')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim other As DataTable = New EclaimResubmissionBLL().OpcNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000050", .Hosmulti = "Y", .MHcode = "01"}).Tables(0)
+        Dim own As DataTable = New EclaimResubmissionBLL().OpcNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000050", .Hosmulti = "Y", .MHcode = "02"}).Tables(0)
+
+        Assert.Equal(0, other.Rows.Count)
+        Assert.Equal(300D, CDec(own.Rows.Cast(Of DataRow).Single()("Net")))
+    End Sub
+
+    <Fact>
+    Public Sub ClaimNumberAndApprovalOfAnInpatientBillAreSaved()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipadmiss")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno) VALUES ('0124000060')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, dmc_slno, do_code) VALUES ('IP0007', '0124000060', 'D001')")
+
+        Assert.True(New EclaimResubmissionBLL().AddInsuranceAndDiaganosisDetails(New EclaimResubmissionDto With {
+            .Modules = "IPC", .Slno = "0124000060", .VscSlno = "IP0007", .Calimno = "CLM-77", .Approv = "APR-9"}))
+
+        Assert.Equal("CLM-77", TestDb.Rows("SELECT dmc_insclaim FROM disbillmast").Rows(0)(0))
+        Assert.Equal("APR-9", TestDb.Rows("SELECT ipc_inspprovalcode FROM ipadmiss").Rows(0)(0))
+    End Sub
+
 End Class
