@@ -43,6 +43,55 @@ Public Class FAInterfaceBLLTests
     End Sub
 
     <Fact>
+    Public Sub IPCashDayPostsTheAdvanceToItsLedgerAndEachBillsIncomeOnce()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipreceipt", "tallygensettings", "acc_accounts", "misincexpmast", "misincexpgroup", "misincexpdtl", "procategory", "progroup", "prodescription",
+                     "patservice", "patvisit", "ipparam", "disrmrentdetl", "disroomdetl", "patsurgery", "patsurother", "patsurdetl", "canbillmast", "billdetl", "billmast", "swipemachines", "bankmast")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'INPATIENT REVENUE'), (3002, 'IP ADVANCE'), (3003, 'CASH IN HAND')")
+        TestDb.Exec("INSERT INTO tallygensettings (tsc_paramid, tsn_accountcode) VALUES ('TALLY_ADVANCE', 3002), ('TALLY_CASH', 3003)")
+        TestDb.Exec("INSERT INTO misincexpmast (dm_grcode, nacc_code) VALUES ('M1', 3001)")
+        TestDb.Exec("INSERT INTO misincexpgroup (dg_grcode, dg_type, dm_grcode) VALUES ('G1', 'I', 'M1')")
+        TestDb.Exec("INSERT INTO misincexpdtl (dg_grcode, dg_type, pc_code) VALUES ('G1', 'I', 'PC1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'ROOM SERVICES')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dmc_dispbillno, pt_no, dmc_cacr, dmd_date, mh_code, dmn_advance) VALUES " &
+                    "('D1', 'IP/61', 'P1', 'C', '2024-03-05 18:00', '01', 150), ('D2', 'IP/62', 'P2', 'C', '2024-03-05 19:00', '01', 0)")
+        TestDb.Exec("INSERT INTO patservice (dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('D1', 'PD1', 1, 1000), ('D2', 'PD1', 1, 400)")
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, pt_no, ird_date, ipc_mhcode, irn_amount, irn_card) VALUES " &
+                    "('R1', 'D1', 'P1', '2024-03-05 10:00', '01', 100, NULL), ('R2', 'D1', 'P1', '2024-03-05 17:00', '01', 200, NULL), " &
+                    "('R3', 'D2', 'P2', '2024-03-05 11:00', '01', NULL, 150), ('R4', 'D2', 'P2', '2024-03-05 18:30', '01', NULL, 250)")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetIPCashConsolidated(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
+
+        Assert.Equal({"CAR R3 150/0", "CAR R4 250/0", "CASH IN HAND 05032024 300/0", "INPATIENT REVENUE 05032024 0/1000", "INPATIENT REVENUE D2 0/400", "IP ADVANCE 05032024 150/0"},
+                     rows.Rows.Cast(Of DataRow).Where(Function(r) CStr(r("TYP")) = "BILLING").Select(Function(r) r("ACCOUNTNAME") & " " & r("UNIQUEID") & " " & CDec(r("DEBIT")).ToString("0") & "/" & CDec(r("CREDIT")).ToString("0")).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub IPRefundsAreDebitedAndCreditedOnceEach()
+        TestDb.StartPage()
+        TestDb.Empty("refundbillmast", "refundbilldetl", "billmast", "swipemachines", "bankmast", "tallygensettings", "acc_accounts", "procategory", "progroup", "prodescription")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'INPATIENT REVENUE'), (3003, 'CASH IN HAND'), (3004, 'CARD BANK'), (3005, 'NBD BANK')")
+        TestDb.Exec("INSERT INTO tallygensettings (tsc_paramid, tsn_accountcode) VALUES ('TALLY_CASH', 3003)")
+        TestDb.Exec("INSERT INTO procategory (pc_code, nacc_code) VALUES ('PC1', 3001)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, sw_code) VALUES ('B1', 'SW1')")
+        TestDb.Exec("INSERT INTO swipemachines (sw_code, bkc_code) VALUES ('SW1', 'CBK')")
+        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc, bkn_nacccode) VALUES ('CBK', 'CARD BANK', 3004), ('NBD', 'NBD', 3005)")
+        ' RF1 is paid back 30 in cash and 70 by card, RF2 50 by cheque; each has two refunded lines.
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_dispbillno, bmc_slno, rfc_cacr, rfd_date, mh_code, rfn_netamt, rfn_cash, rfn_card, rfn_cheque, rfc_bankname, rfc_chqno) VALUES " &
+                    "('RF1', 'RF/1', 'B1', 'C', '2024-03-05 12:00', '01', 100, 30, 70, 0, NULL, NULL), ('RF2', 'RF/2', 'B1', 'C', '2024-03-05 13:00', '01', 50, 0, 0, 50, 'NBD', '000123')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, pd_code, rfn_netamt) VALUES ('RF1', 'PD1', 60), ('RF1', 'PD1', 40), ('RF2', 'PD1', 25), ('RF2', 'PD1', 25)")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetIPCashConsolidated(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
+
+        Assert.Equal({"CARD BANK RF1 0/70", "CASH IN HAND 05032024 0/30", "INPATIENT REVENUE 05032024 100/0", "INPATIENT REVENUE RF2 50/0", "NBD BANK RF2 0/50"},
+                     rows.Rows.Cast(Of DataRow).Where(Function(r) CStr(r("TYP")) = "REF").Select(Function(r) r("ACCOUNTNAME") & " " & r("UNIQUEID") & " " & CDec(r("DEBIT")).ToString("0") & "/" & CDec(r("CREDIT")).ToString("0")).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub IPCreditBillsArePostedBillToBill()
         TestDb.StartPage()
         TestDb.Empty("disbillmast", "patient", "customer", "customermark", "acc_accounts", "tallygensettings", "ipreceipt")
