@@ -238,6 +238,8 @@ Public Class FAInterfaceDAL
             _olecmd.Transaction = _tr
 
             ' This is computed on both paths but used only by the insert.
+            _olecmd.CommandText = "LOCK TABLE ACC_ACCOUNTS IN EXCLUSIVE MODE"
+            _olecmd.ExecuteNonQuery()
             strcmd = "SELECT NVL(MAX(NACC_CODE), 0) + 1 FROM ACC_ACCOUNTS "
 
             _olecmd.CommandText = strcmd
