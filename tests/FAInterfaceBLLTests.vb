@@ -137,6 +137,34 @@ Public Class FAInterfaceBLLTests
     End Sub
 
     <Fact>
+    Public Sub HeadsSavedWhileAnotherHeadIsBeingAddedTakeTheNextCodes()
+        TestDb.StartPage()
+        TestDb.Empty("acc_accounts")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (57, 'CASH IN HAND', 1, '01')")
+        ' Another user adds a head under the next code and commits a moment later.
+        Dim whileAnotherAdds = Function(code As Integer, save As Func(Of Boolean)) As Boolean
+                                   Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
+                                       other.Open()
+                                       Dim adding = other.BeginTransaction()
+                                       Call New Npgsql.NpgsqlCommand("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (" & code & ", 'OTHER', 1, '01')", other, adding).ExecuteNonQuery()
+                                       Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
+                                                                                             System.Threading.Thread.Sleep(1500)
+                                                                                             adding.Commit()
+                                                                                         End Sub)
+                                       Dim saved = save()
+                                       commitLater.Wait()
+                                       Return saved
+                                   End Using
+                               End Function
+
+        Assert.True(whileAnotherAdds(58, Function() New FAInterfaceBLL().SaveAccountHeads(New List(Of FAAccountHeadDto) From {New FAAccountHeadDto With {.AccountName = "LAB REVENUE", .mhcode = "01"}})))
+        Assert.True(whileAnotherAdds(60, Function() New FAInterfaceBLL().SaveTallyAccountHeads(New FAAccountHeadDto With {.AccountName = "X-RAY REVENUE", .mhcode = "01"})))
+
+        Assert.Equal({"57 CASH IN HAND", "58 OTHER", "59 LAB REVENUE", "60 OTHER", "61 X-RAY REVENUE"},
+                     TestDb.Rows("SELECT nacc_code || ' ' || cacc_desc FROM acc_accounts ORDER BY nacc_code, cacc_desc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub JournalIsPostedInTheFinancialYearOfItsDate()
         TestDb.StartPage()
         TestDb.Empty("acc_finyear", "acc_books", "acc_accounts", "acc_vhr_slno", "acc_setup", "acc_journal", "acc_journal_dtl")
