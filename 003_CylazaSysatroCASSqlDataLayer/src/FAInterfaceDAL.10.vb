@@ -540,6 +540,8 @@ Partial Public Class FAInterfaceDAL
             sql += "        RECEIPTMAST.RPN_ADVAMOUNT >0 "
             sql += "      OR RECEIPTMAST.RPN_CASH     >0 "
             sql += "      ) "
+            sql += "    AND NVL(RECEIPTMAST.RPN_CARD, 0)   = 0 "
+            sql += "    AND NVL(RECEIPTMAST.RPN_CHEQUE, 0) = 0 "
             sql += "    AND RECEIPTMAST.RPC_CACR  ='C' "
             sql += "    AND RECEIPTMAST.RPD_DATE >=TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
@@ -848,11 +850,12 @@ Partial Public Class FAInterfaceDAL
             sql += "    AND "
             sql += "      ( "
             ' The whole fee is credited when either cash or advance is present and the bill has no
-            ' card part. It is not split between the two modes.
+            ' card or cheque part. It is not split between the two modes.
             sql += "        OPN_CASH     >0 "
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND OPBILLMAST.OPD_DATE >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND OPBILLMAST.OPD_DATE <= TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
@@ -897,6 +900,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -942,6 +946,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -987,6 +992,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1032,6 +1038,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1077,6 +1084,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1122,6 +1130,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1167,6 +1176,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1212,6 +1222,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
             sql += "    AND OPBILLMAST.OPD_DATE            >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
@@ -1262,6 +1273,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             ' A cancelled surgery removes its items even when the item's own flag is clear.
             sql += "    AND NVL(PATSURGERY.SRC_CANCEL, 'N') = 'N' "
             sql += "    AND NVL(OPBILLMAST.OPN_CANCEL, 'N') = 'N' "
@@ -1311,6 +1323,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND OPBILLMAST.OPD_DATE >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND OPBILLMAST.OPD_DATE <= TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
@@ -1366,6 +1379,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND OPBILLMAST.OPD_DATE >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND OPBILLMAST.OPD_DATE <= TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
@@ -1418,6 +1432,7 @@ Partial Public Class FAInterfaceDAL
             sql += "      OR OPN_ADVANCE >0 "
             sql += "      ) "
             sql += "    AND NVL(OPBILLMAST.OPN_CARD, 0) = 0 "
+            sql += "    AND NVL(OPBILLMAST.OPN_CHEQUE, 0) = 0 "
             sql += "    AND OPBILLMAST.OPD_DATE >= TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND OPBILLMAST.OPD_DATE <= TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
@@ -2813,13 +2828,11 @@ Partial Public Class FAInterfaceDAL
             sql += "      REFUNDBILLMAST.RFC_SLNO =REFUNDBILLDETL.RFC_SLNO "
             sql += "    AND REFUNDBILLDETL.ROWID       = (SELECT MIN(D.ROWID) FROM REFUNDBILLDETL D WHERE D.RFC_SLNO = REFUNDBILLMAST.RFC_SLNO) "
             sql += "    AND "
-            sql += "      ( "
-            ' RFC_BANKNAME is matched against either the bank code or the bank description. Each
-            ' stored value must match exactly one BANKMAST row. A value that equals the code of
-            ' one bank and the description of another yields one line per match and counts the
-            ' refund more than once.
-            sql += "        REFUNDBILLMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            sql += "      OR REFUNDBILLMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            sql += "      BANKMAST.BKC_CODE = COALESCE( "
+            ' RFC_BANKNAME names the bank by its code, else by its description (the lowest-coded
+            ' bank of that description), so each refund yields one line.
+            sql += "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDBILLMAST.RFC_BANKNAME), "
+            sql += "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDBILLMAST.RFC_BANKNAME) "
             sql += "      ) "
             sql += "    AND BANKMAST.BKN_NACCCODE      = ACC_ACCOUNTS.NACC_CODE(+) "
             sql += "    AND REFUNDBILLMAST.RFC_CANCEL IS NULL "
@@ -3008,9 +3021,8 @@ Partial Public Class FAInterfaceDAL
             sql += "      BANKMAST.BKC_DESC, "
             sql += "      REFUNDRECEIPTMAST.RFC_CARDNO "
             sql += "    UNION ALL "
-            ' This produces one cheque credit row per receipt refund. The bank is matched by code
-            ' or description, as for bill refunds, so each stored value must match a single bank
-            ' row.
+            ' This produces one cheque credit row per receipt refund. The bank is found by code,
+            ' else by description, as for bill refunds.
             sql += "    SELECT "
             sql += "      'REF' TYP, "
             sql += "      TRUNC(REFUNDRECEIPTMAST.RFD_DATE) BILDATE, "
@@ -3033,9 +3045,9 @@ Partial Public Class FAInterfaceDAL
             sql += "      REFUNDRECEIPTMAST.RFC_SLNO =REFUNDRECEIPTDETL.RFC_SLNO "
             sql += "    AND REFUNDRECEIPTDETL.ROWID       = (SELECT MIN(D.ROWID) FROM REFUNDRECEIPTDETL D WHERE D.RFC_SLNO = REFUNDRECEIPTMAST.RFC_SLNO) "
             sql += "    AND "
-            sql += "      ( "
-            sql += "        REFUNDRECEIPTMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            sql += "      OR REFUNDRECEIPTMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            sql += "      BANKMAST.BKC_CODE = COALESCE( "
+            sql += "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDRECEIPTMAST.RFC_BANKNAME), "
+            sql += "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDRECEIPTMAST.RFC_BANKNAME) "
             sql += "      ) "
             sql += "    AND BANKMAST.BKN_NACCCODE         = ACC_ACCOUNTS.NACC_CODE(+) "
             sql += "    AND REFUNDRECEIPTMAST.RFC_CANCEL IS NULL "
