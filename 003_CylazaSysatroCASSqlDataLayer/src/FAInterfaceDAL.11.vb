@@ -511,12 +511,12 @@ Partial Public Class FAInterfaceDAL
             strSQlQuery += "      PATIENT.PT_NO             =OPADVANCE.PT_NO "
             strSQlQuery += "    AND REFUNDOPADVANCE.AR_SLNO = OPADVANCE.AR_SLNO "
             strSQlQuery += "    AND "
-            strSQlQuery += "      ( "
-            ' A cheque refund joins every BANKMAST row that matches either its bank name or
-            ' its bank code. A refund that matches neither is left out, because this join has
-            ' no (+).
-            strSQlQuery += "        REFUNDOPADVANCE.RFC_BANK     = BANKMAST.BKC_DESC "
-            strSQlQuery += "      OR REFUNDOPADVANCE.RFC_BKCCODE = BANKMAST.BKC_CODE "
+            strSQlQuery += "      BANKMAST.BKC_CODE = COALESCE( "
+            ' The bank is the one whose code matches, else the lowest-coded bank whose
+            ' description matches, so each refund yields one line. A refund that matches
+            ' neither is left out, because this join has no (+).
+            strSQlQuery += "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDOPADVANCE.RFC_BKCCODE), "
+            strSQlQuery += "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDOPADVANCE.RFC_BANK) "
             strSQlQuery += "      ) "
             strSQlQuery += "    AND BANKMAST.BKN_NACCCODE              = ACC_ACCOUNTS.NACC_CODE(+) "
             strSQlQuery += "    AND OPADVANCE.OPC_CADEPOSIT            ='Y' "
