@@ -218,4 +218,59 @@ Public Class FAInterfaceBLLTests
         Assert.Equal({"451/11/R"}, TestDb.Rows("SELECT nvhr_slno || '/' || nvhr_number || '/' || cvhr_v_type FROM acc_cb_book").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub BillsPaidPartlyInCashAreCreditedOnceInTheTallyExport()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "receiptmast", "receiptdetl", "opbillmast", "patsurgery", "patsurdetl", "patsurother", "opparam", "prodescription", "progroup", "procategory",
+                     "acc_accounts", "tallygensettings", "swipemachines", "bankmast", "refundbillmast", "refundbilldetl", "refundreceiptmast", "refundreceiptdetl")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'PHARMACY SALES'), (3002, 'SURGERY FEES')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, nacc_code) VALUES ('PC1', 3001), ('PC2', 3002)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
+        TestDb.Exec("INSERT INTO swipemachines (sw_code, bkc_code, swc_mapcode) VALUES ('SW1', 'BK1', 'VISA')")
+        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc) VALUES ('BK1', 'NATIONAL BANK')")
+        ' A pharmacy bill and a receipt paid 60 in cash and 40 by card; OP bills paid 70 in cash and 30 by card or by cheque.
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_dispbillno, bmd_date, bmc_cacr, bmn_cash, bmn_card, sw_code, mh_code) VALUES ('B1', 'PH/1', '2024-03-05 10:00', 'C', 60, 40, 'SW1', '01')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, pd_code, bmn_netamt) VALUES ('B1', 'PD1', 100)")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_dispbillno, rpd_date, rpc_cacr, rpn_cash, rpn_card, sw_code, mh_code) VALUES ('R1', 'RC/1', '2024-03-05 11:00', 'C', 60, 40, 'SW1', '01')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, pd_code, rpn_netamt) VALUES ('R1', 'PD1', 100)")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, opc_dispbillno, opd_date, opc_cacr, opn_cash, opn_card, opn_cheque, sw_code, opc_hosbkccode, mh_code) VALUES " &
+                    "('O1', 'OP/1', '2024-03-05 12:00', 'C', 70, 30, 0, 'SW1', NULL, '01'), ('O2', 'OP/2', '2024-03-05 13:00', 'C', 70, 0, 30, NULL, 'BK1', '01')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno) VALUES ('S1'), ('S2')")
+        TestDb.Exec("INSERT INTO patsurdetl (opc_slno, sr_slno, pc_code, srn_amount) VALUES ('O1', 'S1', 'PC2', 100), ('O2', 'S2', 'PC2', 100)")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetOPConsolidateCashBills(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
+
+        Dim credit = Function(account As String) rows.Rows.Cast(Of DataRow).Where(Function(r) account.Equals(r("ACCOUNTNAME"))).Sum(Function(r) CDec(r("CREDIT")))
+        Assert.Equal(200D, credit("PHARMACY SALES"))
+        Assert.Equal(200D, credit("SURGERY FEES"))
+        Assert.Equal(400D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("DEBIT"))))
+    End Sub
+
+    <Fact>
+    Public Sub RefundsWithSeveralLinesCreditTheirPaymentOnce()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "receiptmast", "receiptdetl", "opbillmast", "prodescription", "progroup", "procategory", "acc_accounts", "tallygensettings",
+                     "swipemachines", "bankmast", "refundbillmast", "refundbilldetl", "refundreceiptmast", "refundreceiptdetl")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'PHARMACY SALES')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, nacc_code) VALUES ('PC1', 3001)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
+        TestDb.Exec("INSERT INTO swipemachines (sw_code, bkc_code, swc_mapcode) VALUES ('SW1', 'BK1', 'VISA')")
+        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc) VALUES ('BK1', 'NATIONAL BANK')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmd_date, bmc_cacr, sw_code, mh_code) VALUES ('B9', '2024-02-01', 'C', 'SW1', '01')")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpd_date, rpc_cacr, mh_code) VALUES ('R9', '2024-02-01', 'C', '01')")
+        ' Each refund has two detail lines: a cash bill refund, a card and cheque bill refund, a cash receipt refund.
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_dispbillno, bmc_slno, rfd_date, rfc_cacr, rfn_cash, rfn_card, rfn_cheque, rfc_bankname, mh_code) VALUES " &
+                    "('F1', 'RF/1', 'B9', '2024-03-05 10:00', 'C', 100, 0, 0, NULL, '01'), ('F2', 'RF/2', 'B9', '2024-03-05 11:00', 'C', 0, 70, 30, 'BK1', '01')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, pd_code, rfn_netamt) VALUES ('F1', 'PD1', 60), ('F1', 'PD1', 40), ('F2', 'PD1', 70), ('F2', 'PD1', 30)")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_dispbillno, rpc_slno, rfd_date, rfc_cacr, rfn_cash, mh_code) VALUES ('F3', 'RR/1', 'R9', '2024-03-05 12:00', 'C', 100, '01')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, pd_code, rpn_netamt) VALUES ('F3', 'PD1', 60), ('F3', 'PD1', 40)")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetOPConsolidateCashBills(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
+
+        Assert.Equal(300D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("DEBIT"))))
+        Assert.Equal({30D, 70D, 100D, 100D}, rows.Rows.Cast(Of DataRow).Where(Function(r) CDec(r("CREDIT")) > 0).Select(Function(r) CDec(r("CREDIT"))).OrderBy(Function(c) c).ToArray())
+    End Sub
+
 End Class
