@@ -120,7 +120,7 @@ Public Class EMRAppDAL
                     sSql = sSql & "and upper(a.doc_name) like '%" & sSearchTerm.ToUpper.Replace("'", "''") & "%' "
                 End If
                 sSql = sSql & "and a.do_code=b.do_code "
-                sSql = sSql & " order by A.doc_name ) where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+                sSql = sSql & " order by A.doc_name ) where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             End If
 
             SqlCommand.CommandText = sSql
@@ -186,7 +186,7 @@ Public Class EMRAppDAL
                 End If
                 sSql = sSql & "and C.us_code='" & sUserCode.Replace("'", "''") & "'   "
                 sSql = sSql & "and c.ouc_cmodule='NS' "
-                sSql = sSql & " order by A.NSC_DESC )  where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+                sSql = sSql & " order by A.NSC_DESC )  where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             End If
             SqlCommand.CommandText = sSql
             Using SqlDataReader = SqlCommand.ExecuteReader
@@ -232,7 +232,7 @@ Public Class EMRAppDAL
             If Not String.IsNullOrEmpty(sSearchTerm) Then
                 sSql = sSql & "and upper(a.DPC_DESC) like '%" & sSearchTerm.ToUpper.Replace("'", "''") & "%' "
             End If
-            sSql = sSql & " order by A.DPC_DESC )  where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+            sSql = sSql & " order by A.DPC_DESC )  where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             SqlCommand.CommandText = sSql
             Using SqlDataReader = SqlCommand.ExecuteReader
                 objDataTable.Load(SqlDataReader)
@@ -276,7 +276,7 @@ Public Class EMRAppDAL
             If Not String.IsNullOrEmpty(sSearchTerm) Then
                 sSql = sSql & "and upper(a.PTC_DESC) like '%" & sSearchTerm.ToUpper.Replace("'", "''") & "%' "
             End If
-            sSql = sSql & " order by A.PTC_DESC )  where  RowNumber between " & PageNumber * ListCount & "   and " & PageNumber * ListCount + ListCount
+            sSql = sSql & " order by A.PTC_DESC )  where  RowNumber between " & PageNumber * ListCount + 1 & "   and " & PageNumber * ListCount + ListCount
             SqlCommand.CommandText = sSql
             Using SqlDataReader = SqlCommand.ExecuteReader
                 objDataTable.Load(SqlDataReader)
