@@ -1766,7 +1766,7 @@ Public Class EMRAppDAL
             Else
 
                 sSql = " SELECT * FROM(   SELECT "
-                sSql = sSql & "  ROW_NUMBER ()  OVER (order by   instr(VW_PRODESCRIPTION.PDC_DESC || VW_PRODESCRIPTION.PDC_ALIAS,'')  asc) as RowNumber , "
+                sSql = sSql & "  ROW_NUMBER ()  OVER (order by   instr(VW_PRODESCRIPTION.PDC_DESC || VW_PRODESCRIPTION.PDC_ALIAS,'" & ProcedureName.ToUpper.Replace("'", "''") & "')  asc) as RowNumber , "
                 sSql = sSql & " VW_PRODESCRIPTION.PD_CODE ProCode,"
                 sSql = sSql & " VW_PRODESCRIPTION.PDC_DESC ProDesc,"
                 sSql = sSql & " VW_PRODESCRIPTION.PDC_ALIAS ProAlias,"
