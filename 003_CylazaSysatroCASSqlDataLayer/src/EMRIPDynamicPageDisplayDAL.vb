@@ -232,6 +232,7 @@ Public Class EMRIPDynamicPageDisplayDAL
                     stemp = stemp & "       (nvl(SALUTATION.sac_alias,'Dr')||'. '||DOCTOR.DOC_NAME)as DOC_NAME, "
                     stemp = stemp & "       nvl(USERS.USC_REALNAME,USERS.USC_NAME) as UserName, "
                     stemp = stemp & "       to_char(OPCOMPLAINTEXAM.ICD_ENTDATE,'dd/MM/yyyy hh12:mi:ss am') as IcdEntDate, "
+                    stemp = stemp & "       OPCOMPLAINTEXAM.ICD_ENTDATE as IcdEntDateSort, "
                     stemp = stemp & "       OPCOMPLAINTEXAM.US_CODE "
                     stemp = stemp & "  FROM " & sClinicalUser & "OPCOMPLAINTEXAM,DOCTOR,USERS,SALUTATION "
                     stemp = stemp & " WHERE DOCTOR.DO_CODE=OPCOMPLAINTEXAM.DO_CODE"
@@ -265,7 +266,7 @@ Public Class EMRIPDynamicPageDisplayDAL
                         End If
                     End If
 
-                    stemp = stemp & "  ORDER BY IcdEntDate DESC"
+                    stemp = stemp & "  ORDER BY IcdEntDateSort DESC"
                     ocmd.CommandText = stemp
 
                     Using oDRToSet = ocmd.ExecuteReader()
