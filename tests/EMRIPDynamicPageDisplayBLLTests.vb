@@ -70,4 +70,25 @@ Public Class EMRIPDynamicPageDisplayBLLTests
         Assert.Contains(">No<", html.ToString())
     End Sub
 
+    <Fact>
+    Public Sub SavePointsOfAllDaysAreListedNewestFirst()
+        TestDb.StartPage()
+        TestDb.Empty("ipcomplaintexam", "opcomplaintexam", "doctor", "users", "salutation")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO ipcomplaintexam (ip_no, edn_type, opn_key, icn_slno, edn_slno, icc_data, do_code, us_code, icd_entdate) VALUES " &
+                    "('IP1', '7', 11, 1, 101, 'FEVER', 'D001', 'ADMN', '2024-02-10 10:00'), ('IP1', '7', 12, 1, 101, 'FEVER', 'D001', 'ADMN', '2024-03-05 08:00'), " &
+                    "('IP1', '7', 13, 1, 101, 'AFEBRILE', 'D001', 'ADMN', '2024-03-05 18:30')")
+        TestDb.Exec("INSERT INTO opcomplaintexam (vsc_slno, edn_type, opn_key, icn_slno, edn_slno, icc_data, do_code, us_code, icd_entdate) VALUES " &
+                    "('V1', 7, 21, 1, 101, 'COUGH', 'D001', 'ADMN', '2024-02-10 10:00'), ('V1', 7, 22, 1, 101, 'COUGH', 'D001', 'ADMN', '2024-03-05 08:00'), " &
+                    "('V1', 7, 23, 1, 101, 'NO COUGH', 'D001', 'ADMN', '2024-03-05 18:30')")
+        Dim bll As New EMRIPDynamicPageDisplayBLL()
+
+        Dim ip As DataTable = bll.GetListOfSavePointForPageType("IP1", "7", New Date(2024, 3, 5), "IP", "", True)
+        Dim op As DataTable = bll.GetListOfSavePointForPageType("V1", "7", New Date(2024, 3, 5), "OP", "", True)
+
+        Assert.Equal({13D, 12D, 11D}, ip.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("OPNKEY"))).ToArray())
+        Assert.Equal({23D, 22D, 21D}, op.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("OPNKEY"))).ToArray())
+    End Sub
+
 End Class
