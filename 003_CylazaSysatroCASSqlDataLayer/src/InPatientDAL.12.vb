@@ -211,7 +211,7 @@ Partial Public Class InPatientDAL
                 If Val(Dishours) <> 0 Then
                     Sqlquery = Sqlquery & "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.AddHours(-Dishours).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss am')  "
                 Else
-                    Sqlquery = Sqlquery & "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')"
+                    Sqlquery = Sqlquery & "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')  "
                 End If
 
                 Sqlquery = Sqlquery & "        AND Doctor.sp_code = speciality.sp_code "
