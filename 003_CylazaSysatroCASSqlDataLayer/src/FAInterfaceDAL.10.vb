@@ -2704,8 +2704,9 @@ Partial Public Class FAInterfaceDAL
 
             '************************************************************************* refund card start*********************************************************
             sql += "    SELECT "
-            ' One debit branch serves both card and cheque refunds. A refund that has both a card
-            ' and a cheque part still debits each refunded item once, per refund and account.
+            ' One debit branch serves both card and cheque refunds with no cash part (a refund with
+            ' a cash part is debited in the cash branch above). A refund that has both a card and a
+            ' cheque part still debits each refunded item once, per refund and account.
             sql += "      'REF' TYP, "
             sql += "      TRUNC(REFUNDBILLMAST.RFD_DATE) BILDATE, "
             sql += "      (ACC_ACCOUNTS.CACC_DESC) CATE, "
@@ -2740,6 +2741,7 @@ Partial Public Class FAInterfaceDAL
             sql += "        RFN_CARD    >0 "
             sql += "      OR RFN_CHEQUE >0 "
             sql += "      ) "
+            sql += "    AND NVL(REFUNDBILLMAST.RFN_CASH, 0) <= 0 "
             sql += "    AND REFUNDBILLMAST.RFD_DATE >=TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND REFUNDBILLMAST.RFD_DATE <=TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
@@ -2930,8 +2932,8 @@ Partial Public Class FAInterfaceDAL
             sql += "      TRUNC(REFUNDRECEIPTMAST.RFD_DATE) "
             sql += "    UNION ALL "
 
-            ' This debits the detail lines of receipt refunds with a card or cheque part, per
-            ' refund and account, sharing UNIQUEID with that refund's credit lines.
+            ' This debits the detail lines of receipt refunds with a card or cheque part and no
+            ' cash part, per refund and account, sharing UNIQUEID with that refund's credit lines.
             sql += "    SELECT "
             sql += "      'REF' TYP, "
             sql += "      TRUNC(REFUNDRECEIPTMAST.RFD_DATE) BILDATE, "
@@ -2967,6 +2969,7 @@ Partial Public Class FAInterfaceDAL
             sql += "        REFUNDRECEIPTMAST.RFN_CARD    > 0 "
             sql += "      OR REFUNDRECEIPTMAST.RFN_CHEQUE > 0 "
             sql += "      ) "
+            sql += "    AND NVL(REFUNDRECEIPTMAST.RFN_CASH, 0) <= 0 "
             sql += "    AND REFUNDRECEIPTMAST.RFD_DATE >=TO_DATE('" & objFA.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             sql += "      'dd/MM/yyyy HH24:MI:SS') "
             sql += "    AND REFUNDRECEIPTMAST.RFD_DATE <=TO_DATE('" & objFA.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
