@@ -2665,9 +2665,10 @@ Partial Public Class FAInterfaceDAL
             strSql += "      BANKMAST.BKC_DESC, "
             strSql += "      REFUNDBILLMAST.RFC_CARDNO "
             strSql += "    UNION ALL "
-            ' The cheque refund credit matches RFC_BANKNAME against either the bank code or the
-            ' bank description, so either stored form finds the bank. A name matching neither
-            ' drops the refund; 'CHEQUE' stands in only when the bank has no ledger.
+            ' The cheque refund credit finds the bank whose code is RFC_BANKNAME, else the
+            ' lowest-coded bank whose description is RFC_BANKNAME, so each refund yields one line.
+            ' A name matching neither drops the refund; 'CHEQUE' stands in only when the bank has
+            ' no ledger.
             strSql += "    SELECT "
             strSql += "      'REF' TYP, "
             strSql += "      TRUNC(REFUNDBILLMAST.RFD_DATE) BILDATE, "
@@ -2688,9 +2689,9 @@ Partial Public Class FAInterfaceDAL
             strSql += "      REFUNDBILLMAST.RFC_SLNO =REFUNDBILLDETL.RFC_SLNO "
             strSql += "    AND REFUNDBILLDETL.ROWID       = (SELECT MIN(D.ROWID) FROM REFUNDBILLDETL D WHERE D.RFC_SLNO = REFUNDBILLMAST.RFC_SLNO) "
             strSql += "    AND "
-            strSql += "      ( "
-            strSql += "        REFUNDBILLMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            strSql += "      OR REFUNDBILLMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            strSql += "      BANKMAST.BKC_CODE = COALESCE( "
+            strSql += "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDBILLMAST.RFC_BANKNAME), "
+            strSql += "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDBILLMAST.RFC_BANKNAME) "
             strSql += "      ) "
             strSql += "    AND BANKMAST.BKN_NACCCODE      = ACC_ACCOUNTS.NACC_CODE(+) "
             strSql += "    AND REFUNDBILLMAST.RFC_CANCEL IS NULL "
