@@ -56,15 +56,19 @@ Public Class FAInterfaceBLLTests
         TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
         TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
         TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dmc_dispbillno, pt_no, dmc_cacr, dmd_date, mh_code, dmn_advance) VALUES " &
-                    "('D1', 'IP/61', 'P1', 'C', '2024-03-05 18:00', '01', 150), ('D2', 'IP/62', 'P2', 'C', '2024-03-05 19:00', '01', 0)")
-        TestDb.Exec("INSERT INTO patservice (dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('D1', 'PD1', 1, 1000), ('D2', 'PD1', 1, 400)")
-        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, pt_no, ird_date, ipc_mhcode, irn_amount, irn_card) VALUES " &
-                    "('R1', 'D1', 'P1', '2024-03-05 10:00', '01', 100, NULL), ('R2', 'D1', 'P1', '2024-03-05 17:00', '01', 200, NULL), " &
-                    "('R3', 'D2', 'P2', '2024-03-05 11:00', '01', NULL, 150), ('R4', 'D2', 'P2', '2024-03-05 18:30', '01', NULL, 250)")
+                    "('D1', 'IP/61', 'P1', 'C', '2024-03-05 18:00', '01', 150), ('D2', 'IP/62', 'P2', 'C', '2024-03-05 19:00', '01', 0), " &
+                    "('D3', 'IP/63', 'P3', 'C', '2024-03-05 20:00', '01', 0), ('D4', 'IP/64', 'P4', 'C', '2024-03-05 21:00', '01', 0)")
+        TestDb.Exec("INSERT INTO patservice (dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('D1', 'PD1', 1, 1000), ('D2', 'PD1', 1, 400), ('D3', 'PD1', 1, 500), ('D4', 'PD1', 1, 500)")
+        ' D3 is paid 300 in cash and 200 by card; D4's only receipt, a cheque, is cancelled.
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, pt_no, ird_date, ipc_mhcode, irn_amount, irn_card, irn_cheque, irc_cancel) VALUES " &
+                    "('R1', 'D1', 'P1', '2024-03-05 10:00', '01', 100, NULL, NULL, NULL), ('R2', 'D1', 'P1', '2024-03-05 17:00', '01', 200, NULL, NULL, NULL), " &
+                    "('R3', 'D2', 'P2', '2024-03-05 11:00', '01', NULL, 150, NULL, NULL), ('R4', 'D2', 'P2', '2024-03-05 18:30', '01', NULL, 250, NULL, NULL), " &
+                    "('R5', 'D3', 'P3', '2024-03-05 12:00', '01', 300, NULL, NULL, NULL), ('R6', 'D3', 'P3', '2024-03-05 12:00', '01', NULL, 200, NULL, NULL), " &
+                    "('R7', 'D4', 'P4', '2024-03-05 13:00', '01', NULL, NULL, 500, 'Y')")
 
         Dim rows As DataTable = New FAInterfaceBLL().GetIPCashConsolidated(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
 
-        Assert.Equal({"CAR R3 150/0", "CAR R4 250/0", "CASH IN HAND 05032024 300/0", "INPATIENT REVENUE 05032024 0/1000", "INPATIENT REVENUE D2 0/400", "IP ADVANCE 05032024 150/0"},
+        Assert.Equal({"CAR R3 150/0", "CAR R4 250/0", "CAR R6 200/0", "CASH IN HAND 05032024 600/0", "INPATIENT REVENUE 05032024 0/1500", "INPATIENT REVENUE D2 0/400", "IP ADVANCE 05032024 150/0"},
                      rows.Rows.Cast(Of DataRow).Where(Function(r) CStr(r("TYP")) = "BILLING").Select(Function(r) r("ACCOUNTNAME") & " " & r("UNIQUEID") & " " & CDec(r("DEBIT")).ToString("0") & "/" & CDec(r("CREDIT")).ToString("0")).OrderBy(Function(s) s).ToArray())
     End Sub
 
@@ -72,14 +76,15 @@ Public Class FAInterfaceBLLTests
     Public Sub IPRefundsAreDebitedAndCreditedOnceEach()
         TestDb.StartPage()
         TestDb.Empty("refundbillmast", "refundbilldetl", "billmast", "swipemachines", "bankmast", "tallygensettings", "acc_accounts", "procategory", "progroup", "prodescription")
-        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'INPATIENT REVENUE'), (3003, 'CASH IN HAND'), (3004, 'CARD BANK'), (3005, 'NBD BANK')")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'INPATIENT REVENUE'), (3003, 'CASH IN HAND'), (3004, 'CARD BANK'), (3005, 'NBD BANK'), (3006, 'NBD BRANCH')")
         TestDb.Exec("INSERT INTO tallygensettings (tsc_paramid, tsn_accountcode) VALUES ('TALLY_CASH', 3003)")
         TestDb.Exec("INSERT INTO procategory (pc_code, nacc_code) VALUES ('PC1', 3001)")
         TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
         TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
         TestDb.Exec("INSERT INTO billmast (bmc_slno, sw_code) VALUES ('B1', 'SW1')")
         TestDb.Exec("INSERT INTO swipemachines (sw_code, bkc_code) VALUES ('SW1', 'CBK')")
-        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc, bkn_nacccode) VALUES ('CBK', 'CARD BANK', 3004), ('NBD', 'NBD', 3005)")
+        ' The cheque refund's bank name NBD is the code of one bank and the description of two.
+        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc, bkn_nacccode) VALUES ('CBK', 'CARD BANK', 3004), ('NBD', 'NBD', 3005), ('NB2', 'NBD', 3006)")
         ' RF1 is paid back 30 in cash and 70 by card, RF2 50 by cheque; each has two refunded lines.
         TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_dispbillno, bmc_slno, rfc_cacr, rfd_date, mh_code, rfn_netamt, rfn_cash, rfn_card, rfn_cheque, rfc_bankname, rfc_chqno) VALUES " &
                     "('RF1', 'RF/1', 'B1', 'C', '2024-03-05 12:00', '01', 100, 30, 70, 0, NULL, NULL), ('RF2', 'RF/2', 'B1', 'C', '2024-03-05 13:00', '01', 50, 0, 0, 50, 'NBD', '000123')")
@@ -261,16 +266,19 @@ Public Class FAInterfaceBLLTests
         TestDb.Exec("INSERT INTO billmast (bmc_slno, bmd_date, bmc_cacr, sw_code, mh_code) VALUES ('B9', '2024-02-01', 'C', 'SW1', '01')")
         TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpd_date, rpc_cacr, mh_code) VALUES ('R9', '2024-02-01', 'C', '01')")
         ' Each refund has two detail lines: a cash bill refund, a card and cheque bill refund, a cash receipt refund.
+        ' F4 is a bill refund of 40 in cash and 60 by card, F5 a receipt refund of 20 in cash and 80 by cheque.
         TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_dispbillno, bmc_slno, rfd_date, rfc_cacr, rfn_cash, rfn_card, rfn_cheque, rfc_bankname, mh_code) VALUES " &
-                    "('F1', 'RF/1', 'B9', '2024-03-05 10:00', 'C', 100, 0, 0, NULL, '01'), ('F2', 'RF/2', 'B9', '2024-03-05 11:00', 'C', 0, 70, 30, 'BK1', '01')")
-        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, pd_code, rfn_netamt) VALUES ('F1', 'PD1', 60), ('F1', 'PD1', 40), ('F2', 'PD1', 70), ('F2', 'PD1', 30)")
-        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_dispbillno, rpc_slno, rfd_date, rfc_cacr, rfn_cash, mh_code) VALUES ('F3', 'RR/1', 'R9', '2024-03-05 12:00', 'C', 100, '01')")
-        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, pd_code, rpn_netamt) VALUES ('F3', 'PD1', 60), ('F3', 'PD1', 40)")
+                    "('F1', 'RF/1', 'B9', '2024-03-05 10:00', 'C', 100, 0, 0, NULL, '01'), ('F2', 'RF/2', 'B9', '2024-03-05 11:00', 'C', 0, 70, 30, 'BK1', '01'), " &
+                    "('F4', 'RF/4', 'B9', '2024-03-05 14:00', 'C', 40, 60, 0, NULL, '01')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, pd_code, rfn_netamt) VALUES ('F1', 'PD1', 60), ('F1', 'PD1', 40), ('F2', 'PD1', 70), ('F2', 'PD1', 30), ('F4', 'PD1', 50), ('F4', 'PD1', 50)")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_dispbillno, rpc_slno, rfd_date, rfc_cacr, rfn_cash, rfn_card, rfn_cheque, rfc_bankname, mh_code) VALUES " &
+                    "('F3', 'RR/1', 'R9', '2024-03-05 12:00', 'C', 100, 0, 0, NULL, '01'), ('F5', 'RR/5', 'R9', '2024-03-05 15:00', 'C', 20, 0, 80, 'BK1', '01')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, pd_code, rpn_netamt) VALUES ('F3', 'PD1', 60), ('F3', 'PD1', 40), ('F5', 'PD1', 50), ('F5', 'PD1', 50)")
 
         Dim rows As DataTable = New FAInterfaceBLL().GetOPConsolidateCashBills(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
 
-        Assert.Equal(300D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("DEBIT"))))
-        Assert.Equal({30D, 70D, 100D, 100D}, rows.Rows.Cast(Of DataRow).Where(Function(r) CDec(r("CREDIT")) > 0).Select(Function(r) CDec(r("CREDIT"))).OrderBy(Function(c) c).ToArray())
+        Assert.Equal(500D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("DEBIT"))))
+        Assert.Equal({30D, 60D, 70D, 80D, 120D, 140D}, rows.Rows.Cast(Of DataRow).Where(Function(r) CDec(r("CREDIT")) > 0).Select(Function(r) CDec(r("CREDIT"))).OrderBy(Function(c) c).ToArray())
     End Sub
 
 End Class
