@@ -56,7 +56,7 @@ Partial Public Class EclaimResubmissionDAL
                                       " And Receiptmast.Rpc_Slno = ?" & _
                                       " And Receiptdetl.rpc_activityid=?" & _
                                       " Union All" & _
-                                      " Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
+                                      " Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
                                       " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                                               " Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                                               "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net," & _
@@ -128,7 +128,7 @@ Partial Public Class EclaimResubmissionDAL
                                       " And Receiptmast.Rpc_Slno = ?" & _
                                       " And Receiptdetl.Rpc_cptcode=?" & _
                                       " Union All" & _
-                                      " Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
+                                      " Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
                                       " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                                               " Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                                               "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net," & _
@@ -177,7 +177,7 @@ Partial Public Class EclaimResubmissionDAL
                                       " And Receiptmast.Rpc_Slno = ?" & _
                                       " And Receiptdetl.Rpc_cptcode=?" & _
                                       " Union All" & _
-                                      " Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
+                                      " Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty," & _
                                       " Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
                                               " Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                                               "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net," & _
