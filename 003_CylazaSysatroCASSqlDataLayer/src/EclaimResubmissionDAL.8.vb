@@ -77,7 +77,7 @@ Partial Public Class EclaimResubmissionDAL
                 ' sale lines, while Net and Ptpay are reduced by refunds. A refund is matched to
                 ' its sale line on bill number, line counter and item code, and only credit ('R')
                 ' bills are considered.
-                sql = sql & "Union All Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
+                sql = sql & "Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
                          "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                          "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                          "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -140,7 +140,7 @@ Partial Public Class EclaimResubmissionDAL
                      "Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code And " & _
                      "Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And " & _
                      "Receiptmast.Rpc_Slno = ? And Receiptdetl.pd_code= ? " & _
-                      "Union All Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
+                      "Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
                      "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                      "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                      "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -180,7 +180,7 @@ Partial Public Class EclaimResubmissionDAL
                          "Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code And " & _
                          "Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And " & _
                          "Receiptmast.Rpc_Slno = ? And Receiptdetl.pd_code= ? " & _
-                          "Union All Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
+                          "Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " & _
                          "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)," & _
                          "Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0," & _
                          "(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
