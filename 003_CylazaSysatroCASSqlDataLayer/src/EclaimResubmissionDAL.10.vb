@@ -109,7 +109,7 @@ Partial Public Class EclaimResubmissionDAL
                     ' Example: on a scheme line, a return of 50 with a 5 discount and 9 return
                     ' copayment gives Net -36 and Ptpay -9. The activity filter is on the sale
                     ' line, so a return counts only when its sale line carries that activity.
-                    strSQL = strSQL & "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
+                    strSQL = strSQL & "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
                           "Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty," & _
                           " Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
@@ -145,9 +145,9 @@ Partial Public Class EclaimResubmissionDAL
 
                     ' Having Sum(Net) <> 0 drops items returned in full, for example sold for Net
                     ' 80 and returned for -80. It also drops items whose Net is 0 throughout, such
-                    ' as lines outside the scheme on a scheme bill, even if they carry Ptpay. Each
-                    ' inner Select uses distinct, so lines that agree in every selected column
-                    ' count once before the sums. Grouping on InvDate keeps same-item lines from
+                    ' as lines outside the scheme on a scheme bill, even if they carry Ptpay. The
+                    ' sale Select uses distinct, so sale lines that agree in every selected column
+                    ' count once before the sums; every return row counts. Grouping on InvDate keeps same-item lines from
                     ' different dates apart.
                     strSQL = strSQL & ") Group By Type,Slno,InvDate,Itemdesc" & _
                                                   ",Itemcode,Doc_Moh,Eclaimtype,Seralias" & _
@@ -193,7 +193,7 @@ Partial Public Class EclaimResubmissionDAL
                          "Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' " & _
                           "And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' " & _
                           "And Pbillmast.Bmc_Slno = ? And Pbilldetl.it_code = ? Union All" & _
-                          " Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
+                          " Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N', (Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0)),(Nvl(Mretdetl.Rpn_Rtcopayment,0)))))) * -1 Ptpay, " & _
                           "Decode(Nvl(Pbillmast.Bmc_Eclaimrefdocode,'N'), 'N',Doctor.Doc_Regno,Refdoctor.Doc_Regno) Doc_Moh,Nvl(Bdn_Loose,0) Loose,Meddesc.Itc_Eclaimtype Eclaimtype,Meddesc.Itc_Alias Seralias,Meddesc.Itc_Desc Servdesc,Doctor.Doc_Name, (pbillmast.Bmc_Insclame)claimFormNo " & _
@@ -239,7 +239,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Pbillmast.Bmc_Eclaimrefdocode = Refdoctor.Do_Code(+) And " & _
                              "Pbilldetl.It_Code = Meddesc.It_Code And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' " & _
                              "And Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' " & _
-                             "And Pbillmast.Bmc_Slno = ? And Pbilldetl.it_code = ? Union All Select distinct " & _
+                             "And Pbillmast.Bmc_Slno = ? And Pbilldetl.it_code = ? Union All Select " & _
                              "'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date" & _
                              " InvDate,Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc," & _
                              "Meddesc.It_Code Itemcode, Decode(Mretmast.Mrc_Cacr,'R',(Decode(" & _
@@ -299,7 +299,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code " & _
                              "And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = " & _
                              "'N' And Pbillmast.Bmc_Slno = ? And Pbilldetl.bdc_activityid = ? " & _
-                             "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " & _
+                             "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date " & _
                              "InvDate,Nvl(Mrn_Qty,0) * -1 Qty," & _
                              " Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, Decode(Mretmast.Mrc_Cacr,'R',(" & _
                              "Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(" & _
@@ -368,7 +368,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code " & _
                              "And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = " & _
                              "'N' And Pbillmast.Bmc_Slno = ? And Pbilldetl.it_code = ? Union All" & _
-                             " Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
+                             " Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
                              "Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty," & _
                              " Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                              "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
@@ -423,7 +423,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Pbillmast.Do_Code = Doctor.Do_Code And Pbilldetl.It_Code = Meddesc.It_Code " & _
                              "And Nvl(Pbillmast.Bmc_Cancel,'N') = 'N' And Nvl(Pbilldetl.Bdc_Cancel,'N') = " & _
                              "'N' And Pbillmast.Bmc_Slno = ? And Pbilldetl.it_code = ? Union All" & _
-                             " Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
+                             " Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno," & _
                              "Pbilldetl.Bmd_Date InvDate,Nvl(Mrn_Qty,0) * -1 Qty," & _
                              " Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                              "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- " & _
