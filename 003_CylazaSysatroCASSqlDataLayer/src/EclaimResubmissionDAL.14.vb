@@ -40,8 +40,8 @@ Partial Public Class EclaimResubmissionDAL
                     ' 5 give Net 80 and Ptpay 20. The second branch adds refunds as rows with Qty
                     ' 0 and negated amounts, so a refund of 30 on that line leaves Net 50 and the
                     ' quantity unchanged. Refunds count only against receipts with Rpc_Cacr 'R',
-                    ' and their amount is gross minus discount. DISTINCT in each branch counts
-                    ' identical rows once. The HAVING clause drops a procedure whose Net sums to
+                    ' and their amount is gross minus discount. DISTINCT in the billed branch counts
+                    ' identical rows once; every refund row counts. The HAVING clause drops a procedure whose Net sums to
                     ' zero, such as a fully refunded one, unless its zero-rate flag is set.
                     ' Doc_Concpt and Dtc_Alias are always empty for OPR.
                     strSql = "Select Type,Slno,InvDate,Itemdesc,Itemcode,Doc_Moh," &
@@ -53,7 +53,7 @@ Partial Public Class EclaimResubmissionDAL
 "Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc,Doctor.Doc_Name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " &
 "From Receiptmast,Receiptdetl,Prodescription,Doctor Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code " &
 "And Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And Receiptmast.Rpc_Slno = ? " &
-"Union All Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
+"Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
 "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " &
 "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0)))))) * -1 Ptpay, Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,''Dtc_Alias, " &
 "Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc,Doctor.Doc_Name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero From Receiptmast,Receiptdetl,Refundreceiptmast,Refundreceiptdetl,Prodescription,Doctor " &
@@ -79,7 +79,7 @@ Partial Public Class EclaimResubmissionDAL
 "Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc,Doctor.Doc_Name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero " &
 "From Receiptmast,Receiptdetl,Prodescription,Doctor Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code " &
 "And Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And Receiptmast.Rpc_Slno = ? " &
-"And Prodescription.Cpt_Code = ? Union All Select distinct 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
+"And Prodescription.Cpt_Code = ? Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
 "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " &
 "Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0)))))) * -1 Ptpay, Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,''Dtc_Alias, " &
 "Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc,Doctor.Doc_Name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero From Receiptmast,Receiptdetl,Refundreceiptmast,Refundreceiptdetl,Prodescription,Doctor " &
@@ -115,7 +115,7 @@ Partial Public Class EclaimResubmissionDAL
 "From Billmast,Billdetl,Prodescription,Doctor Where Billmast.Bmc_Slno = Billdetl.Bmc_Slno And Billdetl.Pd_Code = Prodescription.Pd_Code And Decode(Nvl(Billmast.Pk_Code,'N'),'N'" &
  ",nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code)) " &
 " = Doctor.Do_Code And Nvl(Billmast.Bmc_Cancel,'N') = 'N' And Nvl(Billdetl.Bmc_Cancel,'N') = 'N' And Billmast.Bmc_Slno = ? " &
-"Union All Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
+"Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
 "Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " &
 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " &
 "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0) * -1 Net, Decode(Refundbillmast.Rfc_Cacr,'R',(Decode(Nvl(Billmast.Sc_Code,'-'),'-',0, " &
@@ -139,7 +139,7 @@ Partial Public Class EclaimResubmissionDAL
 "From Billmast,Billdetl,Prodescription,Doctor Where Billmast.Bmc_Slno = Billdetl.Bmc_Slno And Billdetl.Pd_Code = Prodescription.Pd_Code And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code)" &
 ",nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code And Nvl(Billmast.Bmc_Cancel,'N') = 'N' " &
 "And Nvl(Billdetl.Bmc_Cancel,'N') = 'N' And Billmast.Bmc_Slno = ? And Prodescription.Cpt_Code = ? " &
-"Union All Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
+"Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " &
 "Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " &
 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " &
 "(Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0) * -1 Net, Decode(Refundbillmast.Rfc_Cacr,'R',(Decode(Nvl(Billmast.Sc_Code,'-'),'-',0, " &
