@@ -133,7 +133,7 @@ Partial Public Class EclaimResubmissionDAL
 "(Decode(Billmast.Bmc_Cacr,'R',(Decode(Nvl(Billmast.Sc_Code,'-'),'-',0,Decode(Nvl(Billdetl.Rpc_Scheme,'N'),'N', (Nvl(Billdetl.Bmn_Netamt,0)),(Nvl(Billdetl.Bmn_Deduct,0))+(Nvl(Billdetl.Rpn_Copayment,0))))),0)+Nvl(Billdetl.BDN_TOTTAXCH,0)) Ptpay, " & _
 "Doctor.Doc_Regno Doc_Moh,Billdetl.Bmc_Cnt,Billdetl.Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype, Prodescription.Pdc_Alias Seralias,NVL(Billdetl.BDC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc,initcap(Doctor.Doc_name)Doc_name,Nvl(BILLDETL.BDC_ZERORATE,'N') Allowzero From Billmast,Billdetl,Prodescription,Doctor " & _
 "Where Billmast.Bmc_Slno = Billdetl.Bmc_Slno And Billdetl.Pd_Code = Prodescription.Pd_Code " & _
-"And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code And Nvl(Billmast.Bmc_Cancel,'N') = 'N' And Nvl(Billdetl.Bmc_Cancel,'N') = 'N' And Billmast.Bmc_Slno = ? " & _
+"And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code And Nvl(Billmast.Bmc_Cancel,'N') = 'N' And Nvl(Billdetl.Bmc_Cancel,'N') = 'N' And Billmast.Bmc_Slno = ? " & sTeleAdvice & _
 "Union All Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode, " & _
 "(Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " & _
 "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- (Nvl(Refundbilldetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundbilldetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
@@ -144,12 +144,14 @@ Partial Public Class EclaimResubmissionDAL
 "Where Billmast.Bmc_Slno = Billdetl.Bmc_Slno And Refundbillmast.Rfc_Slno = Refundbilldetl.Rfc_Slno And Billdetl.Bmc_Slno = Refundbilldetl.Bmc_Slno " & _
 "And Billdetl.Bmc_Cnt = Refundbilldetl.Bmc_Cnt And Billdetl.Pd_Code = Refundbilldetl.Pd_Code " & _
 "And Refundbilldetl.Pd_Code = Prodescription.Pd_Code And Decode(Nvl(Billmast.Pk_Code,'N'),'N',nvl(billdetl.BDC_REQDOCODE,Billmast.Do_Code),nvl(billdetl.BDC_REQDOCODE,Billdetl.Bmc_Do_Code))  = Doctor.Do_Code And Nvl(Billmast.Bmc_Cancel,'N') = 'N' And Nvl(Billdetl.Bmc_Cancel,'N') = 'N' And Nvl(Refundbillmast.Rfc_Cancel,'N') = 'N' And Nvl(Refundbilldetl.Rfc_Cancel,'N') = 'N' And Billdetl.Bmc_Slno = ? "
-            ' There is one Slno per union branch, bound in branch order.
+            ' Each union branch has its Slno and then, when set, the site filter, bound in branch
+            ' order.
             oOleDbCommand.Parameters.AddWithValue("?", If(_dto.Slno, ""))
+            If sTeleAdvice <> "" Then oOleDbCommand.Parameters.AddWithValue("?", If(_dto.MHcode, ""))
             oOleDbCommand.Parameters.AddWithValue("?", If(_dto.Slno, ""))
 
-            ' The site filter is appended to the end of the inner query, after the refund branch's
-            ' Slno placeholder, so its value is bound third.
+            ' The refund branch's site filter is appended to the end of the inner query, after its
+            ' Slno placeholder, so its value is bound last.
             ssql = sQuery + sTeleAdvice
             If sTeleAdvice <> "" Then oOleDbCommand.Parameters.AddWithValue("?", If(_dto.MHcode, ""))
 
@@ -290,13 +292,13 @@ Partial Public Class EclaimResubmissionDAL
 "(Nvl(Receiptdetl.Rpn_Netamt,0) - (Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0)))))),0)+ Nvl(Receiptdetl.RPN_TOTTAXCR,0)) Net, " & _
 "(Decode(Receiptmast.Rpc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0, " & _
 "Decode(Nvl(Receiptdetl.Rpc_Scheme,'N'),'N',Nvl(Receiptdetl.Rpn_Netamt,0), " & _
-"(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias, Prodescription.Pdc_Alias Seralias,NVL(Receiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc,initcap(Doc_name)Doc_name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero From Receiptmast,Receiptdetl,Prodescription,Doctor,Doctype Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code And Doctor.Dt_Code = Doctype.Dt_Code And Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And Receiptmast.Rpc_Slno = ? " & _
+"(Nvl(Receiptdetl.Rpn_Copayment,0) + Nvl(Receiptdetl.Rpn_Deduct,0))))),0)+Nvl(Receiptdetl.RPN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias, Prodescription.Pdc_Alias Seralias,NVL(Receiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc,initcap(Doc_name)Doc_name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero From Receiptmast,Receiptdetl,Prodescription,Doctor,Doctype Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Do_Code = Doctor.Do_Code And Doctor.Dt_Code = Doctype.Dt_Code And Receiptdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And Receiptmast.Rpc_Slno = ? " & sTeleAdvice & _
 "Union All Select 'OPR' Type,Receiptmast.Rpc_Slno Slno,Receiptdetl.Rpd_Date InvDate,0 Qty, NVl(Refundreceiptdetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode, " & _
 "(Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0),Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0))-(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))-(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCR,0)) * -1 Net, " & _
 "(Decode(Refundreceiptmast.Rfc_Cacr,'R',(Decode(Nvl(Receiptmast.Sc_Code,'-'),'-',0,Decode(Nvl(Refundreceiptdetl.Rpc_Scheme,'N'),'N',(Nvl(Refundreceiptdetl.Rpn_Groamt,0) - Nvl(Refundreceiptdetl.Rpn_Disamt,0)),(Nvl(Refundreceiptdetl.Rpn_Rtdeduct,0))+(Nvl(Refundreceiptdetl.Rpn_Rtcopayment,0))))),0)+Nvl(Refundreceiptdetl.RFN_TOTTAXCH,0)) * -1 Ptpay, Doctor.Doc_Regno Doc_Moh,Nvl(Pdc_Eclaimtype,3) Eclaimtype,Doctype.Cpt_Code Doc_Concpt,Doctype.Dtc_Alias, Prodescription.Pdc_Alias Seralias,Nvl(Refundreceiptdetl.RPC_SCHEMEDESC,Prodescription.Pdc_Desc) Servdesc,initcap(Doc_name)Doc_name,Nvl(RECEIPTDETL.RPC_ZERORATE,'N') Allowzero From Receiptmast,Receiptdetl,Refundreceiptmast,Refundreceiptdetl,Prodescription,Doctor,Doctype Where Receiptmast.Rpc_Slno = Receiptdetl.Rpc_Slno And Receiptdetl.Rpc_Slno = Refundreceiptdetl.Rpc_Slno And Receiptdetl.Rpc_Cnt = Refundreceiptdetl.Rpc_Cnt And Receiptdetl.Pd_Code = Refundreceiptdetl.Pd_Code And Doctor.Dt_Code = Doctype.Dt_Code And Refundreceiptmast.Rfc_Slno = Refundreceiptdetl.Rfc_Slno And Refundreceiptdetl.Pd_Code = Prodescription.Pd_Code And Receiptdetl.Do_Code = Doctor.Do_Code And Receiptmast.Rpc_Cacr = 'R' And Refundreceiptmast.Rfc_Cacr In ('C','R') And Nvl(Receiptmast.Rpc_Cancel,'N') = 'N' And Nvl(Refundreceiptmast.Rfc_Cancel,'N') = 'N' And Nvl(Receiptdetl.Rpc_Cancel,'N') = 'N' And Nvl(Refundreceiptdetl.Rfc_Cancel,'N') = 'N' And Receiptdetl.Rpc_Slno = ? "
-            ' There is one Slno per union branch, in branch order. The site value, if any, must
-            ' follow both.
+            ' Each union branch has its Slno and then its site value, if any, in branch order.
             oOleDbCommand.Parameters.AddWithValue("?", If(_dto.Slno, ""))
+            If sTeleAdvice <> "" Then oOleDbCommand.Parameters.AddWithValue("?", If(_dto.MHcode, ""))
             oOleDbCommand.Parameters.AddWithValue("?", If(_dto.Slno, ""))
 
             ssql = sQuery + sTeleAdvice
