@@ -190,4 +190,79 @@ Public Class EclaimResubmissionBLLTests
         Assert.Equal("APR-9", TestDb.Rows("SELECT ipc_inspprovalcode FROM ipadmiss").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RefundOfAReceiptLineDatedApartFromItsReceiptIsNettedInEveryReceiptRead()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl", "prodescription", "doctor", "doctype")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_cacr, rpd_date) VALUES ('0124000020', 'R', '2024-02-01 09:00')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpc_activityid, rpd_date) VALUES ('0124000020', '1', 'PD2', 'D001', 300, 'A1', '2024-02-02 11:00')")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_cacr) VALUES ('RR1', 'R')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, rpc_slno, rpc_cnt, pd_code, rpn_groamt) VALUES ('RR1', '0124000020', '1', 'PD2', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('PD2', 'LIPID PROFILE', '80061')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno, dt_code) VALUES ('D001', 'ANIL KUMAR', 'MOH123', 'GP')")
+        TestDb.Exec("INSERT INTO doctype (dt_code, dtc_desc, cpt_code) VALUES ('GP', 'GENERAL PRACTITIONER', '99213')")
+        Dim bll As New EclaimResubmissionBLL
+
+        Dim reads As DataTable() = {bll.OPRNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000020"}).Tables(0),
+            bll.GetItemActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
+            bll.GetActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
+            bll.GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "OPR", .sBillno = "0124000020", .PdCode = ""}),
+            New EClaimBLL().GetOPRdetails("0124000020", "N", "01")}
+
+        Assert.Equal({200D, 200D, 200D, 200D, 200D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EqualRefundsAndReturnsOfALineAreBothNetted()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl",
+                     "pbillmast", "pbilldetl", "mretmast", "mretdetl", "meddesc", "prodescription", "doctor", "doctype")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000030', 'R', 'D001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bmd_date) VALUES ('0124000030', '1', 'XRAY', 1, 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_cacr) VALUES ('R1', 'R'), ('R2', 'R')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('R1', '0124000030', '1', 'XRAY', 100), ('R2', '0124000030', '1', 'XRAY', 100)")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_cacr, rpd_date) VALUES ('0124000020', 'R', '2024-02-02')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpc_activityid, rpd_date) VALUES ('0124000020', '1', 'XRAY', 'D001', 300, 'A1', '2024-02-02')")
+        TestDb.Exec("INSERT INTO refundreceiptmast (rfc_slno, rfc_cacr) VALUES ('RR1', 'R'), ('RR2', 'R')")
+        TestDb.Exec("INSERT INTO refundreceiptdetl (rfc_slno, rpc_slno, rpc_cnt, pd_code, rpn_groamt) VALUES ('RR1', '0124000020', '1', 'XRAY', 100), ('RR2', '0124000020', '1', 'XRAY', 100)")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000040', 'R', 'D001')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, bdn_qty, bdn_amount, bdc_activityid, bmd_date) VALUES ('0124000040', 'PCM', 'G1', 'G', '1', 3, 300, 'A1', '2024-02-02')")
+        TestDb.Exec("INSERT INTO mretmast (mrc_slno, mrc_cacr) VALUES ('M1', 'R'), ('M2', 'R')")
+        TestDb.Exec("INSERT INTO mretdetl (mrc_slno, bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, mrn_qty, mrn_amount) VALUES ('M1', '0124000040', 'PCM', 'G1', 'G', '1', 1, 100), ('M2', '0124000040', 'PCM', 'G1', 'G', '1', 1, 100)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_drgcode, itc_desc) VALUES ('PCM', '0001-1111-01', 'PARACETAMOL')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('XRAY', 'CHEST X-RAY', '71045')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno, dt_code) VALUES ('D001', 'ANIL KUMAR', 'MOH123', 'GP')")
+        TestDb.Exec("INSERT INTO doctype (dt_code, dtc_desc, cpt_code) VALUES ('GP', 'GENERAL PRACTITIONER', '99213')")
+        Dim bll As New EclaimResubmissionBLL
+
+        Dim reads As DataTable() = {bll.BILNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000030"}).Tables(0),
+            bll.GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "BIL", .sBillno = "0124000030", .PdCode = ""}),
+            bll.OPRNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000020"}).Tables(0),
+            bll.GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "OPR", .sBillno = "0124000020", .PdCode = ""}),
+            bll.GetItemActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
+            bll.GetActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
+            bll.GetItemActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"})}
+
+        Assert.Equal({100D, 100D, 100D, 100D, 100D, 100D, 100D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub BillAndReceiptLinesAreReadOnlyForTheirOwnHospital()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl", "prodescription", "doctor", "doctype")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code, mh_code) VALUES ('0124000030', 'R', 'D001', '02')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bmd_date) VALUES ('0124000030', '1', 'XRAY', 1, 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_cacr, mh_code) VALUES ('0124000020', 'R', '02')")
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code, do_code, rpn_netamt, rpd_date) VALUES ('0124000020', '1', 'XRAY', 'D001', 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('XRAY', 'CHEST X-RAY', '71045')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno, dt_code) VALUES ('D001', 'ANIL KUMAR', 'MOH123', 'GP')")
+        TestDb.Exec("INSERT INTO doctype (dt_code, dtc_desc, cpt_code) VALUES ('GP', 'GENERAL PRACTITIONER', '99213')")
+        Dim bll As New EclaimResubmissionBLL
+        Dim counts = Function(mh As String) {bll.BILNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000030", .Hosmulti = "Y", .MHcode = mh}).Tables(0).Rows.Count,
+                                             bll.OPRNetAmountCalculation(New EclaimResubmissionDto With {.Slno = "0124000020", .Hosmulti = "Y", .MHcode = mh}).Tables(0).Rows.Count}
+
+        Assert.Equal({0, 0}, counts("01"))
+        Assert.Equal({1, 1}, counts("02"))
+    End Sub
+
 End Class
