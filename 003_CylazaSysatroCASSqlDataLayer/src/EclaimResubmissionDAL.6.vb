@@ -57,7 +57,7 @@ Partial Public Class EclaimResubmissionDAL
                 & "Billmast.Bmc_Slno = ? And " _
                 & "Billdetl.bdc_activityid = ? " _
                 & "Union All " _
-                & "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
+                & "Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
                 & "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " _
                 & "Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " _
                 & "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " _
@@ -118,7 +118,7 @@ Partial Public Class EclaimResubmissionDAL
                     & "Billmast.Bmc_Slno = ? And " _
                     & "Billdetl.Bdc_cptcode= ? " _
                     & "Union All " _
-                    & "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
+                    & "Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
                     & "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " _
                     & "Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " _
                     & "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " _
@@ -158,7 +158,7 @@ Partial Public Class EclaimResubmissionDAL
                 & "Billmast.Bmc_Slno = ? And " _
                 & "Billdetl.Bdc_cptcode= ? " _
                 & "Union All " _
-                & "Select distinct 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
+                & "Select 'BIL' Type,Billdetl.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty, " _
                 & "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode, " _
                 & "Decode(Refundbillmast.Rfc_Cacr,'R', (Decode(Nvl(Billmast.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " _
                 & "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))-(Nvl(Refundbilldetl.Rpn_Rtdeduct,0))- " _

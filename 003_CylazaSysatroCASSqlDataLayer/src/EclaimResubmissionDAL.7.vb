@@ -47,7 +47,7 @@ Partial Public Class EclaimResubmissionDAL
                              "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                              "Pbillmast.Bmc_Slno = ? And " & _
                              "Pbilldetl.bdc_activityid =? " & _
-                             "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                             "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                              "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                              "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                              "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -119,7 +119,7 @@ Partial Public Class EclaimResubmissionDAL
                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                           "Pbillmast.Bmc_Slno = ? And " & _
                           "Pbilldetl.Bdc_drgcode=? " & _
-                          "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                          "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                           "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                           "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -179,7 +179,7 @@ Partial Public Class EclaimResubmissionDAL
                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                           "Pbillmast.Bmc_Slno = ? And " & _
                           "Pbilldetl.Bdc_drgcode=? " & _
-                          "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                          "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                           "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                           "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -239,7 +239,7 @@ Partial Public Class EclaimResubmissionDAL
                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                           "Pbillmast.Bmc_Slno = ? And " & _
                           "Pbilldetl.bdc_activityid =? " & _
-                          "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                          "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                           "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                           "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -304,7 +304,7 @@ Partial Public Class EclaimResubmissionDAL
                           "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                           "Pbillmast.Bmc_Slno = ? And " & _
                           "Pbilldetl.Bdc_drgcode=? " & _
-                          "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                          "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                           "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                           "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                           "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
@@ -360,7 +360,7 @@ Partial Public Class EclaimResubmissionDAL
                         "Nvl(Pbilldetl.Bdc_Cancel,'N') = 'N' And " & _
                         "Pbillmast.Bmc_Slno = ? And " & _
                         "Pbilldetl.Bdc_drgcode=? " & _
-                        "Union All Select distinct 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
+                        "Union All Select 'PBL' Type,Pbilldetl.Bmc_Slno Slno,Pbilldetl.Bmd_Date InvDate," & _
                         "Nvl(Mrn_Qty,0) * -1 Qty, Meddesc.Itc_Drgcode Itemdesc,Meddesc.It_Code Itemcode, " & _
                         "Decode(Mretmast.Mrc_Cacr,'R',(Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Mretdetl.Mrn_Amount,0)- Nvl(Mretdetl.Mrn_Disamt,0)," & _
                         "Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))- (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0) * -1 Net, " & _
