@@ -218,7 +218,7 @@ Public Class EclaimResubmissionBLLTests
         TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "receiptmast", "receiptdetl", "refundreceiptmast", "refundreceiptdetl",
                      "pbillmast", "pbilldetl", "mretmast", "mretdetl", "meddesc", "prodescription", "doctor", "doctype")
         TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000030', 'R', 'D001')")
-        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bmd_date) VALUES ('0124000030', '1', 'XRAY', 1, 300, '2024-02-02')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bmd_date, bdc_activityid) VALUES ('0124000030', '1', 'XRAY', 1, 300, '2024-02-02', 'A1')")
         TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_cacr) VALUES ('R1', 'R'), ('R2', 'R')")
         TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('R1', '0124000030', '1', 'XRAY', 100), ('R2', '0124000030', '1', 'XRAY', 100)")
         TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rpc_cacr, rpd_date) VALUES ('0124000020', 'R', '2024-02-02')")
@@ -241,9 +241,11 @@ Public Class EclaimResubmissionBLLTests
             bll.GetInvoiceDetails(New EclaimResubmissionDto With {.BillType = "OPR", .sBillno = "0124000020", .PdCode = ""}),
             bll.GetItemActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
             bll.GetActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
-            bll.GetItemActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"})}
+            bll.GetItemActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"}),
+            bll.GetActivityBIL(New EclaimResubmissionDto With {.BillSlno = "0124000030", .ActivityId = "A1"}),
+            bll.GetActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"})}
 
-        Assert.Equal({100D, 100D, 100D, 100D, 100D, 100D, 100D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
+        Assert.Equal({100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
     End Sub
 
     <Fact>
