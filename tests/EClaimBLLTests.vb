@@ -315,4 +315,22 @@ Public Class EClaimBLLTests
         Assert.Equal({1D, 200D}, {CDec(lines.Rows(0)("Qty")), CDec(lines.Rows(0)("Net"))})
     End Sub
 
+    <Fact>
+    Public Sub RefundOfABillLineDatedApartFromItsBillIsNettedInTheInpatientClaim()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipadmiss", "billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dmc_cacr) VALUES ('0124000050', 'IP1', 'R')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP1', 'P1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, dmc_slno, bmc_cacr, do_code, bmd_date) VALUES ('0124000030', '0124000050', 'I', 'D001', '2024-02-01 09:00')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, pdn_rate, bmd_date) VALUES ('0124000030', '1', 'PD2', 1, 300, '2024-02-02 11:00')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, bmc_slno, rfc_cacr) VALUES ('R1', '0124000030', 'I')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('R1', '0124000030', '1', 'PD2', 100)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('PD2', 'LIPID PROFILE', '80061')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim lines As DataTable = New EClaimBLL().Getipdetails("0124000050", "N", "01")
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal({1D, 200D}, {CDec(lines.Rows(0)("Qty")), CDec(lines.Rows(0)("Net"))})
+    End Sub
 End Class

@@ -115,7 +115,7 @@ Partial Public Class EClaimDAL
     "And Billdetl.Pd_Code = Prodescription.Pd_Code And Nvl(Disbillmast.Dmc_Cancel,'N') = 'N' And Nvl(Billmast.Bmc_Cancel,'N') = 'N' " & _
     "And Billmast.Bmc_Cacr = 'I' And Disbillmast.Dmc_Slno = '" & slno & "' " & mStrdup & _
 "Union All " & _
-                      "Select 'BIL' Type,Billmast.Bmc_Slno Slno,Billmast.Bmd_Date InvDate,0 Qty," & _
+                      "Select 'BIL' Type,Billmast.Bmc_Slno Slno,Billdetl.Bmd_Date InvDate,0 Qty," & _
 " NVl(refundbilldetl.RFC_CPTCODE,Prodescription.Cpt_Code) Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Disbillmast.Dmc_Cacr,'R', " & _
  "(Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Refundbilldetl.Rfn_Netamt,0), " & _
     "Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',0,(Nvl(Refundbilldetl.Rfn_Netamt,0))- " & _
