@@ -157,6 +157,8 @@ Partial Public Class FAInterfaceDAL
             ' The next code is the highest existing code plus one, and NVL yields 1 for an
             ' empty table. For example, a maximum of 57 gives 58. The value is computed even
             ' when the branch below renames an account and does not use it.
+            objDBCommand.CommandText = "LOCK TABLE ACC_ACCOUNTS IN EXCLUSIVE MODE"
+            objDBCommand.ExecuteNonQuery()
             strQuery = "SELECT NVL(MAX(NACC_CODE), 0) + 1 FROM ACC_ACCOUNTS "
             objDBCommand.CommandText = strQuery
             iAccountCode = CInt(objDBCommand.ExecuteScalar())
