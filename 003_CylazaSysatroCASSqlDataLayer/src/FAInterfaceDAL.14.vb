@@ -1579,10 +1579,12 @@ Partial Public Class FAInterfaceDAL
             xSQLString &= "      REFUNDBILLMAST.RFC_SLNO   =REFUNDBILLDETL.RFC_SLNO "
             xSQLString &= "    AND REFUNDBILLMAST.BMC_SLNO = BILLMAST.BMC_SLNO "
             xSQLString &= "    AND "
-            xSQLString &= "      ( "
-            ' RFC_BANKNAME may hold either a bank code or a bank description, so both are matched.
-            xSQLString &= "        REFUNDBILLMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            xSQLString &= "      OR REFUNDBILLMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            xSQLString &= "      BANKMAST.BKC_CODE = COALESCE( "
+            ' RFC_BANKNAME may hold either a bank code or a bank description: the bank is the one
+            ' of that code, else the lowest-coded bank of that description, so each refund yields
+            ' one line.
+            xSQLString &= "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDBILLMAST.RFC_BANKNAME), "
+            xSQLString &= "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDBILLMAST.RFC_BANKNAME) "
             xSQLString &= "      ) "
             xSQLString &= "    AND BANKMAST.BKN_NACCCODE      = ACC_ACCOUNTS.NACC_CODE(+) "
             xSQLString &= "    AND REFUNDBILLMAST.RFC_CANCEL IS NULL "
@@ -1812,9 +1814,9 @@ Partial Public Class FAInterfaceDAL
             xSQLString &= "      REFUNDRECEIPTMAST.RFC_SLNO   =REFUNDRECEIPTDETL.RFC_SLNO "
             xSQLString &= "    AND REFUNDRECEIPTMAST.RPC_SLNO = RECEIPTMAST.RPC_SLNO "
             xSQLString &= "    AND "
-            xSQLString &= "      ( "
-            xSQLString &= "        REFUNDRECEIPTMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            xSQLString &= "      OR REFUNDRECEIPTMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            xSQLString &= "      BANKMAST.BKC_CODE = COALESCE( "
+            xSQLString &= "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDRECEIPTMAST.RFC_BANKNAME), "
+            xSQLString &= "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDRECEIPTMAST.RFC_BANKNAME) "
             xSQLString &= "      ) "
             xSQLString &= "    AND BANKMAST.BKN_NACCCODE         = ACC_ACCOUNTS.NACC_CODE(+) "
             xSQLString &= "    AND REFUNDRECEIPTMAST.RFC_CANCEL IS NULL "
