@@ -3370,13 +3370,12 @@ Partial Public Class FAInterfaceDAL
             sSQL += "      REFUNDBILLMAST.RFC_SLNO   =REFUNDBILLDETL.RFC_SLNO "
             sSQL += "    AND REFUNDBILLMAST.BMC_SLNO = BILLMAST.BMC_SLNO "
             sSQL += "    AND "
-            sSQL += "      ( "
-            ' The refund's stored bank name is matched against either the bank code or the bank
-            ' description. If it equals the code of one bank and the description of another, both
-            ' banks join. The refund then yields one credit row per bank, each carrying the full
-            ' cheque amount. If no bank matches, the refund is left out.
-            sSQL += "        REFUNDBILLMAST.RFC_BANKNAME  = BANKMAST.BKC_CODE "
-            sSQL += "      OR REFUNDBILLMAST.RFC_BANKNAME = BANKMAST.BKC_DESC "
+            sSQL += "      BANKMAST.BKC_CODE = COALESCE( "
+            ' The refund's stored bank name names the bank by its code, else by its description
+            ' (the lowest-coded bank of that description), so each refund yields one credit row.
+            ' If no bank matches, the refund is left out.
+            sSQL += "        (SELECT MIN(B2.BKC_CODE) FROM BANKMAST B2 WHERE B2.BKC_CODE = REFUNDBILLMAST.RFC_BANKNAME), "
+            sSQL += "        (SELECT MIN(B3.BKC_CODE) FROM BANKMAST B3 WHERE B3.BKC_DESC = REFUNDBILLMAST.RFC_BANKNAME) "
             sSQL += "      ) "
             ' The (+) marker keeps banks with no account, so the CHEQUE fallback above applies
             ' instead of dropping the refund.
