@@ -177,6 +177,10 @@ Namespace Global.OracleStandIn
                 ElseIf c = ")"c Then
                     If stack.Count = 0 Then Throw New NotSupportedException("unbalanced )")
                     cur = stack.Pop()
+                ElseIf (c = "<"c OrElse c = ">"c) AndAlso j < n AndAlso Char.IsWhiteSpace(sql(j)) AndAlso sql.Substring(j).TrimStart().StartsWith("=") Then
+                    ' Oracle takes blanks inside <= and >= (FAInterfaceDAL.11: "ARD_DATE > =TO_DATE(...)"), PostgreSQL does not
+                    j = n - sql.Substring(j).TrimStart().Length + 1
+                    cur.Add(New Tok(TK.Op, c & "="))
                 Else
                     Dim two = If(j < n, sql.Substring(i, 2), "")
                     If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" OrElse
