@@ -43,6 +43,77 @@ Public Class FAInterfaceBLLTests
     End Sub
 
     <Fact>
+    Public Sub AccountSavedWhileAnotherIsBeingAddedTakesTheNextCode()
+        TestDb.StartPage()
+        TestDb.Empty("acc_accounts")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (57, 'CASH IN HAND', 1, '01')")
+        Dim saved As Boolean
+        ' Another user adds an account under the next code and commits a moment later.
+        Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
+            other.Open()
+            Dim adding = other.BeginTransaction()
+            Call New Npgsql.NpgsqlCommand("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (58, 'OTHER', 1, '01')", other, adding).ExecuteNonQuery()
+            Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
+                                                                  System.Threading.Thread.Sleep(1500)
+                                                                  adding.Commit()
+                                                              End Sub)
+            saved = New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "PHARMACY REVENUE"})
+            commitLater.Wait()
+        End Using
+
+        Assert.True(saved)
+        Assert.Equal({"57 CASH IN HAND", "58 OTHER", "59 PHARMACY REVENUE"},
+                     TestDb.Rows("SELECT nacc_code || ' ' || cacc_desc FROM acc_accounts ORDER BY nacc_code, cacc_desc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub IPCashBillPaidByTwoCashReceiptsAndACardIsCreditedOnceBillToBill()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipreceipt", "patient", "tallygensettings", "acc_accounts", "misincexpmast", "misincexpgroup", "misincexpdtl", "procategory", "progroup", "prodescription",
+                     "patservice", "patvisit", "ipparam", "disrmrentdetl", "disroomdetl", "patsurgery", "patsurother", "patsurdetl", "canbillmast", "billdetl", "billmast", "swipemachines", "bankmast", "refundbillmast")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'INPATIENT REVENUE')")
+        TestDb.Exec("INSERT INTO misincexpmast (dm_grcode, nacc_code) VALUES ('M1', 3001)")
+        TestDb.Exec("INSERT INTO misincexpgroup (dg_grcode, dg_type, dm_grcode) VALUES ('G1', 'I', 'M1')")
+        TestDb.Exec("INSERT INTO misincexpdtl (dg_grcode, dg_type, pc_code) VALUES ('G1', 'I', 'PC1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'ROOM SERVICES')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('PD1', 'PG1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, dmc_dispbillno, pt_no, dmc_cacr, dmd_date, mh_code, dmn_advance) VALUES ('D1', 'IP/61', 'P1', 'C', '2024-03-05 18:00', '01', 0)")
+        TestDb.Exec("INSERT INTO patservice (dmc_slno, pd_code, svn_qty, svn_rate) VALUES ('D1', 'PD1', 1, 1000)")
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, pt_no, ird_date, ipc_mhcode, irn_amount, irn_card) VALUES " &
+                    "('R1', 'D1', 'P1', '2024-03-05 10:00', '01', 300, NULL), ('R2', 'D1', 'P1', '2024-03-05 17:00', '01', 300, NULL), ('R3', 'D1', 'P1', '2024-03-05 18:00', '01', NULL, 400)")
+
+        Dim rows As DataTable = New FAInterfaceBLL().GetIPCashBillToBill(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01")
+
+        Assert.Equal(1000D, rows.Rows.Cast(Of DataRow).Where(Function(r) "INPATIENT REVENUE".Equals(r("ACCOUNTNAME"))).Sum(Function(r) CDec(r("CREDIT"))))
+        Assert.Equal(1000D, rows.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("DEBIT"))))
+    End Sub
+
+    <Fact>
+    Public Sub DepositsAreCreditedPerModeAndChequeRefundsOnce()
+        TestDb.StartPage()
+        TestDb.Empty("opadvance", "refundopadvance", "patient", "swipemachines", "bankmast", "acc_accounts", "tallygensettings")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, mh_code) VALUES (3005, 'NBD CURRENT', '01'), (3006, 'NBD SAVINGS', '01')")
+        TestDb.Exec("INSERT INTO swipemachines (sw_code, bkc_code, swc_mapcode, mh_code) VALUES ('SW1', 'CBK', 'VISA', '01')")
+        ' Two banks share the description NBD, the name a cheque refund is given.
+        TestDb.Exec("INSERT INTO bankmast (bkc_code, bkc_desc, bkn_nacccode) VALUES ('CBK', 'CARD BANK', NULL), ('NB1', 'NBD', 3005), ('NB2', 'NBD', 3006)")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        ' A caution deposit paid 300 in cash and 700 by card, and an advance of 500 in cash; each is refunded part by cheque.
+        TestDb.Exec("INSERT INTO opadvance (ar_slno, opc_dispbillno, pt_no, ard_date, opc_cadeposit, arn_cash, arn_card, arn_cheque, arn_amount, sw_code, mh_code) VALUES " &
+                    "('A1', 'CD/1', 'P1', '2024-03-05 10:00', 'Y', 300, 700, 0, 1000, 'SW1', '01'), ('A2', 'AD/1', 'P1', '2024-03-05 11:00', 'N', 500, 0, 0, 500, NULL, '01')")
+        TestDb.Exec("INSERT INTO refundopadvance (rfc_slno, ar_slno, rfc_opdispbillno, rfd_date, rfc_cacr, rfn_amt, rfc_bank, rfc_chequno, mh_code) VALUES " &
+                    "('F1', 'A1', 'RF/1', '2024-03-05 15:00', 'Q', 200, 'NBD', '000123', '01'), ('F2', 'A2', 'RF/2', '2024-03-05 16:00', 'Q', 100, 'NBD', '000124', '01')")
+        Dim lines = Function(rows As DataTable) rows.Rows.Cast(Of DataRow).Select(Function(r) r("ACCOUNTNAME") & " " & CDec(r("DEBIT")).ToString("0") & "/" & CDec(r("CREDIT")).ToString("0")).OrderBy(Function(s) s).ToArray()
+
+        Dim caution = lines(New FAInterfaceBLL().GetCautionDepositConsolidated(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01"))
+        Dim advance = lines(New FAInterfaceBLL().GetAdvanceReceipts(New Date(2024, 3, 5), New Date(2024, 3, 5), "", "01"))
+
+        Assert.Equal({"ADV 0/300", "ADV 0/700", "ADV 200/0", "CASH 300/0", "NBD CURRENT 0/200", "VISA 700/0"}, caution)
+        Assert.Equal({"ADV 0/500", "ADV 100/0", "CASH 500/0", "NBD CURRENT 0/100"}, advance)
+    End Sub
+
+    <Fact>
     Public Sub IPCashDayPostsTheAdvanceToItsLedgerAndEachBillsIncomeOnce()
         TestDb.StartPage()
         TestDb.Empty("disbillmast", "ipreceipt", "tallygensettings", "acc_accounts", "misincexpmast", "misincexpgroup", "misincexpdtl", "procategory", "progroup", "prodescription",
