@@ -410,26 +410,26 @@ Public Class EMRAppDAL
             strGroupBy = ""
             Select Case sGroupBy.ToLower
                 Case "doctor"
-                    strGroupBy = "doctor.Doc_Name,"
+                    strGroupBy = "Doc_Name,"
                 Case "department"
-                    strGroupBy = "department.DPC_DESC,"
+                    strGroupBy = "DPC_DESC,"
                 Case "ns"
-                    strGroupBy = "NURSTATION.Nsc_Desc,"
+                    strGroupBy = "Nurstation,"
                 Case "patienttype"
-                    strGroupBy = "pattype.PTC_DESC,"
+                    strGroupBy = "PTC_DESC,"
                 Case Else
                     strGroupBy = ""
             End Select
 
             Select Case sOrderBy.ToLower
                 Case "admitdate"
-                    strOrderBy = strGroupBy & "IPADMISS.IPD_DATE,IPADMISS.PTC_PTNAME"
+                    strOrderBy = strGroupBy & "IPD_DATE,ptname"
                 Case "patientname"
-                    strOrderBy = strGroupBy & "IPADMISS.ptc_ptname,IPADMISS.IPD_DATE"
+                    strOrderBy = strGroupBy & "ptname,IPD_DATE"
                 Case Else
-                    strOrderBy = strGroupBy & "IPADMISS.IPD_DATE,IPADMISS.PTC_PTNAME"
+                    strOrderBy = strGroupBy & "IPD_DATE,ptname"
             End Select
-            sSql = "Select * from (Select row_number() over( order by " & strOrderBy.Replace("doctor.Doc_Name", "Doc_Name").Replace("department.DPC_DESC", "DPC_DESC").Replace("NURSTATION.Nsc_Desc", "Nurstation").Replace("pattype.PTC_DESC", "PTC_DESC").Replace("IPADMISS.IPD_DATE", "IPD_DATE").Replace("IPADMISS.PTC_PTNAME", "ptname").Replace("IPADMISS.ptc_ptname", "ptname") & " ) RowNumber, U.* from ("
+            sSql = "Select * from (Select row_number() over( order by " & strOrderBy & " ) RowNumber, U.* from ("
             If admitPatient = True Or dischargedPatient = True Then
                 sSql &= "SELECT IPADMISS.ip_no, "
                 sSql &= "       IPADMISS.pt_no, "
