@@ -1092,7 +1092,6 @@ Public Class EClaimRemittanceDAL
 
 
             objDbtransaction.Commit()
-            Proclaimval = "Success"
             LoadXMLfile = Nothing
         Catch ex As Exception
             objclassConnection.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")

@@ -1363,7 +1363,7 @@ Public Class EMRIPDynamicPageGenerationMasterDAL
                 Strsql = " UPDATE   " & _clinicalUser & "EMR_DATAMAST SET "
                 Strsql += " EDC_CONTROLSCRIPT = REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(REGEXP_REPLACE(EDC_CONTROLSCRIPT,'#' || ? || '([^0-9]|$)','#' || ? || '\1'),'#divLabel' || ? || '([^0-9]|$)','#divLabel' || ? || '\1'),'#divfor_' || ? || '([^0-9]|$)','#divfor_' || ? || '\1'),'#TextAreaFor_' || ? || '([^0-9]|$)','#TextAreaFor_' || ? || '\1'),'#TextBoxFor_' || ? || '([^0-9]|$)','#TextBoxFor_' || ? || '\1'),'#chkForTextBox_' || ? || '([^0-9]|$)','#chkForTextBox_' || ? || '\1')  "
                 ' The six pairs are added old first, then new, matching the '#' || old, '#' || new
-                ' order of each REPLACE in the text, because binding is positional.
+                ' order of each REGEXP_REPLACE in the text, because binding is positional.
                 For _ReplaceCount As Integer = 1 To 6
                     _sqlcmd.Parameters.AddWithValue("OldId", _dyn.SelId & "")
                     _sqlcmd.Parameters.AddWithValue("NewId", _dyn.EdnSlno & "")
