@@ -177,15 +177,19 @@ Namespace Global.OracleStandIn
                 ElseIf c = ")"c Then
                     If stack.Count = 0 Then Throw New NotSupportedException("unbalanced )")
                     cur = stack.Pop()
-                ElseIf (c = "<"c OrElse c = ">"c) AndAlso j < n AndAlso Char.IsWhiteSpace(sql(j)) AndAlso sql.Substring(j).TrimStart().StartsWith("=") Then
-                    ' Oracle takes blanks inside <= and >= (FAInterfaceDAL.11: "ARD_DATE > =TO_DATE(...)"), PostgreSQL does not
-                    j = n - sql.Substring(j).TrimStart().Length + 1
-                    cur.Add(New Tok(TK.Op, c & "="))
                 Else
-                    Dim two = If(j < n, sql.Substring(i, 2), "")
-                    If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" OrElse
-                        two = ":=" OrElse two = "::" OrElse two = "=>" Then j += 1
-                    cur.Add(New Tok(TK.Op, sql.Substring(i, j - i)))
+                    Dim k = j
+                    While (c = "<"c OrElse c = ">"c) AndAlso k < n AndAlso Char.IsWhiteSpace(sql(k)) : k += 1 : End While
+                    If k > j AndAlso k < n AndAlso sql(k) = "="c Then
+                        ' Oracle takes blanks inside <= and >= (FAInterfaceDAL.11: "ARD_DATE > =TO_DATE(...)"), PostgreSQL does not
+                        j = k + 1
+                        cur.Add(New Tok(TK.Op, c & "="))
+                    Else
+                        Dim two = If(j < n, sql.Substring(i, 2), "")
+                        If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" OrElse
+                            two = ":=" OrElse two = "::" OrElse two = "=>" Then j += 1
+                        cur.Add(New Tok(TK.Op, sql.Substring(i, j - i)))
+                    End If
                 End If
                 i = j
             End While
