@@ -194,9 +194,9 @@ Partial Public Class FAInterfaceDAL
             '----------------------------------------------------------------Billing Advance End----------------------------------------------------------
             '-----------------------------------------------------------------Billing Pharmacy Sales---------------------------------------------------------
             sql += "    SELECT "
-            ' This credits the pharmacy sales of bills paid by cash or advance. It takes the full
-            ' net of all live detail lines, grouped by day and by the account of each product's
-            ' category, however the bill splits between cash and advance.
+            ' This credits the pharmacy sales of bills paid by cash or advance with no card or
+            ' cheque part. It takes the full net of all live detail lines, grouped by day and by the
+            ' account of each product's category, however the bill splits between cash and advance.
             sql += "      'BILLING' TYP, "
             sql += "      TRUNC(BILLMAST.BMD_DATE) BILDATE, "
             ' A category with no linked account keeps its line under the literal 'NMPD' instead of
