@@ -19,20 +19,12 @@ Public Class EClaimRemittanceBLLTests
         "<Activity><ID>2</ID><Start>05/03/2024 09:00</Start><Code>82947</Code><Net>200</Net><PaymentAmount>0</PaymentAmount><DenialCode>MNEC-004</DenialCode></Activity>" &
         "</Claim></Remittance.Advice>"
 
-    Private Function Load() As String
+    Private Function Load(Optional ByVal adviceXml As String = Advice, Optional ByVal fileName As String = "ra_0315.xml") As String
         Dim xml As New XmlDocument
-        xml.LoadXml(Advice)
+        xml.LoadXml(adviceXml)
         Return New EClaimRemittanceBLL().LoadXMLfile(New EclaimRemitanceLoadxmlDto With {
-            .XMLDoc = xml, .txtfilename = "ra_0315.xml", .txtsenderID = "TPA01", .SenderID = "TPA01", .FileID = "F77", .RecordCount = 1,
+            .XMLDoc = xml, .txtfilename = fileName, .txtsenderID = "TPA01", .SenderID = "TPA01", .FileID = "F77", .RecordCount = 1,
             .Ttansdate = "15/03/2024 10:00", .Trdate = New Date(2024, 3, 15), .UserID = "ADMN"}, "")
-    End Function
-
-    Private Function LoadFile(ByVal advice As String, ByVal fileName As String) As String
-        Dim xml As New XmlDocument
-        xml.LoadXml(advice)
-        Return New EClaimRemittanceBLL().LoadXMLfile(New EclaimRemitanceLoadxmlDto With {
-            .XMLDoc = xml, .txtfilename = fileName, .txtsenderID = "TPA01", .SenderID = "TPA01", .FileID = "F78", .RecordCount = 1,
-            .Ttansdate = "16/03/2024 10:00", .Trdate = New Date(2024, 3, 16), .UserID = "ADMN"}, "")
     End Function
 
     Private Sub PutBill()
@@ -80,7 +72,7 @@ Public Class EClaimRemittanceBLLTests
     Public Sub FileNamedWithAnApostropheIsLoadedAndLoggedAsSuccess()
         PutBill()
 
-        Dim loaded = LoadFile(Advice, "st mary's ra_0316.xml")
+        Dim loaded = Load(fileName:="st mary's ra_0316.xml")
 
         Assert.Null(loaded)
         Assert.Equal("st mary's ra_0316.xml", TestDb.Rows("SELECT filename FROM eclaimdenialmast WHERE rem_no = 1").Rows(0)(0))
@@ -95,7 +87,7 @@ Public Class EClaimRemittanceBLLTests
             "<Activity><ID>1</ID><Start>05/03/2024 09:00</Start><Code>82947</Code><Net>90</Net><PaymentAmount>-20</PaymentAmount><DenialCode>MNEC-004</DenialCode></Activity>" &
             "</Claim></Remittance.Advice>"
 
-        Dim loaded = LoadFile(advice, "ra_0316.xml")
+        Dim loaded = Load(advice, "ra_0316.xml")
 
         Assert.Null(loaded)
         Assert.Equal(90D, TestDb.Rows("SELECT netamount FROM eclaimdenial WHERE rem_no = 1").Rows(0)(0))

@@ -130,22 +130,6 @@ Public Class EclaimResubmissionBLLTests
     End Sub
 
     <Fact>
-    Public Sub BillLineRefundedTwiceByEqualRefundsNetsBoth()
-        TestDb.StartPage()
-        TestDb.Empty("billmast", "billdetl", "refundbillmast", "refundbilldetl", "prodescription", "doctor")
-        TestDb.Exec("INSERT INTO billmast (bmc_slno, bmc_cacr, do_code) VALUES ('0124000030', 'R', 'D001')")
-        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_qty, bmn_netamt, bdc_activityid, bmd_date) VALUES ('0124000030', '1', 'XRAY', 1, 300, 'A1', '2024-02-02')")
-        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, rfc_cacr) VALUES ('R1', 'R'), ('R2', 'R')")
-        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, rfn_netamt) VALUES ('R1', '0124000030', '1', 'XRAY', 100), ('R2', '0124000030', '1', 'XRAY', 100)")
-        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code) VALUES ('XRAY', 'CHEST X-RAY', '71045')")
-        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
-
-        Dim lines As DataTable = New EclaimResubmissionBLL().GetItemActivityBIL(New EclaimResubmissionDto With {.BillSlno = "0124000030", .ActivityId = "A1"})
-
-        Assert.Equal(100D, CDec(lines.Rows.Cast(Of DataRow).Single()("Net")))
-    End Sub
-
-    <Fact>
     Public Sub PharmacyInvoiceForOneProcedureCodeGivesOnlyThatItem()
         TestDb.StartPage()
         TestDb.Empty("pbillmast", "pbilldetl", "mretmast", "mretdetl", "meddesc", "doctor")
@@ -243,9 +227,10 @@ Public Class EclaimResubmissionBLLTests
             bll.GetActivityOPR(New EclaimResubmissionDto With {.BillSlno = "0124000020", .ActivityId = "A1"}),
             bll.GetItemActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"}),
             bll.GetActivityBIL(New EclaimResubmissionDto With {.BillSlno = "0124000030", .ActivityId = "A1"}),
+            bll.GetItemActivityBIL(New EclaimResubmissionDto With {.BillSlno = "0124000030", .ActivityId = "A1"}),
             bll.GetActivityPBL(New EclaimResubmissionDto With {.BillSlno = "0124000040", .ActivityId = "A1"})}
 
-        Assert.Equal({100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
+        Assert.Equal({100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D, 100D}, reads.Select(Function(t) CDec(t.Rows.Cast(Of DataRow).Single()("Net"))).ToArray())
     End Sub
 
     <Fact>

@@ -43,30 +43,6 @@ Public Class FAInterfaceBLLTests
     End Sub
 
     <Fact>
-    Public Sub AccountSavedWhileAnotherIsBeingAddedTakesTheNextCode()
-        TestDb.StartPage()
-        TestDb.Empty("acc_accounts")
-        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (57, 'CASH IN HAND', 1, '01')")
-        Dim saved As Boolean
-        ' Another user adds an account under the next code and commits a moment later.
-        Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
-            other.Open()
-            Dim adding = other.BeginTransaction()
-            Call New Npgsql.NpgsqlCommand("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (58, 'OTHER', 1, '01')", other, adding).ExecuteNonQuery()
-            Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
-                                                                  System.Threading.Thread.Sleep(1500)
-                                                                  adding.Commit()
-                                                              End Sub)
-            saved = New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "PHARMACY REVENUE"})
-            commitLater.Wait()
-        End Using
-
-        Assert.True(saved)
-        Assert.Equal({"57 CASH IN HAND", "58 OTHER", "59 PHARMACY REVENUE"},
-                     TestDb.Rows("SELECT nacc_code || ' ' || cacc_desc FROM acc_accounts ORDER BY nacc_code, cacc_desc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
-    End Sub
-
-    <Fact>
     Public Sub IPCashBillPaidByTwoCashReceiptsAndACardIsCreditedOnceBillToBill()
         TestDb.StartPage()
         TestDb.Empty("disbillmast", "ipreceipt", "patient", "tallygensettings", "acc_accounts", "misincexpmast", "misincexpgroup", "misincexpdtl", "procategory", "progroup", "prodescription",
@@ -235,8 +211,9 @@ Public Class FAInterfaceBLLTests
 
         Assert.True(whileAnotherAdds(58, Function() New FAInterfaceBLL().SaveAccountHeads(New List(Of FAAccountHeadDto) From {New FAAccountHeadDto With {.AccountName = "LAB REVENUE", .mhcode = "01"}})))
         Assert.True(whileAnotherAdds(60, Function() New FAInterfaceBLL().SaveTallyAccountHeads(New FAAccountHeadDto With {.AccountName = "X-RAY REVENUE", .mhcode = "01"})))
+        Assert.True(whileAnotherAdds(62, Function() New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "PHARMACY REVENUE"})))
 
-        Assert.Equal({"57 CASH IN HAND", "58 OTHER", "59 LAB REVENUE", "60 OTHER", "61 X-RAY REVENUE"},
+        Assert.Equal({"57 CASH IN HAND", "58 OTHER", "59 LAB REVENUE", "60 OTHER", "61 X-RAY REVENUE", "62 OTHER", "63 PHARMACY REVENUE"},
                      TestDb.Rows("SELECT nacc_code || ' ' || cacc_desc FROM acc_accounts ORDER BY nacc_code, cacc_desc").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
