@@ -272,8 +272,8 @@ Partial Public Class FAInterfaceDAL
     End Function
     ''' <summary>
     ''' Saves inpatient and surgery charge mappings for a PC_CODE and hospital into IPMARK and
-    ''' OPSURGERYMARK. Updates run first on both tables; inserts follow only when the second
-    ''' update changed nothing.
+    ''' OPSURGERYMARK. Updates run first on both tables; each table gets an insert only when
+    ''' its own update changed nothing.
     ''' </summary>
     Public Function SaveIPMapping(ByVal _FaAccMapList As List(Of FAAccountMapDto)) As Boolean
         Dim cSettings As AppSettings = New AppSettings()
@@ -282,6 +282,7 @@ Partial Public Class FAInterfaceDAL
         Dim myCommand As New OleDb.OleDbCommand
         Dim sSql As String = ""
         Dim DT, OpDT As New DataTable
+        Dim ipcount As Integer = 0
         Dim insertcount As Integer = 0
         Try
             mySqlConnection.ConnectionString = cSettings.GetConnectionString() 'Open Connection
@@ -305,10 +306,10 @@ Partial Public Class FAInterfaceDAL
                     myCommand.Parameters.Add("@ACIP_DIS", OleDbType.VarWChar).Value = GetMappingAccountValue(.AccountCode2)
                     myCommand.Parameters.Add("@PC_CODE", OleDbType.VarWChar).Value = GetMappingTextValue(.MainCode)
                     myCommand.Parameters.Add("@MH_CODE", OleDbType.VarWChar).Value = GetMappingTextValue(.HospitalCode)
-                    insertcount = myCommand.ExecuteNonQuery()
+                    ipcount = myCommand.ExecuteNonQuery()
 
                     ' This update runs even when the IPMARK update matched nothing, and its
-                    ' row count replaces the IPMARK count.
+                    ' row count is kept apart from the IPMARK count.
                     sSql = " UPDATE OPSURGERYMARK SET NACC_CODE=?,DIS_NACC_CODE=? WHERE PC_CODE=?  AND  MH_CODE=? "
                     myCommand.CommandText = sSql
                     myCommand.Parameters.Clear()
@@ -319,11 +320,10 @@ Partial Public Class FAInterfaceDAL
                     insertcount = myCommand.ExecuteNonQuery()
 
 
-                    ' insertcount holds only the OPSURGERYMARK update count here, because the
-                    ' IPMARK count from the first update was overwritten. Both inserts run
-                    ' together when OPSURGERYMARK had no matching row, whatever the IPMARK
-                    ' update found.
-                    If insertcount = 0 Then
+                    ' ipcount holds the IPMARK update count and insertcount the OPSURGERYMARK
+                    ' update count. Each table gets an insert only when its own update had no
+                    ' matching row.
+                    If ipcount = 0 Then
                         sSql = " INSERT INTO IPMARK(PC_CODE, MH_CODE, ACIP, ACIP_DIS) "
                         sSql = sSql & "VALUES (?,?,?,?) "
                         myCommand.CommandText = sSql
@@ -332,10 +332,10 @@ Partial Public Class FAInterfaceDAL
                         myCommand.Parameters.Add("@MH_CODE", OleDbType.VarWChar).Value = GetMappingTextValue(.HospitalCode)
                         myCommand.Parameters.Add("@ACIP", OleDbType.VarWChar).Value = GetMappingAccountValue(.AccountCode1)
                         myCommand.Parameters.Add("@ACIP_DIS", OleDbType.VarWChar).Value = GetMappingAccountValue(.AccountCode2)
-                        insertcount = myCommand.ExecuteNonQuery()
-
-                        ' Adds the OPSURGERYMARK row under the same PC_CODE and MH_CODE, so
-                        ' both tables gain a row for this key in one step.
+                        ipcount = myCommand.ExecuteNonQuery()
+                    End If
+                    If insertcount = 0 Then
+                        ' Adds the OPSURGERYMARK row under the same PC_CODE and MH_CODE.
                         sSql = " INSERT INTO OPSURGERYMARK(PC_CODE, MH_CODE, NACC_CODE, DIS_NACC_CODE) "
                         sSql = sSql & "VALUES (?,?,?,?) "
                         myCommand.CommandText = sSql
