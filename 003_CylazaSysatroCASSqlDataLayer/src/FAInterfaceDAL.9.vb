@@ -267,13 +267,13 @@ Partial Public Class FAInterfaceDAL
             ' through the master rows. If the masters went first, the subquery would find
             ' nothing and the matching detail rows would stay behind.
             Query = " delete from TALLYINTERFACEDETL where TIC_SLNO IN (Select TIC_SLNO from TALLYINTERFACEMAST where  "
-            Query = Query + " TIC_Module = ? and TID_VoucherDate>= to_date(?,'dd/MM/yyyy') and TID_VoucherDate<= to_date(?,'dd/MM/yyyy'))  "
+            Query = Query + " TIC_Module = ? and TID_VoucherDate>= to_date(?,'dd/MM/yyyy') and TID_VoucherDate< to_date(?,'dd/MM/yyyy') + 1)  "
             dbCmd.Parameters.AddWithValue("Type", If(Type, ""))
             dbCmd.Parameters.AddWithValue("postdate", If(postdate, ""))
             dbCmd.Parameters.AddWithValue("posttodate", If(posttodate, ""))
             dbCmd.CommandText = Query
             dbCmd.ExecuteNonQuery()
-            Query = " delete from TALLYINTERFACEMAST  where  TIC_Module = ? and TID_VoucherDate>=to_date(?,'dd/MM/yyyy') and TID_VoucherDate<= to_date(?,'dd/MM/yyyy') "
+            Query = " delete from TALLYINTERFACEMAST  where  TIC_Module = ? and TID_VoucherDate>=to_date(?,'dd/MM/yyyy') and TID_VoucherDate< to_date(?,'dd/MM/yyyy') + 1 "
             ' Each statement has its own three positional markers, so the parameters are
             ' cleared and added again in the same order.
             dbCmd.Parameters.Clear()
@@ -360,15 +360,16 @@ Partial Public Class FAInterfaceDAL
             Query = Query & "    WHERE  TALLYINTERFACEDETL.TIC_AMOUNTTYPE =?"
             cmd.Parameters.AddWithValue("DebitCreditType", If(DebitCreditType, ""))
             Query = Query & "  AND TALLYINTERFACEMAST.TIC_SLNO=TALLYINTERFACEDETL.TIC_SLNO"
-            Query = Query & "  AND TALLYINTERFACEMAST.TIC_MODULE =? "
+            Query = Query & "  AND TALLYINTERFACEMAST.TIC_MODULE =? AND TALLYINTERFACEMAST.MH_CODE= ? "
             cmd.Parameters.AddWithValue("xXmlType", If(xXmlType, ""))
+            cmd.Parameters.AddWithValue("MhCode", If(MhCode, ""))
             Query = Query & "  AND   TALLYINTERFACEMAST.TID_VOUCHERDATE  >=TO_DATE('" & oDbFn.GetDateString(dFromDate, "dd/MM/yyyy") & " 00:00:00', "
             Query = Query & "  'dd/MM/yyyy HH24:MI:SS') "
             Query = Query & "  AND TALLYINTERFACEMAST.TID_VOUCHERDATE <=TO_DATE('" & oDbFn.GetDateString(dToDate, "dd/MM/yyyy") & " 23:59:59', "
             Query = Query & "  'dd/MM/yyyy HH24:MI:SS') "
             Query = Query & "  ORDER  BY "
-            Query = Query & "  TRUNC(TALLYINTERFACEMAST.TID_VOUCHERDATE), "
-            Query = Query & "  TALLYINTERFACEMAST.ITC_TRANSSLNO,TALLYINTERFACEDETL.TIC_AMOUNTTYPE DESC"
+            Query = Query & "  MIN(TRUNC(TALLYINTERFACEMAST.TID_VOUCHERDATE)), "
+            Query = Query & "  MIN(TALLYINTERFACEMAST.ITC_TRANSSLNO),MIN(TALLYINTERFACEDETL.TIC_AMOUNTTYPE) DESC"
             cmd.CommandText = Query
             Using reader = cmd.ExecuteReader()
                 oTable.Load(reader)
