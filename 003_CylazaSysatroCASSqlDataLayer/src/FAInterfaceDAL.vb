@@ -168,9 +168,9 @@ Partial Public Class FAInterfaceDAL
             ' null. Grouping by category and hospital with Min then folds an IP row and an OP
             ' row into one. Example: the IP branch gives ipcode 'X' and opcode null, and the
             ' OP branch gives ipcode null and opcode 'Y', so the grouped row holds 'X' and
-            ' 'Y'. MH_CODE is part of the group, so the two rows fold only when both branches
-            ' carry the same hospital value.
-            sSQL = "  Select  PC_CODE,PCC_DESC ,MH_CODE,Min(ipcode) ipcode,Min(ipdesc) ipdesc,Min(NACC_CODE_DISCip) NACC_CODE_DISCip, Min(CACC_DESC_DISCip) CACC_DESC_DISCip, Min(opcode) opcode,"
+            ' 'Y'. MH_CODE is taken with Min as well, so a branch with no mark row for the
+            ' hospital does not split the category into two rows.
+            sSQL = "  Select  PC_CODE,PCC_DESC ,Min(MH_CODE) MH_CODE,Min(ipcode) ipcode,Min(ipdesc) ipdesc,Min(NACC_CODE_DISCip) NACC_CODE_DISCip, Min(CACC_DESC_DISCip) CACC_DESC_DISCip, Min(opcode) opcode,"
             sSQL &= "  Min(opdesc)  opdesc, Min(opdisccode) opdisccode, Min(opdiscdesc) opdiscdesc From( "
             sSQL &= " Select   A.PC_CODE PC_CODE,A.PCC_DESC PCC_DESC,B.MH_CODE,C.NACC_CODE ipcode,C.CACC_DESC ipdesc,"
             sSQL &= "D.NACC_CODE NACC_CODE_DISCip,D.CACC_DESC CACC_DESC_DISCip,null opcode,null opdesc,null opdisccode,null opdiscdesc  "
@@ -229,7 +229,7 @@ Partial Public Class FAInterfaceDAL
                 sSQL &= "AND (UPPER(A.PCC_DESC) LIKE UPPER('%' || ? || '%') )"
                 cmdMaster.Parameters.AddWithValue("SearchKeywd2", strSearchKeywd)
             End If
-            sSQL &= " ) Group By  PC_CODE,PCC_DESC ,MH_CODE"
+            sSQL &= " ) Group By  PC_CODE,PCC_DESC"
             sSQL &= " ORDER BY PCC_DESC "
 
             cmdMaster.CommandText = sSQL
@@ -684,7 +684,7 @@ Partial Public Class FAInterfaceDAL
             sSQL &= "  USERACCMARK C "
             sSQL &= "WHERE A.US_CODE = C.US_CODE(+) "
             sSQL &= "AND C.NACC_CODE = B.NACC_CODE(+) "
-            sSQL &= "AND C.MH_CODE   = ? "
+            sSQL &= "AND C.MH_CODE(+)   = ? "
             cmdMaster.Parameters.AddWithValue("HospitalCode", If(HospitalCode, ""))
 
             If alltype = "" Then
