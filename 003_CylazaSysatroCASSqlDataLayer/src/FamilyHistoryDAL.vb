@@ -338,7 +338,7 @@ Public Class FamilyHistoryDAL
             oleDbCommand.Connection = oleDbConnection
             sSQL = "  SELECT A.FDN_DIAGNOSISAGE As Diagonosis,A.RE_CODE,A. FDN_DEATHAGE As Death, A.FDC_REMARKS As Remarks,"
             ' Numbers the returned rows from 1 to give the caller a row index.
-            sSQL = sSQL & "A.EDN_SLNO, row_number() over (order by 'FDN_SLNO')  AS rowNo "
+            sSQL = sSQL & "A.EDN_SLNO, row_number() over (order by A.FDN_SLNO)  AS rowNo "
             sSQL = sSQL & " FROM " & sClinicalUser & "FAMILYDISEASEHISTORY A WHERE A.PT_NO=? " _
                               & " AND A.EDN_SLNO=?"
             oleDbCommand.Parameters.AddWithValue("?", If(PT_NO, ""))
