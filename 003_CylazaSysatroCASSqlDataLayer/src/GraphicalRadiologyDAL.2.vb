@@ -370,7 +370,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 oleDbCmd.CommandText = (sql)
                                 oleDbCmd.ExecuteNonQuery()
                                 sOutCode = drGraphical.lb_CODE
-                                sPD_CODE = drGraphical.PD_CODE & "'"
+                                sPD_CODE = drGraphical.PD_CODE
                             End If
                         End If
                     Else
@@ -444,8 +444,8 @@ Partial Public Class GraphicalRadiologyDAL
                                     oleDbCmd.CommandText = (sql)
                                     oleDbCmd.ExecuteNonQuery()
                                     sql = "update PatProcdReqExamdetl set "
-                                    sql = sql & "  PE_REMARKS='" & drGraphical.PE_REMARKS & "', "
-                                    sql = sql & "   PEC_instructions = '" & drGraphical.Instructions & "' "
+                                    sql = sql & "  PE_REMARKS='" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "', "
+                                    sql = sql & "   PEC_instructions = '" & (drGraphical.Instructions & "").Replace("'", "''") & "' "
                                     sql = sql & "   WHERE "
                                     sql = sql & "   PR_SLNO ='" & sPrNo & "' "
                                     sql = sql & "   AND PD_CODE='" & drGraphical.PD_CODE & "' "
@@ -612,7 +612,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 oleDbCmd.CommandText = (sql)
                                 oleDbCmd.ExecuteNonQuery()
                                 sInsOutCode = drGraphical.lb_CODE
-                                sPD_CODE = drGraphical.PD_CODE & "'"
+                                sPD_CODE = drGraphical.PD_CODE
                             End If
                         End If
                     Else
@@ -809,7 +809,7 @@ Partial Public Class GraphicalRadiologyDAL
                 End If
 
 
-                If CDbl(sCardMaxLimit) < CDbl(sMandProcGetSavedV2) And CDbl(sCardMaxLimit) > 0 Then
+                If sCardMaxLimit <> "" AndAlso CDbl(sCardMaxLimit) < CDbl(sMandProcGetSavedV2) AndAlso CDbl(sCardMaxLimit) > 0 Then
                     sql = " SELECT PR_SLNO,to_char(PRD_DATE,'dd/MM/yyyy') PRD_DATE,to_char(PRD_ORDERED_DATE,'dd/MM/yyyy hh24:mi:ss') PRD_ORDERED_DATE "
                     sql = sql & "             FROM patprocdreqmst"
                     sql = sql & "             WHERE PT_NO   = '" & _OpConsultDto.PatientNo & "'"
@@ -866,7 +866,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 Else
                                     sql = sql & "  NULL,"
                                 End If
-                                sql = sql & " '" & _OpConsultDto.VisitSlNo & "','" & _OpConsultDto.eAuthFileName & "'"
+                                sql = sql & " '" & _OpConsultDto.VisitSlNo & "','" & (_OpConsultDto.eAuthFileName & "").Replace("'", "''") & "'"
                                 sql = sql & " )"
 
                                 oleDbCmd.CommandText = (sql)
@@ -1254,7 +1254,7 @@ Partial Public Class GraphicalRadiologyDAL
             End If
             If IsTransactionStartedHere Then
                 _oleDbTrans.Commit()
-                _sqlCon.Close()
+                If IsConnectionOpenedHere Then _sqlCon.Close()
             ElseIf IsConnectionOpenedHere Then
                 _sqlCon.Close()
             End If
@@ -1271,7 +1271,7 @@ Partial Public Class GraphicalRadiologyDAL
         Finally
             If IsTransactionStartedHere = True Then
                 oleDbCmd.Dispose()
-                _sqlCon.Dispose()
+                If IsConnectionOpenedHere Then _sqlCon.Dispose()
             ElseIf IsConnectionOpenedHere = True Then
                 _sqlCon.Close()
             End If
