@@ -192,8 +192,7 @@ Partial Public Class GraphicalRadiologyDAL
                 End If
 
                 ' ApprovalStatus is Approved for mark Y and Rejected for R. Otherwise it is Sent
-                ' only when CLOSE is S. Because CLOSE is NVL'd to N and never DBNull, any other
-                ' mark leaves the NotRequired default.
+                ' when CLOSE is S, and NotApproved for any other CLOSE value.
                 If Not IsDBNull(dr("inc_slno")) Then
                     getsql = "select NVL (INS_MARK, 'N') ApprovalStatus,INSPROCREQDETL.PRN_QTY,nvl(INC_CLOSE,'N') CLOSE,PR_SLNO from INSPROCREQMST,INSPROCREQDETL where"
                     getsql = getsql & " INSPROCREQMST.inc_slno = INSPROCREQDETL.inc_slno and INSPROCREQMST.inc_slno=:inc_slno "
@@ -213,10 +212,8 @@ Partial Public Class GraphicalRadiologyDAL
                                     dtSavedDataRows("ApprovalStatus") = "Approved"
                                 ElseIf reader.GetValue(0) = "R" Then
                                     dtSavedDataRows("ApprovalStatus") = "Rejected"
-                                ElseIf Not reader.IsDBNull(2) Then
-                                    If reader.GetValue(2) = "S" Then
-                                        dtSavedDataRows("ApprovalStatus") = "Sent"
-                                    End If
+                                ElseIf Not reader.IsDBNull(2) AndAlso reader.GetValue(2) = "S" Then
+                                    dtSavedDataRows("ApprovalStatus") = "Sent"
                                 Else
                                     dtSavedDataRows("ApprovalStatus") = "NotApproved"
                                 End If
@@ -323,9 +320,9 @@ Partial Public Class GraphicalRadiologyDAL
 
                 ' Example: InsSlno 12, SC_CODE S1 and covered gives I. InsSlno empty, SC_CODE S1
                 ' and covered gives Y. An empty SC_CODE, or no schemeop row, gives N.
-                If dtSavedDataRows("InsSlno") <> "" And dtSavedDataRows("SC_CODE") <> "" And DSCSD = "Y" Then
+                If dtSavedDataRows("InsSlno") & "" <> "" And dtSavedDataRows("SC_CODE") & "" <> "" And DSCSD = "Y" Then
                     dtSavedDataRows("Scheme") = "I"
-                ElseIf dtSavedDataRows("SC_CODE") <> "" And DSCSD = "Y" Then
+                ElseIf dtSavedDataRows("SC_CODE") & "" <> "" And DSCSD = "Y" Then
                     dtSavedDataRows("Scheme") = "Y"
                 Else
                     dtSavedDataRows("Scheme") = "N"
