@@ -839,8 +839,8 @@ Partial Public Class GraphicalRadiologyDAL
             ' nothing is committed, and the caller must commit.
             If trnflg Then
                 _oleDbTrans.Commit()
-                _sqlCon.Close()
-            ElseIf cnflg Then
+            End If
+            If cnflg Then
                 _sqlCon.Close()
             End If
             Return Lab
@@ -861,9 +861,9 @@ Partial Public Class GraphicalRadiologyDAL
             ' connection is allowed.
             If trnflg Then
                 cmd.Dispose()
+            End If
+            If cnflg Then
                 _sqlCon.Dispose()
-            ElseIf cnflg Then
-                _sqlCon.Close()
             End If
         End Try
 
