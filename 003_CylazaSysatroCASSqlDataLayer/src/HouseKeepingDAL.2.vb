@@ -137,7 +137,7 @@ Partial Public Class HouseKeepingDAL
 
                 dtDetail.Clear()
                 If _dt.Rows.Count <= 0 Then
-                    Exit Try
+                    Return _dt
                 Else
                     For Each row As DataRow In _dt.Rows
                         ' sql to retrieve dta from dutypaln master
