@@ -50,6 +50,10 @@ Partial Public Class HouseKeepingDAL
             ' Next status number is the highest STAT_NO taken as a number, plus one. For
             ' example, 41 gives 42, and an empty table gives 0+1=1. It runs inside the
             ' transaction begun above.
+            ' The table lock is held until commit or rollback, so concurrent results take
+            ' their numbers one after another.
+            _OleDbCommand.CommandText = " LOCK TABLE HK_CLEANINGSTATUS IN EXCLUSIVE MODE"
+            _OleDbCommand.ExecuteNonQuery()
             sSql = " SELECT NVL(MAX(to_number(STAT_NO)),0)+1 NEXTCODE  FROM HK_CLEANINGSTATUS"
             _OleDbCommand.CommandText = sSql
             lStNo = CType(_OleDbCommand.ExecuteScalar(), Long)
