@@ -61,7 +61,7 @@ Partial Public Class HouseKeepingDAL
                     _dt.Clear()
                     sSql = " SELECT initcap(H.HLC_LOCATION) HLC_LOCATION,initcap(B.BUILD_NAME) BUILD_NAME,initcap(F.FLOOR_DESC) FLOOR_DESC"
                     sSql &= "   FROM hk_locations H, buildingmstr B, floormstr F"
-                    sSql &= "  WHERE H.BUILD_CODE = B.BUILD_CODE AND H.FLOOR_CODE = F.FLOOR_CODE and HL_CODE=?   "
+                    sSql &= "  WHERE H.BUILD_CODE = B.BUILD_CODE(+) AND H.FLOOR_CODE = F.FLOOR_CODE(+) and HL_CODE=?   "
                     _OleDbCommand.CommandText = sSql
                     _OleDbCommand.Parameters.Clear()
                     _OleDbCommand.Parameters.AddWithValue("HL_CODE", .sCleanedLocation.Trim)
