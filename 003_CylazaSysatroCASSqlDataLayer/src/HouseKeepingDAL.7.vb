@@ -194,9 +194,9 @@ Partial Public Class HouseKeepingDAL
             _OleDbCommand.Connection = _OleConn
 
             sSql = " select EMPMASTER.EMC_NAME,SHIFTMAST.SHC_NAME from HK_DUTYPLANDETL,EMPMASTER,shiftmast "
+            sSql = sSql + " WHERE EMPMASTER.EM_CODE=HK_DUTYPLANDETL.EM_CODE and SHIFTMAST.SH_CODE=HK_DUTYPLANDETL.SH_CODE "
 
             If _Filter.Trim.Length > 0 Then
-                sSql = sSql + " WHERE EMPMASTER.EM_CODE=HK_DUTYPLANDETL.EM_CODE and SHIFTMAST.SH_CODE=HK_DUTYPLANDETL.SH_CODE "
                 sSql = sSql + _Filter
 
             End If
@@ -317,6 +317,8 @@ Partial Public Class HouseKeepingDAL
             sSql = sSql & "   WHERE "
             If _FILTER.Trim.Length > 0 Then
                 sSql = sSql & _FILTER.Trim
+            Else
+                sSql = sSql & " 1=1 "
             End If
             sSql = sSql & " and A.EM_CODE=B.EM_CODE and A.SH_CODE=C.SH_CODE "
             If CStr(WithLeave) = "N" Then
@@ -380,7 +382,7 @@ Partial Public Class HouseKeepingDAL
             If _FILTER.Trim.Length > 0 Then
                 sSql = sSql & _FILTER.Trim
             End If
-            sSql = sSql + "ORDER BY A.DPD_SDATE ASC "
+            sSql = sSql + " ORDER BY A.DPD_SDATE ASC "
 
             _OleDbCommand.CommandText = sSql
             Using _SQLReader As OleDb.OleDbDataReader = _OleDbCommand.ExecuteReader
