@@ -138,7 +138,7 @@ Partial Public Class IPAdmissionDAL
             ' cutoff of 3:00 PM the day before. Zero sets the cutoff at midnight today. Because
             ' NVL falls back to SYSDATE, undischarged patients always pass, and discharged ones
             ' pass only if discharged after the cutoff.
-            If Dishours <> 0 Then
+            If Dishours <> "" AndAlso Dishours <> 0 Then
                 ' tt is needed because hh is 12-hour. Oracle's 'am' element accepts AM or PM, so
                 ' afternoon cutoffs are not read 12 hours early.
                 sSql += "       AND NVL (IPD_DISC, SYSDATE) >= TO_DATE ('" & DateTime.Now.AddHours(-Dishours).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss am')  "
@@ -227,7 +227,7 @@ Partial Public Class IPAdmissionDAL
                 sSql += "       AND  transferdoc.tr_crdocode = Doctor.do_code "
                 ' This cutoff uses TRD_DATE instead of the discharge date, so rows without a
                 ' transfer date always pass.
-                If Dishours <> 0 Then
+                If Dishours <> "" AndAlso Dishours <> 0 Then
                     sSql += "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.AddHours(-Dishours).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss am')  "
                 Else
                     sSql += "       AND NVL (TRD_DATE, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')"
@@ -321,7 +321,7 @@ Partial Public Class IPAdmissionDAL
                         oleDbCommand.Parameters.AddWithValue("?", code)
                     Next
                 End If
-                If Dishours <> 0 Then
+                If Dishours <> "" AndAlso Dishours <> 0 Then
                     sSql += "       AND NVL (cv_date, SYSDATE) >= TO_DATE ('" & DateTime.Now.AddHours(-Dishours).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss am')  "
                 Else
                     sSql += "       AND NVL (cv_date, SYSDATE) >= TO_DATE ('" & DateTime.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')  "
