@@ -309,7 +309,7 @@ Partial Public Class IPAdmissionDAL
             Return cnt
         Catch ex As Exception
             appSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw New System.Exception("Failed ", ex)
         Finally
             dbcommand.Dispose()
             dbConnection.Dispose()
@@ -367,7 +367,7 @@ Partial Public Class IPAdmissionDAL
             Return Count
         Catch ex As Exception
             appSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw New System.Exception("Failed ", ex)
         Finally
             dbcommand.Dispose()
             dbCon.Dispose()
