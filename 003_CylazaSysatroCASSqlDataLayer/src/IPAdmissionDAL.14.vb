@@ -166,6 +166,7 @@ Partial Public Class IPAdmissionDAL
             Using drTemp As OleDbDataReader = objCmd.ExecuteReader()
                 dt.Load(drTemp)
             End Using
+            If dt.Rows.Count > 0 Then datt = Convert.ToString(dt.Rows(0)(0))
             Return datt
 
         Catch ex As Exception
