@@ -77,6 +77,7 @@ Partial Public Class IPAdmissionDAL
             sqlstr &= "         roommaster "
             sqlstr &= "   WHERE     PATIENT.SA_CODE = SALUTATION.SA_CODE "
             sqlstr &= "         AND PATIENT.PT_NO = ? "
+            sqlstr &= "         AND HOSPITAL.HO_CODE = ? "
             sqlstr &= "         AND IPADMISS.PT_NO = PATIENT.PT_NO "
             sqlstr &= "         and BED.BD_CODE(+)=IPADMISS.BD_CODE "
             sqlstr &= "         and BED.RM_CODE=ROOMMASTER.RM_CODE(+) "
@@ -84,6 +85,7 @@ Partial Public Class IPAdmissionDAL
 
             cmd.CommandText = sqlstr
             cmd.Parameters.AddWithValue("?", If(PtNo, ""))
+            cmd.Parameters.AddWithValue("?", If(Mhcode, ""))
 
             Using dr As OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(dr)
