@@ -199,7 +199,7 @@ Partial Public Class IPAdmissionDAL
 
             sSql += " select ind,ArdDate,AdvNo,AdvAmnt,refNo from( "
             sSql += "  SELECT 'Advance' ind ,  "
-            sSql += "             to_char(IPADVANCE.ARD_DATE,'dd/mm/YYYY hh:mi:ss AM') ArdDate,    "
+            sSql += "             to_char(IPADVANCE.ARD_DATE,'dd/mm/YYYY hh:mi:ss AM') ArdDate, IPADVANCE.ARD_DATE SortDate,    "
             sSql += "         IPADVANCE.AR_NO AdvNo,    "
             sSql += "         IPADVANCE.ARN_AMOUNT AdvAmnt , ipadvance.arc_ref refNo "
             sSql += "    FROM IPADVANCE   "
@@ -207,7 +207,7 @@ Partial Public Class IPAdmissionDAL
             sSql += "         ( IPADVANCE.ARC_CANCEL is null )     "
             sSql += "union all  "
             sSql += "  SELECT 'Refund' ind ,  "
-            sSql += "            to_char(ipreceipt.irD_DATE,'dd/mm/YYYY hh:mi:ss AM') ArdDate,    "
+            sSql += "            to_char(ipreceipt.irD_DATE,'dd/mm/YYYY hh:mi:ss AM') ArdDate, ipreceipt.irD_DATE SortDate,    "
             sSql += "         ipreceipt.ir_NO AdvNo,    "
             sSql += "         ipreceipt.irn_balance + ipreceipt.IRN_REFCHEQ  + ipreceipt.irn_refcard AdvAmnt, '' refNo   "
             sSql += "    FROM ipreceipt, IPADVANCE   "
@@ -216,7 +216,7 @@ Partial Public Class IPAdmissionDAL
             sSql += "            ipreceipt.dmc_type = 'A' and  "
             sSql += "            ( IPADVANCE.IP_NO = ? ) AND   "
             sSql += "         ( IPADVANCE.ARC_CANCEL is null ) "
-            sSql += " ) order by ArdDate desc, AdvNo"
+            sSql += " ) order by SortDate desc, AdvNo"
             cmdRead.Parameters.AddWithValue("IPNO1", If(IpNo, String.Empty))
             cmdRead.Parameters.AddWithValue("IPNO2", If(IpNo, String.Empty))
             cmdRead.CommandText = sSql
