@@ -23,7 +23,7 @@ Partial Public Class IPAdmissionDAL
             mySqlString += "  + NVL (DMN_SALESTAXCHCOLL, 0) + NVL (DMN_CESSCHCOLL, 0)SALESTAXCHCOLL,dmc_close "
             mySqlString += "FROM disbillmast, "
             mySqlString += "  ipadmiss, "
-            mySqlString += "  hospital , "
+            mySqlString += "  (SELECT 1 FROM hospital WHERE ROWNUM = 1) hospital , "
             mySqlString += "  salutation "
             mySqlString += "WHERE IPADMISS.DMC_SLNO         =DISBILLMAST.DMC_SLNO "
             mySqlString += "AND dm_no                       = ? "
@@ -331,9 +331,19 @@ Partial Public Class IPAdmissionDAL
 
             cmd.CommandText = mystring
             cmd.ExecuteNonQuery()
+            trn.Commit()
+            cn.Close()
 
         Catch ex As Exception
-
+            If trn IsNot Nothing Then trn.Rollback()
+            appset.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " " & _
+                ", " & "Exception: " + ex.Message + " " & _
+                "Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl() + " " & _
+                "- " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+        Finally
+            If trn IsNot Nothing Then trn.Dispose()
+            cmd.Dispose()
+            cn.Dispose()
         End Try
 
     End Function
