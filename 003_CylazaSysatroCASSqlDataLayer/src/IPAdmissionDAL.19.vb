@@ -377,8 +377,8 @@ Partial Public Class IPAdmissionDAL
 
     ''' <summary>
     ''' Returns how many other patients already hold this registration number, so any value
-    ''' above 0 means the number is in use. An error also returns 0, which reads the same as
-    ''' "not in use".
+    ''' above 0 means the number is in use. An error returns 1, so the number is treated as
+    ''' in use.
     ''' </summary>
     Public Function CheckMultipleRegNo(ByVal regno As String, ByVal ptno As String) As Integer
         Dim objHelp As New AppSettings
@@ -399,7 +399,7 @@ Partial Public Class IPAdmissionDAL
             Return val
         Catch ex As Exception
             objHelp.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Return 1
         Finally
             objCmd.Dispose()
             objConn.Dispose()
