@@ -106,8 +106,8 @@ Partial Public Class IPAdmissionDAL
             If roomTypeCode <> "" Then
                 strSql = strSql & "      AND BED.RT_CODE=? "
                 objCommand.Parameters.AddWithValue("?", roomTypeCode)
-                strSql = strSql & "ORDER BY BED.BDC_NO ASC "
             End If
+            strSql = strSql & "ORDER BY BED.BDC_NO ASC "
 
             objCommand.CommandText = strSql
 
