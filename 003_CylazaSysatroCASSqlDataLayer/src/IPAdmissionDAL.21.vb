@@ -213,8 +213,9 @@ Partial Public Class IPAdmissionDAL
             Return value
 
         Catch ex As Exception
-            ' Failures are not logged here and return an empty string, unlike the Nothing
+            ' Failures are logged here and return an empty string, unlike the Nothing
             ' returned for no match.
+            obj.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType().Name, ex, "", "")
             Return ""
         Finally
             cmd.Dispose()
