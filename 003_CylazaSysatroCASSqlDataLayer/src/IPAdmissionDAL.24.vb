@@ -18,6 +18,7 @@ Partial Public Class IPAdmissionDAL
         Dim sqltran As System.Data.OleDb.OleDbTransaction
         Dim affec_rows As Integer = 0
         Dim isRoomRelease As Boolean
+        Dim isRetry As Boolean = False
 
         Dim sql As String = ""
         sqlconnect.ConnectionString = objAppSettings.GetConnectionString()
@@ -66,6 +67,8 @@ Partial Public Class IPAdmissionDAL
                 ' An error whose message mentions PK_ROOMBLOCKING starts the loop again. Any other
                 ' error is logged and the method returns False.
                 If ex.Message.Contains("PK_ROOMBLOCKING") Then
+                    sqltran.Rollback()
+                    isRetry = True
                     Continue Do
                 Else
                     ' The log line reads HttpContext.Current.Request, so logging needs a live web
@@ -75,8 +78,11 @@ Partial Public Class IPAdmissionDAL
                     Exit Do
                 End If
             Finally
-                sqlcmd.Dispose()
-                sqlconnect.Dispose()
+                If Not isRetry Then
+                    sqlcmd.Dispose()
+                    sqlconnect.Dispose()
+                End If
+                isRetry = False
             End Try
         Loop
 
@@ -241,7 +247,9 @@ Partial Public Class IPAdmissionDAL
             ' The same patient number is bound twice, once for each "?".
             sqlcmd.Parameters.AddWithValue("?", If(ptno, String.Empty))
             sqlcmd.Parameters.AddWithValue("?", If(ptno, String.Empty))
-            visitnumbers = CStr(sqlcmd.ExecuteScalar())
+            Dim visitValue As Object = sqlcmd.ExecuteScalar()
+            If visitValue Is Nothing OrElse IsDBNull(visitValue) Then Return Nothing
+            visitnumbers = CStr(visitValue)
             Return visitnumbers
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
