@@ -88,6 +88,7 @@ Partial Public Class IPAdmissionDAL
             If i > 0 Then visitPlaceholders.Append(",")
             visitPlaceholders.Append("?")
         Next
+        If visitValues.Count = 0 Then visitPlaceholders.Append("NULL")
         Try
             dbConn.ConnectionString = GeneralData.GetConnectionString
             dbConn.Open()
