@@ -114,12 +114,12 @@ Partial Public Class IPAdmissionDAL
             ' type 'A'.
             strSQLQueryString = strSQLQueryString & "               ipreceipt.dmc_slno(+) = ipadvance.ar_slno and "
             ' The (+) keeps admissions that have no advance, and their advance and refund columns
-            ' come back null. The plain "ARC_CANCEL is null" and "irc_cancel is null" tests still
-            ' hold for those null-extended rows.
+            ' come back null. The "ARC_CANCEL is null" and "irc_cancel is null" tests carry (+)
+            ' too, so a cancelled advance or refund drops only its own columns.
             strSQLQueryString = strSQLQueryString & "            IPADVANCE.IP_NO (+)= IPADMISS.IP_NO  and "
-            strSQLQueryString = strSQLQueryString & "              ipreceipt.irc_cancel is null and "
+            strSQLQueryString = strSQLQueryString & "              ipreceipt.irc_cancel(+) is null and "
             strSQLQueryString = strSQLQueryString & "            ipreceipt.dmc_type(+) = 'A' and  "
-            strSQLQueryString = strSQLQueryString & "         ( IPADVANCE.ARC_CANCEL is null ) and "
+            strSQLQueryString = strSQLQueryString & "         ( IPADVANCE.ARC_CANCEL(+) is null ) and "
             ' InvariantCulture fixes the '/' separator, which a custom format would otherwise take
             ' from the current culture, so the literal matches the 'dd/mm/yyyy' mask. The range
             ' starts at midnight of frmVal, and any time part of frmVal is dropped.
@@ -202,9 +202,9 @@ Partial Public Class IPAdmissionDAL
             strSQLQueryString = strSQLQueryString & "            rmall.ip_no = ipadmiss.ip_no AND        "
             strSQLQueryString = strSQLQueryString & "            ipreceipt.dmc_slno(+) = ipadvance.ar_slno and "
             strSQLQueryString = strSQLQueryString & "            IPADVANCE.IP_NO (+)= IPADMISS.IP_NO  and "
-            strSQLQueryString = strSQLQueryString & "            ipreceipt.irc_cancel is null and "
+            strSQLQueryString = strSQLQueryString & "            ipreceipt.irc_cancel(+) is null and "
             strSQLQueryString = strSQLQueryString & "            ipreceipt.dmc_type(+) = 'A' and  "
-            strSQLQueryString = strSQLQueryString & "         ( IPADVANCE.ARC_CANCEL is null ) and "
+            strSQLQueryString = strSQLQueryString & "         ( IPADVANCE.ARC_CANCEL(+) is null ) and "
             strSQLQueryString = strSQLQueryString & "           IPADMISS.IPD_DATE between TO_DATE ('" & frmVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & _
                                                     "', 'dd/mm/yyyy') AND   "
             strSQLQueryString = strSQLQueryString & "           TO_DATE ('" & toVal.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') and "
