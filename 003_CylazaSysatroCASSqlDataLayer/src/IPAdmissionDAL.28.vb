@@ -104,7 +104,7 @@ Partial Public Class IPAdmissionDAL
             sSql = sSql & "     nvl(RPN_PTPAYABLE,0) -  ( nvl(BMN_CASH,0) + nvl(BMN_CHEQUE,0) + nvl(BMN_CARD,0) ) patdue, "
             sSql = sSql & "      nvl(BMN_CREDIT,0) BMN_CREDIT, "
             sSql = sSql & "     ( nvl(BMN_OUTCOLL,0) - ( nvl(BMN_CASH,0) + nvl(BMN_CHEQUE,0) + nvl(BMN_CARD,0) ) )BMN_OUTCOLL, "
-            sSql = sSql & "     (nvl(BMN_CREDIT,0)- (BMN_OUTCOLL - ( nvl(BMN_CASH,0) + nvl(BMN_CHEQUE,0) + nvl(BMN_CARD,0) ) )) CRDUE,NVL(BMN_TOTTAXCH,0) + NVL(BMN_TOTTAXCR,0) Tax "
+            sSql = sSql & "     (nvl(BMN_CREDIT,0)- (nvl(BMN_OUTCOLL,0) - ( nvl(BMN_CASH,0) + nvl(BMN_CHEQUE,0) + nvl(BMN_CARD,0) ) )) CRDUE,NVL(BMN_TOTTAXCH,0) + NVL(BMN_TOTTAXCR,0) Tax "
             sSql = sSql & "  FROM BILLMAST, PATIENT,    "
             sSql = sSql & "        SALUTATION   "
             sSql = sSql & "  WHERE(PATIENT.PT_NO = BILLMAST.PT_NO) AND "
@@ -151,7 +151,7 @@ Partial Public Class IPAdmissionDAL
             sSql = " select to_char(max(vsd_date),'dd/MM/yyyy hh24:mi:ss')vsd_date from visitmast where pt_no=? "
             oleDbCommand.CommandText = sSql
             oleDbCommand.Parameters.AddWithValue("?", If(Ptno, ""))
-            sVisitDate = oleDbCommand.ExecuteScalar
+            sVisitDate = Convert.ToString(oleDbCommand.ExecuteScalar)
             oleDbConnection.Close()
             Return sVisitDate
 
@@ -184,7 +184,7 @@ Partial Public Class IPAdmissionDAL
             oleDbConnection.ConnectionString = appSettings.GetConnectionString
             oleDbConnection.Open()
             oleDbCommand.Connection = oleDbConnection
-            sSql = sSql & "SELECT fooditem.FI_CODE, "
+            sSql = sSql & "SELECT * FROM (SELECT fooditem.FI_CODE, "
             sSql = sSql & "  fooditem.FIC_DESC, "
             sSql = sSql & "  ipadmiss.ptc_ptname, "
             sSql = sSql & "  ipadmiss.PT_NO, "
@@ -203,7 +203,7 @@ Partial Public Class IPAdmissionDAL
             sSql = sSql & "AND fooditem.FI_CODE      =canbilldetl.FI_CODE "
             sSql = sSql & "AND canbillmast.IP_NO     =? "
             sSql = sSql & "AND canbillmast.IP_NO     =ipadmiss.IP_NO "
-            sSql = sSql & "AND doctor.do_code        =ipadmiss.do_code(+) "
+            sSql = sSql & "AND doctor.do_code(+)     =ipadmiss.do_code "
             sSql = sSql & "UNION ALL "
             sSql = sSql & "SELECT PSBILLDTL.INVCITEM_CODE , "
             sSql = sSql & "  INVITEMMSTR.INVCITEM_NAME , "
@@ -227,8 +227,8 @@ Partial Public Class IPAdmissionDAL
             sSql = sSql & "AND PSBILLHDR.COLLECTED      = 'N' "
             sSql = sSql & "AND PSBILLHDR.SERIALNO       =PSBILLDTL.SERIALNO "
             sSql = sSql & "AND INVITEMMSTR.INVCITEM_CODE=PSBILLDTL.INVCITEM_CODE "
-            sSql = sSql & "AND doctor.do_code           =ipadmiss.do_code(+) "
-            sSql = sSql & "ORDER BY CMD_DATE DESC "
+            sSql = sSql & "AND doctor.do_code(+)        =ipadmiss.do_code "
+            sSql = sSql & ") ORDER BY TO_DATE(CMD_DATE,'dd/MM/yyyy') DESC "
 
             oleDbCommand.CommandText = sSql
             oleDbCommand.Parameters.AddWithValue("?", If(Ipno, ""))
