@@ -43,7 +43,7 @@ Partial Public Class IPAdmissionDAL
 
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw New Exception("Failed to IPAdmissionDAL GetPanLimit.", ex)
         Finally
             cmd.Dispose()
             con.Dispose()
@@ -138,7 +138,7 @@ Partial Public Class IPAdmissionDAL
             Return oDT
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw New Exception("Failed to IPAdmissionDAL GetInsuranceSelection.", ex)
         Finally
             cmd.Dispose()
             con.Dispose()
@@ -366,7 +366,7 @@ Partial Public Class IPAdmissionDAL
             Return oDT
         Catch ex As Exception
             appSetting.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Throw New Exception("Failed to IPAdmissionDAL GetInsurances.", ex)
         Finally
             cmd.Dispose()
             con.Dispose()
