@@ -232,11 +232,12 @@ Partial Public Class IPAdmissionDAL
             If IPOP <> "O" Then
                 SQL = SQL & " ,BED,NURSTATION   "
             End If
+            SQL = SQL & " WHERE 1=1 "
             If Ptn <> "" Then
-                SQL = SQL & " WHERE DEATHREGMAST.PT_NO='" + Replace(Ptn, "'", "''") + "' "
+                SQL = SQL & " AND DEATHREGMAST.PT_NO='" + Replace(Ptn, "'", "''") + "' "
             End If
             If drslno <> "" Then
-                SQL = SQL & "WHERE DEATHREGMAST.DR_SLNO='" + Replace(drslno, "'", "''") + "' "
+                SQL = SQL & " AND DEATHREGMAST.DR_SLNO='" + Replace(drslno, "'", "''") + "' "
 
             End If
             SQL = SQL & " AND SALUTATION.SA_CODE=DEATHREGMAST.SA_CODE   "
@@ -281,7 +282,7 @@ Partial Public Class IPAdmissionDAL
             Return iCheck
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             Cmd.Dispose()
             Con.Dispose()
