@@ -210,9 +210,9 @@ Partial Public Class IPAdmissionDAL
             oCmd.Connection = oConn
             strWhereClause = ""
             ' The inner NVL treats a null balance as zero. The outer NVL turns the NULL that SUM
-            ' gives when no receipts match into 0. A NULL IRC_CANCEL fails the <> test, so such
-            ' receipts are not counted.
-            strWhereClause = strWhereClause & "SELECT NVL(SUM(NVL(IRN_BALANCE,0)),0) FROM IPRECEIPT WHERE IRC_CANCEL<>'C' AND DMC_SLNO=?"
+            ' gives when no receipts match into 0. A NULL IRC_CANCEL reads as 'N', so such
+            ' receipts are counted.
+            strWhereClause = strWhereClause & "SELECT NVL(SUM(NVL(IRN_BALANCE,0)),0) FROM IPRECEIPT WHERE NVL(IRC_CANCEL,'N')<>'C' AND DMC_SLNO=?"
             oCmd.Parameters.AddWithValue("?", If(arslno, ""))
             oCmd.CommandText = strWhereClause
             ' The numeric result of ExecuteScalar is converted to a string here. A failure returns
