@@ -92,7 +92,7 @@ Partial Public Class IPAdmissionDAL
             strSQL = strSQL & "AND S.DO_CODE(+)             = ipadmiss.IPC_ADMITDOCODE "
             strSQL = strSQL & "AND ipadmiss.bd_code         = bed.bd_code "
             strSQL = strSQL & "AND ipadmiss.rc_code         = roomcategory.rc_code "
-            strSQL = strSQL & "AND ipadmiss.rs_code(+)      = ADMNREASON.rs_code "
+            strSQL = strSQL & "AND ipadmiss.rs_code         = ADMNREASON.rs_code(+) "
             strSQL = strSQL & "AND bed.rt_code              =roomtype.rt_code(+) "
             strSQL = strSQL & "AND bed.ns_code              =nurstation.ns_code(+) "
             strSQL = strSQL & "AND ipadmiss.IPC_ADMITTYPCODE=admissiontype.ad_code(+) "
