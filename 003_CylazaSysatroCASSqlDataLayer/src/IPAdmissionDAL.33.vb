@@ -91,10 +91,11 @@ Partial Public Class IPAdmissionDAL
 
             If oDataTable.Rows.Count > 0 Then
                 'get max posted date
-                sqlQuery = "Select Pod_Date "
+                sqlQuery = "Select Max(Pod_Date) Pod_Date "
                 sqlQuery = sqlQuery & "From Post "
                 sqlQuery = sqlQuery & "Where Poc_Flag = 'IPP' "
                 sqlQuery = sqlQuery & "And Mh_Code = ? "
+                sqlQuery = sqlQuery & "Group By Mh_Code "
                 oOleDbCommand.CommandText = sqlQuery
                 ' The command is reused. The old IrcSlno value must be cleared or it would bind to
                 ' this query's single marker.
