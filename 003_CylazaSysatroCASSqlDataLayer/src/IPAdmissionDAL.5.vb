@@ -174,9 +174,9 @@ Partial Public Class IPAdmissionDAL
                 strsql += "AND DOCTOR_MULTI.MH_CODE    = ? "
                 cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("hoCode") & "")
                 strsql += ")DO_CODE, "
-                ' Here LAST_VISITDATE is the greatest formatted text value. In the IP branch it is
+                ' Here LAST_VISITDATE is the greatest visit date, formatted as text. In the IP branch it is
                 ' the greatest DATE value, so the two branches return different column types.
-                strsql += "VSC_SLNO,RPC_SLNO,A.PT_CODE,A.PTC_PTTYPE,A.PTN_REGFEE,A.PTN_TOTAL,ptc_Inhouse,A.vsc_slno, A.PTC_CUSTAPPROVALNO,nvl(to_char(A.PTD_CUSTAPPROVALDT,'dd/mm/yyyy'),'') AS PTD_CUSTAPPROVALDT, A.st_code,st.ST_DESC,A.SC_CODE, (select CUC_NAME from customer where customer.cu_code=A.cu_code) cucname,(select MAX(NVL(TO_CHAR(VSD_DATE,'dd/mm/yyyy hh:mi:ss AM'),'')) from  VISITMAST WHERE VISITMAST.PT_NO=A.PT_NO) LAST_VISITDATE,sc.SCC_DESC, "
+                strsql += "VSC_SLNO,RPC_SLNO,A.PT_CODE,A.PTC_PTTYPE,A.PTN_REGFEE,A.PTN_TOTAL,ptc_Inhouse,A.vsc_slno, A.PTC_CUSTAPPROVALNO,nvl(to_char(A.PTD_CUSTAPPROVALDT,'dd/mm/yyyy'),'') AS PTD_CUSTAPPROVALDT, A.st_code,st.ST_DESC,A.SC_CODE, (select CUC_NAME from customer where customer.cu_code=A.cu_code) cucname,(select NVL(TO_CHAR(MAX(VSD_DATE),'dd/mm/yyyy hh:mi:ss AM'),'') from  VISITMAST WHERE VISITMAST.PT_NO=A.PT_NO) LAST_VISITDATE,sc.SCC_DESC, "
 
                 strsql += " A.PTC_MLC  "
                 strsql += " FROM PATIENT A, SALUTATION B,REGION C,RELIGION D,HOSPITAL E,USERS F,MSTATUS G ,introductionsource H, occupation I, doctor J, relation K ,BLOODGROUP L,ORGANISATION O,state st,SCHEMEMAST sc "
