@@ -232,7 +232,7 @@ Partial Public Class IPAdmissionDAL
             strSql += "       and st.st_code(+) = ipadmiss.st_code       "
             strSql += "       and ipadmiss.bd_code = bed.bd_code       "
             strSql += "       and ipadmiss.rc_code = roomcategory.rc_code        "
-            strSql += "       and ipadmiss.rs_code(+) = ADMNREASON.rs_code  "
+            strSql += "       and ipadmiss.rs_code = ADMNREASON.rs_code(+)  "
             strSql += "       and bed.rt_code=roomtype.rt_code(+)"
             strSql += "       and bed.ns_code=nurstation.ns_code(+)"
             strSql += "       and ipadmiss.IPC_ADMITTYPCODE=admissiontype.ad_code(+)"
