@@ -453,9 +453,9 @@ Partial Public Class IPAdmissionDAL
             GetDischargeRequisition = dsMorbidTable
         Catch ex As Exception
             mAppSettingsDal.SaveTextToFile("Method : " + MethodInfo.GetCurrentMethod().DeclaringType.Name + " : " + MethodInfo.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' Unlike the other readers, this returns the table on failure, possibly empty or
-            ' partly filled, so an error looks the same as having no requests.
-            GetDischargeRequisition = dsMorbidTable
+            ' Like the other readers, this returns Nothing on failure, so an error is not
+            ' mistaken for having no requests.
+            GetDischargeRequisition = Nothing
             Exit Function
         Finally
             mOleDbCommand.Dispose()
