@@ -158,7 +158,7 @@ Partial Public Class IPDischargeDAL
             sSQL = sSQL & "DSN_REVIEWDAYS,DSN_REVIEWTYPE,DSC_DISCHARGECONDITION,DSC_PREOPERATIVE,DSC_POSTOPCOURSE,DSC_OPERPROCD,presentill,pastmedhist,riskfactors,dsc_clinicalsummary,SETDEPTCODE,DISCHARGESUMMARY.tr_slno,DISCHARGESUMMARY.cv_slno, "
             ' The salutation alias falls back to 'Dr.' when the doctor has none. For example, a
             ' doctor with no salutation code is shown as "Dr. " followed by the name.
-            sSQL = sSQL & "  (select (nvl(SALUTATION.sac_alias,'Dr.')||' '|| doctorapproved.doc_name)from salutation where  doctorapproved.sa_code = salutation.sa_code (+)) approveddrname,"
+            sSQL = sSQL & "  (case when doctorapproved.do_code is not null then nvl((select SALUTATION.sac_alias from salutation where  doctorapproved.sa_code = salutation.sa_code),'Dr.')||' '|| doctorapproved.doc_name end) approveddrname,"
             sSQL = sSQL & " PREPAREDCODE,SIGNEDCODE,APPROVEDCODE,nvl(DSC_SIGNAUTH,'N') DSC_SIGNAUTH,xrayfind,nvl(HC,0) HC,nvl(weight,0) weight ,nvl(sbp,0) sbp ,nvl(dbp,0) dbp,DoctorSeniorRes.doc_name SeniorResDrName, DISCHARGESUMMARY.* "
             sSQL = sSQL & ",DISCHARGESUMMARY.DOC_NAME As RefDocName,DISCHARGESUMMARY.ref_do_code As RefDoCode,DoctorApproved.doc_qual ApprovedDrqual,  "
             sSQL = sSQL & "DoctorApproved.dt_code ApprovedDrdtCode,DISCHARGESUMMARY.review_remarks,Nvl(DISCHARGESUMMARY.DSC_EMPPREPARED,'N') DSC_EMPPREPARED, "
