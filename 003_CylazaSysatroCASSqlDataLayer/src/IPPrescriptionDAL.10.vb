@@ -318,11 +318,12 @@ Partial Public Class IPPrescriptionDAL
                     maxVsnOrder = dtpvMaxVsOrder.Rows(0).Item("Max_VsnOrder1")
                 End If
             End If
-            ' This is only set on success. After a logged failure the function returns 0, the same
-            ' as for an IP number with no orders.
+            ' This is only set on success. A failure is logged and rethrown wrapped, so it is not
+            ' confused with an IP number with no orders.
             GetMax_VsnOrder = maxVsnOrder
         Catch ex As Exception
             objSettings.SaveTextToFile("Failed to GetMax_VsnOrder :(" & ex.Message, Nothing, "", "")
+            Throw New Exception("Failed to GetMax_VsnOrder", ex)
         Finally
             mConnection.Close()
             mCommand.Dispose()
