@@ -423,7 +423,7 @@ Partial Public Class IPPrescriptionDAL
                 rowmain("ExternalMedicine") = dbrow.Item("ExternalMedicine")
                 rowmain("ExternalMedicineCode") = dbrow.Item("ExternalMedicineCode")
                 ' MRP defaults to 0 in the query. For example, MRP 2.5 and Total_Qty 10 give 25.
-                rowmain("TotalValue") = (dbrow.Item("MRP")) * (dbrow.Item("Total_Qty"))
+                rowmain("TotalValue") = (dbrow.Item("MRP")) * If(IsDBNull(dbrow.Item("Total_Qty")), 0, dbrow.Item("Total_Qty"))
                 rowmain("catgalias") = dbrow.Item("catgalias")
                 rowmain("RemoveReason") = dbrow.Item("RemoveReason")
                 rowmain("PDC_SLNO") = dbrow.Item("PDC_SLNO")
@@ -526,7 +526,7 @@ Partial Public Class IPPrescriptionDAL
                         ' continue or previous-prescription calls, and unless it is PRN or SOS,
                         ' the row is dropped without being added. intCount is undone so Slno stays
                         ' gapless.
-                        If sContinuePresc = "N" And dbrow.Item("IMD_PRESCENDDATE") < Date.Now And Not PrevPresc = "Y" And (Not (dbrow.Item("FREQUENCY").ToString = "PRN")) And (Not dbrow.Item("FREQUENCY").ToString = "SOS") Then
+                        If sContinuePresc = "N" And Not IsDBNull(dbrow.Item("IMD_PRESCENDDATE")) AndAlso dbrow.Item("IMD_PRESCENDDATE") < Date.Now And Not PrevPresc = "Y" And (Not (dbrow.Item("FREQUENCY").ToString = "PRN")) And (Not dbrow.Item("FREQUENCY").ToString = "SOS") Then
                             intCount = intCount - 1
                             Continue For
                         End If
@@ -595,12 +595,12 @@ Partial Public Class IPPrescriptionDAL
                     Using dr = cmdMain.ExecuteReader
                         If dr.HasRows Then
                             dr.Read()
-                            If Not dr.GetString(0) = "" Then
+                            If Not dr.IsDBNull(0) AndAlso Not dr.GetString(0) = "" Then
                                 rowmain("DoCode") = dr.GetString(0)
                             Else
                                 rowmain("DoCode") = ""
                             End If
-                            If Not dr.GetString(1) = "" Then
+                            If Not dr.IsDBNull(1) AndAlso Not dr.GetString(1) = "" Then
                                 rowmain("doctorname") = dr.GetString(1)
                             Else
                                 rowmain("doctorname") = ""
