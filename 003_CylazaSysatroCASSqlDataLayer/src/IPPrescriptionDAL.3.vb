@@ -319,9 +319,9 @@ Partial Public Class IPPrescriptionDAL
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + "         A.OMC_MULTIDOSAGE MultiDosage,doctor.doc_name,M.Cmc_Controlleddrug ControlledDrug,E.ITC_STATUS INTMEDSTATUS,'Y' IMC_STATUS,null IMD_PRESCENDDATE, null IMD_PRESCSTARTDATE,'' RemoveReason,  "
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " '' IMC_DISCONTINUEDREASON, '' IMC_DISCONTINUEDBY,'' IMD_DISCONTINUEDDATE "
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " , decode(B.DSC_ONETIMEONLY,'Y','True','False') OnceOnly "
-                        ' In this query, doc_name is left without an alias and doctorname is the
-                        ' literal ''. Rows loaded here therefore carry an empty doctor name.
-                        GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " ,initcap( nvl(U.USC_REALNAME,U.USC_NAME )) USERNAME,F.vsd_date MedDate,'' doctorname  "
+                        ' In this query, doc_name is left without an alias and doctorname is read
+                        ' again from the joined doctor, so rows loaded here carry the doctor name.
+                        GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " ,initcap( nvl(U.USC_REALNAME,U.USC_NAME )) USERNAME,F.vsd_date MedDate,doctor.doc_name doctorname  "
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + "  from " & sClinicalUser & "opmedicinepresc A," & sClinicalUser & "DosageMast B,uom C,MedRoute D,Meddesc E, "
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " " & sClinicalUser & " oppatientconsult F,Doctor,medgencomb M "
                         GetClinicalPrescriptionDate = GetClinicalPrescriptionDate + " ,USERS U  "
@@ -456,7 +456,11 @@ Partial Public Class IPPrescriptionDAL
                 RowDatarow.Item("ItemSlno") = RowDatarowTemp.Item("Slno")
                 RowDatarow.Item("ExternalMedicineCode") = RowDatarowTemp.Item("ExternalMedicineCode")
                 ' TotalValue is the unit MRP times the total quantity. For example, 6 × 10 = 60.
-                RowDatarow.Item("TotalValue") = RowDatarowTemp.Item("MRP") * RowDatarowTemp.Item("Total_Qty")
+                If IsDBNull(RowDatarowTemp.Item("Total_Qty")) Then
+                    RowDatarow.Item("TotalValue") = DBNull.Value
+                Else
+                    RowDatarow.Item("TotalValue") = RowDatarowTemp.Item("MRP") * RowDatarowTemp.Item("Total_Qty")
+                End If
                 RowDatarow.Item("ISCONSUMABLE") = RowDatarowTemp.Item("ISCONSUMABLE")
                 RowDatarow.Item("catgalias") = RowDatarowTemp.Item("catgalias")
                 ' OP queries have no TIME column, so reading it on an OP row would throw. The
