@@ -236,9 +236,9 @@ Partial Public Class IPPrescriptionDAL
             Conn.Open()
             ocmd.Connection = Conn
 
-            ' SUM ignores nulls. If no bill line matches, or every bdn_retqty is null, the
-            ' difference is null and NVL yields 0.
-            Qry = "SELECT NVL (SUM (bdn_qty) - SUM (bdn_retqty), 0) SaleQty"
+            ' SUM ignores nulls. Each sum is taken as 0 when null, so no matching bill line
+            ' yields 0.
+            Qry = "SELECT NVL (SUM (bdn_qty), 0) - NVL (SUM (bdn_retqty), 0) SaleQty"
             Qry = Qry & "    FROM pbillmast, pbilldetl"
             Qry = Qry & "   WHERE pbillmast.bmc_slno = pbilldetl.bmc_slno"
             Qry = Qry & " AND ip_no = ?"
@@ -257,7 +257,7 @@ Partial Public Class IPPrescriptionDAL
             If resultCnt > 0 Then
 
                 Qry = " SELECT a.SaleQty - b.markedcnt qtyonhand"
-                Qry = Qry & " FROM (SELECT NVL (SUM (bdn_qty) - SUM (bdn_retqty), 0) SaleQty"
+                Qry = Qry & " FROM (SELECT NVL (SUM (bdn_qty), 0) - NVL (SUM (bdn_retqty), 0) SaleQty"
                 Qry = Qry & "  FROM pbillmast, pbilldetl"
                 Qry = Qry & "  WHERE(pbillmast.bmc_slno = pbilldetl.bmc_slno)"
                 Qry = Qry & "   AND ip_no = ?"
@@ -460,7 +460,7 @@ Partial Public Class IPPrescriptionDAL
             Qry = "    select count(it_code) from patdrugiven where ip_no=?"
             ' InvariantCulture yields the "AM"/"PM" text that the hh12 mask expects.
             Qry = Qry & "   and it_code=? and ptd_date>= to_date('" & scheduletime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/mm/yyyy hh12:mi:ss am')"
-            Qry = Qry & "  order by ptd_date desc"
+            Qry = Qry & "  order by max(ptd_date) desc"
             ocmd.CommandText = Qry
             ocmd.Parameters.AddWithValue("IPNo", If(IPNo, ""))
             ocmd.Parameters.AddWithValue("MedicineCode", If(MedicineCode, ""))
