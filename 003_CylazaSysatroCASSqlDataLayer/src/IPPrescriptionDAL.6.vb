@@ -97,7 +97,7 @@ Partial Public Class IPPrescriptionDAL
                     strSQLQuery = "SELECT nvl(to_char(MIN (IMD_PRESCSTARTDATE) ,'dd/MM/yyyy hh:mi:ss AM'),'N')VISITDATE  FROM "
                     strSQLQuery = strSQLQuery & " " & sClinicalUser & "ipmedicinepresc WHERE VSC_SLNO = ?"
                     strSQLQuery = strSQLQuery & " AND nvl(IT_CODE,EMN_CODE) = ? AND ADV_STATUS <>1  and nvl(IMC_STATUS,'Y')='Y'"
-                    strSQLQuery = strSQLQuery & " AND OPN_KEY> " & intOpnkey & ""
+                    strSQLQuery = strSQLQuery & " AND OPN_KEY= " & intOpnkey & ""
                     cmd.CommandText = strSQLQuery
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("?", If(IPNo, ""))
@@ -166,7 +166,7 @@ Partial Public Class IPPrescriptionDAL
             ' load data
             cmd.Connection = con
 
-            dtaddValue = "  Select 'OP' Mod, to_date('" & ndate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') PrescDate, A.VSN_ORDER Slno,A.VSC_MEDICINE GenericName, "
+            dtaddValue = "  Select 'OP' Mod, trunc(to_date(G.vsd_date,'dd/mm/yy hh:mi:ss AM')) PrescDate, A.VSN_ORDER Slno,A.VSC_MEDICINE GenericName, "
             dtaddValue = dtaddValue & " A.CM_CODE GenericCode,A.BRAND_NAME MedicineName,A.VSC_SLNO visitNo,A.OPN_KEY, "
             dtaddValue = dtaddValue & " A.IT_CODE ItemCode, "
             dtaddValue = dtaddValue & " A.VSC_STRENGTH Strength, "
