@@ -72,8 +72,8 @@ Public Class IPProceRequestDAL
 
     ''' <summary>
     ''' Returns one row with rec_exists. When a request exists for this admission and patient,
-    ''' it holds the patient's PR_SLNO from any admission. Otherwise it holds 'N'. More than one
-    ''' distinct PR_SLNO makes the subquery fail, and the method returns Nothing.
+    ''' it holds the highest PR_SLNO of the patient's requests for this admission. Otherwise it
+    ''' holds 'N'.
     ''' </summary>
     Public Function GetProcedNumberStauts(ByVal _Pt_No As String, ByVal _IpNo As String) As DataTable
         Dim dt As New DataTable
@@ -90,20 +90,21 @@ Public Class IPProceRequestDAL
             _Query += "         PR_SLNO "
             _Query += "             FROM PATPROCDREQMST "
             _Query += "            WHERE IP_NO = ? "
-            _Query += "            AND PT_NO=?) THEN (SELECT DISTINCT "
-            _Query += "             P1.PR_SLNO"
+            _Query += "            AND PT_NO=?) THEN (SELECT MAX("
+            _Query += "             P1.PR_SLNO)"
             _Query += "              FROM PATPROCDREQDET P1,"
             _Query += "    PATPROCDREQMST P2    "
             _Query += "             WHERE P1.PR_SLNO = P2.PR_SLNO "
-            _Query += "            AND P2.PT_NO = ?)"
+            _Query += "            AND P2.PT_NO = ? AND P2.IP_NO = ?)"
             _Query += "              ELSE 'N' "
             _Query += "             END AS rec_exists FROM dual"
             comm.CommandText = _Query
-            ' Parameter order follows the markers: the IP number, then the patient number
-            ' twice, once for each subquery.
+            ' Parameter order follows the markers: the IP number and patient number for the
+            ' first subquery, then the patient number and IP number for the second.
             comm.Parameters.AddWithValue("?", If(_IpNo, String.Empty))
             comm.Parameters.AddWithValue("?", If(_Pt_No, String.Empty))
             comm.Parameters.AddWithValue("?", If(_Pt_No, String.Empty))
+            comm.Parameters.AddWithValue("?", If(_IpNo, String.Empty))
             Using odr As OleDbDataReader = comm.ExecuteReader
                 dt.Load(odr)
             End Using
