@@ -1998,7 +1998,7 @@ Public Class IPcreditnoteDAL
    Query += "AND SURMAST.SR_CODE          = IPREFUNDITEMDETL.SR_CODE "
    Query += "AND PROCATEGORY.PC_CODE      = IPREFUNDITEMDETL.PC_CODE "
    Query += "AND IPREFUNDITEMDETL.DO_CODE = DOCTOR.DO_CODE "
-   Query += "AND TAX.TX_CODE = IPREFUNDITEMDETL.RIC_TAXCODE "
+   Query += "AND TAX.TX_CODE(+) = IPREFUNDITEMDETL.RIC_TAXCODE "
    Query += "AND RIC_SLNO                 =?"
    MyDataCommand.CommandText = Query
    MyDataCommand.Parameters.AddWithValue("?", If(ricslno, ""))
@@ -2091,7 +2091,7 @@ Public Class IPcreditnoteDAL
    Query += "AND SURMAST.SR_CODE        = IPREFUNDITEMDETL.SR_CODE "
    Query += "AND PATSUROTHER.SR_SLNO = IPREFUNDITEMDETL.RIN_MODULESLNO "
    Query += "AND PATSUROTHER.PD_CODE = IPREFUNDITEMDETL.PD_CODE "
-   Query += "AND TAX.TX_CODE = IPREFUNDITEMDETL.RIC_TAXCODE "
+   Query += "AND TAX.TX_CODE(+) = IPREFUNDITEMDETL.RIC_TAXCODE "
    Query += "AND RIC_SLNO               =?"
    Query += "AND SR_FEE                 ='OT'"
    MyDataCommand.CommandText = Query
