@@ -220,7 +220,7 @@ Public Class ImmunizationDAL
 
             dtr = dttable.Select("IMM_SLNO='" & SqlText(ImmSlno) & "'").FirstOrDefault
 
-            If dttable.Select("SORTORDER<" & dtr("SORTORDER") & "And GIVEN_DATE is null", "SORTORDER").Length > 0 Then
+            If dtr IsNot Nothing AndAlso dttable.Select("SORTORDER<" & dtr("SORTORDER") & "And GIVEN_DATE is null", "SORTORDER").Length > 0 Then
                 sImmnGroup = dttable.Select("SORTORDER<" & dtr("SORTORDER") & "And GIVEN_DATE is null", "SORTORDER").First()("VACCINATION")
                 sMsg = "Give " & sImmnGroup & " Vaccine"
                 Return sMsg
