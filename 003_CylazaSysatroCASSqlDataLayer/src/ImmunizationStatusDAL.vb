@@ -111,7 +111,7 @@ Public Class ImmunizationStatusDAL
                 strQuery += " AND PtNo=?"
                 ocmd.Parameters.AddWithValue("@PtNo", PtNo)
             End If
-            strQuery += "ORDER BY DueDate desc, PtcName "
+            strQuery += " ORDER BY DueDate desc, PtcName "
 
             ocmd.CommandText = strQuery
 
