@@ -19,7 +19,7 @@ Partial Public Class InPatientDAL
             sqlcon3.Open()
             cmd.Connection = sqlcon3
             Select Case referenceData
-                Case "admission"
+                Case "admission", ""
                     sql = "select initcap(nvl(NAC_ADMDIAGNOSIS,'')) ""AdmissionDiagoniseDesc"", "
                     sql = sql + "initcap(nvl(NAC_MEDSURGHIST,'')) ""PreHistoryDesc"", "
                     sql = sql + "initcap(nvl(NAC_DISDIAGNOSIS,'')) ""DischargeDiagoniseDesc"", "
