@@ -315,7 +315,7 @@ Partial Public Class InPatientDAL
 
             ' NVL turns a missing discharge date into SYSDATE, so patients who are still admitted
             ' always pass either cutoff. A zero hour value uses midnight today as the cutoff.
-            If (Dishours <> 0) Then
+            If (Dishours <> "" AndAlso Dishours <> 0) Then
                 ' The .NET pattern "hh:mm:ss tt" under the invariant culture lines up with
                 ' Oracle's 'hh:mi:ss am'. For example, 14:05 becomes "02:05:00 PM". A Dishours of
                 ' "24" keeps anyone discharged in the last 24 hours.
