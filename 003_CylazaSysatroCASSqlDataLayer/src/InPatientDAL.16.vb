@@ -286,10 +286,13 @@ Partial Public Class InPatientDAL
         Dim command As New OleDb.OleDbCommand
         Dim Con1 As New OleDb.OleDbConnection
         Dim cnString As String = ""
+        Dim trans As OleDb.OleDbTransaction = Nothing
         Try
             Con1.ConnectionString = oAppset.GetConnectionString()
             Con1.Open()
             command.Connection = Con1
+            trans = Con1.BeginTransaction()
+            command.Transaction = trans
 
             cnString = "UPDATE TESTRESULT SET TSC_CHECKED='N'"
             cnString = cnString + " WHERE BMC_SLNO='" + Replace(BMCSlno, "'", "''") + "' AND BMC_CNT='" + Replace(BMCnt, "'", "''") + "'"
@@ -307,7 +310,7 @@ Partial Public Class InPatientDAL
             'Ver1.3
             cnString = " update BILLMAST "
             cnString = cnString & "set BMC_CANCEL='C',BMC_CANUSCODE='" & System.Web.HttpContext.Current.Session("UserCode").ToString & "' "
-            cnString = cnString & "where BMC_SLNO='" + Replace(BMCSlno, "'", "''") + " ' "
+            cnString = cnString & "where BMC_SLNO='" + Replace(BMCSlno, "'", "''") + "' "
             command.CommandText = cnString
             command.ExecuteNonQuery()
             'Ver1.3
@@ -367,13 +370,16 @@ Partial Public Class InPatientDAL
 
             command.CommandText = cnString
             If command.ExecuteNonQuery() Then
+                trans.Commit()
                 Return True
             Else
+                trans.Rollback()
                 Return False
             End If
 
         Catch ex As Exception
             oAppset.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then trans.Rollback()
             Return False
         Finally
             command.Dispose()
