@@ -285,7 +285,7 @@ Partial Public Class InPatientDAL
             sqlCommand.CommandText = strQueryString
             sqlCommand.Parameters.Clear()
             sqlCommand.Parameters.AddWithValue("@IpNo", If(IPNumber, ""))
-            Dim slno As String = sqlCommand.ExecuteScalar
+            Dim slno As String = Convert.ToString(sqlCommand.ExecuteScalar)
             strQueryString = "SELECT A.DISCH_REASON,A.DRC_APPRDOCODE,B.DOC_NAME,C.IPC_DICREQSTATUS"
             strQueryString += " FROM DISREQUESTDETL A,DOCTOR B,IPADMISS C"
             strQueryString += " WHERE A.DRC_APPRDOCODE = B.DO_CODE AND A.IP_NO = C.IP_NO AND C.IPC_DICREQSTATUS='Y' AND A.IP_NO = ? AND A.SLNO = ?"
