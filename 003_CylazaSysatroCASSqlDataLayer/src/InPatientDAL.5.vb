@@ -284,7 +284,7 @@ Partial Public Class InPatientDAL
                                     sql = sql & " ?,?,?,'N','0',"
                                     addParam(Ac.GetClientIPAddress)
                                     addParam(Environment.UserName)
-                                    addParam(ReleaseBeds.UPDMODULE)
+                                    addParam(ReleaseBeds.INSMODULE)
                                     If ReleaseBeds.pkCode <> "" Then
                                         sql = sql & "?)"
                                         addParam(ReleaseBeds.pkCode)
