@@ -191,7 +191,7 @@ Partial Public Class InPatientDAL
             _Sql += " FROM ipadmiss,schememast,patinsurance,DISCOUNTAUTHORITY,DISCOUNTCATEGORY "
             _Sql += " WHERE ipadmiss.ip_no = ?"
             cmd.Parameters.AddWithValue("?", If(InPatientCode, ""))
-            _Sql += " AND schememast.sc_code =ipadmiss.sc_code(+) "
+            _Sql += " AND ipadmiss.sc_code =schememast.sc_code(+) "
             _Sql += " AND ipadmiss.INS_SLNO =patinsurance.INS_SLNO(+)"
             _Sql += " AND schememast.SCC_IPVSDACODE=DISCOUNTAUTHORITY.DA_CODE(+)"
             _Sql += " AND schememast.SCC_IPVSDCCODE=DISCOUNTCATEGORY.DC_CODE(+)"
