@@ -121,7 +121,7 @@ Public Class InPatientVisitDAL
       Return VisitCount
     Catch ex As Exception
       classDAL.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-      Return 0
+      Throw
     Finally
       oleDbCmd.Dispose()
       oleDbCon.Dispose()
@@ -383,7 +383,7 @@ Public Class InPatientVisitDAL
       oTrans = oleDbCon.BeginTransaction
       oleDbCmd.Transaction = oTrans
       If creditLmtPntNo <> "" Then
-        strSql = "SELECT NVL(VSN_DISAMT,'') As VSN_DISAMT FROM PATVISIT WHERE VS_SLNO = '" & SqlText(VisitSlno) & "' AND NVL(VSC_CANCEL,'N') = 'N'"
+        strSql = "SELECT NVL(VSN_DISAMT,0) As VSN_DISAMT FROM PATVISIT WHERE VS_SLNO = '" & SqlText(VisitSlno) & "' AND NVL(VSC_CANCEL,'N') = 'N'"
         oleDbCmd.CommandText = strSql
         OldDiscAmt = oleDbCmd.ExecuteScalar
       End If
@@ -499,7 +499,7 @@ Public Class InPatientVisitDAL
       oleDbCmd.Transaction = oTrans
 
       If InPatVisitDto.InsurSlNo = "" Then
-        strSql = "SELECT NVL(VSN_DISAMT,'') As VSN_DISAMT FROM PATVISIT WHERE VS_SLNO = '" & SqlText(InPatVisitDto.VisitSlno) & "' AND NVL(VSC_CANCEL,'N') = 'N'"
+        strSql = "SELECT NVL(VSN_DISAMT,0) As VSN_DISAMT FROM PATVISIT WHERE VS_SLNO = '" & SqlText(InPatVisitDto.VisitSlno) & "' AND NVL(VSC_CANCEL,'N') = 'N'"
         oleDbCmd.CommandText = strSql
         OldDiscAmt = oleDbCmd.ExecuteScalar
       End If
