@@ -201,9 +201,9 @@ Public Class IncidentReportDAL
             strQuery = "SELECT HL_CODE,initcap(HLC_LOCATION) HLC_LOCATION from HK_LOCATIONS WHERE HLC_STATUS='Y' "
             If (_Desc <> "") Then
                 strQuery += " AND UPPER(HLC_LOCATION) LIKE ?"
-                ' The filter is not upper-cased here, unlike the other lookups, so only an
-                ' upper-case _Desc can match UPPER(HLC_LOCATION).
-                sqlCmd.Parameters.AddWithValue("?", "%" & _Desc & "%")
+                ' The filter is upper-cased here, as in the other lookups, so _Desc in any
+                ' case can match UPPER(HLC_LOCATION).
+                sqlCmd.Parameters.AddWithValue("?", "%" & _Desc.ToUpper & "%")
             End If
             strQuery += " Order by HLC_LOCATION"
             sqlCmd.CommandText = strQuery
@@ -438,7 +438,7 @@ Public Class IncidentReportDAL
             Return sqNo
         Catch ex As Exception
             objAppSettings.SaveTextToFile("QaIncidentReportDAL ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
-            Return False
+            Return Nothing
         Finally
             sqlCmd.Dispose()
             sqlCon.Dispose()
@@ -1209,7 +1209,7 @@ Public Class IncidentReportDAL
             sqlCmd.Connection = sqlCon
             Dim sqlQuery As String
             sqlQuery = "UPDATE INCIDENTREPORT SET IRC_CANCEL='C',IRC_CANCELREASON=?,IRC_CANCELUSCODE=?,IRD_CANCELDATE=sysdate WHERE IRC_SLNO=?   "
-            sqlCmd.Parameters.AddWithValue("?", Reason.Replace("'", "''"))
+            sqlCmd.Parameters.AddWithValue("?", DbValue(Reason))
             sqlCmd.Parameters.AddWithValue("?", DbValue(Web.HttpContext.Current.Session("USERCODE")))
             sqlCmd.Parameters.AddWithValue("?", DbValue(IrcSlno))
             sqlCmd.CommandText = sqlQuery
