@@ -207,17 +207,16 @@ Partial Public Class FAInterfaceDAL
                     _str &= " AND MODULES_CODE    =? "
                     oCommand.CommandText = _str
                     oCommand.Parameters.Clear()
-                    oCommand.Parameters.AddWithValue("?", SqlTextValue(.AccountCode1))
-                    oCommand.Parameters.AddWithValue("?", SqlTextValue(.AccountCode2))
+                    oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode1))
+                    oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode2))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.status))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.MainCode))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.SubCode))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.HospitalCode))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.mocode))
                     Dim _ret1 As Integer = oCommand.ExecuteNonQuery()
-                    ' New rows always get the module code 'OPP' written in the SQL text. The
-                    ' update matches on .mocode instead, so rows for other module codes are never
-                    ' created here.
+                    ' New rows get their module code from .mocode, the same value the update
+                    ' matches on, or 'OPP' when none is given.
                     If _ret1 = 0 Then
                         _str = "INSERT "
                         _str &= "INTO PRODESCRIPTIONMARK "
@@ -240,7 +239,7 @@ Partial Public Class FAInterfaceDAL
                         _str &= "    ?, "
                         _str &= "    ?, "
                         _str &= "    ?, "
-                        _str &= "    'OPP' "
+                        _str &= "    NVL(?,'OPP') "
                         _str &= "  )"
                         oCommand.CommandText = _str
                         oCommand.Parameters.Clear()
@@ -253,6 +252,7 @@ Partial Public Class FAInterfaceDAL
                         oCommand.Parameters.AddWithValue("?", SqlTextValue(.status))
                         oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode1))
                         oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode2))
+                        oCommand.Parameters.AddWithValue("?", SqlTextValue(.mocode))
                         Dim _ret2 As Integer = oCommand.ExecuteNonQuery()
 
                     End If
@@ -316,7 +316,7 @@ Partial Public Class FAInterfaceDAL
                     _str &= "and MH_CODE    =? "
                     oCommand.CommandText = _str
                     oCommand.Parameters.Clear()
-                    oCommand.Parameters.AddWithValue("?", SqlTextValue(.AccountCode1))
+                    oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode1))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.MainCode))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.HospitalCode))
                     Dim _ret1 As Integer = oCommand.ExecuteNonQuery()
@@ -399,7 +399,7 @@ Partial Public Class FAInterfaceDAL
                     _str &= "and MH_CODE    =? "
                     oCommand.CommandText = _str
                     oCommand.Parameters.Clear()
-                    oCommand.Parameters.AddWithValue("?", SqlTextValue(.AccountCode1))
+                    oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode1))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.MainCode))
                     oCommand.Parameters.AddWithValue("?", SqlTextValue(.HospitalCode))
                     Dim _ret1 As Integer = oCommand.ExecuteNonQuery()
@@ -683,9 +683,9 @@ Partial Public Class FAInterfaceDAL
             oConnection.Open()
             oCommand.Connection = oConnection
 
-            ' TO_CHAR formats each AID_DATE before MAX is taken, so the value comes back as a
+            ' MAX is taken on AID_DATE and TO_CHAR then formats it, so the value comes back as a
             ' string. For example, a date of 5 March 2023 becomes "05/03/2023".
-            _str = "select Max(TO_CHAR(AID_DATE,'dd/MM/yyyy')) from ACCINTERFACEMAST where  AIC_MHCODE  =?  and  AIC_POCFLAG = ?"
+            _str = "select TO_CHAR(Max(AID_DATE),'dd/MM/yyyy') from ACCINTERFACEMAST where  AIC_MHCODE  =?  and  AIC_POCFLAG = ?"
             oCommand.CommandText = _str
             ' Both keys are trimmed before matching. A Nothing argument throws here and the method
             ' returns Nothing.
