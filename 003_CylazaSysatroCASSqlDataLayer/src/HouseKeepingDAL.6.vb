@@ -36,7 +36,7 @@ Partial Public Class HouseKeepingDAL
 
 #Region "Room Mapping"
     Public Function insertNsMapping(ByVal hkDTO As HouseKeepingDto) As Boolean
-        Dim Otrans As OleDbTransaction
+        Dim Otrans As OleDbTransaction = Nothing
         Dim _ObjAppSettings As New AppSettings
         _OleDbCommand = New OleDbCommand
         _OleConn = New OleDbConnection
