@@ -12,7 +12,7 @@ Partial Public Class HouseKeepingDAL
         _OleDbCommand = New OleDbCommand
         _OleConn = New OleDbConnection
         _dt = New DataTable
-        Dim Trans As OleDbTransaction
+        Dim Trans As OleDbTransaction = Nothing
         Dim result As Boolean = False
         Dim sshiftcode As String = ""
         Dim strResult As String = ""
@@ -20,31 +20,35 @@ Partial Public Class HouseKeepingDAL
         Dim oledrTemp As OleDbDataReader
         ' Open connection.
         _OleConn.ConnectionString = objAppSettings.GetConnectionString()
-        _OleConn.Open()
-        _OleDbCommand.Connection = _OleConn
-        ' Start a local transaction
-        Trans = _OleConn.BeginTransaction()
-        _OleDbCommand.Transaction = Trans
+        Try
+            _OleConn.Open()
+            _OleDbCommand.Connection = _OleConn
+            ' Start a local transaction
+            Trans = _OleConn.BeginTransaction()
+            _OleDbCommand.Transaction = Trans
 
-        sSql = "   SELECT SH_CODE "
-        sSql = sSql & "   FROM     SHIFTMAST "
-        sSql = sSql & " WHERE SHC_NAME LIKE ? AND MH_CODE=?"
+            sSql = "   SELECT SH_CODE "
+            sSql = sSql & "   FROM     SHIFTMAST "
+            sSql = sSql & " WHERE SHC_NAME LIKE ? AND MH_CODE=?"
 
-        _OleDbCommand.CommandText = sSql
-        _OleDbCommand.Parameters.AddWithValue("SHC_NAME", "%" & Shift.ToUpper() & "%")
-        _OleDbCommand.Parameters.AddWithValue("MH_CODE", Convert.ToString(HttpContext.Current.Session("HoCode")))
-        If IsDBNull(_OleDbCommand.ExecuteScalar()) Then
-            sshiftcode = ""
-        Else
-            sshiftcode = If(CStr(_OleDbCommand.ExecuteScalar()), "")
+            _OleDbCommand.CommandText = sSql
+            _OleDbCommand.Parameters.AddWithValue("SHC_NAME", "%" & Shift.ToUpper() & "%")
+            _OleDbCommand.Parameters.AddWithValue("MH_CODE", Convert.ToString(HttpContext.Current.Session("HoCode")))
+            If IsDBNull(_OleDbCommand.ExecuteScalar()) Then
+                sshiftcode = ""
+            Else
+                sshiftcode = If(CStr(_OleDbCommand.ExecuteScalar()), "")
 
-            sSql = ""
+                sSql = ""
 
-        End If
+            End If
 
-        _OleConn.Close()
-        _OleDbCommand.Dispose()
-        _OleConn.Dispose()
+        Finally
+            If Trans IsNot Nothing Then Trans.Dispose()
+            _OleConn.Close()
+            _OleDbCommand.Dispose()
+            _OleConn.Dispose()
+        End Try
         Return sshiftcode
     End Function
 
@@ -173,7 +177,7 @@ Partial Public Class HouseKeepingDAL
             _OleDbCommand.Parameters.AddWithValue("EM_CODE", If(TOEMP, ""))
             _OleDbCommand.Parameters.AddWithValue("SH_CODE", _EXTOSHIFT.Trim)
             _OleDbCommand.Parameters.AddWithValue("DPD_SDATE", _EXTODATE.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
-            result = Convert.ToBoolean(_OleDbCommand.ExecuteNonQuery)
+            result = Convert.ToBoolean(_OleDbCommand.ExecuteNonQuery) AndAlso result
 
 
             If result = True Then
