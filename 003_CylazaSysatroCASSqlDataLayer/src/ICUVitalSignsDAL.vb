@@ -217,6 +217,12 @@ Public Class ICUVitalSignsDAL
                     ' saved.
                     strQry += " WHERE ICN_SLNO='" & SqlText(.ICN_SLNO) & "'"
                 Else
+                    ' The table lock is held until commit or rollback, so concurrent inserts
+                    ' take their MAX one after another.
+                    strQry = "LOCK TABLE ICU_VENTILATORABGS IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
+
                     strQry = "SELECT NVL(MAX(ICN_SLNO),0) ICN_SLNO FROM ICU_VENTILATORABGS"
 
                     theSqlCommand.CommandText = strQry
