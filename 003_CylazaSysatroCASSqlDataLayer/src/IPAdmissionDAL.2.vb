@@ -315,7 +315,8 @@ Partial Public Class IPAdmissionDAL
 
             dbcmd.CommandText = sql
             dbcmd.Parameters.AddWithValue("@Ipno", If(Ipno, ""))
-            Dim date1 As String = dbcmd.ExecuteScalar
+            Dim result As Object = dbcmd.ExecuteScalar
+            Dim date1 As String = If(result Is Nothing OrElse IsDBNull(result), Nothing, CStr(result))
 
             dbconn.Close()
 
@@ -393,7 +394,7 @@ Partial Public Class IPAdmissionDAL
             Return srno
         Catch ex As Exception
             appset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
+            Return Nothing
         Finally
             dbcmd.Dispose()
             dbconn.Dispose()
