@@ -158,6 +158,7 @@ Partial Public Class IPAdmissionDAL
         Dim retval As Integer = 0
         Dim strSql As String = ""
         Dim sqlstr As String = ""
+        Dim retryBlock As Boolean = False
         oConsysatrocas.ConnectionString = oappset.GetConnectionString
         ' The connection is opened outside the Try, so a failure to connect surfaces as an
         ' exception rather than as a False result.
@@ -167,6 +168,7 @@ Partial Public Class IPAdmissionDAL
         While (True)
             trnsaction = oConsysatrocas.BeginTransaction()
             oleDbCmdsave.Transaction = trnsaction
+            retryBlock = False
             Try
                 ' The serial comes from GEN_ROOMBLOCKINGSLNO for the current server year and the
                 ' branch code. It is read inside the same transaction that inserts the row, so the
@@ -230,6 +232,8 @@ Partial Public Class IPAdmissionDAL
                 ' A message naming PK_ROOMBLOCKING goes back to the top of the loop without
                 ' logging. Every other error is logged and returns False.
                 If ex.Message.Contains("PK_ROOMBLOCKING") Then
+                    trnsaction.Rollback()
+                    retryBlock = True
                     Continue While
                 End If
                 oappset.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _
@@ -238,8 +242,10 @@ Partial Public Class IPAdmissionDAL
                                               " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
                 Return False
             Finally
-                oleDbCmdsave.Dispose()
-                oConsysatrocas.Dispose()
+                If Not retryBlock Then
+                    oleDbCmdsave.Dispose()
+                    oConsysatrocas.Dispose()
+                End If
 
             End Try
         End While
