@@ -9,8 +9,8 @@ Partial Public Class IPAdmissionDAL
     ''' to send a SMS to patient when bill is ready
     ''' </summary>
     Public Function SendSMSWhenDisBillReady(ByVal DMCSLNO As String) As String
-        ' Callers get the string "True" when the message is queued, "False" when the patient has
-        ' no mobile number, and Nothing when any step throws.
+        ' Callers get the string "True" when the message is queued, "False" when no discharge-billed
+        ' patient matches or the patient has no mobile number, and Nothing when any step throws.
         Dim sMobileNo As String, sPatName As String, strjsondata As String, sAmt As Double, blnRet As String
         Dim objSettings As New AppSettings, nSMSCount As Integer
         Dim objHos As HospitalDAL, objCrit As Criteria, objHosDto As HospitalDto
@@ -50,6 +50,8 @@ Partial Public Class IPAdmissionDAL
                 If Not IsDBNull(dtPatdet.Rows(0)("PTPAYABLE")) Then
                     sAmt = dtPatdet.Rows(0)("PTPAYABLE")
                 End If
+            Else
+                Return False
             End If
 
             Dim dtReceipt As New DataTable
