@@ -256,7 +256,6 @@ Partial Public Class IPAdmissionDAL
             strsql = strsql & "AND ( ( BED.BDC_STATUS     = 'Y' ) ) "
             strsql = strsql & "AND NVL(bed.bdc_occup,'A') = 'A' "
             strsql = strsql & "AND BED.BDC_MHCODE         =? "
-            strsql = strsql & "ORDER BY BED.BDC_NO ASC"
             objCommand.Parameters.AddWithValue("?", If(mhcode, ""))
             objCommand.CommandText = strsql
             getcount = objCommand.ExecuteScalar
