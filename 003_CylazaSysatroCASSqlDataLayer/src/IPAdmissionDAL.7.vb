@@ -500,7 +500,7 @@ Partial Public Class IPAdmissionDAL
             strsql &= "     and    DOCTOR_MULTI.DOC_STATUS = 'Y'   "
 
             If searchval.Trim.Length > 0 Then
-                strsql &= " And DOCTOR.DOC_NAME like '%' || ? || '%'"
+                strsql &= " And upper(DOCTOR.DOC_NAME) like '%' || ? || '%'"
                 sqlcmd.Parameters.AddWithValue("DOC_NAME", searchval.ToUpper())
             End If
             strsql &= "     ORDER BY DOCTOR.DOC_ORDER ,DOCTOR.DOC_NAME ASC "
