@@ -23,7 +23,7 @@ Public Class IPConsultDAL
     ''' and transfer serial narrow the match.
     ''' </summary>
     Public Function GetIPConsultation(ByVal IpNo As String, ByVal PatientNo As String, ByVal DoctorCode As String, ByVal IpDate As Date?, Optional ByVal CvSlno As String = "", Optional ByVal TrSlno As String = "", Optional ByVal Entdate As Date = Nothing) As Core.IPConsultDto
-        Return FillIpConsultationDto(0, IpNo, PatientNo, DoctorCode, IpDate, CvSlno, TrSlno, Entdate)
+        Return FillIpConsultationDto(0, IpNo, PatientNo, DoctorCode, IpDate.GetValueOrDefault(), CvSlno, TrSlno, Entdate)
     End Function
 
     Public Function GetIPConsultation(ByVal OpnKey As Long) As Core.IPConsultDto
@@ -797,7 +797,7 @@ Public Class IPConsultDAL
             sqlStr = sqlStr & " IPD_VERIFIEDUPTO,NVL(IPC_DONOR,'N') ISDONOR FROM "
             sqlStr = sqlStr & "  IPADMISS,BED,ROOMTYPE WHERE "
             sqlStr = sqlStr & "   ipadmiss.bd_code=bed.bd_code(+)"
-            sqlStr = sqlStr & " AND  roomtype.rt_code=bed.rt_code"
+            sqlStr = sqlStr & " AND  roomtype.rt_code(+)=bed.rt_code"
             sqlStr = sqlStr & "  AND IPADMISS.IP_NO=?"
             sqlCom.Parameters.AddWithValue("?", ParamValue(VisitSlNo))
 
@@ -846,7 +846,7 @@ Public Class IPConsultDAL
             Dim objDatetime = sqlCom.ExecuteScalar
 
             sqlCon.Close()
-            Return objDatetime
+            Return Date.ParseExact(CStr(objDatetime), "dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)
         Catch ex As Exception
             appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' On failure this returns Date.MinValue instead of throwing, so callers must test
