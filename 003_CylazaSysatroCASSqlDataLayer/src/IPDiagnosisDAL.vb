@@ -247,7 +247,9 @@ Public Class IPDiagnosisDAL
                 sSql = sSql & "ROWNUM <=" & rowcount
                 _oleDbCommand.CommandText = sSql
 
-                _VSD_DATE = _oleDbCommand.ExecuteScalar
+                Dim _MinVsdDate As Object = _oleDbCommand.ExecuteScalar
+                If _MinVsdDate Is Nothing OrElse IsDBNull(_MinVsdDate) Then Return _Datatable
+                _VSD_DATE = CType(_MinVsdDate, Date)
 
                 _oleDbCommand.Parameters.Clear()
                 sSql = " Select A.OPN_KEY, A.VSC_SLNO, A.PT_NO, A.DO_CODE,nvl(A.ODN_REPORT,2) ICD_TYPE,A.ICD_CODE, nvl(A.PRIMARY,2) ICD_LEVEL,  "
@@ -256,7 +258,7 @@ Public Class IPDiagnosisDAL
                 sSql &= "from  " & sClinicalUser & "IPDIAGNOSIS A,ICDSCODES B,Doctor C," & sClinicalUser & " IPPATIENTCONSULT D,Users E "
                 sSql &= " where A.ICD_CODE=B.IC_CODE and "
                 sSql &= " A.DO_CODE=C.DO_CODE and "
-                sSql &= "A.VSC_SLNO=D.VSC_SLNO "
+                sSql &= "A.OPN_KEY=D.OPN_KEY "
                 sSql &= "and A.us_code=E.us_code(+) "
 
                 sSql = sSql & " and A.PT_NO=? "
