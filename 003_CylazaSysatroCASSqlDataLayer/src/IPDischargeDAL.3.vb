@@ -55,8 +55,8 @@ Partial Public Class IPDischargeDAL
             sSql = sSql & "  FROM IPADMISS, BED, NURSTATION "
             sSql = sSql & " WHERE     IPADMISS.BD_CODE = BED.BD_CODE "
             sSql = sSql & "       AND BED.NS_CODE = NURSTATION.NS_CODE "
-            sSql = sSql & "       AND IP_NO = '" & prescrDto.VisitNo & "' "
-            sSql = sSql & "       AND PT_NO = '" & prescrDto.PatientNo & "' "
+            sSql = sSql & "       AND IP_NO = '" & Replace(prescrDto.VisitNo, "'", "''") & "' "
+            sSql = sSql & "       AND PT_NO = '" & Replace(prescrDto.PatientNo, "'", "''") & "' "
             ocmd.CommandText = sSql
             Dim dt As New DataTable
             Using reader As OleDbDataReader = ocmd.ExecuteReader
@@ -106,8 +106,8 @@ Partial Public Class IPDischargeDAL
                 Else
                     sSql = sSql & ",REVIEWDATE = NULL "
                 End If
-                sSql = sSql & " WHERE IP_NO='" & prescrDto.VisitNo & "' "
-                sSql = sSql & " AND PT_NO='" & prescrDto.PatientNo & "' "
+                sSql = sSql & " WHERE IP_NO='" & Replace(prescrDto.VisitNo, "'", "''") & "' "
+                sSql = sSql & " AND PT_NO='" & Replace(prescrDto.PatientNo, "'", "''") & "' "
                 sSql = sSql & " AND DS_SLNO=" & iSlno & " "
                 ocmd.CommandText = sSql
                 ocmd.ExecuteNonQuery()
@@ -127,8 +127,8 @@ Partial Public Class IPDischargeDAL
                 sSql += " VALUES( "
                 sSql = sSql & iSlno & ",TO_DATE('" & _ipConsultDto.VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt",
                                       System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'),'"
-                sSql = sSql & prescrDto.VisitNo & "','"
-                sSql = sSql & prescrDto.PatientNo & "','"
+                sSql = sSql & Replace(prescrDto.VisitNo, "'", "''") & "','"
+                sSql = sSql & Replace(prescrDto.PatientNo, "'", "''") & "','"
                 sSql = sSql & prescrDto.Docode & "', "
                 sSql = sSql & " '" & prescrDto.UserCode & "','N','"
                 sSql = sSql & STRIPNO & "','"
@@ -149,7 +149,7 @@ Partial Public Class IPDischargeDAL
                 ocmd.ExecuteNonQuery()
 
                 sSql = ""
-                sSql = " update ipadmiss set IPC_CURSTATUS='DSP' where IP_NO='" & prescrDto.VisitNo & "' " & _
+                sSql = " update ipadmiss set IPC_CURSTATUS='DSP' where IP_NO='" & Replace(prescrDto.VisitNo, "'", "''") & "' " & _
                       " and IPC_CURSTATUS='ADM' "
                 ocmd.CommandText = sSql
                 ocmd.ExecuteNonQuery()
@@ -174,7 +174,7 @@ Partial Public Class IPDischargeDAL
                         For Each _new2MedDto In _samemedList
                             Dim reqdQty As Integer
                             Dim _balnceMedQty As Integer
-                            sSql = " select drn_qty from patdrgreqdet,patdrgreqmst where PATDRGREQMST.IP_NO='" & _ipConsultDto.VisitSlNo & "'"
+                            sSql = " select drn_qty from patdrgreqdet,patdrgreqmst where PATDRGREQMST.IP_NO='" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "'"
                             sSql = sSql & "  and patdrgreqdet.it_code='" & _new2MedDto.MedicineCode & "' "
                             sSql = sSql & "  and patdrgreqmst.dr_slno(+)=PATDRGREQDET.DR_SLNO "
                             ocmd.CommandText = sSql
@@ -206,8 +206,8 @@ Partial Public Class IPDischargeDAL
                     End If
                     sSql += " ) values( "
                     sSql = sSql & "  '" & reqNo & "',"
-                    sSql = sSql & "'" & _ipConsultDto.VisitSlNo & "',"
-                    sSql = sSql & "  '" & _IPprescrDto.PatientNo & "',"
+                    sSql = sSql & "'" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "',"
+                    sSql = sSql & "  '" & Replace(_IPprescrDto.PatientNo, "'", "''") & "',"
                     sSql += " SYSDATE,"
                     sSql = sSql & "  '" & _IPprescrDto.PharmacyCode & "',"
                     sSql = sSql & "  '" & _IPprescrDto.Docode & "',"
@@ -258,9 +258,9 @@ Partial Public Class IPDischargeDAL
                         sSql = sSql & Replace(.GenericName, "'", "''") & "', "
                         sSql = sSql & " " & ordslno & ",'" & Replace(.MedicineName, "'", "''") & "','" & Replace(.Remarks, "'", "''") & "','" _
                                 & .UserCode & "'," & .Dosage & ", "
-                        sSql = sSql & " '" & .Route & "','" & .RouteDesc & "','" & .CVSlno & "','" _
+                        sSql = sSql & " '" & Replace(.Route, "'", "''") & "','" & Replace(.RouteDesc, "'", "''") & "','" & .CVSlno & "','" _
                                 & .GenericCode & "','" _
-                                & .UOM & "','" & .PeriodType & "','" & .Strength & "','" & .RemarkCode & "'," & .Mrp & ",'" & _ReqToPharmacy & "','" & .MhCode & "',"
+                                & .UOM & "','" & .PeriodType & "','" & Replace(.Strength, "'", "''") & "','" & .RemarkCode & "'," & .Mrp & ",'" & _ReqToPharmacy & "','" & .MhCode & "',"
                         sSql = sSql & "to_date('" & .PrescDate.ToString("dd/MM/yyyy HH:mm:ss", _
                         System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')"
                         If _med.MultiDosageMark = "Y" Then
@@ -298,14 +298,14 @@ Partial Public Class IPDischargeDAL
                                 sSql += "                                              DMN_DOSE) "
                                 sSql += "     VALUES (" & iMultiDosSlno & ", "
                                 sSql += "             " & iSlno & ", "
-                                sSql += "             '" & _IPprescrDto.PatientNo & "', "
+                                sSql += "             '" & Replace(_IPprescrDto.PatientNo, "'", "''") & "', "
                                 sSql += "             '" & _IPprescrDto.Docode & "', "
                                 sSql += "             '" & _med.MedicineCode & "', "
                                 sSql += "             " & multiDose.FreqCode & ", "
                                 sSql += "             '" & multiDose.PeriodDays & "', "
                                 sSql += "             " & _med.OrderSlno & ","
                                 sSql += "           '" & HttpContext.Current.Session("hoCode") & "', "
-                                sSql += "             '" & _IPprescrDto.VisitNo & "', "
+                                sSql += "             '" & Replace(_IPprescrDto.VisitNo, "'", "''") & "', "
                                 sSql += "             " & multiDose.Period & ", "
                                 sSql += "             " & multiDose.Dose & ") "
                                 ocmd.CommandText = sSql
@@ -322,7 +322,7 @@ Partial Public Class IPDischargeDAL
                 For Each _othAdvDto In _OthAdvLst
                     With _othAdvDto
                         sSql = "insert into DSOTHERADVICE (DS_SLNO,DON_ITEMNO,PT_NO,IP_NO,DO_CODE,DOC_MEDICINE,DON_DOSAGE,DON_FREQCODE,MR_CODE,DOC_REMARKS,DON_PERIOD,DOC_PERIODTYPE,US_CODE,DOD_EDDATE,MH_CODE) VALUES"
-                        sSql = sSql & " (" & iSlno & "," & .OthItemSlno & ",'" & _IPprescrDto.PatientNo & "','" & _IPprescrDto.VisitNo & "','" & _IPprescrDto.Docode & "',"
+                        sSql = sSql & " (" & iSlno & "," & .OthItemSlno & ",'" & Replace(_IPprescrDto.PatientNo, "'", "''") & "','" & Replace(_IPprescrDto.VisitNo, "'", "''") & "','" & _IPprescrDto.Docode & "',"
                         sSql = sSql & "'" & Replace(.OthMedName, "'", "''") & "'," & .OthDosage & ",'" & .OthFreqCode & "','" & .OthRouteCode & "','" & Replace(.OthRemark, "'", "''") & "'," & .OthPeriod & ",'" & .OthPeriodType & "','" & HttpContext.Current.Session("UserCode") & "',sysdate,'" & HttpContext.Current.Session("HoCode") & "')"
                         ocmd.CommandText = sSql
                         ocmd.ExecuteNonQuery()
@@ -334,10 +334,11 @@ Partial Public Class IPDischargeDAL
                 Dim itSlno As Integer = 1
                 For Each _new3MedDto In _samemedList
                     qty = _new3MedDto.TotalQty
+                    isMedStock = False
 
                     If _HospitalSettings.DrugScheduleQtyCheck = "Y" Then
                         Dim reqdQty As Integer
-                        sSql = " select drn_qty from patdrgreqdet,patdrgreqmst where PATDRGREQMST.IP_NO='" & _ipConsultDto.VisitSlNo & "'"
+                        sSql = " select drn_qty from patdrgreqdet,patdrgreqmst where PATDRGREQMST.IP_NO='" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "'"
                         sSql = sSql & "  and patdrgreqdet.it_code='" & _new3MedDto.MedicineCode & "' "
                         sSql = sSql & "  and patdrgreqmst.dr_slno(+)=PATDRGREQDET.DR_SLNO "
                         ocmd.CommandText = sSql
@@ -379,13 +380,13 @@ Partial Public Class IPDischargeDAL
                         sSql = sSql & " " & _new3MedDto.Period & ","
                         sSql = sSql & " " & _new3MedDto.Dosage & ","
                         sSql = sSql & " '" & _new3MedDto.PeriodType & "',"
-                        sSql = sSql & " '" & _new3MedDto.Strength & "',"
+                        sSql = sSql & " '" & Replace(_new3MedDto.Strength, "'", "''") & "',"
                         sSql = sSql & " '" & _new3MedDto.UOM & "','" & HttpContext.Current.Session("HoCode") & "', "
-                        sSql = sSql & " '" & _new3MedDto.Route & "','DS')"
+                        sSql = sSql & " '" & Replace(_new3MedDto.Route, "'", "''") & "','DS')"
+                        ocmd.CommandText = sSql
+                        ocmd.ExecuteNonQuery()
                     End If
                     itSlno = itSlno + 1
-                    ocmd.CommandText = sSql
-                    ocmd.ExecuteNonQuery()
                 Next
             End If
             '-------------prescription request--created a list for and loop through each medlist ; so for deleteing see removed from the list ;only thru medlist ; basing on that else part for remaining list how to compare same list for inserting to deleting other part as 
@@ -401,7 +402,7 @@ Partial Public Class IPDischargeDAL
                     sSql = " SELECT nvl(B.DRC_MARK,'N') DRC_MARK,nvl(B.DRN_SALEQTY,0) DRN_SALEQTY,"
                     sSql = sSql & " nvl(B.DRN_CANCELQTY,0) DRN_CANCELQTY,Nvl(DRC_PRIORITY,'L') DRC_PRIORITY"
                     sSql = sSql & " FROM PATDRGREQMST A, PATDRGREQDET B "
-                    sSql = sSql & " where A.DR_SLNO=B.DR_SLNO and A.IP_NO ='" & _ipConsultDto.VisitSlNo & "'"
+                    sSql = sSql & " where A.DR_SLNO=B.DR_SLNO and A.IP_NO ='" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "'"
                     sSql = sSql & " and B.DR_SLNO='" & _new2MedDto.DrgReqNo & "' "
                     sSql = sSql & " and A.DRN_DSSLNO=" & iSlno & " AND "
                     sSql = sSql & " B.IT_CODE='" & _new2MedDto.MedicineCode & "'"
@@ -429,7 +430,7 @@ Partial Public Class IPDischargeDAL
 
                         sSql = "UPDATE PATDRGREQMST SET DRC_PRIORITY='" & _IPprescrDto.RequestPriority.Substring(0, 1) & "' "
                         sSql = sSql & " WHERE "
-                        sSql = sSql & " PT_NO='" & _ipConsultDto.PatientNo & "' AND IP_NO='" & _ipConsultDto.VisitSlNo & "'"
+                        sSql = sSql & " PT_NO='" & Replace(_ipConsultDto.PatientNo, "'", "''") & "' AND IP_NO='" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "'"
                         sSql = sSql & " AND DRD_DATE between TO_DATE('" & DateTime.Today.ToString("dd/MM/yyyy",
                                       System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and   "
                         sSql = sSql & " TO_DATE('" & DateTime.Today.ToString("dd/MM/yyyy",
@@ -446,7 +447,7 @@ Partial Public Class IPDischargeDAL
                     If _new2MedDto.Removed = True And InProgressOrCompleted = False Then
                         sSql = "SELECT DR_SLNO FROM PATDRGREQDET WHERE "
                         sSql = sSql & "DR_SLNO IN (SELECT DR_SLNO FROM PATDRGREQMST WHERE"
-                        sSql = sSql & " PT_NO='" & _ipConsultDto.PatientNo & "' AND IP_NO='" & _ipConsultDto.VisitSlNo & "'"
+                        sSql = sSql & " PT_NO='" & Replace(_ipConsultDto.PatientNo, "'", "''") & "' AND IP_NO='" & Replace(_ipConsultDto.VisitSlNo, "'", "''") & "'"
                         sSql = sSql & " AND DRN_DSSLNO=" & iSlno & "   "
                         sSql = sSql & " AND DO_CODE='" & _ipConsultDto.DoctorCode & "'"
                         sSql = sSql & ") AND IT_CODE='" & _new2MedDto.MedicineCode & "'"
@@ -485,9 +486,9 @@ Partial Public Class IPDischargeDAL
                         sSql = sSql & " DAYS=" & _new2MedDto.Period & ","
                         sSql = sSql & " VSN_QTY=" & _new2MedDto.Dosage & ","
                         sSql = sSql & " PERIOD_TYPE='" & _new2MedDto.PeriodType & "'  ,"
-                        sSql = sSql & " VSC_STRENGTH='" & _new2MedDto.Strength & "',"
+                        sSql = sSql & " VSC_STRENGTH='" & Replace(_new2MedDto.Strength, "'", "''") & "',"
                         sSql = sSql & " UN_CODE='" & _new2MedDto.UOM & "',"
-                        sSql = sSql & " MR_CODE='" & _new2MedDto.Route & "' "
+                        sSql = sSql & " MR_CODE='" & Replace(_new2MedDto.Route, "'", "''") & "' "
 
                         sSql = sSql & " where  DR_SLNO ='" & _new2MedDto.DrgReqNo & "'  AND  "
                         sSql = sSql & " IT_CODE='" & _new2MedDto.MedicineCode & "'"
