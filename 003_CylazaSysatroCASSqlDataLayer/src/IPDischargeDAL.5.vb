@@ -152,6 +152,8 @@ Partial Public Class IPDischargeDAL
                     SqlString = SqlString & " " & BindParam(oCommand, objDSInvgst.PGC_DESC_TESTGROUP) & "," & BindParam(oCommand, objDSInvgst.PG_CODE_TESTGROUP) & ",to_date('" & objDSInvgst.BMD_COLL.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
 
                     SqlString = SqlString & " " & BindParam(oCommand, objDSInvgst.PDN_ORDER) & "," & BindParam(oCommand, HttpContext.Current.Session("HoCode")) & "," & BindParam(oCommand, objDSInvgst.ImpIvstgn) & ")"
+                Else
+                    Continue For
                 End If
 
                 oCommand.CommandText = SqlString
@@ -231,10 +233,10 @@ Partial Public Class IPDischargeDAL
                 ' 'N' here is the marker for "no rows" produced by the nvl above.
                 If dr("bmc_slno") <> "N" Then
                     Dim bmc_slno As String = dr("bmc_slno")
-                    Dim bmc_cnt As String = dr("bmc_cnt")
-                    Dim pd_code As String = dr("pd_code")
-                    Dim TSC_PDCODESUB As String = dr("TSC_PDCODESUB")
-                    Dim DIC_IMPInvgst As String = dr("DIC_IMPInvgst")
+                    Dim bmc_cnt As String = Convert.ToString(dr("bmc_cnt"))
+                    Dim pd_code As String = Convert.ToString(dr("pd_code"))
+                    Dim TSC_PDCODESUB As String = Convert.ToString(dr("TSC_PDCODESUB"))
+                    Dim DIC_IMPInvgst As String = Convert.ToString(dr("DIC_IMPInvgst"))
 
                     Dim dr2 As DataRow = oDs2.NewRow
                     ' "12,15" becomes "12','15", which reads as a quoted list once wrapped in a
@@ -313,10 +315,10 @@ Partial Public Class IPDischargeDAL
             For Each dr As DataRow In oDS.Rows
                 If dr("bmc_slno") <> "N" Then
                     Dim bmc_slno As String = dr("bmc_slno")
-                    Dim bmc_cnt As String = dr("bmc_cnt")
-                    Dim pd_code As String = dr("pd_code")
-                    Dim TSC_PDCODESUB As String = dr("TSC_PDCODESUB")
-                    Dim DIC_IMPInvgst As String = dr("DIC_IMPInvgst")
+                    Dim bmc_cnt As String = Convert.ToString(dr("bmc_cnt"))
+                    Dim pd_code As String = Convert.ToString(dr("pd_code"))
+                    Dim TSC_PDCODESUB As String = Convert.ToString(dr("TSC_PDCODESUB"))
+                    Dim DIC_IMPInvgst As String = Convert.ToString(dr("DIC_IMPInvgst"))
 
                     Dim dr2 As DataRow = oDs2.NewRow
                     dr2("bmc_slno") = bmc_slno.Replace(",", "','")
