@@ -420,6 +420,9 @@ Partial Public Class IPDischargeDAL
             ' and would never equal a stored value.
             If _CvSlno = "" Then _CvSlno = "."
             If Type = "" Then
+                ' Held until Commit or Rollback, so only one claim at a time reads and writes.
+                objOleCmd.CommandText = "LOCK TABLE " & sClinicalUser & "DISCHARGEUSER IN EXCLUSIVE MODE"
+                objOleCmd.ExecuteNonQuery()
                 strSql = "select nvl(USER_OPEN,'X') USER_OPEN,nvl(USC_REALNAME,USC_NAME) UserName from " & sClinicalUser & "DISCHARGEUSER,users where "
                 strSql = strSql + " DISCHARGEUSER.USER_OPEN=users.Us_Code(+) and  pt_no=? and ip_no=? and cv_slno=?"
                 objOleCmd.CommandText = strSql
