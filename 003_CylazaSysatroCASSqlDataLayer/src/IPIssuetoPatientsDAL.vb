@@ -120,7 +120,7 @@ Public Class IPIssuetoPatientsDAL
                 cmdText = "SELECT INC_DESC FROM  INSURANCEMASTER WHERE IN_CODE=?"
                 cmd.CommandText = cmdText
                 SetParameters(cmd, patinscode.ToString())
-                IncName = cmd.ExecuteScalar.ToString()
+                IncName = Convert.ToString(cmd.ExecuteScalar())
             End If
 
             r("INC_DESC") = IncName.Trim()
@@ -161,7 +161,7 @@ Public Class IPIssuetoPatientsDAL
 
                 cmd.CommandText = cmdText
                 SetParameters(cmd, r("INS_SLNO").ToString())
-                custcode = cmd.ExecuteScalar.ToString()
+                custcode = Convert.ToString(cmd.ExecuteScalar())
             End If
             r("CU_CODE") = custcode.Trim()
             cusname = ""
@@ -544,7 +544,7 @@ Public Class IPIssuetoPatientsDAL
 
             cmdtext = "UPDATE PBILLMAST "
             cmdtext += "SET BMC_CANCEL='Y',"
-            cmdtext += "BMD_CANDATE=SYSDATE,US_CODE=? "
+            cmdtext += "BMD_CANDATE=SYSDATE,BMC_CANUSCODE=? "
             cmdtext += "WHERE BMC_SLNO=? AND BM_NO=? AND OU_CODE=?"
             cmd.CommandText = cmdtext
             SetParameters(cmd, UsCode, ReqNo, BmNo, OuCode)
@@ -996,6 +996,14 @@ Public Class IPIssuetoPatientsDAL
 
                     ' Amounts are written as quoted literals and converted to numbers by Oracle.
                     ' Only the key columns at the end are bound.
+                    cmdText = "SELECT NVL(BMN_CREDIT,0) As BMN_CREDIT,IP_NO FROM PBILLMAST WHERE BMC_SLNO=? AND BM_NO=? "
+                    cmd.CommandText = cmdText
+                    SetParameters(cmd, _BmcSlno, BmNo)
+                    Dim dtcredit As New DataTable
+                    Using dtrReader3 As OleDbDataReader = cmd.ExecuteReader
+                        dtcredit.Load(dtrReader3)
+                    End Using
+
                     cmdText = "Update Pbillmast Set Bmn_Gramt = '" & billamt & "',"
                     cmdText += "Bmn_Disamt = '" & bmDisAmt & "',"
                     cmdText += "Bmn_Netamt = '" & bdAmt & "',"
@@ -1020,6 +1028,14 @@ Public Class IPIssuetoPatientsDAL
                     SetParameters(cmd, _BmcSlno, BmNo, Oucode)
                     cmd.ExecuteNonQuery()
 
+                    If dtcredit.Rows.Count > 0 AndAlso Not IsDBNull(dtcredit.Rows(0)("IP_NO")) AndAlso dtcredit.Rows(0)("IP_NO").ToString().Trim() <> "" Then
+                        Dim creditDrop As Double = Convert.ToDouble(dtcredit.Rows(0)("BMN_CREDIT")) - bmCredittPayable
+                        cmdText = " UPDATE IPCREDITLIMIT SET CREDIT_GIVEN=ROUND(NVL(CREDIT_GIVEN,0)-?," & _decimalCnt & ") WHERE IP_NO=? AND CREDIT_LIMIT>0 "
+                        cmd.CommandText = cmdText
+                        SetParameters(cmd, creditDrop, dtcredit.Rows(0)("IP_NO").ToString().Trim())
+                        cmd.ExecuteNonQuery()
+                    End If
+
                 End If
 
                 ' The commit comes only after the master totals are rewritten. A failure at any
@@ -1039,7 +1055,7 @@ Public Class IPIssuetoPatientsDAL
             appset.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
-            trans.Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             cmd.Dispose()
             connnection.Dispose()
         End Try
