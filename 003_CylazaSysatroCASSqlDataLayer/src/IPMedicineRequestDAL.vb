@@ -391,9 +391,10 @@ Public Class IPMedicineRequestDAL
         Dim cmdCommand As OleDb.OleDbCommand = New OleDb.OleDbCommand()
         Dim conConnection As OleDb.OleDbConnection = New OleDb.OleDbConnection()
         Dim trnTransaction As OleDb.OleDbTransaction
-        Dim intReTryCounter As Integer
+        Static intReTryCounter As Integer
         Dim strsql As String = ""
         Try
+            If Not bReSave Then intReTryCounter = 0
 
 
             conConnection.ConnectionString = _AppSetting.GetConnectionString
@@ -508,7 +509,7 @@ Public Class IPMedicineRequestDAL
                     _AppSetting.SaveTextToFile("IPMedicineRequestDAL ; Method Name : " + MethodBase.GetCurrentMethod().Name + _
                                                ", Retry with new number " + IpMedReqMast.ReqNo, Nothing, "", "")
                     intReTryCounter = intReTryCounter + 1
-                    Return SaveMedicineRequestForCommonPackage(IpMedReqMast, IpMedReqDetList, "", True)
+                    Return SaveMedicineRequestForCommonPackage(IpMedReqMast, IpMedReqDetList, EntryFrom, True)
                 Else
                     _AppSetting.SaveTextToFile("IPMedicineRequestDAL ; Method Name : " + MethodBase.GetCurrentMethod().Name + _
                                                ", Retried 10 times and stop Saving", Nothing, "", "")
@@ -565,8 +566,12 @@ Public Class IPMedicineRequestDAL
 
         Catch ex As Exception
 
+            _AppSetting.SaveTextToFile("Method : " + MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + MethodBase.GetCurrentMethod().Name + " , Exception: " + _
+                                     ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + _
+                                     " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             cmdCommand.Dispose()
             conConnection.Dispose()
+            Return Nothing
 
         End Try
 
@@ -1407,14 +1412,17 @@ Public Class IPMedicineRequestDAL
         Dim cmdCommand As OleDb.OleDbCommand = New OleDb.OleDbCommand()
         Dim sqlCon As OleDb.OleDbConnection = New OleDb.OleDbConnection()
         Dim trnTransaction As OleDb.OleDbTransaction
-        Dim intReTryCounter As Integer
+        Static intReTryCounter As Integer
         Dim RequestNo As String
         Dim strsql As String = ""
         Dim blnReturnStatus As Boolean
         Dim itemcount, intTotal, intdrn_order As Integer
         Dim dt As New DataTable
+        Dim lstPending As List(Of IPMedicineRequestDto) = Nothing
 
         Try
+            If Not bReSave Then intReTryCounter = 0
+            lstPending = _IpMedReqDetList.Where(Function(d) Not d.IsVerified).ToList()
             RequestNo = ""
             itemcount = 0
             intTotal = 0
@@ -1455,7 +1463,7 @@ Public Class IPMedicineRequestDAL
                             If cmdCommand.ExecuteNonQuery() Then
                                 If .IsEdited Then
                                     strsql = "UPDATE  PATDRGREQDET SET  DR_SLNO='" & SqlText(.ReqNo) & "' ,"
-                                    strsql += " IT_CODE='" & SqlText(.MedicineCode) & "',DRN_QTY='" & .Qty & "',ITN_RATE=" & .UnitAmount & ",DRN_ORDER='" & intTotal & "' "
+                                    strsql += " IT_CODE='" & SqlText(.MedicineCode) & "',DRN_QTY='" & .Qty & "',DRN_LOOSE='" & .Loose & "',ITN_RATE=" & .UnitAmount & ",DRN_ORDER='" & intTotal & "' "
                                     strsql += ",DRC_NURSEVERIFY='Y',DRC_VERIFYUSCODE='" & SqlText(_IpMedReqMast.UserCode) & "',DRD_VERIFYDATE=sysdate,DRC_CANCELUSCODE='" & SqlText(_IpMedReqMast.UserCode) & "'   "
                                     strsql += "  WHERE IT_CODE='" & SqlText(.MedicineCode) & "' AND DR_SLNO='" & SqlText(RequestNo) & "'"
 
@@ -1466,8 +1474,8 @@ Public Class IPMedicineRequestDAL
                                 End If
                                 If Not .IsSaved Then
                                     strsql = "INSERT INTO PATDRGREQDET( "
-                                    strsql += " IT_CODE,DRN_QTY,DR_SLNO,ITN_RATE,DRN_ORDER,DDC_MHCODE,DRC_NURSEVERIFY,DRC_VERIFYUSCODE,DRD_VERIFYDATE,DRC_CANCELUSCODE)"
-                                    strsql += " VALUES ('" & SqlText(.MedicineCode) & "'," & .Qty & _
+                                    strsql += " IT_CODE,DRN_QTY,DRN_LOOSE,DR_SLNO,ITN_RATE,DRN_ORDER,DDC_MHCODE,DRC_NURSEVERIFY,DRC_VERIFYUSCODE,DRD_VERIFYDATE,DRC_CANCELUSCODE)"
+                                    strsql += " VALUES ('" & SqlText(.MedicineCode) & "'," & .Qty & "," & .Loose & _
                                               ",'" & SqlText(.ReqNo) & "'," & .UnitAmount & ","
                                     strsql += " " & intTotal & ",'" & SqlText(.MultiHospitalCode) & "','Y','" & SqlText(_IpMedReqMast.UserCode) & "',sysdate,'" & SqlText(_IpMedReqMast.UserCode) & "')"
 
@@ -1493,7 +1501,7 @@ Public Class IPMedicineRequestDAL
                                     With _dtldto1
                                         If .IsEdited Then
                                             strsql = "UPDATE  PATDRGREQDET SET  DR_SLNO='" & SqlText(strNewrequestno) & "' ,"
-                                            strsql += " IT_CODE='" & SqlText(.MedicineCode) & "',DRN_QTY='" & .Qty & "',ITN_RATE=" & .UnitAmount & ",DRN_ORDER='" & intTotal & "' "
+                                            strsql += " IT_CODE='" & SqlText(.MedicineCode) & "',DRN_QTY='" & .Qty & "',DRN_LOOSE='" & .Loose & "',ITN_RATE=" & .UnitAmount & ",DRN_ORDER='" & intTotal & "' "
                                             strsql += ",DRC_NURSEVERIFY='Y',DRC_VERIFYUSCODE='" & SqlText(_IpMedReqMast.UserCode) & "',DRD_VERIFYDATE=sysdate,DRC_CANCELUSCODE='" & SqlText(_IpMedReqMast.UserCode) & "'   "
                                             strsql += "  WHERE IT_CODE='" & SqlText(.MedicineCode) & "' AND DR_SLNO='" & SqlText(RequestNo) & "'"
 
@@ -1504,8 +1512,8 @@ Public Class IPMedicineRequestDAL
                                         End If
                                         If Not .IsSaved Then
                                             strsql = "INSERT INTO PATDRGREQDET( "
-                                            strsql += " IT_CODE,DRN_QTY,DR_SLNO,ITN_RATE,DRN_ORDER,DDC_MHCODE,DRC_NURSEVERIFY,DRC_VERIFYUSCODE,DRD_VERIFYDATE,DRC_CANCELUSCODE)"
-                                            strsql += " VALUES ('" & SqlText(.MedicineCode) & "'," & .Qty & _
+                                            strsql += " IT_CODE,DRN_QTY,DRN_LOOSE,DR_SLNO,ITN_RATE,DRN_ORDER,DDC_MHCODE,DRC_NURSEVERIFY,DRC_VERIFYUSCODE,DRD_VERIFYDATE,DRC_CANCELUSCODE)"
+                                            strsql += " VALUES ('" & SqlText(.MedicineCode) & "'," & .Qty & "," & .Loose & _
                                                       ",'" & SqlText(strNewrequestno) & "'," & .UnitAmount & ","
                                             strsql += " " & intTotal & ",'" & SqlText(.MultiHospitalCode) & "','Y','" & SqlText(_IpMedReqMast.UserCode) & "',sysdate,'" & SqlText(_IpMedReqMast.UserCode) & "')"
 
@@ -1533,7 +1541,7 @@ Public Class IPMedicineRequestDAL
                                     strsql += " APC_MODULE,APD_DATE,APC_DOCNO,APD_DOCDATE,APC_TYPE,APC_BEFORE,APC_ACTION,APC_AFTER,PT_NO, "
                                     strsql += " US_CODE,APC_REASON,CREATED_US_CODE ) "
                                     strsql += " VALUES ('NS',sysdate,'" & SqlText(strNewrequestno) & "', sysdate ,"
-                                    strsql += " 'MEDICINE REQUISITION',(SELECT OUC_DESC FROM OUTLET WHERE OU_CODE='" & SqlText(.OUCode) & "'),'M',(SELECT OUC_DESC FROM OUTLET WHERE OU_CODE='" & SqlText(.OUCode) & "'),'" & SqlText(.PatientNo) & "','" & SqlText(.UserCode) & "','','" & SqlText(.UserCode) & "')"
+                                    strsql += " 'MEDICINE REQUISITION',(SELECT OUC_DESC FROM OUTLET WHERE OU_CODE='" & SqlText(_IpMedReqMast.OUCode) & "'),'M',(SELECT OUC_DESC FROM OUTLET WHERE OU_CODE='" & SqlText(_IpMedReqMast.OUCode) & "'),'" & SqlText(_IpMedReqMast.PatientNo) & "','" & SqlText(_IpMedReqMast.UserCode) & "','','" & SqlText(_IpMedReqMast.UserCode) & "')"
 
                                     cmdCommand.CommandText = strsql
                                     cmdCommand.ExecuteNonQuery()
