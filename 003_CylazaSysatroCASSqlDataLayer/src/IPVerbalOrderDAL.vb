@@ -90,6 +90,8 @@ Public Class IPVerbalOrderDAL
                 ' Next serial is the highest existing one plus one, or 1 on an empty table. If the
                 ' top serial is 41, the new order gets 42. It is read inside the same transaction
                 ' as the insert.
+                oOleDbCommand.CommandText = "LOCK TABLE IPVERBALORDER IN EXCLUSIVE MODE"
+                oOleDbCommand.ExecuteNonQuery()
                 sSql = "SELECT NVL(MAX(VON_SLNO)+1,1) FROM IPVERBALORDER"
                 oOleDbCommand.CommandText = sSql
                 vmslno = oOleDbCommand.ExecuteScalar().ToString()
