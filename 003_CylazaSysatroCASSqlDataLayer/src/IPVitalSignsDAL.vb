@@ -766,7 +766,7 @@ Public Class IPVitalSignsDAL
             conVitalDetails.ConnectionString = oClinicalSetupDAL.GetConnectionString()
             conVitalDetails.Open()
             oCmd.Connection = conVitalDetails
-            Dim aColumnList As String() = SColumnList.ToString().Split(","c)
+            Dim aColumnList As String() = Array.ConvertAll(SColumnList.ToString().Split(","c), Function(s) s.Trim())
 
             For Each str As String In aColumnList
                 ' Column names cannot be bound as parameters, so each name is checked against
