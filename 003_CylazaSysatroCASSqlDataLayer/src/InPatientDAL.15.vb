@@ -88,7 +88,7 @@ Partial Public Class InPatientDAL
             sbSql = sbSql & " WHERE     IPADMISS.do_code in ('" & DoCode & "') "
             sbSql = sbSql & "       AND IPADMISS.PT_NO = PATIENT.PT_NO "
             sbSql = sbSql & "       AND IPADMISS.do_code = Doctor.do_code "
-            If CDbl(Dishours) <> 0 Then
+            If Dishours <> "" AndAlso CDbl(Dishours) <> 0 Then
                 ' The discharge cutoff is now minus Dishours. At 10:00 with "24", patients
                 ' discharged since 10:00 yesterday stay in the list. The 12-hour text with
                 ' AM/PM matches the 'hh:mi:ss am' mask. A patient still admitted has no
@@ -480,7 +480,7 @@ Partial Public Class InPatientDAL
             If ip_no <> "" Then
                 sSql &= "       AND QUICKRESULTS.IP_NO = '" & Replace(ip_no, "'", "''") & "' "
             End If
-            sSql &= " ORDER BY QRD_DATE DESC"
+            sSql &= " ORDER BY QUICKRESULTS.QRD_DATE DESC"
             cmCommand.CommandText = sSql
             Using oledbReader As OleDbDataReader = cmCommand.ExecuteReader()
                 dt.Load(oledbReader)
