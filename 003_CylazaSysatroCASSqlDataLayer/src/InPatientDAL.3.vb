@@ -215,9 +215,13 @@ Partial Public Class InPatientDAL
                             Dim _year As Integer
                             Dim _ExistRmnNo As String
                             _year = Date.Now.Year
-                            ' Every moved row gets the same RMN_NO, the list's row count plus
-                            ' one. Three rows give "4" for each.
-                            _ExistRmnNo = _ExistPntsLst.Rows.Count + 1
+                            ' Each moved row gets the next RMN_NO of its own admission, read
+                            ' inside the same transaction.
+                            sSqlQuery = "select max(rmn_no)+1 from rmall where IP_NO=?"
+                            oleCmd.CommandText = sSqlQuery
+                            oleCmd.Parameters.Clear()
+                            oleCmd.Parameters.AddWithValue("?", _existRow("IP_NO"))
+                            _ExistRmnNo = oleCmd.ExecuteScalar.ToString
                             sSqlQuery = " INSERT INTO RMALL( "
                             sSqlQuery += " RM_SLNO, IP_NO, BD_CODE,  "
                             sSqlQuery += "   RMD_OCCUPDATE,"
