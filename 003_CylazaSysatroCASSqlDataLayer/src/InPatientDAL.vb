@@ -270,7 +270,7 @@ Partial Public Class InPatientDAL
             sSQLString &= "            AND NURSTATION.NS_CODE=BED.NS_CODE "
             sSQLString &= "            AND IPADMISS.DO_CODE =DOCTOR.DO_CODE "
             sSQLString &= "            AND ROOMMASTER.RM_CODE(+) =BED.RM_CODE "
-            sSQLString &= "            AND IPPATIENTRELEASEREQ.IRC_CANCEL<>'C' "
+            sSQLString &= "            AND NVL(IPPATIENTRELEASEREQ.IRC_CANCEL,'N')<>'C' "
             sSQLString &= "            AND IPPATIENTRELEASEREQ.MH_CODE=? "
             oOleDbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode") & "")
             If OutletCode.Length > 0 Then
@@ -320,7 +320,7 @@ Partial Public Class InPatientDAL
             sSQLString &= "            AND NURSTATION.NS_CODE=BED.NS_CODE "
             sSQLString &= "            AND IPADMISS.DO_CODE =DOCTOR.DO_CODE "
             sSQLString &= "            AND ROOMMASTER.RM_CODE(+) =BED.RM_CODE "
-            sSQLString &= "            AND IPPATIENTRELEASEREQ.IRC_CANCEL<>'C' "
+            sSQLString &= "            AND NVL(IPPATIENTRELEASEREQ.IRC_CANCEL,'N')<>'C' "
             sSQLString &= "            AND IPPATIENTRELEASEREQ.MH_CODE=? "
             oOleDbCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode") & "")
             If OutletCode.Length > 0 Then
