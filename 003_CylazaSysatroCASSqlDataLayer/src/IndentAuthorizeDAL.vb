@@ -62,9 +62,9 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "  CASE "
             sSqlStr = sSqlStr & "    WHEN MAX(M.ITC_BREAKABLE)      ='Y' "
             sSqlStr = sSqlStr & "    AND SUM(NVL(M.ITN_BREAKQTY,0)) > 0 "
-            sSqlStr = sSqlStr & "    THEN TRUNC(((SUM(phameddetl.ITN_QOH) * SUM(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((phameddetl.ITN_LOSSE),0)))/ SUM(NVL(M.ITN_BREAKQTY,0))) "
+            sSqlStr = sSqlStr & "    THEN TRUNC(((SUM(phameddetl.ITN_QOH) * MAX(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((phameddetl.ITN_LOSSE),0)))/ MAX(NVL(M.ITN_BREAKQTY,0))) "
             sSqlStr = sSqlStr & "      || '.' "
-            sSqlStr = sSqlStr & "      || mod((SUM(phameddetl.ITN_QOH) * SUM(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((phameddetl.ITN_LOSSE),0)), SUM(NVL(M.ITN_BREAKQTY,0))) "
+            sSqlStr = sSqlStr & "      || mod((SUM(phameddetl.ITN_QOH) * MAX(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((phameddetl.ITN_LOSSE),0)), MAX(NVL(M.ITN_BREAKQTY,0))) "
             sSqlStr = sSqlStr & "    ELSE TO_CHAR(SUM(phameddetl.ITN_QOH)) "
             sSqlStr = sSqlStr & "  END,0) "
             sSqlStr = sSqlStr & "FROM phameddetl, "
@@ -360,7 +360,7 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "  Tax_Offer, "
             sSqlStr = sSqlStr & "  Medtax, "
             sSqlStr = sSqlStr & "  CASE "
-            sSqlStr = sSqlStr & "    WHEN Tax_Offer!='' "
+            sSqlStr = sSqlStr & "    WHEN Tax_Offer IS NOT NULL "
             sSqlStr = sSqlStr & "    THEN "
             sSqlStr = sSqlStr & "      (SELECT Tx_Code FROM Tax WHERE Tax.Tx_Code=Tax_Offer "
             sSqlStr = sSqlStr & "      ) "
@@ -369,7 +369,7 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "      ) "
             sSqlStr = sSqlStr & "  END AS tx_code, "
             sSqlStr = sSqlStr & "  CASE "
-            sSqlStr = sSqlStr & "    WHEN Tax_Offer!='' "
+            sSqlStr = sSqlStr & "    WHEN Tax_Offer IS NOT NULL "
             sSqlStr = sSqlStr & "    THEN "
             sSqlStr = sSqlStr & "      (SELECT Txn_Mrpper FROM Tax WHERE Tax.Tx_Code=Tax_Offer "
             sSqlStr = sSqlStr & "      ) "
@@ -378,7 +378,7 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "      ) "
             sSqlStr = sSqlStr & "  END AS Txn_Mrpper, "
             sSqlStr = sSqlStr & "  CASE "
-            sSqlStr = sSqlStr & "    WHEN Tax_Offer!='' "
+            sSqlStr = sSqlStr & "    WHEN Tax_Offer IS NOT NULL "
             sSqlStr = sSqlStr & "    THEN "
             sSqlStr = sSqlStr & "      (SELECT TXN_PURPER FROM Tax WHERE Tax.Tx_Code=Tax_Offer "
             sSqlStr = sSqlStr & "      ) "
@@ -387,7 +387,7 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "      ) "
             sSqlStr = sSqlStr & "  END AS Txn_Purper, "
             sSqlStr = sSqlStr & "  CASE "
-            sSqlStr = sSqlStr & "    WHEN Tax_Offer!='' "
+            sSqlStr = sSqlStr & "    WHEN Tax_Offer IS NOT NULL "
             sSqlStr = sSqlStr & "    THEN "
             sSqlStr = sSqlStr & "      (SELECT TXC_FREEQTYTAX FROM Tax WHERE Tax.Tx_Code=Tax_Offer "
             sSqlStr = sSqlStr & "      ) "
@@ -440,9 +440,9 @@ Public Class IndentAuthorizeDAL
             sSqlStr = sSqlStr & "  CASE "
             sSqlStr = sSqlStr & "    WHEN MAX(M.ITC_BREAKABLE)      ='Y' "
             sSqlStr = sSqlStr & "    AND SUM(NVL(M.ITN_BREAKQTY,0)) > 0 "
-            sSqlStr = sSqlStr & "    THEN TRUNC(((SUM(PHAMEDSTOCK.ITN_QTY) * SUM(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((PHAMEDSTOCK.ITN_LOOSE),0)))/ SUM(NVL(M.ITN_BREAKQTY,0))) "
+            sSqlStr = sSqlStr & "    THEN TRUNC(((SUM(PHAMEDSTOCK.ITN_QTY) * MAX(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((PHAMEDSTOCK.ITN_LOOSE),0)))/ MAX(NVL(M.ITN_BREAKQTY,0))) "
             sSqlStr = sSqlStr & "      || '.' "
-            sSqlStr = sSqlStr & "      || mod((SUM(PHAMEDSTOCK.ITN_QTY) * SUM(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((PHAMEDSTOCK.ITN_LOOSE),0)), SUM(NVL(M.ITN_BREAKQTY,0))) "
+            sSqlStr = sSqlStr & "      || mod((SUM(PHAMEDSTOCK.ITN_QTY) * MAX(NVL(M.ITN_BREAKQTY,0))) + SUM(NVL((PHAMEDSTOCK.ITN_LOOSE),0)), MAX(NVL(M.ITN_BREAKQTY,0))) "
             sSqlStr = sSqlStr & "    ELSE TO_CHAR(SUM(PHAMEDSTOCK.ITN_QTY)) "
             sSqlStr = sSqlStr & "  END,0) "
             sSqlStr = sSqlStr & "FROM PHAMEDSTOCK, "
@@ -805,6 +805,13 @@ Public Class IndentAuthorizeDAL
                     ' and InnQty 60, the new line stores INN_QTY 60 and INN_ORDQTY 40.
                     If oStoreQuotationLinking.InnQty < oStoreQuotationLinking.OrderQty Then
                         Dim itslno As Object
+                        ' The indent header row is locked until commit so the next serial is
+                        ' read by one transaction at a time for the same indent.
+                        sSqlStr = " SELECT INC_SLNO FROM INDENTMAST WHERE INC_SLNO = ? FOR UPDATE "
+                        _OleDbCommand.CommandText = sSqlStr
+                        _OleDbCommand.Parameters.AddWithValue("?", oStoreQuotationLinking.INC_SLNO)
+                        _OleDbCommand.ExecuteScalar()
+                        _OleDbCommand.Parameters.Clear()
                         sSqlStr = " SELECT MAX (itn_slno) + 1 "
                         sSqlStr = sSqlStr & "  FROM INDENTDETL "
                         sSqlStr = sSqlStr & " WHERE INC_SLNO = '" & SqlText(oStoreQuotationLinking.INC_SLNO) & "' "
