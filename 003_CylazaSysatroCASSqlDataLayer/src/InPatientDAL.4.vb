@@ -97,7 +97,10 @@ Partial Public Class InPatientDAL
                     If _ExistPntsLst.Rows.Count > 0 Then
                         For Each blis In _ExistPntsLst.Rows
                             If blis("IP_NO").ToString <> _BedAlloctaionDto.IpNo Then
-                                Dim RLNO As String = _ExistPntsLst.Rows.Count + 1
+                                cmd.CommandText = "select max(rmn_no)+1 from rmall where IP_NO=?"
+                                cmd.Parameters.AddWithValue("?", blis("IP_NO"))
+                                Dim RLNO As String = cmd.ExecuteScalar().ToString
+                                cmd.Parameters.Clear()
                                 sql = " INSERT INTO RMALL( "
                                 sql += " RM_SLNO, IP_NO, BD_CODE,  "
                                 sql += "    RMD_OCCUPDATE,"
