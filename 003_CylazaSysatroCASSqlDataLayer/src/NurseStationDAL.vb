@@ -957,7 +957,7 @@ Public Class NurseStationDAL
             nYear = today.Year
             oCmd.Connection = oConn
             sSql = "SELECT IPC_SLNO from IPPATIENTRELEASEREQ  WHERE"
-            sSql = sSql & "   IP_NO =? AND PT_NO=? AND IRC_CANCEL <> 'C' "
+            sSql = sSql & "   IP_NO =? AND PT_NO=? AND NVL(IRC_CANCEL,'N') <> 'C' "
             AddParameter(oCmd, ipNo)
             AddParameter(oCmd, PtNo)
             oCmd.CommandText = sSql
