@@ -126,4 +126,91 @@ Public Class InPatientBLLTests
         Assert.Equal({"182", "70", "140"}, TestDb.Rows("SELECT tsn_result::text, tsn_from_norm::text, tsn_to_norm::text FROM testresult").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ReadsGiveATableWhenAnOptionalValueOrARequestIsLeftOut()
+        TestDb.StartPage()
+        TestDb.Empty("ipinitialassessment", "doctor", "users", "disrequestdetl", "ipadmiss", "patient", "admnreason", "nurstation", "bed", "salutation")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'ANNA GEORGE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_realname) VALUES ('N01', 'MARY JOSEPH')")
+        TestDb.Exec("INSERT INTO ipinitialassessment (ip_no, nac_admdiagnosis, nac_orddocode, nac_uscode) VALUES ('IP1', 'CHEST PAIN', 'D1', 'N01')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code) VALUES ('R1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('N1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO bed (bd_code, ns_code, bdc_no) VALUES ('B1', 'N1', '101'), ('B2', 'N1', '102')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('S1', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_pttype) VALUES ('P1', 'VI'), ('P2', 'VV')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, rs_code, sa_code, ipc_mhcode, ipd_date) VALUES " &
+                    "('IP1', 'P1', 'D1', 'B1', 'R1', 'S1', '01', now()), ('IP2', 'P2', 'D1', 'B2', 'R1', 'S1', '01', now())")
+        Dim inPatients As New InPatientBLL()
+
+        Assert.Equal("Chest Pain", inPatients.GetIPinitialAssessment("IP1").Rows(0)("AdmissionDiagoniseDesc"))
+        Assert.Equal(0, inPatients.GetDischargeDetails("IP1").Rows.Count)
+        Assert.Equal({"IP1"}, inPatients.GetEMRVIPInPatientListVulnarable("D1", Date.Today).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ip_no"))).ToArray())
+        Assert.Equal({"IP2"}, inPatients.GetEMRVVIPInPatientListVulnarable("D1", Date.Today).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ip_no"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InsuranceSchemeReadsAnAdmissionWithoutAScheme()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "schememast", "patinsurance")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('SC1', 'STAFF')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sa_code, sc_code) VALUES ('IP1', 'P1', 'S1', NULL), ('IP2', 'P2', 'S1', 'SC1')")
+        Dim inPatients As New InPatientBLL()
+
+        Dim cash = inPatients.InsuranceScheme("IP1").Rows
+        Assert.Equal(1, cash.Count)
+        Assert.True(IsDBNull(cash(0)("SchemeDesc")))
+        Assert.Equal("STAFF", inPatients.InsuranceScheme("IP2").Rows(0)("SchemeDesc"))
+    End Sub
+
+    <Fact>
+    Public Sub RelieveRequestsWithoutACancelFlagAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("ippatientreleasereq", "ipadmiss", "bed", "roommaster", "salutation", "nurstation", "doctor")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'ANNA GEORGE')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, ou_code) VALUES ('N1', '01')")
+        TestDb.Exec("INSERT INTO bed (bd_code, ns_code, bdc_no) VALUES ('B1', 'N1', '101')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('S1', 'MR.')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, sa_code, do_code, ptc_ptname) VALUES ('IP1', 'P1', 'B1', 'S1', 'D1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO ippatientreleasereq (ipc_slno, ip_no, pt_no, mh_code, irc_mark, irc_cancel, ird_date) VALUES " &
+                    "('R1', 'IP1', 'P1', '01', 'N', NULL, now()), ('R2', 'IP1', 'P1', '01', 'N', 'C', now()), ('R3', 'IP1', 'P1', '01', 'Y', NULL, now())")
+        Dim inPatients As New InPatientBLL()
+
+        Assert.Equal({"R1"}, inPatients.GetRelieveRequestList().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ipc_slno"))).ToArray())
+        Assert.Equal({"R3"}, inPatients.GetRelieveRequestCloseList().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ipc_slno"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub QuickResultsAreListedNewestFirst()
+        TestDb.StartPage()
+        TestDb.Empty("quickresults", "testresult", "prodescription", "billmast")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_status, pdc_group, pdc_quickresult, pdc_normtype) VALUES ('GRBS', 'RANDOM BLOOD SUGAR', 'Y', 'N', 'Y', 'N')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno) VALUES ('BM1'), ('BM2')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, pd_code) VALUES ('BM1', 'GRBS'), ('BM2', 'GRBS')")
+        TestDb.Exec("INSERT INTO quickresults (qrc_slno, bmc_slno, pd_code, mh_code, pt_no, qrd_date) VALUES ('Q1', 'BM1', 'GRBS', '01', 'P1', $1), ('Q2', 'BM2', 'GRBS', '01', 'P1', $2)",
+                    New Date(2026, 1, 20, 9, 0, 0), New Date(2026, 2, 5, 9, 0, 0))
+
+        Assert.Equal({"Q2", "Q1"}, New InPatientBLL().LoadQuickProcedureList("01", "P1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("QRC_SLNO"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PatientsMovedInASharedBedTakeTheNextNumberOfTheirOwnAdmission()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "ipadmiss", "roomtype", "roomcategory", "lastslnobilyearly")
+        Dim yy = Date.Today.ToString("yy")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rc_code) VALUES ('RT1', 'RC1')")
+        TestDb.Exec("INSERT INTO roomcategory (rc_code) VALUES ('RC1')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode) VALUES ('IP1', 'P1', '01'), ('IP2', 'P2', '01'), ('IP3', 'P3', '01')")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, bd_code, rmc_occupby, rmc_relesetype, rmc_rtcode, rmc_rccode, rmn_no, rmc_mhcode, rmd_occupdate) VALUES " &
+                    "($1 || '1', 'IP1', 'B0', 'P', NULL, 'RT1', 'RC1', 1, '01', $2), ($1 || '2', 'IP2', 'B9', 'P', 'T', 'RT1', 'RC1', 1, '01', $2), " &
+                    "($1 || '3', 'IP2', 'B1', 'P', NULL, 'RT1', 'RC1', 2, '01', $2), ($1 || '4', 'IP3', 'B3', 'P', NULL, 'RT1', 'RC1', 1, '01', $2)", "01" & yy & "00000", Date.Today.AddDays(-2))
+        Dim inPatients As New InPatientBLL()
+
+        Assert.Equal("True", inPatients.SaveBedAllocation(New BedAllocationDto With {.IpNo = "IP1", .PtNo = "P1", .BedNo = "B1", .AllocationType = "B", .OccupyDate = Date.Today.AddHours(8),
+            .RoomCategory = "RC1", .RoomType = "RT1", .MultiHospitalCode = "01", .UserCode = "ADMN"}, "Y"))
+        Assert.Equal("True", inPatients.SaveBedAllocation(New BedAllocationDto With {.IpNo = "IP3", .PtNo = "P3", .BedNo = "B1", .AllocationType = "P", .OccupyDate = Date.Today.AddHours(9),
+            .RoomCategory = "RC1", .RoomType = "RT1", .MultiHospitalCode = "01", .UserCode = "ADMN"}, "Y"))
+
+        Assert.Equal({"1", "2", "3", "4"}, TestDb.Rows("SELECT rmn_no::text FROM rmall WHERE ip_no = 'IP2' ORDER BY rmn_no").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class
