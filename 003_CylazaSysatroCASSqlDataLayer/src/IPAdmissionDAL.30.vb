@@ -446,8 +446,8 @@ Partial Public Class IPAdmissionDAL
                 cmd.Parameters.AddWithValue("?", v)
             Next
         End If
-        ' A null or all-empty input returns an empty string. The caller's query then holds "IN
-        ' ()", which Oracle rejects, so that caller logs the error and returns Nothing.
+        ' A null or all-empty input returns "NULL", so the caller's IN list matches no row.
+        If placeholders.Count = 0 Then placeholders.Add("NULL")
         Return String.Join(",", placeholders.ToArray())
     End Function
 End Class
