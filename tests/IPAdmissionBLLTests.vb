@@ -321,4 +321,63 @@ Public Class IPAdmissionBLLTests
         Assert.Equal("Cash collected for this admission will be Rs. 55000, above the cash alert limit of Rs. 20000", bll.CheckCashLimit(25000, "A", "IP1", "01", 0))
     End Sub
 
+    <Fact>
+    Public Sub PaidDischargeBillIsReadOnceWhateverTheNumberOfHospitals()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipadmiss", "hospital", "salutation")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL'), ('02', 'CITY CLINIC')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, dmc_slno, sa_code) VALUES ('IP1', 'DM1', 'MR')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dm_no, dmd_date, dmc_cacr, dmn_netamt, dmn_recvd) VALUES ('DM1', 'IP1', 'B7', $1, 'C', 1000, 600)", Admitted)
+
+        Dim paid As DataTable = New IPAdmissionBLL().billpaid("B7", Date.Today, "C")
+
+        Assert.Equal(1, paid.Rows.Count)
+        Assert.Equal(600D, CDec(paid.Rows(0)("DMN_RECVD")))
+    End Sub
+
+    <Fact>
+    Public Sub AdmissionSummaryKeepsAdmissionsWithACancelledAdvanceOrRefund()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "salutation", "doctor", "disbillmast", "rmall", "bed", "nurstation", "ipadvance", "ipreceipt")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('NS1', 'WA')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sa_code, do_code, ipd_date, dmc_slno) VALUES ('IP1', 'P1', 'MR', 'D001', $1, 'DM1'), ('IP2', 'P1', 'MR', 'D001', $1, NULL)", Admitted)
+        TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmc_occupby, rmd_occupdate) VALUES ('IP1', 'B1', 'P', $1), ('IP2', 'B1', 'P', $1)", Admitted)
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dm_no, dmn_netamt) VALUES ('DM1', 'IP1', 'B7', 1000)")
+        TestDb.Exec("INSERT INTO ipadvance (ar_slno, ip_no, ar_no, arn_amount, arc_cancel) VALUES ('A1', 'IP1', 'AR1', 500, NULL), ('A2', 'IP2', 'AR2', 300, 'C')")
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, dmc_type, ir_no, irn_balance, irc_cancel) VALUES ('R1', 'A1', 'A', 'IR1', 200, 'C')")
+
+        Dim summary As DataTable = New IPAdmissionBLL().AdmissionSummary(Date.Today, "P1", Date.Today)
+
+        Assert.Equal({"IP1", "IP2"}, summary.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IP_NO"))).OrderBy(Function(x) x).ToArray())
+        Dim billed As DataRow = summary.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("IP_NO")) = "IP1")
+        Assert.Equal("AR1", billed("ARNO"))
+        Assert.True(IsDBNull(billed("IRNO")))
+        Assert.True(IsDBNull(summary.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("IP_NO")) = "IP2")("ARNO")))
+    End Sub
+
+    <Fact>
+    Public Sub AdvanceBalanceCountsReceiptsThatAreNotCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("ipreceipt")
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, dmc_slno, irn_balance, irc_cancel) VALUES ('R1', 'A1', 300, NULL), ('R2', 'A1', 200, 'C'), ('R3', 'A1', 100, NULL)")
+
+        Assert.Equal("400", New IPAdmissionBLL().CheckAdvanceRefund("A1"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptIsPostedUpToTheLatestPostingDate()
+        TestDb.StartPage()
+        TestDb.Empty("ipreceipt", "post")
+        TestDb.Exec("INSERT INTO post (mh_code, poc_flag, pod_date) VALUES ('01', 'IPP', $1), ('01', 'IPP', $2)", Date.Today.AddDays(-10), Date.Today)
+        TestDb.Exec("INSERT INTO ipreceipt (irc_slno, ird_date, ipc_mhcode) VALUES ('R1', $1, '01'), ('R2', $2, '01')", Date.Today.AddDays(-2), Date.Today.AddDays(1))
+        Dim bll As New IPAdmissionBLL
+
+        Assert.Equal("1", bll.CheckPostingOfIP("R1"))
+        Assert.Equal("0", bll.CheckPostingOfIP("R2"))
+    End Sub
+
 End Class
