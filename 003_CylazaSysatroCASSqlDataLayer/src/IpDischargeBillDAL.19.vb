@@ -41,10 +41,11 @@ Partial Public Class IpDischargeBillDAL
             End Using
 
             If Dt.Rows.Count > 0 Then
-                sql = "SELECT POD_DATE "
+                sql = "SELECT MAX(POD_DATE) POD_DATE "
                 sql = sql + "FROM post "
                 sql = sql + "WHERE POC_FLAG = 'IPP' "
                 sql = sql + "AND MH_CODE= ? "
+                sql = sql + "GROUP BY MH_CODE "
 
                 cmd.CommandText = sql
                 ' OleDb binds "?" by position, so the bill serial parameter must be cleared or it
