@@ -1243,10 +1243,11 @@ Public Class BedshiftListDAL
                 oTable.Load(rsdr)
             End Using
             If oTable.Rows.Count > 0 Then
-                StrSql = "SELECT POD_DATE "
+                StrSql = "SELECT MAX(POD_DATE) POD_DATE "
                 StrSql += "FROM post "
                 StrSql += "WHERE POC_FLAG = 'IPP' "
                 StrSql += "AND MH_CODE= '" & oTable.Rows(0).Item("MH_CODE").ToString & "' "
+                StrSql += "GROUP BY MH_CODE "
                 oCommand.CommandText = StrSql
                 dDate = oCommand.ExecuteScalar
                 If dDate >= oTable.Rows(0).Item("DMD_DATE") Then
