@@ -380,4 +380,14 @@ Public Class IPAdmissionBLLTests
         Assert.Equal("0", bll.CheckPostingOfIP("R2"))
     End Sub
 
+    <Fact>
+    Public Sub OpTransferWithNoVisitNumbersFindsNoBills()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "receiptmast")
+        Dim bll As New IPAdmissionBLL
+
+        Assert.Equal(0, bll.GetPharmacyDataOpTransfer("P1", "IP1", "").Rows.Count)
+        Assert.Equal(0, bll.GetConsultationDataOpTransfer("P1", "IP1", " , ").Rows.Count)
+    End Sub
+
 End Class
