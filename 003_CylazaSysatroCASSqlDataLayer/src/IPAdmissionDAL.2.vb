@@ -115,11 +115,11 @@ Partial Public Class IPAdmissionDAL
             Return dt
 
         Catch ex As Exception
-            ' Errors are logged and not rethrown. The caller gets the table as loaded so far,
-            ' usually empty, and cannot tell a failure from a day with no requests. The log text
-            ' reads the current HTTP request, so this path needs to run inside a web request.
+            ' Errors are logged and not rethrown. The caller gets Nothing, so a failure is not
+            ' mistaken for a day with no requests. The log text reads the current HTTP request,
+            ' so this path needs to run inside a web request.
             appset.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return dt
+            Return Nothing
         Finally
             dbcmd.Dispose()
             dbconn.Dispose()
