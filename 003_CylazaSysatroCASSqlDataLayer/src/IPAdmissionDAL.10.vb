@@ -417,8 +417,8 @@ Partial Public Class IPAdmissionDAL
     End Function
 
     ''' <summary>
-    ''' Lists ID proofs with IDC_STATUS 'Y'. On failure it returns the empty table rather than
-    ''' Nothing, so a failure reads the same as no matches.
+    ''' Lists ID proofs with IDC_STATUS 'Y'. On failure it returns Nothing, so a failure is not
+    ''' mistaken for no matches.
     ''' </summary>
     Public Function GetID(ByVal filter As String) As DataTable
         Dim objAppSettings As New AppSettings
@@ -447,7 +447,7 @@ Partial Public Class IPAdmissionDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return dtrv
+            Return Nothing
         Finally
             OleDbcmd.Dispose()
             OleDbcon.Dispose()
