@@ -395,7 +395,7 @@ Partial Public Class IPAdmissionDAL
             strsql = " select SCHEMEMAST.SC_CODE ,SCHEMEMAST.SCC_DESC,SCHEMEMAST.SCC_ALIAS  from schememast  "
             strsql = strsql & "where SCHEMEMAST.SCC_STATUS ='Y' "
             If filter.Trim.Length > 0 Then
-                strsql = strsql & " And SCHEMEMAST.SCC_DESC like'%' || ? || '%'"
+                strsql = strsql & " And upper(SCHEMEMAST.SCC_DESC) like'%' || ? || '%'"
                 OleDbcmd.Parameters.AddWithValue("SCC_DESC", filter.ToUpper())
             End If
             strsql = strsql & "ORDER BY SCHEMEMAST.SCC_DESC"
@@ -434,7 +434,7 @@ Partial Public Class IPAdmissionDAL
             strsql = " select IDPROOFS.ID_CODE ,IDPROOFS.IDC_DESC,IDPROOFS.IDC_ALIAS  from IDPROOFS  "
             strsql = strsql & "where IDPROOFS.IDC_STATUS ='Y' "
             If filter.Trim.Length > 0 Then
-                strsql = strsql & " And IDPROOFS.IDC_DESC like'%' || ? || '%'"
+                strsql = strsql & " And upper(IDPROOFS.IDC_DESC) like'%' || ? || '%'"
                 OleDbcmd.Parameters.AddWithValue("IDC_DESC", filter.ToUpper())
             End If
             strsql = strsql & "ORDER BY IDPROOFS.IDC_DESC"
