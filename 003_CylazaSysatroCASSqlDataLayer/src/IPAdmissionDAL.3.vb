@@ -124,7 +124,7 @@ Partial Public Class IPAdmissionDAL
             Con.ConnectionString = _AppSettings.GetConnectionString
             Con.Open()
             Cmd.Connection = Con
-            SQL = "SELECT * FROM ICDSCATEGORY Category WHERE ITC_DESC like '%" + searchval.ToUpper.Replace("'", "''") + "%' and rownum <= 50"
+            SQL = "SELECT * FROM ICDSCATEGORY Category WHERE upper(ITC_DESC) like '%" + searchval.ToUpper.Replace("'", "''") + "%' and rownum <= 50"
             Cmd.CommandText = SQL
             Using Dr As OleDbDataReader = Cmd.ExecuteReader()
                 DeathRes.Load(Dr)
