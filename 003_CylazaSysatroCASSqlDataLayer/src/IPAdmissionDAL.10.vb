@@ -16,8 +16,8 @@ Partial Public Class IPAdmissionDAL
 #Region "Patient Admission Screen functions"
 
     ''' <summary>
-    ''' Counts the admission's advances whose arc_cancel is null. It also returns 0 on any failure,
-    ''' so a failure reads the same as no advances.
+    ''' Counts the admission's advances whose arc_cancel is null. A failure is logged and rethrown,
+    ''' so it is not read as no advances.
     ''' </summary>
     Public Function checkAdmissionAdvance(ByVal ipno As String) As Integer
         Dim objAppSettings As New AppSettings
@@ -40,7 +40,7 @@ Partial Public Class IPAdmissionDAL
             Return valCount
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw New Exception("Failed to IPAdmissionDAL checkAdmissionAdvance.", ex)
         Finally
             OleDbcmd.Dispose()
             OleDbcon.Dispose()
