@@ -18,6 +18,74 @@ Public Class IPAdmissionBLLTests
     Private ReadOnly Admitted As Date = Date.Today.AddHours(10)
 
     <Fact>
+    Public Sub InpatientListIsReadWithoutDischargeHours()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "rmall", "patient", "salutation", "doctor", "nurstation", "bed", "admnreason")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('NS1', 'WARD A')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO admnreason (rs_code, rsc_desc) VALUES ('R1', 'FEVER')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, do_code, rs_code, bd_code, ipc_mhcode, ipd_date) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'MR', 'D001', 'R1', 'B1', '01', $1)", Admitted)
+        TestDb.Exec("INSERT INTO rmall (ip_no, bd_code, rmc_occupby) VALUES ('IP1', 'B1', 'P')")
+
+        Dim list As DataTable = New IPAdmissionBLL().GetIPList(Date.Today)
+
+        Assert.Equal("IP1", list.Rows.Cast(Of DataRow).Single()("IP_NO"))
+        Assert.Equal("WARD A", list.Rows(0)("NSC_DESC"))
+    End Sub
+
+    <Fact>
+    Public Sub AdmissionWithoutReasonIsReadBackAndPrintedOncePerHospital()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "patient", "doctor", "bed", "roomcategory", "admnreason", "patient_paymenttype", "hospital", "salutation", "roommaster")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B1', '101')")
+        TestDb.Exec("INSERT INTO roomcategory (rc_code, rcc_desc) VALUES ('RC1', 'DELUXE')")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_web_imagepath) VALUES ('01', '/img01'), ('02', '/img02')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, rc_code, ipc_mhcode, ipd_date) VALUES ('IP1', 'P1', 'D001', 'B1', 'RC1', '01', $1)", Admitted)
+        Dim admission As New IPAdmissionBLL
+
+        Dim found As DataTable = admission.GetAdmittedPatientDetails("IP1")
+        Assert.Equal(1, found.Rows.Count)
+        Assert.True(IsDBNull(found.Rows(0)("RSC_DESC")))
+        Dim info As DataTable = admission.GetPatientInfo("P1", "01")
+        Assert.Equal("/img01", info.Rows.Cast(Of DataRow).Single()("PATH"))
+    End Sub
+
+    <Fact>
+    Public Sub FreeBedsAndTheWorkingDateOfTheHospitalAreRead()
+        TestDb.StartPage()
+        TestDb.Empty("bed", "nurstation", "roomtype", "roommaster", "ipparam")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('NS1', 'WARD A')")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rtc_desc) VALUES ('RT1', 'SINGLE ROOM')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code, rt_code, bdc_status, bdc_occup, bdc_mhcode) VALUES " &
+                    "('B1', '101', 'NS1', 'RT1', 'Y', 'A', '01'), ('B2', '102', 'NS1', 'RT1', 'Y', NULL, '01'), ('B3', '103', 'NS1', 'RT1', 'Y', 'O', '01')")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipd_wdate) VALUES ('01', $1)", Date.Today.AddDays(-1))
+        Dim admission As New IPAdmissionBLL
+
+        Assert.Equal(2, admission.checkbedoccupancy("01"))
+        Assert.Equal(Date.Today.AddDays(-1), CDate(admission.getdat("01")))
+    End Sub
+
+    <Fact>
+    Public Sub DeathIsFoundByPatientAndSerialTogether()
+        TestDb.StartPage()
+        TestDb.Empty("deathregmast", "salutation", "doctor", "relation", "bed", "nurstation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('NS1', 'WARD A')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO deathregmast (dr_slno, pt_no, sa_code, bd_code) VALUES ('1', 'P1', 'MR', 'B1'), ('2', 'P1', 'MR', 'B1')")
+
+        Dim found As DataTable = New IPAdmissionBLL().GetDeathDetails("P1", "2")
+
+        Assert.Equal("2", found.Rows.Cast(Of DataRow).Single()("DR_SLNO"))
+    End Sub
+
+    <Fact>
     Public Sub AdmissionIsSavedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("ipadmiss", "rmall", "patient", "salutation", "region", "religion", "mstatus", "occupation", "doctor", "relation", "state", "bed",
