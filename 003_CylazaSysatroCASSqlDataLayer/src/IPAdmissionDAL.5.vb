@@ -80,6 +80,7 @@ Partial Public Class IPAdmissionDAL
                 strsql += " and A.PTC_LADOCODE = J.DO_CODE(+) "
                 strsql += " and A.BG_CODE = L.BG_CODE(+) "
                 strsql += " and A.OR_CODE = O.OR_CODE(+) "
+                strsql += " and E.HO_CODE(+) = A.PTC_MHCODE "
                 ' This is an inner join to IPADMISS, unlike the outer joins around it. In the IP
                 ' branch a patient with no admission row returns no rows. When IPNO is empty, the
                 ' query returns one row per admission of that patient.
@@ -192,6 +193,7 @@ Partial Public Class IPAdmissionDAL
                 strsql += " and A.PTC_LADOCODE = J.DO_CODE(+) "
                 strsql += " and A.BG_CODE = L.BG_CODE(+) "
                 strsql += " and A.OR_CODE = O.OR_CODE(+) "
+                strsql += " and E.HO_CODE(+) = A.PTC_MHCODE "
                 strsql += " and st.st_code(+) = A.st_code "
                 strsql += " and A.sc_code= sc.sc_code(+)  "
                 strsql += " and A.PT_NO=? "
