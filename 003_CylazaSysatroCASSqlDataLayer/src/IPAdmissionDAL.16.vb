@@ -72,7 +72,7 @@ Partial Public Class IPAdmissionDAL
                     "    WHERE ipadmiss.PT_NO = patient.pt_no and " & _
                    "      IPADVANCE.us_code = users.us_code and " & _
                    "      IPADVANCE.ARC_CANCEL is null and " & _
-                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and " & _
+                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and hospital.HO_CODE(+) = ipadmiss.IPC_MHCODE and " & _
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and  " & _
                    "      IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
@@ -99,7 +99,7 @@ Partial Public Class IPAdmissionDAL
                     "    WHERE ipadmiss.PT_NO = patient.pt_no and " & _
                    "      IPADVANCE.us_code = users.us_code and " & _
                    "      IPADVANCE.ARC_CANCEL is null and " & _
-                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and " & _
+                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and hospital.HO_CODE(+) = ipadmiss.IPC_MHCODE and " & _
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and  " & _
                    "      DOCTOR.DO_CODE=IPADMISS.DO_CODE and " & _
@@ -129,7 +129,7 @@ Partial Public Class IPAdmissionDAL
                     "    WHERE ipadmiss.PT_NO = patient.pt_no and " & _
                    "      IPADVANCE.us_code = users.us_code and " & _
                    "      IPADVANCE.ARC_CANCEL is null and " & _
-                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and " & _
+                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and hospital.HO_CODE(+) = ipadmiss.IPC_MHCODE and " & _
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and " & _
                    "      IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
@@ -156,7 +156,7 @@ Partial Public Class IPAdmissionDAL
                     "    WHERE ipadmiss.PT_NO = patient.pt_no and " & _
                    "      IPADVANCE.us_code = users.us_code and " & _
                    "      IPADVANCE.ARC_CANCEL is null and " & _
-                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and " & _
+                   "      IPADVANCE.IP_NO = ipadmiss.IP_NO and hospital.HO_CODE(+) = ipadmiss.IPC_MHCODE and " & _
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and " & _
                    "IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
@@ -287,6 +287,7 @@ Partial Public Class IPAdmissionDAL
             sSql += " and A.PTC_LADOCODE = J.DO_CODE(+) "
             sSql += " and A.BG_CODE = L.BG_CODE(+) "
             sSql += " and A.OR_CODE = O.OR_CODE(+) "
+            sSql += " and E.HO_CODE(+) = A.PTC_MHCODE "
             sSql += "  AND P.PT_NO=A.PT_NO "
             sSql += "     AND (P.IPC_STATUS IS NULL) "
             sSql += "     AND P.DMC_SLNO IS NULL "
