@@ -557,6 +557,7 @@ Partial Public Class IPAdmissionDAL
             str += "       AND dmc_cancel IS NULL "
             str += "       AND disbillmast.dmc_cacr = '" & Replace(Type, "'", "''") & "' "
             str += "       and IPADMISS.SA_CODE = SALUTATION.SA_CODE    "
+            str += "       and hospital.HO_CODE(+) = disbillmast.MH_CODE "
 
 
             cmd.CommandText = str
