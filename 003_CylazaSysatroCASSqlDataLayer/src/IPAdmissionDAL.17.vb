@@ -573,9 +573,9 @@ Partial Public Class IPAdmissionDAL
                   " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & _
                   System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            ' On failure this returns the table, empty or partly loaded, instead of Nothing as the
-            ' other methods do. Callers see zero rows rather than a null.
-            Return dt
+            ' Like the other methods, this returns Nothing on failure, so an error is not
+            ' mistaken for no bill.
+            Return Nothing
         Finally
             cmd.Dispose()
             sqlConn.Dispose()
