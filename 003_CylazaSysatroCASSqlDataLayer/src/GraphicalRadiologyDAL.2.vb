@@ -363,9 +363,9 @@ Partial Public Class GraphicalRadiologyDAL
                                 sql = sql & "vsd_date,prc_DistinctPDCODE,SC_APPROVALREQ,PEN_QTY,PEC_instructions,PEC_Desc,PPC_LEFTRIGHT,PEC_MHCODE,pec_appreqrequest,PEC_INSURED,PEN_RATE,PEN_ORDER)values ("
                                 sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
-                                sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & drGraphical.PE_REMARKS & "',"
+                                sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "',"
                                 sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                                sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
+                                sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & (drGraphical.Instructions & "").Replace("'", "''") & "',"
                                 sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                                 oleDbCmd.CommandText = (sql)
                                 oleDbCmd.ExecuteNonQuery()
@@ -482,9 +482,9 @@ Partial Public Class GraphicalRadiologyDAL
                             sql = sql & "prc_DistinctPDCODE,SC_APPROVALREQ,PEN_QTY,PEC_instructions,PEC_Desc,PPC_LEFTRIGHT,PEC_MHCODE,pec_appreqrequest,PEC_INSURED,PEN_RATE,PEN_ORDER)values ("
                             sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                             sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
-                            sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & drGraphical.PE_REMARKS & "',"
+                            sql = sql & "'" & drGraphical.PD_CODE & "','" & sPrNo & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "',"
                             sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                            sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
+                            sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & (drGraphical.Instructions & "").Replace("'", "''") & "',"
                             sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "','" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                             oleDbCmd.CommandText = (sql)
                             oleDbCmd.ExecuteNonQuery()
@@ -583,7 +583,7 @@ Partial Public Class GraphicalRadiologyDAL
                                     sql = " delete from insprocreqdetl where INC_SLNO  = '" & sInsNo & "' AND Pd_code='" & drGraphical.PD_CODE & "' AND IDC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
                                     oleDbCmd.CommandText = (sql)
                                     oleDbCmd.ExecuteScalar()
-                                    sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.lb_CODE & "','" & drGraphical.PE_REMARKS & "','" & HttpContext.Current.Session("HoCode") & "' ," & drGraphical.ItemSlno & ")"
+                                    sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.lb_CODE & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "','" & HttpContext.Current.Session("HoCode") & "' ," & drGraphical.ItemSlno & ")"
                                     oleDbCmd.CommandText = (sql)
                                     oleDbCmd.ExecuteNonQuery()
 
@@ -604,9 +604,9 @@ Partial Public Class GraphicalRadiologyDAL
                                 sql = sql & "prc_DistinctPDCODE,SC_APPROVALREQ,PEN_QTY,PEC_instructions,PEC_Desc,PPC_LEFTRIGHT,PEC_MHCODE,pec_appreqrequest,PEC_INSURED,PEN_RATE,PEN_ORDER)values ("
                                 sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                                 sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
-                                sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & drGraphical.PE_REMARKS & "',"
+                                sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "',"
                                 sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
-                                sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
+                                sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & (drGraphical.Instructions & "").Replace("'", "''") & "',"
                                 sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "',"
                                 sql = sql & "'" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                                 oleDbCmd.CommandText = (sql)
@@ -698,7 +698,7 @@ Partial Public Class GraphicalRadiologyDAL
                                 sql = " delete from insprocreqdetl where INC_SLNO  = '" & sInsNo & "' AND Pd_code='" & drGraphical.PD_CODE & "' AND IDC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
                                 oleDbCmd.CommandText = (sql)
                                 oleDbCmd.ExecuteScalar()
-                                sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "',1,'" & drGraphical.lb_CODE & "','" & drGraphical.PE_REMARKS & "','" & HttpContext.Current.Session("HoCode") & "'," & drGraphical.ItemSlno & " )"
+                                sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "',1,'" & drGraphical.lb_CODE & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "','" & HttpContext.Current.Session("HoCode") & "'," & drGraphical.ItemSlno & " )"
                                 oleDbCmd.CommandText = (sql)
                                 oleDbCmd.ExecuteNonQuery()
                             Else
@@ -714,8 +714,8 @@ Partial Public Class GraphicalRadiologyDAL
                                     oleDbCmd.CommandText = (sql)
                                     oleDbCmd.ExecuteNonQuery()
                                     sql = "update PatProcdReqExamdetl set "
-                                    sql = sql & "  PE_REMARKS='" & drGraphical.PE_REMARKS & "', "
-                                    sql = sql & "   PEC_instructions = '" & drGraphical.Instructions & "' "
+                                    sql = sql & "  PE_REMARKS='" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "', "
+                                    sql = sql & "   PEC_instructions = '" & (drGraphical.Instructions & "").Replace("'", "''") & "' "
                                     sql = sql & "   WHERE "
                                     sql = sql & "   INC_SLNO ='" & sInsNo & "' "
                                     sql = sql & "   AND PD_CODE='" & drGraphical.PD_CODE & "' "
@@ -731,7 +731,7 @@ Partial Public Class GraphicalRadiologyDAL
                                         sql = " delete from insprocreqdetl where INC_SLNO  = '" & sInsNo & "' AND Pd_code='" & drGraphical.PD_CODE & "' AND IDC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
                                         oleDbCmd.CommandText = (sql)
                                         oleDbCmd.ExecuteScalar()
-                                        sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "'," & Tet & ",'" & drGraphical.lb_CODE & "','" & drGraphical.PE_REMARKS & "','" & HttpContext.Current.Session("HoCode") & "'," & drGraphical.ItemSlno & " )"
+                                        sql = "insert into INSPROCREQDETL(INC_SLNO,pd_CODE,pRN_QTY,LB_CODE,remarks,IDC_MHCODE,PRN_ITEMSLNO)values('" & sInsNo & "','" & drGraphical.PD_CODE & "'," & Tet & ",'" & drGraphical.lb_CODE & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "','" & HttpContext.Current.Session("HoCode") & "'," & drGraphical.ItemSlno & " )"
                                         oleDbCmd.CommandText = (sql)
                                         oleDbCmd.ExecuteNonQuery()
 
@@ -749,9 +749,9 @@ Partial Public Class GraphicalRadiologyDAL
                             sql = sql & "prc_DistinctPDCODE,SC_APPROVALREQ,PEN_QTY,PEC_instructions,PEC_Desc,PPC_LEFTRIGHT,PEC_MHCODE,pec_appreqrequest,PEC_INSURED,PEN_RATE,PEN_ORDER)values ("
                             sql = sql & "'" & sOPNKEY & "','" & drGraphical.PT_NO & "','" & drGraphical.VSC_SLNO & "','" & drGraphical.DO_CODE & "',"
                             sql = sql & "'" & drGraphical.PRC_CODE & "','" & drGraphical.PE_CODE & "','" & drGraphical.PO_CODE & "',"
-                            sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & drGraphical.PE_REMARKS & "',"
+                            sql = sql & "'" & drGraphical.PD_CODE & "','" & sInsNo & "','" & (drGraphical.PE_REMARKS & "").Replace("'", "''") & "',"
                             sql = sql & "TO_DATE('" & drGraphical.PRD_DATE.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
-                            sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & drGraphical.Instructions & "',"
+                            sql = sql & "'" & drGraphical.PRC_DISTINCTPDCODE & "','" & drGraphical.ApprovalRequired & "'," & drGraphical.pRN_QTY & ",'" & (drGraphical.Instructions & "").Replace("'", "''") & "',"
                             sql = sql & "'" & drGraphical.PecDesc & "','" & drGraphical.direction & "','" & HttpContext.Current.Session("HoCode") & "',"
                             sql = sql & "'" & drGraphical.AppReqrequest & "','" & drGraphical.sInsured & "'," & drGraphical.Rate & "," & drGraphical.Order & ")"
                             oleDbCmd.CommandText = (sql)
@@ -1105,7 +1105,7 @@ Partial Public Class GraphicalRadiologyDAL
                                         End If
                                         sql = sql & "'" & HttpContext.Current.Session("hoCode") & "','',"
 
-                                        sql = sql & " '" & _OpConsultDto.eAuthFileName & "')"
+                                        sql = sql & " '" & (_OpConsultDto.eAuthFileName & "").Replace("'", "''") & "')"
 
                                         oleDbCmd.CommandText = (sql)
                                         oleDbCmd.ExecuteNonQuery()
