@@ -329,4 +329,57 @@ Public Class FAInterfaceBLLTests
         Assert.Equal({30D, 60D, 70D, 80D, 120D, 140D}, rows.Rows.Cast(Of DataRow).Where(Function(r) CDec(r("CREDIT")) > 0).Select(Function(r) CDec(r("CREDIT"))).OrderBy(Function(c) c).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub TallyExportIsTotalledPerHospitalClearedByWholeDaysAndDatedByItsLastExport()
+        TestDb.StartPage()
+        TestDb.Empty("tallyinterfacemast", "tallyinterfacedetl", "accinterfacemast")
+        TestDb.Exec("INSERT INTO tallyinterfacemast (tic_slno, tic_module, mh_code, tid_voucherdate) VALUES ('T1', 'OPP', '01', '2024-03-05 10:00'), ('T2', 'OPP', '02', '2024-03-05 11:00'), ('T3', 'OPP', '01', '2024-03-06 15:30')")
+        TestDb.Exec("INSERT INTO tallyinterfacedetl (tic_slno, tic_amounttype, tin_amount) VALUES ('T1', 'Debit', 100), ('T2', 'Debit', 40), ('T3', 'Debit', 7)")
+        TestDb.Exec("INSERT INTO accinterfacemast (aic_mhcode, aic_pocflag, aid_date) VALUES ('01', 'OPP', '2024-01-28'), ('01', 'OPP', '2024-03-02')")
+        Dim bll As New FAInterfaceBLL()
+
+        Dim total As DataTable = bll.GetTallyInterfaceTotalAmt("Debit", New Date(2024, 3, 5), New Date(2024, 3, 5), "OPP", "01")
+        Dim cleared = bll.DeleteTallyIntermediatetables("OPP", "05/03/2024", "06/03/2024")
+
+        Assert.Equal(100D, CDec(total.Rows(0)("TOTALAMOUNT")))
+        Assert.True(cleared)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM tallyinterfacemast").Rows(0)(0))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM tallyinterfacedetl").Rows(0)(0))
+        Assert.Equal("02/03/2024", bll.GetTallyInterfacedate("01", "OPP"))
+    End Sub
+
+    <Fact>
+    Public Sub IPMappingAddsOnlyTheMarkRowThatIsMissing()
+        TestDb.StartPage()
+        TestDb.Empty("ipmark", "opsurgerymark")
+        TestDb.Exec("INSERT INTO ipmark (pc_code, mh_code, acip) VALUES ('PC1', '01', 3001)")
+        TestDb.Exec("INSERT INTO opsurgerymark (pc_code, mh_code, nacc_code) VALUES ('PC2', '01', 3002)")
+
+        Assert.True(New FAInterfaceBLL().SaveIPMapping(New List(Of FAAccountMapDto) From {
+            New FAAccountMapDto With {.MainCode = "PC1", .HospitalCode = "01", .AccountCode1 = "4001", .AccountCode2 = "", .AccountCode3 = "5001", .AccountCode4 = ""},
+            New FAAccountMapDto With {.MainCode = "PC2", .HospitalCode = "01", .AccountCode1 = "4002", .AccountCode2 = "", .AccountCode3 = "5002", .AccountCode4 = ""}}))
+
+        Assert.Equal({"PC1 4001", "PC2 4002"}, TestDb.Rows("SELECT pc_code || ' ' || acip FROM ipmark ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"PC1 5001", "PC2 5002"}, TestDb.Rows("SELECT pc_code || ' ' || nacc_code FROM opsurgerymark ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PendingListsShowNeverMappedUsersAndEachCategoryOnce()
+        TestDb.StartPage()
+        TestDb.Empty("users", "useraccmark", "acc_accounts", "procategory", "ipmark", "opsurgerymark")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('U1', 'ANNA'), ('U2', 'BINU'), ('U3', 'CYRIL')")
+        TestDb.Exec("INSERT INTO useraccmark (us_code, mh_code, nacc_code) VALUES ('U1', '01', 3001), ('U3', '02', 3001)")
+        TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc) VALUES (3001, 'CASH IN HAND')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'ROOM SERVICES')")
+        TestDb.Exec("INSERT INTO ipmark (pc_code, mh_code, acip) VALUES ('PC1', '01', 3001)")
+
+        Dim users As DataTable = New FAInterfaceBLL().GetUserMapping("01", True)
+        Dim categories As DataTable = New FAInterfaceBLL().GetIPMapping("01", True)
+
+        Assert.Equal({"U2", "U3"}, users.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("US_CODE"))).ToArray())
+        Assert.Equal(1, categories.Rows.Count)
+        Assert.Equal("01", categories.Rows(0)("MH_CODE"))
+        Assert.Equal(3001D, categories.Rows(0)("IPCODE"))
+    End Sub
+
 End Class
