@@ -82,4 +82,28 @@ Public Class IPIssuetoPatientsBLLTests
         Assert.Equal(95D, CDec(TestDb.Rows("SELECT disc_bal FROM patient WHERE pt_no = 'P1'").Rows(0)(0)))
     End Sub
 
+    <Fact>
+    Public Sub ItemTakenOffACreditIssueGivesBackItsCreditAndACancelKeepsTheBiller()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "outlet", "phamedstock", "ipcreditlimit", "hospital", "applog")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_stedit) VALUES ('OU1', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO hospital (hon_decimal) VALUES (2)")
+        TestDb.Exec("INSERT INTO ipcreditlimit (ip_no, credit_limit, credit_given) VALUES ('IP1', 1000, 30)")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, ou_code, ip_no, bmc_cacr, bmn_credit, us_code) VALUES ('S1', 'I000001', 'OU1', 'IP1', 'R', 30, 'ADMN')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bm_no, ou_code, it_code, bdn_qty, bdn_amount, rpc_scheme, rpn_copayment, bdc_cancel) VALUES " &
+                    "('S1', 'I000001', 'OU1', 'IT1', 10, 20, 'Y', 0, 'N'), ('S1', 'I000001', 'OU1', 'IT2', 5, 10, 'Y', 0, 'N')")
+        Dim bll As New IPIssuetoPatientsBLL()
+
+        Dim edited = bll.UpdateIssueToPatient(New List(Of IPIssuetoPatientsDto) From {New IPIssuetoPatientsDto With {.BMC_SLNO = "S1", .IT_CODE = "IT2", .BDN_AMOUNT = 10, .BDN_QTY = 5, .ListDbState = ListDbStateEnum.Deleted}},
+                                              "S1", "I000001", "OU1", "ADMN")
+        Dim givenAfterEdit = CDec(TestDb.Rows("SELECT credit_given FROM ipcreditlimit").Rows(0)(0))
+        Dim cancelled = bll.DeleteIssueToPatient("S1", "I000001", "OU1", "NURSE1")
+
+        Assert.Equal("True", edited)
+        Assert.Equal(20D, givenAfterEdit)
+        Assert.Equal("True", cancelled)
+        Assert.Equal(0D, CDec(TestDb.Rows("SELECT credit_given FROM ipcreditlimit").Rows(0)(0)))
+        Assert.Equal({"Y", "ADMN", "NURSE1"}, TestDb.Rows("SELECT bmc_cancel, us_code, bmc_canuscode FROM pbillmast").Rows(0).ItemArray)
+    End Sub
+
 End Class
