@@ -53,4 +53,27 @@ Public Class GraphicalRadiologyBLLTests
         Assert.Equal("71045", shown.Rows(0)("CPT_CODE"))
     End Sub
 
+    <Fact>
+    Public Sub RemarksAndInstructionsWithAnApostropheAreSaved()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "doctor", "clinicalparam", "outlet", "oppatientinvgst",
+                     "patprocdreqmst", "patprocdreqdet", "patprocdreqexamdetl", "prodescription", "prodescription_multi", "insprocreqmst", "insprocreqdetl")
+        Dim day As New Date(2024, 3, 5, 10, 30, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date) VALUES ('12', 'V0001', 'P0001', $1)", day)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code, vsc_status) VALUES ('V0001', 'P0001', 'D001', $1, '01', 'C')", day)
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, vsc_slno, pt_no, do_code, vsd_date, opc_mhcode, us_code) VALUES (5, 'V0001', 'P0001', 'D001', $1, '01', 'ADMN')", day)
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_oucode) VALUES ('01', 'CL1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, ou_code) VALUES ('R01', 'X-RAY CHEST AP', 'RAD')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('R01', '01')")
+        Dim consult As New OpConsultDto With {.VisitSlNo = "V0001", .PatientNo = "P0001", .DoctorCode = "D001", .VisitDate = day}
+        Dim chest As New GraphicalRadiologyDto With {.PT_NO = "P0001", .VSC_SLNO = "V0001", .DO_CODE = "D001", .PRC_CODE = "XR", .PE_CODE = "E1", .PO_CODE = "O1",
+            .PD_CODE = "R01", .lb_CODE = "RAD", .ApprovalRequired = "N", .AppReqrequest = "N", .Quantity = 1, .pRN_QTY = 1, .Rate = 350, .ItemSlno = 1, .Order = 1,
+            .PRD_DATE = day, .PE_REMARKS = "FELL ON HIS CHILD'S TOY", .Instructions = "PATIENT'S LEFT SIDE", .PecDesc = "", .direction = "", .PRC_DISTINCTPDCODE = "", .UserCode = "ADMN"}
+
+        Dim saved = New GraphicalRadiologyBLL().Save(New List(Of GraphicalRadiologyDto) From {chest}, consult, False, "")
+
+        Assert.True(saved)
+        Assert.Equal({"FELL ON HIS CHILD'S TOY", "PATIENT'S LEFT SIDE"}, TestDb.Rows("SELECT pe_remarks, pec_instructions FROM patprocdreqexamdetl").Rows(0).ItemArray)
+    End Sub
+
 End Class
