@@ -394,17 +394,15 @@ Partial Public Class InvestigationDAL
                         ' remain: NotRequired, priority L, and empty PRSlno and ORDER_DATE.
                         While reader.Read()
                             ' INS_MARK Y means approved and R means rejected. Otherwise the
-                            ' CLOSE flag decides: S means sent.
+                            ' CLOSE flag decides: S means sent, any other value not approved.
                             If Not reader.IsDBNull(1) Then
                                 If reader.GetValue(1) = "Y" Then
                                     ResRow("ApprovalStatus") = "Approved"
                                 ElseIf reader.GetValue(1) = "R" Then
                                     ResRow("ApprovalStatus") = "Rejected"
                                 Else
-                                    If Not reader.IsDBNull(5) Then
-                                        If reader.GetValue(5) = "S" Then
-                                            ResRow("ApprovalStatus") = "Sent"
-                                        End If
+                                    If Not reader.IsDBNull(5) AndAlso reader.GetValue(5) = "S" Then
+                                        ResRow("ApprovalStatus") = "Sent"
                                     Else
                                         ResRow("ApprovalStatus") = "NotApproved"
                                     End If
@@ -439,10 +437,8 @@ Partial Public Class InvestigationDAL
                                 ElseIf reader.GetValue(1) = "R" Then
                                     ResRow("ApprovalStatus") = "Rejected"
                                 Else
-                                    If Not reader.IsDBNull(5) Then
-                                        If reader.GetValue(5) = "S" Then
-                                            ResRow("ApprovalStatus") = "Sent"
-                                        End If
+                                    If Not reader.IsDBNull(5) AndAlso reader.GetValue(5) = "S" Then
+                                        ResRow("ApprovalStatus") = "Sent"
                                     Else
                                         ResRow("ApprovalStatus") = "NotApproved"
                                     End If
