@@ -4,10 +4,9 @@ Partial Public Class FAInterfaceDAL
 
 
     ''' <summary>
-    ''' Lists surgery categories with their department and ledger mapping for one hospital. Only
-    ''' categories with an OPSURGERYMARK row for that hospital come back, because the MH_CODE test
-    ''' has no (+). A Nothing HospitalCode is sent as NULL, which matches nothing, so the result is
-    ''' empty.
+    ''' Lists surgery categories with their department and ledger mapping for one hospital. A
+    ''' category with no OPSURGERYMARK row for that hospital comes back with null mark columns. A
+    ''' Nothing HospitalCode is sent as NULL, which matches no mark row.
     ''' </summary>
     Public Function GetOPSurgeryMapping(ByVal HospitalCode As String, ByVal bPendingOnly As Boolean, Optional ByVal alltype As String = "", Optional ByVal strSearchKeywd As String = Nothing) As DataTable
         Dim objSettings As New AppSettings
@@ -43,10 +42,10 @@ Partial Public Class FAInterfaceDAL
             strQuery = strQuery & "AND D.DP_CODE   = C.DP_CODE(+) "
             ' OLE DB binds "?" by position, so each AddWithValue must follow the order of the
             ' placeholders in the text.
-            strQuery = strQuery & "AND D.MH_CODE   = ? "
+            strQuery = strQuery & "AND D.MH_CODE(+)   = ? "
             cmd.Parameters.AddWithValue("?", If(CObj(HospitalCode), DBNull.Value))
             ' Any non-empty alltype skips this filter and bPendingOnly is ignored. Otherwise
-            ' pending means marked but with no ledger account yet.
+            ' pending means no ledger account yet, marked or not.
             If alltype = "" Then
                 If bPendingOnly Then
                     strQuery = strQuery & " and D.NACC_CODE is null "
@@ -290,8 +289,8 @@ Partial Public Class FAInterfaceDAL
     End Function
 
     ''' <summary>
-    ''' Lists petty-cash heads with their ledger account for one hospital. Only heads with a
-    ''' PETTYCASHMARK row for that hospital return, because the MH_CODE test has no (+).
+    ''' Lists petty-cash heads with their ledger account for one hospital. A head with no
+    ''' PETTYCASHMARK row for that hospital returns with null mark columns.
     ''' </summary>
     Public Function GetPettyCashHeadMapping(ByVal HospitalCode As String, ByVal bPendingOnly As Boolean, Optional ByVal alltype As String = "", Optional ByVal strSearchKeywd As String = Nothing) As DataTable
         Dim objSettings As New AppSettings
@@ -320,7 +319,7 @@ Partial Public Class FAInterfaceDAL
             strQuery = strQuery & "  PETTYCASHMARK C "
             strQuery = strQuery & "where A.PTC_CODE = C.PTC_CODE(+) "
             strQuery = strQuery & "and C.NACC_CODE  = B.NACC_CODE(+) "
-            strQuery = strQuery & "and C.MH_CODE    = ? "
+            strQuery = strQuery & "and C.MH_CODE(+)    = ? "
             cmd.Parameters.AddWithValue("?", If(CObj(HospitalCode), DBNull.Value))
             If alltype = "" Then
                 If bPendingOnly Then
