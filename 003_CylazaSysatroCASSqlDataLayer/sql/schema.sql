@@ -21525,8 +21525,6 @@ CREATE TABLE IF NOT EXISTS taluk (
     tk_code text
 );
 CREATE TABLE IF NOT EXISTS tax (
-    medtax text,
-    tax_offer text,
     txc_alias text,
     txc_desc text,
     txc_freeqtytax text,
