@@ -50,4 +50,42 @@ Public Class IndentAuthorizeBLLTests
         Assert.Equal("Item : PARACETAMOL 500 Supplier:  BETA DRUGS", log("apc_after"))
     End Sub
 
+    ''' <summary>
+    ''' One open indent line of item M1 at store S1 (store QOH 12) whose supplier SU1 is the one of the
+    ''' item's offer, with the tables the authorization reads emptied.
+    ''' </summary>
+    Private Shared Sub PutIndentLine(ByVal breakable As String, ByVal breakQty As Integer)
+        TestDb.StartPage()
+        TestDb.Empty("indentmast", "indentdetl", "pstmeddetl", "pstmedstock", "phameddetl", "phamedstock", "pharmacy", "meddesc", "itemofferdetl", "tax", "purdetl", "doctor", "medgencomb", "medmanuf")
+        TestDb.Exec("INSERT INTO indentmast (inc_slno, in_no, ind_date, ou_code, st_code, us_code, inc_cancel) VALUES ('I1', 'IN/1', $1, 'O1', 'S1', 'ADMN', 'N')", Date.Today)
+        TestDb.Exec("INSERT INTO indentdetl (inc_slno, it_code, itn_slno, inn_qty, inn_rate, su_code, st_code, inc_mark, ind_date) VALUES ('I1', 'M1', 1, 20, 4, 'SU1', 'S1', 'N', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, itn_qoh) VALUES ('S1', 'M1', 12)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_breakable, itn_breakqty, tx_code) VALUES ('M1', 'PARACETAMOL 500', $1, $2, 'T5')", breakable, breakQty)
+    End Sub
+
+    <Fact>
+    Public Sub PharmacyStockOfABreakableItemAtTwoOutletsCarriesItsLooseUnitsIntoPacks()
+        ' 1 strip and 6 loose tablets (strips of 10) at each of two outlets: 3 strips and 2 tablets.
+        PutIndentLine("Y", 10)
+        TestDb.Exec("INSERT INTO phameddetl (phc_mhcode, ou_code, it_code, itn_qoh, itn_losse) VALUES ('01', 'O1', 'M1', 1, 6), ('01', 'O2', 'M1', 1, 6)")
+        TestDb.Exec("INSERT INTO phamedstock (phc_mhcode, ou_code, it_code, itn_qty, itn_loose) VALUES ('01', 'O1', 'M1', 1, 6), ('01', 'O2', 'M1', 1, 6)")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code) VALUES ('O1'), ('O2')")
+        Dim bll As New IndentAuthorizeBLL()
+
+        Assert.Equal(15.2D, CDec(bll.Authorizeload("S1").Rows(0)("ITN_QOH")))
+        Assert.Equal("3.2", CStr(bll.GetIndentPreparationDetailsForAuth("I1").Rows(0)("LOC_STOCK")))
+        Assert.Equal("3.2", CStr(bll.GetPORequestData("S1", Date.Today, Date.Today).Rows(0)("LOC_STOCK")))
+    End Sub
+
+    <Fact>
+    Public Sub OfferTaxOfTheLineSupplierIsTakenOverTheItemTax()
+        PutIndentLine("N", 0)
+        TestDb.Exec("INSERT INTO itemofferdetl (it_code, su_code, mh_code, tx_code) VALUES ('M1', 'SU1', '01', 'T12')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_mrpper, txn_purper, txc_freeqtytax) VALUES ('T5', 5, 5, 'N'), ('T12', 12, 12, 'Y')")
+
+        Dim line As DataRow = New IndentAuthorizeBLL().GetIndentPreparationDetailsForAuth("I1").Rows(0)
+
+        Assert.Equal({"T12", "12", "12", "Y"}, {CStr(line("TX_CODE")), CStr(CDec(line("TXN_MRPPER"))), CStr(CDec(line("TXN_PURPER"))), CStr(line("TXC_FREEQTYTAX"))})
+    End Sub
+
 End Class
