@@ -13927,7 +13927,7 @@ CREATE TABLE IF NOT EXISTS opvstsuminvgstrad (
 CREATE TABLE IF NOT EXISTS orderprep (
     inc_poauthmark text,
     inc_slno text,
-    ind_finyear timestamp,
+    ind_finyear text,
     in_no text,
     itn_slno numeric,
     it_code text,
