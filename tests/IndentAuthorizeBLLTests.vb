@@ -88,4 +88,28 @@ Public Class IndentAuthorizeBLLTests
         Assert.Equal({"T12", "12", "12", "Y"}, {CStr(line("TX_CODE")), CStr(CDec(line("TXN_MRPPER"))), CStr(CDec(line("TXN_PURPER"))), CStr(line("TXC_FREEQTYTAX"))})
     End Sub
 
+    <Fact>
+    Public Sub QuotationLinkedWhileAnotherUserSplitsALineOfTheSameIndentTakesTheNextLineNumber()
+        PutIndentLine("N", 0)
+        TestDb.Empty("orderprep")
+        ' Another user linking a quotation to the same indent holds its header, adds line 2 and
+        ' commits a moment later.
+        Using other As New Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings("ConnString"))
+            other.Open()
+            Dim adding = other.BeginTransaction()
+            Call New Npgsql.NpgsqlCommand("SELECT inc_slno FROM indentmast WHERE inc_slno = 'I1' FOR UPDATE", other, adding).ExecuteNonQuery()
+            Call New Npgsql.NpgsqlCommand("INSERT INTO indentdetl (inc_slno, it_code, itn_slno, inn_qty, st_code, inc_mark) VALUES ('I1', 'M2', 2, 5, 'S1', 'Y')", other, adding).ExecuteNonQuery()
+            Dim commitLater = System.Threading.Tasks.Task.Run(Sub()
+                                                                  System.Threading.Thread.Sleep(1500)
+                                                                  adding.Commit()
+                                                              End Sub)
+            Assert.True(New IndentAuthorizeBLL().SaveQuotationLinkingHospitalData(New List(Of StoreQuotationLinking) From {
+                New StoreQuotationLinking With {.INC_SLNO = "I1", .IT_CODE = "M1", .ITN_SLNO = 1, .QU_NO = "Q1", .SU_CODE = "SU1", .INN_RATE = 4,
+                    .StCode = "S1", .ORC_MHCODE = "01", .OR_DATE = Date.Today, .IndDate = Date.Today, .OrderQty = 20, .InnQty = 15}}))
+            commitLater.Wait()
+        End Using
+
+        Assert.Equal({"1 M1", "2 M2", "3 M1"}, TestDb.Rows("SELECT itn_slno || ' ' || it_code FROM indentdetl ORDER BY itn_slno, it_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class
