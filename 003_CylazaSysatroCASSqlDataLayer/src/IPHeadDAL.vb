@@ -86,7 +86,7 @@ Public Class IPHeadDAL
 
             Return True
         Catch ex As Exception
-            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " ," & " Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -218,7 +218,7 @@ Public Class IPHeadDAL
 
             Return True
         Catch ex As Exception
-            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " ," & " Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
@@ -351,7 +351,7 @@ Public Class IPHeadDAL
 
             Return True
         Catch ex As Exception
-            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             _appSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " ," & " Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
