@@ -783,7 +783,7 @@ Namespace Global.OracleStandIn
 
             ' ROWNUM limits
             Dim limit As List(Of Tok) = Nothing
-            Dim grouped = False
+            Dim grouped = False, overOne = False
             For ci = conds.Count - 1 To 0 Step -1
                 Dim l = RownumLimit(conds(ci))
                 If l Is Nothing Then Continue For
@@ -797,7 +797,11 @@ Namespace Global.OracleStandIn
                     Dim nx = NextSig(list, k)
                     If list(k).Kind = TK.Word AndAlso Aggregates.Contains(list(k).Text) AndAlso nx >= 0 AndAlso list(nx).Kind = TK.Group Then grouped = True
                 Next
-                If grouped AndAlso (outer OrElse items.Any(Function(x) TableName(x) = "" OrElse x.Toks.Any(Function(y) y.IsWord("JOIN")))) Then
+                ' Over one subquery with a name and no join (IPDiagnosisDAL.vb:247, SELECT min(..) FROM (.. ORDER BY ..)
+                ' WHERE ROWNUM <= n), the block groups the subquery's first n rows, kept under that name.
+                overOne = grouped AndAlso Not outer AndAlso items.Count = 1 AndAlso TableName(items(0)) = "" AndAlso items(0).Name <> "" AndAlso
+                    Not items(0).Toks.Any(Function(y) y.IsWord("JOIN"))
+                If grouped AndAlso Not overOne AndAlso (outer OrElse items.Any(Function(x) TableName(x) = "" OrElse x.Toks.Any(Function(y) y.IsWord("JOIN")))) Then
                     Throw New NotSupportedException("ROWNUM limit before GROUP BY over a FROM item that is not a table")
                 End If
                 limit = l
@@ -810,6 +814,13 @@ Namespace Global.OracleStandIn
                 fromChanged = True
             End If
             If Not fromChanged AndAlso limit Is Nothing Then Return
+            If limit IsNot Nothing AndAlso overOne Then
+                ' .. FROM (SELECT * FROM (..) sqN WHERE conds LIMIT n) sqN GROUP BY ..
+                Dim sub1 = Template("(SELECT * FROM tree_x0 tree_x1 LIMIT tree_x2) " & items(0).Name, {items(0).Toks, AndList("WHERE", conds), limit})
+                items(0).Toks = sub1
+                conds.Clear()
+                limit = Nothing
+            End If
 
             ' rebuild the block
             Dim block As New List(Of Tok)
