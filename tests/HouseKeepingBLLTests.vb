@@ -148,4 +148,36 @@ Public Class HouseKeepingBLLTests
         Assert.Equal("P", rows.Rows(1)("req_status"))
     End Sub
 
+    <Fact>
+    Public Sub DutyListsAnswerTheirDefaultAndNarrowFilters()
+        TestDb.StartPage()
+        TestDb.Empty("hk_dutyplanmast", "hk_dutyplandetl", "empmaster", "shiftmast", "hkparameter")
+        TestDb.Exec("INSERT INTO empmaster (em_code, emc_name) VALUES ('E1', 'RAVI'), ('E2', 'SUNIL')")
+        TestDb.Exec("INSERT INTO shiftmast (sh_code, shc_name) VALUES ('S1', 'MORNING'), ('S2', 'NIGHT')")
+        TestDb.Exec("INSERT INTO hk_dutyplanmast (dp_slno, dpd_fdate, dpd_tdate) VALUES (1, $1, $1)", Date.Today)
+        TestDb.Exec("INSERT INTO hk_dutyplandetl (dp_slno, dpd_sdate, em_code, sh_code) VALUES (1, $1, 'E1', 'S1')", Date.Today)
+        Dim housekeeping As New HouseKeepingBLL
+
+        Assert.Equal(1, housekeeping.GetDateEmpDistinctDtailTbl().Rows.Count)
+        Dim onDuty As DataTable = housekeeping.RetriveEmployeExistsDate()
+        Assert.Equal(1, onDuty.Rows.Count)
+        Assert.Equal("MORNING", onDuty.Rows(0)("SHC_NAME"))
+        Assert.Equal(1, housekeeping.GetDetailList(" AND A.SH_CODE = F.SH_CODE").Rows.Count)
+        Assert.Equal(0, housekeeping.GetDutyPlanList("", " AND HK_DUTYPLANDETL.EM_CODE = 'E2'").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ExchangeWithoutTheGivenDutyIsNotHalfDone()
+        TestDb.StartPage()
+        TestDb.Empty("hk_dutyplandetl", "shiftmast")
+        TestDb.Exec("INSERT INTO shiftmast (sh_code, shc_name, mh_code) VALUES ('S1', 'MORNING', '01'), ('S2', 'NIGHT', '01')")
+        TestDb.Exec("INSERT INTO hk_dutyplandetl (dp_slno, dpd_sdate, em_code, sh_code) VALUES (1, $1, 'E2', 'S2')", Date.Today)
+
+        ' E1 has no morning duty today to give E2 for E2's night duty.
+        Dim answer As String = New HouseKeepingBLL().ExchangeDuty("E1", Date.Today, "MORNING", "E2", "1", "S2", Date.Today, "EX", "", "")
+
+        Assert.Equal("Failed To Exchange Duty-E", answer)
+        Assert.Equal("E2", TestDb.Rows("SELECT em_code FROM hk_dutyplandetl").Rows(0)(0))
+    End Sub
+
 End Class
