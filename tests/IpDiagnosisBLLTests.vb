@@ -41,4 +41,21 @@ Public Class IpDiagnosisBLLTests
         Assert.Equal("SUSPECTED SEPSIS", rows(0)("diagnosis"))
     End Sub
 
+    <Fact>
+    Public Sub DiagnosesByVisitDateComeOncePerConsultation()
+        TestDb.StartPage()
+        TestDb.Empty("ipdiagnosis", "ippatientconsult", "icdscodes", "doctor", "users")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('DR1', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_desc, icc_version) VALUES ('J18.9', 'PNEUMONIA, UNSPECIFIED', '10'), ('R50.9', 'FEVER', '10')")
+        TestDb.Exec("INSERT INTO ippatientconsult (opn_key, vsc_slno, pt_no, do_code, vsd_date) VALUES (1, 'IP1', 'P1', 'DR1', $1), (2, 'IP1', 'P1', 'DR1', $2)",
+                    Date.Today.AddDays(-1), Date.Today)
+        TestDb.Exec("INSERT INTO ipdiagnosis (opn_key, vsc_slno, pt_no, do_code, icd_code) VALUES (1, 'IP1', 'P1', 'DR1', 'R50.9'), (2, 'IP1', 'P1', 'DR1', 'J18.9')")
+        Dim diagnosis As New IpDiagnosisBLL
+
+        Dim found As DataTable = diagnosis.LoadDiagnosisByVisitDate("P1", Date.Today)
+
+        Assert.Equal({"J18.9", "R50.9"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ICD_CODE"))).ToArray())
+        Assert.Equal(0, diagnosis.LoadDiagnosisByVisitDate("P2", Date.Today).Rows.Count)
+    End Sub
+
 End Class
