@@ -71,4 +71,28 @@ Public Class IPConsultBLLTests
         Assert.Equal("ASTHMA", TestDb.Rows("SELECT diagnosis FROM ippatientconsult WHERE opn_key = 7").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub AdmissionWithoutABedHasItsDetails()
+        TestDb.StartPage()
+        PutAdmission()
+        TestDb.Empty("bed", "roomtype")
+
+        Dim details As DataTable = New IPConsultBLL().Get_IPAdmissDetails("IP1")
+
+        Assert.Equal(1, details.Rows.Count)
+        Assert.Equal("15", details.Rows(0)("INS_SLNO").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ServerTimeIsReadUnderAMonthFirstCulture()
+        TestDb.StartPage()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal(Date.Today, New IPConsultBLL().GetServerDateTime().Date)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
 End Class
