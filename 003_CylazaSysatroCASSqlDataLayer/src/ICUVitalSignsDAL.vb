@@ -470,6 +470,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " WHERE INN_SLNO='" & SqlText(.Nuero_SLNO) & "'"
 
                 Else
+                    strQry = "LOCK TABLE ICU_NEUROLOGICAL IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(INN_SLNO),0) INN_SLNO FROM ICU_NEUROLOGICAL"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -597,6 +600,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " WHERE ICN_SLNO='" & SqlText(.Cardio_SLNO) & "'"
 
                 Else
+                    strQry = "LOCK TABLE ICU_CARDIOVASCULAR IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ICN_SLNO),0) ICN_SLNO FROM ICU_CARDIOVASCULAR"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -720,6 +726,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " SET IDC_GINASOGASTRIC ='" & SqlText(.GINASOGASTRIC) & "',IDC_GINASOGASDRAINAGE ='" & SqlText(.GINASOGASDRAINAGE) & "',IDC_RENALURINE ='" & SqlText(.RENALURINE) & "',IDC_CHESTTUBES ='" & SqlText(.CHESTTUBES) & "',IDC_DRAIN1 ='" & SqlText(.DRAIN1) & "',IDC_DRAIN2 ='" & SqlText(.DRAIN2) & "',IDD_DATE=to_date('" & .ICD_DATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),IDD_TIME=to_date('" & .ICD_TIME.ToString("dd/MM/yyyy  hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy  hh:mi:ss AM')"
                     strQry += " WHERE IDN_SLNO='" & SqlText(.Drain_SLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_DRAINS IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(IDN_SLNO),0) IDN_SLNO FROM ICU_DRAINS"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -834,6 +843,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " ISC_MOUTHCARE='" & SqlText(.MouthCare) & "',ISC_VISITSTATUS='" & SqlText(.MDVisit) & "' "
                     strQry += " WHERE ISN_SLNO='" & SqlText(.Suction_SLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_suction IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ISN_SLNO),0) ISN_SLNO FROM ICU_suction"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -950,6 +962,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " SET IIC_INVASIVE='" & .Invasivelines.Replace("'", "''") & "',IIC_INCISIONS='" & .Incision.Replace("'", "''") & "' "
                     strQry += " WHERE IIN_SLNO='" & SqlText(.Invasive_SLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_INVASIVELINES IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(IIN_SLNO),0) IIN_SLNO FROM ICU_INVASIVELINES"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -1056,6 +1071,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " SET IPC_RADIALLEFT ='" & SqlText(.Radialleft) & "',IPC_RADIALRIGHT  ='" & SqlText(.Radialright) & "',IPC_POSTERIALLEFT ='" & SqlText(.Posterialleft) & "',IPC_POSTERIALRIGHT ='" & SqlText(.Posterialright) & "',IPC_DORSALISLEFT ='" & SqlText(.Dorsalisleft) & "',IPC_DORSALISRIGHT ='" & SqlText(.Dorsalisright) & "' "
                     strQry += " WHERE IPN_SLNO='" & SqlText(.Cardio_SLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_CARDIOVASCULARPULSES IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(IPN_SLNO),0) IPN_SLNO FROM ICU_CARDIOVASCULARPULSES"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -1179,6 +1197,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " ICC_CARDIAC='" & SqlText(.CardiacOutput) & "',ICC_IABP='" & SqlText(.Iabp) & "',ICC_GLUCOMETER='" & SqlText(.Glucometer) & "' "
                     strQry += " WHERE ICN_NO='" & SqlText(.ICN_NO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_CHART IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ICN_NO),0) ICN_NO FROM ICU_CHART"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -1332,6 +1353,9 @@ Public Class ICUVitalSignsDAL
                         strQry += " SET IT_NO='" & SqlText(.ItemNo) & "',IMN_QTY='" & SqlText(.ItemQty) & "' "
                         strQry += " WHERE IMN_SLNO='" & SqlText(.Medication_SLNO) & "'"
                     Else
+                        strQry = "LOCK TABLE ICU_MEDICATIONS IN EXCLUSIVE MODE"
+                        theSqlCommand.CommandText = strQry
+                        theSqlCommand.ExecuteNonQuery()
                         strQry = "SELECT NVL(MAX(IMN_SLNO),0) IMN_SLNO FROM ICU_MEDICATIONS"
                         theSqlCommand.CommandText = strQry
                         ' Within one transaction each MAX sees the rows already inserted by
@@ -1518,6 +1542,9 @@ Public Class ICUVitalSignsDAL
             OutOthCode = ""
             ' INSLNO numbers lines within one summary SLNO and continues from the highest stored
             ' under it, or 0 if there is none.
+            strQry = "LOCK TABLE INTAKEOUTTAKE IN EXCLUSIVE MODE"
+            theSqlCommand.CommandText = strQry
+            theSqlCommand.ExecuteNonQuery()
             strQry = "SELECT NVL(MAX(INSLNO),0) FROM INTAKEOUTTAKE WHERE SLNO='" & SqlText(_intake.SlNO) & "'"
             theSqlCommand.CommandText = strQry
             Dim SlNo As Integer
@@ -1741,6 +1768,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " SET ICC_SpecialOrder='" & .SpProcedure.Replace("'", "''") & "',ICC_STATorders='" & .StatOrders.Replace("'", "''") & "',ICC_DIET='" & .SoftDiet.Replace("'", "''") & "' "
                     strQry += " WHERE ICN_NO='" & SqlText(.ChartSLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_CHART IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ICN_NO),0) ICN_NO FROM ICU_CHART"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -1808,6 +1838,9 @@ Public Class ICUVitalSignsDAL
                     strQry += "  ICC_ARTLINE='" & .ArtLineSite.Replace("'", "''") & "',ICC_ARTLINEDAY ='" & .ArtLineDay.Replace("'", "''") & "' "
                     strQry += " WHERE ICN_NO='" & SqlText(.ChartSLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_CHART IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ICN_NO),0) ICN_NO FROM ICU_CHART"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
@@ -1931,6 +1964,9 @@ Public Class ICUVitalSignsDAL
                     strQry += " SET ICC_CLINICCONDITION='" & .Condition.Replace("'", "''") & "',ICC_SIGNIFMORNING='" & .Morning.Replace("'", "''") & "',ICC_SIGNIFAFTERNOON='" & .Afternoon.Replace("'", "''") & "' ,ICC_SIGNIFNIGHT='" & .Night.Replace("'", "''") & "' "
                     strQry += " WHERE ICN_NO='" & SqlText(.ChartSLNO) & "'"
                 Else
+                    strQry = "LOCK TABLE ICU_CHART IN EXCLUSIVE MODE"
+                    theSqlCommand.CommandText = strQry
+                    theSqlCommand.ExecuteNonQuery()
                     strQry = "SELECT NVL(MAX(ICN_NO),0) ICN_NO FROM ICU_CHART"
                     theSqlCommand.CommandText = strQry
                     VSlNo = theSqlCommand.ExecuteScalar() + 1
