@@ -27,6 +27,8 @@ Partial Public Class HouseKeepingDAL
                 If CStr(Mode) = "E" Then
                     strSQL = "UPDATE HK_LOCATIONS SET HLC_LOCATION=?, HLC_SHORTNAME=?, HLC_STATUS=?, CL_STATUS=?, BUILD_CODE=?, FLOOR_CODE=? WHERE HL_CODE=?"
                 Else
+                    _OleDbCommand.CommandText = " LOCK TABLE HK_LOCATIONS IN EXCLUSIVE MODE"
+                    _OleDbCommand.ExecuteNonQuery()
                     strSQL = "SELECT NVL(MAX(HL_CODE),0)+1 FROM HK_LOCATIONS"
                     _OleDbCommand.CommandText = strSQL
                     .LocCode = CInt(_OleDbCommand.ExecuteScalar())
@@ -263,6 +265,8 @@ Partial Public Class HouseKeepingDAL
             _OleDbCommand.Transaction = Trans
             With _DPDto
                 If Mode = "N" Then
+                    _OleDbCommand.CommandText = " LOCK TABLE HK_DUTYPLANMAST IN EXCLUSIVE MODE"
+                    _OleDbCommand.ExecuteNonQuery()
                     _OleDbCommand.CommandText = "SELECT NVL(MAX(DP_SLNO),0)+1 FROM HK_DUTYPLANMAST"
                     .SerialNo = CLng(_OleDbCommand.ExecuteScalar())
                     strSQL = "INSERT INTO HK_DUTYPLANMAST (DPD_FDATE, DPD_TDATE, DPC_REMARKS, US_CODE, DPC_CANCEL, SH_TYPE, DPD_EDDATE, DP_SLNO) "
