@@ -180,4 +180,19 @@ Public Class HouseKeepingBLLTests
         Assert.Equal("E2", TestDb.Rows("SELECT em_code FROM hk_dutyplandetl").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub LocationWithoutABuildingStillGetsItsSms()
+        TestDb.StartPage()
+        TestDb.Empty("hk_cleaning", "hk_locations", "buildingmstr", "floormstr", "hkparameter", "serviceparam", "modules", "smscommon")
+        TestDb.Exec("INSERT INTO hk_locations (hl_code, hlc_location) VALUES ('3', 'MAIN LOBBY')")
+        TestDb.Exec("INSERT INTO hkparameter (mh_code, hkc_smstomobiles) VALUES ('01', '9847000001')")
+        Dim request As New CleaningRequestDto With {.sbedcode = "", .sCleanedLocation = "3", .sReason = "SPILL", .sReqDep = "HK", .MH_CODE = "01", .cPriority = "F"c}
+
+        Assert.True(New HouseKeepingBLL().InsertNewRequest(request))
+
+        Dim sms = TestDb.Rows("SELECT mobileno, message FROM smscommon")
+        Assert.Equal(1, sms.Rows.Count)
+        Assert.Equal("Cleaning Request for Location : Main Lobby,Bldg: , Floor:", sms.Rows(0)("message"))
+    End Sub
+
 End Class
