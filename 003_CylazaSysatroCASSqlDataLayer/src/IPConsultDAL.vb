@@ -355,6 +355,8 @@ Public Class IPConsultDAL
             ' The next key is max + 1, read inside the same transaction. An empty table gives
             ' nvl(NULL,0)+1 = 1, and a max of 41 gives 42. A duplicate key at insert time is
             ' reported through the PR_IPPATIENTCONSULT branch below.
+            sqlCom.CommandText = "LOCK TABLE " & sClinicalUser & "ippatientconsult IN EXCLUSIVE MODE"
+            sqlCom.ExecuteNonQuery()
             sqlStr = "select nvl(max(OPN_KEY),0)+1 MaxSlNo from " & sClinicalUser & "ippatientconsult"
             sqlCom.CommandText = sqlStr
             _IPConsultDto.OpnKey = sqlCom.ExecuteScalar
