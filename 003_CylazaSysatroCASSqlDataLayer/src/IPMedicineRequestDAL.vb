@@ -1570,6 +1570,7 @@ Public Class IPMedicineRequestDAL
                                     " - " + MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             If trnTransaction IsNot Nothing Then trnTransaction.Rollback()
+            If lstPending IsNot Nothing Then lstPending.ForEach(Sub(d) d.IsVerified = False)
 
             If intReTryCounter <= 10 Then
                 _IpMedReqMast.ReqNo = _IpMedReqMast.ReqNo.Substring(0, 2) + (Val(_IpMedReqMast.ReqNo.Substring(2)) + 1).ToString.PadLeft(8, "0")
