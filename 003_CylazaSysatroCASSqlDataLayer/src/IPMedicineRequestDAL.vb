@@ -1250,7 +1250,7 @@ Public Class IPMedicineRequestDAL
         Dim cmdCommand As OleDb.OleDbCommand = New OleDb.OleDbCommand()
         Dim sqlCon As OleDb.OleDbConnection = New OleDb.OleDbConnection()
         Dim trnTransaction As OleDb.OleDbTransaction
-        Dim intReTryCounter As Integer
+        Static intReTryCounter As Integer
         Dim strRequestNo As String
         Dim strsql As String = ""
         Dim blnReturnStatus As Boolean
@@ -1258,6 +1258,7 @@ Public Class IPMedicineRequestDAL
         Dim num As Integer
         Dim dt As New DataTable
         Try
+            If Not bReSave Then intReTryCounter = 0
             strRequestNo = ""
             intdrn_order = 0
             num = 0
