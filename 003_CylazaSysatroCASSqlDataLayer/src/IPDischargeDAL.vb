@@ -169,8 +169,8 @@ Partial Public Class IPDischargeDAL
                 sSQL = sSQL & "    'Dr. '|| DoctorPrepared.HSC_DESC PreparedDrName,'Dr. '|| DoctorSigned.HSC_DESC SignedDrName,'' PreparedDrQual,'' SignedDrQual,"
                 sSQL = sSQL & " DoctorPrepared.HS_CODE PreparedDrdtcode,DoctorSigned.HS_CODE SignedDrdtCode,'' PreparedRegno,'' SignedRegno,'' Approvedregno"
             Else
-                sSQL = sSQL & " (select (nvl(SALUTATION.sac_alias,'Dr.')||' '|| doctorprepared.doc_name)from salutation where  doctorprepared.sa_code = salutation.sa_code (+)) prepareddrname,"
-                sSQL = sSQL & " (select (nvl(SALUTATION.sac_alias,'Dr.')||' '|| doctorsigned.doc_name)from salutation where  doctorsigned.sa_code = salutation.sa_code (+)) signeddrname,"
+                sSQL = sSQL & " (case when doctorprepared.do_code is not null then nvl((select SALUTATION.sac_alias from salutation where  doctorprepared.sa_code = salutation.sa_code),'Dr.')||' '|| doctorprepared.doc_name end) prepareddrname,"
+                sSQL = sSQL & " (case when doctorsigned.do_code is not null then nvl((select SALUTATION.sac_alias from salutation where  doctorsigned.sa_code = salutation.sa_code),'Dr.')||' '|| doctorsigned.doc_name end) signeddrname,"
                 sSQL = sSQL & " DoctorPrepared.doc_qual PreparedDrQual,DoctorSigned.doc_qual SignedDrQual,"
                 sSQL = sSQL & " DoctorPrepared.dt_code PreparedDrdtcode,DoctorSigned.dt_code SignedDrdtCode,DoctorPrepared.doc_regno PreparedRegno,DoctorSigned.doc_regno SignedRegno,DoctorApproved.doc_regno Approvedregno "
             End If
