@@ -430,6 +430,8 @@ Public Class OpVisitSummaryDAL
                         AddParam(oleObj, .PG_CODE_TESTGROUP)
                         Sql = Sql & " " & .PDN_ORDER & ",?)"
                         AddParam(oleObj, HttpContext.Current.Session("HoCode"))
+                    Else
+                        Continue For
                     End If
                 End With
                 oleObj.CommandText = Sql
