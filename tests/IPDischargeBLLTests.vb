@@ -91,4 +91,22 @@ Public Class IPDischargeBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM patdrgreqdet WHERE it_code = 'IT2'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub LabInvestigationWithoutSubCodeIsReadBackAndAnotherTypeIsNotSaved()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "dischargesummary", "dischargeinvgst", "dischargeinvgst_rad")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_curstatus) VALUES ('IP1', 'P1', 'ADM')")
+        Dim summary As New DischargeDiagnosisMastDto With {.IPNO = "IP1", .PT_NO = "P1", .DO_CODE = "D001", .US_CODE = "ADMN", .IPD_date = Date.Today, .IPD_disc = Date.Today}
+        Dim lab As New IPDischargeInvgstDto With {.TestType = "LAB", .BMC_SLNO = "B1", .BMC_CNT = "1", .PD_CODE = "CBC", .PGC_DESC = "HAEMOGRAM", .PG_CODE = "HA",
+            .BMD_COLL = Date.Today.AddHours(8), .PDN_ORDER = 1, .ImpIvstgn = "N"}
+        Dim other As New IPDischargeInvgstDto With {.TestType = "", .BMC_SLNO = "B2", .PD_CODE = "ECG", .BMD_COLL = Date.Today.AddHours(9), .PDN_ORDER = 2}
+
+        Assert.True(New IPDischargeBLL().SaveDischargeInvgst(New List(Of IPDischargeInvgstDto) From {lab, other}, summary))
+        Dim converted As DataTable = New IPDischargeBLL().GetConvertedDischargeInvestigation(1, "LAB")
+
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM dischargeinvgst").Rows(0)(0))
+        Assert.Equal(1, converted.Rows.Count)
+        Assert.Equal({"B1", "1", "CBC", ""}, {converted.Rows(0)("bmc_slno"), converted.Rows(0)("bmc_cnt"), converted.Rows(0)("pd_code"), converted.Rows(0)("TSC_PDCODESUB")})
+    End Sub
+
 End Class
