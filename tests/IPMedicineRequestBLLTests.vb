@@ -67,4 +67,21 @@ Public Class IPMedicineRequestBLLTests
         Assert.Equal(nextNo, TestDb.Rows("SELECT dr_slno FROM patdrgreqdet").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub CasualtyRequestUnderATakenNumberKeepsItsVisitAndModule()
+        TestDb.StartPage()
+        TestDb.Empty("patdrgreqmst", "patdrgreqdet")
+        Dim taken = Date.Today.Year & "01000001"
+        TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, ip_no) VALUES ($1, 'IP9')", taken)
+        Dim request As New IPMedicineRequestDto With {.ReqNo = taken, .PatientNo = "P1", .IPNo = "IP1", .DoCode = "D001", .PhCode = "PH1", .OUCode = "OU1",
+            .PriorityStat = "H", .DisReqStat = "N", .UserCode = "ADMN", .MultiHospitalCode = "01", .paymentMode = "CR", .VSC_SLNO = "V1"}
+        Dim line As New IPMedicineRequestDto With {.MedicineCode = "IT1", .Qty = 10, .Loose = 0, .UnitAmount = 2.5, .SaveOrder = 1, .MultiHospitalCode = "01"}
+
+        Dim saved = New IPMedicineRequestBLL().SaveMedicineRequestForCommonPackage(request, New List(Of IPMedicineRequestDto) From {line}, "CA")
+
+        Assert.Equal(Date.Today.Year & "01000002", saved)
+        Dim head = TestDb.Rows("SELECT vsc_slno, drc_module FROM patdrgreqmst WHERE dr_slno = $1", saved)
+        Assert.Equal({"V1", "CA"}, {head.Rows(0)(0), head.Rows(0)(1)})
+    End Sub
+
 End Class
