@@ -109,4 +109,40 @@ Public Class IPDischargeBLLTests
         Assert.Equal({"B1", "1", "CBC", ""}, {converted.Rows(0)("bmc_slno"), converted.Rows(0)("bmc_cnt"), converted.Rows(0)("pd_code"), converted.Rows(0)("TSC_PDCODESUB")})
     End Sub
 
+    <Fact>
+    Public Sub ScheduleQuantityCheckRequestsOnlyTheMedicineItsBillsDoNotCover()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "bed", "nurstation", "dischargesummary", "dischargemedicine", "dischargemultidosage", "dsotheradvice", "patdrgreqmst", "patdrgreqdet",
+                     "pharmacy", "hospital", "clinicalparam", "opparam_multi", "outlet", "pbillmast", "pbilldetl", "patdrugiven")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, bd_code, ipc_curstatus) VALUES ('IP1', 'P1', 'B1', 'ADM')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'NS1')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias, ou_code) VALUES ('NS1', 'WA', 'OU1')")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, cpc_medreqqtycheck) VALUES ('01', 'Y')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
+        ' IT1 was requested before and 30 were billed, none given yet: that covers the 10 asked now
+        TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, ip_no) VALUES ('R0', 'IP1')")
+        TestDb.Exec("INSERT INTO patdrgreqdet (dr_slno, it_code, drn_qty) VALUES ('R0', 'IT1', 30)")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, ip_no) VALUES ('PB1', 'IP1')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, bdn_qty) VALUES ('PB1', 'IT1', 30)")
+        Dim presc = Prescription(10)
+        Dim notBilled = Prescription(20).MedicineList(0)
+        notBilled.MedicineCode = "IT2"
+        presc.MedicineList.Insert(0, notBilled)
+        For Each m In presc.MedicineList
+            m.RequestToPharmacy = True
+        Next
+        presc.RequestToPharmacy = True
+        presc.PharmacyCode = "PH1"
+        presc.RequestPriority = "ROUTINE"
+
+        Try
+            Assert.True(New IPDischargeBLL().SaveDischargePrescription(presc, Consult()))
+
+            Assert.Equal({"IT2"}, TestDb.Rows("SELECT it_code FROM patdrgreqdet WHERE dr_slno <> 'R0'").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Finally
+            TestDb.Empty("clinicalparam", "opparam_multi")   ' the other saves here run without the check
+        End Try
+    End Sub
+
 End Class
