@@ -145,4 +145,17 @@ Public Class IPDischargeBLLTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DoctorsWithoutASalutationAreShownAsDrOnTheSummary()
+        TestDb.StartPage()
+        TestDb.Empty("dischargesummary", "patient", "deathregmast", "doctor", "salutation")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, ip_no, pt_no, preparedcode, signedcode, approvedcode) VALUES (1, 'IP1', 'P1', 'D001', 'D001', 'D001')")
+
+        Dim summary As DataTable = New IPDischargeBLL().GetDischargeSummary("P1", "IP1", 1)
+
+        Assert.Equal({"Dr. ANIL KUMAR", "Dr. ANIL KUMAR", "Dr. ANIL KUMAR"}, {summary.Rows(0)("prepareddrname"), summary.Rows(0)("signeddrname"), summary.Rows(0)("approveddrname")})
+    End Sub
+
 End Class
