@@ -84,4 +84,19 @@ Public Class IPMedicineRequestBLLTests
         Assert.Equal({"V1", "CA"}, {head.Rows(0)(0), head.Rows(0)(1)})
     End Sub
 
+    <Fact>
+    Public Sub LineMovedToAnotherPharmacyKeepsItsLooseQuantity()
+        TestDb.StartPage()
+        TestDb.Empty("patdrgreqmst", "patdrgreqdet", "applog")
+        Dim request As New IPMedicineRequestDto With {.ReqNo = "R1", .PatientNo = "P1", .IPNo = "IP1", .DoCode = "D001", .PhCode = "PH1", .OUCode = "OU1",
+            .PriorityStat = "H", .DisReqStat = "N", .UserCode = "ADMN", .MultiHospitalCode = "01", .paymentMode = "CR"}
+        Dim line As New IPMedicineRequestDto With {.PhCode = "PH2", .MedicineCode = "IT2", .Qty = 10, .Loose = 5, .UnitAmount = 2.5, .SaveOrder = 1, .MultiHospitalCode = "01"}
+
+        Assert.Equal("R1", New IPMedicineRequestBLL().SaveMedicineRequestPMR(request, New List(Of IPMedicineRequestDto) From {line}))
+
+        Dim moved = TestDb.Rows("SELECT m.ph_code, d.drn_qty, d.drn_loose FROM patdrgreqdet d JOIN patdrgreqmst m ON m.dr_slno = d.dr_slno WHERE d.it_code = 'IT2'")
+        Assert.Equal(1, moved.Rows.Count)
+        Assert.Equal({"PH2", 10D, 5D}, {moved.Rows(0)(0), moved.Rows(0)(1), moved.Rows(0)(2)})
+    End Sub
+
 End Class
