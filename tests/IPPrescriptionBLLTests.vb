@@ -89,4 +89,38 @@ Public Class IPPrescriptionBLLTests
         Assert.Equal(7, New IPPrescriptionBLL().GetMax_VsnOrder("IP1"))
     End Sub
 
+    <Fact>
+    Public Sub ScheduleIsFreeUntilADoseIsRecordedAtOrAfterIt()
+        TestDb.StartPage()
+        TestDb.Empty("patdrugiven")
+        Dim due = Date.Now.AddHours(-1)
+
+        Assert.True(New IPPrescriptionBLL().GetSchedulecount("IP1", "IT1", due))
+        TestDb.Exec("INSERT INTO patdrugiven (ip_no, it_code, ptd_date) VALUES ('IP1', 'IT1', now())")
+        Assert.False(New IPPrescriptionBLL().GetSchedulecount("IP1", "IT1", due))
+    End Sub
+
+    <Fact>
+    Public Sub CourseDayCountsFromTheLatestPrescriptionsStart()
+        TestDb.StartPage()
+        TestDb.Empty("ipmedicinepresc")
+        TestDb.Exec("INSERT INTO ipmedicinepresc (vsc_slno, it_code, opn_key, adv_status, imd_prescstartdate) VALUES ('IP1', 'IT1', 5, 0, current_date - 2)")
+
+        Assert.Equal(3.0, New IPPrescriptionBLL().GetMedicienStatuscount("IP1", "IT1"))
+    End Sub
+
+    <Fact>
+    Public Sub MedicineWithoutTotalQuantityOrEndDateIsStillListed()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("patdrugiven", "drmedicine")
+        TestDb.Exec("INSERT INTO ipmedicinepresc (vsc_slno, opn_key, vsn_order, it_code, brand_name, do_code, pdc_slno, itn_mrp, vsd_date) VALUES ('IP1', 5, 1, 'IT1', 'DOLO 650', 'D001', 'PD1', 2, now())")
+        TestDb.Exec("INSERT INTO patdrugiven (ip_no, it_code, pdc_slno, ptc_given) VALUES ('IP1', 'IT1', 'PD1', 'Y')")
+
+        Dim found As DataTable = New IPPrescriptionBLL().LoadPrescription(0, "IP1")
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal(0.0, found.Rows(0)("TotalValue"))
+    End Sub
+
 End Class
