@@ -44,4 +44,16 @@ Public Class IPProcRequestBLLTests
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM patprocdreqdet WHERE pr_slno = $1 AND pd_code IN ('PD1', 'PD2')", requestNo).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub LatestRequestOfTheAdmissionIsFoundAmongSeveral()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, ip_no, pt_no) VALUES ('2026000001', 'IP1', 'P1'), ('2026000002', 'IP1', 'P1'), ('2026000003', 'IP0', 'P1')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code) VALUES ('2026000001', 'PD1'), ('2026000002', 'PD2'), ('2026000003', 'PD3')")
+
+        Dim found As DataTable = New IPProcRequestBLL().GetProcedNumberStauts("P1", "IP1")
+
+        Assert.Equal("2026000002", found.Rows(0)("rec_exists"))
+    End Sub
+
 End Class
