@@ -40,4 +40,18 @@ Public Class IncidentReportBLLTests
         Assert.Equal("DUPLICATE", TestDb.Rows("SELECT irc_cancelreason FROM incidentreport WHERE irc_slno = $1", wrongDrug.IRC_SLNO).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub LocationIsFoundInAnyCaseAndACancelReasonKeepsItsApostrophe()
+        TestDb.StartPage()
+        TestDb.Empty("hk_locations", "incidentreport")
+        TestDb.Exec("INSERT INTO hk_locations (hl_code, hlc_location, hlc_status) VALUES ('L1', 'WARD A', 'Y'), ('L2', 'PHARMACY', 'Y')")
+        Dim incidents As New IncidentReportBLL
+        Dim fall = Incident(3, "PATIENT SLIPPED IN BATHROOM")
+        Assert.True(incidents.IncidentEntry(fall, "N"))
+
+        Assert.Equal({"L1"}, incidents.LoadIncidLocations("ward").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("HL_CODE"))).ToArray())
+        Assert.True(incidents.cancelIncident(fall.IRC_SLNO, "ENTERED ON PATIENT'S BEHALF"))
+        Assert.Equal("ENTERED ON PATIENT'S BEHALF", TestDb.Rows("SELECT irc_cancelreason FROM incidentreport WHERE irc_slno = $1", fall.IRC_SLNO).Rows(0)(0))
+    End Sub
+
 End Class
