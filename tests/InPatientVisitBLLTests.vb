@@ -74,4 +74,14 @@ Public Class InPatientVisitBLLTests
         Assert.Equal("0", tariff.Rows(0)("DiscountAmount"))
     End Sub
 
+    <Fact>
+    Public Sub VisitWithoutDiscountIsCancelledForACreditLimitPatient()
+        TestDb.StartPage()
+        TestDb.Empty("patvisit", "applog")
+        TestDb.Exec("INSERT INTO patvisit (vs_slno, ip_no, do_code, vsn_rate) VALUES ('1', 'IP1', 'D001', 800)")
+
+        Assert.Equal("True", New InPatientVisitBLL().CancelPatientVisit("NS1", "1", "P1", "800", "WRONG DOCTOR", "P1"))
+        Assert.Equal("C", TestDb.Rows("SELECT vsc_cancel FROM patvisit WHERE vs_slno = '1'").Rows(0)(0))
+    End Sub
+
 End Class
