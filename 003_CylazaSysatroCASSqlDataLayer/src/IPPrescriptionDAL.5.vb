@@ -236,7 +236,7 @@ Partial Public Class IPPrescriptionDAL
                 DatarowEventHist("ExternalMedicine") = Sampledrugitem.Item("ExternalMedicine")
                 DatarowEventHist("ExternalMedicineCode") = Sampledrugitem.Item("ExternalMedicineCode")
                 ' Example: MRP 12.5 and Total_Qty 4 give 50. MRP is NVL'd to 0 in the query.
-                DatarowEventHist("TotalValue") = (Sampledrugitem.Item("MRP") * Sampledrugitem.Item("Total_Qty"))
+                DatarowEventHist("TotalValue") = (Sampledrugitem.Item("MRP") * If(IsDBNull(Sampledrugitem.Item("Total_Qty")), 0, Sampledrugitem.Item("Total_Qty")))
                 DatarowEventHist("catgalias") = Sampledrugitem.Item("catgalias")
                 DatarowEventHist("Time") = Sampledrugitem.Item("TIME")
                 ' A NULL status is stored as an empty string rather than DBNull.
