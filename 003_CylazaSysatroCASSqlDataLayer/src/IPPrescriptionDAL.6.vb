@@ -318,7 +318,7 @@ Partial Public Class IPPrescriptionDAL
                 drNew("ExternalMedicineCode") = dr("ExternalMedicineCode")
                 ' MRP is never NULL from the query, so this is the unit price times
                 ' VSN_NUMBER.
-                drNew("TotalValue") = dr("MRP") * dr("Total_Qty")
+                drNew("TotalValue") = dr("MRP") * If(IsDBNull(dr("Total_Qty")), 0, dr("Total_Qty"))
                 drNew("ISCONSUMABLE") = dr("ISCONSUMABLE")
                 drNew("catgalias") = dr("catgalias")
                 If dr("Mod") = "OP" Then
