@@ -225,9 +225,8 @@ Partial Public Class IPPrescriptionDAL
 
                 Dd("ItemSlno") = DR("Slno")
                 Dd("ExternalMedicineCode") = DR("ExternalMedicineCode")
-                ' For example, MRP 6.0000 and Total_Qty 15 give 90. A null in either column throws
-                ' on DBNull arithmetic, which ends the load with Nothing.
-                Dd("TotalValue") = DR("MRP") * DR("Total_Qty")
+                ' For example, MRP 6.0000 and Total_Qty 15 give 90. A null Total_Qty counts as 0.
+                Dd("TotalValue") = DR("MRP") * If(IsDBNull(DR("Total_Qty")), 0, DR("Total_Qty"))
 
                 Dd("ISCONSUMABLE") = DR("ISCONSUMABLE")
 
