@@ -66,3 +66,8 @@ $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- result '' (NULL) gives (LabResultDAL.8.vb:143, LabResultBLL.GetNormalValueResult's panic date).
 CREATE OR REPLACE FUNCTION public.decode(timestamp, oracle.date, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
+-- DECODE(NVL(text_col, 0), 1, 1, 0): Oracle turns the subject into the first search value's type, a
+-- number (OPMEDICINEPRESC.BMC_SLNO as the OP prescriptions' Billed in IPPrescriptionDAL.3/.6/.9,
+-- IPPrescriptionBLL.LoadOPPrescriptions).
+CREATE OR REPLACE FUNCTION public.decode(text, integer, integer, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS
+$$ SELECT CASE WHEN $1::numeric IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
