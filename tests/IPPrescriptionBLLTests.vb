@@ -123,4 +123,19 @@ Public Class IPPrescriptionBLLTests
         Assert.Equal(0.0, found.Rows(0)("TotalValue"))
     End Sub
 
+    <Fact>
+    Public Sub OutpatientMedicineOfTodaysVisitCarriesTheVisitsDate()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("opmedicinepresc", "oppatientconsult", "visitmast", "drmedicine")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date) VALUES ('V1', 'P1', now() - interval '1 hour')")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, vsc_slno, pt_no, do_code) VALUES (8, 'V1', 'P1', 'D001')")
+        TestDb.Exec("INSERT INTO opmedicinepresc (opn_key, vsc_slno, pt_no, do_code, vsn_order, it_code, brand_name, vsn_number) VALUES (8, 'V1', 'P1', 'D001', 1, 'IT1', 'DOLO 650', 15)")
+
+        Dim found As DataTable = New IPPrescriptionBLL().LoadOPPrescriptions("P1", "D001")
+
+        Assert.Equal(1, found.Rows.Count)
+        Assert.Equal(Date.Now.AddHours(-1).Date, CDate(found.Rows(0)("PrescDate")))
+    End Sub
+
 End Class
