@@ -84,4 +84,19 @@ Public Class IPcreditnoteBLLTests
         Assert.Equal(0D, CDec(notes.FetchServicesDetails("DS1").Rows(0)("SVN_REFQTY")))
     End Sub
 
+    <Fact>
+    Public Sub CreditedSurgeryWithoutTaxCodeIsShownOnTheSavedNote()
+        TestDb.StartPage()
+        TestDb.Empty("iprefunditemdetl", "surmast", "procategory", "doctor", "tax")
+        TestDb.Exec("INSERT INTO iprefunditemdetl (ric_slno, ric_type, sr_code, pc_code, do_code, sr_fee, rin_netamt) VALUES ('CN1', 'SUG', 'S1', 'OP', 'D1', 'OP', 2000)")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('S1', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('OP', 'OPERATION')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'DR RAO')")
+
+        Dim lines As DataTable = New IPcreditnoteBLL().searchloadsurgerytop("CN1")
+
+        Assert.Equal(1, lines.Rows.Count)
+        Assert.Equal("APPENDICECTOMY", lines.Rows(0)("SRC_DESC"))
+    End Sub
+
 End Class
