@@ -43,4 +43,16 @@ Public Class IPVitalSignsBLLTests
         Assert.Equal(140D, chart.Rows(0)("PULSE_PANIC_MAX"))
     End Sub
 
+    <Fact>
+    Public Sub LatestReadingsOfAColumnListWithSpacesAreShown()
+        TestDb.StartPage()
+        TestDb.Empty("patvitalsigns", "users")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('N01', 'SISTER ANNIE')")
+        TestDb.Exec("INSERT INTO patvitalsigns (vt_slno, ip_no, vtd_date, us_code, vtc_vitalfrom, vtn_pulse, vtc_bowelwash) VALUES ('1', 'IP1', now(), 'N01', 'N', 72, 'Y')")
+
+        Dim found As DataTable = New IPVitalSignsBLL().RetrieveTopNRowsOfNSVitals("IP1", "VTN_PULSE, VTC_BOWELWASH")
+
+        Assert.Equal({"VTN_PULSE|72", "VTC_BOWELWASH|Y"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("VITALNAME") & "|" & r("VITALVALUE")).ToArray())
+    End Sub
+
 End Class
