@@ -40,6 +40,8 @@ Partial Public Class IPPrescriptionDAL
             End If
             dNow = CDate(OPBillDAL.OpBillSql(comm, "select sysdate from dual").ExecuteScalar())
             sTable = If(bVerbal, "IPMEDICINEPRESC_VERBALORDER", sClinicalUser & "IPMEDICINEPRESC")
+            ' Locked until the commit, so that two saves at once do not take the same next SLNO below.
+            OPBillDAL.OpBillSql(comm, "LOCK TABLE " & sTable & " IN EXCLUSIVE MODE").ExecuteNonQuery()
 
             For Each oMed As IPPrescMedDto In _prescrDto.MedicineList
                 With oMed
