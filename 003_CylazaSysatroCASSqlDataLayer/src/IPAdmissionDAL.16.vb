@@ -76,11 +76,11 @@ Partial Public Class IPAdmissionDAL
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and  " & _
                    "      IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
-                   " ipadmiss.bd_code(+)=BED.BD_CODE and " & _
+                   " ipadmiss.bd_code=BED.BD_CODE(+) and " & _
                    " SPECIALITY.SP_CODE (+)=DOCTOR.SP_CODE   and " & _
                    " DEPARTMENT.DP_CODE(+) =SPECIALITY.DP_CODE and " & _
                    "             nvl(ipadvance.arn_cash,0) > 0      " & _
-                   " AND  bed.NS_CODE = nurstation.NS_CODE " & _
+                   " AND  bed.NS_CODE = nurstation.NS_CODE(+) " & _
                    "   union all  " & _
                    "    " & _
                    "     SELECT  'Cheque' ,ipadmiss.PT_NO ,  ipadvance.ARN_AMOUNT , nvl(ipadvance.arn_cheque,0)total,   ipadvance.AR_no, to_char(IPADVANCE.ARD_DATE,'dd/mm/YYYY') ARD_DATE, " & _
@@ -104,11 +104,11 @@ Partial Public Class IPAdmissionDAL
                    "      salutation.sa_code = patient.sa_code  and  " & _
                    "      DOCTOR.DO_CODE=IPADMISS.DO_CODE and " & _
                    "      IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
-                   " ipadmiss.bd_code(+)=BED.BD_CODE and " & _
+                   " ipadmiss.bd_code=BED.BD_CODE(+) and " & _
                    " SPECIALITY.SP_CODE (+)=DOCTOR.SP_CODE   and " & _
                    " DEPARTMENT.DP_CODE(+) =SPECIALITY.DP_CODE and " & _
                    "       nvl(ipadvance.arn_cheque,0) > 0           " & _
-                   "   AND  bed.NS_CODE = nurstation.NS_CODE " & _
+                   "   AND  bed.NS_CODE = nurstation.NS_CODE(+) " & _
                    "                                           " & _
                    "union all  " & _
                     " SELECT  'Credit Card' ,ipadmiss.PT_NO ,  ipadvance.ARN_AMOUNT ,  nvl(ipadvance.arn_card,0)total, " & _
@@ -133,11 +133,11 @@ Partial Public Class IPAdmissionDAL
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and " & _
                    "      IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
-                   " ipadmiss.bd_code(+)=BED.BD_CODE and " & _
+                   " ipadmiss.bd_code=BED.BD_CODE(+) and " & _
                    " SPECIALITY.SP_CODE (+)=DOCTOR.SP_CODE   and " & _
                    " DEPARTMENT.DP_CODE(+) =SPECIALITY.DP_CODE and " & _
                    "        nvl(ipadvance.arn_card,0) > 0       " & _
-                   "   AND  bed.NS_CODE = nurstation.NS_CODE " & _
+                   "   AND  bed.NS_CODE = nurstation.NS_CODE(+) " & _
                    "    union all  " & _
                    "        SELECT distinct  'Bank Transfer' ,ipadmiss.PT_NO ,  ipadvance.ARN_AMOUNT ,  nvl(ipadvance.arn_neft,0)total, " & _
                    "            ipadvance.AR_no,  to_char(IPADVANCE.ARD_DATE,'dd/mm/YYYY') ARD_DATE, " & _
@@ -160,11 +160,11 @@ Partial Public Class IPAdmissionDAL
                    "      IPADVANCE.AR_SLNO = ? and " & _
                    "      salutation.sa_code = patient.sa_code  and " & _
                    "IPADMISS.DO_CODE=DOCTOR.DO_CODE and   " & _
-                   " ipadmiss.bd_code(+)=BED.BD_CODE and " & _
+                   " ipadmiss.bd_code=BED.BD_CODE(+) and " & _
                    " SPECIALITY.SP_CODE (+)=DOCTOR.SP_CODE   and " & _
                    " DEPARTMENT.DP_CODE(+) =SPECIALITY.DP_CODE and " & _
                    "        nvl(ipadvance.arn_neft,0) > 0  " & _
-                   "   AND  bed.NS_CODE = nurstation.NS_CODE "
+                   "   AND  bed.NS_CODE = nurstation.NS_CODE(+) "
 
             cmdRead.Parameters.AddWithValue("ARSLNO1", If(arSlno, String.Empty))
             cmdRead.Parameters.AddWithValue("ARSLNO2", If(arSlno, String.Empty))
