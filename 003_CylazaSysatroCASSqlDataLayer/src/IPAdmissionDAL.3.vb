@@ -245,7 +245,7 @@ Partial Public Class IPAdmissionDAL
             SQL = SQL & " AND DEATHREGMAST.DRC_DECDOCODE=d2.DO_CODE(+)   "
 
             If IPOP <> "O" Then
-                SQL = SQL & " AND DEATHREGMAST.BD_CODE=BED.BD_CODE(+) AND NURSTATION.NS_CODE=BED.NS_CODE  "
+                SQL = SQL & " AND DEATHREGMAST.BD_CODE=BED.BD_CODE(+) AND NURSTATION.NS_CODE(+)=BED.NS_CODE  "
             End If
             SQL = SQL & " AND DEATHREGMAST.RE_CODE=RELATION.RE_CODE(+) "
 
