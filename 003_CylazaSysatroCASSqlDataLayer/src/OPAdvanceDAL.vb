@@ -176,7 +176,7 @@ Public Class OPAdvanceDAL
             sQuery = sQuery & "PATIENT.PTC_LOADD1 ,PATIENT.PTC_LOADD2, PATIENT.PTC_LOADD3 ,PATIENT.PTC_LOADD4,PATIENT.PTC_TYPE ,PATIENT.PTC_MOBILE,   TO_CHAR (PATIENT.PTD_DOB,'dd/MM/yyyy')PTD_DOB,nvl(opadvance.ARC_PRINTED,'N')ARC_PRINTED,nvl(opadvance.ARN_PRINTCOPY,0)ARN_PRINTCOPY, "
             sQuery = sQuery & " OPADVANCE.OPC_CARDNAME ,OPADVANCE.IP_NO,OPCOUNTER.cnc_desc "
             sQuery = sQuery & " from     opadvance , patient , users , salutation,hospital,OPCOUNTER "
-            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and opadvance.ar_slno = ? and salutation.sa_code = patient.sa_code and "
+            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and hospital.HO_CODE(+) = opadvance.MH_CODE and opadvance.ar_slno = ? and salutation.sa_code = patient.sa_code and "
             sQuery = sQuery & " nvl(opadvance.arn_cash,0) > 0     "
 
             sQuery = sQuery & "union all  "
@@ -188,7 +188,7 @@ Public Class OPAdvanceDAL
             sQuery = sQuery & " PATIENT.PTC_LOADD1 ,PATIENT.PTC_LOADD2, PATIENT.PTC_LOADD3 ,PATIENT.PTC_LOADD4,PATIENT.PTC_TYPE ,PATIENT.PTC_MOBILE,   TO_CHAR (PATIENT.PTD_DOB,'dd/MM/yyyy')PTD_DOB,nvl(opadvance.ARC_PRINTED,'N')ARC_PRINTED,nvl(opadvance.ARN_PRINTCOPY,0)ARN_PRINTCOPY ,"
             sQuery = sQuery & " OPADVANCE.OPC_CARDNAME,OPADVANCE.IP_NO ,OPCOUNTER.cnc_desc "
             sQuery = sQuery & " from opadvance , patient , users , salutation,hospital,OPCOUNTER "
-            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and  opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and  opadvance.ar_slno = ? and  salutation.sa_code = patient.sa_code and "
+            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and  opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and hospital.HO_CODE(+) = opadvance.MH_CODE and  opadvance.ar_slno = ? and  salutation.sa_code = patient.sa_code and "
             sQuery = sQuery & "      nvl(opadvance.arn_cheque,0) > 0      "
             sQuery = sQuery & " union all  "
             sQuery = sQuery & "  select  'Credit Card'cashtype ,PATIENT.PT_NO ,  trim(f_con_ptno(opadvance.pt_no))pt_no, opadvance.arn_amount, nvl(opadvance.arn_card,0)total, opadvance.ar_no,opadvance.ard_date, "
@@ -199,7 +199,7 @@ Public Class OPAdvanceDAL
             sQuery = sQuery & "      PATIENT.PTC_LOADD1 ,PATIENT.PTC_LOADD2, PATIENT.PTC_LOADD3 ,PATIENT.PTC_LOADD4,PATIENT.PTC_TYPE ,PATIENT.PTC_MOBILE,   TO_CHAR (PATIENT.PTD_DOB,'dd/MM/yyyy')PTD_DOB,nvl(opadvance.ARC_PRINTED,'N')ARC_PRINTED,nvl(opadvance.ARN_PRINTCOPY,0)ARN_PRINTCOPY ,"
             sQuery = sQuery & " OPADVANCE.OPC_CARDNAME ,OPADVANCE.IP_NO,OPCOUNTER.cnc_desc "
             sQuery = sQuery & " from opadvance , patient , users , salutation,hospital,OPCOUNTER "
-            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and  opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and  opadvance.ar_slno = ? and  salutation.sa_code = patient.sa_code and "
+            sQuery = sQuery & " where opadvance.pt_no = patient.pt_no(+) and  opadvance.us_code = users.us_code and opadvance.cn_code=OPCOUNTER.cn_code(+) and hospital.HO_CODE(+) = opadvance.MH_CODE and  opadvance.ar_slno = ? and  salutation.sa_code = patient.sa_code and "
             sQuery = sQuery & "      nvl(opadvance.arn_card,0) > 0     "
 
             oCommand.CommandText = sQuery
