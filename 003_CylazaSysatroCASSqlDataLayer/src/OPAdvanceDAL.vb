@@ -25,11 +25,12 @@ Public Class OPAdvanceDAL
             sQuery = sQuery & "patient.ptn_yearage , patient.ptn_monthage , patient.ptn_dayage ,"
             sQuery = sQuery & "patient.ptc_sex, Decode (PATIENT.PTC_SEX,'M','Male','F','Female','T','Transgender','O','Other','Other')ptc_gender,patient.PTC_TYPE ,HOSPITAL.HOC_WEB_IMAGEPATH path  "
             sQuery = sQuery & "from patient,salutation,hospital "
-            sQuery = sQuery & "where PATIENT.SA_CODE =SALUTATION.SA_CODE and PATIENT.PT_NO =? "
+            sQuery = sQuery & "where PATIENT.SA_CODE =SALUTATION.SA_CODE and PATIENT.PT_NO =? and HOSPITAL.HO_CODE =? "
 
 
             oCommand.CommandText = sQuery
             oCommand.Parameters.AddWithValue("?", ptno & "")
+            oCommand.Parameters.AddWithValue("?", hocode & "")
             Using dr As OleDbDataReader = oCommand.ExecuteReader()
                 oDatatable.Load(dr)
                 Return oDatatable
