@@ -297,7 +297,7 @@ Public Class OPAdvanceDAL
             sQuery = sQuery & "nvl(opadvance.ARN_REFUND,0) ARN_REFUND ,opadvance.AR_SLNO, opadvance.ARC_CANCEL ,opadvance.US_CODE , PATIENT.PTC_PTNAME , PATIENT.SA_CODE ,          "
             sQuery = sQuery & " PATIENT.ptc_loadd1, PATIENT.ptc_loadd2,PATIENT.ptc_loadd3, PATIENT.ptc_loadd4, PATIENT.PTC_SEX ,PATIENT.PTC_MOBILE ,PATIENT.PTN_YEARAGE , "
             sQuery = sQuery & "PATIENT.PTN_MONTHAGE ,PATIENT.PTN_DAYAGE , PATIENT.PTC_PATIENTIMAGENAME,PATIENT.PTC_PATIENTIMAGEPATH  path  , SALUTATION.SAC_ALIAS,ARD_SETTLED,  opadvance.cn_code,bl_code,         "
-            sQuery = sQuery & " opadvance.mh_code,0 currfield   ,(select hoc_creditcardexpdt from hospital)hoc_creditcardexpdt,OPC_OP,OPC_IP,OPC_BILL,OPC_PHARM,Opc_Banktranstype||','|| Bp_Code Bp_Code,"
+            sQuery = sQuery & " opadvance.mh_code,0 currfield   ,(select hoc_creditcardexpdt from hospital where hospital.ho_code = opadvance.mh_code)hoc_creditcardexpdt,OPC_OP,OPC_IP,OPC_BILL,OPC_PHARM,Opc_Banktranstype||','|| Bp_Code Bp_Code,"
             sQuery = sQuery & " Decode(Nvl(Sw_Code,'N'),'N','',RTRIM(LTRIM(ARC_SWBKCODE))||','||RTRIM(LTRIM(Sw_Code))) Sw_Code,Bkc_Code,Opc_Banktranstype,Nvl(Opc_Other,'N') Opc_Other  "
 
             sQuery = sQuery & "   FROM opadvance,PATIENT,SALUTATION        "
