@@ -458,4 +458,24 @@ Public Class IPAdmissionBLLTests
         Assert.Equal(0, bll.GetConsultationDataOpTransfer("P1", "IP1", " , ").Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub AdvanceAndDeathOfAnAdmissionWithoutABedAreRead()
+        TestDb.StartPage()
+        TestDb.Empty("ipadvance", "ipadmiss", "patient", "salutation", "users", "hospital", "doctor", "bed", "nurstation", "deathregmast", "relation")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_alias) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO hospital (ho_code, currancy) VALUES ('01', 'RUPEES')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, sa_code, do_code, ipc_mhcode, ipd_date) VALUES ('IP1', 'P1', 'JOHN MATHEW', 'MR', 'D001', '01', $1)", Admitted)
+        TestDb.Exec("INSERT INTO ipadvance (ar_slno, ip_no, ar_no, arn_amount, arn_cash, us_code, ard_date) VALUES ('A1', 'IP1', 'AR1', 500, 500, 'ADMN', $1)", Admitted)
+        TestDb.Exec("INSERT INTO deathregmast (dr_slno, pt_no, sa_code, ip_no, ipop) VALUES ('1', 'P1', 'MR', 'IP1', 'I')")
+        Dim admission As New IPAdmissionBLL
+
+        Dim printed As DataTable = admission.PrintAdvance("A1")
+        Assert.Equal("AR1", printed.Rows.Cast(Of DataRow).Single()("AR_NO"))
+        Assert.True(IsDBNull(printed.Rows(0)("BDC_NO")))
+        Assert.Equal("1", admission.GetDeathDetails("P1", "1").Rows.Cast(Of DataRow).Single()("DR_SLNO"))
+    End Sub
+
 End Class
