@@ -130,7 +130,7 @@ Public Class OpRefundDAL
                         ",PATIENT.ptc_loadd1,PATIENT.ptc_loadd2,PATIENT.PTC_LOADD3 ,PATIENT.PTC_LOADD4  ,PATIENT.ptc_mobile "
 
             sql = sql & "from opadvance,patient, salutation,hospital "
-            sql = sql & "where OPADVANCE.PT_NO =PATIENT.PT_NO  and   salutation.sa_code = patient.sa_code and "
+            sql = sql & "where OPADVANCE.PT_NO =PATIENT.PT_NO  and   salutation.sa_code = patient.sa_code and hospital.HO_CODE(+) = OPADVANCE.MH_CODE and "
             sql = sql & " nvl(opadvance.ARC_CANCEL,'N') = 'N'  and OPADVANCE.AR_NO  =?  and OPADVANCE.MH_CODE =? and " & check & " = 'Y' "
             cmd.Parameters.AddWithValue("advno", advno & "")
             cmd.Parameters.AddWithValue("hocode", hocode & "")
