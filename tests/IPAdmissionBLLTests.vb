@@ -46,14 +46,18 @@ Public Class IPAdmissionBLLTests
         TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B1', '101')")
         TestDb.Exec("INSERT INTO roomcategory (rc_code, rcc_desc) VALUES ('RC1', 'DELUXE')")
         TestDb.Exec("INSERT INTO hospital (ho_code, hoc_web_imagepath) VALUES ('01', '/img01'), ('02', '/img02')")
-        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, rc_code, ipc_mhcode, ipd_date) VALUES ('IP1', 'P1', 'D001', 'B1', 'RC1', '01', $1)", Admitted)
-        Dim admission As New IPAdmissionBLL
+        Try
+            TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, rc_code, ipc_mhcode, ipd_date) VALUES ('IP1', 'P1', 'D001', 'B1', 'RC1', '01', $1)", Admitted)
+            Dim admission As New IPAdmissionBLL
 
-        Dim found As DataTable = admission.GetAdmittedPatientDetails("IP1")
-        Assert.Equal(1, found.Rows.Count)
-        Assert.True(IsDBNull(found.Rows(0)("RSC_DESC")))
-        Dim info As DataTable = admission.GetPatientInfo("P1", "01")
-        Assert.Equal("/img01", info.Rows.Cast(Of DataRow).Single()("PATH"))
+            Dim found As DataTable = admission.GetAdmittedPatientDetails("IP1")
+            Assert.Equal(1, found.Rows.Count)
+            Assert.True(IsDBNull(found.Rows(0)("RSC_DESC")))
+            Dim info As DataTable = admission.GetPatientInfo("P1", "01")
+            Assert.Equal("/img01", info.Rows.Cast(Of DataRow).Single()("PATH"))
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '02'")
+        End Try
     End Sub
 
     <Fact>
@@ -394,14 +398,18 @@ Public Class IPAdmissionBLLTests
         TestDb.StartPage()
         TestDb.Empty("disbillmast", "ipadmiss", "hospital", "salutation")
         TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL'), ('02', 'CITY CLINIC')")
-        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
-        TestDb.Exec("INSERT INTO ipadmiss (ip_no, dmc_slno, sa_code) VALUES ('IP1', 'DM1', 'MR')")
-        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dm_no, dmd_date, dmc_cacr, dmn_netamt, dmn_recvd) VALUES ('DM1', 'IP1', 'B7', $1, 'C', 1000, 600)", Admitted)
+        Try
+            TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+            TestDb.Exec("INSERT INTO ipadmiss (ip_no, dmc_slno, sa_code) VALUES ('IP1', 'DM1', 'MR')")
+            TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dm_no, dmd_date, dmc_cacr, dmn_netamt, dmn_recvd) VALUES ('DM1', 'IP1', 'B7', $1, 'C', 1000, 600)", Admitted)
 
-        Dim paid As DataTable = New IPAdmissionBLL().billpaid("B7", Date.Today, "C")
+            Dim paid As DataTable = New IPAdmissionBLL().billpaid("B7", Date.Today, "C")
 
-        Assert.Equal(1, paid.Rows.Count)
-        Assert.Equal(600D, CDec(paid.Rows(0)("DMN_RECVD")))
+            Assert.Equal(1, paid.Rows.Count)
+            Assert.Equal(600D, CDec(paid.Rows(0)("DMN_RECVD")))
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '02'")
+        End Try
     End Sub
 
     <Fact>

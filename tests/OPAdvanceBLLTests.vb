@@ -60,12 +60,16 @@ Public Class OPAdvanceBLLTests
         TestDb.Empty("users", "hospital", "opcounter")
         TestDb.Exec("INSERT INTO users (us_code, usc_alias, usc_name) VALUES ('ADMN', 'ADMIN', 'ADMIN')")
         TestDb.Exec("INSERT INTO hospital (ho_code, currancy, hoc_web_imagepath, hoc_creditcardexpdt) VALUES ('01', 'RUPEES', '/img01', 'Y'), ('02', 'DIRHAMS', '/img02', 'N')")
-        TestDb.Exec("UPDATE opadvance SET us_code = 'ADMN', arn_cash = 100")
-        Dim bll As New OPAdvanceBLL
+        Try
+            TestDb.Exec("UPDATE opadvance SET us_code = 'ADMN', arn_cash = 100")
+            Dim bll As New OPAdvanceBLL
 
-        Assert.Equal("/img01", bll.GetPatientInfo("P0001", "01").Rows.Cast(Of DataRow).Single()("PATH"))
-        Assert.Equal("Rupees", bll.PrintAdvance(Prefix & "000003").Rows.Cast(Of DataRow).Single()("CURRANCY"))
-        Assert.Equal("Y", bll.AdvanceDetails(Prefix & "000003").Rows.Cast(Of DataRow).Single()("HOC_CREDITCARDEXPDT"))
+            Assert.Equal("/img01", bll.GetPatientInfo("P0001", "01").Rows.Cast(Of DataRow).Single()("PATH"))
+            Assert.Equal("Rupees", bll.PrintAdvance(Prefix & "000003").Rows.Cast(Of DataRow).Single()("CURRANCY"))
+            Assert.Equal("Y", bll.AdvanceDetails(Prefix & "000003").Rows.Cast(Of DataRow).Single()("HOC_CREDITCARDEXPDT"))
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '02'")
+        End Try
     End Sub
 
 End Class
