@@ -204,7 +204,7 @@ Partial Public Class FAInterfaceDAL
                     _str &= " WHERE PD_CODE  =? "
                     _str &= " AND DP_CODE    =? "
                     _str &= " AND MH_CODE    =? "
-                    _str &= " AND MODULES_CODE    =? "
+                    _str &= " AND MODULES_CODE    =NVL(?,'OPP') "
                     oCommand.CommandText = _str
                     oCommand.Parameters.Clear()
                     oCommand.Parameters.AddWithValue("?", SqlAccountValue(.AccountCode1))
