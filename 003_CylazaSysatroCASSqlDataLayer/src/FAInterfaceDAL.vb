@@ -165,7 +165,7 @@ Partial Public Class FAInterfaceDAL
 
             cmdMaster.Connection = cnMaster
             ' Each UNION branch fills only its own columns and leaves the other side's as
-            ' null. Grouping by category and hospital with Min then folds an IP row and an OP
+            ' null. Grouping by category with Min then folds an IP row and an OP
             ' row into one. Example: the IP branch gives ipcode 'X' and opcode null, and the
             ' OP branch gives ipcode null and opcode 'Y', so the grouped row holds 'X' and
             ' 'Y'. MH_CODE is taken with Min as well, so a branch with no mark row for the

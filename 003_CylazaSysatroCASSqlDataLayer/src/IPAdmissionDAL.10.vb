@@ -367,7 +367,7 @@ Partial Public Class IPAdmissionDAL
             Return dtrv
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' Unlike the other lookups here, a failure is logged and then rethrown, so callers get
+            ' Like checkAdmissionAdvance, and unlike the other lookups here, a failure is logged and rethrown, so callers get
             ' an exception rather than Nothing.
             Throw New Exception("Failed to IPAdmissionDAL GetDatatableForPackage.", ex)
         Finally

@@ -435,8 +435,8 @@ Partial Public Class IPDischargeDAL
                 End Using
                 If dsUserdata.Rows.Count > 0 Then
                     If dsUserdata.Rows(0)("USER_OPEN") <> "X" Then
-                        ' Returns before Commit. Only the select has run in this transaction,
-                        ' and the connection is disposed in Finally.
+                        ' Returns before Commit. Only the table lock and the select have run in this
+                        ' transaction; disposing the connection in Finally rolls back and frees the lock.
                         Return dsUserdata
                     Else
                         strSql = "UPDATE " & sClinicalUser & "DISCHARGEUSER SET USER_OPEN=? " _

@@ -994,8 +994,6 @@ Public Class IPIssuetoPatientsDAL
                     ' 1000.
                     billamt = (bdAmt + bmDisAmt)
 
-                    ' Amounts are written as quoted literals and converted to numbers by Oracle.
-                    ' Only the key columns at the end are bound.
                     cmdText = "SELECT NVL(BMN_CREDIT,0) As BMN_CREDIT,IP_NO FROM PBILLMAST WHERE BMC_SLNO=? AND BM_NO=? "
                     cmd.CommandText = cmdText
                     SetParameters(cmd, _BmcSlno, BmNo)
@@ -1004,6 +1002,8 @@ Public Class IPIssuetoPatientsDAL
                         dtcredit.Load(dtrReader3)
                     End Using
 
+                    ' Amounts are written as quoted literals and converted to numbers by Oracle.
+                    ' Only the key columns at the end are bound.
                     cmdText = "Update Pbillmast Set Bmn_Gramt = '" & billamt & "',"
                     cmdText += "Bmn_Disamt = '" & bmDisAmt & "',"
                     cmdText += "Bmn_Netamt = '" & bdAmt & "',"

@@ -154,7 +154,6 @@ Partial Public Class IPPrescriptionDAL
         Dim dt As New DataTable
         Dim dt2 As New DataTable
         Dim oClass As New ClassDbFunctions
-        Dim ndate As Date
         Dim tmpAutoTimechange As String = ""
         Dim strQuery As String = ""
         Dim dtaddValue As String = ""
