@@ -148,7 +148,7 @@ Partial Public Class IndentDAL
 
                 _Query = _Query & "       INITCAP (outlet.ouc_desc) outlet  "
                 'Add KIT_NAME for OSM dll left impact,  For CSSD dll outlet is empty
-                _Query = _Query & "  , (select distinct( MEDDESC.ITC_DESC )  "
+                _Query = _Query & "  , (select max( MEDDESC.ITC_DESC )  "
                 _Query = _Query & "  from DEPTISSUEDETL, meddesc "
                 _Query = _Query & "  where DEPTISSUEDETL.IMC_SLNO = DEPTISSUEMAST.IMC_SLNO "
                 _Query = _Query & "  And MEDDESC.ITC_CSSDITEM = 'Y' "
@@ -429,6 +429,7 @@ Partial Public Class IndentDAL
             _Query += "         Meddesc.It_Code, "
             _Query += "         Meddesc.Itc_Desc, "
             _Query += "         Meddesc.Mc_Code "
+            _Query += "    FROM (SELECT * FROM (SELECT Meddesc.Itc_Alias, Meddesc.It_Code, Meddesc.Itc_Desc, Meddesc.Mc_Code "
             _Query += "    FROM Meddesc, Phamedstock "
             _Query += "   WHERE     Phamedstock.It_Code = Meddesc.It_Code "
             _Query += "         AND Meddesc.Itc_Status = 'Y' "
@@ -442,11 +443,11 @@ Partial Public Class IndentDAL
                 _Query = _Query & "   and   meddesc.mc_code = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", Mccode)
             End If
-            _Query += " and  ROWNUM <= 50 "
             _Query += "GROUP BY Meddesc.Itc_Alias, "
             _Query += "         Meddesc.It_Code, "
             _Query += "         Meddesc.Itc_Desc, "
             _Query += "         Meddesc.Mc_Code "
+            _Query += "ORDER BY Itc_Desc) WHERE ROWNUM <= 50) Meddesc "
             _Query += "ORDER BY Itc_Desc "
 
             _OleDbCommand.CommandText = _Query
