@@ -80,7 +80,7 @@ Partial Public Class IndentDAL
                                     " AND MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE " & _
                                     " AND STRMEDDETL.IT_CODE=PHAMEDDETL.IT_CODE(+) and nvl(INTENTAUTH.IAC_STATUS,'N') In ('N','A','P') " + Condition + _
                                     " AND STRMEDMAST.SRC_SLNO = strmeddetl.src_slno Group " & _
-                                    " By  nvl(ITC_ASSESTITEM,'N')ITC_ASSESTITEM, STRMEDDETL.Srn_order,MEDDESC.ITC_ALIAS, INTENTAUTH.SRC_SLNO,STRMEDDETL.SR_NO,MEDCATEGORY.MCC_DESC,STRMEDDETL.IT_CODE,MEDDESC.ITC_DESC," & _
+                                    " By  nvl(ITC_ASSESTITEM,'N'), STRMEDDETL.Srn_order,MEDDESC.ITC_ALIAS, INTENTAUTH.SRC_SLNO,STRMEDDETL.SR_NO,MEDCATEGORY.MCC_DESC,STRMEDDETL.IT_CODE,MEDDESC.ITC_DESC," & _
                                     " STRMEDDETL.SRN_QOH,STRMEDDETL.SRN_QTY,STRMEDDETL.SRD_DEPAUTH, PHAMEDDETL.ITN_QOH, uom.UNC_ALIAS,STRMEDDETL.SRN_REMARK ,  STRMEDDETL.SRD_GENAUTH," & _
                                     "    STRMEDMAST.SRC_CANCEL " & _
                                     " order by  STRMEDDETL.Srn_order"
