@@ -296,7 +296,7 @@ Partial Public Class IndentDAL
             sSqlStmt &= "AND NVL(PRODESCRIPTION.PDC_STATUS,'N')='Y' "
             sSqlStmt &= "AND PCC_TYPE IN ('L','R') "
             If sWord.Trim.Length > 0 Then
-                sSqlStmt &= " AND (UPPER(PRODESCRIPTION.PD_CODE) LIKE '%" & sWord.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_ALIAS) LIKE '%" & sWord.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_DESC) LIKE '%" & sWord.Replace("'", "''") & "%') "
+                sSqlStmt &= " AND (UPPER(PRODESCRIPTION.PD_CODE) LIKE '%" & sWord.ToUpper.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_ALIAS) LIKE '%" & sWord.ToUpper.Replace("'", "''") & "%' OR UPPER(PRODESCRIPTION.PDC_DESC) LIKE '%" & sWord.ToUpper.Replace("'", "''") & "%') "
             End If
             If Code.Trim.Length > 0 Then
                 sSqlStmt &= " AND PRODESCRIPTION.PD_CODE='" & Code.Replace("'", "''") & "'"
