@@ -441,9 +441,9 @@ Partial Public Class IndentDAL
                 sSql += "         AND ( UPPER(OUTLET.OU_CODE) LIKE '%' || ? || '%' OR UPPER(OUTLET.OUC_ALIAS) LIKE '%' || ? || '%' OR UPPER(OUTLET.OUC_DESC) LIKE '%' || ? || '%') "
                 ' Each "?" is a separate positional slot, so sWord is bound once for each of
                 ' the three LIKE tests.
-                Cmd.Parameters.AddWithValue("?", sWord)
-                Cmd.Parameters.AddWithValue("?", sWord)
-                Cmd.Parameters.AddWithValue("?", sWord)
+                Cmd.Parameters.AddWithValue("?", sWord.ToUpper)
+                Cmd.Parameters.AddWithValue("?", sWord.ToUpper)
+                Cmd.Parameters.AddWithValue("?", sWord.ToUpper)
             End If
 
             sSql += "ORDER BY  OUTLET.OUC_DESC  "
