@@ -478,7 +478,7 @@ Partial Public Class IndentDAL
             StrHfil = StrHfil & "   FROM sismeddetl "
             StrHfil = StrHfil & "   WHERE     NVL (sic_cancel, 'N') = 'N' "
             StrHfil = StrHfil & " AND   nvl(SIC_MARK,'N') = 'N' "
-            StrHfil = StrHfil & " AND OU_CODE = '" & HttpContext.Current.Session("IndentOutletcode") & " ') "
+            StrHfil = StrHfil & " AND OU_CODE = '" & HttpContext.Current.Session("IndentOutletcode") & "') "
 
             olecmdsearch.CommandText = StrHfil
             Using dt_reader As OleDbDataReader = olecmdsearch.ExecuteReader
