@@ -150,7 +150,7 @@ Partial Public Class IndentDAL
 
             ' Batches with neither whole nor loose quantity are left out.
             sFilterQuery &= "AND (NVL(PHAMEDSTOCK.ITN_QTY,0)>0 OR NVL(PHAMEDSTOCK.ITN_LOOSE,0)>0)  "
-            sFilterQuery &= "ORDER BY ITD_EXPDATE   "
+            sFilterQuery &= "ORDER BY PHAMEDSTOCK.ITD_EXPDATE   "
             DaCmd.CommandText = sFilterQuery
             Using DaRdr As OleDb.OleDbDataReader = DaCmd.ExecuteReader()
                 ReAgConspTbl.Load(DaRdr)
@@ -193,10 +193,9 @@ Partial Public Class IndentDAL
                 sCheckCentralHospital = "SELECT NVL(TO_CHAR(MHD_INDAUTOCONSDATE,'dd/MM/yyyy'),'NODATA') MHD_INDAUTOCONSDATE from MULTIHOSPITAL where MHC_STATUS='Y' and MH_CODE=?"
                 DaCmd.CommandText = sCheckCentralHospital
                 DaCmd.Parameters.AddWithValue("?", MH_Code.Trim())
-
+                ConspDate = DaCmd.ExecuteScalar()
             End If
 
-            ConspDate = DaCmd.ExecuteScalar()
             DaCon.Close()
             Return ConspDate
         Catch ex As Exception
