@@ -53,7 +53,7 @@ Partial Public Class IndentDAL
                 strSQL = strSQL & " AND UPPER(PSTPARAM.PSC_DESC) LIKE  ? "
                 ' Matching ignores case and can hit anywhere in the description: "ward" becomes
                 ' "%WARD%".
-                cmd.Parameters.AddWithValue("PSC_DESC", "%" & storeWord.ToUpper() & "%")
+                cmd.Parameters.AddWithValue("PSC_DESC", "%" & storeWord.Trim().ToUpper() & "%")
             End If
             strSQL = strSQL & " order by PSTPARAM.PSC_DESC"
             cmd.CommandText = strSQL
@@ -87,7 +87,7 @@ Partial Public Class IndentDAL
             con.ConnectionString = setting.GetConnectionString()
             Con.Open()
             cmd.Connection = Con
-            strSQL = " SELECT NVL(PSTMEDDETL.ITN_QOH,0) FROM PSTMEDDETL WHERE IT_CODE=MEDDESC.IT_CODE AND ST_CODE =?  "
+            strSQL = " SELECT NVL(PSTMEDDETL.ITN_QOH,0) FROM PSTMEDDETL,MEDDESC WHERE PSTMEDDETL.IT_CODE=MEDDESC.IT_CODE AND PSTMEDDETL.ST_CODE =?  "
             cmd.Parameters.AddWithValue("ST_CODE", If(storeCode, String.Empty))
             ' For a central hospital the stock is also limited to the session's HoCode. A missing
             ' HoCode throws, and the method returns Nothing.
@@ -313,9 +313,9 @@ Partial Public Class IndentDAL
             Return True
         Catch ex As Exception
             setting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' Any failure, including an unparsable ReqQty, returns False, which callers cannot
-            ' tell apart from an order that fits.
-            Return False
+            ' Any failure, including an unparsable ReqQty, returns True, so the order is not
+            ' treated as fitting under the maximum.
+            Return True
         Finally
             cmd.Dispose()
             con.Dispose()
