@@ -89,9 +89,9 @@ Partial Public Class IndentDAL
             sSqlString = sSqlString & "  UNION ALL"
             sSqlString = sSqlString & "  SELECT IT_CODE,    ITC_DOCNO,    ITC_DOCTYPE,    ITD_DOCDT,    ITC_SLNO,    ITC_BATCHNO,    ITD_EXPDATE,"
             sSqlString = sSqlString & "  PSC_STCODE,    SU_CODE,    ITC_PURTYPE,    ITN_PRATE,    ITC_MRPTYPE,    ITN_MRP,    ITN_STRIP,"
-            ' PHAMEDSTOP has no original MRP column in this union, so 0 fills the slot to keep the
-            ' five branches column-compatible.
-            sSqlString = sSqlString & "  ITN_PACK,    TX_CODE,    0"
+            ' PHAMEDSTOP supplies its own original MRP column, which keeps the branches
+            ' column-compatible.
+            sSqlString = sSqlString & "  ITN_PACK,    TX_CODE,    ITN_ORIGINALMRP"
             ' This branch has no date filter, so PHAMEDSTOP rows are included no matter how old
             ' they are.
             sSqlString = sSqlString & "  FROM PHAMEDSTOP"
@@ -235,9 +235,9 @@ Partial Public Class IndentDAL
             oCommand.Parameters.AddWithValue("?", If(OuCode, ""))
             sSqlString = sSqlString & "  ( SELECT NVL(SUM(PHAMEDSTOP.ITN_LOOSE),0) FROM PHAMEDSTOP WHERE PHAMEDSTOP.IT_CODE=MEDDESC.IT_CODE AND PHAMEDSTOP.OU_CODE=? ) StockLooseQty,  "
             oCommand.Parameters.AddWithValue("?", If(OuCode, ""))
-            ' This subquery is not tied to the item, so every row carries the same total for the
-            ' whole store. For example, rows of 10 x 2.5 and 4 x 5 give 45 on each row.
-            sSqlString = sSqlString & "  ( SELECT NVL(SUM(PHAMEDSTOP.ITN_QTY*PHAMEDSTOP.ITN_PRATE),0) FROM PHAMEDSTOP WHERE PHAMEDSTOP.OU_CODE=? ) StockValue,  "
+            ' This subquery sums the stock value of the row's item in the store. For example,
+            ' rows of 10 x 2.5 and 4 x 5 for the item give 45.
+            sSqlString = sSqlString & "  ( SELECT NVL(SUM(PHAMEDSTOP.ITN_QTY*PHAMEDSTOP.ITN_PRATE),0) FROM PHAMEDSTOP WHERE PHAMEDSTOP.IT_CODE=MEDDESC.IT_CODE AND PHAMEDSTOP.OU_CODE=? ) StockValue,  "
             oCommand.Parameters.AddWithValue("?", If(OuCode, ""))
             sSqlString = sSqlString & "  DECODE(NVL(MEDDESC.ITN_STRIP,1),0,1,NVL(MEDDESC.ITN_STRIP,1)) ITN_STRIP, "
             sSqlString = sSqlString & "  DECODE(NVL(MEDDESC.ITN_PACK,1),0,1,NVL(MEDDESC.ITN_PACK,1)) ITN_PACK, "
