@@ -27,9 +27,9 @@ Partial Public Class IndentDAL
         cmd.Transaction = trans
 
         Dim outletname As Object
-        outletname = GetOutlets(Web.HttpContext.Current.Session("IndentOutletCode"))(0)("OUC_DESC")
 
         Try
+            outletname = GetOutlets(Web.HttpContext.Current.Session("IndentOutletCode"))(0)("OUC_DESC")
 
             For Each OpeningStock In OpeningStockList
                 With OpeningStock
@@ -219,9 +219,9 @@ Partial Public Class IndentDAL
             strsql &= "             SYSDATE, "
             strsql &= "             '', "
             strsql &= "             'OPENING STOCK', "
-            strsql &= "             'OPENING STOCK ENTERED OUTLET:  " & outletname & " ', "
+            strsql &= "             'OPENING STOCK ENTERED OUTLET:  " & Replace(outletname & "", "'", "''") & " ', "
             strsql &= "             'M', "
-            strsql &= "             'OPENING STOCK ENTEREDOUTLET:  " & outletname & " ', "
+            strsql &= "             'OPENING STOCK ENTEREDOUTLET:  " & Replace(outletname & "", "'", "''") & " ', "
             strsql &= "             '', "
             strsql &= "             '" & Web.HttpContext.Current.Session("UserCode") & "', "
             strsql &= "             '', "
