@@ -33,9 +33,9 @@ Partial Public Class IndentDAL
                 sBuilder += " SELECT MULTIHOSPITAL.MH_CODE,UPPER(MULTIHOSPITAL.MHC_DESC) MHC_DESC,MHC_ALIAS,NVL(MULTIHOSPITAL.MHC_CENTRALSTORECLINIC,'N')  MHC_CENTRALSTORECLINIC FROM MULTIHOSPITAL WHERE MULTIHOSPITAL.MHC_STATUS='Y'  "
                 If (sWord.Trim.Length > 0) Then
                     sBuilder &= " AND (UPPER(MULTIHOSPITAL.MH_CODE) LIKE '%' || ? || '%' OR UPPER(MULTIHOSPITAL.MHC_ALIAS) LIKE '%' || ? || '%' OR UPPER(MULTIHOSPITAL.MHC_DESC) LIKE '%' || ? || '%') "
-                    oCommand.Parameters.AddWithValue("?", sWord)
-                    oCommand.Parameters.AddWithValue("?", sWord)
-                    oCommand.Parameters.AddWithValue("?", sWord)
+                    oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
+                    oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
+                    oCommand.Parameters.AddWithValue("?", sWord.ToUpper)
                 End If
                 If CurMhCode.Trim.Length > 0 Then
                     sBuilder += " AND UPPER(MULTIHOSPITAL.MH_CODE) NOT IN (?) "
