@@ -32,6 +32,8 @@ Partial Public Class IndentDAL
                 dtStatus.Load(dr)
             End Using
 
+            ' A consumption with no detail lines is compared by the master's own date below.
+            Dim masterDate As Object = dtStatus.Rows(0)("reqDate")
             If dtStatus.Rows(0)("STATUS") <> "N" Then
                 Return "CANCELD"
             Else
@@ -52,7 +54,7 @@ Partial Public Class IndentDAL
             Using dr As OleDbDataReader = oOleCommand.ExecuteReader
                 dtStatus.Load(dr)
             End Using
-            If dtStatus.Rows(0)("Dcc_Mark") = "Y" Then
+            If Convert.ToString(dtStatus.Rows(0)("Dcc_Mark")) = "Y" Then
                 Return "MARK"
             End If
 
@@ -69,7 +71,7 @@ Partial Public Class IndentDAL
 
             If dtOpendate.Rows.Count > 0 Then
                 If IsDBNull(dtOpendate.Rows(0)("PROCESSDATE")) = False Then
-                    If dtOpendate.Rows(0)("PROCESSDATE") < dtStatus.Rows(0)("reqDate") Then
+                    If dtOpendate.Rows(0)("PROCESSDATE") < If(IsDBNull(dtStatus.Rows(0)("reqDate")), masterDate, dtStatus.Rows(0)("reqDate")) Then
                         Return "DO"
                     Else
                         Return "CANNOT"
@@ -217,9 +219,9 @@ Partial Public Class IndentDAL
                 sSql = sSql + " FROM MULTIHOSPITAL WHERE MHC_STATUS='Y'  "
                 If sWord.Trim.Length > 0 Then
                     sSql = sSql + " AND (UPPER(MH_CODE) LIKE '%' || ? || '%' OR UPPER(MHC_ALIAS) LIKE '%' || ? || '%' OR UPPER(MHC_DESC) LIKE '%' || ? || '%') "
-                    oOleCommand.Parameters.AddWithValue("@Word1", sWord)
-                    oOleCommand.Parameters.AddWithValue("@Word2", sWord)
-                    oOleCommand.Parameters.AddWithValue("@Word3", sWord)
+                    oOleCommand.Parameters.AddWithValue("@Word1", sWord.ToUpper())
+                    oOleCommand.Parameters.AddWithValue("@Word2", sWord.ToUpper())
+                    oOleCommand.Parameters.AddWithValue("@Word3", sWord.ToUpper())
                 End If
                 If sMHCode.Trim.Length > 0 Then
                     sSql = sSql + " AND UPPER(MH_CODE)=? "
@@ -231,10 +233,12 @@ Partial Public Class IndentDAL
                 sSql = sSql + "ORDER BY MHC_DESC "
             End If
 
-            oOleCommand.CommandText = sSql
-            Using dr As OleDbDataReader = oOleCommand.ExecuteReader
-                dtTable.Load(dr)
-            End Using
+            If sSql.Length > 0 Then
+                oOleCommand.CommandText = sSql
+                Using dr As OleDbDataReader = oOleCommand.ExecuteReader
+                    dtTable.Load(dr)
+                End Using
+            End If
             oOledbConnection.Close()
             Return dtTable
         Catch ex As Exception
