@@ -152,10 +152,10 @@ Partial Public Class IndentDAL
                     ' approvals, 1 general rejection and 2 department rejections, Authrised is 5,
                     ' which equals DocCount.
                     Authrised = CInt(Val(dtDetl(0).Item("G_APPR")) + Val(dtDetl(0).Item("G_REJE")) + Val(dtDetl(0).Item("D_REJE")))
-                    ' AllAuth counts only rejections at the current level. The requisition is
-                    ' marked rejected only when that count equals DocCount. Department-rejected
-                    ' lines add to Authrised but not to AllAuth.
-                    AllAuth = CInt(Val(dtDetl(0).Item("G_REJE")))
+                    ' AllAuth counts general rejections plus lines already rejected by the
+                    ' department. The requisition is marked rejected only when that count equals
+                    ' DocCount. Department-rejected lines add to both Authrised and AllAuth.
+                    AllAuth = CInt(Val(dtDetl(0).Item("G_REJE")) + Val(dtDetl(0).Item("D_REJE")))
                 End If
                 If SrcType = "D" Then
                     Authrised = CInt(Val(dtDetl(0).Item("D_APPR")) + Val(dtDetl(0).Item("D_REJE")))
