@@ -223,7 +223,6 @@ Cont:
                 If sFilter.Length = 0 Then
                     sSQL = sSQL & " AND STATUS='Y' "
                     sSQL = sSQL & " AND USC_STATUS='Y' "
-                    sSQL = sSQL & " AND ROWNUM <= 50 "
                     sSQL = sSQL & " AND ( UPPER(USERS.USC_NAME) LIKE '%" & Replace(Sword.ToUpper, "'", "''") & "%' OR UPPER(USERS.USC_ALIAS) LIKE '%" & Replace(Sword.ToUpper, "'", "''") & "%' ) "
                 Else
                     sSQL = sSQL & sFilter
@@ -238,7 +237,6 @@ Cont:
 
                 If sFilter.Length = 0 Then
                     sSQL = sSQL & " AND USC_STATUS='Y' "
-                    sSQL = sSQL & " AND ROWNUM <= 50 "
                     sSQL = sSQL & " AND ( UPPER(USERS.USC_NAME) LIKE '%" & Replace(Sword.ToUpper, "'", "''") & "%' OR UPPER(USERS.USC_ALIAS) LIKE '%" & Replace(Sword.ToUpper, "'", "''") & "%' ) "
                 Else
                     sSQL = sSQL & sFilter
@@ -252,6 +250,11 @@ Cont:
                 dt.Load(dr)
             End Using
             connection.Close()
+            If sFilter.Length = 0 Then
+                While dt.Rows.Count > 50
+                    dt.Rows.RemoveAt(dt.Rows.Count - 1)
+                End While
+            End If
 
             Return dt
         Catch ex As Exception
