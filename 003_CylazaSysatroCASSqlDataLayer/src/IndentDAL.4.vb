@@ -383,6 +383,7 @@ Partial Public Class IndentDAL
             OutTxt = sOutCodes.Split(","c)
             rstxt = Rights.Split(","c)
             For i = 0 To UBound(OutTxt)
+                If OutTxt(i).Trim().Length = 0 Then Continue For
                 If CModule = "PS" Then
 
                     sQuery = " INSERT INTO ASSIGN_OUTLET (US_CODE, ouc_stcode,OU_ADD,OUC_CMODULE)  "
