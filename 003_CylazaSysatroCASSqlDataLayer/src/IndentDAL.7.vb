@@ -113,37 +113,40 @@ Partial Public Class IndentDAL
             sqlQuery = sqlQuery + " AND STORERETMAST.OU_CODE=OUTLET.OU_CODE "
             sqlQuery = sqlQuery + " AND STORERETMAST.US_CODE=USERS.US_CODE "
 
-            If _storeRetDto.outletCode.Trim().Length > 0 Then
-                sqlQuery = sqlQuery + " AND STORERETMAST.OU_CODE = ? "
-                _Command.Parameters.AddWithValue("OU_CODE", _storeRetDto.outletCode.Trim())
-            End If
-            If _storeRetDto.StoreCode.Trim().Length > 0 Then
-                sqlQuery = sqlQuery + " AND STORERETMAST.ST_CODE = ?  "
-                _Command.Parameters.AddWithValue("ST_CODE", _storeRetDto.StoreCode.Trim())
-            End If
-            If _storeRetDto.StoreRetSmNo.Trim().Length > 0 Then
-                sqlQuery = sqlQuery + " AND STORERETMAST.SM_NO = ?  "
-                _Command.Parameters.AddWithValue("SM_NO", _storeRetDto.StoreRetSmNo.Trim())
-            End If
-            If _storeRetDto.StoreRetUser.Trim().Length > 0 Then
-                ' Both sides are upper-cased, so this match ignores case.
-                sqlQuery = sqlQuery + " AND UPPER(STORERETMAST.SMC_RETURBY) = ?  "
-                _Command.Parameters.AddWithValue("SMC_RETURBY", _storeRetDto.StoreRetUser.Trim().ToUpper())
-            End If
-            If _storeRetDto.StoreRetFinYear.Trim().Length > 0 Then
-                sqlQuery = sqlQuery + " AND STORERETMAST.SMC_FINYEAR=?"
-                _Command.Parameters.AddWithValue("SMC_FINYEAR", _storeRetDto.StoreRetFinYear.Trim())
-            End If
-            If _storeRetDto.StoreRetSlno.Trim().Length > 0 Then
-                ' StoreRetSlno matches any SM_NO containing it. This is a substring match, unlike
-                ' the exact SM_NO filter above.
-                sqlQuery = sqlQuery + " AND STORERETMAST.SM_NO like '%' || ? || '%'"
-                _Command.Parameters.AddWithValue("SM_NO_LIKE", _storeRetDto.StoreRetSlno.Trim())
-            End If
+            ' With no DTO given, none of the DTO filters below are applied.
+            If _storeRetDto IsNot Nothing Then
+                If _storeRetDto.outletCode.Trim().Length > 0 Then
+                    sqlQuery = sqlQuery + " AND STORERETMAST.OU_CODE = ? "
+                    _Command.Parameters.AddWithValue("OU_CODE", _storeRetDto.outletCode.Trim())
+                End If
+                If _storeRetDto.StoreCode.Trim().Length > 0 Then
+                    sqlQuery = sqlQuery + " AND STORERETMAST.ST_CODE = ?  "
+                    _Command.Parameters.AddWithValue("ST_CODE", _storeRetDto.StoreCode.Trim())
+                End If
+                If _storeRetDto.StoreRetSmNo.Trim().Length > 0 Then
+                    sqlQuery = sqlQuery + " AND STORERETMAST.SM_NO = ?  "
+                    _Command.Parameters.AddWithValue("SM_NO", _storeRetDto.StoreRetSmNo.Trim())
+                End If
+                If _storeRetDto.StoreRetUser.Trim().Length > 0 Then
+                    ' Both sides are upper-cased, so this match ignores case.
+                    sqlQuery = sqlQuery + " AND UPPER(STORERETMAST.SMC_RETURBY) = ?  "
+                    _Command.Parameters.AddWithValue("SMC_RETURBY", _storeRetDto.StoreRetUser.Trim().ToUpper())
+                End If
+                If _storeRetDto.StoreRetFinYear.Trim().Length > 0 Then
+                    sqlQuery = sqlQuery + " AND STORERETMAST.SMC_FINYEAR=?"
+                    _Command.Parameters.AddWithValue("SMC_FINYEAR", _storeRetDto.StoreRetFinYear.Trim())
+                End If
+                If _storeRetDto.StoreRetSlno.Trim().Length > 0 Then
+                    ' StoreRetSlno matches any SM_NO containing it. This is a substring match, unlike
+                    ' the exact SM_NO filter above.
+                    sqlQuery = sqlQuery + " AND STORERETMAST.SM_NO like '%' || ? || '%'"
+                    _Command.Parameters.AddWithValue("SM_NO_LIKE", _storeRetDto.StoreRetSlno.Trim())
+                End If
 
-            If _storeRetDto.StoreRetSmcSlno.Trim().Length > 0 Then
-                sqlQuery = sqlQuery + " AND STORERETMAST.SMC_SLNO = ?"
-                _Command.Parameters.AddWithValue("SMC_SLNO", _storeRetDto.StoreRetSmcSlno.Trim())
+                If _storeRetDto.StoreRetSmcSlno.Trim().Length > 0 Then
+                    sqlQuery = sqlQuery + " AND STORERETMAST.SMC_SLNO = ?"
+                    _Command.Parameters.AddWithValue("SMC_SLNO", _storeRetDto.StoreRetSmcSlno.Trim())
+                End If
             End If
 
 
@@ -154,8 +157,9 @@ Partial Public Class IndentDAL
             End If
 
             ' When frmPrint is set, the range covers whole days from 00:00:00 on the from date
-            ' through 23:59:59 on the to date. Without frmPrint, the list has no date limit.
-            If frmPrint Then
+            ' through 23:59:59 on the to date. Without frmPrint or a DTO, the list has no date
+            ' limit.
+            If frmPrint AndAlso _storeRetDto IsNot Nothing Then
                 sqlQuery = sqlQuery + " AND STORERETMAST.SMD_DATE >= TO_DATE ('" + _storeRetDto.StoreRetFromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                 sqlQuery = sqlQuery + " AND STORERETMAST.SMD_DATE <= TO_DATE ('" + _storeRetDto.StoreRetToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
