@@ -20,6 +20,7 @@ Partial Public Class IndentDAL
         Dim MedCatDetl As String
         dataTable = New DataTable
         Try
+            MedCatDetl = "NULL"
             If _ReorderDto.ReorderMedCat.Count > 0 Then
                 ' Only the first entry is checked for ALL. When it matches, every category in
                 ' MEDCATEGORY is used through a subquery and any other entries are ignored.
@@ -150,6 +151,7 @@ Partial Public Class IndentDAL
         Dim MedCatDetl As String
         dataTable = New DataTable
         Try
+            MedCatDetl = "NULL"
             If _ReorderDto.ReorderMedCat.Count > 0 Then
                 If _ReorderDto.ReorderMedCat(0) = "ALL" Then
                     MedCatDetl = "SELECT MC_CODE FROM MEDCATEGORY"
@@ -186,7 +188,7 @@ Partial Public Class IndentDAL
             CommandText = CommandText & "         SUM (PHAMEDDETL.ITN_REMINLVL) MINROL, "
             CommandText = CommandText & "         SUM (PHAMEDDETL.ITN_REMAXLVL) MAXROL, "
             CommandText = CommandText & "         SUM (PHAMEDDETL.ITN_REMEDLVL) MEDROL "
-            CommandText = CommandText & "    FROM (  SELECT MEDDESC.ITC_DESC, "
+            CommandText = CommandText & "    FROM (SELECT IT_CODE, SUM (QTY) QTY FROM (  SELECT MEDDESC.ITC_DESC, "
             ' A null or zero pack size becomes 1, and so does a null or zero strip size.
             CommandText = CommandText & "                   DECODE(NVL(MEDDESC.ITN_PACK,1),0,1,NVL(MEDDESC.ITN_PACK,1)) ITN_PACK, "
             CommandText = CommandText & "                   DECODE(NVL(MEDDESC.ITN_STRIP,1),0,1,NVL(MEDDESC.ITN_STRIP,1)) ITN_STRIP, "
@@ -248,7 +250,7 @@ Partial Public Class IndentDAL
             CommandText = CommandText & "          GROUP BY MEDDESC.ITC_DESC, "
             CommandText = CommandText & "                   MEDDESC.ITN_PACK, "
             CommandText = CommandText & "                   MEDDESC.ITN_STRIP, "
-            CommandText = CommandText & "                   deptconsumptiondetl.IT_CODE) SUBTABLE, "
+            CommandText = CommandText & "                   deptconsumptiondetl.IT_CODE) GROUP BY IT_CODE) SUBTABLE, "
             CommandText = CommandText & "         PHAMEDDETL, "
             CommandText = CommandText & "         MEDDESC, "
             CommandText = CommandText & "         MEDCATEGORY "
