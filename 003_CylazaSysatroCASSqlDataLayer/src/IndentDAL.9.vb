@@ -540,7 +540,7 @@ Partial Public Class IndentDAL
                 " AND pharmacy.ou_code = PHAMEDDETL.ou_code " & _
                 "  AND STRMEDDETL.SRC_SLNO =? " & _
                 " and (Nvl(STRMEDDETL.SRD_DEPAUTH,'N') Not In( 'Y','R'))  " & _
-                " and strmedmast.ph_code = pharmacy.ph_code  " & _
+                " and strmedmast.src_phacode = pharmacy.ph_code  " & _
                 " order by STRMEDDETL.Srn_order "
                 ' The pharmacy text has the ph_code marker before the SRC_SLNO marker, so this
                 ' order is the reverse of the store branch. Swapping these two lines binds the
