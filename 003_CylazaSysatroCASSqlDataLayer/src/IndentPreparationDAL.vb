@@ -233,18 +233,18 @@ Public Class IndentPreparationDAL
             sSQL = sSQL + "         AND MEDDESC.UN_CODE = UOM.UN_CODE "
             sSQL = sSQL + "         AND (MEDCATEGORY.MC_CODE = MEDDESC.MC_CODE) "
             sSQL = sSQL + "         AND (MEDDESC.IT_CODE = PSTMEDDETL.IT_CODE(+)) "
-            sSQL = sSQL + "         AND ( (MEDDESC.ITC_STATUS = 'Y') AND (MEDCATEGORY.MCC_STOCKABLE = 'Y')) "
+            sSQL = sSQL + "         AND (MEDDESC.ITC_STATUS = 'Y') "
             sSQL = sSQL + "         and MEDDESC.MF_CODE=MEDMANUF.MF_CODE(+) "
             sSQL = sSQL + "         AND pstmeddetl.st_code(+) = '" + SqlText(stcode.Trim()) + "' "
             sSQL = sSQL + "         AND MEDDESC.it_code IN (SELECT medstore.it_code "
             sSQL = sSQL + "                                   FROM medstore "
             sSQL = sSQL + "                                  WHERE medstore.st_code = '" & SqlText(stcode.Trim()) & "')  "
-            If dt1.Rows(0).Item("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
+            If dt1.Rows.Count > 0 AndAlso dt1.Rows(0).Item("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
                 sSQL = sSQL + " and MEDDESC.MF_CODE IN (SELECT MF_CODE FROM SUPDETL WHERE SU_CODE = '" & SqlText(Trim(SuCode)) & "') "
-            ElseIf dt1.Rows(0).Item("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
+            ElseIf dt1.Rows.Count > 0 AndAlso dt1.Rows(0).Item("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
                 sSQL = sSQL + " and MEDDESC.IT_CODE IN (SELECT IT_CODE FROM ITEMSUPPLIER WHERE SU_CODE = '" & SqlText(Trim(SuCode)) & "') "
             End If
-            If dt1.Rows(0).Item("PSC_GRNNONSTOCKABLE") = "N" Then
+            If dt1.Rows.Count = 0 OrElse dt1.Rows(0).Item("PSC_GRNNONSTOCKABLE") = "N" Then
 
                 sSQL = sSQL + " AND (MEDCATEGORY.MCC_STOCKABLE = 'Y') "
 
@@ -697,6 +697,8 @@ Public Class IndentPreparationDAL
                         sSQL += " (Sum(Srn_Qty) - Poqty - Itn_Qoh) Quantity "
                     End If
                 End If
+            Else
+                sSQL = sSQL.TrimEnd().TrimEnd(","c) & " "
             End If
             sSQL += " From ( Select It_Code Itemcode,Itn_Strip,Loc_Stock,Store_Stk,Srn_Qty,Itn_Qoh,"
             sSQL += "  Itc_Desc Item, "
@@ -940,12 +942,14 @@ Public Class IndentPreparationDAL
                     SqlString = SqlString & "       AND NVL (indentmast.inc_cancel, 'N') = 'N' "
 
                     cmd.CommandText = SqlString
+                    dt.Clear()
                     Using dr As OleDbDataReader = cmd.ExecuteReader()
                         dt.Load(dr)
                     End Using
                     If dt.Rows.Count > 0 Then
                         If Not IsDBNull(dt.Rows(0).Item("qty")) Then
-                            tmp = "" & ((IIf(Not IsDBNull(dt.Rows(0).Item("qty")), dt.Rows(0).Item("qty"), 0)) & " qty exists from total pending indent")
+                            If tmp <> "" Then tmp = tmp & "<br />"
+                            tmp = tmp & ((IIf(Not IsDBNull(dt.Rows(0).Item("qty")), dt.Rows(0).Item("qty"), 0)) & " qty exists from total pending indent")
                         End If
                     End If
 
@@ -983,6 +987,7 @@ Public Class IndentPreparationDAL
                     SqlString = SqlString & "       AND NVL (indentmast.inc_cancel, 'N') = 'N' "
 
                     cmd.CommandText = SqlString
+                    dt.Clear()
                     Using dr As OleDbDataReader = cmd.ExecuteReader()
                         dt.Load(dr)
                     End Using
