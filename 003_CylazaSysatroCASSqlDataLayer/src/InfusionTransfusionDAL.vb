@@ -45,6 +45,8 @@ Public Class InfusionTransfusionDAL
                 .Transaction = Transaction
                 ' The next serial is the highest existing one plus one, and nvl gives 1 for an
                 ' empty table. Example: if the highest serial is 41, the new record gets 42.
+                .CommandText = "LOCK TABLE InfusionTransfusion IN EXCLUSIVE MODE"
+                .ExecuteNonQuery()
                 Query = "SELECT nvl(MAX(itn_slno)+1,1) FROM InfusionTransfusion"
                 .CommandText = Query
                 ' The new serial is written back into the DTO, so the caller sees it and every
@@ -269,7 +271,7 @@ Public Class InfusionTransfusionDAL
                             Query &= " WHERE ITN_SLNO=?"
                             AddParameter(cmd, _InfustionTransfustionDto.ITN_SLNO)
                             Query &= " AND ITN_ORDER=?"
-                            AddParameter(cmd, _InfusionTransfusionItem.ITN_ORDER)
+                            AddParameter(cmd, DT.Rows(0)("ITN_ORDER").ToString())
                             .CommandText = Query
                             .ExecuteNonQuery()
                         Else
@@ -277,7 +279,7 @@ Public Class InfusionTransfusionDAL
                             ' The new row goes after the highest existing order in this record.
                             ' For example, if the highest order is 3, the new row gets 4. The
                             ' value is stored back on the item.
-                            Query = "SELECT MAX(ITN_ORDER)+1 FROM InfusionTransfusionDet WHERE ITN_SLNO=?"
+                            Query = "SELECT nvl(MAX(ITN_ORDER)+1,1) FROM InfusionTransfusionDet WHERE ITN_SLNO=?"
                             AddParameter(cmd, _InfustionTransfustionDto.ITN_SLNO)
                             .CommandText = Query
                             _InfusionTransfusionItem.ITN_ORDER = CStr(.ExecuteScalar)
