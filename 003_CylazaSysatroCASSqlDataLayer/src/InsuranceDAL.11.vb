@@ -613,7 +613,7 @@ Partial Public Class InsuranceDAL
             ' This closes the derived table. Every branch filter has to be appended before
             ' this line, so that each "?" stays inside its own part and in the same order as
             ' its parameter.
-            strSQL = strSQL + "    ) "
+            strSQL = strSQL + "    ) rs "
 
             ' The GROUP BY must repeat the same TO_CHAR expressions used in the outer SELECT,
             ' or the query is rejected. The sl column and the amount are left out on purpose,
@@ -636,7 +636,7 @@ Partial Public Class InsuranceDAL
                 " TO_CHAR(RID_RECVDDATE,'dd/MM/yyyy') , " & _
                 " TO_CHAR(RID_DUEDATE,'dd/MM/yyyy')"
 
-            strSQL = strSQL + "  ORDER BY billdate, " & _
+            strSQL = strSQL + "  ORDER BY MIN(rs.billdate), " & _
                 " bltype "
 
 
