@@ -104,7 +104,7 @@ Partial Public Class InsuranceDAL
             ' receipt's bltype, billslno, billno and billdate, so SUM nets it against branch 1's
             ' row for the same receipt.
             strSQL += "              UNION ALL"
-            strSQL += "    SELECT DISTINCT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,"
+            strSQL += "    SELECT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,"
             strSQL += "    INS_REIMBURSMENTMAST.RID_CHECKDATE RID_DATE,"
             strSQL += "    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,"
             strSQL += "    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,"
@@ -125,7 +125,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    INS_REIMBURSMENTMAST,"
             strSQL += "    refundreceiptmast f,"
             strSQL += "    customer c,"
-            strSQL += "    (SELECT doc_name,"
+            strSQL += "    (SELECT DISTINCT doc_name,"
             strSQL += "        rpc_slno"
             strSQL += "    FROM doctor,"
             strSQL += "      receiptdetl"
@@ -497,7 +497,7 @@ Partial Public Class InsuranceDAL
             ' the raw dates are not grouped. A bill's rows merge only when every non-summed column
             ' matches, including doc_name. Rows that differ, for example by doctor, stay as
             ' separate lines.
-            strSQL += "    ) "
+            strSQL += "    ) rs "
             strSQL += "  GROUP BY cuc_name, RIC_SLNO, cu_code ,"
             strSQL += "  pt_no,"
             strSQL += "  ptc_ptname,"
@@ -513,7 +513,7 @@ Partial Public Class InsuranceDAL
             strSQL += "  TO_CHAR(RID_DATE,'dd/MM/yyyy') ,"
             strSQL += "  TO_CHAR(RID_RECVDDATE,'dd/MM/yyyy') ,"
             strSQL += "  TO_CHAR(RID_DUEDATE,'dd/MM/yyyy')"
-            strSQL += "  ORDER BY billdate, "
+            strSQL += "  ORDER BY MIN(rs.billdate), "
             strSQL += " bltype "
 
             cmd.CommandText = strSQL
