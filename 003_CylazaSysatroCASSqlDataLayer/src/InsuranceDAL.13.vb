@@ -492,7 +492,7 @@ Partial Public Class InsuranceDAL
                 strSql = strSql + "   AND p.mh_code    =? "
                 mycommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             End If
-            strSql = strSql + "    ) "
+            strSql = strSql + "    ) rs "
             ' The grouping expressions must stay identical to the TO_CHAR expressions in the outer
             ' select, or Oracle rejects the query. Rows from different branches merge into one
             ' credit only when every grouped value agrees, including doctor name.
@@ -509,7 +509,7 @@ Partial Public Class InsuranceDAL
 " admitdoctor, "
             strSql = strSql + "  RI_NO,   TO_CHAR(RID_DATE,'dd/MM/yyyy') ,  TO_CHAR(RID_RECVDDATE,'dd/MM/yyyy') , " & _
 " TO_CHAR(RID_DUEDATE,'dd/MM/yyyy')"
-            strSql = strSql + "  ORDER BY billdate,  bltype "
+            strSql = strSql + "  ORDER BY MIN(rs.billdate),  bltype "
 
             mycommand.CommandText = strSql
 
