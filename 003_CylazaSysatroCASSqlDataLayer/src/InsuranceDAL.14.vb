@@ -102,7 +102,7 @@ Partial Public Class InsuranceDAL
                 _dbCommand.Parameters.AddWithValue("?", Web.HttpContext.Current.Session("HoCode").ToString().Trim())
             End If
             sQury += "    UNION ALL"
-            sQury += "    SELECT 3 sl,INS_REIMBURSMENTMAST.RI_NO RI_NO,INS_REIMBURSMENTMAST.RIC_SLNO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name ,    c.cu_code,    p.pt_no,    p.ptc_ptname,    b.bmc_slno billslno,    b.bm_no billno,    b.bmd_date bildlate,"
+            sQury += "    SELECT 3 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name ,    c.cu_code,    p.pt_no,    p.ptc_ptname,    b.bmc_slno billslno,    b.bm_no billno,    b.bmd_date bildlate,"
             sQury += "                      'BIL' bltype,    (NVL(bmn_netamt,0)) amt,    d.doc_name,    NULL admitdate,    NULL dischargedate,"
             ' Doctor is an inner join here, so a bill whose do_code has no doctor row is left out.
             sQury += "                      '' admitdoctor  FROM patient p,    billmast b,    doctor d,    customer c,    INS_REIMBURSMENTMAST"
@@ -159,7 +159,7 @@ Partial Public Class InsuranceDAL
             End If
             sQury += "    UNION ALL "
             sQury += "    SELECT 6 sl,INS_REIMBURSMENTMAST.RIC_SLNO, INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,   c.cuc_name ,    c.cu_code,    p.pt_no,    p.ptc_ptname,    o.opc_slno billslno,    o.op_no billno,"
-            sQury += "      o.opd_date bildlate,    'OPC' bltype,    (NVL(ron_credit,0)) amt,    d.doc_name,    NULL admitdate,    NULL dischargedate,    '' admitdoctor "
+            sQury += "      o.opd_date bildlate,    'OPC' bltype,    (NVL(ron_credit,0))*-1 amt,    d.doc_name,    NULL admitdate,    NULL dischargedate,    '' admitdoctor "
             sQury += "    FROM customer c,    opbillrefundmast f,    opbillmast o,    doctor d,    patient p,    INS_REIMBURSMENTMAST "
             sQury += "    WHERE c.cu_code(+)                  =o.cu_code "
             sQury += "    AND INS_REIMBURSMENTMAST.RIC_STATUS ='Y' AND INS_REIMBURSMENTMAST.pt_no = p.pt_no"
@@ -203,7 +203,7 @@ Partial Public Class InsuranceDAL
             sQury += "    UNION ALL "
             sQury += "    SELECT 9 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name ,    c.cu_code,    p.pt_no,"
             sQury += "      p.ptc_ptname ,    d.dmc_slno billslno,    d.dm_no billno,    d.dmd_date bildlate, "
-            sQury += "                                          'IPC' bltype,    (NVL(rin_credit,0)) amt,    dd.doc_name, "
+            sQury += "                                          'IPC' bltype,    (NVL(rin_credit,0))*-1 amt,    dd.doc_name, "
             sQury += "      i.ipd_date admitdate,    i.IPD_DISC dischargedate,    ddd.doc_name admitdoctor "
             sQury += "    FROM customer c,    disbillmast d,    iprefundmast f,    doctor dd, "
             sQury += "      ipadmiss i,    doctor ddd,    patient p,    INS_REIMBURSMENTMAST "
@@ -247,7 +247,7 @@ Partial Public Class InsuranceDAL
             End If
             sQury += "    UNION ALL "
             sQury += "    SELECT 11 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name,    c.cu_code ,    pt.pt_no,    pt.ptc_ptname ,    p.bmc_slno billslno,    p.bm_no billno,    p.bmd_date bildlate,"
-            sQury += "                                                  'PBL' bltype,    (NVL(mrn_netamt,0)) amt,    d.doc_name,    NULL admitdate,    NULL dischargedate,    '' admitdoctor  FROM customer c,    pbillmast p,    mretmast m,  "
+            sQury += "                                                  'PBL' bltype,    (NVL(mrn_netamt,0))*-1 amt,    d.doc_name,    NULL admitdate,    NULL dischargedate,    '' admitdoctor  FROM customer c,    pbillmast p,    mretmast m,  "
             sQury += "      doctor d,    patient pt,    INS_REIMBURSMENTMAST "
             sQury += "    WHERE c.cu_code(+)                  =m.cu_code "
             sQury += "    AND m.mrc_cacr                     IN('C','R')  AND NVL(INS_REIMBURSMENTMAST.RIC_CANCEL ,'N')='N' "
@@ -265,10 +265,10 @@ Partial Public Class InsuranceDAL
                 sQury += "   AND p.mh_code    =? "
                 _dbCommand.Parameters.AddWithValue("?", Web.HttpContext.Current.Session("HoCode").ToString().Trim())
             End If
-            sQury += "    ) "
+            sQury += "    ) rs "
             sQury += "  GROUP BY cuc_name, RIC_SLNO, cu_code ,  pt_no,  ptc_ptname,  billslno,  billno,  TO_CHAR(billdate,'dd/MM/yyyy'),  bltype,  doc_name,  TO_CHAR(admitdate,'dd/MM/yyyy'),"
             sQury += "    TO_CHAR(dischargedate,'dd/MM/yyyy'),  admitdoctor,   RI_NO,   TO_CHAR(RID_DATE,'dd/MM/yyyy') ,  TO_CHAR(RID_RECVDDATE,'dd/MM/yyyy') ,  TO_CHAR(RID_DUEDATE,'dd/MM/yyyy')"
-            sQury += "  ORDER BY billdate,  bltype "
+            sQury += "  ORDER BY MIN(rs.billdate),  bltype "
 
             _dbCommand.CommandText = sQury
 
