@@ -137,12 +137,14 @@ Partial Public Class InsuranceDAL
             cmd.ExecuteNonQuery()
 
 
-            sql = " DELETE FROM INS_CHECKEDBILL WHERE MODULESLNO=? AND MODULES=? "
-            cmd.CommandText = sql
-            cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleSerial & "")
-            cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleName & "")
-            cmd.ExecuteNonQuery()
+            If EditStatusCode.Trim.Length = 0 Then
+                sql = " DELETE FROM INS_CHECKEDBILL WHERE MODULESLNO=? AND MODULES=? "
+                cmd.CommandText = sql
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleSerial & "")
+                cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleName & "")
+                cmd.ExecuteNonQuery()
+            End If
 
             If EditStatusCode.Trim.Length = 0 Then
 
@@ -199,6 +201,14 @@ Partial Public Class InsuranceDAL
                 sql = ""
 
             ElseIf EditStatusCode.Trim.Length > 0 Then
+
+                sql = "select INC_SLNO from INS_CHECKEDBILL where MODULES=? and MODULESLNO=? and INC_TOPUPCLAIM=? order by INN_VERIFYCOUNT desc "
+                cmd.CommandText = sql
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleName & "")
+                cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleSerial & "")
+                cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.TopUpFlag & "")
+                InscheckedNo = If(cmd.ExecuteScalar, InscheckedNo)
 
                 sql = "Delete INS_CHECKBILLDETL where MODULES=? and MODULESLNO=?  "
                 cmd.CommandText = sql
@@ -338,7 +348,8 @@ Partial Public Class InsuranceDAL
             cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleSerial & "")
             cmd.Parameters.AddWithValue("?", _InsuranceCheckBillDto.ModuleName & "")
             cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
-            Verifycount = CType(cmd.ExecuteScalar, String)
+            Dim maxVerify As Object = cmd.ExecuteScalar
+            Verifycount = If(IsDBNull(maxVerify), "0", CType(maxVerify, String))
 
             Dim styCheck As String
 
@@ -416,6 +427,7 @@ Partial Public Class InsuranceDAL
 
             ElseIf EditStatusCode.Trim.Length > 0 Then
 
+                InscheckedNo = checkno
                 sql = "Delete INS_CHECKBILLDETL where MODULES=? and MODULESLNO=?"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
