@@ -329,7 +329,7 @@ Partial Public Class InsuranceDAL
                 sSQL = sSQL + "  AND cusm.CUC_STATUS ='Y'  "
             End If
             If sFilter.Trim().Length > 0 Then
-                sSQL = sSQL & " And TPA_NAME like '%' || ? || '%'"
+                sSQL = sSQL & " And Upper(TPA_NAME) like '%' || ? || '%'"
                 oCmd.Parameters.AddWithValue("?", sFilter.ToUpper())
             End If
             ' The (+) join keeps TPAs that have no scheme, with SCHEME left null.
@@ -372,7 +372,7 @@ Partial Public Class InsuranceDAL
             sSQL = sSQL & " FROM SCHEMEMAST"
             sSQL = sSQL & " WHERE SCHEMEMAST.SCC_STATUS = 'Y'  "
             If sFilter.Trim().Length > 0 Then
-                sSQL = sSQL & " And SCC_DESC like '%' || ? || '%'"
+                sSQL = sSQL & " And Upper(SCC_DESC) like '%' || ? || '%'"
                 oCmd.Parameters.AddWithValue("?", sFilter.ToUpper())
             End If
             sSQL = sSQL & " ORDER BY SCC_DESC"
