@@ -31,7 +31,7 @@ Partial Public Class InsuranceDAL
                 strMulti = "N"
             End If
 
-            str = " SELECT "
+            str = " SELECT * FROM ( SELECT "
             str = str + "   IPM.INSPRE_SLNO PreReqSlNo,"
             str = str + "   IPM.PRE_NO PreReqNo,"
             str = str + "   TO_CHAR (DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSPRE_DATE,'E',IPM.INS_EXTDATE), 'dd/mm/yyyy') PreReqDate,"
@@ -50,7 +50,7 @@ Partial Public Class InsuranceDAL
 
             str = str + "   IPM.INSPRE_REQ_USER PreReqUser,"
             str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INS_STAYDAY,'E',IPM.INS_EXTSTAYDAY)  NoOfDays,"
-            str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSAPPROVCODE,'E,',IPM.INS_EXTAPPROVDATE)  ApproveCode,"
+            str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSAPPROVCODE,'E',IPM.EXTAPPROVCODE)  ApproveCode,"
             str = str + "   IPM.INSPRE_REMARK PreReqRemarks,"
             str = str + "   NVL(IPM.INSPRE_STATUS,'N') PreReqStatus,"
             str = str + "   NVL(IPM.INSPRE_EXTSTATUS,'N') ExtendStatus,"
@@ -162,7 +162,7 @@ Partial Public Class InsuranceDAL
             str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSPRE_AMT,'E',IPM.INSPRE_EXTAMT) PreReqAmnt,"
             str = str + "   IPM.INSPRE_REQ_USER PreReqUser,"
             str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INS_STAYDAY,'E',IPM.INS_EXTSTAYDAY)  NoOfDays,"
-            str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSAPPROVCODE,'E,',IPM.INS_EXTAPPROVDATE)  ApproveCode,"
+            str = str + "   DECODE(IPM.INSPRE_EXTSTATUS,'N',IPM.INSAPPROVCODE,'E',IPM.EXTAPPROVCODE)  ApproveCode,"
             str = str + "   IPM.INSPRE_REMARK PreReqRemarks,"
             str = str + "   NVL(IPM.INSPRE_STATUS,'N') PreReqStatus,"
             str = str + "   NVL(IPM.INSPRE_EXTSTATUS,'N') ExtendStatus,"
@@ -257,7 +257,7 @@ Partial Public Class InsuranceDAL
                 cmd.Parameters.AddWithValue("HoCode", HttpContext.Current.Session("HoCode").ToString().Trim())
             End If
 
-            str = str + " Order BY PreReqDate"
+            str = str + " ) Order BY TO_DATE(PreReqDate,'dd/mm/yyyy')"
             cmd.CommandText = str
 
             Using oleDbDataReader As System.Data.OleDb.OleDbDataReader = cmd.ExecuteReader
