@@ -347,9 +347,9 @@ Partial Public Class InsuranceDAL
                 If TPA = "" And Insurance = "" Then
                     sSqlQuery = sSqlQuery & " union all "
                 End If
-                ' The administrator block runs only when no insurer is given, so it carries the
-                ' TPA filter but no Insurance filter.
-                If Insurance = "" Then
+                ' The administrator block runs when no insurer is given or a TPA is given. It
+                ' carries the TPA filter, and the Insurance filter when both are given.
+                If Insurance = "" Or TPA <> "" Then
                     sSqlQuery = sSqlQuery & "   SELECT 'S' reqtype,THEATBOOK.TB_SLNO,THEATBOOK.INS_APPDATE approvaldate,INSURANCEMASTER.INC_DESC,'' TPA_NAME,POLICYMASTER.POC_NAME, " & _
                      "         THEATBOOK.ip_no,DOCTOR.DOC_NAME, " & _
                     "         THEATBOOK.pt_no PatientNo, " & _
@@ -394,6 +394,7 @@ Partial Public Class InsuranceDAL
                     "         AND PATINSURANCE.INS_SLNO=IPADMISS.INS_SLNO " &
                      "         AND PATINSURANCE.PT_NO = THEATBOOK.PT_NO " & _
                      "         AND PATINSURANCE.TP_CODE = TPAMASTER.TP_CODE " & _
+                     "         AND PATINSURANCE.IN_CODE = INSURANCEMASTER.IN_CODE(+) " & _
                     "         AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE " & _
                     " AND POLICYMASTER.mh_code=?" &
                     "         AND     POLICYMASTER.TP_CODE = TPAMASTER.TP_CODE " & _
@@ -410,6 +411,10 @@ Partial Public Class InsuranceDAL
                     If TPA.Trim.Length <> 0 Then
                         sSqlQuery = sSqlQuery & "         AND PATINSURANCE.TP_CODE = ? "
                         oCmd.Parameters.AddWithValue("TPA", TPA)
+                    End If
+                    If Insurance <> "" Then
+                        sSqlQuery = sSqlQuery & "         AND PATINSURANCE.IN_CODE = ? "
+                        oCmd.Parameters.AddWithValue("Insurance", Insurance)
                     End If
                     If Doctor.Trim.Length <> 0 Then
                         sSqlQuery = sSqlQuery & "         AND DOCTOR.DO_CODE = ? "
@@ -464,7 +469,7 @@ Partial Public Class InsuranceDAL
                    "  patsurreqmast .SR_SLNO TB_SLNO, " &
                    "  patsurreqmast.Ins_AppDate approvaldate," &
                    "  INSURANCEMASTER.INC_DESC INC_DESC, " &
-                   "  TPAMASTER.TP_CODE TPA_NAME, " &
+                   "  TPAMASTER.TPA_NAME TPA_NAME, " &
                    "  POLICYMASTER.POC_NAME, " &
                    "  patsurreqmast.ip_no, " &
                    "  DOCTOR.DOC_NAME, " &
@@ -524,7 +529,7 @@ Partial Public Class InsuranceDAL
                    "AND PATINSURANCE.INS_SLNO                =IPADMISS.INS_SLNO " &
                    "AND PATINSURANCE.PT_NO                   = patsurreqmast.PT_NO " &
                    "AND PATINSURANCE.TP_CODE                 = TPAMASTER.TP_CODE " &
-                   "AND PATINSURANCE.IN_CODE                 = INSURANCEMASTER.IN_CODE " &
+                   "AND PATINSURANCE.IN_CODE                 = INSURANCEMASTER.IN_CODE(+) " &
                    "AND POLICYMASTER.PO_CODE(+)              =PATINSURANCE.PO_CODE " &
                    "AND POLICYMASTER.TP_CODE                 = PATINSURANCE.TP_CODE " &
                    "AND PATINSURANCE.PTC_MHCODE              =patsurreqmast.MH_CODE " &
@@ -539,6 +544,10 @@ Partial Public Class InsuranceDAL
                     If TPA.Trim.Length <> 0 Then
                         sSqlQuery = sSqlQuery & "         AND PATINSURANCE.TP_CODE = ? "
                         oCmd.Parameters.AddWithValue("TPA", TPA)
+                    End If
+                    If Insurance <> "" Then
+                        sSqlQuery = sSqlQuery & "         AND PATINSURANCE.IN_CODE = ? "
+                        oCmd.Parameters.AddWithValue("Insurance", Insurance)
                     End If
                     If Doctor.Trim.Length <> 0 Then
                         sSqlQuery = sSqlQuery & "         AND DOCTOR.DO_CODE = ? "
@@ -838,7 +847,7 @@ Partial Public Class InsuranceDAL
             End If
             ' This closes the inline view, so the reqtype filter and ORDER BY below act on the
             ' combined rows.
-            sSqlQuery = sSqlQuery & " ) "
+            sSqlQuery = sSqlQuery & " ) v "
             If ReqType <> "" Then
                 ' The reqtype filter is on the outer query, after the closing parenthesis, so its
                 ' parameter is always added last. Each inner SELECT sets reqtype to 'S' for
@@ -846,7 +855,7 @@ Partial Public Class InsuranceDAL
                 sSqlQuery = sSqlQuery & " where reqtype=?  "
                 oCmd.Parameters.AddWithValue("ReqType", ReqType)
             End If
-            sSqlQuery = sSqlQuery & "  ORDER BY TBD_DATE DESC "
+            sSqlQuery = sSqlQuery & "  ORDER BY v.TBD_DATE DESC "
             oCmd.CommandText = sSqlQuery
 
             ' DataTable.Load copies every row before the reader closes, so the table stays usable
