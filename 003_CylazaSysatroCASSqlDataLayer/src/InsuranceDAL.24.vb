@@ -259,17 +259,21 @@ Partial Public Class InsuranceDAL
                     Extra = Val(DS.Rows(0)("RCN_ETCAMT").ToString) + Val(_receiptDto.ExtraAmount)
                     TDS = Val(DS.Rows(0)("RCN_TDS").ToString) + Val(_receiptDto.TDSAmount)
                     If Val(DS.Rows(0)("RCN_BALAMT").ToString()) <> 0.0 Then
-                        BAmount = Val(DS.Rows(0)("RCN_BALAMT").ToString()) - (CDbl(settedamt) + Extra)
+                        BAmount = Val(DS.Rows(0)("RCN_BALAMT").ToString()) - (CDbl(settedamt) + Val(_receiptDto.ExtraAmount))
                     Else
                         If Val(DS.Rows(0)("RCN_CASH").ToString()) <> 0.0 Then
                             BalanceAmount += Val(DS.Rows(0)("RCN_CASH").ToString())
-                        ElseIf Val(DS.Rows(0)("RCN_CHK").ToString()) <> 0.0 Then
+                        End If
+                        If Val(DS.Rows(0)("RCN_CHK").ToString()) <> 0.0 Then
                             BalanceAmount += Val(DS.Rows(0)("RCN_CHK").ToString())
-                        ElseIf Val(DS.Rows(0)("RCN_DD").ToString()) <> 0.0 Then
+                        End If
+                        If Val(DS.Rows(0)("RCN_DD").ToString()) <> 0.0 Then
                             BalanceAmount += Val(DS.Rows(0)("RCN_DD").ToString())
-                        ElseIf Val(DS.Rows(0)("RCN_CARD").ToString()) <> 0.0 Then
+                        End If
+                        If Val(DS.Rows(0)("RCN_CARD").ToString()) <> 0.0 Then
                             BalanceAmount += Val(DS.Rows(0)("RCN_CARD").ToString())
-                        ElseIf Val(DS.Rows(0)("RCN_NEFT").ToString()) <> 0.0 Then
+                        End If
+                        If Val(DS.Rows(0)("RCN_NEFT").ToString()) <> 0.0 Then
                             BalanceAmount += Val(DS.Rows(0)("RCN_NEFT").ToString())
                         End If
                         BAmount = BalanceAmount - (amount1 + Extra)
