@@ -39,7 +39,7 @@ Partial Public Class InsuranceDAL
                     strSql = "    SELECT count(pt_no)"
                     ' Session values are read through HttpContext.Current, so this method works
                     ' only inside a web request with a session.
-                    strSql = strSql & "     FROM OPCREDITLIMIT WHERE PT_NO='" & .PatientNo.Replace("'", "''") & "' and cu_code='" & .CustomerCode.Replace("'", "''") & "'  and CREDIT_STATUS='N' and OPC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
+                    strSql = strSql & "     FROM OPCREDITLIMIT WHERE PT_NO='" & .PatientNo.Replace("'", "''") & "' and cu_code='" & .CustomerCode.Replace("'", "''") & "'  and NVL(CREDIT_STATUS,'N')='N' and OPC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
                     cmd.CommandText = strSql
                     check = cmd.ExecuteScalar()
                     ' The count of open limits for this patient, customer and head office decides
@@ -231,10 +231,11 @@ Partial Public Class InsuranceDAL
                 cmd.ExecuteNonQuery()
                 sqlQuery = ""
             End If
-            ' Unlike the other modes, the draft update leaves RFD_DATE untouched.
+            ' Like the other modes, the draft update writes RFD_DATE.
             If _CollcetionDto.DD > 0.0 Then
                 sqlQuery = "update RECPCOLLECTIONMAST set RFN_DD='" & _CollcetionDto.DD & "',RFD_CHQDDDATE=to_date('" & Format(_CollcetionDto.ChequeOrDdDate, "dd/MM/yyyy") & "','dd/MM/yyyy'),RFC_CHQDDNO='" & Replace(_CollcetionDto.ChequeOrDdNo, "'", "''") & "'," _
                          & " RCF_REMARKS='" & _CollcetionDto.RefundRemarks.ToString.Replace("'", "''") & "',RFC_HOSBKCCODE = '" & Replace(_CollcetionDto.HospitalBank, "'", "''") & "'," _
+                         & " RFD_DATE=to_date('" & _CollcetionDto.receiptDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"  _
                          & "   RFC_USER='" & Replace(_CollcetionDto.UserCode, "'", "''") & "' where RCC_SLNO='" & Replace(_CollcetionDto.RecieptSlno, "'", "''") & "'"
                 cmd.CommandText = sqlQuery
                 cmd.ExecuteNonQuery()
@@ -255,7 +256,7 @@ Partial Public Class InsuranceDAL
             End If
             If _CollcetionDto.PatientNo.Length > 0 Then
                 Dim Limit As Double = 0.0
-                sqlQuery = "SELECT nvl(CREDIT_LIMIT,0)  FROM OPCREDITLIMIT WHERE PT_NO='" & Replace(_CollcetionDto.PatientNo, "'", "''") & "' AND CU_CODE ='" & Replace(_CollcetionDto.CustomerCode, "'", "''") & "' and nvl(credit_status,'N')='N' "
+                sqlQuery = "SELECT nvl(CREDIT_LIMIT,0)  FROM OPCREDITLIMIT WHERE PT_NO='" & Replace(_CollcetionDto.PatientNo, "'", "''") & "' AND CU_CODE ='" & Replace(_CollcetionDto.CustomerCode, "'", "''") & "' and nvl(credit_status,'N')='N' and OPC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
                 cmd.CommandText = sqlQuery
                 ' If no open limit row exists, the Nothing result converts to 0. The refund sum
                 ' then gives zero or less, so no update runs.
@@ -267,7 +268,7 @@ Partial Public Class InsuranceDAL
                 ' A result of zero or below leaves the stored limit unchanged rather than writing
                 ' zero or a negative value.
                 If Limit > 0.0 Then
-                    sqlQuery = "UPDATE OPCREDITLIMIT SET CREDIT_LIMIT= " & Limit & " WHERE PT_NO='" & Replace(_CollcetionDto.PatientNo, "'", "''") & "' AND CU_CODE ='" & Replace(_CollcetionDto.CustomerCode, "'", "''") & "' and nvl(credit_status,'N')='N' "
+                    sqlQuery = "UPDATE OPCREDITLIMIT SET CREDIT_LIMIT= " & Limit & " WHERE PT_NO='" & Replace(_CollcetionDto.PatientNo, "'", "''") & "' AND CU_CODE ='" & Replace(_CollcetionDto.CustomerCode, "'", "''") & "' and nvl(credit_status,'N')='N' and OPC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
                     cmd.CommandText = sqlQuery
                     cmd.ExecuteNonQuery()
                 End If
