@@ -128,7 +128,7 @@ Partial Public Class InsuranceDAL
             If Query_flg = "E" Then
                 strSql += " AND IQC_QUERYTYPE='E' "
             ElseIf Query_flg = "I" Then
-                strSql += " AND IQC_QUERYTYPE='I' "
+                strSql += " AND NVL(IQC_QUERYTYPE,'I')='I' "
             End If
             strSql += "AND MH_CODE   = ? "
             ' If the session has no "HoCode", this throws, and the method returns Nothing.
