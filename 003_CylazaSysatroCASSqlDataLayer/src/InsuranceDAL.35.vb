@@ -164,10 +164,10 @@ Partial Public Class InsuranceDAL
                 str += "AND PATINSURANCE.IN_CODE      = INSURANCEMASTER.IN_CODE "
                 str += "AND PATINSURANCE.TP_CODE      is null "
                 str += "AND POLICYMASTER.PO_CODE(+)   =PATINSURANCE.PO_CODE "
-                str += "AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                str += "AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
                 ' Only the central-hospital branch restricts policies to the current hospital
                 ' code.
-                str += "AND POLICYMASTER.mh_code=? "
+                str += "AND POLICYMASTER.mh_code(+)=? "
                 cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
                 ' Only visits that carry an insurance serial are listed.
                 str += "  and visitmast.ins_slno is not null /*and NVL (visitdetl.vsc_status, 'P') <>'O' */     "
@@ -361,7 +361,7 @@ Partial Public Class InsuranceDAL
                 str += "AND PATINSURANCE.IN_CODE      = INSURANCEMASTER.IN_CODE(+) "
                 str += "AND PATINSURANCE.TP_CODE      = TPAMASTER.TP_CODE(+) "
                 str += "AND POLICYMASTER.PO_CODE(+)   =PATINSURANCE.PO_CODE "
-                str += "AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                str += "AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
                 str += "  and visitmast.ins_slno is not null /*and NVL (visitdetl.vsc_status, 'P') <>'O' */    ORDER BY  VSD_DATE1 desc "
             End If
 
