@@ -23,17 +23,17 @@ Partial Public Class InsuranceDAL
             orclconn.Open()
             orclcmd.Connection = orclconn
             _InsQuery = "Select listagg(In_Code,',')  within group  (order by in_code) incode From Insurancemaster "
-            _InsQuery = _InsQuery & "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') Order By Initcap(Inc_Desc) "
+            _InsQuery = _InsQuery & "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') "
             orclcmd.CommandText = _InsQuery
             If IsDBNull(orclcmd.ExecuteScalar()) = False Then
                 _InsCodes = orclcmd.ExecuteScalar()
             End If
-            If _InsCodes = "" Or _InsCodes = Nothing Then
+            If Not (_InsCodes = "" Or _InsCodes = Nothing) Then
                 _InsCodes = _InsCodes.Replace(",", "','")
                 _InsCodes = _InsCodes.Insert(0, "'")
                 Dim _len As Integer = _InsCodes.Length
                 _InsCodes = _InsCodes.Insert(_len, "'")
-                _InsCode = " AND INSURANCEMASTER.IN_CODE IN (" & _InsCodes & ")"
+                _InsCode = " AND INSURANCEMASTER.IN_CODE IN (" & _InsCodes & ")" & InsCodepas
             Else
                 _InsCode = InsCodepas
             End If
