@@ -54,8 +54,9 @@ Partial Public Class InsuranceDAL
             strSql += "    from DISBILLMAST, PATINSURANCE, tpamaster, INSURANCEMASTER, BILLMAST"
             strSql += "     ,Eclaimdenial,ECLAIMFULLYPAID "
             strSql += "     where "
-            ' The (+) marks make these outer joins, so insurance rows with no matching insurer
-            ' or administrator still appear, with NULL names.
+            ' The (+) marks make these outer joins, so insurance rows with no matching
+            ' administrator still appear, with a NULL name. The active-insurer condition added
+            ' below drops rows whose insurer is missing or inactive.
             strSql += "       PATINSURANCE.IN_CODE = INSURANCEMASTER.IN_CODE(+)"
             strSql += "      AND PATINSURANCE.TP_CODE = tpamaster.TP_CODE(+)"
             strSql += "      AND DISBILLMAST.DMC_SLNO=BILLMAST.DMC_SLNO"
@@ -69,6 +70,7 @@ Partial Public Class InsuranceDAL
             ' formatted text must match the TO_DATE mask dd/MM/yyyy.
             strSql += "      AND DISBILLMAST.DMD_DATE >= To_Date('" & Format(fdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
             strSql += "      AND DISBILLMAST.DMD_DATE <= To_Date('" & Format(tdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            strSql += condstr
 
             ' OLE DB binds "?" markers by position, not by name. The insurer value must be
             ' added before the administrator value because its marker comes first in the text.
