@@ -100,22 +100,23 @@ Partial Public Class InsuranceDAL
                 sSqlBuilder += "and eclaimdenial.copay>=0 "
             End If
             ' An activity is dropped when eclaimfullypaid holds it for the same bill under a
-            ' higher inssubno than a denial row of that bill. The ECLAIMDENIAL inside this
-            ' subquery is its own table reference, not the outer row. If the subquery ever
-            ' returns a NULL ACTIVITYID, NOT IN matches nothing and this branch yields no
-            ' rows.
+            ' higher inssubno than a denial row of that bill. The ECD inside this subquery is
+            ' its own table reference, and ECLAIMDENIAL there is the outer row. If the subquery
+            ' returns a NULL ACTIVITYID, NOT IN matches nothing and that bill's rows drop out of
+            ' this branch.
             sSqlBuilder += "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
             sSqlBuilder += "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
             sSqlBuilder += "FROM eclaimfullypaid, "
-            sSqlBuilder += "  ECLAIMDENIAL, "
+            sSqlBuilder += "  ECLAIMDENIAL ECD, "
             sSqlBuilder += "  DisBILLMAST, "
             sSqlBuilder += "  eclaimremitance "
             sSqlBuilder += "WHERE eclaimfullypaid.MODULE = 'IPC' "
-            sSqlBuilder += "AND ECLAIMDENIAL.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND ECD.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND eclaimfullypaid.billno = ECLAIMDENIAL.BILLNO "
             sSqlBuilder += "AND eclaimfullypaid.BILLNO   =SUBSTR (DisBILLMAST.DMC_SLNO, 1, 4) "
             sSqlBuilder += "  || DisBILLMAST.DM_NO "
             sSqlBuilder += " AND eclaimfullypaid.rem_no = eclaimremitance.rem_no "
-            sSqlBuilder += " AND eclaimfullypaid.inssubno > eclaimdenial.inssubno "
+            sSqlBuilder += " AND eclaimfullypaid.inssubno > ECD.inssubno "
 
             ' The fully-paid lookup is limited to the same window as the report, so only
             ' payments inside the selected range exclude a denial. "REM" uses the remittance
@@ -189,15 +190,16 @@ Partial Public Class InsuranceDAL
             sSqlBuilder += "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
             sSqlBuilder += "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
             sSqlBuilder += "FROM eclaimfullypaid, "
-            sSqlBuilder += "  ECLAIMDENIAL, "
+            sSqlBuilder += "  ECLAIMDENIAL ECD, "
             sSqlBuilder += "  OPBILLMAST, "
             sSqlBuilder += "  eclaimremitance "
             sSqlBuilder += "WHERE eclaimfullypaid.MODULE = 'OPC' "
-            sSqlBuilder += "AND ECLAIMDENIAL.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND ECD.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND eclaimfullypaid.billno = ECLAIMDENIAL.BILLNO "
             sSqlBuilder += "AND eclaimfullypaid.BILLNO   =SUBSTR (OPBILLMAST.OPC_SLNO, 1, 4) "
             sSqlBuilder += "  || OPBILLMAST.OP_NO "
             sSqlBuilder += " AND eclaimfullypaid.rem_no = eclaimremitance.rem_no "
-            sSqlBuilder += " AND eclaimfullypaid.inssubno > eclaimdenial.inssubno "
+            sSqlBuilder += " AND eclaimfullypaid.inssubno > ECD.inssubno "
 
             If SelCriter = "REM" Then
                 sSqlBuilder += "  AND ECLAIMREMITANCE.SUBMISSIONDATE >= To_Date('" + Format(fdte, "dd/MM/yyyy") + " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
@@ -252,15 +254,16 @@ Partial Public Class InsuranceDAL
             sSqlBuilder += "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
             sSqlBuilder += "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
             sSqlBuilder += "FROM eclaimfullypaid, "
-            sSqlBuilder += "  ECLAIMDENIAL, "
+            sSqlBuilder += "  ECLAIMDENIAL ECD, "
             sSqlBuilder += "  PBILLMAST, "
             sSqlBuilder += "  eclaimremitance "
             sSqlBuilder += "WHERE eclaimfullypaid.MODULE = 'PBL' "
-            sSqlBuilder += "AND ECLAIMDENIAL.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND ECD.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND eclaimfullypaid.billno = ECLAIMDENIAL.BILLNO "
             sSqlBuilder += "AND eclaimfullypaid.BILLNO   =SUBSTR (PBILLMAST.BMC_SLNO, 1, 4) "
             sSqlBuilder += "  || PBILLMAST.BM_NO "
             sSqlBuilder += " AND eclaimfullypaid.rem_no = eclaimremitance.rem_no "
-            sSqlBuilder += " AND eclaimfullypaid.inssubno > eclaimdenial.inssubno "
+            sSqlBuilder += " AND eclaimfullypaid.inssubno > ECD.inssubno "
 
             If SelCriter = "REM" Then
                 sSqlBuilder += "  AND ECLAIMREMITANCE.SUBMISSIONDATE >= To_Date('" + Format(fdte, "dd/MM/yyyy") + " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
@@ -312,15 +315,16 @@ Partial Public Class InsuranceDAL
             sSqlBuilder += "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
             sSqlBuilder += "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
             sSqlBuilder += "FROM eclaimfullypaid, "
-            sSqlBuilder += "  ECLAIMDENIAL, "
+            sSqlBuilder += "  ECLAIMDENIAL ECD, "
             sSqlBuilder += "  BILLMAST, "
             sSqlBuilder += "  eclaimremitance "
             sSqlBuilder += "WHERE eclaimfullypaid.MODULE = 'BIL' "
-            sSqlBuilder += "AND ECLAIMDENIAL.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND ECD.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND eclaimfullypaid.billno = ECLAIMDENIAL.BILLNO "
             sSqlBuilder += "AND eclaimfullypaid.BILLNO   =SUBSTR (BILLMAST.BMC_SLNO, 1, 4) "
             sSqlBuilder += "  || BILLMAST.BM_NO "
             sSqlBuilder += " AND eclaimfullypaid.rem_no = eclaimremitance.rem_no "
-            sSqlBuilder += " AND eclaimfullypaid.inssubno > eclaimdenial.inssubno "
+            sSqlBuilder += " AND eclaimfullypaid.inssubno > ECD.inssubno "
 
             If SelCriter = "REM" Then
                 sSqlBuilder += "  AND ECLAIMREMITANCE.SUBMISSIONDATE >= To_Date('" + Format(fdte, "dd/MM/yyyy") + " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
@@ -375,15 +379,16 @@ Partial Public Class InsuranceDAL
             sSqlBuilder += "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
             sSqlBuilder += "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
             sSqlBuilder += "FROM eclaimfullypaid, "
-            sSqlBuilder += "  ECLAIMDENIAL, "
+            sSqlBuilder += "  ECLAIMDENIAL ECD, "
             sSqlBuilder += "  ReceiptMAST, "
             sSqlBuilder += "  eclaimremitance "
             sSqlBuilder += "WHERE eclaimfullypaid.MODULE = 'OPR' "
-            sSqlBuilder += "AND ECLAIMDENIAL.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND ECD.BILLNO      = eclaimfullypaid.billno "
+            sSqlBuilder += "AND eclaimfullypaid.billno = ECLAIMDENIAL.BILLNO "
             sSqlBuilder += "AND eclaimfullypaid.BILLNO   =SUBSTR (ReceiptMAST.RPC_SLNO, 1, 4) "
             sSqlBuilder += "  || ReceiptMAST.RP_NO "
             sSqlBuilder += " AND eclaimfullypaid.rem_no = eclaimremitance.rem_no "
-            sSqlBuilder += " AND eclaimfullypaid.inssubno > eclaimdenial.inssubno "
+            sSqlBuilder += " AND eclaimfullypaid.inssubno > ECD.inssubno "
 
             If SelCriter = "REM" Then
                 sSqlBuilder += "  AND ECLAIMREMITANCE.SUBMISSIONDATE >= To_Date('" + Format(fdte, "dd/MM/yyyy") + " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
