@@ -75,9 +75,9 @@ Partial Public Class InsuranceDAL
                 strSQL &= "  AND Doctor.SP_CODE                         = Speciality.SP_CODE "
                 ' Drops activity IDs that a later submission (higher inssubno) on the same
                 ' bill reports as fully paid. If this subquery ever yields a NULL ACTIVITYID,
-                ' NOT IN removes every row of this branch.
-                strSQL &= "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
-                strSQL &= "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
+                ' NOT IN removes every row of that bill in this branch.
+                strSQL &= "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN "
+                strSQL &= "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID "
                 strSQL &= "FROM eclaimfullypaid, "
                 strSQL &= "  ECLAIMDENIAL, "
                 strSQL &= "  DisBILLMAST, "
@@ -145,8 +145,8 @@ Partial Public Class InsuranceDAL
                 End If
                 strSQL &= "  AND OPBILLMAST.DO_CODE                    = Doctor.DO_CODE "
                 strSQL &= "  AND Doctor.SP_CODE                         = Speciality.SP_CODE "
-                strSQL &= "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
-                strSQL &= "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
+                strSQL &= "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN "
+                strSQL &= "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID "
                 strSQL &= "FROM eclaimfullypaid, "
                 strSQL &= "  ECLAIMDENIAL, "
                 strSQL &= "  OPBILLMAST, "
@@ -202,8 +202,8 @@ Partial Public Class InsuranceDAL
                 End If
                 strSQL &= "  AND PBILLMAST.DO_CODE                    = Doctor.DO_CODE "
                 strSQL &= "  AND Doctor.SP_CODE                         = Speciality.SP_CODE "
-                strSQL &= "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
-                strSQL &= "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
+                strSQL &= "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN "
+                strSQL &= "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID "
                 strSQL &= "FROM eclaimfullypaid, "
                 strSQL &= "  ECLAIMDENIAL, "
                 strSQL &= "  PBILLMAST, "
@@ -257,8 +257,8 @@ Partial Public Class InsuranceDAL
                 End If
                 strSQL &= "  AND BILLMAST.DO_CODE                    = Doctor.DO_CODE "
                 strSQL &= "  AND Doctor.SP_CODE                         = Speciality.SP_CODE "
-                strSQL &= "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
-                strSQL &= "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
+                strSQL &= "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN "
+                strSQL &= "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID "
                 strSQL &= "FROM eclaimfullypaid, "
                 strSQL &= "  ECLAIMDENIAL, "
                 strSQL &= "  BILLMAST, "
@@ -314,8 +314,8 @@ Partial Public Class InsuranceDAL
                 End If
                 strSQL &= "  AND ReceiptMAST.DO_CODE                    = Doctor.DO_CODE "
                 strSQL &= "  AND Doctor.SP_CODE                         = Speciality.SP_CODE "
-                strSQL &= "AND ECLAIMDENIAL.ACTIVITYID NOT IN "
-                strSQL &= "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID "
+                strSQL &= "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN "
+                strSQL &= "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID "
                 strSQL &= "FROM eclaimfullypaid, "
                 strSQL &= "  ECLAIMDENIAL, "
                 strSQL &= "  ReceiptMAST, "
