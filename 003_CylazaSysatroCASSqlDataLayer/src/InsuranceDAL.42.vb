@@ -557,7 +557,7 @@ Partial Public Class InsuranceDAL
                             .Parameters.AddWithValue("?", Docode)
                         End If
                         If customer <> "" Then
-                            strsql += " AND PBILLMAST.cu_CODE  in(" + AddInListParameters(DbComm, customer) + ") "
+                            strsql += " AND PBILLMAST.BMC_COPAYDED_CUCODE  in(" + AddInListParameters(DbComm, customer) + ") "
                         End If
                         If Type = "Initial" Then
                             strsql += " AND eclaimfullypaid.INSSUBNO=2 "
