@@ -770,7 +770,7 @@ Partial Public Class InsuranceDAL
                         str += "  AND DisBILLMAST.DO_CODE                    = '" & Docode & "' "
                     End If
                     If customer <> "" Then
-                        str += " AND DisBILLMAST.DMC_COPAYDED_CUCODE  in(" + customer + ") "
+                        str += " AND DisBILLMAST.cu_CODE  in(" + customer + ") "
                     End If
                     str += "  AND DisBILLMAST.DMD_DATE >= To_Date('" & Format(fdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
                     str += "  AND DisBILLMAST.DMD_DATE <= To_Date('" & Format(tdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
@@ -781,11 +781,11 @@ Partial Public Class InsuranceDAL
                     str += "  DisBILLMAST.DMC_SLNO Slno , "
                     str += "  DisBILLMAST.DM_NO BILLNO , "
                     str += "  2 inssubno , "
-                    str += "  NVL(DisBILLMAST.DMN_CREDIT,0)total "
+                    str += "  NVL(DisBILLMAST.DMN_COPAYDED_CREDIT,0)total "
                     str += "FROM DisBILLMAST "
                     str += "WHERE DisBILLMAST.DMC_CACR                   ='R' "
-                    ' This part adds a second row for bills whose co-pay was split, so a split
-                    ' bill contributes to the base twice.
+                    ' This part adds a second row for bills whose co-pay was split, carrying
+                    ' the co-pay deducted credit.
                     str += "AND DisBILLMAST.DMC_COPAYDED_SPLIT='Y' "
                     If clinic <> "" Then
                         str += " AND DisBILLMAST.MH_CODE  in(" + clinic + ") "
@@ -1149,7 +1149,7 @@ Partial Public Class InsuranceDAL
 
                 str += "  ) "
                 str += "select to_char(remdate,'MONTH')remdate ,SUM(RejectedAmt) RejectedAmt, "
-                str += "sum(total)total,  trunc(((SUM(RejectedAmt)/sum(total))*100),2) as percentage "
+                str += "sum(total)total,  trunc(((SUM(RejectedAmt)/NULLIF(sum(total),0))*100),2) as percentage "
                 str += "FROM rnkdata "
                 str += " GROUP BY to_char(remdate,'MONTH')"
                 str += " ORDER BY to_date(remdate,'MONTH')"
