@@ -817,7 +817,7 @@ Partial Public Class InsuranceDAL
                         qry = qry + "  AND DisBILLMAST.DO_CODE                    = '" & Docode & "' "
                     End If
                     If customer <> "" Then
-                        qry = qry + " AND DisBILLMAST.cu_CODE  in(" & customer & ") "
+                        qry = qry + " AND DisBILLMAST.DMC_COPAYDED_CUCODE  in(" & customer & ") "
                     End If
                     qry = qry & ")"
                     If clinic <> "" Then
@@ -1027,7 +1027,7 @@ Partial Public Class InsuranceDAL
                         qry = qry + "  AND OPBILLMAST.DO_CODE                    = '" & Docode & "' "
                     End If
                     If customer <> "" Then
-                        qry = qry + " AND OPBILLMAST.cu_CODE  in(" & customer & ") "
+                        qry = qry + " AND OPBILLMAST.OPC_COPAYDED_CUCODE  in(" & customer & ") "
                     End If
                     qry = qry & ")"
                     If clinic <> "" Then
@@ -1226,7 +1226,7 @@ Partial Public Class InsuranceDAL
                         qry = qry + "  AND PBILLMAST.DO_CODE                      = '" & Docode & "' "
                     End If
                     If customer <> "" Then
-                        qry = qry + " AND PBILLMAST.cu_CODE  in(" & customer & ") "
+                        qry = qry + " AND PBILLMAST.BMC_COPAYDED_CUCODE  in(" & customer & ") "
                     End If
                     qry = qry & ")"
                     If clinic <> "" Then
@@ -1378,7 +1378,7 @@ Partial Public Class InsuranceDAL
                     qry = qry + " AND eclaimdenial.copay >= 0 "
                     qry = qry + "  UNION ALL "
                     qry = qry + "  SELECT  "
-                    qry = qry + "    NVL (ECLAIMFULLYPAID.NETAMOUNT, 0) RejectedAmt, "
+                    qry = qry + "    0 RejectedAmt, "
                     qry = qry + "    BILLMAST.BMD_DATE remdate "
                     qry = qry + "    ,BILLMAST.BMC_SLNO Slno "
                     qry = qry + "    ,ECLAIMFULLYPAID.BILLNO BILLNO "
@@ -1473,7 +1473,7 @@ Partial Public Class InsuranceDAL
                     qry = qry + " AND eclaimdenial.copay >= 0 "
                     qry = qry + "  UNION ALL "
                     qry = qry + "  SELECT  "
-                    qry = qry + "    NVL (ECLAIMFULLYPAID.NETAMOUNT, 0) RejectedAmt, "
+                    qry = qry + "    0 RejectedAmt, "
                     qry = qry + "    ReceiptMAST.RPD_DATE remdate "
                     qry = qry + "    ,ReceiptMAST.RPC_SLNO Slno "
                     qry = qry + "    ,ECLAIMFULLYPAID.BILLNO BILLNO "
@@ -1577,7 +1577,7 @@ Partial Public Class InsuranceDAL
                         qry = qry & "  DisBILLMAST.DMC_SLNO Slno , "
                         qry = qry & "  DisBILLMAST.DM_NO BILLNO , "
                         qry = qry & "  2 inssubno , "
-                        qry = qry & "  NVL(DisBILLMAST.DMN_CREDIT,0)total "
+                        qry = qry & "  NVL(DisBILLMAST.DMN_COPAYDED_CREDIT,0)total "
                         qry = qry & "FROM DisBILLMAST "
                         qry = qry & "WHERE DisBILLMAST.DMC_CACR                   ='R' "
                         ' A bill whose co-pay deducted split flag is 'Y' is read a second time
@@ -2407,7 +2407,7 @@ Partial Public Class InsuranceDAL
                         qry = qry + " AND eclaimdenial.copay >= 0 "
                         qry = qry + "  UNION ALL "
                         qry = qry + "  SELECT  "
-                        qry = qry + "    NVL (ECLAIMFULLYPAID.NETAMOUNT, 0) RejectedAmt, "
+                        qry = qry + "    0 RejectedAmt, "
                         qry = qry + "    BILLMAST.BMD_DATE remdate "
                         qry = qry + "    ,BILLMAST.BMC_SLNO Slno "
                         qry = qry + "    ,ECLAIMFULLYPAID.BILLNO BILLNO "
@@ -2500,7 +2500,7 @@ Partial Public Class InsuranceDAL
                         qry = qry + " AND eclaimdenial.copay >= 0 "
                         qry = qry + "  UNION ALL "
                         qry = qry + "  SELECT  "
-                        qry = qry + "    NVL (ECLAIMFULLYPAID.NETAMOUNT, 0) RejectedAmt, "
+                        qry = qry + "    0 RejectedAmt, "
                         qry = qry + "    ReceiptMAST.RPD_DATE remdate "
                         qry = qry + "    ,ReceiptMAST.RPC_SLNO Slno "
                         qry = qry + "    ,ECLAIMFULLYPAID.BILLNO BILLNO "
