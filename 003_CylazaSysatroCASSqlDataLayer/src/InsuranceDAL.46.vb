@@ -441,7 +441,9 @@ Partial Public Class InsuranceDAL
             ' Keeps only groups whose FSTATUS sum is 1, meaning at least one matching denial
             ' row has SAVESTATUS 'H'. Rows with a null SAVESTATUS count as 'N' and never
             ' qualify on their own.
-            Sql += " WHERE Fstatus = 1 "
+            Sql += " WHERE Fstatus = 1 AND invdate BETWEEN ? AND ? "
+            myCmd.Parameters.AddWithValue("?", fdte.Date)
+            myCmd.Parameters.AddWithValue("?", tdte.Date)
             myCmd.CommandText = Sql
             ' Load takes its column names from the query aliases. With no matching rows, an
             ' empty table is returned rather than Nothing.
