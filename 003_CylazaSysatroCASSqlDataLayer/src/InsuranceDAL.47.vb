@@ -24,7 +24,7 @@ Partial Public Class InsuranceDAL
             con.Open()
             cmd.Connection = con
             InsQry = "Select listagg(In_Code,',')  within group  (order by in_code) incode From Insurancemaster "
-            InsQry &= "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') Order By Initcap(Inc_Desc) "
+            InsQry &= "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') "
             cmd.CommandText = InsQry
             If (Not IsDBNull(cmd.ExecuteScalar)) Then
                 Lsinslist = cmd.ExecuteScalar()
