@@ -516,7 +516,7 @@ Partial Public Class InsuranceDAL
                     sSql += "From Procategory,Ins_Categwisecopay "
                     sSql += "Where Procategory.Pc_Code = Ins_Categwisecopay.Pc_Code(+)  AND NVL(Procategory.PCC_STATUS,'N' )='Y'"
                     If strCond <> "A" Then sSql += "And Pcc_Type In (" & BindInList(cmdWorkFlow, strCond) & ") "
-                    sSql += "And Ins_Categwisecopay.ins_slno=? "
+                    sSql += "And Ins_Categwisecopay.ins_slno(+)=? "
                     cmdWorkFlow.Parameters.AddWithValue("?", If(insslno, ""))
                     sSql += "group by Procategory.Pc_Code,Pcc_Desc,Ins_Opcopayper,Ins_Ipcopayper,Inc_EXCLUDELIMIT,Ins_Categwisecopay.Pc_Code "
                 Else
@@ -531,7 +531,7 @@ Partial Public Class InsuranceDAL
                     sSql += "From Procategory,Ins_Categwisecopay "
                     sSql += "Where Procategory.Pc_Code = Ins_Categwisecopay.Pc_Code(+)  AND NVL(Procategory.PCC_STATUS,'N' )='Y'"
                     If strCond <> "A" Then sSql += "And Pcc_Type In (" & BindInList(cmdWorkFlow, strCond) & ") "
-                    sSql += "And Ins_Categwisecopay.ins_slno=? "
+                    sSql += "And Ins_Categwisecopay.ins_slno(+)=? "
                     cmdWorkFlow.Parameters.AddWithValue("?", If(insslno, ""))
                     sSql += "group by Procategory.Pc_Code,Pcc_Desc,Ins_Opcopayper,Ins_Ipcopayper,Inc_EXCLUDELIMIT,Ins_Categwisecopay.Pc_Code "
                 Else
