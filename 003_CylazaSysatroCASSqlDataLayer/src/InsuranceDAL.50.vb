@@ -151,8 +151,8 @@ Partial Public Class InsuranceDAL
                 strdt = strdt & "  AND IR.RID_DATE           <= To_Date('" & Format(Tdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 strdt = strdt & "  AND IR.RIC_BILLTYPE            = 'RPC' "
             Else
-                strdt = strdt & "  AND rpd_date             >= To_Date('" & Format(Fdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                strdt = strdt & "  AND rpd_date             <= To_Date('" & Format(Tdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                strdt = strdt & "  AND f.rfd_date             >= To_Date('" & Format(Fdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+                strdt = strdt & "  AND f.rfd_date             <= To_Date('" & Format(Tdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             End If
             If bill_no <> "" Then
                 strdt = strdt & "  and r.rp_no = '" & bill_no & "' "
@@ -641,8 +641,9 @@ Partial Public Class InsuranceDAL
                 strdt = strdt & "  AND INS_REIMBURSMENTMAST.RIC_BILLTYPE=INN.bltypE  "
                 strdt = strdt & "  )"
             Else
+                strdt = strdt & " ) "
                 If bill_type <> "SEL" Then
-                    strdt = strdt & " ) where bltype=DECODE(NVL(bltype,'TEMP'),'SEL',NULL,'" & bill_type & "')  "
+                    strdt = strdt & " where bltype=DECODE(NVL(bltype,'TEMP'),'SEL',NULL,'" & bill_type & "')  "
                 End If
             End If
             strdt = strdt & "  GROUP BY cuc_name, "
