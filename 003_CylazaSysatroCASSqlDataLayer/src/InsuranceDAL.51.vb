@@ -849,7 +849,7 @@ Partial Public Class InsuranceDAL
 
 
             ' Rows are ordered by billdate and then by bill type.
-            strSQL += "ORDER BY billdate, "
+            strSQL += "ORDER BY TO_DATE(billdate,'dd/MM/yyyy'), "
             strSQL += "  bltype"
 
             OCM.CommandText = strSQL
