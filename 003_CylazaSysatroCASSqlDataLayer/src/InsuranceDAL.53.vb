@@ -490,8 +490,6 @@ Partial Public Class InsuranceDAL
             ' string.
             strRec += "AND MODULESLNO                  =? "
             oCommand.Parameters.AddWithValue("?", If(billno, ""))
-            strRec += "AND RECPCOLLECTIONmast.RCC_SLNO =? "
-            oCommand.Parameters.AddWithValue("?", If(receiptno, ""))
             If receiptno <> "" Then
                 strRec += "AND RECPCOLLECTIONmast.RCC_SLNO   =? "
                 oCommand.Parameters.AddWithValue("?", receiptno)
