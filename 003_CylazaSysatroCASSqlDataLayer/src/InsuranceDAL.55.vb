@@ -123,7 +123,7 @@ Partial Public Class InsuranceDAL
 
             strSQLQuery = strSQLQuery & "Union All "
             ' PBL credit takes off Bmn_Mretamt as well as the amount collected.
-            strSQLQuery = strSQLQuery & "Select 'PBL' Type,Pbillmast.Bmc_Slno,((Nvl(Rpn_Ptpayable,0) + Nvl(Bmn_Credit,0)) - (Bmn_Mretamt + Bmn_Outcoll)) Credit "
+            strSQLQuery = strSQLQuery & "Select 'PBL' Type,Pbillmast.Bmc_Slno,((Nvl(Rpn_Ptpayable,0) + Nvl(Bmn_Credit,0)) - (Nvl(Bmn_Mretamt,0) + Nvl(Bmn_Outcoll,0))) Credit "
             strSQLQuery = strSQLQuery & "From Pbillmast "
             strSQLQuery = strSQLQuery & "Where Nvl(Bmc_Cancel,'N') = 'N' "
             strSQLQuery = strSQLQuery & "And Bmc_Cacr = 'R' "
@@ -287,7 +287,7 @@ Partial Public Class InsuranceDAL
             sqlComm.Parameters.AddWithValue("?", If(CusCode, ""))
 
             strSQLQuery = strSQLQuery & "Union All "
-            strSQLQuery = strSQLQuery & "Select 'PBL' Type,Pbillmast.Bmc_Slno,((Nvl(Rpn_Ptpayable,0) + Nvl(Bmn_Credit,0)) - (Bmn_Mretamt + Bmn_Outcoll)) Credit "
+            strSQLQuery = strSQLQuery & "Select 'PBL' Type,Pbillmast.Bmc_Slno,((Nvl(Rpn_Ptpayable,0) + Nvl(Bmn_Credit,0)) - (Nvl(Bmn_Mretamt,0) + Nvl(Bmn_Outcoll,0))) Credit "
             strSQLQuery = strSQLQuery & "From Pbillmast "
             strSQLQuery = strSQLQuery & "Where Nvl(Bmc_Cancel,'N') = 'N' "
             strSQLQuery = strSQLQuery & "And Bmc_Cacr = 'R' "
