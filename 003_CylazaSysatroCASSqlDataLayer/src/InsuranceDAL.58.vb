@@ -379,7 +379,7 @@ Partial Public Class InsuranceDAL
                 "And ipadmiss.IPC_MHCODE = Ipparam.MH_CODE " & _
                 "And Nvl(Disbillmast.Dmc_Cancel,'N') = 'N' And Nvl(Patsurgery.Src_Cancel,'N') = 'N' " & _
                 "And Disbillmast.Dmc_Cacr = 'R' And Disbillmast.Cu_Code = '" & cuCode & "' And Disbillmast.Dmc_Slno = '" & bmcSlno & "' " & _
-                "Union All Select 'SUG' Type,Null Billno,Patsurgery.Srd_Date Billdate, Initcap(Procategory.Pcc_Desc) Item, Null Pd_Code,Ipparam.Ipc_Oper Pc_Code,Decode(Procategory.Pcc_Type,'L',1,'O',2,'R',3,'V',4,'D',5,6) Dorder, Patsurgery.Sr_Slno Slno," & _
+                "Union All Select 'SUG' Type,Null Billno,Patsurgery.Srd_Date Billdate, Initcap(Procategory.Pcc_Desc) Item, Null Pd_Code,Ipparam.Ipc_Ther Pc_Code,Decode(Procategory.Pcc_Type,'L',1,'O',2,'R',3,'V',4,'D',5,6) Dorder, Patsurgery.Sr_Slno Slno," & _
                 "Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Srn_Theater,0)-Nvl(Patsurgery.Srn_Theardis,0), Decode(Nvl(Patsurgery.Srn_Therscheme,'N'),'N',0,(Nvl(Srn_Theater,0))-Nvl(Patsurgery.Srn_Theardis,0)-Nvl(Patsurgery.Srn_Thercopayamt,0))) Credit From Disbillmast,Patsurgery,Ipadmiss,Ipparam,Procategory Where Disbillmast.Dmc_Slno = Patsurgery.Dmc_Slno " & _
                 "And Disbillmast.Ip_No = Ipadmiss.Ip_No And Ipparam.Ipc_Ther = Procategory.Pc_Code(+) " & _
                 "And ipadmiss.IPC_MHCODE = Ipparam.MH_CODE " & _
