@@ -197,7 +197,7 @@ Partial Public Class InsuranceDAL
                                 If Status <> "" Then
                                     Return "Invalid Entered Date"
                                 Else
-                                    EDate = "To_Date('" & Format(CDate(EDate), "dd/MM/yyyy") + "','dd/MM/yyyy')"
+                                    EDate = "To_Date('" & CDate(dr("Rcd_Entereddate")).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy')"
                                 End If
                             Else
                                 EDate = "Null"
@@ -214,6 +214,8 @@ Partial Public Class InsuranceDAL
                                 End If
                             ElseIf (ColAmt > 0) Then
                                 RccCash = "P"
+                            Else
+                                RccCash = ""
                             End If
 
                             ' These map the collection module codes to the codes used in
