@@ -367,7 +367,7 @@ Partial Public Class InsuranceDAL
             str += "  ) A "
             str += "WHERE Recpcollectiondetl.Rcc_Slno = Recpcollectionmast.Rcc_Slno And PAtient.pt_no(+)=Recpcollectiondetl.pt_no And salutation.SA_CODE(+)=patient.sa_CODE   AND     Recpcollectiondetl.Rcc_Slno = ? "
             odbcmd.Parameters.AddWithValue("?", If(rcsno, ""))
-            If bill_no <> "" AndAlso bill_no <> 0 Then
+            If bill_no <> "" AndAlso Not (IsNumeric(bill_no) AndAlso CDbl(bill_no) = 0) Then
                 str += "AND Recpcollectiondetl.billno = ? "
                 odbcmd.Parameters.AddWithValue("?", bill_no)
             End If
