@@ -427,15 +427,21 @@ Partial Public Class InsuranceDAL
         Dim sqlRead As String = ""
         Dim strCount As String = ""
         Dim strHosp As String = ""
-        oConnection.ConnectionString = appSettings.GetConnectionString()
-        oConnection.Open()
-        ocmdinsertMs.Connection = oConnection
-        otrans = oConnection.BeginTransaction()
-        ocmdinsertMs.Transaction = otrans
-        ' This read runs outside Try, so a failure here reaches the caller as an exception.
-        sqlRead = "select HO_CODE from hospital"
-        ocmdinsertMs.CommandText = sqlRead
-        strHosp = ocmdinsertMs.ExecuteScalar()
+        Try
+            oConnection.ConnectionString = appSettings.GetConnectionString()
+            oConnection.Open()
+            ocmdinsertMs.Connection = oConnection
+            otrans = oConnection.BeginTransaction()
+            ocmdinsertMs.Transaction = otrans
+            ' This read runs outside the main Try, so a failure here reaches the caller as an exception.
+            sqlRead = "select HO_CODE from hospital"
+            ocmdinsertMs.CommandText = sqlRead
+            strHosp = ocmdinsertMs.ExecuteScalar()
+        Catch
+            ocmdinsertMs.Dispose()
+            oConnection.Dispose()
+            Throw
+        End Try
         sqlRead = ""
         Try
             ocmdinsertMs.Parameters.Clear()
