@@ -37,7 +37,8 @@ Partial Public Class InsuranceDAL
                            "Where Rcc_Slno = '" & SqlText(billDto.RecieptSlno) & "' "
                 ds.Clear()
                 command.CommandText = SQLQuery
-                command.ExecuteNonQuery()
+                tblAdapt.SelectCommand = command
+                tblAdapt.Fill(ds, "MaxSl")
                 If ds.Tables("MaxSl").Rows.Count > 0 Then
                     rcnSlno = IIf(IsDBNull(ds.Tables("MaxSl").Rows(0).Item("Rcn_Sl")), 0, ds.Tables("MaxSl").Rows(0).Item("Rcn_Sl"))
                 Else
@@ -55,7 +56,7 @@ Partial Public Class InsuranceDAL
                 If billDto.Editdate = Nothing Then
                     SQLQuery = SQLQuery & ",'',"
                 Else
-                    SQLQuery = SQLQuery & " ," & billDto.Editdate & ","
+                    SQLQuery = SQLQuery & " ,to_date('" & billDto.Editdate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'),"
                 End If
                 SQLQuery = SQLQuery & "'" & SqlText(billDto.BillSLNO) & "','" & _
                            SqlText(billDto.UserCode) & "','" & SqlText(billDto.CounterCode) & "'," & _
@@ -208,8 +209,8 @@ Partial Public Class InsuranceDAL
                                " From Billmast,Patinsurance,Insurancemaster " & _
                                " Where Billmast.Ins_Slno = Patinsurance.Ins_Slno(+) " & _
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
-                               " And Nvl(Bmc_Cancel,'N') = 'N' And Bmc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Billmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Nvl(Bmc_Cancel,'N') = 'N' And Bmc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Billmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " Union All " & _
                                " Select Nvl(Refundbillmast.Bmn_Rtcredit,0) * -1 Credit " & _
                                " From Billmast,Patinsurance,Insurancemaster,Refundbillmast " & _
@@ -217,25 +218,25 @@ Partial Public Class InsuranceDAL
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
                                " And Billmast.Bmc_Slno = Refundbillmast.Bmc_Slno " & _
                                " And Nvl(Bmc_Cancel,'N') = 'N' And Nvl(Rfc_Cancel,'N') = 'N' " & _
-                               " And Billmast.Bmc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Billmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
-                               " And Refundbillmast.Rfc_Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Billmast.Bmc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Billmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
+                               " And Refundbillmast.Rfc_Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " )"
             ElseIf billDto.Modules = "PBL" Then
                 SQLQuery = " Select ((Nvl(Rpn_Ptpayable,0) + Nvl(Bmn_Credit,0)) - Nvl((Bmn_Mretamt + Bmn_Outcoll),0)) Credit " & _
                                " From Pbillmast,Patinsurance,Insurancemaster " & _
                                " Where Pbillmast.Ins_Slno = Patinsurance.Ins_Slno(+) " & _
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
-                               " And Nvl(Bmc_Cancel,'N') = 'N' And Bmc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Pbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & " '"
+                               " And Nvl(Bmc_Cancel,'N') = 'N' And Bmc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Pbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & "'"
             ElseIf billDto.Modules = "OPC" Then
                 SQLQuery = " Select Nvl(Sum(Credit),0) Credit From ( " & _
                                " Select Nvl(Opn_Credit,0)- Nvl(Opn_Crrecvd,0) Credit " & _
                                " From Opbillmast,Patinsurance,Insurancemaster " & _
                                " Where Opbillmast.Ins_Slno = Patinsurance.Ins_Slno(+) " & _
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
-                               " And Nvl(Opn_Cancel,'N') = 'N' And Opc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Opbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Nvl(Opn_Cancel,'N') = 'N' And Opc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Opbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " Union All " & _
                                " Select Nvl(Ron_Credit,0) * -1 Credit " & _
                                " From Opbillmast,Patinsurance,Insurancemaster,Opbillrefundmast " & _
@@ -243,8 +244,8 @@ Partial Public Class InsuranceDAL
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
                                " And Opbillmast.Opc_Slno = Opbillrefundmast.Opc_Slno " & _
                                " And Nvl(Opn_Cancel,'N') = 'N' And Nvl(Roc_Cancel,'N') = 'N' " & _
-                               " And Opbillmast.Opc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Opbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Opbillmast.Opc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Opbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " )"
             ElseIf billDto.Modules = "IPC" Then
                 SQLQuery = " Select Nvl(Sum(Credit),0) Credit From ( " & _
@@ -253,8 +254,8 @@ Partial Public Class InsuranceDAL
                                " Where Ipadmiss.Ins_Slno = Patinsurance.Ins_Slno(+) " & _
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
                                " And Disbillmast.Ip_No = Ipadmiss.Ip_No " & _
-                               " And Nvl(Dmc_Cancel,'N') = 'N' And Disbillmast.Dmc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Disbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Nvl(Dmc_Cancel,'N') = 'N' And Disbillmast.Dmc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Disbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " Union All " & _
                                " Select Nvl(Rin_Credit,0) * -1 Credit " & _
                                " From Disbillmast,Ipadmiss,Patinsurance,Insurancemaster,Iprefundmast " & _
@@ -263,9 +264,9 @@ Partial Public Class InsuranceDAL
                                " And Disbillmast.Ip_No = Ipadmiss.Ip_No " & _
                                " And Disbillmast.Dmc_Slno = Iprefundmast.Dmc_Slno " & _
                                " And Nvl(Dmc_Cancel,'N') = 'N' And Nvl(Ric_Cancel,'N') = 'N' " & _
-                               " And Disbillmast.Dmc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Iprefundmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
-                               " And Disbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Disbillmast.Dmc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Iprefundmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
+                               " And Disbillmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " )"
             ElseIf billDto.Modules = "OPR" Then
                 SQLQuery = " Select Nvl(Sum(Credit),0) Credit From ( " & _
@@ -273,8 +274,8 @@ Partial Public Class InsuranceDAL
                                " From Receiptmast,Patinsurance,Insurancemaster " & _
                                " Where Receiptmast.Ins_Slno = Patinsurance.Ins_Slno(+) " & _
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
-                               " And Nvl(Rpc_Cancel,'N') = 'N' And Rpc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Receiptmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Nvl(Rpc_Cancel,'N') = 'N' And Rpc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Receiptmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " Union All " & _
                                " Select Nvl(Rpn_Rtcredit,0) * -1 Credit " & _
                                " From Receiptmast,Patinsurance,Insurancemaster,Refundreceiptmast " & _
@@ -282,9 +283,9 @@ Partial Public Class InsuranceDAL
                                " And Patinsurance.In_Code = Insurancemaster.In_Code(+) " & _
                                " And Receiptmast.Rpc_Slno = Refundreceiptmast.Rpc_Slno " & _
                                " And Nvl(Rpc_Cancel,'N') = 'N' And Nvl(Rfc_Cancel,'N') = 'N' " & _
-                               " And Receiptmast.Rpc_Slno = '" & SqlText(billDto.BillSLNO) & " ' " & _
-                               " And Receiptmast.Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
-                               " And Refundreceiptmast.Rfc_Cu_Code = '" & SqlText(billDto.UserCode) & " ' " & _
+                               " And Receiptmast.Rpc_Slno = '" & SqlText(billDto.BillSLNO) & "' " & _
+                               " And Receiptmast.Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
+                               " And Refundreceiptmast.Rfc_Cu_Code = '" & SqlText(billDto.UserCode) & "' " & _
                                " )"
             End If
 
@@ -353,7 +354,7 @@ Partial Public Class InsuranceDAL
 
             '  Checking final settlement Amount Mismatch
             Dim dtFinAmt As New DataTable
-            Dim finAmt As Integer = 0
+            Dim finAmt As Double = 0
 
             SQLQuery = "Select Sum(Nvl(Rcn_Amount,0) + Nvl(Rcn_Extamt,0)) Coll " & _
                        " From Recpcollectiondetl " & _
@@ -385,7 +386,7 @@ Partial Public Class InsuranceDAL
             pvtnTrans.Commit()
             pvtnConn.Close()
 
-            If UpdateBillFinalDetails = "" Then
+            If UpdateBillFinalDetails Is Nothing OrElse UpdateBillFinalDetails.ToString() = "" Then
                 UpdateBillFinalDetails = True
             Else
                 UpdateBillFinalDetails = UpdateBillFinalDetails
