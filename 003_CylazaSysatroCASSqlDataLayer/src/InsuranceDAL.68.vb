@@ -248,9 +248,9 @@ Partial Public Class InsuranceDAL
 
             'update or insert the details here 
             For Each item As InsuranceHospitalDetailDto In _InsHospitalDto.HospInsDetails
-                ' delCnt counts cancel flags, not deletions, and is compared with the full list
+                ' delCnt counts cancel flags and deletions, and is compared with the full list
                 ' count after the loop.
-                If item.HDC_CANCEL = "Y" Then
+                If item.HDC_CANCEL = "Y" OrElse item.INS_DELETE = "1" Then
                     delCnt = delCnt + 1
                 End If
 
@@ -301,13 +301,13 @@ Partial Public Class InsuranceDAL
                     sSQL &= "  'Insurance.web' || 'Ver. 15.',"
                     sSQL &= " 'Insurance Closing'  )  "
                     ' The parameter order is APC_DOCNO, APC_BEFORE, APC_AFTER, PT_NO, US_CODE,
-                    ' CREATED_US_CODE, apc_mhcode, apc_machine. Here PT_NO receives the policy
-                    ' serial.
+                    ' CREATED_US_CODE, apc_mhcode, apc_machine. Here PT_NO receives the
+                    ' beneficiary's patient number.
                     myCommand.Parameters.Clear()
                     AddText(myCommand, _InsHospitalDto.HIC_SLNO)
                     AddText(myCommand, "beneficiary " & _InsHospitalDto.HIC_SLNO & "and" & item.HDN_SLNO & " remove Request ")
                     AddText(myCommand, "beneficiary " & _InsHospitalDto.HIC_SLNO & "and" & item.HDN_SLNO & " removed ")
-                    AddText(myCommand, _InsHospitalDto.HIC_SLNO)
+                    AddText(myCommand, item.PT_NO)
                     AddText(myCommand, _InsHospitalDto.US_CODE)
                     AddText(myCommand, _InsHospitalDto.US_CODE)
                     AddText(myCommand, item.MH_CODE)
@@ -421,13 +421,14 @@ Partial Public Class InsuranceDAL
 
             'all beneficility are delted 
             If _InsHospitalDto.HospInsDetails.Count = delCnt Then
-                ' Reached when every detail carries HDC_CANCEL = "Y", as counted in the loop. An
-                ' empty detail list also gives 0 = 0, so a policy saved with no beneficiaries is
-                ' marked cancelled. Rows removed through INS_DELETE count only if they were also
-                ' flagged "Y".
-                sSQL = "UPDATE HOSPINSURANCEMAST SET HIC_CANCEL='Y' WHERE HIC_SLNO=?"
+                ' Reached when every detail carries HDC_CANCEL = "Y" or was removed, as counted in
+                ' the loop. An empty detail list also gives 0 = 0, so a policy saved with no
+                ' beneficiaries is marked cancelled. Rows removed through INS_DELETE count as
+                ' cancelled.
+                sSQL = "UPDATE HOSPINSURANCEMAST SET HIC_CANCEL='Y' WHERE HIC_SLNO=? AND MH_CODE=?"
                 myCommand.Parameters.Clear()
                 AddText(myCommand, _InsHospitalDto.HIC_SLNO)
+                AddText(myCommand, _InsHospitalDto.MH_CODE)
                 myCommand.CommandText = sSQL
                 myCommand.ExecuteNonQuery()
             End If
