@@ -112,7 +112,7 @@ Partial Public Class InsuranceDAL
             If sWord.Trim().Length > 0 Then
                 ' Each "?" is bound separately by position, so the same search word is added
                 ' twice.
-                sSql += " AND ( UPPER(PT_NO) LIKE '%' || ? || '%' OR UPPER(PTC_PTNAME) LIKE '%' || ? || '%' ) "
+                sSql += " AND ( UPPER(PT_NO) LIKE '%' || UPPER(?) || '%' OR UPPER(PTC_PTNAME) LIKE '%' || UPPER(?) || '%' ) "
                 oleDbCommand.Parameters.AddWithValue("sWord1", sWord)
                 oleDbCommand.Parameters.AddWithValue("sWord2", sWord)
             End If
