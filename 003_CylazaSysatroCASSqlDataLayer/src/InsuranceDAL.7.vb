@@ -80,7 +80,7 @@ Partial Public Class InsuranceDAL
             ' Net amount is bill net plus tax plus cess, less the bill's non-cancelled credit
             ' refund. Example: 5000 + 250 + 50 less a refund of 280 + 20 gives 5000.
             SqlStr = SqlStr & "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0) "
-            SqlStr = SqlStr & " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            SqlStr = SqlStr & " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             SqlStr = SqlStr & "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             SqlStr = SqlStr & " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             SqlStr = SqlStr & " As Netamount,  "
@@ -130,8 +130,8 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND opbillmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND opbillmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND opbillmast.cu_code =customer.cu_code "
 
             ' Outside BP mode, only rows that pass all of these tests are listed: credit bills
             ' ('R'), not cancelled, a claim flag other than 'S', and positive credit. BP mode
@@ -197,7 +197,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & " '' AS INSURANCECODE, '' AS POCODE, '' AS TPCODE, '' AS AMOUNTSANCTIONED, "
             SqlStr = SqlStr & " OPBILLMAST.OP_NO AS OPNO,TO_CHAR (OPBILLMAST.OPD_DATE, 'dd/mm/yyyy') OPDATE,"
             SqlStr = SqlStr & "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0)  "
-            SqlStr = SqlStr & " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            SqlStr = SqlStr & " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             SqlStr = SqlStr & "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             SqlStr = SqlStr & " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             SqlStr = SqlStr & " As Netamount,  "
@@ -230,8 +230,8 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND opbillmast.OPC_COPAYDED_CUCODE ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND opbillmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND opbillmast.cu_code =customer.cu_code "
             If SearchMode <> "BP" Then
                 ' Top-up rows need positive copay-deducted credit and a top-up claim flag
                 ' other than 'S'; the main claim flag plays no part here.
@@ -287,7 +287,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & " '' AS IN_CODE, '' AS PO_CODE, '' AS TP_CODE, '' TOT_AMT_SANCTIONED, "
             SqlStr = SqlStr & "disbillmast.DM_NO , TO_CHAR (disbillmast.DMD_DATE, 'dd/mm/yyyy') DMD_DATE,"
             SqlStr = SqlStr & "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            SqlStr = SqlStr & " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            SqlStr = SqlStr & " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             SqlStr = SqlStr & "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             SqlStr = SqlStr & " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             SqlStr = SqlStr & " 'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -318,8 +318,8 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND disbillmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND disbillmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND disbillmast.cu_code =customer.cu_code "
             If ret = "Y" Then
                 SqlStr = SqlStr & "    AND disbillmast.mh_code='" & System.Web.HttpContext.Current.Session("HoCode").ToString.Trim.Replace("'", "''") & "'"
             End If
@@ -376,7 +376,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & " '' AS IN_CODE, '' As PO_CODE, '' As TP_CODE, '' TOT_AMT_SANCTIONED, "
             SqlStr = SqlStr & "DISBILLMAST.DM_NO ,TO_CHAR (disbillmast.DMD_DATE, 'dd/mm/yyyy') DMD_DATE,"
             SqlStr = SqlStr & "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            SqlStr = SqlStr & " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            SqlStr = SqlStr & " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             SqlStr = SqlStr & "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             SqlStr = SqlStr & " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             SqlStr = SqlStr & "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -404,15 +404,15 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND disbillmast.DMC_COPAYDED_CUCODE ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND disbillmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND disbillmast.cu_code =customer.cu_code "
 
             If ret = "Y" Then
                 SqlStr = SqlStr & "      AND disBILLMAST.mh_code='" & System.Web.HttpContext.Current.Session("HoCode").ToString.Trim.Replace("'", "''") & "'"
             End If
             If SearchMode <> "BP" Then
                 SqlStr = SqlStr & "and disbillmast.DMC_CACR   = 'R' AND NVL(disbillmast.DMC_TOPUPCLAIM,'N') !='S' and nvl(disbillmast.DMC_CANCEL,'N')='N' "
-                SqlStr = SqlStr & " and nvl(disbillmast.DMN_CREDIT,0) > 0 "
+                SqlStr = SqlStr & " and nvl(disbillmast.DMN_COPAYDED_CREDIT,0) > 0 "
             End If
             SqlStr = SqlStr & "and disbillmast.IP_NO = ipadmiss.IP_NO "
             If SearchMode = "BC" Then
@@ -463,7 +463,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & " '' AS IN_CODE, '' As PO_CODE, '' As TP_CODE, '' TOT_AMT_SANCTIONED, "
             SqlStr = SqlStr & " DISBILLMAST.DM_NO ,TO_CHAR (disbillmast.DMD_DATE, 'dd/mm/yyyy') DMD_DATE,"
             SqlStr = SqlStr & "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            SqlStr = SqlStr & " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            SqlStr = SqlStr & " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             SqlStr = SqlStr & "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             SqlStr = SqlStr & " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             SqlStr = SqlStr & "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -492,8 +492,8 @@ Partial Public Class InsuranceDAL
             ' the customer shown is that payee.
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND disbillpayeealloc.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND disbillpayeealloc.cu_code             =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND disbillpayeealloc.cu_code             =customer.cu_code "
 
             If ret = "Y" Then
                 SqlStr = SqlStr & "      AND disBILLMAST.mh_code='" & System.Web.HttpContext.Current.Session("HoCode").ToString.Trim.Replace("'", "''") & "'"
@@ -575,6 +575,7 @@ Partial Public Class InsuranceDAL
             ' The (+) outer join keeps pharmacy bills that have no PATIENT row; the patient
             ' name comes from the bill itself.
             SqlStr = SqlStr & "where  patient.pt_no(+)=pbillmast.pt_no "
+            SqlStr = SqlStr & " AND pbillmast.cu_code =customer.cu_code "
             If SearchMode <> "BP" Then
                 SqlStr = SqlStr & "and nvl(pbillmast.BMN_CREDIT,0) > 0 "
                 ' Together these two tests admit only a claim flag of NULL or '0'.
@@ -621,7 +622,6 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND pbillmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND pbillmast.cu_code =customer.cu_code "
             End If
             SqlStr = SqlStr & "union all "
 
@@ -655,6 +655,7 @@ Partial Public Class InsuranceDAL
             ' This is an inner join: top-up pharmacy rows appear only when the bill's patient
             ' exists in PATIENT.
             SqlStr = SqlStr & "where   patient.pt_no=pbillmast.pt_no  "
+            SqlStr = SqlStr & " AND pbillmast.cu_code =customer.cu_code "
 
             If SearchMode <> "BP" Then
                 SqlStr = SqlStr & "and nvl(pbillmast.BMN_COPAYDED_CREDIT,0) > 0 "
@@ -701,7 +702,6 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND pbillmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND pbillmast.cu_code =customer.cu_code "
             End If
             SqlStr = SqlStr & "union all "
             SqlStr = SqlStr & "select 'BIL' as Module,'Billing' as ModuleName,BILLMAST.CN_CODE CN_CODE, billmast.BMC_SLNO AS Serial, '' As INS_SLNO, billmast.PT_NO,''  AS INS_POLICYNO,billmast.sa_code,Initcap((SELECT SALUTATION.SAC_ALIAS FROM SALUTATION WHERE SALUTATION.SA_CODE = BILLMAST.SA_CODE) ||'.'|| billmast.PTC_NAME) ,'', "
@@ -779,8 +779,8 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND billmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND billmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND billmast.cu_code =customer.cu_code "
             SqlStr = SqlStr & "union all "
 
             ' Direct-receipt branch: DUEAMOUNT deducts refunded credit as well as collections.
@@ -862,8 +862,8 @@ Partial Public Class InsuranceDAL
 
             If (cust_code <> "") Then
                 SqlStr = SqlStr & " AND receiptmast.cu_code ='" & cust_code.Replace("'", "''") & "' "
-                SqlStr = SqlStr & " AND receiptmast.cu_code =customer.cu_code "
             End If
+            SqlStr = SqlStr & " AND receiptmast.cu_code =customer.cu_code "
             If SearchMode = "PC" Then
                 ' The outer join on serial, module and TOPUP keeps bills that have no
                 ' checklist row. A bill with several matching checklist rows is repeated once
@@ -874,7 +874,7 @@ Partial Public Class InsuranceDAL
             End If
             ' OPDATE is the first branch's alias for the bill-date column. ORDER BY applies to
             ' the whole union under that name, and in PC mode to the wrapped result.
-            SqlStr = SqlStr & " Order By OPDATE DESC"
+            SqlStr = SqlStr & " Order By to_date(OPDATE,'dd/mm/yyyy') DESC"
 
             cmd.CommandText = SqlStr
             ' Every generated statement, including the search values, is passed to
