@@ -194,7 +194,7 @@ Partial Public Class IndentDAL
             _Str += " , ''  DbSerialNo,'' CSSD ,nvl(DEPTCONSUMPTIONDETL.Dcc_Cancel,'N') reqcancel,Meddesc.Itc_Breakable,Meddesc.Itn_Breakqty,nvl(DEPTCONSUMPTIONDETL.ITN_MRP,0) ITN_MRP "
             _Str += "  FROM DEPTCONSUMPTIONDETL, meddesc, medcategory "
             _Str += " WHERE  "
-            _Str += "       DEC_SLNO = '" & Replace(_Decslno, "'", "''") & " ' "
+            _Str += "       DEC_SLNO = '" & Replace(_Decslno, "'", "''") & "' "
             ' These are inner joins, so a line whose item has no meddesc or medcategory row is
             ' not returned.
             _Str += "       AND meddesc.it_code = DEPTCONSUMPTIONdetl.it_code "
@@ -237,7 +237,7 @@ Partial Public Class IndentDAL
             _Str &= "  FROM Deptconsumptionmast, patient ,salutation "
             _Str &= " WHERE patient.pt_no(+) = Deptconsumptionmast.pt_no "
             _Str &= "       AND dec_slno = '" & Replace(_Decslno, "'", "''") & "' "
-            _Str &= " and salutation.sa_code = patient.sa_code "
+            _Str &= " and salutation.sa_code(+) = patient.sa_code "
 
             Cmd.CommandText = _Str
             Using _DataReader As OleDbDataReader = Cmd.ExecuteReader()
