@@ -140,7 +140,7 @@ Partial Public Class IndentDAL
             cmd.Connection = con
             sSQL &= "SELECT meddesc.it_code, INITCAP (meddesc.itc_desc) itc_desc  , meddesc.itc_alias"
             sSQL &= "  FROM meddesc, phamedstock "
-            sSQL &= " WHERE meddesc.it_code = phamedstock.it_code AND phamedstock.ou_code = '" & Replace(CStr(HttpContext.Current.Session("IndentOutletcode")), "'", "''") & " ' "
+            sSQL &= " WHERE meddesc.it_code = phamedstock.it_code AND phamedstock.ou_code = '" & Replace(CStr(HttpContext.Current.Session("IndentOutletcode")), "'", "''") & "' "
             If sWord <> "" Then
                 sSQL &= " and UPPER(meddesc.itc_alias)  like '%" & sWord.ToUpper.Replace("'", "''") & "%'"
             End If
@@ -224,7 +224,7 @@ Partial Public Class IndentDAL
             cmd.Connection = con
             sSQL = "SELECT meddesc.it_code, initcap( itc_desc) itc_desc,meddesc.itc_alias "
             sSQL &= "  FROM meddesc, phamedstock "
-            sSQL &= " WHERE meddesc.it_code = phamedstock.it_code AND phamedstock.ou_code = '" & Replace(CStr(HttpContext.Current.Session("IndentOutletcode")), "'", "''") & " ' "
+            sSQL &= " WHERE meddesc.it_code = phamedstock.it_code AND phamedstock.ou_code = '" & Replace(CStr(HttpContext.Current.Session("IndentOutletcode")), "'", "''") & "' "
             'For ItemDesc
             If sWord <> "" Then
                 If (typeval = "D") Then
