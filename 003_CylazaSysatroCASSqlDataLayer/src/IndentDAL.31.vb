@@ -40,6 +40,7 @@ Partial Public Class IndentDAL
                     ' Clears the previous item's rows so Rows(0) below belongs to the current
                     ' item. The same table is reused for every line.
                     dtTemp.Clear()
+                    strMulti = "N"
                     ' Lines not marked "N" must match one exact stock row by item, batch,
                     ' document, document type, serial and the session outlet. Lines marked "N"
                     ' only need the item to exist at the outlet.
@@ -339,6 +340,7 @@ Partial Public Class IndentDAL
         Dim Transaction As OleDbTransaction
 
         Try
+            CentralHospital = GetHospitalSettings().CentralHospital
 
             OleDbConnection.ConnectionString = Appset.GetConnectionString
             OleDbConnection.Open()
@@ -354,7 +356,7 @@ Partial Public Class IndentDAL
             oledbcommand.Parameters.AddWithValue("?", If(HttpContext.Current.Session("IndentOutletCode"), DBNull.Value))
             oledbcommand.Parameters.AddWithValue("?", If(CObj(decSlno), DBNull.Value))
             If CentralHospital Then
-                mhquery = mhquery + "and DTC_MHCODE=?  "
+                mhquery = mhquery + "and DEC_MHCODE=?  "
                 oledbcommand.Parameters.AddWithValue("?", If(HttpContext.Current.Session("HoCode"), DBNull.Value))
             End If
             oledbcommand.CommandText = mhquery
