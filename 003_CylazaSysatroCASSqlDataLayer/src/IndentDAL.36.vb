@@ -155,7 +155,7 @@ Partial Public Class IndentDAL
 
             If MhCode = "" Then MhCode = ""
 
-            DefaultDays = DateDiff("d", Fdate, Tdate)
+            DefaultDays = DateDiff("d", Fdate, Tdate) + 1
 
             If DefaultDays = 0 Then DefaultDays = 1
 
@@ -246,10 +246,10 @@ Partial Public Class IndentDAL
                 Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = OuCode & ""
                 If CentMaintained = True Then
                     If MhCode.Trim.Length > 0 Then
-                        StrSql = StrSql + " AND PBILLDETL.MH_CODE= ?"
+                        StrSql = StrSql + " AND PHAMEDDETL.PHC_MHCODE= ?"
                         Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = MhCode.Trim
                     Else
-                        StrSql = StrSql + " AND PBILLDETL.MH_CODE= ?"
+                        StrSql = StrSql + " AND PHAMEDDETL.PHC_MHCODE= ?"
                         Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = HttpContext.Current.Session("HoCode").ToString.Trim
                     End If
                 End If
