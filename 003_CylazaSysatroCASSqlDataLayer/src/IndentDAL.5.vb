@@ -281,12 +281,12 @@ Partial Public Class IndentDAL
                 sSqlQuery = sSqlQuery & "  MEDDESC.ITN_BREAKQTY, "
                 ' QTY folds the loose count ITN_LOSSE into ITN_QOH as decimal digits. With a
                 ' null or zero ITN_LOSSE, QTY is ITN_QOH. With a whole ITN_QOH, the loose
-                ' count is appended after a point: QOH 5 with LOSSE 3 gives 5.3. Otherwise the
-                ' fraction of QOH is added to 0.LOSSE: QOH 5.2 with LOSSE 3 gives 0.2 + 0.3 =
-                ' 0.5.
+                ' count is appended after a point: QOH 5 with LOSSE 3 gives 5.3. Otherwise
+                ' QOH is added to 0.LOSSE: QOH 5.2 with LOSSE 3 gives 5.2 + 0.3 =
+                ' 5.5.
                 sSqlQuery = sSqlQuery & "  DECODE (NVL (PHAMEDDETL.ITN_LOSSE, 0), 0, PHAMEDDETL.ITN_QOH,DECODE ( NVL (PHAMEDDETL.ITN_QOH, 0) - TRUNC (NVL (PHAMEDDETL.ITN_QOH, 0)),0, NVL (PHAMEDDETL.ITN_QOH, 0) "
                 sSqlQuery = sSqlQuery & "  || '.' "
-                sSqlQuery = sSqlQuery & "  || PHAMEDDETL.ITN_LOSSE,TO_NUMBER ( NVL (PHAMEDDETL.ITN_QOH,0) - TRUNC (NVL (PHAMEDDETL.ITN_QOH, 0)))+ TO_NUMBER (0 "
+                sSqlQuery = sSqlQuery & "  || PHAMEDDETL.ITN_LOSSE,TO_NUMBER ( NVL (PHAMEDDETL.ITN_QOH,0))+ TO_NUMBER (0 "
                 sSqlQuery = sSqlQuery & "  || '.' "
                 sSqlQuery = sSqlQuery & "  || PHAMEDDETL.ITN_LOSSE))) QTY, "
                 sSqlQuery = sSqlQuery & "  MEDDESC.CM_CODE "
