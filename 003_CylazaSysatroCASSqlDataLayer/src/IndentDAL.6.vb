@@ -121,7 +121,7 @@ Partial Public Class IndentDAL
                         ' than bound. Quantity "10" at rate "2.3456" gives 23.456, rounded to
                         ' three places. Val reads leading digits only, so non-numeric text counts
                         ' as 0.
-                        _DbInsert = _DbInsert & "?," & Math.Round((Val(_ReturnItem.Smc_Qty) * Val(_ReturnItem.Itc_PRate)), 3) & ",'N',"
+                        _DbInsert = _DbInsert & "?," & Math.Round((Val(_ReturnItem.Smc_Qty) * Val(_ReturnItem.Itc_PRate)), 3).ToString(CultureInfo.InvariantCulture) & ",'N',"
                         _DbCommand.Parameters.AddWithValue("?", _ReturnItem.Smc_Qty.Trim)
                         _DbInsert = _DbInsert & "Su_Code,Sismeddetl.Tx_Code,Txn_Salper,'N',?,'S',?,Pdn_Barcode,Itc_Breakable,"
                         ' The issue serial fills Sic_Slno and the store code fills St_Code.
@@ -170,7 +170,7 @@ Partial Public Class IndentDAL
                         _DbCommand.Parameters.AddWithValue("?", _ReturnItem.SmcDoc_No.Trim)
                         _DbCommand.Parameters.AddWithValue("?", _ReturnItem.SmcDoc_Type.Trim)
                         _DbInsert = _DbInsert & "Itd_Docdt,Itn_Prate,PHAMEDSTOCK.Itc_Purtype,PHAMEDSTOCK.Itn_Mrp,PHAMEDSTOCK.Itn_Mrp,PHAMEDSTOCK.Itc_Mrptype,PHAMEDSTOCK.Itn_Strip,PHAMEDSTOCK.Itn_Pack,Itc_Slno,Mcc_Stockable,Mcc_Batchrqd,Itc_Batchno,Itd_Expdate,"
-                        _DbInsert = _DbInsert & "?," & Math.Round((Val(_ReturnItem.Smc_Qty) * Val(_ReturnItem.Itc_PRate)), 3) & ",'N',"
+                        _DbInsert = _DbInsert & "?," & Math.Round((Val(_ReturnItem.Smc_Qty) * Val(_ReturnItem.Itc_PRate)), 3).ToString(CultureInfo.InvariantCulture) & ",'N',"
                         _DbCommand.Parameters.AddWithValue("?", _ReturnItem.Smc_Qty.Trim)
                         _DbInsert = _DbInsert & "Su_Code,PHAMEDSTOCK.Tx_Code,Txn_Salper,'N',?,'S',?,Pdn_Barcode,Itc_Breakable,"
                         _DbCommand.Parameters.AddWithValue("?", _ReturnItem.Iss_SlNo.Trim)
