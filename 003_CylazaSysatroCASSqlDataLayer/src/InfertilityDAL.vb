@@ -90,7 +90,7 @@ Public Class InfertilityDAL
                 End If
                 SQL += "   '" & Replace(Trim(.IN_HUSNAME), "'", "''") & "','" & Replace(Trim(.IN_WIFENAME), "'", "''") & "','" & HttpContext.Current.Session("hoCode") & "',sysdate,'" & HttpContext.Current.Session("USERCODE") & "',sysdate,"
 
-                SQL += "'" & SqlText(.IFC_CHIEFCOMPLAINT) & " ','" & SqlText(.IFC_MARRIEDLIFR) & "','" & SqlText(.IFC_MEDICALHISTORY) & "','" & SqlText(.IFC_SURGICALHISTORY) & "','" & SqlText(.IFC_PREVTREATMENT) & "',"
+                SQL += "'" & SqlText(.IFC_CHIEFCOMPLAINT) & "','" & SqlText(.IFC_MARRIEDLIFR) & "','" & SqlText(.IFC_MEDICALHISTORY) & "','" & SqlText(.IFC_SURGICALHISTORY) & "','" & SqlText(.IFC_PREVTREATMENT) & "',"
 
                 If .IFD_LMP <> Nothing Then
                     SQL = SQL & "to_date('" & .IFD_LMP.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) + "','dd/mm/yyyy'),"
