@@ -175,13 +175,14 @@ Partial Public Class InsuranceDAL
                             BATCHNo = Val(dt.Rows(0).Item("Batchno").ToString())
                         End If
                         sqlstr = ""
-                        sqlstr = "update INS_CLAIMSTATUS set IND_WRITEOFFAMT=?, IND_SETTLEDAMT=?, IND_REJECTEDDAMT=? where  INS_SUBNO=? and INS_MAINSLNO=? "
+                        sqlstr = "update INS_CLAIMSTATUS set IND_WRITEOFFAMT=?, IND_SETTLEDAMT=?, IND_REJECTEDDAMT=? where  INS_SUBNO=? and INS_MAINSLNO=? and mh_code=? "
                         cmd.Parameters.Clear()
                         cmd.Parameters.AddWithValue("?", ToParameterText(dto.WriteOff))
                         cmd.Parameters.AddWithValue("?", ToParameterText(dto.NetAmount))
                         cmd.Parameters.AddWithValue("?", ToParameterText(dto.RejectedAmount))
                         cmd.Parameters.AddWithValue("?", ToParameterText(BATCHNo))
                         cmd.Parameters.AddWithValue("?", ToParameterText(dto.BillSLNO))
+                        cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString().Trim())
                         cmd.CommandText = sqlstr
                         cmd.ExecuteNonQuery()
                     End If
@@ -337,8 +338,8 @@ Partial Public Class InsuranceDAL
             ' Patient and salutation use outer joins and do not drop rows.
             strSQL = strSQL & "  FROM RECPCOLLECTIONDETL R, CUSTOMER,SALUTATION,pATIENT "
             strSQL = strSQL & " WHERE     R.CN_CODE = CUSTOMER.CU_CODE "
-            strSQL = strSQL & " AND     pATIENT.PT_NO=R.PT_NO (+) "
-            strSQL = strSQL & " AND     SALUTATION.SA_CODE=pATIENT.SA_CODE (+) "
+            strSQL = strSQL & " AND     pATIENT.PT_NO (+)=R.PT_NO "
+            strSQL = strSQL & " AND     SALUTATION.SA_CODE (+)=pATIENT.SA_CODE "
             strSQL = strSQL & "       AND moduleslno = ? "
             ' Parameters are added in the order their markers appear. The optional MH_CODE marker
             ' sits between moduleslno and MODULES, so its parameter must be added at this point
