@@ -145,17 +145,22 @@ Partial Public Class InsuranceDAL
         Dim sql As String = ""
         Dim dt As DataTable = New DataTable()
 
-        dbConnection.ConnectionString = appSettings.GetConnectionString()
-        dbConnection.Open()
-        dbCommand.Connection = dbConnection
+        Try
+            dbConnection.ConnectionString = appSettings.GetConnectionString()
+            dbConnection.Open()
+            dbCommand.Connection = dbConnection
 
-        sql = "select HOC_WEB_IMAGEPATH from hospital"
-        dbCommand.CommandText = sql
-        Using dBReader As System.Data.OleDb.OleDbDataReader = dbCommand.ExecuteReader()
-            dt.Load(dBReader)
-        End Using
-        dbConnection.Close()
-        Return dt
+            sql = "select HOC_WEB_IMAGEPATH from hospital"
+            dbCommand.CommandText = sql
+            Using dBReader As System.Data.OleDb.OleDbDataReader = dbCommand.ExecuteReader()
+                dt.Load(dBReader)
+            End Using
+            dbConnection.Close()
+            Return dt
+        Finally
+            dbCommand.Dispose()
+            dbConnection.Dispose()
+        End Try
 
     End Function
 
@@ -170,19 +175,24 @@ Partial Public Class InsuranceDAL
         Dim sql As String = ""
         Dim dt As DataTable = New DataTable()
 
-        dbConnection.ConnectionString = appSettings.GetConnectionString()
-        dbConnection.Open()
-        dbCommand.Connection = dbConnection
+        Try
+            dbConnection.ConnectionString = appSettings.GetConnectionString()
+            dbConnection.Open()
+            dbCommand.Connection = dbConnection
 
-        ' Oracle treats null as empty in ||, so address lines "A", null and "C" give "A--C".
-        ' Both dashes are always present.
-        sql = "select ho_code,hoc_name, hoc_add1||'-'||hoc_add2||'-'||hoc_add3 Address, hoc_phone ,NVL(HOC_PRELIMIT,'N') HOC_PRELIMIT  from hospital"
-        dbCommand.CommandText = sql
-        Using dBReader As System.Data.OleDb.OleDbDataReader = dbCommand.ExecuteReader()
-            dt.Load(dBReader)
-        End Using
-        dbConnection.Close()
-        Return dt
+            ' Oracle treats null as empty in ||, so address lines "A", null and "C" give "A--C".
+            ' Both dashes are always present.
+            sql = "select ho_code,hoc_name, hoc_add1||'-'||hoc_add2||'-'||hoc_add3 Address, hoc_phone ,NVL(HOC_PRELIMIT,'N') HOC_PRELIMIT  from hospital"
+            dbCommand.CommandText = sql
+            Using dBReader As System.Data.OleDb.OleDbDataReader = dbCommand.ExecuteReader()
+                dt.Load(dBReader)
+            End Using
+            dbConnection.Close()
+            Return dt
+        Finally
+            dbCommand.Dispose()
+            dbConnection.Dispose()
+        End Try
     End Function
 
 
