@@ -348,36 +348,38 @@ Partial Public Class InsuranceDAL
             ElseIf FileUrl <> "" Then
                 Dim FilePresent As Integer = 0
                 If FilePresent = 0 Then
-                    QueryStr = " Insert into patdocumentdetl (IP_NO,PDD_DATE,PT_NO,VSC_SLNO,PTC_FILENAME,ID_CODE,PTC_IDNUMBER,PDN_SLNO,MH_CODE)"
-                    QueryStr += " values( "
-                    If _Billtype = "IP" Then
-                        QueryStr += " '" & QueryLogText(Patslno) & "',"
-                    Else
-                        QueryStr += " null,"
-                    End If
-                    QueryStr += " sysdate,"
-                    If Flag2 = "Proc" Then
-                        QueryStr += " (select Pt_no from INSPROCREQMST where INC_SLNO='" & QueryLogText(Slno) & "'),"
-                    ElseIf Flag2 = "Surgery" Then
-                        QueryStr += "(select Pt_no from  TheatBook where  TB_SLNO='" & QueryLogText(Slno) & "'),"
-                    ElseIf Flag2 = "SurgeryReq" Then
-                        QueryStr += " (select Pt_no from  patsurreqmast where  SR_SLNO='" & QueryLogText(Slno) & "') , "
-                    End If
-                    If _Billtype = "OP" Then
-                        QueryStr += " (select inc_vscslno from INSPROCREQMST where INC_SLNO='" & QueryLogText(Slno) & "'),"
-                    Else
-                        QueryStr += " null ,"
-                    End If
-                    QueryStr += " '" & QueryLogText(FileArr(Lini)) & "',(select INC_CLAIMIDCODE from insuranceparam where MH_CODE='" & QueryLogText(HttpContext.Current.Session("HOCODE").ToString.Trim) & "'),null,"
-                    QueryStr += " (Select nvl(max(PDN_SLNO),0)+1 from patdocumentdetl) "
-                    If HideCentral = "Y" Then
-                        QueryStr += ",'" & QueryLogText(HttpContext.Current.Session("HOCODE").ToString.Trim) & "' "
-                    Else
-                        QueryStr += ", null "
-                    End If
-                    QueryStr += " ) "
-                    DBCommand.CommandText = QueryStr
-                    DBCommand.ExecuteNonQuery()
+                    For Lini = 0 To Max(FLen - 2, 0)
+                        QueryStr = " Insert into patdocumentdetl (IP_NO,PDD_DATE,PT_NO,VSC_SLNO,PTC_FILENAME,ID_CODE,PTC_IDNUMBER,PDN_SLNO,MH_CODE)"
+                        QueryStr += " values( "
+                        If _Billtype = "IP" Then
+                            QueryStr += " '" & QueryLogText(Patslno) & "',"
+                        Else
+                            QueryStr += " null,"
+                        End If
+                        QueryStr += " sysdate,"
+                        If Flag2 = "Proc" Then
+                            QueryStr += " (select Pt_no from INSPROCREQMST where INC_SLNO='" & QueryLogText(Slno) & "'),"
+                        ElseIf Flag2 = "Surgery" Then
+                            QueryStr += "(select Pt_no from  TheatBook where  TB_SLNO='" & QueryLogText(Slno) & "'),"
+                        ElseIf Flag2 = "SurgeryReq" Then
+                            QueryStr += " (select Pt_no from  patsurreqmast where  SR_SLNO='" & QueryLogText(Slno) & "') , "
+                        End If
+                        If _Billtype = "OP" Then
+                            QueryStr += " (select inc_vscslno from INSPROCREQMST where INC_SLNO='" & QueryLogText(Slno) & "'),"
+                        Else
+                            QueryStr += " null ,"
+                        End If
+                        QueryStr += " '" & QueryLogText(FileArr(Lini)) & "',(select INC_CLAIMIDCODE from insuranceparam where MH_CODE='" & QueryLogText(HttpContext.Current.Session("HOCODE").ToString.Trim) & "'),null,"
+                        QueryStr += " (Select nvl(max(PDN_SLNO),0)+1 from patdocumentdetl) "
+                        If HideCentral = "Y" Then
+                            QueryStr += ",'" & QueryLogText(HttpContext.Current.Session("HOCODE").ToString.Trim) & "' "
+                        Else
+                            QueryStr += ", null "
+                        End If
+                        QueryStr += " ) "
+                        DBCommand.CommandText = QueryStr
+                        DBCommand.ExecuteNonQuery()
+                    Next
                 End If
                 If Flag2 = "Proc" Then
                     QueryStr = "Update visitdetl set VSC_INSCLAIMFORM='Y' where "
