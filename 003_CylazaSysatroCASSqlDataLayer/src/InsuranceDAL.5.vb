@@ -77,10 +77,10 @@ Partial Public Class InsuranceDAL
             qry = qry + "(Select Ouc_Desc From Outlet Where Ou_Code = (Select Opc_Oucode From Vw_Opparam Where Mh_Code = '" & Replace(HoCode, "'", "''") & "')) Outlet , "
             qry = qry + "Patinsurance.In_Code As Insurancecode, Po_Code As Pocode, Tp_Code As Tpcode, Ind_Maxlimit As Amountsanctioned, "
             qry = qry + "Opbillmast.Op_No As Opno,To_Char (Opbillmast.Opd_Date, 'dd/mm/yyyy') Opdate,"
-            ' Net amount is net plus tax plus cess, less the net and tax of the non-cancelled
-            ' refund. Nvl turns "no refund" into zero, so the bill's own total is shown.
+            ' Net amount is net plus tax plus cess, less the net and tax of all non-cancelled
+            ' refunds. Nvl turns "no refund" into zero, so the bill's own total is shown.
             qry = qry + "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0) "
-            qry = qry + " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            qry = qry + " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             qry = qry + "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             qry = qry + " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             qry = qry + " As Netamount,  "
@@ -201,7 +201,7 @@ Partial Public Class InsuranceDAL
             qry = qry + " Patinsurance.In_Code As Insurancecode, Po_Code As Pocode, Tp_Code As Tpcode, Ind_Maxlimit As Amountsanctioned, "
             qry = qry + " Opbillmast.Op_No As Opno,To_Char (Opbillmast.Opd_Date, 'dd/mm/yyyy') Opdate,"
             qry = qry + "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0)  "
-            qry = qry + " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            qry = qry + " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             qry = qry + "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             qry = qry + " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             qry = qry + " As Netamount,  "
@@ -301,7 +301,7 @@ Partial Public Class InsuranceDAL
             qry = qry + "Patinsurance.In_Code, Po_Code, Tp_Code, Ind_Maxlimit Tot_Amt_Sanctioned, "
             qry = qry + "Disbillmast.Dm_No , To_Char (Disbillmast.Dmd_Date, 'dd/mm/yyyy') Dmd_Date, "
             qry = qry + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            qry = qry + " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            qry = qry + " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             qry = qry + "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             qry = qry + " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             qry = qry + " 'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -326,7 +326,7 @@ Partial Public Class InsuranceDAL
             qry = qry + " And  Nvl(Disbillmast.Dmc_Sendforapproval,'N') <> 'Y'  "
             ' Allocated bills are listed by the next branch instead, so an IP bill comes from
             ' one of the two, never both.
-            qry = qry + " and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc) "
+            qry = qry + " and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc where nvl(disbillpayeealloc.dpc_cancel,'N') = 'N') "
             If Not CustomerCode = "" Then
                 qry = qry + " AND disbillmast.cu_code ='" & CustomerCode.Replace("'", "''") & "' "
             End If
@@ -396,7 +396,7 @@ Partial Public Class InsuranceDAL
             qry = qry + "Patinsurance.In_Code, Po_Code, Tp_Code, Ind_Maxlimit Tot_Amt_Sanctioned, "
             qry = qry + "Disbillmast.Dm_No , To_Char (Disbillmast.Dmd_Date, 'dd/mm/yyyy') Dmd_Date, "
             qry = qry + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            qry = qry + " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            qry = qry + " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             qry = qry + "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             qry = qry + " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             qry = qry + "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -432,7 +432,7 @@ Partial Public Class InsuranceDAL
                 qry = qry + " And Nvl(Disbillpayeealloc.Dpn_Credit,0) > 0 "
             End If
             ' This inner join keeps only bills that have an allocation row. A cancelled
-            ' allocation is dropped here but still keeps its bill out of the previous branch.
+            ' allocation is dropped here; a bill with only cancelled allocations is listed by the previous branch.
             qry = qry + "And Disbillmast.Dmc_Slno = Disbillpayeealloc.Dmc_Slno "
             qry = qry + "And Nvl(Disbillpayeealloc.Dpc_Cancel,'N') = 'N' "
             qry = qry + "And Disbillmast.Ip_No = Ipadmiss.Ip_No "
@@ -491,7 +491,7 @@ Partial Public Class InsuranceDAL
             qry = qry + "Patinsurance.In_Code, Po_Code, Tp_Code, Ind_Maxlimit Tot_Amt_Sanctioned, "
             qry = qry + "Disbillmast.Dm_No ,To_Char (Disbillmast.Dmd_Date, 'dd/mm/yyyy') Dmd_Date, "
             qry = qry + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            qry = qry + " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            qry = qry + " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             qry = qry + "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             qry = qry + " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             qry = qry + "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -512,8 +512,8 @@ Partial Public Class InsuranceDAL
             ElseIf SearchMode = "BP" Then
                 qry = qry + " ,Ins_Claimstatus,Ins_Eclaimsub "
             End If
-            ' These joins have no (+), so the bill needs a Patinsurance row matching both the
-            ' copayded insurance serial and the admission's Ins_Slno.
+            ' These joins have no (+), so the bill needs a Patinsurance row matching the
+            ' copayded insurance serial.
             qry = qry + "Where Patinsurance.Pt_No  = Ipadmiss.Pt_No  "
             qry = qry + "And Patinsurance.Ins_Slno = Disbillmast.Dmc_Copayded_Insslno "
             If Not CustomerCode = "" Then
@@ -527,11 +527,10 @@ Partial Public Class InsuranceDAL
             End If
             If Not SearchMode = "BP" Then
                 qry = qry + "And Disbillmast.Dmc_Cacr = 'R' And Nvl(Disbillmast.Dmc_Topupclaim,'N') != 'S' And Nvl(Disbillmast.Dmc_Cancel,'N') = 'N' "
-                ' The credit test reads Dmn_Credit of the whole bill, not the copayded credit.
-                qry = qry + " And Nvl(Disbillmast.Dmn_Credit,0) > 0 "
+                ' The credit test reads the copayded credit, not Dmn_Credit of the whole bill.
+                qry = qry + " And Nvl(Disbillmast.Dmn_Copayded_Credit,0) > 0 "
             End If
             qry = qry + "And Disbillmast.Ip_No = Ipadmiss.Ip_No "
-            qry = qry + "And Patinsurance.Ins_Slno = Ipadmiss.Ins_Slno "
             If SearchMode = "BC" Then
                 qry = qry + "And   Ins_Checkedbill.Billno = Disbillmast.Dm_No And Ins_Checkedbill.Moduleslno = Disbillmast.Dmc_Slno And  Ins_Checkedbill.Ins_Check = 'F' "
             ElseIf SearchMode = "BP" Then
@@ -766,7 +765,7 @@ Partial Public Class InsuranceDAL
             qry = qry + "patinsurance.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             qry = qry + "billmast.BM_NO ,TO_CHAR ( billmast.BMD_DATE, 'dd/mm/yyyy') BMD_DATE, "
             qry = qry + " Nvl(billmast.BMN_NETAMT,0)+ Nvl(billmast.Bmn_Tottax,0) + Nvl(billmast.BMN_TOTCESS,0)             "
-            qry = qry + " - nvl(( select ( nvl(REFUNDBILLMAST.RFN_NETAMT,0) )+ ( nvl(RFN_TOTTAX,0) ) + ( nvl(RFN_TOTCESS,0) )             "
+            qry = qry + " - nvl(( select sum( nvl(REFUNDBILLMAST.RFN_NETAMT,0) + nvl(RFN_TOTTAX,0) + nvl(RFN_TOTCESS,0) )             "
             qry = qry + " from REFUNDBILLMAST where REFUNDBILLMAST.RFC_CACR='R' and nvl(REFUNDBILLMAST.RFC_CANCEL,'N')='N' "
             qry = qry + " and REFUNDBILLMAST.bmc_slno=billmast.bmc_slno),0) ,                                              "
             qry = qry + "  'BL' bill,'N' con,  "
@@ -855,7 +854,7 @@ Partial Public Class InsuranceDAL
             qry = qry + "patinsurance.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             qry = qry + "receiptmast.RP_NO, TO_CHAR ( receiptmast.RPD_DATE, 'dd/mm/yyyy') RPD_DATE,"
             qry = qry + " Nvl(receiptmast.RPN_NETAMT,0) + Nvl(Receiptmast.Rpn_Tottax,0) "
-            qry = qry + "  -   nvl(( select ( nvl(refundreceiptmast.RFN_NETAMT,0) )+ ( nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
+            qry = qry + "  -   nvl(( select sum( nvl(refundreceiptmast.RFN_NETAMT,0) + nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
             qry = qry + " from refundreceiptmast where refundreceiptmast.RFC_CACR='R' and nvl(refundreceiptmast.RFC_CANCEL,'N') ='N'  "
             qry = qry + " and refundreceiptmast.RPC_SLNO = receiptmast.RPC_SLNO ),0) ,  "
             qry = qry + "'OB' bill,'N' con,receiptmast.RPC_SLNO, "
@@ -946,9 +945,9 @@ Partial Public Class InsuranceDAL
                 End If
             End If
             ' OPDATE is the first branch's alias and names that column for every branch. Its
-            ' values are To_Char text in dd/mm/yyyy form, so the descending order compares
-            ' strings character by character, day digits first.
-            qry = qry + " Order By OPDATE DESC"
+            ' values are To_Char text in dd/mm/yyyy form, so the descending order converts
+            ' them back to dates before comparing.
+            qry = qry + " Order By To_Date(OPDATE,'dd/mm/yyyy') DESC"
             Cmd.CommandText = qry
             ' Load takes the column names from the reader, so they are the first branch's
             ' aliases, plus Statuscss in front in PC mode. Using closes the reader before the
