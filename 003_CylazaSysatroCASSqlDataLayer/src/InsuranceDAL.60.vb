@@ -285,7 +285,7 @@ Partial Public Class InsuranceDAL
             oCmd.ExecuteNonQuery()
 
             Dim dtCollDetl As DataTable = New DataTable
-            Dim intColl As Integer
+            Dim intColl As Double
             ' Sums amount plus extra over all non-cancelled lines of this receipt, including
             ' the one just inserted.
             sSql = "Select Sum(Nvl(Rcn_Amount,0) + Nvl(Rcn_Extamt,0)) Coll " & _
