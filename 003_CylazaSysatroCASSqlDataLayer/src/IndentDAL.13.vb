@@ -279,9 +279,6 @@ Partial Public Class IndentDAL
                 StrTmp = StrTmp & "ITC_BREAKABLE,"
                 StrTmp = StrTmp & "ITN_BREAKQTY,MCC_BATCHRQD , MEDDESC.ITC_MRPLESS_STOCKVAL, MEDDESC.TX_CODE "
                 StrTmp = StrTmp & ") "
-                If GetOutletSettings("", "").ZeroStock Then
-                    StrTmp = StrTmp & " WHERE ( ITN_QOH > 0 or ITN_LOSSE>0 ) "
-                End If
                 StrTmp = StrTmp & "GROUP BY IT_CODE,"
                 StrTmp = StrTmp & "ITC_ALIAS,"
                 StrTmp = StrTmp & "MEDCODE,"
@@ -290,6 +287,9 @@ Partial Public Class IndentDAL
                 StrTmp = StrTmp & "MCC_DESC,"
                 StrTmp = StrTmp & "ITC_BREAKABLE,"
                 StrTmp = StrTmp & "ITN_BREAKQTY,MCC_BATCHRQD , ITC_MRPLESS_STOCKVAL, TXN_SALPER "
+                If GetOutletSettings("", "").ZeroStock Then
+                    StrTmp = StrTmp & " HAVING ( SUM(ITN_QOH) > 0 or SUM(ITN_LOSSE)>0 ) "
+                End If
                 StrTmp = StrTmp & "ORDER BY MEDDESC "
                 StrTmp = "SELECT * FROM (" & StrTmp & ") WHERE ROWNUM <= 50"
             Else
