@@ -137,6 +137,66 @@ Public Class IndentBLLTests
     End Sub
 
     <Fact>
+    Public Sub ConsumptionItemListSubtractsExpiredBatchesWhenEmptyItemsAreHidden()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "outlet", "meddesc", "medcategory", "tax", "phameddetl", "phamedstock")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_zerostockitem) VALUES ('O1', 'WARD 1', 'Y')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, itc_status) VALUES ('M1', 'PARACETAMOL 500', 'C1', 'Y')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh) VALUES ('O1', 'M1', 30)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itd_expdate) VALUES ('O1', 'M1', 'GRN', 'G1', '1', 'B1', 12, $1)", Date.Today.AddDays(-3))
+
+        Dim items As DataTable = New IndentBLL().StockConsumGetMedList("", "O1")
+
+        Assert.Equal(18D, CDec(items.Rows.Cast(Of DataRow).Single()("ITN_QOH")))
+    End Sub
+
+    <Fact>
+    Public Sub PharmacyApprovalCheckListsTheRequestedLines()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "intentauth", "strmedmast", "strmeddetl", "meddesc", "medcategory", "uom", "phameddetl", "pharmacy")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, un_code) VALUES ('M1', 'PARACETAMOL 500', 'C1', 'U1')")
+        TestDb.Exec("INSERT INTO pharmacy (ph_code, ou_code) VALUES ('P1', 'O1')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh) VALUES ('O1', 'M1', 70)")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, sr_no) VALUES ('R1', '1')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, sr_no, it_code, srn_qty, srn_order, srd_depauth) VALUES ('R1', '1', 'M1', 20, 1, 'Y')")
+        TestDb.Exec("INSERT INTO intentauth (src_slno, iac_status) VALUES ('R1', 'N')")
+
+        Dim lines As DataTable = New IndentBLL().GenApprovalItemCheck("R1", "P1", "01", "P", "O1")
+
+        Assert.Equal("M1", lines.Rows.Cast(Of DataRow).Single()("IT_CODE"))
+        Assert.Equal(70D, CDec(lines.Rows(0)("ITN_QOH")))
+    End Sub
+
+    <Fact>
+    Public Sub ConsumptionPatientIsReadWhenThePatientHasNoSalutation()
+        TestDb.StartPage()
+        TestDb.Empty("deptconsumptionmast", "patient", "salutation")
+        TestDb.Exec("INSERT INTO deptconsumptionmast (dec_slno, dec_no, pt_no) VALUES ('D1', '000001', 'P1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN')")
+
+        Dim patient As DataTable = New IndentBLL().GetPatientDetails("D1")
+
+        Assert.Equal("P1", patient.Rows.Cast(Of DataRow).Single()("pt_no"))
+    End Sub
+
+    <Fact>
+    Public Sub ProcedureSearchTakesALowerCaseWord()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "procategory", "progroup")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_type) VALUES ('PC1', 'RADIOLOGY', 'R')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'X-RAY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code, pdc_desc, pdc_status) VALUES ('D1', 'PG1', 'CHEST XRAY', 'Y')")
+
+        Assert.Equal("D1", New IndentBLL().GetProcedure("xray").Rows.Cast(Of DataRow).Single()("PD_CODE"))
+    End Sub
+
+    <Fact>
     Public Sub OutletStockAdjustmentSerialFollowsTheHospitalsLast()
         TestDb.StartPage()
         TestDb.Empty("stkadjph", "hospital")
