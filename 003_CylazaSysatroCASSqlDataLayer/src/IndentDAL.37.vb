@@ -32,7 +32,7 @@ Partial Public Class IndentDAL
             sSqlQuery &= "         'N' DRC_DISCHARGEADVICE,'N' sel,SRC_SLNO DR_SLNO,'' do_code,'NO' ptc_pttype "
             sSqlQuery &= "  FROM STRMEDMAST,outlet  "
             sSqlQuery &= "  where   nvl( STRMEDMAST.SRC_CANCEL, 'N')='N' and   (STRMEDMAST.OU_CODE =OUTLET.OU_CODE )  and    nvl(STRMEDMAST.SRC_CLOSE,'N')<>'Y' "
-            sSqlQuery &= "  and STRMEDMAST.src_reqto='P' and  " & sFilterConditions & "  order by SRD_PRIORITY,SRD_DATE Desc "
+            sSqlQuery &= "  and STRMEDMAST.src_reqto='P' and  " & sFilterConditions & "  order by SRD_PRIORITY,STRMEDMAST.SRD_DATE Desc "
             oleCommand.CommandText = sSqlQuery
             Using oleReader = oleCommand.ExecuteReader
                 dtbResult.Load(oleReader)
