@@ -337,9 +337,9 @@ Partial Public Class IndentDAL
 
             If sWord.Trim.Length > 0 Then
                 StrSql = StrSql & " AND ( UPPER(MEDTYPE.MT_CODE) LIKE '%' || ? || '%' OR UPPER(MEDTYPE.MTC_ALIAS) LIKE '%' || ? || '%' OR UPPER(MEDTYPE.MTC_DESC) LIKE '%' || ? || '%') "
-                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord
-                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord
-                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord
+                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord.ToUpper()
+                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord.ToUpper()
+                Sqlcmd.Parameters.Add("?", OleDbType.VarChar).Value = sWord.ToUpper()
             End If
 
             If sFilter <> "" Then
