@@ -287,14 +287,13 @@ Partial Public Class IndentDAL
             ProCatLSTSql += "NVL(PROCATEGORY.PCC_STATUS,'N')='Y' "
             ProCatLSTSql += "AND PCC_TYPE IN ('L','R') "
             If sWord.Trim.Length > 0 Then
-                ' The columns are upper-cased but sWord is not. Callers must pass the search
-                ' word in upper case for it to match.
+                ' The columns and sWord are both upper-cased, so the match ignores case.
                 ProCatLSTSql += " AND (UPPER(PROCATEGORY.PC_CODE) LIKE '%' || ? || '%' OR UPPER(PROCATEGORY.PCC_ALIAS) LIKE '%' || ? || '%' OR UPPER(PROCATEGORY.PCC_DESC) LIKE '%' || ? || '%') "
                 ' These three values and the Code value below must be added in the same order
                 ' as their "?" markers appear in the text.
-                SQLCommand.Parameters.AddWithValue("?", sWord)
-                SQLCommand.Parameters.AddWithValue("?", sWord)
-                SQLCommand.Parameters.AddWithValue("?", sWord)
+                SQLCommand.Parameters.AddWithValue("?", sWord.ToUpper())
+                SQLCommand.Parameters.AddWithValue("?", sWord.ToUpper())
+                SQLCommand.Parameters.AddWithValue("?", sWord.ToUpper())
             End If
             If Code.Trim.Length > 0 Then
                 ProCatLSTSql = ProCatLSTSql & " AND PROCATEGORY.PC_CODE=? "
