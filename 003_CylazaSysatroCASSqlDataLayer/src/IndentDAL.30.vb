@@ -305,14 +305,15 @@ Partial Public Class IndentDAL
                 End If
             End If
             sSql += "         AND MEDCATEGORY.MC_CODE = MEDDESC.MC_CODE "
-            ' Oracle applies ROWNUM before DISTINCT and ORDER BY, so this caps the joined rows at
-            ' 50 first. The result may hold fewer than 50 items and is not the first 50 by name.
-            sSql += "         AND ROWNUM <= 50 "
             sSql += "ORDER BY MEDDESC "
             oCommand.CommandText = sSql
             Using oOpenReader As OleDbDataReader = oCommand.ExecuteReader()
                 oTable.Load(oOpenReader)
             End Using
+            ' The first 50 items by name are kept, after DISTINCT and ORDER BY.
+            While oTable.Rows.Count > 50
+                oTable.Rows.RemoveAt(oTable.Rows.Count - 1)
+            End While
             oConnection.Close()
             Return oTable
         Catch ex As System.Exception
