@@ -16,13 +16,14 @@ Partial Public Class IndentDAL
             oOledbConnection.ConnectionString = oAppSett.GetConnectionString()
             oOledbConnection.Open()
             oOleCommand.Connection = oOledbConnection
+            bIsReqQty = GetHospitalSettings().CentralHospital
 
             sSQL = "select NVL( DEC_CANCEL,'N') STATUS , trunc(ded_date)  reqDate  from  DEPTCONSUMPTIONMAST " _
                    & "where DEC_SLNO=? "
             oOleCommand.Parameters.Clear()
             oOleCommand.Parameters.AddWithValue("@DecSlno", If(decSlno, ""))
             If bIsReqQty = True Then
-                sSQL = sSQL + "and DTC_MHCODE=?  "
+                sSQL = sSQL + "and DEC_MHCODE=?  "
                 oOleCommand.Parameters.AddWithValue("@HoCode", Convert.ToString(HttpContext.Current.Session("HoCode")))
             End If
             sSQL = sSQL + "   and ou_code =?"
