@@ -351,4 +351,72 @@ Public Class IndentBLLTests
         Assert.Equal({"0000000008 25 5 1"}, read())
     End Sub
 
+    <Fact>
+    Public Sub OpeningStockIsSavedForAnOutletWhoseNameHasAnApostrophe()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "PH1"
+        TestDb.Empty("phamedstop", "phamedstock", "phameddetl", "outlet", "meddesc", "medcategory", "supplier", "tax", "applog")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status) VALUES ('PH1', 'ST. MARY''S PHARMACY', 'Y')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, mc_code, itn_pack, itn_strip, itn_breakqty) VALUES ('IT01', 'TB', 1, 10, 10)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T0', 'NIL')")
+        Dim line As New OutletOpeningStockDTO With {.ItemCode = "IT01", .OuCode = "PH1", .HoCode = "01", .SupplierCode = "SU1", .BatchNo = "B1", .ExpDate = New Date(2027, 1, 31),
+            .Qty = 30, .PurType = "N"c, .PurRate = 10, .MrpType = "N"c, .Mrp = 12, .TaxCode = "T0", .SlNo = "1", .DocDate = Today}
+
+        Assert.True(CBool(New IndentBLL().SaveOpeningStock(New List(Of OutletOpeningStockDTO) From {line})))
+
+        Assert.Contains("ST. MARY'S PHARMACY", CStr(TestDb.Rows("SELECT apc_before FROM applog").Rows.Cast(Of DataRow).Single()(0)))
+    End Sub
+
+    <Fact>
+    Public Sub StockRowLineAfterAMultiUseItemLineKeepsItsPurchaseRate()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "PH1"
+        TestDb.Empty("hospital", "meddesc", "phamedstock", "phameddetl", "stkadjph")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itc_multiuse) VALUES ('M1', 'PARACETAMOL 500', 'N'), ('M2', 'NEBULISER MASK', 'Y')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh, itn_losse) VALUES ('PH1', 'M1', 100, 0), ('PH1', 'M2', 0, 0)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_doctype, itc_docno, itc_slno, itc_batchno, itn_qty, itn_loose, itn_prate, itd_expdate) VALUES ('PH1', 'M1', 'GRN', 'G1', '1', 'B1', 100, 0, 4, $1)", Date.Today.AddYears(2))
+        Dim adjustment As New StockAdjustmentDto
+        adjustment.stockAdj.Add(New StockAdjItemList With {.ItemCode = "M2", .Batch = "B9", .Doctype = "ADJ", .ItcSlno = "1", .ItcNew = "N", .PhyQty = 5, .PurRate = 3, .ExpiryDate = New Date(2028, 1, 31)})
+        adjustment.stockAdj.Add(New StockAdjItemList With {.ItemCode = "M1", .Batch = "B1", .Doctype = "GRN", .Docno = "G1", .ItcSlno = "1", .ItcType = "E", .PhyQty = 2})
+
+        Assert.Equal(True, New IndentBLL().SaveOutletStockAdj(adjustment))
+
+        Dim rates = TestDb.Rows("SELECT it_code, itn_prate, stn_actprate FROM stkadjph ORDER BY it_code").Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & CDec(r(1)) & " " & CDec(r(2))).ToArray()
+        Assert.Equal({"M1 4 4", "M2 0 3"}, rates)
+    End Sub
+
+    <Fact>
+    Public Sub CentralHospitalCancelsOnlyItsOwnConsumption()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "deptconsumptionmast", "deptconsumptiondetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'Y')")
+        TestDb.Exec("INSERT INTO deptconsumptionmast (ou_code, dec_slno, dec_mhcode, dec_cancel) VALUES ('O1', 'C1', '01', 'N'), ('O1', 'C1', '02', 'N')")
+        TestDb.Exec("INSERT INTO deptconsumptiondetl (ou_code, dec_slno, it_code, dtc_mhcode, dcc_cancel) VALUES ('O1', 'C1', 'R1', '01', 'N'), ('O1', 'C1', 'R1', '02', 'N')")
+
+        Assert.Equal(True, New IndentBLL().DeleteConsumption("C1"))
+
+        Assert.Equal({"01 Y", "02 N"}, TestDb.Rows("SELECT dec_mhcode || ' ' || dec_cancel FROM deptconsumptionmast ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"01 Y", "02 N"}, TestDb.Rows("SELECT dtc_mhcode || ' ' || dcc_cancel FROM deptconsumptiondetl ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RequisitionWhoseLinesAreAllRejectedAtEitherLevelIsMarkedRejected()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "strmedmast", "strmeddetl", "intentauth")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, srd_depauth) VALUES ('R1', 'Y')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, srn_order, it_code, srn_qty, srd_depauth) VALUES ('R1', 1, 'M1', 30, 'R'), ('R1', 2, 'M2', 10, 'Y')")
+        Dim decision As New ApprovalRequisitionDto With {.SrcSlno = "R1", .SrcAprType = "G", .Remarks = ""}
+        decision.ApprovalRequisition.Add(New ApprovalRequisitionItem With {.SrcItemCode = "M2", .SrnQty = 10, .SrcStatus = "R"})
+
+        Assert.Equal(True, New IndentBLL().SaveApproveDetails(decision))
+
+        Assert.Equal("R", TestDb.Rows("SELECT srd_genauth FROM strmedmast").Rows(0)(0))
+        Assert.Equal(0, TestDb.Rows("SELECT * FROM intentauth").Rows.Count)
+    End Sub
+
 End Class
