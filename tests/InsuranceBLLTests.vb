@@ -169,6 +169,57 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub DeniedClaimReportsRunAndKeepToTheirDates()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance", "opbillmast", "insurancemaster", "tpamaster", "eclaimdenial", "eclaimdenialcode", "eclaimremitance", "eclaimfullypaid")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc, inc_status) VALUES ('IN1', 'NATIONAL', 'Y')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code) VALUES ('1', 'P1', 'IN1')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, pt_no, ins_slno, opd_date, opn_credit) VALUES ('OPB10001', '7', 'P1', '1', $1, 300), ('OPB10002', '8', 'P1', '1', $2, 400)",
+            Date.Today, Date.Today.AddMonths(-2))
+        TestDb.Exec("INSERT INTO eclaimremitance (rem_no, rec_count, submissiondate) VALUES (1, '2', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO eclaimdenialcode (denial_code, denial_descr) VALUES ('MNEC-004', 'SERVICE NOT CLINICALLY INDICATED')")
+        TestDb.Exec("INSERT INTO eclaimdenial (billno, module, savestatus, rem_no, denialcode, netamount, copay) VALUES ('OPB17', 'OPC', 'H', 1, 'MNEC-004', 300, 0), ('OPB18', 'OPC', 'H', 1, 'MNEC-004', 400, 0)")
+        Dim insurance As New InsuranceBLL
+
+        Dim denied As DataTable = insurance.GetReSubmissionEclaim(Date.Today, Date.Today)
+        Assert.Equal(1, denied.Rows.Count)
+        Assert.Equal("7", denied.Rows(0)("invno"))
+        Dim summary As DataTable = insurance.GetEClaimBIllSummary(Date.Today, Date.Today)
+        Assert.NotNull(summary)
+        Assert.Equal(2, summary.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CategoriesWithoutACopayRowOfThePolicyAreListedWithStatusN()
+        TestDb.StartPage()
+        TestDb.Empty("procategory", "ins_categwisecopay")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_type, pcc_status) VALUES ('PC1', 'LABORATORY', 'L', 'Y'), ('PC2', 'RADIOLOGY', 'R', 'Y')")
+        TestDb.Exec("INSERT INTO ins_categwisecopay (ins_slno, pc_code, ins_opcopayper, ins_ipcopayper) VALUES ('5', 'PC1', 10, 20), ('6', 'PC2', 30, 40)")
+
+        Dim categories As DataTable = New InsuranceBLL().GetProCategory("PO1", "IN1", "I", "A", "5").Tables(0)
+        Assert.Equal({"PC1", "PC2"}, categories.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Pc_Code"))).ToArray())
+        Assert.Equal({"Y", "N"}, categories.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Status"))).ToArray())
+        Assert.Equal(10D, CDec(categories.Rows(0)("Op")))
+        Assert.Equal(0D, CDec(categories.Rows(1)("Op")))
+    End Sub
+
+    <Fact>
+    Public Sub FullyPaidActivityLeavesOnlyItsOwnBillOutOfTheSpecialityRejection()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "doctor", "speciality", "eclaimremitance", "eclaimdenial", "eclaimfullypaid")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('S1', 'CARDIOLOGY')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D1', 'DR ALI', 'S1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, do_code, mh_code) VALUES ('BL010001', '1', $1, 'D1', '01'), ('BL010002', '2', $1, 'D1', '01')", Date.Today)
+        TestDb.Exec("INSERT INTO eclaimremitance (rem_no, submissiondate) VALUES (1, $1), (2, $1)", Date.Today)
+        TestDb.Exec("INSERT INTO eclaimdenial (billno, activityid, inssubno, module, netamount, rem_no) VALUES ('BL011', 'A1', 1, 'BIL', 100, 1), ('BL012', 'A1', 1, 'BIL', 50, 1)")
+        TestDb.Exec("INSERT INTO eclaimfullypaid (billno, activityid, inssubno, module, netamount, rem_no) VALUES ('BL011', 'A1', 2, 'BIL', 100, 2)")
+
+        Dim rejected As DataTable = New InsuranceBLL().GetSpecialityRejection(Date.Today, Date.Today)
+        Assert.Equal(1, rejected.Rows.Count)
+        Assert.Equal(50D, CDec(rejected.Rows(0)("RejectedAmt")))
+    End Sub
+
+    <Fact>
     Public Sub ReimbursementClaimIsReceivedThenChecked()
         TestDb.StartPage()
         TestDb.Empty("ins_reimbursmentmast", "ins_reimbursmentdetl")
