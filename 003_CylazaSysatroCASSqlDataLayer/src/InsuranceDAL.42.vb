@@ -90,12 +90,12 @@ Partial Public Class InsuranceDAL
                     If customer <> "" Then
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='N' "
                     End If
-                    ' Removes any activity that has a fully-paid record under the same module
-                    ' and filters. The subquery joins its own copies of the tables and is not
-                    ' correlated with the outer row. If the subquery returns a NULL
-                    ' ACTIVITYID, NOT IN is never true and this branch returns no rows.
-                    strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                    "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                    ' Removes any activity that has a fully-paid record on the same bill under
+                    ' the same module and filters. The subquery joins its own copies of the
+                    ' tables and is paired with the outer row by bill. If the subquery returns a
+                    ' NULL ACTIVITYID, NOT IN is never true and that bill's rows drop out.
+                    strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                    "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                     "FROM eclaimfullypaid, " & _
                     "  ECLAIMDENIAL, " & _
                     "  DisBILLMAST, " & _
@@ -199,8 +199,8 @@ Partial Public Class InsuranceDAL
                         ' Takes only top-up claims here, so together with the 'N' branch above
                         ' each claim is counted once.
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='Y' "
-                        strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                        "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                        strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                        "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                         "FROM eclaimfullypaid, " & _
                         "  ECLAIMDENIAL, " & _
                         "  DisBILLMAST, " & _
@@ -286,8 +286,8 @@ Partial Public Class InsuranceDAL
                     If customer <> "" Then
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='N' "
                     End If
-                    strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                    "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                    strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                    "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                     "FROM eclaimfullypaid, " & _
                     "  ECLAIMDENIAL, " & _
                     "  OPBILLMAST, " & _
@@ -365,8 +365,8 @@ Partial Public Class InsuranceDAL
                             strsql += "  AND eclaimdenial.copay          >=0 "
                         End If
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='Y' "
-                        strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                        "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                        strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                        "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                         "FROM eclaimfullypaid, " & _
                         "  ECLAIMDENIAL, " & _
                         "  OPBILLMAST, " & _
@@ -451,8 +451,8 @@ Partial Public Class InsuranceDAL
                     If customer <> "" Then
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='N' "
                     End If
-                    strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                    "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                    strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                    "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                     "FROM eclaimfullypaid, " & _
                     "  ECLAIMDENIAL, " & _
                     "  PBILLMAST, " & _
@@ -530,8 +530,8 @@ Partial Public Class InsuranceDAL
                             strsql += "  AND eclaimdenial.copay          >=0 "
                         End If
                         strsql += " AND nvl(ECLAIMDENIAL.ECC_TOPUPCLAIM,'N') ='Y' "
-                        strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                        "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                        strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                        "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                         "FROM eclaimfullypaid, " & _
                         "  ECLAIMDENIAL, " & _
                         "  PBILLMAST, " & _
@@ -610,8 +610,8 @@ Partial Public Class InsuranceDAL
                     If SelCriter = "BIL" Then
                         strsql += "  AND eclaimdenial.copay          >=0 "
                     End If
-                    strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                    "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                    strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                    "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                     "FROM eclaimfullypaid, " & _
                     "  ECLAIMDENIAL, " & _
                     "  BILLMAST, " & _
@@ -687,8 +687,8 @@ Partial Public Class InsuranceDAL
                     If SelCriter = "BIL" Then
                         strsql += "  AND eclaimdenial.copay          >=0 "
                     End If
-                    strsql += "AND ECLAIMDENIAL.ACTIVITYID NOT IN " & _
-                    "(SELECT eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
+                    strsql += "AND (ECLAIMDENIAL.BILLNO, ECLAIMDENIAL.ACTIVITYID) NOT IN " & _
+                    "(SELECT eclaimfullypaid.BILLNO BILLNO, eclaimfullypaid.ACTIVITYID ACTIVITYID " & _
                     "FROM eclaimfullypaid, " & _
                     "  ECLAIMDENIAL, " & _
                     "  ReceiptMAST, " & _
