@@ -61,7 +61,7 @@ Partial Public Class InsuranceDAL
                 SQLQuery = SQLQuery & "'" & SqlText(billDto.BillSLNO) & "','" & _
                            SqlText(billDto.UserCode) & "','" & SqlText(billDto.CounterCode) & "'," & _
                            Val(billDto.paidamt) - Val(billDto.ExtraAmount) & ", "
-                SQLQuery = SQLQuery & "" & Val(billDto.WriteOff) & ",'" & SqlText(billDto.PatientNo) & "',NULL,'" & billDto.PatientName.Replace("'", "''") & "','N','" & SqlText(billDto.ReciepNo) & "'," & billDto.BillDate & ", "
+                SQLQuery = SQLQuery & "" & Val(billDto.WriteOff) & ",'" & SqlText(billDto.PatientNo) & "',NULL,'" & billDto.PatientName.Replace("'", "''") & "','N','" & SqlText(billDto.ReciepNo) & "',to_date('" & billDto.BillDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
 
                 SQLQuery = SQLQuery & "" & Val(billDto.Discount) & ",To_Date('" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                 SQLQuery = SQLQuery & "'W'," & Val(billDto.RejectedAmount) & "," & _
