@@ -84,9 +84,8 @@ Partial Public Class InsuranceDAL
                 If IsNothing(Word) Or Word = "" Then
 
                 Else
-                    ' INC_DESC is upper-cased but Word is bound unchanged, so a match across case
-                    ' needs Word already in upper case.
-                    strSQL = strSQL & "  and upper(ins.INC_DESC) like '%' || ? || '%'"
+                    ' INC_DESC and Word are both upper-cased, so the match ignores case.
+                    strSQL = strSQL & "  and upper(ins.INC_DESC) like '%' || UPPER(?) || '%'"
                     _command.Parameters.AddWithValue("?", Word)
                 End If
                 strSQL = strSQL & "  AND cusm.MH_CODE    = ? "
@@ -104,7 +103,7 @@ Partial Public Class InsuranceDAL
                 If IsNothing(Word) Or Word = "" Then
 
                 Else
-                    strSQL = strSQL & "  and upper(insurancemaster.INC_DESC) like '%' || ? || '%'"
+                    strSQL = strSQL & "  and upper(insurancemaster.INC_DESC) like '%' || UPPER(?) || '%'"
                     _command.Parameters.AddWithValue("?", Word)
                 End If
                 strSQL = strSQL & "ORDER BY insurancemaster.INC_DESC ASC"
@@ -182,14 +181,14 @@ Partial Public Class InsuranceDAL
             If PatientName.Trim = "" Then
 
             Else
-                strSQL = strSQL + " and upper(patient.PTC_PTNAME)  like  '%' || ? || '%' "
+                strSQL = strSQL + " and upper(patient.PTC_PTNAME)  like  '%' || UPPER(?) || '%' "
                 _command.Parameters.AddWithValue("?", PatientName)
             End If
             If PolicyNo.Trim = "" Then
 
             Else
                 ' This is an exact match against the upper-cased policy number.
-                strSQL = strSQL + " and upper(patinsurance.INS_POLICYNO) = ? "
+                strSQL = strSQL + " and upper(patinsurance.INS_POLICYNO) = UPPER(?) "
                 _command.Parameters.AddWithValue("?", PolicyNo)
             End If
             strSQL = strSQL + "  order by patinsurance.INS_SLNO desc "
