@@ -328,4 +328,67 @@ Public Class InsuranceBLLTests
         Assert.Equal(1000D, pending("OP0001"))
     End Sub
 
+    <Fact>
+    Public Sub LowerCaseSearchWordsFindPatientsAndInsurers()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "insurancemaster")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc, inc_status) VALUES ('IN1', 'STAR HEALTH', 'Y')")
+        Dim insurance As New InsuranceBLL
+
+        Assert.Equal("P1", insurance.GetPatient("john").Rows.Cast(Of DataRow).Single()("PT_NO"))
+        Assert.Equal("IN1", insurance.GetInsuranceName("star").Rows.Cast(Of DataRow).Single()("IN_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub CollectionLinesAreFoundByTheirBillNumbers()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "recpcollectiondetl", "recpcollectionprocdetls", "patient", "salutation", "transblcklog")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_chk) VALUES ('RC1', '1', 'CU1', 1000)")
+        TestDb.Exec("INSERT INTO recpcollectiondetl (rcc_slno, rcn_sl, modules, moduleslno, billno, pt_no, rcn_amount, rcd_entereddate, mh_code) " &
+                    "VALUES ('RC1', 1, 'IPC', 'DB1', 'B-1', 'P1', 400, now(), '01')")
+        Dim insurance As New InsuranceBLL
+
+        Assert.Equal(400D, CDec(insurance.PrintCashCollection("", "DB1").Rows.Cast(Of DataRow).Single()("RCN_AMOUNT")))
+        Assert.Equal("DB1", insurance.GetBillDetailsforCancel("99999.99", "RC1", "B-1").Rows.Cast(Of DataRow).Single()("MODULESLNO"))
+    End Sub
+
+    <Fact>
+    Public Sub BillLineAddedToACollectionGetsItsNumber()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "patinsurance", "insurancemaster", "recpcollectionmast", "recpcollectiondetl", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, cu_code, opc_cacr, opn_credit, mh_code) VALUES ('OP0001', 'OP/1', now(), 'P1', 'CU1', 'R', 1000, '01')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_chk, rcn_balamt) VALUES ('RC1', '1', 'CU1', 1000, 1000)")
+        Dim line As New ReceiptBillDetailsDto With {.RecieptSlno = "RC1", .Modules = "OPC", .ReciepNo = "1", .Rcn_Sl = "1", .BillSLNO = "OP0001", .paidamt = "400",
+            .PatientNo = "P1", .PatientName = "JOHN MATHEW", .BillDate = Date.Today, .Editdate = Date.Now, .Remarks = "", .ClaimNo = "", .rejcatCode = "", .rejreason = "", .UserCode = "CU1"}
+
+        Dim result = New InsuranceBLL().UpdateBillFinalDetails(line, "A")
+
+        Assert.Equal(1, CInt(result))
+        Dim saved = TestDb.Rows("SELECT moduleslno, rcn_amount, billdate FROM recpcollectiondetl WHERE rcc_slno = 'RC1' AND rcn_sl = 1").Rows(0)
+        Assert.Equal(400D, CDec(saved("rcn_amount")))
+        Assert.Equal(Date.Today, saved("billdate"))
+    End Sub
+
+    <Fact>
+    Public Sub HospitalPolicyIsCancelledOnceItsBeneficiariesAreRemovedOrCancelled()
+        TestDb.StartPage()
+        TestDb.Empty("hospinsurancemast", "hospinsurancedetl", "multihospital", "applog")
+        Dim beneficiary = Function(slno As String, ptNo As String) New InsuranceHospitalDetailDto With {.HDN_SLNO = slno, .PT_NO = ptNo, .HDC_MEMBERNAME = "MEMBER " & slno,
+            .HDC_DEPENDENT = "N", .HDC_GENDER = "F", .HDD_DOB = New Date(1990, 1, 1), .HDC_CANCEL = "N", .MH_CODE = "01"}
+        Dim policy As New InsuranceHospitalDto With {.INSSLNO = "INS1", .HIC_POLICYNO = "GRP-78", .HIC_BENEFICIARY = "MEERA NAIR", .HIN_PREMIUM = "1200",
+                                                    .HIN_MAXLIMIT = "50000", .US_CODE = "ADMN", .HIC_CANCEL = "N", .MH_CODE = "01"}
+        policy.HospInsDetails.Add(beneficiary("1", "P1"))
+        policy.HospInsDetails.Add(beneficiary("2", "P2"))
+        policy = New InsuranceBLL().InsertHospInsurance(policy)
+
+        policy.HospInsDetails(0).INS_DELETE = "1"
+        policy.HospInsDetails(1).HDC_CANCEL = "Y"
+        Assert.NotNull(New InsuranceBLL().InsertHospInsurance(policy))
+
+        Assert.Equal("Y", TestDb.Rows("SELECT hic_cancel FROM hospinsurancemast WHERE hic_slno = $1", policy.HIC_SLNO).Rows(0)(0))
+        Assert.Equal("P1", TestDb.Rows("SELECT pt_no FROM applog WHERE apc_after LIKE '%removed%'").Rows(0)(0))
+    End Sub
+
 End Class
