@@ -391,4 +391,40 @@ Public Class InsuranceBLLTests
         Assert.Equal("P1", TestDb.Rows("SELECT pt_no FROM applog WHERE apc_after LIKE '%removed%'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub TheaterChargeOfADischargeBillIsMarkedUnderTheTheaterCategory()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipadmiss", "ipparam", "procategory", "patsurgery")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, pt_no, cu_code, dmc_cacr) VALUES ('DB-TH1', 'IP-TH1', 'P1', 'CU1', 'R')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode) VALUES ('IP-TH1', 'P1', '01')")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_oper, ipc_ther) VALUES ('01', 'OPR', 'THR')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_type) VALUES ('OPR', 'OPERATION', 'O'), ('THR', 'THEATER', 'O')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, dmc_slno, ip_no, srd_date, srn_theater) VALUES ('SR-TH1', 'DB-TH1', 'IP-TH1', now(), 2500)")
+
+        Dim marked As DataTable = New InsuranceBLL().GetProcedureMarking("IPC", "DB-TH1", "CU1")
+
+        Dim theater = marked.Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"THR", "Theater"}, {CStr(theater("PC_CODE")), CStr(theater("ITEM"))})
+        Assert.Equal(2500D, CDec(theater("CREDIT")))
+    End Sub
+
+    <Fact>
+    Public Sub BillWithNothingSettledTakesNoStatusFromTheBillBeforeIt()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "recpcollectiondetl", "recpcollectionprocdetls", "opbillmast", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, pt_no, cu_code, opc_cacr, opn_credit, mh_code) VALUES " &
+                    "('OP1', 'OP/1', 'P1', 'CU1', 'R', 1000, '01'), ('OP2', 'OP/2', 'P2', 'CU1', 'R', 500, '01'), ('OP3', 'OP/3', 'P3', 'CU1', 'R', 300, '01')")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_chk, rcn_balamt) VALUES ('RC1', '1', 'CU1', 1000, 0), ('RC2', '2', 'CU1', 300, 0)")
+        TestDb.Exec("INSERT INTO recpcollectiondetl (rcc_slno, rcn_sl, modules, moduleslno, rcn_amount, rcn_pendamt) VALUES " &
+                    "('RC1', 1, 'OPC', 'OP1', 1000, 0), ('RC2', 1, 'OPC', 'OP3', 300, 0), ('RC2', 2, 'OPC', 'OP2', 0, 500)")
+        Dim settlement As New FinalSettlementDto With {.rccslno = New ArrayList From {"RC1", "RC2"}, .RefundAmt = New ArrayList From {"0", "0"},
+            .marking = New ArrayList From {"N", "N"}, .Sessionid = New ArrayList From {"ADMN", "ADMN"}, .Remarks = New ArrayList From {"", ""}}
+
+        Assert.Equal("Success", New InsuranceBLL().SaveFinalStatement(settlement))
+
+        Dim claims = TestDb.Rows("SELECT ins_mainslno || ':' || coalesce(ins_status, '') FROM ins_claimstatus ORDER BY ins_mainslno")
+        Assert.Equal({"OP1:F", "OP2:", "OP3:F"}, claims.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"C", "", "C"}, TestDb.Rows("SELECT coalesce(opc_claim, '') FROM opbillmast ORDER BY opc_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
 End Class
