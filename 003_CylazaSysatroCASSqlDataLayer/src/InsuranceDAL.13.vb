@@ -292,7 +292,7 @@ Partial Public Class InsuranceDAL
 "   o.op_no billno,"
             strSql = strSql + "      o.opd_date bildlate, " & _
 "   'OPC' bltype, " & _
-"   (NVL(ron_credit,0)) amt, " & _
+"   (NVL(ron_credit,0))*-1 amt, " & _
 "   d.doc_name, " & _
 "   NULL admitdate, " & _
 "   NULL dischargedate, " & _
@@ -375,7 +375,7 @@ Partial Public Class InsuranceDAL
 "   d.dm_no billno, " & _
 "   d.dmd_date bildlate, "
             strSql = strSql + "                                          'IPC' bltype, " & _
-"   (NVL(rin_credit,0)) amt, " & _
+"   (NVL(rin_credit,0))*-1 amt, " & _
 "   dd.doc_name, "
             strSql = strSql + "      i.ipd_date admitdate, " & _
 "   i.IPD_DISC dischargedate, " & _
@@ -460,7 +460,7 @@ Partial Public Class InsuranceDAL
 "   p.bm_no billno, " & _
 "   p.bmd_date bildlate,"
             strSql = strSql + "                                                  'PBL' bltype, "
-            strSql = strSql + "   (NVL(mrn_netamt,0)) amt, " & _
+            strSql = strSql + "   (NVL(mrn_netamt,0))*-1 amt, " & _
 "   d.doc_name, " & _
 "   NULL admitdate, "
             strSql = strSql + "   NULL dischargedate, " & _
