@@ -303,9 +303,10 @@ Partial Public Class InsuranceDAL
             Sql = ""
             Sql = "update INS_CLAIMSTATUS set IND_WRITEOFFAMT='" & wrtamt & "', IND_SETTLEDAMT='" & settedamt & "', " & _
                             "IND_REJECTEDDAMT='" & rejectamt & "'" & _
-                            "where  INS_SUBNO='" & Batchno & "' and INS_MAINSLNO=? "
+                            "where  INS_SUBNO='" & Batchno & "' and INS_MAINSLNO=? and mh_code=? "
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("?", If(billslno, ""))
+            cmd.Parameters.AddWithValue("?", Web.HttpContext.Current.Session("HoCode").ToString().Trim())
             cmd.CommandText = Sql
             cmd.ExecuteNonQuery()
             Trans.Commit()
