@@ -83,6 +83,59 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub EditedCheckedBillKeepsItsRowAndItsItemsUnderItsSerial()
+        TestDb.StartPage()
+        TestDb.Empty("ins_checkedbill", "ins_checkbilldetl")
+        TestDb.Exec("INSERT INTO ins_checkedbill (inc_slno, modules, moduleslno, ins_mhcode, ins_check, inc_topupclaim) VALUES ('202601000001', 'BIL', 'B1', '01', 'P', 'N')")
+        TestDb.Exec("INSERT INTO ins_checkbilldetl (inc_slno, modules, moduleslno, inscl_itemcode, ins_check) VALUES ('202601000001', 'BIL', 'B1', 'CBC', 'N')")
+        Dim check As New InsuranceCheckBillDto With {.ModuleName = "BIL", .ModuleSerial = "B1", .User = "ADMN", .CheckStatus = "Y"c, .TopUpFlag = "N", .BillDate = Date.Today, .EntryDate = Date.Now,
+            .CheckedItemsList = New List(Of InsuranceCheckBillDetailDto) From {New InsuranceCheckBillDetailDto With {.ModuleName = "BIL", .ModuleSerial = "B1", .CHeckListItem = "CBC", .CheckedStatus = "Y", .checkedRemarks = ""}}}
+
+        Assert.True(New InsuranceBLL().InsertCheckedBillInfo(check, "E"))
+
+        Assert.Equal({"202601000001", "Y"}, TestDb.Rows("SELECT inc_slno, ins_check FROM ins_checkedbill").Rows.Cast(Of DataRow).Single().ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"202601000001", "Y"}, TestDb.Rows("SELECT inc_slno, ins_check FROM ins_checkbilldetl").Rows.Cast(Of DataRow).Single().ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CollectionLinesTakeEveryPaymentModeAndEachExtraOnceFromTheBalance()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "recpcollectiondetl", "ins_claimstatus")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_cash, rcn_chk) VALUES ('RC1', '1', 'CU1', 600, 400)")
+        TestDb.Exec("INSERT INTO ins_claimstatus (ins_mainslno, ins_subno, mh_code, ind_settledamt) VALUES ('OP1', 12, '01', 0), ('OP1', 12, '02', 900)")
+        Dim insurance As New InsuranceBLL
+        Dim balance = Function() CDec(TestDb.Rows("SELECT rcn_balamt FROM recpcollectionmast WHERE rcc_slno = 'RC1'").Rows(0)(0))
+        Dim line = Function(net As Double) New ReceiptDetailsDto With {.RecieptSlno = "RC1", .ReciepNo = "1", .Modules = "OPC", .BillSLNO = "OP1", .NetAmount = net, .ExtraAmount = 50,
+            .RecieptDate = Date.Today, .BillDate = Date.Today, .EnterDate = Date.Now, .PatientNo = "P1", .PatientName = "JOHN MATHEW", .CancelStatus = "N", .UserCode = "ADMN"}
+
+        Assert.True(insurance.InsertRecieptDetails(line(300)))
+        Assert.Equal(650D, balance())
+        Assert.True(insurance.InsertRecieptDetails(line(200)))
+        Assert.Equal(400D, balance())
+        Assert.Equal({200D, 900D}, TestDb.Rows("SELECT ind_settledamt FROM ins_claimstatus ORDER BY mh_code").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ReimbursementStatusTakesTheRefundOffTheBillsCredit()
+        TestDb.StartPage()
+        TestDb.Empty("ins_reimbursmentmast", "opbillmast", "opbillrefundmast", "customer", "doctor", "patient")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, cu_code, do_code, opc_cacr, opn_netamt, mh_code) VALUES ('OP1', 'OP/1', now(), 'P1', 'CU1', 'D001', 'R', 1000, '01')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (opc_slno, roc_cacr, ron_credit) VALUES ('OP1', 'R', 200)")
+        TestDb.Exec("INSERT INTO ins_reimbursmentmast (ric_slno, ri_no, pt_no, ric_moduleslno, ric_status, rid_returndate, rid_ackdate) VALUES " &
+                    "('R1', '1', 'P1', 'OP1', 'Y', now(), NULL), ('R2', '2', 'P1', 'OP1', 'A', NULL, now())")
+        Dim insurance As New InsuranceBLL
+
+        Dim returned As DataTable = insurance.GetReimbursementStatus3(Date.Today, Date.Today)
+        Dim acknowledged As DataTable = insurance.GetReimbursementStatus2(Date.Today, Date.Today)
+
+        Assert.Equal({"1", "800"}, {CStr(returned.Rows.Cast(Of DataRow).Single()("RI_NO")), CDec(returned.Rows(0)("credit")).ToString()})
+        Assert.Equal({"2", "800"}, {CStr(acknowledged.Rows.Cast(Of DataRow).Single()("RI_NO")), CDec(acknowledged.Rows(0)("credit")).ToString()})
+    End Sub
+
+    <Fact>
     Public Sub ProcedureRequestIsSentThenAnsweredAndClosed()
         TestDb.StartPage()
         TestDb.Empty("insprocreqmst", "insprocreqdetl", "patprocdreqdet")
