@@ -78,7 +78,7 @@ Partial Public Class InsuranceDAL
 
             SqlStr = SqlStr & "OPBILLMAST.OP_NO AS OPNO,TO_CHAR (OPBILLMAST.OPD_DATE, 'dd/mm/yyyy') OPDATE,"
             ' Net amount is bill net plus tax plus cess, less the bill's non-cancelled credit
-            ' refund. Example: 5000 + 250 + 50 less a refund of 280 + 20 gives 5000.
+            ' refunds. Example: 5000 + 250 + 50 less a refund of 280 + 20 gives 5000.
             SqlStr = SqlStr & "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0) "
             SqlStr = SqlStr & " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             SqlStr = SqlStr & "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
@@ -711,7 +711,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & "'' As IN_CODE, '' As PO_CODE,'' As  TP_CODE, '' TOT_AMT_SANCTIONED, "
             SqlStr = SqlStr & "billmast.BM_NO ,TO_CHAR ( billmast.BMD_DATE, 'dd/mm/yyyy') BMD_DATE, "
             SqlStr = SqlStr & " Nvl(billmast.BMN_NETAMT,0)+ Nvl(billmast.Bmn_Tottax,0) + Nvl(billmast.BMN_TOTCESS,0)             "
-            SqlStr = SqlStr & " - nvl(( select ( nvl(REFUNDBILLMAST.RFN_NETAMT,0) )+ ( nvl(RFN_TOTTAX,0) ) + ( nvl(RFN_TOTCESS,0) )             "
+            SqlStr = SqlStr & " - nvl(( select sum( nvl(REFUNDBILLMAST.RFN_NETAMT,0) + nvl(RFN_TOTTAX,0) + nvl(RFN_TOTCESS,0) )             "
             SqlStr = SqlStr & " from REFUNDBILLMAST where REFUNDBILLMAST.RFC_CACR='R' and nvl(REFUNDBILLMAST.RFC_CANCEL,'N')='N' "
             SqlStr = SqlStr & " and REFUNDBILLMAST.bmc_slno=billmast.bmc_slno),0) ,                                              "
             SqlStr = SqlStr & "  'BL' bill,'N' con,  "
@@ -796,7 +796,7 @@ Partial Public Class InsuranceDAL
             SqlStr = SqlStr & "'' As IN_CODE, '' As PO_CODE, '' As TP_CODE, '' TOT_AMT_SANCTIONED, "
             SqlStr = SqlStr & "receiptmast.RP_NO, TO_CHAR ( receiptmast.RPD_DATE, 'dd/mm/yyyy') RPD_DATE, "
             SqlStr = SqlStr & " Nvl(receiptmast.RPN_NETAMT,0) + Nvl(Receiptmast.Rpn_Tottax,0) "
-            SqlStr = SqlStr & "  -   nvl(( select ( nvl(refundreceiptmast.RFN_NETAMT,0) )+ ( nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
+            SqlStr = SqlStr & "  -   nvl(( select sum( nvl(refundreceiptmast.RFN_NETAMT,0) + nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
             SqlStr = SqlStr & " from refundreceiptmast where refundreceiptmast.RFC_CACR='R' and nvl(refundreceiptmast.RFC_CANCEL,'N') ='N'  "
             SqlStr = SqlStr & " and refundreceiptmast.RPC_SLNO = receiptmast.RPC_SLNO ),0) ,  "
             SqlStr = SqlStr & "'OB' bill,'N' con,receiptmast.RPC_SLNO, "
