@@ -81,11 +81,10 @@ Partial Public Class InsuranceDAL
             status = status & " PATINSURANCE.IN_CODE AS INSURANCECODE, PO_CODE AS POCODE, TP_CODE AS TPCODE, IND_MAXLIMIT AS AMOUNTSANCTIONED, "
             status = status & "OPBILLMAST.OP_NO AS OPNO,OPBILLMAST.OPD_DATE AS OPDATE, "
             status = status & "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0) "
-            ' NETAMOUNT is net plus tax plus cess, less the active refund ('R', not cancelled).
-            ' This refund subquery is not summed, so it must find at most one active refund per
-            ' serial or Oracle raises an error and the method returns Nothing. Example: 1000 + 50
-            ' + 10 - (100 + 5) = 955.
-            status = status & " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            ' NETAMOUNT is net plus tax plus cess, less the active refunds ('R', not cancelled),
+            ' summed over every active refund of the serial. Example: 1000 + 50 + 10 - (100 + 5)
+            ' = 955.
+            status = status & " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             status = status & "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             status = status & " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             status = status & " As Netamount,  "
@@ -191,7 +190,7 @@ Partial Public Class InsuranceDAL
             status = status & " PATINSURANCE.IN_CODE AS INSURANCECODE, PO_CODE AS POCODE, TP_CODE AS TPCODE, IND_MAXLIMIT AS AMOUNTSANCTIONED, "
             status = status & " OPBILLMAST.OP_NO AS OPNO,OPBILLMAST.OPD_DATE AS OPDATE,"
             status = status & "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0)  "
-            status = status & " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
+            status = status & " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) "
             status = status & "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'"
             status = status & " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) "
             status = status & " As Netamount,  "
@@ -284,7 +283,7 @@ Partial Public Class InsuranceDAL
             status = status & "patinsurance.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             status = status & "disbillmast.DM_NO ,disbillmast.DMD_DATE, "
             status = status & "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            status = status & " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            status = status & " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             status = status & "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             status = status & " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             status = status & " 'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -364,7 +363,7 @@ Partial Public Class InsuranceDAL
             status = status & "PATINSURANCE.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             status = status & "DISBILLMAST.DM_NO ,DISBILLMAST.DMD_DATE, "
             status = status & "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  "
-            status = status & " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) "
+            status = status & " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) "
             status = status & "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  "
             status = status & " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, "
             status = status & "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno,"
@@ -598,7 +597,7 @@ Partial Public Class InsuranceDAL
             status = status & "patinsurance.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             status = status & "billmast.BM_NO ,billmast.BMD_DATE, "
             status = status & " Nvl(billmast.BMN_NETAMT,0)+ Nvl(billmast.Bmn_Tottax,0) + Nvl(billmast.BMN_TOTCESS,0)             "
-            status = status & " - nvl(( select ( nvl(REFUNDBILLMAST.RFN_NETAMT,0) )+ ( nvl(RFN_TOTTAX,0) ) + ( nvl(RFN_TOTCESS,0) )             "
+            status = status & " - nvl(( select sum( nvl(REFUNDBILLMAST.RFN_NETAMT,0) + nvl(RFN_TOTTAX,0) + nvl(RFN_TOTCESS,0) )             "
             status = status & " from REFUNDBILLMAST where REFUNDBILLMAST.RFC_CACR='R' and nvl(REFUNDBILLMAST.RFC_CANCEL,'N')='N' "
             status = status & " and REFUNDBILLMAST.bmc_slno=billmast.bmc_slno),0) ,                                              "
             status = status & "  'BL' bill,'N' con,  "
@@ -674,7 +673,7 @@ Partial Public Class InsuranceDAL
             status = status & "patinsurance.IN_CODE, PO_CODE, TP_CODE, IND_MAXLIMIT TOT_AMT_SANCTIONED, "
             status = status & "receiptmast.RP_NO,receiptmast.RPD_DATE, "
             status = status & " Nvl(receiptmast.RPN_NETAMT,0) + Nvl(Receiptmast.Rpn_Tottax,0) "
-            status = status & "  -   nvl(( select ( nvl(refundreceiptmast.RFN_NETAMT,0) )+ ( nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
+            status = status & "  -   nvl(( select sum( nvl(refundreceiptmast.RFN_NETAMT,0) + nvl(refundreceiptmast.RFN_TOTTAX,0) ) "
             status = status & " from refundreceiptmast where refundreceiptmast.RFC_CACR='R' and nvl(refundreceiptmast.RFC_CANCEL,'N') ='N'  "
             status = status & " and refundreceiptmast.RPC_SLNO = receiptmast.RPC_SLNO ),0) ,  "
 
