@@ -87,7 +87,7 @@ Partial Public Class InsuranceDAL
             ' because SUM over no rows is NULL, and credit minus NULL is NULL, which would fail
             ' the outer DUEAMOUNT>0. Example: credit 1000, receipts 600, TDS 50, discount 0 and
             ' dispute 100 leave 250 due. NETAMOUNT adds tax and cess to the net amount and
-            ' subtracts the non-cancelled refund: net 1000, tax 50, cess 10, refund net 200 and
+            ' subtracts the non-cancelled refunds: net 1000, tax 50, cess 10, refund net 200 and
             ' refund tax 10 give 850. Mailstatus is a scalar subquery and must match at most one
             ' INS_ECLAIMSUB row, or Oracle raises an error for the whole query.
             strQuery = strQuery + " OPBILLMAST.OPN_CREDIT-(SELECT NVL(SUM(RCN_AMOUNT),0) + NVL(SUM(RSN_TDS),0) + NVL(SUM(RDN_DISCOUNT),0) + NVL(SUM(RCN_DISPUT),0)  " + _
@@ -97,7 +97,7 @@ Partial Public Class InsuranceDAL
                                  " '' AS INSURANCECODE,'' AS POCODE, '' AS TPCODE, '' AS AMOUNTSANCTIONED, " + _
                                  "OPBILLMAST.OP_NO AS OPNO,OPBILLMAST.OPD_DATE AS OPDATE, " + _
                                  "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0) " + _
-                                 " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) " + _
+                                 " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) " + _
                                  "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'" + _
                                  " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) " + _
                                  " As Netamount,  " + _
@@ -217,7 +217,7 @@ Partial Public Class InsuranceDAL
                                  " '' AS INSURANCECODE, '' AS POCODE, '' AS TPCODE, '' AS AMOUNTSANCTIONED, " + _
                                  " OPBILLMAST.OP_NO AS OPNO,OPBILLMAST.OPD_DATE AS OPDATE, " + _
                                  "Opbillmast.Opn_Netamt + Nvl(Opbillmast.Opn_Tottax,0) + Nvl(OPBILLMAST.OPN_TOTCESS,0)  " + _
-                                 " - nvl(( select ( nvl(Opbillrefundmast.RON_NETAMT,0) )+ ( nvl(Opbillrefundmast.RON_TOTTAX,0) ) " + _
+                                 " - nvl(( select sum( nvl(Opbillrefundmast.RON_NETAMT,0) + nvl(Opbillrefundmast.RON_TOTTAX,0) ) " + _
                                  "   From Opbillrefundmast Where Opbillrefundmast.Roc_Cacr='R' And Nvl(Opbillrefundmast.Roc_Cancel,'N') ='N'" + _
                                  " And Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno ),0) " + _
                                  " As Netamount,  " + _
@@ -319,7 +319,7 @@ Partial Public Class InsuranceDAL
             strQuery = strQuery + " '' As IN_CODE,'' As  PO_CODE,'' As  TP_CODE, '' TOT_AMT_SANCTIONED, "
             strQuery = strQuery + "disbillmast.DM_NO ,disbillmast.DMD_DATE,"
             strQuery = strQuery + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  " + _
-                                 " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
+                                 " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
                                  "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  " + _
                                  " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, " + _
                                  " 'IP' Bill,'N' Con,Disbillmast.Dmc_Slno," + _
@@ -410,7 +410,7 @@ Partial Public Class InsuranceDAL
             strQuery = strQuery + "'' AsIN_CODE, '' As PO_CODE, '' As TP_CODE, '' TOT_AMT_SANCTIONED, "
             strQuery = strQuery + "DISBILLMAST.DM_NO ,DISBILLMAST.DMD_DATE, "
             strQuery = strQuery + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  " + _
-                                  " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
+                                  " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
                                  "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  " + _
                                  " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, " + _
                                  "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno," + _
@@ -504,7 +504,7 @@ Partial Public Class InsuranceDAL
             strQuery = strQuery + "'' AsIN_CODE, '' As PO_CODE, '' As TP_CODE, '' TOT_AMT_SANCTIONED, "
             strQuery = strQuery + "DISBILLMAST.DM_NO ,DISBILLMAST.DMD_DATE, "
             strQuery = strQuery + "Disbillmast.Dmn_Netamt+(Nvl(Dmn_Salestaxch,0)+Nvl(Dmn_Salestaxcr,0)+Nvl(Dmn_Cessch,0)+Nvl(Dmn_Cesscr,0))  " + _
-                                  " -   nvl(( select ( nvl(Iprefundmast.RIN_NETAMT,0) )+ ( nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
+                                  " -   nvl(( select sum( nvl(Iprefundmast.RIN_NETAMT,0) + nvl(Iprefundmast.RIN_TOTTAX,0) ) " + _
                                  "  From Iprefundmast Where Iprefundmast.Ric_Cacr='R' And Nvl(Iprefundmast.Ric_Cancel,'N')='N'  " + _
                                  " And Iprefundmast.Dmc_Slno = Disbillmast.Dmc_Slno),0) Dmn_Netamt, " + _
                                  "'IP' Bill,'N' Con,Disbillmast.Dmc_Slno," + _
@@ -764,7 +764,7 @@ Partial Public Class InsuranceDAL
             strQuery = strQuery + "'' As IN_CODE,'' As  PO_CODE,'' As  TP_CODE, '' TOT_AMT_SANCTIONED, "
             strQuery = strQuery + "billmast.BM_NO ,billmast.BMD_DATE, "
             strQuery = strQuery + " Nvl(billmast.BMN_NETAMT,0)+ Nvl(billmast.Bmn_Tottax,0) + Nvl(billmast.BMN_TOTCESS,0)             " + _
-                                  " - nvl(( select ( nvl(REFUNDBILLMAST.RFN_NETAMT,0) )+ ( nvl(RFN_TOTTAX,0) ) + ( nvl(RFN_TOTCESS,0) )             " + _
+                                  " - nvl(( select sum( nvl(REFUNDBILLMAST.RFN_NETAMT,0) + nvl(RFN_TOTTAX,0) + nvl(RFN_TOTCESS,0) )             " + _
                                   " from REFUNDBILLMAST where REFUNDBILLMAST.RFC_CACR='R' and nvl(REFUNDBILLMAST.RFC_CANCEL,'N')='N' " + _
                                   " and REFUNDBILLMAST.bmc_slno=billmast.bmc_slno),0) ,                                              " + _
                                   "  'BL' bill,'N' con,  " + _
@@ -852,7 +852,7 @@ Partial Public Class InsuranceDAL
             strQuery = strQuery + "'' As IN_CODE, '' As PO_CODE,'' As  TP_CODE, '' TOT_AMT_SANCTIONED, "
             strQuery = strQuery + "receiptmast.RP_NO,receiptmast.RPD_DATE, "
             strQuery = strQuery + " Nvl(receiptmast.RPN_NETAMT,0) + Nvl(Receiptmast.Rpn_Tottax,0) "
-            strQuery = strQuery + "  -   nvl(( select ( nvl(refundreceiptmast.RFN_NETAMT,0) )+ ( nvl(refundreceiptmast.RFN_TOTTAX,0) ) " + _
+            strQuery = strQuery + "  -   nvl(( select sum( nvl(refundreceiptmast.RFN_NETAMT,0) + nvl(refundreceiptmast.RFN_TOTTAX,0) ) " + _
                                   " from refundreceiptmast where refundreceiptmast.RFC_CACR='R' and nvl(refundreceiptmast.RFC_CANCEL,'N') ='N'  " + _
                                   " and refundreceiptmast.RPC_SLNO = receiptmast.RPC_SLNO ),0) ,  " + _
                                   "'OB' bill,'N' con,receiptmast.RPC_SLNO, " + _
