@@ -138,7 +138,7 @@ Partial Public Class InsuranceDAL
             ' This part covers refunds against receipts. It is joined to the receipt so the
             ' refund row carries the receipt's serial and number, and it groups with the
             ' receipt in the outer query.
-            strSQL = strSQL + "    SELECT DISTINCT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO, " & _
+            strSQL = strSQL + "    SELECT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO, " & _
                 "   INS_REIMBURSMENTMAST.RID_DATE RID_DATE, " & _
                 "   INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE, " & _
                 "   INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE, " & _
@@ -163,7 +163,7 @@ Partial Public Class InsuranceDAL
             "   INS_REIMBURSMENTMAST, " & _
             "   refundreceiptmast f, " & _
             "   customer c, " & _
-            "   (SELECT doc_name,"
+            "   (SELECT DISTINCT doc_name,"
 
             strSQL = strSQL + "        rpc_slno " & _
             "   FROM doctor, " & _
