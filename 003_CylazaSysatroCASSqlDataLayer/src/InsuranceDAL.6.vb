@@ -392,10 +392,9 @@ Partial Public Class InsuranceDAL
             End If
             If SearchMode <> "BP" Then
                 status = status & "and disbillmast.DMC_CACR   = 'R'  and nvl(disbillmast.DMC_CANCEL,'N')='N' "
-                status = status & " and nvl(disbillmast.DMN_CREDIT,0) > 0 "
+                status = status & " and nvl(disbillmast.DMN_COPAYDED_CREDIT,0) > 0 "
             End If
             status = status & "and disbillmast.IP_NO = ipadmiss.IP_NO "
-            status = status & "and patinsurance.INS_SLNO = ipadmiss.INS_SLNO "
             status = status & "  AND INS_CLAIMSTATUS.INS_MAINSLNO=disbillmast.DMC_SLNO  "
             status = status & "and   Ins_CheckedBill.BILLNO      =    disbillmast.DM_NO AND Ins_CheckedBill.MODULESLNO=disbillmast.DMC_SLNO AND  Ins_CheckedBill.Ins_Check in('S','F') "
             If SearchMode = "BC" Then
