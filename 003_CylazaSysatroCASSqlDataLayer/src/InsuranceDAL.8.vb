@@ -450,7 +450,7 @@ Partial Public Class InsuranceDAL
             End If
             If SearchMode <> "BP" Then
                 strQuery = strQuery + "and disbillmast.DMC_CACR   = 'R'  and nvl(disbillmast.DMC_CANCEL,'N')='N' "
-                strQuery = strQuery + " and nvl(disbillmast.DMN_CREDIT,0) > 0 "
+                strQuery = strQuery + " and nvl(disbillmast.DMN_COPAYDED_CREDIT,0) > 0 "
             End If
             strQuery = strQuery + "and disbillmast.IP_NO = ipadmiss.IP_NO "
             strQuery = strQuery + "  AND INS_CLAIMSTATUS.INS_MAINSLNO=disbillmast.DMC_SLNO  "
