@@ -145,8 +145,8 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND opbillmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND opbillmast.cu_code =customer.cu_code "
             End If
+            strQuery = strQuery + " AND opbillmast.cu_code =customer.cu_code "
 
 
             ' Outside "BP", only credit-type ('R'), non-cancelled bills with a positive credit
@@ -259,8 +259,8 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND opbillmast.OPC_COPAYDED_CUCODE =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND opbillmast.cu_code =customer.cu_code "
             End If
+            strQuery = strQuery + " AND opbillmast.cu_code =customer.cu_code "
 
             If SearchMode <> "BP" Then
                 strQuery = strQuery + "  and opbillmast.OPC_CACR   = 'R'  and nvl(OPN_CANCEL,'N')='N' and  nvl(OPN_COPAYDED_CREDIT,0) > 0 "
@@ -347,8 +347,8 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND disbillmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND disbillmast.cu_code =customer.cu_code "
             End If
+            strQuery = strQuery + " AND disbillmast.cu_code =customer.cu_code "
 
             If sqlhoSLno = "Y" Then
                 strQuery = strQuery + "    AND disbillmast.MH_CODE=? "
@@ -437,11 +437,11 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", CustomerCode)
             End If
             If cust_code <> "" Then
-                strQuery = strQuery + " AND disbillmast.cu_code =customer.cu_code "
                 strQuery = strQuery + " AND disbillmast.DMC_COPAYDED_CUCODE =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
 
             End If
+            strQuery = strQuery + " AND disbillmast.cu_code =customer.cu_code "
 
 
             If sqlhoSLno = "Y" Then
@@ -535,9 +535,9 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND disbillpayeealloc.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND disbillpayeealloc.cu_code             =customer.cu_code "
 
             End If
+            strQuery = strQuery + " AND disbillpayeealloc.cu_code             =customer.cu_code "
 
             If sqlhoSLno = "Y" Then
                 strQuery = strQuery + "     AND disbillmast.MH_CODE=? "
@@ -666,10 +666,10 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", CustomerCode)
             End If
             If cust_code <> "" Then
-                strQuery = strQuery + " AND pbillmast.cu_code =customer.cu_code "
                 strQuery = strQuery + " AND pbillmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
             End If
+            strQuery = strQuery + " AND pbillmast.cu_code =customer.cu_code "
             strQuery = strQuery + "union all "
             strQuery = strQuery + "select 'PBL' as Module,'Pharmacy' as ModuleName,PBILLMAST.PC_CNTRCODE CN_CODE, pbillmast.BMC_SLNO AS Serial, '' As INS_SLNO, pbillmast.PT_NO,'' As INS_POLICYNO  ,pbillmast.sa_code,UPPER(pbillmast.HOC_PTNAME),'', "
             strQuery = strQuery + " pbillmast.BMN_COPAYDED_CREDIT-(select NVL(SUM(RCN_AMOUNT),0) + NVL(SUM(RSN_TDS),0) + NVL(SUM(RDN_DISCOUNT),0) + NVL(SUM(RCN_DISPUT),0) + NVL(SUM(RSN_PHSALETAX),0) + NVL(SUM(RSN_PHCESS),0) from RECPCOLLECTIONDETL where moduleslno=pbillmast.BMC_SLNO and modules='PBL' and NVL(RCC_CANCEL,'N')='N') DUEAMOUNT ,(select Max(INS_CLAIMSTATUS.INN_NUMBER)from INS_CLAIMSTATUS where INS_CLAIMSTATUS.INS_MAINSLNO=pbillmast.BMC_SLNO) INN_NUMBER,(Select INS_DESP_STATUS from INS_ECLAIMSUB where INS_ECLAIMSUB.INN_SUBNO in(select MAX(INS_SUBNO)from INS_CLAIMSTATUS where INS_CLAIMSTATUS.INS_MAINSLNO= pbillmast.BMC_SLNO)) Mailstatus,INS_CLAIMSTATUS.INS_SLNO as Checkno,(Select Max(INS_CHECKEDBILL.INN_VERIFYCOUNT) from INS_CHECKEDBILL where Ins_CheckedBill.MODULESLNO=pbillmast.BMC_SLNO) verifynum, "
@@ -751,9 +751,9 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND pbillmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND pbillmast.cu_code =customer.cu_code "
 
             End If
+            strQuery = strQuery + " AND pbillmast.cu_code =customer.cu_code "
             strQuery = strQuery + "union all "
             ' General billing branch (module BIL). NETAMOUNT example: net 800, tax 40 and cess 8,
             ' less refund net 100, tax 5 and cess 1, gives 742.
@@ -835,8 +835,8 @@ Partial Public Class InsuranceDAL
             If cust_code <> "" Then
                 strQuery = strQuery + " AND billmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
-                strQuery = strQuery + " AND billmast.cu_code =customer.cu_code "
             End If
+            strQuery = strQuery + " AND billmast.cu_code =customer.cu_code "
 
             strQuery = strQuery + "union all "
             ' OP direct bill branch (module OPR), controlled by the OP flag. VISITDATE comes from
@@ -916,10 +916,10 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", CustomerCode)
             End If
             If cust_code <> "" Then
-                strQuery = strQuery + " AND receiptmast.cu_code =customer.cu_code "
                 strQuery = strQuery + " AND receiptmast.cu_code =? "
                 OleDbCmd.Parameters.AddWithValue("?", cust_code)
             End If
+            strQuery = strQuery + " AND receiptmast.cu_code =customer.cu_code "
             ' Closes the union as the inline view ListedClaims. DUEAMOUNT, INN_NUMBER, verifynum
             ' and Mailstatus are select-list aliases inside the branches, so they can only be
             ' filtered out here, on the view.
