@@ -260,7 +260,7 @@ Partial Public Class InsuranceDAL
                 sqlStr += "                 (select ou_code from ipparam) OUCODE "
             End If
             sqlStr += "            FROM disbillmast "
-            sqlStr += "           WHERE disbillmast.DMC_CACR = 'R' and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc)  "
+            sqlStr += "           WHERE disbillmast.DMC_CACR = 'R' and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc where nvl(disbillpayeealloc.dpc_cancel,'N') = 'N')  "
             sqlStr += "           And Nvl(Dmc_Sendforapproval,'N') <> 'Y' "
             sqlStr += "                 AND ((NVL (DMN_FINALCREDIT, 0) - NVL (DMN_CRRECVD, 0)) > 0 "
             sqlStr += "                      OR (NVL (dmn_servicetax, 0) - NVL (dmn_servicetaxcoll, 0)) > "
@@ -296,7 +296,7 @@ Partial Public Class InsuranceDAL
             End If
             sqlStr += "            FROM disbillmast, IPREFUNDMAST "
             ' Inpatient refunds are applied here only to bills without payee allocation.
-            sqlStr += "           WHERE     IPREFUNDMAST.DMC_SLNO = disbillmast.dmc_slno and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc) "
+            sqlStr += "           WHERE     IPREFUNDMAST.DMC_SLNO = disbillmast.dmc_slno and disbillmast.dmc_slno not in (select dmc_slno from disbillpayeealloc where nvl(disbillpayeealloc.dpc_cancel,'N') = 'N') "
             sqlStr += "           And Nvl(Dmc_Sendforapproval,'N') <> 'Y' "
             sqlStr += "                 AND NVL (IPREFUNDMAST.RIC_CANCEL, 'N') = 'N' "
             sqlStr += "                 AND DMC_CACR = 'R' "
