@@ -46,6 +46,25 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub PendingClaimsNetEveryRefundListNewestFirstAndJoinTheirCustomer()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "patient", "visitkey", "hospital", "patinsurance", "recpcollectiondetl", "ins_checkedbill", "customer")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH'), ('CU2', 'MEDI ASSIST')")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_date) VALUES ('V1', 'P1', $1)", New Date(2026, 1, 10))
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, op_vistno, cu_code, opc_cacr, opn_netamt, opn_credit, mh_code) VALUES " &
+                    "('OP1', 'OP/1', $1, 'P1', 'V1', 'CU1', 'R', 1000, 1000, '01'), ('OP2', 'OP/2', $2, 'P1', 'V1', 'CU1', 'R', 500, 500, '01')", New Date(2026, 1, 10), New Date(2026, 2, 5))
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, opc_slno, roc_cacr, ron_netamt, ron_tottax) VALUES ('RF1', 'OP1', 'R', 100, 0), ('RF2', 'OP1', 'R', 40, 10)")
+        Dim insurance As New InsuranceBLL
+
+        For Each claims As DataTable In {insurance.GetPendingClaims("01", OP:=True), insurance.GetCust_PendingClaims("01", OP:=True)}
+            Assert.Equal({"OP2", "OP1"}, claims.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SERIAL"))).ToArray())
+            Assert.Equal(850D, CDec(claims.Rows(1)("NETAMOUNT")))
+        Next
+        Assert.Equal("CU1", insurance.GetCust_PendingClaims("01", OP:=True).Rows(0)("CUCODE"))
+    End Sub
+
+    <Fact>
     Public Sub PreApprovalIsRequestedSentAndApprovedWithItsCreditLimit()
         TestDb.StartPage()
         TestDb.Empty("insprereqmst", "ipcreditlimit", "patinsurance", "insurancemaster", "policymaster", "patient", "salutation", "doctor", "bed", "ins_filedetl")
