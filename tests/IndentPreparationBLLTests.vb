@@ -50,4 +50,34 @@ Public Class IndentPreparationBLLTests
         Assert.Equal({incSlno, Nothing}, TestDb.Rows("SELECT inc_slno FROM strmeddetl ORDER BY src_slno").Rows.Cast(Of DataRow).Select(Function(r) If(IsDBNull(r(0)), Nothing, CStr(r(0)))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub PendingIndentIsReportedBesideThePendingOrder()
+        TestDb.StartPage()
+        TestDb.Empty("pstparam", "porddetl", "pordmast", "indentmast", "indentdetl")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psn_popenddays, psn_indentpenddays) VALUES ('S1', 0, 0)")
+        TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, st_code, pdn_qty, pdn_supqty) VALUES ('PO1', 'M1', 'S1', 10, 0)")
+        TestDb.Exec("INSERT INTO indentmast (inc_slno) VALUES ('IN1'), ('IN2')")
+        TestDb.Exec("INSERT INTO indentdetl (inc_slno, it_code, st_code, inn_qty) VALUES ('IN1', 'M1', 'S1', 20), ('IN2', 'M1', 'S2', 30)")
+        Dim indent As New IndentPreparationBLL
+
+        Assert.Equal("10 qty exists from total pending orders<br />20 qty exists from total pending indent", indent.CheckItemPendingOrder("M1", "S1"))
+        Assert.Equal("30 qty exists from total pending indent", indent.CheckItemPendingOrder("M1", "S2"))
+    End Sub
+
+    <Fact>
+    Public Sub PendingRequisitionsAreListedWithoutASource()
+        TestDb.StartPage()
+        TestDb.Empty("strmedmast", "strmeddetl", "pstmeddetl", "meddesc", "uom", "porddetl", "pordmast", "phamedstock", "pstmedstock")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code, itn_strip) VALUES ('M1', 'PARACETAMOL 500', 'U1', 10)")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_desc, unc_alias) VALUES ('U1', 'NUMBERS', 'NOS')")
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, itn_qoh) VALUES ('S1', 'M1', 12)")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, sr_no, st_code, ou_code, src_close, src_reqto, src_mhcode, srd_date) VALUES ('R1', '7', 'S1', 'O1', 'N', 'S', '01', now())")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, it_code, srn_qty) VALUES ('R1', 'M1', 50)")
+
+        Dim pending As DataTable = New IndentPreparationBLL().GetPendingRequesition("S"c, "S1", "01")
+
+        Assert.Equal("M1", pending.Rows.Cast(Of DataRow).Single()("Itemcode"))
+        Assert.Equal(12D, CDec(pending.Rows(0)("Pstitn_Qoh")))
+    End Sub
+
 End Class
