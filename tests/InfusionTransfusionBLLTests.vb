@@ -56,4 +56,19 @@ Public Class InfusionTransfusionBLLTests
         Assert.Equal(0, New InfusionTransfusionBLL().GetInfusionTransfusionHistory(New InfusionTransfusionDto With {.IP_NO = "IP1"}).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub UpdateChangesAnItemFoundByNumberAndAddsTheFirstItemOfAnEmptyInfusion()
+        Dim dto = Infusion()
+        dto.InTransItem.Clear()
+        dto.InTransItem.Add(New InfusionTransfusionItem With {.IT_NO = "I1", .ITN_QTY = 750, .ITC_REMARKS = "FAST"})
+        Dim empty As New InfusionTransfusionDto With {.ITN_SLNO = "4", .IP_NO = "IP0", .ITC_DOCODE = "DR1", .ITD_STARTTIME = Start, .ITD_ENDTIME = Start.AddHours(1)}
+        empty.InTransItem.Add(New InfusionTransfusionItem With {.IT_NO = "I2", .ITN_QTY = 100, .EDT_DATE = Start})
+
+        Assert.True(New InfusionTransfusionBLL().Update_InTrans_Fusion(dto))
+        Assert.True(New InfusionTransfusionBLL().Update_InTrans_Fusion(empty))
+
+        Assert.Equal({"750", "FAST"}, TestDb.Rows("SELECT itn_qty::text, itc_remarks FROM infusiontransfusiondet WHERE itn_slno = 5 AND it_no = 'I1'").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"I2", "1"}, TestDb.Rows("SELECT it_no, itn_order::text FROM infusiontransfusiondet WHERE itn_slno = 4").Rows.Cast(Of DataRow).Single().ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
 End Class
