@@ -249,10 +249,8 @@ Partial Public Class IndentDAL
                 sSqlQuery = sSqlQuery & "AND (SISMEDDETL.SIN_QTY - NVL (SISMEDDETL.SIN_RETQTY, 0)) > 0 "
                 sSqlQuery = sSqlQuery & "AND NVL(SIC_CANCEL,'N')='N' "
                 sSqlQuery = sSqlQuery & "AND SIC_MARK = 'Y'   "
-                ' This ROWNUM applies to detail rows before GROUP BY, so at most 100 detail
-                ' lines enter the sums. The wrap below then keeps the first 50 medicines by
-                ' description.
-                sSqlQuery = sSqlQuery & " AND ROWNUM <= 100 "
+                ' Every qualifying detail line enters the sums. The wrap below then keeps the
+                ' first 50 medicines by description.
                 sSqlQuery = sSqlQuery & "  GROUP BY MEDDESC.IT_CODE)"
                 sSqlQuery = sSqlQuery & " ORDER BY MedDesc"
                 sSqlQuery = "SELECT * FROM (" & sSqlQuery & ") WHERE ROWNUM <= 50"
