@@ -291,7 +291,7 @@ Public Class IndentBLLTests
     End Sub
 
     <Fact>
-    Public Sub StockToReturnToTheStoreSumsTheFirstHundredIssueLines()
+    Public Sub StockToReturnToTheStoreSumsEveryIssueLine()
         TestDb.StartPage()
         TestDb.Empty("hospital", "sismeddetl", "meddesc", "medcategory")
         TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
@@ -301,7 +301,7 @@ Public Class IndentBLLTests
 
         Dim stock = New IndentBLL().MedStockReturnFromStore("ST1", "O1", "N").Rows.Cast(Of DataRow).Single()
 
-        Assert.Equal({"M1", "PARACETAMOL 500", "TABLETS", "200"}, {stock("MedCode"), stock("MedDesc"), stock("MCC_DESC"), CStr(CDec(stock("QTY")))})
+        Assert.Equal({"M1", "PARACETAMOL 500", "TABLETS", "300"}, {stock("MedCode"), stock("MedDesc"), stock("MCC_DESC"), CStr(CDec(stock("QTY")))})
     End Sub
 
     <Fact>
