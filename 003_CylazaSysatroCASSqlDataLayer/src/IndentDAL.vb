@@ -70,7 +70,7 @@ Partial Public Class IndentDAL
 #Region " Public Methods "
 
     ''' <summary>
-    ''' A DTO must be passed despite the Optional default. StoreRqtTo, StoreCode,
+    ''' With no DTO given, no DTO filter and no date limit apply. StoreRqtTo, StoreCode,
     ''' StoreReqStCode, StoreReqFinYear, StoreReqSlno and SrCode are all trimmed without null
     ''' checks. On any failure the error is logged and Nothing is returned.
     ''' </summary>
@@ -119,67 +119,70 @@ Partial Public Class IndentDAL
             SQLstring = SQLstring & " WHERE STRMEDMAST.OU_CODE=Outlet.ou_code(+)"
             SQLstring = SQLstring & " AND STRMEDMAST.ST_CODE=PSTPARAM.ST_CODE(+)"
             SQLstring = SQLstring & " AND STRMEDMAST.SRC_PHACODE= PHARMACY.PH_CODE(+)"
-            ' StoreCode changes meaning with StoreRqtTo. With 'P' it is matched against the
-            ' pharmacy code. With any other non-empty value it is matched against ST_CODE, and
-            ' only requests sent to stores ('S') are kept.
-            If (_storeReqDto.StoreRqtTo.Trim.Length > 0) Then
-                If _storeReqDto.StoreRqtTo.Trim = "P" Then
-                    SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQTO='P' "
-                    If _storeReqDto.StoreCode.Trim.Length > 0 Then
-                        SQLstring = SQLstring & " AND STRMEDMAST.SRC_PHACODE=? "
-                        Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreCode.Trim)
-                    End If
-                Else
-                    SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQTO='S' "
-                    If _storeReqDto.StoreCode.Trim.Length > 0 Then
-                        SQLstring = SQLstring & " AND STRMEDMAST.ST_CODE=? "
-                        Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreCode.Trim)
+            ' With no DTO given, none of the DTO filters below are applied.
+            If _storeReqDto IsNot Nothing Then
+                ' StoreCode changes meaning with StoreRqtTo. With 'P' it is matched against the
+                ' pharmacy code. With any other non-empty value it is matched against ST_CODE, and
+                ' only requests sent to stores ('S') are kept.
+                If (_storeReqDto.StoreRqtTo.Trim.Length > 0) Then
+                    If _storeReqDto.StoreRqtTo.Trim = "P" Then
+                        SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQTO='P' "
+                        If _storeReqDto.StoreCode.Trim.Length > 0 Then
+                            SQLstring = SQLstring & " AND STRMEDMAST.SRC_PHACODE=? "
+                            Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreCode.Trim)
+                        End If
+                    Else
+                        SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQTO='S' "
+                        If _storeReqDto.StoreCode.Trim.Length > 0 Then
+                            SQLstring = SQLstring & " AND STRMEDMAST.ST_CODE=? "
+                            Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreCode.Trim)
+                        End If
                     End If
                 End If
-            End If
-            ' VB "And" evaluates both sides. StoreReqStCode must therefore be non-null even
-            ' when outletCode is Nothing. A non-empty requesting store code takes precedence,
-            ' and the outlet filter is then ignored. The outlet filter on its own matches only
-            ' rows with no requesting store.
-            If Not IsNothing(_storeReqDto.outletCode) And _storeReqDto.StoreReqStCode.Trim.Length <= 0 Then
-                If _storeReqDto.outletCode.Trim.Length > 0 Then
-                    SQLstring = SQLstring & " AND STRMEDMAST.OU_CODE=? "
-                    Cmd.Parameters.AddWithValue("?", _storeReqDto.outletCode.Trim)
-                    SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQSTCODE IS NULL "
+                ' VB "And" evaluates both sides. StoreReqStCode must therefore be non-null even
+                ' when outletCode is Nothing. A non-empty requesting store code takes precedence,
+                ' and the outlet filter is then ignored. The outlet filter on its own matches only
+                ' rows with no requesting store.
+                If Not IsNothing(_storeReqDto.outletCode) And _storeReqDto.StoreReqStCode.Trim.Length <= 0 Then
+                    If _storeReqDto.outletCode.Trim.Length > 0 Then
+                        SQLstring = SQLstring & " AND STRMEDMAST.OU_CODE=? "
+                        Cmd.Parameters.AddWithValue("?", _storeReqDto.outletCode.Trim)
+                        SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQSTCODE IS NULL "
+                    End If
+                ElseIf (_storeReqDto.StoreReqStCode.Trim.Length > 0) Then
+                    SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQSTCODE=? "
+                    Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqStCode.Trim)
                 End If
-            ElseIf (_storeReqDto.StoreReqStCode.Trim.Length > 0) Then
-                SQLstring = SQLstring & " AND STRMEDMAST.SRC_REQSTCODE=? "
-                Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqStCode.Trim)
-            End If
-            If (_storeReqDto.StoreReqFinYear.Trim.Length > 0) Then
-                SQLstring = SQLstring & " AND STRMEDMAST.src_finyear=?"
-                Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqFinYear.Trim)
-            End If
+                If (_storeReqDto.StoreReqFinYear.Trim.Length > 0) Then
+                    SQLstring = SQLstring & " AND STRMEDMAST.src_finyear=?"
+                    Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqFinYear.Trim)
+                End If
 
-            If (_storeReqDto.StoreReqSlno.Trim.Length > 0) Then
-                SQLstring = SQLstring & " AND STRMEDMAST.SRC_SLNO=?"
-                Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqSlno.Trim)
-            End If
+                If (_storeReqDto.StoreReqSlno.Trim.Length > 0) Then
+                    SQLstring = SQLstring & " AND STRMEDMAST.SRC_SLNO=?"
+                    Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreReqSlno.Trim)
+                End If
 
-            If (_storeReqDto.SrCode.Trim.Length > 0) Then
-                ' Compares the last six characters of SR_NO. An SrCode of '000123' matches any
-                ' SR_NO ending in those characters.
-                SQLstring = SQLstring & " and SUBSTR(SR_NO,-6)  = ? "
-                Cmd.Parameters.AddWithValue("?", _storeReqDto.SrCode.Trim)
-            End If
+                If (_storeReqDto.SrCode.Trim.Length > 0) Then
+                    ' Compares the last six characters of SR_NO. An SrCode of '000123' matches any
+                    ' SR_NO ending in those characters.
+                    SQLstring = SQLstring & " and SUBSTR(SR_NO,-6)  = ? "
+                    Cmd.Parameters.AddWithValue("?", _storeReqDto.SrCode.Trim)
+                End If
 
-            ' Len(Trim(Nothing)) is 0 in VB, so StoreDestMhcode may be null here. When it is
-            ' set, it is bound untrimmed.
-            If (Len(Trim(_storeReqDto.StoreDestMhcode)) > 0) Then
-                SQLstring = SQLstring & " and STRMEDMAST.SRC_DESTMHCODE  = ? "
-                Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreDestMhcode)
+                ' Len(Trim(Nothing)) is 0 in VB, so StoreDestMhcode may be null here. When it is
+                ' set, it is bound untrimmed.
+                If (Len(Trim(_storeReqDto.StoreDestMhcode)) > 0) Then
+                    SQLstring = SQLstring & " and STRMEDMAST.SRC_DESTMHCODE  = ? "
+                    Cmd.Parameters.AddWithValue("?", _storeReqDto.StoreDestMhcode)
+                End If
             End If
 
             ' Dates are inlined as text. InvariantCulture keeps them in dd/MM/yyyy to match
             ' the TO_DATE mask whatever the server culture. The range covers whole days: equal
-            ' From and To dates return that entire day. When frmPrint is False, no date limit
-            ' applies.
-            If (frmPrint = True) Then
+            ' From and To dates return that entire day. When frmPrint is False or no DTO is
+            ' given, no date limit applies.
+            If (frmPrint = True) AndAlso _storeReqDto IsNot Nothing Then
                 SQLstring = SQLstring & " AND STRMEDMAST.SRD_DATE >= TO_DATE ('" & _storeReqDto.StoreReqFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                 SQLstring = SQLstring & " AND STRMEDMAST.SRD_DATE <= TO_DATE ('" & _storeReqDto.StoreReqToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
