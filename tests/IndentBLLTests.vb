@@ -62,6 +62,60 @@ Public Class IndentBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReorderListCountsTheLevelsOnceForAnItemBothBilledAndConsumed()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "medcategory", "meddesc", "phameddetl", "phamedstock", "pbilldetl", "deptconsumptiondetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('M1', 'PARACETAMOL 500', 'C1')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh, itn_minqty, itn_maxqty, itn_reminlvl, itn_remaxlvl, itn_remedlvl) VALUES ('O1', 'M1', 100, 10, 50, 20, 40, 30)")
+        TestDb.Exec("INSERT INTO pbilldetl (ou_code, it_code, bdn_qty, bmd_date) VALUES ('O1', 'M1', 6, $1)", Date.Now)
+        TestDb.Exec("INSERT INTO deptconsumptiondetl (ou_code, it_code, dcn_qty, ded_date) VALUES ('O1', 'M1', 4, $1)", Date.Now)
+        Dim reorder As New ReorderSettingsDto With {.ReorderFromDate = Date.Today, .ReorderToDate = Date.Today}
+        reorder.ReorderMedCat.Add("C1")
+
+        Dim row = New IndentBLL().GetReorderList(reorder, "IT").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({10D, 10D, 50D, 20D, 40D, 30D}, {"SALES", "MINSTOCK", "MAXSTOCK", "MINROL", "MAXROL", "MEDROL"}.Select(Function(c) CDec(row(c))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PharmacyRequestLinesAreListedForApproval()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "strmedmast", "strmeddetl", "meddesc", "medcategory", "uom", "pharmacy", "phameddetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO pharmacy (ph_code, ou_code, phc_name) VALUES ('P1', 'PH1', 'MAIN PHARMACY')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, un_code) VALUES ('M1', 'PARACETAMOL 500', 'C1', 'U1')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh) VALUES ('PH1', 'M1', 75)")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, src_reqto, src_phacode) VALUES ('R1', 'P', 'P1')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, srn_order, it_code, srn_qty, srd_depauth) VALUES ('R1', 1, 'M1', 30, 'P')")
+
+        Dim line = New IndentBLL().ApproveDetails("R1", "P1", "P").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({"M1", "True", "Main Pharmacy"}, {CStr(line("IT_CODE")), CStr(line("Pending")), CStr(line("phc_name"))})
+        Assert.Equal({30D, 75D}, {CDec(line("SRN_QTY")), CDec(line("ITN_QOH"))})
+    End Sub
+
+    <Fact>
+    Public Sub LookupsFindALowerCaseWord()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "multihospital", "outlet", "assign_outlet", "procategory")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'Y')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc, mhc_status) VALUES ('02', 'CITY HOSPITAL', 'Y')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_status) VALUES ('O1', 'WARD 1', 'Y')")
+        TestDb.Exec("INSERT INTO assign_outlet (us_code, ou_code, ouc_cmodule) VALUES ('ADMN', 'O1', 'IT')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_status, pcc_type) VALUES ('PC1', 'HAEMATOLOGY', 'Y', 'L')")
+        Dim indent As New IndentBLL
+
+        Assert.Equal("O1", indent.GetOutletList(sWord:="ward").Rows.Cast(Of DataRow).Single()("OU_CODE"))
+        Assert.Equal("02", indent.GetMultiHospitalList("city").Rows.Cast(Of DataRow).Single()("MH_CODE"))
+        Assert.Equal("PC1", indent.GetProcedureCategory("haem").Rows.Cast(Of DataRow).Single()("PC_CODE"))
+    End Sub
+
+    <Fact>
     Public Sub ConsumptionIsListedAmongTheOutletsTransactionsUntilCancelled()
         TestDb.StartPage()
         System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
