@@ -121,6 +121,7 @@ Partial Public Class InsuranceDAL
 
             dbTransaction.Commit()
             dbConnection.Close()
+            Return True
 
         Catch ex As Exception
             If dbTransaction IsNot Nothing Then dbTransaction.Rollback()
