@@ -26,7 +26,7 @@ Partial Public Class InsuranceDAL
             connection.Open()
             sqlCommand.Connection = connection
             strSql = "Select listagg(In_Code,',')  within group  (order by in_code) incode From Insurancemaster "
-            strSql += "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') Order By Initcap(Inc_Desc) "
+            strSql += "     Where Nvl(Inc_Status,'N') = 'Y' and Nvl(Inc_Billmode,'I') In ('I','B') "
             sqlCommand.CommandText = strSql
             ' Each ExecuteScalar call runs the query again, so the value tested and the value
             ' stored come from separate executions.
