@@ -264,8 +264,8 @@ Partial Public Class InsuranceDAL
                 str += "AND PATINSURANCE.TP_CODE is not null "
                 str += "AND PATINSURANCE.TP_CODE      = TPAMASTER.TP_CODE "
                 str += "AND POLICYMASTER.PO_CODE(+)   =PATINSURANCE.PO_CODE "
-                str += "AND POLICYMASTER.TP_CODE      = TPAMASTER.TP_CODE "
-                str += "AND POLICYMASTER.mh_code=? "
+                str += "AND POLICYMASTER.TP_CODE(+)   = PATINSURANCE.TP_CODE "
+                str += "AND POLICYMASTER.mh_code(+)=? "
                 cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
                 ' This ORDER BY sorts the whole union and uses the alias from the first select. It
                 ' sorts on VSD_DATE1, the raw date, because VSD_DATE is a dd/MM/yyyy string that
