@@ -189,6 +189,86 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub PolicyCardIsAttachedAndReportedAsSaved()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no) VALUES ('5', 'P1')")
+
+        Assert.True(New InsuranceBLL().AttachPolicyCard(New InsuranceDto With {.InsuranceCode = "5", .FtpCardFilePath = "/cards/", .FtpCardFileName = "p1.jpg"}))
+        Assert.Equal("p1.jpg", TestDb.Rows("SELECT ins_cardfilename FROM patinsurance WHERE ins_slno = '5'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EveryUploadedClaimDocumentIsRecorded()
+        TestDb.StartPage()
+        TestDb.Empty("patdocumentdetl", "insprocreqmst", "insuranceparam", "visitdetl")
+        TestDb.Exec("INSERT INTO insprocreqmst (inc_slno, pt_no, inc_vscslno) VALUES ('R1', 'P1', 'V1')")
+
+        Assert.True(New InsuranceBLL().SaveQueryLog("R1", "R", "S", "", "D001", "P1", "", "/claims/a.pdf~/claims/b.pdf~"))
+        Assert.Equal({"/claims/a.pdf", "/claims/b.pdf"}, TestDb.Rows("SELECT ptc_filename FROM patdocumentdetl WHERE pt_no = 'P1' ORDER BY pdn_slno").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InsuredVisitListKeepsVisitsInsuredOnlyThroughATpa()
+        TestDb.StartPage()
+        TestDb.Empty("visitdetl", "patient", "csession", "salutation", "visitmast", "visitkey", "doctor", "visitreqmast", "consultingroommaster",
+                     "oppatientconsult", "pat_dis_status", "vw_penddocview", "patinsurance", "insurancemaster", "tpamaster", "policymaster")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias) VALUES ('MOR', 'MOR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P1', 'JOHN MATHEW', 'MR'), ('P2', 'RAVI NAIR', 'MR')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('IN1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO tpamaster (tp_code, tpa_name) VALUES ('TP1', 'MEDI ASSIST')")
+        TestDb.Exec("INSERT INTO policymaster (in_code, po_code, poc_name) VALUES ('IN1', 'PO1', 'FAMILY FLOATER')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code, po_code, tp_code) VALUES ('1', 'P1', 'IN1', 'PO1', NULL), ('2', 'P2', NULL, NULL, 'TP1')")
+        For Each v In {({"V1", "P1", "1"}), ({"V2", "P2", "2"})}
+            TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date, ins_slno) VALUES ($1, $1, $2, $3, $4)", v(0), v(1), Date.Today, v(2))
+            TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, mh_code, cs_code, vsd_date) VALUES ($1, $2, 'D001', '01', 'MOR', $3)", v(0), v(1), Date.Today)
+        Next
+
+        Dim list As DataTable = New InsuranceBLL().GetOutPatientList("D001", Date.Today, Date.Today)
+
+        Assert.Equal({"V1", "V2"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VSC_SLNO"))).OrderBy(Function(x) x).ToArray())
+        Assert.Equal("MEDI ASSIST", list.Select("VSC_SLNO = 'V2'").Single()("TPA_NAME"))
+    End Sub
+
+    <Fact>
+    Public Sub EClaimSummariesRunForTheActiveInsurersOnly()
+        TestDb.StartPage()
+        TestDb.Empty("insurancemaster", "tpamaster", "patinsurance", "ipadmiss", "disbillmast", "billmast", "eclaimdenial", "eclaimfullypaid")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc, inc_status) VALUES ('IN1', 'STAR HEALTH', 'Y'), ('IN2', 'OLD MUTUAL', 'N')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code) VALUES ('1', 'P1', 'IN1'), ('2', 'P2', 'IN2')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, ins_slno) VALUES ('IP1', '1'), ('IP2', '2')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dmc_cacr, dmn_credit, dmd_date) VALUES ('DB1', 'IP1', 'R', 5000, $1), ('DB2', 'IP2', 'R', 3000, $1)", Date.Today)
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, dmc_slno, bic_claim) VALUES ('B1', 'DB1', 'S')")
+        TestDb.Exec("INSERT INTO eclaimdenial (rem_no, billno, module, netamount, copay) VALUES (1, 'B1', 'IPC', 900, 100)")
+        TestDb.Exec("INSERT INTO eclaimfullypaid (rem_no, billno, module) VALUES (1, 'B1', 'IPC')")
+        Dim insurance As New InsuranceBLL
+
+        Dim status As DataTable = insurance.GetEClaimSummaryStatus(Date.Today, Date.Today)
+        Assert.NotNull(status)
+        Assert.Equal({"Star Health"}, status.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("INSURANCE"))).Distinct().ToArray())
+        Dim rejection As DataTable = insurance.GetRejectionSummaryEClaim(Date.Today, Date.Today)
+        Assert.NotNull(rejection)
+        Dim claimed = rejection.Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"Star Health", "5000"}, {CStr(claimed("SUBGROUP")), CStr(CDec(claimed("CLAIMED")))})
+    End Sub
+
+    <Fact>
+    Public Sub DraftRefundIsDatedAndTakenOffThisHospitalsCreditLimitOnly()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "opcreditlimit")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, rcn_dd) VALUES ('RC1', '1', 'CU1', 5000)")
+        TestDb.Exec("INSERT INTO opcreditlimit (pt_no, cu_code, credit_limit, credit_status, opc_mhcode) VALUES ('P1', 'CU1', 5000, 'N', '01'), ('P1', 'CU1', 8000, 'N', '02')")
+        Dim refund As New CollectionDTO With {.RecieptSlno = "RC1", .receiptDate = Date.Today.AddHours(10), .CustomerCode = "CU1", .PatientNo = "P1", .DD = 1000,
+            .ChequeOrDdDate = Date.Today, .ChequeOrDdNo = "DD-9", .HospitalBank = "HB1", .UserCode = "ADMN", .RefundRemarks = "EXCESS PAID"}
+
+        Assert.Equal("True", New InsuranceBLL().RefundReceiptMaster(refund))
+        Assert.Equal(CObj(Date.Today.AddHours(10)), TestDb.Rows("SELECT rfd_date FROM recpcollectionmast WHERE rcc_slno = 'RC1'").Rows(0)(0))
+        Assert.Equal({4000D, 8000D}, TestDb.Rows("SELECT credit_limit FROM opcreditlimit ORDER BY opc_mhcode").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub SurgeryRequestAndBookingTakeTheInsurersAnswer()
         TestDb.StartPage()
         TestDb.Empty("patsurreqmast", "theatbook")
