@@ -362,7 +362,7 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
                     ' In this branch the policy is always tied to the patient's insurer, whether
                     ' or not a TPA is present.
-                    stQry = stQry & " AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                    stQry = stQry & " AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
 
                 ElseIf IPOP = "IP" Then
 
@@ -405,7 +405,7 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & "AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE "
 
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
-                    stQry = stQry & "AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                    stQry = stQry & "AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
                 End If
                 stQry = stQry & "  ) "
 
