@@ -60,7 +60,7 @@ Partial Public Class InsuranceDAL
                 cmd.Parameters.AddWithValue("?", System.Web.HttpContext.Current.Session("HoCode").ToString().Trim())
                 strSQL += "   And ( PATINSURANCE.TP_CODE   = POLICYMASTER.TP_CODE or PATINSURANCE.IN_CODE   = POLICYMASTER.IN_CODE)"
             Else
-                strSQL += "         AND     POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE "
+                strSQL += "         AND     POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE "
             End If
 
             ' A TPA filter in multi-hospital mode also ties the policy's TPA to TPAMASTER. In
@@ -74,7 +74,7 @@ Partial Public Class InsuranceDAL
 
                     strSQL += "         AND PATINSURANCE.TP_CODE = ?  "
                     cmd.Parameters.AddWithValue("?", TPA)
-                    strSQL += "         AND     POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE "
+                    strSQL += "         AND     POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE "
                 End If
 
             End If
@@ -82,7 +82,7 @@ Partial Public Class InsuranceDAL
 
                 strSQL += "         AND PATINSURANCE.IN_CODE = ?  "
                 cmd.Parameters.AddWithValue("?", Insurance)
-                strSQL += "         AND     POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE "
+                strSQL += "         AND     POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE "
             End If
             strSQL += "       AND patient.SA_CODE = SALUTATION.SA_CODE        "
             ' Dates go in as invariant-culture literals, so the time part of fromDate and todate
