@@ -333,15 +333,16 @@ Partial Public Class IndentDAL
                     End If
                 End If
                 StrTmp = StrTmp & "         AND MEDCATEGORY.MC_CODE = MEDDESC.MC_CODE "
-                ' ROWNUM is applied before ORDER BY, so the 50 rows are chosen first and only then
-                ' sorted by name.
-                StrTmp = StrTmp & "         AND ROWNUM <= 50 "
                 StrTmp = StrTmp & "ORDER BY MEDDESC "
             End If
             cmd.CommandText = StrTmp
             Using objDataReader As OleDbDataReader = cmd.ExecuteReader
                 ds.Load(objDataReader)
             End Using
+            ' The first 50 items by name are kept, after ORDER BY.
+            While ds.Rows.Count > 50
+                ds.Rows.RemoveAt(ds.Rows.Count - 1)
+            End While
             conn.Close()
             Return ds
         Catch ex As Exception
