@@ -123,7 +123,7 @@ Partial Public Class PharmacyStoreDAL
                 sSQL += "  MEDDESC.ITN_BREAKQTY, "
                 sSQL += "  DECODE (NVL (PHAMEDDETL.ITN_LOSSE, 0), 0, PHAMEDDETL.ITN_QOH,DECODE ( NVL (PHAMEDDETL.ITN_QOH, 0) - TRUNC (NVL (PHAMEDDETL.ITN_QOH, 0)),0, NVL (PHAMEDDETL.ITN_QOH, 0) "
                 sSQL += "  || '.' "
-                sSQL += "  || PHAMEDDETL.ITN_LOSSE,TO_NUMBER ( NVL (PHAMEDDETL.ITN_QOH,0) - TRUNC (NVL (PHAMEDDETL.ITN_QOH, 0)))+ TO_NUMBER (0 "
+                sSQL += "  || PHAMEDDETL.ITN_LOSSE,TO_NUMBER ( NVL (PHAMEDDETL.ITN_QOH,0))+ TO_NUMBER (0 "
                 sSQL += "  || '.' "
                 sSQL += "  || PHAMEDDETL.ITN_LOSSE))) QTY, "
                 sSQL += "  MEDDESC.CM_CODE "
