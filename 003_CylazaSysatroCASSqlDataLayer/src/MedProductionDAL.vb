@@ -207,7 +207,7 @@ Public Class MedProductionDAL
                     "         PHAMEDSTOCK.ITN_LOOSE LOOSE, " & _
                     "         DECODE ( NVL (PHAMEDSTOCK.ITN_LOOSE, 0), 0, PHAMEDSTOCK.ITN_QTY, " & _
                     "            DECODE ( NVL (PHAMEDSTOCK.ITN_QTY, 0) - TRUNC (NVL (PHAMEDSTOCK.ITN_QTY, 0)),0, NVL (PHAMEDSTOCK.ITN_QTY, 0) || '.' || PHAMEDSTOCK.ITN_LOOSE, " & _
-                    "               TO_NUMBER (NVL (PHAMEDSTOCK.ITN_QTY, 0) - TRUNC (NVL (PHAMEDSTOCK.ITN_QTY, 0))) + TO_NUMBER (0 || '.' || PHAMEDSTOCK.ITN_LOOSE))) qty, " & _
+                    "               TO_NUMBER (NVL (PHAMEDSTOCK.ITN_QTY, 0)) + TO_NUMBER (0 || '.' || PHAMEDSTOCK.ITN_LOOSE))) qty, " & _
                     "         TO_NUMBER (PHAMEDSTOCK.ITN_QTY) ITN_QTY, " & _
                     "         0 PRIORITY, " & _
                     "         PHAMEDSTOCK.ITN_ORIGINALMRP, " & _
@@ -818,7 +818,7 @@ Public Class MedProductionDAL
                        "PRODUCTIONDETL.PDN_LOOSE LOOSE,  " & _
                        "DECODE ( NVL (PRODUCTIONDETL.PDN_LOOSE, 0), 0, PRODUCTIONDETL.PDN_QTY,  " & _
                        "DECODE ( NVL (PRODUCTIONDETL.PDN_QTY, 0) - TRUNC (NVL (PRODUCTIONDETL.PDN_QTY, 0)),0, NVL (PRODUCTIONDETL.PDN_QTY, 0) || '.' || PRODUCTIONDETL.PDN_LOOSE,  " & _
-                       "TO_NUMBER (NVL (PRODUCTIONDETL.PDN_QTY, 0) - TRUNC (NVL (PRODUCTIONDETL.PDN_QTY, 0))) + TO_NUMBER (0 || '.' || PRODUCTIONDETL.PDN_LOOSE))) qty,  " & _
+                       "TO_NUMBER (NVL (PRODUCTIONDETL.PDN_QTY, 0)) + TO_NUMBER (0 || '.' || PRODUCTIONDETL.PDN_LOOSE))) qty,  " & _
                        "PRODUCTIONDETL.PDN_QTY ITN_QTY, " & _
                        "0 PRIORITY, " & _
                        "PRODUCTIONDETL.ITN_MRP  ITN_ORIGINALMRP, " & _
