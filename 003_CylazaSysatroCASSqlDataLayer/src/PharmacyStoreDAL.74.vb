@@ -331,13 +331,13 @@ Partial Public Class PharmacyStoreDAL
             sqlTxt += "                                   FROM medstore "
             sqlTxt += "                                  WHERE medstore.st_code = '" & stcode.Trim().Replace("'", "''") & "') "
 
-            If dtblpharm.Rows(0)("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
+            If dtblpharm.Rows.Count > 0 AndAlso dtblpharm.Rows(0)("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
                 sqlTxt = sqlTxt & " and MEDDESC.MF_CODE IN (SELECT MF_CODE FROM SUPDETL WHERE SU_CODE = '" & Trim(SuCode).Replace("'", "''") & "') "
-            ElseIf dtblpharm.Rows(0)("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
+            ElseIf dtblpharm.Rows.Count > 0 AndAlso dtblpharm.Rows(0)("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
                 sqlTxt = sqlTxt & " and MEDDESC.IT_CODE IN (SELECT IT_CODE FROM ITEMSUPPLIER WHERE SU_CODE = '" & Trim(SuCode).Replace("'", "''") & "') "
             End If
 
-            If dtblpharm.Rows(0)("PSC_GRNNONSTOCKABLE") = "N" Then
+            If dtblpharm.Rows.Count = 0 OrElse dtblpharm.Rows(0)("PSC_GRNNONSTOCKABLE") = "N" Then
                 sqlTxt += " AND (MEDCATEGORY.MCC_STOCKABLE = 'Y') "
             End If
 
