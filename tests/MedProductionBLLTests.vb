@@ -89,4 +89,22 @@ Public Class MedProductionBLLTests
         Assert.Equal("SCISSORS", TestDb.Rows("SELECT it_code FROM deptreusableitemdetl WHERE dec_slno = $1", serial).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub IngredientBatchWithAFractionAndLooseUnitsKeepsItsWholeUnits()
+        TestDb.StartPage()
+        TestDb.Empty("medproddetl", "meddesc", "medcategory", "phamedstock", "tax", "pstparam")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('C1', 'SURGICAL')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('GAUZE', 'GAUZE ROLL', 'C1')")
+        TestDb.Exec("INSERT INTO medproddetl (it_code, mpc_code, mpn_qty) VALUES ('KIT01', 'GAUZE', 2)")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_salper) VALUES ('T5', 5)")
+        TestDb.Exec("INSERT INTO phamedstock (it_code, ou_code, itc_batchno, itd_expdate, itn_qty, itn_loose, tx_code) VALUES ('GAUZE', '01', 'B1', $1, 5.5, 3, 'T5')",
+                    Date.Today.AddMonths(6))
+        Dim message As String = ""
+
+        Dim taken As DataTable = New MedProductionBLL().GetProductIngredients("KIT01", "01", "1", message)
+
+        Assert.Equal("", message)
+        Assert.Equal(2D, CDec(taken.Rows.Cast(Of DataRow).Single()("QTY")))
+    End Sub
+
 End Class
