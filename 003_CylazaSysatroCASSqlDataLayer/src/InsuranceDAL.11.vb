@@ -360,7 +360,7 @@ Partial Public Class InsuranceDAL
 
             strSQL = strSQL + "      o.opd_date bildlate, " & _
             "   'OPC' bltype, " & _
-            "   (NVL(ron_credit,0)) amt, " & _
+            "   (NVL(ron_credit,0))*-1 amt, " & _
             "   d.doc_name, " & _
             "   NULL admitdate, " & _
             "   NULL dischargedate, " & _
@@ -467,7 +467,7 @@ Partial Public Class InsuranceDAL
                 "   d.dmd_date bildlate, "
 
             strSQL = strSQL + "                                          'IPC' bltype, " & _
-                "   (NVL(rin_credit,0)) amt, " & _
+                "   (NVL(rin_credit,0))*-1 amt, " & _
                 "   dd.doc_name, "
 
             strSQL = strSQL + "      i.ipd_date admitdate, " & _
@@ -574,7 +574,7 @@ Partial Public Class InsuranceDAL
 
             ' 'CBL' bltype' replace by  'PBL' ' 07-FEB-2012
             strSQL = strSQL + "                                                  'PBL' bltype, " & _
-                "   (NVL(mrn_netamt,0)) amt, " & _
+                "   (NVL(mrn_netamt,0))*-1 amt, " & _
                 "   d.doc_name, " & _
                 "   NULL admitdate, " & _
                   "   NULL dischargedate, " & _
