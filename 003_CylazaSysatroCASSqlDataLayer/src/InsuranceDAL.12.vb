@@ -273,8 +273,8 @@ Partial Public Class InsuranceDAL
             End If
 
             strSQL += "    UNION ALL "
-            ' Branch 6 covers outpatient refunds joined on opc_slno. ron_credit is added with the
-            ' sign it holds in the table.
+            ' Branch 6 covers outpatient refunds joined on opc_slno. ron_credit is negated, so the
+            ' outer SUM takes the refund off the bill's credit.
             strSQL += "    SELECT 6 sl,INS_REIMBURSMENTMAST.RIC_SLNO, INS_REIMBURSMENTMAST.RI_NO RI_NO,"
             strSQL += "    INS_REIMBURSMENTMAST.RID_CHECKDATE RID_DATE,"
             strSQL += "    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,"
@@ -287,7 +287,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    o.op_no billno,"
             strSQL += "      o.opd_date bildlate,"
             strSQL += "    'OPC' bltype,"
-            strSQL += "    (NVL(ron_credit,0)) amt,"
+            strSQL += "    (NVL(ron_credit,0))*-1 amt,"
             strSQL += "    d.doc_name,"
             strSQL += "    NULL admitdate,"
             strSQL += "    NULL dischargedate,"
@@ -374,7 +374,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    d.dm_no billno,"
             strSQL += "    d.dmd_date bildlate, "
             strSQL += "                                          'IPC' bltype,"
-            strSQL += "    (NVL(rin_credit,0)) amt,"
+            strSQL += "    (NVL(rin_credit,0))*-1 amt,"
             strSQL += "    dd.doc_name, "
             strSQL += "      i.ipd_date admitdate,"
             strSQL += "    i.IPD_DISC dischargedate,"
@@ -461,7 +461,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    p.bm_no billno,"
             strSQL += "    p.bmd_date bildlate,"
             strSQL += "                                                  'PBL' bltype,"
-            strSQL += "    (NVL(mrn_netamt,0)) amt,"
+            strSQL += "    (NVL(mrn_netamt,0))*-1 amt,"
             strSQL += "    d.doc_name,"
             strSQL += "    NULL admitdate,"
             strSQL += "    NULL dischargedate,"
