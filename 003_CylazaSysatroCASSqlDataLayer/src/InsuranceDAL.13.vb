@@ -119,7 +119,7 @@ Partial Public Class InsuranceDAL
                 mycommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             End If
             strSql = strSql + "              UNION ALL"
-            strSql = strSql + "    SELECT DISTINCT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO, " & _
+            strSql = strSql + "    SELECT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO, " & _
 "   INS_REIMBURSMENTMAST.RID_ACKDATE RID_DATE,  " & _
 "  INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE, " & _
 "   INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE, " & _
@@ -144,7 +144,7 @@ Partial Public Class InsuranceDAL
 "   INS_REIMBURSMENTMAST, " & _
 "   refundreceiptmast f, " & _
 "   customer c, " & _
-"   (SELECT doc_name,"
+"   (SELECT DISTINCT doc_name,"
             strSql = strSql + "        rpc_slno " & _
 "   FROM doctor," & _
 "      receiptdetl " & _
