@@ -79,12 +79,12 @@ Partial Public Class InsuranceDAL
                 _dbCommand.Parameters.AddWithValue("?", Web.HttpContext.Current.Session("HoCode").ToString().Trim())
             End If
             sQury += "              UNION ALL"
-            sQury += "    SELECT DISTINCT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name ,    c.cu_code,    p.pt_no,    p.ptc_ptname,    r.rpc_slno billslno,    r.rp_no billno,"
+            sQury += "    SELECT 2 sl,INS_REIMBURSMENTMAST.RIC_SLNO,INS_REIMBURSMENTMAST.RI_NO RI_NO,    INS_REIMBURSMENTMAST.RID_RETURNDATE RID_DATE,    INS_REIMBURSMENTMAST.RID_RECVDDATE RID_RECVDDATE,    INS_REIMBURSMENTMAST.RID_DUEDATE RID_DUEDATE,    c.cuc_name ,    c.cu_code,    p.pt_no,    p.ptc_ptname,    r.rpc_slno billslno,    r.rp_no billno,"
             ' The refund net is negated so the outer SUM subtracts it from the matching receipt
             ' row. For example, a receipt of 1000 with a refund of 200 gives a credit of 800.
             sQury += "      rpd_date billdate,    'RPC' bltype,    (NVL(RFN_NETAMT,0))*-1 Amt,    d.doc_name,"
             sQury += "      NULL admitdate,    NULL dischargedate,    '' admitdoctor  FROM patient p,"
-            sQury += "      receiptmast r,    INS_REIMBURSMENTMAST,    refundreceiptmast f,    customer c,    (SELECT doc_name,"
+            sQury += "      receiptmast r,    INS_REIMBURSMENTMAST,    refundreceiptmast f,    customer c,    (SELECT DISTINCT doc_name,"
             sQury += "        rpc_slno    FROM doctor,      receiptdetl    WHERE doctor.do_code=receiptdetl.do_code    )d"
             sQury += "    WHERE f.rfc_cacr                       IN('C','R')"
             sQury += "    AND c.cu_code(+)                        = r.cu_code  AND NVL(INS_REIMBURSMENTMAST.RIC_CANCEL ,'N')='N' "
