@@ -398,6 +398,26 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReceivedAndCheckedReimbursementStatusTakeTheRefundOffTheBillsCredit()
+        TestDb.StartPage()
+        TestDb.Empty("ins_reimbursmentmast", "opbillmast", "opbillrefundmast", "customer", "doctor", "patient")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, cu_code, do_code, opc_cacr, opn_netamt, mh_code) VALUES ('OP1', 'OP/1', now(), 'P1', 'CU1', 'D001', 'R', 1000, '01')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (opc_slno, roc_cacr, ron_credit) VALUES ('OP1', 'R', 200)")
+        TestDb.Exec("INSERT INTO ins_reimbursmentmast (ric_slno, ri_no, pt_no, ric_moduleslno, ric_status, rid_recvddate, rid_checkdate) VALUES " &
+                    "('R1', '1', 'P1', 'OP1', 'R', now(), NULL), ('R2', '2', 'P1', 'OP1', 'C', now(), now())")
+        Dim insurance As New InsuranceBLL
+
+        Dim received As DataTable = insurance.GetReimbursementStatus(Date.Today, Date.Today)
+        Dim checkedClaims As DataTable = insurance.GetReimbursementStatus1(Date.Today, Date.Today)
+
+        Assert.Equal({"1", "800"}, {CStr(received.Rows.Cast(Of DataRow).Single()("RI_NO")), CDec(received.Rows(0)("credit")).ToString()})
+        Assert.Equal({"2", "800"}, {CStr(checkedClaims.Rows.Cast(Of DataRow).Single()("RI_NO")), CDec(checkedClaims.Rows(0)("credit")).ToString()})
+    End Sub
+
+    <Fact>
     Public Sub CollectionReceiptIsSavedWithItsBillLines()
         TestDb.StartPage()
         TestDb.Empty("recpcollectionmast", "recpcollectiondetl", "users", "customer", "opcounter", "patient", "salutation", "bankmast", "ins_claimstatus")
