@@ -213,9 +213,8 @@ Public Class DepartmentIssueDAL
             sel += " PHAMEDSTOCK.ITN_QTY,"
             ' This is a display quantity, not a total. If loose is 0, ITN_QTY is returned as is,
             ' so 5 and 0 give 5. If ITN_QTY is whole, loose is appended after a point, so 5 and 3
-            ' give 5.3, and 5 and 12 give 5.12. Otherwise the fractional part of ITN_QTY is added
-            ' to 0.<loose>.
-            sel += " decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
+            ' give 5.3, and 5 and 12 give 5.12. Otherwise ITN_QTY is added to 0.<loose>.
+            sel += " decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
             sel += " 0 PRIORITY,"
             sel += " PHAMEDSTOCK.pdn_barcode  "
             sel += " FROM PHAMEDSTOCK, "
@@ -689,8 +688,7 @@ Public Class DepartmentIssueDAL
             sel += "- TRUNC (NVL (PHAMEDSTOCK.ITN_QTY, 0)), "
             sel += "0, NVL (PHAMEDSTOCK.ITN_QTY, 0) || '.' || PHAMEDSTOCK.ITN_LOOSE, "
             sel += "TO_NUMBER ( "
-            sel += "NVL (PHAMEDSTOCK.ITN_QTY, 0) "
-            sel += "- TRUNC (NVL (PHAMEDSTOCK.ITN_QTY, 0))) "
+            sel += "NVL (PHAMEDSTOCK.ITN_QTY, 0)) "
             sel += "+ TO_NUMBER (0 || '.' || PHAMEDSTOCK.ITN_LOOSE))) "
             sel += "qty, "
             sel += "0 PRIORITY, "
