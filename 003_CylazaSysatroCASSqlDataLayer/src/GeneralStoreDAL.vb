@@ -507,12 +507,11 @@ Public Class GeneralStoreDAL
             sql &= " PHAMEDSTOCK.ITN_LOOSE,  "
             ' The qty column merges ITN_QTY with ITN_LOOSE. If LOOSE is null or 0, qty is
             ' ITN_QTY unchanged. If ITN_QTY is whole, LOOSE is appended as decimal digits: QTY
-            ' 5 and LOOSE 3 give 5.3, and LOOSE 12 gives 5.12. If ITN_QTY has a fraction, only
-            ' the fraction is kept and LOOSE is added as digits after the point: QTY 2.5 and
-            ' LOOSE 3 give 0.5 + 0.3 = 0.8.
+            ' 5 and LOOSE 3 give 5.3, and LOOSE 12 gives 5.12. If ITN_QTY has a fraction, LOOSE
+            ' is added as digits after the point: QTY 2.5 and LOOSE 3 give 2.5 + 0.3 = 2.8.
             sql &= " PHAMEDSTOCK.ITN_QTY,"
             '-- Added not to show quantity with decimal points
-            sql &= " decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
+            sql &= " decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
             ' PRIORITY is always 0 in this result.
             sql &= " 0 PRIORITY,"
             sql &= " PHAMEDSTOCK.pdn_barcode  "
