@@ -306,7 +306,7 @@ Partial Public Class PharmacyDAL
             strSql &= "         PHAMEDSTOCK.IT_CODE ItemCode,  PHAMEDSTOCK.OU_CODE,  PHAMEDSTOCK.ITN_LOOSE, PHAMEDSTOCK.ITN_QTY  , PHAMEDSTOCK.ITC_BATCHNO  ProMastSlNo,"
             strSql &= "            decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0, "
             strSql &= "            nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, "
-            strSql &= "            to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) quanty, "
+            strSql &= "            to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) quanty, "
             strSql &= "          PHAMEDSTOCK.ITN_ORIGINALMRP Originalmrp, PHAMEDSTOCK.pdn_barcode BarCode,UOM.UNC_ALIAS UOM,'0' Qty,'0' Loose, "
             strSql &= "   MEDDESC.ITC_BREAKABLE Breakable,MEDDESC.ITN_BREAKQTY BreakQty,MEDCATEGORY.MCC_STOCKABLE Stockable,MEDCATEGORY.MCC_BATCHRQD BatchReqrd,"
             strSql &= "  NVL(MEDDESC.ITC_DEFSALETYPE,'N')ITC_DEFSALETYPE,nvl(MEDDESC.ITN_PACK,'0')ITN_PACK,nvl(MEDDESC.ITN_STRIP,'0')ITN_STRIP  "
