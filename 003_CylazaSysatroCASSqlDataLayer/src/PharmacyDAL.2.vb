@@ -318,7 +318,7 @@ Partial Public Class PharmacyDAL
             sqlstr += "         PHAMEDSTOCK.IT_CODE ItemCode,  PHAMEDSTOCK.OU_CODE,  PHAMEDSTOCK.ITN_LOOSE, PHAMEDSTOCK.ITN_QTY  , PHAMEDSTOCK.ITC_BATCHNO  ProMastSlNo,"
             sqlstr += "            decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0, "
             sqlstr += "            nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, "
-            sqlstr += "            to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) quanty, "
+            sqlstr += "            to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) quanty, "
             sqlstr += "          PHAMEDSTOCK.ITN_ORIGINALMRP Originalmrp, PHAMEDSTOCK.pdn_barcode BarCode,UOM.UNC_ALIAS UOM,'0' Qty,'0' Loose, "
             sqlstr += "   MEDDESC.ITC_BREAKABLE Breakable,MEDDESC.ITN_BREAKQTY BreakQty,MEDCATEGORY.MCC_STOCKABLE Stockable,MEDCATEGORY.MCC_BATCHRQD BatchReqrd  "
             sqlstr += "    FROM PHAMEDSTOCK,meddesc,UOM,TAX,medcategory   "
