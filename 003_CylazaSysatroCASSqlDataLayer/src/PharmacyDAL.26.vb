@@ -28,7 +28,7 @@ Partial Public Class PharmacyDAL
             ' whole Itn_Qty the loose count is appended after a decimal point, so 5 strips and
             ' 12 loose read "5.12".
             query = query + "Decode(Nvl(Phamedstock.Itn_Loose,0),0,Phamedstock.Itn_Qty,Decode(Nvl(Phamedstock.Itn_Qty,0)- Trunc(Nvl(Phamedstock.Itn_Qty,0)),0,Nvl(Phamedstock.Itn_Qty,0)||'.'||Phamedstock.Itn_Loose, "
-            query = query + "To_Number(Nvl(Phamedstock.Itn_Qty,0) - Trunc(Nvl(Phamedstock.Itn_Qty,0)))+ To_Number(0||'.'||Phamedstock.Itn_Loose))) Qty, "
+            query = query + "To_Number(Nvl(Phamedstock.Itn_Qty,0))+ To_Number(0||'.'||Phamedstock.Itn_Loose))) Qty, "
             query = query + "Phamedstock.Itn_Qty,Phamedstock.Itn_Originalmrp,Phamedstock.Pdn_Barcode,"
             query = query + "Itc_Defsaletype,Itc_Breakable,Itc_Desc,MEDCATEGORY.MCC_ALIAS "
             query = query + "From Phamedstock,Tax,Meddesc,PHAPARAM,MEDCATEGORY "
