@@ -485,7 +485,7 @@ Partial Public Class PharmacyDAL
                      "Nvl(Phameddetl.Itn_Qoh,0) Itn_Qoh,Nvl(Phameddetl.Itn_Losse,0) Itn_Losse, " &
                      "Meddesc.It_Code,Meddesc.Itc_Breakable,Meddesc.Itn_Breakqty,Medcategory.Mcc_Stockable, " &
                      "Medcategory.Mcc_Batchrqd,Meddesc.Itn_Mrp, " &
-                     "Medcategory.Mc_Code,Decode(Nvl(Itn_Losse,0),0,Itn_Qoh,Decode(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0)),0,Nvl(Itn_Qoh,0)||'.'||Itn_Losse, To_Number(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0))) + To_Number(0||'.'||Itn_Losse))) Qty, " &
+                     "Medcategory.Mc_Code,Decode(Nvl(Itn_Losse,0),0,Itn_Qoh,Decode(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0)),0,Nvl(Itn_Qoh,0)||'.'||Itn_Losse, To_Number(Nvl(Itn_Qoh,0)) + To_Number(0||'.'||Itn_Losse))) Qty, " &
                      "Nvl(Phameddetl.Itn_Reminlvl ,0) Itn_Reminlvl " &
                      "From Meddesc,Medgencomb,Medcategory,Phameddetl " &
                      "Where Meddesc.Cm_Code = Medgencomb.Cm_Code " &
@@ -504,7 +504,7 @@ Partial Public Class PharmacyDAL
                 ' Oracle cannot use the Qty alias in a Where clause, so this repeats the Qty
                 ' expression from the select list. Change both together, or the filter and the
                 ' shown quantity will disagree.
-                strQry += "And Decode(Nvl(Itn_Losse,0),0,Itn_Qoh,Decode(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0)),0,Nvl(Itn_Qoh,0)||'.'||Itn_Losse, To_Number(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0))) + To_Number(0||'.'||Itn_Losse))) >0 "
+                strQry += "And Decode(Nvl(Itn_Losse,0),0,Itn_Qoh,Decode(Nvl(Itn_Qoh,0)- Trunc(Nvl(Itn_Qoh,0)),0,Nvl(Itn_Qoh,0)||'.'||Itn_Losse, To_Number(Nvl(Itn_Qoh,0)) + To_Number(0||'.'||Itn_Losse))) >0 "
             End If
 
             ' The outlet parameter is added last because its marker comes after the optional
