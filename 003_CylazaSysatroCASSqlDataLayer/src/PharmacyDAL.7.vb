@@ -26,7 +26,7 @@ Partial Public Class PharmacyDAL
             ' gives 12.15, so the part after the point is a count, not a fraction.
             strQuery = strQuery & "Decode(Nvl(Phameddetl.Itn_Losse,0),0,Phameddetl.Itn_Qoh,Decode(Nvl(Phameddetl.Itn_Qoh,0) - "
             strQuery = strQuery & " Trunc(Nvl(Phameddetl.Itn_Qoh,0)),0,Nvl(Phameddetl.Itn_Qoh,0)||'.'||Phameddetl.Itn_Losse, "
-            strQuery = strQuery & " To_Number(Nvl(Phameddetl.Itn_Qoh,0)- Trunc(Nvl(Phameddetl.Itn_Qoh,0)))+ To_Number(0||'.'||Phameddetl.Itn_Losse))) Stock, "
+            strQuery = strQuery & " To_Number(Nvl(Phameddetl.Itn_Qoh,0))+ To_Number(0||'.'||Phameddetl.Itn_Losse))) Stock, "
             strQuery = strQuery & "Nvl(Meddesc.Itc_Defsaletype,'N') Itc_Defsaletype, Nvl(Meddesc.Itc_Hazardous,'N') Itc_Hazardous,"
             strQuery = strQuery & "Nvl(Meddesc.Itc_Highvalue,'N') Itc_Highvalue,Nvl(Meddesc.Itc_Highrisk,'N') Itc_Highrisk,"
             strQuery = strQuery & "Nvl(Itc_Controlleddrug,'N') Itc_Controlleddrug, Uom.Unc_Alias,"
@@ -89,7 +89,7 @@ Partial Public Class PharmacyDAL
                 ' Only stockable categories are filtered on stock. For other categories the Decode
                 ' yields 1, so they are kept even with no stock.
                 strQuery = strQuery & "And Decode(Nvl(Medcategory.Mcc_Stockable,'N'),'Y',(Decode(Nvl(Phameddetl.Itn_Losse,0),0,Phameddetl.Itn_Qoh,Decode(Nvl(Phameddetl.Itn_Qoh,0) - Trunc(Nvl(Phameddetl.Itn_Qoh,0)),0,Nvl(Phameddetl.Itn_Qoh,0)||'.'||Phameddetl.Itn_Losse, "
-                strQuery = strQuery & " To_Number(Nvl(Phameddetl.Itn_Qoh,0)- Trunc(Nvl(Phameddetl.Itn_Qoh,0)))+ To_Number(0||'.'||Phameddetl.Itn_Losse)))),1) > 0 "
+                strQuery = strQuery & " To_Number(Nvl(Phameddetl.Itn_Qoh,0))+ To_Number(0||'.'||Phameddetl.Itn_Losse)))),1) > 0 "
             End If
             If schemecode <> "" Then
                 ' The (+) on the scheme code and Mhcode filters keeps the outer join. Items
@@ -176,7 +176,7 @@ Partial Public Class PharmacyDAL
             ' This is the same whole-plus-loose figure as the stock column in GetMedicineList, but
             ' Floor drops the loose part again: 12 with 5 loose gives 12.5, returned as 12.
             strQuery = strQuery & "Floor(Decode(Nvl(Phamedstock.Itn_Loose,0),0,Phamedstock.Itn_Qty,Decode(Nvl(Phamedstock.Itn_Qty,0) - Trunc(Nvl(Phamedstock.Itn_Qty,0)),0,Nvl(Phamedstock.Itn_Qty,0) || '.' ||Phamedstock.Itn_Loose, "
-            strQuery = strQuery & "To_Number(Nvl(Phamedstock.Itn_Qty,0)- Trunc(Nvl(Phamedstock.Itn_Qty,0))) + To_Number(0 || '.' || Phamedstock.Itn_Loose)))) Qty, "
+            strQuery = strQuery & "To_Number(Nvl(Phamedstock.Itn_Qty,0)) + To_Number(0 || '.' || Phamedstock.Itn_Loose)))) Qty, "
 
             strQuery = strQuery & "Floor(Nvl(Phamedstock.Itn_Qty,0))Itn_Qty , "
 
@@ -304,7 +304,7 @@ Partial Public Class PharmacyDAL
             strQuery = strQuery & "         PHAMEDSTOCK.IT_CODE,    "
             strQuery = strQuery & "         PHAMEDSTOCK.OU_CODE,    "
             strQuery = strQuery & "         floor(nvl(PHAMEDSTOCK.ITN_LOOSE,'0')) ITN_LOOSE, "
-            strQuery = strQuery & "           floor(decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE)))) qty, "
+            strQuery = strQuery & "           floor(decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE)))) qty, "
             strQuery = strQuery & "        floor(nvl(PHAMEDSTOCK.ITN_QTY,0))ITN_QTY  , "
 
             strQuery = strQuery & "            0 PRIORITY, "
