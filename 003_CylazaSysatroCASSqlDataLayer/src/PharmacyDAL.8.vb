@@ -146,7 +146,7 @@ Partial Public Class PharmacyDAL
             ' Builds a display quantity from whole units and loose units. When ITN_LOOSE is 0 or
             ' null, qty is ITN_QTY unchanged. When ITN_QTY is whole, the loose count is joined on
             ' as decimal digits: 5 units and 3 loose give "5.3".
-            strsql += "            decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
+            strsql += "            decode(nvl(PHAMEDSTOCK.ITN_LOOSE,0),0,PHAMEDSTOCK.ITN_QTY,decode(nvl(PHAMEDSTOCK.ITN_QTY,0)- trunc(nvl(PHAMEDSTOCK.ITN_QTY,0)),0,nvl(PHAMEDSTOCK.ITN_QTY,0)||'.'||PHAMEDSTOCK.ITN_LOOSE, to_number(nvl(PHAMEDSTOCK.ITN_QTY,0))+ to_number(0||'.'||PHAMEDSTOCK.ITN_LOOSE))) qty, "
             strsql += "         nvl(PHAMEDSTOCK.ITN_QTY,'0')ITN_QTY "
             ' PHAPARAM is not joined to the stock row; it is only filtered by ou_code to supply
             ' Phn_Salesexpirygraceday. The outlet must have exactly one PHAPARAM row, or every
