@@ -232,4 +232,19 @@ Public Class PharmacyBLLTests
         Assert.Equal("Y", TestDb.Rows("SELECT bdc_cancel FROM pbilldetl WHERE bmc_slno = $1", slno).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub MedicineWithAFractionAndLooseUnitsKeepsItsWholeUnitsInTheListAndItsBatch()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("phamedstock")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+        TestDb.Exec("UPDATE meddesc SET mc_code = 'TB', itc_status = 'Y'")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh, itn_losse) VALUES ('PH1', 'IT01', 5.2, 3)")
+        TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_batchno, itd_expdate, itc_docno, itc_doctype, itc_slno, itn_qty, itn_loose) VALUES ('PH1', 'IT01', 'B12', $1, 'GRN1', 'GR', '1', 5.2, 3)",
+                    Date.Today.AddMonths(6))
+
+        Assert.Equal(5.5D, CDec(New PharmacyBLL().GetMedicineList("01", "PH1", "N").Rows.Cast(Of DataRow).Single()("Stock")))
+        Assert.Equal(5D, CDec(New PharmacyBLL().GetMedicineByBatch("PH1", "IT01").Rows.Cast(Of DataRow).Single()("Qty")))
+    End Sub
+
 End Class
