@@ -217,16 +217,16 @@ Partial Public Class PharmacyStoreDAL
             oledbcmd.Parameters.AddWithValue("?", stcode.Trim)
 
             'Item with same Manufacturer
-            If dtPstParam.Rows(0).Item("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
+            If dtPstParam.Rows.Count > 0 AndAlso dtPstParam.Rows(0).Item("PSC_SUPP_ITEM") = "Y" AndAlso Len(Trim(SuCode)) > 0 Then
                 sqlStr &= " and MEDDESC.MF_CODE IN (SELECT MF_CODE FROM SUPDETL WHERE SU_CODE = ?) "
                 oledbcmd.Parameters.AddWithValue("?", Trim(SuCode))
                 'Item with same Supplier
-            ElseIf dtPstParam.Rows(0).Item("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
+            ElseIf dtPstParam.Rows.Count > 0 AndAlso dtPstParam.Rows(0).Item("PSC_SUPP_ITEM") = "S" AndAlso Len(Trim(SuCode)) > 0 Then
                 sqlStr &= " and MEDDESC.IT_CODE IN (SELECT IT_CODE FROM ITEMSUPPLIER WHERE SU_CODE = ?) "
                 oledbcmd.Parameters.AddWithValue("?", Trim(SuCode))
             End If
 
-            If dtPstParam.Rows(0).Item("PSC_GRNNONSTOCKABLE") = "N" Then
+            If dtPstParam.Rows.Count = 0 OrElse dtPstParam.Rows(0).Item("PSC_GRNNONSTOCKABLE") = "N" Then
                 sqlStr &= " AND (MEDCATEGORY.MCC_STOCKABLE = 'Y') "
             End If
             If Len(pucslno) > 0 Then
