@@ -288,15 +288,15 @@ Partial Public Class PharmacyStoreDAL
             Query = Query + "FROM medstore "
             Query = Query + "WHERE medstore.st_code = '" & Replace(Trim(StoreCode).ToUpper, "'", "''") & "') "
 
-            ' Rows(0) needs a PSTPARAM row for the session store and head office. Without one the
-            ' index fails and the method returns Nothing. 'Y' narrows the list to the supplier's
-            ' manufacturers in SUPDETL, and 'S' to items linked in ITEMSUPPLIER. An empty Supplier
-            ' or any other setting leaves the items unfiltered.
-            If Dtgrn.Rows(0)("PSC_SUPP_ITEM") = "Y" Then
+            ' With no PSTPARAM row for the session store and head office, both settings read as
+            ' their default 'N'. 'Y' narrows the list to the supplier's manufacturers in SUPDETL,
+            ' and 'S' to items linked in ITEMSUPPLIER. An empty Supplier or any other setting
+            ' leaves the items unfiltered.
+            If Dtgrn.Rows.Count > 0 AndAlso Dtgrn.Rows(0)("PSC_SUPP_ITEM") = "Y" Then
                 If Len(Trim(Supplier)) > 0 Then
                     Query = Query & " and MEDDESC.MF_CODE IN (SELECT MF_CODE FROM SUPDETL WHERE SU_CODE = '" & Replace(Trim(Supplier), "'", "''") & "') "
                 End If
-            ElseIf Dtgrn.Rows(0)("PSC_SUPP_ITEM") = "S" Then
+            ElseIf Dtgrn.Rows.Count > 0 AndAlso Dtgrn.Rows(0)("PSC_SUPP_ITEM") = "S" Then
                 If Len(Trim(Supplier)) > 0 Then
                     Query = Query & " and MEDDESC.IT_CODE IN (SELECT IT_CODE FROM ITEMSUPPLIER WHERE SU_CODE = '" & Replace(Trim(Supplier), "'", "''") & "') "
                 End If
@@ -305,7 +305,7 @@ Partial Public Class PharmacyStoreDAL
 
             ' 'N' limits results to stockable categories; any other setting admits non-stockable
             ' items too.
-            If Dtgrn.Rows(0)("PSC_GRNNONSTOCKABLE") = "N" Then
+            If Dtgrn.Rows.Count = 0 OrElse Dtgrn.Rows(0)("PSC_GRNNONSTOCKABLE") = "N" Then
                 Query = Query + " AND (MEDCATEGORY.MCC_STOCKABLE = 'Y') "
             End If
 
