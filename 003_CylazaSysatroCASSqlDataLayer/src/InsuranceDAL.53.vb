@@ -205,9 +205,10 @@ Partial Public Class InsuranceDAL
             ' The credit limit is touched only when a patient number is given, and only on the
             ' active row, where credit_status is null or 'N'.
             If PatientNo.Length > 0 Then
-                strExe = "SELECT nvl(CREDIT_LIMIT,0)  FROM OPCREDITLIMIT WHERE PT_NO=? AND CU_CODE =? and nvl(credit_status,'N')='N' "
+                strExe = "SELECT nvl(CREDIT_LIMIT,0)  FROM OPCREDITLIMIT WHERE PT_NO=? AND CU_CODE =? and nvl(credit_status,'N')='N' and OPC_MHCODE=? "
                 oCommand.Parameters.AddWithValue("?", PatientNo)
                 oCommand.Parameters.AddWithValue("?", If(customer, ""))
+                oCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim())
                 oCommand.CommandText = strExe
                 ' With no active credit row, ExecuteScalar returns Nothing, which converts to 0
                 ' here, so the update below is skipped. The nvl keeps a null limit from arriving
@@ -217,9 +218,10 @@ Partial Public Class InsuranceDAL
                 If creditLimitchange > 0 Then
                     ' The receipt amount is taken off the current limit; for example 5000 - 1200
                     ' writes 3800. Limits of zero or less are left as they are.
-                    strExe = "UPDATE OPCREDITLIMIT SET CREDIT_LIMIT= " & creditLimitchange - recpAmount & " WHERE PT_NO=? AND CU_CODE =? and nvl(credit_status,'N')='N' "
+                    strExe = "UPDATE OPCREDITLIMIT SET CREDIT_LIMIT= " & creditLimitchange - recpAmount & " WHERE PT_NO=? AND CU_CODE =? and nvl(credit_status,'N')='N' and OPC_MHCODE=? "
                     oCommand.Parameters.AddWithValue("?", PatientNo)
                     oCommand.Parameters.AddWithValue("?", If(customer, ""))
+                    oCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim())
                     oCommand.CommandText = strExe
                     oCommand.ExecuteNonQuery()
                     oCommand.Parameters.Clear()
