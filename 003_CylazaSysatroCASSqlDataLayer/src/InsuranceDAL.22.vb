@@ -45,8 +45,8 @@ Partial Public Class InsuranceDAL
             sSqlQuery = sSqlQuery & "  PatientMob,   SalDesc,   DOC_ALIAS, INS_STATUS,  IQC_QUERYASKTO,   sfilepath,   IC_CODE,   apprfilepath,   DO_CODE FROM ( "
             ' Multi mode needs both the CentralHospital session flag and the Multi setting to be
             ' exactly "Y". It splits each half into insurer-only policies (POLICYMASTER.TP_CODE
-            ' null) and administrator policies (TP_CODE not null). It also limits policies to
-            ' those whose mh_code is the session HoCode.
+            ' null, or no matching policy) and administrator policies (TP_CODE not null). It also
+            ' limits policies to those whose mh_code is the session HoCode.
             If CHospital = "Y" And strMulti = "Y" Then
                 ' The insurer-only block runs only when no TPA is given, so it never carries a TPA
                 ' filter.
@@ -104,8 +104,8 @@ Partial Public Class InsuranceDAL
                      "         AND PATINSURANCE.PT_NO = THEATBOOK.PT_NO " & _
                      "         AND PATINSURANCE.IN_CODE = INSURANCEMASTER.IN_CODE " & _
                     "         AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE " & _
-                    " AND POLICYMASTER.mh_code=?" &
-                    "         AND     POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE " & _
+                    " AND POLICYMASTER.mh_code(+)=?" &
+                    "         AND     POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE " & _
                     "         AND     POLICYMASTER.TP_CODE is null " & _
                         "         AND PATINSURANCE.PTC_MHCODE=THEATBOOK.TBC_MHCODE "
                     ' OLE DB binds "?" placeholders by position and ignores the names given to
@@ -270,10 +270,10 @@ Partial Public Class InsuranceDAL
                     "AND PATINSURANCE.PT_NO                   = patsurreqmast.PT_NO " &
                     "AND PATINSURANCE.IN_CODE                 = INSURANCEMASTER.IN_CODE(+) " &
                     "AND POLICYMASTER.PO_CODE(+)              =PATINSURANCE.PO_CODE " &
-                    "AND POLICYMASTER.IN_CODE                 = INSURANCEMASTER.IN_CODE " &
+                    "AND POLICYMASTER.IN_CODE(+)              = PATINSURANCE.IN_CODE " &
                     "AND PATINSURANCE.PTC_MHCODE              =patsurreqmast.MH_CODE " &
-                    " AND POLICYMASTER.mh_code=?" &
-                    " AND POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE " &
+                    " AND POLICYMASTER.mh_code(+)=?" &
+                    " AND POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE " &
                     " AND POLICYMASTER.TP_CODE is null "
                     ' The request half of the union starts here. Its parameters must come after
                     ' all parameters of the theatre half, because its "?" marks come later in the
@@ -649,7 +649,7 @@ Partial Public Class InsuranceDAL
                      "         AND PATINSURANCE.IN_CODE = INSURANCEMASTER.IN_CODE(+) " & _
                      "         AND PATINSURANCE.TP_CODE = TPAMASTER.TP_CODE(+)  " & _
                     "         AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE " & _
-                    "         AND POLICYMASTER.IN_CODE = INSURANCEMASTER.IN_CODE " & _
+                    "         AND POLICYMASTER.IN_CODE(+) = PATINSURANCE.IN_CODE " & _
                         "         AND PATINSURANCE.PTC_MHCODE=THEATBOOK.TBC_MHCODE "
                 ' Outside multi mode the theatre SELECT has only one "?", in the sfilepath
                 ' subquery. So only one HoCode is added here, not the two added in each multi-mode
@@ -781,7 +781,7 @@ Partial Public Class InsuranceDAL
                     "AND PATINSURANCE.IN_CODE                 = INSURANCEMASTER.IN_CODE(+) " &
                     "AND PATINSURANCE.TP_CODE                 = TPAMASTER.TP_CODE(+) " &
                     "AND POLICYMASTER.PO_CODE(+)              =PATINSURANCE.PO_CODE " &
-                    "AND POLICYMASTER.IN_CODE                 = INSURANCEMASTER.IN_CODE " &
+                    "AND POLICYMASTER.IN_CODE(+)              = PATINSURANCE.IN_CODE " &
                     "AND PATINSURANCE.PTC_MHCODE              =patsurreqmast.MH_CODE "
                 ' This single HoCode fills the request SELECT's sfilepath subquery. It must follow
                 ' every parameter of the theatre SELECT above, because the union text puts this
