@@ -297,6 +297,41 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReceiptCancellationLowersOnlyThisHospitalsCreditLimit()
+        TestDb.StartPage()
+        TestDb.Empty("recpcollectionmast", "applog", "opcreditlimit")
+        TestDb.Exec("INSERT INTO recpcollectionmast (rcc_slno, rc_no, cu_code, cn_code, us_code, rcd_date) VALUES ('RC1', '1', 'CU1', 'C1', 'ADMN', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO opcreditlimit (pt_no, cu_code, credit_limit, credit_status, opc_mhcode) VALUES ('P1', 'CU1', 5000, 'N', '01'), ('P1', 'CU1', 8000, 'N', '02')")
+
+        Assert.True(New InsuranceBLL().ReceiptCollectionCancel("1", "CU1", "C1", "RC1", "P1", 1000))
+        Assert.Equal({4000D, 8000D}, TestDb.Rows("SELECT credit_limit FROM opcreditlimit ORDER BY opc_mhcode").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SurgeryListKeepsPatientsInsuredOnlyThroughATpa()
+        TestDb.StartPage()
+        TestDb.Empty("theatbook", "patsurreqmast", "surmast", "ipadmiss", "bed", "nurstation", "patient", "salutation", "doctor", "ins_query", "patdocumentdetl",
+                     "insuranceparam", "patinsurance", "insurancemaster", "tpamaster", "policymaster")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('S1', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_desc) VALUES ('NS1', 'WARD 1')")
+        TestDb.Exec("INSERT INTO bed (bd_code, ns_code) VALUES ('B1', 'NS1'), ('B2', 'NS1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW'), ('P2', 'RAVI NAIR')")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc) VALUES ('IN1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO tpamaster (tp_code, tpa_name) VALUES ('TP1', 'MEDI ASSIST')")
+        TestDb.Exec("INSERT INTO policymaster (in_code, po_code, poc_name) VALUES ('IN1', 'PO1', 'FAMILY FLOATER')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code, po_code, tp_code, ptc_mhcode) VALUES ('1', 'P1', 'IN1', 'PO1', NULL, '01'), ('2', 'P2', NULL, NULL, 'TP1', '01')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, bd_code, ins_slno) VALUES ('IP1', 'B1', '1'), ('IP2', 'B2', '2')")
+        TestDb.Exec("INSERT INTO theatbook (tb_slno, sr_code, ip_no, pt_no, do_code, tbc_mhcode, tbd_date) VALUES ('TB1', 'S1', 'IP1', 'P1', 'D001', '01', $1), ('TB2', 'S1', 'IP2', 'P2', 'D001', '01', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO patsurreqmast (sr_slno, sr_code, ip_no, pt_no, rq_docode, mh_code, rq_surdate) VALUES ('SR2', 'S1', 'IP2', 'P2', 'D001', '01', $1)", Date.Today)
+
+        Dim list As DataTable = New InsuranceBLL().GetSurgeryRequests("")
+
+        Assert.Equal({"SR2", "TB1", "TB2"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TB_SLNO"))).OrderBy(Function(x) x).ToArray())
+        Assert.Equal("MEDI ASSIST", list.Select("TB_SLNO = 'TB2'").Single()("TPA_NAME"))
+    End Sub
+
+    <Fact>
     Public Sub BillsGoIntoClaimBatches()
         TestDb.StartPage()
         TestDb.Empty("ins_claimstatus", "disbillmast")
