@@ -119,7 +119,7 @@ Partial Public Class CrmDAL
             sqlcomm = sqlcomm + "  AND PATINSURANCE.IN_CODE      = INSURANCEMASTER.IN_CODE(+) "
             sqlcomm = sqlcomm + "  AND PATINSURANCE.TP_CODE      = TPAMASTER.TP_CODE(+) "
             sqlcomm = sqlcomm + "  AND POLICYMASTER.PO_CODE(+)   =PATINSURANCE.PO_CODE "
-            sqlcomm = sqlcomm + "  AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+            sqlcomm = sqlcomm + "  AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
             sqlcomm = sqlcomm + "  AND patient.SA_CODE           =SALUTATION.SA_CODE "
             ' A request is kept only if at least one of its procedure lines has INS_MARK = 'Y'
             ' and is listed in the patient's scheme. A request with no IP_NO is treated as
@@ -287,7 +287,7 @@ Partial Public Class CrmDAL
             sqlcomm = sqlcomm + "    AND PATINSURANCE.IN_CODE             = INSURANCEMASTER.IN_CODE(+) "
             sqlcomm = sqlcomm + "    AND PATINSURANCE.TP_CODE             = TPAMASTER.TP_CODE(+) "
             sqlcomm = sqlcomm + "    AND POLICYMASTER.PO_CODE(+)          =PATINSURANCE.PO_CODE "
-            sqlcomm = sqlcomm + "    AND POLICYMASTER.IN_CODE             = INSURANCEMASTER.IN_CODE "
+            sqlcomm = sqlcomm + "    AND POLICYMASTER.IN_CODE(+)          = PATINSURANCE.IN_CODE "
             ' The policy is found through the admission's insurance serial. It must belong to
             ' the same hospital code as the booking.
             sqlcomm = sqlcomm + "    AND PATINSURANCE.PTC_MHCODE          =THEATBOOK.TBC_MHCODE "
@@ -366,7 +366,7 @@ Partial Public Class CrmDAL
             sqlcomm = sqlcomm + "    AND PATINSURANCE.IN_CODE                 = INSURANCEMASTER.IN_CODE(+) "
             sqlcomm = sqlcomm + "    AND PATINSURANCE.TP_CODE                 = TPAMASTER.TP_CODE(+) "
             sqlcomm = sqlcomm + "    AND POLICYMASTER.PO_CODE(+)              =PATINSURANCE.PO_CODE "
-            sqlcomm = sqlcomm + "    AND POLICYMASTER.IN_CODE                 = INSURANCEMASTER.IN_CODE "
+            sqlcomm = sqlcomm + "    AND POLICYMASTER.IN_CODE(+)              = PATINSURANCE.IN_CODE "
             sqlcomm = sqlcomm + "    AND PATINSURANCE.PTC_MHCODE              =patsurreqmast.MH_CODE "
             sqlcomm = sqlcomm + "    AND NVL (patsurreqmast.INS_STATUS, 'P') IN('A') "
             sqlcomm = sqlcomm + "    AND NVL (patsurreqmast.RQ_STATUS, 'R')   = 'R' "
