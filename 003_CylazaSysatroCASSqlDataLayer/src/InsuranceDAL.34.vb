@@ -131,13 +131,13 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & "  AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE "
                     ' In the TPA half the policy must belong to the same TPA; in the half without
                     ' a TPA it must belong to the same insurer.
-                    stQry = stQry & "AND POLICYMASTER.TP_CODE      = TPAMASTER.TP_CODE "
+                    stQry = stQry & "AND POLICYMASTER.TP_CODE(+)   = PATINSURANCE.TP_CODE "
 
                     ' Cancelled requests, those with INS_CANCEL set, are left out.
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
                     ' Only the central query limits policies to the session hospital's mh_code;
                     ' the single-hospital query does not filter POLICYMASTER by hospital.
-                    stQry = stQry & "AND POLICYMASTER.mh_code=? "
+                    stQry = stQry & "AND POLICYMASTER.mh_code(+)=? "
                     orcomm.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
 
                 ElseIf IPOP = "IP" Then
@@ -185,10 +185,10 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & "AND PATINSURANCE.TP_CODE is not null "
                     stQry = stQry & "AND PATINSURANCE.TP_CODE   = TPAMASTER.TP_CODE "
                     stQry = stQry & "AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE "
-                    stQry = stQry & "AND POLICYMASTER.TP_CODE      = TPAMASTER.TP_CODE "
+                    stQry = stQry & "AND POLICYMASTER.TP_CODE(+)   = PATINSURANCE.TP_CODE "
 
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
-                    stQry = stQry & "AND POLICYMASTER.mh_code=? "
+                    stQry = stQry & "AND POLICYMASTER.mh_code(+)=? "
                     orcomm.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
 
                 End If
@@ -243,10 +243,10 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & "  AND PATINSURANCE.IN_CODE   = INSURANCEMASTER.IN_CODE(+) "
                     stQry = stQry & "  AND PATINSURANCE.TP_CODE   is null "
                     stQry = stQry & "  AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE "
-                    stQry = stQry & "AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                    stQry = stQry & "AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
 
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
-                    stQry = stQry & "AND POLICYMASTER.mh_code=? "
+                    stQry = stQry & "AND POLICYMASTER.mh_code(+)=? "
                     orcomm.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
 
                 ElseIf IPOP = "IP" Then
@@ -287,9 +287,9 @@ Partial Public Class InsuranceDAL
                     stQry = stQry & "AND PATINSURANCE.IN_CODE   = INSURANCEMASTER.IN_CODE(+) "
                     stQry = stQry & "AND PATINSURANCE.TP_CODE   is null "
                     stQry = stQry & "AND POLICYMASTER.PO_CODE(+)=PATINSURANCE.PO_CODE "
-                    stQry = stQry & "AND POLICYMASTER.IN_CODE      = INSURANCEMASTER.IN_CODE "
+                    stQry = stQry & "AND POLICYMASTER.IN_CODE(+)   = PATINSURANCE.IN_CODE "
                     stQry = stQry & " AND INSPROCREQmst.INS_CANCEL is null "
-                    stQry = stQry & "AND POLICYMASTER.mh_code=? "
+                    stQry = stQry & "AND POLICYMASTER.mh_code(+)=? "
                     orcomm.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("hoCode")))
 
 
