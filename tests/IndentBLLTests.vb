@@ -458,6 +458,18 @@ Public Class IndentBLLTests
     End Sub
 
     <Fact>
+    Public Sub ConsumptionWithoutLinesIsCheckedAgainstTheOutletsProcessDateByItsOwnDate()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "outlet", "deptconsumptionmast", "deptconsumptiondetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, oud_opendate) VALUES ('O1', $1)", Date.Today.AddDays(-5))
+        TestDb.Exec("INSERT INTO deptconsumptionmast (ou_code, dec_slno, ded_date) VALUES ('O1', 'C1', $1)", Date.Today)
+
+        Assert.Equal("DO", New IndentBLL().CheckingConsumptionStatus("C1"))
+    End Sub
+
+    <Fact>
     Public Sub RequisitionWhoseLinesAreAllRejectedAtEitherLevelIsMarkedRejected()
         TestDb.StartPage()
         TestDb.Empty("hospital", "strmedmast", "strmeddetl", "intentauth")
