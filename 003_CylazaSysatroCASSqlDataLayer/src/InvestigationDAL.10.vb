@@ -217,7 +217,9 @@ Partial Public Class InvestigationDAL
 
                 End If
 
-                sSQL += "         AND PDESC.CLINICALPROCCODE = '" + sInv + "'  "
+                If sInv <> "ALL" Then
+                    sSQL += "         AND PDESC.CLINICALPROCCODE = '" + sInv + "'  "
+                End If
                 sSQL += "         AND pdc_status = 'Y'  "
                 sSQL += "         AND PDESC.PDC_REQINBILLSCRN = 'Y'  "
                 ' An empty sFilter gives LIKE '%%', which keeps every row.
