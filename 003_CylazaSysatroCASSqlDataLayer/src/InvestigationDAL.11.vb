@@ -169,10 +169,10 @@ Partial Public Class InvestigationDAL
                 strQuery += " AND Billdetl.BMD_DATE BETWEEN "
 
                 ' Dates use the invariant culture to match the 'dd/MM/yyyy' mask. The range covers
-                ' all of FromDate through ToDate 23:59:59.
+                ' all of FromDate through ToDate 23:59:59, with no upper limit when ToDate is not given.
                 strQuery += " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') " _
                          & " AND " _
-                         & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                         & " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
 
             End If
 
