@@ -280,7 +280,7 @@ Partial Public Class InvestigationDAL
 
     ''' <summary>
     ''' Returns Boolean values from a String function, so callers receive "True" or "False". It
-    ''' returns Nothing on error, and "False" when the bill's mobile number is null.
+    ''' returns Nothing on error, and "False" when no bill matches or its mobile number is null.
     ''' </summary>
     Public Function SendSMSWhenDoctorMarkedtheLabresultsAsViewed(Optional bmcslno As String = "", Optional ScanNo As String = "", Optional bmcCount As String = "", Optional pdCode As String = "", Optional pdCodeSub As String = "") As String
         Dim conn As New OleDbConnection
@@ -321,6 +321,8 @@ Partial Public Class InvestigationDAL
                     ' has no mobile number.
                     Return False
                 End If
+            Else
+                Return False
             End If
 
             ' Falls back to the hospital name when no short name is configured.
