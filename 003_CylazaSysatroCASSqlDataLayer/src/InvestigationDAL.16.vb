@@ -32,6 +32,10 @@ Partial Public Class InvestigationDAL
                         ' The new consent code is one more than the highest existing code, or 1
                         ' when the table is empty. It is read on the same connection inside the
                         ' transaction, before the insert that uses it.
+                        ' The table is locked until the transaction ends, so concurrent saves
+                        ' read distinct codes.
+                        cmd.CommandText = "LOCK TABLE " & sClinicalUser & "CONSENT IN EXCLUSIVE MODE"
+                        cmd.ExecuteNonQuery()
                         cn = "select nvl(max(CONSENTCODE),0)+1 as CONSENTCODE from " & sClinicalUser & "CONSENT"
                         cmd.CommandText = cn
                         cnsentcode = Val(cmd.ExecuteScalar & "")
@@ -110,7 +114,9 @@ Partial Public Class InvestigationDAL
                         cmd.Parameters.AddWithValue("?", ParamValue(_Consent.SurgeryType))
                         cmd.Parameters.AddWithValue("?", ParamValue(_Consent.Ptno))
                         cmd.Parameters.AddWithValue("?", ParamValue(_Consent.Docode))
-                        cmd.ExecuteNonQuery()
+                        If cmd.ExecuteNonQuery() = 0 Then
+                            Throw New InvalidOperationException("No consent matched the code, patient and doctor.")
+                        End If
 
                         ' On update, the whole procedure list for this consent is deleted and
                         ' rewritten from the arrays. Passing an empty array leaves the consent
@@ -281,6 +287,10 @@ Partial Public Class InvestigationDAL
 
                         ' The new PHY_CODE is one more than the highest existing one, or 1 when
                         ' the table is empty.
+                        ' The table is locked until the transaction ends, so concurrent saves
+                        ' read distinct codes.
+                        cmd.CommandText = "LOCK TABLE " & sClinicalUser & "ELECTRONEUROPHY IN EXCLUSIVE MODE"
+                        cmd.ExecuteNonQuery()
                         cn = "select nvl(max(PHY_CODE),0)+1 as PHY_CODE from " & sClinicalUser & "ELECTRONEUROPHY"
                         cmd.CommandText = cn
                         nElectroNo = Val(cmd.ExecuteScalar & "")
