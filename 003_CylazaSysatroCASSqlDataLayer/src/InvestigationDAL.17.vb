@@ -148,7 +148,7 @@ Partial Public Class InvestigationDAL
                     ' The dd/MM/yyyy string built with the invariant culture must stay in step
                     ' with the to_date mask, or Oracle will misread the date.
                     Sql = Sql & " AND testresult.bmd_coll between to_date('" & dFromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-                    Sql = Sql & " AND  to_date('" & dToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+                    Sql = Sql & " AND  to_date('" & If(dToDate = Nothing, Date.MaxValue, dToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 End If
                 Sql = Sql & " order by bmd_coll "
                 cmd.CommandText = Sql
