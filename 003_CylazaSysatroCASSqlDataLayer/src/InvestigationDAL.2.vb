@@ -60,7 +60,7 @@ Partial Public Class InvestigationDAL
                     stSql += " 'N' as SchemeStatus,PDESC.PDC_REPTYPE REPORTTYPE "
                 End If
                 stSql += " ,nvl(PDN_REPEATDURATION,0) Duration ,'N' Template, "
-                If LoadDeptWisePrcd Then
+                If Not bFavourites And LoadDeptWisePrcd Then
                     stSql += " nvl(deptprocedure.RANK,0) RANK, "
                 Else
                     stSql += " nvl(DRPROCEDURE.Dr_RANK,0) RANK, "
@@ -305,7 +305,9 @@ Partial Public Class InvestigationDAL
                         stSql += "      AND nvl(Scheme.SC_STATUS,'N')='Y'"
                     End If
                 End If
-                stSql += "         AND PDESC.CLINICALPROCCODE = '" & PDCC & "'  "
+                If PDCC <> "ALL" Then
+                    stSql += "         AND PDESC.CLINICALPROCCODE = '" & PDCC & "'  "
+                End If
                 stSql += "         AND pdc_status = 'Y'  "
                 stSql += "         AND PDESC.PDC_REQINBILLSCRN = 'Y'  "
 
