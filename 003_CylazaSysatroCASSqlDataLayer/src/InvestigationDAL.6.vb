@@ -292,14 +292,14 @@ Partial Public Class InvestigationDAL
                 sSql = sSql & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
             ' Status 1: checked, not viewed by the doctor; 2: checked, patient not informed; 3:
-            ' SMC_SLNO 'Y'; 4: viewed and patient informed. Any other value adds no status filter.
+            ' SMC_SLNO set; 4: viewed and patient informed. Any other value adds no status filter.
             Select Case Status
                 Case 1
                     sSql += " AND NVL(testresult.TSC_CHECKED,'N')= 'Y'  AND NVL(TDC_DOCTORVIEW, 'N') = 'N' "
                 Case 2
                     sSql += " AND NVL(testresult.TSC_CHECKED,'N')= 'Y'  AND NVL(TSC_RSLTINFORMEDPATIENT, 'N') = 'N' "
                 Case 3
-                    sSql += " AND NVL (testresult.SMC_SLNO, 'N')= 'Y' "
+                    sSql += " AND testresult.SMC_SLNO IS NOT NULL "
                 Case 4
                     sSql += " AND NVL(TDC_DOCTORVIEW, 'N') = 'Y' AND NVL(TSC_RSLTINFORMEDPATIENT, 'N') = 'Y' "
             End Select
