@@ -591,7 +591,7 @@ Partial Public Class InvestigationDAL
                     SelectSQL += "       AND SCANRESULT.TSC_PDCODESUB(+)  IS NULL "
                     SelectSQL += "       AND scanresult.SRC_Vieweddocode = doctor.do_code(+)  "
                     SelectSQL += "       AND prodescription.CLINICALPROCCODE IN ('RADIOLOGY', 'PROCEDURE')   "
-                    If Not DoCode = Nothing Then
+                    If Not DoCode = Nothing AndAlso Not DoCode = "All" Then
                         SelectSQL += "       AND Billdetl.bmc_do_code = " & AddParam("pDoCode", DoCode) & " "
                     End If
 
