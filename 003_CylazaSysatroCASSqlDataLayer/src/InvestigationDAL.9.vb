@@ -35,7 +35,7 @@ Partial Public Class InvestigationDAL
 
             ' Rate: a request with no scheme (null Sc_Code read as 'N') uses the procedure
             ' rate. Otherwise it uses the Schemeop op rate, or 0 when the outer join finds no
-            ' Schemeop row for that scheme and item. Amount = Rate * Qty, e.g. 150 * 2 = 300.
+            ' Schemeop row for that scheme and item at the session hospital. Amount = Rate * Qty, e.g. 150 * 2 = 300.
             ' The insurance scheme is preferred over the patient's own scheme, and Ip_No Is
             ' Null keeps outpatient requests only. The visit date is inlined as dd/MM/yyyy
             ' with InvariantCulture so '/' stays a slash under any server culture; it must
@@ -53,15 +53,17 @@ Partial Public Class InvestigationDAL
                         "And Patprocdreqmst.Ip_No Is Null " & _
                         "And Patprocdreqmst.Pt_No = ? " & _
                         "And Patprocdreqmst.Prd_Date >= To_Date('" & VsdDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) Req " & _
-                        "Where Req.Sc_Code = Schemeop.Sc_Code(+) And Req.Pd_Code = Schemeop.Pd_Code(+) "
-            ' The five values bind in text order: policy hospital, insurance hospital,
-            ' insurance patient, description hospital, request patient. A missing session
-            ' value becomes DBNull, which an equality test never matches.
+                        "Where Req.Sc_Code = Schemeop.Sc_Code(+) And Req.Pd_Code = Schemeop.Pd_Code(+) " & _
+                        "And Schemeop.Scc_Mhcode(+) = ? "
+            ' The six values bind in text order: policy hospital, insurance hospital,
+            ' insurance patient, description hospital, request patient, scheme rate hospital.
+            ' A missing session value becomes DBNull, which an equality test never matches.
             command.Parameters.AddWithValue("?", ToDbParameterValue(System.Web.HttpContext.Current.Session("HoCode")))
             command.Parameters.AddWithValue("?", ToDbParameterValue(System.Web.HttpContext.Current.Session("HoCode")))
             command.Parameters.AddWithValue("?", ToDbParameterValue(Ptno))
             command.Parameters.AddWithValue("?", ToDbParameterValue(System.Web.HttpContext.Current.Session("HoCode")))
             command.Parameters.AddWithValue("?", ToDbParameterValue(Ptno))
+            command.Parameters.AddWithValue("?", ToDbParameterValue(System.Web.HttpContext.Current.Session("HoCode")))
 
             command.CommandText = strQuery
             Using resultSet As OleDbDataReader = command.ExecuteReader()
@@ -148,7 +150,7 @@ Partial Public Class InvestigationDAL
             command.Connection = connection
 
             sTableName = GetInvestTypeString(InvType)
-            If DoCode.Length > 0 Then
+            If DoCode IsNot Nothing Then
                 sSQL = " SELECT a.PDCode, "
                 sSQL = sSQL & "       a.Description, "
                 sSQL = sSQL & "       a.Alias, "
@@ -250,10 +252,10 @@ Partial Public Class InvestigationDAL
                     command.Parameters.AddWithValue("?", ToDbParameterValue(HttpContext.Current.Session("HOCODE")))
                     sSQL = sSQL & "),'Y',pdc_cptdesc,PDC_DESC)) a"
                 Else
-                    sSQL = sSQL & "         PDC_DESC Description) a"
+                    sSQL = sSQL & "         PDC_DESC) a"
                 End If
             End If
-            ' When DoCode is empty no SQL is built. Executing an empty command text throws,
+            ' When DoCode is Nothing no SQL is built. Executing an empty command text throws,
             ' which is logged, and the method returns Nothing.
             command.CommandText = sSQL
             Using resultSet As OleDbDataReader = command.ExecuteReader()
@@ -350,8 +352,10 @@ Partial Public Class InvestigationDAL
             command.Parameters.AddWithValue("?", ToDbParameterValue(VisitNo))
             strQuery = strQuery & " and PATPROCDREQMST.PRC_MHCODE = ? "
             command.Parameters.AddWithValue("?", ToDbParameterValue(HttpContext.Current.Session("HoCode")))
-            strQuery = strQuery & " and PATPROCDREQDET.PR_SLNO=? "
-            command.Parameters.AddWithValue("?", ToDbParameterValue(_prslno))
+            If String.IsNullOrEmpty(_prslno) = False Then
+                strQuery = strQuery & " and PATPROCDREQDET.PR_SLNO=? "
+                command.Parameters.AddWithValue("?", ToDbParameterValue(_prslno))
+            End If
             ' PkCode filters only this first lookup; the insurance fallback ignores it.
             If String.IsNullOrEmpty(PkCode) = False Then
                 strQuery = strQuery & " and PATPROCDREQMST.PK_CODE=?"
@@ -390,8 +394,10 @@ Partial Public Class InvestigationDAL
                 command.Parameters.AddWithValue("?", ToDbParameterValue(VisitNo))
                 strQuery = strQuery & " and INSPROCREQMST.INC_MHCODE = ? "
                 command.Parameters.AddWithValue("?", ToDbParameterValue(HttpContext.Current.Session("HoCode")))
-                strQuery = strQuery & " and INSPROCREQDETL.INC_SLNO=? "
-                command.Parameters.AddWithValue("?", ToDbParameterValue(_prslno))
+                If String.IsNullOrEmpty(_prslno) = False Then
+                    strQuery = strQuery & " and INSPROCREQDETL.INC_SLNO=? "
+                    command.Parameters.AddWithValue("?", ToDbParameterValue(_prslno))
+                End If
 
                 command.CommandText = strQuery
                 Using dr As OleDbDataReader = command.ExecuteReader
