@@ -535,11 +535,10 @@ Public Class InvestigationtPackageDAL
                     dr2.Item("ApprQty") = ""
                 End If
 
-                ' DataRow column names are case-insensitive, so "Qty" and "Rate" here are the
-                ' query's package QTY and RATE columns, not the scheme-adjusted Qty set above.
-                ' For example, package QTY 3 and RATE 200 give a Value of 600 even when the
+                ' Value uses the scheme-adjusted Qty set above and the query's RATE column.
+                ' For example, package QTY 3 and RATE 200 give a Value of 400 when the
                 ' scheme quantity is 2.
-                dr2.Item("Value") = dr1.Item("Qty") * dr1.Item("Rate")
+                dr2.Item("Value") = Val(dr2.Item("Qty") & "") * dr1.Item("Rate")
                 ' The flag is 'I' when the visit has an insurance serial and a scheme that
                 ' covers the procedure. It is 'Y' for a covering scheme without insurance, and
                 ' 'N' otherwise. Covered is never null because DECODE always yields 'Y' or
@@ -563,7 +562,7 @@ Public Class InvestigationtPackageDAL
                         Dim drtemp() As DataRow
                         drtemp = Dt1.Select("ItemSlno=max(ItemSlno)")
                         If drtemp.Length > 0 Then
-                            dr2.Item("ItemSlno") = (drtemp(0).Item("ItemSlno") + 1)
+                            dr2.Item("ItemSlno") = (Aggregate r As DataRow In Dt1.Rows Into Max(Val(r.Item("ItemSlno") & ""))) + 1
                         End If
                     Else
                         dr2.Item("ItemSlno") = 1
