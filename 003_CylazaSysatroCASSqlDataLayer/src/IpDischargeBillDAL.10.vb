@@ -335,8 +335,8 @@ Partial Public Class IpDischargeBillDAL
             strSql = strSql & "  TO_CHAR((NVL(pbilldetl.BDN_QTY, 0) * NVL (pbilldetl.ITN_MRP, 0))- (NVL(pbilldetl.BMN_DISAMT, 0)))NETAMT, "
             strSql = strSql & "  NVL(pbilldetl.RPN_COPAYMENT,0)COPAYMENT, "
             strSql = strSql & "  NVL(pbilldetl.RPC_SCHEME,'N') RPC_SCHEME, "
-            ' This subquery and the next total every pharmacy bill line for the ipno, with no
-            ' BMC_CANCEL or BMC_CACR filter, and repeat that total on every row. Read it once
+            ' This subquery and the next total the pharmacy bill lines for the ipno on uncancelled
+            ' bills whose BMC_CACR is 'I', and repeat that total on every row. Read it once
             ' rather than summing it over rows.
             strSql = strSql & "  (SELECT SUM(DECODE(NVL(Pbilldetl.Rpc_Scheme,'N'),'N',NVL(pbilldetl.Bdn_Amount,0),0)) "
             strSql = strSql & "  FROM Pbilldetl, "
@@ -347,6 +347,8 @@ Partial Public Class IpDischargeBillDAL
             ' same ipno.
             strSql = strSql & "  and pbillmast.IP_NO               =? "
             cmd.Parameters.AddWithValue("?", If(ipno, CObj(DBNull.Value)))
+            strSql = strSql & "  AND NVL(pbillmast.BMC_CANCEL,'N') ='N' "
+            strSql = strSql & "  AND pbillmast.BMC_CACR            = 'I' "
             strSql = strSql & "  ) noninsured, "
             strSql = strSql & "  (SELECT SUM(DECODE(NVL(Pbilldetl.Rpc_Scheme,'N'),'N',NVL(pbilldetl.Bdn_Amount,0),NVL(pbilldetl.RPN_COPAYMENT,0))) "
             strSql = strSql & "  FROM Pbilldetl, "
@@ -354,6 +356,8 @@ Partial Public Class IpDischargeBillDAL
             strSql = strSql & "  WHERE Pbilldetl.Bmc_Slno = Pbillmast.Bmc_Slno "
             strSql = strSql & "  and pbillmast.IP_NO               =? "
             cmd.Parameters.AddWithValue("?", If(ipno, CObj(DBNull.Value)))
+            strSql = strSql & "  AND NVL(pbillmast.BMC_CANCEL,'N') ='N' "
+            strSql = strSql & "  AND pbillmast.BMC_CACR            = 'I' "
             strSql = strSql & "  ) patpay  "
             strSql = strSql & "FROM pbillmast, "
             strSql = strSql & "  PBILLDETL, "
