@@ -182,7 +182,7 @@ Partial Public Class IpDischargeBillDAL
     End Function
     ''' <summary>
     ''' Returns IRC_MARK from the first row found, with a null mark read as 'N'. Cancelled requests
-    ''' are not filtered out, and with several rows and no ORDER BY, which row is used is not fixed.
+    ''' are skipped, and with several live rows and no ORDER BY, which row is used is not fixed.
     ''' If there is no request, Nothing is returned.
     ''' </summary>
     Public Function GetPatientReleaseRequestStatus(ByVal dmcslno As String) As String
@@ -196,7 +196,7 @@ Partial Public Class IpDischargeBillDAL
             Conn.ConnectionString = D.GetConnectionString
             Conn.Open()
             Cmd.Connection = Conn
-            SQL = "SELECT NVL(IRC_MARK,'N')IRC_MARK  FROM IPPATIENTRELEASEREQ WHERE DMC_SLNO = ?  "
+            SQL = "SELECT NVL(IRC_MARK,'N')IRC_MARK  FROM IPPATIENTRELEASEREQ WHERE DMC_SLNO = ?  AND NVL(IRC_CANCEL,'N')='N' "
             Cmd.Parameters.AddWithValue("?", If(dmcslno, ""))
             Cmd.CommandText = SQL
             Serverdate = Cmd.ExecuteScalar
