@@ -147,7 +147,7 @@ Partial Public Class IpDischargeBillDAL
                      "(Nvl(Svn_Disamt,0)) Discount,   (((Nvl(Patservice.Svn_Rate,0)                               * Nvl(Patservice.Svn_Qty,0) - Nvl(Svn_Disamt,0)) )) Netamount,  " & _
                      "( DECODE(nvl(rpc_scheme,'Y'),'Y', ( " & _
                      "(nvl(patservice.svn_qty,0) * nvl(patservice.svn_rate,0) ) -  " & _
-                     "    nvl(svn_disamt,0)+ nvl(patservice.ip_copayment,0)),0 ) ) SchemeYptpay,  " & _
+                     "    nvl(svn_disamt,0)- nvl(patservice.ip_copayment,0)),0 ) ) SchemeYptpay,  " & _
                      "(Decode(Nvl(Rpc_Scheme,'N'),'N',((Nvl(Patservice.Svn_Qty,0) * Nvl(Patservice.Svn_Rate,0)) - Nvl(Svn_Disamt,0)),Nvl(Patservice.Ip_Copayment,0))) Ptpay,   (Decode(Nvl(Rpc_Scheme,'N'),'N',((Nvl(Patservice.Svn_Qty,0) * Nvl(Patservice.Svn_Rate,0)) - Nvl(Svn_Disamt,0)),0)) Noninsurd,   (Decode(Nvl(Rpc_Scheme,'N'),'Y',Nvl(Patservice.Ip_Copayment,0),0)) Copay,   " & _
                      "Nvl(Rpc_Scheme,'N') Rpc_Scheme,Svc_Taxonnet Taxonnet,Nvl(Svn_Taxper,0) Taxper,   Svc_Taxcode Tx_Code,Initcap(Txc_Desc) Txc_Desc,(Nvl(Svn_Tottaxch,0) + Nvl(Svn_Tottaxcr,0)) Tottax,   Nvl(Svn_Taxsplit1,0) Sgst, Nvl(Svn_Taxsplit2,0) Cgst,"
             ' The top-up mode decides where tax is charged. "TC" and the default pass the charged
@@ -244,7 +244,7 @@ Partial Public Class IpDischargeBillDAL
                      "  Sum(Decode(Nvl(Rpc_Scheme,'N'),'N',(Nvl(Patvisit.Vsn_Rate,0) - Nvl(Patvisit.Vsn_Disamt,0)),Nvl(Patvisit.Vsn_Copayment,0))) Ptpay, " & _
                      "  Sum(Decode(Nvl(Rpc_Scheme,'N'),'N',(Nvl(Patvisit.Vsn_Rate,0) - Nvl(Patvisit.Vsn_Disamt,0)),0)) Noninsurd, " & _
                      "  Sum(Decode(Nvl(Rpc_Scheme,'N'),'Y',Nvl(Patvisit.Vsn_Copayment,0),0)) Copay, " & _
-                     "  Nvl(Rpc_Scheme,'N') Rpc_Scheme,Vsc_Taxonnet Taxonnet,Sum(Nvl(Vsn_Taxper,0)) Taxper, " & _
+                     "  Nvl(Rpc_Scheme,'N') Rpc_Scheme,Vsc_Taxonnet Taxonnet,Nvl(Vsn_Taxper,0) Taxper, " & _
                      "  Vsc_Taxcode Tx_Code,Initcap(Txc_Desc) Txc_Desc,Sum(Nvl(Vsn_Tottaxch,0) + Nvl(Vsn_Tottaxcr,0)) Tottax, " & _
                      "  Sum(Nvl(Vsn_Taxsplit1,0)) Sgst,Sum(Nvl(Vsn_Taxsplit2,0)) Cgst,"
             If topUp = "TC" Then
@@ -310,7 +310,7 @@ Partial Public Class IpDischargeBillDAL
                                   "  Procategory.Pc_Code, " & _
                                   "  Procategory.Pcc_Desc, "
             End If
-            strSQL = strSQL & "  Vsc_Desc,   Doc_Name,   Vsd_Date,   Rpc_Scheme,   Patvisit.Pk_Code,   Vsc_Taxonnet,   Vsc_Taxcode,   " & _
+            strSQL = strSQL & "  Vsc_Desc,   Doc_Name,   Vsd_Date,   Rpc_Scheme,   Patvisit.Pk_Code,   Vsc_Taxonnet,   Vsc_Taxcode,   Nvl(Vsn_Taxper,0),   " & _
                      "Initcap(Txc_Desc),spc_desc " & _
                      "Union All " & _
                      "Select '1' BillMode, "
@@ -1272,7 +1272,7 @@ Partial Public Class IpDischargeBillDAL
                                  "  Nvl(Refundbilldetl.Rfn_Disamt,0) Discount, " & _
                                  "  Nvl(Refundbilldetl.Rfn_Netamt,0) Netamount, " & _
                                  "  DECODE(nvl(refundbilldetl.rpc_scheme,'Y'),'Y', " & _
-                                 "(nvl(rfn_netamt,0) - nvl(rpn_rtcopayment,0) + nvl(rpn_rtdeduct,0)),0 ) SchemeYptpay, " & _
+                                 "(nvl(rfn_netamt,0) - (nvl(rpn_rtcopayment,0) + nvl(rpn_rtdeduct,0))),0 ) SchemeYptpay, " & _
                                  " Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Rfn_Netamt,0)),Nvl(Rpn_Rtcopayment,0)+Nvl(Rpn_Rtdeduct,0)) Ptpay, " & _
                                  "  Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'N',(Nvl(Rfn_Netamt,0)),0) Noninsurd, " & _
                                  "  Decode(Nvl(Refundbilldetl.Rpc_Scheme,'N'),'Y',Nvl(Rpn_Rtcopayment,0)+Nvl(Rpn_Rtdeduct,0),0) Copay, " & _
