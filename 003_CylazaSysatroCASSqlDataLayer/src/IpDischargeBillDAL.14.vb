@@ -238,8 +238,8 @@ Partial Public Class IpDischargeBillDAL
             sSQL = sSQL + "  NVL(Patsurother.Pdn_Amount,0) + NVL(Patsurother.Srn_Discount,0) Gross, "
             sSQL = sSQL + "  NVL(Patsurother.Srn_Discount,0) Discount, "
             sSQL = sSQL + "  NVL(Patsurother.Pdn_Amount,0) Netamount, "
-            sSQL = sSQL + "  (DECODE(NVL(Rpc_Scheme,'N'),'N',(NVL(Patsurother.Pdn_Amount,0) - NVL(Patsurother.Srn_Discount,0)),NVL(Patsurother.Rpn_Copayment,0))) Ptpay, "
-            sSQL = sSQL + "  (DECODE(NVL(Rpc_Scheme,'N'),'N',(NVL(Patsurother.Pdn_Amount,0) - NVL(Patsurother.Srn_Discount,0)),0)) Noninsurd, "
+            sSQL = sSQL + "  (DECODE(NVL(Rpc_Scheme,'N'),'N',(NVL(Patsurother.Pdn_Amount,0)),NVL(Patsurother.Rpn_Copayment,0))) Ptpay, "
+            sSQL = sSQL + "  (DECODE(NVL(Rpc_Scheme,'N'),'N',(NVL(Patsurother.Pdn_Amount,0)),0)) Noninsurd, "
             sSQL = sSQL + "  (DECODE(NVL(Rpc_Scheme,'N'),'Y',NVL(Patsurother.Rpn_Copayment,0),0)) Copay "
             sSQL = sSQL + "FROM Patsurother, "
             sSQL = sSQL + "  Patsurgery, "
@@ -259,7 +259,7 @@ Partial Public Class IpDischargeBillDAL
             ElseIf topUp = "NI" Then
                 sSQL = sSQL + "AND NVL(Rpc_Scheme,'N') = 'N' "
             End If
-            sSQL = sSQL + ") Group By Pc_Code,Pcc_Desc,Pdc_Desc,Billdate Order By Billdate,Pcc_Desc,Pdc_Desc"
+            sSQL = sSQL + ") Group By Pc_Code,Pcc_Desc,Pdc_Desc,Billdate Order By TO_DATE(Billdate,'dd/MM/yyyy'),Pcc_Desc,Pdc_Desc"
             cmd.CommandText = sSQL
             Using oDbDataReader As OleDbDataReader = cmd.ExecuteReader()
                 oDataTable.Load(oDbDataReader)
