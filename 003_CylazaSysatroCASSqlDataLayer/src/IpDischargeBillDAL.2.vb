@@ -223,9 +223,9 @@ Partial Public Class IpDischargeBillDAL
          ' Non-scheme rows add their net to PTPAY and scheme rows add only IP_COPAYMENT, e.g. 280
          ' against a co-payment of 50.
          sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)),NVL(PATSERVICE.IP_COPAYMENT,0))) PTPAY, "
-         ' This DECODE has no default, so a group of scheme rows gives a null NONINSURD rather
-         ' than 0.
-         sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)))) NONINSURD, "
+         ' This DECODE defaults to 0, so a group of scheme rows gives a NONINSURD of 0 rather
+         ' than null.
+         sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)),0)) NONINSURD, "
          sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'Y',NVL(PATSERVICE.IP_COPAYMENT,0),0)) COPAY, "
          sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'Y',NVL(PATSERVICE.SVN_TOTTAXCH,0),0)) TAXINSCH, "
          sSQL += "  SUM(DECODE(NVL(RPC_SCHEME,'N'),'Y',NVL(PATSERVICE.SVN_TOTTAXCR,0),0)) TAXINSCR, "
