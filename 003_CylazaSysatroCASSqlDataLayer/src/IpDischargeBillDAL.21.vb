@@ -202,7 +202,7 @@ Partial Public Class IpDischargeBillDAL
                     sqlquery = "Update Ipadmiss Set Ipc_Disbillprocess_Uscode = NULL,"
                     sqlquery = sqlquery & "Ipc_Disbillpros_Usrterminal = NULL,Ipc_Disbillpros_Osuser = NULL, "
                     sqlquery = sqlquery & "Ipc_Orasid = NULL,Ipc_Oraserial = NULL,"
-                    sqlquery = sqlquery & "Ipd_Processeddate = NULL,Ipc_Websessionid=NULL Where Ip_No = ? " & _
+                    sqlquery = sqlquery & "Ipd_Processeddate = NULL,Ipc_Websessionid=NULL,IPC_CURSTATUS=Decode(IPC_CURSTATUS,'DBP','PDD',IPC_CURSTATUS) Where Ip_No = ? " & _
                         "And Ipc_Websessionid = '" & HttpContext.Current.Session.SessionID & "'"
                     dbCommand.Parameters.AddWithValue("Ip_No", If(.IP_NO, ""))
 
