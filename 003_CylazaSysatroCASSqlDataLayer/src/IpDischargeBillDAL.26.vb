@@ -105,9 +105,11 @@ Partial Public Class IpDischargeBillDAL
             ' Both dates are written with the invariant culture in the same dd/MM/yyyy mask
             ' that To_Date reads, so the server's date settings do not change the parse. Time
             ' of day is dropped. A row counts when stDate or endDate lies inside its St_Date
-            ' to End_Date range, bounds included.
+            ' to End_Date range, or when that range lies inside stDate to endDate, bounds
+            ' included.
             strSql = "Select Count(*) From Patient_Packagedetl Where ((To_Date('" & stDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') >= St_Date And To_Date('" & stDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') <= End_Date)" & _
-            " Or (To_Date('" & endDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') >= St_Date And To_Date('" & endDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') <= End_Date))" & _
+            " Or (To_Date('" & endDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') >= St_Date And To_Date('" & endDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') <= End_Date)" & _
+            " Or (St_Date >= To_Date('" & stDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') And End_Date <= To_Date('" & endDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')))" & _
             " And Ip_No = ? "
 
 
@@ -152,7 +154,7 @@ Partial Public Class IpDischargeBillDAL
             ' Both bounds are inclusive, and a missing bound counts as 0. Overlapping slabs
             ' return several rows. An amount in no slab gives an empty table, while a failure
             ' gives Nothing.
-            strSql = "Select Rsc_Txcode,Rsn_Taxsplitper,Txn_Salper From Roomrenttax_Slab,Tax Where Tax.Tx_Code = Roomrenttax_Slab.Rsc_Txcode And ((" & dAmount & " >= Nvl(Rsn_amountfrom,0) And " & dAmount & " <= Nvl(Rsn_Amountto,0))) "
+            strSql = "Select Rsc_Txcode,Rsn_Taxsplitper,Txn_Salper From Roomrenttax_Slab,Tax Where Tax.Tx_Code = Roomrenttax_Slab.Rsc_Txcode And ((" & dAmount.ToString(CultureInfo.InvariantCulture) & " >= Nvl(Rsn_amountfrom,0) And " & dAmount.ToString(CultureInfo.InvariantCulture) & " <= Nvl(Rsn_Amountto,0))) "
 
             cmdClsIPDirectDAL.CommandText = strSql
 
