@@ -57,10 +57,9 @@ Partial Public Class IpDischargeBillDAL
             SQLstring += "  NVL(Disbillmast.Dmn_Advancecr,0)Dmn_Advancecr, "
             SQLstring += "  NVL(Disbillmast.Dmn_Salestaxcr,0)Dmn_Salestaxcr, "
             SQLstring += "  NVL(Disbillmast.Dmn_Cesscr,0)Dmn_Cesscr, "
-            ' Oracle addition gives NULL if any one component is NULL, so the NVL turns the whole
-            ' Gross to 0 rather than summing the other parts. For example, room 500 with a NULL
-            ' visit gives Gross 0.
-            SQLstring += "  NVL((Disbilldetl.Dsn_Room + Disbilldetl.Dsn_Visit + Disbilldetl.Dsn_Service + Disbilldetl.Dsn_Surgery + Disbilldetl.Dsn_Nursing + Disbilldetl.Dsn_Other),0) Gross, "
+            ' Each component is defaulted separately, so a missing part counts as 0 and the other
+            ' parts are still summed. For example, room 500 with a NULL visit gives Gross 500.
+            SQLstring += "  NVL((NVL(Disbilldetl.Dsn_Room,0) + NVL(Disbilldetl.Dsn_Visit,0) + NVL(Disbilldetl.Dsn_Service,0) + NVL(Disbilldetl.Dsn_Surgery,0) + NVL(Disbilldetl.Dsn_Nursing,0) + NVL(Disbilldetl.Dsn_Other,0)),0) Gross, "
             SQLstring += "  NVL(Disbilldetl.Dsn_Discount,0)Dsn_Discount, "
             SQLstring += "  NVL(Disbilldetl.Dsn_Notinsured,0)Dsn_Notinsured, "
             SQLstring += "  NVL(Disbilldetl.RPN_COPAYMENT,0)RPN_COPAYMENT, "
@@ -142,7 +141,7 @@ Partial Public Class IpDischargeBillDAL
             SQLstring += "    Nvl(Disbillmast.Dmn_Salestaxcr,0) Dmn_Salestaxcr, "
             SQLstring += "    Nvl(Disbillmast.Dmn_Cesscr,0) Dmn_Cesscr, "
             ' Package lines also add Dsn_Packageamt into Gross; category lines above do not.
-            SQLstring += "    Nvl( (Disbilldetl.Dsn_Room + Disbilldetl.Dsn_Visit + Disbilldetl.Dsn_Service + Disbilldetl.Dsn_Surgery + Disbilldetl.Dsn_Nursing + Disbilldetl.Dsn_Other + Disbilldetl.Dsn_Packageamt),0) Gross, "
+            SQLstring += "    Nvl( (Nvl(Disbilldetl.Dsn_Room,0) + Nvl(Disbilldetl.Dsn_Visit,0) + Nvl(Disbilldetl.Dsn_Service,0) + Nvl(Disbilldetl.Dsn_Surgery,0) + Nvl(Disbilldetl.Dsn_Nursing,0) + Nvl(Disbilldetl.Dsn_Other,0) + Nvl(Disbilldetl.Dsn_Packageamt,0)),0) Gross, "
             SQLstring += "    Nvl(Disbilldetl.Dsn_Discount,0) Dsn_Discount, "
             SQLstring += "    Nvl(Disbilldetl.Dsn_Notinsured,0) Dsn_Notinsured, "
             SQLstring += "    Nvl(Disbilldetl.Rpn_Copayment,0) Rpn_Copayment, "
