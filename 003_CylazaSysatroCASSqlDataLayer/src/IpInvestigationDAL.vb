@@ -739,7 +739,7 @@ Public Class IpInvestigationDAL
                     strSql = strSql & " AND DOCTOR.SP_CODE=SPECIALITY.SP_CODE"
                     strSql = strSql & " AND SPECIALITY.DP_CODE=DEPTPROCEDURE.DP_CODE"
                 End If
-                If LoadDeptWisePrcd = True Then
+                If bFavourites = False And LoadDeptWisePrcd = True Then
                     strSql = strSql & " ORDER BY nvl(deptprocedure.RANK,0)"
                 Else
                     strSql = strSql & " ORDER BY DRRank"
@@ -914,10 +914,10 @@ Public Class IpInvestigationDAL
                     strSql = strSql & "      AND ipscheme.sc_CODE(+)=? "
                     AddParameter(sqlCommand, SchemeCode)
                     ' Scheme rows without a hospital code apply to every hospital.
-                    strSql = strSql & "      AND NVL(ipscheme.scc_MHCODE,?)=?"
+                    strSql = strSql & "      AND NVL(ipscheme.scc_MHCODE(+),?)=?"
                     AddParameter(sqlCommand, MHCode)
                     AddParameter(sqlCommand, MHCode)
-                    strSql = strSql & " AND nvl(ipscheme.sc_status,'N')='Y' "
+                    strSql = strSql & " AND nvl(ipscheme.sc_status(+),'N')='Y' "
                 End If
                 strSql = strSql & " AND PDESC.CLINICALPROCCODE = ?  "
                 AddParameter(sqlCommand, PDCType)
@@ -1019,6 +1019,7 @@ Public Class IpInvestigationDAL
             AddParameter(sqlCommand, schemecode)
             AddParameter(sqlCommand, ProcCode)
             sqlCommand.CommandText = strSql
+            dtTable.Clear()
             Using reader As OleDbDataReader = sqlCommand.ExecuteReader()
                 dtTable.Load(reader)
             End Using
@@ -1303,7 +1304,7 @@ Public Class IpInvestigationDAL
             Else
                 strSql = "select PDESC.pd_code,COMMONPROCEDUREMAST.COC_DESC, "
                 ' NVL falls back to the base rate when the subquery gives NULL.
-                strSql = strSql & "   nvl((select decode(Scheme.sc_CODE,null, PDESC.PDN_RATE ,decode(Scheme.SC_STATUS,'Y',Scheme.SCN_OPRATE -((( SCHEME.SCN_DISCOUNTPER )*nvl(Scheme.SCN_OPRATE,0))/100)),nvl(Scheme.SCN_OPRATE,0)) Rate"
+                strSql = strSql & "   nvl((select decode(Scheme.sc_CODE,null, PDESC.PDN_RATE ,decode(Scheme.SC_STATUS,'Y',Scheme.SCN_OPRATE -((( SCHEME.SCN_DISCOUNTPER )*nvl(Scheme.SCN_OPRATE,0))/100),nvl(Scheme.SCN_OPRATE,0))) Rate"
                 strSql = strSql & "  from  schemeop scheme where "
                 strSql = strSql & "  commonproceduredetl.pd_code            =Scheme.pd_code(+)"
                 strSql = strSql & "  AND Scheme.sc_CODE(+)                       =? "
