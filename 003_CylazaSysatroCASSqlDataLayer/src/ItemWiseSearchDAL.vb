@@ -172,12 +172,12 @@ Public Class ItemWiseSearchDAL
             strSql = strSql & "MEDDESC.ITN_ORIGINALMRP ORIGINALMRP, initcap(MEDMANUF.MFC_DESC) MFC_DESC, MEDCATEGORY.MCC_BATCHRQD  "
             strSql = strSql & "FROM UOM,TAX,MEDTYPE,MEDGROUP,MEDCATEGORY,MEDGENCOMB,MEDDESC,MEDMANUF "
             strSql = strSql & "WHERE (MEDDESC.MF_CODE=MEDMANUF.MF_CODE) AND "
-            strSql = strSql & "(MEDDESC.CM_CODE=MEDGENCOMB.CM_CODE)AND  "
+            strSql = strSql & "(MEDDESC.CM_CODE=MEDGENCOMB.CM_CODE(+))AND  "
             strSql = strSql & "(MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE)AND "
             strSql = strSql & "(MEDDESC.MG_CODE=MEDGROUP.MG_CODE) AND  "
             strSql = strSql & "(MEDDESC.MT_CODE=MEDTYPE.MT_CODE) AND "
             strSql = strSql & "(MEDDESC.TX_CODE=TAX.TX_CODE) AND  "
-            strSql = strSql & "(MEDDESC.UN_CODE=UOM.UN_CODE) AND  "
+            strSql = strSql & "(MEDDESC.UN_CODE=UOM.UN_CODE(+)) AND  "
             strSql = strSql & " MEDDESC.IT_CODE=? AND ( (MEDDESC.ITC_STATUS = 'Y') AND (MEDCATEGORY.MCC_STOCKABLE = 'Y')) "
             oleCmdmedDescinquire.Parameters.AddWithValue("?", Trim(itemcode))
             oleCmdmedDescinquire.CommandText = strSql
