@@ -41,6 +41,10 @@ Public Class IvParticulateDAL
                 ' The first report ever gets 101, because nvl turns an empty table's null max
                 ' into 100. After that it is the highest serial plus one, for example 250
                 ' becomes 251. The max spans all hospitals and patients, not just this one.
+                ' The table lock is held until the transaction commits or rolls back, so
+                ' concurrent saves read the max and insert one at a time.
+                command.CommandText = "LOCK TABLE IVPARTICULATE IN EXCLUSIVE MODE"
+                command.ExecuteNonQuery()
                 strSqlQueryString = "select nvl(max(IPN_SLNO),100)+1 from IVPARTICULATE "
                 command.CommandText = strSqlQueryString
                 ' The new serial is written back into the DTO, so after a successful save the
