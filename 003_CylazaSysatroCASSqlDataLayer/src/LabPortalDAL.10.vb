@@ -54,6 +54,7 @@ Partial Public Class LabPortalDAL
                     Dim SampleCollectionDtoList As New List(Of SampleCollectionDto)
                     For Each PdGrpCode As String In PdGrpCodes
                         SampleCollectionDtoList = SamplcollectionArray.Where(Function(x) x.PdGrpCode.Trim <> "" AndAlso x.PdGrpCode.Trim = PdGrpCode AndAlso x.MainPdCode = PdCodeMainObj).Select(Function(p) p).ToList
+                        If SampleCollectionDtoList.Count = 0 Then Continue For
                         sqlQuery = "SELECT  GEN_SMCSLNO_NEW('" + SqlText(PdGrpCode.Trim) + "','" & SqlText(sampleno_generation) & "'," & Year & ",'" & SqlText(Discode) & "','" & SqlText(OUcode) & "','" & SqlText(CentralOuCode) & "') FROM DUAL"
                         dbCommand.CommandText = sqlQuery
 
@@ -193,7 +194,7 @@ Partial Public Class LabPortalDAL
             objConn.ConnectionString = appSetting.GetConnectionString()
             objConn.Open()
             objCmd.Connection = objConn
-            sqlQuery = "   SELECT ROWNUM, "
+            sqlQuery = "   SELECT ROWNUM, X.* FROM (SELECT "
             sqlQuery &= "         BILLMAST.BM_NO, "
             sqlQuery &= "         TESTRESULT.PT_NO, "
             sqlQuery &= "       TRIM (initcap(SALUTATION.SAC_ALIAS ||' . '|| BILLMAST.PTC_NAME)) PTC_NAME, "
@@ -237,7 +238,7 @@ Partial Public Class LabPortalDAL
             sqlQuery &= "       AND trunc(BILLMAST.BMD_DATE) >= TO_DATE ('" & New ClassDbFunctions().GetDateString(FDate, "dd/MM/yyyy") & "', 'dd/MM/yyyy') "
             sqlQuery &= "       AND trunc(BILLMAST.BMD_DATE) <= TO_DATE ('" & New ClassDbFunctions().GetDateString(ToDate, "dd/MM/yyyy") & "', 'dd/MM/yyyy')  "
             sqlQuery &= "       and TESTRESULT.TSC_FRLABOUTLET='" & SqlText(HttpContext.Current.Session("LbCode")) & "'"
-            sqlQuery &= "    order by BMD_DATE desc"
+            sqlQuery &= "    order by BMD_DATE desc) X"
             objCmd.CommandText = sqlQuery
 
             Using objReader As OleDbDataReader = objCmd.ExecuteReader()
