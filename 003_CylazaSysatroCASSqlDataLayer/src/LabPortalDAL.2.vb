@@ -131,6 +131,9 @@ Partial Public Class LabPortalDAL
                             objLabPortalUser.LPC_REPORTS = "N"
                         End If
 
+                        If dr.IsDBNull(15) Then
+                            Throw New Exception("Invalid Password")
+                        End If
                         objLabPortalUser.LPC_password = dr.GetValue(15)
 
                         If Not dr.IsDBNull(16) Then
