@@ -196,6 +196,11 @@ Partial Public Class LabPortalDAL
                 strSql += "  AND NVL(UPPER(patient.PTC_MOBILE),UPPER(patient.PTC_MOBILE)) LIKE '%" & MobileNo.ToUpper.Replace("'", "''") & "%'"
             End If
 
+            ' Scans have no sample, so a sample filter leaves no scan rows.
+            If SampleId.Trim.Length > 0 Then
+                strSql += "  AND 1 = 0"
+            End If
+
             If RefClinicId.Trim.Length > 0 Then
                 strSql += "  AND UPPER(patient.PTC_REFCLINICPTNO) LIKE '%" & RefClinicId.ToUpper.Replace("'", "''") & "%'"
             End If
