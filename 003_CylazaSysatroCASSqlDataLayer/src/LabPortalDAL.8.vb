@@ -251,9 +251,9 @@ Partial Public Class LabPortalDAL
             sssiql += "And Patient.Pt_No = ? "
 
             dbCommand.CommandText = sssiql
-            dbCommand.Parameters.AddWithValue("?", Convert.ToString(Current.Session("HoCode")))
+            dbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(mhcode), Convert.ToString(Current.Session("HoCode")), mhcode))
             dbCommand.Parameters.AddWithValue("?", If(ptno, ""))
-            dbCommand.Parameters.AddWithValue("?", Convert.ToString(Current.Session("HoCode")))
+            dbCommand.Parameters.AddWithValue("?", If(String.IsNullOrEmpty(mhcode), Convert.ToString(Current.Session("HoCode")), mhcode))
             dbCommand.Parameters.AddWithValue("?", If(ptno, ""))
             dbCommand.Parameters.AddWithValue("?", If(ptno, ""))
 
