@@ -175,19 +175,19 @@ Partial Public Class LabPortalDAL
         Dim ConfigSetting As New AppSettings
         Dim dtaConnection As New OleDb.OleDbConnection()
         Dim dtaCommand As New OleDb.OleDbCommand()
-        Dim olTran As OleDbTransaction
+        Dim olTran As OleDbTransaction = Nothing
 
         Dim settingsDAL As New SettingsDAL
 
-        dtaConnection.ConnectionString = ConfigSetting.GetConnectionString
-
-        dtaConnection.Open()
-
-        dtaCommand.Connection = dtaConnection
-        olTran = dtaConnection.BeginTransaction
-        dtaCommand.Transaction = olTran
-
         Try
+
+            dtaConnection.ConnectionString = ConfigSetting.GetConnectionString
+
+            dtaConnection.Open()
+
+            dtaCommand.Connection = dtaConnection
+            olTran = dtaConnection.BeginTransaction
+            dtaCommand.Transaction = olTran
 
             Dim random As New Random
             Dim Rno As Integer = random.Next(10000)
@@ -236,7 +236,9 @@ Partial Public Class LabPortalDAL
             Return lsCode
 
         Catch ex As Exception
-            olTran.Rollback()
+            If olTran IsNot Nothing Then
+                olTran.Rollback()
+            End If
             ConfigSetting.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name() & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
         Finally
