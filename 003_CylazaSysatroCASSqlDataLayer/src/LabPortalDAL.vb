@@ -47,6 +47,9 @@ Partial Public Class LabPortalDAL
 
 
             If _LPUser.LPN_SLNO = 0 Then
+                sSQL = "LOCK TABLE LABPORTALUSER IN EXCLUSIVE MODE"
+                oscmd.CommandText = sSQL
+                oscmd.ExecuteNonQuery()
                 sSQL = "select NVL(MAX(LPN_SLNO),0) from LABPORTALUSER"
                 oscmd.CommandText = sSQL
                 LPNSlNo = oscmd.ExecuteScalar() + 1
