@@ -116,7 +116,7 @@ Partial Public Class LabResultDAL
             strSql = strSql & "       AND (PATPROCDREQMST.IP_NO = IPADMISS.IP_NO) "
             strSql = strSql & "       AND DOCTOR.DO_CODE = PATPROCDREQMST.DO_CODE "
             strSql = strSql & "       AND (PATPROCDREQMST.BMC_SLNO IS NULL) "
-            strSql = strSql & "       AND PATPROCDREQMST.PRC_CANCEL IS NULL "
+            strSql = strSql & "       AND NVL (PATPROCDREQMST.PRC_CANCEL, 'N') = 'N' "
             strSql = strSql & "       AND 'I' = 'I' "
             strSql = strSql & "       AND PATPROCDREQMST.PRC_MHCODE = ? "
             cmmSSCommand.Parameters.AddWithValue("?", If(MhCode, ""))
