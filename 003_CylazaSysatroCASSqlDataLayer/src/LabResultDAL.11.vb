@@ -32,10 +32,10 @@ Partial Public Class LabResultDAL
                     strSql = strSql & "NVL(TESTRESULT.TSN_RETESTCOUNT,0) TSN_RETESTCOUNT, TESTRESULT.PT_NO,Nvl(Testresult.Tsc_Testoutside,'N') Tsc_Testoutside,"
                     strSql = strSql & "PRODESCRIPTION.PDC_REPTYPE,nvl(testresult.tsc_checked,'N') tsc_checked,PRODESCRIPTION.PDC_DESC FROM TESTRESULT, PRODESCRIPTION "
                     strSql = strSql & "WHERE TESTRESULT.TSC_PDCODESUB=PRODESCRIPTION.PD_CODE "
-                    strSql = strSql & "AND    BMC_SLNO = '" & .BMC_SLNO.Trim() & "' "
-                    strSql = strSql & "AND BMC_CNT = '" & .BMC_CNT.Trim() & "' "
-                    strSql = strSql & "AND TESTRESULT.PD_CODE = '" & .PD_CODE.Trim() & "' "
-                    strSql = strSql & "AND TSC_PDCODESUB = '" & .TSC_PDCODESUB.Trim() & "'  "
+                    strSql = strSql & "AND    BMC_SLNO = '" & .BMC_SLNO.Trim().Replace("'", "''") & "' "
+                    strSql = strSql & "AND BMC_CNT = '" & .BMC_CNT.Trim().Replace("'", "''") & "' "
+                    strSql = strSql & "AND TESTRESULT.PD_CODE = '" & .PD_CODE.Trim().Replace("'", "''") & "' "
+                    strSql = strSql & "AND TSC_PDCODESUB = '" & .TSC_PDCODESUB.Trim().Replace("'", "''") & "'  "
 
                     Dim tblzResult As New DataTable
 
@@ -59,6 +59,7 @@ Partial Public Class LabResultDAL
                             RetentionCount = tblzResult.Rows(0)("TSN_RETESTCOUNT")
 
                         End If
+                        RepType = ""
                         If tblzResult.Rows.Count > 0 AndAlso Not IsDBNull(tblzResult.Rows(0)("PDC_REPTYPE")) Then
                             RepType = tblzResult.Rows(0)("PDC_REPTYPE")
 
@@ -87,25 +88,25 @@ Partial Public Class LabResultDAL
                     End If
 
                     strSql = "  UPDATE TESTRESULT "
-                    strSql = strSql & "   SET TSC_UNITS = '" & .TSC_UNITS.Trim() & "', "
-                    strSql = strSql & "       LT_CODE = '" & .LT_CODE.Trim() & "', "
-                    strSql = strSql & "       TSC_PREPUSCODE = '" & .TSC_PREPUSCODE.Trim() & "', "
+                    strSql = strSql & "   SET TSC_UNITS = '" & .TSC_UNITS.Trim().Replace("'", "''") & "', "
+                    strSql = strSql & "       LT_CODE = '" & .LT_CODE.Trim().Replace("'", "''") & "', "
+                    strSql = strSql & "       TSC_PREPUSCODE = '" & .TSC_PREPUSCODE.Trim().Replace("'", "''") & "', "
                     strSql = strSql & "       TSD_ENTDATE = sysdate, "
                     strSql = strSql & "       TSC_ENTERED = '" & .TSC_ENTERED & "', "
                     strSql = strSql & "       TESTREMARKS = '" & .TESTREMARKS.Replace("'", "#").Trim() & "', "
-                    strSql = strSql & "       TSC_METHOD =  '" & .TSC_METHOD.Trim() & "', "
-                    strSql = strSql & "       TM_CODE =  '" & .TM_CODE.Trim() & "', "
+                    strSql = strSql & "       TSC_METHOD =  '" & .TSC_METHOD.Trim().Replace("'", "''") & "', "
+                    strSql = strSql & "       TM_CODE =  '" & .TM_CODE.Trim().Replace("'", "''") & "', "
                     strSql = strSql & "       PANIC_FROM = " & .PANIC_FROM & ", "
                     strSql = strSql & "       PANIC_TO = " & .PANIC_TO & ", "
-                    strSql = strSql & "       TSC_PANIC = '" & .TSC_PANIC.Trim() & "', "
+                    strSql = strSql & "       TSC_PANIC = '" & .TSC_PANIC.Trim().Replace("'", "''") & "', "
                     strSql = strSql & "       TSC_NORMTYPE = '" & .TSC_NORMTYPE & "', "
                     If .TSC_NORMTYPE = "C" Then
-                        strSql = strSql & "       TSC_RESULT = '" & .TSC_RESULT.Trim() & "', "
-                        strSql = strSql & "       TSC_NORMAL = '" & .TSC_NORMAL.Trim() & "', "
+                        strSql = strSql & "       TSC_RESULT = '" & .TSC_RESULT.Trim().Replace("'", "''") & "', "
+                        strSql = strSql & "       TSC_NORMAL = '" & .TSC_NORMAL.Trim().Replace("'", "''") & "', "
                     Else
                         strSql = strSql & "       TSN_RESULT = " & .TSN_RESULT & ", "
-                        strSql = strSql & "       TSN_FROM_NORM = '" & .TSN_FROM_NORM.Trim() & "', "
-                        strSql = strSql & "       TSN_TO_NORM = '" & .TSN_TO_NORM.Trim() & "', "
+                        strSql = strSql & "       TSN_FROM_NORM = '" & .TSN_FROM_NORM.Trim().Replace("'", "''") & "', "
+                        strSql = strSql & "       TSN_TO_NORM = '" & .TSN_TO_NORM.Trim().Replace("'", "''") & "', "
                     End If
                     strSql = strSql & "       TSC_ADVICE = '" & .TSC_ADVICE.Replace("'", "#").Trim() & "', "
                     strSql = strSql & "       TSC_RESULTSYMBOL = '" & .TSC_RESULTSYMBOL.Trim() & "', "
@@ -114,7 +115,7 @@ Partial Public Class LabResultDAL
                         strSql = strSql & "       tsc_checked = '" & .tsc_checked & "', "
                         strSql = strSql & "       tsc_chekuscode = '" & .tsc_chekuscode.Trim & "', "
                         strSql = strSql & "       tsd_checkdate = sysdate , "
-                    ElseIf PTChecked = "O" And PTOutside = "Y" Then
+                    ElseIf PTChecked = "O" And PTOutside = "Y" And .tsc_checked <> "P" Then
                         strSql = strSql & "       tsc_checked = 'N', "
                     End If
                     If .tsc_checked = "P" Then
@@ -186,9 +187,9 @@ Partial Public Class LabResultDAL
 
                     strSql = strSql & "              to_date('" & CDate(tbl_TestData.Rows(0).Item("bmd_date")).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                     strSql = strSql & "               'Normal value result', "
-                    strSql = strSql & "               'Bill # :" & tbl_TestData.Rows(0).Item("bm_no") & " ProMain :" & tbl_TestData.Rows(0).Item("pd_code") & " ProSub: " & tbl_TestData.Rows(0).Item("tsc_pdcodesub") & " NRRsult:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("tsn_result")), tbl_TestData.Rows(0).Item("tsn_result"), "") & " CResult:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("tsc_result")), tbl_TestData.Rows(0).Item("tsc_result"), "") & "  NNormFromValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSN_FROM_NORM")), tbl_TestData.Rows(0).Item("TSN_FROM_NORM"), "") & " NNormToValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSN_TO_NORM")), tbl_TestData.Rows(0).Item("TSN_TO_NORM"), "") & " CNormValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSC_NORMAL")), tbl_TestData.Rows(0).Item("TSC_NORMAL"), "") & " CNormType:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSC_NORMTYPE")), tbl_TestData.Rows(0).Item("TSC_NORMTYPE"), "") & "' , "
+                    strSql = strSql & "               '" & Replace("Bill # :" & tbl_TestData.Rows(0).Item("bm_no") & " ProMain :" & tbl_TestData.Rows(0).Item("pd_code") & " ProSub: " & tbl_TestData.Rows(0).Item("tsc_pdcodesub") & " NRRsult:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("tsn_result")), tbl_TestData.Rows(0).Item("tsn_result"), "") & " CResult:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("tsc_result")), tbl_TestData.Rows(0).Item("tsc_result"), "") & "  NNormFromValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSN_FROM_NORM")), tbl_TestData.Rows(0).Item("TSN_FROM_NORM"), "") & " NNormToValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSN_TO_NORM")), tbl_TestData.Rows(0).Item("TSN_TO_NORM"), "") & " CNormValue:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSC_NORMAL")), tbl_TestData.Rows(0).Item("TSC_NORMAL"), "") & " CNormType:" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("TSC_NORMTYPE")), tbl_TestData.Rows(0).Item("TSC_NORMTYPE"), ""), "'", "''") & "' , "
                     strSql = strSql & "               'E', "
-                    strSql = strSql & "               'Bill # :" & tbl_TestData.Rows(0).Item("bm_no") & " ProMain :" & tbl_TestData.Rows(0).Item("pd_code") & " ProSub: " & tbl_TestData.Rows(0).Item("tsc_pdcodesub") & " NResult:" & .TSN_RESULT & " CResult:" & .TSC_RESULT & "  NNormFromValue:" & .TSN_FROM_NORM & " NNormToValue:" & .TSN_TO_NORM & " CNormValue:" & .TSC_NORMAL & " CNormType:" & .TSC_NORMTYPE & "' , "
+                    strSql = strSql & "               '" & Replace("Bill # :" & tbl_TestData.Rows(0).Item("bm_no") & " ProMain :" & tbl_TestData.Rows(0).Item("pd_code") & " ProSub: " & tbl_TestData.Rows(0).Item("tsc_pdcodesub") & " NResult:" & .TSN_RESULT & " CResult:" & .TSC_RESULT & "  NNormFromValue:" & .TSN_FROM_NORM & " NNormToValue:" & .TSN_TO_NORM & " CNormValue:" & .TSC_NORMAL & " CNormType:" & .TSC_NORMTYPE, "'", "''") & "' , "
                     strSql = strSql & "               '" & IIf(Not IsDBNull(tbl_TestData.Rows(0).Item("pt_no")), tbl_TestData.Rows(0).Item("pt_no"), "") & "', "
                     strSql = strSql & "               '" & .UserCode.Trim & "', "
                     strSql = strSql & "               ' Normal value result Editing ', "
@@ -211,7 +212,7 @@ Partial Public Class LabResultDAL
                         If ScalarValue > 0 Then
 
                             strSql = " UPDATE LABRETESTSTATUS SET RTC_TYPE='POST', "
-                            strSql = strSql & "TSC_POSTRESULT='" & Trim(.TSC_RESULT) & "', "
+                            strSql = strSql & "TSC_POSTRESULT='" & Trim(.TSC_RESULT).Replace("'", "''") & "', "
                             strSql = strSql & "TSN_POSTRESULT='" & Trim(.TSN_RESULT) & "', "
                             strSql = strSql & "TSC_POSTUSCODE='" & .UserCode & "', "
                             strSql = strSql & "TSD_POSTDATE=SYSDATE  "
@@ -288,6 +289,7 @@ Partial Public Class LabResultDAL
                         objSingleProInterpretation.Value = .SProcedureInterpretation.Trim
                         ObjOleDbCommand.Parameters.Add(objSingleProInterpretation)
                         ObjOleDbCommand.ExecuteNonQuery()
+                        ObjOleDbCommand.Parameters.Clear()
 
                     End If
 
