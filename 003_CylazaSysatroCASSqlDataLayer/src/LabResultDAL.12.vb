@@ -151,7 +151,7 @@ Partial Public Class LabResultDAL
                 Case "resultunverified"
                     _InpatOutpatSql = "and (upper(nvl(a.TSC_ENTERED,'N'))='Y' and upper(nvl(a.TSC_CHECKED,'N'))<>'Y') "
                 Case "resultverified"
-                    _InpatOutpatSql = "and (upper(nvl(a.TSC_ENTERED,'N'))='Y' and upper(nvl(a.TSC_CHECKED,'Y'))='Y') "
+                    _InpatOutpatSql = "and (upper(nvl(a.TSC_ENTERED,'N'))='Y' and upper(nvl(a.TSC_CHECKED,'N'))='Y') "
             End Select
 
             sSql = "SELECT "
@@ -444,7 +444,7 @@ Partial Public Class LabResultDAL
             sql = sql & "  WHERE Prodescription.pd_code=Testresult.Tsc_Pdcodesub "
             sql = sql & "AND testresult.BMC_SLNO = ? "
             sql = sql & " AND testresult.BMC_CNT = ? "
-            sql = sql & " AND Prodescription.PD_CODE = ? "
+            sql = sql & " AND testresult.PD_CODE = ? "
             sql = sql & " AND testresult.TSC_PDCODESUB = ? "
             cmd.CommandText = sql
             ' The command is reused, so earlier values must be cleared or they would bind to the
