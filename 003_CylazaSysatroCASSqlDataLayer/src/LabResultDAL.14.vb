@@ -213,7 +213,7 @@ Partial Public Class LabResultDAL
             ' minutes. An interval of 1 day 3 hours 20 minutes reads "27 Hours, 20 Minutes".
             strSql = strSql & "(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date))||' Hours, '||Extract(Minute From Systimestamp - Smc_Date) ||' Minutes' Elapsetime, "
             strSql = strSql & "Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60, "
-            strSql = strSql & "'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) Actelapsetime, "
+            strSql = strSql & "'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) Actelapsetime, "
             ' Pdn_Duration is put into minutes by duration type so it can be set against
             ' Actelapsetime. Type 'H' with duration 2 gives 120, and an unknown type gives 0.
             strSql = strSql & "Decode(Prodescription.Pdn_Durtype,'D',Prodescription.Pdn_Duration * 24 * 60, "
