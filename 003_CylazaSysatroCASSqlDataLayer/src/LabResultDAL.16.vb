@@ -103,9 +103,9 @@ Partial Public Class LabResultDAL
                     AddSqlTextParameter(cmdToExecute, .OthersReading)
                     AddSqlTextParameter(cmdToExecute, .OccultBloodReading)
                     ' Remarks is bound directly instead of through AddSqlTextParameter, so it is
-                    ' neither passed through CStr nor mapped from Nothing to DBNull.
+                    ' not passed through CStr; Nothing is still sent as DBNull.
                     Dim prmRemarks As OleDbParameter = New OleDbParameter("?", OleDbType.VarChar)
-                    prmRemarks.Value = .Remarks
+                    If .Remarks Is Nothing Then prmRemarks.Value = DBNull.Value Else prmRemarks.Value = .Remarks
                     cmdToExecute.Parameters.Add(prmRemarks)
                     AddSqlTextParameter(cmdToExecute, .EntryDone)
                     AddSqlTextParameter(cmdToExecute, .Slno)
@@ -147,7 +147,7 @@ Partial Public Class LabResultDAL
                     AddSqlTextParameter(cmdToExecute, .OthersReading)
                     AddSqlTextParameter(cmdToExecute, .OccultBloodReading)
                     Dim prmRemarks As OleDbParameter = New OleDbParameter("?", OleDbType.VarChar)
-                    prmRemarks.Value = .Remarks
+                    If .Remarks Is Nothing Then prmRemarks.Value = DBNull.Value Else prmRemarks.Value = .Remarks
                     cmdToExecute.Parameters.Add(prmRemarks)
                     AddSqlTextParameter(cmdToExecute, .BillNo)
                     AddSqlTextParameter(cmdToExecute, .PdCode)
