@@ -149,7 +149,7 @@ Partial Public Class LabResultDAL
             strsql = strsql + "FROM SPECIMEN "
             strsql = strsql + "WHERE SPECIMEN.SMC_STATUS = 'Y' "
             If Searchval.Length > 0 Then
-                strsql += " AND SPECIMEN.SMC_DESC like '%' || ? || '%'"
+                strsql += " AND upper(SPECIMEN.SMC_DESC) like '%' || ? || '%'"
                 objOleDbCommand.Parameters.AddWithValue("?", Searchval.ToUpper)
             End If
             strsql = strsql + " ORDER BY SPECIMEN.SMC_DESC "
