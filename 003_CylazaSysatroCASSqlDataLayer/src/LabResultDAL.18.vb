@@ -36,10 +36,9 @@ Partial Public Class LabResultDAL
             sSQLQuery &= "WHERE ANTIBIOTICS.ANC_STATUS = 'Y' "
             sSQLQuery &= "AND (UPPER(ANTIBIOTICS.ANC_DESC) LIKE '%' || ? || '%' OR UPPER(ANTIBIOTICS.AN_CODE) LIKE '%' || ? || '%') "
             ' The word is bound twice because the SQL has two "?" markers, one per LIKE. The
-            ' columns are upper-cased but the word is bound as given, so letters in the word
-            ' match only when it is upper case.
-            objOleDbCommand.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(sWord, "")
-            objOleDbCommand.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(sWord, "")
+            ' columns and the word are both upper-cased, so letters match in any case.
+            objOleDbCommand.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(sWord, "").ToUpper()
+            objOleDbCommand.Parameters.Add(New OleDbParameter("", OleDbType.VarChar)).Value = If(sWord, "").ToUpper()
             ' Antibiotics without an ANN_ORDER come after the ordered ones, and ties are
             ' sorted by description. This clause has no "?", so it can follow the parameter
             ' Adds.
@@ -282,8 +281,8 @@ Partial Public Class LabResultDAL
                     objCommand.Parameters.Add(piPreliminaryData)
 
                     AddTextParameter(objCommand, New ClassDbFunctions().GetDateString(.ClinicalReceivedDate, "dd/MM/yyyy hh:mm tt"))
-                    AddTextParameter(objCommand, New ClassDbFunctions().GetDateString(.ReceivedDate, "dd/MM/yyyy"))
                     AddTextParameter(objCommand, New ClassDbFunctions().GetDateString(.ProvisionalReceivedDate, "dd/MM/yyyy"))
+                    AddTextParameter(objCommand, New ClassDbFunctions().GetDateString(.ReceivedDate, "dd/MM/yyyy"))
                     AddTextParameter(objCommand, .BmcCnt)
                     AddTextParameter(objCommand, .Site.Trim().Replace("'", ""))
                     AddTextParameter(objCommand, .EntryDone.Trim)
@@ -468,7 +467,6 @@ Partial Public Class LabResultDAL
             sSQLQuery &= "       'P' PDC_REPTYPE,TESTRESULT.TSC_CHECKED,TESTRESULT.TSC_PRINTED,TESTRESULT.TSC_RESULTHIDE,SPECIMEN.SMC_DESC,prodescription.PDC_DESC ,(SELECT PROGROUP.PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE = TESTRESULT.PG_CODE ) TESTGROUPNAME,TESTRESULT.LT_CODE  "
             sSQLQuery &= "  FROM BILLMAST, "
             sSQLQuery &= "       MICROMAST, "
-            sSQLQuery &= "       SALUTATION, "
             sSQLQuery &= "       TESTRESULT ,SPECIMEN,prodescription"
             sSQLQuery &= " WHERE     (MICROMAST.BMC_SLNO = BILLMAST.BMC_SLNO) "
             sSQLQuery &= "       AND TESTRESULT.bmc_slno = BILLMAST.BMC_SLNO "
