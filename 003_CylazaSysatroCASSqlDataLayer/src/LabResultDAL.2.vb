@@ -112,6 +112,7 @@ Partial Public Class LabResultDAL
             sqlQuery += "        AND B.OR_CODE3=O3.OR_CODE(+)  "
             sqlQuery += "        AND B.OR_CODE4=O4.OR_CODE(+)     "
             sqlQuery += "        AND A.BMC_SLNO = BILL.BMC_SLNO   "
+            sqlQuery += "        AND A.BMC_CNT = BILL.BMC_CNT   "
             sqlQuery += "        AND A.pd_code = BILL.pd_Code   "
             sqlQuery += "       AND b.bmc_slno = :slno "
             ' Nothing is bound as an empty string, so the parameter always carries a value.
