@@ -409,9 +409,9 @@ Partial Public Class LabResultDAL
                         Next
                         For Each cultersensi As AntibioticResult In .AntibioticResultList
                             With cultersensi
-                                ' Saved results are updated in place. Otherwise a result flagged
-                                ' Remove is deleted, and the rest are inserted as new 'N' rows.
-                                If .Saved = True Then
+                                ' Saved results not flagged Remove are updated in place. Otherwise a
+                                ' result flagged Remove is deleted, and the rest are inserted as new 'N' rows.
+                                If .Saved = True AndAlso .Remove = False Then
                                     Sqlinsert = " UPDATE MICRODETL  set "
                                     Sqlinsert &= "   MRC_MIC1=  ?, "
                                     Sqlinsert &= "   MRC_MIC2   =    ?, "
