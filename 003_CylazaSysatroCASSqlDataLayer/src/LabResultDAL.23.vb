@@ -64,7 +64,7 @@ Partial Public Class LabResultDAL
             sqlstr &= "            CENTRALLINE,NOSOCOMIAL,MRC_OPINION,MICROMAST.bmc_cnt,'L' PDC_REPTYPE,SPECIMEN.SMC_DESC,ORGANISM.ORC_DESC as Organism1 ,MICROINVGST.MIC_DESC,LABTECHNICIAN.LTC_DESC,MRC_LABNO,MRC_DONE,(SELECT PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE=testresult.PG_CODE) TESTGROUPNAME,nvl(testresult.TSC_PRINTED,'N') TSC_PRINTED,nvl(testresult.TSC_CHECKED,'N') TSC_CHECKED,testresult.LT_CODE  "
             sqlstr &= "    FROM BILLMAST,   "
             sqlstr &= "         MICROMAST,   "
-            sqlstr &= "         SALUTATION  ,testresult,specimen,ORGANISM,MICROINVGST,LABTECHNICIAN"
+            sqlstr &= "         testresult,specimen,ORGANISM,MICROINVGST,LABTECHNICIAN"
             sqlstr &= "   WHERE  MICROMAST.BMC_SLNO = BILLMAST.BMC_SLNO  and"
             sqlstr &= "   SPECIMEN.SM_CODE=MICROMAST.SM_CODE and "
             sqlstr &= "     MICROINVGST.MI_CODE=MICROMAST.MI_CODE and "
