@@ -162,9 +162,8 @@ Partial Public Class LabResultDAL
                     LPS.DefaultLabTechnician = IIf(objReader.IsDBNull(12), 0, objReader.GetValue(12))
                     LPS.AllowMechineResltForEntryUser = IIf(objReader.IsDBNull(13), "N", objReader.GetValue(13))
                     LPS.HistoPathoSamNoGen = IIf(objReader.IsDBNull(14), "Y", objReader.GetValue(14))
-                    ' Column 16 is the literal 'N' from the select list. Whenever a bill counter
-                    ' row exists, this replaces the value read from the hospital table.
-                    LPS.OrgGrpWiseAntiEntry = IIf(objReader.IsDBNull(16), "N", objReader.GetValue(16))
+                    ' Column 16 is the literal 'N' from the select list and is not read: the value
+                    ' read from the hospital table is kept.
 
                     ' Set only when a BILLCOUNTER row exists for the lab unit, letting callers
                     ' tell a configured counter from defaults.
