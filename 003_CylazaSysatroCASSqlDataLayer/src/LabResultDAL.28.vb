@@ -128,6 +128,7 @@ Partial Public Class LabResultDAL
                 Sqlstr += "     AND testresult.TSC_MHCODE = '" & Replace(.MultiHospitalCode.Trim, "'", "") & "'"
 
 
+                Scm.Parameters.Clear()
                 Scm.CommandText = Sqlstr
                 Using dr As OleDbDataReader = Scm.ExecuteReader()
                     DTcheckTestresult.Load(dr)
