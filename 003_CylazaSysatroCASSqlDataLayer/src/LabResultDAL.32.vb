@@ -57,7 +57,7 @@ Partial Public Class LabResultDAL
             sStr = sStr & "            FROM prodescription "
             sStr = sStr & "           WHERE pd_code = testresult.TSC_MAIN_PDCODESUB) "
             sStr = sStr & "            Subprocedure, "
-            sStr = sStr & "         (SELECT NVL (PDC_DOUBLEVERIFICATION, 'N') PDC_DOUBLEVERIFICATION "
+            sStr = sStr & "         (SELECT NVL (testresult.TSC_DOUBLEVERIFICATION, NVL (PDC_DOUBLEVERIFICATION, 'N')) PDC_DOUBLEVERIFICATION "
             sStr = sStr & "            FROM prodescription "
             sStr = sStr & "           WHERE pd_code = testresult.TSC_PDCODESUB) "
             sStr = sStr & "            PDC_DOUBLEVERIFICATION, "
