@@ -86,7 +86,9 @@ Partial Public Class LabResultDAL
                 End Using
                 Dim sOut As String = ""
                 If dt_RF.Rows.Count > 0 Then
-                    sOut = dt_RF.Rows(0).Item("LABOUTLET")
+                    If Not IsDBNull(dt_RF.Rows(0).Item("LABOUTLET")) Then
+                        sOut = dt_RF.Rows(0).Item("LABOUTLET")
+                    End If
                 End If
                 ' The SET list is built from fragments that each end in a comma, and
                 ' TSC_RESULTHIDE is appended last to close it. Any new branch must keep its
