@@ -174,10 +174,10 @@ Partial Public Class LabResultDAL
 
         Dim NewCode As Object
         Dim sqlCode As String = ""
+SetPrimaryKey:
         DbCon.ConnectionString = _AppSettings.GetConnectionString()
         DbCon.Open()
         DbCmd.Connection = DbCon
-SetPrimaryKey:
         DbTrans = DbCon.BeginTransaction()
         DbCmd.Transaction = DbTrans
         DbCmd.Parameters.Clear()
@@ -263,6 +263,7 @@ SetPrimaryKey:
             DbTrans.Rollback()
             '--------If Document ID Contains Duplicate value---------------
             If ex.Message.Contains("SYS_C0013256") Then
+                FrmDTO.FormId = 0
                 GoTo SetPrimaryKey
             End If
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl() & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -358,13 +359,19 @@ SetPrimaryKey:
             _Sql = _Sql + "       TESTRESULT.SMC_SLNO,DECODE(NVL(BILLMAST.INS_SLNO,'N'),'N','N','Y') INSURED,  "
             _Sql = _Sql + "       BILLMAST.BMN_TOKEN  OPN_TOKEN, "
             _Sql = _Sql + "       NURSTATION.NSC_DESC,  "
-            _Sql = _Sql + "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = '" & Replace(bmcslno, "'", "''") & "' AND SMC_TSCPDCODE IN (" & pdcode & ") "
+            _Sql = _Sql + "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = '" & Replace(bmcslno, "'", "''") & "' "
+            If Len(pdcode) > 0 Then
+                _Sql = _Sql + "      AND SMC_TSCPDCODE IN (" & pdcode & ") "
+            End If
             If Len(bmccnt) > 0 Then
                 _Sql = _Sql + "      AND   BMC_CNT in (" & bmccnt & ") "
             End If
             _Sql = _Sql + "        AND SMC_CANCEL IS NULL) SECSAMDATE,"
             _Sql = _Sql + "       TESTRESULT.TSC_WORKLISTNO,PATIENT.PTD_DOB PTD_DOB,PATIENT.PTC_SERVNO,TESTRESULT.TSC_PDCODESUB,BILLMAST.BMC_MOBILENO ,  "
-            _Sql = _Sql + "       (SELECT MAX(SMD_ACCEPTEDDT) FROM SAMPLECOLLECTION WHERE BMC_SLNO = '" & Replace(bmcslno, "'", "''") & "' AND SMC_TSCPDCODE IN (" & pdcode & ") "
+            _Sql = _Sql + "       (SELECT MAX(SMD_ACCEPTEDDT) FROM SAMPLECOLLECTION WHERE BMC_SLNO = '" & Replace(bmcslno, "'", "''") & "' "
+            If Len(pdcode) > 0 Then
+                _Sql = _Sql + "      AND SMC_TSCPDCODE IN (" & pdcode & ") "
+            End If
             If Len(bmccnt) > 0 Then
                 _Sql = _Sql + "      AND   BMC_CNT in (" & bmccnt & ") "
             End If
@@ -399,7 +406,9 @@ SetPrimaryKey:
             If Len(bmccnt) > 0 Then
                 _Sql = _Sql + "       AND TESTRESULT.BMC_CNT IN ( " & bmccnt & ") "
             End If
-            _Sql = _Sql + "       AND TESTRESULT.TSC_PDCODESUB IN (" & pdcode & ") "
+            If Len(pdcode) > 0 Then
+                _Sql = _Sql + "       AND TESTRESULT.TSC_PDCODESUB IN (" & pdcode & ") "
+            End If
 
             _Sql = _Sql + "       ORDER BY TESTRESULT.TSD_CHECKDATE DESC "
             _DbCmd.CommandText = _Sql
