@@ -85,7 +85,7 @@ Label_1:
                     dbCmd.Parameters.AddWithValue("?", CStr(.PTC_SEX))
                     dbCmd.Parameters.AddWithValue("?", .PTN_YEARAGE)
                     dbCmd.Parameters.AddWithValue("?", .PTN_MONTHAGE)
-                    dbCmd.Parameters.AddWithValue("?", .PTN_YEARAGE)
+                    dbCmd.Parameters.AddWithValue("?", .PTN_DAYAGE)
                     dbCmd.Parameters.AddWithValue("?", CStr(.FORMID))
                     dbCmd.Parameters.AddWithValue("?", .bmc_slno.Trim)
                     dbCmd.Parameters.AddWithValue("?", .pd_code.Trim)
@@ -223,7 +223,7 @@ Label_1:
             sSQL = sSQL & "       TSC_PREPUSCODE = ?, "
             dbCmd.Parameters.AddWithValue("?", If(FFDTO.UserCode, ""))
 
-            If Not IsNothing(objchkd) And objchkd = "N" Then
+            If Not IsNothing(objchkd) AndAlso (IsDBNull(objchkd) OrElse objchkd = "N") Then
                 If FFDTO.TSC_CHECKED = "P" Then
                     sSQL = sSQL & "       TSC_CHECKED = ?, "
                     dbCmd.Parameters.AddWithValue("?", FFDTO.TSC_CHECKED)
