@@ -301,7 +301,7 @@ Partial Public Class LabResultDAL
 
         Try
 
-            Sqlstr = "Update testresult set TSN_RESULT=" & Result & " , tsc_entered='Y' where TSC_PDCODESUB=? and BMC_SLNO=? and BMC_CNT=?"
+            Sqlstr = "Update testresult set TSN_RESULT=" & Result.ToString(System.Globalization.CultureInfo.InvariantCulture) & " , tsc_entered='Y' where TSC_PDCODESUB=? and BMC_SLNO=? and BMC_CNT=?"
 
             command.CommandText = Sqlstr
             command.Parameters.AddWithValue("?", _Test.Trim)
