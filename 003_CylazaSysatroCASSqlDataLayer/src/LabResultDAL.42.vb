@@ -173,7 +173,7 @@ Partial Public Class LabResultDAL
                     oCommand.Parameters.AddWithValue("?", PatientName.ToUpper)
                 End If
                 If Len(MainProcedure) > 0 Then
-                    sSql += "AND PGC_DESC like '%' || ? || '%' "
+                    sSql += "AND (SELECT PROGROUP.PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE = testresult.PG_CODE) like '%' || ? || '%' "
                     oCommand.Parameters.AddWithValue("?", MainProcedure.ToUpper)
                 End If
                 If Len(SubProcedure) > 0 Then
@@ -351,7 +351,7 @@ Partial Public Class LabResultDAL
                     oCommand.Parameters.AddWithValue("?", PatientName.ToUpper)
                 End If
                 If Len(MainProcedure) > 0 Then
-                    sSql += "AND PGC_DESC like '%' || ? || '%' "
+                    sSql += "AND (SELECT PROGROUP.PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE = testresult.PG_CODE) like '%' || ? || '%' "
                     oCommand.Parameters.AddWithValue("?", MainProcedure.ToUpper)
                 End If
                 If Len(SubProcedure) > 0 Then
