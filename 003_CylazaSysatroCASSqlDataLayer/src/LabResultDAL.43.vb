@@ -179,7 +179,7 @@ Partial Public Class LabResultDAL
                     objDBCommand.Parameters.AddWithValue("ptc_name", "%" & PatientName.ToUpper & "%")
                 End If
                 If Len(MainProcedure) > 0 Then
-                    strSQLQuery &= "AND PGC_DESC like ? "
+                    strSQLQuery &= "AND (SELECT PROGROUP.PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE = testresult.PG_CODE) like ? "
                     objDBCommand.Parameters.AddWithValue("PGC_DESC", "%" & MainProcedure.ToUpper & "%")
                 End If
                 If Len(SubProcedure) > 0 Then
@@ -365,7 +365,7 @@ Partial Public Class LabResultDAL
                     objDBCommand.Parameters.AddWithValue("ptc_name", "%" & PatientName.ToUpper & "%")
                 End If
                 If Len(MainProcedure) > 0 Then
-                    strSQLQuery &= "AND PGC_DESC like ? "
+                    strSQLQuery &= "AND (SELECT PROGROUP.PGC_DESC FROM PROGROUP WHERE PROGROUP.PG_CODE = testresult.PG_CODE) like ? "
                     objDBCommand.Parameters.AddWithValue("PGC_DESC", "%" & MainProcedure.ToUpper & "%")
                 End If
                 If Len(SubProcedure) > 0 Then
