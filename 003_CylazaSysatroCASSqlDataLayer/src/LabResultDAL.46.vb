@@ -165,7 +165,7 @@ Partial Public Class LabResultDAL
                         strSQL &= " and nvl(TSC_CHECKED,'N') NOT IN ('Y', 'O')  "
 
                     Else
-                        strSQL &= " and nvl(TSC_CHECKED,'N') NOT IN ('Y', 'O')  "
+                        strSQL &= " and nvl(TSC_CHECKED,'N') NOT IN ('Y', 'O','F')  "
 
                     End If
                 End If
