@@ -206,7 +206,7 @@ Partial Public Class LabResultDAL
                     sSQLstring = sSQLstring & "     VALUES ('LR', "
                     sSQLstring = sSQLstring & "             SYSDATE, "
                     sSQLstring = sSQLstring & "             ?, "
-                    If IsNothing(.TSD_ENTDATE) Then
+                    If IsNothing(.BillDate) Then
                         sSQLstring = sSQLstring & "             NULL,  "
                     Else
                         sSQLstring = sSQLstring & "             to_date('" + .BillDate.Value.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh:mi:ss AM'), "
@@ -273,7 +273,7 @@ Partial Public Class LabResultDAL
                     Dim Res As String = ""
                     Dim dsTotResult As New Object()
                     Dim CancelCount As Integer = 0
-                    Dim ResultCount As Integer = 0
+                    Dim ResultCount As Decimal = 0
                     Dim ISPREVENTIVE As Boolean = False
                     Dim REPTYPE As String = ""
                     Dim NORMTYPE As String = ""
@@ -326,9 +326,8 @@ Partial Public Class LabResultDAL
                     End If
                     If dsTestResult.Rows.Count > 0 Then
                         If Not IsDBNull(dsTestResult.Rows(0)("TSN_RESULT")) Then
-                            ' CInt rounds a fractional result to the nearest integer, with halves
-                            ' going to even: 4.5 becomes 4 and 5.5 becomes 6.
-                            ResultCount = CInt(dsTestResult.Rows(0)("TSN_RESULT"))
+                            ' CDec keeps the fractional part of the stored result.
+                            ResultCount = CDec(dsTestResult.Rows(0)("TSN_RESULT"))
                         End If
                     End If
                     If dsTestResult.Rows.Count > 0 Then
@@ -393,7 +392,7 @@ Partial Public Class LabResultDAL
                         ' keeps the placeholder positions aligned.
                         If Trim(NORMTYPE) = "N" Then
                             Res = Res & "NULL, "
-                            Res = Res & Trim(ResultCount) & ", "
+                            Res = Res & ResultCount.ToString(CultureInfo.InvariantCulture) & ", "
                         Else
                             Res = Res & "?, "
                             Res = Res & "NULL, "
@@ -492,7 +491,7 @@ Partial Public Class LabResultDAL
                     objCmd.CommandText = sSQLstring
                     objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .BmcSlno.Trim()
                     objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .BmcCnt.Trim()
-                    objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .Pd_CodeSub.Trim()
+                    objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .Pd_Code.Trim()
                     objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .Pd_CodeSub.Trim()
                     objCmd.Parameters.Add("?", OleDbType.VarChar).Value = .Pt_No.Trim()
                     Dim pApprovalLogParameter1 As New OleDbParameter("?", OleDbType.VarChar)
