@@ -157,7 +157,7 @@ Partial Public Class LabResultDAL
             ' OLE DB ignores the "?" name and binds values to the ? markers strictly in order, so
             ' every value added here is the same hospital code. A null code is sent as an empty
             ' string.
-            For i As Integer = 1 To 7
+            For i As Integer = 1 To 8
                 cmd.Parameters.AddWithValue("?", If(MhCode, ""))
             Next
             ' dt.Load consumes the reader fully, and Using closes it before the connection is
