@@ -226,7 +226,7 @@ Partial Public Class LabResultDAL
                     "  FROM prodescription " & _
                     "  WHERE prodescription.pd_code=testresult.pd_code " & _
                     "  ) MainProcedure, " & _
-                    "  DECODE (nvl(tsc_normtype,'C'), 'N',to_char(tsn_result,'99999'),tsc_result) result, " & _
+                    "  DECODE (nvl(tsc_normtype,'C'), 'N',to_char(tsn_result),tsc_result) result, " & _
                     "  TSC_UNITS, " & _
                     "  DECODE(NVL(tsc_normtype,'N'),'N',testresult.TSN_FROM_NORM " & _
                     "  ||'-' " & _
