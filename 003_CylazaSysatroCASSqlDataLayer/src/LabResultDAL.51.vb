@@ -343,7 +343,7 @@ Partial Public Class LabResultDAL
                 ' Runs after the TESTRESULT update in the same transaction, so the subquery
                 ' already sees tsc_checked set to the new value. Moving this statement first would
                 ' match no rows and roll everything back.
-                MySqlStr += "  AND  PD_CODE in (select TSC_PDCODESUB from testresult where BMC_SLNO   = ? and "
+                MySqlStr += "  AND  PD_CODE in (select TESTRESULT.PD_CODE from testresult where BMC_SLNO   = ? and "
                 Command.Parameters.AddWithValue("?", bmcSlno.Trim)
                 MySqlStr += "  TESTRESULT.TSC_TESTOUTSIDE='Y' and tsc_checked = '" & fault & "')"
             Else
