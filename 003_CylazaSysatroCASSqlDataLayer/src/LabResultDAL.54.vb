@@ -129,7 +129,7 @@ Partial Public Class LabResultDAL
             sSql += "        AND (BILLMAST.BMD_DATE) <= TO_DATE(TO_CHAR (SYSDATE,'dd/MM/yyyy') || ' ' || '23:59:59','dd/MM/yyyy hh24:mi:ss')) "
 
             dbCmd.CommandText = sSql
-            For i As Integer = 1 To 6
+            For i As Integer = 1 To 7
                 dbCmd.Parameters.AddWithValue("?", If(MhCode, ""))
             Next
             Using sdr = dbCmd.ExecuteReader()
