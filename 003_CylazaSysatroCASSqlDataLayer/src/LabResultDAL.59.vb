@@ -431,11 +431,11 @@ Partial Public Class LabResultDAL
             ' EXTRACT(DAY) * 24 + EXTRACT(HOUR) gives whole elapsed hours. For example, 1 day 3
             ' hours 20 minutes reads "27 Hours, 20 Minutes". Cancelled samples are excluded.
             strSQL += "(Select Distinct (Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date))||' Hours, '||Extract(Minute From Systimestamp - Smc_Date) ||' Minutes' From Samplecollection Where Smc_Slno = Testresult.Smc_Slno And Nvl(Smc_Cancel,'N') = 'N' And Samplecollection.Bmc_Slno = Testresult.Bmc_Slno And Samplecollection.Smc_Tscpdcode = Testresult.Tsc_Pdcodesub) Elapsetime, "
-            ' Only the one component that matches the duration type is turned into minutes. For 1
-            ' day 3 hours 20 minutes, 'D' gives 1440, 'H' gives 180 and 'M' gives 20. Any other
+            ' The elapsed time is turned into minutes down to the duration type's unit. For 1 day 3
+            ' hours 20 minutes, 'D' gives 1440, 'H' gives 1620 and 'M' gives 1640. Any other
             ' type gives 0.
             strSQL += "(Select Distinct Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60,"
-            strSQL += "'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) "
+            strSQL += "'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) "
             strSQL += "From Samplecollection "
             strSQL += "Where Smc_Slno = Testresult.Smc_Slno "
             strSQL += "And Nvl(Smc_Cancel,'N') = 'N' "
