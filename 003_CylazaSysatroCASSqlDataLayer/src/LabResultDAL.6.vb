@@ -509,12 +509,12 @@ Partial Public Class LabResultDAL
 
             strSql = "SELECT  WG_CODE, WGC_DESC FROM WORKGROUPMAST WHERE  WGC_STATUS = 'Y' "
             If (MHcode.Length > 0) Then
-                strSql = strSql & " AND MH_CODE like ?"
-                cmd.Parameters.AddWithValue("MH_CODE", "%" & MHcode.ToUpper & "%")
+                strSql = strSql & " AND MH_CODE = ?"
+                cmd.Parameters.AddWithValue("MH_CODE", MHcode.ToUpper)
             End If
             If (OutLetCode.Length > 0) Then
-                strSql = strSql & " AND OU_CODE like ?"
-                cmd.Parameters.AddWithValue("OU_CODE", "%" & OutLetCode.ToUpper & "%")
+                strSql = strSql & " AND OU_CODE = ?"
+                cmd.Parameters.AddWithValue("OU_CODE", OutLetCode.ToUpper)
             End If
             If Searchval.Length > 0 Then
                 strSql = strSql & " AND WGC_DESC like ?"
