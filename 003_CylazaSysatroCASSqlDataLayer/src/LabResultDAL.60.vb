@@ -522,7 +522,7 @@ Partial Public Class LabResultDAL
             strsql &= "  AND (TESTRESULT.BMC_CNT       IN( " & AddQuoteCommaInListParameters(cmd, BmcCnt) & " )) "
             strsql &= "  AND (TESTRESULT.TSC_PDCODESUB IN ( " & AddQuoteCommaInListParameters(cmd, PDCODESUB) & " )) "
             strsql &= "  ) "
-            strsql &= "ORDER BY MRD_EDDATE ASC"
+            strsql &= "ORDER BY MICROMAST_LOG.MRD_EDDATE ASC"
 
             cmd.CommandText = strsql
             Using DR As OleDb.OleDbDataReader = cmd.ExecuteReader()
