@@ -55,10 +55,14 @@ Partial Public Class LabResultDAL
             SqlStr &= "  WHERE A.HPC_SLNO = B.HPC_SLNO "
             SqlStr &= "  AND B.BMC_SLNO   = ? "
             ' OLE DB binds "?" markers by position, not by name, so each AddWithValue sits right
-            ' after the SQL fragment that holds its marker. Here the five values bind in this
-            ' order: BmcSlno, BmcSlno, BmcCnt, MainPdCode, TestPdCode. Moving a fragment without
-            ' its parameter shifts every later value onto the wrong marker.
+            ' after the SQL fragment that holds its marker. Here the seven values bind in this
+            ' order: BmcSlno, BmcCnt, TestPdCode, BmcSlno, BmcCnt, MainPdCode, TestPdCode. Moving
+            ' a fragment without its parameter shifts every later value onto the wrong marker.
             cmd.Parameters.AddWithValue("?", BmcSlno.Trim())
+            SqlStr &= "  AND B.BMC_CNT    = ? "
+            cmd.Parameters.AddWithValue("?", BmcCnt.Trim())
+            SqlStr &= "  AND B.PD_CODE    = ? "
+            cmd.Parameters.AddWithValue("?", TestPdCode.Trim())
             SqlStr &= "  UNION ALL "
             ' UNION ALL needs the same number of columns, in the same order and with compatible
             ' types, as the log branch above. Fields this branch does not have are filled with
