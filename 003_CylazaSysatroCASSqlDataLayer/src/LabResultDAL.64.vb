@@ -161,6 +161,7 @@ Partial Public Class LabResultDAL
             strselectcmd += "FROM " & strClUsr & "discharge_diagnosis T1, "
             strselectcmd += "  " & strClUsr & "dischargesummary T2 "
             strselectcmd += "       WHERE T1.PT_NO = ? "
+            strselectcmd += "       AND T1.DS_SLNO = T2.DS_SLNO "
             ' Trim on a Nothing PtNo throws, which ends in the log-and-Nothing path.
             oCmd.Parameters.AddWithValue("@PtNo", PtNo.Trim)
             strselectcmd += "       ORDER BY DiagDate DESC"
