@@ -135,7 +135,9 @@ Partial Public Class LabResultDAL
 
 
             dbCommand.CommandText = CommandText
-            dbCommand.ExecuteNonQuery()
+            If dbCommand.ExecuteNonQuery() <= 0 Then
+                Throw New Exception("No unchecked test result found to update")
+            End If
             dbTransaction.Commit()
             dbConnection.Close()
             Return "T"
