@@ -265,7 +265,7 @@ Partial Public Class LabResultDAL
                     ' here. Rows with any other value are skipped and are left out of the returned
                     ' list.
                     If oRow("PDC_DOUBLEVERIFICATION") = "Y" Then
-                        If oRow("TSC_CHECKED") = "F" Then
+                        If Convert.ToString(oRow("TSC_CHECKED")) = "F" Then
                             Sqlstr = " UPDATE TESTRESULT "
                             Sqlstr = Sqlstr & " SET"
                             Sqlstr = Sqlstr & " TSC_CHECKED = 'Y', "
