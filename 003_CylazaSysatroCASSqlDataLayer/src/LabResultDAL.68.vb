@@ -348,6 +348,9 @@ Partial Public Class LabResultDAL
             transaction = conObj.BeginTransaction()
             cmdObj.Transaction = transaction
             ''To get the batch no
+            cmdObj.CommandText = "LOCK TABLE SAMPLECOLLECTION IN EXCLUSIVE MODE"
+            cmdObj.Parameters.Clear()
+            cmdObj.ExecuteNonQuery()
 
             strSQL = "select NVL(MAX(SMN_BATCHOUTNO),0) from SAMPLECOLLECTION WHERE NVL(SMC_MHCODE,?) =?"
             cmdObj.CommandText = strSQL
