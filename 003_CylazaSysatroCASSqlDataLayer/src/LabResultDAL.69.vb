@@ -221,7 +221,7 @@ Partial Public Class LabResultDAL
             strsql = strsql & "  doctor,Department,Speciality,PROGROUP,salutation "
             strsql = strsql & "  WHERE testresult.BMC_SLNO                 = billmast.BMC_SLNO "
             strsql = strsql & "  AND billmast.bmc_slno                     = billdetl.bmc_slno "
-            strsql = strsql & "  AND salutation.SA_CODE                    = billmast.SA_CODE "
+            strsql = strsql & "  AND salutation.SA_CODE(+)                 = billmast.SA_CODE "
             strsql = strsql & "  AND testresult.pd_code                    = billdetl.PD_CODE "
             strsql = strsql & "  AND testresult.BMC_CNT                    = billdetl.BMC_CNT "
             strsql = strsql & "  AND testresult.pt_no                      = patient.pt_no(+) "
