@@ -267,7 +267,7 @@ Partial Public Class LabResultDAL
                 sSqlQuery = sSqlQuery & "  ORDER BY  DOC_NAME ASC "
             Else
                 sSqlQuery = "SELECT  DO_CODE,INITCAP(NVL(SALUTATION.SAC_ALIAS,'Dr.')) ||' ' || INITCAP(DOCTOR.DOC_NAME) DOC_NAME,SPC_TYPE  "
-                sSqlQuery = sSqlQuery & "  FROM  DOCTOR,SPECIALITY,DEPARTMENT  "
+                sSqlQuery = sSqlQuery & "  FROM  DOCTOR,SPECIALITY,SALUTATION,DEPARTMENT  "
                 sSqlQuery = sSqlQuery & "    WHERE   DEPARTMENT.DP_CODE=SPECIALITY.DP_CODE  "
                 sSqlQuery = sSqlQuery & "          AND DEPARTMENT.DPC_DPTYPE=? "
                 objOleDbCommand.Parameters.AddWithValue("?", If(DocType, ""))
