@@ -50,7 +50,7 @@ Partial Public Class LabResultDAL
 
             End If
 
-            strQuery = "select TSC_NORMTYPE, TSC_RESULT, TSN_RESULT,LABOUTLET from TESTRESULT "
+            strQuery = "select TSC_NORMTYPE, TSC_RESULT, TSN_RESULT,LABOUTLET, PD_CODE, TSC_PDCODESUB from TESTRESULT "
             strQuery += "WHERE    BMC_SLNO = '" + LRVDto.BmcSlno.Trim.Replace("'", "''") + "' "
             strQuery += "AND smc_slno = '" + LRVDto.SmcSlno.Trim.Replace("'", "''") + "' "
             command.Parameters.Clear()
@@ -90,7 +90,13 @@ Partial Public Class LabResultDAL
                     strQuery += "TSD_PANICINFODATE=null,TSC_PANICTOWHOM=null,"
                     strQuery += "EQ_CODE=null,TSC_ADVICE='',TESTREMARKS='',"
                     If LRVDto.Checked = "W" AndAlso (LRVDto.ResultType = "N" Or LRVDto.ResultType = "X" Or LRVDto.ResultType = "I") Then
-                        pdcount = pdcount + 1
+                        command.CommandText = "SELECT NVL(MAX(TSN_CANCELLEDCOUNT),0) FROM TESTRESULT WHERE BMC_SLNO = ? AND BMC_CNT = ? AND PD_CODE = ? AND TSC_PDCODESUB = ? "
+                        command.Parameters.AddWithValue("?", LRVDto.BmcSlno.Trim)
+                        command.Parameters.AddWithValue("?", item.bmc_cnt.Trim)
+                        command.Parameters.AddWithValue("?", item.PdCode.Trim)
+                        command.Parameters.AddWithValue("?", item.PdCodeSub.Trim)
+                        pdcount = CInt(command.ExecuteScalar()) + 1
+                        command.Parameters.Clear()
                         retestexists = True
                         strQuery += "TSN_CANCELLEDCOUNT = nvl(TSN_CANCELLEDCOUNT,0)+1, "
                     End If
@@ -143,20 +149,21 @@ Partial Public Class LabResultDAL
                     strQuery += "'" + item.PdCode.Trim.Replace("'", "''") + "', "
                     strQuery += "'" + item.PdCodeSub.Trim.Replace("'", "''") + "', "
                     strQuery += "'" & Trim(LRVDto.PtNo).Replace("'", "''") & "', "
-                    If testresultdt.Rows.Count > 0 AndAlso Not IsDBNull(testresultdt.Rows(0).Item("TSC_NORMTYPE")) Then
-                        strQuery += "'" & Trim(testresultdt.Rows(0).Item("TSC_NORMTYPE")).Replace("'", "''") & "', "
+                    Dim prevrows() As DataRow = testresultdt.Select("TRIM(PD_CODE) = '" + item.PdCode.Trim.Replace("'", "''") + "' AND TRIM(TSC_PDCODESUB) = '" + item.PdCodeSub.Trim.Replace("'", "''") + "'")
+                    If prevrows.Length > 0 AndAlso Not IsDBNull(prevrows(0).Item("TSC_NORMTYPE")) Then
+                        strQuery += "'" & Trim(prevrows(0).Item("TSC_NORMTYPE")).Replace("'", "''") & "', "
                     Else
                         strQuery += "NULL, "
                     End If
 
-                    If testresultdt.Rows.Count > 0 AndAlso Not IsDBNull(testresultdt.Rows(0).Item("TSC_RESULT")) Then
-                        strQuery += "'" & Trim(testresultdt.Rows(0).Item("TSC_RESULT")).Replace("'", "''") & "', "
+                    If prevrows.Length > 0 AndAlso Not IsDBNull(prevrows(0).Item("TSC_RESULT")) Then
+                        strQuery += "'" & Trim(prevrows(0).Item("TSC_RESULT")).Replace("'", "''") & "', "
                     Else
                         strQuery += "NULL, "
                     End If
 
-                    If testresultdt.Rows.Count > 0 AndAlso Not IsDBNull(testresultdt.Rows(0).Item("TSN_RESULT")) Then
-                        strQuery += "'" & Trim(testresultdt.Rows(0).Item("TSN_RESULT")).Replace("'", "''") & "', "
+                    If prevrows.Length > 0 AndAlso Not IsDBNull(prevrows(0).Item("TSN_RESULT")) Then
+                        strQuery += "'" & Trim(prevrows(0).Item("TSN_RESULT")).Replace("'", "''") & "', "
                     Else
                         strQuery += "NULL, "
                     End If
@@ -341,7 +348,7 @@ Partial Public Class LabResultDAL
                             strQuery += "   SET SMC_ACCEPTED = 'N', "
                             strQuery += "       SMD_ACCEPTEDDT = SYSDATE, "
                             strQuery += "       SMC_ACCEPTEDUSCODE = '" + LRVDto.UserCode.Trim.Replace("'", "''") + "',SMC_REJREASON=? "
-                            strQuery += " WHERE BMC_SLNO = '" + LRVDto.BmcSlno.Trim.Replace("'", "''") + "' AND SMC_SLNO = '" & dt.Rows(0).Item("SMC_SLNO") & "' AND SMC_TSCPDCODE = '" & LRVDto.PdCodeSub.Trim.Replace("'", "''") & "'  "
+                            strQuery += " WHERE BMC_SLNO = '" + LRVDto.BmcSlno.Trim.Replace("'", "''") + "' AND SMC_SLNO = '" & dt.Rows(0).Item("SMC_SLNO") & "' AND SMC_TSCPDCODE = '" & item.PdCodeSub.Trim.Replace("'", "''") & "'  "
                             command.CommandText = strQuery
                             command.Parameters.Clear()
                             Dim paramnew1 As New OleDb.OleDbParameter("?", OleDb.OleDbType.VarChar)
@@ -363,6 +370,7 @@ Partial Public Class LabResultDAL
 
 
                             Dim retval77a As Integer = command.ExecuteNonQuery
+                            command.Parameters.Clear()
                         Else
                             Throw New Exception("Sample Collection Details Not Found !")
                         End If
