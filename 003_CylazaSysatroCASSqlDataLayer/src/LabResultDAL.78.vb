@@ -263,7 +263,7 @@ Partial Public Class LabResultDAL
                     objMicrobiology.ReceiptDate = dtMicrobiologyResult.Rows(0).Item("MRD_RECEIPT")
                     objMicrobiology.ReceiptDateTime = dtMicrobiologyResult.Rows(0).Item("MRD_RECEIPTTIME")
                 Else
-                    objMicrobiology.ReceiptDate = CDate("")
+                    objMicrobiology.ReceiptDate = Nothing
                     objMicrobiology.ReceiptDateTime = ""
                 End If
                 If Not IsDBNull(dtMicrobiologyResult.Rows(0).Item("MRC_SLNO")) Then
@@ -392,14 +392,14 @@ Partial Public Class LabResultDAL
                 End If
                 If Not IsDBNull(dtMicrobiologyResult.Rows(0).Item("MRC_Culture")) Then
                     objMicrobiology.Culture = CStr(dtMicrobiologyResult.Rows(0).Item("MRC_Culture"))
-                    objMicrobiology.CultureName = CStr(dtMicrobiologyResult.Rows(0).Item("CultureName"))
+                    objMicrobiology.CultureName = dtMicrobiologyResult.Rows(0).Item("CultureName").ToString()
                 Else
                     objMicrobiology.Culture = ""
                     objMicrobiology.CultureName = ""
                 End If
                 If Not IsDBNull(dtMicrobiologyResult.Rows(0).Item("MRC_Isolation")) Then
                     objMicrobiology.Isolation = CStr(dtMicrobiologyResult.Rows(0).Item("MRC_Isolation"))
-                    objMicrobiology.IsolationName = CStr(dtMicrobiologyResult.Rows(0).Item("IsolationName"))
+                    objMicrobiology.IsolationName = dtMicrobiologyResult.Rows(0).Item("IsolationName").ToString()
                 Else
                     objMicrobiology.Isolation = ""
                     objMicrobiology.IsolationName = ""
