@@ -219,9 +219,8 @@ Partial Public Class LabResultDAL
 
         Catch ex As Exception
             mySet.SaveTextToFile("LabResultDAL ; Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & ", Exception Name: " & ex.Message & " Exception Source : " & ex.Source, Nothing, "", "")
-            ' On error the table is returned as it stands, possibly empty, so callers see no
-            ' difference from "no range found".
-            Return dt
+            ' On error Nothing is returned, so callers can tell it apart from "no range found".
+            Return Nothing
         Finally
             cmd.Dispose()
             cn.Dispose()
