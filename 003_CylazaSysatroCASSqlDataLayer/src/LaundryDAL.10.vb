@@ -34,9 +34,24 @@ Partial Public Class LaundryDAL
                      strPayrollUser & "DEPTMAST.DP_CODE = DTL.UCWC_DP_CODE)            DeptAlias,         (SELECT " & strPayrollUser & "DEPTMAST.DPC_DESC            FROM " & strPayrollUser & "DEPTMAST           WHERE " & _
                      strPayrollUser & "DEPTMAST.DP_CODE = DTL.UCWC_DP_CODE)            DeptDesc,         DTL.UCWC_US_CODE EmployeeCode,         (SELECT " & strPayrollUser & "EMPLOYMAST.EMC_NAME            FROM " & strPayrollUser & "EMPLOYMAST           WHERE " & _
                      strPayrollUser & "EMPLOYMAST.EM_CODE = DTL.UCWC_US_CODE)            EmployeeName,         COUNT (DISTINCT UCWC_ITEM_CODE) NoUniformTypes,         SUM (DTL.UCWN_ITEM_RECEIVED_QTY) ReceivedUniforms,         SUM (DTL.UCWN_ITEM_RETURNED_QTY) ReturnedUniforms,         TO_CHAR (UCWD_REFDATE, 'dd/mm/yyyy') ReferenceDate,         TO_CHAR (UCWD_ENTDATE, 'dd/mm/yyyy') EntryDate,         NVL (UCWC_REMARKS, '--') Remarks    FROM LL_UNIFORM_CW_HDR HDR, LL_UNIFORM_CW_DTL DTL   WHERE HDR.UCWN_SERIAL = DTL.UCWN_SERIAL and HDR.MH_CODE=? " & _
-                     "GROUP BY HDR.UCWN_SERIAL,         UCWD_REFDATE,         UCWD_ENTDATE,         HDR.UCWC_REMARKS,         DTL.UCWC_DP_CODE,         DTL.UCWC_US_CODE) group by  DocNo"
+                     " AND NVL(UCWC_CANCEL,'N') <> 'Y' "
             ' Falls back to an empty string when the session holds no hospital code.
             objOleDbCommand.Parameters.AddWithValue("?", If(HttpContext.Current.Session("HoCode"), ""))
+            If Not (RefDT = Nothing) And Not (EntryDT = Nothing) Then
+                strSQL += " and (UCWD_ENTDATE >= to_date(?,'dd/MM/yyyy hh24:mi:ss') and "
+                objOleDbCommand.Parameters.AddWithValue("?", RefDT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00")
+                strSQL += " UCWD_ENTDATE <= to_date(?,'dd/MM/yyyy hh24:mi:ss'))  "
+                objOleDbCommand.Parameters.AddWithValue("?", EntryDT.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59")
+            End If
+            If Not (Remarks = "") Then
+                strSQL += " AND Upper(HDR.UCWC_REMARKS) like '%' || ? || '%' "
+                objOleDbCommand.Parameters.AddWithValue("?", Remarks.ToUpper())
+            End If
+            If docno > 0 Then
+                strSQL += " AND HDR.UCWN_SERIAL = ? "
+                objOleDbCommand.Parameters.AddWithValue("?", docno)
+            End If
+            strSQL += "GROUP BY HDR.UCWN_SERIAL,         UCWD_REFDATE,         UCWD_ENTDATE,         HDR.UCWC_REMARKS,         DTL.UCWC_DP_CODE,         DTL.UCWC_US_CODE) group by  DocNo"
 
 
             objOleDbCommand.CommandText = strSQL
