@@ -145,9 +145,9 @@ Partial Public Class LaundryDAL
             sqlstr &= "  GROUP BY URC_DP_CODE, "
             sqlstr &= " " & payuser & "DEPTMAST.DPC_DESC "
             ' The 'R' branch counts uniform request detail rows and the 'I' branch counts issue
-            ' history rows. RETURN_DPNAME therefore carries request counts. UNION cannot merge
-            ' rows across branches because TYP differs.
-            sqlstr &= "  UNION "
+            ' history rows. RETURN_DPNAME therefore carries request counts. UNION ALL keeps two
+            ' departments of one branch that share a description and a count.
+            sqlstr &= "  UNION ALL "
             sqlstr &= "  SELECT COUNT (LL_UNIFORM_ISSUE_HISTORY.UIHC_DP_CODE) DPCODECOUNT, "
             sqlstr &= "     " & payuser & "DEPTMAST.DPC_DESC DPNAME, "
             sqlstr &= "    'I' TYP "
@@ -350,6 +350,8 @@ TryAgain:
                             ocm.Parameters.AddWithValue("?", If(soi.IronStatus, ""))
                             ocm.Parameters.AddWithValue("?", If(_WRdto.WashingSerial, ""))
                             ocm.Parameters.AddWithValue("?", If(soi.Item, ""))
+                        Else
+                            Continue For
                         End If
                         ocm.CommandText = Sqlstr
                         ocm.ExecuteNonQuery()
