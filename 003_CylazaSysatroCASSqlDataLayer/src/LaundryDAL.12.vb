@@ -287,7 +287,7 @@ Partial Public Class LaundryDAL
             ' HoCode is bound last because MhCode=? is the last placeholder in the text, after
             ' every optional filter.
             Cmd.Parameters.AddWithValue("?", Trim(HoCode))
-            Sqltxt = Sqltxt & "ORDER BY RequestDate DESC"
+            Sqltxt = Sqltxt & "ORDER BY TO_DATE(RequestDate, 'DD/MM/YYYY') DESC"
 
             Cmd.CommandText = Sqltxt
 
