@@ -179,7 +179,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(Patient.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(Patient.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -279,7 +279,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(Patient.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(Patient.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -372,7 +372,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -465,7 +465,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -563,7 +563,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(ipadmiss.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -808,7 +808,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(billmast.PTC_NAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(billmast.PTC_NAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -892,7 +892,7 @@ Partial Public Class InsuranceDAL
                 OleDbCmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If PatientName.Trim.Length > 0 Then
-                strQuery = strQuery + "and Initcap(Patient.PTC_PTNAME) like  '%' || ? || '%' "
+                strQuery = strQuery + "and UPPER(Patient.PTC_PTNAME) like  '%' || ? || '%' "
                 OleDbCmd.Parameters.AddWithValue("?", PatientName.ToUpper().Trim())
             End If
             If BillNo.Trim.Length > 0 Then
@@ -956,7 +956,8 @@ Partial Public Class InsuranceDAL
                 strQuery = strQuery & "INSURANCECLAIM, Insurance,Doctor, TPA, IPNO, MH_CODE, TOPUP,Customer, CUCODE "
 
             End If
-            strQuery = strQuery & " Order By OPDATE DESC"
+            ' OPDATE is day-first text here; the outer query orders by the date it reads.
+            strQuery = "SELECT * FROM (" & strQuery & ") Order By TO_DATE(OPDATE,'dd/MM/yyyy') DESC"
 
             OleDbCmd.CommandText = strQuery
             ' Using disposes the reader before the connection closes, and Load reads every row
