@@ -556,9 +556,8 @@ Public Class IntakeOutputDAL
                 End If
                 Sql += "  '" & SqlText(_IntakeOutputDto.SLNO) & "',"
                 Sql += "  '" & isln & "',"
-                ' Entry rows store INDATE with its time part, while the summary row above stores
-                ' the date alone.
-                Sql += " to_date('" + _IntakeOutputDto.INDATE.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh12:mi:ss am'),"
+                ' Entry rows store INDATE as the date alone, like the summary row above.
+                Sql += " to_date('" + _IntakeOutputDto.INDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy'),"
                 Sql += "  '" & SqlText(_IntakeOutputDto.IPNO) & "',"
                 Sql += "  '" & SqlText(_IntakeOutputDto.US_CODE) & "',"
                 ' The entry timestamp comes from the database clock. The today filter in
