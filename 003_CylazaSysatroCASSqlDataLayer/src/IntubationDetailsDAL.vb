@@ -46,7 +46,7 @@ Public Class IntubationDetailsDAL
     Public Function SaveIntubationDetails(ByVal _Dtdata As IntubationDetailsDto) As Boolean
         Dim objAppSettings As AppSettings
         Dim cn As OleDbConnection
-        Dim tran As OleDbTransaction
+        Dim tran As OleDbTransaction = Nothing
         Dim cmd As OleDbCommand
         Dim sqlstring As String = ""
         Dim str As String = ""
