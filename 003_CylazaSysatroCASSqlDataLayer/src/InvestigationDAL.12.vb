@@ -176,8 +176,8 @@ Partial Public Class InvestigationDAL
                 ' Tax is worked out on the unit rate and is not multiplied by quantity.
                 ' Example: rate 500 with sales 5% and cess 1% gives 25 + 5 = 30. Both
                 ' percentages come back as 0 when the item has no tax code.
-                taxval = ((row("Rate") * row("TXN_SALPER")) / 100)
-                taxval = taxval + ((row("Rate") * row("TXN_CESSPER")) / 100)
+                taxval = ((IIf(IsDBNull(row("Rate")), 0, row("Rate")) * row("TXN_SALPER")) / 100)
+                taxval = taxval + ((IIf(IsDBNull(row("Rate")), 0, row("Rate")) * row("TXN_CESSPER")) / 100)
                 ResRow("TaxAmount") = taxval
                 ResRow("TaxPer") = row("TXN_SALPER")
                 ResRow("CessPer") = row("TXN_CESSPER")
@@ -206,7 +206,12 @@ Partial Public Class InvestigationDAL
                 ' arriving first gets 1.
                 If Not IsDBNull(row("DPN_ORDER")) AndAlso row("DPN_ORDER") = 99 Then
                     If dtRes.Rows.Count > 0 Then
-                        Dim dr As DataRow() = dtRes.Select("ItemSlno=max(ItemSlno)")
+                        Dim dr As DataRow() = New DataRow() {}
+                        For Each slRow As DataRow In dtRes.Rows
+                            If Not IsDBNull(slRow("ItemSlno")) AndAlso (dr.Length = 0 OrElse CDbl(slRow("ItemSlno")) > CDbl(dr(0)("ItemSlno"))) Then
+                                dr = New DataRow() {slRow}
+                            End If
+                        Next
                         If dr.Length > 0 Then
                             ResRow("ItemSlno") = dr(0)("ItemSlno") + 1
                         End If
@@ -378,7 +383,7 @@ Partial Public Class InvestigationDAL
                     strQuery += " INSPROCREQMST.INS_DATE = TO_DATE( ?,'dd/mm/yyyy') and  "
                     ' The date is formatted with the invariant culture so the text always
                     ' matches the dd/MM/yyyy mask, whatever the server culture.
-                    strQuery += String.Concat(" IND_ORDERED_DATE=TO_DATE('", futuredate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "','dd/MM/yyyy') and DO_CODE=? ")
+                    strQuery += String.Concat(" TRUNC(IND_ORDERED_DATE)=TO_DATE('", futuredate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "','dd/MM/yyyy') and DO_CODE=? ")
 
                     Oledbcmd.CommandText = strQuery
                     ' The command is reused for every row. Old positional parameters must be
@@ -463,7 +468,7 @@ Partial Public Class InvestigationDAL
                     strQuery = " Select PATPROCDREQDET.pr_slno,nvl(PATPROCDREQDET.BMC_SLNO,'') BMC_SLNO,nvl(PATPROCDREQMST.PRC_PRIORITY,'L'),nvl(PATPROCDREQDET.REMARKS,''),to_char(PATPROCDREQMST.PRD_ORDERED_DATE,'dd/MM/yyyy hh:mi:ss AM') ORDER_DATE,NVL(PATPROCDREQDET.prc_docrateedited,'N') DocRateEdited From PATPROCDREQMST,PATPROCDREQDET  "
                     strQuery += "                    Where PATPROCDREQMST.PR_SLNO=PATPROCDREQDET.PR_SLNO and PATPROCDREQMST.PT_NO=? and PATPROCDREQDET.PD_CODE=?  AND  "
                     strQuery += "                    PATPROCDREQMST.PRD_DATE = TO_DATE(? ,'dd/mm/yyyy') and  "
-                    strQuery += String.Concat("                   PATPROCDREQMST.PRD_ORDERED_DATE= TO_DATE('", FrDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "','dd/MM/yyyy') and DO_CODE=? ")
+                    strQuery += String.Concat("                   TRUNC(PATPROCDREQMST.PRD_ORDERED_DATE)= TO_DATE('", FrDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "','dd/MM/yyyy') and DO_CODE=? ")
                     Oledbcmd.CommandText = strQuery
                     Oledbcmd.Parameters.Clear()
                     Oledbcmd.Parameters.AddWithValue("?", "" & row("PT_NO"))
