@@ -217,6 +217,10 @@ Partial Public Class InvestigationDAL
             If nMrSlNo = 0 Then
                 ' The new serial is the current maximum plus one, read inside the transaction. For
                 ' example, a maximum of 41 gives 42, and an empty table gives 1.
+                strSql = "LOCK TABLE " & sClinicalUser & "MRI_REQUEST IN EXCLUSIVE MODE"
+                oCmd.CommandText = strSql
+                oCmd.Parameters.Clear()
+                oCmd.ExecuteNonQuery()
                 strSql = "select nvl(max(MR_SLNO),0)+1 as MR_SLNO from " & sClinicalUser & "MRI_REQUEST"
                 oCmd.CommandText = strSql
                 oCmd.Parameters.Clear()
