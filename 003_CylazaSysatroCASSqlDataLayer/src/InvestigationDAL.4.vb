@@ -448,7 +448,7 @@ Partial Public Class InvestigationDAL
                If Not IsDBNull(r("VSN_ORDER")) AndAlso r("VSN_ORDER") = 99 Then
                    If ODt.Rows.Count > 0 Then
                        Dim oRows As DataRow()
-                       oRows = ODt.Select("ItemSlno=max(ItemSlno)")
+                       oRows = ODt.Select().OrderByDescending(Function(x) CDbl(x("ItemSlno"))).ToArray()
                        If oRows.Length > 0 Then
                            CProw("ItemSlno") = oRows(0)("ItemSlno") + 1
                        End If
@@ -638,8 +638,9 @@ Partial Public Class InvestigationDAL
                    Using dr33 As OracleDataReader = _sqlComm.ExecuteReader
                        While dr33.Read
                            ' An approval mark of 'Y' means Approved and 'R' means Rejected.
-                           ' Otherwise a CLOSE value of 'S' means Sent. Priority, the serial and
-                           ' the order date are taken from the approval row whatever the mark is.
+                           ' Otherwise a CLOSE value of 'S' means Sent and 'N' NotApproved.
+                           ' Priority, the serial and the order date are taken from the approval
+                           ' row whatever the mark is.
                            If Not dr33.IsDBNull(1) Then
                                If dr33.GetValue(1) = "Y" Then
                                    CProw("ApprovalStatus") = "Approved"
@@ -648,6 +649,8 @@ Partial Public Class InvestigationDAL
                                ElseIf Not dr33.IsDBNull(5) Then
                                    If dr33.GetValue(5) = "S" Then
                                        CProw("ApprovalStatus") = "Sent"
+                                   ElseIf dr33.GetValue(5) = "N" Then
+                                       CProw("ApprovalStatus") = "NotApproved"
                                    End If
                                Else
                                    CProw("ApprovalStatus") = "NotApproved"
@@ -682,6 +685,8 @@ Partial Public Class InvestigationDAL
                                ElseIf Not dr3.IsDBNull(5) Then
                                    If dr3.GetValue(5) = "S" Then
                                        CProw("ApprovalStatus") = "Sent"
+                                   ElseIf dr3.GetValue(5) = "N" Then
+                                       CProw("ApprovalStatus") = "NotApproved"
                                    End If
                                Else
                                    CProw("ApprovalStatus") = "NotApproved"
