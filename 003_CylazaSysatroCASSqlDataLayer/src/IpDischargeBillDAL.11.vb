@@ -113,13 +113,18 @@ Partial Public Class IpDischargeBillDAL
                 ' The pastry update uses its own connection and is not enlisted in OledbTran, so a
                 ' later rollback does not restore DMC_SLNO on PSBILLHDR.
                 Dim cmdsqlPastry As New OleDbCommand
-                cnPastry.ConnectionString = appS.GetConnectionStringPastry()
-                cnPastry.Open()
-                cmdsqlPastry.Connection = cnPastry
-                strSql = " UPDATE PSBILLHDR SET DMC_SLNO = '' WHERE ip_no = '" & Replace(ipno, "'", "''") & "' and dmc_slno = '" & Replace(dmc_slno, "'", "''") & "'  "
-                cmdsqlPastry.CommandText = strSql
-                cmdsqlPastry.ExecuteNonQuery()
-                cnPastry.Close()
+                Try
+                    cnPastry.ConnectionString = appS.GetConnectionStringPastry()
+                    cnPastry.Open()
+                    cmdsqlPastry.Connection = cnPastry
+                    strSql = " UPDATE PSBILLHDR SET DMC_SLNO = '' WHERE ip_no = '" & Replace(ipno, "'", "''") & "' and dmc_slno = '" & Replace(dmc_slno, "'", "''") & "'  "
+                    cmdsqlPastry.CommandText = strSql
+                    cmdsqlPastry.ExecuteNonQuery()
+                    cnPastry.Close()
+                Finally
+                    cmdsqlPastry.Dispose()
+                    cnPastry.Dispose()
+                End Try
             End If
             'End Pastry
             strSql = " update PATSURGERY set  dmc_slno = ''  where ip_no = '" & Replace(ipno, "'", "''") & "' and dmc_slno = '" & Replace(dmc_slno, "'", "''") & "'  "
@@ -186,12 +191,12 @@ Partial Public Class IpDischargeBillDAL
             ' stay readable for reports and the audit trail.
             strSql = " update DISBILLMAST "
             strSql = strSql & "set DMC_CANCEL='C'  "
-            strSql = strSql & "where dmc_slno='" & Replace(dmc_slno, "'", "''") & " ' "
+            strSql = strSql & "where dmc_slno='" & Replace(dmc_slno, "'", "''") & "' "
             cmdTemp.CommandText = strSql
             strResult = cmdTemp.ExecuteNonQuery
             strSql = " update DISBILLDETL "
             strSql = strSql & "set DSC_CANCEL='C' "
-            strSql = strSql & "where DMC_SLNO='" & Replace(dmc_slno, "'", "''") & " ' "
+            strSql = strSql & "where DMC_SLNO='" & Replace(dmc_slno, "'", "''") & "' "
             cmdTemp.CommandText = strSql
             strResult = cmdTemp.ExecuteNonQuery
 
