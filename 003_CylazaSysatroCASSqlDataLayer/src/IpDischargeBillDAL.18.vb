@@ -30,7 +30,7 @@ Partial Public Class IpDischargeBillDAL
             ocmd.Transaction = sqlTrans
             tquery = "Select Dmc_Cacr,Nvl(Dmn_Finalcredit,0) Credit,Nvl(Dmn_Finalptpayable,0) Ptpay,Nvl(Dmn_Netamt,0) Net,Customer.Cuc_Name "
             tquery = tquery + " From Disbillmast,Customer "
-            tquery = tquery + " Where Disbillmast.Cu_Code = Customer.Cu_Code(+) And Dmc_Slno = '" + objdisbill.DMC_SLNO + "'"
+            tquery = tquery + " Where Disbillmast.Cu_Code = Customer.Cu_Code(+) And Dmc_Slno = '" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "'"
             ocmd.CommandText = tquery
             Using dr As OleDbDataReader = ocmd.ExecuteReader
                 chkdt.Load(dr)
@@ -58,7 +58,7 @@ Partial Public Class IpDischargeBillDAL
             tquery = "UPDATE ""DISBILLMAST"" Set "
             tquery = tquery + "DMC_CACR = '" + objdisbill.DMC_CACR + "',  "
             tquery = tquery + "CU_CODE  = " & IIf(objdisbill.CU_CODE = "", "NULL", "'" + objdisbill.CU_CODE + "'") & " ,  "
-            tquery = tquery + "DMC_DESC ='" + objdisbill.DMC_DESC.Replace("'", "''") + " ',  "
+            tquery = tquery + "DMC_DESC ='" + objdisbill.DMC_DESC.Replace("'", "''") + "',  "
             tquery = tquery + "DMN_TMPADV ='" + CStr(objdisbill.DMN_TMPADV) + "',  "
             tquery = tquery + "DMN_ROOM = '" + CStr(objdisbill.DMN_ROOM) + "',  "
             tquery = tquery + "DMN_SERVICE  = '" + CStr(objdisbill.DMN_SERVICE) + "',  "
@@ -136,17 +136,17 @@ Partial Public Class IpDischargeBillDAL
             tquery = tquery + "Dmc_Edituscode = '" & HttpContext.Current.Session("UserCode") & "' "
             'End Added
 
-            tquery = tquery + "Where DMC_SLNO = '" + objdisbill.DMC_SLNO + "'"
+            tquery = tquery + "Where DMC_SLNO = '" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
             'End Update
             'Change history
 
-            tquery = " UPDATE ipadmiss SET IPC_INSPPROVALCODE = '" & objdisbill.IPC_INSPPROVALCODE & "', "
-            tquery = tquery + "ipc_eccode_end  = '" & objdisbill.EC_CODE & "',Ipc_Disbillprocess_Uscode = NULL,"
+            tquery = " UPDATE ipadmiss SET IPC_INSPPROVALCODE = '" & Replace(CStr(objdisbill.IPC_INSPPROVALCODE), "'", "''") & "', "
+            tquery = tquery + "ipc_eccode_end  = '" & Replace(CStr(objdisbill.EC_CODE), "'", "''") & "',Ipc_Disbillprocess_Uscode = NULL,"
             tquery = tquery + "Ipc_Disbillpros_Usrterminal = NULL,Ipc_Disbillpros_Osuser = NULL, "
             tquery = tquery + "Ipc_Orasid = NULL,Ipc_Oraserial = NULL,"
-            tquery = tquery + "Ipd_Processeddate = NULL,IPC_CURSTATUS='DBC' WHERE ip_no = '" & objdisbill.IP_NO & "'"
+            tquery = tquery + "Ipd_Processeddate = NULL,IPC_CURSTATUS='DBC' WHERE ip_no = '" & Replace(CStr(objdisbill.IP_NO), "'", "''") & "'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
 
@@ -158,6 +158,8 @@ Partial Public Class IpDischargeBillDAL
                     tquery = "SELECT CUC_NAME FROM CUSTOMER  WHERE CU_CODE =  '" + CStr(objdisbill.CU_CODE) + "'  "
                     ocmd.CommandText = tquery
                     olddoctor = CStr(ocmd.ExecuteScalar())
+                Else
+                    olddoctor = ""
                 End If
                 newtotamtdiffusercode = "CREDIT " + olddoctor + " " + oldtotamt
             ElseIf objdisbill.DMC_CACR = "C" Then
@@ -172,10 +174,10 @@ Partial Public Class IpDischargeBillDAL
 
             End If
 
-            tquery = "DELETE DISBILLDETL WHERE DMC_SLNO = '" + CStr(objdisbill.DMC_SLNO) + "'"
+            tquery = "DELETE DISBILLDETL WHERE DMC_SLNO = '" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
-            tquery = "DELETE DISRMRENTDETL WHERE DMC_SLNO = '" + CStr(objdisbill.DMC_SLNO) + "'"
+            tquery = "DELETE DISRMRENTDETL WHERE DMC_SLNO = '" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
             For Each p As DischargebilldetlDto In objdisbill.disbilldetlist
@@ -220,7 +222,7 @@ Partial Public Class IpDischargeBillDAL
                 tquery = tquery + "                           ""DSC_PKSTATUS"" "
                 tquery = tquery + ") "
 
-                tquery = tquery + "     VALUES ('" + CStr(objdisbill.DMC_SLNO) + "', "
+                tquery = tquery + "     VALUES ('" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "', "
                 tquery = tquery + "             '" + CStr(p.PC_CODE) + "', "
                 tquery = tquery + "             '" + CStr(objdisbill.DM_NO) + "', "
                 tquery = tquery + "             '" + CStr(p.DSN_DSPER) + "', "
@@ -267,7 +269,7 @@ Partial Public Class IpDischargeBillDAL
                 j += 1
                 With q
                     'Updating Disroomdetl
-                    tquery = "Update Disroomdetl Set DRN_RENT = '" & Trim(.rent) & "',DRN_DAYS = '" & .drndays & "' Where Dmc_Slno = '" + CStr(objdisbill.DMC_SLNO) + "' And Drn_Slno = '" + CStr(q.drslno) + "'"
+                    tquery = "Update Disroomdetl Set DRN_RENT = '" & Trim(.rent) & "',DRN_DAYS = '" & .drndays & "' Where Dmc_Slno = '" + Replace(CStr(objdisbill.DMC_SLNO), "'", "''") + "' And Drn_Slno = '" + CStr(q.drslno) + "'"
                     ocmd.CommandText = tquery
                     ocmd.ExecuteNonQuery()
                     'End Updating Disroomdetl
@@ -314,11 +316,11 @@ Partial Public Class IpDischargeBillDAL
                     tquery = tquery + "  Rdn_Taxsplit1cr,"
                     tquery = tquery + "  Rdn_Taxsplit2cr)"
                     tquery = tquery + " VALUES ('" & .rentsharetype & "','" & Trim(.rpcscheme) & "', "
-                    tquery = tquery + "    '" & Trim(.rmcoccupby) & "', '" & Trim(.rmslno) & "','" & Trim(.ipno) & "','" & CStr(objdisbill.DMC_SLNO) & "','" & .mhcode & "','" & .dccode & "', '"
-                    tquery = tquery + .rtcode & "','" & .pccode & "','" & .bdcode & "','" & .copayamt & "', '"
+                    tquery = tquery + "    '" & Replace(Trim(.rmcoccupby), "'", "''") & "', '" & Replace(Trim(.rmslno), "'", "''") & "','" & Replace(Trim(.ipno), "'", "''") & "','" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "','" & Replace(CStr(.mhcode), "'", "''") & "','" & Replace(CStr(.dccode), "'", "''") & "', '"
+                    tquery = tquery + Replace(CStr(.rtcode), "'", "''") & "','" & Replace(CStr(.pccode), "'", "''") & "','" & Replace(CStr(.bdcode), "'", "''") & "','" & .copayamt & "', '"
                     tquery = tquery + .hospitalamt & "','" & .rdnrefnetamt & "','" & .disamt & "','" & .rdnamount & "','" & .docshperc & "', '"
                     tquery = tquery + .discountperc & "','" & .days & "','" & .coperc & "','" & Replace(.remarks, "'", "''") & "', '"
-                    tquery = tquery + .modifier & "','" & .actvityid & "','" & .cptcode & "','" & .Taxcode & "','" & .Taxper & "', "
+                    tquery = tquery + Replace(CStr(.modifier), "'", "''") & "','" & Replace(CStr(.actvityid), "'", "''") & "','" & Replace(CStr(.cptcode), "'", "''") & "','" & Replace(CStr(.Taxcode), "'", "''") & "','" & .Taxper & "', "
                     tquery = tquery + "'" & .Tottax & "','" & .Tottaxch & "','" & .Tottaxcr & "','" & .Taxsplitper & "','" & .Taxsplit1 & "', "
                     tquery = tquery + "'" & .Taxsplit2 & "','" & .Taxsplit1ch & "','" & .Taxsplit2ch & "','" & .Taxsplit1cr & "', "
                     tquery = tquery + "'" & .Taxsplit2cr & "')"
@@ -327,14 +329,14 @@ Partial Public Class IpDischargeBillDAL
                 End With
             Next
             'Added on 25Mar2011 Begin
-            tquery = "Delete From Opbilladv Where Opc_Slno = '" & objdisbill.DMC_SLNO & "' "
+            tquery = "Delete From Opbilladv Where Opc_Slno = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' "
             tquery = tquery + "And Oac_Module = 'IPC' "
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
             For Each p As DisbillAdvanceDto In objdisbill.disbillAdvance
                 With p
                     tquery = "Insert Into Opbilladv(Opc_Slno,Ar_Slno,Oac_Amount,Oac_Cancel,Oac_Mhcode,Oac_Module)"
-                    tquery = tquery + " Values('" & objdisbill.DMC_SLNO & "', '" & .AR_SLNO & "', '" & .OAC_AMOUNT & "', "
+                    tquery = tquery + " Values('" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "', '" & .AR_SLNO & "', '" & .OAC_AMOUNT & "', "
                     tquery = tquery + .OAC_CANCEL & ",'" & .OAC_MHCODE & "','IPC' ) "
                     ocmd.CommandText = tquery
                     ocmd.ExecuteNonQuery()
@@ -343,26 +345,26 @@ Partial Public Class IpDischargeBillDAL
 
             '-------2OCT2013---Added For UnLink---
             For Each SrSlno As String In objdisbill.SR_SLNOlist
-                tquery = " UPDATE PATSURGERY SET DMC_SLNO = '" & objdisbill.DMC_SLNO & "' WHERE SR_SLNO = '" & SrSlno & "'"
+                tquery = " UPDATE PATSURGERY SET DMC_SLNO = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' WHERE SR_SLNO = '" & SrSlno & "'"
                 ocmd.CommandText = tquery
                 ocmd.ExecuteNonQuery()
             Next
             '------------
 
             '----------------16APR2014---
-            tquery = " UPDATE PBILLMAST SET DMC_SLNO = '" & objdisbill.DMC_SLNO & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(BMC_CANCEL,'N')='N' AND BMC_CACR = 'I'"
+            tquery = " UPDATE PBILLMAST SET DMC_SLNO = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(BMC_CANCEL,'N')='N' AND BMC_CACR = 'I'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
 
-            tquery = " UPDATE BILLMAST SET DMC_SLNO = '" & objdisbill.DMC_SLNO & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(BMC_CANCEL,'N')='N' AND BMC_CACR = 'I'"
+            tquery = " UPDATE BILLMAST SET DMC_SLNO = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(BMC_CANCEL,'N')='N' AND BMC_CACR = 'I'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
 
-            tquery = " UPDATE PATVISIT SET DMC_SLNO = '" & objdisbill.DMC_SLNO & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(VSC_CANCEL,'N')='N'"
+            tquery = " UPDATE PATVISIT SET DMC_SLNO = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(VSC_CANCEL,'N')='N'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
 
-            tquery = " UPDATE PATSERVICE SET DMC_SLNO = '" & objdisbill.DMC_SLNO & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(SVC_CANCEL,'N')='N'"
+            tquery = " UPDATE PATSERVICE SET DMC_SLNO = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' WHERE ip_no = '" & objdisbill.IP_NO & "' and nvl(SVC_CANCEL,'N')='N'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
             '------------
@@ -390,19 +392,19 @@ Partial Public Class IpDischargeBillDAL
             tquery = tquery + " '" & objdisbill.DM_NO & "', "
             tquery = tquery + " SYSDATE , "
             tquery = tquery + " 'DISCHARGE BILLING', "
-            tquery = tquery + " '" & oldtotamtdiffusercode & "', "
+            tquery = tquery + " '" & Replace(oldtotamtdiffusercode, "'", "''") & "', "
             tquery = tquery + " 'M', "
-            tquery = tquery + "'" & newtotamtdiffusercode & "', "
+            tquery = tquery + "'" & Replace(newtotamtdiffusercode, "'", "''") & "', "
             tquery = tquery + " '" & objdisbill.PT_NO & "', "
             '---Reversed on 07Sep2015
             'Added on 08Sep2015
             tquery = tquery + " '" & HttpContext.Current.Session("UserCode") & "' , "
             'end added
             tquery = tquery + " '" & reason.Replace("'", "''") & "', "
-            tquery = tquery + " '" & daCode & "' ) "
+            tquery = tquery + " '" & Replace(daCode, "'", "''") & "' ) "
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
-            tquery = "Delete From Transblckiplog Where Trc_Pkslno = '" & objdisbill.DMC_SLNO & "' And Trc_Screen = 'DBED'"
+            tquery = "Delete From Transblckiplog Where Trc_Pkslno = '" & Replace(CStr(objdisbill.DMC_SLNO), "'", "''") & "' And Trc_Screen = 'DBED'"
             ocmd.CommandText = tquery
             ocmd.ExecuteNonQuery()
             '-----------
