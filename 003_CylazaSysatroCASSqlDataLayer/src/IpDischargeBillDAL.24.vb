@@ -70,7 +70,7 @@ Partial Public Class IpDischargeBillDAL
                 "Union All " & _
                 "Select Billdetl.Bmd_Date Billdate,Billdetl.Bmc_Slno Billslno,Billdetl.Bmc_Cnt Billcnt, Billdetl.Bm_No Billno,Initcap(Prodescription.Pdc_Desc) Item,Refundbilldetl.Pd_Code Itemcode, " & _
                 "Nvl(Refundbilldetl.Rfn_Qty,0) * -1 Qty,Nvl(Refundbilldetl.Rfn_Qty,0) * Nvl(Refundbilldetl.Pdn_Rate,0) * -1 Gross, Nvl(Refundbilldetl.Pdn_Rate,0) Rate,Nvl(Refundbilldetl.Rfn_Disamt,0) * -1 Discount, " & _
-                "(Nvl(Refundbilldetl.Rfn_Qty,0) * Nvl(Refundbilldetl.Pdn_Rate,0)) - Nvl(Refundbilldetl.Rfn_Disamt,0) * -1 Net,Billdetl.Pk_Code  ,Initcap(Progroup.PGC_DESC) Progroup,Initcap(Procategory.PCC_DESC) Category   " & _
+                "((Nvl(Refundbilldetl.Rfn_Qty,0) * Nvl(Refundbilldetl.Pdn_Rate,0)) - Nvl(Refundbilldetl.Rfn_Disamt,0)) * -1 Net,Billdetl.Pk_Code  ,Initcap(Progroup.PGC_DESC) Progroup,Initcap(Procategory.PCC_DESC) Category   " & _
                 "From Billmast,Billdetl,Refundbilldetl,Prodescription ,Progroup ,Procategory  " & _
                 "Where Billmast.Bmc_Slno =Billdetl.Bmc_Slno And Billdetl.Bmc_Slno = Refundbilldetl.Bmc_Slno " & _
                 "And Billdetl.Pd_Code = Refundbilldetl.Pd_Code And Billdetl.Bmc_Cnt = Refundbilldetl.Bmc_Cnt " & _
