@@ -67,6 +67,9 @@ Public Class IpLocationShiftDAL
 
             ' The next number is the highest plus one, e.g. 7 becomes 8. On an empty table max is
             ' null, so nvl starts at 1.
+            ' The table lock is held until commit or rollback, so concurrent saves take numbers in turn.
+            objOleDbCmd.CommandText = "LOCK TABLE IPSHIFTLOCATION IN EXCLUSIVE MODE"
+            objOleDbCmd.ExecuteNonQuery()
             SqlQuery = "SELECT nvl(max(SLN_SLNO)+1,'1') FROM IPSHIFTLOCATION"
             objOleDbCmd.CommandText = SqlQuery
             ' The new number is written back into the DTO so the caller can read it. It stays
