@@ -65,7 +65,7 @@ Partial Public Class LabPortalDAL
             cmdText += "  SCANRESULT, "
             cmdText += "  BILLDETL "
             cmdText += "WHERE BILLMAST.RH_CODE = ?"
-            cmdText += "  AND BILLMAST.BMD_DATE between to_date('" & Fromdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and to_date('" & Todate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            cmdText += "  AND TRUNC (BILLMAST.BMD_DATE) between to_date('" & Fromdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and to_date('" & Todate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
             cmdText += "AND BILLMAST.BMC_SLNO         =SCANRESULT.BMC_SLNO "
             cmdText += "AND BILLMAST.BMC_SLNO         = BILLDETL.BMC_SLNO "
             cmdText += "AND SCANRESULT.PD_CODE  = PRODESCRIPTION. PD_CODE "
