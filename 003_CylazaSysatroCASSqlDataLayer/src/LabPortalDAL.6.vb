@@ -50,7 +50,7 @@ Partial Public Class LabPortalDAL
             ' centre is counted.
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         ' Formatting with the invariant culture always writes '/' as the
                         ' separator, which the Oracle mask 'dd/MM/yyyy' needs. A
                         ' culture-specific separator would make TO_DATE fail. For 5 March 2024
@@ -110,7 +110,7 @@ Partial Public Class LabPortalDAL
             sql &= "AND SCANRESULT.PD_CODE       =BILLDETL.PD_CODE "
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         sql &= "       AND  (BILLMAST.BMD_DATE BETWEEN TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                         sql &= "                                AND TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')) "
                     Else
@@ -191,7 +191,7 @@ Partial Public Class LabPortalDAL
 
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         ' The date literals are concatenated into the text instead of bound,
                         ' so they take no '?' position. Turning them into parameters would
                         ' need AddWithValue calls placed in text order.
@@ -230,7 +230,7 @@ Partial Public Class LabPortalDAL
 
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         sql &= "       AND  (BILLMAST.BMD_DATE BETWEEN TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                         sql &= "                                AND TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')) "
                     Else
@@ -287,7 +287,7 @@ Partial Public Class LabPortalDAL
 
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         sql &= "       AND  (BILLMAST.BMD_DATE BETWEEN TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                         sql &= "                                AND TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')) "
                     Else
@@ -335,7 +335,7 @@ Partial Public Class LabPortalDAL
 
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         sql &= "       AND  (BILLMAST.BMD_DATE BETWEEN TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                         sql &= "                                AND TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')) "
                     Else
