@@ -180,7 +180,7 @@ Partial Public Class LabResultDAL
                     If TemplateType = "F" Then
                         sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Footer Note ',sysdate,'Procedure Footer Note Updated'  , sysdate , null,?,?,?,'Procedure Footer Note','Procedure Footer Note Updated','M') "
                     Else
-                        sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Interpretation ',sysdate,'Procedure Footer Note Updated'  , sysdate , null,?,?,?,'Procedure Footer Note','Procedure Footer Note Updated','M') "
+                        sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Interpretation ',sysdate,'Procedure Interpretation Updated'  , sysdate , null,?,?,?,'Procedure Interpreted','Procedure Interpretation Updated','M') "
                     End If
 
                     objcmd.CommandText = sSQL
@@ -198,9 +198,16 @@ Partial Public Class LabResultDAL
                     objcmd.Parameters.AddWithValue("?", Trim(MHCODE))
                     objcmd.ExecuteNonQuery()
 
+                    sSQL = "update prodescription_multi set pdc_interpretation='N' where PD_CODE=? and MH_CODE=?"
+                    objcmd.CommandText = sSQL
+                    objcmd.Parameters.Clear()
+                    objcmd.Parameters.AddWithValue("?", Trim(PDCODE))
+                    objcmd.Parameters.AddWithValue("?", Trim(MHCODE))
+                    objcmd.ExecuteNonQuery()
+
                     Dim clientip As String = objAppSettings.GetClientIPAddress()
                     If TemplateType = "F" Then
-                        sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Interpretation ',sysdate,'Procedure Interpretation Deleted'  , sysdate , null,?,?,?,'Procedure Footer Note','Procedure Footer Note Deleted','D') "
+                        sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Footer Note ',sysdate,'Procedure Footer Note Deleted'  , sysdate , null,?,?,?,'Procedure Footer Note','Procedure Footer Note Deleted','D') "
                     Else
                         sSQL = " INSERT INTO APPLOG ( APC_MODULE , APC_DOCNO,APC_TYPE,APD_DATE,APC_AFTER,APD_DOCDATE,PT_NO,APC_MHCODE,US_CODE,APC_MACHINE,APC_BEFORE,APC_MODULEFROM,APC_ACTION) VALUES ( 'LR',? ,'Procedure Interpretation ',sysdate,'Procedure Interpretation Deleted'  , sysdate , null,?,?,?,'Procedure Interpreted','Procedure Interpretation Deleted','D') "
                     End If
