@@ -299,8 +299,8 @@ Partial Public Class LabResultDAL
             ' {"PatientName" : "Ann", "Hospital" : "City"}.
             Dim sJsonData As String = ""
             sJsonData = "{"
-            sJsonData &= """PatientName"" : """ & sPatientName & ""","
-            sJsonData &= """Hospital"" : """ & sHospitalShortName & """"
+            sJsonData &= """PatientName"" : """ & AppointmentDAL.JsonEscape(sPatientName) & ""","
+            sJsonData &= """Hospital"" : """ & AppointmentDAL.JsonEscape(sHospitalShortName) & """"
             sJsonData &= "}"
             ' The row is stored with SMSFLAG 'N', module code 'LRVER' and the database's
             ' SYSDATE, not the web server clock.
