@@ -71,6 +71,7 @@ Partial Public Class LabResultDAL
             ' would be compared as one string.
             strsql = strsql + "and A.PT_NO IN(?)"
             oCommand.Parameters.AddWithValue("PT_NO", If(PatientId, ""))
+            strsql = strsql + " and E.HO_CODE(+) = A.PTC_MHCODE "
             ' Without IPNO, every admission of the patient comes back as a separate row. The IP_NO
             ' marker follows the PT_NO marker, so its parameter is added second.
             If IPNO <> "" Then
@@ -123,6 +124,7 @@ Partial Public Class LabResultDAL
             strsql = strsql + " AND A.IN_CODE = V.IN_CODE(+) "
             strsql = strsql + "   and A.PT_NO IN(?)"
             oCommand.Parameters.AddWithValue("PT_NO", If(PatientId, ""))
+            strsql = strsql + " and E.HO_CODE(+) = A.PTC_MHCODE "
          End If
          oCommand.CommandText = strsql
          Using oDataReader As OleDb.OleDbDataReader = oCommand.ExecuteReader()
@@ -243,8 +245,10 @@ Partial Public Class LabResultDAL
          oTran = oConnection.BeginTransaction
          oCommand.Transaction = oTran
 
-         ' This is read inside the same transaction. An empty table gives 0+1 = 1; otherwise the
-         ' result is the highest PFID plus one.
+         ' The table is locked until commit or rollback so the next PFID is read inside the same
+         ' transaction. An empty table gives 0+1 = 1; otherwise the result is the highest PFID plus one.
+         oCommand.CommandText = " LOCK TABLE PATIENTFILES IN EXCLUSIVE MODE "
+         oCommand.ExecuteNonQuery()
          strsql = " select nvl(max(PFID),0)+1 MaxSlNo from PATIENTFILES "
          oCommand.CommandText = strsql
          LbAttachemntsDTO.PFID = oCommand.ExecuteScalar
