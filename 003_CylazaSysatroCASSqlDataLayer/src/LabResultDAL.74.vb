@@ -386,6 +386,10 @@ Partial Public Class LabResultDAL
             appsetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
 
+        Finally
+
+            tmpOleDbConnection.Dispose()
+            tmpOleDbCommand.Dispose()
         End Try
 
     End Function
@@ -578,6 +582,10 @@ Partial Public Class LabResultDAL
             appsetting.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
 
+        Finally
+
+            tmpOleDbConnection.Dispose()
+            tmpOleDbCommand.Dispose()
         End Try
 
     End Function
