@@ -171,6 +171,7 @@ Autoincrement:
             AtTransact.Rollback()
             If ex.Message.Contains("Pr_Addendumentry") Then
                 bRetry = True
+                AddendumDto.Aec_No = 0
                 GoTo Autoincrement
             End If
             Return False
