@@ -42,7 +42,7 @@ Partial Public Class LabResultDAL
 
             ' This outer select is closed by the ") Where Slno = 1" that is appended after the
             ' ORDER BY, so the inner query must stay a complete statement.
-            If LabResultDisplay = "S" Then
+            If LabResultDisplay = "S" AndAlso OSNSlno = 0 Then
                 SelectQry += "Select * From ( "
             End If
 
@@ -116,8 +116,8 @@ Partial Public Class LabResultDAL
             SelectQry += "         progroup, "
             SelectQry += "         billdetl,billmast,testgroup "
             ' drlabresult holds the doctor's chosen tests. It is joined only for modes "Y" and
-            ' "S", and its join conditions are added further down under the same test.
-            If LabResultDisplay = "Y" Or LabResultDisplay = "S" Then
+            ' "S" without a visit summary serial, and its join conditions are added further down.
+            If (LabResultDisplay = "Y" Or LabResultDisplay = "S") AndAlso OSNSlno = 0 Then
                 SelectQry += ", drlabresult         "
             End If
 
