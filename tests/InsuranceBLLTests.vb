@@ -46,6 +46,29 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub ResubmissionClaimsOfOneCustomerAreListedNewestFirst()
+        PutResubmissionClaims()
+
+        Dim claims As DataTable = New InsuranceBLL().GetCust_PendingClaimsReSubmission("01", OP:=True, searchMode:="BC")
+
+        Assert.Equal({"OP2", "OP1"}, claims.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SERIAL"))).ToArray())
+    End Sub
+
+    ''' <summary>Two fully checked OP credit bills of one patient, one in January and one in February.</summary>
+    Private Sub PutResubmissionClaims()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "patient", "visitkey", "hospital", "recpcollectiondetl", "ins_checkedbill", "ins_claimstatus", "customer")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_date) VALUES ('V1', 'P1', $1)", New Date(2026, 1, 10))
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, op_vistno, cu_code, opc_cacr, opn_netamt, opn_credit, mh_code) VALUES " &
+                    "('OP1', 'OP/1', $1, 'P1', 'V1', 'CU1', 'R', 1000, 1000, '01'), ('OP2', 'OP/2', $2, 'P1', 'V1', 'CU1', 'R', 500, 500, '01')", New Date(2026, 1, 10), New Date(2026, 2, 5))
+        TestDb.Exec("INSERT INTO ins_claimstatus (ins_slno, ins_mainslno, inn_number, inc_topbill) VALUES ('C1', 'OP1', 1, 'N'), ('C2', 'OP2', 1, 'N')")
+        TestDb.Exec("INSERT INTO ins_checkedbill (inc_slno, modules, moduleslno, billno, ins_check, inc_topupclaim, inn_verifycount) VALUES " &
+                    "('K1', 'OPC', 'OP1', 'OP/1', 'F', 'N', 1), ('K2', 'OPC', 'OP2', 'OP/2', 'F', 'N', 1)")
+    End Sub
+
+    <Fact>
     Public Sub PendingClaimsNetEveryRefundListNewestFirstAndJoinTheirCustomer()
         TestDb.StartPage()
         TestDb.Empty("opbillmast", "opbillrefundmast", "patient", "visitkey", "hospital", "patinsurance", "recpcollectiondetl", "ins_checkedbill", "customer")
