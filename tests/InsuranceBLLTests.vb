@@ -54,6 +54,15 @@ Public Class InsuranceBLLTests
         Assert.Equal({"OP2", "OP1"}, claims.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SERIAL"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ResubmissionClaimsAreFoundByPartOfThePatientName()
+        PutResubmissionClaims()
+
+        Dim claims As DataTable = New InsuranceBLL().GetCust_PendingClaimsReSubmission("01", OP:=True, searchMode:="BC", PatientName:="mathew")
+
+        Assert.Equal(2, claims.Rows.Count)
+    End Sub
+
     ''' <summary>Two fully checked OP credit bills of one patient, one in January and one in February.</summary>
     Private Sub PutResubmissionClaims()
         TestDb.StartPage()
