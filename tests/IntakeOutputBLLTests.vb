@@ -44,6 +44,19 @@ Public Class IntakeOutputBLLTests
     End Sub
 
     <Fact>
+    Public Sub ChartSavedWithATimeOfDayIsReadBackForItsDay()
+        TestDb.StartPage()
+        TestDb.Empty("inoutsum", "intakeouttake")
+        Dim chart = Entry(Day.AddHours(10), 200, 0, 150)
+        chart.INDATE = Day.AddHours(10)
+
+        Dim saved As IntakeOutputDto = New IntakeOutputBLL().SaveNewInoutEntry(chart)
+
+        Dim lines As DataTable = New IntakeOutputBLL().GetInoutEntryDetails(New IntakeOutputDto With {.IPNO = "IP1", .SLNO = saved.SLNO, .INDATE = Day})
+        Assert.Equal("WATER", lines.Rows.Cast(Of DataRow).Single()("ITEM_OR"))
+    End Sub
+
+    <Fact>
     Public Sub EntryTimedAfterTheChartDayIsRefused()
         TestDb.StartPage()
         TestDb.Empty("inoutsum", "intakeouttake")
