@@ -52,6 +52,28 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub DoctorsFavouritesAreListedWhenProceduresLoadByDepartment()
+        PutOrderableProcedures()
+        TestDb.Exec("INSERT INTO drprocedure (do_code, pd_code, dpc_consulttype, dr_rank) VALUES ('DR1', 'CBC', 'O', 1)")
+
+        Dim items As DataTable = New InvestigationBLL().GetItems(InvestigationDto.InvestigationType.Laboratory, "DR1", DeptWisePrcd:=True)
+
+        Assert.Equal({"CBC"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).ToArray())
+    End Sub
+
+    ''' <summary>A lab test and an X-ray of this hospital, both orderable from the billing screen.</summary>
+    Private Sub PutOrderableProcedures()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory", "billcounter", "tax", "drprocedure", "deptprocedure", "pharmacysettings", "testgroup", "commonproceduremast")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB1', 'MAIN LAB')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, ou_code, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES " &
+                    "('CBC', 'COMPLETE BLOOD COUNT', 'PG1', 'LAB1', 'LAB', 'Y', 'Y'), ('XR', 'X-RAY CHEST', 'PG1', 'LAB1', 'RADIOLOGY', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('CBC', '01', 350), ('XR', '01', 600)")
+    End Sub
+
+    <Fact>
     Public Sub FavouritesOfTheDoctorAndOfHisDepartmentAreSavedAndListed()
         TestDb.StartPage()
         TestDb.Empty("prodescription", "prodescription_multi", "doctor", "speciality", "drprocedure", "deptprocedure")
