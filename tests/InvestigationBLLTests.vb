@@ -61,6 +61,15 @@ Public Class InvestigationBLLTests
         Assert.Equal({"CBC"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AllTypesWithoutADoctorListEveryOrderableProcedure()
+        PutOrderableProcedures()
+
+        Dim items As DataTable = New InvestigationBLL().GetItems(InvestigationDto.InvestigationType.All)
+
+        Assert.Equal({"CBC", "XR"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
     ''' <summary>A lab test and an X-ray of this hospital, both orderable from the billing screen.</summary>
     Private Sub PutOrderableProcedures()
         TestDb.StartPage()
