@@ -83,6 +83,25 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub OrderWithAPendingApprovalShowsNotApproved()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "oppatientinvgst", "futureinvgstreq", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription", "prodescription_multi",
+                     "progroup", "procategory", "doctor", "users", "salutation", "drprocedure", "tax", "patprocdreqexamdetl", "radiologyinvgstchecklist", "schemeop", "testgroup")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date) VALUES ('V1', 'VU1', 'P1', $1)", New Date(2024, 3, 1, 10, 0, 0))
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('CBC', '01')")
+        TestDb.Exec("INSERT INTO oppatientinvgst (opn_key, vsc_slno, pt_no, do_code, pd_code, procname, rate, vsn_order, opc_mhcode) VALUES (77, 'V1', 'P1', 'DR1', 'CBC', 'LAB', 350, 1, '01')")
+        TestDb.Exec("INSERT INTO insprocreqmst (inc_slno, pt_no, vsc_slno, do_code, ins_date, inc_close) VALUES ('I1', 'P1', 'VU1', 'DR1', $1, 'N')", New Date(2024, 3, 1, 10, 30, 0))
+        TestDb.Exec("INSERT INTO insprocreqdetl (inc_slno, pd_code, prn_itemslno, ins_mark) VALUES ('I1', 'CBC', 1, 'N')")
+
+        Dim row = CType(New InvestigationBLL().LoadInvestigations(77), DataTable).Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("NotApproved", row("ApprovalStatus"))
+    End Sub
+
+    <Fact>
     Public Sub FavouritesOfTheDoctorAndOfHisDepartmentAreSavedAndListed()
         TestDb.StartPage()
         TestDb.Empty("prodescription", "prodescription_multi", "doctor", "speciality", "drprocedure", "deptprocedure")
