@@ -191,14 +191,14 @@ Partial Public Class InvestigationDAL
                 End If
 
                 ' The date filter applies only when FromDate is set, since an omitted DateTime
-                ' is DateTime.MinValue. ToDate must then be set too. The range covers whole
+                ' is DateTime.MinValue. An omitted ToDate leaves no upper limit. The range covers whole
                 ' days: a FromDate on the 5th and a ToDate on the 7th cover the 5th at
                 ' 00:00:00 through the 7th at 23:59:59. InvariantCulture keeps the text in the
                 ' dd/MM/yyyy form that the TO_DATE mask expects, whatever the server culture.
                 If FromDate > DateTime.MinValue Then
                     SelectSQL += " AND Billdetl.BMD_DATE BETWEEN "
                     SelectSQL += " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                    SelectSQL += " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                    SelectSQL += " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
                 End If
 
                 If callfrom = "NS" Then
@@ -299,7 +299,7 @@ Partial Public Class InvestigationDAL
                         ' lines use BMD_DATE.
                         SelectSQL += " AND prd_date BETWEEN "
                         SelectSQL += " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                        SelectSQL += " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                        SelectSQL += " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
                     End If
                     If callfrom = "NS" Then
                         SelectSQL += " AND ipadmiss.ip_no = patprocdreqmst.ip_no "
@@ -441,7 +441,7 @@ Partial Public Class InvestigationDAL
                 If FromDate > DateTime.MinValue Then
                     SelectSQL += " AND Billdetl.BMD_DATE BETWEEN "
                     SelectSQL += " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                    SelectSQL += " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                    SelectSQL += " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
                 End If
                 If callfrom = "NS" Then
                     SelectSQL += " AND ipadmiss.ip_no = billmast.ip_no "
@@ -611,7 +611,7 @@ Partial Public Class InvestigationDAL
                     If FromDate > DateTime.MinValue Then
                         SelectSQL += " AND Billdetl.BMD_DATE BETWEEN "
                         SelectSQL += " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                        SelectSQL += " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                        SelectSQL += " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
                     End If
                     If callfrom = "NS" Then
                         SelectSQL += " AND ipadmiss.ip_no = billmast.ip_no "
