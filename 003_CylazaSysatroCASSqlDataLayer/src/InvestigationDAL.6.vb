@@ -279,8 +279,8 @@ Partial Public Class InvestigationDAL
                 sSql += "AND UPPER(patient.ptc_ptname) like '%' || ? || '%'"
                 oOleDbCommand.Parameters.AddWithValue("PatientName", PatientName.ToUpper)
             End If
-            ' A default FromDate (DateTime.MinValue) skips the date filter. When it is set, ToDate
-            ' must be set too, or the upper bound falls to DateTime.MinValue and no rows match.
+            ' A default FromDate (DateTime.MinValue) skips the date filter. When it is set, a default
+            ' ToDate (DateTime.MinValue) leaves the range with no upper limit.
             ' DateType "Billed" filters on bill date, any other value on request date.
             If FromDate > DateTime.MinValue Then
                 If DateType = "Billed" Then
@@ -289,7 +289,7 @@ Partial Public Class InvestigationDAL
                     sSql += " AND prd_date BETWEEN "
                 End If
                 sSql = sSql & " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                sSql = sSql & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                sSql = sSql & " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
             ' Status 1: checked, not viewed by the doctor; 2: checked, patient not informed; 3:
             ' SMC_SLNO set; 4: viewed and patient informed. Any other value adds no status filter.
@@ -373,7 +373,7 @@ Partial Public Class InvestigationDAL
                     sSql += " AND prd_date BETWEEN "
                 End If
                 sSql = sSql & " TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')  AND "
-                sSql = sSql & " TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
+                sSql = sSql & " TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             End If
 
             Select Case Status
