@@ -130,6 +130,30 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub OptionalArgumentsLeftOutStillFindTheTemplateTheMarkAndTheResults()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "billcounter", "commonproceduremast", "commonproceduredetl", "tax", "schemeop", "pharmacysettings",
+                     "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "clinicalparam", "testresult", "billmast")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, ou_code, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1', 'LAB1', 'LAB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('CBC', '01', 350)")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO commonproceduremast (co_code, coc_desc) VALUES ('T1', 'FEVER PANEL')")
+        TestDb.Exec("INSERT INTO commonproceduredetl (co_code, pd_code, con_qty) VALUES ('T1', 'CBC', 1)")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, visit_slno, prc_mhcode) VALUES ('R1', 'P1', 'V1', '01')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code, pac_mark) VALUES ('R1', 'CBC', 'Y')")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, egfr_pdcode) VALUES ('01', 'EGFR')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, pt_no) VALUES ('B1', 'P1')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsc_checked, tsn_result, bmd_coll) VALUES ('B1', '1', 'RFT', 'EGFR', 'P1', 'Y', 92, $1)", Date.Today)
+        Dim bll As New InvestigationBLL()
+
+        Dim items = bll.GetTemplateItems(InvestigationDto.InvestigationType.Lab, TemplateCode:="T1")
+        Assert.Equal({"CBC"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).ToArray())
+        Assert.Equal("Y", bll.CheckItemBilling("CBC", "DR1", "P1", "V1"))
+        Assert.Equal(1, bll.GeteGFRResult("P1", Date.Today.AddDays(-7)).Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub ResultViewedByTheDoctorIsNoLongerPending()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
