@@ -154,6 +154,23 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub AllTypesListsTheMappedItemsOfEveryType()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory", "billcounter", "icdproc")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, ou_code, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES " &
+                    "('CBC', 'COMPLETE BLOOD COUNT', 'PG1', 'LAB1', 'LAB', 'Y', 'Y'), ('XR', 'X-RAY CHEST', 'PG1', 'LAB1', 'RADIOLOGY', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('CBC', '01', 350), ('XR', '01', 600)")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO icdproc (ic_code, pd_code) VALUES ('J18', 'CBC'), ('J18', 'XR')")
+
+        Dim items = CType(New InvestigationBLL().GetItemsByICDMapping(New List(Of String) From {"J18"}, InvestigationDto.InvestigationType.All), DataTable)
+
+        Assert.Equal({"CBC", "XR"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).OrderBy(Function(c) c).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ResultViewedByTheDoctorIsNoLongerPending()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
