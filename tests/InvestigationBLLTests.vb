@@ -171,6 +171,23 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub SchemeRatesOfAnotherHospitalDoNotRepeatTheAppointmentsRequests()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "prodescription", "prodescription_multi", "patient", "outlet", "policymaster", "patinsurance", "schemeop")
+        TestDb.Exec("INSERT INTO patient (pt_no, sc_code) VALUES ('P1', 'SC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('CBC', 'COMPLETE BLOOD COUNT')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('CBC', '01', 350)")
+        TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scc_mhcode, scn_oprate) VALUES ('SC1', 'CBC', '01', 200), ('SC1', 'CBC', '02', 260)")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, pt_no, prd_date) VALUES ('R1', 'P1', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code, prn_qty) VALUES ('R1', 'CBC', 2)")
+
+        Dim found = New InvestigationBLL().LoadInvestigationsForAppointment(Date.Today, "P1").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal(200D, CDec(found("Rate")))
+        Assert.Equal(400D, CDec(found("Amount")))
+    End Sub
+
+    <Fact>
     Public Sub ResultViewedByTheDoctorIsNoLongerPending()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
