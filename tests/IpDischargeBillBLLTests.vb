@@ -68,6 +68,24 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub ChargesLeftEmptyCountAsZeroInTheBillAndServiceTotals()
+        PutAdmission()
+        TestDb.Empty("prodescription", "progroup")
+        Dim dto = Bill()
+        dto.disbilldetlist(0).DSN_VISIT = Nothing
+        Dim slno As String = New IpDischargeBillBLL().save_disbill(dto, New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'LB')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pg_code) VALUES ('XR', 'PG1')")
+        TestDb.Exec("INSERT INTO patservice (ip_no, pd_code, svn_qty, svn_rate, rpc_scheme, ip_copayment) VALUES ('IP2', 'XR', 1, 800, 'Y', 80)")
+
+        Dim lines = New IpDischargeBillBLL().GetSearchData(slno).Rows.Cast(Of DataRow).ToArray()
+        Dim service = New IpDischargeBillBLL().GET_SERVICEDATA("IP2").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({5000D, 2000D}, lines.Select(Function(r) CDec(r("Gross"))).ToArray())
+        Assert.Equal({80D, 0D}, {CDec(service("COPAY")), CDec(service("NONINSURD"))})
+    End Sub
+
+    <Fact>
     Public Sub BillLinesAreTakenIntoThePackageAndItsApprovedAmountKept()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "refundbilldetl", "prodescription", "progroup", "procategory", "patient_packagedetl", "packagemaster")
