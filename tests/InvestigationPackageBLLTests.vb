@@ -14,6 +14,23 @@ Imports Xunit
 Public Class InvestigationPackageBLLTests
 
     <Fact>
+    Public Sub ValueOfAPackageTestIsTheSchemeQuantityShownTimesTheRate()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "packageinvgst", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription", "packagemaster", "packagedetail_op", "packagedetail_scheme")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, pt_no, vsd_date, vsc_slnouniq, sc_code) VALUES ('V1', 'P1', $1, 'VU1', 'SC1')", Date.Today)
+        TestDb.Exec("INSERT INTO packagemaster (pk_code, pkc_desc, pkc_status) VALUES ('PK1', 'MASTER HEALTH CHECK', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('LFT', 'LIVER FUNCTION TEST')")
+        TestDb.Exec("INSERT INTO packagedetail_op (pk_code, pd_code, pkn_qty, pkn_rate) VALUES ('PK1', 'LFT', 3, 200)")
+        TestDb.Exec("INSERT INTO packagedetail_scheme (pk_code, pd_code, sc_code, pkn_qty) VALUES ('PK1', 'LFT', 'SC1', 2)")
+        TestDb.Exec("INSERT INTO packageinvgst (opn_key, vsc_slno, pk_code, pt_no, pd_code, rate, vsn_order, do_code, oucode1) VALUES (88, 'V1', 'PK1', 'P1', 'LFT', 200, 1, 'DR1', 'LAB1')")
+
+        Dim lft = CType(New InvestigationPackageBLL().LoadInvestigations(88), DataTable).Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("2", lft("Qty"))
+        Assert.Equal(400.0, lft("Value"))
+    End Sub
+
+    <Fact>
     Public Sub SentPackageIsWrittenWithOneRequestAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "doctor", "users", "salutation", "clinicalparam", "outlet", "packageinvgst",
