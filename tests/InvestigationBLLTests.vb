@@ -188,6 +188,24 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub DischargeOrderWithoutAPlaceIsNumberedAfterTheTenthOrder()
+        TestDb.StartPage()
+        TestDb.Empty("dischargeinvgstreq", "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl", "prodescription", "prodescription_multi",
+                     "progroup", "procategory", "doctor", "users", "salutation", "tax", "pharmacysettings")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) SELECT 'T' || n, 'TEST ' || n, 'PG1' FROM generate_series(1, 11) n")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) SELECT 'T' || n, '01' FROM generate_series(1, 11) n")
+        TestDb.Exec("INSERT INTO dischargeinvgstreq (ip_no, pt_no, pd_code, dpn_order, dpc_mhcode, rate, do_code, us_code, procname, dpd_date, requested_date) " &
+                    "SELECT 'IP1', 'P1', 'T' || n, CASE WHEN n = 11 THEN 99 ELSE n END, '01', 100, 'DR1', 'ADMN', 'LAB', $1, $2 FROM generate_series(1, 11) n", Date.Today, Date.Now)
+
+        Dim rows = CType(New InvestigationBLL().LoadDischargeInvgst("IP1", "DR1"), DataTable).Rows.Cast(Of DataRow)
+
+        Assert.Equal("11", CStr(rows.Single(Function(r) CStr(r("PdCode")) = "T11")("ItemSlno")))
+    End Sub
+
+    <Fact>
     Public Sub ResultViewedByTheDoctorIsNoLongerPending()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
