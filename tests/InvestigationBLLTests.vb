@@ -206,6 +206,22 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub UpdateOfAConsentByAnotherDoctorLeavesItsProceduresAsTheyWere()
+        TestDb.StartPage()
+        TestDb.Empty("consent", "surgeryconsent")
+        Dim bll As New InvestigationBLL()
+        Dim consent As New ConsentDto With {.Ptno = "P1", .Visitno = "V1", .Docode = "DR1", .SurgeryType = "S", .ConsentDate = Date.Today, .Treatment = "APPENDICECTOMY"}
+        Dim code As String = bll.SaveConsent(consent, {"SR1"}, {"APPENDICECTOMY"})
+        Assert.Equal("1", code)
+
+        consent.ConsentCode = code
+        consent.Docode = "DR2"
+        Assert.Equal("", bll.SaveConsent(consent, {"SR2"}, {"HERNIA REPAIR"}))
+
+        Assert.Equal({"SR1"}, TestDb.Rows("SELECT sr_code FROM surgeryconsent").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ResultViewedByTheDoctorIsNoLongerPending()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "testresult", "scanresult")
