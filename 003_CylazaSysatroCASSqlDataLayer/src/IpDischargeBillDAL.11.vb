@@ -178,7 +178,7 @@ Partial Public Class IpDischargeBillDAL
             Dim Billdmirkflg As String = "N"
             ' NVL treats a null IRC_MARK as 'N'. The release request is cancelled only when its
             ' mark is not 'Y'.
-            strSql = " SELECT NVL(IRC_MARK,'N')  FROM IPPATIENTRELEASEREQ WHERE DMC_SLNO = '" & Replace(dmc_slno, "'", "''") & "'  "
+            strSql = " SELECT NVL(IRC_MARK,'N')  FROM IPPATIENTRELEASEREQ WHERE DMC_SLNO = '" & Replace(dmc_slno, "'", "''") & "' AND NVL(IRC_CANCEL,'N')='N' "
             cmdTemp.CommandText = strSql
             Billdmirkflg = cmdTemp.ExecuteScalar
             If Billdmirkflg <> "Y" Then
