@@ -108,6 +108,21 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReleasingTheAdmissionsBillingLockPutsItBackToPending()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_curstatus) VALUES ('IP1', 'P1', 'PDD')")
+        Dim lock As New DischargebillDto With {.IP_NO = "IP1", .Trc_Eduscode = "ADMN"}
+        Dim bll As New IpDischargeBillBLL()
+
+        Assert.True(bll.InsertBlockDischargeBill(lock))
+        Assert.Equal("DBP", TestDb.Rows("SELECT ipc_curstatus FROM ipadmiss").Rows(0)(0))
+        Assert.True(bll.ReleaseLock(lock, ""))
+
+        Assert.Equal({"PDD", ""}, TestDb.Rows("SELECT ipc_curstatus, coalesce(ipc_websessionid, '') FROM ipadmiss").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
