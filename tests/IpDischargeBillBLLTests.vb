@@ -123,6 +123,20 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub PharmacyPrintTotalsCountOnlyTheListedBills()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "meddesc")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, ip_no, do_code, bmc_cacr, bmc_cancel) VALUES ('PB1', 'IP1', 'DR1', 'I', 'N'), ('PB2', 'IP1', 'DR1', 'I', 'Y'), ('PB3', 'IP1', 'DR1', 'C', 'N')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, bmd_date, bdn_qty, itn_mrp, bdn_amount, rpc_scheme) VALUES ('PB1', 'PCM', $1, 10, 2, 20, 'N'), ('PB2', 'PCM', $1, 5, 2, 10, 'N'), ('PB3', 'ORS', $1, 3, 10, 30, 'N')", Date.Today)
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('PCM', 'PARACETAMOL 500'), ('ORS', 'ORS SACHET')")
+
+        Dim line = New IpDischargeBillBLL().GetPharmacyDetailedPrint("IP1").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("PARACETAMOL 500", line("ITC_DESC"))
+        Assert.Equal({20D, 20D}, {CDec(line("noninsured")), CDec(line("patpay"))})
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
