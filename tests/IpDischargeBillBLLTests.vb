@@ -137,6 +137,22 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub SurgeryPrintTakesEachDiscountOffThePatientShareOnceInDateOrder()
+        TestDb.StartPage()
+        TestDb.Empty("patsurgery", "patsurother", "patsurdetl", "surmast", "ipparam", "procategory", "prodescription")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_oper, ipc_ther) VALUES ('01', 'OP', 'TH')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('OP', 'OPERATION'), ('TH', 'THEATRE')")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('SR1', 'APPENDECTOMY')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, sr_code, ip_no, dmc_slno, srd_date, srn_operation, srn_operdis, srn_operscheme, srn_theater, srn_theardis, srn_therscheme) VALUES ('S1', 'SR1', 'IP1', 'D1', '2024-02-05', 1000, 100, 'N', 500, 50, 'N')")
+        TestDb.Exec("INSERT INTO patsurother (sr_slno, pd_code, srd_date, srn_qty, srn_rate, pdn_amount, srn_discount, rpc_scheme) VALUES ('S1', 'KIT', '2024-01-20', 1, 100, 90, 10, 'N')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('KIT', 'SUTURE KIT')")
+
+        Dim lines = New IpDischargeBillBLL().SurgeryForDetailPrint("D1", "IP1", "").Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal({"Suture Kit:90:90:90", "Operation:900:900:900", "Theatre:450:450:450"}, lines.Select(Function(r) r("Pdc_Desc") & ":" & CDec(r("Netamount")) & ":" & CDec(r("Ptpay")) & ":" & CDec(r("Noninsurd"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
