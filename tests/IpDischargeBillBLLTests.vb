@@ -153,6 +153,15 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReleaseRequestStatusIsTheLiveRequestsMark()
+        TestDb.StartPage()
+        TestDb.Empty("ippatientreleasereq")
+        TestDb.Exec("INSERT INTO ippatientreleasereq (dmc_slno, ip_no, irc_mark, irc_cancel) VALUES ('D1', 'IP1', 'Y', 'C'), ('D1', 'IP1', 'N', NULL)")
+
+        Assert.Equal("N", New IpDischargeBillBLL().GetPatientReleaseRequestStatus("D1"))
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
