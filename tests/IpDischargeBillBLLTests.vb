@@ -162,6 +162,25 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub BillTurnedToCreditOfACustomerWithAnApostropheIsSavedAndLogged()
+        PutAdmission()
+        TestDb.Empty("applog")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'ST. MARY''S TRUST')")
+        Dim slno As String = New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+        Dim dto = Bill()
+        dto.DMC_SLNO = slno
+        dto.DMC_CACR = "R"
+        dto.CU_CODE = "CU1"
+        dto.DMN_FINALCREDIT = "6500"
+        dto.DMC_DESC = "PAID BY TRUST"
+
+        Assert.Equal(slno, New IpDischargeBillBLL().UpdateDischargeBill(dto, New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto), "CREDIT", ""))
+
+        Assert.Equal({"R", "CU1", "PAID BY TRUST"}, TestDb.Rows("SELECT dmc_cacr, cu_code, dmc_desc FROM disbillmast").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal("CREDIT ST. MARY'S TRUST 6500", TestDb.Rows("SELECT apc_after FROM applog WHERE apc_action = 'M'").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
