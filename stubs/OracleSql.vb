@@ -313,9 +313,9 @@ Namespace Global.OracleStandIn
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("ROWID") Then
                             t.Text = "ctid"   ' Oracle's row address (FAInterfaceDAL.13: one detail row per refund by MIN(ROWID)), PostgreSQL's ctid
-                        ElseIf t.IsWord("NULL") AndAlso nx >= 0 AndAlso list(nx).IsWord("INSTRUMENTDATE", "ADMITDATE", "DISCHARGEDATE") Then
+                        ElseIf t.IsWord("NULL") AndAlso nx >= 0 AndAlso list(nx).IsWord("INSTRUMENTDATE", "ADMITDATE", "DISCHARGEDATE", "ITD_EXPDATE") Then
                             ' Oracle types a NULL column by the UNION's other branches; PostgreSQL types it text in a subquery or
-                            ' before a typed branch (FAInterfaceDAL's INSTRUMENTDATE, InsuranceDAL's ADMITDATE and DISCHARGEDATE, dates in every branch)
+                            ' before a typed branch (FAInterfaceDAL's INSTRUMENTDATE, InsuranceDAL's ADMITDATE and DISCHARGEDATE, IpDischargeBillDAL.13's ITD_EXPDATE, dates in every branch)
                             t.Text = "NULL::timestamp"
                         ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then
                             t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
