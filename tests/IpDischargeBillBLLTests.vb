@@ -181,6 +181,28 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub DetailPrintTakesTheCopaymentOffTheInsuredShareAndKeepsTheVisitTaxRate()
+        TestDb.StartPage()
+        TestDb.Empty("ipparam", "ipadmiss", "patservice", "patvisit", "prodescription", "progroup", "procategory", "doctor", "speciality", "visitype", "schemedetl", "disbillheadmast", "disbillheaddetl", "tax")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_vscode) VALUES ('01', 'VS')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, sc_code) VALUES ('IP1', 'P1', 'S1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcn_order) VALUES ('LB', 'LABORATORY', 1), ('VS', 'CONSULTATION', 2)")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'LB')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('MRI', 'MRI BRAIN', 'PG1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'GM')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('GM', 'GENERAL MEDICINE')")
+        TestDb.Exec("INSERT INTO visitype (vs_code, vsc_desc) VALUES ('V1', 'REVIEW')")
+        TestDb.Exec("INSERT INTO patservice (ip_no, dmc_slno, pd_code, do_code, svd_date, svn_qty, svn_rate, svn_disamt, ip_copayment, rpc_scheme) VALUES ('IP1', 'D1', 'MRI', 'DR1', $1, 1, 1000, 100, 150, 'Y')", Date.Today)
+        TestDb.Exec("INSERT INTO patvisit (ip_no, dmc_slno, vs_code, do_code, vsd_date, vsn_rate, vsn_taxper, vsc_taxcode, rpc_scheme) VALUES ('IP1', 'D1', 'V1', 'DR1', $1, 300, 5, 'T5', 'N'), ('IP1', 'D1', 'V1', 'DR1', $1, 200, 5, 'T5', 'N')", Date.Today)
+
+        Dim lines = New IpDischargeBillBLL().DischargeBillForDetailPrint("D1", "IP1", "", "N").Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal(750D, CDec(lines.Single(Function(r) CStr(r("Pdc_Descorg")) = "Mri Brain")("SchemeYptpay")))
+        Dim visit = lines.Single(Function(r) CStr(r("Pdc_Descorg")) = "Review")
+        Assert.Equal({500D, 5D}, {CDec(visit("Gross")), CDec(visit("Taxper"))})
+    End Sub
+
+    <Fact>
     Public Sub CoveringAllProceduresPutsTheUndischargedChargesOnTheScheme()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "rmrentdetl")
