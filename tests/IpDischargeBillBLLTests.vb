@@ -219,6 +219,22 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub RefundedBillLineNetsAgainstItsBillLine()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "refundbilldetl", "prodescription", "progroup", "procategory")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, ip_no, bmc_cacr) VALUES ('B1', 'IP1', 'I')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, bm_no, bmd_date, pd_code, pdn_qty, pdn_rate, bmn_disamt) VALUES ('B1', '1', 'I0001', $1, 'CBC', 5, 100, 50)", Date.Today)
+        TestDb.Exec("INSERT INTO refundbilldetl (bmc_slno, bmc_cnt, pd_code, rfn_qty, pdn_rate, rfn_disamt) VALUES ('B1', '1', 'CBC', 2, 100, 20)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code, pgc_desc) VALUES ('PG1', 'PC1', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'LABORATORY')")
+
+        Dim line = New IpDischargeBillBLL().GetPackageBillingDetails("IP1", "BIL").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({3D, 30D, 270D}, {CDec(line("Qty")), CDec(line("Discount")), CDec(line("Net"))})
+    End Sub
+
+    <Fact>
     Public Sub FullDiscountIsTakenOffTheChargesOfTheKindAndLogged()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "applog")
