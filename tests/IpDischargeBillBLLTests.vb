@@ -235,6 +235,23 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub PackageSurgeryTaxIsCountedOnceForOperationAndTheatre()
+        TestDb.StartPage()
+        TestDb.Empty("patservice", "patvisit", "billmast", "pbillmast", "mretdetl", "patsurgery", "patsurother", "patsurdetl", "surmast", "ipparam", "procategory")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_oper, ipc_ther) VALUES ('01', 'OP', 'OT')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('OP', 'SURGEON FEE'), ('OT', 'THEATRE')")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('S1', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, sr_code, ip_no, pk_code, srd_date, srn_operation, srn_theater, srn_opertottaxch, srn_theattottaxch) VALUES ('SR1', 'S1', 'IP1', 'PK1', $1, 1000, 500, 50, 25)", Date.Today)
+        Try
+            Dim package = New IpDischargeBillBLL().GetPackageBillingAmountDetails("IP1").Rows.Cast(Of DataRow).Single()
+
+            Assert.Equal({1500D, 75D}, {CDec(package("Gross")), CDec(package("Tax"))})
+        Finally
+            TestDb.Exec("DELETE FROM ipparam")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FullDiscountIsTakenOffTheChargesOfTheKindAndLogged()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "applog")
