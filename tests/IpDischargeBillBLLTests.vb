@@ -252,6 +252,16 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub PackageLyingInsideTheNewDatesIsAnOverlap()
+        TestDb.StartPage()
+        TestDb.Empty("patient_packagedetl")
+        TestDb.Exec("INSERT INTO patient_packagedetl (ip_no, pt_no, pk_code, st_date, end_date) VALUES ('IP1', 'P1', 'PK1', '2026-03-10', '2026-03-20')")
+
+        Assert.Equal("False", New IpDischargeBillBLL().GetOverlappedPackages("IP1", New Date(2026, 3, 1), New Date(2026, 3, 31)))
+        Assert.Equal("True", New IpDischargeBillBLL().GetOverlappedPackages("IP1", New Date(2026, 3, 21), New Date(2026, 3, 31)))
+    End Sub
+
+    <Fact>
     Public Sub FullDiscountIsTakenOffTheChargesOfTheKindAndLogged()
         TestDb.StartPage()
         TestDb.Empty("billmast", "billdetl", "patservice", "applog")
