@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -11,6 +12,28 @@ Imports Xunit
 ''' with the request they went out on.
 ''' </summary>
 Public Class IPInvestigationBLLTests
+
+    Private Sub PutLabProcedures()
+        TestDb.StartPage()
+        TestDb.Empty("prodescription", "prodescription_multi", "progroup", "procategory", "billcounter", "drprocedure", "deptprocedure", "pharmacysettings", "testgroup",
+                     "schemeip", "schemeop", "prdescdetl", "commonproceduremast", "commonproceduredetl", "procdtemplatedocwise")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('PC1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc, pc_code) VALUES ('PG1', 'HAEMATOLOGY', 'PC1')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, ou_code, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES " &
+                    "('L01', 'HBA1C', 'PG1', 'LAB', 'LAB', 'Y', 'Y'), ('L02', 'LIPID PROFILE', 'PG1', 'LAB', 'LAB', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('L01', '01', 400), ('L02', '01', 600)")
+    End Sub
+
+    <Fact>
+    Public Sub DoctorsFavouritesAreListedWhenDepartmentWiseLoadingIsOn()
+        PutLabProcedures()
+        TestDb.Exec("INSERT INTO drprocedure (do_code, pd_code, dpc_consulttype, dr_rank) VALUES ('D001', 'L02', 'I', 1)")
+
+        Dim items As DataTable = New IPInvestigationBLL().GetItems(InvestigationDto.InvestigationType.Lab, "D001", LoadDeptWiseprcd:=True)
+
+        Assert.Equal({"L02:Y"}, items.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & r("favourite")).ToArray())
+    End Sub
 
     <Fact>
     Public Sub OrderedInvestigationIsRequestedAndReadBack()
