@@ -36,6 +36,16 @@ Public Class IPInvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub ItemsWithoutASchemeRowAreListedAtTheirBaseRate()
+        PutLabProcedures()
+        TestDb.Exec("INSERT INTO schemeip (sc_code, rc_code, pd_code, scn_iprate, scn_discountper, sc_status, scc_mhcode) VALUES ('S1', 'R1', 'L01', 300, 0, 'Y', '01')")
+
+        Dim items As DataTable = New IPInvestigationBLL().GetItems(InvestigationDto.InvestigationType.Lab, "", False, "S1", MHCode:="01")
+
+        Assert.Equal({"L01:300:Y", "L02:600:N"}, items.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & CDec(r("Rate")).ToString("0") & ":" & r("Scheme")).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub OrderedInvestigationIsRequestedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("ippatientinvgst", "ippatientconsult", "prodescription", "progroup", "procategory", "doctor", "users", "radiologyinvgstchecklist",
