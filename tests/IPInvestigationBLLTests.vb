@@ -46,6 +46,17 @@ Public Class IPInvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub SchemeOpRateIsTakenWhenTheIpRateIsEmpty()
+        PutLabProcedures()
+        TestDb.Exec("INSERT INTO schemeip (sc_code, rc_code, pd_code, scn_iprate, sc_status, scc_mhcode) VALUES ('S1', 'R1', 'L01', NULL, 'Y', '01')")
+        TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scn_oprate, scn_discountper, sc_status, scc_mhcode) VALUES ('S1', 'L01', 250, 0, 'Y', '01')")
+
+        Dim rate As DataTable = New IPInvestigationBLL().GetSchemeRate("S1", "R1", "L01", "400")
+
+        Assert.Equal({250D}, rate.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Rate"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub OrderedInvestigationIsRequestedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("ippatientinvgst", "ippatientconsult", "prodescription", "progroup", "procategory", "doctor", "users", "radiologyinvgstchecklist",
