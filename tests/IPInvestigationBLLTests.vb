@@ -57,6 +57,18 @@ Public Class IPInvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub TemplateProcedureTakesItsSchemeOpRate()
+        PutLabProcedures()
+        TestDb.Exec("INSERT INTO commonproceduremast (co_code, coc_desc, coc_status) VALUES ('T1', 'DIABETIC PANEL', 'Y')")
+        TestDb.Exec("INSERT INTO commonproceduredetl (co_code, pd_code) VALUES ('T1', 'L01'), ('T1', 'L02')")
+        TestDb.Exec("INSERT INTO schemeop (sc_code, pd_code, scn_oprate, scn_discountper, sc_status, scc_mhcode) VALUES ('S1', 'L01', 250, 20, 'Y', '01')")
+
+        Dim lines As DataTable = New IPInvestigationBLL().GettemplateProcedures("T1", schemeCode:="S1")
+
+        Assert.Equal({"L01:200", "L02:600"}, lines.Rows.Cast(Of DataRow).Select(Function(r) r("pd_code") & ":" & CDec(r("oprate")).ToString("0")).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub OrderedInvestigationIsRequestedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("ippatientinvgst", "ippatientconsult", "prodescription", "progroup", "procategory", "doctor", "users", "radiologyinvgstchecklist",
