@@ -97,4 +97,26 @@ Public Class LabPortalBLLTests
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM lpsamplecollection WHERE smc_accepted IS NULL").Rows(0)(0))
     End Sub
 
+    Private Sub PutLabTestAndScanOfToday()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "testresult", "scanresult", "lpsamplecollection", "prodescription", "progroup", "procategory", "patient", "salutation")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, rh_code, bmd_date) VALUES ('B1', 'L0001', 'RH1', $1), ('B2', 'L0002', 'RH1', $1)", Date.Today.AddHours(15))
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '1', 'CBC'), ('B2', '1', 'XR')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, smc_slno, tsc_entered) VALUES ('B1', '1', 'CBC', 'CBC', 'SM1', 'Y')")
+        TestDb.Exec("INSERT INTO lpsamplecollection (smc_slno, smc_tscpdcode, pd_code) VALUES ('SM1', 'CBC', 'CBC')")
+        TestDb.Exec("INSERT INTO scanresult (bmc_slno, bmc_cnt, pd_code, scan_entered) VALUES ('B2', '1', 'XR', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PGL'), ('XR', 'CHEST X-RAY', 'PGR')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc, pc_code) VALUES ('PGL', 'HAEMATOLOGY', 'LAB'), ('PGR', 'X-RAY', 'RAD')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_type) VALUES ('LAB', 'L'), ('RAD', 'R')")
+    End Sub
+
+    <Fact>
+    Public Sub SampleSearchListsOnlyTheTestsOfThatSample()
+        PutLabTestAndScanOfToday()
+
+        Dim found = New LabPortalBLL().GetTestcounts("RH1", Date.Today, Date.Today, SampleId:="SM1")
+
+        Assert.Equal({"COMPLETE BLOOD COUNT"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Procedure Name"))).ToArray())
+    End Sub
+
 End Class
