@@ -119,4 +119,13 @@ Public Class LabPortalBLLTests
         Assert.Equal({"COMPLETE BLOOD COUNT"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Procedure Name"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ScansBilledLateOnTheLastDayAreCounted()
+        PutLabTestAndScanOfToday()
+
+        Dim counts = New LabPortalBLL().GetProcedureWisecounts("RH1", Date.Today, Date.Today)
+
+        Assert.Equal({"CHEST X-RAY:1", "COMPLETE BLOOD COUNT:1"}, counts.Rows.Cast(Of DataRow).Select(Function(r) r("Test Name") & ":" & CLng(r("Count"))).ToArray())
+    End Sub
+
 End Class
