@@ -11,6 +11,23 @@ Imports Xunit
 Public Class ItemWiseSearchBLLTests
 
     <Fact>
+    Public Sub ItemWithoutGenericOrUnitHasItsDetails()
+        TestDb.StartPage()
+        TestDb.Empty("meddesc", "medcategory", "medgroup", "medgencomb", "medmanuf", "medtype", "tax", "uom")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc, mcc_stockable) VALUES ('C1', 'TABLETS', 'Y')")
+        TestDb.Exec("INSERT INTO medgroup (mg_code, mgc_desc) VALUES ('G1', 'ANALGESICS')")
+        TestDb.Exec("INSERT INTO medmanuf (mf_code, mfc_desc) VALUES ('F1', 'CIPLA')")
+        TestDb.Exec("INSERT INTO medtype (mt_code, mtc_desc) VALUES ('T1', 'ORAL')")
+        TestDb.Exec("INSERT INTO tax (tx_code) VALUES ('X1')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, mg_code, mf_code, mt_code, tx_code, itc_status, itn_mrp) VALUES ('M1', 'PARACETAMOL 500', 'C1', 'G1', 'F1', 'T1', 'X1', 'Y', 2)")
+
+        Dim details = New ItemWiseSearchBLL().GetManfacturingDetailsWithItemCode("M1").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("Paracetamol 500", details("ITC_DESC"))
+        Assert.Equal("Cipla", details("MFC_DESC"))
+    End Sub
+
+    <Fact>
     Public Sub ListsTheStoresActiveStockableItemsWithStock()
         TestDb.StartPage()
         TestDb.Empty("meddesc", "medcategory", "medgroup", "medgencomb", "medmanuf", "pstmeddetl", "tax", "uom", "medstore", "pratewiseitemmargin")
