@@ -41,7 +41,7 @@ Partial Public Class LabPortalDAL
                 Case "D"
 
 
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
 
                         ' InvariantCulture keeps "/" as a literal slash; under another culture the
                         ' date separator could change and no longer match the 'dd/MM/yyyy' mask in
@@ -96,7 +96,7 @@ Partial Public Class LabPortalDAL
             com.Parameters.AddWithValue("?", If(RHCode, ""))
             Select Case DayType
                 Case "D"
-                    If Not IsNothing(ProcessDate) Then
+                    If ProcessDate <> DateTime.MinValue Then
                         sqlstring &= "       AND  (BILLMAST.BMD_DATE BETWEEN TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                         sqlstring &= "       AND TO_DATE ('" & ProcessDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')) "
                     Else
