@@ -168,7 +168,7 @@ Partial Public Class LabPortalDAL
             sSql += "  (Rownum+1) Itemslno,P.Pr_Slno  Promastslno, "
             sSql += " P.Pt_No, P.Do_Code, Dc.Doc_Name, D.Pd_Code,RF.DO_CODE RefDocCode,RF.DOC_NAME RefDocName,PM.PK_CODE,PM.PKC_DESC  "
             sSql += " From Patprocdreqmst P ,Patprocdreqdet D ,Vw_Prodescription V,Doctor Dc  ,RefDoctor Rf ,packagemaster PM    "
-            sSql += "  Where P.Prc_Cancel Is Null And  Nvl( P.Prc_Cancel,'N')='N'   "
+            sSql += "  Where Nvl( P.Prc_Cancel,'N')='N'   "
             sSql += " and D.Pr_Slno =P.Pr_Slno(+)  and  V.Pd_Code =D.Pd_Code   "
             sSql += "  and Dc.Do_Code =P.Do_Code   and P.pk_code=PM.pk_code(+)   "
             sSql += "  And V.Pdc_Status ='Y' And Nvl(D.Pac_Mark,'N')='N' And  P.Pr_Slno = ?  "
