@@ -47,7 +47,7 @@ Partial Public Class LabPortalDAL
             SVTMNASTR = SVTMNASTR & "  (SELECT LABOUTLET FROM MULTIHOSPITAL WHERE MH_CODE=Patprocdreqmst.PRC_MHCODE) LABOUTLET,Patprocdreqdet.PRN_ITEMSLNO,LpTestStatus.SMC_SLNO "
             SVTMNASTR = SVTMNASTR & "  From Patprocdreqmst  ,Patprocdreqdet ,LPTestStatus ,Prodescription promain, prodescription prosub ,    "
             SVTMNASTR = SVTMNASTR & "  Doctor   ,RefDoctor ,Patient ,SAMPLETYPE, LPSampleCollection    "
-            SVTMNASTR = SVTMNASTR & "  Where Patprocdreqmst.Prc_Cancel Is Null And  Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'       "
+            SVTMNASTR = SVTMNASTR & "  Where Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'       "
             SVTMNASTR = SVTMNASTR & "  And LPSampleCollection.smc_slno(+) = LPTestStatus.smc_slno   "
             If sRejected = "Y" Then
                 SVTMNASTR = SVTMNASTR & " and  NVL(LPSAMPLECOLLECTION.SMC_ACCEPTED,'N') = 'J' "
