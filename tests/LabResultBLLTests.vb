@@ -137,6 +137,25 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ResultsOfAVisitSummaryAreListedInEveryDisplayMode()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billdetl", "billmast", "prodescription", "progroup", "testgroup", "drlabresult", "opvstsuminvgstlab", "pharmacysettings")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, do_code, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', 'D001', '01', now())")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmd_date) VALUES ('B1', '1', 'HB', now())")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('HEM', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_reptype) VALUES ('HB', 'HAEMOGLOBIN', 'HEM', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsc_checked, tsn_result) VALUES ('B1', '1', 'HB', 'HB', 'P0001', 'Y', 13.5)")
+        TestDb.Exec("INSERT INTO opvstsuminvgstlab (osn_slno, bmc_slno) VALUES (7, 'B1')")
+        TestDb.Exec("INSERT INTO drlabresult (do_code, mh_code, pd_code, dln_order) VALUES ('D001', '01', 'HB', 1), ('D001', '01', 'GLU', 2)")
+        Dim bll As New LabResultBLL()
+
+        For Each display In {"N", "Y", "S"}
+            Dim found = bll.GetLabResults("P0001", DoCode:="D001", LabResultDisplay:=display, OSNSlno:=7)
+            Assert.NotNull(found)
+            Assert.Equal({"HB 13.5"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("TSC_PDCODESUB") & " " & CDec(r("TSN_RESULT"))).ToArray())
+        Next
+    End Sub
+    <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
         TestDb.Empty("testresult", "testresult_log")
