@@ -155,6 +155,22 @@ Public Class LabResultBLLTests
             Assert.Equal({"HB 13.5"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("TSC_PDCODESUB") & " " & CDec(r("TSN_RESULT"))).ToArray())
         Next
     End Sub
+
+    <Fact>
+    Public Sub ApprovedDoctorsOfATypeAreListedWhenTheHospitalIsNotCentral()
+        TestDb.StartPage()
+        TestDb.Empty("hospital", "doctor", "speciality", "department", "salutation")
+        TestDb.Exec("INSERT INTO hospital (ho_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO department (dp_code, dpc_dptype) VALUES ('PAT', 'L')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code, spc_type) VALUES ('SP1', 'PAT', 'P')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('DR', 'Dr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code, sa_code, doc_status) VALUES ('D1', 'ANIL MENON', 'SP1', 'DR', 'Y'), ('D2', 'BABU RAJ', 'SP1', NULL, 'Y')")
+
+        Dim found = New LabResultBLL().GetApprovedDoctorByType("L", "01")
+
+        Assert.NotNull(found)
+        Assert.Equal({"D1 Dr. Anil Menon", "D2 Dr. Babu Raj"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("DO_CODE") & " " & r("DOC_NAME")).ToArray())
+    End Sub
     <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
