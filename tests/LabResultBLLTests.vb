@@ -171,6 +171,20 @@ Public Class LabResultBLLTests
         Assert.NotNull(found)
         Assert.Equal({"D1 Dr. Anil Menon", "D2 Dr. Babu Raj"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("DO_CODE") & " " & r("DOC_NAME")).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub ProvisionalResultOfAnOutsideTestIsSaved()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "applog", "testresultinterpretation")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', '01', now())")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('VITD', 'VITAMIN D', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_checked, tsc_testoutside) VALUES ('B1', '1', 'VITD', 'VITD', 'O', 'Y')")
+        Dim result As New NormalValueResultEntryDTO With {.BMC_SLNO = "B1", .BMC_CNT = "1", .PD_CODE = "VITD", .TSC_PDCODESUB = "VITD", .TSN_RESULT = 24, .TSC_UNITS = "ng/mL",
+            .TSN_FROM_NORM = "30", .TSN_TO_NORM = "100", .TSC_ENTERED = "Y"c, .tsc_checked = "P", .tsc_provresult_uscode = "ADMN", .UserCode = "ADMN", .MultiHospitalCode = "01"}
+
+        Assert.Equal("T", New LabResultBLL().SaveResultEntry(New List(Of NormalValueResultEntryDTO) From {result}))
+        Assert.Equal({"P", "24"}, TestDb.Rows("SELECT tsc_checked, tsn_result::int::text FROM testresult").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
     <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
