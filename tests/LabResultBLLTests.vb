@@ -185,6 +185,20 @@ Public Class LabResultBLLTests
         Assert.Equal("T", New LabResultBLL().SaveResultEntry(New List(Of NormalValueResultEntryDTO) From {result}))
         Assert.Equal({"P", "24"}, TestDb.Rows("SELECT tsc_checked, tsn_result::int::text FROM testresult").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub TextResultWithAnApostropheIsSaved()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "applog", "testresultinterpretation")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', '01', now())")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('CS', 'CULTURE SCREEN', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'CS', 'CS')")
+        Dim result As New NormalValueResultEntryDTO With {.BMC_SLNO = "B1", .BMC_CNT = "1", .PD_CODE = "CS", .TSC_PDCODESUB = "CS", .TSC_NORMTYPE = "C",
+            .TSC_RESULT = "Gram +ve cocci, Staph. aureus' pattern", .TSC_NORMAL = "No growth", .TSC_ENTERED = "Y"c, .UserCode = "ADMN", .MultiHospitalCode = "01"}
+
+        Assert.Equal("T", New LabResultBLL().SaveResultEntry(New List(Of NormalValueResultEntryDTO) From {result}))
+        Assert.Equal("Gram +ve cocci, Staph. aureus' pattern", TestDb.Rows("SELECT tsc_result FROM testresult").Rows(0)(0))
+    End Sub
     <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
