@@ -199,6 +199,16 @@ Public Class LabResultBLLTests
         Assert.Equal("T", New LabResultBLL().SaveResultEntry(New List(Of NormalValueResultEntryDTO) From {result}))
         Assert.Equal("Gram +ve cocci, Staph. aureus' pattern", TestDb.Rows("SELECT tsc_result FROM testresult").Rows(0)(0))
     End Sub
+
+    <Fact>
+    Public Sub WorkGroupsOfOneOutletAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("workgroupmast")
+        TestDb.Exec("INSERT INTO workgroupmast (wg_code, wgc_desc, ou_code, mh_code, wgc_status) VALUES ('WG1', 'HAEMATOLOGY', 'LAB1', '01', 'Y'), ('WG2', 'BIOCHEMISTRY', 'LAB10', '01', 'Y')")
+
+        Assert.Equal({"WG1"}, New LabResultBLL().GetWorkGroups("01", "LAB1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("WG_CODE"))).ToArray())
+    End Sub
+
     <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
