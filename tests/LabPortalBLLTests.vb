@@ -25,6 +25,18 @@ Public Class LabPortalBLLTests
     End Sub
 
     <Fact>
+    Public Sub TodaysBillsAreCountedWhenNoDateIsGiven()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "prodescription", "scanresult", "testresult")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, rh_code, bmd_date) VALUES ('B1', 'RH1', now()), ('B0', 'RH1', now() - interval '3 days')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmn_netamt) VALUES ('B1', '1', 'CBC', 250), ('B0', '1', 'CBC', 250)")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_alias) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'CBC')")
+        Dim bll As New LabPortalBLL()
+
+        Assert.Equal({"COMPLETE BLOOD COUNT 1 250"}, bll.GetTotalAmount("RH1", "D", Nothing).Rows.Cast(Of DataRow).Select(Function(r) r("PDC_DESC") & " " & CDec(r("CNT")) & " " & CDec(r("AMOUNT"))).ToArray())
+        Assert.Equal({"COMPLETE BLOOD COUNT 1"}, bll.GetTopTests("RH1", "D", Nothing).Rows.Cast(Of DataRow).Select(Function(r) r("PDC_DESC") & " " & CDec(r("CNT"))).ToArray())
+    End Sub
+    <Fact>
     Public Sub CreatedUserIsListedAndCanLogIn()
         PutUser()
 
