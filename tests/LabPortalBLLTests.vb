@@ -36,6 +36,20 @@ Public Class LabPortalBLLTests
         Assert.Equal({"COMPLETE BLOOD COUNT 1 250"}, bll.GetTotalAmount("RH1", "D", Nothing).Rows.Cast(Of DataRow).Select(Function(r) r("PDC_DESC") & " " & CDec(r("CNT")) & " " & CDec(r("AMOUNT"))).ToArray())
         Assert.Equal({"COMPLETE BLOOD COUNT 1"}, bll.GetTopTests("RH1", "D", Nothing).Rows.Cast(Of DataRow).Select(Function(r) r("PDC_DESC") & " " & CDec(r("CNT"))).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub PatientInfoTakesTheFamilyDoctorOfTheGivenHospital()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "doctor", "doctor_multi", "salutation", "pattype")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_ladocode) VALUES ('P1', 'JOHN MATHEW', 'D1')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO doctor_multi (do_code, mh_code, doc_status) VALUES ('D1', '02', 'Y')")
+
+        Dim info = New LabPortalBLL().Load_Patientinfo("P1", "02").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({"ANIL KUMAR", "D1"}, {CStr(info("MULTIDOCNAME")), CStr(info("MULTIDOCODE"))})
+    End Sub
+
     <Fact>
     Public Sub CreatedUserIsListedAndCanLogIn()
         PutUser()
