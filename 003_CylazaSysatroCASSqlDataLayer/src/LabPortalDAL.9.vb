@@ -39,7 +39,7 @@ Partial Public Class LabPortalDAL
                 oleCommand.ExecuteNonQuery()
             End If
 
-            SVTMNASTR = " Select Rownum Slno, promain.Pd_Code  Procedurecode,  "
+            SVTMNASTR = " Select ROW_NUMBER() OVER (ORDER BY Patprocdreqdet.Pr_Slno,Patprocdreqdet.PRN_ITEMSLNO) Slno, promain.Pd_Code  Procedurecode,  "
             SVTMNASTR = SVTMNASTR & "  promain.Pdc_Desc  Main,prosub.Pdc_Desc Sub,LPTestStatus.TSC_PDCODESUB, Nvl(Patprocdreqdet.Prn_Qty,0) Units,   SAMPLETYPE.SMC_DESC Sample,LPTestStatus.SMC_SLNO,  "
             SVTMNASTR = SVTMNASTR & "  Nvl(promain.Pdn_Rate,0)Pdn_Rate,(Patprocdreqmst.Prd_Date) Prd_Date,promain.PDN_DURATION Duration,promain.PDN_DURTYPE Dur_Type,    "
             SVTMNASTR = SVTMNASTR & "  Patprocdreqdet.PRN_ITEMSLNO Itemslno,Patprocdreqmst.Pr_Slno  Promastslno,Patprocdreqmst.Pt_No,Patient.PTC_PTNAME PTC_NAME,  "
@@ -63,7 +63,7 @@ Partial Public Class LabPortalDAL
             SVTMNASTR = SVTMNASTR & "  AND promain.SM_CODE = SAMPLETYPE.SM_CODE(+)   "
             SVTMNASTR = SVTMNASTR & "  and Doctor.Do_Code =Patprocdreqmst.Do_Code      "
             SVTMNASTR = SVTMNASTR & "  And Nvl(Patprocdreqdet.Pac_Mark,'N')='N' And Patprocdreqmst.Pr_Slno IN ('" & String.Join("','", Replace(prslno, "'", "").Split(","c).Select(Function(v) v.Trim).ToArray) & "')   "
-            SVTMNASTR = SVTMNASTR & "  And Patprocdreqmst.PRC_RHCODE ='" & Replace(rhcode, "'", "''") & "'  and  Patprocdreqmst.PRC_RFDOCODE = RefDoctor.DO_CODE(+)  order by Patprocdreqdet.Pr_Slno,Patprocdreqdet.PRN_ITEMSLNO "
+            SVTMNASTR = SVTMNASTR & "  And Patprocdreqmst.PRC_RHCODE ='" & Replace(rhcode, "'", "''") & "'  and  Patprocdreqmst.PRC_RFDOCODE = RefDoctor.DO_CODE(+)  order by Slno "
 
             oleCommand.CommandText = SVTMNASTR
             Using resultReader As OleDbDataReader = oleCommand.ExecuteReader
