@@ -210,6 +210,20 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub UncheckedResultIsListedWithCheckedFlagN()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "multihospital", "ipadmiss")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_alias) VALUES ('01', 'CH')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', 'JOHN MATHEW', '01', now())")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsc_worklistno, tsc_entered, tsc_checked) VALUES ('B1', '1', 'HB', 'HB', 'P0001', 'WL1', 'Y', NULL)")
+
+        Dim found = New LabResultBLL().GetLabResultStatusList("01", "", Date.Today, Date.Today, ListBase:="B").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({"N", "Verification_Pending"}, {CStr(found("TSC_CHECKED")), CStr(found("StatusResult"))})
+    End Sub
+
+    <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
         TestDb.Empty("testresult", "testresult_log")
