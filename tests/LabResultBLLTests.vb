@@ -224,6 +224,22 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub CultureResultIsListedOnceWhenTheBillHasTheTestTwice()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "micromast", "microinvgst", "specimen", "prodescription", "microdetl", "billdetl")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '1', 'UC'), ('B1', '2', 'UC')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'UC', 'UC'), ('B1', '2', 'UC', 'UC')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('UC', 'URINE CULTURE', 'M')")
+        TestDb.Exec("INSERT INTO microinvgst (mi_code, mic_desc) VALUES ('MI1', 'CULTURE AND SENSITIVITY')")
+        TestDb.Exec("INSERT INTO specimen (sm_code, smc_desc) VALUES ('SM1', 'URINE')")
+        TestDb.Exec("INSERT INTO micromast (mrc_slno, bmc_slno, bmc_cnt, pd_code, mi_code, sm_code) VALUES ('M1', 'B1', '1', 'UC', 'MI1', 'SM1')")
+
+        Dim found = New LabResultBLL().GetMicrobiology("B1", "1")
+
+        Assert.Equal({"M1 URINE"}, found.Rows.Cast(Of DataRow).Select(Function(r) r("MRC_SLNO") & " " & r("SMC_DESC")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
         TestDb.Empty("testresult", "testresult_log")
