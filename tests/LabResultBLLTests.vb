@@ -240,6 +240,26 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub GroupInterpretationIsReadBackWithEachSubTest()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "testresult", "billmast", "salutation", "doctor", "prodescription", "prodescription_multi", "progroup", "samplecollection",
+                     "testresultinterpretation", "procinterpretation")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, sa_code, do_code, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', 'JOHN MATHEW', 'MR', 'D001', '01', now())")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('HEM', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_reptype) VALUES ('HB', 'HAEMOGLOBIN', 'HEM', 'N'), ('WBC', 'WBC COUNT', 'HEM', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_mhcode, pg_code, tgn_no) VALUES ('B1', '1', 'CBC', 'HB', '01', 'HEM', 1), ('B1', '1', 'CBC', 'WBC', '01', 'HEM', 2)")
+        TestDb.Exec("INSERT INTO testresultinterpretation (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_group, tsc_interepretation) VALUES " &
+                    "('B1', '1', 'CBC', 'CBC', 'Y', 'MILD ANAEMIA'), ('B1', '1', 'CBC', 'HB', 'N', 'LOW HB')")
+
+        Dim found = New LabResultBLL().GetNormalValueResult("B1").Rows.Cast(Of DataRow).ToArray()
+
+        Assert.Equal({"HB MILD ANAEMIA", "WBC MILD ANAEMIA"}, found.Select(Function(r) r("TSC_PDCODESUB") & " " & r("GroupInterpretation")).OrderBy(Function(x) x).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub MachineResultsChosenForAGroupTestReplaceTheUncheckedResults()
         TestDb.StartPage()
         TestDb.Empty("testresult", "testresult_log")
