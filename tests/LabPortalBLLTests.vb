@@ -51,6 +51,23 @@ Public Class LabPortalBLLTests
     End Sub
 
     <Fact>
+    Public Sub SamplesOfTwoGroupsTakeConsecutiveNumbers()
+        TestDb.StartPage()
+        TestDb.Empty("lpsamplecollection", "lpteststatus", "billcounter", "hospital", "lastslnobilyearly")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_centralhospital) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, sampleno_generation) VALUES ('LAB', 'N')")
+        TestDb.Exec("INSERT INTO lastslnobilyearly (la_year, lnc_module, lnc_trans, lan_lastslno) VALUES ($1, 'LAB', 'SMC', 41)", CStr(Date.Now.Year))
+        Dim items = {"CBC HEM", "GLU BIO"}.Select(Function(item, i) New SampleCollectionDto With {
+            .BillSlno = "PR1", .BillCnt = CStr(i + 1), .MainPdCode = item.Split(" "c)(0), .SubPdCode = item.Split(" "c)(0), .PdGrpCode = item.Split(" "c)(1),
+            .Marked = "Y", .UserCode = "ADMN", .MultiHospitalCode = "01", .DestinationOutlet = "LAB", .DisCode = "Y", .OUCode = "LAB"}).ToList()
+
+        Assert.True(New LabPortalBLL().GenerateMutliSampleNumber(items))
+
+        Assert.Equal({"CBC " & Date.Now.Year & "000042", "GLU " & Date.Now.Year & "000043"},
+                     TestDb.Rows("SELECT smc_tscpdcode, smc_slno FROM lpsamplecollection ORDER BY smc_tscpdcode").Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & r(1)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CreatedUserIsListedAndCanLogIn()
         PutUser()
 
