@@ -291,6 +291,21 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub TodaysDashboardsCountTheTestsAwaitingResultEntry()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "billmast", "billdetl", "testresult", "prodescription", "workgroupdetl", "multihospital")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, laboutlet) VALUES ('01', 'LAB1')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date) VALUES ('B1', 'L0001', now())")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet, tsc_urgent) VALUES ('B1', '1', 'CBC', 'HB', 'LAB1', 'H')")
+        Dim bll As New LabResultBLL()
+
+        Dim resultEntry = Function(counts As DataTable) CInt(counts.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("GRP")) = "RE")("REQCOUNT"))
+        Assert.Equal(1, resultEntry(bll.GetTodayPendingDataForDashBoard("01")))
+        Assert.Equal(1, resultEntry(bll.GetHighPriorityPendingDataForDashBoard("01")))
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
