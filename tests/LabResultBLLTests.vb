@@ -306,6 +306,21 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub DeliveredResultsAreFoundByTheirMainProcedureGroup()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "testresultdelivery", "billmast", "prodescription", "progroup", "patinsurance", "refhosp")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, bmd_date, mh_code) VALUES ('B1', 'L0001', 'P1', 'ANIL KUMAR', now(), '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('HEM', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pg_code, laboutlet, tsc_entered, tsc_checked, tsc_printed, tsc_delivered) VALUES ('B1', '1', 'CBC', 'HB', 'HEM', 'LAB1', 'Y', 'Y', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO testresultdelivery (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsd_deliverytime) VALUES ('B1', '1', 'CBC', 'HB', now())")
+
+        Dim found = New LabResultBLL().GetDeliverdResults("", "LAB1", "01", Date.Today, Date.Today, MainProcedure:="haem")
+
+        Assert.Equal({"HB"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TSC_PDCODESUB"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
