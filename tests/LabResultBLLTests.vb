@@ -321,6 +321,23 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub CancelledApprovalKeepsTheResultBillDateAndMainTestInItsRecords()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("LbCode") = "LAB1"
+        TestDb.Empty("testresult", "prodescription", "applog", "labreteststatus", "testresult_log")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('K', 'POTASSIUM', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsn_result, tsc_normtype, tsc_entered, tsc_checked) VALUES ('B1', '1', 'ELEC', 'K', 'P1', 4.5, 'N', 'Y', 'Y')")
+        Dim cancel As New ApprovedResultCancelationDTO With {.BmcSlno = "B1", .BmcCnt = "1", .BmNo = "L0001", .BillDate = Date.Today, .Pt_No = "P1", .Pd_Code = "ELEC", .Pd_CodeSub = "K",
+            .TsnResult = "4.5", .CancelReason = "WRONG SAMPLE", .UserCode = "ADMN", .MultiHospitalCode = "01"}
+
+        Assert.True(New LabResultBLL().SaveApprovedResultCancelation(New List(Of ApprovedResultCancelationDTO) From {cancel}))
+
+        Assert.Equal(Date.Today, CDate(TestDb.Rows("SELECT apd_docdate FROM applog").Rows(0)(0)))
+        Assert.Equal(4.5D, CDec(TestDb.Rows("SELECT tsn_preresult FROM labreteststatus").Rows(0)(0)))
+        Assert.Equal("ELEC:K", CStr(TestDb.Rows("SELECT pd_code || ':' || tsc_pdcodesub FROM testresult_log").Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
