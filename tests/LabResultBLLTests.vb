@@ -338,6 +338,19 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub TestStatusShowsANumericResultWithItsDecimals()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "progroup", "samplecollection", "billdetl", "outlet")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no) VALUES ('B1', 'L0001', 'P1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('K', 'POTASSIUM')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet, tsc_frmhcode, tsc_frlaboutlet, tsn_result, tsc_normtype, tsc_entered) VALUES ('B1', '1', 'ELEC', 'K', 'LAB1', '01', 'LAB1', 4.5, 'N', 'Y')")
+
+        Dim status = New LabResultBLL().GetTestStatusResultDetails("01", "B1", "LAB1").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("4.5", CStr(status("result")).Trim())
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
