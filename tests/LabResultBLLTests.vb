@@ -351,6 +351,19 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub UploadForAWholeBillMarksItsOutsideTestsAndTheirBillLines()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billdetl")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_testoutside) VALUES ('B1', '1', 'TFT', 'T3', 'Y'), ('B1', '1', 'TFT', 'T4', 'Y')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '1', 'TFT')")
+
+        Assert.True(New LabResultBLL().UpdateFileUploadInOutSideTest("B1", "1", "P1", "TFT", "T3", True))
+
+        Assert.Equal("Y", CStr(TestDb.Rows("SELECT bdc_docattached FROM billdetl").Rows(0)(0)))
+        Assert.Equal({"O", "O"}, TestDb.Rows("SELECT tsc_checked FROM testresult").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
