@@ -364,6 +364,25 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub InterpretationAndFooterNoteChangesAreLoggedAndADeletedInterpretationIsNoLongerReported()
+        TestDb.StartPage()
+        TestDb.Empty("procinterpretation", "prodescription_multi", "applog")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('HB', '01')")
+        Dim bll As New LabResultBLL()
+
+        Assert.True(bll.SaveInterpretation("LOW IN ANAEMIA", "HB", "01", "ADMN", False, "I"))
+        Assert.True(bll.SaveInterpretation("LOW IN IRON DEFICIENCY", "HB", "01", "ADMN", False, "I"))
+        Assert.True(bll.SaveInterpretation("", "HB", "01", "ADMN", True, "I"))
+        Assert.Equal("N"c, bll.LoadInterpretationStatus("HB", "01"))
+        Assert.True(bll.SaveInterpretation("SEE REVERSE", "HB", "01", "ADMN", False, "F"))
+        Assert.True(bll.SaveInterpretation("", "HB", "01", "ADMN", True, "F"))
+
+        Dim audit = TestDb.Rows("SELECT apc_action || ':' || trim(apc_type) || ':' || apc_after FROM applog ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
+        Assert.Equal({"C:Procedure Footer Note:Procedure  Footer Note Created", "C:Procedure Interpretation:Procedure Interpretation Created", "D:Procedure Footer Note:Procedure Footer Note Deleted",
+                      "D:Procedure Interpretation:Procedure Interpretation Deleted", "M:Procedure Interpretation:Procedure Interpretation Updated"}, audit)
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
