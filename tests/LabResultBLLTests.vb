@@ -383,6 +383,17 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub SingleTestBlockLeavesAFirstVerifiedTestUnderDoubleVerification()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "resultprintblock")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_entered, tsc_checked, tsc_printed) VALUES ('B1', '1', 'CBC', 'HB', 'Y', 'F', 'N')")
+
+        Assert.True(CBool(New LabResultBLL().SaveUpdateBlockPrint("CBC", "B1", "1", "HB", "P1", False, "ADMN", "PENDING PAYMENT", DbVeri:=True)))
+
+        Assert.Equal("N", CStr(TestDb.Rows("SELECT tsc_printed FROM testresult").Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub PatientIsCalledToALabRoomOnTheCallingScreen()
         TestDb.StartPage()
         TestDb.Empty("tvpatcallrooms", "tvdisproommapping", "tvpatcalling", "patient", "salutation", "billmast")
