@@ -416,6 +416,20 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ElapsedTimeOfASampleCountsItsDaysAndHoursInMinutes()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "prodescription", "samplecollection")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdn_durtype, pdn_duration) VALUES ('HB', 'HAEMOGLOBIN', 'H', 2)")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, smc_slno) VALUES ('B1', '1', 'CBC', 'HB', 'S1')")
+        TestDb.Exec("INSERT INTO samplecollection (smc_slno, bmc_slno, bmc_cnt, pd_code, smc_tscpdcode, smc_date) VALUES ('S1', 'B1', '1', 'CBC', 'HB', localtimestamp - interval '27 hours')")
+
+        Dim header = New LabResultBLL().GetHeaderResultScreenSampleNo("B1", "1", "HB").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal(120D, CDec(header("Pdn_Duration")))
+        Assert.InRange(CDec(header("Actelapsetime")), 1619D, 1621D)
+    End Sub
+
+    <Fact>
     Public Sub ResultsBelowOneArePrintedWithTheTestsDecimals()
         TestDb.StartPage()
         TestDb.Empty("multihospital", "testresult", "billmast", "billdetl", "prodescription", "progroup")
