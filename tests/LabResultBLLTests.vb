@@ -430,6 +430,27 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub PatientRowsAreNotRepeatedForOtherDischargeSummariesOrHospitals()
+        TestDb.StartPage()
+        TestDb.Empty("discharge_diagnosis", "dischargesummary", "icdscodes", "doctor", "patient", "hospital")
+        TestDb.Exec("INSERT INTO icdscodes (ic_code, icc_desc) VALUES ('A09', 'GASTROENTERITIS'), ('J18', 'PNEUMONIA')")
+        TestDb.Exec("INSERT INTO dischargesummary (ds_slno, pt_no, ip_no, ipd_disc) VALUES (1, 'P1', 'IP1', '2026-01-05'), (2, 'P1', 'IP2', '2026-03-10')")
+        TestDb.Exec("INSERT INTO discharge_diagnosis (ds_slno, pt_no, ipno, icd_code, odn_report) VALUES (1, 'P1', 'IP1', 'A09', 1), (2, 'P1', 'IP2', 'J18', 1)")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_mhcode) VALUES ('P1', 'ANIL KUMAR', '01')")
+        TestDb.Exec("INSERT INTO hospital (ho_code) VALUES ('01'), ('02')")
+        Try
+            Dim bll As New LabResultBLL()
+
+            Dim diagnoses = bll.GetDischargeSummaryDiagnosis("P1").Rows.Cast(Of DataRow).ToArray()
+            Assert.Equal({"J18 2026-03-10", "A09 2026-01-05"}, diagnoses.Select(Function(r) r("icd_code") & " " & CDate(r("DiagDate")).ToString("yyyy-MM-dd")).ToArray())
+            Dim patient = bll.GetPatientByIdforLb("P1").Rows.Cast(Of DataRow).Single()
+            Assert.Equal("01", patient("PT_MH_CODE"))
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '02'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ResultsBelowOneArePrintedWithTheTestsDecimals()
         TestDb.StartPage()
         TestDb.Empty("multihospital", "testresult", "billmast", "billdetl", "prodescription", "progroup")
