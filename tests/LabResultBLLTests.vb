@@ -451,6 +451,19 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub MicrobiologyResultWithoutReceiptDateOrActiveCultureIsReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("micromast", "labtechnician", "growth", "specimen", "microinvgst", "microdetl")
+        TestDb.Exec("INSERT INTO labtechnician (lt_code, ltc_desc) VALUES ('LT1', 'RAHUL (LAB TECH)')")
+        TestDb.Exec("INSERT INTO growth (gr_code, grc_desc, grc_status, grc_type) VALUES ('G1', 'NO GROWTH', 'N', 'C')")
+        TestDb.Exec("INSERT INTO micromast (mrc_slno, bmc_slno, bmc_cnt, pd_code, mrc_done, mrc_culture) VALUES ('M1', 'B1', '1', 'CS', 'LT1', 'G1')")
+
+        Dim result = New LabResultBLL().GetExistingMicrobiologyResultType7("B1", "1", "CS")
+
+        Assert.Equal({"M1", "G1", "", ""}, {result.SerialNo, result.Culture, result.CultureName, result.ReceiptDateTime})
+    End Sub
+
+    <Fact>
     Public Sub ResultsBelowOneArePrintedWithTheTestsDecimals()
         TestDb.StartPage()
         TestDb.Empty("multihospital", "testresult", "billmast", "billdetl", "prodescription", "progroup")
