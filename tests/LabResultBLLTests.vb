@@ -464,6 +464,18 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub MachineResultForACheckedTestIsRefusedWithoutAnEditLog()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "testresult_log")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, smc_slno, tsn_result, tsc_checked) VALUES ('B1', '1', 'CBC', 'HB', 'P1', 'S1', 11.2, 'Y')")
+
+        Assert.Equal("F"c, New LabResultBLL().UpdateMechineResultChanges("B1", "CBC", "HB", "12.5", "N", "S1"))
+
+        Assert.Equal(11.2D, CDec(TestDb.Rows("SELECT tsn_result FROM testresult").Rows(0)(0)))
+        Assert.Equal(0, TestDb.Rows("SELECT * FROM testresult_log").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub ResultsBelowOneArePrintedWithTheTestsDecimals()
         TestDb.StartPage()
         TestDb.Empty("multihospital", "testresult", "billmast", "billdetl", "prodescription", "progroup")
