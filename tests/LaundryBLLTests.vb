@@ -14,6 +14,21 @@ Imports Xunit
 Public Class LaundryBLLTests
 
     <Fact>
+    Public Sub EditedWashingRequestAddsANewItemOnceBesideTheUnchangedOnes()
+        TestDb.StartPage()
+        TestDb.Empty("ll_washingreqmast", "ll_washingreqdetl")
+        TestDb.Exec("INSERT INTO ll_washingreqmast (wrc_slno, mh_code) VALUES ('W1', '01')")
+        TestDb.Exec("INSERT INTO ll_washingreqdetl (wrc_slno, itemcode, wrn_qty, wrc_wash, wrc_iron) VALUES ('W1', 'BEDSHEET', 12, 'Y', 'N')")
+        Dim request As New LLwashingRequestMasterDto With {.WashingSerial = "W1", .MhCode = "01", .User = "ADMN", .ItemList = New List(Of LLwashingRequestDetailDto) From {
+            New LLwashingRequestDetailDto With {.Item = "TOWEL", .Qty = 4, .WashStatus = "Y", .IronStatus = "Y"},
+            New LLwashingRequestDetailDto With {.Item = "BEDSHEET", .Qty = 12, .WashStatus = "Y", .IronStatus = "N", .IsSaved = True}}}
+
+        Assert.True(New LaundryBLL().SaveWashingRequest(request, "EDIT"))
+
+        Assert.Equal({"BEDSHEET:12", "TOWEL:4"}, TestDb.Rows("SELECT itemcode, wrn_qty FROM ll_washingreqdetl ORDER BY itemcode").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & CDec(r(1))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub IssueToADepartmentIsWrittenAndMovesTheStock()
         TestDb.StartPage()
         TestDb.Empty("ll_issuereceipthdr", "ll_issuereceiptdtl", "ll_itemlivestock", "ll_deptoutletstock", "ll_itemmaster", "department", "nurstation", "deptmast")
