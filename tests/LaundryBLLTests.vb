@@ -29,6 +29,21 @@ Public Class LaundryBLLTests
     End Sub
 
     <Fact>
+    Public Sub UniformTotalsKeepToTheAskedDocumentAndLeaveOutCancelledOnes()
+        TestDb.StartPage()
+        TestDb.Empty("ll_uniform_cw_hdr", "ll_uniform_cw_dtl")
+        TestDb.Exec("INSERT INTO ll_uniform_cw_hdr (ucwn_serial, mh_code, ucwd_refdate, ucwd_entdate, ucwc_cancel) VALUES ('5', '01', now(), now(), NULL), ('6', '01', now(), now(), NULL), ('7', '01', now(), now(), 'Y')")
+        TestDb.Exec("INSERT INTO ll_uniform_cw_dtl (ucwn_serial, ucwc_dp_code, ucwc_us_code, ucwc_item_code, ucwn_item_received_qty, ucwn_item_returned_qty) VALUES " &
+                    "('5', 'D1', 'E1', 'U1', 3, 1), ('6', 'D1', 'E1', 'U1', 8, 8), ('7', 'D1', 'E1', 'U1', 9, 0)")
+        Dim bll As New LaundryBLL()
+
+        Dim asked As DataTable = bll.NameWiseCollectionWashingReciveReturnSum(Nothing, Nothing, "", 5)
+        Dim all As DataTable = bll.NameWiseCollectionWashingReciveReturnSum(Nothing, Nothing, "", 0)
+
+        Assert.Equal({"5:3:1"}, asked.Rows.Cast(Of DataRow).Select(Function(r) r("DocNo") & ":" & CDec(r("Uniform Recieved")) & ":" & CDec(r("Uniform Returned"))).ToArray())
+        Assert.Equal({"5", "6"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DocNo"))).OrderBy(Function(d) d).ToArray())
+    End Sub
+    <Fact>
     Public Sub IssueToADepartmentIsWrittenAndMovesTheStock()
         TestDb.StartPage()
         TestDb.Empty("ll_issuereceipthdr", "ll_issuereceiptdtl", "ll_itemlivestock", "ll_deptoutletstock", "ll_itemmaster", "department", "nurstation", "deptmast")
