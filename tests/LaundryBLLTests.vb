@@ -43,6 +43,19 @@ Public Class LaundryBLLTests
         Assert.Equal({"5:3:1"}, asked.Rows.Cast(Of DataRow).Select(Function(r) r("DocNo") & ":" & CDec(r("Uniform Recieved")) & ":" & CDec(r("Uniform Returned"))).ToArray())
         Assert.Equal({"5", "6"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DocNo"))).OrderBy(Function(d) d).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub SavedWashingRequestsAreListedNewestDateFirst()
+        TestDb.StartPage()
+        TestDb.Empty("ll_washingreqmast", "ll_washingreqdetl")
+        TestDb.Exec("INSERT INTO ll_washingreqmast (wrc_slno, mh_code, wrc_fromtype, wrd_eddate) VALUES ('W1', '01', 'O', '2026-01-10'), ('W2', '01', 'O', '2026-02-05')")
+        TestDb.Exec("INSERT INTO ll_washingreqdetl (wrc_slno, itemcode, wrn_qty, wrc_wash, wrc_iron) VALUES ('W1', 'BEDSHEET', 2, 'Y', 'N'), ('W2', 'TOWEL', 3, 'Y', 'N')")
+
+        Dim requests As DataTable = New LaundryBLL().GetSavedWahingListByCriteria("01")
+
+        Assert.Equal({"W2", "W1"}, requests.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("WRC_SLNO"))).ToArray())
+    End Sub
+
     <Fact>
     Public Sub IssueToADepartmentIsWrittenAndMovesTheStock()
         TestDb.StartPage()
