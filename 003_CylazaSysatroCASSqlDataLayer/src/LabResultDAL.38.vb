@@ -301,7 +301,7 @@ Label_1:
             sSQL = sSQL & "And Samplecollection.Bmc_Slno = Testresult.Bmc_Slno "
             sSQL = sSQL & "And Samplecollection.Smc_Tscpdcode = Testresult.Tsc_Pdcodesub) Elapsetime,"
             sSQL = sSQL & "(Select Distinct Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60,"
-            sSQL = sSQL & "'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) "
+            sSQL = sSQL & "'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) "
             sSQL = sSQL & "From Samplecollection "
             sSQL = sSQL & "Where Smc_Slno = Testresult.Smc_Slno "
             sSQL = sSQL & "And Nvl(Smc_Cancel,'N') = 'N' "
