@@ -12,10 +12,10 @@ Partial Public Class LabResultDAL
         Dim dbCmd As New OleDbCommand
         Dim txn As OleDbTransaction
         Dim sSQL As String = ""
+Label_1:
         dbConn.ConnectionString = objAppSettings.GetConnectionString
         dbConn.Open()
         dbCmd.Connection = dbConn
-Label_1:
         txn = dbConn.BeginTransaction
         dbCmd.Transaction = txn
         dbCmd.Parameters.Clear()
@@ -266,6 +266,7 @@ Label_1:
         Catch ex As Exception
             txn.Rollback()
             If ex.Message.Contains("SYS_C0014023") Then
+                FFDTO.SCAN_NO = 0
                 GoTo Label_1
             Else
                 objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -344,10 +345,10 @@ Label_1:
         Dim dbCmd As New OleDbCommand
         Dim txn As OleDbTransaction
         Dim sSQL As String = ""
+Label_1:
         dbConn.ConnectionString = objAppSettings.GetConnectionString
         dbConn.Open()
         dbCmd.Connection = dbConn
-Label_1:
         txn = dbConn.BeginTransaction
         dbCmd.Transaction = txn
         dbCmd.Parameters.Clear()
@@ -440,6 +441,8 @@ Label_1:
         Catch ex As Exception
             txn.Rollback()
             If ex.Message.Contains("PR_DEFREPO") Then
+                FreeFrmDTO.FormId = ""
+                sSQL = ""
                 GoTo Label_1
             ElseIf ex.Message.Contains("DFR_AGCDESC") Then
                 Throw New Exception("Report description already exists", ex)
