@@ -173,25 +173,25 @@ Partial Public Class LabResultDAL
                     AddTextParameter(objCommand, .Slno)
                     AddTextParameter(objCommand, .MrNo)
                     ' The long text fields are bound as LongVarChar directly, not through
-                    ' AddTextParameter, so they do not get the Nothing-to-"" conversion.
+                    ' AddTextParameter; Nothing is sent as DBNull, not as "".
                     Dim piClinicalData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piClinicalData.Value = .ClinicalData
+                    If .ClinicalData Is Nothing Then piClinicalData.Value = DBNull.Value Else piClinicalData.Value = .ClinicalData
                     objCommand.Parameters.Add(piClinicalData)
                     Dim piReportData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piReportData.Value = .FinalReport
+                    If .FinalReport Is Nothing Then piReportData.Value = DBNull.Value Else piReportData.Value = .FinalReport
                     objCommand.Parameters.Add(piReportData)
                     Dim piOpinionData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piOpinionData.Value = .Opinion
+                    If .Opinion Is Nothing Then piOpinionData.Value = DBNull.Value Else piOpinionData.Value = .Opinion
                     objCommand.Parameters.Add(piOpinionData)
                     ' Site and LabNo must not be Nothing, or Replace throws and the save ends
                     ' as "F". Apostrophes are removed from the stored text, not just escaped.
                     AddTextParameter(objCommand, .Site.Replace("'", ""))
                     AddTextParameter(objCommand, .LabNo.Replace("'", ""))
                     Dim piPreliminaryData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piPreliminaryData.Value = .PreliminaryReport
+                    If .PreliminaryReport Is Nothing Then piPreliminaryData.Value = DBNull.Value Else piPreliminaryData.Value = .PreliminaryReport
                     objCommand.Parameters.Add(piPreliminaryData)
                     Dim piProvisionalDiagnosisData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piProvisionalDiagnosisData.Value = .ProvisionalDiagnosis
+                    If .ProvisionalDiagnosis Is Nothing Then piProvisionalDiagnosisData.Value = DBNull.Value Else piProvisionalDiagnosisData.Value = .ProvisionalDiagnosis
                     objCommand.Parameters.Add(piProvisionalDiagnosisData)
                     ' The .NET pattern "hh:mm tt" must stay in step with Oracle's 'HH12:MI AM'
                     ' in the SQL. Both are a 12-hour clock with an AM/PM marker, and a
@@ -259,25 +259,25 @@ Partial Public Class LabResultDAL
                     AddTextParameter(objCommand, .UserCode)
 
                     Dim piClinicalData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piClinicalData.Value = .ClinicalData
+                    If .ClinicalData Is Nothing Then piClinicalData.Value = DBNull.Value Else piClinicalData.Value = .ClinicalData
                     objCommand.Parameters.Add(piClinicalData)
 
                     AddTextParameter(objCommand, .LabNo.Replace("'", ""))
 
                     Dim piProvisionalDiagnosisData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piProvisionalDiagnosisData.Value = .ProvisionalDiagnosis
+                    If .ProvisionalDiagnosis Is Nothing Then piProvisionalDiagnosisData.Value = DBNull.Value Else piProvisionalDiagnosisData.Value = .ProvisionalDiagnosis
                     objCommand.Parameters.Add(piProvisionalDiagnosisData)
 
                     Dim piReportData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piReportData.Value = .FinalReport
+                    If .FinalReport Is Nothing Then piReportData.Value = DBNull.Value Else piReportData.Value = .FinalReport
                     objCommand.Parameters.Add(piReportData)
 
                     Dim piOpinionData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piOpinionData.Value = .Opinion
+                    If .Opinion Is Nothing Then piOpinionData.Value = DBNull.Value Else piOpinionData.Value = .Opinion
                     objCommand.Parameters.Add(piOpinionData)
 
                     Dim piPreliminaryData As New OleDb.OleDbParameter("", System.Data.OleDb.OleDbType.LongVarChar)
-                    piPreliminaryData.Value = .PreliminaryReport
+                    If .PreliminaryReport Is Nothing Then piPreliminaryData.Value = DBNull.Value Else piPreliminaryData.Value = .PreliminaryReport
                     objCommand.Parameters.Add(piPreliminaryData)
 
                     AddTextParameter(objCommand, New ClassDbFunctions().GetDateString(.ClinicalReceivedDate, "dd/MM/yyyy hh:mm tt"))
