@@ -22234,7 +22234,7 @@ CREATE TABLE IF NOT EXISTS urinemicro (
     urc_rbc text,
     urc_slno text,
     urd_date timestamp,
-    urd_done timestamp,
+    urd_done text,
     us_code text
 );
 CREATE TABLE IF NOT EXISTS urinemicro_log (
@@ -22250,7 +22250,7 @@ CREATE TABLE IF NOT EXISTS urinemicro_log (
     urc_rbc text,
     urc_slno text,
     urd_checkdate timestamp,
-    urd_done timestamp,
+    urd_done text,
     urd_eddate timestamp,
     urd_entdate timestamp
 );
