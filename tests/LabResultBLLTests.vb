@@ -278,6 +278,20 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub UrineMicroscopyOfAGroupTestIsSavedAgainstItsSubTest()
+        TestDb.StartPage()
+        TestDb.Empty("urinemicro", "testresult", "prodescription")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('UMIC', 'URINE MICROSCOPY')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'URINE', 'UMIC')")
+        Dim result As New UrineMicroscopyResultEntryDto With {.UMR_PusCells = "2-4", .UMR_EnteredBy = "LT1", .UMR_SerialNo = "U1", .UMR_OutLet = "LAB1", .UMR_EntryDate = Date.Now,
+            .UMR_BillBookNo = "B1", .UMR_BillNo = "1", .UMR_User = "ADMN", .UMR_GroupOfTest = "URINE", .UMR_Test = "UMIC"}
+
+        Assert.Equal("T", New LabResultBLL().SaveUrineMicroscopyResult(result, "I").ReturnStatus)
+
+        Assert.Equal("Y", TestDb.Rows("SELECT tsc_entered FROM testresult").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
