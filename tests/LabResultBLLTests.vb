@@ -292,6 +292,23 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub EnteredResultWithoutACheckedFlagIsListedOnlyAsPendingVerification()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "multihospital", "worklistgeneration", "workgroupmast")
+        TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, mh_code) VALUES ('B1', 'L0001', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO workgroupmast (wg_code, wgc_desc) VALUES ('WG1', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO worklistgeneration (wlc_slno, wlc_mhcode, wld_date) VALUES ('WL1', '01', $1)", Date.Now)
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, wg_code, tsc_worklistno, tsc_wlcslno, laboutlet, tsc_mhcode, tsc_entered, tsc_checked) VALUES " &
+                    "('B1', '1', 'CBC', 'HB', 'WG1', 'H1', 'WL1', 'LAB1', '01', 'Y', NULL)")
+        Dim bll As New LabResultBLL()
+
+        Assert.Equal(0, bll.GetRightDivDetailTable("01", "LAB1", Date.Today, "resultverified").Rows.Count)
+        Assert.Equal("Verification Pending", bll.GetRightDivDetailTable("01", "LAB1", Date.Today, "resultunverified").Rows.Cast(Of DataRow).Single()("Status"))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
