@@ -309,6 +309,19 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub SampleCollectedOverADayAgoCountsItsWholeElapsedTime()
+        TestDb.StartPage()
+        TestDb.Empty("samplecollection", "prodescription")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdn_durtype, pdn_duration) VALUES ('HB', 'HAEMOGLOBIN', 'H', 2)")
+        TestDb.Exec("INSERT INTO samplecollection (smc_slno, bmc_slno, bmc_cnt, smc_tscpdcode, smc_mhcode, smc_date) VALUES ('S1', 'B1', '1', 'HB', '01', $1)", Date.Now.AddHours(-25))
+
+        Dim sample = New LabResultBLL().GetSmcSlnoFromSampleCollection("B1", "HB", "1", "01").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal(120D, CDec(sample("Pdn_Duration")))
+        Assert.True(CDec(sample("Actelapsetime")) >= 25 * 60, CStr(sample("Actelapsetime")))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
