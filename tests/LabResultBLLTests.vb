@@ -322,6 +322,29 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub MicroscopyAndCultureReportsAreReadOnceWhateverTheSalutations()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "micromast", "testresult", "specimen", "microinvgst", "organism", "labtechnician", "prodescription", "salutation")
+        Try
+            TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.'), ('MS', 'Ms.')")
+            TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no) VALUES ('B1', 'L0001')")
+            TestDb.Exec("INSERT INTO specimen (sm_code, smc_desc) VALUES ('UR', 'URINE')")
+            TestDb.Exec("INSERT INTO microinvgst (mi_code, mic_desc) VALUES ('MI1', 'CULTURE')")
+            TestDb.Exec("INSERT INTO organism (or_code, orc_desc) VALUES ('O1', 'E. COLI')")
+            TestDb.Exec("INSERT INTO labtechnician (lt_code, ltc_desc) VALUES ('LT1', 'RAHUL (LAB TECH)')")
+            TestDb.Exec("INSERT INTO micromast (mrc_slno, bmc_slno, bmc_cnt, pd_code, sm_code, mi_code, or_code1, mrc_done) VALUES " &
+                        "('M1', 'B1', '1', 'MIC', 'UR', NULL, NULL, 'LT1'), ('M2', 'B1', '2', 'CUL', 'UR', 'MI1', 'O1', 'LT1')")
+            TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'MIC', 'MIC'), ('B1', '2', 'CUL', 'CUL')")
+            Dim bll As New LabResultBLL()
+
+            Assert.Equal({"M1"}, bll.GetMicroscopyMaster("B1", "1", "MIC").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MRC_SLNO"))).ToArray())
+            Assert.Equal({"M2"}, bll.GetCultureAndSencitivityGenInfoLoad("B1", "2", "CUL").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MRC_SLNO"))).ToArray())
+        Finally
+            TestDb.Exec("DELETE FROM salutation WHERE sa_code IN ('MR', 'MS')")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
