@@ -345,6 +345,24 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub OrganismGroupWiseAntibioticEntryOfTheHospitalHoldsForALabWithACounter()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "hospital", "billcounter")
+        Try
+            TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+            TestDb.Exec("INSERT INTO hospital (ho_code, hoc_organgrpwiseantibioentry) VALUES ('01', 'Y')")
+            TestDb.Exec("INSERT INTO billcounter (bc_code, ou_code) VALUES ('LB', 'LAB1')")
+
+            Dim settings = New LabResultBLL().GetLabParameter("01", "LAB1")
+
+            Assert.True(settings.BillCounterPresent)
+            Assert.Equal("Y"c, settings.OrgGrpWiseAntiEntry)
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '01'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
