@@ -363,6 +363,18 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ResultOfATestWithoutALabOutletIsVerified()
+        TestDb.StartPage()
+        TestDb.Empty("users", "testresult")
+        TestDb.Exec("INSERT INTO users (us_code, do_code) VALUES ('ADMN', 'D1')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, laboutlet, tsc_entered) VALUES ('B1', '1', 'CBC', 'HB', NULL, 'Y')")
+
+        Assert.True(New LabResultBLL().UpdateResultChecking(New LabResultVerifyDTO With {.UserCode = "ADMN", .Checked = "Y"c, .BmcSlno = "B1", .BmcCnt = "1", .PdCode = "CBC", .PdCodeSub = "HB", .LtCode = "LT1"}))
+
+        Assert.Equal("Y", TestDb.Rows("SELECT tsc_checked FROM testresult").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
