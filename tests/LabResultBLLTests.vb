@@ -375,6 +375,24 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub PatientHeaderOfAPrintIsFoundWithoutATestList()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "billdetl", "salutation", "samplecollection", "patient")
+        Try
+            TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+            TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, sa_code) VALUES ('B1', 'L0001', 'P1', 'JOHN MATHEW', 'MR')")
+            TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '1', 'CBC')")
+            TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'CBC', 'HB')")
+
+            Dim header As DataTable = New LabResultBLL().GetPatientInfoInPrint("B1", "1")
+
+            Assert.Equal({"JOHN MATHEW"}, header.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PTC_NAME"))).ToArray())
+        Finally
+            TestDb.Exec("DELETE FROM salutation WHERE sa_code = 'MR'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
