@@ -393,6 +393,22 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ScanResultOfAnUncheckedTestIsSavedWithTheAgeInDaysAndReleasedProvisionally()
+        TestDb.StartPage()
+        TestDb.Empty("scanresult", "testresult", "prodescription", "testresultinterpretation")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('USG', 'ULTRASOUND ABDOMEN')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, tsc_checked) VALUES ('B1', '1', 'USG', 'USG', NULL)")
+        Dim scan As New FormatedFormResultDTO With {.PT_NO = "P1", .SRC_RADDOCODE = "D1", .PTC_PTNAME = "BABY ANU", .SA_CODE = "MS", .PTC_SEX = "F"c, .PTN_YEARAGE = 0, .PTN_MONTHAGE = 2,
+            .PTN_DAYAGE = 10, .FORMID = 1, .bmc_slno = "B1", .pd_code = "USG", .tsc_pdcodesub = "USG", .bmc_cnt = "1", .ou_code = "LAB1", .SCANDATA = "NORMAL STUDY",
+            .IMPRESSION = "NORMAL", .LT_CODE = "LT1", .TSC_CHECKED = "P", .TSC_RESULTHIDE = "N", .TSC_ProvUserCode = "ADMN", .UserCode = "ADMN", .MultiHospitalCode = "01"}
+
+        Assert.Equal("T", New LabResultBLL().SaveFormatedFormResultEntry(scan).ReturnStatus)
+
+        Assert.Equal(10D, CDec(TestDb.Rows("SELECT ptn_dayage FROM scanresult").Rows(0)(0)))
+        Assert.Equal("P", TestDb.Rows("SELECT tsc_checked FROM testresult").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
