@@ -409,6 +409,21 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub DeliveredResultsAreFilteredByTheirTestGroup()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "prodescription", "progroup", "multihospital", "billcounter")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, bmd_date) VALUES ('B1', 'L0001', 'P1', 'JOHN MATHEW', now())")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('BIO', 'BIOCHEMISTRY'), ('HEM', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('UREA', 'BLOOD UREA'), ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pg_code, laboutlet, tsc_entered, tsc_checked, tsc_printed, tsc_delivered) VALUES " &
+                    "('B1', '1', 'RFT', 'UREA', 'BIO', 'LAB1', 'Y', 'Y', 'Y', 'Y'), ('B1', '2', 'CBC', 'HB', 'HEM', 'LAB1', 'Y', 'Y', 'Y', 'Y')")
+
+        Dim found As DataTable = New LabResultBLL().GetReadyToDeliverResults("", "LAB1", "01", Nothing, Nothing, MainProcedure:="bioch")
+
+        Assert.Equal({"UREA"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TSC_PDCODESUB"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
