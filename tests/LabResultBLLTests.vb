@@ -424,6 +424,24 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub SavedSensitivityResultMarkedRemoveIsDeletedWhenTheCultureIsEdited()
+        TestDb.StartPage()
+        TestDb.Empty("micromast", "microdetl", "testresult", "prodescription")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('CUL', 'URINE CULTURE')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'CUL', 'CUL')")
+        TestDb.Exec("INSERT INTO micromast (mrc_slno, bmc_slno, bmc_cnt, pd_code) VALUES ('M1', 'B1', '1', 'CUL')")
+        TestDb.Exec("INSERT INTO microdetl (mrc_slno, an_code, mrc_sen1, mrc_antitaken) VALUES ('M1', 'AMP', 'R', 'N'), ('M1', 'GEN', 'S', 'N')")
+        Dim culture As New CultureSensitivityResult With {.MRCSlno = "M1", .BillNo = "B1", .BmcCnt = "1", .PdCode = "CUL", .EntryDone = "LT1", .ProvisionalResult = "N", .HideResult = "N",
+            .ReceiptDate = Date.Today, .CllectedDate = Date.Today, .UserCode = "ADMN", .MultiHospitalCode = "01"}
+        culture.AntibioticResultList.Add(New AntibioticResult With {.AntibioCode = "AMP", .SENSI1 = "R", .Saved = True, .Remove = True})
+        culture.AntibioticResultList.Add(New AntibioticResult With {.AntibioCode = "GEN", .SENSI1 = "I", .Saved = True})
+
+        Assert.Equal("T", New LabResultBLL().SaveCultruSesitvityResult(culture).ReturnStatus)
+
+        Assert.Equal({"GEN:I"}, TestDb.Rows("SELECT an_code || ':' || mrc_sen1 FROM microdetl ORDER BY an_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
