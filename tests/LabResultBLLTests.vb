@@ -442,6 +442,22 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ResultsOwnDoubleVerificationFlagOverridesItsTestsDefault()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billmast", "billdetl", "prodescription", "progroup", "doctor", "labtechnician", "multihospital", "billcounter")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, ptc_name, do_code, mh_code, bmd_date) VALUES ('B1', 'L0001', 'P1', 'JOHN MATHEW', 'D1', '01', now())")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmn_netamt) VALUES ('B1', '1', 'GLU', 100)")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D1', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('BIO', 'BIOCHEMISTRY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_doubleverification) VALUES ('GLU', 'GLUCOSE', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pg_code, pt_no, laboutlet, tsc_entered, tsc_doubleverification) VALUES ('B1', '1', 'GLU', 'GLU', 'BIO', 'P1', 'LAB1', 'Y', 'Y')")
+
+        Dim found = New LabResultBLL().GetResultVerificationCheck("", "LAB1", "B1").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("Y", found("PDC_DOUBLEVERIFICATION"))
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
