@@ -458,6 +458,18 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub SpecimensAndAntibioticsAreFoundByTextInAnyCase()
+        TestDb.StartPage()
+        TestDb.Empty("specimen", "antibiotics")
+        TestDb.Exec("INSERT INTO specimen (sm_code, smc_desc, smc_status) VALUES ('UR', 'Urine', 'Y'), ('BL', 'Blood', 'Y')")
+        TestDb.Exec("INSERT INTO antibiotics (an_code, anc_desc, anc_status) VALUES ('AMP', 'AMPICILLIN', 'Y'), ('GEN', 'GENTAMICIN', 'Y')")
+        Dim bll As New LabResultBLL()
+
+        Assert.Equal({"UR"}, bll.GetSpecimens("URI").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SM_CODE"))).ToArray())
+        Assert.Equal({"AMP"}, bll.GetAntibiotics("ampi").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("AN_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ProcedureUnitsAndGttValuesAreFoundByLowerCaseText()
         TestDb.StartPage()
         TestDb.Empty("prodescunit", "immunologynormvalue", "prodescription")
