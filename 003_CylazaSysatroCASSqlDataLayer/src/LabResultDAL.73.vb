@@ -69,7 +69,9 @@ Partial Public Class LabResultDAL
             Dim strloc As String = ""
 
             If testresultdt.Rows.Count > 0 Then
-                strloc = testresultdt.Rows(0).Item("LABOUTLET")
+                If Not IsDBNull(testresultdt.Rows(0).Item("LABOUTLET")) Then
+                    strloc = testresultdt.Rows(0).Item("LABOUTLET")
+                End If
             End If
 
             For Each item In LRVDto.itemlist
