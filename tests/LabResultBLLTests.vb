@@ -108,6 +108,18 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub ResultOfATestWithoutALabOutletIsSentForRerun()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "testresult_log")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, smc_slno, laboutlet, tsc_result, tsc_entered, tsc_checked) VALUES ('B1', '1', 'CBC', 'HB', 'S1', NULL, '12.5', 'Y', 'Y')")
+
+        Assert.True(New LabResultBLL().CancelResultChecking(New LabResultVerifyDTO With {.UserCode = "ADMN", .Checked = "W"c, .BmcSlno = "B1", .SmcSlno = "S1", .pdcodes = "'CBC'", .PdCodeSubs = "'HB'", .LtCode = "LT1", .PtNo = "P1",
+            .CancelReason = "HAEMOLYSED", .itemlist = New List(Of LabResultVerifyDTOList) From {New LabResultVerifyDTOList With {.PdCode = "CBC", .PdCodeSub = "HB", .bmc_cnt = "1"}}}))
+
+        Assert.Equal("N", TestDb.Rows("SELECT tsc_checked FROM testresult").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub CytologyResultIsEnteredReadBackAndKeptOnceChecked()
         TestDb.StartPage()
         TestDb.Empty("cytology", "testresult", "prodescription", "labtechnician", "billmast")
