@@ -280,9 +280,10 @@ Partial Public Class SampleCollectionDAL
                     End Using
                     Dim Outletcode As String = ""
                     If DtTestResult.Rows.Count > 0 Then
-                        ' A DBNull LABOUTLET cannot be assigned to a String. That throws here, and
-                        ' the whole batch is rolled back.
-                        Outletcode = DtTestResult.Rows(0).Item("LABOUTLET")
+                        ' A DBNull LABOUTLET leaves Outletcode as "".
+                        If Not IsDBNull(DtTestResult.Rows(0).Item("LABOUTLET")) Then
+                            Outletcode = DtTestResult.Rows(0).Item("LABOUTLET")
+                        End If
                         If Not IsDBNull(DtTestResult.Rows(0).Item("PT_NO")) Then
                             SamplrejctItem.PatientID = DtTestResult.Rows(0).Item("PT_NO")
                         Else
