@@ -50,7 +50,7 @@ Partial Public Class LabResultDAL
             sSql = sSql & "            FROM prodescription "
             sSql = sSql & "           WHERE pd_code = testresult.TSC_MAIN_PDCODESUB) "
             sSql = sSql & "            Subprocedure, "
-            sSql = sSql & "         (SELECT NVL (PDC_DOUBLEVERIFICATION, 'N') PDC_DOUBLEVERIFICATION "
+            sSql = sSql & "         (SELECT NVL (testresult.TSC_DOUBLEVERIFICATION, NVL (PDC_DOUBLEVERIFICATION, 'N')) PDC_DOUBLEVERIFICATION "
             sSql = sSql & "            FROM prodescription "
             sSql = sSql & "           WHERE pd_code = testresult.TSC_PDCODESUB) "
             sSql = sSql & "            PDC_DOUBLEVERIFICATION, "
