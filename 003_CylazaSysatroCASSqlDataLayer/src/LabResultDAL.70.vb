@@ -39,7 +39,7 @@ Partial Public Class LabResultDAL
            sQry = sQry & "            FROM prodescription "
            sQry = sQry & "           WHERE pd_code = testresult.TSC_MAIN_PDCODESUB) "
            sQry = sQry & "            Subprocedure, "
-           sQry = sQry & "         (SELECT NVL (PDC_DOUBLEVERIFICATION, 'N') PDC_DOUBLEVERIFICATION "
+           sQry = sQry & "         (SELECT NVL (testresult.TSC_DOUBLEVERIFICATION, NVL (PDC_DOUBLEVERIFICATION, 'N')) PDC_DOUBLEVERIFICATION "
            sQry = sQry & "            FROM prodescription "
            sQry = sQry & "           WHERE pd_code = testresult.TSC_PDCODESUB) "
            sQry = sQry & "            PDC_DOUBLEVERIFICATION, "
