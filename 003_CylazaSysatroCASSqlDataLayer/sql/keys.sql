@@ -35,6 +35,8 @@ ALTER TABLE testresult ADD CONSTRAINT "PR_TESTRESULT" UNIQUE (bmc_slno, bmc_cnt,
 ALTER TABLE visitmast ADD CONSTRAINT "PR_VSNO" UNIQUE (vsc_slno);                                  -- RegistrationDAL.39.vb:406 retry with the next VSC_SLNO
 ALTER TABLE visitmast ADD CONSTRAINT "PR_VSRPCSLNO" UNIQUE (vsc_slno, rpc_slno);                   -- RegistrationDAL.39.vb:406
 ALTER TABLE visitmast ADD CONSTRAINT "UK_VISITMAST" UNIQUE (vsc_slno, vsc_slnouniq);               -- RegistrationDAL.39.vb:407
+ALTER TABLE formatedform ADD CONSTRAINT "SYS_C0013256" UNIQUE (formid);                            -- LabResultDAL.35.vb:265 retry
+ALTER TABLE scanresult ADD CONSTRAINT "SYS_C0014023" UNIQUE (scan_no);                             -- LabResultDAL.38.vb:268 retry
 ALTER TABLE cert_templates ADD CONSTRAINT "UK_CERT_TEMPLATES" UNIQUE (ctname);                     -- TemplateDAL.vb:180 "Duplicate"
 ALTER TABLE doctor ADD CONSTRAINT "UK_DOCTOR_NAME" UNIQUE (doc_name);                              -- DoctorDAL.vb:61 "Doctor Name already exists."
 ALTER TABLE doctor ADD CONSTRAINT "UK_DOCTOR_ALIAS" UNIQUE (doc_alias);                            -- DoctorDAL.vb:63 "Short Name already exists."
