@@ -87,6 +87,7 @@ Partial Public Class PatientDAL
                 sqlQry += " and A.PTC_LADOCODE = J.DO_CODE(+) "
                 sqlQry += " and A.BG_CODE = L.BG_CODE(+) "
                 sqlQry += " and A.OR_CODE = O.OR_CODE(+) "
+                sqlQry += " and E.HO_CODE(+) = A.PTC_MHCODE "
                 ' These joins have no (+), unlike the others. The patient is returned only when an
                 ' IPADMISS row exists and its bed and nurse station resolve. Without IPNO there is
                 ' one row per matching admission.
@@ -182,6 +183,7 @@ Partial Public Class PatientDAL
                 sqlQry += " and A.PTC_LADOCODE = J.DO_CODE(+) "
                 sqlQry += " and A.BG_CODE = L.BG_CODE(+) "
                 sqlQry += " and A.OR_CODE = O.OR_CODE(+) "
+                sqlQry += " and E.HO_CODE(+) = A.PTC_MHCODE "
                 sqlQry += " and st.st_code(+) = A.st_code "
                 sqlQry += " AND A.IN_CODE = V.IN_CODE(+) "
                 sqlQry += " AND OPRACK.RK_CODE(+) = A.RK_CODE "
