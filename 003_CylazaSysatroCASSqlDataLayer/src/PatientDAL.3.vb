@@ -69,6 +69,7 @@ Partial Public Class PatientDAL
             strSql = strSql & " and A.PTC_LADOCODE = J.DO_CODE(+) "
             strSql = strSql & " and A.PTC_BLOODGROUP = L.BG_CODE(+) "
             strSql = strSql & " and A.OR_CODE = O.OR_CODE(+) "
+            strSql = strSql & " and E.HO_CODE(+) = A.PTC_MHCODE "
             If sFilterConditions.Trim().Length > 0 Then
 
                 strSql = strSql & "AND " & sFilterConditions.Trim
