@@ -11115,7 +11115,7 @@ CREATE TABLE IF NOT EXISTS ll_uniform_issue_history (
     uihc_em_code text,
     uihc_item_code text,
     uihc_us_code text,
-    uihd_refrencedate text,
+    uihd_refrencedate timestamp,
     uihn_balance_qty text,
     uihn_currentissue_qty text,
     uihn_issued_qty text,
