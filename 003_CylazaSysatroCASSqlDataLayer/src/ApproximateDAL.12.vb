@@ -279,7 +279,7 @@ Partial Public Class ApproximateDAL
 
             Dim JsonString As String = ""
             JsonString = "{"
-            JsonString &= """PatientName"" : """ & sPatientName & ""","
+            JsonString &= """PatientName"" : """ & AppointmentDAL.JsonEscape(sPatientName) & ""","
             JsonString &= """Amount"" : """ & sAmount & """"
             JsonString &= "}"
 
