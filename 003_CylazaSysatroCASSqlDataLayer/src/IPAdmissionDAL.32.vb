@@ -113,7 +113,7 @@ Partial Public Class IPAdmissionDAL
             sMsg = Replace(sMsg, "</n>", vbLf)
             Dim sjson = ""
             sjson = "{"
-            sjson = sjson & """PatientName"" : """ & sPatName & ""","
+            sjson = sjson & """PatientName"" : """ & AppointmentDAL.JsonEscape(sPatName) & ""","
             sjson = sjson & """Amount"" : """ & dbAmt & """"
             sjson = sjson & "}"
             sqlQuery = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS,SMC_JSONDATA ) "
