@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -9,6 +10,23 @@ Imports Xunit
 ''' with salutation, age text and gender.
 ''' </summary>
 Public Class PatientBLLTests
+
+    <Fact>
+    Public Sub PatientIsReadOnceWithItsOwnHospitalWhenThereAreSeveral()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "salutation", "region", "religion", "hospital", "users", "mstatus", "introductionsource", "occupation", "doctor",
+                     "schememast", "relation", "bloodgroup", "organisation", "state", "insurancemaster", "oprack", "pattype", "district", "cform")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_mhcode) VALUES ('P0001', 'JOHN MATHEW', '02')")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL'), ('02', 'CITY CLINIC')")
+        Try
+            Dim bll As New PatientBLL()
+
+            Assert.Equal("02", bll.GetPatientById("P0001").Rows.Cast(Of DataRow).Single()("PT_MH_CODE"))
+            Assert.Equal("02", bll.GetPatientList("A.PT_NO = 'P0001'").Rows.Cast(Of DataRow).Single()("PT_MH_CODE"))
+        Finally
+            TestDb.Exec("DELETE FROM hospital WHERE ho_code = '02'")
+        End Try
+    End Sub
 
     <Fact>
     Public Sub EditedPatientDetailsAreReadBack()
