@@ -40,7 +40,7 @@ Partial Public Class IpDischargeBillDAL
                     strSql = strSql & "And Patservice.Svd_Date >= To_Date('" & objdbfn.GetDateString(dFdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
                     strSql = strSql & "And Patservice.Svd_Date <= To_Date('" & objdbfn.GetDateString(dTdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 End If
-                strSql = strSql & "Order By Billdate desc,Billno,Item "
+                strSql = strSql & "Order By Trunc(Patservice.Svd_Date) desc,Billno,Item "
             ElseIf sMode = "VST" Then
                 ' This mode takes no date range, even when dFdte and dTdte are given.
                 strSql = "Select To_Char(Patvisit.Vsd_Date,'dd/MM/yyyy') Billdate,Patvisit.Vs_Slno Billslno, " & _
@@ -49,7 +49,7 @@ Partial Public Class IpDischargeBillDAL
                 "Where Patvisit.Vs_Code = Visitype.Vs_Code And Patvisit.Do_Code = Doctor.Do_Code " & _
                 "And Patvisit.Ip_No = ? " & _
                 "And Nvl(Patvisit.Vsc_Cancel,'N') = 'N' " & _
-                "Order By Billdate desc,Billslno,Visittype "
+                "Order By Trunc(Patvisit.Vsd_Date) desc,Billslno,Visittype "
                 Objcmd.Parameters.AddWithValue("?", If(ipNo, ""))
             ElseIf sMode = "BIL" Then
                 ' Refund lines are negated with * -1 so that Sum nets them against the
@@ -80,7 +80,7 @@ Partial Public Class IpDischargeBillDAL
                 "And Nvl(Refundbilldetl.Rfc_Cancel,'N') = 'N' " & _
                 "And Prodescription.Pg_Code = Progroup.Pg_Code " & _
                 "And Progroup.Pc_Code = Procategory.Pc_Code  " & _
-                " And Billmast.Bmc_Cacr = 'I' ) "
+                " And Billmast.Bmc_Cacr = 'I' ) Bil "
                 ' There is one "?" in each UNION ALL branch, so the same admission number is
                 ' bound twice.
                 Objcmd.Parameters.AddWithValue("?", If(ipNo, ""))
@@ -92,7 +92,7 @@ Partial Public Class IpDischargeBillDAL
                     strSql = strSql & "Where Billdate >= To_Date('" & objdbfn.GetDateString(dFdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
                     strSql = strSql & "And Billdate <= To_Date('" & objdbfn.GetDateString(dTdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 End If
-                strSql = strSql & "Group By To_Char(Billdate,'dd/MM/yyyy'),Billno,Billslno,Billcnt,Itemcode,Item,Pk_Code,Progroup,Category Order By Billdate desc,Billno,Item"
+                strSql = strSql & "Group By To_Char(Billdate,'dd/MM/yyyy'),Billno,Billslno,Billcnt,Itemcode,Item,Pk_Code,Progroup,Category Order By To_Date(To_Char(Bil.Billdate,'dd/MM/yyyy'),'dd/MM/yyyy') desc,Billno,Item"
             ElseIf sMode = "PHB" Then
                 ' Bdn_Amount is already net of discount, so Gross adds the discount back. An
                 ' amount of 90 with a discount of 10 gives Gross 100 and Net 90. The (+) outer
@@ -131,7 +131,7 @@ Partial Public Class IpDischargeBillDAL
                 "And Meddesc.Mc_Code = Medcategory.Mc_Code And Pbilldetl.BMC_SLNO = patdrgbilldet.BMC_SLNO(+) " & _
                 "And patdrgbilldet.DR_SLNO = patdrgreqmst.DR_SLNO(+)  " & _
                 "And Pbilldetl.It_Code  = PATDRGBILLDET.IT_CODE(+) " & _
-                "And Pbillmast.Bmc_Cacr = 'I') "
+                "And Pbillmast.Bmc_Cacr = 'I') Phb "
                 ' Each UNION ALL branch has its own "?" for the admission number, and OLE DB
                 ' binds by position, so this mode needs exactly two parameters. The date range
                 ' is spliced in as text and adds none.
@@ -143,7 +143,7 @@ Partial Public Class IpDischargeBillDAL
                     strSql = strSql & "Where Billdate >= To_Date('" & objdbfn.GetDateString(dFdte, "dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
                     strSql = strSql & "And Billdate <= To_Date('" & objdbfn.GetDateString(dTdte, "dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
                 End If
-                strSql = strSql & " Group By To_Char(Billdate,'dd/MM/yyyy'),Billno,Billslno,Itemcode,Item,Batchno,Doctype,Itc_Slno,Itc_Docno,Pk_Code,Category,onAdvice,Phc_Name Order By Phc_Name,Billdate desc,Billno,Item "
+                strSql = strSql & " Group By To_Char(Billdate,'dd/MM/yyyy'),Billno,Billslno,Itemcode,Item,Batchno,Doctype,Itc_Slno,Itc_Docno,Pk_Code,Category,onAdvice,Phc_Name Order By Phc_Name,To_Date(To_Char(Phb.Billdate,'dd/MM/yyyy'),'dd/MM/yyyy') desc,Billno,Item "
             ElseIf sMode = "SUR" Then
                 ' Surgery charges come from three sources added together per surgery, date and
                 ' Billslno: operation plus theatre, Patsurother, and Patsurdetl. This mode
@@ -170,7 +170,7 @@ Partial Public Class IpDischargeBillDAL
                 "From Patsurgery,Surmast,Patsurdetl Where Patsurgery.Sr_Code = Surmast.Sr_Code " & _
                 "And Patsurgery.Sr_Slno = Patsurdetl.Sr_Slno And Nvl(Patsurgery.Src_Cancel,'N') = 'N' " & _
                 "And Patsurgery.Ip_No = ? " & _
-                ") Group By Sr_Code,To_Char(Billdate,'dd/MM/yyyy'),Surgery,Billslno,Pk_Code Order By Billdate desc,Billslno,Surgery "
+                ") Sur Group By Sr_Code,To_Char(Billdate,'dd/MM/yyyy'),Surgery,Billslno,Pk_Code Order By To_Date(To_Char(Sur.Billdate,'dd/MM/yyyy'),'dd/MM/yyyy') desc,Billslno,Surgery "
                 ' Three UNION ALL branches mean three "?" placeholders, so the admission
                 ' number is added three times in that order.
                 Objcmd.Parameters.AddWithValue("?", If(ipNo, ""))
