@@ -66,8 +66,8 @@ Partial Public Class IpDischargeBillDAL
             ' scheme 'N', PTPAY and NONINSURD are 270 and COPAY is 0. With 'Y', PTPAY and COPAY
             ' are IP_COPAYMENT.
             strSql = strSql & "  (DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)),NVL(PATSERVICE.IP_COPAYMENT,0))) PTPAY, "
-            ' This DECODE has no default, so NONINSURD is NULL, not 0, for scheme 'Y' rows.
-            strSql = strSql & "  (DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)))) NONINSURD, "
+            ' This DECODE defaults to 0, so NONINSURD is 0, not NULL, for scheme 'Y' rows.
+            strSql = strSql & "  (DECODE(NVL(RPC_SCHEME,'N'),'N',((NVL(PATSERVICE.SVN_QTY,0) * NVL(PATSERVICE.SVN_RATE,0)) - NVL(SVN_DISAMT,0)),0)) NONINSURD, "
             strSql = strSql & "  (DECODE(NVL(RPC_SCHEME,'N'),'Y',NVL(PATSERVICE.IP_COPAYMENT,0),0)) COPAY "
 
             strSql = strSql & "FROM PATSERVICE, "
