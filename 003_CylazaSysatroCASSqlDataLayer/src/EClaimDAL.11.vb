@@ -74,10 +74,10 @@ Partial Public Class EClaimDAL
 "Union All " & _
                       "Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
 "(Decode(Disbillmast.Dmc_Cacr,'R', (Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) " & _
-    " - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
-    " - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
+    ",Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
+    ")-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N', " & _
-    "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+    "(Nvl(Patsurother.Pdn_Amount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
     "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,Patsurother.src_activityid  activityid,patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier, '' Labresult,'' Toothno,'' Allowzero, " & _
                       " '' DrgProc,'' Drg_code,0 Romcode " & _
@@ -89,10 +89,10 @@ Partial Public Class EClaimDAL
 "Union All " & _
                       "Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode," & _
  "(Decode(Disbillmast.Dmc_Cacr,'R', (Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) " & _
-  " - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
-  " - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
+  ",Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) " & _
+  ")-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                       "(Decode(Disbillmast.Dmc_Cacr,'R',(Decode( Nvl(Ipadmiss.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N', " & _
-  "(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+  "(Nvl(Patsurother.Pdn_Amount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
   "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, " & _
     "(disbillmast.Dmc_Insclaim)claimFormNo,Patsurother.src_activityid  activityid,patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier, '' Labresult,'' Toothno,'' Allowzero , " & _
                       " '' DrgProc,'' Drg_code,0 Romcode " & _
