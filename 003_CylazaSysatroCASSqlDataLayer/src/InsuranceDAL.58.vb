@@ -227,7 +227,7 @@ Partial Public Class InsuranceDAL
                 "And Opbillmast.Opc_Cacr = 'R' And Opbillmast.Cu_Code = '" & cuCode & "' And Opbillmast.Opc_Slno = '" & bmcSlno & "' " & _
                 "And Opbillmast.MH_CODE = vw_opparam.MH_CODE " & _
                 "Union All Select 'SUG' Type,Null Billno,Patsurother.Srd_Date Billdate,Initcap(Pdc_Desc) Item, Patsurother.Pd_Code,Procategory.Pc_Code,Decode(Procategory.Pcc_Type,'L',1,'O',2,'R',3,'V',4,'D',5,6) Dorder, Patsurother.Sr_Slno Slno," & _
-                "Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0), Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0)))) Credit " & _
+                "Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0), Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0))-(Nvl(Patsurother.Rpn_Copayment,0)))) Credit " & _
                 "From Opbillmast,Patsurgery,Patsurother,Prodescription,Progroup,Procategory " & _
                 "Where Opbillmast.Opc_Slno = Patsurother.Opc_Slno " & _
                 "And Patsurother.Sr_Slno = Patsurgery.Sr_Slno " & _
@@ -434,7 +434,7 @@ Partial Public Class InsuranceDAL
                 "And Disbillmast.Dmc_Cacr = 'R' " & _
                 "And Disbillmast.Cu_Code = '" & cuCode & "' And Disbillmast.Dmc_Slno = '" & bmcSlno & "' " & _
                 "Union All Select 'SUG' Type,Null Billno,Patsurother.Srd_Date Billdate,Initcap(Pdc_Desc) Item, Patsurother.Pd_Code,Procategory.Pc_Code,Decode(Procategory.Pcc_Type,'L',1,'O',2,'R',3,'V',4,'D',5,6) Dorder, Patsurother.Sr_Slno Slno," & _
-                "Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0), Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0)))) Credit " & _
+                "Decode(Nvl(Ipadmiss.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0), Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0))-(Nvl(Patsurother.Rpn_Copayment,0)))) Credit " & _
                 "From Disbillmast,Patsurgery,Patsurother,Ipadmiss,Prodescription,Progroup,Procategory " & _
                 "Where Disbillmast.Dmc_Slno = Patsurgery.Dmc_Slno " & _
                 "And Patsurgery.Sr_Slno = Patsurother.Sr_Slno " & _
