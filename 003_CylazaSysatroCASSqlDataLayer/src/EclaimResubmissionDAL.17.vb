@@ -58,10 +58,10 @@ Partial Public Class EclaimResubmissionDAL
                 cn = "Select Type,Slno,InvDate,Itemdesc,Itemcode,Doc_Moh,Bmc_Cnt,Ins_Approvalcode,Eclaimtype,Seralias,Servdesc,Doc_Concpt,Dtc_Alias, Sum(Loose) Loose,Sum(Qty) Qty,Sum(Net) Net,Sum(Ptpay) Ptpay,claimFormNo,doc_name,Allowzero " & _
                             "From ( " & _
                                 "Select distinct 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,1 Qty, Patsurother.src_cptcode Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', " & _
-                                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0, " & _
-                                "(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
+                                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0, " & _
+                                "(Nvl(Patsurother.Pdn_Amount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
                                 "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, " & _
-                                "Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
+                                "Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, " & _
                                 "Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 Loose,'' Ins_Approvalcode,  " & _
                                 "Nvl(Pdc_Eclaimtype,3) Eclaimtype,'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo,initcap(doctor.doc_name)doc_name,'' Allowzero " & _
                                 "From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
