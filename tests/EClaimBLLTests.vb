@@ -49,6 +49,22 @@ Public Class EClaimBLLTests
     End Sub
 
     <Fact>
+    Public Sub OtherSurgeryChargeIsClaimedAtItsStoredNetAmount()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "ipadmiss", "patsurgery", "patsurother", "prodescription", "doctor")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dmc_cacr) VALUES ('0124000050', 'IP1', 'R')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP1', 'P1')")
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, dmc_slno, src_chdocode) VALUES ('S1', '0124000050', 'D001')")
+        TestDb.Exec("INSERT INTO patsurother (sr_slno, pd_code, srd_date, srn_qty, srn_rate, pdn_amount, srn_discount, rpc_scheme) VALUES ('S1', 'KIT', '2024-01-20', 1, 1000, 900, 100, 'N')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, cpt_code, pro_surgery) VALUES ('KIT', 'SUTURE KIT', '99070', 'S')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_regno) VALUES ('D001', 'ANIL KUMAR', 'MOH123')")
+
+        Dim line = New EClaimBLL().Getipdetails("0124000050", "N", "01").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({900D, 0D}, {CDec(line("Net")), CDec(line("Ptpay"))})
+    End Sub
+
+    <Fact>
     Public Sub CeedLogIsWrittenThenRewrittenUnderItsNumber()
         TestDb.StartPage()
         TestDb.Empty("ceedeclaimlogmast", "ceedeclaimlogsubdetl", "tpamaster", "insurancemaster")
