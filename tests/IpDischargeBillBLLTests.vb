@@ -57,6 +57,22 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub PrintedLineWithAChargeLeftEmptyKeepsTheGrossAndNetOfItsOtherCharges()
+        PutAdmission()
+        TestDb.Empty("salutation", "ipparam")
+        TestDb.Exec("UPDATE ipadmiss SET sa_code = 'MR'")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_desc) VALUES ('MR', 'Mr')")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ipc_taxwithslab) VALUES ('01', 'N')")
+        Dim dto = Bill()
+        dto.disbilldetlist(0).DSN_VISIT = Nothing
+        Dim slno As String = New IpDischargeBillBLL().save_disbill(dto, New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
+
+        Dim room = New IpDischargeBillBLL().SearchResult(slno).Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Pc_Code")) = "RM")
+
+        Assert.Equal({5000D, 4500D}, {CDec(room("Gross")), CDec(room("Net"))})
+    End Sub
+
+    <Fact>
     Public Sub AdmissionAlreadyBilledIsRefused()
         PutAdmission()
         Call New IpDischargeBillBLL().save_disbill(Bill(), New List(Of RoomRentdetlDto), New List(Of RoomRentdetlDto))
