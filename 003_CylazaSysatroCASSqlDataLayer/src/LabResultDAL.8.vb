@@ -76,7 +76,7 @@ Partial Public Class LabResultDAL
             _SQL += "And Samplecollection.Bmc_Slno = Billmast.Bmc_Slno "
             _SQL += "And Samplecollection.Smc_Tscpdcode = Testresult.Tsc_Pdcodesub) Elapsetime,"
             _SQL += "(Select Distinct Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60,"
-            _SQL += "'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) "
+            _SQL += "'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) "
             _SQL += "From Samplecollection "
             _SQL += "Where Smc_Slno = Testresult.Smc_Slno "
             _SQL += "And Nvl(Smc_Cancel,'N') = 'N' "
