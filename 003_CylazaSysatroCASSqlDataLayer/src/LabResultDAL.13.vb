@@ -92,7 +92,7 @@ Partial Public Class LabResultDAL
             sSQL = sSQL & "NVL (TSC_RESULTHIDE, 'N') HideResult, LT_CODE LabTech,TSC_PANIC,TSC_ABNORMAL,To_Char(TSD_PANICINFODATE,'dd/MM/yyyy') TSD_PANICINFODATE,TSC_PANICTOWHOM, "
             sSQL = sSQL & "(Select Distinct (Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date))||' Hours, '||Extract(Minute From Systimestamp - Smc_Date) ||' Minutes' From Samplecollection Where Smc_Slno = Testresult.Smc_Slno And Nvl(Smc_Cancel,'N') = 'N' And Samplecollection.Bmc_Slno = Testresult.Bmc_Slno And Samplecollection.Smc_Tscpdcode = Testresult.Tsc_Pdcodesub) Elapsetime, "
             sSQL = sSQL & "(Select Distinct Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60, "
-            sSQL = sSQL & "'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) "
+            sSQL = sSQL & "'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) "
             sSQL = sSQL & "From Samplecollection "
             sSQL = sSQL & " Where(Smc_Slno = Testresult.Smc_Slno) "
             sSQL = sSQL & "And Nvl(Smc_Cancel,'N') = 'N' "
