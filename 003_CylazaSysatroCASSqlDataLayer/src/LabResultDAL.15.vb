@@ -317,11 +317,11 @@ Partial Public Class LabResultDAL
             ' returns Nothing.
             strSQL += "       (Select Distinct (Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date))||' Hours, '||Extract(Minute From Systimestamp - Smc_Date) ||' Minutes' From Samplecollection Where Smc_Slno = Testresult.Smc_Slno And Nvl(Smc_Cancel,'N') = 'N' And Samplecollection.Bmc_Slno = Testresult.Bmc_Slno And Samplecollection.Smc_Tscpdcode = Testresult.Tsc_Pdcodesub) Elapsetime, "
 
-            ' Converts to minutes only the single component chosen by Pdn_Durtype. For the
-            ' same 1 day, 3 h and 20 min: 'D' gives 1440, 'H' gives 180 and 'M' gives 20. Any
+            ' Converts to minutes the elapsed time down to the unit chosen by Pdn_Durtype. For the
+            ' same 1 day, 3 h and 20 min: 'D' gives 1440, 'H' gives 1620 and 'M' gives 1640. Any
             ' other type gives 0.
             strSQL += " (Select Distinct Decode(Prodescription.Pdn_Durtype,'D',Extract(Day From Systimestamp - Smc_Date) * 24 * 60,"
-            strSQL += " 'H',Extract(Hour From Systimestamp - Smc_Date) * 60,'M',Extract(Minute From Systimestamp - Smc_Date),0) "
+            strSQL += " 'H',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60,'M',(Extract(Day From Systimestamp - Smc_Date) * 24 + Extract(Hour From Systimestamp - Smc_Date)) * 60 + Extract(Minute From Systimestamp - Smc_Date),0) "
             strSQL += " From Samplecollection "
             strSQL += " Where Smc_Slno = Testresult.Smc_Slno "
             strSQL += " And Nvl(Smc_Cancel,'N') = 'N' "
