@@ -152,16 +152,17 @@ Partial Public Class LabResultDAL
                     If BillSerial.Length = 0 Then
                         ' Both dates are formatted with the invariant culture so that they match
                         ' the dd/MM/yyyy mask whatever the server culture. The range covers whole
-                        ' days, from 00:00:00 on FromDate to 23:59:59 on ToDate.
+                        ' days, from 00:00:00 on FromDate to 23:59:59 on ToDate, with no upper limit
+                        ' when ToDate is not given.
                         SelectQry += "        AND billdetl.bmd_date BETWEEN TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
-                        SelectQry += "                                   AND TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
+                        SelectQry += "                                   AND TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
                     Else
                         ' "LR" is a marker and not a bill serial. It applies the date range only
                         ' when FromDate is given, and otherwise it sets no date limit.
                         If BillSerial = "LR" Then
                             If FromDate <> Nothing Then
                                 SelectQry += "        AND billdetl.bmd_date BETWEEN TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00',  'dd/MM/yyyy hh24:mi:ss') "
-                                SelectQry += "                                   AND TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
+                                SelectQry += "                                   AND TO_DATE ('" & If(ToDate = Nothing, Date.MaxValue, ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59',   'dd/MM/yyyy hh24:mi:ss') "
                             End If
                         Else
                             SelectQry += " AND testresult.bmc_slno=:BillSerial "
