@@ -121,9 +121,9 @@ Partial Public Class LabResultDAL
 			ObjConnection.Open()
 			ObjCommand.Connection = ObjConnection
 
-			' Oracle assigns ROWNUM before ORDER BY is applied, so these numbers do not follow the
+			' ROWNUM is assigned in the outer query over the sorted rows, so these numbers follow the
 			' BMD_DATE descending order of the result.
-			StrSql = " SELECT ROWNUM, "
+			StrSql = " SELECT ROWNUM, X.* FROM (SELECT "
 			StrSql += "       BILLMAST.BM_NO, "
 			StrSql += "       TESTRESULT.PT_NO, "
 			StrSql += "       TRIM (initcap(SALUTATION.SAC_ALIAS ||' . '|| BILLMAST.PTC_NAME)) PTC_NAME, "
@@ -168,7 +168,7 @@ Partial Public Class LabResultDAL
 
 			' Tests without a collected sample are left out.
 			StrSql += "      AND TESTRESULT.SMC_SLNO is not null "
-			StrSql += "    order by BMD_DATE desc"
+			StrSql += "    order by BMD_DATE desc) X"
 			ObjCommand.CommandText = StrSql
 
 			Using aReader As OleDbDataReader = ObjCommand.ExecuteReader
@@ -207,7 +207,7 @@ Partial Public Class LabResultDAL
 			ObjConnection.ConnectionString = ObjAppSetting.GetConnectionString
 			ObjConnection.Open()
 			ObjCommand.Connection = ObjConnection
-			StrSql = "   SELECT ROWNUM, "
+			StrSql = "   SELECT ROWNUM, X.* FROM (SELECT "
 			StrSql += "         BILLMAST.BM_NO, "
 			StrSql += "         TESTRESULT.PT_NO, "
 			StrSql += "       TRIM (initcap(SALUTATION.SAC_ALIAS ||' . '|| BILLMAST.PTC_NAME)) PTC_NAME, "
@@ -270,7 +270,7 @@ Partial Public Class LabResultDAL
 					 New ClassDbFunctions().GetDateString(ToDate, "dd/MM/yyyy") & "', 'dd/MM/yyyy')  "
 			StrSql += "       and TESTRESULT.TSC_FRLABOUTLET=?"
 			ObjCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("LbCode") & "")
-			StrSql += "    order by BMD_DATE desc"
+			StrSql += "    order by BMD_DATE desc) X"
 			ObjCommand.CommandText = StrSql
 
 			Using aReader As OleDbDataReader = ObjCommand.ExecuteReader
