@@ -81,6 +81,23 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub LabResultsFromADateWithoutAnEndDateAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("testresult", "billdetl", "billmast", "prodescription", "progroup", "testgroup")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, pt_no, mh_code, bmd_date) VALUES ('B1', '000042', 'P0001', '01', now())")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, bmd_date) VALUES ('B1', '1', 'HB', now())")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pgc_desc) VALUES ('HEM', 'HAEMATOLOGY')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, pdc_reptype) VALUES ('HB', 'HAEMOGLOBIN', 'HEM', 'N')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, tsc_checked, tsn_result) VALUES ('B1', '1', 'HB', 'HB', 'P0001', 'Y', 13.5)")
+        Dim bll As New LabResultBLL()
+
+        For Each serial In {"", "LR"}
+            Dim found = bll.GetLabResults("P0001", Date.Today.AddDays(-7), BillSerial:=serial)
+            Assert.Equal({"HB"}, found.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TSC_PDCODESUB"))).ToArray())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CollectedSamplesAreListedForTheWorkListAndNumberedOnce()
         TestDb.StartPage()
         TestDb.Empty("testresult", "workgroupdetl", "workgroupmast", "billmast", "prodescription", "worklistgeneration")
