@@ -98,6 +98,24 @@ Public Class LabResultBLLTests
     End Sub
 
     <Fact>
+    Public Sub SamplesForDeliveryAreNumberedInTheirDateOrder()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("LbCode") = "LAB1"
+        TestDb.Empty("billmast", "testresult", "prodescription", "outlet", "salutation", "multihospital")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, sa_code, ptc_name, bmd_date) VALUES ('B2', 'L0002', 'MR', 'BINU JOSE', $2), ('B3', 'L0003', 'MR', 'JOHN MATHEW', $3), ('B1', 'L0001', 'MR', 'ANIL KUMAR', $1)",
+                    Date.Now.AddDays(-3), Date.Now.AddDays(-2), Date.Now.AddDays(-1))
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub, pt_no, smc_slno, laboutlet, tsc_mhcode) VALUES " &
+                    "('B2', '1', 'HB', 'HB', 'P2', 'S2', 'LAB2', '01'), ('B3', '1', 'HB', 'HB', 'P3', 'S3', 'LAB2', '01'), ('B1', '1', 'HB', 'HB', 'P1', 'S1', 'LAB2', '01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('HB', 'HAEMOGLOBIN')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('LAB2', 'BRANCH LAB')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr')")
+
+        Dim found = New LabResultBLL().GetLabDeliveryDetails(Date.Today.AddDays(-7), Date.Today, "", "01")
+
+        Assert.Equal({"1 L0003", "2 L0002", "3 L0001"}, found.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & " " & CStr(r("BM_NO"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CollectedSamplesAreListedForTheWorkListAndNumberedOnce()
         TestDb.StartPage()
         TestDb.Empty("testresult", "workgroupdetl", "workgroupmast", "billmast", "prodescription", "worklistgeneration")
