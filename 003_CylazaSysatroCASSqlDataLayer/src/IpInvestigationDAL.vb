@@ -880,7 +880,7 @@ Public Class IpInvestigationDAL
                 End If
             Else
                 ' Without a DoCode there are no favourites or templates. The type is matched
-                ' exactly, and the filter is always applied.
+                ' exactly ("ALL" keeps every type), and the filter is always applied.
                 strSql = " SELECT PDESC.PD_CODE PDCode,PDC_ALIAS Alias, PDESC.COUCODE ,PDESC.PDN_RATE ProcRate, b.bcc_desc Outlet, b.ou_code OutletCode,  "
                 strSql = strSql & " PDC_DESC Description,"
                 strSql = strSql & "         'N' DefSelect,PDESC.CPT_CODE CPT,'N' favourite,   "
@@ -919,8 +919,10 @@ Public Class IpInvestigationDAL
                     AddParameter(sqlCommand, MHCode)
                     strSql = strSql & " AND nvl(ipscheme.sc_status(+),'N')='Y' "
                 End If
-                strSql = strSql & " AND PDESC.CLINICALPROCCODE = ?  "
-                AddParameter(sqlCommand, PDCType)
+                If PDCType <> "ALL" Then
+                    strSql = strSql & " AND PDESC.CLINICALPROCCODE = ?  "
+                    AddParameter(sqlCommand, PDCType)
+                End If
                 strSql = strSql & " AND pdc_status = 'Y'  "
                 strSql = strSql & "  AND PDESC.PDC_REQINBILLSCRN = 'Y'  "
                 If _FilterSearchType = "S" Then
@@ -1946,8 +1948,10 @@ Public Class IpInvestigationDAL
                     strSql = strSql & "      AND ipscheme.sc_CODE(+)=? "
                     AddParameter(sqlCommand, SchemeCode)
                 End If
-                strSql = strSql & " AND PDESC.CLINICALPROCCODE = ?  "
-                AddParameter(sqlCommand, PDCType)
+                If PDCType <> "ALL" Then
+                    strSql = strSql & " AND PDESC.CLINICALPROCCODE = ?  "
+                    AddParameter(sqlCommand, PDCType)
+                End If
                 strSql = strSql & " AND pdc_status = 'Y'  "
                 strSql = strSql & "  AND PDESC.PDC_REQINBILLSCRN = 'Y'  "
                 If _FilterSearchType = "S" Then
