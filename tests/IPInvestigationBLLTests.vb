@@ -46,6 +46,22 @@ Public Class IPInvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub AllTypesWithoutADoctorListEveryTypeAlsoByDiagnosis()
+        PutLabProcedures()
+        TestDb.Empty("icdproc")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code, ou_code, clinicalproccode, pdc_status, pdc_reqinbillscrn) VALUES ('R01', 'X-RAY CHEST', 'PG1', 'LAB', 'RADIOLOGY', 'Y', 'Y')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code, pdn_rate) VALUES ('R01', '01', 500)")
+        TestDb.Exec("INSERT INTO icdproc (ic_code, pd_code) VALUES ('J18', 'L01'), ('J18', 'R01')")
+        Dim bll As New IPInvestigationBLL()
+
+        Dim items As DataTable = bll.GetItems(InvestigationDto.InvestigationType.All, "")
+        Dim mapped = CType(bll.GetItemsByICDMapping(New List(Of String) From {"J18"}, InvestigationDto.InvestigationType.All), DataTable)
+
+        Assert.Equal({"L01", "L02", "R01"}, items.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).OrderBy(Function(s) s).ToArray())
+        Assert.Equal({"L01", "R01"}, mapped.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub SchemeOpRateIsTakenWhenTheIpRateIsEmpty()
         PutLabProcedures()
         TestDb.Exec("INSERT INTO schemeip (sc_code, rc_code, pd_code, scn_iprate, sc_status, scc_mhcode) VALUES ('S1', 'R1', 'L01', NULL, 'Y', '01')")
