@@ -188,7 +188,7 @@ Partial Public Class LabPortalDAL
             m_oOleDbConnection.ConnectionString = m_AppSettings.GetConnectionString()
             m_oOleDbConnection.Open()
             m_oOleDbCommand.Connection = m_oOleDbConnection
-            m_sSql = " SELECT billmast.BM_NO, "
+            m_sSql = " SELECT * FROM ( SELECT billmast.BM_NO, "
             m_sSql += "  TO_CHAR(billmast.BMD_DATE,'DD/MM/YYYY')BMD_DATE, "
             m_sSql += "  testresult.PT_NO PT_NO, "
             m_sSql += "initcap(replace(salutation.sac_alias,'.','') || '. ' || billmast.PTC_NAME) PTC_NAME,"
@@ -279,7 +279,7 @@ Partial Public Class LabPortalDAL
             End If
 
             m_sSql += " AND SCANRESULT.TSC_PDCODESUB IS NULL "
-            m_sSql += "    order by BMD_DATE,BMC_SLNO,CHECKED DESC,PRINTED DESC  "
+            m_sSql += "    ) order by TO_DATE(BMD_DATE,'DD/MM/YYYY'),BMC_SLNO,CHECKED DESC,PRINTED DESC  "
 
 
             m_oOleDbCommand.CommandText = m_sSql
