@@ -51,6 +51,21 @@ Public Class LabPortalBLLTests
     End Sub
 
     <Fact>
+    Public Sub LabResultsOfTwoMonthsComeInDateOrder()
+        TestDb.StartPage()
+        TestDb.Empty("billmast", "billdetl", "testresult", "salutation", "prodescription", "scanresult")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('1', 'MR.')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, rh_code, sa_code, ptc_name, bmd_date) VALUES ('B1', 'L1', 'RH1', '1', 'JOHN', $1), ('B2', 'L2', 'RH1', '1', 'JOHN', $2)", New Date(2024, 2, 3, 9, 0, 0), New Date(2024, 1, 25, 9, 0, 0))
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code) VALUES ('B1', '1', 'CBC'), ('B2', '1', 'CBC')")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, pt_no) VALUES ('B1', '1', 'CBC', 'P1'), ('B2', '1', 'CBC', 'P1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc) VALUES ('CBC', 'COMPLETE BLOOD COUNT')")
+
+        Dim results = New LabPortalBLL().getLPLabResults("RH1", New Date(2024, 1, 20), New Date(2024, 2, 10))
+
+        Assert.Equal({"L2", "L1"}, results.Select(Function(r) r.Billno).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub SamplesOfTwoGroupsTakeConsecutiveNumbers()
         TestDb.StartPage()
         TestDb.Empty("lpsamplecollection", "lpteststatus", "billcounter", "hospital", "lastslnobilyearly")
