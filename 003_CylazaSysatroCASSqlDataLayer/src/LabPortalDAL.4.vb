@@ -108,7 +108,7 @@ Partial Public Class LabPortalDAL
 
     ''' <summary>
     ''' Lists request lines for one hospital over an inclusive request-date range, optionally
-    ''' narrowed by substring filters. Only requests without a cancel flag and lines whose
+    ''' narrowed by substring filters. Only requests whose cancel flag is N or null and lines whose
     ''' Pac_Mark is N or null are included. Rows are ordered by request and item serial, so each
     ''' request's lines stay together. Returns Nothing on failure.
     ''' </summary>
@@ -145,7 +145,7 @@ Partial Public Class LabPortalDAL
             cmdText += "  PATIENT.PTC_MOBILE,patient.PTC_REFCLINICPTNO REFCLINICID "
             cmdText += "  From Patprocdreqmst  ,Patprocdreqdet ,LPTestStatus ,Prodescription promain,"
             cmdText += "  prodescription prosub ,Doctor   ,RefDoctor ,Patient ,SAMPLETYPE  "
-            cmdText += "  Where Patprocdreqmst.Prc_Cancel Is Null And  Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'     "
+            cmdText += "  Where Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'     "
             cmdText += "  and Patprocdreqdet.Pr_Slno = Patprocdreqmst.Pr_Slno(+) and Patprocdreqmst.PT_NO = PATIENT.PT_NO  "
             cmdText += "  and Patprocdreqdet.pr_slno=LPTestStatus.pr_slno and Patprocdreqdet.PRN_ITEMSLNO=LPTestStatus.PRN_ITEMSLNO "
             cmdText += "   and  LPTestStatus.Pd_Code    =promain.Pd_Code    and  LPTestStatus.TSC_PDCODESUB    =prosub.Pd_Code   "
@@ -225,7 +225,7 @@ Partial Public Class LabPortalDAL
             cmdText += "  LPSAMPLECOLLECTION.SMC_REJREASON RejectReason,PATIENT.PTC_MOBILE,patient.PTC_REFCLINICPTNO REFCLINICID "
             cmdText += "  From Patprocdreqmst  ,Patprocdreqdet ,LPTestStatus ,Prodescription promain,"
             cmdText += "  prodescription prosub ,Doctor   ,RefDoctor ,Patient ,SAMPLETYPE,LpSampleCollection  "
-            cmdText += "  Where Patprocdreqmst.Prc_Cancel Is Null And  Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'     "
+            cmdText += "  Where Nvl( Patprocdreqmst.Prc_Cancel,'N')='N'     "
             cmdText += "  and  LPSAMPLECOLLECTION.PR_SLNO(+) = Patprocdreqdet.Pr_Slno  and  LPSAMPLECOLLECTION.PR_SLNO = LPTestStatus.Pr_Slno "
             cmdText += "  and LPSAMPLECOLLECTION.SMC_SLNO = LPTestStatus.SMC_SLNO  and LPSAMPLECOLLECTION.SMC_TSCPDCODE = LPTestStatus.TSC_PDCODESUB(+) "
             ' Only collection rows with SMC_ACCEPTED = 'J' are returned. This condition is
