@@ -14267,7 +14267,7 @@ CREATE TABLE IF NOT EXISTS patdentalorderdetl (
     pod_edtdate timestamp,
     pon_qty numeric,
     pon_rate numeric,
-    po_slno numeric,
+    po_slno text,
     pr_slno text,
     pt_no text,
     us_code text,
