@@ -62,6 +62,25 @@ Public Class InvestigationBLLTests
     End Sub
 
     <Fact>
+    Public Sub DentalOrderIsNumberedAfterTheTenthOrder()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "oppatientinvgst", "futureinvgstreq", "patdentalorderdetl", "prodescription", "prodescription_multi", "progroup", "procategory",
+                     "doctor", "users", "salutation", "drprocedure", "tax", "patprocdreqexamdetl", "radiologyinvgstchecklist", "schemeop", "testgroup", "pharmacysettings",
+                     "patprocdreqmst", "patprocdreqdet", "insprocreqmst", "insprocreqdetl")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date) VALUES ('V1', 'VU1', 'P1', $1)", New Date(2024, 3, 1, 10, 0, 0))
+        TestDb.Exec("INSERT INTO procategory (pc_code) VALUES ('PC1')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('PG1', 'PC1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('CBC', 'COMPLETE BLOOD COUNT', 'PG1'), ('RCT', 'ROOT CANAL', 'PG1')")
+        TestDb.Exec("INSERT INTO prodescription_multi (pd_code, mh_code) VALUES ('CBC', '01'), ('RCT', '01')")
+        TestDb.Exec("INSERT INTO oppatientinvgst (opn_key, vsc_slno, pt_no, do_code, pd_code, procname, rate, vsn_order, opc_mhcode) SELECT 77, 'V1', 'P1', 'DR1', 'CBC', 'LAB', 350, n, '01' FROM generate_series(1, 10) n")
+        TestDb.Exec("INSERT INTO patdentalorderdetl (opn_key, vsc_slno, pt_no, do_code, pd_code, pdc_mhcode, pon_rate, po_slno, pd_slno, poc_toothno, pod_date) VALUES (77, 'V1', 'P1', 'DR1', 'RCT', '01', 900, 1, 1, '36', $1)", New Date(2024, 3, 1, 10, 30, 0))
+
+        Dim found = CType(New InvestigationBLL().LoadInvestigations(77, CallFrom:="INS"), DataTable).Rows.Cast(Of DataRow)
+
+        Assert.Equal("11", CStr(found.Single(Function(r) CStr(r("PdCode")) = "RCT")("ItemSlno")))
+    End Sub
+
+    <Fact>
     Public Sub AllTypesWithoutADoctorListEveryOrderableProcedure()
         PutOrderableProcedures()
 
