@@ -226,6 +226,7 @@ Partial Public Class RegistrationDAL
             sSQL = sSQL & "       AND A.BG_CODE = L.BG_CODE(+) "
             sSQL = sSQL & "       AND A.TK_CODE = T.TK_CODE(+) "
             sSQL = sSQL & "       AND A.OR_CODE = O.OR_CODE(+) "
+            sSQL = sSQL & "       AND E.HO_CODE(+) = A.PTC_MHCODE "
             sSQL = sSQL & "       AND st.st_code(+) = A.st_code "
             sSQL = sSQL & "       AND CT.CU_CODE(+) = A.CU_CODE "
             sSQL = sSQL & "       AND SC.SC_CODE(+) = A.SC_CODE "
