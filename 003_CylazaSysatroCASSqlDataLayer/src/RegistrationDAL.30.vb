@@ -180,6 +180,7 @@ Partial Public Class RegistrationDAL
             sSql = sSql & "       AND A.BG_CODE = L.BG_CODE(+) "
             sSql = sSql & "       AND A.TK_CODE = T.TK_CODE(+) "
             sSql = sSql & "       AND A.OR_CODE = O.OR_CODE(+) "
+            sSql = sSql & "       AND E.HO_CODE(+) = A.PTC_MHCODE "
             sSql = sSql & "       AND st.st_code(+) = A.st_code "
             sSql = sSql & "       AND CT.CU_CODE(+) = A.CU_CODE "
             sSql = sSql & "       AND SC.SC_CODE(+) = A.SC_CODE "
