@@ -50,8 +50,8 @@ Partial Public Class EClaimDAL
             "Seralias,Servdesc,Doc_Concpt,Dtc_Alias, Sum(Loose) Loose,Sum(Qty) Qty," & _
             "Sum(Net) Net,Sum(Ptpay) Ptpay,claimFormNo,activityid,Remark,Modifier,Labresult,Toothno,Allowzero," & _
             "''Opc_Cacr From ( Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, " & _
-            "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
+            "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
             "Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype," & _
             "'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
             " Patsurother.src_activityid  activityid, patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
@@ -64,8 +64,8 @@ Partial Public Class EClaimDAL
             "Nvl(Patsurother.Src_Cancel,'N') = 'N' And " & _
             "Opbillmast.Opc_Slno = '" & slno & "' " & condition & " " & _
             "Union All Select 'OTH' Type,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date InvDate,Nvl(Srn_Qty,0) Qty, " & _
-            "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) - Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
-            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
+            "Prodescription.Cpt_Code Itemdesc,Prodescription.Pd_Code Itemcode,(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCR,0)) Net, " & _
+            "(Decode(Opbillmast.Opc_Cacr,'R', (Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0, Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)),(Nvl(Patsurother.Rpn_Copayment,0))))),0)+Nvl(Patsurother.PSN_TOTTAXCH,0)) Ptpay, Doctor.Doc_Regno Doc_Moh,'' Bmc_Cnt,0 " & _
             "Loose,'' Ins_Approvalcode, Nvl(Pdc_Eclaimtype,3) Eclaimtype," & _
             "'' Doc_Concpt,'' Dtc_Alias,Prodescription.Pdc_Alias Seralias,Prodescription.Pdc_Desc Servdesc, (opbillmast.Opc_Insclame)claimFormNo, " & _
             " Patsurother.src_activityid  activityid, patsurother.PSC_REMARKS Remark,patsurother.PSC_MODIFIER  Modifier,'' Labresult,'' Toothno,'' Allowzero From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription " & _
