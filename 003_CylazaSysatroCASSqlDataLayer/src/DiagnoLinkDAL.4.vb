@@ -259,20 +259,20 @@ Partial Public Class DiagnoLinkDAL
                         "  ACTIVITYID " & _
                         "FROM ("
 
-                ' For these charges Gross is Pdn_Amount before discount, while Ptpay and Claim
-                ' work on Pdn_Amount less Srn_Discount. For example, 100 less 10 leaves 90 to
-                ' split.
+                ' For these charges Pdn_Amount is already net of Srn_Discount, so Gross adds the
+                ' discount back while Ptpay and Claim split Pdn_Amount as it is. For example, 100
+                ' less 10 is stored as 90, which gives Gross 100 and leaves 90 to split.
                 strsql &= " Select  'OTH' Type,Opbillmast.Op_No,Opbillmast.Opd_Date, " & _
                 "Patsurother.Sr_Slno Slno,Patsurother.Srd_Date Invdate, NVL(Patinsurance.OP_MAXCEILING,0) OPCEILING, " & _
-                "Prodescription.Cpt_Code Cptcode,Prodescription.Pdc_Desc Itemdesc, Prodescription.pdc_Alias InternalCode, 1 Qty,0 Loose,Nvl(Patsurother.Pdn_Amount,0) Gross, " & _
+                "Prodescription.Cpt_Code Cptcode,Prodescription.Pdc_Desc Itemdesc, Prodescription.pdc_Alias InternalCode, 1 Qty,0 Loose,Nvl(Patsurother.Pdn_Amount,0)+Nvl(Patsurother.Srn_Discount,0) Gross, " & _
                 "Nvl(Patsurother.Srn_Discount,0) Discount,0 Deduct,Nvl(Rpn_Copaymentper,0) Copayper, " & _
                 "Nvl(Patsurother.Rpn_Copayment,0) Copayment,Decode(Opbillmast.Opc_Cacr,'R',  " & _
-                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  -  " & _
-                "Nvl(Patsurother.Srn_Discount,0)),(Nvl(Patsurother.Rpn_Copayment,0))) + nvl(Patsurother.PSN_TOTTAXCH,0))),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)  - Nvl(Patsurother.Srn_Discount,0)))) Ptpay, " & _
+                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',0,Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)" & _
+                "),(Nvl(Patsurother.Rpn_Copayment,0))) + nvl(Patsurother.PSN_TOTTAXCH,0))),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',(Nvl(Patsurother.Pdn_Amount,0)))) Ptpay, " & _
                 "Decode(Opbillmast.Opc_Cacr,'R',  " & _
-                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0) -  " & _
-                "Nvl(Patsurother.Srn_Discount,0),Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)  -  " & _
-                "Nvl(Patsurother.Srn_Discount,0))-(Nvl(Patsurother.Rpn_Copayment,0))))+ nvl(Patsurother.PSN_TOTTAXCR,0)),0) Claim,Nvl(Opbillmast.opn_copayded_credit,0) TopupAmt   " & _
+                "(Decode(Nvl(Opbillmast.Sc_Code,'-'),'-',Nvl(Patsurother.Pdn_Amount,0)" & _
+                ",Decode(Nvl(Patsurother.Rpc_Scheme,'N'),'N',0,(Nvl(Patsurother.Pdn_Amount,0)" & _
+                ")-(Nvl(Patsurother.Rpn_Copayment,0))))+ nvl(Patsurother.PSN_TOTTAXCR,0)),0) Claim,Nvl(Opbillmast.opn_copayded_credit,0) TopupAmt   " & _
                 " ,Patsurother.SRC_ACTIVITYID ACTIVITYID  " & _
                 "From Opbillmast,Patsurgery,Patsurother,Doctor,Prodescription,Patinsurance  " & _
                 "Where Opbillmast.Opc_Slno = Patsurother.Opc_Slno And Patsurgery.Sr_Slno = Patsurother.Sr_Slno  " & _
