@@ -98,12 +98,12 @@ Partial Public Class LaundryDAL
             ' Edited values for the caller.
             strSQL = strSQL & "(SELECT LL_ITEMMASTER.ITEMNAME FROM LL_ITEMMASTER WHERE LL_ITEMMASTER.ITEMCODE(+)=LL_WASHINGREQDETL.ITEMCODE) ITEMNAME, 1 Saved, 0 Removed, 1 Edited, "
             ' The DECODE reads department stock by DP_CODE for 'D' and outlet stock by OU_CODE
-            ' otherwise. The NVL turns a missing stock row into 0. Each subquery must find at
-            ' most one row, since neither filters on MH_CODE.
+            ' otherwise. The NVL turns a missing stock row into 0. Each subquery is limited to
+            ' the request's MH_CODE, so it finds at most one row.
             strSQL = strSQL & "  NVL(DECODE(LL_WASHINGREQMAsT.WRC_FROMTYPE,'D',(SELECT LL_DEPTOUTLETSTOCK.STOCKQTY FROM LL_DEPTOUTLETSTOCK WHERE LL_WASHINGREQDETL.ITEMCODE=LL_DEPTOUTLETSTOCK.ITEMCODE"
-            strSQL = strSQL & " AND LL_WASHINGREQMAsT.WRC_FROMCODE=LL_DEPTOUTLETSTOCK.DP_CODE"
+            strSQL = strSQL & " AND LL_WASHINGREQMAsT.WRC_FROMCODE=LL_DEPTOUTLETSTOCK.DP_CODE AND LL_DEPTOUTLETSTOCK.MH_CODE=LL_WASHINGREQMAST.MH_CODE"
             strSQL = strSQL & "  ),(SELECT LL_DEPTOUTLETSTOCK.STOCKQTY FROM LL_DEPTOUTLETSTOCK WHERE LL_WASHINGREQDETL.ITEMCODE=LL_DEPTOUTLETSTOCK.ITEMCODE"
-            strSQL = strSQL & "  AND LL_WASHINGREQMAsT.WRC_FROMCODE=LL_DEPTOUTLETSTOCK.OU_CODE)),0)STOCK"
+            strSQL = strSQL & "  AND LL_WASHINGREQMAsT.WRC_FROMCODE=LL_DEPTOUTLETSTOCK.OU_CODE AND LL_DEPTOUTLETSTOCK.MH_CODE=LL_WASHINGREQMAST.MH_CODE)),0)STOCK"
             strSQL = strSQL & " FROM LL_WASHINGREQDETL,LL_WASHINGREQMAST where LL_WASHINGREQMAsT.WRC_SLNO=?"
             strSQL = strSQL & " AND LL_WASHINGREQMAST.WRC_SLNO=LL_WASHINGREQDETL.WRC_SLNO"
 
@@ -316,6 +316,7 @@ Partial Public Class LaundryDAL
                     objCmd.Parameters.Clear()
                     objCmd.Parameters.AddWithValue("?", Trim(item.WRCslno))
 
+                    objDt.Clear()
                     Using objReader = objCmd.ExecuteReader
                         objDt.Load(objReader)
                     End Using
