@@ -64,7 +64,7 @@ Public Partial Class LaundryDAL
                             "AND LL_UNIFORMREQUESTHDR.URN_SERIAL=" & serialno
 
                         If frmDate <> Nothing And toDate <> Nothing Then
-                            sqlStr = sqlStr & " and (LL_UNIFORM_ISSUE.UID_ENTDATE >= to_date('" & frmDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and "
+                            sqlStr = sqlStr & " and exists (select 1 from LL_UNIFORM_ISSUE where LL_UNIFORM_ISSUE.UIN_SERIAL = DTL.URN_SERIAL and LL_UNIFORM_ISSUE.UIC_EM_CODE = DTL.URC_US_CODE and LL_UNIFORM_ISSUE.UIC_DP_CODE = DTL.URC_DP_CODE and LL_UNIFORM_ISSUE.UIC_ITEM_CODE = DTL.URC_ITEM_CODE and LL_UNIFORM_ISSUE.UID_ENTDATE >= to_date('" & frmDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and "
                             sqlStr = sqlStr & " LL_UNIFORM_ISSUE.UID_ENTDATE <= to_date('" & toDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss'))  "
                         End If
 
@@ -82,8 +82,8 @@ Public Partial Class LaundryDAL
                                 payRollUser & "EMPLOYMAST where  " & payRollUser & "EMPLOYMAST.EM_CODE=LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY) || ' [' || trim(LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY_TYPE) || ']' ""HRHODname"", LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY ""HRHODcode"",1 AS EditMode  " & _
                                 "from LL_UNIFORMREQUESTDTL DTL,  LL_ITEMMASTER, LL_UNIFORMREQUESTHDR, LL_Uniform_Issue, " & _
                                 payRollUser & "EMPLOYMAST, " & payRollUser & "DEPTMAST " & _
-                                "where LL_Uniform_Issue.UIN_SERIAL(+) = DTL.URN_SERIAL   AND " & payRollUser & "EMPLOYMAST.EM_CODE=LL_UNIFORM_ISSUE.UIC_EM_CODE    AND " & payRollUser & _
-                                "DEPTMAST.DP_CODE=LL_UNIFORM_ISSUE.UIC_DP_CODE  and LL_Uniform_Issue.UIC_EM_CODE(+)=DTL.URC_US_CODE and LL_Uniform_Issue.UIC_DP_CODE(+)=DTL.URC_DP_CODE " & _
+                                "where LL_Uniform_Issue.UIN_SERIAL(+) = DTL.URN_SERIAL   AND " & payRollUser & "EMPLOYMAST.EM_CODE=DTL.URC_US_CODE    AND " & payRollUser & _
+                                "DEPTMAST.DP_CODE=DTL.URC_DP_CODE  and LL_Uniform_Issue.UIC_EM_CODE(+)=DTL.URC_US_CODE and LL_Uniform_Issue.UIC_DP_CODE(+)=DTL.URC_DP_CODE " & _
                                 "and LL_Uniform_Issue.UIC_ITEM_CODE(+)=DTL.URC_ITEM_CODE and LL_UNIFORMREQUESTHDR.URN_SERIAL=DTL.URN_SERIAL and LL_ITEMMASTER.ITEMCODE=DTL.URC_ITEM_CODE "
 
                         ' The filter applies only when both dates differ from the default Date
