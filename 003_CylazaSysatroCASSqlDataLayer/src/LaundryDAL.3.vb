@@ -51,10 +51,10 @@ Partial Public Class LaundryDAL
                         ' Both dates must differ from Nothing, which is DateTime.MinValue for this
                         ' type, before any range is added.
                         If (frmDate <> Nothing And toDate <> Nothing) Then
-                            sSQL &= " and (LL_UNIFORM_ISSUE.UID_ENTDATE >= to_date('" & frmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and "
-                            sSQL &= " LL_UNIFORM_ISSUE.UID_ENTDATE <= to_date('" & toDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss'))  "
-                            sSQL = sSQL + " group by   DTL.URN_SERIAL, LL_UNIFORMREQUESTHDR.URD_REFDATE,  DTL.URC_DP_CODE," & PayrolUser & "DEPTMAST.DPC_DESC,   " & PayrolUser & sSQL = sSQL + "EMPLOYMAST.EMC_NAME,  DTL.URC_US_CODE ,  DTL.URC_ITEM_CODE,  LL_ITEMMASTER.ITEMNAME,  DTL.URC_ITEM_QTY,   "
-                            sSQL += "LL_Uniform_Issue.UIN_ISSUED_QTY, LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY, LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY_TYPE "
+                            sSQL &= " and (LL_UNIFORMREQUESTHDR.URD_REFDATE >= to_date('" & frmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') and "
+                            sSQL &= " LL_UNIFORMREQUESTHDR.URD_REFDATE <= to_date('" & toDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss'))  "
+                            sSQL = sSQL + " group by   DTL.URN_SERIAL, LL_UNIFORMREQUESTHDR.URD_REFDATE,  DTL.URC_DP_CODE," & PayrolUser & "DEPTMAST.DPC_DESC,   " & PayrolUser & "EMPLOYMAST.EMC_NAME,  DTL.URC_US_CODE ,  DTL.URC_ITEM_CODE,  LL_ITEMMASTER.ITEMNAME,  DTL.URC_ITEM_QTY,   "
+                            sSQL += "URN_LIST_SERIAL, LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY, LL_UNIFORMREQUESTHDR.URC_REQUESTED_BY_TYPE "
                         End If
 
                         sSQL += " order by URN_LIST_SERIAL "
