@@ -28,7 +28,7 @@ Partial Public Class LaundryDAL
             End If
             If sfilter.Length > 0 Then
                 Sqlstr2 += " and (upper(EMC_NAME) like ? "
-                Sqlstr2 += "  OR UPPER (EM_CODE) LIKE ?) "
+                Sqlstr2 += "  OR UPPER (" & If(desig.Trim.ToLower = "hod", "E.", "") & "EM_CODE) LIKE ?) "
                 objCommand.Parameters.AddWithValue("?", "%" & sfilter.ToUpper & "%")
                 objCommand.Parameters.AddWithValue("?", "%" & sfilter.ToUpper & "%")
             End If
@@ -139,11 +139,13 @@ Partial Public Class LaundryDAL
 
         Try
             If String.Compare(currentaction.ToLower.Trim, "goForAdd".ToLower.Trim) = 0 Then
+                OraTrans = objConnection.BeginTransaction
+                objCommand.Transaction = OraTrans
+                objCommand.CommandText = "LOCK TABLE LL_UNIFORMREQUESTHDR IN EXCLUSIVE MODE"
+                objCommand.ExecuteNonQuery()
                 _LLuniformRequestHRHODhdrDto.SerialNo = NextDocNoUnfrmRqstHRHOD(5)
                 _LLuniformRequestHRHODhdrDto.ReferenceNo = _LLuniformRequestHRHODhdrDto.SerialNo
 
-                OraTrans = objConnection.BeginTransaction
-                objCommand.Transaction = OraTrans
                 SqlStr = "insert into LL_UNIFORMREQUESTHDR(URN_SERIAL,URN_REFNO,URD_REFDATE,URC_US_CODE,URC_DS_CODE,URC_REQUESTED_BY,URC_REMARKS,URC_REQUESTED_BY_TYPE,MH_CODE) values("
                 SqlStr += _LLuniformRequestHRHODhdrDto.SerialNo & ", "
                 SqlStr += _LLuniformRequestHRHODhdrDto.ReferenceNo & ", "
@@ -182,7 +184,7 @@ Partial Public Class LaundryDAL
             Else
                 OraTrans = objConnection.BeginTransaction
                 objCommand.Transaction = OraTrans
-                If _LLuniformRequestHRHODhdrDto.Remarks.Length > 0 Then
+                If _LLuniformRequestHRHODhdrDto.Remarks IsNot Nothing Then
                     SqlStr = "update LL_UNIFORMREQUESTHDR set URC_REMARKS=? where URN_SERIAL=" & _LLuniformRequestHRHODhdrDto.SerialNo
                     objCommand.CommandText = SqlStr
                     objCommand.Parameters.Clear()
@@ -216,10 +218,8 @@ Partial Public Class LaundryDAL
                             SqlStr += " URC_ITEM_QTY=" & .Qty & ""
                             SqlStr += " WHERE URN_SERIAL=" & .SerialNoFRMhdr & " "
                             SqlStr += " AND URN_LIST_SERIAL=" & .ListOrderSerial & " "
-                            SqlStr += " AND URC_ITEM_CODE=? "
                             objCommand.Parameters.AddWithValue("?", "" & .DepartmentCode)
                             objCommand.Parameters.AddWithValue("?", "" & .EmployeeCode)
-                            objCommand.Parameters.AddWithValue("?", "" & .ItemCode)
                             objCommand.Parameters.AddWithValue("?", "" & .ItemCode)
                         Else
                             SqlStr = "DELETE FROM  LL_UNIFORMREQUESTDTL  "
