@@ -23,15 +23,15 @@ Partial Public Class LaundryDAL
 
             If FRMdate <> Nothing And TOdate = Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(LL_UNIFORMREQUESTHDR.URD_REFDATE, 'MM/DD/YYYY') >= '" & Format(FRMdate, "MM/dd/yyyy") & "'"
+                sqlStr &= "TRUNC(LL_UNIFORMREQUESTHDR.URD_REFDATE) >= TO_DATE('" & FRMdate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'MM/DD/YYYY')"
             End If
             If FRMdate = Nothing And TOdate <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(LL_UNIFORMREQUESTHDR.URD_REFDATE, 'MM/DD/YYYY') <= '" & Format(TOdate, "MM/dd/yyyy") & "'"
+                sqlStr &= "TRUNC(LL_UNIFORMREQUESTHDR.URD_REFDATE) <= TO_DATE('" & TOdate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'MM/DD/YYYY')"
             End If
             If FRMdate <> Nothing And TOdate <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(LL_UNIFORMREQUESTHDR.URD_REFDATE, 'MM/DD/YYYY') between '" & Format(FRMdate, "MM/dd/yyyy") & "' and '" & Format(TOdate, "MM/dd/yyyy") & "'"
+                sqlStr &= "TRUNC(LL_UNIFORMREQUESTHDR.URD_REFDATE) between TO_DATE('" & FRMdate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'MM/DD/YYYY') and TO_DATE('" & TOdate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'MM/DD/YYYY')"
             End If
 
             If RequestedCode.Length > 0 Then
