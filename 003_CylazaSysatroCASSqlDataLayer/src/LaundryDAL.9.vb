@@ -184,11 +184,11 @@ Partial Public Class LaundryDAL
             ' A NULL cancel flag counts as not cancelled. cancelAmendingItems sets 'Y', which
             ' hides the amendment here.
             strSelectQuery += "           AND NVL (LL_ITEMAMENDMENT.IAC_CANCEL, 'N') = 'N'"
-            ' The window starts at 01:00:00 on Fromdate, not at midnight, and ends at 23:59:59 on
-            ' Todate. A row stamped 00:30 on Fromdate is outside it. The invariant culture keeps
+            ' The window starts at midnight on Fromdate and ends at 23:59:59 on
+            ' Todate. The invariant culture keeps
             ' the dd/MM/yyyy text in line with the TO_DATE mask whatever the thread culture is. An
             ' omitted date becomes DateTime.MinValue, which is 01/01/0001.
-            strSelectQuery += "         and LL_ITEMAMENDMENT.IAD_ADATE >=" & "TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 01:00:00 AM" & "','dd/MM/yyyy hh:mi:ss AM')" & " and  LL_ITEMAMENDMENT.IAD_ADATE <= " & "TO_DATE('" & Todate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 11:59:59 PM" & "','dd/MM/yyyy hh:mi:ss AM')"
+            strSelectQuery += "         and LL_ITEMAMENDMENT.IAD_ADATE >=" & "TO_DATE('" & Fromdate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 12:00:00 AM" & "','dd/MM/yyyy hh:mi:ss AM')" & " and  LL_ITEMAMENDMENT.IAD_ADATE <= " & "TO_DATE('" & Todate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 11:59:59 PM" & "','dd/MM/yyyy hh:mi:ss AM')"
 
             strSelectQuery += "        order by  LL_ITEMAMENDMENT.IAD_ADATE "
 
@@ -307,7 +307,7 @@ Partial Public Class LaundryDAL
             ' code. The CASE then picks the name by IRC_TYPE, with 'D' meaning department.
             strSelectQuery += " AND LL_ISSUERECEIPTHDR.IRC_OU_CODE=OUTLET.OU_CODE(+) "
             strSelectQuery += " AND LL_ISSUERECEIPTHDR.IRC_DP_CODE=" & payrollDb & "DEPTMAST.DP_CODE(+) "
-            strSelectQuery += " AND LL_ISSUERECEIPTDTL.IRC_ITEMCODE=LL_ITEMMASTER.ITEMCODE AND LLS.ITEMCODE=LL_ISSUERECEIPTDTL.IRC_ITEMCODE"
+            strSelectQuery += " AND LL_ISSUERECEIPTDTL.IRC_ITEMCODE=LL_ITEMMASTER.ITEMCODE AND LLS.ITEMCODE=LL_ISSUERECEIPTDTL.IRC_ITEMCODE AND LLS.MH_CODE=LL_ISSUERECEIPTHDR.MH_CODE"
             strSelectQuery += "       AND LL_ISSUERECEIPTHDR.MH_CODE = ? "
             strSelectQuery += "       AND LL_ISSUERECEIPTHDR.IRN_SERIAL=" & SlNo & " "
 
