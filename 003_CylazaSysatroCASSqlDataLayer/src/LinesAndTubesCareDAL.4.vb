@@ -163,6 +163,11 @@ Partial Public Class LinesAndTubesCareDAL
                 If .Activity = "A" And LcnSlno = "" Then
                     ' The next number is max + 1, for example 41 gives 42. nvl makes an empty
                     ' table start at 1.
+                    ' The table lock is held until commit or rollback, so concurrent saves take
+                    ' their header numbers one after another.
+                    strSql = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    _UrinaryCathetralCommand.CommandText = strSql
+                    _UrinaryCathetralCommand.ExecuteNonQuery()
                     strSql = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                     _UrinaryCathetralCommand.CommandText = strSql
                     LcnSlno = _UrinaryCathetralCommand.ExecuteScalar
