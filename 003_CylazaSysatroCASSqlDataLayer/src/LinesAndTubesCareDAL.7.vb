@@ -150,6 +150,11 @@ Partial Public Class LinesAndTubesCareDAL
 
                     ' Entries use the same max-plus-one numbering as headers. FormSlno becomes
                     ' the return value.
+                    ' The table lock is held until commit or rollback, so concurrent saves take
+                    ' their serials one after another.
+                    Query = "LOCK TABLE LinesandTubesCareNasoOrogastrc IN EXCLUSIVE MODE"
+                    objcmd.CommandText = Query
+                    objcmd.ExecuteNonQuery()
                     Query = "Select nvl(max(LNN_SLNO), 0)+1 from LinesandTubesCareNasoOrogastrc "
                     objcmd.CommandText = Query
                     FormSlno = objcmd.ExecuteScalar()
