@@ -60,6 +60,10 @@ Partial Public Class LinesAndTubesCareDAL
                 ' An empty FormSlno means a new detail row. Otherwise the row matching both
                 ' FormSlno and LcnSlno is updated.
                 If (FormSlno = "") Then
+                    ' The table lock is held until commit or rollback, so the key read below stays unique.
+                    strSQL = "LOCK TABLE linesandtubescaredrainstubes IN EXCLUSIVE MODE"
+                    cmd.CommandText = strSQL
+                    cmd.ExecuteNonQuery()
                     strSQL = "Select nvl(max(LDN_SLNO), 0)+1 from linesandtubescaredrainstubes "
                     cmd.CommandText = strSQL
                     FormSlno = cmd.ExecuteScalar()
