@@ -94,6 +94,8 @@ Partial Public Class LinesAndTubesCareDAL
             With _LinesAndTubesCareDto
                 'Insert Into LinesAndTubes Care
                 If .Activity = "I" And LcnSlno = "" Then
+                    Oledbcommand.CommandText = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    Oledbcommand.ExecuteNonQuery()
                     sSql = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                     Oledbcommand.CommandText = sSql
                     LcnSlno = Oledbcommand.ExecuteScalar
@@ -129,6 +131,8 @@ Partial Public Class LinesAndTubesCareDAL
                 End If
 
                 If FormSlno = "" Then
+                    Oledbcommand.CommandText = "LOCK TABLE LinesandTubesCarePeripheral IN EXCLUSIVE MODE"
+                    Oledbcommand.ExecuteNonQuery()
                     sSql = "Select nvl(max(LPN_SLNO), 0)+1 from LinesandTubesCarePeripheral "
                     Oledbcommand.CommandText = sSql
                     FormSlno = Oledbcommand.ExecuteScalar
