@@ -71,6 +71,10 @@ Public Class MHTreatmentSummaryDAL
                 strSQL += "         AND A.opc_mhcode = ? "
                 oDbCommand.Parameters.AddWithValue("?", MHCode)
             End If
+            If DoctorCode IsNot Nothing AndAlso DoctorCode.Trim() <> "" Then
+                strSQL += "         AND A.DO_CODE = ? "
+                oDbCommand.Parameters.AddWithValue("?", DoctorCode)
+            End If
             ' Sorts on the raw date column because the formatted dd/MM/yyyy text would not sort
             ' chronologically.
             strSQL += " order by A.VSD_DATE desc"
