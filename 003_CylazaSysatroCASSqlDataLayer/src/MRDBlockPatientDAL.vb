@@ -429,7 +429,9 @@ Public Class MRDBlockPatientDAL
             ' Reached only for opc_char values other than "Y" or "N", which are accepted.
             Return True
         Catch ex As Exception
-            ' Unlike the other methods, this catch does not log the error.
+            ' Like the other methods, this catch logs the error before returning False.
+            appSet.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message _
+                    & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             sqlCmd.Dispose()
