@@ -81,8 +81,6 @@ Public Class MRDChartIssueDAL
             If strSlno = "" Then
                 strSlno = hocode & System.DateTime.Today.Year.ToString.Substring(2) + "000001"
             End If
-            objCommand.CommandText = sSQL
-            strSlno = objCommand.ExecuteScalar
             Return strSlno
 
         Catch ex As Exception
