@@ -159,7 +159,7 @@ Public Class MRDSettingsDAL
 
             ' NVL makes a null flag read as 'N' (False) and a null count or duration read as 0,
             ' matching the Y/N values written on save.
-            Sqlstmt = " SELECT  OPC_AUTOCHAROUT, NVL(opc_DirectChartOutAppr,'N') CHARTOUTRIGHTS,NVL(OPC_DispServnoChartout,'N') SERVICENORIGHTS, "
+            Sqlstmt = " SELECT  NVL(OPC_AUTOCHAROUT,'N') OPC_AUTOCHAROUT, NVL(opc_DirectChartOutAppr,'N') CHARTOUTRIGHTS,NVL(OPC_DispServnoChartout,'N') SERVICENORIGHTS, "
             Sqlstmt &= "NVL(OPC_DISPMRDSERNO,'N') MRDNORIGHTS,NVL(OPN_CHARTLISTCOUNT,0) OPN_CHARTLISTCOUNT ,NVL(OPC_CHARTOUTAUTOREFRESH,'N') CHARTOUTAUTOREFRESH,"
             Sqlstmt &= " NVL(OPC_CHARTOUTAUTOREFRESHDUR,0) CHARTOUTAUTOREFRESHDUR,NVL(OPC_LASTVSTDATEINCHARTOUT,'N') OPC_LASTVSTDATEINCHARTOUT,"
             Sqlstmt &= " NVL(OPC_DIRECTCHARTOUTMRD,'N') OPC_DIRECTCHARTOUTMRD,nvl(opc_Mrdopcncode,0) opc_Mrdopcncode, nvl(opc_lastconsultEmr,'N') opc_lastconsultEmr  "
@@ -301,6 +301,9 @@ Public Class MRDSettingsDAL
                 ' before the delete, so new numbers stay above the rows being replaced. For
                 ' example, if the maximum is 40 and three doctors are kept, they get 41, 42 and
                 ' 43.
+                Sqlstmt = "LOCK TABLE DROUTLET IN EXCLUSIVE MODE"
+                _dbcommand.CommandText = Sqlstmt
+                _dbcommand.ExecuteNonQuery()
                 Sqlstmt = "select nvl(max(don_slno),0) slno from droutlet"
                 _dbcommand.CommandText = Sqlstmt
                 _MaxCurrncy = _dbcommand.ExecuteScalar()
