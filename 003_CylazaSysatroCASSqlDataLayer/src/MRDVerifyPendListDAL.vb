@@ -16,7 +16,7 @@ Public Class MRDVerifyPendListDAL
             Command.Connection = myConnection
             If PType = "OP" Then
 
-                sSql = "SELECT rownum slno,VISITDETL.PT_NO,initcap(PTC_PTNAME) PTC_PTNAME,VISITDETL.VSD_DATE,VISITDETL.VSC_SLNO,initcap(DOC_NAME) DOC_NAME,DP_CODE,VISITDETL.DO_CODE, "
+                sSql = "SELECT ROW_NUMBER() OVER (ORDER BY VISITDETL.VSD_DATE DESC) slno,VISITDETL.PT_NO,initcap(PTC_PTNAME) PTC_PTNAME,VISITDETL.VSD_DATE,VISITDETL.VSC_SLNO,initcap(DOC_NAME) DOC_NAME,DP_CODE,VISITDETL.DO_CODE, "
                 sSql += "     DECODE (NVL (patient.PTN_YEARAGE, 0), 0, '', patient.PTN_YEARAGE || 'Y ')"
                 sSql += "  || DECODE (NVL (patient.PTN_MONTHAGE, 0), 0, '', patient.PTN_MONTHAGE || 'M ')"
                 sSql += "  || DECODE (NVL (patient.PTN_DAYAGE, 0), 0, '', patient.PTN_DAYAGE || 'D ')"
@@ -30,7 +30,7 @@ Public Class MRDVerifyPendListDAL
                 If (Trim(PatientNo) <> "") Then
                     sSql = sSql & "AND VISITDETL.PT_NO = '" & Replace(PatientNo, "'", "''") & "' "
                 End If
-                sSql += "ORDER BY VSD_DATE DESC"
+                sSql += "ORDER BY slno"
             Else
                 sSql += "SELECT PT_NO,initcap(PTC_PTNAME) PTC_PTNAME,IPD_DATE VSD_DATE,IP_NO VSC_SLNO,initcap(DOC_NAME) DOC_NAME,DP_CODE,IPADMISS.Do_code, "
                 sSql += " DECODE (NVL (IPADMISS.PTN_YEARAGE, 0), 0, '', IPADMISS.PTN_YEARAGE || 'Y ') "
