@@ -244,6 +244,10 @@ Public Class MandatoryPageParameterSettingDAL
             objConnection.ConnectionString = objAppSettings.GetConnectionString
             objConnection.Open()
             objCommand.Connection = objConnection
+            ' The table lock is held until commit, so concurrent inserts take their serials in turn.
+            objCommand.Transaction = objConnection.BeginTransaction()
+            objCommand.CommandText = "LOCK TABLE DEPTDYNMANDAT IN EXCLUSIVE MODE"
+            objCommand.ExecuteNonQuery()
 
             ' The next serial is the highest DDN_SLNO plus one. When the table has no rows,
             ' MAX is null and nvl supplies 1.
@@ -274,6 +278,7 @@ Public Class MandatoryPageParameterSettingDAL
             objCommand.Parameters.AddWithValue("?", ParamValue(MandatorySettDto.DdcType))
             objCommand.CommandText = strQuery
             objCommand.ExecuteNonQuery()
+            objCommand.Transaction.Commit()
             objConnection.Close()
             Return True
         Catch ex As Exception
