@@ -173,11 +173,16 @@ Public Class MedicationSheetDAL
             cm.Connection = cn
             sql = "Select nvl(PDC_COMPLETED,'N')  PDC_COMPLETED,OTHER_DESC,PDC_DISCONTREASON IMC_DISCONTINUEDREASON ,PDC_DISCONTUSCODE,"
             sql += " to_char(PATDRUGSCHMAST.PDD_PROCESS,'dd/MM/yyyy hh:mi:ss am') discontdate,initcap( nvl(users.USC_REALNAME,users.USC_NAME )) USERNAME from PATDRUGSCHMAST,users "
-            ' Highest Pdc_Slno comes first, so the first row belongs to the latest schedule for
-            ' the item.
-            sql += "where PATDRUGSCHMAST.IP_NO =?" & " and nvl(IT_CODE,EMN_CODE)=?" & " and PDC_DISCONTUSCODE=users.US_CODE(+) Order By Pdc_Slno desc"
+            ' Highest Pdc_Slno comes first, so without a serial the first row belongs to the
+            ' latest schedule for the item.
+            sql += "where PATDRUGSCHMAST.IP_NO =?" & " and nvl(IT_CODE,EMN_CODE)=?" & " and PDC_DISCONTUSCODE=users.US_CODE(+) "
             cm.Parameters.AddWithValue("?", _ipNo & "")
             cm.Parameters.AddWithValue("?", ItCode & "")
+            If (pdcslno <> "") Then
+                sql += " and PATDRUGSCHMAST.PDC_SLNO=? "
+                cm.Parameters.AddWithValue("?", pdcslno & "")
+            End If
+            sql += " Order By Pdc_Slno desc"
             cm.CommandText = sql
             Using dr = cm.ExecuteReader()
                 dt.Load(dr)
