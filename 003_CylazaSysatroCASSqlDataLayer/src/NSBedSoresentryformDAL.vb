@@ -96,6 +96,10 @@ Public Class NSBedSoresentryformDAL
             If mode = "S" Then
                 'Save Block
                 With _BedSoresDto
+                    ' The table lock is held until commit or rollback, so only one save at a
+                    ' time reads the highest serial and inserts the next one.
+                    oleDbCmd.CommandText = "LOCK TABLE BEDSORES IN EXCLUSIVE MODE"
+                    oleDbCmd.ExecuteNonQuery()
                     qry = "Select nvl(max(BSN_SLNO),0) BSNSLNO from BEDSORES "
                     oleDbCmd.CommandText = qry
 
