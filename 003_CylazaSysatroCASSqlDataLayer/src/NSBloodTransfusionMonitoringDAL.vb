@@ -50,6 +50,8 @@ Public Class NSBloodTransfusionMonitoringDAL
                 With NSBloodTransDto
                     'BLOOD COMPONENT TRANSFUSION MONITOR
 
+                    com.CommandText = "LOCK TABLE BLOODCOMPTRANSFMONITOR IN EXCLUSIVE MODE"
+                    com.ExecuteNonQuery()
                     sql = "Select nvl(max(BMN_SLNO),0) BMNSLNO from BLOODCOMPTRANSFMONITOR "
                     com.CommandText = sql
                     slno = com.ExecuteScalar + 1
@@ -122,7 +124,11 @@ Public Class NSBloodTransfusionMonitoringDAL
 
                     com.CommandText = sql
                     SetParameters(com, Trim(V_iCARESchRecall.TIME), Trim(V_iCARESchRecall.PULSE), Trim(V_iCARESchRecall.BP), Trim(V_iCARESchRecall.TEMP), Trim(V_iCARESchRecall.RESP))
-                    com.ExecuteNonQuery()
+                    If com.ExecuteNonQuery() = 0 Then
+                        com.CommandText = "INSERT INTO BLOODCOMPTRANSFMONITORVITAL(BMN_SLNO,BMN_CNT,BMD_TIME ,BMN_PULSE ,BMN_BP ,BMN_TEMP,BMN_RESP  ) VALUES (?,?,?,?,?,?,?)"
+                        SetParameters(com, slno, vCnt1, Trim(V_iCARESchRecall.TIME), Trim(V_iCARESchRecall.PULSE), Trim(V_iCARESchRecall.BP), Trim(V_iCARESchRecall.TEMP), Trim(V_iCARESchRecall.RESP))
+                        com.ExecuteNonQuery()
+                    End If
                     vCnt1 += 1
 
                 Next
@@ -312,7 +318,7 @@ Public Class NSBloodTransfusionMonitoringDAL
                 sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMN_SLNO=?"
                 params.Add(slno)
             Else
-                sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMD_EDDATE IN(SELECT MAX(BLOODCOMPTRANSFMONITOR.BMD_EDDATE) FROM BLOODCOMPTRANSFMONITOR )"
+                sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMD_EDDATE IN(SELECT MAX(M.BMD_EDDATE) FROM BLOODCOMPTRANSFMONITOR M WHERE M.PT_NO = BLOODCOMPTRANSFMONITOR.PT_NO AND M.IP_NO = BLOODCOMPTRANSFMONITOR.IP_NO)"
             End If
             sqlTxt &= "  ORDER BY BLOODCOMPTRANSFMONITOR.BMN_SLNO "
 
@@ -360,7 +366,7 @@ Public Class NSBloodTransfusionMonitoringDAL
                 sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMC_BAGNO=?"
                 params.Add(_bagno)
             Else
-                sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMD_EDDATE IN(SELECT MAX(BLOODCOMPTRANSFMONITOR.BMD_EDDATE) FROM BLOODCOMPTRANSFMONITOR )"
+                sqlTxt &= " AND BLOODCOMPTRANSFMONITOR.BMD_EDDATE IN(SELECT MAX(M.BMD_EDDATE) FROM BLOODCOMPTRANSFMONITOR M WHERE M.PT_NO = BLOODCOMPTRANSFMONITOR.PT_NO AND M.IP_NO = BLOODCOMPTRANSFMONITOR.IP_NO)"
             End If
             sqlTxt &= " ORDER BY BLOODCOMPTRANSFMONITOR.BMN_SLNO "
 
