@@ -171,12 +171,10 @@ Public Class NSChartRequistionDAL
             ' this order.
             AddParameter(oOleDbCommand, Layear)
             AddParameter(oOleDbCommand, hocode)
-            LoadSlno = CStr(oOleDbCommand.ExecuteScalar())
+            LoadSlno = Convert.ToString(oOleDbCommand.ExecuteScalar())
             If LoadSlno = "" Then
                 LoadSlno = hocode & Date.Today.Year.ToString.Substring(2) & "000001"
             End If
-            oOleDbCommand.CommandText = sSql
-            LoadSlno = CStr(oOleDbCommand.ExecuteScalar())
             Return LoadSlno
         Catch Exception As Exception
             oAppSettings.SaveTextToFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & GetCurrentMethod.Name & " , Exception: " & Exception.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl() & " - " & Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name, Exception, "", "")
