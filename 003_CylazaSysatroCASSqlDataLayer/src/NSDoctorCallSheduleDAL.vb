@@ -37,6 +37,9 @@ Public Class NSDoctorCallSheduleDAL
             ' rollback brings back the rows the delete removed.
             OleTran = Oleconn.BeginTransaction
             OleCommand.Transaction = OleTran
+            ' Saves run one at a time until commit, so the MAX(DCN_NO) below stays unique.
+            OleCommand.CommandText = "LOCK TABLE DOCTORCALLSCHEDULE IN EXCLUSIVE MODE"
+            OleCommand.ExecuteNonQuery()
 
 
             ' EndDate is inclusive, so the delete covers exactly the days the loop below rewrites.
@@ -152,11 +155,13 @@ Public Class NSDoctorCallSheduleDAL
             ' matches.
             sSql += "  AND TRUNC(DOCTORCALLSCHEDULE.DCD_DATE) =TO_DATE ('" + SheduleDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "', 'dd/MM/yyyy') "
             sSql += " and DOCTORCALLSCHEDULE.DCC_DPCODE   =?"
+            sSql += " and DOCTORCALLSCHEDULE.DCC_MHCODE   =?"
             sSql += " order by DCC_RANK "
 
 
             OleCommand.CommandText = sSql
             OleCommand.Parameters.AddWithValue("?", If(DepartmentCode, ""))
+            OleCommand.Parameters.AddWithValue("?", If(CStr(System.Web.HttpContext.Current.Session("HoCode")), ""))
             Using oleDataReader As OleDbDataReader = OleCommand.ExecuteReader
                 dt.Load(oleDataReader)
             End Using
