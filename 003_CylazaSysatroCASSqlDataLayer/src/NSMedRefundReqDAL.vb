@@ -333,7 +333,7 @@ Public Class NSMedRefundReqDAL
             strRetvalue = IIf(IsDBNull(ReqNoResult), "", ReqNoResult)
             ' Val reads leading digits and pads to at least six characters, so 42 becomes
             ' "000042". Longer numbers are not truncated.
-            strRetvalue = Val(strRetvalue).ToString().PadLeft(6, "0"c)
+            If Not String.IsNullOrEmpty(strRetvalue) Then strRetvalue = Val(strRetvalue).ToString().PadLeft(6, "0"c)
             If String.IsNullOrEmpty(strRetvalue) Then
                 strRetvalue = "000001"
             End If
@@ -705,6 +705,7 @@ Public Class NSMedRefundReqDAL
             objConn.Close()
             Return True
         Catch ex As Exception
+            objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
             objComm.Dispose()
