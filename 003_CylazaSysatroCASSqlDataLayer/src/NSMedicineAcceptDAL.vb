@@ -279,6 +279,7 @@ Public Class NSMedicineAcceptDAL
 
             Sql &= "To_Char(Pbilldetl.Bmd_Date,'dd/MM/yyyy HH12:MI:SS AM') Bmd_Date, "
             Sql &= "To_Char(Requestdetl.Drd_Date,'dd/MM/yyyy HH12:MI:SS AM') Drd_Date, "
+            Sql &= "Requestdetl.Drd_Date Drd_Sortdate, "
 
             Sql &= "Nurstation.Ou_Code,Nurstation.Ns_Code, Requestdetl.Us_Code, Pbilldetl.Bmc_Slno, "
             Sql &= "Meddesc.Itc_Desc, Meddesc.It_Code,Ipadmiss.Bd_Code, Bed.Ns_Code,Users.Usc_Name "
@@ -302,7 +303,7 @@ Public Class NSMedicineAcceptDAL
             Sql &= "And Patdrgreqdet.It_Code = Patdrgbilldet.Drc_Salecode(+) "
             ' OLE DB binds ? placeholders by position, not by name. The AddWithValue calls
             ' here and below must stay in the same order as the ? marks in the text: HoCode1,
-            ' PtNo1, HoCode2, PtNo2, then NsCode and UsCode when those filters are used.
+            ' PtNo1, HoCode2, PtNo2, then PtName, NsCode and UsCode when those filters are used.
             Sql &= "And Patdrgreqmst.Drc_Mhcode = ? "
             Cmd.Parameters.AddWithValue("@HoCode1", Convert.ToString(Current.Session.Item("hoCode")))
             Sql &= "And Patdrgreqmst.Pt_No Like '%' || ? || '%' "
@@ -331,6 +332,10 @@ Public Class NSMedicineAcceptDAL
             Cmd.Parameters.AddWithValue("@HoCode2", Convert.ToString(Current.Session.Item("hoCode")))
             Sql &= "And Requestdetl.Pt_No Like '%' || ? || '%' "
             Cmd.Parameters.AddWithValue("@PtNo2", If(PatientNo, String.Empty))
+            If Not String.IsNullOrEmpty(PatientName) Then
+                Sql &= "And Upper(Ipadmiss.Ptc_Ptname) Like '%' || Upper(?) || '%' "
+                Cmd.Parameters.AddWithValue("@PtName", PatientName)
+            End If
 
             If FromDate > DateTime.MinValue Then
                 ' "Billed" filters on the bill date. Any other DateType filters on the request
@@ -386,7 +391,7 @@ Public Class NSMedicineAcceptDAL
                     Sql &= "When Reqqty = Saleqty + Cancelqty And Reqloose = Saleloose + Cancelloose Then 'Billed' "
                     Sql &= "When Saleqty = 0 And Saleloose = 0 Then 'Pending' Else 'Partially Pending' End = 'Request Cancelled' "
             End Select
-            Sql &= "Order By Drd_Date Desc,Itc_Desc "
+            Sql &= "Order By Drd_Sortdate Desc,Itc_Desc "
 
             Cmd.CommandText = Sql
 
