@@ -500,7 +500,7 @@ Public Class NSProcedureDAL
             objConnection.Open()
             objCommand.Connection = objConnection
             userCode = objAppSettings.GetClinicalUser
-            sSql = "SELECT to_char(FMN_TIME,'hh:mi:ss AM') FMNTime,FMC_DESC FROM FREQDETL WHERE FM_CODE=?"
+            sSql = "SELECT FM_CODE ""FreqCode"",FMC_DESC ""FreqName"",to_char(FMN_TIME,'hh:mi:ss AM') ""FreqTime"" FROM FREQDETL WHERE FM_CODE=?"
             objCommand.Parameters.AddWithValue("?", If(FMCode, ""))
             objCommand.CommandText = sSql
             Using dr1 As OleDbDataReader = objCommand.ExecuteReader
