@@ -240,11 +240,12 @@ Public Class NmcApiDAL
             Cmd.Connection = Con
             Strsql += "SELECT  APC_TOKEN"
             Strsql += "   from APPTOKEN "
-            ' The max is taken over all apps, so a token is returned only when this app issued the
-            ' newest row in the table. Otherwise the result is Nothing.
+            ' The max is taken over this app's rows only, so its newest token is returned even
+            ' when another app issued a later row. With no row for this app the result is Nothing.
             Strsql += " where APD_STARTTIME  in (select max(APD_STARTTIME) from  "
-            Strsql += "  APPTOKEN) and APC_APPID ='" + AppID.Trim().Replace("'", "''") + "' "
+            Strsql += "  APPTOKEN where APC_APPID = ?) and APC_APPID ='" + AppID.Trim().Replace("'", "''") + "' "
             Cmd.CommandText = Strsql
+            Cmd.Parameters.AddWithValue("?", AppID.Trim())
             Using Reader = Cmd.ExecuteReader
                 ' If several rows share that start time, the last one read wins.
                 While Reader.Read
