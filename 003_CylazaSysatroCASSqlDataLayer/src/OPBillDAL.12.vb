@@ -173,7 +173,7 @@ Partial Public Class OPBillDAL
            & "And Opbillmast.MH_CODE    = vw_Opparam.MH_CODE " _
            & "Union All " _
            & "Select 2 Billtype,Sr_Slno Slno,Srd_Date Rpd_Date,'' Rp_No,Surmast.Sr_Code Pc_Code, " _
-           & "Src_Desc Pcc_Desc,Opc_Oper Pd_Code,Initcap(Nvl(Pcc_Desc,'Operation Charge')) Pdc_Desc,Pcc_Alias Pdc_Alias,Pcc_Eclaimcode Cpt_Code,1 Rpn_Qty, " _
+           & "Src_Desc Pcc_Desc,Opc_Oper Pd_Code,Initcap(Nvl(Pcc_Desc,'Operation Charge')) Pdc_Desc,Pcc_Eclaimcode Cpt_Code,Pcc_Alias Pdc_Alias,1 Rpn_Qty, " _
            & "Nvl(Patsurgery.Srn_Operation,0) Rpn_Rate,Nvl(Patsurgery.Srn_Operation,0) Rpn_Groamt, " _
            & "Nvl(Patsurgery.Srn_Operdis,0) Rpn_Disamt,Nvl(Patsurgery.Srn_Operation,0) - Nvl(Patsurgery.Srn_Operdis,0) Rpn_Netamt, " _
            & "0 Adv,0 Rpn_Refund,0 Rpn_Deduct,Nvl(Srn_Opercopayamt,0) Rpn_Copayment,Nvl(Srn_Operscheme,'N') Rpc_Scheme, " _
@@ -197,7 +197,7 @@ Partial Public Class OPBillDAL
            & "And Opbillmast.MH_CODE    = vw_Opparam.MH_CODE " _
            & "Union All " _
            & "Select 2 Billtype,Sr_Slno Slno,Srd_Date Rpd_Date,'' Rp_No,Surmast.Sr_Code Pc_Code, Src_Desc Pcc_Desc," _
-           & "Opc_Ther Pd_Code,Initcap(Nvl(Pcc_Desc,'Theater Charge')) Pdc_Desc,Pcc_Alias Pdc_Alias,Pcc_Eclaimcode Cpt_Code,1 Rpn_Qty, " _
+           & "Opc_Ther Pd_Code,Initcap(Nvl(Pcc_Desc,'Theater Charge')) Pdc_Desc,Pcc_Eclaimcode Cpt_Code,Pcc_Alias Pdc_Alias,1 Rpn_Qty, " _
            & "Nvl(Patsurgery.Srn_Theater,0)  Rpn_Rate,Nvl(Patsurgery.Srn_Theater,0) Groamt,Nvl(Patsurgery.Srn_Theardis,0) Rpn_Disamt, " _
            & "Nvl(Patsurgery.Srn_Theater,0) - Nvl(Patsurgery.Srn_Theardis,0) Net,0 Adv,0 Rpn_Refund,0 Rpn_Deduct, " _
            & "Nvl(Srn_Thercopayamt,0) Rpn_Copayment,Nvl(Srn_Therscheme, " _
@@ -221,7 +221,7 @@ Partial Public Class OPBillDAL
            & "And Opbillmast.MH_CODE    = vw_Opparam.MH_CODE " _
            & "Union All " _
            & "Select 2 Billtype,Patsurother.Sr_Slno Slno,Patsurother.Srd_Date Rpd_Date,'' Rp_No,Surmast.Sr_Code Pc_Code, " _
-           & "Src_Desc Pcc_Desc,Patsurother.Pd_Code,Initcap(Pdc_Desc) Pdc_Desc,Pdc_Alias,Cpt_Code, " _
+           & "Src_Desc Pcc_Desc,Patsurother.Pd_Code,Initcap(Pdc_Desc) Pdc_Desc,Cpt_Code,Pdc_Alias, " _
            & "Nvl(Patsurother.Srn_Qty,0) Rpn_Qty,Nvl(Patsurother.Srn_Rate,0) Rpn_Rate, " _
            & "Nvl(Patsurother.Srn_Qty,0) * Nvl(Patsurother.Srn_Rate,0) Rpn_Groamt, " _
            & "Nvl(Patsurother.Srn_Discount,0) Rpn_Disamt,Nvl(Patsurother.Pdn_Amount,0) Net, " _
