@@ -89,8 +89,9 @@ Partial Public Class OPBillDAL
 
             Sqlstr = "Select vt_code,vtc_desc "
             Sqlstr = Sqlstr + "From visatypes  "
-            Sqlstr = Sqlstr + "Where vtc_status = 'Y' Order By vtc_desc Asc "
+            Sqlstr = Sqlstr + "Where vtc_status = 'Y' "
             Sqlstr = Sqlstr + Sql
+            Sqlstr = Sqlstr + " Order By vtc_desc Asc "
 
             Cmd.CommandText = Sqlstr
             Dim ODdR As OleDbDataReader = Cmd.ExecuteReader()
@@ -119,8 +120,9 @@ Partial Public Class OPBillDAL
 
             Sqlstr = "Select nc_code,NCC_COUNTRY "
             Sqlstr = Sqlstr + "From nationality Where NVL(NCC_ACTIVE,'N')  = 'Y'  "
-            Sqlstr = Sqlstr + "And ncc_country Is Not Null Order By NCC_COUNTRY Asc   "
+            Sqlstr = Sqlstr + "And ncc_country Is Not Null "
             Sqlstr = Sqlstr + Sql
+            Sqlstr = Sqlstr + " Order By NCC_COUNTRY Asc   "
 
             Cmd.CommandText = Sqlstr
             Dim ODdR As OleDbDataReader = Cmd.ExecuteReader()
