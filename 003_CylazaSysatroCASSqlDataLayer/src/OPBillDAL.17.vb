@@ -303,13 +303,13 @@ Partial Public Class OPBillDAL
 
             amtRound = CDec(objcmdIP.ExecuteScalar)
             ' Convert.ToInt32 rounds halves to even: 12.5 becomes 12 and 13.5 becomes 14. On
-            ' an error the Integer result is 0, the same as when there are no refunds.
+            ' an error the exception is logged and passed on to the caller.
             Return Convert.ToInt32(amtRound)
         Catch ex As Exception
             objAppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & _
                 "Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
-            Return Nothing
+            Throw
         Finally
             objcmdIP.Dispose()
             objconn.Dispose()
