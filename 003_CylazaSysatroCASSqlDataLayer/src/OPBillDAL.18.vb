@@ -70,7 +70,7 @@ Partial Public Class OPBillDAL
             End If
 
             ' Rows are ordered by appointment time, with registration time breaking ties.
-            SQL = SQL & " ORDER BY vsd_apptime, visitmast.VSD_DATE "
+            SQL = SQL & " ORDER BY VSD_APPDATETIME, visitmast.VSD_DATE "
 
 
             cmd.CommandText = SQL
