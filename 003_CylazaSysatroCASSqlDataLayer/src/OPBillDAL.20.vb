@@ -74,7 +74,7 @@ Partial Public Class OPBillDAL
             Return collDT
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return collDT
+            Return Nothing
         Finally
             objOleDbCommand.Dispose()
             objOleDbConnection.Dispose()
@@ -308,7 +308,7 @@ Partial Public Class OPBillDAL
             Return mCount
         Catch Ex As Exception
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
-            Return 0
+            Throw
         Finally
             objOleDbCommand.Dispose()
             objOleDbConnection.Dispose()
