@@ -92,9 +92,9 @@ Partial Public Class OPBillDAL
                 cm.CommandText = sSql
                 cm.Parameters.Clear()
                 Dim sTemp As String = cm.ExecuteScalar
-                ' Rpd_Date keeps its time part here, unlike Tdate, so the comparison is on the
-                ' full date and time.
-                Dim dtTemp As Date = CDate(dtRc.Rows(0)("Rpd_Date"))
+                ' Tdate is Rpd_Date without its time part, so the comparison is on the bill's
+                ' day only.
+                Dim dtTemp As Date = CDate(dtRc.Rows(0)("Tdate"))
 
                 If CDate(dtTemp) <= CDate(dtr) Then
                     If mode = "E" Then
