@@ -222,7 +222,7 @@ Partial Public Class OPBillDAL
                         ' In single-insurance mode, the hospital filter is applied only for a
                         ' central hospital. The union query below always applies it. Both use
                         ' Session "HoCode", so this needs a live web session.
-                        If (isCentralHospital = "Y") Then
+                        If (Convert.ToString(isCentralHospital) = "Y") Then
                             Qry += " And Policymaster.Mh_Code = ? "
                             cmmd.Parameters.AddWithValue("@MhCode", If(HttpContext.Current.Session("HoCode"), ""))
                             Qry += " And Patinsurance.Ptc_Mhcode = ? "
@@ -323,7 +323,7 @@ Partial Public Class OPBillDAL
                         cmmd.Parameters.AddWithValue("@InsSlno", dt.Rows(0).Item("Ptc_Copayded_Insslno").ToString)
                         cmmd.Parameters.AddWithValue("@PtNo", If(ptNo, ""))
 
-                        If (isCentralHospital = "Y") Then
+                        If (Convert.ToString(isCentralHospital) = "Y") Then
                             Qry += " And Policymaster.Mh_Code = ? "
                             cmmd.Parameters.AddWithValue("@MhCode", If(HttpContext.Current.Session("HoCode"), ""))
                             Qry += " And Patinsurance.Ptc_Mhcode = ? "
