@@ -36,7 +36,7 @@ Partial Public Class OPBillDAL
                                 " Select 'OPC' Module,Opbillmast.Op_No,To_Char(Opbillmast.Opd_Date,'dd/MM/yyyy hh12:mi:ss AM') Opd_Date, Cuc_Name,0 Credit,0 Received,Sum(Nvl(Ron_Credit,0)+Nvl(Ron_Cash,0)+Nvl(Ron_Cheque,0)+Nvl(Ron_Card,0)) Refunded" & _
                                 " From Opbillrefundmast,Opbillmast,Customer" & _
                                 " Where Opbillrefundmast.Opc_Slno = Opbillmast.Opc_Slno And Opbillmast.Cu_Code = Customer.Cu_Code And Opbillrefundmast.Roc_Cancel Is Null And Nvl(Opbillmast.Opn_Cancel,'N')= 'N' And Opbillmast.Pt_No = ?" & _
-                                " And Opbillmast.Mh_Code = ? And Opbillrefundmast.Mh_Code = ? And Cuc_Insurance = 'H' Group By Opbillmast.Op_No,Opbillmast.Opd_Date,Cuc_Name" & _
+                                " And Opbillmast.Mh_Code = ? And Opbillrefundmast.Mh_Code = ? And Cuc_Insurance = 'H' And Opbillmast.Opc_Cacr = 'R' Group By Opbillmast.Op_No,Opbillmast.Opd_Date,Cuc_Name" & _
                                 " Union All" & _
                                 " Select 'RPC' Module,Receiptmast.Rp_No Rp_No,To_Char(Receiptmast.Rpd_Date,'dd/MM/yyyy hh12:mi:ss AM') Opd_Date, Cuc_Name,Sum(Nvl(Rpn_Netamt,0)) Credit,Sum(Nvl(Rpn_Outcoll,0)) Received,Sum(Nvl(Rpn_Refund,0)) Refunded" & _
                                 " From Receiptmast,Customer Where Receiptmast.Cu_Code = Customer.Cu_Code And Customer.Cuc_Insurance = 'H' And Nvl(Rpc_Cancel,'N') = 'N' And Rpc_Cacr = 'R' And Mh_Code = ? And Pt_No = ?" & _
@@ -113,7 +113,8 @@ Partial Public Class OPBillDAL
             ocmDetl.CommandText = stQuery
             ' ExecuteScalar reads only the first column of the first row. With no row in Hospital
             ' it returns Nothing, which is passed on to the caller.
-            strCurr = ocmDetl.ExecuteScalar
+            Dim scalar As Object = ocmDetl.ExecuteScalar
+            strCurr = If(Convert.IsDBNull(scalar), "", CStr(scalar))
             Return strCurr
 
         Catch ex As Exception
