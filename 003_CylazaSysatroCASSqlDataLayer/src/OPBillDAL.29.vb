@@ -311,14 +311,13 @@ Partial Public Class OPBillDAL
                 sSql = "select NVL(OPC_BACKDAYSEDITMODE,'D')OPC_BACKDAYSEDITMODE from VW_OPPARAM where MH_CODE=?"
                 cmd.CommandText = sSql
                 BindPositionalValues(cmd, Convert.ToString(HttpContext.Current.Session("HoCode")))
-                Dim iBacketype As String = cmd.ExecuteScalar
+                Dim iBacketype As String = If(cmd.ExecuteScalar, "D")
                 sSql = "select NVL(OPN_BACKDAYS,365)OPN_BACKDAYS from VW_OPPARAM where MH_CODE=?"
                 cmd.CommandText = sSql
                 BindPositionalValues(cmd, Convert.ToString(HttpContext.Current.Session("HoCode")))
-                ' With no VW_OPPARAM row for the hospital, both reads give Nothing. The mode then
-                ' is not "D", so hours are used, and the limit becomes 0, so every bill already
-                ' saved is refused.
-                Dim iBacketday As Integer = cmd.ExecuteScalar
+                ' With no VW_OPPARAM row for the hospital, both reads give Nothing, and the same
+                ' defaults as the NVL calls apply: mode "D" with a limit of 365.
+                Dim iBacketday As Integer = If(cmd.ExecuteScalar, 365)
                 If iBacketype = "D" Then
                     ' Compares against the full bill timestamp, not the truncated date. Example: a
                     ' limit of 2 in "D" mode at 10 Mar 15:00 gives a cutoff of 8 Mar 15:00, so a
