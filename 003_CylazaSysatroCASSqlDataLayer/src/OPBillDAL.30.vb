@@ -110,7 +110,7 @@ Partial Public Class OPBillDAL
             dbCommand.Parameters.AddWithValue("?", ptNo)
             dbCommand.Parameters.AddWithValue("?", System.Web.HttpContext.Current.Session("HoCode").ToString)
             query += "              Union All "
-            query += "              Select Op_No,Opbillrefundmast.Opc_Slno,Opd_Date,0 Coll,nvl(Opn_Netamt,0) + nvl(RON_TOTTAX,0) Opn_Netamt ,Nvl(Ron_Credit ,0) Refund,'' Pt_Name,Opbillrefundmast.Cn_Code, "
+            query += "              Select Op_No,Opbillrefundmast.Opc_Slno,Opd_Date,nvl(Opn_Netamt,0) + nvl(RON_TOTTAX,0) Opn_Netamt ,0 Coll,Nvl(Ron_Credit ,0) Refund,'' Pt_Name,Opbillrefundmast.Cn_Code, "
             query += "              Pt_No,Opbillrefundmast.Mh_Code,'OP ConsolidateBill','O' Ipop,0 Settleamt,'N' Currbill,Opbillmast.Cu_Code,'OPC' Modulecode,Opc_Cacr  "
             query += "              From Opbillrefundmast,Opbillmast , Customer   "
             query += "                   Where Opbillrefundmast.Opc_Slno =Opbillmast.Opc_Slno And "
