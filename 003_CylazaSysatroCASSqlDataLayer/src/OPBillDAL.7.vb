@@ -66,7 +66,7 @@ Partial Public Class OPBillDAL
                        "And Prodescription.Pg_Code = Progroup.Pg_Code " & _
                        "And Progroup.Pc_Code = Procategory.Pc_Code " & _
                        "And Receiptdetl.Rpc_Slno In (" & BindInList(oCom, receiptslno) & ") " & _
-                       "And Nvl(Receiptdetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                       "And (Receiptdetl.Opc_Slno Is Null Or Receiptdetl.Opc_Slno = '" & opcSlno & "') " & _
                        "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Receiptdetl.Rpc_Scheme,'N'),Nvl(Receiptdetl.Rpc_Zerorate,'N') "
 
             ' Refund stays positive because Net subtracts it, while deduction, co-payment and tax
@@ -91,7 +91,7 @@ Partial Public Class OPBillDAL
                       "And Nvl(Refundreceiptmast.Rfc_Cancel,'N') = 'N' " & _
                       "And Refundreceiptmast.Roc_Slno Is Null " & _
                       "And Progroup.Pc_Code = Procategory.Pc_Code And Receiptdetl.Rpc_Slno In (" & BindInList(oCom, receiptslno) & ") " & _
-                      "And Nvl(Receiptdetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                      "And (Receiptdetl.Opc_Slno Is Null Or Receiptdetl.Opc_Slno = '" & opcSlno & "') " & _
                       "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Receiptdetl.Rpc_Scheme,'N'),Nvl(Receiptdetl.Rpc_Zerorate,'N') "
 
 
@@ -111,7 +111,7 @@ Partial Public Class OPBillDAL
                       "And Prodescription.Pg_Code = Progroup.Pg_Code " & _
                       "And Progroup.Pc_Code = Procategory.Pc_Code " & _
                       "And Billdetl.Bmc_Slno In (" & BindInList(oCom, labslno) & ") " & _
-                      "And Nvl(Billdetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                      "And (Billdetl.Opc_Slno Is Null Or Billdetl.Opc_Slno = '" & opcSlno & "') " & _
                       "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Billdetl.Rpc_Scheme,'N'),Nvl(Billdetl.Bdc_Zerorate,'N') "
 
             ' Lab refunds use the same filters as receipt refunds. They are matched by bill,
@@ -137,7 +137,7 @@ Partial Public Class OPBillDAL
                       "And Nvl(Refundbillmast.Rfc_Cancel,'N') = 'N' " & _
                       "And Refundbillmast.Roc_Slno Is Null " & _
                       "And Progroup.Pc_Code = Procategory.Pc_Code And Billdetl.Bmc_Slno In (" & BindInList(oCom, labslno) & ") " & _
-                      "And Nvl(Billdetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                      "And (Billdetl.Opc_Slno Is Null Or Billdetl.Opc_Slno = '" & opcSlno & "') " & _
                       "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Billdetl.Rpc_Scheme,'N'),Nvl(Billdetl.Bdc_Zerorate,'N') "
 
 
@@ -188,7 +188,7 @@ Partial Public Class OPBillDAL
             "From Pbilldetl,Meddesc,Procategory,Pbillmast " & _
             "Where Pbilldetl.It_Code = Meddesc.It_Code And Procategory.Pc_Code = (Select Opc_Medccode From VW_OPPARAM where MH_CODE='" & hoCode & "') " & _
             "And Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno " & _
-            "And Pbilldetl.Bmc_Slno In (" & BindInList(oCom, pharmslno) & ") And Nvl(Pbilldetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+            "And Pbilldetl.Bmc_Slno In (" & BindInList(oCom, pharmslno) & ") And (Pbilldetl.Opc_Slno Is Null Or Pbilldetl.Opc_Slno = '" & opcSlno & "') " & _
             "Group By Procategory.Pcc_Desc, Procategory.Pc_Code,Nvl (Pbilldetl.Rpc_Scheme, 'N') "
 
             ' Refund is the return amount less its discount: 500 less 50 gives 450. Each return is
@@ -212,7 +212,7 @@ Partial Public Class OPBillDAL
                     "And Pbilldetl.Itc_Slno = Mretdetl.Itc_Slno And Mretdetl.Mrc_Slno = Mretmast.Mrc_Slno " & _
                     "And Pbillmast.Bmc_Slno = Pbilldetl.Bmc_Slno And Mretmast.Mrc_Cacr = 'O' And Nvl(Mretmast.Mrc_Cancel,'N') = 'N' " & _
                     "And Procategory.Pc_Code = (Select Opc_Medccode From VW_OPPARAM where MH_CODE='" & hoCode & "') " & _
-                    "And Pbilldetl.Bmc_Slno In (" & BindInList(oCom, pharmslno) & ") And Nvl(Pbilldetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                    "And Pbilldetl.Bmc_Slno In (" & BindInList(oCom, pharmslno) & ") And (Pbilldetl.Opc_Slno Is Null Or Pbilldetl.Opc_Slno = '" & opcSlno & "') " & _
                     "Group By Procategory.Pcc_Desc, Procategory.Pc_Code,Nvl (Pbilldetl.Rpc_Scheme, 'N') "
 
             ' Each Patsurgery row contributes twice. Operation charges fall here under the
@@ -229,7 +229,7 @@ Partial Public Class OPBillDAL
                       "Sum(Nvl(Patsurgery.Srn_Opertaxsplit1cr,0)) Taxsplit1cr,Sum(Nvl(Patsurgery.Srn_Opertaxsplit2cr,0)) Taxsplit2cr, " & _
                       "'N' ZeroRate,0 Cessch,0 Cesscr From Patsurgery,Procategory,vw_Opparam " & _
                       "Where vw_Opparam.Opc_Oper = Procategory.Pc_Code And Nvl(Patsurgery.Src_Cancel,'N') = 'N' And Sr_Slno In (" & BindInList(oCom, surgslno) & ") " & _
-                       "And Nvl(Patsurgery.Operation_Opslno,'" & opcSlno & "') = '" & opcSlno & "'  And Patsurgery.PTC_MHCODE=vw_opparam.mh_code" & _
+                       "And (Patsurgery.Operation_Opslno Is Null Or Patsurgery.Operation_Opslno = '" & opcSlno & "')  And Patsurgery.PTC_MHCODE=vw_opparam.mh_code" & _
                       " Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Srn_Operscheme,'N') "
 
             strSql += "Union All " & _
@@ -242,7 +242,7 @@ Partial Public Class OPBillDAL
                       "Sum(Nvl(Patsurgery.Srn_Theattaxsplit1cr,0)) Taxsplit1cr,Sum(Nvl(Patsurgery.Srn_Theattaxsplit2cr,0)) Taxsplit2cr, " & _
                       "'N' ZeroRate,0 Cessch,0 Cesscr From Patsurgery,Procategory,vw_Opparam " & _
                       "Where vw_Opparam.Opc_Ther = Procategory.Pc_Code And Nvl(Patsurgery.Src_Cancel,'N') = 'N' And Sr_Slno In (" & BindInList(oCom, surgslno) & ") " & _
-                       "And Nvl(Patsurgery.Theater_Opslno,'" & opcSlno & "') = '" & opcSlno & "'  And Patsurgery.PTC_MHCODE=vw_opparam.mh_code" & _
+                       "And (Patsurgery.Theater_Opslno Is Null Or Patsurgery.Theater_Opslno = '" & opcSlno & "')  And Patsurgery.PTC_MHCODE=vw_opparam.mh_code" & _
                       " Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Srn_Therscheme,'N') "
 
 
@@ -257,7 +257,7 @@ Partial Public Class OPBillDAL
                       "Sum(Nvl(Patsurdetl.Psn_Taxsplit1cr,0)) Taxsplit1cr,Sum(Nvl(Patsurdetl.Psn_Taxsplit2cr,0)) Taxsplit2cr, " & _
                       "'N' ZeroRate,0 Cessch,0 Cesscr From Patsurdetl,Procategory " & _
                       "Where Patsurdetl.Pc_Code = Procategory.Pc_Code And Nvl(Patsurdetl.Src_Cancel,'N') = 'N' And Sr_Slno In (" & BindInList(oCom, surgslno) & ") " & _
-                      "And Nvl(Patsurdetl.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                      "And (Patsurdetl.Opc_Slno Is Null Or Patsurdetl.Opc_Slno = '" & opcSlno & "') " & _
                       "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Rpc_Scheme,'N') "
 
             ' Adding Srn_Discount back to Pdn_Amount rebuilds the gross, so Net ends at
@@ -275,7 +275,7 @@ Partial Public Class OPBillDAL
                       "'N' ZeroRate,0 Cessch,0 Cesscr From Patsurother,Procategory,Prodescription,Progroup " & _
                       "Where Patsurother.Pd_Code = Prodescription.Pd_Code And Prodescription.Pg_Code = Progroup.Pg_Code " & _
                       "And Progroup.Pc_Code = Procategory.Pc_Code And Nvl(Patsurother.Src_Cancel,'N') = 'N' And Sr_Slno In (" & BindInList(oCom, surgslno) & ") " & _
-                      "And Nvl(Patsurother.Opc_Slno,'" & opcSlno & "') = '" & opcSlno & "' " & _
+                      "And (Patsurother.Opc_Slno Is Null Or Patsurother.Opc_Slno = '" & opcSlno & "') " & _
                       "Group By Procategory.Pcc_Desc,Procategory.Pc_Code,Nvl(Rpc_Scheme,'N') " & _
                       ") A " & _
                       "Group By Pc_Code,Pcc_Desc,Scheme,Zerorate Having Sum(Gross) > 0 Or Zerorate = 'Y' Order By Pcc_Desc"
