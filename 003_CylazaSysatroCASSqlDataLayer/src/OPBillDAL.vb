@@ -127,7 +127,7 @@ Partial Public Class OPBillDAL
                 ' Only when that flag is "Y" is the single-hospital policy lookup restricted to
                 ' the given hospital. Its two parameters precede the patient and hospital ones
                 ' below.
-                If sta = "Y" Then
+                If Convert.ToString(sta) = "Y" Then
                     strSQL &= " AND POLICYMASTER.MH_CODE = ? "
                     Cmd.Parameters.AddWithValue("?", If(hocode, ""))
                     strSQL &= " AND PATINSURANCE.PTC_MHCODE = ? "
