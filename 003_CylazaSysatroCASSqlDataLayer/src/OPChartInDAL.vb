@@ -135,7 +135,8 @@ Public Class OPChartInDAL
 
     ''' <summary>
     ''' Adds a CHARTIN return row and closes the matching CHARTOUT issue in one transaction;
-    ''' either both changes are kept or neither is. Returns False after logging any error.
+    ''' either both changes are kept or neither is. Returns False after logging any error,
+    ''' and returns False, keeping neither change, when no open issue matches.
     ''' </summary>
     Public Function SaveChartIssue(ByVal OPChartInDto As OPChartInDto) As Boolean
         Dim appset As New Cylaza.Sysatro.CAS.SqlDataLayer.AppSettings()
@@ -167,7 +168,8 @@ Public Class OPChartInDAL
                 ' other count the transaction still commits and nothing is updated.
                 If count = 1 Then
                     ' Closes only an issue that is still open: CHD_IN, CHC_SLNO and US_CODE
-                    ' must all be null, so calling again for the same chart changes no row.
+                    ' must all be null, so calling again for the same chart changes no row
+                    ' and returns False, keeping neither change.
                     ' The CHD_OUT value has to be in the same 'dd/mm/yyyy hh12:mi:ss AM' text
                     ' that GetChartoutDetails returns as CHDOUT.
                     qryStr = " UPDATE ""CHARTOUT"" SET ""CHD_IN"" = to_date(?,'dd/mm/yyyy hh12:mi:ss AM'), ""CHC_SLNO"" = ?, ""US_CODE"" = ?  "
@@ -188,7 +190,10 @@ Public Class OPChartInDAL
                     cmd.Parameters.AddWithValue("?", If(.DOCODE, ""))
                     cmd.Parameters.AddWithValue("?", If(.CHCMHCODE, ""))
                     cmd.CommandText = qryStr
-                    cmd.ExecuteNonQuery()
+                    If cmd.ExecuteNonQuery() = 0 Then
+                        tran.Rollback()
+                        Return False
+                    End If
                 End If
             End With
             tran.Commit()
