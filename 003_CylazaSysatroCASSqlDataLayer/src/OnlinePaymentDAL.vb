@@ -173,7 +173,7 @@ Public Class OnlinePaymentDAL
                 oCmd.Parameters.AddWithValue("@OrderId", .OrderId.Replace("'", ""))
             End With
             iErrCode = oCmd.ExecuteNonQuery()
-            If (iErrCode < 0) Then Throw New Exception("Unable to find order info")
+            If (iErrCode <= 0) Then Throw New Exception("Unable to find order info")
             oTrans.Commit()
             oConn.Close()
             Return True
@@ -303,7 +303,7 @@ Public Class OnlinePaymentDAL
             End With
             oCmd.CommandText = sSql
             iErrCode = oCmd.ExecuteNonQuery()
-            If (iErrCode < 0) Then Throw New Exception("Unable to find order info")
+            If (iErrCode <= 0) Then Throw New Exception("Unable to find order info")
             oTrans.Commit()
             oConn.Close()
             Return True
