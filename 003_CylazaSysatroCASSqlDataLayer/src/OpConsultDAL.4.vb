@@ -196,22 +196,19 @@ Partial Public Class OpConsultDAL
             sSql += "  visitreqmast.VRD_VISITDATE CDate, "
             sSql += "  speciality.spc_desc SpecialityName,mhc_desc,visitreqmast.VRD_DATE RequestedDate "
             sSql += "FROM VISITMAST, "
-            sSql += "  visitdetl, "
             sSql += "  doctor, "
             sSql += "  speciality,multihospital,visitreqmast "
-            sSql += "WHERE VISITMAST.vsc_slno      = visitdetl.vsc_slno "
-            sSql += "AND visitreqmast.VRC_REQBY = doctor.do_code "
+            sSql += "WHERE visitreqmast.VRC_REQBY = doctor.do_code "
             sSql += "AND doctor.sp_code            = speciality.sp_code "
-            sSql += "AND visitreqmast.VSC_SLNO            = visitdetl.vsc_slno "
-            sSql += "AND visitreqmast.pt_no           = visitdetl.pt_no "
+            sSql += "AND visitreqmast.VSC_SLNO            = VISITMAST.vsc_slno "
             sSql += "AND visitreqmast.VRC_MHCODE            = multihospital.mh_code "
-            sSql += "AND visitdetl.pt_no           = ?  "
+            sSql += "AND visitreqmast.pt_no           = ?  "
             ' The patient number is bound first because its marker comes first. The optional
             ' visit marker is appended after it, keeping the positions in step.
             oleDbCommand.Parameters.AddWithValue("?", If(PtNo, ""))
             sSql += "AND VISITMAST.vsc_ent         = 'C'"
             If VisitNo <> "" Then
-                sSql += "and visitdetl.vsc_slno=?"
+                sSql += "and VISITMAST.vsc_slno=?"
                 oleDbCommand.Parameters.AddWithValue("?", VisitNo)
             End If
             oleDbCommand.CommandText = sSql
