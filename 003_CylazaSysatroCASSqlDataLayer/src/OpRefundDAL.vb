@@ -342,7 +342,7 @@ Public Class OpRefundDAL
         Dim cmd As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand()
         Dim con As System.Data.OleDb.OleDbConnection = New System.Data.OleDb.OleDbConnection()
         Dim sql As String = ""
-        Dim Count As String = ""
+        Dim Count As String = "0"
         Dim dt As New DataTable
         Dim Ocls As New ClassDbFunctions
         Try
@@ -374,9 +374,9 @@ Public Class OpRefundDAL
                     cmd.Parameters.AddWithValue("Us_Code", dt.Rows(0)("Us_Code").ToString())
                     cmd.Parameters.AddWithValue("Rfd_Date", Ocls.GetDateString(CDate(dt.Rows(0)("Rfd_Date")), "dd/MM/yyyy") & "")
                     cmd.Parameters.AddWithValue("rfcslno", rfcslno & "")
+                    cmd.CommandText = sql
+                    Count = cmd.ExecuteScalar()
                 End If
-                cmd.CommandText = sql
-                Count = cmd.ExecuteScalar()
             Else
                 sql = "Select Count(*) From Opdayclose Where ? Between " & _
                  "Opdayclose.Dac_From_Advref And " & _
