@@ -201,7 +201,7 @@ Public Class OpeningCashDAL
             sqlCmd.Parameters.Clear()
             ' Order must follow the column list: amount, user, serial, CN_CODE, mhcode. The date
             ' is inlined in the text.
-            sqlCmd.Parameters.AddWithValue("?", CStr(opamnt))
+            sqlCmd.Parameters.AddWithValue("?", opamnt)
             sqlCmd.Parameters.AddWithValue("?", If(uscode, ""))
             sqlCmd.Parameters.AddWithValue("?", If(strnewslno, ""))
             sqlCmd.Parameters.AddWithValue("?", If(cncode, ""))
@@ -240,7 +240,7 @@ Public Class OpeningCashDAL
 
 
             sqlCmd.CommandText = strSQL
-            sqlCmd.Parameters.AddWithValue("?", CStr(opamnt))
+            sqlCmd.Parameters.AddWithValue("?", opamnt)
             sqlCmd.Parameters.AddWithValue("?", If(opslno, ""))
             sqlCmd.ExecuteNonQuery()
             Return True
