@@ -111,6 +111,11 @@ Partial Public Class OperationNotesDAL
                     ' NVL makes the first note code 1 on an empty table. For example, a current
                     ' maximum of 41 gives 42. No parameters have been added yet, so the scalar
                     ' query runs with an empty collection.
+                    ' The table lock is held until this transaction commits or rolls back, so
+                    ' concurrent saves read the maximum one at a time.
+                    S = "LOCK TABLE " & sClinicalUser & "OPERATIONNOTES IN EXCLUSIVE MODE"
+                    OlecommandPRES.CommandText = S
+                    OlecommandPRES.ExecuteNonQuery()
                     S = "SELECT NVL(MAX(OtNote_code),0)+1  MaxSlNo  FROM " & sClinicalUser & "OPERATIONNOTES"
                     OlecommandPRES.CommandText = S
                     OTNote_Code = OlecommandPRES.ExecuteScalar
