@@ -169,9 +169,9 @@ Partial Public Class OperationNotesDAL
                         sQuery &= " VSN_ORDER,BRAND_NAME,REMARKS,US_CODE,VSN_QTY,  "
                         sQuery &= " MR_CODE,ROUTEDESC,CM_CODE,UN_CODE,OTC_PERIODTYPE,OTC_STRENGTH,RM_CODE,ORC_MHCODE,EDT_DATE) "
                         sQuery &= " VALUES( "
-                        sQuery &= "" & OtCode & ",'" & _IPprescrDto.PatientNo & "','" & _IPprescrDto.Docode & "','" & .MedicineCode & "'," & .TotalQty & "," & .Period & ",'" & .Frequency & "','" & .GenericName & "', "
-                        sQuery &= " " & orderslno & ",'" & .MedicineName & "','" & .Remarks & "','" & .UserCode & "'," & .Dosage & ", "
-                        sQuery &= " '" & .Route & "','" & .RouteDesc & "','" & .GenericCode & "','" & .UOM & "','" & .PeriodType & "','" & .Strength & "','" & .RemarkCode & "','" & .MhCode & "',"
+                        sQuery &= "" & OtCode & ",'" & Replace(CStr(_IPprescrDto.PatientNo), "'", "''") & "','" & Replace(CStr(_IPprescrDto.Docode), "'", "''") & "','" & Replace(CStr(.MedicineCode), "'", "''") & "'," & .TotalQty & "," & .Period & ",'" & Replace(CStr(.Frequency), "'", "''") & "','" & Replace(CStr(.GenericName), "'", "''") & "', "
+                        sQuery &= " " & orderslno & ",'" & Replace(CStr(.MedicineName), "'", "''") & "','" & Replace(CStr(.Remarks), "'", "''") & "','" & Replace(CStr(.UserCode), "'", "''") & "'," & .Dosage & ", "
+                        sQuery &= " '" & Replace(CStr(.Route), "'", "''") & "','" & Replace(CStr(.RouteDesc), "'", "''") & "','" & Replace(CStr(.GenericCode), "'", "''") & "','" & Replace(CStr(.UOM), "'", "''") & "','" & Replace(CStr(.PeriodType), "'", "''") & "','" & Replace(CStr(.Strength), "'", "''") & "','" & Replace(CStr(.RemarkCode), "'", "''") & "','" & Replace(CStr(.MhCode), "'", "''") & "',"
                         sQuery &= "sysdate"
                         sQuery &= ")"
 
@@ -188,7 +188,6 @@ Partial Public Class OperationNotesDAL
                 For Each _IpPresDto As IPPrescMedDto In MedicineList
                     With _IpPresDto
                         freqno = .TotalQty
-                        IsMarkApply = True
                         If IsMarkApply Then
                             sQuery = " insert into  PATDRGREQDET(DR_SLNO,DRN_ORDER, IT_CODE,CM_CODE, DRN_QTY,"
                             sQuery &= " ITN_RATE, DOSAGE, REMARKS, DAYS, VSN_QTY,PERIOD_TYPE,VSC_STRENGTH,UN_CODE,DDC_MHCODE,MR_CODE) "
@@ -196,26 +195,26 @@ Partial Public Class OperationNotesDAL
 
                             sQuery &= " '" & MaxDrno & "',"
                             sQuery &= " " & .ItemSlno & ","
-                            sQuery &= " '" & .MedicineCode & "',"
-                            sQuery &= " '" & .GenericCode & "',"
+                            sQuery &= " '" & Replace(CStr(.MedicineCode), "'", "''") & "',"
+                            sQuery &= " '" & Replace(CStr(.GenericCode), "'", "''") & "',"
                             sQuery &= " " & freqno & ","
                             sQuery &= " " & .Mrp & ","
                             If .MultiDosageMark = "Y" Then
-                                sQuery &= " '" & .MultiDosageFreq & "',"
+                                sQuery &= " '" & Replace(CStr(.MultiDosageFreq), "'", "''") & "',"
                             Else
-                                sQuery &= " '" & .FrequencyDesc & "',"
+                                sQuery &= " '" & Replace(CStr(.FrequencyDesc), "'", "''") & "',"
                             End If
-                            sQuery &= " '" & .Remarks & "',"
+                            sQuery &= " '" & Replace(CStr(.Remarks), "'", "''") & "',"
                             sQuery &= " " & .Period & ","
                             sQuery &= " " & .Dosage & ","
-                            sQuery &= " '" & .PeriodType & "',"
-                            sQuery &= " '" & .Strength & "',"
-                            sQuery &= " '" & .UOM & "','" & HttpContext.Current.Session("HoCode") & "', "
+                            sQuery &= " '" & Replace(CStr(.PeriodType), "'", "''") & "',"
+                            sQuery &= " '" & Replace(CStr(.Strength), "'", "''") & "',"
+                            sQuery &= " '" & Replace(CStr(.UOM), "'", "''") & "','" & HttpContext.Current.Session("HoCode") & "', "
 
-                            sQuery &= " '" & .Route & "' )"
+                            sQuery &= " '" & Replace(CStr(.Route), "'", "''") & "' )"
+                            cmd.CommandText = sQuery
+                            cmd.ExecuteNonQuery()
                         End If
-                        cmd.CommandText = sQuery
-                        cmd.ExecuteNonQuery()
 
                     End With
 
@@ -309,20 +308,20 @@ Partial Public Class OperationNotesDAL
 
                     ElseIf bFlagCancelgrn = False Then
                         sQuery = " update  PATDRGREQDET set  "
-                        sQuery = sQuery & "IT_CODE='" & _IPPrescMedDto.MedicineCode & "',"
-                        sQuery = sQuery & "CM_CODE='" & _IPPrescMedDto.GenericCode & "',"
+                        sQuery = sQuery & "IT_CODE='" & Replace(CStr(_IPPrescMedDto.MedicineCode), "'", "''") & "',"
+                        sQuery = sQuery & "CM_CODE='" & Replace(CStr(_IPPrescMedDto.GenericCode), "'", "''") & "',"
                         sQuery = sQuery & " DRN_QTY=" & _IPPrescMedDto.TotalQty & ","
                         sQuery = sQuery & " ITN_RATE=" & _IPPrescMedDto.Mrp & ","
-                        sQuery = sQuery & " DOSAGE='" & _IPPrescMedDto.FrequencyDesc & "',"
-                        sQuery = sQuery & " REMARKS='" & _IPPrescMedDto.Remarks & "',"
+                        sQuery = sQuery & " DOSAGE='" & Replace(CStr(_IPPrescMedDto.FrequencyDesc), "'", "''") & "',"
+                        sQuery = sQuery & " REMARKS='" & Replace(CStr(_IPPrescMedDto.Remarks), "'", "''") & "',"
                         sQuery = sQuery & " DAYS=" & _IPPrescMedDto.Period & ","
                         sQuery = sQuery & " VSN_QTY=" & _IPPrescMedDto.Dosage & ","
-                        sQuery = sQuery & " PERIOD_TYPE='" & _IPPrescMedDto.PeriodType & "'  ,"
-                        sQuery = sQuery & " VSC_STRENGTH='" & _IPPrescMedDto.Strength & "',"
-                        sQuery = sQuery & " UN_CODE='" & _IPPrescMedDto.UOM & "',"
-                        sQuery = sQuery & " MR_CODE='" & _IPPrescMedDto.Route & "' "
+                        sQuery = sQuery & " PERIOD_TYPE='" & Replace(CStr(_IPPrescMedDto.PeriodType), "'", "''") & "'  ,"
+                        sQuery = sQuery & " VSC_STRENGTH='" & Replace(CStr(_IPPrescMedDto.Strength), "'", "''") & "',"
+                        sQuery = sQuery & " UN_CODE='" & Replace(CStr(_IPPrescMedDto.UOM), "'", "''") & "',"
+                        sQuery = sQuery & " MR_CODE='" & Replace(CStr(_IPPrescMedDto.Route), "'", "''") & "' "
                         sQuery = sQuery & " where  DR_SLNO ='" & _IPPrescMedDto.DrgReqNo & "'  AND  "
-                        sQuery = sQuery & " IT_CODE='" & _IPPrescMedDto.MedicineCode & "'"
+                        sQuery = sQuery & " IT_CODE='" & Replace(CStr(_IPPrescMedDto.MedicineCode), "'", "''") & "'"
 
                         cmd.CommandText = sQuery
                         cmd.ExecuteNonQuery()
@@ -331,12 +330,12 @@ Partial Public Class OperationNotesDAL
                 Next
             End If
 
-            sQuery = "Update " & sClinicalUser & "OPERATIONNOTES set OTHERADV='" & _ipConsultDto.IPOthrAdvice & "' where OtNote_code='" & OtCode & "'"
+            sQuery = "Update " & sClinicalUser & "OPERATIONNOTES set OTHERADV='" & Replace(CStr(_ipConsultDto.IPOthrAdvice), "'", "''") & "' where OtNote_code='" & OtCode & "'"
             cmd.CommandText = sQuery
             cmd.ExecuteNonQuery()
             trnMain.Commit()
             con.Close()
-            OtCode = dsSlno
+            If dsSlno > 0 Then OtCode = dsSlno
             Return True
 
         Catch ex As Exception
