@@ -165,7 +165,7 @@ Partial Public Class PAssessmentDAL
             querysting = querysting + "AND PATIENTASSESSMENT.PT_NO        =?  "
             oledbCommand.Parameters.AddWithValue("?", ptno.Trim)
             Dim sAdmWhereStr As String = ""
-            If sPeriodFilter.Trim().Length > 0 Or sAdmissionCodeFilter.Trim.Length > 0 Then
+            If sPeriodFilter.Trim().Length > 0 Or sAdmissionCodeFilter.Trim.Length > 0 Or roomcatcode.Trim.Length > 0 Then
                 If sPeriodFilter.Trim().Length > 0 AndAlso sAdmWhereStr.Trim().Length = 0 Then
                     sAdmWhereStr = " AND TRUNC(PAD_ASMTDATE) " & sPeriodFilter.Trim()
                 End If
