@@ -100,7 +100,7 @@ Partial Public Class PAssessmentDAL
                 sbSQL &= "                          AND SURANESTHSCHEME.SC_CODE = '" & ScCode.Trim & "'), "
                 sbSQL &= "                  0) > 0 "
                 sbSQL &= "          THEN "
-                sbSQL &= "             ( ( (SELECT NVL (SUROPERATIONscheme.SRN_AMOUNT, 0) "
+                sbSQL &= "             nvl(( ( (SELECT NVL (SUROPERATIONscheme.SRN_AMOUNT, 0) "
                 sbSQL &= "                    FROM SUROPERATIONscheme "
                 sbSQL &= "                   WHERE     SUROPERATIONscheme.SR_CODE = '" & sSurgeryCodeFilter.Trim & "' "
                 sbSQL &= "                         AND SUROPERATIONscheme.RC_CODE = '" & sRoomCatCode.Trim & "' "
@@ -115,7 +115,7 @@ Partial Public Class PAssessmentDAL
                 sbSQL &= "                             AND SURANESTHSCHEME.SRC_MHCODE = '" & HttpContext.Current.Session("HoCode") & "' "
                 sbSQL &= "                             AND SURANESTHSCHEME.SC_CODE = '" & ScCode.Trim & "'), "
                 sbSQL &= "                     0)) "
-                sbSQL &= "              / 100) "
+                sbSQL &= "              / 100),0) "
                 sbSQL &= "          ELSE "
                 ' Reached only when the scheme percentage is 0 or missing. A positive scheme
                 ' amount is then used as the charge unchanged.
@@ -204,13 +204,13 @@ Partial Public Class PAssessmentDAL
                 sbSQL &= "            0, 0, "
                 ' The operation charge is looked up with the surgery, room category and HoCode of
                 ' the joined SURANESTH row, not with the passed filters.
-                sbSQL &= "            ( ( (SELECT NVL (SUROPERATION.SRN_AMOUNT, 0) "
+                sbSQL &= "            nvl(( ( (SELECT NVL (SUROPERATION.SRN_AMOUNT, 0) "
                 sbSQL &= "                   FROM suroperation "
                 sbSQL &= "                  WHERE     SUROPERATION.SR_CODE = B.SR_CODE "
                 sbSQL &= "                        AND SUROPERATION.RC_CODE = B.RC_CODE "
                 sbSQL &= "                        AND SUROPERATION.SRC_MHCODE = B.SRC_MHCODE) "
                 sbSQL &= "               * B.SRN_PER) "
-                sbSQL &= "             / 100)) "
+                sbSQL &= "             / 100),0)) "
                 sbSQL &= "            AS PercentAmount "
                 sbSQL &= "    FROM ANESTYPE A, SURANESTH B, ROOMCATEGORY C "
                 sbSQL &= "   WHERE     A.ANC_STATUS = 'Y' "
