@@ -323,16 +323,16 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "  FROM (SELECT SUM (NVL (SRN_AMOUNT, 0)) AMOUNT "
                 sql = sql & "          FROM SURDETL "
                 sql = sql & "         WHERE SR_CODE = ? AND RC_CODE = ? "
-                ' This branch passes the codes untrimmed, unlike the scheme branch, so any
-                ' surrounding spaces reach the comparison as they are.
-                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, ""))
-                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, ""))
+                ' This branch trims the codes, as the scheme branch does, so surrounding
+                ' spaces do not reach the comparison.
+                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, "").Trim)
+                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, "").Trim)
                 sql = sql & "        UNION ALL "
                 sql = sql & "        SELECT SUM (NVL (SRN_AMOUNT, 0)) AMOUNT "
                 sql = sql & "          FROM SUROPERATION "
                 sql = sql & "         WHERE SR_CODE = ? AND RC_CODE = ? "
-                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, ""))
-                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, ""))
+                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, "").Trim)
+                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, "").Trim)
                 sql = sql & "        UNION ALL "
 
                 'package surgical other amount
@@ -366,9 +366,9 @@ Partial Public Class PAssessmentDAL
                 sql = sql & "        AND PDD.PDC_MHCODE(+) = ?"
                 ocmd.Parameters.AddWithValue("PDC_MHCODE", mh_code.Trim)
                 sql = sql & "        AND SP.RC_CODE =? "
-                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, ""))
+                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, "").Trim)
                 sql = sql & "        AND SO.SR_CODE = ? "
-                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, ""))
+                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, "").Trim)
                 ' The bound mh_code is compared directly against vw_PRODESCRIPTION, so items
                 ' under a different mh_code are left out of this part.
                 sql = sql & "        AND PD.MH_CODE = ?"
@@ -454,8 +454,8 @@ Partial Public Class PAssessmentDAL
                 ' The marker order here is SR_CODE, RC_CODE, SRC_MHCODE. The three
                 ' AddWithValue calls below must stay in that order.
                 sql = sql & "              WHERE SR_CODE = ? AND RC_CODE =? AND SRC_MHCODE = ?"
-                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, ""))
-                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, ""))
+                ocmd.Parameters.AddWithValue("SR_CODE", If(sRoomSurCode, "").Trim)
+                ocmd.Parameters.AddWithValue("RC_CODE", If(sRoomCatCode, "").Trim)
                 ocmd.Parameters.AddWithValue("SRC_MHCODE", mh_code.Trim)
                 sql = sql & "           GROUP BY SR_CODE, RC_CODE, SRC_MHCODE) AMOUNTSUMTAB) "
             End If
