@@ -52,7 +52,7 @@ Partial Public Class PAssessmentDAL
                 popSqlStr = popSqlStr + "  HAVING "
 
                 If sRoomCategory.Length > 0 Then
-                    popSqlStr = popSqlStr + " RC_CODE = ? or RMC_COMMONOCCUPTYPE='Y' AND "
+                    popSqlStr = popSqlStr + " (RC_CODE = ? or RMC_COMMONOCCUPTYPE='Y') AND "
                     popObjAccCommand.Parameters.AddWithValue("RoomCategory2", sRoomCategory.Trim())
                 End If
 
@@ -77,7 +77,7 @@ Partial Public Class PAssessmentDAL
                 popSqlStr = popSqlStr + "HAVING"
 
                 If sRoomCategory.Length > 0 Then
-                    popSqlStr = popSqlStr + " RC_CODE=? or RMC_COMMONOCCUPTYPE='Y' AND "
+                    popSqlStr = popSqlStr + " (RC_CODE=? or RMC_COMMONOCCUPTYPE='Y') AND "
                     popObjAccCommand.Parameters.AddWithValue("RoomCategory2", sRoomCategory)
                 End If
 
@@ -256,7 +256,7 @@ Partial Public Class PAssessmentDAL
             popSqlStr += ") "
             Dim whereCondition As String = ""
 
-            If sPeriodFilter.Trim.Length > 0 Or sAdmissionCodeFilter.Trim.Length > 0 Then
+            If sPeriodFilter.Trim.Length > 0 Or sAdmissionCodeFilter.Trim.Length > 0 Or sRoomCateCode.Trim.Length > 0 Then
                 If sPeriodFilter.Trim.Length > 0 AndAlso whereCondition.Trim.Length = 0 Then
                     whereCondition = " WHERE TRUNC(DISCHARGEDATE) " + sPeriodFilter.Trim
                 End If
@@ -324,7 +324,7 @@ Partial Public Class PAssessmentDAL
             popSqlStr = popSqlStr + " WHERE (INSURANCEMASTER.INC_STATUS = 'Y') "
             If _filter.Trim.Length > 0 Then
                 popSqlStr = popSqlStr + " and upper(INC_DESC) like '%' || ? || '%' "
-                popObjAccCommand.Parameters.AddWithValue("Filter", _filter.Trim)
+                popObjAccCommand.Parameters.AddWithValue("Filter", _filter.Trim.ToUpper)
             End If
             popSqlStr = popSqlStr + "ORDER by INC_DESC "
 
