@@ -173,13 +173,13 @@ Partial Public Class LaundryDAL
             sSQLQuery += "      AND DTL.UIC_FORIRON  = 'Y' "
             ' Wash and iron pays both rates per requested unit. For example, pressing rate 5,
             ' normal rate 10 and quantity 3 give 5*3 + 10*3 = 45. A missing rate counts as 0.
-            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.PRESSING_RATE), 0 ) * SUM(DTL.UIRVN_ITEM_RQSTD_QTY) + NVL( SUM(VENDORRATE.NRATE), 0 ) * SUM(DTL.UIRVN_ITEM_RQSTD_QTY) ) "
+            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.PRESSING_RATE * DTL.UIRVN_ITEM_RQSTD_QTY), 0 ) + NVL( SUM(VENDORRATE.NRATE * DTL.UIRVN_ITEM_RQSTD_QTY), 0 ) ) "
             sSQLQuery += "      WHEN DTL.UIC_FORWASH = 'N' "
             sSQLQuery += "      AND DTL.UIC_FORIRON  = 'Y' "
-            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.PRESSING_RATE), 0 ) * SUM(DTL.UIRVN_ITEM_RQSTD_QTY) ) "
+            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.PRESSING_RATE * DTL.UIRVN_ITEM_RQSTD_QTY), 0 ) ) "
             sSQLQuery += "      WHEN DTL.UIC_FORWASH = 'Y' "
             sSQLQuery += "      AND DTL.UIC_FORIRON  = 'N' "
-            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.NRATE), 0 ) * SUM(DTL.UIRVN_ITEM_RQSTD_QTY) ) "
+            sSQLQuery += "      THEN( NVL( SUM(VENDORRATE.NRATE * DTL.UIRVN_ITEM_RQSTD_QTY), 0 ) ) "
             sSQLQuery += "      ELSE 0 "
             sSQLQuery += "    END ) RateEligible, "
             sSQLQuery += "    TO_CHAR( UIRVD_REFDATE, 'dd/mm/yyyy' ) ReferenceDate, "
