@@ -115,6 +115,9 @@ Public Class LeadManagementDAL
             If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadStatus", ex)
+        Finally
+            myCommand.Dispose()
+            myConnection.Dispose()
         End Try
     End Function ' SaveLeadStatus
 
@@ -154,6 +157,9 @@ Public Class LeadManagementDAL
             If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadStatus", ex)
+        Finally
+            myCommand.Dispose()
+            myConnection.Dispose()
         End Try
     End Function ' SaveLeadPtMapping
 
@@ -219,6 +225,9 @@ Public Class LeadManagementDAL
             If oDBTransaction IsNot Nothing Then oDBTransaction.Rollback()
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Throw New Exception("Failed to Save Lead Details SaveLeadCommunication", ex)
+        Finally
+            myCommand.Dispose()
+            myConnection.Dispose()
         End Try
     End Function ' SaveLeadCommunication
 
