@@ -161,6 +161,8 @@ Partial Public Class LinesAndTubesCareDAL
                     ' gives 0+1 = 1, and a maximum of 41 gives 42. It is read inside the same
                     ' transaction and written into the SQL text as a number literal.
                     OraSql = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
+                    dbCommand.CommandText = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    dbCommand.ExecuteNonQuery()
                     dbCommand.CommandText = OraSql
                     LcnSlno = dbCommand.ExecuteScalar
 
@@ -193,6 +195,8 @@ Partial Public Class LinesAndTubesCareDAL
                     ' This clears parameters left by the header insert or update. The insert below
                     ' starts binding from an empty list.
                     dbCommand.Parameters.Clear()
+                    dbCommand.CommandText = "LOCK TABLE LinesandTubesCareArterialLine IN EXCLUSIVE MODE"
+                    dbCommand.ExecuteNonQuery()
                     dbCommand.CommandText = OraSql
                     FormSlno = dbCommand.ExecuteScalar
 
