@@ -268,7 +268,7 @@ Public Class MRDChartInDAL
             insert = "select cmc_type from chartmovement where chartmovement.CMC_CHECKINSLNO=? and cmc_slno=(select max(cmc_slno) from chartmovement where pt_no=pt_no and CMC_CHECKINSLNO=? )"
             cmd.CommandText = insert
             cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("?", chkinslno & " ")
+            cmd.Parameters.AddWithValue("?", chkinslno & "")
             cmd.Parameters.AddWithValue("?", chkinslno & "")
             objReader = cmd.ExecuteReader
             Using objReader
@@ -289,8 +289,8 @@ Public Class MRDChartInDAL
                 insert = "select cmc_reqoucode,ip_no,vsc_slno from chartmovement where chartmovement.CMC_CHECKINSLNO=? and cmc_slno=(select max(cmc_slno) from chartmovement where pt_no=pt_no and CMC_CHECKINSLNO=? and cmd_out is null )"
                 cmd.CommandText = insert
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("?", chkinslno & " ")
-                cmd.Parameters.AddWithValue("?", chkinslno & " ")
+                cmd.Parameters.AddWithValue("?", chkinslno & "")
+                cmd.Parameters.AddWithValue("?", chkinslno & "")
                 objReader = cmd.ExecuteReader
 
                 Using objReader
