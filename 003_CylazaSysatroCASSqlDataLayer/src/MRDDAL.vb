@@ -173,9 +173,11 @@ Public Class MRDDAL
             _cmd.Connection = _DBConn
             _SQLString = "   SELECT * "
             _SQLString += "    FROM IPADMISS,DOCTOR, SPECIALITY "
-            _SQLString += "   WHERE     IPADMISS.IPC_MHCODE = ? "
-            _cmd.Parameters.AddWithValue("?", If(mhCode, ""))
-            _SQLString += "         AND IPADMISS.DO_CODE = DOCTOR.DO_CODE "
+            _SQLString += "   WHERE     IPADMISS.DO_CODE = DOCTOR.DO_CODE "
+            If Not String.IsNullOrEmpty(mhCode) Then
+                _SQLString += "         AND IPADMISS.IPC_MHCODE = ? "
+                _cmd.Parameters.AddWithValue("?", mhCode)
+            End If
             _SQLString += "         AND DOCTOR.SP_CODE = SPECIALITY.SP_CODE "
             _SQLString += "         AND PT_NO = ? "
             _cmd.Parameters.AddWithValue("?", If(ptno, ""))
@@ -780,7 +782,7 @@ Public Class MRDDAL
                 Next
             End If
             If sIcdCodeFilter.Length > 0 Then
-                _SQLString += " and upper(A.ICC_DESC) like ? || '%'"
+                _SQLString += " and upper(A.IC_CODE) like ? || '%'"
                 _cmd.Parameters.AddWithValue("?", sIcdCodeFilter.ToUpper)
             End If
             If bFavourites And DoCode.Length > 0 Then
@@ -951,6 +953,7 @@ Public Class MRDDAL
                 ElseIf (SortColumn = "Description") Then
                     _SQLString += " order by concat(dctr_name,descr) " + SortOrder + " "
                 ElseIf (SortColumn = "Reason") Then
+                    _SQLString += " order by RSC_DESC " + SortOrder + " "
                 End If
             Else
                 _SQLString += " order by pt_no"
@@ -1260,8 +1263,12 @@ Public Class MRDDAL
             _SQLString += "    FROM Outlet A,ASSIGN_OUTLET "
             _SQLString += "   WHERE     A.OUC_STATUS = 'Y' "
             _SQLString += "         AND A.OUC_OUTLET = 'Y' "
-            _SQLString += "         AND (A.OU_CODE LIKE '%%' OR OUC_DESC LIKE '%%' OR OUC_ALIAS LIKE '') "
-            _SQLString += "         AND A.OUC_TYPE = 'M' "
+            _SQLString += "         AND (A.OU_CODE LIKE '%' || ? || '%' OR OUC_DESC LIKE '%' || ? || '%' OR OUC_ALIAS LIKE ?) "
+            _cmd.Parameters.AddWithValue("?", If(Searchval, ""))
+            _cmd.Parameters.AddWithValue("?", If(Searchval, ""))
+            _cmd.Parameters.AddWithValue("?", If(Searchval, ""))
+            _SQLString += "         AND A.OUC_TYPE = ? "
+            _cmd.Parameters.AddWithValue("?", If(Type, ""))
             _SQLString += "         AND A.OU_CODE=ASSIGN_OUTLET.OU_CODE "
             _SQLString += "         AND ASSIGN_OUTLET.US_CODE='" & Web.HttpContext.Current.Session("UserCode") & "' "
             _SQLString += "         AND ASSIGN_OUTLET.OUC_CMODULE=? and A.OUC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
