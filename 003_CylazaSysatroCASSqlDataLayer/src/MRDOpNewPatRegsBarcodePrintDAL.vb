@@ -179,7 +179,7 @@ Public Class MRDOpNewPatRegsBarcodePrintDAL
                 ' one insurance serial number and outer-joined on pt_no. A patient without that
                 ' insurance still returns one row with null insurance columns.
                 strSQL += "SELECT patient.pt_no, " +
-                "       UPPER(NVL2 (sac_alias, Sac_Desc || '.', '') || Ptc_ptname) " +
+                "       UPPER(NVL2 (sac_alias, sac_alias || '.', '') || Ptc_ptname) " +
                 "          ptc_ptname, " +
                 "       patient.ptd_date, " +
                 "       PTC_DESC, " +
