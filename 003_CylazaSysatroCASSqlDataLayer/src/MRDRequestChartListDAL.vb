@@ -322,7 +322,7 @@ Public Class MRDRequestChartListDAL
             ' VSC_PTFLAG filter below; no row, or any other value, leaves it off.
             sqlstring = "select OPC_ISSFILETYPE2 from VW_OPPARAM where MH_CODE=" & AddParam(oCmd, System.Web.HttpContext.Current.Session("hoCode"))
             oCmd.CommandText = sqlstring
-            sFilterUnc = oCmd.ExecuteScalar
+            sFilterUnc = Convert.ToString(oCmd.ExecuteScalar)
             ' The command is reused, so the setting query's parameter must be cleared. Otherwise
             ' it would bind to the first "?" of the list query.
             oCmd.Parameters.Clear()
