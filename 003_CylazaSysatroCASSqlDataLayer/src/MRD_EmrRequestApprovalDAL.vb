@@ -76,7 +76,7 @@ Public Class MRD_EmrRequestApprovalDAL
 		Dim logger As New AppSettings
 		Dim objcon As New OleDbConnection
 		Dim objcommand As New OleDbCommand
-		Dim Otrans As OleDbTransaction
+		Dim Otrans As OleDbTransaction = Nothing
 		Dim strSql As String = ""
 		Try
 			objcon.ConnectionString = logger.GetConnectionString
