@@ -878,7 +878,7 @@ Public Class MedProductionDAL
                         Exit For
 
                     ElseIf QTy1 < nQty Then
-                        oDatatableCopy.Rows(i)("QTY") = nQty
+                        oDatatableCopy.Rows(i)("QTY") = nQty - QTy1
                         Exit For
 
                     ElseIf QTy1 > nQty Then
