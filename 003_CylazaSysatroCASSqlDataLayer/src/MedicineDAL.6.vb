@@ -56,7 +56,7 @@ Partial Public Class MedicineDAL
                 strSQL = strSQL & "          C.PERIOD_TYPE PERIODTYPE, "
                 strSQL = strSQL & "         D.FM_CODE FMCODE, "
                 strSQL = strSQL & " decode(C.do_code,null,'N','Y') favourite, "
-                strSQL = strSQL & "          C.PERIOD PERIOD, Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ nvl(B.itn_strip,1)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ nvl(B.itn_strip,1) ) MRP, "
+                strSQL = strSQL & "          C.PERIOD PERIOD, Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip) ) MRP, "
                 strSQL = strSQL & "          initcap(C.REMARKS) REMARKS, "
                 strSQL = strSQL & "          C.DOSAGEQTY DOSAGE, E.MR_DESC Route, E.MR_CODE RouteCode, B.UN_CODE_DOSAGE_DEFAULT UOMCode, F.UNC_ALIAS UOM, decode(B.ITC_DRGCODE,null,'N','Y') InDrugList, "
                 strSQL = strSQL & "  G.MCC_ALIAS CATGALIAS"
@@ -159,15 +159,18 @@ Partial Public Class MedicineDAL
                 strSQL = strSQL & " and commonmedicinemast.co_code=commonmedicinedetl.co_code "
                 strSQL = strSQL & "   AND commonmedicinedetl.IT_CODE=MEDDESC.IT_CODE(+)"
                 strSQL = strSQL & "   AND drmedicine.DO_CODE(+)='" & DoCode & "'"
-                strSQL = strSQL & "    AND DRMEDICINE.CONSULT_TYPE(+) = 'I'"
+                strSQL = strSQL & "    AND DRMEDICINE.CONSULT_TYPE(+) = '" & ConsultType & "'"
                 strSQL = strSQL & "   AND commonmedicinedetl.IT_CODE=drmedicine.IT_CODE(+)"
                 strSQL = strSQL & "   AND DRMEDICINE.DS_CODE = DOSAGEMAST.DS_CODE(+)"
                 strSQL = strSQL & "   AND MEDDESC.MR_CODE = medroute.MR_CODE(+)"
-                strSQL = strSQL & "   AND MEDDESC.UN_CODE=UOM.UN_CODE(+)"
+                strSQL = strSQL & "   AND MEDDESC.UN_CODE_DOSAGE_DEFAULT=UOM.UN_CODE(+)"
                 strSQL = strSQL & "   AND MEDDESC.MC_CODE=MEDCATEGORY.MC_CODE"
 
                 strSQL = strSQL & "  AND MEDDESC.ITC_STATUS = 'Y'"
                 strSQL = strSQL & "   AND  MEDDESC.ITC_MEDICINE = 'Y'"
+                If MedcategoryCode.Length > 0 Then
+                    strSQL = strSQL & "       and  MEDDESC.MC_CODE='" & MedcategoryCode & "'"
+                End If
                 If sFilter.Length > 0 Then
                     If bAnyWhereSearch Then
                         strSQL = strSQL & "       and   upper(MEDDESC.ITC_DESC) like '%" & sFilter.ToUpper & "%'"
@@ -340,7 +343,8 @@ Partial Public Class MedicineDAL
                 strSQL = strSQL & " where " & _strCondition
             End If
             cmdSelect.CommandText = strSQL
-            sResult = cmdSelect.ExecuteScalar()
+            Dim oValue As Object = cmdSelect.ExecuteScalar()
+            If Not IsDBNull(oValue) Then sResult = oValue
 
 
             Return sResult
@@ -399,7 +403,7 @@ Partial Public Class MedicineDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return Nothing
+            Return True
         Finally
             cmdSelect.Dispose()
             dbConnection.Dispose()
