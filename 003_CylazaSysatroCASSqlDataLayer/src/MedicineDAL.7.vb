@@ -46,7 +46,7 @@ Partial Public Class MedicineDAL
                 ' then by pack. Any other type divides by strip only. A null or zero strip counts
                 ' as 1, and a null pack counts as 1. For example, MRP 120, strip 10 and pack 2
                 ' give 6 for 'B' and 12 otherwise.
-                sSqlstr = sSqlstr & "          C.PERIOD PERIOD, Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip) ) MRP, "
+                sSqlstr = sSqlstr & "          C.PERIOD PERIOD, Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip) ) MRP, "
                 sSqlstr = sSqlstr & "          initcap(C.REMARKS) REMARKS, "
                 sSqlstr = sSqlstr & "          C.DOSAGEQTY DOSAGE, E.MR_DESC Route, E.MR_CODE RouteCode,  decode(UOMFAV.UN_CODE,NULL,B.UN_CODE_DOSAGE_DEFAULT,UOMFAV.UN_CODE) UOMCode, decode(UOMFAV.UNC_ALIAS,NULL,F.UNC_ALIAS,UOMFAV.UNC_ALIAS) UOM, decode(B.ITC_DRGCODE,null,'N','Y') InDrugList, "
                 sSqlstr = sSqlstr & "  G.MCC_ALIAS CATGALIAS "
@@ -78,6 +78,7 @@ Partial Public Class MedicineDAL
                 sSqlstr = sSqlstr & "          A.CM_CODE=B.CM_CODE "
                 sSqlstr = sSqlstr & "          and deptmedicine.DO_CODE(+)=?"
                 ocm.Parameters.AddWithValue("?", DoCode)
+                sSqlstr = sSqlstr & "          AND C.ROWID = deptmedicine.ROWID "
                 sSqlstr = sSqlstr & "          AND A.CMC_STATUS='Y' AND B.ITC_STATUS='Y' "
                 sSqlstr = sSqlstr & "         AND deptmedicine.DS_CODE= D.DS_CODE(+) "
                 sSqlstr = sSqlstr & "         AND B.ITC_Medicine= 'Y' "
@@ -350,7 +351,7 @@ Partial Public Class MedicineDAL
         sdocode = ""
         sdpcode = ""
         sspcode = ""
-        Dim trans As OleDbTransaction
+        Dim trans As OleDbTransaction = Nothing
         ClsDbFunctions = New ClassDbFunctions
 
         Try
