@@ -224,6 +224,8 @@ Public Class MicroBiologyDAL
 
                 Else
                     objCmd.Parameters.Clear()
+                    objCmd.CommandText = "LOCK TABLE PATMICROBIOREQMST IN EXCLUSIVE MODE"
+                    objCmd.ExecuteNonQuery()
                     Sql = "SELECT NVL(MAX(PMN_CODE),0)+1 AS PMNCODE FROM PATMICROBIOREQMST"
                     objCmd.CommandText = Sql
                     i = CInt(objCmd.ExecuteScalar)
@@ -397,6 +399,8 @@ Public Class MicroBiologyDAL
             objCmd.Transaction = objtxn
 
             objCmd.Parameters.Clear()
+            objCmd.CommandText = "LOCK TABLE " & strTableName & " PATHOLOGY IN EXCLUSIVE MODE"
+            objCmd.ExecuteNonQuery()
             strSql = "SELECT NVL(MAX(PA_CODE) ,0)+1 PACODE " _
                     & " FROM " & strTableName & " PATHOLOGY WHERE PAT_MHCODE =?"
             AddParameter(objCmd, Web.HttpContext.Current.Session("hocode"))
@@ -569,6 +573,8 @@ Public Class MicroBiologyDAL
             strSql = strSql & " ENT_DATE  = sysdate "
             strSql = strSql & " where  PA_CODE =?"
             AddParameter(objCmd, CStr(PACODE))
+            strSql = strSql & " AND PAT_MHCODE =?"
+            AddParameter(objCmd, System.Web.HttpContext.Current.Session("HOCODE"))
 
             objCmd.CommandText = strSql
             objCmd.ExecuteNonQuery()
@@ -867,7 +873,7 @@ Public Class MicroBiologyDAL
                 strselect += "  AND patient.pt_no           = ipadmiss.pt_no "
                 strselect += "  AND OUTLET.OU_CODE(+)       = patprocdreqmst.ou_CODE "
                 strselect += "  AND PATIENT.SA_CODE         = SALUTATION.SA_CODE "
-                strselect += "  AND PRC_CANCEL              ='Y' "
+                strselect += "  AND PRC_CANCEL              IS NULL "
                 strselect += "  AND patprocdreqmst.PR_SLNO    =   PATMICROBIOREQMST.PR_SLNO "
                 strselect += "  AND patprocdreqmst.pt_no    =   PATMICROBIOREQMST.PMC_PATNO "
                 strselect += "  AND patprocdreqdet.pd_code  =  PATMICROBIOREQMST.pd_code "
