@@ -382,7 +382,7 @@ Retry:
         Catch ex As Exception
             ' Rollback undoes every bag written so far in this call, which is what lets the full
             ' list be rerun from Retry.
-            If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
+            If _oleDbTrans IsNot Nothing AndAlso _oleDbTrans.Connection IsNot Nothing Then _oleDbTrans.Rollback()
             ' Only these two constraint names trigger a retry, matched as text in the provider's
             ' message. Retries continue for as long as one of them keeps occurring. Any other
             ' error is logged and False is returned.
@@ -598,7 +598,7 @@ Retry:
             oleConn.Open()
             oleCmd.Connection = oleConn
             sqlQry = " select  "
-            sqlQry += "PATIENT.PT_NO,IPADMISS.IP_NO,PATIENT.PTC_PTNAME,PATIENT.PTN_YEARAGE || ' Y / ' || PATIENT.PTN_MONTHAGE || ' M /  ' || PATIENT.PTN_MONTHAGE || '  D ' Age, "
+            sqlQry += "PATIENT.PT_NO,IPADMISS.IP_NO,PATIENT.PTC_PTNAME,PATIENT.PTN_YEARAGE || ' Y / ' || PATIENT.PTN_MONTHAGE || ' M /  ' || PATIENT.PTN_DAYAGE || '  D ' Age, "
             sqlQry += "PATIENT.PTC_SEX,IPADMISS.BD_CODE,BED.BDC_NO "
             sqlQry += "from  "
             sqlQry += "patient,ipadmiss,BLOODREQUESTHDR,bed "
