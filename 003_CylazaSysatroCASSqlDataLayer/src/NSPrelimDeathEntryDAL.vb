@@ -61,6 +61,8 @@ Public Class NSPrelimDeathEntryDAL
 
                 With DeathDetaildto
 
+                    objCommand.CommandText = "LOCK TABLE PRELIMINARYDEATH IN EXCLUSIVE MODE"
+                    objCommand.ExecuteNonQuery()
                     sQuery = "SELECT NVL(MAX(PDN_SLNO),0 ) + 1 PDN_SLNO  FROM PRELIMINARYDEATH"
                     objCommand.CommandText = sQuery
                     sPDNNO = objCommand.ExecuteScalar
