@@ -27,6 +27,9 @@ Public Class NurseCallLogDAL
             Cmd.Transaction = trans
 
 
+            Cmd.CommandText = "LOCK TABLE EMERGENCYCALLDET IN EXCLUSIVE MODE"
+            Cmd.ExecuteNonQuery()
+
             sSQL = "SELECT NVL(MAX(ECN_NO),0 ) + 1 ECN_NO  FROM EMERGENCYCALLDET"
 
             Cmd.CommandText = sSQL
