@@ -33,8 +33,12 @@ Public Class NurseStationDAL
             sSql = sSql & "    FROM Outlet A,ASSIGN_OUTLET "
             sSql = sSql & "   WHERE     A.OUC_STATUS = 'Y' "
             sSql = sSql & "         AND A.OUC_OUTLET = 'Y' "
-            sSql = sSql & "         AND (A.OU_CODE LIKE '%" & "%' OR OUC_DESC LIKE '%" & "%' OR OUC_ALIAS LIKE '" & "') "
-            sSql = sSql & "         AND A.OUC_TYPE = 'N' "
+            sSql = sSql & "         AND (A.OU_CODE LIKE ? OR OUC_DESC LIKE ? OR OUC_ALIAS LIKE ?) "
+            AddParameter(oCmd, "%" & Searchval & "%")
+            AddParameter(oCmd, "%" & Searchval & "%")
+            AddParameter(oCmd, Searchval)
+            sSql = sSql & "         AND A.OUC_TYPE = ? "
+            AddParameter(oCmd, Type)
             sSql = sSql & "         AND A.OU_CODE=ASSIGN_OUTLET.OU_CODE "
             sSql = sSql & "         AND ASSIGN_OUTLET.US_CODE='" & HttpContext.Current.Session("UserCode") & "' "
             sSql = sSql & "         AND ASSIGN_OUTLET.OUC_CMODULE=? and A.OUC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' "
@@ -75,7 +79,7 @@ Public Class NurseStationDAL
             sSql = " select OU_CODE,INITCAP(OUC_DESC)OUC_DESC,OUC_ALIAS,OUC_STATUS,OUC_STOCK,US_CODE,OUC_OUTLET,OUD_DATE,OUN_AMOUNT,STN_DAMAGE,STN_BILL,STN_RETURN, "
             sSql = sSql & " OUC_TYPE,OUD_OPENDATE,OUD_EDDATE,AC_CODE,OUD_STEDIT,OUD_GENSTEDIT,OUC_SHOWRATE,PARENTOUTLET,STORE_ISSUE,PHAM_ISSUE, "
             sSql = sSql & " OUC_APPROVAL,OUC_MHCODE,OUC_TRANSFERCLINIC,OUC_MEDTYPE,SU_CODE,OUN_SORTORDER,OUN_EXPALERTDAYS,OUN_STREREQDAYS, "
-            sSql = sSql & " OUC_MULTIREQ,OUC_APPLICATION,OUC_MACHINE,OUC_OSUSER,OUN_ITEMEXPLIMIT,OUC_ZEROSTOCKITEM,OUC_REQPRIORITY,OUC_REQ_OUTLETITEM "
+            sSql = sSql & " OUC_MULTIREQ,OUC_APPLICATION,OUC_MACHINE,OUC_OSUSER,OUN_ITEMEXPLIMIT,OUC_ZEROSTOCKITEM,OUC_REQPRIORITY,OUC_REQ_OUTLETITEM, "
             sSql = sSql & " OUC_DIRECTDEPTISSUEMARK,OUC_DIRECTCHARTISSUE,OUC_DIRECTCHARTISSUEDESC,OUC_STOCKTRANSFERSTCODE,OUC_PHCNTRCODE,OUC_CNTRCODE "
             sSql = sSql & " from outlet where OUC_MHCODE='" & HttpContext.Current.Session("HoCode") & "' and OUC_STATUS='Y' "
             If (_FIlter.Trim.Length > 0) Then
