@@ -132,7 +132,7 @@ Partial Public Class OPBillDAL
                 sql += "(SELECT distinct INITCAP (POC_NAME) POC_NAME FROM PATINSURANCE,POLICYMASTER "
                 sql += " WHERE PATINSURANCE.PO_CODE = POLICYMASTER.PO_CODE "
                 sql += " AND PATINSURANCE.IN_CODE = POLICYMASTER.IN_CODE "
-                If multicheck = "Y" Then
+                If Convert.ToString(multicheck) = "Y" Then
                     sql += " AND POLICYMASTER.MH_CODE = '" &
                     Replace(HttpContext.Current.Session("HoCode").ToString, "'", "''") & "' "
                     sql += " AND PATINSURANCE.PTC_MHCODE = '" &
