@@ -125,7 +125,7 @@ Partial Public Class OPBillDAL
     Public Function UpdateBillForPrint(ByVal opcslno As String, ByVal sPrint As String) As Boolean
         Dim objAppSettings As New AppSettings()
         Dim command As New OleDbCommand()
-        Dim transaction As OleDbTransaction
+        Dim transaction As OleDbTransaction = Nothing
         Dim connection As New OleDbConnection()
         Dim sqlQuery As String = ""
         Dim iPrintCopy As String = 0
