@@ -151,7 +151,7 @@ Partial Public Class OPBillDAL
             CN = CN & "      ( PRODESCRIPTION.PG_CODE = PROGROUP.PG_CODE ) and "
             CN = CN & "          RECEIPTDETL.PD_CODE=PRODESCRIPTION.PD_CODE and "
             CN = CN & "          salutation.sa_code=receiptmast.sa_code  and "
-            CN = CN & "          DOCTOR.DO_CODE =RECEIPTDETL.DO_CODE (+) and "
+            CN = CN & "          DOCTOR.DO_CODE (+)=RECEIPTDETL.DO_CODE and "
             CN = CN & "          SPECIALITY.SP_CODE (+)=DOCTOR.SP_CODE  and "
             CN = CN & "          DEPARTMENT.DP_CODE (+)=SPECIALITY.DP_CODE AND "
 
@@ -331,10 +331,11 @@ Partial Public Class OPBillDAL
                     cmdGetOpdaycloseOPBill.Parameters.AddWithValue("@US_CODE", DtBillBatch.Rows(0).Item("Us_Code").ToString)
                     cmdGetOpdaycloseOPBill.Parameters.AddWithValue("@CMD_DATE", ClsDbFunctions.GetDateString(CDate(DtBillBatch.Rows(0).Item("Rpd_Date")), "dd/MM/yyyy"))
                     cmdGetOpdaycloseOPBill.Parameters.AddWithValue("@RPC_SLNO", If(rpcslno, ""))
-
+                    cmdGetOpdaycloseOPBill.CommandText = CN
+                    CNT = cmdGetOpdaycloseOPBill.ExecuteScalar
+                Else
+                    CNT = "0"
                 End If
-                cmdGetOpdaycloseOPBill.CommandText = CN
-                CNT = cmdGetOpdaycloseOPBill.ExecuteScalar
 
             Else
                 ' Without user-wise cash close, the bill counts as closed when a day-close row for
