@@ -254,7 +254,7 @@ Public Class OPConsolidateRefundDAL
                 " Nvl(Bmn_Credit,0) Bmn_Credit,Bcc_Desc,Billmast.Bmc_Cacr,Billmast.Ou_Code," & _
                 " Max(Billdetl.Opc_Slno) Opc_Slno,Billmast.Cn_Code," & _
                 " (Sum(Nvl(Billdetl.Pdn_Qty,1)) -" & _
-                " Sum(Nvl(Billdetl.Bdn_Refund,1))) Balance," & _
+                " Sum(Nvl(Billdetl.Bdn_Refund,0))) Balance," & _
                 " Nvl(Billmast.Bmn_Refundop,0) Bmn_Refundop,Nvl(Billmast.Bmn_Totdeduct,0) Bmn_Totdeduct," & _
                 " Nvl(Billmast.Bmn_Tottaxch,0) Bmn_Tottaxch,Nvl(Billmast.Bmn_Tottaxcr,0) Bmn_Tottaxcr," & _
                 " NVL((SELECT SUM(RFN_TOTTAX) FROM REFUNDBILLMAST WHERE REFUNDBILLMAST.BMC_SLNO=BILLMAST.BMC_SLNO AND NVL(REFUNDBILLMAST.Rfc_Cancel,'N') = 'N' ),0) REFUNDTAX" & _
@@ -428,6 +428,7 @@ Public Class OPConsolidateRefundDAL
                 " And Billdetl.Opc_Slno = ?" & _
                 " And Refundbillmast.Bmc_Slno = Billdetl.Bmc_Slno" & _
                 " And Refundbilldetl.Pd_Code = Billdetl.Pd_Code" & _
+                " And Refundbilldetl.Bmc_Cnt = Billdetl.Bmc_Cnt" & _
                 " And Prodescription.Pd_Code = Refundbilldetl.Pd_Code" & _
                 " And Prodescription.Pg_Code = Progroup.Pg_Code" & _
                 " And Refundbilldetl.Rfc_Cancel Is Null"
@@ -873,7 +874,7 @@ Public Class OPConsolidateRefundDAL
             Query = Query & " FROM Refundreceiptmast,Refundreceiptdetl WHERE Refundreceiptdetl.rfc_slno=Refundreceiptmast.rfc_slno  "
             Query = Query & " AND NVL(Refundreceiptmast.Rfc_Cancel,'N') = 'N'  "
             Query = Query & " AND NVL(Refundreceiptdetl.Rfc_Cancel,'N') = 'N' AND NVL(Refundreceiptdetl.RFN_TOTTAX,0)  <> 0  "
-            Query = Query & " AND Refundreceiptmast.Roc_Slno= ?) + "
+            Query = Query & " AND Refundreceiptmast.Roc_Slno= ?),0) + NVL( "
             cmd.Parameters.AddWithValue("?", If(rocslno, ""))
             Query = Query & " (SELECT SUM( decode(nvl(OPBILLMAST.SC_CODE,'-'),'-',0, DECODE(NVL(Refundbilldetl.Rpc_Scheme,'N'),'N',NVL(Refundbilldetl.RFN_TOTTAX,0),0))) FROM  "
             Query = Query & " Refundbillmast,Refundbilldetl WHERE  Refundbilldetl.Rfc_Slno=Refundbillmast.Rfc_Slno  "
