@@ -127,6 +127,7 @@ Public Class OPPettyCashDAL
             If mode = "S" Then
                 With OPPettyCashDto
                     .PC_NO = GePettyCashNo(HttpContext.Current.Session("HoCode"))
+                    If .PC_NO Is Nothing Then Throw New ApplicationException("Petty cash number was not generated.")
                     Dim SlNo As String = GetSlNo(DateTime.Now().Year, HttpContext.Current.Session("HoCode").ToString())
                     SlNo = SlNo.Remove(0, 2)
                     SlNo = SlNo.Insert(0, HttpContext.Current.Session("HoCode").ToString())
