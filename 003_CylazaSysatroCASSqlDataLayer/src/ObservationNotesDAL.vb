@@ -185,6 +185,10 @@ Public Class ObservationNotesDAL
 
                 With _ObserNotesDto
 
+                    ' Holds the table until commit or rollback so that concurrent saves
+                    ' cannot read the same maximum.
+                    cmd.CommandText = "LOCK TABLE " & sClinicalUser & " OBSERVATIONNOTES IN EXCLUSIVE MODE"
+                    cmd.ExecuteNonQuery()
                     sSQL = "Select nvl(max(ONN_SLNO),0) ONN_SLNO from " & sClinicalUser & " OBSERVATIONNOTES "
 
                     cmd.CommandText = sSQL
