@@ -364,6 +364,7 @@ Partial Public Class OpConsultDAL
         Dim _oleDbCmd As New OleDbCommand()
         Dim _opConsultDAL As New OpConsultDAL
         Dim bResult As Boolean = False
+        Dim bOwnCon As Boolean = False
         Dim sSql As String = ""
 
         Try
@@ -372,6 +373,7 @@ Partial Public Class OpConsultDAL
 
             If IsNothing(_sqlCon) Then
                 _sqlCon = New OleDbConnection
+                bOwnCon = True
                 _sqlCon.ConnectionString = _appSettings.GetConnectionString()
                 _sqlCon.Open()
             End If
@@ -415,7 +417,10 @@ Partial Public Class OpConsultDAL
             _appSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return False
         Finally
-
+            _oleDbCmd.Dispose()
+            If bOwnCon Then
+                _sqlCon.Dispose()
+            End If
         End Try
     End Function
 
