@@ -18,6 +18,7 @@ Partial Public Class OpConsultDAL
         Dim sql As String
         Dim cmd As New OleDb.OleDbCommand
         Dim strPass As String
+        Dim trans As OleDb.OleDbTransaction = Nothing
         'Checking Password
         Try
             cnn.ConnectionString = _AppSettings.GetConnectionString
@@ -36,6 +37,8 @@ Partial Public Class OpConsultDAL
                 End If
             End If
 
+            trans = cnn.BeginTransaction
+            cmd.Transaction = trans
             If CvSlno <> "" Then
                 sql = "update visitdetl set vsc_signed='Y',vsc_signeduscode=?,"
                 sql += " VSD_SIGNEDDATE=sysdate where pt_no=? and VSC_SLNO=? "
@@ -87,9 +90,13 @@ Partial Public Class OpConsultDAL
 
             End If
 
+            trans.Commit()
             cnn.Close()
             Return "Y"
         Catch ex As Exception
+            If trans IsNot Nothing Then
+                trans.Rollback()
+            End If
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return "N"
         Finally
@@ -174,6 +181,11 @@ Partial Public Class OpConsultDAL
             AhnKey = Val(_cmd.ExecuteScalar & "")
             If AhnKey = 0 Then
 
+                sql = "Lock table " & sClinicalUser & "Admissionhistory in exclusive mode"
+                _cmd.CommandText = sql
+                _cmd.Parameters.Clear()
+                _cmd.ExecuteNonQuery()
+
                 sql = "Select  nvl(max(Ahn_Key),0)+1 AhnKey from " & sClinicalUser & "Admissionhistory"
                 _cmd.CommandText = sql
                 _cmd.Parameters.Clear()
@@ -249,6 +261,7 @@ Partial Public Class OpConsultDAL
             blnResult = False
             Return blnResult
         Finally
+            _cmd.Dispose()
             _cnn.Dispose()
         End Try
 
