@@ -303,6 +303,7 @@ Partial Public Class OpConsultDAL
         Dim sSql As String = ""
         Dim i As Integer = 0
         Dim MaxSlNo As Long
+        Dim oOleDbTransaction As OleDbTransaction = Nothing
         Try
             oConn.ConnectionString = oAppSettings.GetConnectionString
             oConn.Open()
@@ -355,6 +356,11 @@ Partial Public Class OpConsultDAL
             ' The existing 'G' rows for this visit, or for this IP number when VisitNo is empty,
             ' are removed before the inserts. The list therefore replaces them, and an empty list
             ' leaves none.
+            oOleDbTransaction = oConn.BeginTransaction()
+            objCmd.Transaction = oOleDbTransaction
+            objCmd.Parameters.Clear()
+            objCmd.CommandText = "lock table PATIENTFILES in exclusive mode"
+            objCmd.ExecuteNonQuery()
             If VisitNo <> "" Then
                 sSql = "delete from PATIENTFILES where VSC_SLNO=? AND PFC_TYPE='G' AND PT_NO=? AND DO_CODE=?"
                 objCmd.CommandText = sSql
@@ -421,11 +427,15 @@ Partial Public Class OpConsultDAL
                 objCmd.Parameters.AddWithValue("?", ImagList.imagePath)
                 objCmd.ExecuteNonQuery()
             Next
+            oOleDbTransaction.Commit()
 
             ' The result is the string "True" on success and an empty string on any failure.
             Return "True"
         Catch ex As Exception
             oAppSettings.SaveTextToFile(("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " + ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name), ex)
+            If oOleDbTransaction IsNot Nothing Then
+                oOleDbTransaction.Rollback()
+            End If
             Return ""
         Finally
             objCmd.Dispose()
