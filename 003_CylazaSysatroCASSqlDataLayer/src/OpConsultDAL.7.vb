@@ -220,6 +220,8 @@ Partial Public Class OpConsultDAL
             ' list is inserted again, so the list replaces the saved set rather than merging with
             ' it.
             If _DdnSlno = 0 Then
+                CmdOleDB.CommandText = "LOCK TABLE DIABETICPASSPORTDET IN EXCLUSIVE MODE"
+                CmdOleDB.ExecuteNonQuery()
                 Query = "select nvl(max(DDN_SLNO),0)+1 MaxSlNo from DIABETICPASSPORTDET"
                 CmdOleDB.CommandText = Query
                 DDnSlNo = CmdOleDB.ExecuteScalar
