@@ -320,6 +320,7 @@ Partial Public Class OpConsultDAL
         Dim sqlCommand As New OleDb.OleDbCommand
         Dim dalEvent As New OpConsultDAL
         Dim CloseConnection As Boolean = False
+        Dim OwnConnection As Boolean = False
         Dim sSql As String = ""
         Try
             sClinicalUser = settings.GetClinicalUser()
@@ -327,6 +328,7 @@ Partial Public Class OpConsultDAL
                 _sqlCon = New System.Data.OleDb.OleDbConnection()
                 _sqlCon.ConnectionString = settings.GetConnectionString()
                 _sqlCon.Open()
+                OwnConnection = True
             End If
             sqlCommand.Connection = _sqlCon
             If IsNothing(_oleDbTrans) Then
@@ -349,7 +351,7 @@ Partial Public Class OpConsultDAL
             sqlCommand.ExecuteNonQuery()
             If CloseConnection Then
                 _oleDbTrans.Commit()
-                _sqlCon.Close()
+                If OwnConnection Then _sqlCon.Close()
             End If
             Return _opConsultDto
         Catch ex As Exception
@@ -359,7 +361,7 @@ Partial Public Class OpConsultDAL
         Finally
             If CloseConnection Then
                 sqlCommand.Dispose()
-                _sqlCon.Dispose()
+                If OwnConnection Then _sqlCon.Dispose()
             End If
         End Try
     End Function
