@@ -135,6 +135,11 @@ Public Class OpVisitSummaryDAL
             End Using
             If _recordexist = False Then
 
+                oleObj.Parameters.Clear()
+                Sql = " lock table OPVISITSUMMARY in exclusive mode"
+                oleObj.CommandText = Sql
+                oleObj.ExecuteNonQuery()
+
                 Sql = " select nvl(max(OSN_SLNO),0) + 1  as OSSlNo from OPVISITSUMMARY where 1=1"
 
 
@@ -557,6 +562,19 @@ Public Class OpVisitSummaryDAL
                     _slno = oleComm.ExecuteScalar()
 
                     oleComm.Parameters.Clear()
+                    If .CntrlType = "NT" Then
+                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " varchar2(50))"
+                    ElseIf .CntrlType = "DT" Then
+                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " Date)"
+                    ElseIf .CntrlType = "NM" Then
+                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " Number(10))"
+                    Else
+                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " varchar2(4000))"
+                    End If
+
+                    oleComm.CommandText = strSql
+                    oleComm.ExecuteNonQuery()
+                    oleComm.Parameters.Clear()
                     strSql = "Insert into OPVISITSUMTEMPLATE (OTN_SLNO,DP_CODE,OTC_DESC,OTC_DBCOLUMNNAME,OTC_DISPLAYDESC,OTC_STATUS,"
                     strSql = strSql & "OTD_EDDATE,US_CODE,OTN_SORTORDER,OTC_CTRLTYPE,OTC_TEXTTYPE)"
                     strSql = strSql & "values (" & _slno & ",?,'" & .Description.Trim.Replace("'", "''") & "' ,"
@@ -571,20 +589,13 @@ Public Class OpVisitSummaryDAL
 
                     oleComm.CommandText = strSql
                     oleComm.ExecuteNonQuery()
-                    oleComm.Parameters.Clear()
-                    If .CntrlType = "NT" Then
-                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " varchar2(50))"
-                    ElseIf .CntrlType = "DT" Then
-                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " Date)"
-                    ElseIf .CntrlType = "NM" Then
-                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " Number(10))"
-                    Else
-                        strSql = "  alter table  OPVISITSUMMARY add (" & CheckColumnName(.ClmnName) & " varchar2(4000))"
-                    End If
-
-                    oleComm.CommandText = strSql
-                    oleComm.ExecuteNonQuery()
                 Else
+                    If .OldClmnName <> .ClmnName Then
+                        oleComm.Parameters.Clear()
+                        strSql = "alter table OPVISITSUMMARY rename column " & CheckColumnName(.OldClmnName) & " TO " & CheckColumnName(.ClmnName)
+                        oleComm.CommandText = strSql
+                        oleComm.ExecuteNonQuery()
+                    End If
                     strSql = " update OPVISITSUMTEMPLATE set "
                     strSql = strSql & " OTC_DESC='" & .Description.Trim.Replace("'", "''") & "' ,"
                     strSql = strSql & " OTC_DISPLAYDESC='" & .DisplayDesc.Trim.Replace("'", "''") & "',"
@@ -605,12 +616,6 @@ Public Class OpVisitSummaryDAL
 
                     oleComm.CommandText = strSql
                     oleComm.ExecuteNonQuery()
-                    If .OldClmnName <> .ClmnName Then
-                        oleComm.Parameters.Clear()
-                        strSql = "alter table OPVISITSUMMARY rename column " & CheckColumnName(.OldClmnName) & " TO " & CheckColumnName(.ClmnName)
-                        oleComm.CommandText = strSql
-                        oleComm.ExecuteNonQuery()
-                    End If
                 End If
             End With
             oleTrans.Commit()
@@ -651,9 +656,17 @@ Public Class OpVisitSummaryDAL
             _ColumnName = oleComm.ExecuteScalar()
 
             oleComm.Parameters.Clear()
-            strSql = "alter table  OPVISITSUMMARY drop column " & _ColumnName.Trim
+            strSql = " SELECT count(*) FROM OPVISITSUMTEMPLATE Where OTC_DBCOLUMNNAME=? and DP_CODE<>? "
+            AddParam(oleComm, _ColumnName)
+            AddParam(oleComm, _dpcode)
             oleComm.CommandText = strSql
-            oleComm.ExecuteNonQuery()
+            If Convert.ToInt32(oleComm.ExecuteScalar()) = 0 Then
+                oleComm.Parameters.Clear()
+                strSql = "alter table  OPVISITSUMMARY drop column " & _ColumnName.Trim
+                oleComm.CommandText = strSql
+                oleComm.ExecuteNonQuery()
+            End If
+            oleComm.Parameters.Clear()
 
             strSql = " delete from"
             strSql = strSql & "  OPVISITSUMTEMPLATE "
