@@ -66,6 +66,10 @@ Partial Public Class OperationNotesDAL
                     ' The new code is the current highest plus one. NVL makes an empty table start
                     ' at 1; for example, a highest code of 41 gives 42. The query runs inside the
                     ' transaction, before the insert that uses the code.
+                    ' The table lock is held until commit or rollback, so two saves cannot read the
+                    ' same highest code.
+                    cnCommand.CommandText = "LOCK TABLE " & sClinicalUser & "ANASTHASIARECORD IN EXCLUSIVE MODE"
+                    cnCommand.ExecuteNonQuery()
                     sSQl = "SELECT NVL(MAX(AN_CODE),0)+1  MaxSlNo  FROM " & sClinicalUser & "ANASTHASIARECORD"
                     cnCommand.CommandText = sSQl
                     ' ExecuteScalar returns an Object, which is implicitly converted to Long here.
