@@ -201,7 +201,7 @@ Public Class OutPatientDAL
             sQuery &= "         nvl(visitkey.EMERGENCY_REG,'N') EMERGENCY, visitkey.SC_CODE SchemeCode,  "
             sQuery &= " decode(nvl((select pdc_status from pat_dis_status where  pdc_distype='CN' and pat_dis_status.pt_no=patient.PT_NO),'N'),'Y', 'CN',"
             sQuery &= "decode(nvl((select pdc_status from pat_dis_status where  pdc_distype='VL' and pat_dis_status.pt_no=patient.PT_NO),'N'),'Y','VL','N','N')) InfectStatus, "
-            sQuery &= "     NVL( VSC_EXTADMN,'R') VSC_EXTADMN, VISITDETL.VSC_EXTREFDOCODE, INITCAP(REFDOCTOR.DOC_NAME) DOC_NAME,VSD_EXTADMREQDATE,DOC_NAME,NVL2(RHC_DESC,RHC_DESC,'')  RHC_DESC,NVL2(DPC_DESC,DPC_DESC,'') DPC_DESC " & _
+            sQuery &= "     NVL( VSC_EXTADMN,'R') VSC_EXTADMN, VISITDETL.VSC_EXTREFDOCODE, INITCAP(REFDOCTOR.DOC_NAME) DOC_NAME,VSD_EXTADMREQDATE,REFDOCTOR.DOC_NAME,NVL2(RHC_DESC,RHC_DESC,'')  RHC_DESC,NVL2(DPC_DESC,DPC_DESC,'') DPC_DESC " & _
                       "    FROM visitdetl, " & _
                             "         patient, " & _
                             "         salutation, " & _
@@ -425,14 +425,14 @@ Public Class OutPatientDAL
             sQuery &= "         PATIENT.PTC_PRADD4 PTC_PRADD4, "
 
             sQuery &= "        decode(PATIENT.ptc_sex,'M','Male','F','Female','T','Transgender','O','Other','Other') ptc_sex, "
-            sQuery &= "      TO_CHAR(PATIENT.PTD_DOB,'dd/mm/yyy')  PTD_DOB, "
+            sQuery &= "      TO_CHAR(PATIENT.PTD_DOB,'dd/mm/yyyy')  PTD_DOB, "
             sQuery &= "         PATIENT.PTC_PATIENTIMAGENAME as PtPhoto, "
             sQuery &= "         visitdetl.vsn_token, "
             sQuery &= "         visitdetl.vsc_ent, "
             sQuery &= "         INITCAP (csession.csc_alias) csc_alias, "
             sQuery &= "         NVL (visitdetl.vsc_status, 'P') vsc_status, "
             sQuery &= "         INITCAP (salutation.sac_alias) sac_alias, "
-            sQuery &= "         TO_CHAR (visitmast.VSD_DATE, 'dd/mm/yyy hh:mi:ss am') AS visit, "
+            sQuery &= "         TO_CHAR (visitmast.VSD_DATE, 'dd/mm/yyyy hh:mi:ss am') AS visit, "
             sQuery &= "         visitmast.VSC_SLNOUNIQ, "
             sQuery &= "         INITCAP (PTC_LANGUAGE) PTC_LANGUAGE, "
             sQuery &= "         PTC_CARETYPE, "
@@ -573,10 +573,13 @@ Public Class OutPatientDAL
         Dim Nurseconsel As String
         Dim sClientIP As String
         Dim sBefore As String
+        Dim TRNS As OleDbTransaction = Nothing
         Try
             MyConn.ConnectionString = myAppSettings.GetConnectionString()
             MyConn.Open()
             myOleDbCommand.Connection = MyConn
+            TRNS = MyConn.BeginTransaction()
+            myOleDbCommand.Transaction = TRNS
             sQueryString = "delete from BLOCKPATIENT where PT_NO='" & SqlText(PTDTO.PT_NO.Trim()) & "' "
             myOleDbCommand.CommandText = sQueryString
             myOleDbCommand.ExecuteNonQuery()
@@ -590,11 +593,15 @@ Public Class OutPatientDAL
                 " VALUES ( 'OP', '" & SqlText(PTDTO.PT_NO) & "','Block Message',sysdate,'" & SqlText(Nurseconsel) & "'  ,sysdate, '" & SqlText(PTDTO.PT_NO) & "','" & SqlText(PTDTO.MH_CODE) & "','" & SqlText(PTDTO.USCODE) & "','" & SqlText(sClientIP) & "','" & sBefore & "','Patient Message') "
             myOleDbCommand.CommandText = sQueryString
             myOleDbCommand.ExecuteNonQuery()
+            TRNS.Commit()
             MyConn.Close()
             myOleDbCommand.Dispose()
             blnRowsAffected = True
         Catch ex As Exception
             myAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            If TRNS IsNot Nothing Then
+                TRNS.Rollback()
+            End If
             MyConn.Close()
             myOleDbCommand.Dispose()
             blnRowsAffected = False
@@ -897,7 +904,8 @@ Public Class OutPatientDAL
             sClinicalUser = myAppSettings.GetClinicalUser()
             MyConn.ConnectionString = myAppSettings.GetConnectionString()
             MyConn.Open()
-            sDoctorCode = "'" & sDoctorCode.Replace(",", "','") & "'"
+            Dim doctorCodes As String() = sDoctorCode.Split(","c)
+            sDoctorCode = String.Join(",", Enumerable.Repeat("?", doctorCodes.Length))
             myOleDbCommand.Connection = MyConn
             sQuery = " SELECT ADVBOOKBLCK.BK_SLNO APBK_SLNO, " & _
                    "       LH_CODE APBK_LOCALHOSPITALCODE, " & _
@@ -969,9 +977,13 @@ Public Class OutPatientDAL
                    " AND TRUNC (ADVBOOKBLCK.PTD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') " & _
                    "                                            AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy')"
             sQuery = sQuery & "       AND ADVBOOKBLCK.MH_CODE = '" & SqlText(sHospitalCode) & "' "
+            sQuery &= "       AND ADVBOOKBLCK.DO_CODE IN (" & sDoctorCode & ") "
             sQuery &= "       AND NVL (ADC_CANCEL, 'N') = 'N' "
             sQuery &= "       AND NVL (VISITDETL.VSC_CANCEL, 'N') = 'N' "
             myOleDbCommand.CommandText = sQuery
+            For Each doctorCode As String In doctorCodes
+                myOleDbCommand.Parameters.AddWithValue("?", doctorCode)
+            Next
             Using MyReader As OleDbDataReader = myOleDbCommand.ExecuteReader
                 MyTable.Load(MyReader)
             End Using
