@@ -115,6 +115,8 @@ Partial Public Class PAssessmentDAL
             End If
 
 
+            _SqlConn.Close()
+            _SqlCmd.Dispose()
             Return retval
 
         Catch ex As Exception
@@ -147,8 +149,9 @@ Partial Public Class PAssessmentDAL
 
             _SqlCmd.CommandText = _StrSql
 
-            If Not IsDBNull(_SqlCmd.ExecuteScalar) Then
-                retval = CStr(_SqlCmd.ExecuteScalar)
+            Dim _Scalar As Object = _SqlCmd.ExecuteScalar
+            If _Scalar IsNot Nothing AndAlso Not IsDBNull(_Scalar) Then
+                retval = CStr(_Scalar)
                 _StrSql = "  select V.DO_CODE,D.DOC_NAME FROM visitreqmast V,doctor D"
                 _StrSql = _StrSql + " WHERE V.DO_CODE=D.DO_CODE AND VRQ_SLNO =? and nvl(VRC_CANCEL,'N')<>'Y' "
                 _SqlCmd.Parameters.Clear()
@@ -218,7 +221,6 @@ Partial Public Class PAssessmentDAL
             _StrSql += "  END STAT "
             _StrSql += "FROM patinsurance, "
             _StrSql += "  insurancemaster, "
-            _StrSql += "  TPAMASTER , "
             _StrSql += "  POLICYMASTER, "
             _StrSql += "  CUSTOMER, "
             _StrSql += "  SCHEMEMAST "
