@@ -44,7 +44,7 @@ Public Partial Class LaundryDAL
                     ' reports the received quantity. A null damage flag comes back as 'N'.
                     ' Double-quoted aliases keep their exact case, while Oracle upper-cases
                     ' unquoted ones.
-                    sqlStr = "Select LLS.LLN_STOCK STOCK,LLI.IRN_LIST_SERIAL SLno, LLI.IRC_ITEMCODE ""ItemCode"", LLM.ITEMNAME ItemName, CASE WHEN  LLI.IRC_TRANSTYPE = 'I' THEN  IRN_ISSUED_QTY  ELSE IRN_RECEIVED_QTY END Quantity,  LLI.IRC_REMARKS  """ & "Remarks" & """,NVL(LLI.IRC_DAMAGED,'N') Damage from LL_ISSUERECEIPTDTL LLI, LL_ITEMMASTER LLM,LL_ITEMLIVESTOCK LLS where LLM.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.ITEMCODE=LLI.IRC_ITEMCODE and " & _
+                    sqlStr = "Select LLS.LLN_STOCK STOCK,LLI.IRN_LIST_SERIAL SLno, LLI.IRC_ITEMCODE ""ItemCode"", LLM.ITEMNAME ItemName, CASE WHEN  LLI.IRC_TRANSTYPE = 'I' THEN  IRN_ISSUED_QTY  ELSE IRN_RECEIVED_QTY END Quantity,  LLI.IRC_REMARKS  """ & "Remarks" & """,NVL(LLI.IRC_DAMAGED,'N') Damage from LL_ISSUERECEIPTDTL LLI, LL_ITEMMASTER LLM,LL_ITEMLIVESTOCK LLS where LLM.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.MH_CODE=LLI.MH_CODE and " & _
                         "IRN_SERIAL=" & serialno
 
                     sqlStr = sqlStr & " order by IRN_LIST_SERIAL "

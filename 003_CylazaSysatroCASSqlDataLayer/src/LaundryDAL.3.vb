@@ -37,7 +37,7 @@ Partial Public Class LaundryDAL
                     ' Issue lines ('I') report the issued quantity and all other lines report the
                     ' received quantity. Inner joins drop lines with no item master or live stock
                     ' row.
-                    sSQL = "Select LLS.LLN_STOCK STOCK,LLI.IRN_LIST_SERIAL SLno, LLI.IRC_ITEMCODE ""ItemCode"", LLM.ITEMNAME ItemName, CASE WHEN  LLI.IRC_TRANSTYPE = 'I' THEN  IRN_ISSUED_QTY  ELSE IRN_RECEIVED_QTY END Quantity,  LLI.IRC_REMARKS  ""Remarks"",NVL(LLI.IRC_DAMAGED,'N') Damage from LL_ISSUERECEIPTDTL LLI, LL_ITEMMASTER LLM,LL_ITEMLIVESTOCK LLS where LLM.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.ITEMCODE=LLI.IRC_ITEMCODE and IRN_SERIAL=" & serialno
+                    sSQL = "Select LLS.LLN_STOCK STOCK,LLI.IRN_LIST_SERIAL SLno, LLI.IRC_ITEMCODE ""ItemCode"", LLM.ITEMNAME ItemName, CASE WHEN  LLI.IRC_TRANSTYPE = 'I' THEN  IRN_ISSUED_QTY  ELSE IRN_RECEIVED_QTY END Quantity,  LLI.IRC_REMARKS  ""Remarks"",NVL(LLI.IRC_DAMAGED,'N') Damage from LL_ISSUERECEIPTDTL LLI, LL_ITEMMASTER LLM,LL_ITEMLIVESTOCK LLS where LLM.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.ITEMCODE=LLI.IRC_ITEMCODE AND LLS.MH_CODE=LLI.MH_CODE and IRN_SERIAL=" & serialno
                     sSQL += " order by IRN_LIST_SERIAL "
 
                 Case "uniformRequestHRHOD"
