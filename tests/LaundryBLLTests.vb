@@ -29,6 +29,83 @@ Public Class LaundryBLLTests
     End Sub
 
     <Fact>
+    Public Sub ApprovedWashingItemsOfTwoRequestsLeaveTheStockOfEachRequestsOwnOrigin()
+        TestDb.StartPage()
+        TestDb.Empty("ll_washingreqmast", "ll_washingreqdetl", "ll_deptoutletstock", "ll_itemlivestock")
+        TestDb.Exec("INSERT INTO ll_washingreqmast (wrc_slno, mh_code, wrc_fromtype, wrc_fromcode) VALUES ('W1', '01', 'O', 'N1'), ('W2', '01', 'D', 'D2')")
+        TestDb.Exec("INSERT INTO ll_washingreqdetl (wrc_slno, itemcode, wrn_qty, wrc_wash, wrc_iron) VALUES ('W1', 'BEDSHEET', 5, 'Y', 'N'), ('W2', 'TOWEL', 3, 'Y', 'N')")
+        TestDb.Exec("INSERT INTO ll_deptoutletstock (itemcode, mh_code, ou_code, dp_code, stockqty) VALUES ('BEDSHEET', '01', 'N1', NULL, 20), ('TOWEL', '01', NULL, 'D2', 10), ('TOWEL', '02', NULL, 'D2', 40)")
+
+        Dim lines As DataTable = New LaundryBLL().GetWashingRequestDetailInfo("W2")
+        Assert.Equal(10D, CDec(lines.Rows.Cast(Of DataRow).Single()("STOCK")))
+
+        Assert.True(CBool(New LaundryBLL().UpdateWashingRequestARstatus(New List(Of LLwashingApprovalRejectDto) From {
+            New LLwashingApprovalRejectDto With {.WRCslno = "W1", .Item = "BEDSHEET", .ApproveStatus = "Y", .RejectStatus = "N", .Qty = 5, .User = "ADMN"},
+            New LLwashingApprovalRejectDto With {.WRCslno = "W2", .Item = "TOWEL", .ApproveStatus = "Y", .RejectStatus = "N", .Qty = 3, .User = "ADMN"}})))
+
+        Assert.Equal({"BEDSHEET:01:15", "TOWEL:01:7", "TOWEL:02:40"}, TestDb.Rows("SELECT itemcode, mh_code, stockqty FROM ll_deptoutletstock ORDER BY itemcode, mh_code").Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1) & ":" & CDec(r(2))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EditedUniformRequestKeepsTheNewItemAndClearedRemarksAndReadsBack()
+        TestDb.StartPage()
+        TestDb.Empty("ll_uniformrequesthdr", "ll_uniformrequestdtl", "ll_uniform_issue", "ll_itemmaster", "employmast", "deptmast")
+        TestDb.Exec("INSERT INTO ll_itemmaster (itemcode, itemname) VALUES ('SH', 'SCRUB SHIRT'), ('PT', 'SCRUB TROUSER')")
+        TestDb.Exec("INSERT INTO employmast (em_code, emc_name, dp_code) VALUES ('E1', 'ANNIE', 'D1'), ('E2', 'BINDU', 'D1'), ('H1', 'HEAD NURSE', 'D1')")
+        TestDb.Exec("INSERT INTO deptmast (dp_code, dpc_desc) VALUES ('D1', 'GENERAL WARD')")
+        Dim request As New LLuniformRequestHRHODhdrDto With {.ReferenceDate = New Date(2026, 3, 4), .UserCode = "ADMN", .UsercodeHRorHOD = "H1", .WhetherHRorHOD = "HOD", .Remarks = "FOR NEW STAFF",
+            .UnfrmRqstList = New List(Of LLuniformRequestHRHODdtlDto) From {
+                New LLuniformRequestHRHODdtlDto With {.ListOrderSerial = 1, .DepartmentCode = "D1", .EmployeeCode = "E1", .ItemCode = "SH", .Qty = 2},
+                New LLuniformRequestHRHODdtlDto With {.ListOrderSerial = 2, .DepartmentCode = "D1", .EmployeeCode = "E2", .ItemCode = "SH", .Qty = 1}}}
+        Assert.True(CBool(New LaundryBLL().SaveLLuniformRequestHRHOD(request)))
+        Dim edit As New LLuniformRequestHRHODhdrDto With {.SerialNo = request.SerialNo, .Remarks = "", .UnfrmRqstList = New List(Of LLuniformRequestHRHODdtlDto) From {
+            New LLuniformRequestHRHODdtlDto With {.SerialNoFRMhdr = request.SerialNo, .ListOrderSerial = 1, .DepartmentCode = "D1", .EmployeeCode = "E1", .ItemCode = "PT", .Qty = 2, .EditMode = True}}}
+
+        Assert.True(CBool(New LaundryBLL().SaveLLuniformRequestHRHOD(edit)))
+
+        Assert.Equal({"1:PT:", "2:SH:"}, TestDb.Rows("SELECT d.urn_list_serial, d.urc_item_code, h.urc_remarks FROM ll_uniformrequestdtl d JOIN ll_uniformrequesthdr h ON h.urn_serial = d.urn_serial ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0)) & ":" & r(1) & ":" & r(2).ToString()).ToArray())
+        TestDb.Exec("INSERT INTO ll_uniform_issue (uin_serial, uic_em_code, uic_dp_code, uic_item_code, uin_issued_qty, uid_entdate) VALUES ($1, 'E1', 'D1', 'PT', 2, '2026-03-05 10:00')", CDec(request.SerialNo))
+        Dim bll As New LaundryBLL()
+        Dim inMarch = bll.GetDtlsSearchResult(CInt(request.SerialNo), "uniformRequestHRHOD", New Date(2026, 3, 1), New Date(2026, 3, 31))
+        Assert.Equal({"SCRUB TROUSER", "SCRUB SHIRT"}, inMarch.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ItemName"))).ToArray())
+        Dim issuedInMarch = bll.GetDtlsSearchResult_withDepAlias(CInt(request.SerialNo), "uniformRequestHRHOD", New Date(2026, 3, 1), New Date(2026, 3, 31))
+        Assert.Equal({"ANNIE:SCRUB TROUSER"}, issuedInMarch.Rows.Cast(Of DataRow).Select(Function(r) r("EmpName") & ":" & r("ItemName")).ToArray())
+        Dim all = bll.GetDtlsSearchResult_withDepAlias(0, "uniformRequestHRHOD")
+        Assert.Equal({"ANNIE:PT:2", "BINDU:SH:0"}, all.Rows.Cast(Of DataRow).Select(Function(r) r("EmpName") & ":" & r("ItemCode") & ":" & CDec(r("IssuedQty"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EligibleVendorRateAddsEachItemsRateTimesItsOwnQuantity()
+        TestDb.StartPage()
+        TestDb.Empty("ll_unifromirvendorhdr", "ll_unifromirvendordtl", "ll_vendormaster", "ll_vendorrates", "ll_itemmaster", "ll_washingreqdetl", "ll_washingreqmast")
+        TestDb.Exec("INSERT INTO ll_vendormaster (vendorcode, vendorname, status, mh_code) VALUES ('V1', 'CLEAN WASH', 'Y', '01')")
+        TestDb.Exec("INSERT INTO ll_vendorrates (vendorcode, itemcode, nrate, pressing_rate) VALUES ('V1', 'SH', 5, 2), ('V1', 'PT', 8, 3)")
+        TestDb.Exec("INSERT INTO ll_unifromirvendorhdr (uirvn_serial, mh_code, uirvc_vendor_code, uirvd_refdate, uirvd_entdate) VALUES ('1', '01', 'V1', now(), now())")
+        TestDb.Exec("INSERT INTO ll_unifromirvendordtl (uirvn_serial, uirvn_list_serial, uirvc_item_code, uirvc_vendor_code, uirvn_item_rqstd_qty, uirvn_item_issued_qty, uic_forwash, uic_foriron, uic_transtype, uin_washamount) VALUES " &
+                    "('1', '1', 'SH', 'V1', 10, 10, 'Y', 'N', 'I', 50), ('1', '2', 'PT', 'V1', 2, 2, 'Y', 'N', 'I', 16)")
+
+        Dim doc = New LaundryBLL().GetSearchGridUnifromIRVendor(Nothing, Nothing, "clean", 0).Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({66D, 66D}, {CDec(doc("RateEligible")), CDec(doc("RateToBePaid"))})
+    End Sub
+
+    <Fact>
+    Public Sub IssueDocumentShowsEachLineOnceWithItsOwnHospitalsStock()
+        TestDb.StartPage()
+        TestDb.Empty("ll_issuereceipthdr", "ll_issuereceiptdtl", "ll_itemlivestock", "ll_itemmaster", "deptmast", "empmaster")
+        TestDb.Exec("INSERT INTO ll_itemmaster (itemcode, itemname) VALUES ('L1', 'BEDSHEET')")
+        TestDb.Exec("INSERT INTO ll_itemlivestock (itemcode, mh_code, lln_stock) VALUES ('L1', '01', 40), ('L1', '02', 90)")
+        TestDb.Exec("INSERT INTO deptmast (dp_code, dpc_desc) VALUES ('D1', 'GENERAL WARD')")
+        TestDb.Exec("INSERT INTO ll_issuereceipthdr (irn_serial, irc_type, irc_dp_code, mh_code, ird_refdate) VALUES (7, 'D', 'D1', '01', now())")
+        TestDb.Exec("INSERT INTO ll_issuereceiptdtl (irn_serial, irn_list_serial, irc_itemcode, irn_issued_qty, irc_transtype, mh_code) VALUES (7, 1, 'L1', 10, 'I', '01')")
+        Dim bll As New LaundryBLL()
+
+        Assert.Equal({"BEDSHEET:10:40"}, bll.GetIssueAndRecieptBySlNo("01", 7).Rows.Cast(Of DataRow).Select(Function(r) r("ItemName") & ":" & CDec(r("Quantity")) & ":" & CDec(r("STOCK"))).ToArray())
+        Assert.Equal({"BEDSHEET:10:40"}, bll.GetDtlsSearchResult(7).Rows.Cast(Of DataRow).Select(Function(r) r("ItemName") & ":" & CDec(r("Quantity")) & ":" & CDec(r("STOCK"))).ToArray())
+        Assert.Equal({"BEDSHEET:10:40"}, bll.GetDtlsSearchResult_withDepAlias(7).Rows.Cast(Of DataRow).Select(Function(r) r("ItemName") & ":" & CDec(r("Quantity")) & ":" & CDec(r("STOCK"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub UniformTotalsKeepToTheAskedDocumentAndLeaveOutCancelledOnes()
         TestDb.StartPage()
         TestDb.Empty("ll_uniform_cw_hdr", "ll_uniform_cw_dtl")
