@@ -166,9 +166,9 @@ Partial Public Class LaundryDAL
             Sqltxt = Sqltxt + "          FROM LL_ISSUERECEIPTHDR,LL_ISSUERECEIPTDTL,LL_ITEMMASTER,LL_ITEMLIVESTOCK "
             Sqltxt = Sqltxt + "         WHERE LL_ISSUERECEIPTHDR.IRN_SERIAL = LL_ISSUERECEIPTDTL.IRN_SERIAL "
             Sqltxt = Sqltxt + "               AND LL_ISSUERECEIPTDTL.IRC_ITEMCODE = LL_ITEMMASTER.ITEMCODE "
-            ' This is an inner join to LL_ITEMLIVESTOCK. An item without a live-stock row is left
-            ' out, and an item with several such rows appears once per row.
-            Sqltxt = Sqltxt + "               AND LL_ITEMMASTER.ITEMCODE = LL_ITEMLIVESTOCK.ITEMCODE "
+            ' This is an inner join to LL_ITEMLIVESTOCK. An item without a live-stock row for the
+            ' document's hospital is left out.
+            Sqltxt = Sqltxt + "               AND LL_ITEMMASTER.ITEMCODE = LL_ITEMLIVESTOCK.ITEMCODE AND LL_ITEMLIVESTOCK.MH_CODE = LL_ISSUERECEIPTHDR.MH_CODE "
             Sqltxt = Sqltxt + "               AND NVL (LL_ISSUERECEIPTDTL.IRC_DAMAGED, 'N') = 'Y' "
             Sqltxt = Sqltxt + "               AND NVL (LL_ISSUERECEIPTDTL.IRC_DMAPPROVED, 'N') = 'Y' "
             ' A row qualifies only when it is damaged, approved and not yet entered. Null flags
