@@ -211,6 +211,9 @@ Partial Public Class MedicineDAL
                 If MedcategoryCode.Length > 0 Then
                     sCommand = sCommand & "       and  B.MC_CODE=" & addParam(MedcategoryCode)
                 End If
+                If MedGroupCode.Length > 0 Then
+                    sCommand = sCommand & "       and  B.MG_CODE=" & addParam(MedGroupCode)
+                End If
 
                 If AllergyItemDisplay = False Then
                     sCommand = sCommand & " AND A.CM_CODE not in (select nvl(cm_code,'N') from " & sClinicalUser & "patientallergies where pt_no=" & addParam(pt_no) & " "
