@@ -260,8 +260,8 @@ Public Class MRDChartInListDAL
                 _qry = "select cmc_reqoucode,ip_no,vsc_slno from chartmovement where chartmovement.CMC_CHECKINSLNO=? and cmc_slno=(select max(cmc_slno) from chartmovement where pt_no=pt_no and CMC_CHECKINSLNO=? and cmd_out is null  and chartmovement.MH_CODE=? )"
                 _cmd.CommandText = _qry
                 _cmd.Parameters.Clear()
-                _cmd.Parameters.AddWithValue("?", TextOrEmpty(chkinslno) & " ")
-                _cmd.Parameters.AddWithValue("?", TextOrEmpty(chkinslno) & " ")
+                _cmd.Parameters.AddWithValue("?", TextOrEmpty(chkinslno))
+                _cmd.Parameters.AddWithValue("?", TextOrEmpty(chkinslno))
                 _cmd.Parameters.AddWithValue("?", Convert.ToString(Web.HttpContext.Current.Session("hoCode")))
                 Using _dr As OleDbDataReader = _cmd.ExecuteReader
                     While (_dr.Read())
