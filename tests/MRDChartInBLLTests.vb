@@ -49,4 +49,27 @@ Public Class MRDChartInBLLTests
         Assert.Equal("Y", bll.CheckPtno("P0001", "02"))
     End Sub
 
+    <Fact>
+    Public Sub CheckedInChartLogsItsMovementOnceWithTheOpenMovementsVisit()
+        TestDb.StartPage()
+        TestDb.Empty("chartout", "chartin", "chartmovement", "patient")
+        Dim outAt As New DateTime(2024, 3, 5, 14, 30, 15)
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'ANIL KUMAR'), ('P0002', 'BINU JOSE')")
+        TestDb.Exec("INSERT INTO chartout (pt_no, chd_out, vsc_slno, chc_type, do_code, chc_mhcode) VALUES ('P0001', $1, 'V1', 'V', 'D001', '01'), ('P0002', $1, 'V2', 'V', 'D001', '01')", outAt)
+        TestDb.Exec("INSERT INTO chartmovement (cmc_slno, pt_no, vsc_slno, ip_no, cmd_date, cmd_out, cmc_type, mh_code, cmc_checkinslno) VALUES " &
+                    "('202401000001', 'P0001', 'V1', NULL, $1, $1, 'M', '01', 'CK1'), " &
+                    "('202401000002', 'P0002', 'V2', 'IP9', $1, NULL, 'R', '01', 'CK2')", outAt)
+
+        Dim saved = New MRDChartInBLL().SaveChartIssue(New List(Of MRDChartInDto) From {
+            New MRDChartInDto With {.PTNO = "P0001", .CHDOUT = outAt, .VSCSLNO = "V1", .CHCTYPE = "V", .DOCODE = "D001", .CHCMHCODE = "01", .USCODE = "ADMN", .CHKINSLNO = "CK1", .Rack = ""},
+            New MRDChartInDto With {.PTNO = "P0002", .CHDOUT = outAt, .VSCSLNO = "V2", .CHCTYPE = "V", .DOCODE = "D001", .CHCMHCODE = "01", .USCODE = "ADMN", .CHKINSLNO = "CK2", .Rack = ""}})
+
+        Assert.True(saved)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM chartmovement WHERE cmc_checkinslno = 'CK1'").Rows(0)(0))
+        Dim logged = TestDb.Rows("SELECT ip_no, vsc_slno FROM chartmovement WHERE cmc_checkinslno = 'CK2' AND cmc_type = 'M'")
+        Assert.Equal(1, logged.Rows.Count)
+        Assert.Equal("IP9", logged.Rows(0)("ip_no"))
+        Assert.Equal("V2", logged.Rows(0)("vsc_slno"))
+    End Sub
+
 End Class

@@ -60,4 +60,25 @@ Public Class MRDChartInListBLLTests
         Assert.Equal(0, New MRDChartInListBLL().GetPendingChartinList(OutAt.Date.AddDays(1), OutAt.Date.AddDays(1), "01").Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub CheckedInChartLogsItsMovementOnceWithTheOpenRequestsDetails()
+        TestDb.StartPage()
+        PutCharts()
+        TestDb.Exec("INSERT INTO chartmovement (cmc_slno, pt_no, vsc_slno, ip_no, cmd_date, cmd_out, cmc_type, mh_code, cmc_checkinslno, cmc_reqoucode) VALUES " &
+                    "('202401000001', 'P0001', 'V1', NULL, $1, $1, 'M', '01', 'CK1', NULL), " &
+                    "('202401000002', 'P0002', 'V2', 'IP9', $1, NULL, 'R', '01', 'CK2', 'OU1')", OutAt)
+
+        Dim saved = New MRDChartInListBLL().SaveChartIn(New List(Of MRDChartInListDto) From {
+            New MRDChartInListDto With {.PatientNo = "P0001", .Do_Code = "D001", .ChType = "V", .Vscslno = "V1", .ChartOutDate = OutAt, .chkinslno = "CK1"},
+            New MRDChartInListDto With {.PatientNo = "P0002", .Do_Code = "D001", .ChType = "V", .Vscslno = "V2", .ChartOutDate = OutAt, .chkinslno = "CK2"}}, "ADMN", "01")
+
+        Assert.True(saved)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM chartmovement WHERE cmc_checkinslno = 'CK1'").Rows(0)(0))
+        Dim logged = TestDb.Rows("SELECT cmc_reqoucode, ip_no, vsc_slno FROM chartmovement WHERE cmc_checkinslno = 'CK2' AND cmc_type = 'M'")
+        Assert.Equal(1, logged.Rows.Count)
+        Assert.Equal("OU1", logged.Rows(0)("cmc_reqoucode"))
+        Assert.Equal("IP9", logged.Rows(0)("ip_no"))
+        Assert.Equal("V2", logged.Rows(0)("vsc_slno"))
+    End Sub
+
 End Class
