@@ -49,4 +49,25 @@ Public Class MRDBLLTests
         Assert.Equal({"Y", "N", "N"}, charts.Select(Function(r) CStr(r("IPchart"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AdmissionsOfEveryHospitalAndOutletsBySearchAndType()
+        TestDb.StartPage()
+        TestDb.Empty("ipadmiss", "doctor", "speciality", "outlet", "assign_outlet")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('S1', 'GENERAL SURGERY')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'S1')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, ipc_mhcode, ipd_date, ipc_status) VALUES ('IP1', 'P1', 'DR1', '01', $1, 'N'), ('IP9', 'P1', 'DR1', '02', $2, 'N')",
+                    Date.Today.AddDays(-5), Date.Today.AddDays(-2))
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_alias, ouc_status, ouc_outlet, ouc_type, ouc_mhcode) VALUES " &
+                    "('M1', 'MRD MAIN', 'MRM', 'Y', 'Y', 'M', '01'), ('M2', 'MRD ANNEX', 'MRA', 'Y', 'Y', 'M', '01'), ('W1', 'WARD ONE', 'WD1', 'Y', 'Y', 'W', '01')")
+        TestDb.Exec("INSERT INTO assign_outlet (us_code, ou_code, ouc_cmodule) VALUES ('ADMN', 'M1', 'MRD'), ('ADMN', 'M2', 'MRD'), ('ADMN', 'W1', 'MRD')")
+
+        Dim admissions As DataTable = New MRDBLL().GetPatientIpAdmissDetails("P1")
+        Dim annex As DataTable = New MRDBLL().GetMRDOutlets("ANNEX", "M", "MRD")
+        Dim wards As DataTable = New MRDBLL().GetMRDOutlets("", "W", "MRD")
+
+        Assert.Equal({"IP9", "IP1"}, admissions.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ip_no"))).ToArray())
+        Assert.Equal({"M2"}, annex.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OU_CODE"))).ToArray())
+        Assert.Equal({"W1"}, wards.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OU_CODE"))).ToArray())
+    End Sub
+
 End Class
