@@ -11,6 +11,20 @@ Imports Xunit
 Public Class MRDSettingsBLLTests
 
     <Fact>
+    Public Sub SettingsWithNoAutoChartOutFlagAreReadWithItOff()
+        TestDb.StartPage()
+        TestDb.Empty("opparam", "opparam_multi", "clinicalparam")
+        TestDb.Exec("INSERT INTO opparam (opc_prkey, opc_autocharout, opn_chartlistcount) VALUES ('OP', NULL, 25)")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
+
+        Dim read As MRDSettingsDto = New MRDSettingsBLL().GetMRDSettngs()
+
+        Assert.NotNull(read)
+        Assert.False(read.AutoChartout)
+        Assert.Equal(25, read.ChartListCount)
+    End Sub
+
+    <Fact>
     Public Sub SettingsAreSavedAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("opparam", "opparam_multi", "clinicalparam")
