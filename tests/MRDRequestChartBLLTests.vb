@@ -53,4 +53,24 @@ Public Class MRDRequestChartBLLTests
         Assert.Equal("ADMN", TestDb.Rows("SELECT us_code FROM dosprintfile WHERE dpn_slno = 42").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub ConsultationsAreListedWhenTheUnconfirmedFilePartIsNotSet()
+        TestDb.StartPage()
+        TestDb.Empty("opparam", "opparam_multi", "visitdetl", "visitmast", "patient", "doctor", "csession", "visitkey", "oprack", "salutation")
+        TestDb.Exec("INSERT INTO opparam (opc_prkey) VALUES ('OP')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opc_issfiletype2) VALUES ('01', NULL)")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code, ptc_ptname) VALUES ('P0001', 'MR', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias) VALUES ('M', 'MORNING')")
+        TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsd_date, vsc_ptflag) VALUES ('V1', $1, 'Y')", New Date(2024, 3, 5))
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno) VALUES ('V1')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, cs_code, vsc_ent, vsc_mark, vsd_date, mh_code) VALUES ('V1', 'P0001', 'D001', 'M', 'V', 'N', $1, '01')", New Date(2024, 3, 5))
+
+        Dim consultations As DataTable = New MRDRequestChartBLL().GetConsultationRequestChart("05/03/2024", "05/03/2024")
+
+        Assert.NotNull(consultations)
+        Assert.Equal({"V1"}, consultations.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SLNO"))).ToArray())
+    End Sub
+
 End Class
