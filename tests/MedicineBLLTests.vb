@@ -65,4 +65,16 @@ Public Class MedicineBLLTests
         Assert.Equal({"M010"}, inDept.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub CatalogueWithoutADoctorIsNarrowedToTheMedicineGroup()
+        TestDb.StartPage()
+        TestDb.Empty("medgencomb", "meddesc", "medroute", "uom", "medcategory")
+        TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc, cmc_status) VALUES ('G1', 'PARACETAMOL', 'Y')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, cm_code, itc_status, itc_medicine, mg_code) VALUES ('M001', 'DOLO 650', 'G1', 'Y', 'Y', 'TABS'), ('M002', 'CALPOL SYRUP', 'G1', 'Y', 'Y', 'SYRP')")
+
+        Dim syrups As DataTable = New MedicineBLL().GetMedicineItemsDept(bFavourites:=False, MedGroupCode:="SYRP")
+
+        Assert.Equal({"M002"}, syrups.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITEMCODE"))).ToArray())
+    End Sub
+
 End Class
