@@ -11,6 +11,20 @@ Imports Xunit
 Public Class MHTreatmentSummaryBLLTests
 
     <Fact>
+    Public Sub DoctorCodeNarrowsTheVisitsToThatDoctor()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "doctor", "speciality", "multihospital", "salutation")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('S1', 'MEDICINE')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('DR1', 'MEERA NAIR', 'S1'), ('DR2', 'ANIL KUMAR', 'S1')")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, vsc_slno, do_code, pt_no, vsd_date, opc_mhcode) VALUES (1, 'V1', 'DR1', 'P1', $1, '01'), (2, 'V2', 'DR2', 'P1', $1, '01')", New Date(2026, 1, 10))
+
+        Dim visits As DataTable = New MHTreatmentSummaryBLL().GetOpVisits("P1", "", "DR2")
+
+        Assert.Equal({"V2"}, visits.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VisitSlNo"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ListsThePatientsVisitsAcrossHospitalsNewestFirst()
         TestDb.StartPage()
         TestDb.Empty("oppatientconsult", "doctor", "speciality", "multihospital", "salutation")
