@@ -394,7 +394,7 @@ Public Class MRDRequestChartListDAL
 
             sqlstring = "select OPC_ISSFILETYPE2 from VW_OPPARAM where MH_CODE=" & AddParam(oCmd, System.Web.HttpContext.Current.Session("hoCode"))
             oCmd.CommandText = sqlstring
-            sFilterUnc = oCmd.ExecuteScalar
+            sFilterUnc = Convert.ToString(oCmd.ExecuteScalar)
             Dim iCount As Integer = 0
             oCmd.Parameters.Clear()
             ' Counts the doctors mapped to the outlet. The outlet filter further down is applied
