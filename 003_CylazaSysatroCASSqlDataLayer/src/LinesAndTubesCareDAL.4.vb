@@ -200,6 +200,9 @@ Partial Public Class LinesAndTubesCareDAL
                 If FormSlno = "" Then
 
                     ' Same max + 1 rule as the header number, applied to LUN_SLNO.
+                    strSql = "LOCK TABLE LinesandTubesCareUrinaryCath IN EXCLUSIVE MODE"
+                    _UrinaryCathetralCommand.CommandText = strSql
+                    _UrinaryCathetralCommand.ExecuteNonQuery()
                     strSql = "Select nvl(max(LUN_SLNO), 0)+1 from LinesandTubesCareUrinaryCath "
                     _UrinaryCathetralCommand.CommandText = strSql
                     FormSlno = _UrinaryCathetralCommand.ExecuteScalar
