@@ -111,6 +111,9 @@ Partial Public Class LinesAndTubesCareDAL
 
                     ' The next serial is the current maximum plus one. On an empty table nvl
                     ' yields 0, so the first serial is 1.
+                    Query = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    objcmd.CommandText = Query
+                    objcmd.ExecuteNonQuery()
                     Query = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                     objcmd.CommandText = Query
                     ' The scalar is converted to String and reused as the header key for the
