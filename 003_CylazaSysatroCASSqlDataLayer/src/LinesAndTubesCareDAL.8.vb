@@ -30,6 +30,9 @@ Partial Public Class LinesAndTubesCareDAL
                 If (.Activity = "A") And LcnSlno = "" Then
                     ' The next key is the current maximum plus one, read inside the transaction.
                     ' If the maximum is 41 the new key is 42, and an empty table gives 1.
+                    strSQL = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    cmd.CommandText = strSQL
+                    cmd.ExecuteNonQuery()
                     strSQL = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                     cmd.CommandText = strSQL
                     LcnSlno = cmd.ExecuteScalar()
