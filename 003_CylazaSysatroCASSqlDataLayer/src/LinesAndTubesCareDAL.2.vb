@@ -86,6 +86,8 @@ Partial Public Class LinesAndTubesCareDAL
                 ' A care header row is created only for activity "A" with no LcnSlno given.
                 ' Every other call only stamps the header's edit date.
                 If .Activity = "A" And LcnSlno = "" Then
+                    oCmd.CommandText = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                    oCmd.ExecuteNonQuery()
                     sqlstring = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                     oCmd.CommandText = sqlstring
                     ' The next number is the table-wide maximum plus one. For example, a
@@ -114,6 +116,8 @@ Partial Public Class LinesAndTubesCareDAL
                 End If
 
                 If FormSlno = "" Then
+                    oCmd.CommandText = "LOCK TABLE LinesandTubesCareCentralVenous IN EXCLUSIVE MODE"
+                    oCmd.ExecuteNonQuery()
                     sqlstring = "Select nvl(max(LVN_SLNO), 0)+1 from LinesandTubesCareCentralVenous "
                     oCmd.CommandText = sqlstring
                     ' The number is taken across all central venous rows, not per LcnSlno.
