@@ -41,6 +41,8 @@ Partial Public Class LinesAndTubesCareDAL
                     If .Activity = "A" And LcnSlno = "" Then
                         ' The next number is max + 1, and nvl makes an empty table start at 1. For
                         ' example, a max of 41 gives 42.
+                        _OleDbCommand.CommandText = "LOCK TABLE LinesandTubesCare IN EXCLUSIVE MODE"
+                        _OleDbCommand.ExecuteNonQuery()
                         SQLString = "Select nvl(max(LCN_SLNO), 0)+1 from LinesandTubesCare "
                         _OleDbCommand.CommandText = SQLString
                         ' The scalar result is converted to String implicitly.
@@ -65,6 +67,8 @@ Partial Public Class LinesAndTubesCareDAL
                         ' Clear the header's parameters so they do not shift the positions of the
                         ' detail placeholders.
                         _OleDbCommand.Parameters.Clear()
+                        _OleDbCommand.CommandText = "LOCK TABLE LinesandTubesCareEndotracheal IN EXCLUSIVE MODE"
+                        _OleDbCommand.ExecuteNonQuery()
                         SQLString = "Select nvl(max(LEN_SLNO), 0)+1 from LinesandTubesCareEndotracheal "
                         _OleDbCommand.CommandText = SQLString
                         FormSlno = _OleDbCommand.ExecuteScalar
