@@ -392,6 +392,9 @@ Partial Public Class MedicineDAL
                 If MedcategoryCode.Length > 0 Then
                     strQuery = strQuery & "       and  B.MC_CODE='" & EscapeSqlText(MedcategoryCode) & "'"
                 End If
+                If MedGroupCode.Length > 0 Then
+                    strQuery = strQuery & "       and  B.MG_CODE='" & EscapeSqlText(MedGroupCode) & "'"
+                End If
                 If Not AllergyItemDisplay Then
                     strQuery = strQuery & " AND A.CM_CODE not in (select nvl(cm_code,'N') from " & sClinicalUser & "patientallergies where pt_no='" & EscapeSqlText(pt_no) & "' "
                     strQuery = strQuery & " union all select CM_CODE from medcombdetl where ge_code in (SELECT NVL(GE_code,'N')  FROM " & sClinicalUser & "patientallergies where pt_no='" & EscapeSqlText(pt_no) & "'))"
