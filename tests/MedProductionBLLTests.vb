@@ -90,6 +90,26 @@ Public Class MedProductionBLLTests
     End Sub
 
     <Fact>
+    Public Sub KitIngredientsTakeOnlyWhatTheRecipeNeedsFromTheProductionBatches()
+        TestDb.StartPage()
+        TestDb.Empty("medproddetl", "meddesc", "medcategory", "productiondetl", "phamedstock", "tax", "pstparam")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('C1', 'SURGICAL')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('GAUZE', 'GAUZE ROLL', 'C1')")
+        TestDb.Exec("INSERT INTO medproddetl (it_code, mpc_code, mpn_qty) VALUES ('KIT01', 'GAUZE', 2)")
+        TestDb.Exec("INSERT INTO tax (tx_code, txn_salper) VALUES ('T5', 5)")
+        TestDb.Exec("INSERT INTO productiondetl (pm_slno, it_code, ou_code, itc_batchno, itd_expdate, pdn_qty, tx_code) VALUES " &
+                    "('PM1', 'GAUZE', '01', 'EARLY', $1, 5, 'T5'), ('PM1', 'GAUZE', '01', 'LATE', $2, 4, 'T5')",
+                    Date.Today.AddMonths(6), Date.Today.AddMonths(12))
+        Dim message As String = ""
+
+        Dim taken As DataTable = New MedProductionBLL().GetSubItemsForKit("KIT01", "01", "3", message, "PM1")
+
+        Assert.Equal("", message)
+        Assert.Equal({"EARLY", "LATE"}, taken.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("BATCH"))).ToArray())
+        Assert.Equal({5D, 1D}, taken.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("QTY"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub IngredientBatchWithAFractionAndLooseUnitsKeepsItsWholeUnits()
         TestDb.StartPage()
         TestDb.Empty("medproddetl", "meddesc", "medcategory", "phamedstock", "tax", "pstparam")
