@@ -13,6 +13,39 @@ Imports Xunit
 Public Class MicroBiologyBLLTests
 
     <Fact>
+    Public Sub LabListShowsTheActiveMicrobiologyRequests()
+        TestDb.StartPage()
+        TestDb.Empty("patprocdreqmst", "patprocdreqdet", "prodescription", "ipadmiss", "doctor", "patient", "salutation", "outlet", "patmicrobioreqmst")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, sa_code) VALUES ('P0001', 'MR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ARUN')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ptc_ptname, ipd_date) VALUES ('IP1', 'P0001', 'JOHN', '2024-03-01')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pdc_reptype) VALUES ('PD1', 'BLOOD CULTURE', 'M')")
+        TestDb.Exec("INSERT INTO patprocdreqmst (pr_slno, ip_no, pt_no, do_code, prd_date, prc_cancel) VALUES ('PR1', 'IP1', 'P0001', 'D001', '2024-03-05', NULL), ('PR2', 'IP1', 'P0001', 'D001', '2024-03-06', 'Y')")
+        TestDb.Exec("INSERT INTO patprocdreqdet (pr_slno, pd_code) VALUES ('PR1', 'PD1'), ('PR2', 'PD1')")
+        TestDb.Exec("INSERT INTO patmicrobioreqmst (pmn_code, pr_slno, pmc_patno, ip_no, pd_code, pmd_reqdate) VALUES (1, 'PR1', 'P0001', 'IP1', 'PD1', '2024-03-05'), (2, 'PR2', 'P0001', 'IP1', 'PD1', '2024-03-06')")
+
+        Dim listed As DataTable = New MicroBiologyBLL().LoadLabTestRequests("ip_no = 'IP1'", "M")
+
+        Assert.Equal({"PR1"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PR_SLNO"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PathologyUpdateLeavesTheSameCodeOfAnotherHospital()
+        TestDb.StartPage()
+        TestDb.Empty("pathology")
+        TestDb.Exec("INSERT INTO pathology (pa_code, pt_no, ip_no, pa_radiology, pat_mhcode) VALUES (1, 'P0009', 'IP9', 'CT: NORMAL', '02')")
+        Dim request As New PathologyRequestDto With {.PatientNo = "P0001", .Ipno = "IP1", .DoctorCode = "D001", .Pdcode = "PD2", .PrSlno = "PR1", .RadioFindngs = "USG: 2 CM NODULE"}
+
+        Dim code = New MicroBiologyBLL().SavPathologyRequest(request)
+        Assert.True(New MicroBiologyBLL().UpdatePathologyRequest(request, code))
+
+        Assert.Equal(1, code)
+        Assert.Equal("CT: NORMAL", TestDb.Rows("SELECT pa_radiology FROM pathology WHERE pat_mhcode = '02'").Rows(0)(0))
+        Assert.Equal("USG: 2 CM NODULE", TestDb.Rows("SELECT pa_radiology FROM pathology WHERE pat_mhcode = '01'").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub RequestIsSavedReadBackAndEdited()
         TestDb.StartPage()
         TestDb.Empty("patmicrobioreqmst", "patmicrobioreqdet", "microbiology_specimens", "microbiology_special")
