@@ -219,6 +219,10 @@ Public Class MedicationSheetDAL
             cm.Parameters.AddWithValue("?", ItCode & "")
 
             sql += " and nvl(PTC_OMIT,'N')='N' " & " "
+            If (pdcslno <> "") Then
+                sql += " and PDC_SLNO=? "
+                cm.Parameters.AddWithValue("?", pdcslno & "")
+            End If
 
             cm.CommandText = sql
             ' COUNT always yields a number, and Val on an empty string also gives 0, so no value
