@@ -11,6 +11,20 @@ Imports Xunit
 Public Class MedicationSheetBLLTests
 
     <Fact>
+    Public Sub StatusAndPendingDosesAreThoseOfTheScheduleAskedFor()
+        TestDb.StartPage()
+        TestDb.Empty("patdrugschmast", "patdrugiven")
+        TestDb.Exec("INSERT INTO patdrugschmast (ip_no, it_code, pdc_slno, pdc_completed) VALUES ('IP1', 'M001', 'S1', 'Y'), ('IP1', 'M001', 'S2', NULL)")
+        TestDb.Exec("INSERT INTO patdrugiven (ip_no, it_code, pdc_slno, ptd_date, ptc_given) VALUES " &
+                    "('IP1', 'M001', 'S1', '2024-03-01 08:00', 'N'), ('IP1', 'M001', 'S1', '2024-03-01 20:00', 'N'), ('IP1', 'M001', 'S2', '2024-03-02 08:00', 'N')")
+
+        Dim status As DataTable = New MedicationSheetBLL().GetDrugschedulestatus("IP1", "S1", "M001")
+
+        Assert.Equal({"Y"}, status.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDC_COMPLETED"))).ToArray())
+        Assert.Equal(1.0, New MedicationSheetBLL().GetDrugscheduleCompletedstatus("IP1", "S2", "M001"))
+    End Sub
+
+    <Fact>
     Public Sub ScheduleIsListedWithMedicineNames()
         TestDb.StartPage()
         TestDb.Empty("drug_schedule", "meddesc", "doctor", "medgencomb", "extmedicine")
