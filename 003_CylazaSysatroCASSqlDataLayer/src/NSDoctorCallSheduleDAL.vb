@@ -200,6 +200,9 @@ Public Class NSDoctorCallSheduleDAL
             OleCommand.Connection = Oleconn
             OleTran = Oleconn.BeginTransaction
             OleCommand.Transaction = OleTran
+            ' Saves run one at a time until commit, so the MAX(DSN_NO) below stays unique.
+            OleCommand.CommandText = "LOCK TABLE DOCTORCALLSCHEDULEDET IN EXCLUSIVE MODE"
+            OleCommand.ExecuteNonQuery()
 
 
             sSql = "SELECT NVL(MAX(DSN_NO),0 ) + 1 DCN_NO  FROM DOCTORCALLSCHEDULEDET"
