@@ -14,6 +14,31 @@ Public Class NSMedicineAcceptBLLTests
     Private ReadOnly Day As Date = New Date(2024, 7, 1)
 
     <Fact>
+    Public Sub RequestSearchFiltersByNameAndListsNewestFirst()
+        TestDb.StartPage()
+        TestDb.Empty("patdrgreqmst", "patdrgreqdet", "patdrgbilldet", "pbilldetl", "nurstation", "meddesc", "ipadmiss", "bed", "users")
+        Try
+            TestDb.Exec("DELETE FROM salutation WHERE sa_code = 'MR'")
+            TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr')")
+            TestDb.Exec("INSERT INTO nurstation (ns_code, ou_code) VALUES ('NS1', 'OU1')")
+            TestDb.Exec("INSERT INTO bed (bd_code, ns_code) VALUES ('B1', 'NS1'), ('B2', 'NS1')")
+            TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('NRS1', 'ANU NURSE')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('IT1', 'PARACETAMOL 500')")
+            TestDb.Exec("INSERT INTO ipadmiss (pt_no, ip_no, sa_code, bd_code, ptc_ptname) VALUES ('P0001', 'IP1', 'MR', 'B1', 'JOHN MATHEW'), ('P0002', 'IP2', 'MR', 'B2', 'ANU')")
+            TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, drd_date, drc_mhcode, pt_no, ip_no, us_code) VALUES " &
+                        "('R1', $1, '01', 'P0001', 'IP1', 'NRS1'), ('R2', $2, '01', 'P0002', 'IP2', 'NRS1'), ('R3', $3, '01', 'P0001', 'IP1', 'NRS1')",
+                        New DateTime(2023, 12, 5, 9, 0, 0), New DateTime(2024, 7, 1, 9, 0, 0), New DateTime(2024, 2, 3, 9, 0, 0))
+            TestDb.Exec("INSERT INTO patdrgreqdet (dr_slno, it_code, drn_qty, drn_loose) VALUES ('R1', 'IT1', 2, 0), ('R2', 'IT1', 2, 0), ('R3', 'IT1', 2, 0)")
+            Dim bll As New NSMedicineAcceptBLL()
+
+            Assert.Equal({"R2", "R3", "R1"}, bll.GetResults().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DR_SLNO"))).ToArray())
+            Assert.Equal({"R2"}, bll.GetResults(PatientName:="anu").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DR_SLNO"))).ToArray())
+        Finally
+            TestDb.Exec("DELETE FROM salutation WHERE sa_code = 'MR'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AcceptedBillMovesToDeliveryAndLeavesOnceIssued()
         TestDb.StartPage()
         TestDb.Empty("pbillmast", "patdrgreqmst", "pharmacy", "salutation")
