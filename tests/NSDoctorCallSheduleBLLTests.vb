@@ -15,6 +15,19 @@ Public Class NSDoctorCallSheduleBLLTests
     Private ReadOnly Day As Date = New Date(2024, 5, 10)
 
     <Fact>
+    Public Sub DaysScheduleIsTheSessionHospitals()
+        TestDb.StartPage()
+        TestDb.Empty("doctorcallschedule", "doctor")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'MEERA NAIR')")
+        TestDb.Exec("INSERT INTO doctorcallschedule (dcn_no, dcd_date, dcc_docode, dcc_dpcode, dcc_rank, dcc_mhcode) VALUES " &
+                    "(1, $1, 'D001', '01', '1', '01'), (2, $1, 'D002', '01', '1', '02')", Day)
+
+        Assert.Equal({"D001"}, New NSDoctorCallSheduleBLL().GetDoctorShedule(Day, "01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).ToArray())
+        TestDb.StartPage("02")
+        Assert.Equal({"D002"}, New NSDoctorCallSheduleBLL().GetDoctorShedule(Day, "01").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ScheduleReplacesTheDaysAndIsReadBackByRank()
         TestDb.StartPage()
         TestDb.Empty("doctorcallschedule", "doctor")
