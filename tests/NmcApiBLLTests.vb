@@ -14,6 +14,16 @@ Public Class NmcApiBLLTests
     Private ReadOnly Day As Date = New Date(2025, 1, 6)
 
     <Fact>
+    Public Sub EachAppReadsItsOwnNewestToken()
+        TestDb.StartPage()
+        TestDb.Empty("apptoken")
+        TestDb.Exec("INSERT INTO apptoken (apc_appid, apc_token, apd_starttime) VALUES ('APP1', 'TOKEN-1', $1), ('APP2', 'TOKEN-2', $2)", Date.Now.AddMinutes(-10), Date.Now.AddMinutes(-5))
+
+        Assert.Equal("TOKEN-1", New NmcApiBLL().GetApIToken("APP1"))
+        Assert.Equal("TOKEN-2", New NmcApiBLL().GetApIToken("APP2"))
+    End Sub
+
+    <Fact>
     Public Sub VisitsOfTheDaysGoWithTheirTypeAndMappedDepartment()
         TestDb.StartPage()
         TestDb.Empty("visitmast", "patient", "visitdetl", "doctor", "speciality", "department", "nmcdepartments", "apimastermap")
