@@ -13,6 +13,20 @@ Public Class NSProcedureBLLTests
     Private ReadOnly Day As Date = New Date(2024, 11, 4, 10, 0, 0)
 
     <Fact>
+    Public Sub FrequencyTimesFillTheGivenColumns()
+        TestDb.StartPage()
+        TestDb.Empty("freqdetl")
+        TestDb.Exec("INSERT INTO freqdetl (fm_code, fmc_desc, fmn_time) VALUES ('F1', 'BD', $1), ('F1', 'BD', $2), ('F2', 'OD', $1)", Day.Date.AddHours(8), Day.Date.AddHours(20))
+
+        Dim times As DataTable = New NSProcedureBLL().GetPrescFreqSubDetails("F1")
+
+        Assert.Equal({"FreqCode", "FreqName", "FreqTime"}, times.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal({"08:00:00 AM", "08:00:00 PM"}, times.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("FreqTime"))).OrderBy(Function(s) s).ToArray())
+        Assert.Equal({"BD", "BD"}, times.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("FreqName"))).ToArray())
+        Assert.Equal({"F1", "F1"}, times.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("FreqCode"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub WardBoardShowsItsOpenRequestsWithTheirStanding()
         TestDb.StartPage()
         TestDb.Empty("patprocdreqmst", "patprocdreqdet", "prodescription", "patient", "salutation", "billdetl", "testresult", "scanresult",
