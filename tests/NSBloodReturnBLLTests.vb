@@ -14,6 +14,21 @@ Imports Xunit
 Public Class NSBloodReturnBLLTests
 
     <Fact>
+    Public Sub PrintHeaderGivesTheAgeInYearsMonthsAndDays()
+        TestDb.StartPage()
+        TestDb.Empty("bloodrequesthdr", "patient", "ipadmiss", "bed")
+        TestDb.Exec("INSERT INTO bloodrequesthdr (br_code, br_patientid, mh_code) VALUES ('BR1', 'P0001', '01')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, ptc_sex, ptn_yearage, ptn_monthage, ptn_dayage) VALUES ('P0001', 'JOHN MATHEW', 'M', 34, 2, 5)")
+        TestDb.Exec("INSERT INTO ipadmiss (pt_no, ip_no, bd_code) VALUES ('P0001', 'IP1', 'B1')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no) VALUES ('B1', '101')")
+
+        Dim header As DataTable = New NSBloodReturnBLL().GetBloodReturnPatientData("BR1", "01")
+
+        Assert.Equal("34 Y / 2 M /  5  D ", header.Rows(0)("AGE"))
+        Assert.Equal("101", header.Rows(0)("BDC_NO"))
+    End Sub
+
+    <Fact>
     Public Sub IssuedBagIsReturned()
         TestDb.StartPage()
         TestDb.Empty("bloodrequesthdr", "bloodrequestdtl", "bloodbankcrossmatch", "bloodcomponent", "bloodrbctypes", "bloodcomponentstockdetail", "bloodbagretmast", "bloodbagretdetl")
