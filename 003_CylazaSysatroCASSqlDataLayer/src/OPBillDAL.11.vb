@@ -404,15 +404,15 @@ Partial Public Class OPBillDAL
 
 
             ObjDbCmd.CommandText = SqlStr
-            ' A count above zero means the bill falls in a closed period. Errors also return 0, so
-            ' a failure reads the same as not closed.
+            ' A count above zero means the bill falls in a closed period. An error is logged and
+            ' passed on to the caller.
             NcDayClose = ObjDbCmd.ExecuteScalar()
 
             Return NcDayClose
 
         Catch ex As Exception
             ObjSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             ObjDbCmd.Dispose()
             ObjDbConn.Dispose()
