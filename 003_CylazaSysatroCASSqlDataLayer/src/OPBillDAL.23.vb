@@ -232,8 +232,8 @@ Partial Public Class OPBillDAL
             Return BilledAmount
         Catch Ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & Ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodInfo.GetCurrentMethod().DeclaringType.Name, Ex, "", "")
-            ' A failure and a bill with nothing refunded both return 0.
-            Return 0.0
+            ' A failure is passed on, so it does not read as a bill with nothing refunded.
+            Throw
         Finally
             cmdGetAmountBillRefund.Dispose()
             cnGetAmountBillRefund.Dispose()
