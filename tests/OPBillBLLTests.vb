@@ -136,6 +136,55 @@ Public Class OPBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub DueListsHoldTheCreditBillsStillOwedAndNoRefundAsADue()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillrefundmast", "customer")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name, cuc_insurance) VALUES ('C1', 'STAR CORPORATE', 'H')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, opc_cacr, opn_netamt, opn_credit, opn_crrecvd, pt_no, mh_code, cu_code, cn_code) VALUES " &
+                    "('OB1', '7', $1, 'R', 1000, 1000, 600, 'P0077', '01', 'C1', 'CN1'), ('OB2', '8', $1, 'C', 500, 0, 0, 'P0077', '01', 'C1', 'CN1')", Day)
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, opc_slno, ron_credit, ron_cash, mh_code, cn_code) VALUES ('RF1', 'OB1', 100, 0, '01', 'CN1'), ('RF2', 'OB2', 0, 50, '01', 'CN1')")
+
+        Dim due = New OPBillBLL().GetDueAmountDetails("P0077", "01").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"OPC 7 1000 600 100 300"}, due.Select(Function(r) String.Join(" ", r("MODULE"), r("OP_NO"), CDec(r("CREDIT")), CDec(r("RECEIVED")), CDec(r("REFUNDED")), CDec(r("OUTSTANDING")))).ToArray())
+
+        Dim toCollect = New OPBillBLL().GetDueCollectionDetails("P0077").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"7 400"}, toCollect.Select(Function(r) r("BM_NO") & " " & CDec(r("CF_AMOUNT"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EditIsRefusedForABillOfAPostedDayAndAllowedWithoutOpParameters()
+        TestDb.StartPage()
+        TestDb.Empty("receiptmast", "receiptdetl", "refundreceiptmast", "post", "faparam", "opbillmast", "opbillrefundmast", "opparam_multi", "multihospital", "opdayclose",
+                     "recpcollectionmast", "recpcollectiondetl", "transblcklog")
+        TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, rpd_date, us_code, cn_code, mh_code, rpc_cacr) VALUES ('R1', '19', $1, 'ADMN', 'CN1', '01', 'C')", Day)
+        TestDb.Exec("INSERT INTO receiptdetl (rpc_slno, rpc_cnt, pd_code) VALUES ('R1', '1', 'P1')")
+        TestDb.Exec("INSERT INTO post (poc_flag, mh_code, pod_date) VALUES ('OPP', '01', $1)", Day.Date)
+        TestDb.Exec("INSERT INTO faparam (pac_blkposteddata) VALUES ('N')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, opc_cacr, us_code, cn_code, mh_code) VALUES ('OB1', '7', $1, 'C', 'ADMN', 'CN1', '01')", Date.Now.AddHours(-1))
+
+        Assert.Equal("Cannot edit,Bill Already Posted into FA", New OPBillBLL().CheckForOpBilling("R1", "E", "PC1", "bill"))
+        Assert.Equal("", New OPBillBLL().CheckConsolidateStatus("OB1", "C"))
+    End Sub
+
+    <Fact>
+    Public Sub OutPatientListOfTheDayRunsByAppointmentTime()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitkey", "visit_doctors", "patient", "doctor", "salutation", "pat_dis_status", "oppatientconsult", "advbookblck")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'RAVI NAIR', 'MR')")
+        For Each v In {New Object() {"V1", "P0001", 13}, New Object() {"V2", "P0002", 9}}
+            TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no) VALUES ($1, $2)", v(0), v(1))
+            TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date, mh_code) VALUES ($1, $1, $2, $3, '01')", v(0), v(1), Day.Date.AddHours(8))
+            TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, mh_code, vsd_date, vsd_apptime) VALUES ($1, $2, 'D001', '01', $3, $4)", v(0), v(1), Day.Date, Day.Date.AddHours(CInt(v(2))))
+        Next
+
+        Dim list As DataTable = New OPBillBLL().GetOutPatientList("D001", Day, Day)
+
+        Assert.Equal({"09:00:00 AM", "01:00:00 PM"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VSD_APPTIME"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CreditIsCheckedAgainstTheCustomersAndThePatientsBalance()
         TestDb.StartPage()
         TestDb.Empty("customer_multi", "opcreditlimit")
