@@ -20,6 +20,24 @@ Public Class NurseStationBLLTests
     End Function
 
     <Fact>
+    Public Sub OutletsAreFoundByWordAndTypeAndListedWithTheirIssueSettings()
+        TestDb.StartPage()
+        TestDb.Empty("outlet", "assign_outlet")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_alias, ouc_status, ouc_outlet, ouc_type, ouc_mhcode, ouc_req_outletitem, ouc_directdeptissuemark) VALUES " &
+                    "('O1', 'MAIN PHARMACY', 'MP', 'Y', 'Y', 'N', '01', 'Y', 'N'), ('O2', 'WARD STORE', 'WS', 'Y', 'Y', 'N', '01', 'N', 'Y'), ('O3', 'LAB STORE', 'LS', 'Y', 'Y', 'L', '01', 'N', 'N')")
+        TestDb.Exec("INSERT INTO assign_outlet (us_code, ou_code, ouc_cmodule) VALUES ('ADMN', 'O1', 'NS'), ('ADMN', 'O2', 'NS'), ('ADMN', 'O3', 'NS')")
+        Dim station As New NurseStationBLL()
+        Dim codes = Function(t As DataTable) t.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("OU_CODE"))).ToArray()
+
+        Assert.Equal({"O1", "O2"}, codes(station.GetOutlets("", "N", "NS")))
+        Assert.Equal({"O2"}, codes(station.GetOutlets("WARD", "N", "NS")))
+        Assert.Equal({"O3"}, codes(station.GetOutlets("STORE", "L", "NS")))
+
+        Dim all = station.GetAllOutLets().Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"O3:N:N", "O1:Y:N", "O2:N:Y"}, all.Select(Function(r) r("OU_CODE") & ":" & r("OUC_REQ_OUTLETITEM") & ":" & r("OUC_DIRECTDEPTISSUEMARK")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AssessmentAndItsRepeatAreKeptAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("ipnurseassessment", "ipnurseassessmentpain", "nurse_asses_character", "users", "doctor")
