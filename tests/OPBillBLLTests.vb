@@ -185,6 +185,26 @@ Public Class OPBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub ConsolidatedPrintGivesTheOperationChargesClaimCodeAndAliasAndLookupsTakeAFilter()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "patsurgery", "surmast", "procategory", "opparam", "opparam_multi", "visatypes", "nationality")
+        TestDb.Exec("INSERT INTO opparam (opc_oper, opc_ther, opc_medccode) VALUES ('PCOP', 'PCTH', 'PCMD')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc, pcc_alias, pcc_eclaimcode) VALUES ('PCOP', 'OPERATION', 'OPR', '44950')")
+        TestDb.Exec("INSERT INTO surmast (sr_code, src_desc) VALUES ('SR1', 'APPENDICECTOMY')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, opc_cacr, mh_code) VALUES ('OB1', '7', $1, 'C', '01')", Day)
+        TestDb.Exec("INSERT INTO patsurgery (sr_slno, sr_code, srd_date, srn_operation, operation_opslno) VALUES ('S1', 'SR1', $1, 5000, 'OB1')", Day)
+        TestDb.Exec("INSERT INTO visatypes (vt_code, vtc_desc, vtc_status) VALUES ('V1', 'TOURIST', 'Y'), ('V2', 'EMPLOYMENT', 'Y')")
+        TestDb.Exec("INSERT INTO nationality (nc_code, ncc_country, ncc_active) VALUES ('IN', 'INDIA', 'Y'), ('AE', 'UAE', 'Y')")
+
+        Dim line = New OPBillBLL().GetConsolidatedPrint("OB1").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"Operation", "44950", "OPR", "5000"}, {CStr(line("PDC_DESC")), CStr(line("CPT_CODE")), CStr(line("PDC_ALIAS")), CStr(CDec(line("RPN_NETAMT")))})
+
+        Assert.Equal({"V2"}, New OPBillBLL().GetVisaStat(" And vt_code = 'V2' ").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VT_CODE"))).ToArray())
+        Assert.Equal({"AE"}, New OPBillBLL().GetCOR(" And nc_code = 'AE' ").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("NC_CODE"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CreditIsCheckedAgainstTheCustomersAndThePatientsBalance()
         TestDb.StartPage()
         TestDb.Empty("customer_multi", "opcreditlimit")
