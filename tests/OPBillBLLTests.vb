@@ -220,6 +220,19 @@ Public Class OPBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub PharmacyBillsTaxesAreReadNetOfTheirReturns()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "pbilldetl", "pharmacy", "mretdetl")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, bmc_cacr, pt_no, vsc_slno, do_code, bmn_netamt, bmn_sgstamt, bmn_cgstamt) VALUES ('PB1', '7', $1, 'O', 'P0001', 'V1', 'D001', 236, 18, 18)", Day)
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, bdn_slno) VALUES ('PB1', 1)")
+        TestDb.Exec("INSERT INTO mretdetl (bmc_slno, mrc_cacr, mrn_amount, mrn_sgstamt, mrn_cgstamt) VALUES ('PB1', 'O', 30, 1, 2)")
+
+        Dim bill As DataRow = New OPBillBLL().GetPharmacyBillMast("V1", "P0001", "'D001'", "", "S").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal({206D, 17D, 16D}, {CDec(bill("BMN_NETAMT")), CDec(bill("BMN_SGSTAMT")), CDec(bill("BMN_CGSTAMT"))})
+    End Sub
+
+    <Fact>
     Public Sub ConsolidatedBillsCategoryLinesAreReadBack()
         TestDb.StartPage()
         TestDb.Empty("opbillmast", "opbilldetl", "opbilladv", "receiptdetl", "visitkey", "visit_doctors", "procategory", "doctor", "applog")
