@@ -14,6 +14,31 @@ Imports Xunit
 Public Class OPConsolidateRefundBLLTests
 
     <Fact>
+    Public Sub BillRefundCountsEachRefundedLineOnceAndKeepsItsNonInsuredTax()
+        TestDb.StartPage()
+        TestDb.Empty("opbillrefundmast", "opbillmast", "refundbillmast", "refundbilldetl", "billmast", "billdetl", "billcounter", "refundreceiptmast", "refundreceiptdetl",
+                     "patient", "salutation", "doctor", "customer", "schememast", "hospital", "prodescription", "progroup", "procategory")
+        TestDb.Exec("INSERT INTO hospital (hoc_name) VALUES ('GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'Mr.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, pt_no, opc_cacr, sc_code) VALUES ('OPC1', '55', 'P0001', 'C', 'S1')")
+        TestDb.Exec("INSERT INTO opbillrefundmast (roc_slno, ro_no, roc_cacr, opc_slno) VALUES ('R1', '9', 'C', 'OPC1')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('C1', 'LABORATORY')")
+        TestDb.Exec("INSERT INTO progroup (pg_code, pc_code) VALUES ('G1', 'C1')")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, pg_code) VALUES ('P1', 'CBC', 'G1')")
+        TestDb.Exec("INSERT INTO billcounter (ou_code, bcc_desc) VALUES ('LAB', 'LAB COUNTER')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmc_cacr, ou_code, pt_no) VALUES ('B1', '3', 'O', 'LAB', 'P0001')")
+        TestDb.Exec("INSERT INTO billdetl (bmc_slno, bmc_cnt, pd_code, pdn_rate, pdn_qty, bdn_refund, opc_slno) VALUES ('B1', '1', 'P1', 300, 1, 1, 'OPC1'), ('B1', '2', 'P1', 300, 1, NULL, 'OPC1')")
+        TestDb.Exec("INSERT INTO refundbillmast (rfc_slno, bmc_slno, roc_slno, rf_no) VALUES ('RB1', 'B1', 'R1', '7')")
+        TestDb.Exec("INSERT INTO refundbilldetl (rfc_slno, bmc_slno, bmc_cnt, pd_code, ou_code, rfn_qty, pdn_rate, rfn_netamt, rfn_tottax, rpc_scheme) VALUES ('RB1', 'B1', '1', 'P1', 'LAB', 1, 300, 300, 12, 'N')")
+        Dim bll As New OPConsolidateRefundBLL()
+
+        Assert.Equal(1D, CDec(bll.GetBillmast("OPC1").Rows.Cast(Of DataRow).Single()("BALANCE")))
+        Assert.Equal(300D, CDec(bll.GetRefundBillDetail("'RB1'", "B1", "OPC1").Rows.Cast(Of DataRow).Single()("RFN_NETAMT")))
+        Assert.Equal(12D, CDec(bll.LoadRefund("R1").Rows.Cast(Of DataRow).Single()("NONINSUREDTAX")))
+    End Sub
+
+    <Fact>
     Public Sub RefundIsNumberedGathersItsReceiptRefundsAndLoadsBack()
         TestDb.StartPage()
         TestDb.Empty("opbillrefundmast", "opbillmast", "refundreceiptmast", "refundreceiptdetl", "receiptdetl", "refundbillmast", "refundbilldetl", "billdetl",
