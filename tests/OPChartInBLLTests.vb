@@ -13,6 +13,22 @@ Public Class OPChartInBLLTests
     Private ReadOnly OutAt As Date = New Date(2025, 3, 4, 10, 15, 30)
 
     <Fact>
+    Public Sub ReturnOfAChartAlreadyInIsRefusedAndNotRecorded()
+        TestDb.StartPage()
+        TestDb.Empty("chartout", "chartin")
+        TestDb.Exec("INSERT INTO chartout (pt_no, chd_out, vsc_slno, chc_type, do_code, chc_mhcode) VALUES ('P0001', $1, 'V1', 'O', 'D001', '01')", OutAt)
+        Dim chartIn = Function(slno As String, at As String) New OPChartInDto With {
+            .PTNO = "P0001", .CHDDATE = at, .CHCSLNO = slno, .USCODE = "ADMN", .CHCMHCODE = "01",
+            .CHDOUT = "04/03/2025 10:15:30 AM", .VSCSLNO = "V1", .CHCTYPE = "O", .DOCODE = "D001"}
+        Assert.True(New OPChartInBLL().SaveChartIssue(chartIn("77", "05/03/2025 02:40:00 PM")))
+
+        Assert.False(New OPChartInBLL().SaveChartIssue(chartIn("78", "05/03/2025 02:41:00 PM")))
+
+        Assert.Equal({77D}, TestDb.Rows("SELECT chc_slno FROM chartin").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+        Assert.Equal(77D, CDec(TestDb.Rows("SELECT chc_slno FROM chartout").Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub ReturnedChartIsRecordedAndNoLongerOut()
         TestDb.StartPage()
         TestDb.Empty("chartout", "chartin")
