@@ -18,6 +18,22 @@ Public Class OnlinePaymentBLLTests
     End Function
 
     <Fact>
+    Public Sub GatewayAnswerForAnUnknownOrderIsNotTakenAsSaved()
+        TestDb.StartPage()
+        TestDb.Empty("onlinepayments", "paymentrequest")
+        Dim saved = New OnlinePaymentBLL().SavePayment(Payment("WEB"))
+        Dim answer = Function(orderId As String) New PaymentResponseInfo With {.OrderId = orderId, .ResponseStatus = True, .ResponseMessage = "OK", .PGTransactionId = "PGT1",
+            .PGReceiptNo = "R9", .OrderInfo1 = "GW", .OrderInfo2 = "CARD"}
+
+        Assert.False(New OnlinePaymentBLL().UpdateOnlinePayment(New PGInfo With {.GatewayId = "3"}, answer("NO-SUCH-ORDER")))
+        Assert.False(New OnlinePaymentBLL().UpdatePatientNo(New OnlinePaymentDto With {.PtNo = "P0002", .OpcKey = "NO-SUCH-ORDER"}))
+
+        Assert.True(New OnlinePaymentBLL().UpdateOnlinePayment(New PGInfo With {.GatewayId = "3"}, answer(saved.OpcKey)))
+        Assert.True(New OnlinePaymentBLL().UpdatePatientNo(New OnlinePaymentDto With {.PtNo = "P0002", .OpcKey = saved.OpcKey}))
+        Assert.Equal({"S", "P0002"}, TestDb.Rows("SELECT opc_paymentstatus, pt_no FROM onlinepayments").Rows(0).ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub NewPaymentIsPendingAndReadBackByItsKey()
         TestDb.StartPage()
         TestDb.Empty("onlinepayments", "paymentrequest")
