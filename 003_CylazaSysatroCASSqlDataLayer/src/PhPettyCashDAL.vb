@@ -163,7 +163,7 @@ Public Class PhPettyCashDAL
         Dim dtPcUser As New DataTable
         Dim objDbFun As New ClassDbFunctions()
 
-        sPettyNo = ""
+        sPettyNo = "0"
         Try
             conAppDB.ConnectionString = objAppSettings.GetConnectionString()
             conAppDB.Open()
@@ -196,10 +196,9 @@ Public Class PhPettyCashDAL
                     cmdAppDB.Parameters.Clear()
                     cmdAppDB.Parameters.AddWithValue("?", dtPcUser.Rows(0)("Us_Code").ToString())
                     cmdAppDB.Parameters.AddWithValue("?", If(pccSlno, ""))
-
+                    cmdAppDB.CommandText = sSql
+                    sPettyNo = cmdAppDB.ExecuteScalar()
                 End If
-                cmdAppDB.CommandText = sSql
-                sPettyNo = cmdAppDB.ExecuteScalar()
             Else
                 sSql = "Select Count(*) From Phdayclose "
                 sSql = sSql & "Where ? Between "
