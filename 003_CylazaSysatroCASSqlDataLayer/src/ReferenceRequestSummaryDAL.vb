@@ -72,24 +72,21 @@ Public Class ReferenceRequestSummaryDAL
             _StrReason += "       VISITREQMAST.VRC_REPLYREMARKS as VisitReplyRemark, "
             _StrReason += "       decode(nvl(VISITREQMAST.VRC_REQTYPE,'R'),'R','Routine','U','Urgent','E','Emergency') as RequestType "
             _StrReason += " FROM VISITMAST, "
-            _StrReason += "  visitdetl, "
             _StrReason += "  doctor,DOCTOR REQTO, "
             _StrReason += "  speciality,multihospital,visitreqmast "
-            _StrReason += " WHERE VISITMAST.vsc_slno      = visitdetl.vsc_slno "
-            _StrReason += " and visitreqmast.do_code=REQTO.do_code"
+            _StrReason += " WHERE visitreqmast.do_code=REQTO.do_code"
             _StrReason += " AND visitreqmast.vrc_reqby = doctor.do_code "
             _StrReason += " AND doctor.sp_code            = speciality.sp_code "
-            _StrReason += " AND visitreqmast.VSC_SLNO            = visitdetl.vsc_slno "
-            _StrReason += " AND visitreqmast.pt_no           = visitdetl.pt_no "
+            _StrReason += " AND visitreqmast.VSC_SLNO            = VISITMAST.vsc_slno "
             _StrReason += " AND visitreqmast.VRC_MHCODE            = multihospital.mh_code "
-            _StrReason += " AND visitdetl.pt_no           = ?  "
+            _StrReason += " AND visitreqmast.pt_no           = ?  "
             _OleDbCommand.Parameters.AddWithValue("ptno", If(ptno, ""))
             ' Only visits whose vsc_ent is 'C' are included.
             _StrReason += " AND VISITMAST.vsc_ent         = 'C'"
             ' In Visual Basic, Nothing <> "" is False, so Nothing and an empty string both skip
             ' this filter and return every matching visit for the patient.
             If VisitSlno <> "" Then
-                _StrReason += "and visitdetl.vsc_slno=?"
+                _StrReason += "and VISITMAST.vsc_slno=?"
                 ' This is added after the ptno parameter because its ? comes later in the SQL.
                 _OleDbCommand.Parameters.AddWithValue("VisitSlno", VisitSlno)
             End If
