@@ -26,6 +26,26 @@ Public Class OpConsultBLLTests
     End Function
 
     <Fact>
+    Public Sub ReferenceOfAVisitSeenByTwoDoctorsIsListedOnce()
+        TestDb.StartPage()
+        PutVisit()
+        TestDb.Empty("visitreqmast", "speciality", "multihospital")
+        TestDb.Exec("UPDATE visitmast SET vsc_ent = 'C'")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsd_date, mh_code) VALUES ('V0001', 'P0001', 'D002', $1, '01')", VisitDay)
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D003', 'MEERA NAIR', '01')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('01', 'CARDIOLOGY')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO visitreqmast (vrq_slno, pt_no, vsc_slno, do_code, vrc_reqby, vrc_mhcode, vrd_date) VALUES ('0124000005', 'P0001', 'V0001', 'D001', 'D003', '01', $1)", VisitDay)
+
+        Dim references = New OpConsultBLL().GetReferenceDetails("P0001", "V0001")
+
+        Assert.Equal(1, references.Rows.Count)
+        Assert.Equal("MEERA NAIR", references.Rows(0)("Doctor"))
+        Assert.Equal("CARDIOLOGY", references.Rows(0)("SpecialityName"))
+        Assert.Equal(1, New OpConsultBLL().GetReferenceDetails("P0001").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub SavedConsultationIsReadBackForTheVisit()
         TestDb.StartPage()
         PutVisit()
