@@ -27,6 +27,28 @@ Public Class OpVisitSummaryBLLTests
     End Function
 
     <Fact>
+    Public Sub FieldDeletedFromOneDepartmentKeepsTheColumnOfTheDepartmentItWasCopiedTo()
+        TestDb.StartPage()
+        TestDb.Exec("ALTER TABLE opvisitsummary DROP COLUMN IF EXISTS bp_reading")
+        TestDb.Empty("opvisitsumtemplate")
+        Dim bll As New OpVisitSummaryBLL()
+        Dim hasColumn = Function() CLng(TestDb.Rows("SELECT count(*) FROM information_schema.columns WHERE table_name = 'opvisitsummary' AND column_name = 'bp_reading'").Rows(0)(0))
+        Try
+            Assert.True(bll.SaveEditVisitSummTemp(New OpVisitSummTempDto With {.DpCode = "GM", .Description = "BP", .ClmnName = "BP_READING", .DisplayDesc = "Blood pressure", .SortOrder = 1, .CntrlType = "NT", .TextType = "T"}))
+            Assert.True(bll.CopyDepTemplate("GM", "CA"))
+
+            Assert.True(bll.DeleteVisitSumTemp(CStr(bll.GetOpSumTemp("GM").Rows(0)("SLNO")), "GM"))
+            Assert.Equal(1L, hasColumn())
+            Assert.Equal("BP_READING", bll.GetOpSumTemp("CA").Rows(0)("OTC_DBCOLUMNNAME"))
+
+            Assert.True(bll.DeleteVisitSumTemp(CStr(bll.GetOpSumTemp("CA").Rows(0)("SLNO")), "CA"))
+            Assert.Equal(0L, hasColumn())
+        Finally
+            TestDb.Exec("ALTER TABLE opvisitsummary DROP COLUMN IF EXISTS bp_reading")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SummaryIsWrittenAndReadBackForTheVisit()
         TestDb.StartPage()
         PutSummaryFields()
