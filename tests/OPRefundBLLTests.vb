@@ -13,6 +13,18 @@ Imports Xunit
 Public Class OPRefundBLLTests
 
     <Fact>
+    Public Sub UserwiseDayCloseOfARefundWithNoRowCountsNone()
+        TestDb.StartPage()
+        TestDb.Empty("refundopadvance", "multihospital", "cashclosemast", "cashclosedetl")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_userwisecashclose) VALUES ('01', 'Y')")
+        Try
+            Assert.Equal("0", New OPRefundBLL().GetBLPHdayclose("202401000009", "C1"))
+        Finally
+            TestDb.Empty("multihospital")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RefundIsNumberedSavedAndReadBackWithItsAdvance()
         TestDb.StartPage()
         TestDb.Empty("refundopadvance", "opadvance", "patient", "salutation", "users")
