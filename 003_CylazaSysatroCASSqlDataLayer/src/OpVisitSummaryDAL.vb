@@ -362,6 +362,11 @@ Public Class OpVisitSummaryDAL
             End Using
             If _recordexist = False Then
 
+                oleObj.Parameters.Clear()
+                Sql = " lock table OPVISITSUMMARY in exclusive mode"
+                oleObj.CommandText = Sql
+                oleObj.ExecuteNonQuery()
+
                 Sql = " select nvl(max(OSN_SLNO),0) + 1  as OSSlNo from OPVISITSUMMARY where 1=1"
 
 
