@@ -33,6 +33,8 @@ Partial Public Class OpConsultDAL
             End If
             sqlCommand.Transaction = _oleDbTrans
 
+            sqlCommand.CommandText = "lock table " & sClinicalUser & "oppatientconsult in exclusive mode"
+            sqlCommand.ExecuteNonQuery()
             sSql = "select nvl(max(OPN_KEY),0)+1 from " & sClinicalUser & "oppatientconsult"
             sqlCommand.CommandText = sSql
             _opConsultDto.OpnKey = CLng(sqlCommand.ExecuteScalar())
@@ -104,6 +106,8 @@ Partial Public Class OpConsultDAL
             End If
             sqlCommand.Transaction = _oraTrans
 
+            sqlCommand.CommandText = "lock table " & sClinicalUser & "oppatientconsult in exclusive mode"
+            sqlCommand.ExecuteNonQuery()
             sSql = "select nvl(max(OPN_KEY),0)+1 from " & sClinicalUser & "oppatientconsult"
             sqlCommand.CommandText = sSql
             _opConsultDto.OpnKey = CLng(sqlCommand.ExecuteScalar())
