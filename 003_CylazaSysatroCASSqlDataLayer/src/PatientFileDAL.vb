@@ -153,6 +153,8 @@ Public Class PatientFileDAL
             sqlcmd.Transaction = sqlTran
             ' The new PFID is the current maximum plus one, e.g. 41 when the highest PFID is 40.
             ' It is written back to the DTO so the caller sees the id of the stored row.
+            sqlcmd.CommandText = " LOCK TABLE PATIENTFILES IN EXCLUSIVE MODE "
+            sqlcmd.ExecuteNonQuery()
             sSqlStr = " select nvl(max(PFID),0)+1 MaxSlNo from PATIENTFILES "
             sqlcmd.CommandText = sSqlStr
             _PatientFileDto.PatienntFileId = sqlcmd.ExecuteScalar()
@@ -431,6 +433,8 @@ Public Class PatientFileDAL
             sqlcmd.Connection = sqlcon
             sqlTran = sqlcon.BeginTransaction()
             sqlcmd.Transaction = sqlTran
+            sqlcmd.CommandText = " LOCK TABLE PATIENTFILES IN EXCLUSIVE MODE "
+            sqlcmd.ExecuteNonQuery()
 
             ' A case sheet with the same admission, document day and file name is replaced. The
             ' delete and insert share a transaction, so a failed insert leaves the old row in
