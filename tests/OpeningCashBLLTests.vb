@@ -18,6 +18,26 @@ Public Class OpeningCashBLLTests
     End Sub
 
     <Fact>
+    Public Sub AmountKeepsItsFractionOnAServerWritingDecimalCommas()
+        TestDb.StartPage()
+        PutEarlierEntry()
+        Dim serverCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+
+            Dim saved = New OpeningCashBLL().SaveOpeningCash(5000.75, "ADMN", "", Date.Today, "C01", "01")
+            Assert.True(saved)
+            Assert.Equal(5000.75D, CDec(TestDb.Rows("SELECT opn_amount FROM ipopencash WHERE op_slno = $1", Year & "01000005").Rows(0)(0)))
+
+            Dim updated = New OpeningCashBLL().UpdateOpeningCash(6200.5, Year & "01000005", Date.Today)
+            Assert.True(updated)
+            Assert.Equal(6200.5D, CDec(TestDb.Rows("SELECT opn_amount FROM ipopencash WHERE op_slno = $1", Year & "01000005").Rows(0)(0)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = serverCulture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavedOpeningCashIsTheLastEntry()
         TestDb.StartPage()
         PutEarlierEntry()
