@@ -41,6 +41,29 @@ Public Class OperationNotesBLLTests
     End Function
 
     <Fact>
+    Public Sub PostOperativeOrdersKeepTheNoteCodeAndTextWithApostrophes()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("otpostorders", "ipadmiss")
+        Dim orders As New IPPrescriptionDto With {
+            .VisitNo = "IP0001", .PatientNo = "P0009", .Docode = "D001", .MhCode = "01", .RequestToPharmacy = False,
+            .MedicineList = New List(Of IPPrescMedDto) From {
+                New IPPrescMedDto With {.MedicineCode = "M001", .MedicineName = "PARACETAMOL", .TotalQty = 6, .Period = 3, .Dosage = 1,
+                                        .Remarks = "after food, don't crush", .UserCode = "ADMN"}}}
+        Dim consult As New IPConsultDto With {.PatientNo = "P0009", .VisitSlNo = "IP0001", .IPOthrAdvice = "Patient's wound dressing daily"}
+        Dim otCode As Long = 41
+
+        Dim saved = New OperationNotesBLL().SavePostOperativeOrders(orders, consult, otCode)
+
+        Assert.Equal("True", saved)
+        Assert.Equal(41L, otCode)
+        Dim order = TestDb.Rows("SELECT remarks FROM otpostorders WHERE otnote_code = 41")
+        Assert.Equal(1, order.Rows.Count)
+        Assert.Equal("after food, don't crush", order.Rows(0)(0))
+        Assert.Equal("Patient's wound dressing daily", TestDb.Rows("SELECT otheradv FROM operationnotes WHERE otnote_code = 41").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub SavedNoteIsReadBackWithItsStaff()
         TestDb.StartPage()
         PutMasters()
