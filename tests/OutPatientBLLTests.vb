@@ -13,6 +13,24 @@ Imports Xunit
 Public Class OutPatientBLLTests
 
     <Fact>
+    Public Sub AppointmentsAreListedForTheAskedDoctorsOnly()
+        TestDb.StartPage()
+        TestDb.Empty("advbookblck", "patient", "doctor", "visitmast", "visitdetl", "visitkey", "visitreqmast", "csession", "salutation", "oppatientconsult")
+        Dim day = Date.Today
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'RAVI NAIR', 'MR'), ('P0003', 'ARUN DAS', 'MR')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR'), ('D002', 'MEERA NAIR'), ('D003', 'SARA JOSEPH')")
+        For Each a In {New Object() {1, "D001", "P0001"}, New Object() {2, "D002", "P0002"}, New Object() {3, "D003", "P0003"}}
+            TestDb.Exec("INSERT INTO advbookblck (bk_slno, do_code, pt_no, mh_code, ptd_date, ptd_datetime, ptd_todatetime, sa_code) VALUES ($1, $2, $3, '01', $4, $5, $6, 'MR')",
+                        a(0), a(1), a(2), day, day.AddHours(9), day.AddHours(9).AddMinutes(15))
+        Next
+
+        Dim list As DataTable = New OutPatientBLL().GetAppointmentAsDt("D001,D003", day, day, "01")
+
+        Assert.Equal({"D001", "D003"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("APBK_DOCTORCODE"))).OrderBy(Function(c) c).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ListsTheDoctorsVisitsOfTheDayByAppointmentTime()
         TestDb.StartPage()
         TestDb.Empty("visitdetl", "patient", "csession", "salutation", "visitmast", "visitkey", "visitreqmast", "consultingroommaster",
