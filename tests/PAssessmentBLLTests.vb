@@ -12,6 +12,39 @@ Imports Xunit
 Public Class PAssessmentBLLTests
 
     <Fact>
+    Public Sub PatientsDirectPolicyIsListedWhenNoTpaIsOnFile()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance", "insurancemaster", "tpamaster", "policymaster", "customer", "schememast")
+        TestDb.Exec("INSERT INTO insurancemaster (in_code, inc_desc, cu_code) VALUES ('IN01', 'STAR HEALTH', 'CU01')")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU01', 'STAR HEALTH LTD')")
+        TestDb.Exec("INSERT INTO schememast (sc_code, scc_desc) VALUES ('SC01', 'GOLD')")
+        TestDb.Exec("INSERT INTO policymaster (in_code, po_code, poc_name, sc_code, mh_code) VALUES ('IN01', 'PO01', 'FAMILY FLOATER', 'SC01', '01')")
+        TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code, po_code, ins_policyno, ptc_mhcode, ind_pto) VALUES (1, 'P0001', 'IN01', 'PO01', 'SH-778', '01', $1)",
+                    Date.Today.AddYears(1))
+
+        Dim policies = New PAssessmentBLL().GetInsurenceDetails("P0001", "01")
+
+        Assert.Equal(1, policies.Rows.Count)
+        Assert.Equal("SH-778", policies.Rows(0)("INS_POLICYNO"))
+        Assert.Equal("GOLD", policies.Rows(0)("SCC_DESC"))
+        Assert.Equal("Active", policies.Rows(0)("STAT"))
+    End Sub
+
+    <Fact>
+    Public Sub EarlierAssessmentsAreFilteredByRoomCategoryAlone()
+        TestDb.StartPage()
+        TestDb.Empty("patientassessment", "doctor", "patient", "salutation")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR')")
+        TestDb.Exec("INSERT INTO patientassessment (pan_code, pt_no, mh_code, pac_cancel, pac_roomcatcode, pad_adddate) VALUES " &
+                    "(1, 'P0001', '01', 'N', 'GEN', $1), (2, 'P0001', '01', 'N', 'ICU', $2)", Date.Today.AddDays(-2), Date.Today.AddDays(-1))
+
+        Dim history = New PAssessmentBLL().GetPrevAssHistory("P0001", "", "", "ICU", "01")
+
+        Assert.Equal(1, history.Rows.Count)
+        Assert.Equal(2D, CDec(history.Rows(0)("PAN_CODE")))
+    End Sub
+
+    <Fact>
     Public Sub SavedAssessmentIsReadBackByItsCode()
         TestDb.StartPage()
         TestDb.Empty("patientassessment", "ass_surgery", "ass_investigations", "ass_rooms", "bedshiftrequest", "visitreqmast", "doctor", "roomcategory",
