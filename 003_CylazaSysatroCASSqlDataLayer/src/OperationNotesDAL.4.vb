@@ -306,6 +306,13 @@ Partial Public Class OperationNotesDAL
             'insert procedures' end here
 
             'Patient images' started here
+            ' Held until commit or rollback, so two saves cannot read the same highest PFID.
+            ' Taken before the delete below, so no save holds a row lock while waiting for it.
+            If OPnotesDto.OpImageList.Count > 0 Then
+                S = "LOCK TABLE PATIENTFILES IN EXCLUSIVE MODE"
+                OlecommandPRES.CommandText = S
+                OlecommandPRES.ExecuteNonQuery()
+            End If
             S = "delete from PATIENTFILES where OTNOTE_CODE=" & OTNote_Code & ""
             OlecommandPRES.CommandText = S
             OlecommandPRES.ExecuteNonQuery()
