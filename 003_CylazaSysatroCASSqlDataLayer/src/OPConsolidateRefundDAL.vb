@@ -1693,7 +1693,7 @@ Public Class OPConsolidateRefundDAL
         Dim cmd As New OleDb.OleDbCommand
         Dim conn As New OleDb.OleDbConnection
         Dim Query As String = ""
-        Dim Result As String = ""
+        Dim Result As String = "0"
         Dim setonce As String = ""
         dt = New DataTable
         Dim ClassDbFunctions As New ClassDbFunctions
@@ -1735,9 +1735,9 @@ Public Class OPConsolidateRefundDAL
                     ' equal to Cdc_From_Sl or Cdc_To_Sl counts as closed.
                     Query = Query & "And ? Between Cashclosedetl.Cdc_From_Sl And Cashclosedetl.Cdc_To_Sl"
                     cmd.Parameters.AddWithValue("?", If(rocslno, ""))
+                    cmd.CommandText = Query
+                    Result = cmd.ExecuteScalar()
                 End If
-                cmd.CommandText = Query
-                Result = cmd.ExecuteScalar()
             Else
                 ' Counter-wise check: counts OP day closes for this counter whose refund
                 ' serial range includes this refund, both ends included.
