@@ -14,6 +14,18 @@ Imports Xunit
 Public Class OPConsolidateRefundBLLTests
 
     <Fact>
+    Public Sub UserwiseDayCloseOfARefundWithNoRowCountsNone()
+        TestDb.StartPage()
+        TestDb.Empty("opbillrefundmast", "multihospital", "cashclosemast", "cashclosedetl")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_userwisecashclose) VALUES ('01', 'Y')")
+        Try
+            Assert.Equal("0", New OPConsolidateRefundBLL().GetOPdaycloseOPBillRefund("202401000009", "C1"))
+        Finally
+            TestDb.Empty("multihospital")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BillRefundCountsEachRefundedLineOnceAndKeepsItsNonInsuredTax()
         TestDb.StartPage()
         TestDb.Empty("opbillrefundmast", "opbillmast", "refundbillmast", "refundbilldetl", "billmast", "billdetl", "billcounter", "refundreceiptmast", "refundreceiptdetl",
