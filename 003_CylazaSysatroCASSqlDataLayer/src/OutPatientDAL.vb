@@ -136,7 +136,7 @@ Public Class OutPatientDAL
                                              "                                    AND TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy') "
             End If
             If (PageCallFrm <> "API") Then
-                sQuery &= "       ORDER BY vsd_apptime, VSD_DATE "
+                sQuery &= "       ORDER BY visitdetl.vsd_apptime, VSD_DATE "
             Else
                 sQuery &= "  ORDER BY csc_desc,vsn_token ASC"
             End If
@@ -506,7 +506,7 @@ Public Class OutPatientDAL
             End If
             sQuery &= "         AND visitdetl.vsd_date BETWEEN TO_DATE ('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') " & _
                                             "                                    AND TO_DATE ('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy') "
-            sQuery &= " ORDER BY visitmast.VSD_DATE,vsd_apptime "
+            sQuery &= " ORDER BY visitmast.VSD_DATE,visitdetl.vsd_apptime "
             myOleDbCommand.CommandText = sQuery
             Using MyReader As OleDbDataReader = myOleDbCommand.ExecuteReader
                 MyTable.Load(MyReader)
