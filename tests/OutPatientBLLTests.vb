@@ -13,6 +13,31 @@ Imports Xunit
 Public Class OutPatientBLLTests
 
     <Fact>
+    Public Sub VisitsOfAMorningComeBeforeThoseOfTheAfternoon()
+        TestDb.StartPage()
+        TestDb.Empty("visitdetl", "patient", "csession", "salutation", "visitmast", "visitkey", "visitreqmast", "consultingroommaster",
+                     "oppatientconsult", "pat_dis_status", "pattype", "docwisepatremarks", "speciality", "doctor", "pharmacysettings", "schememast")
+        Dim day = Date.Today
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO csession (cs_code, csc_alias, csc_desc) VALUES ('MOR', 'MOR', 'MORNING')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'RAVI NAIR', 'MR')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('GM', 'GENERAL MEDICINE')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'GM')")
+        ' Both visits were registered at 8 AM; one is seen at 1 PM, the other at 9 AM.
+        For Each v In {New Object() {"V1", "P0001", 13}, New Object() {"V2", "P0002", 9}}
+            TestDb.Exec("INSERT INTO visitmast (vsc_slno, vsc_slnouniq, pt_no, vsd_date, mh_code) VALUES ($1, $1, $2, $3, '01')", v(0), v(1), day.AddHours(8))
+            TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, mh_code, cs_code, vsc_first, vsd_date, vsd_apptime) VALUES ($1, $2, 'D001', '01', 'MOR', 'N', $3, $4)",
+                        v(0), v(1), day, day.AddHours(CInt(v(2))))
+        Next
+
+        Dim list As DataTable = New OutPatientBLL().GetOutPatientList("D001", day, day)
+        Dim frontDesk As DataTable = New OutPatientBLL().GetOutPatientFDList(day, day)
+
+        Assert.Equal({"V2", "V1"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VSC_SLNO"))).ToArray())
+        Assert.Equal({"V2", "V1"}, frontDesk.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("VSC_SLNO"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AppointmentsAreListedForTheAskedDoctorsOnly()
         TestDb.StartPage()
         TestDb.Empty("advbookblck", "patient", "doctor", "visitmast", "visitdetl", "visitkey", "visitreqmast", "csession", "salutation", "oppatientconsult")
