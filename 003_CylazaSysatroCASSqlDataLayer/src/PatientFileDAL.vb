@@ -304,6 +304,8 @@ Public Class PatientFileDAL
             End If
 
             '*** Inserting into the DISCHARGEPATIENTFILES
+            sqlcmd.CommandText = " LOCK TABLE " & sClinicalUser & "DISCHARGEPATIENTFILES IN EXCLUSIVE MODE "
+            sqlcmd.ExecuteNonQuery()
             sSqlStr = " select nvl(max(DPN_SLNO),0)+1 DPN_SLNO from " & sClinicalUser & "DISCHARGEPATIENTFILES "
             sqlcmd.CommandText = sSqlStr
             _PatientFileDto.PatienntFileId = sqlcmd.ExecuteScalar()
