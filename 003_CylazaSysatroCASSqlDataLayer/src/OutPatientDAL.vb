@@ -1091,6 +1091,8 @@ Public Class OutPatientDAL
             myOleDbCommand.Connection = MyConn
             TRNS = MyConn.BeginTransaction()
             myOleDbCommand.Transaction = TRNS
+            myOleDbCommand.CommandText = "LOCK TABLE ExtDialynotes IN EXCLUSIVE MODE"
+            myOleDbCommand.ExecuteNonQuery()
             sqlstring = "SELECT  NVL2(MAX(ED_SLNO),MAX(ED_SLNO),0 ) + 1 SerialNo FROM  ExtDialynotes"
             myOleDbCommand.CommandText = sqlstring
             _strSlNo = myOleDbCommand.ExecuteScalar
@@ -1591,6 +1593,8 @@ Public Class OutPatientDAL
                 Return msg
             End If
             MyTable.Reset()
+            myOleDbCommand.CommandText = "LOCK TABLE TVPATCALLING IN EXCLUSIVE MODE"
+            myOleDbCommand.ExecuteNonQuery()
             sqlstring = " UPDATE TVPATCALLING "
             sqlstring &= "   SET PCC_STATUS = 'N' "
             sqlstring = sqlstring & " WHERE DO_CODE = '" & SqlText(HttpContext.Current.Session("DoCode")) & "' "
