@@ -331,14 +331,15 @@ Partial Public Class OPBillDAL
             strQuery = "select NVL(OPC_BACKDAYSEDITMODE,'D')OPC_BACKDAYSEDITMODE from VW_OPPARAM where MH_CODE=?"
             cmdTmp.CommandText = strQuery
             addParam(hoCode)
-            OpdBackdaysEditmode = cmdTmp.ExecuteScalar
+            OpdBackdaysEditmode = If(cmdTmp.ExecuteScalar, "D")
             cmdTmp.Parameters.Clear()
 
-            ' An empty back-days setting defaults to 365.
+            ' An empty back-days setting defaults to 365, and so does a hospital with no
+            ' VW_OPPARAM row (mode "D" then, too).
             strQuery = "select NVL(OPN_BACKDAYS,365)OPN_BACKDAYS from VW_OPPARAM where MH_CODE=?"
             cmdTmp.CommandText = strQuery
             addParam(hoCode)
-            OpBackDays = cmdTmp.ExecuteScalar
+            OpBackDays = If(cmdTmp.ExecuteScalar, 365)
             cmdTmp.Parameters.Clear()
 
             ' Any mode other than "D" reads OpBackDays as hours. Billdate keeps the time of day,
