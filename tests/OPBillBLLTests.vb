@@ -100,6 +100,18 @@ Public Class OPBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub ConsolidatedBillIsDeletedWithoutOpParameters()
+        TestDb.StartPage()
+        TestDb.Empty("opbillmast", "opbillvisitdocdetl", "opparam", "opparam_multi", "cashclosemast", "cashclosedetl", "opdayclose", "opbillrefundmast", "transblcklog", "post",
+                     "recpcollectionmast", "recpcollectiondetl", "applog")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, op_vistno, opd_date, opc_cacr, us_code, cn_code, mh_code) VALUES ('OB1', '7', 'VK1', $1, 'C', 'ADMN', 'CN1', '01')", Date.Now.AddHours(-1))
+        Dim message As String = ""
+
+        Assert.Equal("True", New OPBillBLL().DeleteOPConsoleBill("OB1", New ApplogDto With {.APC_MODULE = "OPC", .APC_REASON = "WRONG PATIENT", .US_CODE = "ADMN", .APD_DOCDATE = Day}, message))
+        Assert.Equal("C", TestDb.Rows("SELECT opn_cancel FROM opbillmast WHERE opc_slno = 'OB1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub LabBillRefundIsSavedAndFoundByTheRefundSearch()
         TestDb.StartPage()
         TestDb.Empty("refundbillmast", "refundbilldetl", "billmast", "billdetl", "salutation")
