@@ -441,6 +441,8 @@ Partial Public Class DischargeSummaryDAL
             _OleDbCommand.Parameters.Clear()
             ' File numbers run across the whole table. The new number is written back into the DTO
             ' so the caller gets the id of the stored row.
+            _OleDbCommand.CommandText = " LOCK TABLE " & sClinicalUser & "DISCHARGEPATIENTFILES IN EXCLUSIVE MODE "
+            _OleDbCommand.ExecuteNonQuery()
             sSql = " select nvl(max(DPN_SLNO),0)+1 DPN_SLNO from " & sClinicalUser & "DISCHARGEPATIENTFILES "
             _OleDbCommand.CommandText = sSql
             _PatientFileDto.PatienntFileId = _OleDbCommand.ExecuteScalar
