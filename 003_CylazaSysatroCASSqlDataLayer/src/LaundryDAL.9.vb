@@ -42,6 +42,8 @@ Partial Public Class LaundryDAL
 
             ' The new amendment number is written back to the dto so the caller can see it. Aslno
             ' keeps it to link the issue/receipt header and every damage row to this amendment.
+            sqlCommand.CommandText = "LOCK TABLE LL_ITEMAMENDMENT, LL_ISSUERECEIPTHDR, LL_DAMAGE IN EXCLUSIVE MODE"
+            sqlCommand.ExecuteNonQuery()
             _LLamendmentdto.IAN_SLNO = NextAmendmentNo(5)
             Aslno = _LLamendmentdto.IAN_SLNO
 
