@@ -19,15 +19,16 @@ Partial Public Class LaundryDAL
                 Dim bDept As Boolean = .WhetherDEPTorNS & "" = "D"
                 Dim sPlace As String = IIf(bDept, .DepartmentCode, IIf(.NursingStationCode & "" <> "", .NursingStationCode, .OutletCode)) & ""
                 Dim bEdit As Boolean = String.Compare(AddorEdit.Trim, "goForEdit", True) = 0
-                If Not bEdit Then
-                    .SerialNo = Val(NextDocNo(5))
-                    If .ReferenceNo = 0 Then .ReferenceNo = .SerialNo
-                End If
                 objConnection.ConnectionString = appset.GetConnectionString
                 objConnection.Open()
                 objCommand.Connection = objConnection
                 OraTrans = objConnection.BeginTransaction
                 objCommand.Transaction = OraTrans
+                If Not bEdit Then
+                    OPBillDAL.OpBillSql(objCommand, "LOCK TABLE LL_ISSUERECEIPTHDR IN EXCLUSIVE MODE").ExecuteNonQuery()
+                    .SerialNo = Val(NextDocNo(5))
+                    If .ReferenceNo = 0 Then .ReferenceNo = .SerialNo
+                End If
                 If bEdit Then
                     Dim oOld As New DataTable
                     Using oReader As OleDb.OleDbDataReader = OPBillDAL.OpBillSql(objCommand, "select D.IRC_ITEMCODE, D.IRC_TRANSTYPE, NVL(D.IRN_ISSUED_QTY,0) + NVL(D.IRN_RECEIVED_QTY,0) QTY, H.IRC_TYPE, H.IRC_DP_CODE, H.IRC_OU_CODE " &
