@@ -227,12 +227,12 @@ Partial Public Class LaundryDAL
 
             If RefDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_REFDATE, 'MM/DD/YYYY') = '" & Format(RefDT, "MM/dd/yyyy") & "'"
+                sqlStr &= "TO_CHAR(UCWD_REFDATE, 'MM/DD/YYYY') = '" & RefDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If EntryDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_ENTDATE, 'MM/DD/YYYY') = '" & Format(EntryDT, "MM/dd/yyyy") & "'"
+                sqlStr &= "TO_CHAR(UCWD_ENTDATE, 'MM/DD/YYYY') = '" & EntryDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If Remarks <> "" Then
@@ -277,12 +277,12 @@ Partial Public Class LaundryDAL
 
             If RefDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_REFDATE, 'MM/DD/YYYY') = '" & Format(RefDT, "MM/dd/yyyy") & "'"
+                sqlStr &= "TO_CHAR(UCWD_REFDATE, 'MM/DD/YYYY') = '" & RefDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If EntryDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_ENTDATE, 'MM/DD/YYYY') = '" & Format(EntryDT, "MM/dd/yyyy") & "'"
+                sqlStr &= "TO_CHAR(UCWD_ENTDATE, 'MM/DD/YYYY') = '" & EntryDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If Remarks <> "" Then
