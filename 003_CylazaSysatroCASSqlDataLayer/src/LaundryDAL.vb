@@ -52,6 +52,8 @@ Partial Public Class LaundryDAL
                 strSQLstmt = strSQLstmt & " WHERE IM.Status='Y'and LLS.ITEMCODE=IM.ITEMCODE"
 
             End If
+            strSQLstmt = strSQLstmt & " and LLS.MH_CODE=? "
+            objCommand.Parameters.AddWithValue("?", HttpContext.Current.Session("HOCODE") & "")
             If _FilterString.Trim.Length > 0 Then
                 strSQLstmt = strSQLstmt + _FilterString.Trim
             End If
