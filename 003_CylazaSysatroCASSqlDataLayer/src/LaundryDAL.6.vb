@@ -95,6 +95,8 @@ Partial Public Class LaundryDAL
         tran = conn.BeginTransaction()
         cmd2.Transaction = tran
         Try
+            cmd2.CommandText = "LOCK TABLE LL_DAMAGE IN EXCLUSIVE MODE"
+            cmd2.ExecuteNonQuery()
             ' An empty LL_DAMAGE gives 1 here, so the first row inserted gets serial 2. Otherwise
             ' each new row takes the maximum plus one, for example a maximum of 17 gives new rows
             ' 18, 19 and so on.
