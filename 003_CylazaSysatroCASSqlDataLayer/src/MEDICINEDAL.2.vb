@@ -80,9 +80,9 @@ Partial Public Class MedicineDAL
                     ' Any other type divides by strip only. A null or zero strip counts as 1.
                     ' Example: MRP 120, strip 10, pack 2 gives 6 for 'B' and 12 for other types.
                     ' Only the Oracle text rounds to 4 places.
-                    sCommand = sCommand & "   DECODE(B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip),4)) MRP, "
+                    sCommand = sCommand & "   DECODE(B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip),4)) MRP, "
                 Else
-                    sCommand = sCommand & "   Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip) ) MRP, "
+                    sCommand = sCommand & "   Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip) ) MRP, "
                 End If
 
                 sCommand = sCommand & "          initcap(C.REMARKS) REMARKS, "

@@ -131,9 +131,9 @@ Partial Public Class MedicineDAL
 
                 strSQL = strSQL & "    drmedicine.PERIOD PERIOD   ,         "
                 If OraConn = "Y" Then
-                    strSQL = strSQL & " DECODE (MEDDESC.itc_mrptype,'N', NVL (MEDDESC.ITN_MRP, 0),'B', round(  NVL (MEDDESC.ITN_MRP, 0)/ DECODE (NVL (MEDDESC.itn_strip, 1), 0, 1, MEDDESC.itn_strip) / NVL (MEDDESC.itn_pack, 1),4),round( NVL (MEDDESC.ITN_MRP, 0)/ DECODE (NVL (MEDDESC.itn_strip, 1), 0, 1, MEDDESC.itn_strip),4)) MRP, "
+                    strSQL = strSQL & " DECODE (MEDDESC.itc_mrptype,'N', NVL (MEDDESC.ITN_MRP, 0),'B', round(  NVL (MEDDESC.ITN_MRP, 0)/ DECODE (NVL (MEDDESC.itn_strip, 0), 0, 1, MEDDESC.itn_strip) / NVL (MEDDESC.itn_pack, 1),4),round( NVL (MEDDESC.ITN_MRP, 0)/ DECODE (NVL (MEDDESC.itn_strip, 0), 0, 1, MEDDESC.itn_strip),4)) MRP, "
                 Else
-                    strSQL = strSQL & " Decode(MEDDESC.itc_mrptype,'N',nvl(MEDDESC.ITN_MRP,0),'B', nvl(MEDDESC.ITN_MRP,0)/ decode(nvl(MEDDESC.itn_strip,1),0,1,MEDDESC.itn_strip)/ nvl(MEDDESC.itn_pack,1), nvl(MEDDESC.ITN_MRP,0)/ decode(nvl(MEDDESC.itn_strip,1),0,1,MEDDESC.itn_strip) )  MRP,  "
+                    strSQL = strSQL & " Decode(MEDDESC.itc_mrptype,'N',nvl(MEDDESC.ITN_MRP,0),'B', nvl(MEDDESC.ITN_MRP,0)/ decode(nvl(MEDDESC.itn_strip,0),0,1,MEDDESC.itn_strip)/ nvl(MEDDESC.itn_pack,1), nvl(MEDDESC.ITN_MRP,0)/ decode(nvl(MEDDESC.itn_strip,0),0,1,MEDDESC.itn_strip) )  MRP,  "
                 End If
 
                 strSQL = strSQL & "         INITCAP (drmedicine.REMARKS) REMARKS,"

@@ -217,9 +217,9 @@ Partial Public Class MedicineDAL
                     ' and 12 otherwise. This path rounds to 4 places so long quotients stay within
                     ' what System.Data.OracleClient converts to Decimal; the OleDb path does not
                     ' round, so 10/3 reads as 3.3333 here and unrounded there.
-                    strQuery = strQuery & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip),4))) MRP, "
+                    strQuery = strQuery & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip),4))) MRP, "
                 Else
-                    strQuery = strQuery & "   nvl(B.ITN_UNITMRP,Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip) ) ) MRP,  "
+                    strQuery = strQuery & "   nvl(B.ITN_UNITMRP,Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip) ) ) MRP,  "
                 End If
 
                 ' The doctor's saved unit wins over the item's default dosage unit.

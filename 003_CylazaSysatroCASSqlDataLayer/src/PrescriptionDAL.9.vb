@@ -274,7 +274,7 @@ Partial Public Class PrescriptionDAL
             oleDBCmd.Connection = oleDBConn
             sClinicalUser = _with1.GetClinicalUser()
             sqlString = "select itemwiseprocsett.it_code,itemwiseprocsett.pd_code,ipc_itcode,itemwiseprocsett.CM_CODE,itc_desc,cmc_desc,pdc_desc, "
-            sqlString += " nvl(B.ITN_UNITMRP,Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,1),0,1,B.itn_strip) ) ) MRP "
+            sqlString += " nvl(B.ITN_UNITMRP,Decode(B.itc_mrptype,'N',nvl(B.ITN_MRP,0),'B', nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip)/ nvl(B.itn_pack,1), nvl(B.ITN_MRP,0)/ decode(nvl(B.itn_strip,0),0,1,B.itn_strip) ) ) MRP "
             sqlString += " from itemwiseprocsett,meddesc B,Medgencomb,prodescription where"
             sqlString += " B.it_code(+) = itemwiseprocsett.ipc_itcode And itemwiseprocsett.CM_CODE=Medgencomb.CM_CODE(+) and itemwiseprocsett.pd_code=prodescription.pd_code(+) and "
             sqlString += " itemwiseprocsett.it_code=? and ipc_mhcode=? "

@@ -272,7 +272,7 @@ Partial Public Class PrescriptionDAL
                     ' any other type it is ITN_MRP divided by strip. Results are rounded to 4
                     ' places, and a null or zero strip counts as 1. For example, with MRP 120,
                     ' strip 10 and pack 2, type 'B' gives 6 and other types give 12.
-                    sUnit = sUnit & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip),4))) MRP "
+                    sUnit = sUnit & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip),4))) MRP "
                     sUnit = sUnit & "  FROM MEDDESC B WHERE IT_CODE=?"
 
                     myCmd.CommandText = sUnit
@@ -340,7 +340,7 @@ Partial Public Class PrescriptionDAL
                 Else
                     Dim drMdUnCode As New DataTable
                     Dim sUnit As String = "SELECT B.UN_CODE UN_CODE,"
-                    sUnit = sUnit & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 1), 0, 1, B.itn_strip),4))) MRP "
+                    sUnit = sUnit & "   NVL(B.ITN_UNITMRP,DECODE (B.itc_mrptype,'N', NVL (B.ITN_MRP, 0),'B', round(  NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip) / NVL (B.itn_pack, 1),4),round( NVL (B.ITN_MRP, 0)/ DECODE (NVL (B.itn_strip, 0), 0, 1, B.itn_strip),4))) MRP "
                     sUnit = sUnit & "  FROM MEDDESC B WHERE IT_CODE=?"
 
                     myCmd.CommandText = sUnit
