@@ -66,6 +66,25 @@ Public Class MedicineBLLTests
     End Sub
 
     <Fact>
+    Public Sub MedicineWithoutAStripCountIsPricedAtItsMrp()
+        TestDb.StartPage()
+        TestDb.Empty("drmedicine", "medgencomb", "meddesc", "dosagemast", "medroute", "uom", "medcategory", "commonmedicinemast", "commonmedicinedetl")
+        TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc, cmc_status) VALUES ('G1', 'PARACETAMOL', 'Y'), ('G3', 'CETIRIZINE', 'Y')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('TB', 'TABLET')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, cm_code, itc_status, itc_medicine, itn_mrp, itc_mrptype, mc_code) VALUES " &
+                    "('M001', 'DOLO 650', 'G1', 'Y', 'Y', 20, 'S', 'TB'), ('M003', 'CETZINE 10', 'G3', 'Y', 'Y', 12, 'S', 'TB')")
+        TestDb.Exec("INSERT INTO drmedicine (do_code, it_code, consult_type) VALUES ('D001', 'M001', 'O')")
+        TestDb.Exec("INSERT INTO commonmedicinemast (co_code, cmn_sortorder) VALUES ('C1', 1)")
+        TestDb.Exec("INSERT INTO commonmedicinedetl (co_code, it_code, con_cmcode, con_sortorder) VALUES ('C1', 'M003', 'G3', 1)")
+
+        Dim listed As DataTable = New MedicineBLL().GetMedicineWithSortOrder("D001", True, "O")
+
+        Dim mrp = listed.Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("ITEMCODE")), Function(r) r("MRP"))
+        Assert.Equal(20D, CDec(mrp("M001")))
+        Assert.Equal(12D, CDec(mrp("M003")))
+    End Sub
+
+    <Fact>
     Public Sub CatalogueWithoutADoctorIsNarrowedToTheMedicineGroup()
         TestDb.StartPage()
         TestDb.Empty("medgencomb", "meddesc", "medroute", "uom", "medcategory")
