@@ -590,6 +590,8 @@ Public Class NurseStationDAL
                 AddParameter(oCmd, _NurseStationDto.OUCODE)
             Else
                 oCmd.Parameters.Clear()
+                oCmd.CommandText = "LOCK TABLE NURSEPARAM IN EXCLUSIVE MODE"
+                oCmd.ExecuteNonQuery()
                 sVals = "SELECT max(to_number(NS_KEY))+1 FROM NURSEPARAM  "
                 oCmd.CommandText = sVals
                 iRowCount = IIf(IsDBNull(oCmd.ExecuteScalar), 0, oCmd.ExecuteScalar)
@@ -663,6 +665,8 @@ Public Class NurseStationDAL
                 AddParameter(oCmd, _NurseStationDto.OutPutCategory3)
                 AddParameter(oCmd, _NurseStationDto.OutPutCategory4)
             Else
+                oCmd.CommandText = "LOCK TABLE INOUTPARAM IN EXCLUSIVE MODE"
+                oCmd.ExecuteNonQuery()
                 sSql = "Select nvl(max(INOUTKEY),0) INOUTKEY from INOUTPARAM "
                 oCmd.CommandText = sSql
                 nKey = oCmd.ExecuteScalar + 1
@@ -1494,6 +1498,8 @@ Public Class NurseStationDAL
                                 Dim today As DateTime = DateTime.Now
                                 Dim nYear As Integer = today.Year
                                 oCmd.Parameters.Clear()
+                                oCmd.CommandText = "LOCK TABLE LinesandTubesCareActivity IN EXCLUSIVE MODE"
+                                oCmd.ExecuteNonQuery()
                                 sSql = "SELECT NVL(MAX(lan_slno),0)+1 NEXTNO  FROM LinesandTubesCareActivity"
                                 oCmd.CommandText = sSql
 
