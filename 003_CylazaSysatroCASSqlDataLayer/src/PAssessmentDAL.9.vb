@@ -22,6 +22,7 @@ Partial Public Class PAssessmentDAL
         Dim sQuery As String = ""
         Dim _Result As New Long
         Dim _Amount As Long = 0
+        Dim sUptoDate As String = "?"
         Try
             dbCon.ConnectionString = appSetting.GetConnectionString
             dbCon.Open()
@@ -29,7 +30,7 @@ Partial Public Class PAssessmentDAL
 
             '' ACC_CODE changed to MH_CODE
 
-            sQuery = "   SELECT SUM (Amount) AMOUNT "
+            sQuery = "   SELECT NVL (SUM (Amount), 0) AMOUNT "
             sQuery = sQuery & "    FROM (  SELECT SUM ( "
             sQuery = sQuery & "                      ( (NVL (PATSERVICE.SVN_QTY, 0) "
             sQuery = sQuery & "                         * NVL (PATSERVICE.SVN_RATE, 0)) "
@@ -42,7 +43,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                    AND (PATSERVICE.SVC_CANCEL IS NULL) "
             sQuery = sQuery & "                    AND NVL (patservice.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (patservice.svd_date) <= "
-            sQuery = sQuery & "                          sysdate and SVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'"
+            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and SVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY SVC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -55,7 +56,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                    AND (PATVISIT.VSC_CANCEL IS NULL) "
             sQuery = sQuery & "                    AND NVL (PATVISIT.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (PATVISIT.VSD_DATE) <= "
-            sQuery = sQuery & "                          sysdate and IVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'"
+            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and IVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY IVC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -68,7 +69,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (NVL (PBILLMAST.BMC_CANCEL, 'N') = 'N' "
             sQuery = sQuery & "                        AND NVL (PBILLMAST.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (PBILLMAST.BMD_DATE) <= "
-            sQuery = sQuery & "                          sysdate and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "'"
+            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY MH_CODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -81,7 +82,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (NVL (BILLMAST.BMC_CANCEL, 'N') = 'N' "
             sQuery = sQuery & "                        AND NVL (BILLMAST.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (BILLMAST.BMD_DATE) <= "
-            sQuery = sQuery & "                          sysdate and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "' "
+            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "' ", " ")
             sQuery = sQuery & "          GROUP BY MH_CODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -113,7 +114,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (patsurgery.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                   AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                   AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                          sysdate and PTC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'"
+            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and PTC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY PTC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM (NVL (PATSUROTHER.PDN_AMOUNT, 0)) AMOUNT, POC_MHCODE "
@@ -125,7 +126,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                              AND (PATSURGERY.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                              AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                              AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                                     sysdate and POC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "') "
+            sQuery = sQuery & "                                     " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and POC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
             sQuery = sQuery & "          GROUP BY POC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -142,13 +143,13 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                              AND (PATSURGERY.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                              AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                              AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                                     sysdate and PDC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "') "
+            sQuery = sQuery & "                                     " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and PDC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
             sQuery = sQuery & "          GROUP BY PDC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
             sQuery = sQuery & "                      (RR.RDN_AMOUNT "
             sQuery = sQuery & "                       * (TRUNC ( "
-            sQuery = sQuery & "                             NVL (RMD_RELESEDATE, TO_CHAR (SYSDATE + 1)) "
+            sQuery = sQuery & "                             NVL (RMD_RELESEDATE, ? + 1) "
             sQuery = sQuery & "                             - (RM.RMD_OCCUPDATE))))) "
             sQuery = sQuery & "                      AS AMOUNT, "
             sQuery = sQuery & "                   RM.RMC_MHCODE "
@@ -157,7 +158,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND RR.RM_slno = RM.RM_slno "
             sQuery = sQuery & "                   AND NVL (RM.BDC_HOUR, 'N') = 'N' "
             sQuery = sQuery & "                   AND RM.IP_NO = '" & ip_no.Trim.Replace("'", "''") & "' "
-            sQuery = sQuery & "                   AND RM.RMC_MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' "
+            sQuery = sQuery & If(MH_CODE.Trim.Length > 0, "                   AND RM.RMC_MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' ", " ")
             sQuery = sQuery & "          GROUP BY RM.RMC_MHCODE "
             '--------------------------------------------------------------------------------------------------------
             sQuery = sQuery & "          UNION ALL "
@@ -167,14 +168,14 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                         0, RD.RDN_AMOUNT, "
             sQuery = sQuery & "                         CASE "
             sQuery = sQuery & "                            WHEN (NVL (RM.BDC_MINHOUR, 0) > "
-            sQuery = sQuery & "                                     (NVL (RMD_RELESEDATE, TO_CHAR (SYSDATE + 1)) "
+            sQuery = sQuery & "                                     (NVL (RMD_RELESEDATE, ? + 1) "
             sQuery = sQuery & "                                      - (RM.RMD_OCCUPDATE))) "
             sQuery = sQuery & "                            THEN "
             sQuery = sQuery & "                               (NVL (RM.BDC_MINHOUR, 0) "
             sQuery = sQuery & "                                * NVL (RD.RDN_HOURRATE, 0)) "
             sQuery = sQuery & "                            ELSE "
             sQuery = sQuery & "                               (NVL ( "
-            sQuery = sQuery & "                                   (NVL (RMD_RELESEDATE, TO_CHAR (SYSDATE + 1)) "
+            sQuery = sQuery & "                                   (NVL (RMD_RELESEDATE, ? + 1) "
             sQuery = sQuery & "                                    - (RM.RMD_OCCUPDATE)), "
             sQuery = sQuery & "                                   0) "
             sQuery = sQuery & "                                * NVL (RD.RDN_HOURRATE, 0)) "
@@ -186,13 +187,18 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND RD.RM_slno = RM.RM_slno "
             sQuery = sQuery & "                   AND NVL (RM.BDC_HOUR, 'N') = 'Y' "
             sQuery = sQuery & "                   AND RM.IP_NO = '" & ip_no.Trim.Replace("'", "''") & "' "
-            sQuery = sQuery & "                   AND RM.RMC_MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' "
+            sQuery = sQuery & If(MH_CODE.Trim.Length > 0, "                   AND RM.RMC_MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' ", " ")
             sQuery = sQuery & "          GROUP BY RM.RMC_MHCODE) "
             '-------------------------------------------------------------------------------------------------------------------
 
-            sQuery = sQuery & "GROUP BY MHCODE "
-            sQuery = sQuery & "  HAVING MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' "
+            If MH_CODE.Trim.Length > 0 Then
+                sQuery = sQuery & "GROUP BY MHCODE "
+                sQuery = sQuery & "  HAVING MHCODE = '" & MH_CODE.Trim.Replace("'", "''") & "' "
+            End If
 
+            For i As Integer = 1 To 10
+                cmdGetData.Parameters.AddWithValue("?", _date.Date)
+            Next
             cmdGetData.CommandText = sQuery
             _Amount = cmdGetData.ExecuteScalar
             If Not IsNothing(_Amount) Then
