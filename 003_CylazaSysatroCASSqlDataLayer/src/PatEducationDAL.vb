@@ -32,6 +32,9 @@ Public Class PatEducationDAL
             ' A serial of zero or less means a new document. The next serial is max+1: if the
             ' current max is 41, it becomes 42, and an empty table gives 1.
             If _patEduDto.SerialNo <= 0 Then
+                cmd.Transaction = cn.BeginTransaction()
+                cmd.CommandText = "LOCK TABLE " & sClinicalUser & "PATEDUCATIONMAST IN EXCLUSIVE MODE"
+                cmd.ExecuteNonQuery()
                 sQuery = "select nvl(max(PEN_SLNO),0)+1 MaxSlNo from " & sClinicalUser & "PATEDUCATIONMAST"
                 cmd.CommandText = sQuery
                 ' The new serial is written back to the DTO so the caller can attach files to it
@@ -88,6 +91,7 @@ Public Class PatEducationDAL
             cmd.Parameters.AddWithValue("@SpecialityCode", If(_patEduDto.SpecialityCode, ""))
             cmd.Parameters.AddWithValue("@UserCode", If(_patEduDto.UserCode, ""))
             cmd.ExecuteNonQuery()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Commit()
             cn.Close()
             Return _patEduDto
         Catch ex As Exception
@@ -133,6 +137,9 @@ Public Class PatEducationDAL
 
             ' File order is numbered within one document, starting at 1. Because of that, a return
             ' of 0 can only mean failure.
+            cmd.Transaction = cn.BeginTransaction()
+            cmd.CommandText = "LOCK TABLE " & sClinicalUser & "PATEDUCATIONDET IN EXCLUSIVE MODE"
+            cmd.ExecuteNonQuery()
             sQuery = "select nvl(max(PEN_ORDER),0)+1 MaxSlNo from " & sClinicalUser & "PATEDUCATIONDET where PEN_SLNO=" & _PatEduSerial
             cmd.CommandText = sQuery
             FileSno = cmd.ExecuteScalar
@@ -154,6 +161,7 @@ Public Class PatEducationDAL
             cmd.Parameters.AddWithValue("@FileDetails", _FileDto.Description)
             cmd.Parameters.AddWithValue("@Link", _FileDto.Link)
             cmd.ExecuteNonQuery()
+            cmd.Transaction.Commit()
             cn.Close()
             Return FileSno
         Catch ex As Exception
