@@ -215,7 +215,7 @@ Public Class PatientAppDAL
                 ' ahead of the insert's parameters and shift every positional binding.
                 cmd.Parameters.Clear()
                 With patientAppDto
-                    ' This list has 48 columns but only 45 placeholders. MSC_APPID,
+                    ' This list has 49 columns but only 46 placeholders. MSC_APPID,
                     ' MSC_INVESTIGATIONRESULTTYPE and MSC_APPLOGINTYPE are written as
                     ' literals, and only when the row is first created. The update never
                     ' changes them.
@@ -233,7 +233,7 @@ Public Class PatientAppDAL
                     strQuery += " MSC_INVESTIGATIONENABLED,MSC_SHOWTIMEWITHTOKEN,MSC_TREATMENTSUMMARYENABLED,"
                     strQuery += " MSC_FEEDBACKFORMENABLED, MSC_DOCUMENTSENABLED, MSC_TOKENTRACKING, "
                     strQuery += " MSC_EMERGENCYLABEL,MSC_APPID,MSC_INVESTIGATIONRESULTTYPE,MSC_APPLOGINTYPE,MSC_SHOWBOOKINGID,MSN_FBSLNO,MSC_HOSTURL,MSC_MULTIPLEAPPOINMENTENABLED,MSC_ENABLEADMITONLY"
-                    strQuery += " ,MSC_HIDEAPPOINTMENT)"
+                    strQuery += " ,MSC_HIDEAPPOINTMENT,MSC_IMMUNIZATIONENABLED)"
                     strQuery += " VALUES(?,?,?,? ,"
                     strQuery += "  ?,?,?,"
                     strQuery += "  ?,?,"
@@ -252,7 +252,7 @@ Public Class PatientAppDAL
                     ' Parameters must therefore skip straight from EmergencyLbl to
                     ' ShowBookingId.
                     strQuery += "  ?,'PatientApp','separate','phoneAuth',?,?,?,?,?,"
-                    strQuery += "  ?)"
+                    strQuery += "  ?,?)"
 
                     ' In the insert path, each field that is trimmed here must be non-Nothing.
                     ' Otherwise the NullReferenceException rolls back the update as well, and
@@ -302,6 +302,7 @@ Public Class PatientAppDAL
                     AddTextParameter(cmd, .MultipleAppointment)
                     AddTextParameter(cmd, .Enableadmitpatient)
                     AddTextParameter(cmd, .Enableappnt_patientapp)
+                    AddTextParameter(cmd, .Immunization)
                 End With
                 cmd.CommandText = strQuery
                 cmd.ExecuteNonQuery()
