@@ -125,8 +125,10 @@ Partial Public Class PatientDAL
                     objOleCommand.Parameters.AddWithValue("@VisitNo", VisitNo)
                     sqlQry += " and vsdtl.VSC_SLNO=?"
                     objOleCommand.Parameters.AddWithValue("@VisitNo2", VisitNo)
-                    sqlQry += " and vsdtl.DO_CODE=?"
-                    objOleCommand.Parameters.AddWithValue("@DoCode", If(DoCode, String.Empty))
+                    If DoCode <> "" Then
+                        sqlQry += " and vsdtl.DO_CODE=?"
+                        objOleCommand.Parameters.AddWithValue("@DoCode", DoCode)
+                    End If
                 End If
             Else
                 sqlQry = " SELECT E.HO_CODE PT_MH_CODE,A.SA_CODE SalutationCode,ptc_guardian,ptc_mothername,ptc_fathername,A.st_code,st.ST_DESC,A.FIRSTNAME ,"
@@ -200,8 +202,10 @@ Partial Public Class PatientDAL
                 If VisitNo <> "" Then
                     sqlQry += " and vsdtl.VSC_SLNO=?"
                     objOleCommand.Parameters.AddWithValue("@VisitNo", VisitNo)
-                    sqlQry += " and vsdtl.DO_CODE=?"
-                    objOleCommand.Parameters.AddWithValue("@DoCode", If(DoCode, String.Empty))
+                    If DoCode <> "" Then
+                        sqlQry += " and vsdtl.DO_CODE=?"
+                        objOleCommand.Parameters.AddWithValue("@DoCode", DoCode)
+                    End If
                 End If
             End If
 
