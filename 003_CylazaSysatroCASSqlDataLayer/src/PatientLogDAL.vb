@@ -142,7 +142,7 @@ Public Class PatientLogDAL
             SqlCmd &= "AND TRUNC (BILLMAST.BMD_DATE) between TO_DATE ('" + frmdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "', 'dd/MM/yyyy') "
             SqlCmd &= "          and to_date('" + todate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "','dd/MM/yyyy hh24:mi:ss')) "
 
-            SqlCmd &= "ORDER BY PRDDATE DESC"
+            SqlCmd &= "ORDER BY TO_DATE(PRDDATE,'dd/mm/YYYY hh:mi:ss AM') DESC"
 
             objCmd.CommandText = SqlCmd
 
