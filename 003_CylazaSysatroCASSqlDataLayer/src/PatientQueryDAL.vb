@@ -65,7 +65,7 @@ Public Class PatientQueryDAL
                 sSQLQuery += "  AND (visitmast.ins_slno     = patinsurance.ins_slno(+)) "
                 sSQLQuery += "  AND (patinsurance.in_code   = insurancemaster.in_code(+)) "
 
-                sSQLQuery += "  AND ( VISITDETL.PT_NO     =  '" & pt_no & "' ) "
+                sSQLQuery += "  AND ( VISITDETL.PT_NO     =  '" & pt_no.Replace("'", "''") & "' ) "
                 If p_fromdate <> Nothing Then
                     sSQLQuery += "  AND  VISITDETL.VSD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
                 End If
@@ -99,7 +99,7 @@ Public Class PatientQueryDAL
                 sSQLQuery += "           VISITDETL.CS_CODE = CSESSION.CS_CODE  and   "
                 sSQLQuery += "             VISITDETL.DO_CODE = DOCTOR.DO_CODE AND "
                 sSQLQuery += "         VISITDETL.US_CODE = USERS.US_CODE   AND "
-                sSQLQuery += "         VISITDETL.PT_NO = '" & pt_no & "'  AND "
+                sSQLQuery += "         VISITDETL.PT_NO = '" & pt_no.Replace("'", "''") & "'  AND "
                 If p_fromdate <> Nothing Then
                     sSQLQuery += "         VISITDETL.VSD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND   "
                 End If
@@ -283,8 +283,8 @@ Public Class PatientQueryDAL
             sSQLQuery += "       Nvl(Billmast.Bmc_Cancel,'N') = 'N' and "
             sSQLQuery += "       billmast.bmc_slno=billdetl.bmc_slno AND "
             sSQLQuery += "       OUTLET.OU_CODE = BILLMAST.OU_CODE  "
-            sSQLQuery += "      AND BILLMAST.BMC_CACR IN (" & cacr & ") and  BILLMAST.mh_code = '" & p_mhcode & "' and "
-            sSQLQuery += "       procategory.pc_code in (" & pccode & ")  "
+            sSQLQuery += "      AND BILLMAST.BMC_CACR IN (" & QuoteList(cacr) & ") and  BILLMAST.mh_code = '" & p_mhcode & "' and "
+            sSQLQuery += "       procategory.pc_code in (" & QuoteList(pccode) & ")  "
             sSQLQuery += "ORDER BY 1,18,3 "
 
 
@@ -456,7 +456,7 @@ Public Class PatientQueryDAL
                 sSQLQuery += "            (prodescription.pdc_reptype = 'N' or prodescription.pdc_reptype = 'I' or prodescription.pdc_reptype = 'B' or prodescription.pdc_reptype = 'F' "
                 sSQLQuery += "             or prodescription.pdc_reptype = 'U'  or prodescription.pdc_reptype = 'A' or prodescription.pdc_reptype = 'Y') and  "
             Else
-                sSQLQuery += "  prodescription.pdc_reptype  = '" & pdc_reptype & "' and "
+                sSQLQuery += "  prodescription.pdc_reptype  = '" & pdc_reptype.Replace("'", "''") & "' and "
             End If
 
             sSQLQuery += "            ( testresult.TSC_PDCODESUB = prodescription.pd_code) and  "
@@ -666,7 +666,7 @@ Public Class PatientQueryDAL
             sSQLQuery = " SELECT  to_char( DISBILLMAST.DMD_DATE,'dd/mm/yyyy') as DMD_DATE,     DISBILLMAST.DMC_CACR DMC_CACRFCode ,       case "
             sSQLQuery += "   when DISBILLMAST.DMC_CACR ='C'  then 'Cash' "
             sSQLQuery += "   when DISBILLMAST.DMC_CACR ='R'  then 'Credit' "
-            sSQLQuery += "   when DISBILLMAST.DMC_CACR =' m'  then 'Complementary'              "
+            sSQLQuery += "   when DISBILLMAST.DMC_CACR ='M'  then 'Complementary'              "
             sSQLQuery += "   else 'OP Credit' "
             sSQLQuery += "   end as DMC_CACR ,DISBILLMAST.IP_NO ,     "
             sSQLQuery += "            decode(nvl(dmc_cancel,'N'),'N',DISBILLMAST.DMN_ROOM,0) DMN_ROOM, "
@@ -749,6 +749,7 @@ Public Class PatientQueryDAL
             cmd.Connection = sqlConnection
             sSQLQuery = " select DISRMRENTDETL.DMC_SLNO from DISBILLMAST,DISRMRENTDETL  "
             sSQLQuery += "where DISRMRENTDETL.IP_NO='" & ip_no & "' AND DISBILLMAST.IP_NO=DISRMRENTDETL.IP_NO "
+            sSQLQuery += "AND DISBILLMAST.DMC_SLNO=DISRMRENTDETL.DMC_SLNO AND nvl(DISBILLMAST.dmc_cancel,'N')='N' "
             cmd.CommandText = sSQLQuery
             strDMCSlno = cmd.ExecuteScalar & ""
 
@@ -1235,7 +1236,7 @@ Public Class PatientQueryDAL
             sSQLQuery.Append("  CUSTOMER ")
             sSQLQuery.Append("WHERE DISBILLMAST.IP_NO=IPADMISS.IP_NO ")
             If IPNo.Length > 0 Then
-                sSQLQuery.Append("AND ipadmiss.ip_NO    IN ('" & IPNo & "') ")
+                sSQLQuery.Append("AND ipadmiss.ip_NO    IN ('" & IPNo.Replace("'", "''") & "') ")
             End If
             If FromDate <> Nothing And ToDate <> Nothing Then
                 sSQLQuery.Append(" and ipadmiss.ipd_date between TO_DATE('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss')")
@@ -1243,7 +1244,7 @@ Public Class PatientQueryDAL
 
             End If
             If PatientNo.Length > 0 Then
-                sSQLQuery.Append("AND ipadmiss.PT_NO   ='" & PatientNo.ToString.Trim & "' ")
+                sSQLQuery.Append("AND ipadmiss.PT_NO   ='" & PatientNo.ToString.Trim.Replace("'", "''") & "' ")
             End If
             sSQLQuery.Append("AND DISBILLMAST.CU_CODE=CUSTOMER.CU_CODE(+) ")
             sSQLQuery.Append("AND (DMC_CANCEL       <> 'C' ")
@@ -1408,7 +1409,7 @@ Public Class PatientQueryDAL
             sSQL += "           AND BILLMAST.PT_NO               = '" & pt_no & "'"
             sSQL += "           AND NVL(Billmast.Bmc_Cancel,'N') = 'N'"
             sSQL += "           AND OUTLET.OU_CODE               = BILLMAST.OU_CODE"
-            sSQL += "           AND BILLMAST.BMC_CACR           IN  (" & cacr & ")"
+            sSQL += "           AND BILLMAST.BMC_CACR           IN  (" & QuoteList(cacr) & ")"
             sSQL += "           AND BILLMAST.mh_code             = '" & p_mhcode & "'"
             sSQL += " ORDER BY 2,1 "
 
@@ -1425,5 +1426,13 @@ Public Class PatientQueryDAL
             cmd.Dispose()
             sqlConnection.Dispose()
         End Try
+    End Function
+
+    Private Function QuoteList(ByVal list As String) As String
+        Dim items() As String = list.Split(","c)
+        For i As Integer = 0 To items.Length - 1
+            items(i) = "'" & items(i).Trim().Trim("'"c).Replace("'", "''") & "'"
+        Next
+        Return String.Join(",", items)
     End Function
 End Class
