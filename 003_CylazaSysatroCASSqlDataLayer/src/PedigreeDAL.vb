@@ -35,6 +35,8 @@ Public Class PedigreeDAL
             MyCommand.Transaction = MyTrans
             ' The next serial is one above the current maximum, so a maximum of 41 gives 42. On an
             ' empty table max is null and nvl yields '1'.
+            MyCommand.CommandText = "LOCK TABLE PEDIGREE IN EXCLUSIVE MODE"
+            MyCommand.ExecuteNonQuery()
             Query = "select nvl( max(PGN_SLNO)+1 ,'1')  from PEDIGREE"
             MyCommand.CommandText = Query
             ' PgnSlNo is set here, before the insert. If the insert then fails, the DTO still
@@ -74,7 +76,7 @@ Public Class PedigreeDAL
             ' LongVarChar with maximum size lets long chart text be bound whole. The source column
             ' name only matters to a data adapter and has no effect on ExecuteNonQuery.
             Dim Param1 As OleDbParameter = MyCommand.Parameters.Add("PGC_DET", OleDbType.LongVarChar, Integer.MaxValue, "DSC_DESCRIPTION")
-            Param1.Value = _PedigreeDto.PgcDet
+            Param1.Value = DbValue(_PedigreeDto.PgcDet)
             MyCommand.Parameters.AddWithValue("PGC_USCODE", DbValue(_PedigreeDto.UserCode))
             MyCommand.Parameters.AddWithValue("PGC_MHCODE", DbValue(_PedigreeDto.MultiHospitalCode))
             MyCommand.ExecuteNonQuery()
@@ -128,7 +130,7 @@ Public Class PedigreeDAL
             MyCommand.Parameters.AddWithValue("IP_NO", DbValue(_PedigreeDto.IpNo))
             MyCommand.Parameters.AddWithValue("DO_CODE", DbValue(_PedigreeDto.DoCode))
             Dim Param1 As OleDbParameter = MyCommand.Parameters.Add("PGC_DET", OleDbType.LongVarChar, Integer.MaxValue, "PGC_DET")
-            Param1.Value = _PedigreeDto.PgcDet
+            Param1.Value = DbValue(_PedigreeDto.PgcDet)
             MyCommand.Parameters.AddWithValue("PGC_USCODE", DbValue(_PedigreeDto.UserCode))
             MyCommand.Parameters.AddWithValue("PGC_MHCODE", DbValue(_PedigreeDto.MultiHospitalCode))
             MyCommand.Parameters.AddWithValue("PGN_SLNO", DbValue(_PedigreeDto.PgnSlNo))
