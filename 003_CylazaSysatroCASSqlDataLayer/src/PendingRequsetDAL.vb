@@ -173,7 +173,7 @@ Public Class PendingRequsetDAL
                     Dim cn As DataRow
                     Dim cancelqty As Object
                     For Each cn In oDt1.Rows
-                        cancelqty = cn("SRN_QTY") - cn("SRN_SUPQTY")
+                        cancelqty = cn("SRN_QTY") - If(IsDBNull(cn("SRN_SUPQTY")), 0, cn("SRN_SUPQTY"))
                         strSql = "UPDATE STRMEDDETL SET SRN_CANQTY = ? WHERE SRC_SLNO = ? AND IT_CODE = ?"
                         rootCMD.CommandText = strSql
                         rootCMD.Parameters.Clear()
