@@ -241,15 +241,20 @@ Partial Public Class PharmacyDAL
                     con.Parameters.AddWithValue("?", If(bmcslno, ""))
                     tempcount = con.ExecuteScalar
                 Else
-                    sCmd = "Select Count(*) From Phdayclose Where ? "
+                    sCmd = "Select Count(*) From Phdayclose Where (? "
                     If sFrom = "B" Then
-                        sCmd &= "Between Phdayclose.Dac_From_Bl And Phdayclose.Dac_To_Bl "
+                        sCmd &= "Between Phdayclose.Dac_From_Bl And Phdayclose.Dac_To_Bl) "
                     ElseIf sFrom = "R" Then
-                        sCmd &= "Between Phdayclose.Dac_From_Mr And Phdayclose.Dac_To_Mr "
+                        sCmd &= "Between Phdayclose.Dac_From_Mr And Phdayclose.Dac_To_Mr) "
+                    Else
+                        sCmd &= "Between Phdayclose.Dac_From_Bl And Phdayclose.Dac_To_Bl Or ? Between Phdayclose.Dac_From_Mr And Phdayclose.Dac_To_Mr) "
                     End If
                     sCmd &= "And Phdayclose.Pc_Cntrcode =? And Phdayclose.Ou_Code = ? "
                     con.CommandText = sCmd
                     con.Parameters.AddWithValue("?", If(bmcslno, ""))
+                    If sFrom <> "B" AndAlso sFrom <> "R" Then
+                        con.Parameters.AddWithValue("?", If(bmcslno, ""))
+                    End If
                     con.Parameters.AddWithValue("?", If(cnCode, ""))
                     con.Parameters.AddWithValue("?", If(ouCode, ""))
                     tempcount = con.ExecuteScalar
