@@ -359,7 +359,7 @@ Partial Public Class PharmacyDAL
                 cmd.Parameters.AddWithValue("?", If(qt.docType, ""))
                 billSlno = billSlno & " AND ITC_SLNO=? AND OU_CODE=? "
                 cmd.Parameters.AddWithValue("?", If(qt.itcslno, ""))
-                cmd.Parameters.AddWithValue("?", If(qt.OuCode, ""))
+                cmd.Parameters.AddWithValue("?", Trim(qt.OuCode))
 
                 cmd.CommandText = billSlno
                 ' The affected row count is not checked, so the barcode record is kept even when
