@@ -135,7 +135,7 @@ Partial Public Class PharmacyDAL
                 AddTextParameter(cmd, dtlist.MRC_CLOSEDUSCODE)
                 AddTextParameter(cmd, mhcode)
                 AddTextParameter(cmd, machine)
-                AddTextParameter(cmd, dtlist.MRC_CLOSEDUSCODE)
+                AddTextParameter(cmd, user)
                 result = cmd.ExecuteNonQuery()
             Next
             ' Commit the transaction.
@@ -209,10 +209,13 @@ Partial Public Class PharmacyDAL
             cmd.Transaction = trSavePrescriptionDetails
             SqlString = "SELECT MAX(DR_SLNO) FROM " & "ERXPREAUTHDIAGNOSIS" & "  "
             cmd.CommandText = SqlString
-            drslno = cmd.ExecuteScalar
-            Dim slno As String = drslno.Remove(0, 2)
-            Dim insservslno As Integer = Convert.ToInt32(slno) + 1
-            drslno = insservslno.ToString.Insert(0, HttpContext.Current.Session("HoCode"))
+            Dim maxslno As Object = cmd.ExecuteScalar
+            If maxslno IsNot Nothing AndAlso Not IsDBNull(maxslno) Then
+                drslno = maxslno
+                Dim slno As String = drslno.Remove(0, 2)
+                Dim insservslno As Integer = Convert.ToInt32(slno) + 1
+                drslno = insservslno.ToString.Insert(0, HttpContext.Current.Session("HoCode"))
+            End If
 
             For Each obj As ERXDTO In ListMedicineDetails
                 Dim dtlist As ERXDTO = obj
