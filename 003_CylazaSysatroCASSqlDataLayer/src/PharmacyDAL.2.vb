@@ -23,7 +23,7 @@ Partial Public Class PharmacyDAL
                 sqlstr = sqlstr & " ,DRC_CANCELREASON ='" & Replace(_Remarks, "'", "''") & "' "
             End If
 
-            sqlstr = sqlstr & "where DR_SLNO='" & Replace(dr_slno, "'", "''") & " ' "
+            sqlstr = sqlstr & "where DR_SLNO='" & Replace(dr_slno, "'", "''") & "' "
             CMD.CommandText = sqlstr
             cnt = CMD.ExecuteNonQuery()
 
@@ -39,7 +39,7 @@ Partial Public Class PharmacyDAL
             End Using
             If BalanceQty.Rows.Count > 0 Then
                 For Each BalRow As DataRow In BalanceQty.Rows
-                    sqlstr = " UPDATE PATDRGREQDET SET DRC_MARK = 'Y', DRN_CANCELQTY = '" & BalRow.Item("BALANCEQTY") & "', DRN_CANCELLOOSE = '" & BalRow.Item("BALANCELOOSE") & "',  "
+                    sqlstr = " UPDATE PATDRGREQDET SET DRC_MARK = 'Y', DRN_CANCELQTY = NVL(DRN_CANCELQTY,0) + '" & BalRow.Item("BALANCEQTY") & "', DRN_CANCELLOOSE = NVL(DRN_CANCELLOOSE,0) + '" & BalRow.Item("BALANCELOOSE") & "',  "
                     sqlstr &= " DRC_CANCELUSCODE = '" & Replace(Convert.ToString(Web.HttpContext.Current.Session("UserCode")), "'", "''") & "' WHERE "
                     sqlstr = sqlstr & " DR_SLNO = '" & Replace(dr_slno, "'", "''") & "' AND IT_CODE = '" & Replace(Convert.ToString(BalRow.Item("IT_CODE")), "'", "''") & "' "
                     CMD.CommandText = sqlstr
@@ -168,11 +168,11 @@ Partial Public Class PharmacyDAL
             CnCopayment.Open()
             CmdCopayment.Connection = CnCopayment
             If PtType = "IP" Then
-                sqlstr = " SELECT PH_COPAYMENTPER, NVL (OP_COPERBASEDON, 'N') OP_COPERBASEDON,Ptc_Phip_Paytype Paytype "
+                sqlstr = " SELECT PHIP_COPAYMENTPER PH_COPAYMENTPER, NVL (IP_COPERBASEDON, 'N') OP_COPERBASEDON,Ptc_Phip_Paytype Paytype "
                 sqlstr &= "  FROM patinsurance "
                 sqlstr &= " WHERE INS_SLNO = '" + Replace(InsSlNo, "'", "''") + "' "
             ElseIf PtType = "OP" Then
-                sqlstr = " SELECT PHIP_COPAYMENTPER PH_COPAYMENTPER, NVL (IP_COPERBASEDON, 'N') OP_COPERBASEDON,Ptc_Phop_Paytype Paytype "
+                sqlstr = " SELECT PH_COPAYMENTPER, NVL (OP_COPERBASEDON, 'N') OP_COPERBASEDON,Ptc_Phop_Paytype Paytype "
                 sqlstr &= "  FROM patinsurance "
                 sqlstr &= " WHERE INS_SLNO = '" + Replace(InsSlNo, "'", "''") + "' "
             End If
@@ -323,9 +323,9 @@ Partial Public Class PharmacyDAL
             sqlstr += "   MEDDESC.ITC_BREAKABLE Breakable,MEDDESC.ITN_BREAKQTY BreakQty,MEDCATEGORY.MCC_STOCKABLE Stockable,MEDCATEGORY.MCC_BATCHRQD BatchReqrd  "
             sqlstr += "    FROM PHAMEDSTOCK,meddesc,UOM,TAX,medcategory   "
             sqlstr += "   WHERE ( PHAMEDSTOCK.TX_CODE = TAX.TX_CODE(+) ) and   phamedstock.it_code=MEDDESC.IT_CODE  and UOM.UN_CODE =MEDDESC.UN_CODE and "
-            sqlstr = sqlstr & "            MEDCATEGORY.MC_CODE =MEDDESC.MC_CODE  and    phamedstock.it_code = '" + Replace(itemcode, "'", "''") + "' and "
+            sqlstr = sqlstr & "            MEDCATEGORY.MC_CODE =MEDDESC.MC_CODE  and    phamedstock.it_code = '" + Replace(itemcode, "'", "''") + "' "
             If oucode <> "" Then
-                sqlstr = sqlstr & "            phamedstock.ou_code = '" & Replace(oucode, "'", "''") & "'  "
+                sqlstr = sqlstr & "       and  phamedstock.ou_code = '" & Replace(oucode, "'", "''") & "'  "
             End If
             If mhcode <> "" Then
                 sqlstr = sqlstr & " and  phc_mhcode='" & Replace(mhcode, "'", "''") & "'  "
