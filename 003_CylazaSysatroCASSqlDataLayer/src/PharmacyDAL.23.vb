@@ -72,7 +72,7 @@ Partial Public Class PharmacyDAL
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return dt
+            Throw New Exception("Failed to PharmacyDAL GetSchemeDetls.", ex)
         Finally
             'Dispose the Command object
             olecmd.Dispose()
