@@ -162,7 +162,7 @@ Partial Public Class PharmacyDAL
             query = query + "Nvl(Pbillmast.Bmc_Civilcardno,'')Bmc_Civilcardno, Nvl(Pbillmast.Bmc_Nationality,'')Bmc_Nationality, Nvl(Nationality.Ncc_Nation,'')Ncc_Nation, "
             query = query + "Nvl(Pbilldetl.Bdn_Cgstper,'0')Bdn_Cgstper, Nvl(Pbilldetl.Bdn_Cgstamt,'0')Bdn_Cgstamt, Nvl(Pbilldetl.Bdn_Sgstper,'0')Bdn_Sgstper, Nvl(Pbilldetl.Bdn_Sgstamt,'0')Bdn_Sgstamt, "
             query = query + "Nvl(Pbilldetl.Bdc_Taxonnet,'N')Bdc_Taxonnet, Nvl(Pbillmast.Bmn_Sgstamt,'0')Tot_Sgstamt, Nvl(Pbillmast.Bmn_Cgstamt,'0')Tot_Cgstamt, Tax.Txc_Desc, "
-            query = query + "Decode(Nvl(Meddesc.Itc_Hazardous,'N'),'Y','H','') || Decode(Nvl(Meddesc.Itc_Highvalue,'N'),'Y','V','') || Decode(Nvl(Meddesc.Itc_Highrisk,'N'),'Y','R','') || Decode(Nvl(Itc_Controlleddrug,'N'),'C','Y','') Medtype,  "
+            query = query + "Decode(Nvl(Meddesc.Itc_Hazardous,'N'),'Y','H','') || Decode(Nvl(Meddesc.Itc_Highvalue,'N'),'Y','V','') || Decode(Nvl(Meddesc.Itc_Highrisk,'N'),'Y','R','') || Decode(Nvl(Itc_Controlleddrug,'N'),'Y','C','') Medtype,  "
             query = query + "Pbillmast.CMT_CODE,(select complimentarytype.CMT_DESC from complimentarytype where complimentarytype.CMT_Code=Pbillmast.CMT_CODE) CMT_DESC,Pbilldetl.PBC_ACTTXCODE, "
             query = query + "Pbillmast.Bmc_Empcode,"
             ' Both branches produce an EmpName column, so the result has the same shape
