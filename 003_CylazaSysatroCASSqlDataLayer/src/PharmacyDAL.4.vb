@@ -315,7 +315,7 @@ Partial Public Class PharmacyDAL
             strSql += "Decode(Nvl(Meddesc.Itc_Hazardous,'N'),'Y','H','') "
             strSql += "|| Decode(Nvl(Meddesc.Itc_Highvalue,'N'),'Y','V','') "
             strSql += "|| Decode(Nvl(Meddesc.Itc_Highrisk,'N'),'Y','R','') "
-            strSql += "|| Decode(Nvl(Itc_Controlleddrug,'N'),'C','Y','') Medtype, "
+            strSql += "|| Decode(Nvl(Itc_Controlleddrug,'N'),'Y','C','') Medtype, "
             ' This is the credit received for this bill: amount plus disputed, discount and TDS
             ' over non-cancelled receipt lines of module 'PBL', e.g. 800 + 0 + 50 + 20 = 870. It
             ' is 0 when there are no such lines.
@@ -348,7 +348,7 @@ Partial Public Class PharmacyDAL
             ' on credit. With a scheme only scheme lines count, less co-payment, e.g. 1000 - 200 =
             ' 800. Any other type yields NULL because the Decode has no default.
             strSql += "Decode(Pbilldetl.Bmc_Cacr,'C',0,'M',0,'R',Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',Nvl(Pbilldetl.Bdn_Amount,0), "
-            strSql += "Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0,Nvl(Pbilldetl.Bdn_Amount,0) - (Nvl(Pbilldetl.Rpn_Copayment,0))))) " & " " & If(bNotshowRetItem = True, "- Decode(Mretdetl.Mrc_Cacr,'C',0,'M',0,'R',Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0)),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))-  (Nvl(Mretdetl.Rpn_Rtcopayment,0)))))", "") & " Cramt, "
+            strSql += "Decode(Nvl(Pbilldetl.Rpc_Scheme,'N'),'N',0,Nvl(Pbilldetl.Bdn_Amount,0) - (Nvl(Pbilldetl.Rpn_Copayment,0))))) " & " " & If(bNotshowRetItem = True, "- Nvl(Decode(Mretdetl.Mrc_Cacr,'C',0,'M',0,'R',Decode(Nvl(Pbillmast.Sc_Code,'-'),'-',(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0)),Decode(Nvl(Mretdetl.Rpc_Scheme,'N'),'N',0,(Nvl(Mretdetl.Mrn_Amount,0)-Nvl(Mretdetl.Mrn_Disamt,0))-  (Nvl(Mretdetl.Rpn_Rtcopayment,0))))),0)", "") & " Cramt, "
 
             strSql += "Pbillmast.Cmt_Code, "
             strSql += "(Select Complimentarytype.Cmt_Desc  "
@@ -391,9 +391,14 @@ Partial Public Class PharmacyDAL
 
             ' Return totals come from an inline view aliased Mretmast, so the select list uses the
             ' same names in both modes. DISTINCT collapses the return header that the join repeats
-            ' for each return line. Cancelled returns and cancelled return lines are left out.
+            ' for each return line, and the totals of all returns are then summed into one row
+            ' per bill. Cancelled returns and cancelled return lines are left out.
             If bNotshowRetItem = True Then
-                strSql += "(Select Distinct Mretdetl.Bmc_Slno,Nvl(Mretmast.Mrn_Gramt,0) Mrn_Gramt,Nvl(Mretmast.Mrn_Disamt,0) Mrn_Disamt, "
+                strSql += "(Select Bmc_Slno,Sum(Mrn_Gramt) Mrn_Gramt,Sum(Mrn_Disamt) Mrn_Disamt,Sum(Mrn_Netamt) Mrn_Netamt,Sum(Mrn_Cash) Mrn_Cash,Sum(Mrn_Card) Mrn_Card, "
+                strSql += "Sum(Mrn_Cheque) Mrn_Cheque,Sum(Bmn_Rtcredit) Bmn_Rtcredit,Sum(Rpn_Rtptpayable) Rpn_Rtptpayable,Sum(Mrn_Saletaxch) Mrn_Saletaxch, "
+                strSql += "Sum(Mrn_Cessch) Mrn_Cessch,Sum(Mrn_Saletaxcr) Mrn_Saletaxcr,Sum(Mrn_Cesscr) Mrn_Cesscr,Sum(Rpn_Finalrtptpayable) Rpn_Finalrtptpayable, "
+                strSql += "Sum(Mrn_Sgstamt) Mrn_Sgstamt,Sum(Mrn_Cgstamt) Mrn_Cgstamt,Sum(Mrn_Igstamt) Mrn_Igstamt,Sum(Rpn_Rttotcopayment) Rpn_Rttotcopayment From "
+                strSql += "(Select Distinct Mretdetl.Bmc_Slno,Mretmast.Mrc_Slno,Nvl(Mretmast.Mrn_Gramt,0) Mrn_Gramt,Nvl(Mretmast.Mrn_Disamt,0) Mrn_Disamt, "
                 strSql += "Nvl(Mretmast.Mrn_Netamt,0) Mrn_Netamt,Nvl(Mretmast.Mrn_Cash,0) Mrn_Cash,Nvl(Mretmast.Mrn_Card,0) Mrn_Card, "
                 strSql += "Nvl(Mretmast.Mrn_Cheque,0) Mrn_Cheque,Nvl(Mretmast.Bmn_Rtcredit,0) Bmn_Rtcredit,Nvl(Mretmast.Rpn_Rtptpayable,0) Rpn_Rtptpayable, "
                 strSql += "Nvl(Mretmast.Mrn_Saletaxch,0) Mrn_Saletaxch,Nvl(Mretmast.Mrn_Cessch,0) Mrn_Cessch,Nvl(Mretmast.Mrn_Saletaxcr,0) Mrn_Saletaxcr, "
@@ -403,9 +408,18 @@ Partial Public Class PharmacyDAL
                 strSql += "Where Mretmast.Mrc_Slno = Mretdetl.Mrc_Slno "
                 strSql += "And Nvl(Mretmast.Mrc_Cancel,'N') = 'N' "
                 strSql += "And Nvl(Mretdetl.Mrc_Cancel,'N') = 'N' "
-                strSql += "And Mretdetl.Bmc_Slno = ?) Mretmast,Mretdetl, "
+                strSql += "And Mretdetl.Bmc_Slno = ?) Group By Bmc_Slno) Mretmast, "
                 ' This marker sits in the FROM clause, after every select-list marker and before
                 ' the WHERE marker, so its value must be added here and not earlier or later.
+                UserAttendCmd.Parameters.AddWithValue("?", If(bmcslno, ""))
+                ' Return lines come from an inline view aliased Mretdetl that sums every
+                ' non-cancelled line of the non-cancelled returns into one row per bill line.
+                strSql += "(Select Mretdetl.Bmc_Slno,Mretdetl.It_Code,Mretdetl.Itc_Docno,Mretdetl.Itc_Doctype,Mretdetl.Itc_Slno,Max(Mretdetl.Mrc_Cancel) Mrc_Cancel, "
+                strSql += "Max(Mretdetl.Mrc_Cacr) Mrc_Cacr,Max(Mretdetl.Rpc_Scheme) Rpc_Scheme,Sum(Mretdetl.Mrn_Amount) Mrn_Amount,Sum(Mretdetl.Mrn_Disamt) Mrn_Disamt, "
+                strSql += "Sum(Mretdetl.Rpn_Rtcopayment) Rpn_Rtcopayment,Sum(Mretdetl.Mrn_Saletax) Mrn_Saletax,Sum(Mretdetl.Mrn_Cess) Mrn_Cess,Sum(Mretdetl.Mrn_Cgstamt) Mrn_Cgstamt, "
+                strSql += "Sum(Mretdetl.Mrn_Sgstamt) Mrn_Sgstamt,Sum(Mretdetl.Mrn_Tottaxch) Mrn_Tottaxch,Sum(Mretdetl.Mrn_Igstamt) Mrn_Igstamt From Mretmast,Mretdetl "
+                strSql += "Where Mretmast.Mrc_Slno = Mretdetl.Mrc_Slno And Nvl(Mretmast.Mrc_Cancel,'N') = 'N' And Nvl(Mretdetl.Mrc_Cancel,'N') = 'N' And Mretdetl.Bmc_Slno = ? "
+                strSql += "Group By Mretdetl.Bmc_Slno,Mretdetl.It_Code,Mretdetl.Itc_Docno,Mretdetl.Itc_Doctype,Mretdetl.Itc_Slno) Mretdetl, "
                 UserAttendCmd.Parameters.AddWithValue("?", If(bmcslno, ""))
             End If
 
