@@ -205,8 +205,8 @@ Partial Public Class PharmacyDAL
             strQuery = strQuery & " And Phamedstock.Ou_Code = ? "
             cmd.Parameters.AddWithValue("oucode", oucode & "")
 
-            ' The item code marker is left out when a barcode is given. The barcode is appended as
-            ' a literal further down, so marker count and parameter order still agree.
+            ' The item code marker is left out when a barcode is given. The barcode gets its own
+            ' marker further down, added in order, so marker count and parameter order still agree.
             If barCode = "" Then
                 strQuery = strQuery & "And Phamedstock.It_Code = ? "
                 cmd.Parameters.AddWithValue("itemcode", itemcode & "")
@@ -246,10 +246,16 @@ Partial Public Class PharmacyDAL
                 strQuery = strQuery & "And Phamedstock.Itc_Slno = ?"
                 cmd.Parameters.AddWithValue("itcslno", itcslno)
             End If
-            ' Val turns the barcode text into a number, so only a numeric value reaches the SQL
-            ' text. Leading zeros and anything after the first non-digit are dropped, and text
-            ' with no leading digits becomes 0.
-            If barCode <> "" Then strQuery = strQuery & "And Phamedstock.Pdn_Barcode = '" & Val(barCode) & "'"
+            ' The barcode column is numeric: a scan of digits is bound and compared as a number, so
+            ' leading zeros do not matter, and a scan with any other character matches no batch.
+            If barCode <> "" Then
+                If barCode Like "*[!0-9]*" Then
+                    strQuery = strQuery & "And 1 = 0 "
+                Else
+                    strQuery = strQuery & "And Phamedstock.Pdn_Barcode = ? "
+                    cmd.Parameters.AddWithValue("barCode", barCode)
+                End If
+            End If
             strQuery = strQuery & "Order By Phamedstock.Itd_Expdate Asc,Phamedstock.Itc_Batchno Asc"
 
             cmd.CommandText = strQuery
