@@ -520,6 +520,9 @@ Partial Public Class PharmacyDAL
             oAppSett.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
 
             Return False
+        Finally
+            ocmd.Dispose()
+            oDBConection.Dispose()
         End Try
 
     End Function
