@@ -105,18 +105,14 @@ Partial Public Class PharmacyStoreDAL
             ' 0, Oracle raises an error, and the method returns Nothing.
             nDateDifference = OleDbCommand.ExecuteScalar
 
-            If nDateDifference = 0 Then
-                nDateDifference = 1
-            End If
-
             strSQL = "  SELECT MEDDESC.ITC_DESC, "
             strSQL += "         MEDDESC.ITN_PACK, "
             strSQL += "         MEDDESC.ITN_STRIP, "
             strSQL += "         MEDCATEGORY.MCC_DESC, "
             strSQL += "         SUM (SISMEDDETL.SIN_QTY) QTY, "
             ' VB evaluates + before &, so the divisor text is nDateDifference + 1. For example,
-            ' dates 30 days apart give a divisor of 31, and a same-day range gives 2 because the
-            ' zero difference was first raised to 1. With QTY 62 and MinDay 7, MINSTOCK is 62 / 31
+            ' dates 30 days apart give a divisor of 31, and a same-day range gives 1.
+            ' With QTY 62 and MinDay 7, MINSTOCK is 62 / 31
             ' * 7 = 14. Oracle does not round these results.
             strSQL += "         ( (SUM (SISMEDDETL.SIN_QTY)) / " & nDateDifference + 1 & ") * " & MinDay & " MINSTOCK,  "
             strSQL += "         ( (SUM (SISMEDDETL.SIN_QTY)) / " & nDateDifference + 1 & ") *  " & MaxDay & " MAXSTOCK,  "
@@ -134,11 +130,11 @@ Partial Public Class PharmacyStoreDAL
             strSQL += "         AND (medstore.IT_CODE = MEDDESC.IT_CODE) "
             strSQL += "         AND (SISMEDDETL.IT_CODE = MEDDESC.IT_CODE) AND SISMEDDETL.SIC_MHCODE=?"
             ' These TO_DATE calls get the same date-only strings as the difference query, so the
-            ' upper bound is midnight at the start of ToDate.
-            strSQL += "         AND (SISMEDDETL.SID_DATE BETWEEN TO_DATE (?, "
+            ' upper bound is midnight at the start of the day after ToDate.
+            strSQL += "         AND (SISMEDDETL.SID_DATE >= TO_DATE (?, "
             strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss') "
-            strSQL += "                                      AND TO_DATE (?, "
-            strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss')) "
+            strSQL += "              AND SISMEDDETL.SID_DATE < TO_DATE (?, "
+            strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss') + 1) "
             ' SplitInListValues always returns at least one entry, so the IN list never renders as
             ' "IN ()". A null or empty MedCat becomes one empty code.
             Dim medCatCodes As List(Of String) = SplitInListValues(MedCat)
