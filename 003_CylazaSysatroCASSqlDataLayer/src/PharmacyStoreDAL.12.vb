@@ -297,7 +297,7 @@ Partial Public Class PharmacyStoreDAL
             SQL += "         AND (MEDDESC.MC_CODE = MEDCATEGORY.MC_CODE) "
             SQL += "         AND (PBILLDETL.IT_CODE = MEDDESC.IT_CODE) "
             SQL = SQL & "         AND (PBILLDETL.BMD_DATE BETWEEN TO_DATE (?, 'dd/MM/yyyy hh24:mi:ss') "
-            SQL = SQL & "                                     AND TO_DATE (?, 'dd/MM/yyyy hh24:mi:ss')) "
+            SQL = SQL & "                                     AND TRUNC (TO_DATE (?, 'dd/MM/yyyy hh24:mi:ss')) + 86399 / 86400) "
             Dim MedCatCodes As List(Of String) = SplitCodeList(MedCat)
             SQL = SQL & "         AND (MEDDESC.MC_CODE IN (" & String.Join(",", Enumerable.Repeat("?", MedCatCodes.Count).ToArray()) & ")) "
             SQL += "         AND NVL (MEDDESC.ITC_AUTOREORDUPD, 'Y') = 'Y' "
