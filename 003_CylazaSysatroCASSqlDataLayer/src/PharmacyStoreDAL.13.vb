@@ -134,8 +134,8 @@ Partial Public Class PharmacyStoreDAL
                     ' A period present in only one source gets NULL, not zero, in the other
                     ' column, since the CASE then matches no row.
                     strSQL = " SELECT MONTHS, "
-                    strSQL += "         SUM (CASE WHEN typ = 'I' THEN amount END) AS P_Amount, "
-                    strSQL += "         SUM (CASE WHEN typ = 'P' THEN amount END) AS I_AMount "
+                    strSQL += "         SUM (CASE WHEN typ = 'P' THEN amount END) AS P_Amount, "
+                    strSQL += "         SUM (CASE WHEN typ = 'I' THEN amount END) AS I_AMount "
                     strSQL += "    FROM (         "
                     strSQL += "          Select  NVL (SUM (purmast.PUN_AMOUNT), 0) AMOUNT, "
                     strSQL += "                   TO_CHAR (purmast.PUD_DATE, 'MON-YYYY') MONTHS, "
@@ -167,8 +167,8 @@ Partial Public Class PharmacyStoreDAL
 
                 Case "Y"
                     strSQL = " SELECT MONTHS, "
-                    strSQL += "         SUM (CASE WHEN typ = 'I' THEN amount END) AS P_Amount, "
-                    strSQL += "         SUM (CASE WHEN typ = 'P' THEN amount END) AS I_AMount "
+                    strSQL += "         SUM (CASE WHEN typ = 'P' THEN amount END) AS P_Amount, "
+                    strSQL += "         SUM (CASE WHEN typ = 'I' THEN amount END) AS I_AMount "
                     strSQL += "    FROM (         "
                     strSQL += "          Select  NVL (SUM (purmast.PUN_AMOUNT), 0) AMOUNT, "
                     ' In this mode the MONTHS column holds a four-digit year.
