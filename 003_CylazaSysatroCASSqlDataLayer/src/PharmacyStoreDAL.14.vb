@@ -267,7 +267,7 @@ Partial Public Class PharmacyStoreDAL
             ' a trailing "and".
             sSql = sSql & "STORERETMAST.ST_CODE = ? "
             _OleDbCommand.Parameters.AddWithValue("?", If(St_Code, ""))
-            sSql = sSql & "ORDER BY STORERETMAST.SM_NO,STORERETMAST.SMD_DATE  "
+            sSql = sSql & "ORDER BY SM_NO,STORERETMAST.SMD_DATE  "
             _OleDbCommand.CommandText = sSql
             Using objOleDbDataReader As OleDbDataReader = _OleDbCommand.ExecuteReader()
                 oDt.Load(objOleDbDataReader)
