@@ -230,10 +230,10 @@ Partial Public Class PharmacyStoreDAL
                System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & _
                     " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & _
                     " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return 0.0
+            Throw
         Finally
             _OleDbCommand.Dispose()
-            If IsNothing(_sqlCon) Then
+            If Not IsNothing(_sqlCon) AndAlso IsNothing(_oleDbTrans) Then
                 _sqlCon.Dispose()
             End If
         End Try
