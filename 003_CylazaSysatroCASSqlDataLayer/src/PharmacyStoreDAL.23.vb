@@ -254,7 +254,11 @@ Partial Public Class PharmacyStoreDAL
             strSql &= "AND MEDDESC.IT_CODE       = SISMEDDETL.IT_CODE "
             strSql &= "AND SISMEDMAST.SIC_SLNO = '" & SicSlno & "'  "
             strSql &= "AND PSTMEDDETL.IT_CODE    = SISMEDDETL.IT_CODE "
-            strSql &= "AND PSTMEDDETL.ST_CODE = '" & ST_CODE & "' "
+            If ST_CODE <> "" Then
+                strSql &= "AND PSTMEDDETL.ST_CODE = '" & ST_CODE & "' "
+            Else
+                strSql &= "AND PSTMEDDETL.ST_CODE = SISMEDMAST.ST_CODE "
+            End If
             strSql &= "AND MEDCATEGORY.MC_CODE   = MEDDESC.MC_CODE "
             strSql &= "UNION ALL "
             strSql &= "SELECT MEDCATEGORY.MCC_BATCHRQD, "
