@@ -397,7 +397,7 @@ Partial Public Class PharmacyStoreDAL
             sQuery += "          - DECODE ( "
             sQuery += "               NVL (PORDDETL.ITC_FRETYPE, 'N'), "
             sQuery += "               'N', PORDDETL.PDN_SUPFRQTY, "
-            sQuery += "               'B', PORDDETL.PDN_FREE "
+            sQuery += "               'B', PORDDETL.PDN_SUPFRQTY "
             sQuery += "                    / DECODE (NVL (PORDDETL.PON_PACK, 1), "
             sQuery += "                              0, 1, "
             sQuery += "                              PORDDETL.PON_PACK) "
