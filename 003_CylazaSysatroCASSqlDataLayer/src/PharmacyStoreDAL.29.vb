@@ -46,8 +46,8 @@ Partial Public Class PharmacyStoreDAL
             sSQL = sSQL & "   AND GRC_FINYEAR=? "
             _OleDbCommand.Parameters.AddWithValue("GRC_FINYEAR", If(sFinYear, ""))
             ' Cancelled receipts are excluded, so their delivery note numbers can be used
-            ' again. Rows with a null flag also fail this test.
-            sSQL = sSQL & "   AND GRC_CANCEL='N' "
+            ' again. Rows with a null flag count as not cancelled.
+            sSQL = sSQL & "   AND NVL(GRC_CANCEL,'N')='N' "
 
             _OleDbCommand.CommandText = sSQL
 
