@@ -148,7 +148,7 @@ Partial Public Class PharmacyStoreDAL
             commandText += " NVL(PSTPARAM.PSC_PAYMENTTERMMANDAT,'N')PSC_PAYMENTTERMMANDAT, "
             commandText += " NVL(PSTPARAM.Psc_PratebasedonMargin,'N') Psc_PratebasedonMargin, "
             commandText += " PSC_WorkOrderItem, "
-            commandText += " (select ITC_DESC from Meddesc,PSTPARAM where PSTPARAM.PSC_WorkOrderItem=Meddesc.IT_CODE) PSC_WorkOrderItemDesc "
+            commandText += " (select ITC_DESC from Meddesc where PSTPARAM.PSC_WorkOrderItem=Meddesc.IT_CODE) PSC_WorkOrderItemDesc "
             ' This is an inner join. A PSTPARAM row whose PSC_MHCODE has no MULTIHOSPITAL
             ' match returns no row, and the caller gets the empty DTO.
             commandText += " FROM  PSTPARAM ,MULTIHOSPITAL  "
