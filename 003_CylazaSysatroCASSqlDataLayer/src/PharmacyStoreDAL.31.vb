@@ -158,7 +158,8 @@ Partial Public Class PharmacyStoreDAL
                                 _Strsql += "    FROM PSTMEDSTOCK       "
                                 _Strsql += "    WHERE ( PSTMEDSTOCK.ITC_DOCNO = ? ) and   "
                                 _Strsql += "        ( PSTMEDSTOCK.ITC_DOCTYPE ='G' )  and "
-                                _Strsql += "        ( PSTMEDSTOCK.ST_CODE = ? )   "
+                                _Strsql += "        ( PSTMEDSTOCK.ST_CODE = ? )  and "
+                                _Strsql += "        ( PSTMEDSTOCK.IT_CODE = ? )   "
                                 ' Ordering by item and then expiry decides which stock row is
                                 ' first.
                                 _Strsql += "ORDER BY PSTMEDSTOCK.IT_CODE          ASC,     "
@@ -167,6 +168,8 @@ Partial Public Class PharmacyStoreDAL
                                 _SqlCmd.Parameters.Clear()
                                 _SqlCmd.Parameters.AddWithValue("?", TempGRNMasterDTO.GrcSLNO.Trim())
                                 _SqlCmd.Parameters.AddWithValue("?", .StoreCode.Trim())
+                                _SqlCmd.Parameters.AddWithValue("?", .ItemCode.Trim())
+                                BatchListTable = New DataTable()
                                 Using dr As OleDbDataReader = _SqlCmd.ExecuteReader()
                                     BatchListTable.Load(dr)
                                 End Using
@@ -204,9 +207,8 @@ Partial Public Class PharmacyStoreDAL
                                     _SqlCmd.Parameters.Clear()
                                     _SqlCmd.Parameters.AddWithValue("?", If(codetoInsert1, DBNull.Value))
                                     _SqlCmd.Parameters.AddWithValue("?", .ItemCode.Trim())
-                                    ' Only the first stock row is used. BatchListTable is kept
-                                    ' across the loop and Load appends to it, so every later
-                                    ' line reuses the row loaded first.
+                                    ' Only the first stock row is used. BatchListTable is
+                                    ' reloaded for each line with the current item's rows.
                                     _SqlCmd.Parameters.AddWithValue("?", BatchListTable.Rows(0)("ITC_DOCTYPE"))
                                     _SqlCmd.Parameters.AddWithValue("?", BatchListTable.Rows(0)("ITC_DOCNO"))
                                     _SqlCmd.Parameters.AddWithValue("?", BatchListTable.Rows(0)("ITC_SLNO"))
