@@ -228,7 +228,7 @@ Partial Public Class PharmacyStoreDAL
                     'Insert Detail
                     With Dtl
 
-                        Dim netCost As Double = CType(.NumNetAmount, Double) / CType(.NumQuantity, Double)
+                        Dim netCost As Double = If(CType(.NumQuantity, Double) = 0, 0, CType(.NumNetAmount, Double) / CType(.NumQuantity, Double))
                         sqlText = " INSERT INTO """ & "QUOTATIONDETL"" (""IT_CODE"", "
                         sqlText += "                             """ & "QUN_QTY"", "
                         sqlText += "                             """ & "QUN_FREEQTY"", "
@@ -266,7 +266,7 @@ Partial Public Class PharmacyStoreDAL
                 ElseIf Dtl.Removed = False Then
                     'Update Row..
                     With Dtl
-                        Dim newCost As Double = CType(.NumNetAmount, Double) / CType(.NumQuantity, Double)
+                        Dim newCost As Double = If(CType(.NumQuantity, Double) = 0, 0, CType(.NumNetAmount, Double) / CType(.NumQuantity, Double))
                         sqlText = " UPDATE QUOTATIONDETL "
                         sqlText += "   SET QUN_QTY = " & .NumQuantity & ", "
                         sqlText += "       IT_CODE = '" & Replace(.StrItemCode.Trim, "'", "''") & "', "
@@ -274,7 +274,7 @@ Partial Public Class PharmacyStoreDAL
                         sqlText += "       QUN_RATE = " & .NumRate & ", "
                         sqlText += "       TX_CODE = '" & Replace(.StrTaxCode.Trim, "'", "''") & "', "
                         sqlText += "       QUN_DISPER = " & .NumDiscpercent & ", "
-                        sqlText += "       QUN_DISAMT = " & .NumDiscAmount & ",QUN_NETAMT=" & .NumNetAmount & ",QUN_TAXAMT=" & .NumTaxAmount & ",QUC_TAXONMRP='" & Replace(.CharTaxOnMRP, "'", "''") & "',QUN_MRP=" & .NumMrp & " "
+                        sqlText += "       QUN_DISAMT = " & .NumDiscAmount & ",QUN_NETAMT=" & .NumNetAmount & ",QUN_TAXAMT=" & .NumTaxAmount & ",QUC_TAXONMRP=" & If(.CharTaxOnMRP = "X", "null", "'" & Replace(.CharTaxOnMRP, "'", "''") & "'") & ",QUN_MRP=" & .NumMrp & " "
                         sqlText += ",QUN_NETUNITRATE=" & newCost & ", "
                         sqlText += "       QUC_PURTYPE = '" & Replace(.qtyType, "'", "''") & "', "
                         sqlText += "       QUC_FRETYPE = '" & Replace(.freeType, "'", "''") & "' "
