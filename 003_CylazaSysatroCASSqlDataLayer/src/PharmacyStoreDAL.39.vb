@@ -16,10 +16,10 @@ Partial Public Class PharmacyStoreDAL
         Dim strSql As String = ""
         Dim FinYear As Integer
         Dim DisPer As Integer = 0
-        Dim DisAmt As Integer = 0
-        Dim TotAMt As Integer = 0
+        Dim DisAmt As Double = 0
+        Dim TotAMt As Double = 0
         Dim GstId As String = ""
-        Dim TaxAmt As Integer = 0
+        Dim TaxAmt As Double = 0
         Dim BudgetCode As String = ""
         Dim Budget As String = ""
         Dim FreeAmt As Integer = 0
@@ -180,26 +180,11 @@ Partial Public Class PharmacyStoreDAL
                             DisPer = dt.Rows(0)("QUN_DISPER")
                             QunQty = dt.Rows(0)("QUN_QTY")
                             QunFreeQty = dt.Rows(0)("QUN_FREEQTY")
+                        Else
+                            DisPer = 0
+                            QunQty = 0
+                            QunFreeQty = 0
                         End If
-                        strSql = ""
-                        strSql = " select nvl(TXN_PURPER,0) txn_purper,nvl(txn_mrpper,0) txn_mrpr,nvl(txc_freeqtytax,'Y') freetax,TX_CODE from tax where TX_CODE= '" & Replace(.TAXCODE, "'", "''") & "'"
-                        cmd.CommandText = strSql
-                        dtTax = New DataTable
-                        Using rs As OleDbDataReader = cmd.ExecuteReader
-                            dtTax.Load(rs)
-                        End Using
-                        If dtTax.Rows.Count > 0 Then
-                            For i As Integer = 0 To dtTax.Rows.Count - 1
-                                If dtTax.Rows(i)("TX_CODE") = .TAXCODE Then
-                                    purTax = dtTax.Rows(i)("txn_purper")
-                                    mrpTax = dtTax.Rows(i)("txn_mrpr")
-                                    freeTax = dtTax.Rows(i)("freetax")
-                                    DisAmt = CInt(Math.Round((.ORN_MANUAL * Convert.ToDouble(.PDN_RATE) - TaxableAmtig - 0) * purTax * 0.01, 2))
-                                End If
-                            Next
-                        End If
-
-
                         If DisPer > 0 Then
 
                             If QunQty > 0 Then
@@ -208,6 +193,29 @@ Partial Public Class PharmacyStoreDAL
                                 TaxableAmtig = CInt(.PDN_RATE * DisPer / 100)
 
                             End If
+                        Else
+                            TaxableAmtig = 0
+                        End If
+                        strSql = ""
+                        strSql = " select nvl(TXN_PURPER,0) txn_purper,nvl(txn_mrpper,0) txn_mrpr,nvl(txc_freeqtytax,'Y') freetax,TX_CODE from tax where TX_CODE= '" & Replace(.TAXCODE, "'", "''") & "'"
+                        cmd.CommandText = strSql
+                        dtTax = New DataTable
+                        Using rs As OleDbDataReader = cmd.ExecuteReader
+                            dtTax.Load(rs)
+                        End Using
+                        purTax = 0
+                        mrpTax = 0
+                        freeTax = ""
+                        DisAmt = 0
+                        If dtTax.Rows.Count > 0 Then
+                            For i As Integer = 0 To dtTax.Rows.Count - 1
+                                If dtTax.Rows(i)("TX_CODE") = .TAXCODE Then
+                                    purTax = dtTax.Rows(i)("txn_purper")
+                                    mrpTax = dtTax.Rows(i)("txn_mrpr")
+                                    freeTax = dtTax.Rows(i)("freetax")
+                                    DisAmt = Math.Round((.ORN_MANUAL * Convert.ToDouble(.PDN_RATE) - TaxableAmtig - 0) * purTax * 0.01, 2)
+                                End If
+                            Next
                         End If
 
 
@@ -239,9 +247,9 @@ Partial Public Class PharmacyStoreDAL
 
                         End If
                         If DisPer > 0 Then
-                            TotAMt = CInt(Convert.ToDouble(.PDN_RATE) * .ORN_MANUAL - TaxableAmtig + TaxAmt)
+                            TotAMt = Convert.ToDouble(.PDN_RATE) * .ORN_MANUAL - TaxableAmtig + TaxAmt
                         Else
-                            TotAMt = CInt(Convert.ToDouble(.PDN_RATE) * .ORN_MANUAL + TaxAmt)
+                            TotAMt = Convert.ToDouble(.PDN_RATE) * .ORN_MANUAL + TaxAmt
                         End If
                         If QunQty > 0 And .ORN_MANUAL >= QunQty Then
                             If QunFreeQty = 0 Or IsNothing(QunFreeQty) Then
@@ -368,7 +376,7 @@ Partial Public Class PharmacyStoreDAL
                         strSql = strSql & "            '" & Trim(TaxableAmtig) & "',"
                         strSql = strSql & "             '" & Replace(.itn_originalmrp, "'", "''") & "',"
                         strSql = strSql & "             to_date('" & (New ClassDbFunctions).GetDateString(.validupto, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
-                        strSql = strSql & "             '" & TotAMt & "',"
+                        strSql = strSql & "             '" & TotAMt.ToString(System.Globalization.CultureInfo.InvariantCulture) & "',"
                         strSql = strSql & "              '" & Trim(Budget) & "',"
                         strSql = strSql & "             '0.000', "
                         strSql = strSql & "             sysdate, "
@@ -377,7 +385,7 @@ Partial Public Class PharmacyStoreDAL
                         strSql = strSql & "             NULL, "
                         strSql = strSql & "              '" & Replace(.itn_strip, "'", "''") & "',"
 
-                        strSql = strSql & "             " & TaxAmt & ","
+                        strSql = strSql & "             " & TaxAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
                         strSql = strSql & "             '" & Replace(.IN_NO, "'", "''") & "',"
                         strSql = strSql & "             '" & Replace(.QUNO, "'", "''") & "',"
                         strSql = strSql & "            '" & Replace(.ST_CODE, "'", "''") & "',"
@@ -389,7 +397,7 @@ Partial Public Class PharmacyStoreDAL
                         strSql = strSql & "              '" & Replace(.itn_pack, "'", "''") & "',"
                         strSql = strSql & "             '" & purperOrg & "', "
                         strSql = strSql & "             '" & Replace(.MHCODE, "'", "''") & "', "
-                        strSql = strSql & "             '" & AmtCgst & "', "
+                        strSql = strSql & "             '" & AmtCgst.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
                         strSql = strSql & "             '" & taxableamtcgst & "', "
                         strSql = strSql & "             '" & taxableamtsgst & "', "
                         strSql = strSql & "             '" & Amtsgst & "', "
@@ -402,7 +410,7 @@ Partial Public Class PharmacyStoreDAL
 
                         strSql = ""
 
-                        strSql = "update PORDMAST set PON_TAXAMT=" & CStr(TotTaxAmt) & ",PON_AMOUNT=" & CStr(TotPoAmt) & ", POC_GSTSUPPLIER = '" & If(SupplierGst, "Y", "N") & "', PON_IGSTAMT = '" & Igstamt & "', PON_CGSTAMT = '" & Cgstamt & "', PON_SGSTAMT = '" & Sgstamt & "', POC_IGSTBILL = '" & UCase(IGstId) & "' where POC_SLNO='" & Trim(Budget) & "'"
+                        strSql = "update PORDMAST set PON_TAXAMT=" & TotTaxAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",PON_AMOUNT=" & TotPoAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", POC_GSTSUPPLIER = '" & If(SupplierGst, "Y", "N") & "', PON_IGSTAMT = '" & Igstamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', PON_CGSTAMT = '" & Cgstamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', PON_SGSTAMT = '" & Sgstamt.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', POC_IGSTBILL = '" & UCase(IGstId) & "' where POC_SLNO='" & Trim(Budget) & "'"
                         cmd.CommandText = strSql
                         cmd.ExecuteNonQuery()
 
