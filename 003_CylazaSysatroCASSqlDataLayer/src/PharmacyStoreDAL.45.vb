@@ -355,7 +355,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCmd.Parameters.AddWithValue("", DbValue(ent.Qty))
 
                 Dim oParaSnoNo As New OleDbParameter("", OleDbType.VarChar)
-                oParaSnoNo.Value = ent.StcDesc
+                oParaSnoNo.Value = DbValue(ent.StcDesc)
                 _OleDbCmd.Parameters.Add(oParaSnoNo)
 
                 _OleDbCmd.Parameters.Add("", OleDbType.VarChar).Value = If(ent.PurType, "")
