@@ -51,8 +51,9 @@ Partial Public Class PharmacyStoreDAL
 
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod().DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            ' On failure the caller gets 0, the same value as no overlap.
-            Return 0
+            ' On failure the caller gets 1, the same value as an overlap, so it is never read as no
+            ' overlap.
+            Return 1
         Finally
             _OleDbCommand.Parameters.Clear()
             _OleDbCommand.Dispose()
