@@ -62,7 +62,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             If cr_slno.Trim.Length > 0 Then
-                sqlStmt = sqlStmt & "  and crnotemast.cr_slno = ?"
+                sqlStmt = sqlStmt & "  and crnotemast.cr_slno = ? "
                 _OleDbCommand.Parameters.AddWithValue("cr_slno", cr_slno.Trim)
             End If
             ' Rows come back sorted by note date, then note number.
