@@ -56,6 +56,9 @@ Partial Public Class PharmacyStoreDAL
             For Each _Detl As IndentsToConvert In _IndentsList
                 _Igst = "N"
                 _GSTSupplier = False
+                _CGSTTot = 0
+                _SGSTTot = 0
+                _IGSTTot = 0
                 _Qry = "select gen_porderno(?) from dual"
                 _PONoObj = New Object
                 _Command.Parameters.Clear()
@@ -398,7 +401,7 @@ Partial Public Class PharmacyStoreDAL
 
 
                         _TotVat += _VAT
-                        _Net = Val(_Parameter.Rate) * Val(_Parameter.OrderManual) - _DiscAmt + _VAT
+                        _Net = Val(_Parameter.Rate) * _ReceivedQty - _DiscAmt + _VAT
                         _TotPONet += _Net
                         _Slno = _Slno + 1
                         _Qry = " INSERT INTO PORDDETL (IT_CODE, "
@@ -444,11 +447,11 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "" & _ReceivedQty & ", "
                         _Qry += "?, "
                         _Qry += "" & _GrandFreeQty & ", "
-                        _Qry += "" & _Parameter.Rate & ", "
+                        _Qry += "?, "
                         _Qry += "?, "
                         _Qry += "" & _DiscPer & ", "
                         _Qry += "" & _DiscAmt & ", "
-                        _Qry += "" & _Parameter.OrgMRP & ", "
+                        _Qry += "?, "
                         _Qry += "TO_DATE ('" & _Detl.ExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
                         _Qry += "" & _Net & ", "
                         _Qry += "?, "
@@ -457,7 +460,7 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "?, "
                         _Qry += "'0.000', "
                         _Qry += "NULL, "
-                        _Qry += "" & _Parameter.StripQty & ", "
+                        _Qry += "?, "
                         _Qry += "" & _VAT & ", "
                         _Qry += "?, "
                         _Qry += "?, "
@@ -468,7 +471,7 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "NULL, "
                         _Qry += "'0.000', "
                         _Qry += "?, "
-                        _Qry += "" & _Parameter.PackQty & ", "
+                        _Qry += "?, "
                         _Qry += "" & _PurPer & ", "
                         _Qry += "             '" & _TaxPer & "', "
                         _Qry += "             '" & _TaxAmountCS & "', "
@@ -481,14 +484,18 @@ Partial Public Class PharmacyStoreDAL
                         AddTextParameter(_Command, Trim(_Parameter.Item))
                         AddTextParameter(_Command, Trim(_Parameter.PurchaseType))
                         AddTextParameter(_Command, Trim(_Parameter.FreeType))
+                        AddTextParameter(_Command, Trim(_Parameter.Rate))
                         AddTextParameter(_Command, Trim(_Tax))
+                        AddTextParameter(_Command, Trim(_Parameter.OrgMRP))
                         AddTextParameter(_Command, Trim(_POSlnoObj.ToString()))
                         AddTextParameter(_Command, Trim(_PONoObj.ToString))
+                        AddTextParameter(_Command, Trim(_Parameter.StripQty))
                         AddTextParameter(_Command, Trim(_Parameter.IndentNum))
                         AddTextParameter(_Command, Trim(_Parameter.QuotationNum))
                         AddTextParameter(_Command, Trim(stcode))
                         AddTextParameter(_Command, _Parameter.quc_slno)
                         AddTextParameter(_Command, Trim(HttpContext.Current.Session.Item("HoCode")))
+                        AddTextParameter(_Command, Trim(_Parameter.PackQty))
                         AddTextParameter(_Command, Trim(_Parameter.INCslno))
                         _Command.CommandText = _Qry
                         _Command.ExecuteNonQuery()
