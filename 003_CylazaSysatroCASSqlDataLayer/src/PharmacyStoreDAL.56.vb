@@ -35,8 +35,8 @@ Partial Public Class PharmacyStoreDAL
             If (type = "PO" Or type = "PendPO") And slno <> "" Then
                 strsql = " SELECT PORDDETL.IT_CODE, "
                 strsql = strsql & "         MEDDESC.ITC_DESC, "
-                strsql = strsql & "           DECODE( PORDDETL.ITC_PURTYPE,'N','No','B', 'Box')ITC_PURTYPE,"
-                strsql = strsql & "          DECODE(PORDDETL.ITC_FRETYPE,'N','No','B', 'Box')ITC_FRETYPE,"
+                strsql = strsql & "           DECODE( PORDDETL.ITC_PURTYPE,'N','No','B', 'Box','P','Pack')ITC_PURTYPE,"
+                strsql = strsql & "          DECODE(PORDDETL.ITC_FRETYPE,'N','No','B', 'Box','P','Pack')ITC_FRETYPE,"
                 strsql = strsql & "         PORDDETL.TX_CODE, "
                 strsql = strsql & "         SUPPLIER.SUC_NAME, "
                 strsql = strsql & "         PORDDETL.PDN_VALUE, "
@@ -67,9 +67,9 @@ Partial Public Class PharmacyStoreDAL
                 ' 2. 'B' gives 120 / 20 = 6, 'P' gives 120 / 10 = 12, and 'N' or null gives
                 ' 120.
                 strsql = strsql & "            'B', (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0)) "
-                strsql = strsql & "                 / (NVL (meddesc.itn_strip, 0) * NVL (meddesc.itn_pack, 0)), "
+                strsql = strsql & "                 / (DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip) * DECODE (NVL (meddesc.itn_pack, 0), 0, 1, meddesc.itn_pack)), "
                 strsql = strsql & "            'P', (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0)) "
-                strsql = strsql & "                 / NVL (meddesc.itn_strip, 0), "
+                strsql = strsql & "                 / DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip), "
                 strsql = strsql & "            (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0))) "
                 strsql = strsql & "            pendqty, "
                 strsql = strsql & "         DECODE ( "
@@ -78,10 +78,10 @@ Partial Public Class PharmacyStoreDAL
                 ' and the supplied free count.
                 strsql = strsql & "            'B', (NVL (porddetl.pon_actfree, 0) "
                 strsql = strsql & "                  - NVL (porddetl.pdn_supfrqty, 0)) "
-                strsql = strsql & "                 / (NVL (meddesc.itn_strip, 0) * NVL (meddesc.itn_pack, 0)), "
+                strsql = strsql & "                 / (DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip) * DECODE (NVL (meddesc.itn_pack, 0), 0, 1, meddesc.itn_pack)), "
                 strsql = strsql & "            'P', (NVL (porddetl.pon_actfree, 0) "
                 strsql = strsql & "                  - NVL (porddetl.pdn_supfrqty, 0)) "
-                strsql = strsql & "                 / NVL (meddesc.itn_strip, 0), "
+                strsql = strsql & "                 / DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip), "
                 strsql = strsql & "            (NVL (porddetl.pon_actfree, 0) - NVL (porddetl.pdn_supfrqty, 0))) "
                 strsql = strsql & "            pendfree "
                 strsql = strsql & "    FROM porddetl, "
@@ -108,7 +108,7 @@ Partial Public Class PharmacyStoreDAL
                     ' the line is kept.
                     strsql = strsql & " AND ( (PORDDETL.PDN_QTY - DECODE(NVL(PORDDETL.ITC_PURTYPE,'N'),'N', PORDDETL.PDN_SUPQTY, 'B', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,"
                     strsql = strsql & " PORDDETL.PON_PACK) / DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0 "
-                    strsql = strsql & " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_FREE/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
+                    strsql = strsql & " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
                     strsql = strsql & " DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0 )"
                 End If
                 ' Oracle needs every non-aggregate select expression repeated here. There are
@@ -143,18 +143,18 @@ Partial Public Class PharmacyStoreDAL
                 strsql = strsql & "         DECODE ( "
                 strsql = strsql & "            NVL (porddetl.ITC_PURTYPE, 'N'), "
                 strsql = strsql & "            'B', (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0)) "
-                strsql = strsql & "                 / (NVL (meddesc.itn_strip, 0) * NVL (meddesc.itn_pack, 0)), "
+                strsql = strsql & "                 / (DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip) * DECODE (NVL (meddesc.itn_pack, 0), 0, 1, meddesc.itn_pack)), "
                 strsql = strsql & "            'P', (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0)) "
-                strsql = strsql & "                 / NVL (meddesc.itn_strip, 0), "
+                strsql = strsql & "                 / DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip), "
                 strsql = strsql & "            (NVL (porddetl.pon_actqty, 0) - NVL (porddetl.pdn_supqty, 0))), "
                 strsql = strsql & "         DECODE ( "
                 strsql = strsql & "            NVL (porddetl.ITC_FRETYPE, 'N'), "
                 strsql = strsql & "            'B', (NVL (porddetl.pon_actfree, 0) "
                 strsql = strsql & "                  - NVL (porddetl.pdn_supfrqty, 0)) "
-                strsql = strsql & "                 / (NVL (meddesc.itn_strip, 0) * NVL (meddesc.itn_pack, 0)), "
+                strsql = strsql & "                 / (DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip) * DECODE (NVL (meddesc.itn_pack, 0), 0, 1, meddesc.itn_pack)), "
                 strsql = strsql & "            'P', (NVL (porddetl.pon_actfree, 0) "
                 strsql = strsql & "                  - NVL (porddetl.pdn_supfrqty, 0)) "
-                strsql = strsql & "                 / NVL (meddesc.itn_strip, 0), "
+                strsql = strsql & "                 / DECODE (NVL (meddesc.itn_strip, 0), 0, 1, meddesc.itn_strip), "
                 strsql = strsql & "            (NVL (porddetl.pon_actfree, 0) - NVL (porddetl.pdn_supfrqty, 0))) "
                 strsql = strsql & "ORDER BY porddetl.pdn_order "
 
