@@ -332,7 +332,7 @@ Partial Public Class PharmacyStoreDAL
             strFilter += "FROM OUTLET "
             strFilter += "WHERE OUTLET.OUC_STATUS = 'Y' "
             If Len(Trim(_filter)) > 0 Then
-                strFilter += Trim(_filter)
+                strFilter += Trim(_filter) & " "
             End If
             strFilter += "ORDER BY outlet.ouc_Desc "
             _OleDbCommand.CommandText = strFilter
