@@ -102,10 +102,10 @@ Partial Public Class PharmacyStoreDAL
             sSql = sSql & "         NVL(SUM (bdn_qty - NVL (bdn_retqty, 0)),0) sin_qty "
             sSql = sSql & "    FROM PBILLDETL, MEDDESC "
             sSql = sSql & "   WHERE (MEDDESC.IT_CODE = PBILLDETL.IT_CODE) "
-            ' The "/" in this format string is replaced by the current culture's date separator.
+            ' The "/" in this format string is replaced by the date separator of the culture passed in.
             ' It must come out as "/" to match the 'dd/MM/yyyy' mask in to_date.
-            sSql = sSql & "         AND ( PBILLDETL.BMD_DATE >= to_date('" & frmDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss')  "
-            sSql = sSql & "              AND PBILLDETL.BMD_DATE <= to_date('" & toDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  "
+            sSql = sSql & "         AND ( PBILLDETL.BMD_DATE >= to_date('" & frmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')  "
+            sSql = sSql & "              AND PBILLDETL.BMD_DATE <= to_date('" & toDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  "
             sSql = sSql & "              AND (PBILLDETL.BDC_CANCEL = 'N')) "
             sSql = sSql & "         AND MEDDESC.MC_CODE = ? "
             sSql = sSql & "GROUP BY PBILLDETL.IT_CODE, MEDDESC.ITC_DESC "
