@@ -49,9 +49,9 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.AddWithValue("?", Trim(ITEM.INMstore))
                     sIndentNoString = _OleDbCommand.ExecuteScalar
 
-                    ' This throws only when no row comes back. A NULL function result arrives as
-                    ' DBNull, passes the check and gives an empty number.
-                    If IsNothing(sIndentNoString) Then Throw New Exception("Indent number generation failed")
+                    ' This throws when no row comes back or when the function result is NULL, which
+                    ' arrives as DBNull.
+                    If IsNothing(sIndentNoString) OrElse IsDBNull(sIndentNoString) Then Throw New Exception("Indent number generation failed")
 
                     sIndentNo = Trim(sIndentNoString.ToString())
                     sIndentNoDefault = Trim(sIndentNoString.ToString())
@@ -66,7 +66,7 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.AddWithValue("?", If(ITEM.INMmhcode, ""))
                     sIndentNoString = _OleDbCommand.ExecuteScalar
 
-                    If IsNothing(sIndentNoString) Then Throw New Exception("Indent serial generation failed")
+                    If IsNothing(sIndentNoString) OrElse IsDBNull(sIndentNoString) Then Throw New Exception("Indent serial generation failed")
 
                     sIndentSerial = Trim(sIndentNoString.ToString())
                     sDetailSerial = Trim(sIndentNoString.ToString())
@@ -147,9 +147,9 @@ Partial Public Class PharmacyStoreDAL
                 sql += "?, "
                 ' Val reads only the leading number, so Val("12.5kg") gives 12.5, and "" or "abc"
                 ' gives 0.
-                sql += "" & Val(Trim(ITEM.INDrate)) & ", "
-                sql += "" & Val(Trim(ITEM.INDordQty)) & ", "
-                sql += "" & Val(Trim(ITEM.INDitnslno)) & ", "
+                sql += "" & Val(Trim(ITEM.INDrate)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sql += "" & Val(Trim(ITEM.INDordQty)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sql += "" & Val(Trim(ITEM.INDitnslno)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                 sql += "?, "
                 sql += "?) "
 
@@ -185,15 +185,15 @@ Partial Public Class PharmacyStoreDAL
                     sql += "ORC_MHCODE) "
                     sql += "VALUES (TO_DATE (?,  'dd/MM/yyyy hh24:mi:ss'), "
                     sql += "?, "
-                    sql += "" & Val(Trim(ITEM.ORrate)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORqoh)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORphqoh)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORmedium)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORminimum)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORmaximum)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORreorder)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORmanual)) & ", "
-                    sql += "" & Val(Trim(ITEM.ORfree)) & ", "
+                    sql += "" & Val(Trim(ITEM.ORrate)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORqoh)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORphqoh)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORmedium)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORminimum)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORmaximum)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & Val(Trim(ITEM.ORreorder)).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & ITEM.ORmanual.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                    sql += "" & ITEM.ORfree.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                     sql += "?, "
                     sql += "?, "
                     sql += "?, "
