@@ -167,7 +167,7 @@ Partial Public Class PharmacyStoreDAL
             _sqlCon.Open()
             _OleDbCommand.Connection = _sqlCon
 
-            _Str = " SELECT rownum Slno, quotationmastsupp.QU_NO,trunc(QUD_EXPIRY) QUD_EXPIRY,nvl(QUN_AMOUNT,0) QUN_AMOUNT, "
+            _Str = " SELECT ROW_NUMBER() OVER (ORDER BY quotationmastsupp.QUD_DATE desc, quotationmastsupp.QU_NO desc) Slno, quotationmastsupp.QU_NO,trunc(QUD_EXPIRY) QUD_EXPIRY,nvl(QUN_AMOUNT,0) QUN_AMOUNT, "
             _Str &= "         quotationmastsupp.QUD_DATE, "
             _Str &= "         quotationmastsupp.SU_CODE, "
             _Str &= "         quotationmastsupp.QUC_DESC, "
@@ -210,7 +210,7 @@ Partial Public Class PharmacyStoreDAL
                 _Str &= Filter
             End If
 
-            _Str &= " ORDER BY Slno asc, quotationmastsupp.QUD_DATE desc, quotationmastsupp.QU_NO desc "
+            _Str &= " ORDER BY quotationmastsupp.QUD_DATE desc, quotationmastsupp.QU_NO desc "
 
             _OleDbCommand.CommandText = _Str
             _OleDbCommand.Parameters.Clear()
