@@ -96,8 +96,8 @@ Partial Public Class PharmacyStoreDAL
             _strSql = _strSql & "WHERE POC_SLNO=? "
             ' A Nothing POCSLNO throws here, and the method returns Nothing.
             _sqlCmd.Parameters.AddWithValue("@POCSLNO", POCSLNO.Trim())
-            ' Without NVL, rows whose POC_CANCEL is null are not returned.
-            _strSql = _strSql & "AND POC_CANCEL='N'"
+            ' NVL counts rows whose POC_CANCEL is null as not cancelled.
+            _strSql = _strSql & "AND NVL(POC_CANCEL,'N')='N'"
             _sqlCmd.CommandText = _strSql
 
             Using _dr As OleDbDataReader = _sqlCmd.ExecuteReader()
