@@ -422,9 +422,9 @@ Partial Public Class PharmacyStoreDAL
             strSQL = strSQL & "    SUPPLIER "
             strSQL = strSQL & "   WHERE PSTMEDSTOCK.it_code = ? "
             strSQL = strSQL & "   AND PSTMEDSTOCK.st_code   = ? "
-            ' Only stock rows expiring today or later are returned. SYSDATE includes the time of
-            ' day.
-            strSQL = strSQL & "  AND ITD_EXPDATE          >= SYSDATE "
+            ' Only stock rows expiring today or later are returned. TRUNC removes the time of
+            ' day from SYSDATE.
+            strSQL = strSQL & "  AND ITD_EXPDATE          >= TRUNC(SYSDATE) "
             strSQL = strSQL & "   AND (PSTMEDSTOCK.TX_CODE  = TAX.TX_CODE)"
             strSQL = strSQL & "    AND(PSTMEDSTOCK.SU_CODE      = SUPPLIER.SU_CODE(+))"
             strSQL = strSQL & "  ) "
