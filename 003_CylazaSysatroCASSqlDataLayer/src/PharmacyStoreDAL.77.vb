@@ -453,10 +453,10 @@ Partial Public Class PharmacyStoreDAL
                     AddTextParameter(oOdbcCommand, ginno.ToString.Trim)
                     oOdbcCommand.ExecuteNonQuery()
                 Else
-                    If Len(Trim(.PucSlno)) > 0 Then
-                        Return " GRN seems to be cancelled "
-                    ElseIf (Len(Trim(.GrcSlno)) > 0) Then
+                    If (Len(Trim(.GrcSlno)) > 0) Then
                         Return " Temparory GRN seems to be cancelled "
+                    ElseIf Len(Trim(.PucSlno)) > 0 Then
+                        Return " GRN seems to be cancelled "
                     End If
                 End If
             End With
