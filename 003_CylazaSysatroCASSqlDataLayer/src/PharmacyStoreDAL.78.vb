@@ -134,10 +134,21 @@ Partial Public Class PharmacyStoreDAL
 
                         Dim _sqlFil As String = "   AND quotenquirymast.QEC_SLNO='" & Replace(QuotationEnquiryMstDto.qec_slno.Trim, "'", "''") & "' "
                         Dim _dtblEnts As DataTable = GetEnquiryDetails(_sqlFil)
-                        Dim QENmbr As Object = _dtblEnts.Rows(0).Item("QE_NO")
-                        Dim QERemarks As Object = _dtblEnts.Rows(0).Item("QEC_REMARKS")
-                        Dim CrUser As Object = _dtblEnts.Rows(0).Item("US_CODE")
-                        Dim QEdate As Object = _dtblEnts.Rows(0).Item("QED_DATE")
+                        Dim _dtblHdr As DataTable = _dtblEnts
+                        If _dtblEnts.Rows.Count = 0 Then
+                            _dtblHdr = New DataTable
+                            _OleDbCommmand.CommandText = "SELECT QE_NO, INITCAP(NVL(QEC_REMARKS,'')) QEC_REMARKS, US_CODE, TO_CHAR(QED_DATE,'DD/MM/YYYY') QED_DATE FROM quotenquirymast WHERE QEC_SLNO=?"
+                            _OleDbCommmand.Parameters.Clear()
+                            _OleDbCommmand.Parameters.AddWithValue("?", QuotationEnquiryMstDto.qec_slno.Trim)
+                            Using _hdrRead As OleDbDataReader = _OleDbCommmand.ExecuteReader
+                                _dtblHdr.Load(_hdrRead)
+                            End Using
+                            _OleDbCommmand.Parameters.Clear()
+                        End If
+                        Dim QENmbr As Object = _dtblHdr.Rows(0).Item("QE_NO")
+                        Dim QERemarks As Object = _dtblHdr.Rows(0).Item("QEC_REMARKS")
+                        Dim CrUser As Object = _dtblHdr.Rows(0).Item("US_CODE")
+                        Dim QEdate As Object = _dtblHdr.Rows(0).Item("QED_DATE")
 
                         Dim _enqItms As String = ""
                         Dim _edtItms As String = ""
@@ -174,7 +185,7 @@ Partial Public Class PharmacyStoreDAL
                         strSql += "     VALUES ('PS', "
                         strSql += "             SYSDATE, "
                         strSql += "             '" & Replace(_qenumber.Trim, "'", "''") & "', "
-                        strSql += "             TO_DATE('" & New ClassDbFunctions().GetDateString(CDate(QEdate), "dd/MM/yyyy") & "','dd/MM/yyyy'), "
+                        strSql += "             TO_DATE('" & New ClassDbFunctions().GetDateString(DateTime.ParseExact(CStr(QEdate), "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture), "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                         strSql += "             'QUOTATION ENQUIRY', "
                         strSql += "             'Item: " & Replace(_enqItms, "'", "''") & "', "
                         strSql += "             'M', "
