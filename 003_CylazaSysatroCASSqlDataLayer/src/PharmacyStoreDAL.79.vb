@@ -160,19 +160,19 @@ Partial Public Class PharmacyStoreDAL
             ' any other value adds no amount filter. NVL gives 0 when no slab matches the user.
             If _limit = "A" Then
                 sqlstring = sqlstring & " AND      PON_AMOUNT >( SELECT NVL(MAX(PSN_AMOUNTTO),0) MAXLIMIT FROM POAPPROVALSLAB,POAPPROVALUSERS "
-                sqlstring = sqlstring & " WHERE POAPPROVALSLAB.PSN_SLNO=POAPPROVALUSERS.PSN_SLNO AND PSC_USCODE=?"
+                sqlstring = sqlstring & " WHERE POAPPROVALSLAB.PSN_SLNO=POAPPROVALUSERS.PSN_SLNO AND (PSC_USCODE=?"
                 ' Each branch binds three values in this order: user code, user code, head office
                 ' code. A missing session key is bound as "".
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
-                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?"
+                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?)"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("HOCODE"))
                 sqlstring = sqlstring & ")"
             ElseIf _limit = "U" Then
                 sqlstring = sqlstring & " AND      PON_AMOUNT <= ( SELECT NVL(MAX(PSN_AMOUNTTO),0) MAXLIMIT FROM POAPPROVALSLAB,POAPPROVALUSERS "
-                sqlstring = sqlstring & " WHERE POAPPROVALSLAB.PSN_SLNO=POAPPROVALUSERS.PSN_SLNO AND PSC_USCODE=?"
+                sqlstring = sqlstring & " WHERE POAPPROVALSLAB.PSN_SLNO=POAPPROVALUSERS.PSN_SLNO AND (PSC_USCODE=?"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
-                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?"
+                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?)"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("HOCODE"))
                 sqlstring = sqlstring & ")"
