@@ -202,6 +202,7 @@ Partial Public Class PharmacyStoreDAL
             _sqlCon.ConnectionString = _appSetting.GetConnectionString()
             _sqlCon.Open()
             _OleDbCommand.Connection = _sqlCon
+            _OleDbCommand.Parameters.Clear()
 
             strQuery = "SELECT distinct * "
             strQuery += "FROM "
@@ -267,7 +268,7 @@ Partial Public Class PharmacyStoreDAL
                 Else
                     strQuery += "      (select DBMS_LOB.SUBSTR(listagg(P.IN_NO,',') within group(order by IN_NO),3900,1)  from PORDDETL P where P.POC_SLNO=pordmast.POC_SLNO And Nvl(P.Poc_Cancel,'N') = 'N' And rownum <= 570 )IN_NO,"
                 End If
-                strQuery += "    PORDMAST.POD_DATE, "
+                strQuery += "    TRUNC(PORDMAST.POD_DATE) POD_DATE, "
                 strQuery += "    PORDMAST.SU_CODE, "
                 strQuery += "    PORDMAST.POC_TYPE,PORDMAST.POC_CLOSTYPE, "
                 strQuery += "    PORDMAST.PO_APPR_USR, "
@@ -284,17 +285,27 @@ Partial Public Class PharmacyStoreDAL
                 strQuery += "    INITCAP (POC_DELIVERY) POC_DELIVERY, "
                 strQuery += "    TO_CHAR (POD_VALIDUPTO, 'dd/MM/yyyy') POD_VALIDUPTO, "
                 strQuery += "    DECODE ( SIGN ( DECODE (NVL (POD_VALIDUPTO, ''), '', 0, TRUNC (POD_VALIDUPTO) - TRUNC (SYSDATE))), -1, 'Expired', 0, '', TRUNC (POD_VALIDUPTO) - TRUNC (SYSDATE)) Expiry, "
-                strQuery += "    POC_AMFROMSLNO, NVL (POC_PRIORTYPE, 'N') POC_PRIORTYPE,nvl(POC_INFORMSUPPLIER ,'N') POC_INFORMSUPPLIER,nvl(PON_TOTAPPROVALSCOMP,0) TotalPOApproved,Nvl(Poc_Sendmail,'N') Poc_Sendmail, "
+                strQuery += "    POC_AMFROMSLNO, NVL (POC_PRIORTYPE, 'SM') POC_PRIORTYPE,nvl(POC_INFORMSUPPLIER ,'N') POC_INFORMSUPPLIER,nvl(PON_TOTAPPROVALSCOMP,0) TotalPOApproved,Nvl(Poc_Sendmail,'N') Poc_Sendmail, "
                 strQuery += " Nvl(Pordmast.Poc_Workorder,'N') Poc_Workorder "
                 strQuery += "  FROM PORDMAST, "
                 strQuery += "    SUPPLIER, "
                 strQuery += "    users "
+                If itcode.Trim.Length > 0 Then
+                    strQuery += " , PORDDETL "
+                End If
                 strQuery += "  WHERE (SUPPLIER.SU_CODE                     = PORDMAST.SU_CODE) "
+                If itcode.Trim.Length > 0 Then
+                    strQuery += "  AND PORDMAST.POC_SLNO                        = PORDDETL.POC_SLNO "
+                End If
                 strQuery += "  AND (users.us_CODE                          = PORDMAST.us_CODE) "
                 strQuery += "  AND PORDMAST.ST_CODE                        = '" & Replace(StCode, "'", "''") & "' "
                 strQuery += "  AND PORDMAST.POD_DATE              >= TO_DATE ('" & _genFun.GetDateString(DateFrm, "dd/MM/yyyy") & " 00:00:00', 'dd/MM/yyyy hh24:mi:ss') "
                 strQuery += "  AND PORDMAST.POD_DATE              <= TO_DATE ('" & _genFun.GetDateString(DateTo, "dd/MM/yyyy") & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
                 strQuery += "  AND PORDMAST.su_code                       IS NOT NULL "
+                If itcode.Trim.Length > 0 Then
+                    strQuery += " and PORDDETL.it_code = ?  And Nvl(Porddetl.Poc_Cancel,'N') = 'N' "
+                    _OleDbCommand.Parameters.AddWithValue("?", itcode.Trim)
+                End If
                 If _Filter.Trim.Length > 0 Then
                     strQuery += _Filter
                 End If
