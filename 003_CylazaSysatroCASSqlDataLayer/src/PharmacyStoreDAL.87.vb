@@ -196,8 +196,6 @@ Partial Public Class PharmacyStoreDAL
             sql &= "AND NVL(PORDMAST.POC_CLOSE,'N')  ='N' "
             sql &= "AND PORDMAST.POC_MHCODE          =? "
             cm.Parameters.AddWithValue("?", If(hocode, ""))
-            sql &= "AND PORDMAST.ST_CODE             =? "
-            cm.Parameters.AddWithValue("?", If(stcode, ""))
             If stcode <> "" Then
                 sql &= "AND PORDMAST.ST_CODE=? "
                 cm.Parameters.AddWithValue("?", stcode)
@@ -270,6 +268,9 @@ Partial Public Class PharmacyStoreDAL
 
             For Each item In POCSLNO
                 Dim dt1 As New Data.DataTable
+                ApprUsr = Nothing
+                ApprRemarks = Nothing
+                AppDt = Nothing
                 sql = "SELECT poc_slno, "
                 sql &= "  po_no, "
                 sql &= "  PO_APPR_USR, "
@@ -392,7 +393,7 @@ Partial Public Class PharmacyStoreDAL
             ' Undoes the updates, deletes and log rows for the whole list, not only for the
             ' item that failed.
             OleDbTransaction.Rollback()
-            result = Msg
+            result = ex.Message
             Return result
         Finally
             cm.Dispose()
