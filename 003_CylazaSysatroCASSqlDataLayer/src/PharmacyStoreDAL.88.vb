@@ -43,13 +43,17 @@ Partial Public Class PharmacyStoreDAL
             sqlstr += "  meddesc.itc_desc,"
 
 
-            sqlstr += "  DECODE('MIN','MIN','Minimum','MED','Medium','MAX','Maximum','') reorderlevel,"
+            sqlstr += "  DECODE(?,'MIN','Minimum','MED','Medium','MAX','Maximum','') reorderlevel,"
+            objCommand.Parameters.AddWithValue("@ReorderLevel1", If(ReorderLevel, ""))
 
             sqlstr += "  nvl(pstmeddetl.itn_reorderqty,0) reolevel,"
-            sqlstr += "  DECODE('MIN','MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) reoqty,"
-            sqlstr += "  DECODE('MIN','MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) qty,"
+            sqlstr += "  DECODE(?,'MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) reoqty,"
+            objCommand.Parameters.AddWithValue("@ReorderLevel2", If(ReorderLevel, ""))
+            sqlstr += "  DECODE(?,'MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) qty,"
+            objCommand.Parameters.AddWithValue("@ReorderLevel3", If(ReorderLevel, ""))
             sqlstr += "  uom.unc_alias,uom.UN_CODE ,"
-            sqlstr += "  DECODE('MIN','MIN','Minimum Reorder Level','MED','Medium Reorder Level','MAX','Maximum Reorder Level','') remarks1,"
+            sqlstr += "  DECODE(?,'MIN','Minimum Reorder Level','MED','Medium Reorder Level','MAX','Maximum Reorder Level','') remarks1,"
+            objCommand.Parameters.AddWithValue("@ReorderLevel4", If(ReorderLevel, ""))
             sqlstr += "          '' remarks,"
             sqlstr += "  nvl(meddesc.itc_assestitem,'N') asset,"
             sqlstr += "  nvl(pstmeddetl.itn_qoh,0) oqoh,"
@@ -57,7 +61,8 @@ Partial Public Class PharmacyStoreDAL
             sqlstr += "  DECODE(nvl(meddesc.itn_strip,1),0,1,nvl(meddesc.itn_strip,1) ) itn_strip,"
             sqlstr += "  ( DECODE(nvl(meddesc.itn_pack,1),0,1,nvl(meddesc.itn_pack,1) ) ) * ( DECODE(nvl(meddesc.itn_strip,1),0,1,nvl(meddesc.itn_strip,1) ) ) box,"
             sqlstr += "          'N' unit,"
-            sqlstr += "  DECODE('MIN','MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) unitqty "
+            sqlstr += "  DECODE(?,'MIN',nvl(pstmeddetl.itn_reminlvl,0),'MED',nvl(pstmeddetl.itn_remedlvl,0),'MAX',nvl(pstmeddetl.itn_remaxlvl,0),0) unitqty "
+            objCommand.Parameters.AddWithValue("@ReorderLevel5", If(ReorderLevel, ""))
             sqlstr += "  ,MEDMANUF.MFC_DESC,'' PDN_SPECIFICATION, "
             sqlstr += " meddesc.ITC_PURTYPE,decode(nvl(meddesc.ITC_PURTYPE,'N'),'N','No','P','Pack','B','Box') qtyType, "
             sqlstr += " meddesc.ITC_FRETYPE,decode(nvl(meddesc.ITC_FRETYPE,'N'),'N','No','P','Pack','B','Box') FreeType, 0 pdn_free,meddesc.ITN_LPRATE pdn_rate,0 pdn_disper,0 pdn_disamt,tax.TXC_DESC,tax.TX_CODE,tax.TXC_FREEQTYTAX,nvl(tax.txn_mrpper,0) txn_mrpper,nvl(tax.txn_purper,0) txn_purper "
@@ -260,7 +265,7 @@ Partial Public Class PharmacyStoreDAL
 
             objCommand.CommandText = sqlstr
 
-            Dim compoundCode = (objCommand.ExecuteScalar)
+            Dim compoundCode = Convert.ToString(objCommand.ExecuteScalar)
 
             objCommand.Parameters.Clear()
             sqlstr = " Select * from ( SELECT MEDDESC.ITC_DESC, "
@@ -307,6 +312,9 @@ Partial Public Class PharmacyStoreDAL
             If Len(Trim(compoundCode)) > 0 Then
                 sqlstr += " AND medgencomb.CM_CODE=? "
                 objCommand.Parameters.AddWithValue("@CompoundCode", compoundCode)
+            ElseIf Len(Trim(itemCode)) > 0 Then
+                ' An item with no compound code has no alternatives.
+                sqlstr += " AND 1 = 0 "
             End If
 
 
@@ -355,9 +363,9 @@ Partial Public Class PharmacyStoreDAL
 
             sqlstr = "SELECT NVL(MAX(PSN_AMOUNTTO),0) MAXLIMIT,PSN_APPLEVEL,PSC_FORALLPO FROM POAPPROVALSLAB,POAPPROVALUSERS  "
             sqlstr += "      WHERE POAPPROVALSLAB.PSN_SLNO = POAPPROVALUSERS.PSN_SLNO "
-            sqlstr += "     AND PSC_USCODE=?"
+            sqlstr += "     AND (PSC_USCODE=?"
             objCommand.Parameters.AddWithValue("@UserCode", If(UserCode, ""))
-            sqlstr += "     OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?)"
+            sqlstr += "     OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?))"
             objCommand.Parameters.AddWithValue("@GroupUserCode", If(UserCode, ""))
             sqlstr += " AND PSC_MHCODE=? GROUP BY PSN_APPLEVEL,PSC_FORALLPO ORDER BY NVL(MAX(PSN_AMOUNTTO),0) DESC"
             objCommand.Parameters.AddWithValue("@HoCode", Convert.ToString(HttpContext.Current.Session("HOCODE")))
