@@ -340,7 +340,7 @@ Partial Public Class PharmacyStoreDAL
             _sqlCon.ConnectionString = _appSetting.GetConnectionString()
             _sqlCon.Open()
             _OleDbCommand.Connection = _sqlCon
-            cmdtext = "select last_day('" & procesdate & "')  from dual "
+            cmdtext = "select last_day(to_date('" & procesdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy'))  from dual "
             _OleDbCommand.CommandText = cmdtext
             Validate = _OleDbCommand.ExecuteScalar()
             Return Validate
