@@ -215,7 +215,7 @@ Partial Public Class PharmacyStoreDAL
             Return dt
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
+            Return Nothing
         Finally
             _OleDbCommand.Dispose()
             _sqlCon.Dispose()
