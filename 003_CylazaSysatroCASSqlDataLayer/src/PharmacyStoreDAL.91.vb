@@ -333,13 +333,13 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.Clear()
                     _OleDbCommand.Parameters.AddWithValue("?", If(op.POC_SLNO, ""))
                     intPendingItems = _OleDbCommand.ExecuteScalar()
-                    strSQLQuery = "Select Nvl(Count(*),0) From Porddetl Where Nvl(Poc_Cancel,'N') = 'C' And Poc_Slno = ?"
+                    strSQLQuery = "Select Nvl(Count(*),0) From Porddetl Where Nvl(Poc_Cancel,'N') = 'C' And Poc_Slno = ? And (Nvl(Porddetl.Pon_Actqty,0) > Nvl(Porddetl.Pdn_Supqty,0) Or Nvl(Porddetl.Pon_Actfree,0) > Nvl(Porddetl.Pdn_Supfrqty,0)) "
                     _OleDbCommand.CommandText = strSQLQuery
                     _OleDbCommand.Parameters.Clear()
                     _OleDbCommand.Parameters.AddWithValue("?", If(op.POC_SLNO, ""))
                     intCancelCount = _OleDbCommand.ExecuteScalar()
                     ' The order is closed when the number of lines still short of their
-                    ' ordered or free quantity equals the number of cancelled lines. For
+                    ' ordered or free quantity equals the number of cancelled lines still short. For
                     ' example, with three lines where two are cancelled and still short and
                     ' one is fully supplied, the counts are 2 = 2, so Poc_Close becomes 'C'.
                     ' The two counts are taken independently, and zero pending with zero
