@@ -43,7 +43,7 @@ Public Class PhyFileDAL
                 sSql = sSql & " AND A.PHY_SLNO=B.PHY_SLNO(+)  "
             End If
             If slno <> 0 Then
-                sSql = sSql + " AND PHY_SLNO=? "
+                sSql = sSql + " AND A.PHY_SLNO=? "
                 cmdAppDB.Parameters.AddWithValue("?", slno)
             End If
             If TypeName <> "" Then
@@ -135,6 +135,7 @@ Public Class PhyFileDAL
         Dim sSql As String = ""
         Dim sClmID As String = ""
         Dim slnohead As Long
+        Dim trnAppDB As OleDbTransaction
         Try
             cnAppDB.ConnectionString = objAppSettings.GetConnectionString()
             cnAppDB.Open()
@@ -154,6 +155,12 @@ Public Class PhyFileDAL
 
             End If
             dtTbl.Reset()
+
+            trnAppDB = cnAppDB.BeginTransaction()
+            cmdAppDB.Transaction = trnAppDB
+            cmdAppDB.Parameters.Clear()
+            cmdAppDB.CommandText = "LOCK TABLE PATDOCUMENTDETL IN EXCLUSIVE MODE"
+            cmdAppDB.ExecuteNonQuery()
 
             sSql = "SELECT MAX(PDN_SLNO)+1 SLNO FROM PATDOCUMENTDETL"
             cmdAppDB.CommandText = sSql
@@ -211,6 +218,7 @@ Public Class PhyFileDAL
 
             cmdAppDB.CommandText = sSql
             cmdAppDB.ExecuteNonQuery()
+            trnAppDB.Commit()
             cnAppDB.Close()
             Return True
 
