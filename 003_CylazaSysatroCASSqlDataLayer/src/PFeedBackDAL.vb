@@ -92,7 +92,7 @@ Public Class PFeedBackDAL
             EmpCodes = sEmpCodes.Split(",")
             VerifRights = VerifyRights.Split(",")
             ActRights = ActionRights.Split(",")
-            For j = 0 To UBound(EmpCodes)
+            For j = 0 To If(sEmpCodes.Trim.Length = 0, -1, UBound(EmpCodes))
                 strSql = " INSERT INTO USEREMPLINK ( "
                 strSql &= "   US_CODE, EM_CODE, CMODULE,URC_VERIFY,URC_ACTION)  "
                 strSql &= "VALUES ( '" & Replace(sUserCode, "'", "''") & "','" & Replace(EmpCodes(j).Trim, "'", "''") & "','PF','" & Replace(VerifRights(j).Trim, "'", "''") & "','" & Replace(ActRights(j).Trim, "'", "''") & "')"
