@@ -154,7 +154,7 @@ Partial Public Class PatientDAL
             command.Transaction = trn
 
 
-            strQuery = "SELECT PTC_DESC FROM BLOCKPATIENT "
+            strQuery = "SELECT NVL(PTC_DESC, ' ') FROM BLOCKPATIENT "
             strQuery = strQuery & " WHERE  PT_NO =  ? "
             ' A null PTC_STOP counts the same as 'Y', so a block row with no stop flag is active.
             strQuery &= " AND NVL (PTC_STOP, 'Y') = 'Y' "
@@ -170,7 +170,7 @@ Partial Public Class PatientDAL
             Return Result
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
+            Return Nothing
         Finally
             command.Dispose()
             con.Dispose()
