@@ -208,15 +208,13 @@ Public Class PersonalHistoryDAL
             sSql = sSql & "VALUES (?, "
             sSql = sSql & " ?, "
             sSql = sSql & " ?, "
-            ' These counts go into the SQL text instead of being bound, so each must render as a
-            ' numeric literal. An empty or non-numeric value makes the statement fail and the
-            ' whole transaction roll back.
-            sSql = sSql & " " & _phDto.NumberOfSons & ", "
-            sSql = sSql & " " & _phDto.NumberOfDaughters & ", "
+            ' These counts are bound like the other values.
             sSql = sSql & " ?, "
             sSql = sSql & " ?, "
             sSql = sSql & " ?, "
-            sSql = sSql & " " & _phDto.NoOfPregnancy & ", "
+            sSql = sSql & " ?, "
+            sSql = sSql & " ?, "
+            sSql = sSql & " ?, "
             sSql = sSql & " ?, "
             sSql = sSql & " ?, "
             sSql = sSql & "SYSDATE, "
@@ -224,14 +222,17 @@ Public Class PersonalHistoryDAL
 
             cmd.CommandText = sSql
             cmd.Parameters.Clear()
-            ' These nine values must stay in the same order as the nine "?" placeholders above.
-            ' PT_NO comes first, then the codes, the text columns, and US_CODE last.
+            ' These twelve values must stay in the same order as the twelve "?" placeholders above.
+            ' PT_NO comes first, then the codes, the counts and text columns, and US_CODE last.
             AddTextParameter(cmd, _phDto.PtNo)
             AddTextParameter(cmd, _phDto.OccupationCode)
             AddTextParameter(cmd, _phDto.MaritalStatusCode)
+            cmd.Parameters.AddWithValue("?", _phDto.NumberOfSons)
+            cmd.Parameters.AddWithValue("?", _phDto.NumberOfDaughters)
             AddTextParameter(cmd, _phDto.HighestEducation)
             AddTextParameter(cmd, _phDto.PhysicalStrength)
             AddTextParameter(cmd, _phDto.PsycologicalStrength)
+            cmd.Parameters.AddWithValue("?", _phDto.NoOfPregnancy)
             AddTextParameter(cmd, _phDto.SexualActivity)
             AddTextParameter(cmd, _phDto.NotesOnPersonalHistory)
             AddTextParameter(cmd, _phDto.UserCode)
@@ -310,14 +311,13 @@ Public Class PersonalHistoryDAL
             sSql = sSql & "SET "
             sSql = sSql & "       OC_CODE               = ?, "
             sSql = sSql & "       MS_CODE               = ?, "
-            ' These counts are also written into the SQL text, so they must render as numeric
-            ' literals.
-            sSql = sSql & "       PHN_NOSONS            =  " & _phDto.NumberOfSons & ", "
-            sSql = sSql & "       PHN_NODAUGHTERS       =  " & _phDto.NumberOfDaughters & ", "
+            ' These counts are bound like the other values.
+            sSql = sSql & "       PHN_NOSONS            = ?, "
+            sSql = sSql & "       PHN_NODAUGHTERS       = ?, "
             sSql = sSql & "       PHC_HIGHESTEDU        = ?, "
             sSql = sSql & "       PHC_PHYSICALSTRENGTH  = ?, "
             sSql = sSql & "       PHC_PSYCOSTRENGTH     = ?, "
-            sSql = sSql & "       PHC_NOPREGNANCY       = " & _phDto.NoOfPregnancy & ", "
+            sSql = sSql & "       PHC_NOPREGNANCY       = ?, "
             sSql = sSql & "       PHC_SEXUALACTIVITY    = ?, "
             sSql = sSql & "       PHC_NOTESONPHISTORY   = ?, "
             sSql = sSql & "       ED_DATE               = SYSDATE, "
@@ -329,9 +329,12 @@ Public Class PersonalHistoryDAL
             ' clause.
             AddTextParameter(cmd, _phDto.OccupationCode)
             AddTextParameter(cmd, _phDto.MaritalStatusCode)
+            cmd.Parameters.AddWithValue("?", _phDto.NumberOfSons)
+            cmd.Parameters.AddWithValue("?", _phDto.NumberOfDaughters)
             AddTextParameter(cmd, _phDto.HighestEducation)
             AddTextParameter(cmd, _phDto.PhysicalStrength)
             AddTextParameter(cmd, _phDto.PsycologicalStrength)
+            cmd.Parameters.AddWithValue("?", _phDto.NoOfPregnancy)
             AddTextParameter(cmd, _phDto.SexualActivity)
             AddTextParameter(cmd, _phDto.NotesOnPersonalHistory)
             AddTextParameter(cmd, _phDto.UserCode)
