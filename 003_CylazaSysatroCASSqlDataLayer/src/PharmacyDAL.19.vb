@@ -263,7 +263,7 @@ Partial Public Class PharmacyDAL
                          "       (SALUTATION.SA_CODE(+) = MRETMAST.SA_CODE) and " & _
                          "       (USERS.US_CODE(+) = MRETMAST.US_CODE) and " & _
             "      ( MRETMAST.MRC_PATIENT = 'N' or       " & _
-          "        ( MRETMAST.MRC_PATIENT = 'N') )   ) ORDER BY Dat,Bill# DESC "
+          "        ( MRETMAST.MRC_PATIENT = 'N') )   ) ORDER BY TO_DATE(Dat,'dd/MM/yyyy'),Bill# DESC "
 
             strSQL += "         "
 
