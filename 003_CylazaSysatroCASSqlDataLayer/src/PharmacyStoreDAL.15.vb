@@ -229,7 +229,7 @@ Partial Public Class PharmacyStoreDAL
             _strQuery += " WHERE POITEMCHARGES.POC_SLNO=? "
             _strQuery += " AND POITEMCHARGES.CH_CODE   =CHARGES.CH_CODE "
             _strQuery += "AND POITEMCHARGES.POC_CANCEL='N' "
-            _strQuery += "ORDER BY POITEMCHARGES.POC_SLNO ASC  "
+            _strQuery += "ORDER BY POITEMCHARGES.CH_CODE ASC  "
             _OleDbCommand.CommandText = _strQuery
             _OleDbCommand.Parameters.Clear()
             _OleDbCommand.Parameters.AddWithValue("?", PoSlno.Trim)
@@ -425,7 +425,7 @@ Partial Public Class PharmacyStoreDAL
             _strQuery += "  And Nvl(Porddetl.Poc_Cancel,'N') = 'N' "
             If _frmPOScreen = False Then ''Added for not displaying the items alredy raised against the requsition number while editing the requisition.
                 _strQuery += " AND  (PORDDETL.PDN_QTY   - DECODE ( "
-                _strQuery += "      NVL (PORDDETL.ITC_PURTYPE, 'N'),'N', PORDDETL.PDN_SUPQTY,"
+                _strQuery += "      NVL (PORDDETL.ITC_PURTYPE, 'N'),'N', NVL (PORDDETL.PDN_SUPQTY, 0),"
                 ' With _frmPOScreen False, only lines with an outstanding balance are kept:
                 ' ordered quantity minus supplied quantity converted to order units. 'N' or null
                 ' compares the supplied count as is, 'P' divides it by strip, and 'B' divides it
