@@ -122,10 +122,10 @@ Partial Public Class PharmacyStoreDAL
             _SQL &= "       AND NVL (pordmast.POC_CANCEL, 'N') = 'N' "
             _SQL &= "       AND NVL (pordmast.POC_REJECTED, 'N') = 'N' "
             ' A line is pending while the supplied quantity or the supplied free quantity is
-            ' below the ordered amount. A NULL on either side makes that comparison fail,
-            ' unlike the nvl defaults in the select list.
-            _SQL &= "       AND (PORDDETL.PDN_SUPQTY < porddetl.pdn_qty "
-            _SQL &= "            OR PORDDETL.PDN_SUPFRQTY < porddetl.pdn_free) order by POD_DATE desc"
+            ' below the ordered amount. A NULL on either side counts as 0, like the nvl
+            ' defaults in the select list.
+            _SQL &= "       AND (nvl(PORDDETL.PDN_SUPQTY,0) < nvl(porddetl.pdn_qty,0) "
+            _SQL &= "            OR nvl(PORDDETL.PDN_SUPFRQTY,0) < nvl(porddetl.pdn_free,0)) order by POD_DATE desc"
 
             _OleDbCommand.CommandText = _SQL
 
@@ -400,9 +400,9 @@ Partial Public Class PharmacyStoreDAL
                 sqlSecCmd.Parameters.AddWithValue("?", code)
             Next
 
-            strSQL = " DELETE FROM  BARCODEPRINTLIST  "
+            strSQL = " DELETE FROM  PSTBARCODEPRINTLIST  "
             strSQL &= "  WHERE  "
-            strSQL &= "  BPC_PRINTCODE IN (" & String.Join(",", placeholders.ToArray()) & ") "
+            strSQL &= "  PBC_PRINTCODE IN (" & String.Join(",", placeholders.ToArray()) & ") "
 
             sqlSecCmd.CommandText = strSQL
             Dim DeleteStatus As Integer = sqlSecCmd.ExecuteNonQuery
