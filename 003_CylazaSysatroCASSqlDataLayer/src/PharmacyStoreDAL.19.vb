@@ -58,11 +58,11 @@ Partial Public Class PharmacyStoreDAL
             sSql = sSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
             sSql = sSql & "         AND (PSTMEDSTOCK.IT_CODE = MEDDESC.IT_CODE) "
             sSql = sSql & "         AND (MEDCATEGORY.MC_CODE = MEDDESC.MC_CODE) "
-            ' Batch numbers are uppercased before the match, but sWord is bound as given. An empty
+            ' Batch numbers and sWord are both uppercased before the match. An empty
             ' or Nothing sWord gives '%' || '' || '%', and Oracle reads '' as NULL, so this
             ' becomes '%%' and matches every batch. ROWNUM is applied before ORDER BY, so the sort
             ' only arranges the 50 or fewer rows already taken.
-            sSql = sSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%')    and rownum <=50   "
+            sSql = sSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || UPPER(?) || '%')    and rownum <=50   "
             sSql = sSql & "  ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
 
             _OleDbCommand.Parameters.Clear()
