@@ -186,9 +186,9 @@ Partial Public Class PharmacyStoreDAL
             ElseIf MinLevel = False And MaxLevel = True Then
                 strQuery = strQuery + "     AND NVL (PSTMEDDETL.ITN_QOH, 0) > NVL (PSTMEDDETL.ITN_REMaxLVL, 0) AND  NVL (PSTMEDDETL.ITN_REMaxLVL, 0) > 0 "
             Else
-                ' Both flags True, or both False, end up here. A zero level still takes part in
-                ' the comparison: min 10, max 0 and QOH 20 is listed because 20 > 0.
-                strQuery = strQuery + "    AND (NVL (PSTMEDDETL.ITN_QOH, 0) < NVL (PSTMEDDETL.ITN_REMinLVL, 0)  OR NVL (PSTMEDDETL.ITN_QOH, 0) > NVL (PSTMEDDETL.ITN_REMaxLVL, 0) ) "
+                ' Both flags True, or both False, end up here. A zero level counts as no level set
+                ' for its own comparison: min 10, max 0 and QOH 20 is not listed.
+                strQuery = strQuery + "    AND ((NVL (PSTMEDDETL.ITN_QOH, 0) < NVL (PSTMEDDETL.ITN_REMinLVL, 0) AND NVL (PSTMEDDETL.ITN_REMinLVL, 0) > 0)  OR (NVL (PSTMEDDETL.ITN_QOH, 0) > NVL (PSTMEDDETL.ITN_REMaxLVL, 0) AND NVL (PSTMEDDETL.ITN_REMaxLVL, 0) > 0) ) "
                 strQuery = strQuery + "    AND (NVL (PSTMEDDETL.ITN_REMinLVL, 0) > 0  OR NVL (PSTMEDDETL.ITN_REMaxLVL, 0) > 0) "
             End If
             strQuery = strQuery + " ORDER BY MEDCATEGORY.MCC_DESC, MEDDESC.ITC_DESC "
