@@ -163,6 +163,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.ExecuteNonQuery()
             Next
             trans.Commit()
+            Return 1
         Catch ex As Exception
             _appSetting.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If trans IsNot Nothing Then trans.Rollback()
