@@ -349,14 +349,14 @@ Partial Public Class PharmacyStoreDAL
             _OleDbCommand.Connection = _sqlCon
 
             ' psc_streqfull sets the scope. "N" limits the list to this store, while any other
-            ' value, or no PSTPARAM row, lists every store in the hospital. A NULL value cannot
-            ' convert to String and ends in the catch block.
+            ' value, or no PSTPARAM row, lists every store in the hospital. A NULL value reads
+            ' as an empty string and also lists every store.
             CmdStr = "  select psc_streqfull from pstparam WHERE st_code = ?"
             _OleDbCommand.Parameters.Clear()
             _OleDbCommand.Parameters.AddWithValue("?", If(stcode, ""))
             _OleDbCommand.CommandText = CmdStr
 
-            Dim streqfl As String = _OleDbCommand.ExecuteScalar
+            Dim streqfl As String = Convert.ToString(_OleDbCommand.ExecuteScalar)
             _OleDbCommand.Parameters.Clear()
 
             CmdStr = "   SELECT STRMEDMAST.OU_CODE, "
