@@ -219,7 +219,7 @@ Partial Public Class PharmacyStoreDAL
 
     End Function
     Public Function SaveReturnStatement(ByVal mastDTO As ReturnStatementMasterDTO, ByVal DetlDTOList As List(Of ReturnStatementDetailDTO), ByVal otherDTO As ReturnStatementOtherDTO) As String
-        Dim Trans As OleDbTransaction
+        Dim Trans As OleDbTransaction = Nothing
         Dim sqlStr As String = ""
         Dim _Paramater As OleDbParameter
         Dim _Paramater1 As OleDbParameter
@@ -227,6 +227,7 @@ Partial Public Class PharmacyStoreDAL
         Try
 
             Dim CRnoteNo As String = GetDocNoForReturnStatement(mastDTO.StCode.Trim)
+            If IsNothing(CRnoteNo) Then Throw New Exception("Credit note number could not be generated.")
             _sqlCon.ConnectionString = _appSetting.GetConnectionString()
             _sqlCon.Open()
             _OleDbCommand.Connection = _sqlCon
@@ -360,7 +361,7 @@ Partial Public Class PharmacyStoreDAL
                     sqlStr &= "             ?, "
                     sqlStr &= "            ?, "
                     sqlStr &= "             '" & .ITN_ORIGINALMRP & "', "
-                    If .PRC_RETTYPE = " " Then
+                    If .PRC_RETTYPE <> " " AndAlso .PRC_RETTYPE <> Chr(0) Then
                         sqlStr &= "             ?, "
                     Else
                         sqlStr &= "             null, "
@@ -388,7 +389,7 @@ Partial Public Class PharmacyStoreDAL
                     _OleDbCommand.Parameters.Add("", OleDbType.VarChar).Value = If(CObj(mastDTO.SuCode), DBNull.Value)
                     _OleDbCommand.Parameters.Add("", OleDbType.VarChar).Value = If(CObj(.ST_CODE), DBNull.Value)
                     _OleDbCommand.Parameters.Add("", OleDbType.VarChar).Value = If(CObj(.PDN_BARCODE), DBNull.Value)
-                    If .PRC_RETTYPE = " " Then
+                    If .PRC_RETTYPE <> " " AndAlso .PRC_RETTYPE <> Chr(0) Then
                         _OleDbCommand.Parameters.Add("", OleDbType.VarChar).Value = If(CObj(.PRC_RETTYPE), DBNull.Value)
                     End If
                     _OleDbCommand.Parameters.Add("", OleDbType.VarChar).Value = If(CObj(.CRC_MHCODE), DBNull.Value)
