@@ -281,7 +281,7 @@ Partial Public Class PharmacyStoreDAL
                     strStoreCommnd = strStoreCommnd + "   WHERE    TRIM (PURMAST.PUC_BILLNO) LIKE '" & POnumber.Trim.Replace("'", "''") & "' "
                     strStoreCommnd = strStoreCommnd + "         AND PURMAST.ST_CODE = '" & stcode.Trim.Replace("'", "''") & "' "
                     strStoreCommnd = strStoreCommnd + "         AND SUPPLIER.SU_CODE = PURMAST.SU_CODE "
-                    strStoreCommnd = strStoreCommnd + "   GROUP BY PURMAST.PU_NO, PURMAST.PUD_DATE, SUPPLIER.SUC_NAME, PURMAST.PUC_BILLNO, PURMAST.PUC_SLNO, PURMAST.PUD_BILLDATE, PURMAST.PUN_AMOUNT, PURMAST.PUN_OTHRAMT, PURMAST.PUN_CASHDISCOUNT, PURMAST.PUN_CESS, PURMAST.PUN_TAX, PURMAST.pud_recdate"
+                    strStoreCommnd = strStoreCommnd + "   GROUP BY PURMAST.PU_NO, PURMAST.PUD_DATE, SUPPLIER.SUC_NAME, PURMAST.PUC_BILLNO, PURMAST.PUC_SLNO, PURMAST.PUD_BILLDATE, PURMAST.PUN_AMOUNT, PURMAST.PUN_OTHRAMT, PURMAST.PUN_CASHDISCOUNT, PURMAST.PUN_CESS, PURMAST.PUN_TAX, PURMAST.pud_recdate, PURMAST.ST_CODE, PURMAST.PUC_APPROVAL, PURMAST.PUC_APPUSCODE, PURMAST.PUC_CANCEL, PURMAST.PUC_MHCODE"
                     strStoreCommnd = strStoreCommnd + "   ORDER BY PURMAST.PU_NO desc,POD_DATE desc, SUPPLIER.SUC_NAME "
                 End If
             ElseIf Type = "PendPO" Then
