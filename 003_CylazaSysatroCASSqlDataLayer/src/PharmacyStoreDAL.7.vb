@@ -36,7 +36,7 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.CommandText = "  select Gen_pstdamage_SlNo(" & DateTime.Now.ToString("yyyy", System.Globalization.CultureInfo.InvariantCulture) & " ,?) from dual "
                 _OleDbCommand.Parameters.AddWithValue("?", ToParamValue(HttpContext.Current.Session("HoCode")))
 
-                strSlNo = _OleDbCommand.ExecuteScalar
+                strSlNo = Convert.ToString(_OleDbCommand.ExecuteScalar)
                 _OleDbCommand.Parameters.Clear()
 
                 Dim getdtl As New SettingsDAL
