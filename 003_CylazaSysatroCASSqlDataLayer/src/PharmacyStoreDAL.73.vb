@@ -34,13 +34,14 @@ Partial Public Class PharmacyStoreDAL
                 _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.SerialNo), ""))
                 strQuery = strQuery & "AND Trc_Module               =? "
                 _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.ModuleCode), ""))
-                strQuery = strQuery & "AND TRANSBLCKLOG.TRC_SCREEN  =? "
+                strQuery = strQuery & "AND (TRANSBLCKLOG.TRC_SCREEN  =? "
                 _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.ScreenCode), ""))
 
                 If _ScreenCode <> "" Then
                     strQuery = strQuery & "OR TRANSBLCKLOG.TRC_SCREEN   =?"
                     _OleDbCommand.Parameters.AddWithValue("?", _ScreenCode)
                 End If
+                strQuery = strQuery & ") "
 
                 _OleDbCommand.CommandText = strQuery
                 ' ExecuteScalar yields Nothing when no row matches, CStr keeps it Nothing, and
@@ -445,7 +446,7 @@ Partial Public Class PharmacyStoreDAL
     End Function
 
     ''' <summary>
-    ''' This method has no Try and no transaction, so the delete commits on its own and any
+    ''' This method has no Catch and no transaction, so the delete commits on its own and any
     ''' error reaches the caller unlogged.
     ''' </summary>
     Public Function DeleteItemIssueLimit(ItCode As String, Oucode As String, Year As String, Mhcode As String) As List(Of StoreIssueLimitDto)
@@ -454,6 +455,7 @@ Partial Public Class PharmacyStoreDAL
         Dim _appSettings As New AppSettings
         Dim _OleDbCommand As New OleDbCommand
         Dim _sqlCon As New OleDbConnection
+        Try
         _sqlCon.ConnectionString = _appSettings.GetConnectionString
         _sqlCon.Open()
         _OleDbCommand.Connection = _sqlCon
@@ -471,6 +473,10 @@ Partial Public Class PharmacyStoreDAL
         _OleDbCommand.Parameters.AddWithValue("?", If(Mhcode, ""))
         _OleDbCommand.CommandText = strQuery
         _OleDbCommand.ExecuteNonQuery()
+        Finally
+            _OleDbCommand.Dispose()
+            _sqlCon.Dispose()
+        End Try
 
         Dim listout As List(Of StoreIssueLimitDto)
         ' The returned list comes from LoadMonthlyIssueLimit on a separate connection.
