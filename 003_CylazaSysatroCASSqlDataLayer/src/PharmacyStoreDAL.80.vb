@@ -37,7 +37,7 @@ Partial Public Class PharmacyStoreDAL
             If Len(Trim(GRNMasterDto.PucSlNo)) > 0 Then
                 ocon = "  SELECT PURMAST_HOLD.PUC_BILLNO, PURMAST_HOLD.PUD_BILLDATE,PURMAST_HOLD.PUN_AMOUNT,US_CODE " &
             " FROM PURMAST_HOLD " &
-            "WHERE PURMAST_HOLD.PUC_SLNO='" & Trim(GRNMasterDto.PucSlNo) & "' "
+            "WHERE PURMAST_HOLD.PUC_SLNO='" & Replace(Trim(GRNMasterDto.PucSlNo), "'", "''") & "' "
                 Oledbcmd.CommandText = ocon
 
                 Using dr As OleDbDataReader = Oledbcmd.ExecuteReader()
@@ -46,7 +46,7 @@ Partial Public Class PharmacyStoreDAL
             End If
 
             With GRNMasterDto
-                If Not IsNothing(.PucSlNo) AndAlso (Not PbGrnCancel) Then
+                If Not IsNothing(.PucSlNo) AndAlso Len(Trim(.PucSlNo)) > 0 AndAlso puchasetable.Rows.Count > 0 AndAlso (Not PbGrnCancel) Then
 
                     If Len(Trim(.PucSlNo)) > 0 Then
                         If puchasetable.Rows.Count > 0 Then
@@ -93,9 +93,9 @@ Partial Public Class PharmacyStoreDAL
                             Dim ostr1 As Object = strCashCredit & "( BILL# " & puchasetable.Rows(0).Item("PUC_BILLNO") & ") (BILLDATE " & ClassDbFunctions.GetDateString(CDate(puchasetable.Rows(0).Item("PUD_BILLDATE")), "dd/MM/yyyy") & ")" & puchasetable.Rows(0).Item("PUN_AMOUNT") & "( PHARMACY STORE )"
                             Dim ostr As String = strCashCreditNow & "( BILL# " & .PucBillno & ") (BILLDATE " & ClassDbFunctions.GetDateString(.PudBillDate, "dd/MM/yyyy") & ")" & .PunAmount & "( PHARMACY STORE )"
 
-                            Str &= "             '" & ostr1 & "', "
+                            Str &= "             '" & Replace(CStr(ostr1), "'", "''") & "', "
                             Str &= "               'M', "
-                            Str &= "               '" & ostr & "', "
+                            Str &= "               '" & Replace(ostr, "'", "''") & "', "
                             Str &= "                '" & GRNMasterDto.PuNo.Trim & "', "
                             Str &= "               '" & GRNMasterDto.Usercode & "', "
                             Str &= "               '', "
@@ -125,8 +125,8 @@ Partial Public Class PharmacyStoreDAL
                             Str &= "        PUN_CASHDISPER  = '" & .PunCashDisPercentage & "', "
                             Str &= "        PUD_RECDATE  = TO_DATE('" & ClassDbFunctions.GetDateString(.PudRecdDate, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                             Str &= "        PUD_BILLDATE  = TO_DATE('" & ClassDbFunctions.GetDateString(.PudBillDate, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
-                            Str &= "        PUC_BILLNO  = '" & .PucBillno & "', "
-                            Str &= "        PUC_DESC  = '" & .PucDesc & "', "
+                            Str &= "        PUC_BILLNO  = '" & Replace(.PucBillno, "'", "''") & "', "
+                            Str &= "        PUC_DESC  = '" & Replace(.PucDesc, "'", "''") & "', "
                             Str &= "        PDC_IGSTBILL  = '" & If(.InterStateGST, "Y", "N") & "', "
                             Str &= "        PUC_GSTSUPPLIER  = '" & .RegisteredSupplier & "', "
                             Str &= "        PUN_SGSTAMT  = '" & .SGSTAMT & "', "
@@ -205,7 +205,7 @@ Partial Public Class PharmacyStoreDAL
                     Str &= "             to_date('" & .PudDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss am'), "
                     Str &= "             '" & .SupplierCode & "', "
                     Str &= "             '" & (.PucType) & "', "
-                    Str &= "             '" & .PucBillno & "', "
+                    Str &= "             '" & Replace(.PucBillno, "'", "''") & "', "
                     Str &= "            TO_DATE('" & ClassDbFunctions.GetDateString(.PudBillDate, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                     Str &= "           TO_DATE('" & ClassDbFunctions.GetDateString(.PudRecdDate, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                     Str &= "             " & .PunAmount & ", "
@@ -215,7 +215,7 @@ Partial Public Class PharmacyStoreDAL
                     Str &= "             NULL, "
                     Str &= "             '" & .Usercode & "', "
                     Str &= "             '" & .PucFinYear & "', "
-                    Str &= "             '" & .PucDesc & "', "
+                    Str &= "             '" & Replace(.PucDesc, "'", "''") & "', "
                     Str &= "             '" & .StoreCode & "', "
                     Str &= "            '" & .PunCess & "', "
                     Str &= "             '" & .PucMfcode & "', "
@@ -252,7 +252,7 @@ Partial Public Class PharmacyStoreDAL
                         ElseIf .MccBatchRequired = "Y" Then
                         End If
 
-                        Str = "select nvl((select nvl(MCC_STOCKABLE,'') from medcategory, meddesc where medcategory.MC_CODE=meddesc.MC_CODE and meddesc.IT_CODE='" & .ItemCode & "'),'') MCC_STOCKABLE from dual"
+                        Str = "select nvl((select nvl(MCC_STOCKABLE,'') from medcategory, meddesc where medcategory.MC_CODE=meddesc.MC_CODE and meddesc.IT_CODE='" & Replace(.ItemCode, "'", "''") & "'),'') MCC_STOCKABLE from dual"
                         Oledbcmd.CommandText = Str
                         Dim mccStockable = Oledbcmd.ExecuteScalar()
 
@@ -295,7 +295,7 @@ Partial Public Class PharmacyStoreDAL
                         Str &= "                     PUC_MHCODE, PDC_STOCKABLE, PDN_IGSTAMT,  PDN_IGSTPER, PDN_CGSTAMT, PDN_SGSTAMT, PDN_CGSTPER, PDN_SGSTPER, "
                         Str &= "                     PDN_OTHRAMT, "
                         Str &= "                     PDN_ITOTHRAMT,PDC_OFFERITEM,PDC_HSNCODE) "
-                        Str &= "     VALUES ('" & .ItcBatchNo & "', "
+                        Str &= "     VALUES ('" & Replace(.ItcBatchNo, "'", "''") & "', "
                         Str &= "             TO_DATE('" & ClassDbFunctions.GetDateString(.ItdExpDate, "dd/MM/yyyy") & "','dd/MM/yyyy'),  "
                         Str &= "             '" & .ItcPType & "', "
                         Str &= "             " & .PdnQty & ", "
@@ -311,7 +311,7 @@ Partial Public Class PharmacyStoreDAL
                         Str &= "             '" & .TaxCode & "', "
                         Str &= "             '" & .PuNo & "', "
                         Str &= "             '" & .ItnStrip & "', "
-                        Str &= "             '" & .ItemCode & "', "
+                        Str &= "             '" & Replace(.ItemCode, "'", "''") & "', "
                         Str &= "             '" & .ItnPack & "', "
                         Str &= "             '" & .PdcDocNo & "', "
                         If Not IsNothing(.PddDocDate) Then
@@ -356,7 +356,7 @@ Partial Public Class PharmacyStoreDAL
                         Str &= "             '" & .PdnOtherAmount & "', "
                         Str &= "             '" & .PdnItOtherAmount & "','" & .offeritem & "', "
 
-                        Str &= "             '" & .PdcHsnCode & "') "
+                        Str &= "             '" & Replace(.PdcHsnCode, "'", "''") & "') "
 
                         Oledbcmd.CommandText = Str
                         Dim iPurDetail As Integer = Oledbcmd.ExecuteNonQuery()
