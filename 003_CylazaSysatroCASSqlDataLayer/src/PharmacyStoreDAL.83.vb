@@ -190,7 +190,6 @@ Partial Public Class PharmacyStoreDAL
                         sqlTrace = "declare result number;"
                         sqlTrace += "  begin"
                         sqlTrace += "  result := fb_poclosupdt(?);"
-                        sqlTrace += " commit;"
                         sqlTrace += "  end;"
                         _sqlCom.CommandText = sqlTrace
                         _sqlCom.Parameters.Clear()
