@@ -275,6 +275,8 @@ Partial Public Class PharmacyStoreDAL
         Dim strSql As String = ""
         Dim Mhcode As String = ""
         Dim _SqlTrans As OracleClient.OracleTransaction
+        Dim _retry As Boolean = False
+        Dim _newTemplate As Boolean = (TemplateDTO.TemplateId = 0)
 
 
         oSqlCon = New OracleClient.OracleConnection
@@ -286,6 +288,7 @@ Partial Public Class PharmacyStoreDAL
 
         While True
 
+            _retry = False
             _SqlTrans = oSqlCon.BeginTransaction
             oSqlCmd.Transaction = _SqlTrans
             oSqlCmd.Parameters.Clear()
@@ -359,6 +362,8 @@ Partial Public Class PharmacyStoreDAL
             Catch ex As Exception
                 _SqlTrans.Rollback()
                 If ex.Message.Contains("PK_POTERMSTEMPLATEMAST") Then
+                    _retry = True
+                    If _newTemplate Then TemplateDTO.TemplateId = 0
                     Continue While
                 Else
                     oAppSettings.SaveTextToFile("Method : " & _
@@ -372,9 +377,11 @@ Partial Public Class PharmacyStoreDAL
 
             Finally
 
-                oSqlCon.Close()
-                oSqlCmd.Dispose()
-                oSqlCon.Dispose()
+                If Not _retry Then
+                    oSqlCon.Close()
+                    oSqlCmd.Dispose()
+                    oSqlCon.Dispose()
+                End If
             End Try
 
         End While
