@@ -106,7 +106,7 @@ Partial Public Class PharmacyStoreDAL
             _Str += " And Nvl(Porddetl.Poc_Cancel,'N') = 'N' "
             _cmd.CommandText = _Str
             Dim oValue As Object = _cmd.ExecuteScalar()
-            If oValue > 0 Then
+            If Not IsDBNull(oValue) AndAlso oValue > 0 Then
                 Return True
             Else
                 Return False
