@@ -448,9 +448,9 @@ Partial Public Class PharmacyStoreDAL
             strSQL &= " PHAMEDDETL.ITN_REMINLVL,PHAMEDDETL.ITN_REORDERQTY, PHAMEDDETL.ITN_QOH,NVL(QTY,0) PEND_QTY "
             strSQL &= " FROM PHAMEDDETL,vw_itempendingmarkqty "
             strSQL &= " WHERE  PHAMEDDETL.OU_CODE = ?"
-            oledbCmdGender.Parameters.AddWithValue("?", itemCode.Trim.ToString)
-            strSQL &= " AND PHAMEDDETL.IT_CODE = ?"
             oledbCmdGender.Parameters.AddWithValue("?", storeCode.Trim.ToString)
+            strSQL &= " AND PHAMEDDETL.IT_CODE = ?"
+            oledbCmdGender.Parameters.AddWithValue("?", itemCode.Trim.ToString)
             strSQL &= " AND PHAMEDDETL.OU_CODE = vw_itempendingmarkqty.ou_code "
             strSQL &= " AND PHAMEDDETL.IT_CODE =vw_itempendingmarkqty.it_code "
             oledbCmdGender.CommandText = strSQL
