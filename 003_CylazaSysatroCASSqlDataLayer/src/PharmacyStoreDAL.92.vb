@@ -365,6 +365,7 @@ Partial Public Class PharmacyStoreDAL
                                 Dim _retValue3 As Integer
                                 Dim _retValue4 As String = ""
 
+                                Try
                                 With _sqlConnection1
                                     .ConnectionString = _localSettings.GetConnectionStringFinance
                                     .Open()
@@ -381,10 +382,12 @@ Partial Public Class PharmacyStoreDAL
                                     AddTextParameters(_OleDbCommand1, pharstore.finyear, pharstore.refnum)
                                     .CommandText = _retValue4
                                     _retValue3 = .ExecuteNonQuery()
-                                    .Dispose()
-                                    _sqlConnection1.Dispose()
 
                                 End With
+                                Finally
+                                    _OleDbCommand1.Dispose()
+                                    _sqlConnection1.Dispose()
+                                End Try
                             End With
                         End If
 
