@@ -456,6 +456,7 @@ Public Class PFeedBackDAL
 
             oTx.Commit()
             oConn.Close()
+            Return _pfDto
         Catch ex As Exception
             If oTx IsNot Nothing Then oTx.Rollback()
             dbBIMData.SaveTextToFile("Method : " & Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
