@@ -76,6 +76,90 @@ Public Class PharmacyBLLTests
     End Sub
 
     <Fact>
+    Public Sub NetOfReturnsReadGivesAnUnreturnedLineItsCreditAndMarksAControlledDrug()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Exec("UPDATE meddesc SET itc_controlleddrug = 'Y' WHERE it_code = 'IT01'")
+
+        Dim slno = New PharmacyBLL().SaveBilling(Bill(90), New List(Of PharmacyDTO) From {Line()}, New List(Of BillingDto))
+        Dim billed As DataTable = New PharmacyBLL().PB_BilledDetails(slno, False, True)
+
+        Assert.Equal(1, billed.Rows.Count)
+        Assert.Equal(0D, CDec(billed.Rows(0)("Cramt")))
+        Assert.Equal("C", Convert.ToString(billed.Rows(0)("Medtype")))
+    End Sub
+
+    <Fact>
+    Public Sub NetOfReturnsReadShowsEachLineOnceLessEveryReturn()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("mretmast", "mretdetl")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code) VALUES ('IT02', 'IBUPROFEN 400', 'TAB')")
+        Dim second = Line()
+        second.medicineCode = "IT02"
+        second.itcslno = "2"
+        Dim header = Bill(180)
+        header.GrossAmount = 200 : header.DiscAmount = 20 : header.bmcCah = 180 : header.CollectedAmt = 180 : header.finalptpayable = "180"
+        Try
+            Dim slno = New PharmacyBLL().SaveBilling(header, New List(Of PharmacyDTO) From {Line(), second}, New List(Of BillingDto))
+            For Each r In {New With {.No = "R1", .It = "IT01", .Slno = "1"}, New With {.No = "R2", .It = "IT02", .Slno = "2"}}
+                TestDb.Exec("INSERT INTO mretmast (mrc_slno, bmc_slno, mrn_netamt, mrn_cash) VALUES ($1, $2, 9, 9)", r.No, slno)
+                TestDb.Exec("INSERT INTO mretdetl (mrc_slno, bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, itc_batchno, ou_code, mrc_cacr, mrn_qty, mrn_amount) " &
+                            "VALUES ($1, $2, $3, 'GRN1', 'GR', $4, 'B12', 'PH1', 'C', 1, 9)", r.No, slno, r.It, r.Slno)
+            Next
+
+            Dim billed As DataTable = New PharmacyBLL().PB_BilledDetails(slno, False, True)
+
+            Assert.Equal(2, billed.Rows.Count)
+            Assert.Equal(162D, CDec(billed.Rows(0)("Bmn_Netamt")))
+            Assert.Equal(162D, CDec(billed.Rows(0)("Bmn_Cash")))
+        Finally
+            TestDb.Empty("mretmast", "mretdetl")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CancellingAPendingRequisitionKeepsTheQuantityCancelledBefore()
+        TestDb.StartPage()
+        TestDb.Empty("patdrgreqmst", "patdrgreqdet")
+        Try
+            TestDb.Exec("INSERT INTO patdrgreqmst (dr_slno, pt_no) VALUES ('7', 'P0001')")
+            TestDb.Exec("INSERT INTO patdrgreqdet (dr_slno, it_code, drn_qty, drn_saleqty, drn_cancelqty, drn_loose) VALUES ('7', 'IT01', 10, 4, 2, 0)")
+
+            Call New PharmacyBLL().PB_PendRequisitionCancel("7")
+
+            Dim line = TestDb.Rows("SELECT drc_mark, drn_cancelqty FROM patdrgreqdet WHERE dr_slno = '7'").Rows(0)
+            Assert.Equal("Y", line("drc_mark"))
+            Assert.Equal(6D, CDec(line("drn_cancelqty")))
+            Assert.Equal("C", TestDb.Rows("SELECT drc_cancel FROM patdrgreqmst WHERE dr_slno = '7'").Rows(0)(0))
+        Finally
+            TestDb.Empty("patdrgreqmst", "patdrgreqdet")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CopaymentIsTheInPatientsOrTheOutPatientsAsAsked()
+        TestDb.StartPage()
+        TestDb.Empty("patinsurance")
+        Try
+            TestDb.Exec("INSERT INTO patinsurance (ins_slno, ph_copaymentper, op_coperbasedon, ptc_phop_paytype, phip_copaymentper, ip_coperbasedon, ptc_phip_paytype) " &
+                        "VALUES ('INS1', 10, 'G', 'C', 20, 'N', 'R')")
+
+            Dim ip = New PharmacyBLL().PB_GetCopayment("INS1", "IP").Rows(0)
+            Dim op = New PharmacyBLL().PB_GetCopayment("INS1", "OP").Rows(0)
+
+            Assert.Equal(20D, CDec(ip("PH_COPAYMENTPER")))
+            Assert.Equal("N", ip("OP_COPERBASEDON"))
+            Assert.Equal("R", ip("Paytype"))
+            Assert.Equal(10D, CDec(op("PH_COPAYMENTPER")))
+            Assert.Equal("G", op("OP_COPERBASEDON"))
+            Assert.Equal("C", op("Paytype"))
+        Finally
+            TestDb.Empty("patinsurance")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DepartmentReturnIsWrittenAndTakenOffTheIssue()
         TestDb.StartPage()
         TestDb.Empty("deptretmast", "deptretdetl", "deptissuedetl", "phamedstock", "meddesc", "supplier", "tax", "outlet", "users")
