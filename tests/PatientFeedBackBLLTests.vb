@@ -65,6 +65,38 @@ Public Class PatientFeedBackBLLTests
     End Sub
 
     <Fact>
+    Public Sub AttachedFileIsWrittenAndTheFeedBackHandedBack()
+        TestDb.StartPage()
+        TestDb.Empty("pfbmaster")
+        Try
+            TestDb.Exec("INSERT INTO pfbmaster (pfb_slno, pt_no) VALUES (5, 'P0009')")
+            Dim feedBack As New PFeedBackDto With {.FeedBackSlNo = 5, .FileName = "FB5.PDF", .FileDate = New Date(2024, 3, 5), .FileUpLoadUser = "ADMN", .FileRemarks = "SIGNED"}
+
+            Dim saved = New PatientFeedBackBLL().AttachFeedBackFile(feedBack)
+
+            Assert.Same(feedBack, saved)
+            Assert.Equal("FB5.PDF", TestDb.Rows("SELECT ftp_fbfilename FROM pfbmaster WHERE pfb_slno = 5").Rows(0)(0))
+        Finally
+            TestDb.Empty("pfbmaster")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClearingEveryEmployeeLeavesTheUserWithNoLink()
+        TestDb.StartPage()
+        TestDb.Empty("useremplink")
+        Try
+            TestDb.Exec("INSERT INTO useremplink (us_code, em_code, cmodule, urc_verify, urc_action) VALUES ('U1', 'E001', 'PF', 'Y', 'Y')")
+
+            Assert.True(New PatientFeedBackBLL().SaveUsersEmployeeMarking("U1", "", "", ""))
+
+            Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM useremplink WHERE us_code = 'U1'").Rows(0)(0))
+        Finally
+            TestDb.Empty("useremplink")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub QuestionIsReorderedAndGroupRemarkReplaced()
         TestDb.StartPage()
         TestDb.Empty("feedbackmaster", "feedbackdetl", "fbgroup", "fbsubgroup", "pfoptions", "pf_groupremarks")
