@@ -308,7 +308,7 @@ Namespace Global.OracleStandIn
                             (list(nx).Kind = TK.Word OrElse list(nx).Kind = TK.QIdent) AndAlso Not list(nx).IsWord("FROM") Then
                             t.Text = "DELETE FROM"   ' Oracle takes DELETE t WHERE .. without FROM, PostgreSQL does not
                         ElseIf t.Text.Contains("#"c) Then
-                            t.Text = """" & t.Text.ToLowerInvariant() & """"   ' Oracle takes # in a bare name (alias Patient#), PostgreSQL only quoted
+                            t.Text = """" & t.Text.ToLowerInvariant() & """" & If(i + 1 < list.Count AndAlso list(i + 1).Kind = TK.QIdent, " ", "")   ' Oracle takes # in a bare name (alias Patient#), PostgreSQL only quoted; a quoted alias touching it (Bill#"Bill#") is kept apart
                         ElseIf t.IsWord("CTID") Then
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("ROWID") Then
