@@ -189,6 +189,48 @@ Public Class PharmacyBLLTests
     End Sub
 
     <Fact>
+    Public Sub DayCloseWithNoDocumentTypeCountsABillInAClosedRange()
+        TestDb.StartPage()
+        TestDb.Empty("multihospital", "phdayclose")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_userwisecashclose) VALUES ('01', 'N')")
+        TestDb.Exec("INSERT INTO phdayclose (dac_from_bl, dac_to_bl, dac_from_mr, dac_to_mr, pc_cntrcode, ou_code) VALUES ('100', '200', '10', '20', 'C1', 'PH1')")
+        Try
+            Assert.Equal(1, New PharmacyBLL().GetUserWiseDayclose("150", "ADMN", "C1", "PH1", Today))
+            Assert.Equal(1, New PharmacyBLL().GetUserWiseDayclose("15", "ADMN", "C1", "PH1", Today))
+            Assert.Equal(0, New PharmacyBLL().GetUserWiseDayclose("150", "ADMN", "C1", "PH2", Today))
+        Finally
+            TestDb.Empty("multihospital", "phdayclose")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FirstPreAuthDiagnosisIsSavedWhenNoneIsStoredYet()
+        TestDb.StartPage()
+        TestDb.Empty("erxpreauthdiagnosis")
+        Dim diagnosis As New ERXDTO With {.drslno = "0100001", .DIA_TYPE = "1", .DIA_CODE = "J06.9", .IsSaved = True}
+        Try
+            Assert.True(New PharmacyBLL().UpdateERXMedicineDetails(New List(Of ERXDTO) From {diagnosis}, New List(Of ERXDTO)))
+            Assert.Equal("J06.9", TestDb.Rows("SELECT dia_code FROM erxpreauthdiagnosis WHERE dr_slno = '0100001'").Rows(0)(0))
+        Finally
+            TestDb.Empty("erxpreauthdiagnosis")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DailyStatementOverTwoMonthsIsInDateOrder()
+        TestDb.StartPage()
+        TestDb.Empty("pbillmast", "mretmast", "salutation", "users")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, bm_no, bmd_date, pc_cntrcode, ou_code, bmc_patient, bmn_netamt) VALUES " &
+                    "('1', 'PB0002', TIMESTAMP '2024-02-01 10:00:00', 'C1', 'PH1', 'N', 50), ('2', 'PB0001', TIMESTAMP '2024-01-15 10:00:00', 'C1', 'PH1', 'N', 40)")
+        Try
+            Dim statement As DataTable = New PharmacyBLL().getdailystatementdetailed(New Date(2024, 1, 1), New Date(2024, 2, 29), "C1", "PH1")
+            Assert.Equal({"15/01/2024", "01/02/2024"}, statement.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Date"))).ToArray())
+        Finally
+            TestDb.Empty("pbillmast")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CalledTokenTakesTheRoomFromTheOneCalledBefore()
         TestDb.StartPage()
         TestDb.Empty("tvautotokens")

@@ -117,6 +117,23 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub RequisitionsToCancelListEveryStoreWhenTheFullRequestFlagIsUnset()
+        TestDb.StartPage()
+        TestDb.Empty("pstparam", "strmedmast", "strmeddetl", "outlet", "multihospital", "intentauth")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_streqfull) VALUES ('ST1', NULL)")
+        TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'CITY HOSPITAL')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_mhcode) VALUES ('WD1', 'WARD ONE', '01')")
+        TestDb.Exec("INSERT INTO strmedmast (src_slno, sr_no, st_code, ou_code, src_mhcode, src_reqto, srd_date) VALUES ('R1', '000005', 'ST2', 'WD1', '01', 'S', TIMESTAMP '2024-03-05 10:00:00')")
+        TestDb.Exec("INSERT INTO strmeddetl (src_slno, it_code, srn_supqty) VALUES ('R1', 'IT01', 0)")
+        Try
+            Dim found As DataTable = New PharmacyStoreBLL().GetCancellingRequisitions("ST1", "01", "01/03/2024", "31/03/2024")
+            Assert.Equal("000005", found.Rows.Cast(Of DataRow).Single()("SR_NO"))
+        Finally
+            TestDb.Empty("pstparam", "strmedmast", "strmeddetl", "outlet", "multihospital")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DirectIssueIsMarkedReceivedUnlessTheStoreAsksForAcknowledgement()
         TestDb.StartPage()
         PutStore("N")
