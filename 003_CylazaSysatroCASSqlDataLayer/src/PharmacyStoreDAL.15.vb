@@ -432,11 +432,11 @@ Partial Public Class PharmacyStoreDAL
                 ' by pack and then strip. A null or zero pack or strip counts as 1. Example: 10
                 ' boxes ordered, pack 10, strip 10, 500 supplied gives 500/10/10 = 5, so 5 remain
                 ' and the line is kept. At 1000 supplied the balance is 0 and the line is dropped.
-                _strQuery += "   'B', PORDDETL.PDN_SUPQTY / DECODE (NVL (PORDDETL.PON_PACK, 1), 0, 1, PORDDETL.PON_PACK) / DECODE (NVL (PORDDETL.ITN_STRIP, 0), 0, 1, PORDDETL.ITN_STRIP), "
+                _strQuery += "   'B', NVL (PORDDETL.PDN_SUPQTY, 0) / DECODE (NVL (PORDDETL.PON_PACK, 0), 0, 1, PORDDETL.PON_PACK) / DECODE (NVL (PORDDETL.ITN_STRIP, 0), 0, 1, PORDDETL.ITN_STRIP), "
                 ' The comparison is exact, so a fractional balance such as 9.95 keeps the line. A
                 ' purchase type other than N, B or P, or a null PDN_QTY, makes the expression
                 ' null, and the row is then excluded.
-                _strQuery += "    'P', PORDDETL.PDN_SUPQTY / DECODE (NVL (PORDDETL.ITN_STRIP, 0), 0, 1, PORDDETL.ITN_STRIP))) <> 0 "
+                _strQuery += "    'P', NVL (PORDDETL.PDN_SUPQTY, 0) / DECODE (NVL (PORDDETL.ITN_STRIP, 0), 0, 1, PORDDETL.ITN_STRIP))) <> 0 "
             End If
             _strQuery += "ORDER BY ROWNUM ASC "
             _OleDbCommand.CommandText = _strQuery
