@@ -236,10 +236,10 @@ Partial Public Class PharmacyStoreDAL
             strSQL += "  AND SISMEDDETL.IT_CODE = PSTMEDDETL.IT_CODE "
             strSQL += "  AND SISMEDDETL.ST_CODE= PSTMEDDETL.ST_CODE "
             strSQL += "         AND (SISMEDDETL.IT_CODE = MEDDESC.IT_CODE) AND SISMEDDETL.SIC_MHCODE=?"
-            strSQL += "         AND (SISMEDDETL.SID_DATE BETWEEN TO_DATE (?, "
+            strSQL += "         AND (SISMEDDETL.SID_DATE >= TO_DATE (?, "
             strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss') "
-            strSQL += "                                      AND TO_DATE (?, "
-            strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss')) "
+            strSQL += "              AND SISMEDDETL.SID_DATE < TO_DATE (?, "
+            strSQL += "                                                   'dd/MM/yyyy hh24:mi:ss') + 1) "
             Dim medCatCodes As List(Of String) = SplitInListValues(MedCat)
             strSQL += "         AND (MEDDESC.MC_CODE IN (" & GetInListPlaceholders(medCatCodes.Count) & ")) "
             strSQL += "         AND medstore.st_code = ? "
