@@ -264,6 +264,8 @@ Partial Public Class PharmacyStoreDAL
             ' whole number.
             NoDays = ADOCmd.ExecuteScalar()
 
+            ' The daily rate divides by the days in the range, ends included: 1 for a same-day range.
+            Dim RateDays As Integer = NoDays + 1
             ' A same-day range gives 0, which would make the "/ NoDays" terms divide by zero.
             If NoDays = 0 Then
                 NoDays = 1
@@ -274,16 +276,16 @@ Partial Public Class PharmacyStoreDAL
             SQL += "         MEDDESC.ITN_STRIP, "
             SQL += "         MEDCATEGORY.MCC_DESC, "
             SQL += "         SUM (PBILLDETL.BDN_QTY) QTY, "
-            ' NoDays + 1 is added in VB before the string joins, so for NoDays = 30 the daily-rate
+            ' RateDays is NoDays + 1, so for NoDays = 30 the daily-rate
             ' term divides by 31. The lead-time term is emitted as "/ 30 + 1", which Oracle reads
             ' as (qty / 30) + 1. With qty 62, MinDay 10 and 5 lead days, 62/31*10 = 20 plus
             ' (62/30+1)*5 ≈ 15.33 gives MINSTOCK ≈ 35.33. The next four lines repeat this shape
             ' with other day counts.
-            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays + 1 & ") * " & MinDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MINSTOCK, "
-            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays + 1 & ") * " & MaxDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MAXSTOCK, "
-            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays + 1 & ") * " & MinReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MINROL, "
-            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays + 1 & ") * " & MaxReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MAXROL, "
-            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays + 1 & ") * " & MedReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MEDROL, "
+            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & RateDays & ") * " & MinDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MINSTOCK, "
+            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & RateDays & ") * " & MaxDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MAXSTOCK, "
+            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & RateDays & ") * " & MinReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MINROL, "
+            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & RateDays & ") * " & MaxReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MAXROL, "
+            SQL += "         ( ( (SUM (PBILLDETL.BDN_QTY)) / " & RateDays & ") * " & MedReOrderDay & " + ( (SUM (PBILLDETL.BDN_QTY)) / " & NoDays & " + 1) *  NVL(MEDDESC.ITN_LEADDAYS,0)) MEDROL, "
             SQL += "         PBILLDETL.IT_CODE, "
             SQL += "         MEDDESC.ITN_LEADDAYS, "
             ' ITN_LEADDAYS is used here without NVL, so an item with no lead days gets a null
