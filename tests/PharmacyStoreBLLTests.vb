@@ -158,6 +158,110 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub StoreReturnListAndOrderChargesAreRead()
+        TestDb.StartPage()
+        TestDb.Empty("storeretmast", "storeretdetl", "outlet", "multihospital", "poitemcharges", "charges")
+        Try
+            TestDb.Exec("INSERT INTO storeretmast (smc_slno, sm_no, smd_date, smc_mark, smc_cancel, ou_code, smc_mhcode, st_code) VALUES ('R1', '000012', current_date, 'N', 'N', 'WD1', '01', 'ST1')")
+            TestDb.Exec("INSERT INTO storeretdetl (smc_slno, it_code) VALUES ('R1', 'IT01')")
+            TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('WD1', 'WARD ONE')")
+            TestDb.Exec("INSERT INTO multihospital (mh_code, mhc_desc) VALUES ('01', 'MAIN')")
+            TestDb.Exec("INSERT INTO poitemcharges (poc_slno, ch_code, it_code, poc_cancel) VALUES ('P1', 'C1', 'IT01', 'N')")
+            TestDb.Exec("INSERT INTO charges (ch_code, chc_alias) VALUES ('C1', 'FREIGHT')")
+
+            Dim returns As DataTable = New PharmacyStoreBLL().GetStoreReturnMasterDetails("ST1")
+            Dim charges As DataTable = New PharmacyStoreBLL().GetPurchaseOrderOtherCharges("P1")
+
+            Assert.Equal({12D}, returns.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SM_NO"))).ToArray())
+            Assert.Equal({"FREIGHT"}, charges.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("CHARGES"))).ToArray())
+        Finally
+            TestDb.Empty("storeretmast", "storeretdetl", "outlet", "multihospital", "poitemcharges", "charges")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DeletingReservedLabelsRemovesThem()
+        TestDb.StartPage()
+        TestDb.Empty("pstbarcodeprintlist")
+        Try
+            Dim code = New PharmacyStoreBLL().ReservePrintingItems(New List(Of BarcodePrintingItems) From {
+                New BarcodePrintingItems With {.ItemCode = "IT01", .Barcode = "20240001", .Batch = "B12", .DocType = "P", .ExpiryDate = New Date(2026, 1, 31),
+                                               .ReceivedDate = Date.Today, .GeneratedTime = Date.Now, .NoOfCopies = 2, .MRP = 12, .OrgMRP = 12, .PurchaseRate = 9, .SupplierCode = "SU1"}}, "ADMN")
+
+            Assert.True(CBool(New PharmacyStoreBLL().DeleteBarcodeData(code)))
+
+            Assert.Equal(0, New PharmacyStoreBLL().GetReservedBarcodeDetails(code).Rows.Count)
+        Finally
+            TestDb.Empty("pstbarcodeprintlist")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReorderLevelsOfASameDayRangeCountThatDaysSalesOnce()
+        TestDb.StartPage()
+        TestDb.Empty("medcategory", "meddesc", "medstore", "pstmeddetl", "sismeddetl", "pbilldetl")
+        Try
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('TB', 'TABLETS')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, itc_status) VALUES ('IT01', 'PARACETAMOL 500', 'TB', 'Y')")
+            TestDb.Exec("INSERT INTO medstore (it_code, st_code) VALUES ('IT01', 'ST1')")
+            TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code, rk_code) VALUES ('ST1', 'IT01', 'R1')")
+            TestDb.Exec("INSERT INTO sismeddetl (sic_slno, st_code, it_code, sic_mhcode, sid_date, sin_qty, sic_cancel) VALUES ('S1', 'ST1', 'IT01', '01', current_date + interval '10 hours', 30, 'N')")
+            TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, bmd_date, bdn_qty, bdc_cancel) VALUES ('B1', 'IT01', current_date + interval '10 hours', 30, 'N')")
+            Dim today = Date.Today.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+
+            Dim issued As DataTable = New PharmacyStoreBLL().GetItemsByCategoryForReOrderUpdate("ST1", "TB", today, today, 20, 10, 15, 12, 8)
+            Dim withIssues As DataTable = New PharmacyStoreBLL().GetItemsByCategoryForReOrderUpdateAsZero("ST1", "TB", today, today)
+            Dim sold As DataTable = New PharmacyStoreBLL().GetItemsByCategoryForReOrderUpdateSales("ST1", "TB", today, today, 20, 10, 15, 12, 8)
+
+            Assert.Equal({300D}, issued.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("MINSTOCK"))).ToArray())
+            Assert.Equal({"IT01"}, withIssues.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IT_CODE"))).ToArray())
+            Assert.Equal({300D}, sold.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("MINSTOCK"))).ToArray())
+        Finally
+            TestDb.Empty("medcategory", "meddesc", "medstore", "pstmeddetl", "sismeddetl", "pbilldetl")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DashboardShowsPurchasesAndIssuesInTheirOwnColumns()
+        TestDb.StartPage()
+        TestDb.Empty("purmast", "sismedmast")
+        Try
+            TestDb.Exec("INSERT INTO purmast (puc_slno, st_code, puc_mhcode, pud_date, pun_amount) VALUES ('P1', 'ST1', '01', current_date, 100)")
+            TestDb.Exec("INSERT INTO sismedmast (sic_slno, st_code, sic_mhcode, sic_mark, sid_date, sin_amount) VALUES ('S1', 'ST1', '01', 'Y', current_date, 40)")
+
+            Dim months As DataTable = New PharmacyStoreBLL().GetPurchaseAndIssueForDashboard("ST1", "M")
+
+            Assert.Equal(1, months.Rows.Count)
+            Assert.Equal(100D, CDec(months.Rows(0)("P_AMOUNT")))
+            Assert.Equal(40D, CDec(months.Rows(0)("I_AMOUNT")))
+        Finally
+            TestDb.Empty("purmast", "sismedmast")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OrdersAreListedByItemAndAnUnsuppliedLineIsPending()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "supplier", "users")
+        Try
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code, us_code, pod_date, poc_close) VALUES " &
+                        "('1', '000001', 'ST1', 'SU1', 'ADMN', current_date, 'Y'), ('2', '000002', 'ST1', 'SU1', 'ADMN', current_date, 'Y'), ('3', '000003', 'ST1', 'SU1', 'ADMN', current_date, 'N')")
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, po_no, pod_date, it_code, pdn_qty, pdn_free) VALUES " &
+                        "('1', '000001', current_date, 'IT01', 10, 0), ('2', '000002', current_date, 'IT02', 10, 0), ('3', '000003', current_date, 'IT01', 10, 0)")
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+
+            Dim closed As DataTable = New PharmacyStoreBLL().GetPurchaseOrderList("ST1", Date.Today, Date.Today, "", " AND NVL(PORDMAST.POC_CLOSE,'N') = 'N' ", " AND NVL(PORDMAST.POC_CLOSE,'N') = 'Y' ", "IT01")
+            Dim pending As DataTable = New PharmacyStoreBLL().GetPendingPurchase("IT01")
+
+            Assert.Equal({"000003", "000001"}, closed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PO_NO"))).ToArray())
+            Assert.Equal({"000003"}, pending.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PO_NO"))).ToArray())
+        Finally
+            TestDb.Empty("pordmast", "porddetl", "supplier", "users")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GrnIsWrittenUnderTheNextNumbersAndTheHeldOneDropped()
         TestDb.StartPage()
         TestDb.Empty("purmast", "purdetl", "puritemcharges", "purothr", "purmast_hold", "purdetl_hold", "puritemcharges_hold", "purothr_hold", "pstparam", "pstmedstock",
