@@ -78,8 +78,8 @@ Partial Public Class AppointmentDAL
 
             queryStr += "    FROM ADVBOOKBLCK "
             queryStr += "   WHERE     DO_CODE IN (" & sDoctorCode & ")    "
-            queryStr += "         AND TRUNC (PTD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') "
-            queryStr += "                                  AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') "
+            queryStr += "         AND TRUNC (PTD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') "
+            queryStr += "                                  AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') "
             queryStr += "         AND MH_CODE = ? "
             ' to avoid duplication of appointments
             queryStr += "         AND  NVL (PTC_STANDBY, 'N') ='N' "
@@ -138,10 +138,10 @@ Partial Public Class AppointmentDAL
             queryStr += "           A.VSC_SLNO=C.VSC_SLNO AND "
             queryStr += "           NVL(A.VSC_CANCEL,'N')='N' AND "
             queryStr += "          A.DO_CODE IN (" & sDoctorCode & ") "
-            queryStr += "         AND TRUNC ( A.VSD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') "
+            queryStr += "         AND TRUNC ( A.VSD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') "
             ' Visits that already carry a booking serial are left out here, because the booking
             ' branch lists them.
-            queryStr += "                                  AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') AND A.BK_SLNO IS NULL "
+            queryStr += "                                  AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') AND A.BK_SLNO IS NULL "
             queryStr += "         AND A.MH_CODE = ?  "
 
 

@@ -633,7 +633,7 @@ Public Class AyurvedaDAL
                     _sqlstmt = _sqlstmt & "," & (.YearAge)
                     _sqlstmt = _sqlstmt & ",'" & SqlText(.Remarks)
                     _sqlstmt = _sqlstmt & "', "
-                    _sqlstmt = _sqlstmt & "'',TO_DATE('" & (.BookDate.ToString("dd/MM/yyyy"))
+                    _sqlstmt = _sqlstmt & "'',TO_DATE('" & (.BookDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
                     _sqlstmt = _sqlstmt & "','dd/MM/yyyy'),TO_DATE('" & (.FromTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                     _sqlstmt = _sqlstmt & "','dd/MM/yyyy HH12:MI:SS AM'), "
                     _sqlstmt = _sqlstmt & "TO_DATE('" & (.ToTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))

@@ -287,7 +287,7 @@ Partial Public Class CrmDAL
         ' Today's date comes from the web server's clock, while CTD_COMPLETEDON is written with
         ' the database's SYSDATE. The cut-off for completed tasks therefore follows the web
         ' server's day.
-        Dim fDate As String = Date.Now.ToString("dd/MM/yyyy")
+        Dim fDate As String = Date.Now.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
         Try
             _sqlCon.ConnectionString = _appSetting.GetConnectionString()
             _sqlCon.Open()

@@ -15,8 +15,8 @@ Partial Public Class CssdDAL
         Dim i As Integer = 0
         Try
             MachineCode = "'" & MachineCode.Replace("'", "''").Replace(",", "','") & "'"
-            strWhere = " CSSDBOOKING.EQ_CODE in (" & MachineCode & ") and trunc(CSD_STARTTIME) >= to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            strWhere += " and trunc(CSD_STARTTIME) <= to_date('" & ToDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
+            strWhere = " CSSDBOOKING.EQ_CODE in (" & MachineCode & ") and trunc(CSD_STARTTIME) >= to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            strWhere += " and trunc(CSD_STARTTIME) <= to_date('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
             cn.ConnectionString = _AppSettings.GetConnectionString()
             cn.Open()
@@ -71,8 +71,8 @@ Partial Public Class CssdDAL
         Try
             MachineCode = "'" & MachineCode.Replace("'", "''").Replace(",", "','") & "'"
             'BOOK_DATE
-            strWhere = " EQ_CODE in (" & MachineCode & ") and trunc(BOOK_DATE) between to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            strWhere += " and to_date('" & toDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy') "
+            strWhere = " EQ_CODE in (" & MachineCode & ") and trunc(BOOK_DATE) between to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            strWhere += " and to_date('" & toDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
             If MhCode.Trim.Length > 0 Then
                 strWhere += " and BMC_MHCODE = '" & MhCode.Replace("'", "''") & "' "
             End If
@@ -268,8 +268,8 @@ Partial Public Class CssdDAL
         Try
 
             sMachines = "'" & sMachines.Replace("'", "''").Replace(",", "','") & "'"
-            strWhere = " EQ_CODE in (" & sMachines & ") and trunc(EQ_BLOCKDATE) between to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            strWhere += " and to_date('" & ToDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
+            strWhere = " EQ_CODE in (" & sMachines & ") and trunc(EQ_BLOCKDATE) between to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            strWhere += " and to_date('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
 
             cn.ConnectionString = _AppSettings.GetConnectionString()
             cn.Open()

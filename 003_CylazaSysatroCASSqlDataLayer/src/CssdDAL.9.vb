@@ -487,11 +487,11 @@ Partial Public Class CssdDAL
 
             Else
 
-                sSql += "      AND ( RECALLEDKITS.RKD_RECALLDATE >= to_date('" + fromdate.ToString("dd/MM/yyyy") + "','dd/mm/YYYY' ) ) and    "
+                sSql += "      AND ( RECALLEDKITS.RKD_RECALLDATE >= to_date('" + fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/mm/YYYY' ) ) and    "
                 ' The upper bound is midnight after todate, so all of todate is included, plus
                 ' that exact next midnight. For example, from day 1 to day 5 selects recall
                 ' times from day 1 00:00 up to and including day 6 00:00.
-                sSql += "      ( RECALLEDKITS.RKD_RECALLDATE <= to_date('" + todate.AddDays(1).ToString("dd/MM/yyyy") + "','dd/mm/YYYY' ) )   "
+                sSql += "      ( RECALLEDKITS.RKD_RECALLDATE <= to_date('" + todate.AddDays(1).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) + "','dd/mm/YYYY' ) )   "
             End If
 
 

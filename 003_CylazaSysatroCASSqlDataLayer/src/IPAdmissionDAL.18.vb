@@ -397,7 +397,7 @@ Partial Public Class IPAdmissionDAL
                 mystring += "             " & applog.APD_DATE & ", "
                 mystring += "             ?, "
                 cmd.Parameters.AddWithValue("?", If(applog.APC_DOCNO, ""))
-                mystring += "             TO_DATE('" & Convert.ToDateTime(applog.APD_DOCDATE).Date.ToString("dd/MM/yyyy") & "','dd/MM/yyyy'), "
+                mystring += "             TO_DATE('" & Convert.ToDateTime(applog.APD_DOCDATE).Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                 mystring += "             ?, "
                 cmd.Parameters.AddWithValue("?", If(applog.APC_TYPE, ""))
                 mystring += "             ?, "

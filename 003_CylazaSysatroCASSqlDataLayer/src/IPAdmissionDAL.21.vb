@@ -409,13 +409,11 @@ Partial Public Class IPAdmissionDAL
             ' default date switches the filter off.
             If admfrom <> Nothing Then
                 ' The time part is replaced, so 14:30 on a day becomes 00:00:00 here and
-                ' 23:59:59 for admto, covering both whole days. ToString also swaps / and :
-                ' for the current culture's separators, so the text matches the Oracle mask
-                ' only under a culture that uses those.
-                stQuery &= "     and searchful.ipd_date >= to_date('" + admfrom.Date.ToString("dd/MM/yyyy 00:00:00") & "','dd/MM/yyyy hh24:mi:ss')"
+                ' 23:59:59 for admto, covering both whole days.
+                stQuery &= "     and searchful.ipd_date >= to_date('" + admfrom.Date.ToString("dd/MM/yyyy 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')"
             End If
             If admto <> Nothing Then
-                stQuery &= "        and searchful.ipd_date <= to_date('" + admto.Date.ToString("dd/MM/yyyy 23:59:59") & "','dd/MM/yyyy hh24:mi:ss')"
+                stQuery &= "        and searchful.ipd_date <= to_date('" + admto.Date.ToString("dd/MM/yyyy 23:59:59", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss')"
             End If
 
 

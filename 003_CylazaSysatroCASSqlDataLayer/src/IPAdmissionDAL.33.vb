@@ -283,20 +283,20 @@ Partial Public Class IPAdmissionDAL
             sqlQuery &= "          AND NVL(rd.rpn_netamt,0) - NVL(rd.rpn_oprefund,0) > 0 "
             ' The range covers whole days, from FromDate at 00:00:00 to ToDate at 23:59:59.
             ' FromDate 01/03 and ToDate 03/03 cover three full days.
-            sqlQuery &= "          AND r.rpd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+            sqlQuery &= "          AND r.rpd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             'BILL
             sqlQuery &= "        UNION "
             sqlQuery &= "        SELECT b.pt_no, b.vsc_slno FROM billmast b "
             sqlQuery &= "        JOIN billdetl bd ON b.bmc_slno = bd.bmc_slno "
             sqlQuery &= "        WHERE bd.bmc_cacr = 'O' AND bd.opc_slno IS NULL AND (bd.bmc_cancel IS NULL OR bd.bmc_cancel='N') "
             sqlQuery &= "          AND NVL(bd.bmn_netamt,0) - NVL(bd.bdn_refundop,0) > 0 "
-            sqlQuery &= "          AND b.bmd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+            sqlQuery &= "          AND b.bmd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             'PHARMACY BILL
             sqlQuery &= "        UNION "
             sqlQuery &= "        SELECT pb.pt_no, pb.vsc_slno FROM pbillmast pb "
             sqlQuery &= "        JOIN pbilldetl pbd ON pb.bmc_slno = pbd.bmc_slno "
             sqlQuery &= "        WHERE pbd.bmc_cacr = 'O' AND pbd.opc_slno IS NULL AND (pbd.bdc_cancel IS NULL OR pbd.bdc_cancel = 'N') "
-            sqlQuery &= "          AND pb.bmd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+            sqlQuery &= "          AND pb.bmd_date BETWEEN TO_DATE('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND TO_DATE('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             sqlQuery &= "    ) "
             sqlQuery &= ") pb ON p.pt_no = pb.pt_no AND vk.vsc_slno = pb.vsc_slno "
             'VISIT STATUS BASED ON last visit 
@@ -407,8 +407,8 @@ Partial Public Class IPAdmissionDAL
             sqlQuery = sqlQuery & "AND pt_no = ? "
             ' As in the other range queries, whole days are covered, from FromDate at midnight
             ' through ToDate at 23:59:59.
-            sqlQuery = sqlQuery & "AND visitdetl.vsd_date >= TO_DATE('" & FromDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-            sqlQuery = sqlQuery & "AND visitdetl.vsd_date <= TO_DATE('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
+            sqlQuery = sqlQuery & "AND visitdetl.vsd_date >= TO_DATE('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+            sqlQuery = sqlQuery & "AND visitdetl.vsd_date <= TO_DATE('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss') "
             oOleDbCommand.CommandText = sqlQuery
             oOleDbCommand.Parameters.AddWithValue("PtNo", If(ptNo, ""))
             Using oOleDbDataReader = oOleDbCommand.ExecuteReader

@@ -281,11 +281,9 @@ Public Class IndentAuthorizeDAL
             If medtype <> "" Then
                 sSqlStr = sSqlStr & "   and INDENTMAST.INC_MTCODE='" & SqlText(medtype.Trim) & "'"
             End If
-            ' ToString without InvariantCulture replaces '/' with the current culture's date
-            ' separator, so this relies on a culture that uses '/'. A Date left at Nothing formats
-            ' as 01/01/0001, so an omitted todate returns no rows.
-            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy") & " 00:00:00 ','dd/MM/yyyy hh24:mi:ss' ) ) and    "
-            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy") & " 23:59:59 ','dd/MM/yyyy hh24:mi:ss' ) )    "
+            ' A Date left at Nothing formats as 01/01/0001, so an omitted todate returns no rows.
+            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00 ','dd/MM/yyyy hh24:mi:ss' ) ) and    "
+            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59 ','dd/MM/yyyy hh24:mi:ss' ) )    "
             sSqlStr = sSqlStr & "  AND INDENTMAST.ST_CODE                 = '" & SqlText(ST_CODE.Trim) & "' "
             sSqlStr = sSqlStr & "   ORDER BY "
             sSqlStr = sSqlStr & "  INDENTMAST.INC_SLNO DESC  "
@@ -633,8 +631,8 @@ Public Class IndentAuthorizeDAL
             ' Unlike the loaders above, the upper bound has no 23:59:59. IND_DATE values later
             ' than midnight on todate fall outside the range. Cancelled indents are not filtered
             ' out here.
-            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy") & "','dd/mm/YYYY' ) ) and    "
-            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy") & "','dd/mm/YYYY' ) )    "
+            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/YYYY' ) ) and    "
+            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/YYYY' ) )    "
             sSqlStr = sSqlStr & "  AND INDENTMAST.ST_CODE                 = '" & SqlText(ST_CODE.Trim) & "' "
             If medtype <> "" Then
                 sSqlStr = sSqlStr & "   and INDENTMAST.INC_MTCODE='" & SqlText(medtype.Trim) & "'"
@@ -909,8 +907,8 @@ Public Class IndentAuthorizeDAL
             If medtype <> "" Then
                 sSqlStr = sSqlStr & "   and INDENTMAST.INC_MTCODE='" & SqlText(medtype.Trim) & "'"
             End If
-            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy") & " 00:00:00 ','dd/MM/yyyy hh24:mi:ss' ) ) and    "
-            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy") & " 23:59:59 ','dd/MM/yyyy hh24:mi:ss' ) )    "
+            sSqlStr = sSqlStr & "    AND  ( INDENTMAST.IND_DATE >= to_date('" & fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00 ','dd/MM/yyyy hh24:mi:ss' ) ) and    "
+            sSqlStr = sSqlStr & "      ( INDENTMAST.IND_DATE <= to_date('" & todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59 ','dd/MM/yyyy hh24:mi:ss' ) )    "
             sSqlStr = sSqlStr & "  AND INDENTMAST.ST_CODE                 = '" & SqlText(ST_CODE.Trim) & "' "
             sSqlStr = sSqlStr & "   ORDER BY  "
             sSqlStr = sSqlStr & "  INDENTMAST.INC_SLNO DESC  "

@@ -47,7 +47,7 @@ Public Class NSPatientTrackingViewDAL
             StrQuery += " AND IPSHIFTPOSMST.IP_NO = ?"
             ' Both dates are sent as dd/MM/yyyy text and read with the same mask. trunc compares
             ' by day only, so a movement at any time on _toDate is included.
-            StrQuery += " AND trunc(IPSHIFTPOSMST.SMD_OUTDATE) BETWEEN to_date('" & _frmDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy') and to_date('" & _toDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy') "
+            StrQuery += " AND trunc(IPSHIFTPOSMST.SMD_OUTDATE) BETWEEN to_date('" & _frmDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and to_date('" & _toDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
             StrQuery += " ORDER BY SMD_OUTDATE"
             OraCmd.CommandText = StrQuery
             OraCmd.Parameters.AddWithValue("?", If(_IpNo, String.Empty))

@@ -974,8 +974,8 @@ Public Class OutPatientDAL
                    " AND VISITDETL.CS_CODE=CSESSION.CS_CODE(+) " & _
                    " AND PATIENT.SA_CODE = SALUTATION.SA_CODE " & _
                    " AND OPC.VSC_SLNO(+) =VISITDETL.VSC_SLNO " & _
-                   " AND TRUNC (ADVBOOKBLCK.PTD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy') " & _
-                   "                                            AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy") & "', 'dd/MM/yyyy')"
+                   " AND TRUNC (ADVBOOKBLCK.PTD_DATE) BETWEEN TO_DATE ('" & dFromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') " & _
+                   "                                            AND TO_DATE ('" & dToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy')"
             sQuery = sQuery & "       AND ADVBOOKBLCK.MH_CODE = '" & SqlText(sHospitalCode) & "' "
             sQuery &= "       AND ADVBOOKBLCK.DO_CODE IN (" & sDoctorCode & ") "
             sQuery &= "       AND NVL (ADC_CANCEL, 'N') = 'N' "

@@ -329,7 +329,7 @@ Public Class PhysioDAL
 
             If ScheduleDate <> Nothing Then
                 sSql += " AND "
-                sSql += "TO_CHAR(M.STD_STARTTIME, 'MM/DD/YYYY') = '" & Format(ScheduleDate, "MM/dd/yyyy") & "'"
+                sSql += "TO_CHAR(M.STD_STARTTIME, 'MM/DD/YYYY') = '" & ScheduleDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "'"
             End If
 
             If TimeSlot <> "" Then
@@ -560,8 +560,8 @@ Public Class PhysioDAL
         Try
             ' EQ_CODE in (45) and ENT_DATE between to_date('13/02/2016','dd/MM/yyyy') and to_date('13/02/2016','dd/MM/yyyy')
             MachineCode = "'" + SqlText(MachineCode).Replace(",", "','") & "'"
-            sSqlCondition = " EQ_CODE in (" & MachineCode & ") and ENT_DATE between to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            sSqlCondition += " and to_date('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            sSqlCondition = " EQ_CODE in (" & MachineCode & ") and ENT_DATE between to_date('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            sSqlCondition += " and to_date('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
             _OleDbConnection.ConnectionString = _AppSettings.GetConnectionString()
             _OleDbConnection.Open()
@@ -608,8 +608,8 @@ Public Class PhysioDAL
         Try
             ' EQ_CODE in (45) and ENT_DATE between to_date('13/02/2016','dd/MM/yyyy') and to_date('13/02/2016','dd/MM/yyyy')
             MachineCode = "'" + SqlText(MachineCode).Replace(",", "','") & "'"
-            sSqlCondition = " EQ_CODE in (" & MachineCode & ") and BOOK_DATE between to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            sSqlCondition += " and to_date('" & toDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            sSqlCondition = " EQ_CODE in (" & MachineCode & ") and BOOK_DATE between to_date('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            sSqlCondition += " and to_date('" & toDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
             _OleDbConnection.ConnectionString = _AppSettings.GetConnectionString()
             _OleDbConnection.Open()
@@ -783,8 +783,8 @@ Public Class PhysioDAL
         Try
             ' EQ_CODE in (45) and ENT_DATE between to_date('13/02/2016','dd/MM/yyyy') and to_date('13/02/2016','dd/MM/yyyy')
             sMachines = "'" + SqlText(sMachines).Replace(",", "','") & "'"
-            sSqlCondition = " EQ_CODE in (" & sMachines & ") and EQ_BLOCKDATE between to_date('" & FromDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy')"
-            sSqlCondition += " and to_date('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+            sSqlCondition = " EQ_CODE in (" & sMachines & ") and EQ_BLOCKDATE between to_date('" & FromDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+            sSqlCondition += " and to_date('" & ToDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
             _OleDbConnection.ConnectionString = _AppSettings.GetConnectionString()
             _OleDbConnection.Open()
@@ -1207,7 +1207,7 @@ Public Class PhysioDAL
                     sSql += "'" & SqlText(.Mobile) & "','" & SqlText(.Email) & "','" & SqlText(.Gender) & "', "
                     sSql += "'" & SqlText(.Salutation) & "',TO_DATE('" & .DOB.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy')," & .DayAge & ", "
                     sSql += "" & .MonthAge & "," & .YearAge & ",'" & SqlText(.Remarks) & "', "
-                    sSql += "'',TO_DATE('" & .BookDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy'),TO_DATE('" & .FromTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'), "
+                    sSql += "'',TO_DATE('" & .BookDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),TO_DATE('" & .FromTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy HH12:MI:SS AM'), "
                     sSql += "TO_DATE('" & .ToTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yy HH12:MI:SS AM'),'','" & SqlText(.RefHospCode) & "', "
                     sSql += "'" & SqlText(.ProcCode) & "',SYSDATE,'" & SqlText(.UserCode) & "',SYSDATE, "
                     sSql += "SYSDATE,'" & SqlText(.DoCode) & "','" & SqlText(.BillCounterCode) & "','" & SqlText(.OutletCode) & "', "
@@ -1258,7 +1258,7 @@ Public Class PhysioDAL
 
             If PhyDTO.PhysioCode > 0 Then
                 sSql = "UPDATE " & sClinicalUser & "physiotherapyresult SET PHYSIODO_CODE='" & SqlText(PhyDTO.DoCode) & "' where PHYSIOCODE=" & PhyDTO.PhysioCode & ""
-                sSql += " AND PHY_RESULTDATE=TO_DATE('" & PhyDTO.BookDate.ToString("dd/MM/yyyy") & "','dd/MM/yyyy') "
+                sSql += " AND PHY_RESULTDATE=TO_DATE('" & PhyDTO.BookDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
                 _OleDbCommand.CommandText = sSql
                 _OleDbCommand.ExecuteNonQuery()
             End If

@@ -108,8 +108,8 @@ Public Class RoomAllotmentDAL
             End If
             ' Whole days are covered: from 00:00:00 on fdate through 23:59:59 on tdate, with any
             ' time part of either argument dropped.
-            Sql += "        BEDBOOKING.BKD_BOOKING >= (TO_DATE('" & fdate.Date.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) AND "
-            Sql += "        BEDBOOKING.BKD_BOOKING <= (TO_DATE('" & tdate.Date.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
+            Sql += "        BEDBOOKING.BKD_BOOKING >= (TO_DATE('" & fdate.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')) AND "
+            Sql += "        BEDBOOKING.BKD_BOOKING <= (TO_DATE('" & tdate.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
             ' "All" skips the cancellation filter; a null stat is bound as an empty string.
             If stat <> "All" Then
                 Sql += " and BEDBOOKING.BKC_CANCEL=?"

@@ -70,7 +70,7 @@ Public Class eRxDAL
                 sSql = sSql & " ?,"
                 sSql = sSql & " ?,"
                 clsdb.ConvertToDate(objPt.SelectSingleNode("DateOfBirth").InnerText, dtDOB, "dd/MM/yyyy")
-                sSql = sSql & " To_DATE('" & dtDOB.ToString("dd/MM/yyyy") & "','dd/MM/yyyy'), "
+                sSql = sSql & " To_DATE('" & dtDOB.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
                 sSql = sSql & " ?,"
                 sSql = sSql & " ?,"
                 sSql = sSql & " ?, "
@@ -1916,7 +1916,7 @@ Public Class eRxDAL
             sSql = "Insert into DHPO_LOG (DLN_SLNO, DLC_PTNO, DLC_VSCSLNO, DLC_IPNO, DLC_DOCODE, DLD_VSDDATE, DLD_EDTDATE, DLC_USCODE, DLC_MSG,DLC_Status,DLC_mhcode) Values("
             sSql = sSql & "" & lngDlnSlno & ", '"
             sSql = sSql & "" & _opConsultDto.PatientNo & "', '" & _opConsultDto.VisitSlNo & "', '', '" & _opConsultDto.DoctorCode & "', "
-            sSql = sSql & "TO_DATE('" & _opConsultDto.VisitDate.ToString("dd/MM/yyy") & "','dd/MM/yyyy'), sysdate, '" & _opConsultDto.UserCode & "', '" & msg.Replace("'", "''") & "','N','" & HttpContext.Current.Session("HoCode") & "')"
+            sSql = sSql & "TO_DATE('" & _opConsultDto.VisitDate.ToString("dd/MM/yyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), sysdate, '" & _opConsultDto.UserCode & "', '" & msg.Replace("'", "''") & "','N','" & HttpContext.Current.Session("HoCode") & "')"
             cmd.CommandText = sSql
             cmd.ExecuteNonQuery()
             trans.Commit()
@@ -1953,7 +1953,7 @@ Public Class eRxDAL
             If PtNo <> "" Then sSql = sSql & " and DHPO_LOG.DLC_Ptno='" & PtNo & "' "
             If DoCode <> "" Then sSql = sSql & " and DHPO_LOG.DLC_DOCODE='" & DoCode & "' "
             If VscSlno <> "" Then sSql = sSql & " and DHPO_LOG.DLC_VSCSLNO='" & VscSlno & "' "
-            If FromDate <> Nothing And ToDate <> Nothing Then sSql = sSql & " and DHPO_LOG.DLD_VSDDATE between TO_DATE('" & FromDate.ToString("dd/MM/yyy") & "','dd/MM/yyyy') and TO_DATE('" & ToDate.ToString("dd/MM/yyy") & "','dd/MM/yyyy') "
+            If FromDate <> Nothing And ToDate <> Nothing Then sSql = sSql & " and DHPO_LOG.DLD_VSDDATE between TO_DATE('" & FromDate.ToString("dd/MM/yyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and TO_DATE('" & ToDate.ToString("dd/MM/yyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') "
             If PtName.Trim <> "" Then sSql = sSql & " and upper(Ptc_PtName) like '" & PtName.ToUpper.Replace("'", "''") & "%' "
             sSql = sSql & " Order by DLD_EDTDATE DESC,DLC_Ptno "
             cmd.CommandText = sSql
