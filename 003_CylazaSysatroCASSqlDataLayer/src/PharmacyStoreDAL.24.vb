@@ -80,7 +80,7 @@ Partial Public Class PharmacyStoreDAL
             strSql = strSql & "AND SISMEDMAST.SIC_SLNO = ?  "
 
             strSql = strSql & "AND PSTMEDDETL.IT_CODE    = SISMEDDETL.IT_CODE "
-            strSql = strSql & "AND PSTMEDDETL.ST_CODE = ? "
+            strSql = strSql & "AND PSTMEDDETL.ST_CODE = NVL(?, SISMEDMAST.ST_CODE) "
             strSql = strSql & "AND STRMEDISSUEDETL.SIC_SLNO=SISMEDDETL.SIC_SLNO "
             strSql = strSql & "AND STRMEDISSUEDETL.src_slno   =SISMEDMAST.sr_no "
             strSql = strSql & "AND STRMEDISSUEDETL.SMC_ISSITCODE=SISMEDDETL.IT_CODE "
