@@ -378,11 +378,11 @@ Partial Public Class PharmacyStoreDAL
             ' Only batches with stock above zero are offered for adjustment.
             strSQLString &= "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
             strSQLString += "         AND PSTMEDSTOCK.ST_CODE = ? "
-            ' The wrap after the sort keeps the 50 earliest-expiring matching batches. Only the
-            ' column is upper-cased, so lower-case letters in sWord never match. An empty sWord
+            ' The wrap after the sort keeps the 50 earliest-expiring matching batches. The
+            ' column and sWord are both upper-cased before the match. An empty sWord
             ' becomes NULL in Oracle, the pattern collapses to '%%', and every batch with a non-null batch
             ' number matches.
-            strSQLString &= "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%') "
+            strSQLString &= "         AND (UPPER(ITC_BATCHNO) LIKE '%' || UPPER(?) || '%') "
             strSQLString += "ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
             strSQLString = "SELECT * FROM (" & strSQLString & ") WHERE ROWNUM <= 50"
             _OleDbCommand.CommandText = strSQLString
