@@ -302,6 +302,79 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReturnStatementKeepsTheReturnTypeOfItsLine()
+        TestDb.StartPage()
+        Try
+            TestDb.Empty("crnotemast", "crnotedetl", "hospital", "purclaimast", "purclaidetl")
+            TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+            TestDb.Exec("INSERT INTO purclaimast (pcc_slno, pc_no, su_code) VALUES ('PC1', '000001', 'SU1')")
+            TestDb.Exec("INSERT INTO purclaidetl (pcc_slno, it_code, itc_doctype, itc_docno, itc_slno, pdn_qty) VALUES ('PC1', 'IT01', 'P', 'PU1', '1', 10)")
+            Dim line As New ReturnStatementDetailDTO With {.CRC_TYPE = "C"c, .CRC_DOCSLNO = "PC1", .IT_CODE = "IT01", .CRC_ITCDOCNO = "PU1", .CRC_DOCTYPE = "P", .CRC_ITCSLNO = "1",
+                .ITC_MRPTYPE = "N"c, .ITC_PURTYPE = "N"c, .CrnQuantity = 4, .PRC_RETTYPE = "D"c}
+
+            Dim slno = New PharmacyStoreBLL().SaveReturnStatement(New ReturnStatementMasterDTO With {.SuCode = "SU1", .RefNo = "INV-1", .usCode = "ADMN", .StCode = "ST1", .MhCode = "01"},
+                                                                 New List(Of ReturnStatementDetailDTO) From {line}, Nothing)
+
+            Assert.Equal("D", TestDb.Rows("SELECT prc_rettype FROM crnotedetl WHERE cr_slno = $1", slno).Rows(0)(0))
+        Finally
+            TestDb.Empty("crnotemast", "crnotedetl", "hospital", "purclaimast", "purclaidetl")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PendingOrderLineOwesItsBoxFreeQuantityLessTheBoxesSupplied()
+        TestDb.StartPage()
+        Try
+            TestDb.Empty("porddetl", "meddesc", "medcategory", "tax")
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txn_purper) VALUES ('T0', 0)")
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_qty, itc_purtype, pdn_free, itc_fretype, pon_pack, itn_strip, tx_code, poc_mhcode, st_code) " &
+                        "VALUES ('PO1', 'AMX', 10, 'N', 2, 'B', 10, 10, 'T0', '01', 'S75')")
+            TestDb.Exec("UPDATE porddetl SET pdn_supfrqty = 100")
+
+            Dim owed = New PharmacyStoreBLL().GetPendingPurchaseOrderItemsByPocSlNo("S75", "PO1").Rows(0)
+
+            Assert.Equal(1D, CDec(owed("bal_FREE")))
+        Finally
+            TestDb.Empty("porddetl", "meddesc", "medcategory", "tax")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StoreIssueReadWithoutItsStoreCodeListsItsLines()
+        TestDb.StartPage()
+        Try
+            TestDb.Empty("sismedmast", "sismeddetl", "pstmeddetl", "pstmedstock", "meddesc", "medcategory", "outlet", "strmedmast", "strmeddetl", "pstparam")
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB')")
+            TestDb.Exec("INSERT INTO pstmeddetl (it_code, st_code, itn_qoh) VALUES ('AMX', 'S75', 40)")
+            TestDb.Exec("INSERT INTO pstmeddetl (it_code, st_code, itn_qoh) VALUES ('AMX', 'S76', 7)")
+            TestDb.Exec("INSERT INTO sismedmast (sic_slno, si_no, st_code, ou_code) VALUES ('SI1', '000001', 'S75', 'PH1')")
+            TestDb.Exec("INSERT INTO sismeddetl (sic_slno, it_code, sin_qty) VALUES ('SI1', 'AMX', 0)")
+
+            Dim lines = New PharmacyStoreBLL().GetStoreIssueDetails("SI1")
+
+            Assert.Equal({40D}, lines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Qoh"))).ToArray())
+        Finally
+            TestDb.Empty("sismedmast", "sismeddetl", "pstmeddetl", "pstmedstock", "meddesc", "medcategory", "outlet", "strmedmast", "strmeddetl", "pstparam")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub VendorEvaluationMasterSaveReportsSuccess()
+        TestDb.StartPage()
+        Try
+            TestDb.Empty("vendor_evalmast")
+
+            Assert.True(New PharmacyStoreBLL().saveVenderEavlMastData(New List(Of venerEvalMast) From {New venerEvalMast With {.VEN_SLNO = 1, .VEC_Remarks = "ON TIME"}}))
+            Assert.Equal("ON TIME", TestDb.Rows("SELECT remarks FROM vendor_evalmast WHERE ven_slno = 1").Rows(0)(0))
+        Finally
+            TestDb.Empty("vendor_evalmast")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GrnLinesAgainstAnOrderAndATemporaryGrnRecomputeTheirClosing()
         TestDb.StartPage()
         TestDb.Empty("purmast", "purdetl", "pordmast", "porddetl", "grnmast", "grndetl", "pstparam", "pstmedstock", "meddesc", "medcategory")
