@@ -322,6 +322,27 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub PendingOrderSearchesDropAnOrderWhoseBoxFreeGoodsWereAllSupplied()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "supplier", "meddesc", "uom", "tax")
+        Try
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code, itn_pack, itn_strip) VALUES ('IT01', 'PARACETAMOL 500', 'U1', 10, 10)")
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code) VALUES ('PS1', '000021', 'ST1', 'SU1')")
+            ' 2 boxes and 1 free box of 10 x 10 ordered; 200 units and 100 free units came in.
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, po_no, it_code, tx_code, itc_purtype, itc_fretype, pdn_qty, pdn_free, pon_pack, itn_strip, pdn_supqty, pdn_supfrqty, pdn_order) " &
+                        "VALUES ('PS1', '000021', 'IT01', 'T5', 'B', 'B', 2, 1, 10, 10, 200, 100, 1)")
+
+            Assert.Equal(0, New PharmacyStoreBLL().GetSupplierDetailsforCommonSearch("ST1", "PendPO", "", "", "000021").Rows.Count)
+            Assert.Equal(0, New PharmacyStoreBLL().GetSupplierInDetailsforCommonSearch("PS1", "PendPO").Rows.Count)
+        Finally
+            TestDb.Empty("pordmast", "porddetl", "supplier", "meddesc", "uom", "tax")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PendingOrderLineOwesItsBoxFreeQuantityLessTheBoxesSupplied()
         TestDb.StartPage()
         Try
@@ -371,6 +392,28 @@ Public Class PharmacyStoreBLLTests
             Assert.Equal("ON TIME", TestDb.Rows("SELECT remarks FROM vendor_evalmast WHERE ven_slno = 1").Rows(0)(0))
         Finally
             TestDb.Empty("vendor_evalmast")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub QuotationAndIndentAreCancelledWhenTheSupplierOrOutletNameHasAnApostrophe()
+        TestDb.StartPage()
+        TestDb.Empty("quotationmast", "quotationdetl", "supplier", "applog", "indentmast", "outlet", "store", "strmeddetl")
+        Try
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'D''SOUZA PHARMA')")
+            TestDb.Exec("INSERT INTO quotationmast (quc_slno, qu_no, qud_date, su_code, us_code) VALUES ('QS1', '000005', DATE '2024-03-05', 'SU1', 'ADMN')")
+            TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc) VALUES ('OU1', 'ST. MARY''S WARD')")
+            TestDb.Exec("INSERT INTO store (st_code, stc_desc) VALUES ('ST1', 'MAIN STORE')")
+            TestDb.Exec("INSERT INTO indentmast (inc_slno, in_no, ind_date, inc_type, ou_code, st_code, us_code) VALUES ('IS1', '000009', DATE '2024-03-05', 'S', 'OU1', 'ST1', 'ADMN')")
+
+            Assert.True(New PharmacyStoreBLL().UpdateCancelQuotation("QS1", "RATES CHANGED", "ADMN", "01"))
+            Assert.True(New PharmacyStoreBLL().UpdateIndentCancellation("IS1", "ADMN", "ST1"))
+
+            Assert.Equal("Y", TestDb.Rows("SELECT quc_cancel FROM quotationmast WHERE quc_slno = 'QS1'").Rows(0)(0))
+            Assert.Equal("Y", TestDb.Rows("SELECT inc_cancel FROM indentmast WHERE inc_slno = 'IS1'").Rows(0)(0))
+            Assert.Equal("TEMPORARY  ( D'SOUZA PHARMA ) ", TestDb.Rows("SELECT apc_before FROM applog WHERE apc_docno = '000005'").Rows(0)(0))
+        Finally
+            TestDb.Empty("quotationmast", "quotationdetl", "supplier", "applog", "indentmast", "outlet", "store", "strmeddetl")
         End Try
     End Sub
 
