@@ -418,6 +418,27 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub OrderAndTemporaryGrnLinesAreListedForABoxItemWithNoStripOrPackRecorded()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "grnmast", "grndetl", "pstmedstock", "pstmeddetl", "supplier", "meddesc", "uom", "tax")
+        Try
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code) VALUES ('IT02', 'GAUZE ROLL', 'U1')")
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code) VALUES ('PS2', '000022', 'ST1', 'SU1')")
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, po_no, it_code, tx_code, itc_purtype, itc_fretype, pdn_qty, pdn_free, pdn_order) VALUES ('PS2', '000022', 'IT02', 'T5', 'B', 'B', 5, 1, 1)")
+            TestDb.Exec("INSERT INTO grnmast (grc_slno, gr_no, st_code, su_code) VALUES ('GS2', '000023', 'ST1', 'SU1')")
+            TestDb.Exec("INSERT INTO grndetl (grc_slno, gr_no, it_code, tx_code, itc_purtype, itc_fretype, grn_qty, grn_free, itc_slno, st_code) VALUES ('GS2', '000023', 'IT02', 'T5', 'B', 'B', 5, 1, '1', 'ST1')")
+
+            Assert.Equal(1, New PharmacyStoreBLL().GetSupplierInDetailsforCommonSearch("PS2", "PO").Rows.Count)
+            Assert.Equal(1, New PharmacyStoreBLL().GetSupplierInDetailsforCommonSearch("GS2", "TmpGRN").Rows.Count)
+        Finally
+            TestDb.Empty("pordmast", "porddetl", "grnmast", "grndetl", "pstmedstock", "pstmeddetl", "supplier", "meddesc", "uom", "tax")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GrnLinesAgainstAnOrderAndATemporaryGrnRecomputeTheirClosing()
         TestDb.StartPage()
         TestDb.Empty("purmast", "purdetl", "pordmast", "porddetl", "grnmast", "grndetl", "pstparam", "pstmedstock", "meddesc", "medcategory")
