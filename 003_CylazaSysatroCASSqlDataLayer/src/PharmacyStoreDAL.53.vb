@@ -444,16 +444,16 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "POC_TAXONMRP,POC_INCSLNO) "
                         _Qry += "VALUES (?, "
                         _Qry += "?, "
-                        _Qry += "" & _ReceivedQty & ", "
+                        _Qry += "" & _ReceivedQty.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                         _Qry += "?, "
-                        _Qry += "" & _GrandFreeQty & ", "
+                        _Qry += "" & _GrandFreeQty.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                         _Qry += "?, "
                         _Qry += "?, "
-                        _Qry += "" & _DiscPer & ", "
-                        _Qry += "" & _DiscAmt & ", "
+                        _Qry += "" & _DiscPer.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                        _Qry += "" & _DiscAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                         _Qry += "?, "
                         _Qry += "TO_DATE ('" & _Detl.ExpiryDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
-                        _Qry += "" & _Net & ", "
+                        _Qry += "" & _Net.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                         _Qry += "?, "
                         _Qry += "'0.000', "
                         _Qry += "sysdate, "
@@ -461,7 +461,7 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "'0.000', "
                         _Qry += "NULL, "
                         _Qry += "?, "
-                        _Qry += "" & _VAT & ", "
+                        _Qry += "" & _VAT.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                         _Qry += "?, "
                         _Qry += "?, "
                         _Qry += "?, "
@@ -472,21 +472,21 @@ Partial Public Class PharmacyStoreDAL
                         _Qry += "'0.000', "
                         _Qry += "?, "
                         _Qry += "?, "
-                        _Qry += "" & _PurPer & ", "
-                        _Qry += "             '" & _TaxPer & "', "
-                        _Qry += "             '" & _TaxAmountCS & "', "
-                        _Qry += "             '" & _TaxAmountSC & "', "
-                        _Qry += "             '" & _SupTaxPer & "', "
-                        _Qry += "             '" & _ValueCS & "', "
-                        _Qry += "             '" & _ValueSC & "', "
+                        _Qry += "" & _PurPer.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                        _Qry += "             '" & _TaxPer.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+                        _Qry += "             '" & _TaxAmountCS.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+                        _Qry += "             '" & _TaxAmountSC.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+                        _Qry += "             '" & _SupTaxPer.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+                        _Qry += "             '" & _ValueCS.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
+                        _Qry += "             '" & _ValueSC.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', "
                         _Qry += "'" & _Purchase & "',?) "
                         _Command.Parameters.Clear()
                         AddTextParameter(_Command, Trim(_Parameter.Item))
                         AddTextParameter(_Command, Trim(_Parameter.PurchaseType))
                         AddTextParameter(_Command, Trim(_Parameter.FreeType))
-                        AddTextParameter(_Command, Trim(_Parameter.Rate))
+                        AddTextParameter(_Command, _Parameter.Rate.ToString(System.Globalization.CultureInfo.InvariantCulture))
                         AddTextParameter(_Command, Trim(_Tax))
-                        AddTextParameter(_Command, Trim(_Parameter.OrgMRP))
+                        AddTextParameter(_Command, _Parameter.OrgMRP.ToString(System.Globalization.CultureInfo.InvariantCulture))
                         AddTextParameter(_Command, Trim(_POSlnoObj.ToString()))
                         AddTextParameter(_Command, Trim(_PONoObj.ToString))
                         AddTextParameter(_Command, Trim(_Parameter.StripQty))
@@ -504,7 +504,7 @@ Partial Public Class PharmacyStoreDAL
                     Throw New Exception("No item found while converting indent to purchase order")
                 End If
 
-                _Qry = "update PORDMAST set PON_TAXAMT=" & _TotVat & ",PON_AMOUNT=" & _TotPONet & ",PDN_EXRATE=" & crRate & ", POC_GSTSUPPLIER = '" & If(_GSTSupplier, "Y", "N") & "', PON_IGSTAMT = '" & _IGSTTot & "', PON_CGSTAMT = '" & _CGSTTot & "', PON_SGSTAMT = '" & _SGSTTot & "', POC_IGSTBILL = ? where POC_SLNO=?"
+                _Qry = "update PORDMAST set PON_TAXAMT=" & _TotVat.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",PON_AMOUNT=" & _TotPONet.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",PDN_EXRATE=" & crRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", POC_GSTSUPPLIER = '" & If(_GSTSupplier, "Y", "N") & "', PON_IGSTAMT = '" & _IGSTTot.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', PON_CGSTAMT = '" & _CGSTTot.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', PON_SGSTAMT = '" & _SGSTTot.ToString(System.Globalization.CultureInfo.InvariantCulture) & "', POC_IGSTBILL = ? where POC_SLNO=?"
                 _Command.Parameters.Clear()
                 AddTextParameter(_Command, UCase(_Igst))
                 AddTextParameter(_Command, Trim(_POSlnoObj.ToString()))
