@@ -396,11 +396,11 @@ Partial Public Class PharmacyStoreDAL
                 objCommand.ExecuteNonQuery()
 
             Else
-                If (Len(Trim(objGrnConvertDTO.PucSlno)) > 0) Then
-                    Return " GRN seems to be cancelled "
-                End If
                 If (Len(Trim(objGrnConvertDTO.GrcSlno)) > 0) Then
                     Return " Temparory GRN seems to be cancelled "
+                End If
+                If (Len(Trim(objGrnConvertDTO.PucSlno)) > 0) Then
+                    Return " GRN seems to be cancelled "
                 End If
             End If
             objGrnConvertDTO = Nothing
