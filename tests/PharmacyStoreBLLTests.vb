@@ -486,6 +486,106 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub NewHeldGrnIsKeptUnderANewSerialWithItsLines()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("StoreCounter") = "S1"
+        Dim tables = {"purmast_hold", "purdetl_hold", "puritemcharges_hold", "purothr_hold", "purmast", "meddesc", "medcategory", "applog"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('PCM', 'PARACETAMOL 500', 'TB')")
+            Dim grn As New GRNMasterDTO With {.SupplierCode = "SU1", .PucType = "C"c, .PucApproval = "N"c, .PucBillno = "B-7", .PudDate = Today, .PudBillDate = Today,
+                .PudRecdDate = Today, .PunAmount = 500, .Usercode = "ADMN", .StoreCode = "S1", .HoCode = "01", .PayDueDate = Today,
+                .ListDetailDTO = New List(Of GRNDetailsDTO) From {New GRNDetailsDTO With {.ItemCode = "PCM", .MccBatchRequired = "Y"c, .ItcBatchNo = "B1",
+                    .ItdExpDate = Today.AddYears(1), .ItcPType = "N"c, .ItcFreeType = "N"c, .ItcMrpType = "M"c, .PdcType = "P"c, .ItcFlag = "N"c, .PdcDocType = " "c, .PdnQty = 50}}}
+
+            Assert.Equal("T", New PharmacyStoreBLL().HoldingGRN(grn))
+
+            Assert.Equal({"0000000001 000001 B-7"}, TestDb.Rows("SELECT puc_slno || ' ' || pu_no || ' ' || puc_billno FROM purmast_hold").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+            Assert.Equal({"0000000001 PCM B1"}, TestDb.Rows("SELECT puc_slno || ' ' || it_code || ' ' || itc_batchno FROM purdetl_hold").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EnquiryWithoutLinesIsEditedAndLoggedUnderItsDate()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("StoreCounter") = "S1"
+        Dim tables = {"hospital", "quotenquirymast", "quotenquirydetl", "supplier", "meddesc", "applog"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth) VALUES ('01', 4)")
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO quotenquirymast (qec_slno, qe_no, st_code, su_code, mh_code, us_code, qed_date) VALUES ('Q1', '000004', 'S1', 'SU1', '01', 'ADMN', $1)", New Date(2024, 3, 25))
+            Dim enquiry As New QuotationEnquiryDto With {
+                .masterlist = New List(Of QuotationEnquiryMstDto) From {New QuotationEnquiryMstDto With {.qec_slno = "Q1", .qe_no = "000004", .st_code = "S1", .su_code = "SU1",
+                    .qec_remarks = "MONTHLY RATES", .us_code = "ADMN", .mh_code = "01", .editreason = "ADD ITEM"}},
+                .itemlist = New List(Of QuotationEnquiryDtlsDto) From {New QuotationEnquiryDtlsDto With {.it_code = "PCM", .qdn_qty = 100}}}
+
+            Assert.Equal("Q1", New PharmacyStoreBLL().SaveQuotationEnquiry(enquiry))
+
+            Assert.Equal({"PCM"}, TestDb.Rows("SELECT it_code FROM quotenquirydetl WHERE qec_slno = 'Q1'").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+            Assert.Equal(New Date(2024, 3, 25), TestDb.Rows("SELECT apd_docdate FROM applog WHERE apc_docno = 'Q1'").Rows(0)(0))
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OrderLockedUnderAnotherScreenIsNotReportedForAnOrderNotLocked()
+        TestDb.StartPage()
+        Dim tables = {"transblcklog", "pordmast"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code) VALUES ('P1', '000001', 'S1'), ('P2', '000002', 'S1')")
+            TestDb.Exec("INSERT INTO transblcklog (trc_pkslno, trc_module, trc_screen) VALUES ('P1', 'PS', 'POA')")
+            Dim entry As New TransBlockLoc With {.SerialNo = "P2", .ModuleCode = "PS", .ScreenCode = "POE", .UserCode = "ADMN"}
+
+            Assert.Equal("", New PharmacyStoreBLL().GetLockedPurchaseOrderes(New List(Of TransBlockLoc) From {entry}, "POA"))
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LevelFourSelectionListsTheQuotationsOfTheGivenDates()
+        TestDb.StartPage()
+        Dim tables = {"quotationmastsupp", "quotationdetlsupp", "meddesc", "tax", "medgencomb", "medcategory", "supplier", "medmanuf"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO quotationmastsupp (quc_slno, qu_no, qud_date, quc_mhcode, su_code) VALUES ('QS1', '000001', $1, '01', 'SU1')", New Date(2024, 3, 25))
+            TestDb.Exec("INSERT INTO quotationdetlsupp (quc_slno, it_code, qun_rate) VALUES ('QS1', 'PCM', 10)")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, cm_code) VALUES ('PCM', 'PARACETAMOL 500', 'TB', 'G1')")
+            TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc, cmc_status) VALUES ('G1', 'PARACETAMOL', 'Y')")
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_alias) VALUES ('TB', 'TAB')")
+
+            Dim listed = New PharmacyStoreBLL().GetLevel4sel(1, "G1", "TB", New Date(2024, 3, 1), New Date(2024, 3, 31))
+
+            Assert.Equal({"000001"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("QU_NO"))).ToArray())
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BatchExpiringTodayStaysInTheBatchHistory()
+        TestDb.StartPage()
+        Dim tables = {"sismeddetl", "pstmedstop", "stkadjpst", "pstmedstock", "tax", "supplier"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+            TestDb.Exec("INSERT INTO pstmedstock (it_code, st_code, itc_batchno, itd_expdate, itn_qty, tx_code) VALUES ('PCM', 'S1', 'B1', $1, 20, 'T5')", Today)
+
+            Dim history = New PharmacyStoreBLL().GetBatchHistory("S1", "PCM")
+
+            Assert.Equal({"B1"}, history.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITC_BATCHNO"))).ToArray())
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PurchaseClaimIsWrittenWithItsLinesAndReadBack()
         TestDb.StartPage()
         TestDb.Empty("purclaimast", "purclaidetl", "pstparam", "supplier", "meddesc")
