@@ -614,6 +614,96 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReorderLevelsAreReadForTheItemInTheOutletAndAtTheChosenLevel()
+        TestDb.StartPage()
+        TestDb.Empty("phameddetl", "vw_itempendingmarkqty", "pstmeddetl", "meddesc", "tax", "medcategory", "uom", "medstore", "itemsupplier", "medmanuf")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_reminlvl, itn_reorderqty, itn_qoh) VALUES ('OU1', 'IT01', 20, 50, 5)")
+        TestDb.Exec("INSERT INTO vw_itempendingmarkqty (ou_code, it_code) VALUES ('OU1', 'IT01')")
+        TestDb.Exec("INSERT INTO pstmeddetl (st_code, psc_mhcode, it_code, itn_qoh, itn_reminlvl, itn_remedlvl, itn_remaxlvl) VALUES ('ST1', '01', 'IT01', 5, 10, 30, 60)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, tx_code, mc_code, un_code, mf_code, itc_status) VALUES ('IT01', 'PARACETAMOL 500', 'T5', 'TB', 'NO', 'MF1', 'Y')")
+        TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('TB', 'TABLETS')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('NO', 'NOS')")
+        TestDb.Exec("INSERT INTO medstore (st_code, it_code) VALUES ('ST1', 'IT01')")
+        TestDb.Exec("INSERT INTO itemsupplier (su_code, it_code) VALUES ('SU1', 'IT01')")
+        TestDb.Exec("INSERT INTO medmanuf (mf_code, mfc_desc) VALUES ('MF1', 'GOOD PHARMA')")
+
+        Dim outlet As DataTable = New PharmacyStoreBLL().GetReorderLevel("IT01", "OU1")
+        Dim forPO = CType(New PharmacyStoreBLL().GetReorderLevelItemForPO("MED", "01", "ST1", "SU1"), DataTable)
+
+        Assert.Equal(1, outlet.Rows.Count)
+        Assert.Equal(20D, CDec(outlet.Rows(0)("ITN_REMINLVL")))
+        Assert.Equal("Medium", forPO.Rows(0)("REORDERLEVEL"))
+        Assert.Equal("Medium Reorder Level", forPO.Rows(0)("REMARKS1"))
+        Assert.Equal(30D, CDec(forPO.Rows(0)("REOQTY")))
+        Assert.Equal(30D, CDec(forPO.Rows(0)("UNITQTY")))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovedOrdersOfEveryStoreAreListedAndEachCancelLogsItsOwnApproval()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "pordapprovaldetl", "applog", "supplier", "users", "pstparam")
+        TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code, us_code, poc_mhcode, pod_date, po_appr_usr, poc_appremark, pon_totapprovalscomp) VALUES " &
+                    "('PO1', '000001', 'ST1', 'SU1', 'ADMN', '01', current_date, 'RAVI', 'PRICE OK', 0), ('PO2', '000002', 'ST2', 'SU1', 'ADMN', '01', current_date, NULL, NULL, 1)")
+        TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_supqty, pdn_supfrqty) VALUES ('PO1', 'IT01', 0, 0), ('PO2', 'IT01', 0, 0)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc) VALUES ('ST1', 'MAIN STORE'), ('ST2', 'SUB STORE')")
+
+        Dim listed As DataTable = New PharmacyStoreBLL().POApprovedList(Date.Today, Date.Today, hocode:="01")
+        Dim result = New PharmacyStoreBLL().CancelPOApprDisp(New List(Of POApprove) From {New POApprove With {.POC_SLNO = "PO1"}, New POApprove With {.POC_SLNO = "PO2"}}, "", "", "")
+
+        Assert.Equal({"000001", "000002"}, listed.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("PO_NO"))).OrderBy(Function(n) n).ToArray())
+        Assert.Equal("Success", result)
+        Dim logged = TestDb.Rows("SELECT apc_before FROM applog WHERE apc_docno = 'PO2'").Rows
+        Assert.Equal(1, logged.Count)
+        Assert.DoesNotContain("RAVI", CStr(logged(0)(0)))
+        Assert.DoesNotContain("PRICE OK", CStr(logged(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalLimitsComeFromTheUsersHospitalAndTheirOwnSlabs()
+        TestDb.StartPage()
+        TestDb.Empty("poapprovalslab", "poapprovalusers", "users")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name, grp_key) VALUES ('ADMN', 'ADMIN', 7)")
+        TestDb.Exec("INSERT INTO poapprovalslab (psn_slno) VALUES (1), (2), (3)")
+        TestDb.Exec("INSERT INTO poapprovalusers (psn_slno, psc_uscode, psc_grpkey, psc_mhcode, psn_amountto, psn_applevel, psc_forallpo) VALUES " &
+                    "(1, 'ADMN', NULL, '01', 1000, 1, 'N'), (2, 'ADMN', NULL, '02', 9000, 2, 'N'), (3, NULL, '7', '01', 5000, 3, 'N')")
+
+        Dim limits As DataTable = New PharmacyStoreBLL().GetPOApprovalUser("ADMN")
+
+        Assert.Equal({5000D, 1000D}, limits.Rows.Cast(Of DataRow)().Select(Function(r) CDec(r("MAXLIMIT"))).ToArray())
+        Assert.Equal({3D, 1D}, limits.Rows.Cast(Of DataRow)().Select(Function(r) CDec(r("PSN_APPLEVEL"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FollowupCancellingASuppliedLineLeavesTheOrderOpenWhileAnotherLineIsShort()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "po_followupdetl")
+        TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, poc_close) VALUES ('PO1', '000001', 'N')")
+        TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_qty, pdn_supqty) VALUES ('PO1', 'IT01', 10, 10), ('PO1', 'IT02', 10, 0)")
+        Dim lines As New List(Of PurchaseOrderDetailDTO) From {
+            New PurchaseOrderDetailDTO With {.POC_SLNO = "PO1", .IT_CODE = "IT01", .T_DLYDATE = Date.Today, .POC_CANCEL = "C"c, .POC_REMARK = "NOT NEEDED"}}
+
+        Assert.True(New PharmacyStoreBLL().UpdateFollowup("PO1", "", Date.Today, "Y", lines))
+
+        Assert.Equal("C", TestDb.Rows("SELECT poc_cancel FROM porddetl WHERE it_code = 'IT01'").Rows(0)(0))
+        Assert.Equal("N", TestDb.Rows("SELECT poc_close FROM pordmast").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub LastDateOfTheMonthHoldsInADayFirstServerCulture()
+        TestDb.StartPage()
+        Dim serverCulture = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal(New Date(2024, 3, 31), New PharmacyStoreBLL().LastDate(New Date(2024, 3, 5)).Date)
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = serverCulture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SupplierReturnStatementsAreNumberedPerStore()
         TestDb.StartPage()
         TestDb.Empty("crnotemast", "hospital")

@@ -31,4 +31,17 @@ Public Class PhyFileBLLTests
         Assert.Equal(1D, CDec(forPatient.Rows(1)("COUNT")))
     End Sub
 
+    <Fact>
+    Public Sub ListsOneCategoryWithThePatientsFileCount()
+        TestDb.StartPage()
+        TestDb.Empty("phycategorymast", "patientfiles")
+        TestDb.Exec("INSERT INTO phycategorymast (phy_slno, phy_desc, phy_status, rank) VALUES (1, 'LAB REPORTS', 'Y', 2), (2, 'DISCHARGE SUMMARY', 'Y', 1)")
+        TestDb.Exec("INSERT INTO patientfiles (pfid, pt_no, phy_slno) VALUES (1, 'P0001', 1), (2, 'P0001', 1), (3, 'P0001', 2)")
+
+        Dim one As DataTable = New PhyFileBLL().GetPhyFileCategory("Y", "P0001", 1)
+
+        Assert.Equal({"LAB REPORTS"}, Names(one))
+        Assert.Equal(2D, CDec(one.Rows(0)("COUNT")))
+    End Sub
+
 End Class
