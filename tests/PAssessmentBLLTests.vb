@@ -31,6 +31,19 @@ Public Class PAssessmentBLLTests
     End Sub
 
     <Fact>
+    Public Sub ApproxAmountCountsServicesUpToTheGivenDateWithOrWithoutHospital()
+        TestDb.StartPage()
+        TestDb.Empty("patservice", "patvisit", "pbillmast", "billmast", "patsurgery", "patsurother", "patsurdetl", "rmrentdetl", "rmall")
+        TestDb.Exec("INSERT INTO patservice (ip_no, svc_mhcode, svd_date, svn_qty, svn_rate) VALUES ('IP01', '01', $1, 2, 500), ('IP01', '01', $2, 1, 300)",
+                    Date.Today.AddDays(-10), Date.Today.AddDays(-1))
+        TestDb.Exec("INSERT INTO rmall (ip_no, rm_slno, rmc_mhcode, rmd_occupdate) VALUES ('IP01', 'R1', '01', $1)", Date.Today.AddDays(-8).AddHours(10))
+        TestDb.Exec("INSERT INTO rmrentdetl (ip_no, rm_slno, rdn_amount) VALUES ('IP01', 'R1', 100)")
+
+        Assert.Equal(1300L, New PAssessmentBLL().GetApproxAmountUptoDate("IP01", Date.Today.AddDays(-5), "01"))
+        Assert.Equal(1300L, New PAssessmentBLL().GetApproxAmountUptoDate("IP01", Date.Today.AddDays(-5)))
+    End Sub
+
+    <Fact>
     Public Sub EarlierAssessmentsAreFilteredByRoomCategoryAlone()
         TestDb.StartPage()
         TestDb.Empty("patientassessment", "doctor", "patient", "salutation")
