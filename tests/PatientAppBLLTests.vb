@@ -41,4 +41,15 @@ Public Class PatientAppBLLTests
         Assert.Equal("phoneAuth", TestDb.Rows("SELECT msc_applogintype FROM mobappsettings").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub ImmunizationIsKeptFromTheFirstSave()
+        TestDb.StartPage()
+        TestDb.Empty("mobappsettings")
+        Dim first = Settings(90, "FIRST PET")
+        first.Immunization = "Y"
+
+        Assert.True(New PatientAppBLL().SavePatientAppSettings(first))
+        Assert.Equal("Y", New PatientAppBLL().GetPatientAppSettings().Rows(0)("MSC_IMMUNIZATIONENABLED"))
+    End Sub
+
 End Class
