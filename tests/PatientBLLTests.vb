@@ -29,6 +29,19 @@ Public Class PatientBLLTests
     End Sub
 
     <Fact>
+    Public Sub PatientIsReadWithAVisitWhenNoDoctorIsGiven()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "salutation", "region", "religion", "users", "mstatus", "introductionsource", "occupation", "doctor",
+                     "schememast", "relation", "bloodgroup", "organisation", "state", "insurancemaster", "oprack", "pattype", "district", "cform", "visitdetl")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P0001', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, bk_slno) VALUES ('V1', 'P0001', 'D001', 7)")
+
+        Dim found As DataTable = New PatientBLL().GetPatientById("P0001", "", "", "V1")
+
+        Assert.Equal(7D, CDec(found.Rows.Cast(Of DataRow).Single()("BK_SLNO")))
+    End Sub
+
+    <Fact>
     Public Sub EditedPatientDetailsAreReadBack()
         TestDb.StartPage()
         TestDb.Empty("patient", "salutation", "region", "religion", "hospital", "users", "mstatus", "introductionsource", "occupation", "doctor",
