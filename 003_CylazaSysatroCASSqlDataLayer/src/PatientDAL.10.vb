@@ -193,7 +193,7 @@ Partial Public Class PatientDAL
             command.Transaction = trn
 
 
-            strQuery = "SELECT ptc_ptmerge FROM BLOCKPATIENT "
+            strQuery = "SELECT NVL(ptc_ptmerge, 'Y') FROM BLOCKPATIENT "
             strQuery = strQuery & " WHERE  PT_NO =  ? "
             strQuery &= " AND NVL (PTC_STOP, 'Y') = 'Y' "
             ' This also requires the merge flag to be 'Y' or null, so a non-null result means the
@@ -207,7 +207,7 @@ Partial Public Class PatientDAL
             Return Result
         Catch ex As Exception
             _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message() & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
-            Return False
+            Return Nothing
         Finally
             command.Dispose()
             con.Dispose()
