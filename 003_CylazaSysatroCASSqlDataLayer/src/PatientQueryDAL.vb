@@ -157,7 +157,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "         ( ADMNREASON.RS_CODE = IPADMISS.RS_CODE) and   "
             sSQLQuery += "           ( DOCTOR.DO_CODE = IPADMISS.DO_CODE )    "
             sSQLQuery += "          and Customer.Cu_Code(+) = ipadmiss.Cu_Code  "
-            sSQLQuery += "          AND ipadmiss.pt_no =  '" & pt_no & "' And Nvl(IPADMISS.DMC_SLNO,'N') = 'N' AND "
+            sSQLQuery += "          AND ipadmiss.pt_no =  '" & pt_no.Replace("'", "''") & "' And Nvl(IPADMISS.DMC_SLNO,'N') = 'N' AND "
             sSQLQuery += "          ipadmiss.ipD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy')AND   "
             sSQLQuery += "          ipadmiss.ipD_DATE <=TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') AND "
             sSQLQuery += "          ipadmiss.ipc_mhcode = '" & p_mhcode & "' "
@@ -189,7 +189,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          ( ADMNREASON.RS_CODE = IPADMISS.RS_CODE) and "
             sSQLQuery += "          ( DOCTOR.DO_CODE = IPADMISS.DO_CODE ) and DISBILLMAST.IP_NO =IPADMISS.IP_NO  and "
             sSQLQuery += "          Disbillmast.Cu_Code = Customer.Cu_Code(+) And "
-            sSQLQuery += "          ipadmiss.pt_no =  '" & pt_no & "' And Nvl(DISBILLMAST.DMC_CANCEL,'N') = 'N'  AND "
+            sSQLQuery += "          ipadmiss.pt_no =  '" & pt_no.Replace("'", "''") & "' And Nvl(DISBILLMAST.DMC_CANCEL,'N') = 'N'  AND "
             sSQLQuery += "          ipadmiss.ipD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy')AND   "
             sSQLQuery += "          ipadmiss.ipD_DATE <=TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') AND "
             sSQLQuery += "          ipadmiss.ipc_mhcode = '" & p_mhcode & "' "
@@ -278,7 +278,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "       and BILLMAST.BMD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND   "
             sSQLQuery += "       BILLMAST.BMD_DATE <= TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') AND "
             sSQLQuery += "       billmast.bmc_slno=billdetl.bmc_slno and "
-            sSQLQuery += "       BILLMAST.PT_NO = '" & pt_no & "' AND "
+            sSQLQuery += "       BILLMAST.PT_NO = '" & pt_no.Replace("'", "''") & "' AND "
             sSQLQuery += "       Nvl(Billdetl.Bmc_Cancel,'N') = 'N' and "
             sSQLQuery += "       Nvl(Billmast.Bmc_Cancel,'N') = 'N' and "
             sSQLQuery += "       billmast.bmc_slno=billdetl.bmc_slno AND "
@@ -345,10 +345,10 @@ Public Class PatientQueryDAL
             sSQLQuery += "         ( mretMAST.mrc_SLNO = mretDETL.mrC_SLNO ) and "
             sSQLQuery += "           ( MRETMAST.US_CODE=USERS.US_CODE(+) ) AND "
             sSQLQuery += "           ( MRETMAST.OU_CODE=OUTLET.OU_CODE(+) ) AND "
-            sSQLQuery += "         mretmast.pt_no='" & pt_no & "'  and "
+            sSQLQuery += "         mretmast.pt_no='" & pt_no.Replace("'", "''") & "'  and "
             sSQLQuery += "         mretMAST.mrd_DATE between  TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND  TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') AND "
             sSQLQuery += "         (nvl(mretMAST.mrc_cancel,'N')='N') and "
-            sSQLQuery += "         mretDETL.mrc_cacr in (" & cacr & ") and (mretmast.mh_code='" & p_mhcode & "') "
+            sSQLQuery += "         mretDETL.mrc_cacr in (" & QuoteList(cacr) & ") and (mretmast.mh_code='" & p_mhcode & "') "
             sSQLQuery += "group by  'Medicine Return' ,mretMAST.MR_NO,mretMAST.MRD_DATE,Mretdetl.Itc_Batchno,Mretdetl.Itd_Expdate,MRETMAST.MRC_CACR,MRETMAST.OU_CODE,mretMAST.PT_NO,mretDETL.ITN_MRP,mretDETL.ITC_MRPTYPE,    MEDDESC.ITC_DESC,  MEDGENCOMB.CMC_DESC, MEDcategory.MCc_alias,MEDGENCOMB.cm_code ,"
             sSQLQuery += "   USERS.USC_NAME,INITCAP(OUTLET.OUC_DESC) "
             sSQLQuery += " "
@@ -389,10 +389,10 @@ Public Class PatientQueryDAL
             sSQLQuery += "         ( PBILLMAST.BMC_SLNO = PBILLDETL.BMC_SLNO ) and   "
             sSQLQuery += "           ( PBILLMAST.US_CODE=USERS.US_CODE(+) ) AND "
             sSQLQuery += "           ( PBILLMAST.OU_CODE=OUTLET.OU_CODE(+) ) AND "
-            sSQLQuery += "         ( PBILLMAST.pt_no ='" & pt_no & "') and "
+            sSQLQuery += "         ( PBILLMAST.pt_no ='" & pt_no.Replace("'", "''") & "') and "
             sSQLQuery += "            PBILLMAST.BMD_DATE between TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') AND "
             sSQLQuery += "         (nvl(PBILLMAST.bmc_cancel,'N')='N')and "
-            sSQLQuery += "         PBILLMAST.bmc_cacr in (" & cacr & ")  and (pbillmast.mh_code='" & p_mhcode & "') "
+            sSQLQuery += "         PBILLMAST.bmc_cacr in (" & QuoteList(cacr) & ")  and (pbillmast.mh_code='" & p_mhcode & "') "
             sSQLQuery += " "
             sSQLQuery += "group by 'Billing',PBILLMAST.BM_NO,PBILLMAST.PT_NO, PBILLMAST.BMD_DATE,Pbilldetl.Itc_Batchno,Pbilldetl.Itd_Expdate,PBILLMAST.BMC_CACR,PBILLMAST.OU_CODE,PBILLDETL.ITN_MRP,PBILLDETL.itc_mrptype,    MEDDESC.ITC_DESC,  MEDGENCOMB.CMC_DESC , MEDcategory.MCc_alias,MEDDESC.IT_CODE, "
             sSQLQuery += "   USERS.USC_NAME,INITCAP(OUTLET.OUC_DESC) "
@@ -450,7 +450,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "              to_char(testresult.bmd_coll,'dd/mm/yyyy')  AS bmd_coll "
             sSQLQuery += "     FROM "
             sSQLQuery += "         testresult,prodescription,progroup, billmast,IMMUNOLOGYNORMVALUE "
-            sSQLQuery += "     WHERE testresult.pt_no        = '" & pt_no & "' and "
+            sSQLQuery += "     WHERE testresult.pt_no        = '" & pt_no.Replace("'", "''") & "' and "
 
             If pdc_reptype = "All" Then
                 sSQLQuery += "            (prodescription.pdc_reptype = 'N' or prodescription.pdc_reptype = 'I' or prodescription.pdc_reptype = 'B' or prodescription.pdc_reptype = 'F' "
@@ -516,13 +516,13 @@ Public Class PatientQueryDAL
             sSQLQuery += "              IMMUNOLOGYNORMVALUE.nrc_val "
             sSQLQuery += "     FROM "
             sSQLQuery += "         testresult,prodescription,progroup, billmast,IMMUNOLOGYNORMVALUE "
-            sSQLQuery += "     WHERE testresult.pt_no        = '" & pt_no & "' and "
+            sSQLQuery += "     WHERE testresult.pt_no        = '" & pt_no.Replace("'", "''") & "' and "
 
             If pdc_reptype = "All" Then
                 sSQLQuery += "            (prodescription.pdc_reptype = 'N' or prodescription.pdc_reptype = 'I' or prodescription.pdc_reptype = 'B' or prodescription.pdc_reptype = 'F' "
                 sSQLQuery += "             or prodescription.pdc_reptype = 'U'  or prodescription.pdc_reptype = 'A' or prodescription.pdc_reptype = 'Y') and  "
             Else
-                sSQLQuery += "  prodescription.pdc_reptype  = '" & pdc_reptype & "' and "
+                sSQLQuery += "  prodescription.pdc_reptype  = '" & pdc_reptype.Replace("'", "''") & "' and "
             End If
 
             sSQLQuery += "            ( testresult.TSC_PDCODESUB = prodescription.pd_code) and  "
@@ -560,7 +560,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "         IPADVANCE.AR_NO,    "
             sSQLQuery += "         IPADVANCE.ARN_AMOUNT  , ipadvance.arc_ref,ipadvance.ARC_DESCRIPTION,0 ARD_SETTLED "
             sSQLQuery += "   FROM IPADVANCE   "
-            sSQLQuery += "   WHERE ( IPADVANCE.IP_NO =  '" & ip_no & "' ) AND   "
+            sSQLQuery += "   WHERE ( IPADVANCE.IP_NO =  '" & ip_no.Replace("'", "''") & "' ) AND   "
             sSQLQuery += "         ( IPADVANCE.ARC_CANCEL is null )     "
 
             sSQLQuery += " union all  "
@@ -570,9 +570,9 @@ Public Class PatientQueryDAL
             sSQLQuery += "         OPADVANCE.AR_NO,    "
             sSQLQuery += "         OPADVANCE.ARN_AMOUNT  , OPADVANCE.arc_ref,OPADVANCE.ARC_DESCRIPTION,NVL(ARD_SETTLED,0) ARD_SETTLED "
             sSQLQuery += "   FROM OPADVANCE   "
-            sSQLQuery += "   WHERE ( OPADVANCE.PT_NO =  '" & PtNo & "' ) AND   "
+            sSQLQuery += "   WHERE ( OPADVANCE.PT_NO =  '" & PtNo.Replace("'", "''") & "' ) AND   "
             sSQLQuery += "         ( OPADVANCE.ARC_CANCEL is null ) AND   ( OPADVANCE.OPC_IP='Y' )    "
-            sSQLQuery += "          AND (OPADVANCE.IP_NO = '" & ip_no & "') "
+            sSQLQuery += "          AND (OPADVANCE.IP_NO = '" & ip_no.Replace("'", "''") & "') "
             sSQLQuery += " union all  "
             sSQLQuery += "  SELECT 'Refund' ind ,  "
             sSQLQuery += "        to_char( ipreceipt.irD_DATE,'dd/mm/yyyy') irD_DATE,    "
@@ -582,7 +582,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "   WHERE ipreceipt.dmc_slno = ipadvance.ar_slno and  "
             sSQLQuery += "            ipreceipt.irc_cancel is null and "
             sSQLQuery += "            ipreceipt.dmc_type = 'A' and  "
-            sSQLQuery += "            ( IPADVANCE.IP_NO =  '" & ip_no & "' ) AND   "
+            sSQLQuery += "            ( IPADVANCE.IP_NO =  '" & ip_no.Replace("'", "''") & "' ) AND   "
             sSQLQuery += "         ( IPADVANCE.ARC_CANCEL is null )    "
 
             sSQLQuery += " union all  "
@@ -593,9 +593,9 @@ Public Class PatientQueryDAL
             sSQLQuery += "   FROM REFUNDOPADVANCE, OPADVANCE   "
             sSQLQuery += "   WHERE REFUNDOPADVANCE.AR_SLNO = OPADVANCE.ar_slno and  "
             sSQLQuery += "            Nvl(REFUNDOPADVANCE.RFC_CANCEL,'N') = 'N' and "
-            sSQLQuery += "            ( OPADVANCE.PT_NO =  '" & PtNo & "' ) AND   ( OPADVANCE.OPC_IP='Y' ) AND   "
+            sSQLQuery += "            ( OPADVANCE.PT_NO =  '" & PtNo.Replace("'", "''") & "' ) AND   ( OPADVANCE.OPC_IP='Y' ) AND   "
             sSQLQuery += "         ( OPADVANCE.ARC_CANCEL is null )    "
-            sSQLQuery += "        AND  (OPADVANCE.IP_NO = '" & ip_no & "')"
+            sSQLQuery += "        AND  (OPADVANCE.IP_NO = '" & ip_no.Replace("'", "''") & "')"
             cmd.CommandText = sSQLQuery
             Using myReader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dtTemp.Load(myReader)
@@ -638,7 +638,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "            ( ipadmiss.sa_code = salutation.sa_code) and  "
             sSQLQuery += "            ( ipadmiss.do_code = doctor.do_code) and  "
             sSQLQuery += "            (BED.RT_CODE = ROOMTYPE.RT_CODE) and "
-            sSQLQuery += "            rmall.ip_no = '" & ip_no & "' and nvl(RMALL.RMD_releseDATE, TO_DATE('" & p_date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') ) <> RMALL.RMD_OCCUPDATE "
+            sSQLQuery += "            rmall.ip_no = '" & ip_no.Replace("'", "''") & "' and nvl(RMALL.RMD_releseDATE, TO_DATE('" & p_date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') ) <> RMALL.RMD_OCCUPDATE "
 
             cmd.CommandText = sSQLQuery
             Using myReader As OleDb.OleDbDataReader = cmd.ExecuteReader()
@@ -696,7 +696,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "            ADMNREASON "
             sSQLQuery += "where      "
             sSQLQuery += "            ( IPADMISS.IP_NO            = DISBILLMAST.IP_NO ) and  "
-            sSQLQuery += "            ( DISBILLMAST.PT_NO         = '" & pt_no & "') AND  "
+            sSQLQuery += "            ( DISBILLMAST.PT_NO         = '" & pt_no.Replace("'", "''") & "') AND  "
             sSQLQuery += "            ( DISBILLMAST.DO_CODE     = DOCTOR.DO_CODE ) AND "
 
 
@@ -748,12 +748,12 @@ Public Class PatientQueryDAL
             sqlConnection.Open()
             cmd.Connection = sqlConnection
             sSQLQuery = " select DISRMRENTDETL.DMC_SLNO from DISBILLMAST,DISRMRENTDETL  "
-            sSQLQuery += "where DISRMRENTDETL.IP_NO='" & ip_no & "' AND DISBILLMAST.IP_NO=DISRMRENTDETL.IP_NO "
+            sSQLQuery += "where DISRMRENTDETL.IP_NO='" & ip_no.Replace("'", "''") & "' AND DISBILLMAST.IP_NO=DISRMRENTDETL.IP_NO "
             sSQLQuery += "AND DISBILLMAST.DMC_SLNO=DISRMRENTDETL.DMC_SLNO AND nvl(DISBILLMAST.dmc_cancel,'N')='N' "
             cmd.CommandText = sSQLQuery
             strDMCSlno = cmd.ExecuteScalar & ""
 
-            sSQLQuery = "Select Nvl(Sc_Code,'N') From Ipadmiss Where Ip_No = '" & ip_no & "'"
+            sSQLQuery = "Select Nvl(Sc_Code,'N') From Ipadmiss Where Ip_No = '" & ip_no.Replace("'", "''") & "'"
             cmd.CommandText = sSQLQuery
             strScode = CStr(cmd.ExecuteScalar())
 
@@ -771,7 +771,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "            PROGROUP , users,Schemedetl "
             sSQLQuery += "WHERE         ( PRODESCRIPTION.PD_CODE = PATSERVICE.PD_CODE ) and   "
             sSQLQuery += "            ( PRODESCRIPTION.PG_CODE = PROGROUP.PG_CODE) AND  "
-            sSQLQuery += "            ( PATSERVICE.IP_NO = '" & ip_no & "') "
+            sSQLQuery += "            ( PATSERVICE.IP_NO = '" & ip_no.Replace("'", "''") & "') "
             sSQLQuery += "            And Schemedetl.Pd_Code(+)       = Prodescription.Pd_Code "
             sSQLQuery += "            And Schemedetl.Sc_Code(+)       = '" & strScode & "' "
             sSQLQuery += "            And ( PATSERVICE.SVN_QTY > 0 ) AND "
@@ -803,7 +803,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "FROM          PBILLMAST, "
             sSQLQuery += "             PBILLDETL, "
             sSQLQuery += "             MEDDESC,medgroup,users "
-            sSQLQuery += "WHERE       (PBILLMAST.IP_NO = '" & ip_no & "') and  "
+            sSQLQuery += "WHERE       (PBILLMAST.IP_NO = '" & ip_no.Replace("'", "''") & "') and  "
             sSQLQuery += "             (pbillmast.bmc_Cacr = 'I') and "
             sSQLQuery += "             (pbillmast.bmc_cancel = 'N') and   "
             sSQLQuery += "             (PBILLDETL.BDN_QTY > 0 OR PBILLDETL.BDN_LOOSE > 0) And "
@@ -819,7 +819,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "FROM       BILLMAST, "
             sSQLQuery += "             BILLDETL, "
             sSQLQuery += "             PRODESCRIPTION,PROGROUP,users,Schemedetl "
-            sSQLQuery += "WHERE       (BILLMAST.IP_NO =  '" & ip_no & "') and  "
+            sSQLQuery += "WHERE       (BILLMAST.IP_NO =  '" & ip_no.Replace("'", "''") & "') and  "
             sSQLQuery += "             (billmast.bmc_Cacr = 'I') and "
             sSQLQuery += "             (NVL(billmast.bmc_cancel,'N') = 'N') and   "
             sSQLQuery += "             (billmast.bmc_slno = billdetl.bmc_slno) "
@@ -838,7 +838,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery = sSQLQuery & "          And Ipparam.Mh_Code = '" & System.Web.HttpContext.Current.Session("HoCode") & "' "
             sSQLQuery += "          And Nvl(Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no.Replace("'", "''") & "' "
             sSQLQuery += "          Union All "
             sSQLQuery += "          Select Ipparam.Ipc_Ther Pd_Code,Procategory.Pcc_Desc,Null Scheme_Desc,1 Qty,Nvl(Patsurgery.Srn_Theater,0)-Nvl(Patsurgery.Srn_Theardis,0) Rate, "
             sSQLQuery += "          Surmast.Sr_Code,Surmast.Src_Desc,To_Char(Patsurgery.Srd_Date,'dd/MM/yyyy') Bmd_Date,Usc_Name,''  "
@@ -848,7 +848,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery = sSQLQuery & "          And Ipparam.Mh_Code = '" & System.Web.HttpContext.Current.Session("HoCode") & "' "
             sSQLQuery += "          And Nvl(Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no.Replace("'", "''") & "' "
             sSQLQuery += "          Union All "
             sSQLQuery += "          Select Patsurdetl.Pc_Code,Procategory.Pcc_Desc,Null Scheme_Desc,1 Qty,Nvl(Srn_Amount,0) - Nvl(Srn_Discount,0) Rate, "
             sSQLQuery += "          Surmast.Sr_Code,Surmast.Src_Desc,To_Char(Patsurgery.Srd_Date,'dd/MM/yyyy') Bmd_Date,Usc_Name,'' "
@@ -858,7 +858,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery += "          And Patsurgery.Sr_Code = Surmast.Sr_Code "
             sSQLQuery += "          And Nvl(Patsurgery.Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & ip_no.Replace("'", "''") & "' "
             sSQLQuery += "order by 6 "
 
             cmd.CommandText = sSQLQuery
@@ -886,7 +886,7 @@ Public Class PatientQueryDAL
             sqlConnection.Open()
             cmd.Connection = sqlConnection
             sSQLQuery = " select DISBILLMAST.DMC_SLNO from DISBILLMAST  "
-            sSQLQuery += "where DISBILLMAST.IP_NO='" & ip_no & "' AND nvl(dmc_cancel,'N')='N' "
+            sSQLQuery += "where DISBILLMAST.IP_NO='" & ip_no.Replace("'", "''") & "' AND nvl(dmc_cancel,'N')='N' "
             cmd.CommandText = sSQLQuery
             strDMCSlno = cmd.ExecuteScalar & ""
             Return strDMCSlno
@@ -920,7 +920,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "   WHERE doctor.SA_CODE = salutation.SA_CODE(+) and  "
             sSQLQuery += "          ( VISITDETL.CS_CODE = CSESSION.CS_CODE ) and   "
             sSQLQuery += "            ( VISITDETL.DO_CODE = DOCTOR.DO_CODE) AND "
-            sSQLQuery += "          ( VISITDETL.PT_NO =  '" & pt_no & "')  "
+            sSQLQuery += "          ( VISITDETL.PT_NO =  '" & pt_no.Replace("'", "''") & "')  "
             sSQLQuery += "and visitdetl.mh_code='" & p_mhcode & "' "
             sSQLQuery += "    order by VISITDETL.VSD_DATE desc "
 
@@ -971,7 +971,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "  AND ( opbillmast.DO_CODE     = DOCTOR.DO_CODE) "
             sSQLQuery += "  AND ( opbillmast.US_CODE     = USERS.US_CODE) "
             sSQLQuery += "  AND ( opbillmast.OPN_CANCEL IS NULL ) "
-            sSQLQuery += "  AND ( opbillmast.PT_NO     =  '" & pt_no & "' ) "
+            sSQLQuery += "  AND ( opbillmast.PT_NO     =  '" & pt_no.Replace("'", "''") & "' ) "
             sSQLQuery += "  AND  opbillmast.opd_date >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             sSQLQuery += "  AND opbillmast.opd_date <= TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             sSQLQuery += "  AND  opbillmast.MH_CODE = '" & p_mhcode & "' "
@@ -1014,7 +1014,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "FROM opadvance, "
             sSQLQuery += "  users "
             sSQLQuery += " WHERE opadvance.us_code   = users.us_code "
-            sSQLQuery += "  AND ( opadvance.PT_NO     =  '" & pt_no & "' ) "
+            sSQLQuery += "  AND ( opadvance.PT_NO     =  '" & pt_no.Replace("'", "''") & "' ) "
             sSQLQuery += "  AND  opadvance.ARD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') "
             sSQLQuery += "  AND opadvance.ARD_DATE <= TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss') "
             sSQLQuery += "  AND  opadvance.MH_CODE = '" & p_mhcode & "' "
@@ -1047,7 +1047,7 @@ Public Class PatientQueryDAL
             sqlConnection.Open()
             cmd.Connection = sqlConnection
             dtparam = New DataTable()
-            sSQLQuery = "Select Nvl(Sc_Code,'N') From Ipadmiss Where Ip_No = '" & IPNo & "'"
+            sSQLQuery = "Select Nvl(Sc_Code,'N') From Ipadmiss Where Ip_No = '" & IPNo.Replace("'", "''") & "'"
             cmd.CommandText = sSQLQuery
             strScode = CStr(cmd.ExecuteScalar())
 
@@ -1060,7 +1060,7 @@ Public Class PatientQueryDAL
             sSQLQuery += " FROM PATSERVICE, PRODESCRIPTION, PROGROUP, users,Schemedetl "
             sSQLQuery += "    WHERE  ( PRODESCRIPTION.PD_CODE = PATSERVICE.PD_CODE ) and  "
             sSQLQuery += "             ( PRODESCRIPTION.PG_CODE = PROGROUP.PG_CODE) AND "
-            sSQLQuery += "             ( PATSERVICE.IP_NO = '" & IPNo & "') AND"
+            sSQLQuery += "             ( PATSERVICE.IP_NO = '" & IPNo.Replace("'", "''") & "') AND"
             sSQLQuery += "             ( PATSERVICE.SVN_QTY > 0 ) AND"
             sSQLQuery += "           ( ( PATSERVICE.SVC_CANCEL is Null ) )	and users.US_CODE (+)= patservice.US_CODE "
             sSQLQuery += "  And Schemedetl.Pd_Code(+)  = Prodescription.Pd_Code "
@@ -1071,7 +1071,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "  SUM(DISRMRENTDETL.RDN_DAYS * DISRMRENTDETL.RDN_AMOUNT) RATE , DISRMRENTDETL.PC_CODE,"
             sSQLQuery += "  PROCATEGORY.PCC_DESC ,DISBILLMAST.DMD_DATE, USERS.USC_NAME,ROOMTYPE.RTC_DESC,0  loose"
             sSQLQuery += "    FROM DISBILLMAST, DISRMRENTDETL, PROCATEGORY, BED, ROOMTYPE, USERS "
-            sSQLQuery += "    WHERE (disbillmast.ip_NO = '" & IPNo & "')   AND"
+            sSQLQuery += "    WHERE (disbillmast.ip_NO = '" & IPNo.Replace("'", "''") & "')   AND"
             sSQLQuery += "             PROCATEGORY.PC_CODE = DISRMRENTDETL.PC_CODE AND"
             sSQLQuery += "             DISRMRENTDETL.DMC_SLNO = disbillmast.DMC_SLNO AND"
             sSQLQuery += "             BED.BD_CODE = DISRMRENTDETL.BD_CODE AND disbillmast.DMC_CANCEL is null and"
@@ -1087,7 +1087,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "  decode((pbilldetl.BDN_LOOSE  - pbilldetl.BDN_RETLOS) , 0,0,decode(pbilldetl.itc_mrptype, 'N',pbilldetl.itn_mrp / MEDDESC.itn_breakqty , 'B', pbilldetl.itn_mrp / MEDDESC.itn_breakqty / pbilldetl.itn_pack / pbilldetl.itn_strip, pbilldetl.itn_mrp / pbilldetl.itn_strip / MEDDESC.itn_breakqty ) * (pbilldetl.BDN_LOOSE  - pbilldetl.BDN_RETLOS)),2) RATE,"
             sSQLQuery += "      'a' ,medgroup.MGC_DESC,pbilldetl.bmd_date,users.usc_name,' ',pbilldetl.BDN_LOOSE loose "
             sSQLQuery += "                             FROM  PBILLMAST,PBILLDETL,MEDDESC,medgroup,users "
-            sSQLQuery += "       WHERE  	 (PBILLMAST.IP_NO = '" & IPNo & "') and "
+            sSQLQuery += "       WHERE  	 (PBILLMAST.IP_NO = '" & IPNo.Replace("'", "''") & "') and "
             sSQLQuery += "                   (pbillmast.bmc_Cacr = 'I') and"
             sSQLQuery += "                   (pbillmast.bmc_cancel = 'N') and  "
             sSQLQuery += "                   (PBILLDETL.BDN_QTY > 0 OR PBILLDETL.BDN_LOOSE > 0) AND"
@@ -1103,7 +1103,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "      FROM  	 BILLMAST,"
             sSQLQuery += "                   BILLDETL,"
             sSQLQuery += "                   PRODESCRIPTION,PROGROUP,users,Schemedetl "
-            sSQLQuery += "      WHERE  	BILLMAST.IP_NO = '" & IPNo & "' and "
+            sSQLQuery += "      WHERE  	BILLMAST.IP_NO = '" & IPNo.Replace("'", "''") & "' and "
             sSQLQuery += "                   (billmast.bmc_Cacr = 'I') and"
             sSQLQuery += "                   (NVL(billmast.bmc_cancel,'N') = 'N') and  "
             sSQLQuery += "                   (billmast.bmc_slno = billdetl.bmc_slno) and  "
@@ -1122,7 +1122,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "                  FROM PATVISIT , doctor,USERS     "
             sSQLQuery += "                  WHERE (PATVISIT.DO_CODE = doctor.DO_CODE)  and "
             sSQLQuery += "                    (PATVISIT.VSN_RATE > 0) and  (PATVISIT.VSC_CANCEL is Null) and    "
-            sSQLQuery += "                  (PATVISIT.IP_NO = '" & IPNo & "') AND users.US_CODE (+)= PATVISIT.US_CODE"
+            sSQLQuery += "                  (PATVISIT.IP_NO = '" & IPNo.Replace("'", "''") & "') AND users.US_CODE (+)= PATVISIT.US_CODE"
             sSQLQuery += "          Union All "
             sSQLQuery += "          Select Ipparam.Ipc_Oper Pd_Code,Procategory.Pcc_Desc,Null Scheme_Desc,1 Qty,Nvl(Srn_Operation,0)-Nvl(Patsurgery.Srn_Operdis,0) Rate, "
             sSQLQuery += "          Surmast.Sr_Code,Surmast.Src_Desc,Patsurgery.Srd_Date,Usc_Name,'',0 Loose "
@@ -1132,7 +1132,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery = sSQLQuery & "          And Ipparam.Mh_Code = '" & System.Web.HttpContext.Current.Session("HoCode") & "' "
             sSQLQuery += "          And Nvl(Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo.Replace("'", "''") & "' "
             sSQLQuery += "          Union All "
             sSQLQuery += "          Select Ipparam.Ipc_Ther Pd_Code,Procategory.Pcc_Desc,Null Scheme_Desc,1 Qty,Nvl(Patsurgery.Srn_Theater,0)-Nvl(Patsurgery.Srn_Theardis,0) Rate, "
             sSQLQuery += "          Surmast.Sr_Code,Surmast.Src_Desc,Patsurgery.Srd_Date,Usc_Name,'',0 Loose "
@@ -1142,7 +1142,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery = sSQLQuery & "          And Ipparam.Mh_Code = '" & System.Web.HttpContext.Current.Session("HoCode") & "' "
             sSQLQuery += "          And Nvl(Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo.Replace("'", "''") & "' "
             sSQLQuery += "          Union All "
             sSQLQuery += "          Select Patsurdetl.Pc_Code,Procategory.Pcc_Desc,Null Scheme_Desc,1 Qty,Nvl(Srn_Amount,0) - Nvl(Srn_Discount,0) Rate, "
             sSQLQuery += "          Surmast.Sr_Code,Surmast.Src_Desc,Patsurdetl.Srd_Date,Usc_Name,'',0 Loose "
@@ -1152,7 +1152,7 @@ Public Class PatientQueryDAL
             sSQLQuery += "          And Patsurgery.Us_Code = Users.Us_Code(+) "
             sSQLQuery += "          And Patsurgery.Sr_Code = Surmast.Sr_Code "
             sSQLQuery += "          And Nvl(Patsurgery.Src_Cancel,'N') = 'N' "
-            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo & "' "
+            sSQLQuery += "          And Patsurgery.Ip_No = '" & IPNo.Replace("'", "''") & "' "
 
             sSQLQuery += "          order by 6"
             cmd.CommandText = sSQLQuery
@@ -1406,7 +1406,7 @@ Public Class PatientQueryDAL
             sSQL += "       WHERE USERS.US_CODE = BILLMAST.US_CODE AND "
             sSQL += "       BILLMAST.BMD_DATE >= TO_DATE('" & p_fromdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/mm/yyyy') AND   "
             sSQL += "       BILLMAST.BMD_DATE <= TO_DATE('" & p_todate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59', 'dd/MM/yyyy hh24:mi:ss')  "
-            sSQL += "           AND BILLMAST.PT_NO               = '" & pt_no & "'"
+            sSQL += "           AND BILLMAST.PT_NO               = '" & pt_no.Replace("'", "''") & "'"
             sSQL += "           AND NVL(Billmast.Bmc_Cancel,'N') = 'N'"
             sSQL += "           AND OUTLET.OU_CODE               = BILLMAST.OU_CODE"
             sSQL += "           AND BILLMAST.BMC_CACR           IN  (" & QuoteList(cacr) & ")"
