@@ -33,4 +33,23 @@ Public Class PatientQueryBLLTests
         Assert.Equal("Yes", visits.Rows(1)("VSC_FEE"))
     End Sub
 
+    <Fact>
+    Public Sub DischargeBillDetailsTakeTheRoomRentOfTheValidBill()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "disrmrentdetl", "ipadmiss", "patservice", "pbillmast", "billmast", "patsurgery", "patsurdetl", "procategory", "bed", "roomtype", "users")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP01', 'P0001')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO procategory (pc_code, pcc_desc) VALUES ('RM', 'ROOM RENT')")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rtc_desc) VALUES ('GEN', 'GENERAL')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, rt_code) VALUES ('B1', 'BED-101', 'GEN'), ('B2', 'BED-202', 'GEN')")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, pt_no, dmc_cancel, dmd_date, us_code) VALUES ('D1', 'IP01', 'P0001', 'Y', $1, 'ADMN'), ('D2', 'IP01', 'P0001', 'N', $2, 'ADMN')",
+                    New Date(2024, 3, 5), New Date(2024, 3, 6))
+        TestDb.Exec("INSERT INTO disrmrentdetl (dmc_slno, ip_no, pc_code, bd_code, rdn_days, rdn_amount) VALUES ('D1', 'IP01', 'RM', 'B1', 3, 1000), ('D2', 'IP01', 'RM', 'B2', 4, 1000)")
+
+        Dim lines As DataTable = New PatientQueryBLL().GetPatientDischargeBillDetails("IP01")
+
+        Assert.Equal("BED-202", lines.Rows.Cast(Of DataRow).Single()("PDC_DESC"))
+        Assert.Equal(4000D, CDec(lines.Rows(0)("SVN_RATE")))
+    End Sub
+
 End Class
