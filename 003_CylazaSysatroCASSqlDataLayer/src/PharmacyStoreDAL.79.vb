@@ -164,7 +164,7 @@ Partial Public Class PharmacyStoreDAL
                 ' Each branch binds three values in this order: user code, user code, head office
                 ' code. A missing session key is bound as "".
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
-                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?)"
+                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?)) AND PSC_MHCODE=?"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("HOCODE"))
                 sqlstring = sqlstring & ")"
@@ -172,7 +172,7 @@ Partial Public Class PharmacyStoreDAL
                 sqlstring = sqlstring & " AND      PON_AMOUNT <= ( SELECT NVL(MAX(PSN_AMOUNTTO),0) MAXLIMIT FROM POAPPROVALSLAB,POAPPROVALUSERS "
                 sqlstring = sqlstring & " WHERE POAPPROVALSLAB.PSN_SLNO=POAPPROVALUSERS.PSN_SLNO AND (PSC_USCODE=?"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
-                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?) AND PSC_MHCODE=?)"
+                sqlstring = sqlstring & " OR POAPPROVALUSERS.PSC_GRPKEY= (SELECT  GRP_KEY FROM USERS WHERE US_CODE=?)) AND PSC_MHCODE=?"
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("usercode"))
                 SqlCmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("HOCODE"))
                 sqlstring = sqlstring & ")"
