@@ -100,11 +100,12 @@ Partial Public Class PharmacyStoreDAL
             sqlStr &= "     AND SISMEDMAST.ST_CODE =store.ST_CODE(+) "
             sqlStr &= "     AND SISMEDMAST.SIC_DESTMHCODE=MULTIHOSPITAL.MH_Code(+) "
             sqlStr &= "       AND SISMEDMAST.SIC_SLNO = ? "
-            ' PSTMEDDETL is an inner join filtered by the second parameter. Issue lines appear
-            ' only for items that have a stock row in that store.
+            ' PSTMEDDETL is an inner join filtered by the second parameter, or by the issuing
+            ' store when none is given. Issue lines appear only for items that have a stock row
+            ' in that store.
             sqlStr &= "   AND PSTMEDDETL.IT_CODE     = SISMEDDETL.IT_CODE "
             sqlStr &= "   AND PSTMEDDETL.RK_CODE     = PSRACKMAST.RK_CODE(+) "
-            sqlStr &= "       AND PSTMEDDETL.ST_CODE = ? "
+            sqlStr &= "       AND PSTMEDDETL.ST_CODE = NVL(?, SISMEDMAST.ST_CODE) "
             sqlStr &= "   AND MEDDESC.MF_CODE=MEDMANUF.MF_CODE(+)  "
             _OleDbCommand.CommandText = sqlStr
             ' The command object is shared by the methods of this class, so parameters left from
