@@ -183,8 +183,8 @@ Partial Public Class PharmacyStoreDAL
     ''' <summary>
     ''' Lists in-stock batches of an item in one store whose batch number contains sWord, up to
     ''' 50 rows, earliest expiry first. When pucslno is given, only batches tied to that
-    ''' purchase are returned. The test is made against the upper-cased batch number, so sWord
-    ''' must already be upper case to match letters. A % or _ in sWord acts as a wildcard.
+    ''' purchase are returned. The batch number and sWord are both upper-cased before the test,
+    ''' so letters match in either case. A % or _ in sWord acts as a wildcard.
     ''' </summary>
     Public Function GetBatchDetailsForReturnAndClaim(sWord As String, ItemCode As String, StoreCode As String, Optional pucslno As String = "") As DataTable
         Dim oDataTable As New DataTable
@@ -249,7 +249,7 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
                 strSql = strSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
-                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || ? || '%')      "
+                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || UPPER(?) || '%')      "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 strSql = strSql & "   UNION ALL "
                 strSql = strSql & " SELECT PSTMEDSTOCK.ITC_BATCHNO, "
@@ -293,7 +293,7 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
                 strSql = strSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
-                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || ? || '%'))   "
+                strSql = strSql & "         AND (UPPER(PSTMEDSTOCK.ITC_BATCHNO) LIKE '%' || UPPER(?) || '%'))   "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 ' The outer ORDER BY works on the inline view, so its columns are not
                 ' qualified with a table name.
@@ -333,7 +333,7 @@ Partial Public Class PharmacyStoreDAL
                 strSql = strSql & "         AND (PSTMEDSTOCK.ITN_QTY > 0) "
                 strSql = strSql & "         AND PSTMEDSTOCK.ST_CODE = ? "
                 _OleDbCommand.Parameters.AddWithValue("?", StoreCode & "")
-                strSql = strSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || ? || '%')       "
+                strSql = strSql & "         AND (UPPER(ITC_BATCHNO) LIKE '%' || UPPER(?) || '%')       "
                 _OleDbCommand.Parameters.AddWithValue("?", sWord & "")
                 strSql = strSql & "  ORDER BY PSTMEDSTOCK.ITD_EXPDATE ASC, PSTMEDSTOCK.ITC_BATCHNO ASC "
             End If
