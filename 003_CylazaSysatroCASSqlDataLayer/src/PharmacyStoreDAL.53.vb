@@ -514,7 +514,7 @@ Partial Public Class PharmacyStoreDAL
             Next
 
             For Each _Parameter As IndentsToDelete In _IndentDeletionList
-                _Qry = "DELETE FROM ORDERPREP WHERE IT_CODE = ? AND SU_CODE = ? AND ST_CODE = ? AND (OR_DATE between to_date('" & _Parameter.OrdDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) and to_date('" & _Parameter.OrdDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss' ))  AND IN_NO = ?"
+                _Qry = "DELETE FROM ORDERPREP WHERE IT_CODE = ? AND SU_CODE = ? AND ST_CODE = ? AND (OR_DATE between to_date('" & _Parameter.OrdDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) and to_date('" & _Parameter.OrdDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss' ))  AND IN_NO = ?"
                 _Command.Parameters.Clear()
                 AddTextParameter(_Command, Trim(_Parameter.Item))
                 AddTextParameter(_Command, _Parameter.Supplier)

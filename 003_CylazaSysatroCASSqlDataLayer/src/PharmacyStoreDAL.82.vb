@@ -42,8 +42,8 @@ Partial Public Class PharmacyStoreDAL
             ' The range covers whole days, from 00:00:00 on FrmDate through 23:59:59 on
             ' ToDate. The .NET format and the Oracle mask must stay in the same day/month/year
             ' order.
-            strSQL = strSQL & "AND (puretdetl.PRD_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) "
-            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss' )) "
+            strSQL = strSQL & "AND (puretdetl.PRD_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) "
+            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss' )) "
             strSQL = strSQL & "  ) "
             strSQL = strSQL & "GROUP BY SUC_ALIAS, "
             strSQL = strSQL & "  SUC_NAME "
@@ -91,16 +91,16 @@ Partial Public Class PharmacyStoreDAL
             strSQL = strSQL & "  WHERE STORERETDETL.OU_CODE=SISMEDDETL.OU_CODE "
             strSQL = strSQL & "AND STORERETDETL.IT_CODE   =? "
             _OleDbCommand.Parameters.AddWithValue("?", Trim(ItemCode))
-            strSQL = strSQL & "AND (STORERETDETL.SMD_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
-            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss' )) "
+            strSQL = strSQL & "AND (STORERETDETL.SMD_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') "
+            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss' )) "
             strSQL = strSQL & "  )  ""Returned Qty"" "
             strSQL = strSQL & "FROM SISMEDDETL, "
             strSQL = strSQL & "  OUTLET "
             strSQL = strSQL & "WHERE SISMEDDETL.OU_CODE=OUTLET.OU_CODE "
             strSQL = strSQL & "AND SISMEDDETL.IT_CODE   =? "
             _OleDbCommand.Parameters.AddWithValue("?", Trim(ItemCode))
-            strSQL = strSQL & "AND (SISMEDDETL.SID_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy") & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) "
-            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
+            strSQL = strSQL & "AND (SISMEDDETL.SID_DATE BETWEEN to_date('" & FrmDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss' ) "
+            strSQL = strSQL & "AND to_date('" & ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')) "
             strSQL = strSQL & "GROUP BY OUC_ALIAS, "
             strSQL = strSQL & "  OUC_DESC, "
             ' OU_CODE has to stay in the GROUP BY because the returns subquery is correlated
