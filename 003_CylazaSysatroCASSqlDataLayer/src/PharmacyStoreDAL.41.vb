@@ -389,7 +389,7 @@ Partial Public Class PharmacyStoreDAL
             strsql += "         DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P',  "
             strsql += "         PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) bal_QTY  , "
             strsql += "            (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', "
-            strsql += "         PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
+            strsql += "         PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,0),0,1,PORDDETL.PON_PACK) / "
             strsql += "         DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P',  "
             strsql += "         PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) bal_FREE    , "
             strsql += "            'N' SEL        , "

@@ -578,7 +578,7 @@ Partial Public Class PharmacyStoreDAL
             strQuery += " DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P',  "
             strQuery += " PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) bal_QTY  , "
             strQuery += " (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', "
-            strQuery += " PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
+            strQuery += " PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,0),0,1,PORDDETL.PON_PACK) / "
             strQuery += " DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P',  "
             strQuery += " PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) bal_FREE    , "
             strQuery += "  'N' SEL        , "

@@ -310,7 +310,7 @@ Partial Public Class PharmacyStoreDAL
                     strStoreCommnd = strStoreCommnd + "     AND ((PORDDETL.PDN_QTY  - DECODE(NVL(PORDDETL.ITC_PURTYPE,'N'),'N', PORDDETL.PDN_SUPQTY, 'B', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0 "
                     ' The free-quantity test uses the same conversion keyed on ITC_FRETYPE.
                     ' The OR keeps a PO while either paid or free quantity is still owed.
-                    strStoreCommnd = strStoreCommnd + " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
+                    strStoreCommnd = strStoreCommnd + " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,0),0,1,PORDDETL.PON_PACK) / "
                     strStoreCommnd = strStoreCommnd + " DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0) "
                     ' Cancelled, closed and rejected headers, and cancelled lines, are
                     ' excluded. A null flag counts as 'N'.
@@ -337,7 +337,7 @@ Partial Public Class PharmacyStoreDAL
                     strStoreCommnd = strStoreCommnd + "         AND NVL(PORDMAST.POC_REJECTED,'N')='N' "
                     strStoreCommnd = strStoreCommnd + "         AND PORDMAST.POC_SLNO = PORDDETL.POC_SLNO "
                     strStoreCommnd = strStoreCommnd + "     AND ( (PORDDETL.PDN_QTY  - DECODE(NVL(PORDDETL.ITC_PURTYPE,'N'),'N', PORDDETL.PDN_SUPQTY, 'B', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0 "
-                    strStoreCommnd = strStoreCommnd + " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,1),0,1,PORDDETL.PON_PACK) / "
+                    strStoreCommnd = strStoreCommnd + " OR       (PORDDETL.PDN_FREE -  DECODE(NVL(PORDDETL.ITC_FRETYPE,'N'),'N', PORDDETL.PDN_SUPFRQTY, 'B', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.PON_PACK,0),0,1,PORDDETL.PON_PACK) / "
                     strStoreCommnd = strStoreCommnd + " DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1, PORDDETL.ITN_STRIP),'P', PORDDETL.PDN_SUPFRQTY/DECODE(NVL(PORDDETL.ITN_STRIP,0),0,1,PORDDETL.ITN_STRIP))) >0 )"
                     strStoreCommnd = strStoreCommnd + " ORDER BY  po_no desc ,pod_date desc, SUPPLIER.SUC_NAME ASC "
 
