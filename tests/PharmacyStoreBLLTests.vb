@@ -1147,4 +1147,102 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal(0, stock())
     End Sub
 
+    <Fact>
+    Public Sub OrdersForApprovalAreWeighedAgainstTheUsersSlabsOfThisHospitalOnly()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "supplier", "users", "pstparam", "poapprovalslab", "poapprovalusers")
+        Try
+            TestDb.Exec("INSERT INTO users (us_code, usc_name, grp_key) VALUES ('ADMN', 'ADMIN', 7)")
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc) VALUES ('ST1', 'MAIN STORE')")
+            TestDb.Exec("INSERT INTO poapprovalslab (psn_slno) VALUES (1), (2)")
+            TestDb.Exec("INSERT INTO poapprovalusers (psn_slno, psc_uscode, psc_mhcode, psn_amountto) VALUES (1, 'ADMN', '01', 1000), (2, 'ADMN', '02', 9000)")
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, pod_date, pod_validupto, pon_amount, poc_mhcode, st_code, su_code, us_code) " &
+                        "VALUES ('PS1', '000031', current_date, current_date + 30, 5000, '01', 'ST1', 'SU1', 'ADMN')")
+            Dim store As New PharmacyStoreBLL
+
+            Assert.Equal({"PS1"}, store.POListforApproval(Today, Today, "", "01", "", "A").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("POC_SLNO"))).ToArray())
+            Assert.Equal(0, store.POListforApproval(Today, Today, "", "01", "", "U").Rows.Count)
+        Finally
+            TestDb.Empty("pordmast", "supplier", "users", "pstparam", "poapprovalslab", "poapprovalusers")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StoreToStoreIssueReadWithoutItsStoreCodeListsItsLines()
+        TestDb.StartPage()
+        TestDb.Empty("sismedmast", "sismeddetl", "pstmeddetl", "pstmedstock", "meddesc", "medcategory", "outlet", "strmedmast", "strmeddetl", "pstparam", "store")
+        Try
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('AMX', 'AMOXYCILLIN 500MG', 'TB')")
+            TestDb.Exec("INSERT INTO pstmeddetl (it_code, st_code, itn_qoh) VALUES ('AMX', 'S75', 40), ('AMX', 'S76', 7)")
+            TestDb.Exec("INSERT INTO sismedmast (sic_slno, si_no, st_code, sic_deststcode) VALUES ('SI1', '000001', 'S75', 'S76')")
+            TestDb.Exec("INSERT INTO sismeddetl (sic_slno, it_code, sin_qty) VALUES ('SI1', 'AMX', 0)")
+
+            Dim lines = New PharmacyStoreBLL().GetStoreToStoreIssueDetails("SI1")
+
+            Assert.Equal({40D}, lines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Qoh"))).ToArray())
+        Finally
+            TestDb.Empty("sismedmast", "sismeddetl", "pstmeddetl", "pstmedstock", "meddesc", "medcategory", "outlet", "strmedmast", "strmeddetl", "pstparam", "store")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReturnBatchSearchMatchesALowerCaseWord()
+        TestDb.StartPage()
+        TestDb.Empty("pstmedstock", "tax", "supplier", "meddesc", "medcategory")
+        Try
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_batchrqd) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code) VALUES ('PCM', 'PARACETAMOL 500', 'TB')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+            TestDb.Exec("INSERT INTO pstmedstock (it_code, st_code, itc_batchno, itd_expdate, itn_qty, tx_code) VALUES ('PCM', 'S1', 'AB12', DATE '2027-01-31', 20, 'T5')")
+
+            Dim batches = New PharmacyStoreBLL().GetBatchDetailsForReturnAndClaim("ab1", "PCM", "S1")
+
+            Assert.Equal({"AB12"}, batches.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ITC_BATCHNO"))).ToArray())
+        Finally
+            TestDb.Empty("pstmedstock", "tax", "supplier", "meddesc", "medcategory")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PendingOrderSearchesKeepAnOrderOwingBoxFreeGoodsWithNoPackRecorded()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "supplier", "meddesc", "uom", "tax")
+        Try
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+            TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T5', 'GST 5')")
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, un_code) VALUES ('IT01', 'PARACETAMOL 500', 'U1')")
+            TestDb.Exec("INSERT INTO pordmast (poc_slno, po_no, st_code, su_code) VALUES ('PS1', '000021', 'ST1', 'SU1')")
+            ' 20 units and 1 free box of strip 10 ordered, no pack recorded; all 20 units came in, no free goods yet.
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, po_no, it_code, tx_code, itc_purtype, itc_fretype, pdn_qty, pdn_free, itn_strip, pdn_supqty, pdn_supfrqty, pdn_order) " &
+                        "VALUES ('PS1', '000021', 'IT01', 'T5', 'N', 'B', 20, 1, 10, 20, 0, 1)")
+
+            Assert.Equal(1, New PharmacyStoreBLL().GetSupplierDetailsforCommonSearch("ST1", "PendPO", "", "", "000021").Rows.Count)
+            Assert.Equal(1, New PharmacyStoreBLL().GetSupplierInDetailsforCommonSearch("PS1", "PendPO").Rows.Count)
+        Finally
+            TestDb.Empty("pordmast", "porddetl", "supplier", "meddesc", "uom", "tax")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseReturnsOfADayAreSummedInAServerCultureWithAnotherCalendar()
+        TestDb.StartPage()
+        TestDb.Empty("puretdetl", "supplier", "pstmedstock", "pstmeddetl")
+        Dim serverCulture = System.Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            TestDb.Exec("INSERT INTO supplier (su_code, suc_name, suc_alias) VALUES ('SU1', 'CITY DRUG HOUSE', 'CDH')")
+            TestDb.Exec("INSERT INTO puretdetl (prc_slno, su_code, it_code, st_code, itc_purtype, prn_qty, prd_date) VALUES ('PR1', 'SU1', 'PCM', 'S1', 'N', 4, TIMESTAMP '2024-03-05 10:00:00')")
+            System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("th-TH")
+
+            Dim returns = New PharmacyStoreBLL().GetPurchaseReturnDtls(New Date(2024, 3, 5), New Date(2024, 3, 5), "PCM")
+
+            Assert.Equal({4D}, returns.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Returned Qty"))).ToArray())
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = serverCulture
+            TestDb.Empty("puretdetl", "supplier", "pstmedstock", "pstmeddetl")
+        End Try
+    End Sub
+
 End Class
