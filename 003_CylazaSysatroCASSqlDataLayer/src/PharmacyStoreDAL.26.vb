@@ -398,7 +398,7 @@ Partial Public Class PharmacyStoreDAL
             sQuery += "               NVL (PORDDETL.ITC_FRETYPE, 'N'), "
             sQuery += "               'N', PORDDETL.PDN_SUPFRQTY, "
             sQuery += "               'B', PORDDETL.PDN_SUPFRQTY "
-            sQuery += "                    / DECODE (NVL (PORDDETL.PON_PACK, 1), "
+            sQuery += "                    / DECODE (NVL (PORDDETL.PON_PACK, 0), "
             sQuery += "                              0, 1, "
             sQuery += "                              PORDDETL.PON_PACK) "
             sQuery += "                    / DECODE (NVL (PORDDETL.ITN_STRIP, 1), "
