@@ -357,6 +357,10 @@ Public Class PharmacyStoreBLLTests
             Dim owed = New PharmacyStoreBLL().GetPendingPurchaseOrderItemsByPocSlNo("S75", "PO1").Rows(0)
 
             Assert.Equal(1D, CDec(owed("bal_FREE")))
+            ' A free box line with no pack recorded counts its pack as 1.
+            TestDb.Exec("INSERT INTO porddetl (poc_slno, it_code, pdn_qty, itc_purtype, pdn_free, itc_fretype, itn_strip, pdn_supfrqty, tx_code, poc_mhcode, st_code) " &
+                        "VALUES ('PO2', 'AMX', 10, 'N', 2, 'B', 10, 10, 'T0', '01', 'S75')")
+            Assert.Equal(1D, CDec(New PharmacyStoreBLL().GetPendingPurchaseOrderItemsByPocSlNo("S75", "PO2").Rows(0)("bal_FREE")))
         Finally
             TestDb.Empty("porddetl", "meddesc", "medcategory", "tax")
         End Try
