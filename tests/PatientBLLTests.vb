@@ -121,4 +121,20 @@ Public Class PatientBLLTests
         Assert.Equal(New Date(2026, 5, 31), TestDb.Rows("SELECT cfd_docexpiry FROM cform WHERE pt_no = 'P0001'").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub BlockedPatientWithNoBlockMessageOrMergeFlagIsReportedBlocked()
+        TestDb.StartPage()
+        TestDb.Empty("blockpatient")
+        TestDb.Exec("INSERT INTO blockpatient (pt_no, ptc_desc, ptc_stop, ptc_ptmerge) VALUES ('P0001', NULL, 'Y', NULL)")
+        Try
+            Dim patient As New MRDBlockPatientDto With {.BPC_Ending = "P0001"}
+
+            Assert.False(String.IsNullOrEmpty(New PatientBLL().CheckBlockedPatient(patient)))
+            Assert.False(String.IsNullOrEmpty(New PatientBLL().CheckBlockedAndMergedPatient(patient)))
+            Assert.Null(New PatientBLL().CheckBlockedPatient(New MRDBlockPatientDto With {.BPC_Ending = "P0002"}))
+        Finally
+            TestDb.Empty("blockpatient")
+        End Try
+    End Sub
+
 End Class
