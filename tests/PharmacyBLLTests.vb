@@ -102,7 +102,7 @@ Public Class PharmacyBLLTests
         header.GrossAmount = 200 : header.DiscAmount = 20 : header.bmcCah = 180 : header.CollectedAmt = 180 : header.finalptpayable = "180"
         Try
             Dim slno = New PharmacyBLL().SaveBilling(header, New List(Of PharmacyDTO) From {Line(), second}, New List(Of BillingDto))
-            For Each r In {New With {.No = "R1", .It = "IT01", .Slno = "1"}, New With {.No = "R2", .It = "IT02", .Slno = "2"}}
+            For Each r In {New With {.No = "R1", .It = "IT01", .Slno = "1"}, New With {.No = "R2", .It = "IT02", .Slno = "2"}, New With {.No = "R3", .It = "IT01", .Slno = "1"}}
                 TestDb.Exec("INSERT INTO mretmast (mrc_slno, bmc_slno, mrn_netamt, mrn_cash) VALUES ($1, $2, 9, 9)", r.No, slno)
                 TestDb.Exec("INSERT INTO mretdetl (mrc_slno, bmc_slno, it_code, itc_docno, itc_doctype, itc_slno, itc_batchno, ou_code, mrc_cacr, mrn_qty, mrn_amount) " &
                             "VALUES ($1, $2, $3, 'GRN1', 'GR', $4, 'B12', 'PH1', 'C', 1, 9)", r.No, slno, r.It, r.Slno)
@@ -111,8 +111,9 @@ Public Class PharmacyBLLTests
             Dim billed As DataTable = New PharmacyBLL().PB_BilledDetails(slno, False, True)
 
             Assert.Equal(2, billed.Rows.Count)
-            Assert.Equal(162D, CDec(billed.Rows(0)("Bmn_Netamt")))
-            Assert.Equal(162D, CDec(billed.Rows(0)("Bmn_Cash")))
+            Assert.Equal(153D, CDec(billed.Rows(0)("Bmn_Netamt")))
+            Assert.Equal(153D, CDec(billed.Rows(0)("Bmn_Cash")))
+            Assert.Equal(72D, CDec(billed.Select("It_Code = 'IT01'")(0)("Bdn_Amount")))
         Finally
             TestDb.Empty("mretmast", "mretdetl")
         End Try
