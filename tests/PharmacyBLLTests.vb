@@ -374,4 +374,24 @@ Public Class PharmacyBLLTests
         Assert.Equal(5D, CDec(New PharmacyBLL().GetMedicineByBatch("PH1", "IT01").Rows.Cast(Of DataRow).Single()("Qty")))
     End Sub
 
+    <Fact>
+    Public Sub BatchScanWithLettersFindsNoBatch()
+        TestDb.StartPage()
+        PutMasters()
+        TestDb.Empty("phamedstock")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+        TestDb.Exec("UPDATE meddesc SET mc_code = 'TB'")
+        Try
+            TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_batchno, itd_expdate, itc_docno, itc_doctype, itc_slno, itn_qty, pdn_barcode) VALUES ('PH1', 'IT01', 'B12', $1, 'GRN1', 'GR', '1', 5, 12)",
+                        Date.Today.AddMonths(6))
+
+            Assert.Equal(1, New PharmacyBLL().GetMedicineByBatch("PH1", "", barCode:="0012").Rows.Count)
+            Dim found As DataTable = New PharmacyBLL().GetMedicineByBatch("PH1", "", barCode:="12AB")
+            Assert.NotNull(found)
+            Assert.Equal(0, found.Rows.Count)
+        Finally
+            TestDb.Empty("phamedstock")
+        End Try
+    End Sub
+
 End Class
