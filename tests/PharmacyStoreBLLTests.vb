@@ -1249,4 +1249,29 @@ Public Class PharmacyStoreBLLTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ItemWithNoCompoundHasNoAlternatives()
+        TestDb.StartPage()
+        Dim tables = {"meddesc", "medcategory", "tax", "uom", "medgencomb", "pstmeddetl", "pstmedstock", "medstore"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, tx_code, un_code, itc_status, cm_code) VALUES ('IT01', 'PARACETAMOL 500', 'TB', 'T0', 'TAB', 'Y', NULL), " &
+                        "('IT02', 'IBUPROFEN 400', 'TB', 'T0', 'TAB', 'Y', 'G2')")
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T0', 'NIL')")
+            TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('TAB', 'Tab')")
+            TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc) VALUES ('G2', 'IBUPROFEN')")
+            TestDb.Exec("INSERT INTO pstmeddetl (st_code, it_code) VALUES ('ST1', 'IT01'), ('ST1', 'IT02')")
+            TestDb.Exec("INSERT INTO pstmedstock (st_code, it_code, itc_batchno, itd_expdate, itn_qty) VALUES ('ST1', 'IT01', 'B1', $1, 10), ('ST1', 'IT02', 'B2', $1, 10)", Today.AddMonths(6))
+            TestDb.Exec("INSERT INTO medstore (it_code, st_code) VALUES ('IT01', 'ST1'), ('IT02', 'ST1')")
+
+            Dim alternatives = New PharmacyStoreBLL().GetAlternateMedicineDetailsForIssue("ST1", itemCode:="IT01")
+
+            Assert.NotNull(alternatives)
+            Assert.Empty(alternatives.Rows)
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
 End Class
