@@ -1274,4 +1274,23 @@ Public Class PharmacyStoreBLLTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SavedSupplierQuotationsAreNumberedInTheirListedOrder()
+        TestDb.StartPage()
+        Dim tables = {"quotationmastsupp", "quotationdetlsupp", "users", "supplier", "medmanuf"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+            TestDb.Exec("INSERT INTO quotationmastsupp (quc_slno, qu_no, qud_date, qud_expiry, quc_stcode, quc_mhcode, us_code) VALUES ('QS2', '000002', $1, $1, 'ST1', '01', 'ADMN')", New Date(2024, 3, 25))
+            TestDb.Exec("INSERT INTO quotationmastsupp (quc_slno, qu_no, qud_date, qud_expiry, quc_stcode, quc_mhcode, us_code) VALUES ('QS1', '000001', $1, $1, 'ST1', '01', 'ADMN')", New Date(2024, 3, 5))
+
+            Dim listed = New PharmacyStoreBLL().GetSavedManufAndSupplierWiseQuotations("", "ST1", "01")
+
+            Assert.Equal({"000002", "000001"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("QU_NO"))).ToArray())
+            Assert.Equal({1, 2}, listed.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("SLNO"))).ToArray())
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
 End Class
