@@ -1293,4 +1293,32 @@ Public Class PharmacyStoreBLLTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub MarkedPurchaseOrderKeepsThePaiseOfItsTaxOnAServerWritingDecimalCommas()
+        TestDb.StartPage()
+        Dim tables = {"pordmast", "porddetl", "supplier", "quotationdetl", "tax", "indentdetl", "orderprep"}
+        TestDb.Empty(tables)
+        Dim serverCulture = System.Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            TestDb.Exec("INSERT INTO tax (tx_code, txn_purper, txn_mrpper) VALUES ('T5', 5, 0)")
+            System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+            Dim marking As New PurchaseOrderMarkingDTO With {
+                .ItemListPordmast = New List(Of AddPordMastList) From {New AddPordMastList With {.SU_CODE = "SU1", .ST_CODE = "ST1", .US_CODE = "ADMN", .MH_CODE = "01",
+                    .POD_VALIDUPTO = New Date(2024, 4, 5), .POD_EDD = New Date(2024, 3, 12)}},
+                .ItemList = New List(Of EditEntrylistDTO) From {New EditEntrylistDTO With {.IT_CODE = "IT01", .itc_purtype = "N", .itc_fretype = "N", .ORN_MANUAL = 3,
+                    .PDN_RATE = 10D, .TAXCODE = "T5", .SU_CODE = "SU1", .ST_CODE = "ST1", .MHCODE = "01", .validupto = New Date(2024, 4, 5), .OR_DATE = New Date(2024, 3, 5)}}}
+
+            Dim saved = New PharmacyStoreBLL().SavePurchaseOrderMarking(marking)
+
+            Assert.NotNull(saved)
+            Dim line = TestDb.Rows("SELECT pdn_taxamt, pdn_value FROM porddetl WHERE poc_slno = $1", saved).Rows(0)
+            Assert.Equal({1.5D, 31.5D}, {CDec(line("pdn_taxamt")), CDec(line("pdn_value"))})
+            Dim order = TestDb.Rows("SELECT pon_taxamt, pon_amount FROM pordmast WHERE poc_slno = $1", saved).Rows(0)
+            Assert.Equal({1.5D, 31.5D}, {CDec(order("pon_taxamt")), CDec(order("pon_amount"))})
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = serverCulture
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
 End Class
