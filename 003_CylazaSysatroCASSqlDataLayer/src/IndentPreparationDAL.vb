@@ -1992,7 +1992,7 @@ Public Class IndentPreparationDAL
 
             sSQL = "Select Cm_Code From Meddesc Where It_Code = '" & SqlText(itCode) & "'"
             cmd.CommandText = sSQL
-            Dim cmCode As Object = cmd.ExecuteScalar()
+            Dim cmCode As Object = Convert.ToString(cmd.ExecuteScalar())
             sSQL = "Select * From (Select Meddesc.Itc_Desc,"
             sSQL += "Meddesc.It_Code, "
             sSQL += "Meddesc.Itc_Alias, "
@@ -2035,6 +2035,9 @@ Public Class IndentPreparationDAL
             sSQL += "And Meddesc.Cm_Code = Medgencomb.Cm_Code "
             If Len(Trim(cmCode)) > 0 Then
                 sSQL += "And Medgencomb.Cm_Code='" & SqlText(cmCode) & "' "
+            ElseIf Len(Trim(itCode)) > 0 Then
+                ' An item with no compound code has no alternatives.
+                sSQL += "And 1 = 0 "
             End If
             sSQL += "And (Select Sum(Phamedstock.Itn_Qty) "
             sSQL += "From Phamedstock "
