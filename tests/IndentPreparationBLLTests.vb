@@ -80,4 +80,28 @@ Public Class IndentPreparationBLLTests
         Assert.Equal(12D, CDec(pending.Rows(0)("Pstitn_Qoh")))
     End Sub
 
+    <Fact>
+    Public Sub ItemWithNoCompoundHasNoAlternatives()
+        TestDb.StartPage()
+        Dim tables = {"meddesc", "medcategory", "tax", "uom", "medgencomb", "phameddetl", "phamedstock"}
+        TestDb.Empty(tables)
+        Try
+            TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, tx_code, un_code, itc_status, cm_code) VALUES ('IT01', 'PARACETAMOL 500', 'TB', 'T0', 'TAB', 'Y', NULL), " &
+                        "('IT02', 'IBUPROFEN 400', 'TB', 'T0', 'TAB', 'Y', 'G2')")
+            TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_stockable) VALUES ('TB', 'Y')")
+            TestDb.Exec("INSERT INTO tax (tx_code, txc_desc) VALUES ('T0', 'NIL')")
+            TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('TAB', 'Tab')")
+            TestDb.Exec("INSERT INTO medgencomb (cm_code, cmc_desc) VALUES ('G2', 'IBUPROFEN')")
+            TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code) VALUES ('O1', 'IT01'), ('O1', 'IT02')")
+            TestDb.Exec("INSERT INTO phamedstock (ou_code, it_code, itc_batchno, itd_expdate, itn_qty) VALUES ('O1', 'IT01', 'B1', $1, 10), ('O1', 'IT02', 'B2', $1, 10)", Today.AddMonths(6))
+
+            Dim alternatives = New IndentPreparationBLL().GetAlternateMedicineDetailsForIssue("O1", itCode:="IT01")
+
+            Assert.NotNull(alternatives)
+            Assert.Empty(alternatives.Rows)
+        Finally
+            TestDb.Empty(tables)
+        End Try
+    End Sub
+
 End Class
