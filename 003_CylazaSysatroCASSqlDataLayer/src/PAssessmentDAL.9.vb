@@ -22,7 +22,6 @@ Partial Public Class PAssessmentDAL
         Dim sQuery As String = ""
         Dim _Result As New Long
         Dim _Amount As Long = 0
-        Dim sUptoDate As String = "?"
         Try
             dbCon.ConnectionString = appSetting.GetConnectionString
             dbCon.Open()
@@ -43,7 +42,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                    AND (PATSERVICE.SVC_CANCEL IS NULL) "
             sQuery = sQuery & "                    AND NVL (patservice.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (patservice.svd_date) <= "
-            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and SVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
+            sQuery = sQuery & "                          ?" & If(MH_CODE.Trim.Length > 0, " and SVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY SVC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -56,7 +55,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                    AND (PATVISIT.VSC_CANCEL IS NULL) "
             sQuery = sQuery & "                    AND NVL (PATVISIT.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (PATVISIT.VSD_DATE) <= "
-            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and IVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
+            sQuery = sQuery & "                          ?" & If(MH_CODE.Trim.Length > 0, " and IVC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY IVC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -69,7 +68,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (NVL (PBILLMAST.BMC_CANCEL, 'N') = 'N' "
             sQuery = sQuery & "                        AND NVL (PBILLMAST.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (PBILLMAST.BMD_DATE) <= "
-            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
+            sQuery = sQuery & "                          ?" & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY MH_CODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -82,7 +81,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (NVL (BILLMAST.BMC_CANCEL, 'N') = 'N' "
             sQuery = sQuery & "                        AND NVL (BILLMAST.dmc_slno, ' ') = ' ') "
             sQuery = sQuery & "                   AND TRUNC (BILLMAST.BMD_DATE) <= "
-            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "' ", " ")
+            sQuery = sQuery & "                          ?" & If(MH_CODE.Trim.Length > 0, " and MH_CODE='" & MH_CODE.Trim.Replace("'", "''") & "' ", " ")
             sQuery = sQuery & "          GROUP BY MH_CODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -114,7 +113,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                   AND (patsurgery.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                   AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                   AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                          " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and PTC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
+            sQuery = sQuery & "                          ?" & If(MH_CODE.Trim.Length > 0, " and PTC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "")
             sQuery = sQuery & "          GROUP BY PTC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM (NVL (PATSUROTHER.PDN_AMOUNT, 0)) AMOUNT, POC_MHCODE "
@@ -126,7 +125,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                              AND (PATSURGERY.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                              AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                              AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                                     " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and POC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
+            sQuery = sQuery & "                                     ?" & If(MH_CODE.Trim.Length > 0, " and POC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
             sQuery = sQuery & "          GROUP BY POC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
@@ -143,7 +142,7 @@ Partial Public Class PAssessmentDAL
             sQuery = sQuery & "                              AND (PATSURGERY.SRC_CANCEL IS NULL) "
             sQuery = sQuery & "                              AND NVL (patsurgery.dmc_slno, ' ') = ' ' "
             sQuery = sQuery & "                              AND TRUNC (patsurgery.srd_date) <= "
-            sQuery = sQuery & "                                     " & sUptoDate & If(MH_CODE.Trim.Length > 0, " and PDC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
+            sQuery = sQuery & "                                     ?" & If(MH_CODE.Trim.Length > 0, " and PDC_MHCODE='" & MH_CODE.Trim.Replace("'", "''") & "'", "") & ") "
             sQuery = sQuery & "          GROUP BY PDC_MHCODE "
             sQuery = sQuery & "          UNION ALL "
             sQuery = sQuery & "            SELECT SUM ( "
