@@ -27,7 +27,7 @@ Partial Public Class CareDeskBLL
                 If Not IsDBNull(result.Rows(0)("USERNAME")) Then
                     ' UserName comes from the first row only, so it depends on the row order
                     ' LoadERMedications returns.
-                    UserName = CType(result.Rows(0)("USERNAME").ToString(), String)
+                    UserName = result.Rows(0)("USERNAME").ToString()
                 End If
                 ' Ten header cells. The cells added in the loop below must stay in this same
                 ' order, or values land under the wrong heading.
