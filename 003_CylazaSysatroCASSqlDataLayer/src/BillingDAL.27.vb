@@ -29,7 +29,7 @@ Partial Public Class BillingDAL
             strSelectSql = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             oledbCmd.CommandText = strSelectSql
             ' Only a value of "Y" adds the hospital filters in the single-hospital query below.
-            Dim Hurcentral As Object = oledbCmd.ExecuteScalar()
+            Dim hocentral As Object = oledbCmd.ExecuteScalar()
 
             Dim multihosp As String = System.Configuration.ConfigurationManager.AppSettings("Multi")
             ' A missing "Multi" setting counts as single-hospital. Any value other than "N" takes
@@ -71,7 +71,7 @@ Partial Public Class BillingDAL
                 strSql = strSql & "And Patinsurance.Ins_Slno  = ? "
                 oledbCmd.Parameters.AddWithValue("pInsSlno", If(insSlno, ""))
 
-                If Convert.ToString(Hurcentral) = "Y" Then
+                If Convert.ToString(hocentral) = "Y" Then
                     strSql = strSql & "And Patinsurance.Ptc_Mhcode = ? "
                     ' A missing "Hocode" session value throws on ToString, which ends in the catch
                     ' and returns Nothing.
