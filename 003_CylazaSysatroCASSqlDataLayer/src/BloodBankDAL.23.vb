@@ -158,8 +158,7 @@ Partial Public Class BloodBankDAL
             OleDbCommand.CommandText = sqlstr
             ' ExecuteScalar returns the first column of the first row, or Nothing when no row
             ' matches.
-            Dim result = OleDbCommand.ExecuteScalar()
-            Return result
+            Return OleDbCommand.ExecuteScalar()
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -182,8 +181,7 @@ Partial Public Class BloodBankDAL
             ' value is returned.
             sqlstr = "select nvl(BSC_BAGGENTYPE, '') BSC_BAGGENTYPE from BLOODBANKPARAMETER"
             OleDbCommand.CommandText = sqlstr
-            Dim result = OleDbCommand.ExecuteScalar()
-            Return result
+            Return OleDbCommand.ExecuteScalar()
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -219,8 +217,7 @@ Partial Public Class BloodBankDAL
                 OleDbCommand.Parameters.AddWithValue("?", If(MHCODE, ""))
             End If
             OleDbCommand.CommandText = sqlstr
-            Dim result = OleDbCommand.ExecuteScalar()
-            Return result
+            Return OleDbCommand.ExecuteScalar()
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
