@@ -207,8 +207,7 @@ Partial Public Class AppointmentDAL
             End Using
             Con.Close()
             If dt.Rows.Count > 0 Then
-                Dim DOB = dt
-                Return DOB
+                Return dt
             Else
                 Return Nothing
             End If
