@@ -33,11 +33,11 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
         Dim _dtAge As DateTime
 
         If _Cmodule = "NS" Then
-            If objGenfunc.ConvertToDate(CStr(_AdmitDate), _dtAge, "dd/MM/yyyy") = False Then
+            If objGenfunc.ConvertToDate(_AdmitDate, _dtAge, "dd/MM/yyyy") = False Then
                 Throw New Exception("Invalid Admit Date")
             End If
         Else
-            objGen.ConvertToDate(CStr(_AdmitDate), _dtAge, "dd/MM/yyyy")
+            objGen.ConvertToDate(_AdmitDate, _dtAge, "dd/MM/yyyy")
 
 
         End If
@@ -86,7 +86,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
 
                 _sdata = _sdata.Replace("[Patient#]", _dtPatDetails.Rows(0)("PT_NO"))
                 _sdata = _sdata.Replace("[PatientName]", HttpUtility.HtmlEncode(StrConv(CStr(_dtPatDetails.Rows(0)("PTC_TITLE").ToString.Replace(".", "") & ". " & _dtPatDetails.Rows(0)("PTC_PTNAME")), VbStrConv.ProperCase)))
-                _sdata = _sdata.Replace("[Age#]", CStr(age))
+                _sdata = _sdata.Replace("[Age#]", age)
                 _sdata = _sdata.Replace("[Gender]", GetGender(CStr(_dtPatDetails.Rows(0)("PTC_SEX"))))
                 If (Not IsDBNull(_dtPatDetails.Rows(0)("PTD_DOB"))) Then
                     _sdata = _sdata.Replace("[Date Of Birth]", objGen.GetDateString(_dtPatDetails.Rows(0)("PTD_DOB"), "dd/MM/yyyy"))
@@ -252,7 +252,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
 
                         End If
                         If _Diagnosis <> "" Then
-                            _sdata = _sdata.Replace("[Diagnosis]", CStr(_Diagnosis))
+                            _sdata = _sdata.Replace("[Diagnosis]", _Diagnosis)
                         Else
                             _sdata = _sdata.Replace("[Diagnosis]", "")
                         End If
@@ -364,7 +364,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
 
                     If _Allergies <> "" Then
-                        _sdata = _sdata.Replace("[Allergies]", CStr(_Allergies))
+                        _sdata = _sdata.Replace("[Allergies]", _Allergies)
                     Else
                         _sdata = _sdata.Replace("[Allergies]", "")
                     End If
@@ -520,7 +520,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
 
                     If _RecentVitals <> "" Then
-                        _sdata = _sdata.Replace("[Vital Signs]", CStr(_RecentVitals))
+                        _sdata = _sdata.Replace("[Vital Signs]", _RecentVitals)
                     Else
                         _sdata = _sdata.Replace("[Vital Signs]", "")
                     End If
@@ -594,7 +594,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
 
                     If _NurseNotesList <> "" Then
-                        _sdata = _sdata.Replace("[Nurse Notes]", CStr(_NurseNotesList))
+                        _sdata = _sdata.Replace("[Nurse Notes]", _NurseNotesList)
                     Else
                         _sdata = _sdata.Replace("[Nurse Notes]", "")
                     End If
@@ -678,7 +678,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                 End If
 
                 If _MedicationList <> "" Then
-                    _sdata = _sdata.Replace("[Prescription]", CStr(_MedicationList))
+                    _sdata = _sdata.Replace("[Prescription]", _MedicationList)
                 Else
                     _sdata = _sdata.Replace("[Prescription]", "")
                 End If
@@ -779,7 +779,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                 End If
 
                 If _Investigations <> "" Then
-                    _sdata = _sdata.Replace("[Doctors Orders]", CStr(_Investigations))
+                    _sdata = _sdata.Replace("[Doctors Orders]", _Investigations)
                 Else
                     _sdata = _sdata.Replace("[Doctors Orders]", "")
                 End If
@@ -903,7 +903,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                         _DoctorsNote += "</div>"
                     End If
                     If _DoctorsNote <> "" Then
-                        _sdata = _sdata.Replace("[Progress Notes]", CStr(_DoctorsNote))
+                        _sdata = _sdata.Replace("[Progress Notes]", _DoctorsNote)
                     Else
                         _sdata = _sdata.Replace("[Progress Notes]", "")
                     End If
@@ -1033,7 +1033,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                         _CarePlan += "</div>"
                     End If
                     If _CarePlan <> "" Then
-                        _sdata = _sdata.Replace("[Care Plan]", CStr(_CarePlan))
+                        _sdata = _sdata.Replace("[Care Plan]", _CarePlan)
                     Else
                         _sdata = _sdata.Replace("[Care Plan]", "")
                     End If
@@ -1169,7 +1169,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
                     End If
 
                     If _VitalsAnaestheticMachine <> "" Then
-                        _sdata = _sdata.Replace("[Vitals Anaesthetic Machine]", CStr(_VitalsAnaestheticMachine))
+                        _sdata = _sdata.Replace("[Vitals Anaesthetic Machine]", _VitalsAnaestheticMachine)
                     Else
                         _sdata = _sdata.Replace("[Vitals Anaesthetic Machine]", "")
                     End If
