@@ -9,13 +9,13 @@ Partial Public Class DialysisDAL
     Public Function GetUser(ByVal p1 As String) As String
 
         Dim objAppSettings As New AppSettings
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim oledbConn As OleDbConnection
         Dim cmd As New OleDbCommand
         oledbConn = New OleDbConnection      'Initializing the Connection object
         Dim sQuery As String = ""
         Dim sUserName As String = ""
-        fooDT = New DataTable
+        dt = New DataTable
 
         Try
             oledbConn.ConnectionString = objAppSettings.GetConnectionString 'connecting to the database
@@ -49,14 +49,14 @@ Partial Public Class DialysisDAL
     ''' </summary>
     Public Function GetNextDialysisDateDt(ByVal DVslno As String) As DataTable
         Dim objAppSettings As New AppSettings
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim oledbConn As OleDbConnection
         Dim cmd As New OleDbCommand
         oledbConn = New OleDbConnection      'Initializing the Connection object
         Dim sNextVisitDate As String
         Dim sQuery As String = ""
         sNextVisitDate = ""
-        fooDT = New DataTable
+        dt = New DataTable
 
         Try
             oledbConn.ConnectionString = objAppSettings.GetConnectionString 'connecting to the database
@@ -74,9 +74,9 @@ Partial Public Class DialysisDAL
             cmd.CommandText = sQuery
             cmd.Parameters.AddWithValue("DV_SLNO", DVslno.Trim)
             Using darReader As OleDbDataReader = cmd.ExecuteReader()
-                fooDT.Load(darReader)
+                dt.Load(darReader)
             End Using
-            Return fooDT
+            Return dt
 
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
@@ -92,14 +92,14 @@ Partial Public Class DialysisDAL
     Public Function GetNextDialysisDate(ByVal DVslno As String) As String
 
         Dim objAppSettings As New AppSettings
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim oledbConn As OleDbConnection
         Dim cmd As New OleDbCommand
         oledbConn = New OleDbConnection      'Initializing the Connection object
         Dim sNextVisitDate As String
         Dim sQuery As String = ""
         sNextVisitDate = ""
-        fooDT = New DataTable
+        dt = New DataTable
 
         Try
             oledbConn.ConnectionString = objAppSettings.GetConnectionString 'connecting to the database
@@ -138,9 +138,9 @@ Partial Public Class DialysisDAL
         Dim AppSettings As AppSettings
         Dim adoCn As OleDb.OleDbConnection
         Dim adoCmd As OleDb.OleDbCommand
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim Query As String = ""
-        fooDT = New DataTable
+        dt = New DataTable
         AppSettings = New AppSettings
         adoCmd = New OleDb.OleDbCommand
         adoCn = New OleDb.OleDbConnection
@@ -154,9 +154,9 @@ Partial Public Class DialysisDAL
 
             adoCmd.CommandText = Query
             Using dr As OleDbDataReader = adoCmd.ExecuteReader()
-                fooDT.Load(dr)
+                dt.Load(dr)
             End Using
-            Return fooDT
+            Return dt
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -206,11 +206,11 @@ Partial Public Class DialysisDAL
     ''' </summary>
     Public Function GetDialysisTests(ByVal PatientNo As String, Optional ByVal FromDate As Date = Nothing, Optional ByVal ToDate As Date = Nothing, Optional ByVal BillSerial As String = "", Optional ByVal BmcCount As String = "", Optional ByVal PdCode As String = "", Optional ByVal PdCodeSub As String = "") As Object
         Dim objAppSettings As New AppSettings
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim cmd As OleDbCommand
         Dim sqlConn As OleDbConnection = New OleDbConnection
         cmd = New OleDbCommand
-        fooDT = New DataTable
+        dt = New DataTable
         Dim srtQuery As String = ""
         Dim srtWhereQuery As String = ""
 
@@ -296,11 +296,11 @@ Partial Public Class DialysisDAL
             End If
             cmd.CommandText = srtQuery
             Using darReader As OleDbDataReader = cmd.ExecuteReader()
-                fooDT.Load(darReader)
+                dt.Load(darReader)
             End Using
 
             sqlConn.Close()
-            Return fooDT
+            Return dt
         Catch ex As Exception
             objAppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -315,9 +315,9 @@ Partial Public Class DialysisDAL
         Dim AppSettings As AppSettings
         Dim adoCn As OleDb.OleDbConnection
         Dim adoCmd As OleDb.OleDbCommand
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim Query As String = ""
-        fooDT = New DataTable
+        dt = New DataTable
         AppSettings = New AppSettings
         adoCmd = New OleDb.OleDbCommand
         adoCn = New OleDb.OleDbConnection
@@ -344,9 +344,9 @@ Partial Public Class DialysisDAL
             ' the text.
             adoCmd.Parameters.AddWithValue("PT_NO", If(patientNo, ""))
             Using dr As OleDbDataReader = adoCmd.ExecuteReader()
-                fooDT.Load(dr)
+                dt.Load(dr)
             End Using
-            Return fooDT
+            Return dt
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
@@ -365,9 +365,9 @@ Partial Public Class DialysisDAL
         Dim AppSettings As AppSettings
         Dim adoCn As OleDb.OleDbConnection
         Dim adoCmd As OleDb.OleDbCommand
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim Query As String = ""
-        fooDT = New DataTable
+        dt = New DataTable
         AppSettings = New AppSettings
         adoCmd = New OleDb.OleDbCommand
         adoCn = New OleDb.OleDbConnection
@@ -404,9 +404,9 @@ Partial Public Class DialysisDAL
         Dim AppSettings As AppSettings
         Dim adoCn As OleDb.OleDbConnection
         Dim adoCmd As OleDb.OleDbCommand
-        Dim fooDT As DataTable
+        Dim dt As DataTable
         Dim Query As String = ""
-        fooDT = New DataTable
+        dt = New DataTable
         AppSettings = New AppSettings
         adoCmd = New OleDb.OleDbCommand
         adoCn = New OleDb.OleDbConnection
@@ -435,10 +435,10 @@ Partial Public Class DialysisDAL
             adoCmd.Parameters.AddWithValue("Dv_Slno", DV_No.Trim)
             adoCmd.Parameters.AddWithValue("Pt_No", Pt_No.Trim)
             Using dr As OleDbDataReader = adoCmd.ExecuteReader()
-                fooDT.Load(dr)
+                dt.Load(dr)
             End Using
             adoCn.Close()
-            Return fooDT
+            Return dt
         Catch ex As Exception
             AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " & ex.Message + " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
