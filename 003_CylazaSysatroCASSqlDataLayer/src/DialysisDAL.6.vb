@@ -6,7 +6,7 @@ Partial Public Class DialysisDAL
     ''' Looks up the user name for a code, which is trimmed before matching. No matching row
     ''' gives Nothing, as does any error.
     ''' </summary>
-    Public Function GetUser(ByVal p1 As String) As String
+    Public Function GetUser(ByVal userCode As String) As String
 
         Dim objAppSettings As New AppSettings
         Dim dt As DataTable
@@ -27,7 +27,7 @@ Partial Public Class DialysisDAL
             sQuery = sQuery & " where US_CODE=? "
 
             cmd.CommandText = sQuery
-            cmd.Parameters.AddWithValue("US_CODE", p1.Trim)
+            cmd.Parameters.AddWithValue("US_CODE", userCode.Trim)
             sUserName = cmd.ExecuteScalar
             ' The Finally block still runs after this Return and closes the connection once
             ' the value has been read.
