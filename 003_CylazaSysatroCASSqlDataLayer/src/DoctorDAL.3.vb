@@ -270,8 +270,7 @@ Partial Public Class DoctorDAL
 
     Public Function GetMultiDoctors(Criteria As Criteria, ByVal MhCode As String) As DataTable
         Dim returnedConditions = GetFilterConditions(Criteria)
-        Dim activeDoctor = GetMultiDoctorTable(MhCode, returnedConditions)
-        Return activeDoctor
+        Return GetMultiDoctorTable(MhCode, returnedConditions)
     End Function
 
     Private Function GetMultiDoctorTable(ByVal MhCode As String, Optional ByVal sFilterConditions As String = "") As DataTable
