@@ -200,7 +200,7 @@ Partial Public Class FAInterfaceDAL
         Dim mTRANSACTION As OleDbTransaction
         Dim mCommand As OleDbCommand = New OleDbCommand
         Dim mConnection As OleDbConnection = New OleDbConnection
-        Dim telerikstrQuery As String = ""
+        Dim strQuery As String = ""
         Dim mResult As Int32 = 0
 
 
@@ -214,24 +214,24 @@ Partial Public Class FAInterfaceDAL
                 With tempFAInterface_Dto
                     ' The key is St_Code, MH_CODE and Mc_Code. Count(*) always returns one row, so
                     ' the scalar is never missing.
-                    telerikstrQuery = " Select Count(*) From Storemark Where St_Code=? and MH_CODE= ? And Mc_Code=? "
-                    mCommand.CommandText = telerikstrQuery
+                    strQuery = " Select Count(*) From Storemark Where St_Code=? and MH_CODE= ? And Mc_Code=? "
+                    mCommand.CommandText = strQuery
                     SetQueryParameters(mCommand, .st_code, .mh_code, .mc_code)
                     mResult = mCommand.ExecuteScalar
                     If mResult > 0 Then
                         ' The update sets only St_Acc and Stn_Retac, so St_Name is written only
                         ' when the row is first inserted.
-                        telerikstrQuery = " Update Storemark SET St_Acc=?, "
-                        telerikstrQuery += " Stn_Retac =? "
-                        telerikstrQuery += " WHERE St_Code=? AND MH_CODE=? and Mc_Code=? "
-                        mCommand.CommandText = telerikstrQuery
+                        strQuery = " Update Storemark SET St_Acc=?, "
+                        strQuery += " Stn_Retac =? "
+                        strQuery += " WHERE St_Code=? AND MH_CODE=? and Mc_Code=? "
+                        mCommand.CommandText = strQuery
                         SetQueryParameters(mCommand, .st_acc, .stn_retac, .st_code, .mh_code, .mc_code)
                         mCommand.ExecuteNonQuery()
 
                     Else
-                        telerikstrQuery = " INSERT INTO Storemark (St_Code,St_Name,Mc_Code,St_Acc,Stn_Retac,MH_CODE ) "
-                        telerikstrQuery += " VALUES (?,?,?,?," & " ?,?) "
-                        mCommand.CommandText = telerikstrQuery
+                        strQuery = " INSERT INTO Storemark (St_Code,St_Name,Mc_Code,St_Acc,Stn_Retac,MH_CODE ) "
+                        strQuery += " VALUES (?,?,?,?," & " ?,?) "
+                        mCommand.CommandText = strQuery
                         ' The argument order follows the column list, with MH_CODE last here,
                         ' unlike in the key query.
                         SetQueryParameters(mCommand, .st_code, .st_name, .mc_code, .st_acc, .stn_retac, .mh_code)
@@ -262,7 +262,7 @@ Partial Public Class FAInterfaceDAL
         Dim mTRANSACTION As OleDbTransaction
         Dim mCommand As OleDbCommand = New OleDbCommand
         Dim mConnection As OleDbConnection = New OleDbConnection
-        Dim telerikstrQuery As String = ""
+        Dim strQuery As String = ""
         Dim mResult As Int32 = 0
 
         Try
@@ -273,24 +273,24 @@ Partial Public Class FAInterfaceDAL
             mCommand.Transaction = mTRANSACTION
             For Each tempFAInterface_Dto As FLTaxMarking In FAInterfaceTaxList
                 With tempFAInterface_Dto
-                    telerikstrQuery = " Select Count(*) From storetaxmark Where tx_code=? and MH_CODE= ? And st_code=? "
-                    mCommand.CommandText = telerikstrQuery
+                    strQuery = " Select Count(*) From storetaxmark Where tx_code=? and MH_CODE= ? And st_code=? "
+                    mCommand.CommandText = strQuery
                     SetQueryParameters(mCommand, .TX_CODE, .mh_code, .st_code)
                     mResult = mCommand.ExecuteScalar
                     If mResult > 0 Then
-                        telerikstrQuery = " Update storetaxmark SET Nacc_Codepurchase=?, "
-                        telerikstrQuery += " NACC_CODEPURCHASECESS =? ,"
-                        telerikstrQuery += " Nacc_Codepurchasecgst=?, "
-                        telerikstrQuery += " Nacc_Codepurchasesgst=?, "
-                        telerikstrQuery += " NACC_CODEPURCHASEIGST=?,"
-                        telerikstrQuery += " Nacc_Codepurchaseret=?,"
-                        telerikstrQuery += " Nacc_Codepurchaseretcess=?,"
+                        strQuery = " Update storetaxmark SET Nacc_Codepurchase=?, "
+                        strQuery += " NACC_CODEPURCHASECESS =? ,"
+                        strQuery += " Nacc_Codepurchasecgst=?, "
+                        strQuery += " Nacc_Codepurchasesgst=?, "
+                        strQuery += " NACC_CODEPURCHASEIGST=?,"
+                        strQuery += " Nacc_Codepurchaseret=?,"
+                        strQuery += " Nacc_Codepurchaseretcess=?,"
 
-                        telerikstrQuery += " Nacc_Codepurchaseretcgst=?,"
-                        telerikstrQuery += " Nacc_Codepurchaseretsgst=?,"
-                        telerikstrQuery += " NACC_CODEPURCHASERETIGST=?"
-                        telerikstrQuery += " WHERE St_Code=? AND MH_CODE=? and tx_code=? "
-                        mCommand.CommandText = telerikstrQuery
+                        strQuery += " Nacc_Codepurchaseretcgst=?,"
+                        strQuery += " Nacc_Codepurchaseretsgst=?,"
+                        strQuery += " NACC_CODEPURCHASERETIGST=?"
+                        strQuery += " WHERE St_Code=? AND MH_CODE=? and tx_code=? "
+                        mCommand.CommandText = strQuery
                         ' Ten account values come first, then the WHERE keys in the order St_Code,
                         ' MH_CODE, tx_code. This order differs from the key query above.
                         SetQueryParameters(mCommand, .NACC_CODEPURCHASE, .NACC_CODEPURCHASECESS, .NACC_CODEPURCHASECGST, .NACC_CODEPURCHASESGST, .NACC_CODEPURCHASEIGST,
@@ -301,14 +301,14 @@ Partial Public Class FAInterfaceDAL
                     Else
                         ' There are thirteen columns and thirteen placeholders. MH_CODE is the
                         ' fifth column, so .mh_code must stay the fifth argument below.
-                        telerikstrQuery = " INSERT INTO storetaxmark (St_Code,tx_code,Nacc_Codepurchase,NACC_CODEPURCHASECESS,MH_CODE,Nacc_Codepurchasecgst, "
-                        telerikstrQuery += " Nacc_Codepurchasesgst,NACC_CODEPURCHASEIGST,Nacc_Codepurchaseret,Nacc_Codepurchaseretcess,Nacc_Codepurchaseretcgst, "
-                        telerikstrQuery += " Nacc_Codepurchaseretsgst,NACC_CODEPURCHASERETIGST ) "
-                        telerikstrQuery += " VALUES (?,?,?,?,"
-                        telerikstrQuery += " ?,?,?,?, "
-                        telerikstrQuery += " ?,?,?,?, "
-                        telerikstrQuery += " ?)"
-                        mCommand.CommandText = telerikstrQuery
+                        strQuery = " INSERT INTO storetaxmark (St_Code,tx_code,Nacc_Codepurchase,NACC_CODEPURCHASECESS,MH_CODE,Nacc_Codepurchasecgst, "
+                        strQuery += " Nacc_Codepurchasesgst,NACC_CODEPURCHASEIGST,Nacc_Codepurchaseret,Nacc_Codepurchaseretcess,Nacc_Codepurchaseretcgst, "
+                        strQuery += " Nacc_Codepurchaseretsgst,NACC_CODEPURCHASERETIGST ) "
+                        strQuery += " VALUES (?,?,?,?,"
+                        strQuery += " ?,?,?,?, "
+                        strQuery += " ?,?,?,?, "
+                        strQuery += " ?)"
+                        mCommand.CommandText = strQuery
                         SetQueryParameters(mCommand, .st_code, .TX_CODE, .NACC_CODEPURCHASE, .NACC_CODEPURCHASECESS,
                                            .mh_code, .NACC_CODEPURCHASECGST, .NACC_CODEPURCHASESGST, .NACC_CODEPURCHASEIGST,
                                            .NACC_CODEPURCHASERET, .NACC_CODEPURCHASERETCESS, .NACC_CODEPURCHASERETCGST, .NACC_CODEPURCHASERETSGST,
@@ -318,7 +318,7 @@ Partial Public Class FAInterfaceDAL
                     End If
                     ' Writes the SQL text of each insert or update to the log file, once per item.
                     ' Parameter values are not part of the text, so they are not logged.
-                    appsetting.SaveTextToFile(telerikstrQuery, Nothing, "", "")
+                    appsetting.SaveTextToFile(strQuery, Nothing, "", "")
                 End With
             Next
             mTRANSACTION.Commit()
