@@ -94,7 +94,7 @@ Partial Public Class InsuranceDAL
             _strQuery += "     VALUES (?, "
             _sqlCmd.Parameters.AddWithValue("?", If(CStr(_insBatchDto.BatchNo), ""))
             _strQuery += "  to_date('" & _insBatchDto.FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
-            _strQuery += "  to_date('" & CDate(_insBatchDto.ToDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
+            _strQuery += "  to_date('" & _insBatchDto.ToDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'), "
             _strQuery += "             ?,?, "
             _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.TPACode, ""))
             _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.CustomerCode, ""))
@@ -136,7 +136,7 @@ Partial Public Class InsuranceDAL
                 _strQuery += "? , "
                 _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.CoverProUser, ""))
                 _strQuery += " INS_COVPRO_DTE= "
-                _strQuery += "to_date('" & CDate(_insBatchDto.CoverProdate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') , "
+                _strQuery += "to_date('" & _insBatchDto.CoverProdate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') , "
             End If
             If Flag = "Send" Then
 
@@ -144,7 +144,7 @@ Partial Public Class InsuranceDAL
                 _strQuery += "? , "
                 _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.SendRemarks, ""))
                 _strQuery += " INS_SEND_DTE= "
-                _strQuery += "to_date('" & CDate(_insBatchDto.SendDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "' ,'dd/MM/yyyy'), "
+                _strQuery += "to_date('" & _insBatchDto.SendDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "' ,'dd/MM/yyyy'), "
                 _strQuery += " INS_SEND_US_CODE= "
                 _strQuery += "? , "
                 _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.SendUser, ""))
@@ -172,7 +172,7 @@ Partial Public Class InsuranceDAL
                 _strQuery += "? , "
                 _sqlCmd.Parameters.AddWithValue("?", If(_insBatchDto.AckUserCode, ""))
                 _strQuery += " INS_ACKN_EDATE= "
-                _strQuery += "to_date('" & CDate(_insBatchDto.AckDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') , "
+                _strQuery += "to_date('" & _insBatchDto.AckDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy') , "
             End If
             _strQuery += " INS_DESP_STATUS= "
             _strQuery += "?  "
@@ -230,9 +230,9 @@ Partial Public Class InsuranceDAL
             If Flag = "filter" Then
                 Select Case HttpContext.Current.Session.Item("datemodeval")
                     Case "BL"
-                        _strQuery += " AND INS_ECLAIMSUB.IND_SUBFROM >=to_date('" & CDate(FromDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.IND_SUBTO <=to_date('" & CDate(Toadate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                        _strQuery += " AND INS_ECLAIMSUB.IND_SUBFROM >=to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.IND_SUBTO <=to_date('" & Toadate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                     Case "BC"
-                        _strQuery += " AND INS_ECLAIMSUB.INS_SUBDTE >=to_date('" & CDate(FromDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.INS_SUBDTE <=to_date('" & CDate(Toadate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                        _strQuery += " AND INS_ECLAIMSUB.INS_SUBDTE >=to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.INS_SUBDTE <=to_date('" & Toadate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 End Select
 
             End If
@@ -315,9 +315,9 @@ Partial Public Class InsuranceDAL
             If Flag = "filter" Then
                 Select Case HttpContext.Current.Session.Item("datemodeval")
                     Case "BL"
-                        _strQuery += " AND INS_ECLAIMSUB.IND_SUBFROM >=to_date('" & CDate(FromDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.IND_SUBTO <=to_date('" & CDate(Toadate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                        _strQuery += " AND INS_ECLAIMSUB.IND_SUBFROM >=to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.IND_SUBTO <=to_date('" & Toadate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                     Case "BC"
-                        _strQuery += " AND INS_ECLAIMSUB.INS_SUBDTE >=to_date('" & CDate(FromDate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.INS_SUBDTE <=to_date('" & CDate(Toadate).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
+                        _strQuery += " AND INS_ECLAIMSUB.INS_SUBDTE >=to_date('" & FromDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss') AND INS_ECLAIMSUB.INS_SUBDTE <=to_date('" & Toadate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
                 End Select
 
             End If
