@@ -304,8 +304,7 @@ Partial Public Class IndentDAL
 
             Dim returnValue = PatientCmd.ExecuteScalar()
 
-            Dim tt = CType(returnValue, String)
-            Return tt
+            Return CType(returnValue, String)
         Catch ex As Exception
             DataConnection.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name _
             & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl() & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
