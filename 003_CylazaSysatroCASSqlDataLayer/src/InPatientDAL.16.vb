@@ -72,9 +72,7 @@ Partial Public Class InPatientDAL
 
             command.CommandText = cnString
 
-            Dim result As Object = command.ExecuteScalar()
-
-            Return result
+            Return command.ExecuteScalar()
         Catch ex As Exception
             oAppset.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
