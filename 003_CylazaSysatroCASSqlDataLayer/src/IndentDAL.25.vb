@@ -160,8 +160,7 @@ Partial Public Class IndentDAL
             ' error the method returns Nothing.
             sSql = "SELECT NVL(HON_DECIMAL,2) HON_DECIMAL FROM HOSPITAL "
             cmd.CommandText = sSql
-            Dim obj As Object = cmd.ExecuteScalar()
-            Return obj
+            Return cmd.ExecuteScalar()
         Catch ex As Exception
             objdb.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Return Nothing
