@@ -314,8 +314,7 @@ Partial Public Class InsuranceDAL
             tran.Commit()
             oConn.Close()
             If sMessage = "" Then
-                Dim bal As Double = dblWrkBalanceAmt
-                Return bal
+                Return dblWrkBalanceAmt
             Else
                 Return sMessage
             End If
