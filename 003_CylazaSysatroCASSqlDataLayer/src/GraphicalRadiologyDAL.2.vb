@@ -1264,8 +1264,7 @@ Partial Public Class GraphicalRadiologyDAL
             If IsTransactionStartedHere = True Then
                 If _oleDbTrans IsNot Nothing Then _oleDbTrans.Rollback()
             End If
-            Dim _AppSettings1 As AppSettings = _AppSettings
-            _AppSettings1.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            _AppSettings.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             Save = False
 
         Finally
