@@ -207,8 +207,7 @@ Partial Public Class IndentDAL
                 InsertReturnRequest = _StoreReturn
             End With
         Catch ex As Exception
-            Dim _AppSetException As AppSettings = _AppSettings
-            _AppSetException.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If _DbTransaction IsNot Nothing Then _DbTransaction.Rollback()
             InsertReturnRequest = Nothing
         Finally
@@ -443,8 +442,7 @@ Partial Public Class IndentDAL
                 UpdateRequisitionRequest = True
             End With
         Catch ex As Exception
-            Dim _AppSetException As AppSettings = _AppSettings
-            _AppSetException.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             If _DbTransaction IsNot Nothing Then _DbTransaction.Rollback()
             UpdateRequisitionRequest = False
         Finally
@@ -479,8 +477,7 @@ Partial Public Class IndentDAL
                 getStoreReturnNo = _DbDataTable
             End With
         Catch ex As Exception
-            Dim _AppSetException As AppSettings = _AppSettings
-            _AppSetException.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            _AppSettings.SaveTextToFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl + " - " + System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             getStoreReturnNo = Nothing
         Finally
             _DbCommand.Dispose()
