@@ -2560,11 +2560,10 @@ Partial Public Class InsuranceDAL
             myConnection.Close()
             Return mydt
         Catch ex As Exception
-            Dim objAppSettings As AppSettings = mySettings
             ' The log entry reads HttpContext.Current.Request, so this handler needs a live
             ' ASP.NET request. Outside one, this logging line throws, and that exception leaves
             ' the method instead of Nothing being returned.
-            objAppSettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
+            mySettings.SaveTextToFile("Method : " & MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
             ' Logs the query text built so far. After a rejected list it is still empty, because
             ' the check runs before any text is added.
             mySettings.SaveTextToFile(qry, Nothing, "", "")
