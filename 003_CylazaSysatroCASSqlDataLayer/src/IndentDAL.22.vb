@@ -98,7 +98,6 @@ Partial Public Class IndentDAL
 
             For Each Item As DamageMedicineItemList In _ObjDamageMedicne.DamageMedicne
 
-                Dim itm = Item
                 Qry = "select  MEDCATEGORY.MCC_STOCKABLE from medcategory where mc_code = ? "
                 OlecmdSav.CommandText = Qry
                 OlecmdSav.Parameters.AddWithValue("mc_code", Convert.ToString(Item.McCode))
