@@ -5,7 +5,7 @@ Partial Public Class IPAdmissionDAL
 #Region "Additional Action Code"
 
     ''' <summary>
-    ''' 0019182: IP Patient transfer to OP
+    ''' IP Patient transfer to OP
     ''' </summary>
     Public Function RoomRelease(ByVal _ListRoomBlock As List(Of RoomBlockDto)) As Boolean
 
@@ -133,7 +133,7 @@ Partial Public Class IPAdmissionDAL
 
     End Function
 
-    '18024: For validating OP_TRANSFER
+    'For validating OP_TRANSFER
     Public Function CheckBlockedPatient(ByVal ptno As Object) As DataTable
         ' Lists the block reasons for a patient. A block whose us_code has no matching users row
         ' is left out by the join.
@@ -273,7 +273,7 @@ Partial Public Class IPAdmissionDAL
             sqlconnect.ConnectionString = objAppSettings.GetConnectionString()
             sqlconnect.Open()
             sqlcmd.Connection = sqlconnect
-            '  -1 added to get the last entry op visit of the date of admission -bug 0025059
+            '  -1 added to get the last entry op visit of the date of admission
             sql = " select vsc_slno,ins_slno from visitkey  where  "
             sql = sql & " pt_no =? and "
             ' The range runs from 00:00 on the day before admission to 23:59:59 today. For
