@@ -59,7 +59,7 @@ Partial Public Class IPPrescriptionDAL
             ' it adds no marker between this one and the optional IpOp one.
             mCommand.Parameters.AddWithValue("@PatientNo", If(PatientNo, ""))
             strSQL = strSQL & "  and  PBILLDETL.IT_CODE=MEDDESC.IT_CODE and MEDDESC.CM_CODE=MEDGENCOMB.CM_CODE"
-            ''8716: Filtering based on Date
+            ''Filtering based on Date
             If _fromdate <> DateTime.MinValue And _todate <> DateTime.MinValue Then
                 strSQL = strSQL & " AND PBILLMAST.BMD_DATE" & " BETWEEN " & " to_date('" & _fromdate.ToString("dd/MM/yyyy", _
                     CultureInfo.InvariantCulture) & "','dd/MM/yyyy') and "
