@@ -118,7 +118,7 @@ Partial Public Class LabResultDAL
                     sSql &= "TSD_PROVRESULT_DATE = sysdate, "
                     sSql &= "TSC_ENTERED = 'Y', "
                 ElseIf LRVDto.Checked = "X" Or LRVDto.Checked = "W" Then
-                    'Buge ID- 48439 For Resultchecking Checked N Updation Data
+                    'For Resultchecking Checked N Updation Data
                     sSql &= "TSC_CHECKED = 'N', "
                     ' X and W both reopen the result for re-entry. Status goes back to N, the
                     ' repeat flag is set, values, abnormal and panic details, instrument and
@@ -450,7 +450,7 @@ Partial Public Class LabResultDAL
                             Throw New Exception("Sample Collection Details Not Found !")
                         End If
 
-                        'Buge ID- 18599 Release the coupon lock on result cancel
+                        'Release the coupon lock on result cancel
                         sSql = "                     UPDATE billdetl"
                         ' bmc_scoll goes back to N for the bill line, which releases the
                         ' coupon lock. Its row count is not checked.
