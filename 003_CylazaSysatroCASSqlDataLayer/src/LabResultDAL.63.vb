@@ -4,7 +4,7 @@ Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Core.CommonClasses
 Imports System.Linq
 Partial Public Class LabResultDAL
-    'Begin TASK- 6889 :Speciality wise User defined text in result entry screen(AUG2019)
+    'Begin Speciality wise User defined text in result entry screen(AUG2019)
     Public Function GetHistopathologyEditDetails(ByVal BmcSlno As String, TestPdCode As String, MainPdCode As String, BmcCnt As String) As DataTable
         ' Returns the edit history of one histopathology result, oldest edit first. It combines
         ' each logged edit with the 'C' entries from the test result log for the same sample,
@@ -556,6 +556,5 @@ Partial Public Class LabResultDAL
             db.Dispose()
         End Try
     End Function
-    '#3497:December26
-    'End TASK- 6889 :Speciality wise User defined text in result entry screen(AUG2019)
+    'End Speciality wise User defined text in result entry screen(AUG2019)
 End Class
