@@ -53,7 +53,7 @@ Partial Public Class LabPortalDAL
             strSQL = strSQL & " And billdetl.BMC_CNT = testresult.BMC_CNT AND NVL(TESTRESULT.TSC_PRINTED,'N')='Y' ) AND BILLMAST.RH_CODE        =?"
             oleDbCommand.CommandText = strSQL
             ' An empty string is bound when RHCode is Nothing.
-            oleDbCommand.Parameters.AddWithValue("?", If(CStr(RHCode), ""))
+            oleDbCommand.Parameters.AddWithValue("?", If(RHCode, ""))
 
             intCnt = oleDbCommand.ExecuteScalar()
             objDBConnection.Close()
@@ -111,7 +111,7 @@ Partial Public Class LabPortalDAL
 
 
             oleDbCommand.CommandText = strSQL
-            oleDbCommand.Parameters.AddWithValue("?", If(CStr(RHCode), ""))
+            oleDbCommand.Parameters.AddWithValue("?", If(RHCode, ""))
 
             intCnt = oleDbCommand.ExecuteScalar()
             objDBConnection.Close()
