@@ -274,7 +274,7 @@ Partial Public Class LabResultDAL
             ' command is reused for every statement, so each statement starts by clearing its
             ' parameters.
             For Each child As GTTResultEntryDto In GtResultEntryList
-                Dim item As GTTResultEntryDto = CType(child, GTTResultEntryDto)
+                Dim item As GTTResultEntryDto = child
                 If Not item.Saved Then
                     objCommand.Parameters.Clear()
                     ' The serial comes from the database function, given the current year and the
