@@ -273,8 +273,7 @@ Partial Public Class LabResultDAL
             ' saved and not removed gets an update, and saved and removed gets a cancel flag. One
             ' command is reused for every statement, so each statement starts by clearing its
             ' parameters.
-            For Each child As GTTResultEntryDto In GtResultEntryList
-                Dim item As GTTResultEntryDto = child
+            For Each item As GTTResultEntryDto In GtResultEntryList
                 If Not item.Saved Then
                     objCommand.Parameters.Clear()
                     ' The serial comes from the database function, given the current year and the
