@@ -169,9 +169,9 @@ Partial Public Class OperationNotesDAL
                         sQuery &= " VSN_ORDER,BRAND_NAME,REMARKS,US_CODE,VSN_QTY,  "
                         sQuery &= " MR_CODE,ROUTEDESC,CM_CODE,UN_CODE,OTC_PERIODTYPE,OTC_STRENGTH,RM_CODE,ORC_MHCODE,EDT_DATE) "
                         sQuery &= " VALUES( "
-                        sQuery &= "" & OtCode & ",'" & Replace(CStr(_IPprescrDto.PatientNo), "'", "''") & "','" & Replace(CStr(_IPprescrDto.Docode), "'", "''") & "','" & Replace(CStr(.MedicineCode), "'", "''") & "'," & .TotalQty & "," & .Period & ",'" & Replace(CStr(.Frequency), "'", "''") & "','" & Replace(CStr(.GenericName), "'", "''") & "', "
-                        sQuery &= " " & orderslno & ",'" & Replace(CStr(.MedicineName), "'", "''") & "','" & Replace(CStr(.Remarks), "'", "''") & "','" & Replace(CStr(.UserCode), "'", "''") & "'," & .Dosage & ", "
-                        sQuery &= " '" & Replace(CStr(.Route), "'", "''") & "','" & Replace(CStr(.RouteDesc), "'", "''") & "','" & Replace(CStr(.GenericCode), "'", "''") & "','" & Replace(CStr(.UOM), "'", "''") & "','" & Replace(CStr(.PeriodType), "'", "''") & "','" & Replace(CStr(.Strength), "'", "''") & "','" & Replace(CStr(.RemarkCode), "'", "''") & "','" & Replace(CStr(.MhCode), "'", "''") & "',"
+                        sQuery &= "" & OtCode & ",'" & Replace(_IPprescrDto.PatientNo, "'", "''") & "','" & Replace(_IPprescrDto.Docode, "'", "''") & "','" & Replace(.MedicineCode, "'", "''") & "'," & .TotalQty & "," & .Period & ",'" & Replace(CStr(.Frequency), "'", "''") & "','" & Replace(.GenericName, "'", "''") & "', "
+                        sQuery &= " " & orderslno & ",'" & Replace(.MedicineName, "'", "''") & "','" & Replace(.Remarks, "'", "''") & "','" & Replace(.UserCode, "'", "''") & "'," & .Dosage & ", "
+                        sQuery &= " '" & Replace(.Route, "'", "''") & "','" & Replace(.RouteDesc, "'", "''") & "','" & Replace(.GenericCode, "'", "''") & "','" & Replace(.UOM, "'", "''") & "','" & Replace(.PeriodType, "'", "''") & "','" & Replace(.Strength, "'", "''") & "','" & Replace(.RemarkCode, "'", "''") & "','" & Replace(.MhCode, "'", "''") & "',"
                         sQuery &= "sysdate"
                         sQuery &= ")"
 
@@ -195,23 +195,23 @@ Partial Public Class OperationNotesDAL
 
                             sQuery &= " '" & MaxDrno & "',"
                             sQuery &= " " & .ItemSlno & ","
-                            sQuery &= " '" & Replace(CStr(.MedicineCode), "'", "''") & "',"
-                            sQuery &= " '" & Replace(CStr(.GenericCode), "'", "''") & "',"
+                            sQuery &= " '" & Replace(.MedicineCode, "'", "''") & "',"
+                            sQuery &= " '" & Replace(.GenericCode, "'", "''") & "',"
                             sQuery &= " " & freqno & ","
                             sQuery &= " " & .Mrp & ","
                             If .MultiDosageMark = "Y" Then
-                                sQuery &= " '" & Replace(CStr(.MultiDosageFreq), "'", "''") & "',"
+                                sQuery &= " '" & Replace(.MultiDosageFreq, "'", "''") & "',"
                             Else
-                                sQuery &= " '" & Replace(CStr(.FrequencyDesc), "'", "''") & "',"
+                                sQuery &= " '" & Replace(.FrequencyDesc, "'", "''") & "',"
                             End If
-                            sQuery &= " '" & Replace(CStr(.Remarks), "'", "''") & "',"
+                            sQuery &= " '" & Replace(.Remarks, "'", "''") & "',"
                             sQuery &= " " & .Period & ","
                             sQuery &= " " & .Dosage & ","
-                            sQuery &= " '" & Replace(CStr(.PeriodType), "'", "''") & "',"
-                            sQuery &= " '" & Replace(CStr(.Strength), "'", "''") & "',"
-                            sQuery &= " '" & Replace(CStr(.UOM), "'", "''") & "','" & HttpContext.Current.Session("HoCode") & "', "
+                            sQuery &= " '" & Replace(.PeriodType, "'", "''") & "',"
+                            sQuery &= " '" & Replace(.Strength, "'", "''") & "',"
+                            sQuery &= " '" & Replace(.UOM, "'", "''") & "','" & HttpContext.Current.Session("HoCode") & "', "
 
-                            sQuery &= " '" & Replace(CStr(.Route), "'", "''") & "' )"
+                            sQuery &= " '" & Replace(.Route, "'", "''") & "' )"
                             cmd.CommandText = sQuery
                             cmd.ExecuteNonQuery()
                         End If
@@ -308,20 +308,20 @@ Partial Public Class OperationNotesDAL
 
                     ElseIf bFlagCancelgrn = False Then
                         sQuery = " update  PATDRGREQDET set  "
-                        sQuery = sQuery & "IT_CODE='" & Replace(CStr(_IPPrescMedDto.MedicineCode), "'", "''") & "',"
-                        sQuery = sQuery & "CM_CODE='" & Replace(CStr(_IPPrescMedDto.GenericCode), "'", "''") & "',"
+                        sQuery = sQuery & "IT_CODE='" & Replace(_IPPrescMedDto.MedicineCode, "'", "''") & "',"
+                        sQuery = sQuery & "CM_CODE='" & Replace(_IPPrescMedDto.GenericCode, "'", "''") & "',"
                         sQuery = sQuery & " DRN_QTY=" & _IPPrescMedDto.TotalQty & ","
                         sQuery = sQuery & " ITN_RATE=" & _IPPrescMedDto.Mrp & ","
-                        sQuery = sQuery & " DOSAGE='" & Replace(CStr(_IPPrescMedDto.FrequencyDesc), "'", "''") & "',"
-                        sQuery = sQuery & " REMARKS='" & Replace(CStr(_IPPrescMedDto.Remarks), "'", "''") & "',"
+                        sQuery = sQuery & " DOSAGE='" & Replace(_IPPrescMedDto.FrequencyDesc, "'", "''") & "',"
+                        sQuery = sQuery & " REMARKS='" & Replace(_IPPrescMedDto.Remarks, "'", "''") & "',"
                         sQuery = sQuery & " DAYS=" & _IPPrescMedDto.Period & ","
                         sQuery = sQuery & " VSN_QTY=" & _IPPrescMedDto.Dosage & ","
-                        sQuery = sQuery & " PERIOD_TYPE='" & Replace(CStr(_IPPrescMedDto.PeriodType), "'", "''") & "'  ,"
-                        sQuery = sQuery & " VSC_STRENGTH='" & Replace(CStr(_IPPrescMedDto.Strength), "'", "''") & "',"
-                        sQuery = sQuery & " UN_CODE='" & Replace(CStr(_IPPrescMedDto.UOM), "'", "''") & "',"
-                        sQuery = sQuery & " MR_CODE='" & Replace(CStr(_IPPrescMedDto.Route), "'", "''") & "' "
+                        sQuery = sQuery & " PERIOD_TYPE='" & Replace(_IPPrescMedDto.PeriodType, "'", "''") & "'  ,"
+                        sQuery = sQuery & " VSC_STRENGTH='" & Replace(_IPPrescMedDto.Strength, "'", "''") & "',"
+                        sQuery = sQuery & " UN_CODE='" & Replace(_IPPrescMedDto.UOM, "'", "''") & "',"
+                        sQuery = sQuery & " MR_CODE='" & Replace(_IPPrescMedDto.Route, "'", "''") & "' "
                         sQuery = sQuery & " where  DR_SLNO ='" & _IPPrescMedDto.DrgReqNo & "'  AND  "
-                        sQuery = sQuery & " IT_CODE='" & Replace(CStr(_IPPrescMedDto.MedicineCode), "'", "''") & "'"
+                        sQuery = sQuery & " IT_CODE='" & Replace(_IPPrescMedDto.MedicineCode, "'", "''") & "'"
 
                         cmd.CommandText = sQuery
                         cmd.ExecuteNonQuery()
@@ -330,7 +330,7 @@ Partial Public Class OperationNotesDAL
                 Next
             End If
 
-            sQuery = "Update " & sClinicalUser & "OPERATIONNOTES set OTHERADV='" & Replace(CStr(_ipConsultDto.IPOthrAdvice), "'", "''") & "' where OtNote_code='" & OtCode & "'"
+            sQuery = "Update " & sClinicalUser & "OPERATIONNOTES set OTHERADV='" & Replace(_ipConsultDto.IPOthrAdvice, "'", "''") & "' where OtNote_code='" & OtCode & "'"
             cmd.CommandText = sQuery
             cmd.ExecuteNonQuery()
             trnMain.Commit()
