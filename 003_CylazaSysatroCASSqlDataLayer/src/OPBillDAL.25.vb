@@ -96,7 +96,7 @@ Partial Public Class OPBillDAL
                 ' day only.
                 Dim dtTemp As Date = CDate(dtRc.Rows(0)("Tdate"))
 
-                If CDate(dtTemp) <= CDate(dtr) Then
+                If dtTemp <= dtr Then
                     If mode = "E" Then
                         sRes = "Cannot edit,Bill Already Posted into FA"
                     ElseIf mode = "D" Then
