@@ -418,7 +418,7 @@ Partial Public Class OpConsultDAL
                 ' method arguments used by the delete.
                 objCmd.Parameters.AddWithValue("?", ImagList.DoCode & "")
                 objCmd.Parameters.AddWithValue("?", HttpContext.Current.Session("userCode") & "")
-                objCmd.Parameters.AddWithValue("?", CType(ImagList.VisitNo, String) & "")
+                objCmd.Parameters.AddWithValue("?", ImagList.VisitNo & "")
                 objCmd.Parameters.AddWithValue("?", ImagList.IpNo & "")
                 objCmd.Parameters.AddWithValue("?", ImagList.PatientFileSize & "")
                 objCmd.Parameters.AddWithValue("?", ImagList.PatientFileType & "")
