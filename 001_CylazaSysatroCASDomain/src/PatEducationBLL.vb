@@ -35,7 +35,7 @@ Public Class PatEducationBLL
         Return _patEduDal.DeleteFile(DocumentSlNo, FileSlno)
     End Function
 
-    Public Function LoadDocuments(ByVal DoCode As String, Optional ByVal ShareType As PatEducationDto.ShareTypes = 1, Optional ByVal Filter As String = "", Optional ByVal DocumentType As FilesDto.FileTypes = Nothing, Optional ByVal DocumentSerial As Long = 0, Optional PatientNo As String = "", Optional ByVal OpnKey As Long = 0) As DataTable
+    Public Function LoadDocuments(ByVal DoCode As String, Optional ByVal ShareType As PatEducationDto.ShareTypes = PatEducationDto.ShareTypes.Private, Optional ByVal Filter As String = "", Optional ByVal DocumentType As FilesDto.FileTypes = Nothing, Optional ByVal DocumentSerial As Long = 0, Optional PatientNo As String = "", Optional ByVal OpnKey As Long = 0) As DataTable
 
         ' Omitted arguments reach the data layer as ShareType 1, the zero value of FileTypes,
         ' serial 0, key 0 and empty strings.
