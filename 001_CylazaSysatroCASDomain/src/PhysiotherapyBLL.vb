@@ -136,8 +136,8 @@ Public Class PhysiotherapyBLL
     End Function
 
     Public Function GetVisitofPatient(ByVal PtNo As String, ByVal VisitDate As Date, ByVal doCode As String) As Boolean
-        Dim radiologyDAL As New PhysiotherapyDAL
-        Return radiologyDAL.Getvisit(PtNo, VisitDate, doCode)
+        Dim PhysiotherapyDAL As New PhysiotherapyDAL
+        Return PhysiotherapyDAL.Getvisit(PtNo, VisitDate, doCode)
 
     End Function
 
