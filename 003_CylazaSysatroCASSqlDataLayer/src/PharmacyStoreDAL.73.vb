@@ -31,11 +31,11 @@ Partial Public Class PharmacyStoreDAL
                 strQuery = strQuery & "WHERE TRANSBLCKLOG.TRC_PKSLNO=PORDMAST.POC_SLNO "
                 strQuery = strQuery & "AND TRANSBLCKLOG.TRC_PKSLNO  =? "
                 ' Nothing is replaced by an empty string before binding.
-                _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.SerialNo), ""))
+                _OleDbCommand.Parameters.AddWithValue("?", If(_iPk.SerialNo, ""))
                 strQuery = strQuery & "AND Trc_Module               =? "
-                _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.ModuleCode), ""))
+                _OleDbCommand.Parameters.AddWithValue("?", If(_iPk.ModuleCode, ""))
                 strQuery = strQuery & "AND (TRANSBLCKLOG.TRC_SCREEN  =? "
-                _OleDbCommand.Parameters.AddWithValue("?", If(CStr(_iPk.ScreenCode), ""))
+                _OleDbCommand.Parameters.AddWithValue("?", If(_iPk.ScreenCode, ""))
 
                 If _ScreenCode <> "" Then
                     strQuery = strQuery & "OR TRANSBLCKLOG.TRC_SCREEN   =?"
