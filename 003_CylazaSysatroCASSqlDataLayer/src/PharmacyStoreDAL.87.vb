@@ -283,7 +283,7 @@ Partial Public Class PharmacyStoreDAL
 
                 cm.CommandText = sql
                 cm.Parameters.Clear()
-                cm.Parameters.AddWithValue("?", If(CStr(item.POC_SLNO), ""))
+                cm.Parameters.AddWithValue("?", If(item.POC_SLNO, ""))
                 Using idr As OleDbDataReader = cm.ExecuteReader
                     dt1.Load(idr)
                 End Using
@@ -309,7 +309,7 @@ Partial Public Class PharmacyStoreDAL
                         sql &= " where POC_SLNO =? "
                         cm.CommandText = sql
                         cm.Parameters.Clear()
-                        cm.Parameters.AddWithValue("?", If(CStr(item.POC_SLNO), ""))
+                        cm.Parameters.AddWithValue("?", If(item.POC_SLNO, ""))
                         cm.ExecuteNonQuery()
 
                         ' Approval detail rows go together with the count reset above, so the
@@ -317,7 +317,7 @@ Partial Public Class PharmacyStoreDAL
                         sql = "DELETE FROM PORDAPPROVALDETL WHERE POC_SLNO=?"
                         cm.CommandText = sql
                         cm.Parameters.Clear()
-                        cm.Parameters.AddWithValue("?", If(CStr(item.POC_SLNO), ""))
+                        cm.Parameters.AddWithValue("?", If(item.POC_SLNO, ""))
                         cm.ExecuteNonQuery()
 
 
@@ -345,7 +345,7 @@ Partial Public Class PharmacyStoreDAL
                         sql &= "     VALUES ('PH', "
                         sql &= "             SYSDATE, "
                         sql &= "             ?, "
-                        cm.Parameters.AddWithValue("?", If(CStr(item.POC_SLNO), ""))
+                        cm.Parameters.AddWithValue("?", If(item.POC_SLNO, ""))
                         ' The date is formatted with a 12-hour clock and AM/PM to match the
                         ' HH12 ... AM mask.
                         sql &= "             TO_DATE ('" & New ClassDbFunctions().GetDateString(AppDt, "dd/MM/yyyy hh:mm:ss tt") & "', 'dd/MM/yyyy HH12:MI:SS AM'), "
@@ -363,7 +363,7 @@ Partial Public Class PharmacyStoreDAL
                         sql &= "             ?, "
                         cm.Parameters.AddWithValue("?", If(HttpContext.Current.Session("UserCode"), ""))
                         sql &= "             ?, "
-                        cm.Parameters.AddWithValue("?", If(CStr(item.POC_APPREMARK), ""))
+                        cm.Parameters.AddWithValue("?", If(item.POC_APPREMARK, ""))
                         sql &= "             ?, "
                         cm.Parameters.AddWithValue("?", If(HttpContext.Current.Session("UserCode"), ""))
                         sql &= "             ?, "
