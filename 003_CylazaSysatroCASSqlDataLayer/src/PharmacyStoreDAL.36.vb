@@ -228,7 +228,7 @@ Partial Public Class PharmacyStoreDAL
                     'Insert Detail
                     With Dtl
 
-                        Dim netCost As Double = If(CType(.NumQuantity, Double) = 0, 0, CType(.NumNetAmount, Double) / CType(.NumQuantity, Double))
+                        Dim netCost As Double = If(.NumQuantity = 0, 0, .NumNetAmount / .NumQuantity)
                         sqlText = " INSERT INTO """ & "QUOTATIONDETL"" (""IT_CODE"", "
                         sqlText += "                             """ & "QUN_QTY"", "
                         sqlText += "                             """ & "QUN_FREEQTY"", "
@@ -266,7 +266,7 @@ Partial Public Class PharmacyStoreDAL
                 ElseIf Dtl.Removed = False Then
                     'Update Row..
                     With Dtl
-                        Dim newCost As Double = If(CType(.NumQuantity, Double) = 0, 0, CType(.NumNetAmount, Double) / CType(.NumQuantity, Double))
+                        Dim newCost As Double = If(.NumQuantity = 0, 0, .NumNetAmount / .NumQuantity)
                         sqlText = " UPDATE QUOTATIONDETL "
                         sqlText += "   SET QUN_QTY = " & .NumQuantity & ", "
                         sqlText += "       IT_CODE = '" & Replace(.StrItemCode.Trim, "'", "''") & "', "
