@@ -269,7 +269,7 @@ Partial Public Class PharmacyStoreDAL
                 query = query & "             '" & Replace(Convert.ToString(DocNo), "'", "''") & "', "
                 ' The date is sent as a dd/MM/yyyy string, so the TO_DATE mask must stay the
                 ' same as this format.
-                query = query & "             TO_DATE('" & New ClassDbFunctions().GetDateString(CType(servDate, DateTime), "dd/MM/yyyy") & "','dd/MM/yyyy'), "
+                query = query & "             TO_DATE('" & New ClassDbFunctions().GetDateString(servDate, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
                 query = query & "             'PURCHASE', "
                 query = query & "             '" & Replace(Convert.ToString(LogDetails), "'", "''") & "', "
                 query = query & "             'C', "
@@ -295,7 +295,7 @@ Partial Public Class PharmacyStoreDAL
                 _Command.ExecuteNonQuery()
 
                 If blnPurDateChange Then
-                    query = "update post set pod_date = TO_DATE('" & New ClassDbFunctions().GetDateString(CType(pred, DateTime), "dd/MM/yyyy") & "','dd/MM/yyyy') " & _
+                    query = "update post set pod_date = TO_DATE('" & New ClassDbFunctions().GetDateString(pred, "dd/MM/yyyy") & "','dd/MM/yyyy') " & _
                             "where  poc_flag = 'PUP' "
                     _Command.CommandText = query
                     _Command.ExecuteNonQuery()
