@@ -237,9 +237,8 @@ Public Class RadiologyBLL
     ''' declared.
     ''' </summary>
     Public Function SaveResultEntry(ByVal RadResultEntryDTo As RadiologyResultMainDTO, Optional ByVal sAssignedDoctors As String = "", Optional ByVal sPdCode As String = "", Optional ByVal sBmcSlno As String = "", Optional ByVal sBmcCnt As String = "") As RadiologyResultMainDTO
-        ' Despite its name, this variable holds a RadiologyDAL, not a DTO.
-        Dim oRadResultEntryDtlsDto As RadiologyDAL = New RadiologyDAL()
-        Return oRadResultEntryDtlsDto.SaveResultEntry(RadResultEntryDTo, sAssignedDoctors, sPdCode, sBmcSlno, sBmcCnt)
+        Dim oRadiologyDAL As RadiologyDAL = New RadiologyDAL()
+        Return oRadiologyDAL.SaveResultEntry(RadResultEntryDTo, sAssignedDoctors, sPdCode, sBmcSlno, sBmcCnt)
     End Function
 #End Region
 
@@ -648,17 +647,16 @@ Public Class RadiologyBLL
 
 #Region "Save Radiology Result Entry Details"
     ''' <summary>
-    ''' Returns a String from the data layer, unlike SaveResultEntry, which returns the DTO. The
-    ''' variable below holds a RadiologyDAL despite its name.
+    ''' Returns a String from the data layer, unlike SaveResultEntry, which returns the DTO.
     ''' </summary>
     Public Function SaveScanResultEntry(ByVal _RadDTO As RadiologyResultMainDTO, ByVal sAssignedDoctors As String) As String
-        Dim RadResultEntryDtlsDto As New RadiologyDAL()
-        Return RadResultEntryDtlsDto.SaveScanResultEntry(_RadDTO, sAssignedDoctors)
+        Dim oRadiologyDAL As New RadiologyDAL()
+        Return oRadiologyDAL.SaveScanResultEntry(_RadDTO, sAssignedDoctors)
     End Function
 
     Public Function GetScanResultDoctors(ByVal bmcslno As String, ByVal bmcCnt As String, ByVal pdcode As String, ByVal docode As String) As DataTable
-        Dim RadResultEntryDtlsDto As New RadiologyDAL()
-        Return RadResultEntryDtlsDto.GetScanResultDoctors(bmcslno, bmcCnt, pdcode, docode)
+        Dim oRadiologyDAL As New RadiologyDAL()
+        Return oRadiologyDAL.GetScanResultDoctors(bmcslno, bmcCnt, pdcode, docode)
 
     End Function
 
