@@ -326,7 +326,7 @@ Partial Public Class RegistrationDAL
                 sQuery = sQuery & "?  "
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.PrAdd3, ""))
                 sQuery = sQuery & ",?,?,?,?"
-                _OleDbCommand.Parameters.AddWithValue("?", If(DirectCast(_PatientDto, DTO).UserCode, ""))
+                _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.UserCode, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.Foreigner, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.CountryCode, ""))
                 _OleDbCommand.Parameters.AddWithValue("?", If(_PatientDto.VisitSlno, ""))
