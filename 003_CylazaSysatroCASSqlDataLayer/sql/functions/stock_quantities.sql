@@ -166,7 +166,7 @@ END $$;
 CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
     FOR EACH ROW WHEN (coalesce(NEW.drc_cancel, 'N') = 'N') EXECUTE FUNCTION deptretdetl_returned();
 
--- Store returns to the supplier, adjustments and damage (issue 28), out of and into the store's batch
+-- Store returns to the supplier, adjustments and damage, out of and into the store's batch
 -- (PSTMEDSTOCK under the store, item, ITC_DOCTYPE, ITC_DOCNO and ITC_SLNO the line names, as the code's
 -- reads key it) and PSTMEDDETL.ITN_QOH, in units; a cancellation (its flag going to 'Y') makes the
 -- reverse move once:
@@ -310,7 +310,7 @@ CREATE OR REPLACE TRIGGER pbilldetl_deleted AFTER DELETE ON pbilldetl
     FOR EACH ROW WHEN (OLD.bdc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION pbilldetl_cancelled();
 
 -- ---------------------------------------------------------------------------------------------------------
--- Department documents (issue 28): the outlets' stock (PHAMEDSTOCK batch rows, PHAMEDDETL.ITN_QOH) and the
+-- Department documents: the outlets' stock (PHAMEDSTOCK batch rows, PHAMEDDETL.ITN_QOH) and the
 -- store's (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH) as departments are issued to, consume, produce and return:
 --   department issue, DEPTISSUEDETL: out of the issuing outlet (OU_CODE) when written; into the department
 --     (IMC_OUCODE, same keys; CssdDAL.10 reads it there) once marked (IDC_MARK 'Y') where the department keeps
@@ -446,7 +446,7 @@ CREATE OR REPLACE TRIGGER productionmast_produced AFTER INSERT ON productionmast
 CREATE OR REPLACE TRIGGER deptretdetl_cancelled AFTER UPDATE OF drc_cancel ON deptretdetl
     FOR EACH ROW WHEN (NEW.drc_cancel = 'Y' AND OLD.drc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION deptretdetl_returned();
 
--- ---------------------------------------------------------------- opening stock, temporary GRNs, cancellations (issue 28)
+-- ---------------------------------------------------------------- opening stock, temporary GRNs, cancellations
 -- Opening stock comes into its own batch (ITC_DOCTYPE 'O', ITC_DOCNO, ITC_SLNO) as the line is written; an edit
 -- (the code allows it while the batch still holds the opening) moves the difference, a deleted line takes it out:
 --   PSTMEDSTOP into the store (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH): PharmacyStoreDAL.10 SaveOpeningStock
