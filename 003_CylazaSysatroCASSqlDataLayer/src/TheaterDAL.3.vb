@@ -148,15 +148,15 @@ Partial Public Class TheaterDAL
 
             ' The order of these tests decides which code wins when several counts are
             ' nonzero.
-            If CInt(q1) > 0 Then
+            If q1 > 0 Then
                 Return 1 ' Already Theatre consumed, Pls Select another theatre
-            ElseIf CInt(p) > 0 Then
+            ElseIf p > 0 Then
                 Return 2 ' This Theatre and Requested time is already blocked in Block theatre scren 
-            ElseIf CInt(p1) > 0 Then
+            ElseIf p1 > 0 Then
                 Return 3
-            ElseIf CInt(p2) > 0 Then
+            ElseIf p2 > 0 Then
                 Return 4 ' The given time is within  blocked time
-            ElseIf CInt(q2) > 0 Then
+            ElseIf q2 > 0 Then
                 Return 5
             Else
                 Return 0
