@@ -109,8 +109,7 @@ Partial Public Class SpectacleDAL
   Private Function NextEyeCode(ByVal oDbCommand As OleDbCommand) As Integer
     oDbCommand.Parameters.Clear()
     oDbCommand.CommandText = "select NVL(MAX(EYE_CODE),0)+1 from " & sClinicalUser & "eye_examination"
-    Dim eyeCode As Integer = CInt(oDbCommand.ExecuteScalar())
-    Return eyeCode
+    Return CInt(oDbCommand.ExecuteScalar())
   End Function
 
   ''' <summary>Adds a positional parameter; Nothing becomes NULL.</summary>
