@@ -13,7 +13,7 @@ Partial Public Class TheaterDAL
         Dim con As New OleDb.OleDbConnection
         Dim trans As OleDb.OleDbTransaction
         Dim rowaffected As Integer
-        Dim ErrorMsg As String = ""
+        Dim strSql As String = ""
         Dim AddedDetail As Boolean = False
 
         con.ConnectionString = AppConfig.GetConnectionString
@@ -28,45 +28,45 @@ Partial Public Class TheaterDAL
                 Dim RsDTO As ResourcesAssignmentDto = ResourcAssignDTO
                 With RsDTO
                     If Not .Saved Then
-                        ErrorMsg = ""
+                        strSql = ""
 
                         ' Delete the existing resource rows for the selected theatre booking.
                         cmd.Parameters.Clear()
                         If .ResourceType = "SR" Or .ResourceType = "AN" Then
-                            ErrorMsg = "     DELETE FROM THEATBOOKRESOURCESDETL "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND DO_CODE = ? "
+                            strSql = "     DELETE FROM THEATBOOKRESOURCESDETL "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND DO_CODE = ? "
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .DocCode)
                         Else
-                            ErrorMsg = "     DELETE FROM THEATBOOKRESOURCESDETL "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND NR_SLNO = ? "
+                            strSql = "     DELETE FROM THEATBOOKRESOURCESDETL "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND NR_SLNO = ? "
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .NurseSlNo)
                         End If
 
-                        cmd.CommandText = ErrorMsg
+                        cmd.CommandText = strSql
                         cmd.ExecuteNonQuery()
 
 
                         '  Now insert record for selected hospital.
-                        ErrorMsg = "Insert into THEATBOOKRESOURCESDETL(TB_SLNO,"
-                        ErrorMsg = ErrorMsg & "  TBC_TYPE , "
-                        ErrorMsg = ErrorMsg & "  DO_CODE , "
-                        ErrorMsg = ErrorMsg & "  NR_SLNO , "
-                        ErrorMsg = ErrorMsg & "  EQ_CODE , "
-                        ErrorMsg = ErrorMsg & " TBN_ORDER , "
-                        ErrorMsg = ErrorMsg & " US_CODE , "
-                        ErrorMsg = ErrorMsg & " TBN_CREATEDDATE, MH_CODE,TBC_RESOURCETYPE )"
-                        ErrorMsg = ErrorMsg & " VALUES(? , "
-                        ErrorMsg = ErrorMsg & " ? , "
-                        ErrorMsg = ErrorMsg & "  ? , "
-                        ErrorMsg = ErrorMsg & "    ?  ,  "
-                        ErrorMsg = ErrorMsg & "  ? , "
-                        ErrorMsg = ErrorMsg & " " & .PriorityOrder & " , "
-                        ErrorMsg = ErrorMsg & " ? , "
-                        ErrorMsg = ErrorMsg & "   SYSDATE , "
-                        ErrorMsg = ErrorMsg & "  ?,? )"
-                        cmd.CommandText = ErrorMsg
+                        strSql = "Insert into THEATBOOKRESOURCESDETL(TB_SLNO,"
+                        strSql = strSql & "  TBC_TYPE , "
+                        strSql = strSql & "  DO_CODE , "
+                        strSql = strSql & "  NR_SLNO , "
+                        strSql = strSql & "  EQ_CODE , "
+                        strSql = strSql & " TBN_ORDER , "
+                        strSql = strSql & " US_CODE , "
+                        strSql = strSql & " TBN_CREATEDDATE, MH_CODE,TBC_RESOURCETYPE )"
+                        strSql = strSql & " VALUES(? , "
+                        strSql = strSql & " ? , "
+                        strSql = strSql & "  ? , "
+                        strSql = strSql & "    ?  ,  "
+                        strSql = strSql & "  ? , "
+                        strSql = strSql & " " & .PriorityOrder & " , "
+                        strSql = strSql & " ? , "
+                        strSql = strSql & "   SYSDATE , "
+                        strSql = strSql & "  ?,? )"
+                        cmd.CommandText = strSql
                         cmd.Parameters.Clear()
                         AddSqlTextParameter(cmd, .TheatBookSlNo)
                         AddSqlTextParameter(cmd, .ResourceType)
@@ -103,39 +103,39 @@ Partial Public Class TheaterDAL
 
                     ElseIf Not .Removed Then
 
-                        ErrorMsg = ""
+                        strSql = ""
                         cmd.Parameters.Clear()
                         If .ResourceType = "SR" Or .ResourceType = "AN" Then
-                            ErrorMsg = "update THEATBOOKRESOURCESDETL set "
-                            ErrorMsg = ErrorMsg & "TBN_ORDER = " & .PriorityOrder & ", TBC_RESOURCETYPE= ? "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND DO_CODE = ? "
+                            strSql = "update THEATBOOKRESOURCESDETL set "
+                            strSql = strSql & "TBN_ORDER = " & .PriorityOrder & ", TBC_RESOURCETYPE= ? "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND DO_CODE = ? "
                             AddSqlTextParameter(cmd, .ResourcePriority)
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .ResourceType)
                             AddSqlTextParameter(cmd, .DocCode)
                         Else
-                            ErrorMsg = "update THEATBOOKRESOURCESDETL set "
-                            ErrorMsg = ErrorMsg & "TBN_ORDER = " & .PriorityOrder & "  "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND NR_SLNO = ? "
+                            strSql = "update THEATBOOKRESOURCESDETL set "
+                            strSql = strSql & "TBN_ORDER = " & .PriorityOrder & "  "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND NR_SLNO = ? "
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .ResourceType)
                             AddSqlTextParameter(cmd, .NurseSlNo)
                         End If
 
-                        cmd.CommandText = ErrorMsg
+                        cmd.CommandText = strSql
                         cmd.ExecuteNonQuery()
                     Else
-                        ErrorMsg = ""
+                        strSql = ""
                         cmd.Parameters.Clear()
                         If .ResourceType = "SR" Or .ResourceType = "AN" Then
-                            ErrorMsg = "     DELETE FROM THEATBOOKRESOURCESDETL "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND DO_CODE = ? "
+                            strSql = "     DELETE FROM THEATBOOKRESOURCESDETL "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND DO_CODE = ? "
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .ResourceType)
                             AddSqlTextParameter(cmd, .DocCode)
                         Else
-                            ErrorMsg = "     DELETE FROM THEATBOOKRESOURCESDETL "
-                            ErrorMsg = ErrorMsg & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND NR_SLNO = ? "
+                            strSql = "     DELETE FROM THEATBOOKRESOURCESDETL "
+                            strSql = strSql & "      WHERE TB_SLNO = ? AND TBC_TYPE = ? AND NR_SLNO = ? "
                             AddSqlTextParameter(cmd, .TheatBookSlNo)
                             AddSqlTextParameter(cmd, .ResourceType)
                             AddSqlTextParameter(cmd, .NurseSlNo)
@@ -164,7 +164,7 @@ Partial Public Class TheaterDAL
                         End If
 
 
-                        cmd.CommandText = ErrorMsg
+                        cmd.CommandText = strSql
                         rowaffected = cmd.ExecuteNonQuery()
                     End If
                 End With
@@ -190,21 +190,21 @@ Partial Public Class TheaterDAL
         Dim AppConfig As New AppSettings
         Dim cmd As New OleDb.OleDbCommand
         Dim con As New OleDb.OleDbConnection
-        Dim ErrorMsg As String = ""
+        Dim strSql As String = ""
 
         Try
             con.ConnectionString = AppConfig.GetConnectionString
             con.Open()
             cmd.Connection = con
 
-            ErrorMsg = "SELECT NVL(TBC_APPROVED,'N') TBC_APPROVED "
-            ErrorMsg = ErrorMsg & "FROM THEATBOOKRESOURCESDETL "
-            ErrorMsg = ErrorMsg & "WHERE THEATBOOKRESOURCESDETL.TB_SLNO = ? "
-            ErrorMsg = ErrorMsg & "AND THEATBOOKRESOURCESDETL.do_code   =? "
-            ErrorMsg = ErrorMsg & "AND THEATBOOKRESOURCESDETL.TBC_TYPE   = ? "
-            ErrorMsg = ErrorMsg & "AND THEATBOOKRESOURCESDETL.MH_CODE   = ? "
+            strSql = "SELECT NVL(TBC_APPROVED,'N') TBC_APPROVED "
+            strSql = strSql & "FROM THEATBOOKRESOURCESDETL "
+            strSql = strSql & "WHERE THEATBOOKRESOURCESDETL.TB_SLNO = ? "
+            strSql = strSql & "AND THEATBOOKRESOURCESDETL.do_code   =? "
+            strSql = strSql & "AND THEATBOOKRESOURCESDETL.TBC_TYPE   = ? "
+            strSql = strSql & "AND THEATBOOKRESOURCESDETL.MH_CODE   = ? "
 
-            cmd.CommandText = ErrorMsg
+            cmd.CommandText = strSql
             AddSqlTextParameter(cmd, tbSlno)
             AddSqlTextParameter(cmd, doCode)
             AddSqlTextParameter(cmd, resType)
@@ -231,7 +231,7 @@ Partial Public Class TheaterDAL
         Dim con As New OleDb.OleDbConnection
         Dim trans As OleDb.OleDbTransaction
         Dim param As OleDbParameter
-        Dim ErrorMsg As String = ""
+        Dim strSql As String = ""
         con.ConnectionString = AppConfig.GetConnectionString
         con.Open()
         cmd.Connection = con
@@ -243,14 +243,14 @@ Partial Public Class TheaterDAL
                 Dim dtoPreOPCheckList As PreOperativeCheckListDTO = _dtoPreOPCheckList
                 With dtoPreOPCheckList
                     cmd.Parameters.Clear()
-                    ErrorMsg = "                      SELECT COUNT (*)"
-                    ErrorMsg = ErrorMsg & "    FROM THEATBOOKCHECKLISTDETL"
-                    ErrorMsg = ErrorMsg & "   WHERE     TB_SLNO = ?"
-                    ErrorMsg = ErrorMsg & "         AND CCN_SLNO = ?"
-                    ErrorMsg = ErrorMsg & "         AND CCC_CHECKLISTID = ?"
-                    ErrorMsg = ErrorMsg & "         AND MH_CODE = ?"
+                    strSql = "                      SELECT COUNT (*)"
+                    strSql = strSql & "    FROM THEATBOOKCHECKLISTDETL"
+                    strSql = strSql & "   WHERE     TB_SLNO = ?"
+                    strSql = strSql & "         AND CCN_SLNO = ?"
+                    strSql = strSql & "         AND CCC_CHECKLISTID = ?"
+                    strSql = strSql & "         AND MH_CODE = ?"
 
-                    cmd.CommandText = ErrorMsg
+                    cmd.CommandText = strSql
                     AddSqlTextParameter(cmd, .TaterBookSlno.Trim)
                     AddSqlTextParameter(cmd, .QuestSlno.Trim)
                     AddSqlTextParameter(cmd, .CheckListtype.Trim)
@@ -259,11 +259,11 @@ Partial Public Class TheaterDAL
 
                     cmd.Parameters.Clear()
                     If result > 0 Then
-                        ErrorMsg = "  update THEATBOOKCHECKLISTDETL set TBC_ANSWER=?,"
-                        ErrorMsg = ErrorMsg & "   TBC_YESANS=?,"
-                        ErrorMsg = ErrorMsg & "   TBC_NOANS=?,TBD_EDDATE=sysdate"
-                        ErrorMsg = ErrorMsg & "   where TB_SLNO=? and CCN_SLNO=?"
-                        ErrorMsg = ErrorMsg & "   and CCC_CHECKLISTID = ?  AND MH_CODE = ? "
+                        strSql = "  update THEATBOOKCHECKLISTDETL set TBC_ANSWER=?,"
+                        strSql = strSql & "   TBC_YESANS=?,"
+                        strSql = strSql & "   TBC_NOANS=?,TBD_EDDATE=sysdate"
+                        strSql = strSql & "   where TB_SLNO=? and CCN_SLNO=?"
+                        strSql = strSql & "   and CCC_CHECKLISTID = ?  AND MH_CODE = ? "
 
                         AddSqlTextParameter(cmd, .Answer)
 
@@ -281,26 +281,26 @@ Partial Public Class TheaterDAL
                         AddSqlTextParameter(cmd, .MultiHospitalCode.Trim())
 
                     Else
-                        ErrorMsg = " INSERT INTO THEATBOOKCHECKLISTDETL (TB_SLNO,"
-                        ErrorMsg = ErrorMsg & "                         CCN_SLNO,"
-                        ErrorMsg = ErrorMsg & "                         CCC_CHECKLISTID,"
-                        ErrorMsg = ErrorMsg & "                         TBD_DATE,"
-                        ErrorMsg = ErrorMsg & "                         TBC_ANSWER,"
-                        ErrorMsg = ErrorMsg & "                         TBC_YESANS,"
-                        ErrorMsg = ErrorMsg & "                         TBC_NOANS,"
-                        ErrorMsg = ErrorMsg & "                         US_CODE,"
-                        ErrorMsg = ErrorMsg & "                         TBD_EDDATE,"
-                        ErrorMsg = ErrorMsg & "                         MH_CODE)"
-                        ErrorMsg = ErrorMsg & "      VALUES (?,"
-                        ErrorMsg = ErrorMsg & "                 ?,"
-                        ErrorMsg = ErrorMsg & "                 ?,"
-                        ErrorMsg = ErrorMsg & "                 to_date('" & .BookDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy HH:MI:SS AM'),"
-                        ErrorMsg = ErrorMsg & "                 ?,"
-                        ErrorMsg = ErrorMsg & "              ?,"
-                        ErrorMsg = ErrorMsg & "             ?,"
-                        ErrorMsg = ErrorMsg & "                 ?,"
-                        ErrorMsg = ErrorMsg & "               sysdate,"
-                        ErrorMsg = ErrorMsg & "                 ?)"
+                        strSql = " INSERT INTO THEATBOOKCHECKLISTDETL (TB_SLNO,"
+                        strSql = strSql & "                         CCN_SLNO,"
+                        strSql = strSql & "                         CCC_CHECKLISTID,"
+                        strSql = strSql & "                         TBD_DATE,"
+                        strSql = strSql & "                         TBC_ANSWER,"
+                        strSql = strSql & "                         TBC_YESANS,"
+                        strSql = strSql & "                         TBC_NOANS,"
+                        strSql = strSql & "                         US_CODE,"
+                        strSql = strSql & "                         TBD_EDDATE,"
+                        strSql = strSql & "                         MH_CODE)"
+                        strSql = strSql & "      VALUES (?,"
+                        strSql = strSql & "                 ?,"
+                        strSql = strSql & "                 ?,"
+                        strSql = strSql & "                 to_date('" & .BookDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/yyyy HH:MI:SS AM'),"
+                        strSql = strSql & "                 ?,"
+                        strSql = strSql & "              ?,"
+                        strSql = strSql & "             ?,"
+                        strSql = strSql & "                 ?,"
+                        strSql = strSql & "               sysdate,"
+                        strSql = strSql & "                 ?)"
 
                         AddSqlTextParameter(cmd, .TaterBookSlno.Trim)
                         AddSqlTextParameter(cmd, .QuestSlno.Trim)
@@ -320,7 +320,7 @@ Partial Public Class TheaterDAL
 
                     End If
 
-                    cmd.CommandText = ErrorMsg
+                    cmd.CommandText = strSql
                     cmd.ExecuteNonQuery()
 
                 End With
@@ -350,26 +350,26 @@ Partial Public Class TheaterDAL
         Dim cmd As New OleDb.OleDbCommand
         Dim con As New OleDb.OleDbConnection
 
-        Dim ErrorMsg As String = ""
+        Dim strSql As String = ""
         Try
             con.ConnectionString = AppConfig.GetConnectionString
             con.Open()
             cmd.Connection = con
 
-            ErrorMsg = ErrorMsg & "               SELECT DISTINCT CHKLISTGROUPMAPPING.CG_CODE, initcap(CHKLISTGROUP.CGC_DESC) CGC_DESC"
-            ErrorMsg = ErrorMsg & "    FROM CHKLISTGROUP, CHKLISTGROUPMAPPING, COMMONCHECKLIST"
-            ErrorMsg = ErrorMsg & "   WHERE     CHKLISTGROUP.CG_CODE = CHKLISTGROUPMAPPING.CG_CODE"
-            ErrorMsg = ErrorMsg & "         AND COMMONCHECKLIST.CCN_SLNO = CHKLISTGROUPMAPPING.CCN_SLNO"
-            ErrorMsg = ErrorMsg & "         AND COMMONCHECKLIST.CCC_CHECKLISTID = ?"
-            ErrorMsg = ErrorMsg & " and COMMONCHECKLIST.CCC_MODULECODE=?"
-            ErrorMsg = ErrorMsg & "         AND COMMONCHECKLIST.CCC_STATUS = 'Y'"
+            strSql = strSql & "               SELECT DISTINCT CHKLISTGROUPMAPPING.CG_CODE, initcap(CHKLISTGROUP.CGC_DESC) CGC_DESC"
+            strSql = strSql & "    FROM CHKLISTGROUP, CHKLISTGROUPMAPPING, COMMONCHECKLIST"
+            strSql = strSql & "   WHERE     CHKLISTGROUP.CG_CODE = CHKLISTGROUPMAPPING.CG_CODE"
+            strSql = strSql & "         AND COMMONCHECKLIST.CCN_SLNO = CHKLISTGROUPMAPPING.CCN_SLNO"
+            strSql = strSql & "         AND COMMONCHECKLIST.CCC_CHECKLISTID = ?"
+            strSql = strSql & " and COMMONCHECKLIST.CCC_MODULECODE=?"
+            strSql = strSql & "         AND COMMONCHECKLIST.CCC_STATUS = 'Y'"
 
             If _Filter.Trim.Length > 0 Then
-                ErrorMsg = ErrorMsg & _Filter.Trim
+                strSql = strSql & _Filter.Trim
             End If
 
-            ErrorMsg = ErrorMsg & "     ORDER BY CGC_DESC"
-            cmd.CommandText = ErrorMsg
+            strSql = strSql & "     ORDER BY CGC_DESC"
+            cmd.CommandText = strSql
             AddSqlTextParameter(cmd, CheckListType.Trim)
             AddSqlTextParameter(cmd, ModuleCode.Trim)
 
@@ -397,32 +397,32 @@ Partial Public Class TheaterDAL
         Dim cmd As New OleDb.OleDbCommand
         Dim con As New OleDb.OleDbConnection
 
-        Dim ErrorMsg As String = ""
+        Dim strSql As String = ""
         Try
             con.ConnectionString = AppConfig.GetConnectionString
             con.Open()
             cmd.Connection = con
 
-            ErrorMsg = "                SELECT COMMONCHECKLIST.CCN_SLNO,"
-            ErrorMsg = ErrorMsg & "           CCC_DESC,"
-            ErrorMsg = ErrorMsg & "           CCC_GENDERTYPE,"
-            ErrorMsg = ErrorMsg & "           CCC_ANSWER,"
-            ErrorMsg = ErrorMsg & "           CCC_YESQUEST,"
-            ErrorMsg = ErrorMsg & "           CCC_NOQUEST,"
-            ErrorMsg = ErrorMsg & "           CCN_ORDERNO,"
-            ErrorMsg = ErrorMsg & "           THEATBOOKCHECKLISTDETL.TBC_ANSWER,"
-            ErrorMsg = ErrorMsg & "           THEATBOOKCHECKLISTDETL.TBC_YESANS,"
-            ErrorMsg = ErrorMsg & "           THEATBOOKCHECKLISTDETL.TBC_NOANS"
-            ErrorMsg = ErrorMsg & "              FROM COMMONCHECKLIST,THEATBOOKCHECKLISTDETL"
-            ErrorMsg = ErrorMsg & "     WHERE CCC_STATUS = 'Y' AND CCC_MODULECODE = ?"
-            ErrorMsg = ErrorMsg & "     and COMMONCHECKLIST.CCN_SLNO=THEATBOOKCHECKLISTDETL.CCN_SLNO(+)"
-            ErrorMsg = ErrorMsg & "and THEATBOOKCHECKLISTDETL.TB_SLNO(+)=?"
-            ErrorMsg = ErrorMsg & " and THEATBOOKCHECKLISTDETL.CCC_CHECKLISTID(+)=?"
+            strSql = "                SELECT COMMONCHECKLIST.CCN_SLNO,"
+            strSql = strSql & "           CCC_DESC,"
+            strSql = strSql & "           CCC_GENDERTYPE,"
+            strSql = strSql & "           CCC_ANSWER,"
+            strSql = strSql & "           CCC_YESQUEST,"
+            strSql = strSql & "           CCC_NOQUEST,"
+            strSql = strSql & "           CCN_ORDERNO,"
+            strSql = strSql & "           THEATBOOKCHECKLISTDETL.TBC_ANSWER,"
+            strSql = strSql & "           THEATBOOKCHECKLISTDETL.TBC_YESANS,"
+            strSql = strSql & "           THEATBOOKCHECKLISTDETL.TBC_NOANS"
+            strSql = strSql & "              FROM COMMONCHECKLIST,THEATBOOKCHECKLISTDETL"
+            strSql = strSql & "     WHERE CCC_STATUS = 'Y' AND CCC_MODULECODE = ?"
+            strSql = strSql & "     and COMMONCHECKLIST.CCN_SLNO=THEATBOOKCHECKLISTDETL.CCN_SLNO(+)"
+            strSql = strSql & "and THEATBOOKCHECKLISTDETL.TB_SLNO(+)=?"
+            strSql = strSql & " and THEATBOOKCHECKLISTDETL.CCC_CHECKLISTID(+)=?"
             If _Filter.Trim.Length > 0 Then
-                ErrorMsg = ErrorMsg & _Filter.Trim
+                strSql = strSql & _Filter.Trim
             End If
-            ErrorMsg = ErrorMsg & "     ORDER BY CCN_ORDERNO"
-            cmd.CommandText = ErrorMsg
+            strSql = strSql & "     ORDER BY CCN_ORDERNO"
+            cmd.CommandText = strSql
             AddSqlTextParameter(cmd, ModuleCode.Trim)
             AddSqlTextParameter(cmd, BookSlno.Trim)
             AddSqlTextParameter(cmd, CheckListType.Trim)
