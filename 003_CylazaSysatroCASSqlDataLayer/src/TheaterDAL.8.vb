@@ -209,9 +209,7 @@ Partial Public Class TheaterDAL
             AddSqlTextParameter(cmd, doCode)
             AddSqlTextParameter(cmd, resType)
             AddSqlTextParameter(cmd, HttpContext.Current.Session("HoCode"))
-            Dim _result As Object = cmd.ExecuteScalar()
-
-            Return _result
+            Return cmd.ExecuteScalar()
 
         Catch ex As Exception
             AppConfig.SaveTextToFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.Name, ex, "", "")
