@@ -22,29 +22,29 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            orderno = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE, trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, "
-            orderno = orderno & " do_code,(select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias, "
-            orderno = orderno & "  (select usc_alias from users where us_code=disbillmast.us_code) uscalias,  "
-            orderno = orderno & "dmc_slno VSC_SLNOUNIQ,TRD_DATE ops_processdt,disbillmast.pt_no,disbillmast.dm_no op_no,trc_screen,TRC_WEBSESSIONID  "
-            orderno = orderno & "from transblckIPlog,disbillmast "
+            strSql = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE, trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, "
+            strSql = strSql & " do_code,(select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias, "
+            strSql = strSql & "  (select usc_alias from users where us_code=disbillmast.us_code) uscalias,  "
+            strSql = strSql & "dmc_slno VSC_SLNOUNIQ,TRD_DATE ops_processdt,disbillmast.pt_no,disbillmast.dm_no op_no,trc_screen,TRC_WEBSESSIONID  "
+            strSql = strSql & "from transblckIPlog,disbillmast "
             ' Both the discharge-bill (IPRD) and advance (IPRA) branches of this UNION ALL are
             ' filtered by mhcode.
-            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRD' and MH_CODE = ? and trc_notrelease ='N'     "
-            orderno = orderno & " union all   "
+            strSql = strSql & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRD' and MH_CODE = ? and trc_notrelease ='N'     "
+            strSql = strSql & " union all   "
             ' UNION ALL needs the same column count and order in both branches. The '' literals
             ' fill columns that advances do not have.
-            orderno = orderno & " select TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE, trc_OSUSER OPC_OSUSER,  trc_EDUSCODE CLOSED_US_CODE, '' do_code "
-            orderno = orderno & " ,'' docalias,'' uscalias,ar_slno VSC_SLNOUNIQ,TRD_DATE ops_processdt,ipadmiss.pt_no,ipadvance.ar_no op_no,trc_screen,TRC_WEBSESSIONID "
-            orderno = orderno & " from transblckIPlog,ipadvance,ipadmiss  "
-            orderno = orderno & " where TRC_PKSLNO = ipadvance.ar_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRA'   and   trc_notrelease ='N'and ipadvance.ip_no = ipadmiss.ip_no and  ipadmiss.IPC_MHCODE = ? "
-            orderno = orderno & " "
-            cmd.CommandText = orderno
+            strSql = strSql & " select TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE, trc_OSUSER OPC_OSUSER,  trc_EDUSCODE CLOSED_US_CODE, '' do_code "
+            strSql = strSql & " ,'' docalias,'' uscalias,ar_slno VSC_SLNOUNIQ,TRD_DATE ops_processdt,ipadmiss.pt_no,ipadvance.ar_no op_no,trc_screen,TRC_WEBSESSIONID "
+            strSql = strSql & " from transblckIPlog,ipadvance,ipadmiss  "
+            strSql = strSql & " where TRC_PKSLNO = ipadvance.ar_slno and TRC_MODULE ='IP'and TRC_SCREEN ='IPRA'   and   trc_notrelease ='N'and ipadvance.ip_no = ipadmiss.ip_no and  ipadmiss.IPC_MHCODE = ? "
+            strSql = strSql & " "
+            cmd.CommandText = strSql
             ' A Nothing mhcode is sent as ''. Oracle treats '' as NULL, so the comparison is never
             ' true and neither branch returns rows.
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
@@ -69,7 +69,7 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
@@ -77,20 +77,20 @@ Public Class SysatroSessionLockDAL
             cmd.Connection = cn
             ' The aliases match the column names of the other fetch methods, so every result set
             ' has the same column names.
-            orderno = "  select IPC_ORASID opn_orasid,IPC_ORASERIAL opn_oraSERIAL,IPC_DISBILLPROS_USRTERMINAL OPC_MACHINE,IPC_WEBSESSIONID TRC_WEBSESSIONID,  "
-            orderno = orderno & " IPC_DISBILLPROS_OSUSER OPC_OSUSER,  "
-            orderno = orderno & " IPC_DISBILLPROCESS_USCODE CLOSED_US_CODE, "
-            orderno = orderno & "  ipadmiss.do_code, "
-            orderno = orderno & "   (select DOC_ALIAS from doctor where do_code=ipadmiss.do_code) docalias,  "
-            orderno = orderno & "   (select usc_alias from users where us_code=ipadmiss.us_code) uscalias,  "
-            orderno = orderno & "    ip_no VSC_SLNOUNIQ,  "
-            orderno = orderno & "  IPD_processedDATE ops_processdt,pt_no,''op_no, "
-            orderno = orderno & "  '' trc_screen,'' DM_NO  "
-            orderno = orderno & "  from ipadmiss "
+            strSql = "  select IPC_ORASID opn_orasid,IPC_ORASERIAL opn_oraSERIAL,IPC_DISBILLPROS_USRTERMINAL OPC_MACHINE,IPC_WEBSESSIONID TRC_WEBSESSIONID,  "
+            strSql = strSql & " IPC_DISBILLPROS_OSUSER OPC_OSUSER,  "
+            strSql = strSql & " IPC_DISBILLPROCESS_USCODE CLOSED_US_CODE, "
+            strSql = strSql & "  ipadmiss.do_code, "
+            strSql = strSql & "   (select DOC_ALIAS from doctor where do_code=ipadmiss.do_code) docalias,  "
+            strSql = strSql & "   (select usc_alias from users where us_code=ipadmiss.us_code) uscalias,  "
+            strSql = strSql & "    ip_no VSC_SLNOUNIQ,  "
+            strSql = strSql & "  IPD_processedDATE ops_processdt,pt_no,''op_no, "
+            strSql = strSql & "  '' trc_screen,'' DM_NO  "
+            strSql = strSql & "  from ipadmiss "
             ' IPC_ORASID holds the database session id that locked the admission. A value above 0
             ' marks the admission as held.
-            orderno = orderno & "   where IPC_ORASID > 0 and  ipadmiss.IPC_MHCODE = ? "
-            cmd.CommandText = orderno
+            strSql = strSql & "   where IPC_ORASID > 0 and  ipadmiss.IPC_MHCODE = ? "
+            cmd.CommandText = strSql
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
@@ -110,20 +110,20 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            orderno = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
-            orderno = orderno & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
-            orderno = orderno & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
-            orderno = orderno & " TRD_DATE ops_processdt,pt_no,dm_no as op_no,trc_screen,TRC_WEBSESSIONID,disbillmast.DM_NO  from transblckIPlog,disbillmast   "
-            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and  "
+            strSql = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
+            strSql = strSql & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
+            strSql = strSql & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
+            strSql = strSql & " TRD_DATE ops_processdt,pt_no,dm_no as op_no,trc_screen,TRC_WEBSESSIONID,disbillmast.DM_NO  from transblckIPlog,disbillmast   "
+            strSql = strSql & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and  "
             ' Only DBED locks not yet flagged by selectcase 8 are listed.
-            orderno = orderno & " TRC_SCREEN ='DBED'  and MH_CODE = ? and trc_notrelease ='N' "
-            cmd.CommandText = orderno
+            strSql = strSql & " TRC_SCREEN ='DBED'  and MH_CODE = ? and trc_notrelease ='N' "
+            cmd.CommandText = strSql
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
@@ -143,19 +143,19 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            orderno = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
-            orderno = orderno & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
-            orderno = orderno & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
-            orderno = orderno & " TRD_DATE ops_processdt,pt_no,''op_no,trc_screen,TRC_WEBSESSIONID  from transblckIPlog,disbillmast  "
+            strSql = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
+            strSql = strSql & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
+            strSql = strSql & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
+            strSql = strSql & " TRD_DATE ops_processdt,pt_no,''op_no,trc_screen,TRC_WEBSESSIONID  from transblckIPlog,disbillmast  "
             ' Unlike the DBED query, CNGN rows are listed whatever trc_notrelease holds.
-            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and MH_CODE = ? and TRC_SCREEN ='CNGN'  "
-            cmd.CommandText = orderno
+            strSql = strSql & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and MH_CODE = ? and TRC_SCREEN ='CNGN'  "
+            cmd.CommandText = strSql
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
@@ -175,19 +175,19 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            orderno = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
-            orderno = orderno & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
-            orderno = orderno & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
-            orderno = orderno & " TRD_DATE ops_processdt,pt_no,''op_no,trc_screen,TRC_WEBSESSIONID  from transblckIPlog,disbillmast  "
+            strSql = " select  TRN_ORASID opn_orasid,TRN_ORASERIAL opn_oraSERIAL,trc_MACHINE OPC_MACHINE,  "
+            strSql = strSql & " trc_OSUSER OPC_OSUSER,   trc_EDUSCODE CLOSED_US_CODE, do_code, (select DOC_ALIAS from doctor where do_code=disbillmast.do_code) docalias,  "
+            strSql = strSql & "   (select usc_alias from users where us_code=disbillmast.us_code) uscalias, dmc_slno VSC_SLNOUNIQ,  "
+            strSql = strSql & " TRD_DATE ops_processdt,pt_no,''op_no,trc_screen,TRC_WEBSESSIONID  from transblckIPlog,disbillmast  "
             ' Unlike the DBED query, CACL rows are listed whatever trc_notrelease holds.
-            orderno = orderno & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and MH_CODE = ? and TRC_SCREEN ='CACL'  "
-            cmd.CommandText = orderno
+            strSql = strSql & " where TRC_PKSLNO = disbillmast.dmc_slno and TRC_MODULE ='IP'and MH_CODE = ? and TRC_SCREEN ='CACL'  "
+            cmd.CommandText = strSql
             cmd.Parameters.AddWithValue("?", If(mhcode, ""))
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
@@ -211,7 +211,7 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
@@ -223,14 +223,14 @@ Public Class SysatroSessionLockDAL
             If selectcase = "7" Then
                 ' In Oracle '' is NULL. Once IPC_ORASID is cleared, "IPC_ORASID > 0" in
                 ' case1fetchdata no longer matches and the admission drops off that list.
-                orderno = " update ipadmiss set IPC_ORASID='',IPC_ORASERIAL='', "
-                orderno = orderno & " IPC_DISBILLPROS_USRTERMINAL ='' ,IPC_DISBILLPROS_OSUSER='',IPC_DISBILLPROCESS_USCODE='',IPD_processedDATE='' "
-                orderno = orderno & " where ip_no =? and do_code =?  "
+                strSql = " update ipadmiss set IPC_ORASID='',IPC_ORASERIAL='', "
+                strSql = strSql & " IPC_DISBILLPROS_USRTERMINAL ='' ,IPC_DISBILLPROS_OSUSER='',IPC_DISBILLPROCESS_USCODE='',IPD_processedDATE='' "
+                strSql = strSql & " where ip_no =? and do_code =?  "
                 cmd.Parameters.AddWithValue("?", If(trcslno, ""))
                 cmd.Parameters.AddWithValue("?", If(docode, ""))
                 ' Matching on ORASID and serial as well clears the lock only if the same database
                 ' session still holds it.
-                orderno = orderno & " and IPC_ORASID = ? and IPC_ORASERIAL =? "
+                strSql = strSql & " and IPC_ORASID = ? and IPC_ORASERIAL =? "
                 cmd.Parameters.AddWithValue("?", If(orasid, ""))
                 cmd.Parameters.AddWithValue("?", If(oraserial, ""))
             End If
@@ -238,35 +238,35 @@ Public Class SysatroSessionLockDAL
                 ' This flags the row instead of deleting it. case4fetchdata and case2fetchdata
                 ' filter on trc_notrelease = 'N' and stop listing it. case3fetchdata and
                 ' case5fetchdata have no such filter and still show it.
-                orderno = "update transblckIPlog set trc_notrelease='Y' where TRC_MODULE ='IP' and "
-                orderno = orderno & " TRC_SCREEN =? and TRC_PKSLNO =? "
+                strSql = "update transblckIPlog set trc_notrelease='Y' where TRC_MODULE ='IP' and "
+                strSql = strSql & " TRC_SCREEN =? and TRC_PKSLNO =? "
                 cmd.Parameters.AddWithValue("?", If(trcscrn, ""))
                 cmd.Parameters.AddWithValue("?", If(trcslno, ""))
-                orderno = orderno & "  and TRN_ORASID =? and TRN_ORASERIAL =?  "
+                strSql = strSql & "  and TRN_ORASID =? and TRN_ORASERIAL =?  "
                 cmd.Parameters.AddWithValue("?", If(orasid, ""))
                 cmd.Parameters.AddWithValue("?", If(oraserial, ""))
             End If
             ' Any selectcase other than 7, 8, 9 or 10 leaves the command text empty.
             ' ExecuteNonQuery then throws, and the method returns False.
             If selectcase = "9" Or selectcase = "10" Then
-                orderno = " delete from transblckIPlog where TRC_MODULE ='IP' and "
-                orderno = orderno & "TRC_SCREEN =? and TRC_PKSLNO =? "
+                strSql = " delete from transblckIPlog where TRC_MODULE ='IP' and "
+                strSql = strSql & "TRC_SCREEN =? and TRC_PKSLNO =? "
                 cmd.Parameters.AddWithValue("?", If(trcscrn, ""))
                 cmd.Parameters.AddWithValue("?", If(trcslno, ""))
                 ' VB compares Nothing as equal to "", so a Nothing websessionid also takes this
                 ' branch and matches on ORASID and serial.
                 If websessionid = "" Then
-                    orderno = orderno & "and TRN_ORASID =? and TRN_ORASERIAL =?  "
+                    strSql = strSql & "and TRN_ORASID =? and TRN_ORASERIAL =?  "
                     cmd.Parameters.AddWithValue("?", If(orasid, ""))
                     cmd.Parameters.AddWithValue("?", If(oraserial, ""))
                 Else
                     ' When a web session id is given, the row is matched on it alone, whatever the
                     ' ORASID and serial hold.
-                    orderno = orderno & "and TRC_WEBSESSIONID= ? "
+                    strSql = strSql & "and TRC_WEBSESSIONID= ? "
                     cmd.Parameters.AddWithValue("?", websessionid)
                 End If
             End If
-            cmd.CommandText = orderno
+            cmd.CommandText = strSql
             ' The affected-row count is ignored. A call that matches no row, for example because
             ' the lock is now held by another session, still returns True.
             cmd.ExecuteNonQuery()
@@ -285,17 +285,17 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
             cn.Open()
             cmd.Connection = cn
-            orderno = "  select terminal , osuser,SID,SERIAL# "
+            strSql = "  select terminal , osuser,SID,SERIAL# "
             ' This reads the v$session row of the connection opened here, which is disposed on
             ' return. It needs select rights on v$session.
-            orderno = orderno & "    from v$session where SID in (SELECT sys_context('USERENV', 'SID') FROM DUAL)  "
-            cmd.CommandText = orderno
+            strSql = strSql & "    from v$session where SID in (SELECT sys_context('USERENV', 'SID') FROM DUAL)  "
+            cmd.CommandText = strSql
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
             End Using
@@ -318,7 +318,7 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
@@ -326,22 +326,22 @@ Public Class SysatroSessionLockDAL
             cmd.Connection = cn
             ' sClinicalUser is joined into the SQL text because a schema prefix is an identifier
             ' and cannot be bound as a parameter.
-            orderno = " select nvl(USER_OPEN,'X') USER_OPEN,nvl(USC_REALNAME,USC_NAME)UserName,pt_no,ip_no,cv_slno  from " & sClinicalUser & " DISCHARGEUSER,users where "
+            strSql = " select nvl(USER_OPEN,'X') USER_OPEN,nvl(USC_REALNAME,USC_NAME)UserName,pt_no,ip_no,cv_slno  from " & sClinicalUser & " DISCHARGEUSER,users where "
             ' The (+) outer join keeps rows whose USER_OPEN has no matching user. In that case
             ' UserName is NULL.
-            orderno = orderno & "  DISCHARGEUSER.USER_OPEN=users.Us_Code(+) and DISCHARGEUSER.USER_OPEN is not null"
+            strSql = strSql & "  DISCHARGEUSER.USER_OPEN=users.Us_Code(+) and DISCHARGEUSER.USER_OPEN is not null"
             ' A blank or whitespace-only PatientID drops this filter. If both filters are dropped,
             ' every open discharge-summary row is returned. A Nothing PatientID throws and the
             ' method returns Nothing.
             If PatientID.Trim().Length > 0 Then
-                orderno = orderno & " AND DISCHARGEUSER.PT_NO=?"
+                strSql = strSql & " AND DISCHARGEUSER.PT_NO=?"
                 cmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If ipno.Trim().Length > 0 Then
-                orderno = orderno & " AND DISCHARGEUSER.ip_no=?"
+                strSql = strSql & " AND DISCHARGEUSER.ip_no=?"
                 cmd.Parameters.AddWithValue("?", ipno.Trim())
             End If
-            cmd.CommandText = orderno
+            cmd.CommandText = strSql
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
             End Using
@@ -363,7 +363,7 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
@@ -371,11 +371,11 @@ Public Class SysatroSessionLockDAL
             cmd.Connection = cn
             ' Setting USER_OPEN to '' stores NULL in Oracle. The "USER_OPEN is not null" filter in
             ' casedissummary and CheckUserSession then excludes the row.
-            orderno = "UPDATE " & sClinicalUser & "DISCHARGEUSER SET USER_OPEN=''  where pt_no=? and ip_no=? and cv_slno=?"
+            strSql = "UPDATE " & sClinicalUser & "DISCHARGEUSER SET USER_OPEN=''  where pt_no=? and ip_no=? and cv_slno=?"
             cmd.Parameters.AddWithValue("?", If(ptno, ""))
             cmd.Parameters.AddWithValue("?", If(ipno, ""))
             cmd.Parameters.AddWithValue("?", If(cvslno, ""))
-            cmd.CommandText = orderno
+            cmd.CommandText = strSql
             cmd.ExecuteNonQuery()
             cn.Close()
             Return True
@@ -392,7 +392,7 @@ Public Class SysatroSessionLockDAL
         Dim cn As New OleDb.OleDbConnection
         Dim cmd As New OleDb.OleDbCommand
         Dim dataTbl As New DataTable
-        Dim orderno As String = ""
+        Dim strSql As String = ""
         Try
             sClinicalUser = goAppSettings.GetClinicalUser()
             cn.ConnectionString = goAppSettings.GetConnectionString()
@@ -400,17 +400,17 @@ Public Class SysatroSessionLockDAL
             cmd.Connection = cn
             ' This returns a one-row table with a single Countvalue column. The filters and their
             ' blank-value rules are the same as in casedissummary.
-            orderno = " select count(*) As Countvalue from " & sClinicalUser & " DISCHARGEUSER,users where "
-            orderno = orderno & "  DISCHARGEUSER.USER_OPEN=users.Us_Code(+) and DISCHARGEUSER.USER_OPEN is not null"
+            strSql = " select count(*) As Countvalue from " & sClinicalUser & " DISCHARGEUSER,users where "
+            strSql = strSql & "  DISCHARGEUSER.USER_OPEN=users.Us_Code(+) and DISCHARGEUSER.USER_OPEN is not null"
             If PatientID.Trim().Length > 0 Then
-                orderno = orderno & " AND DISCHARGEUSER.PT_NO=?"
+                strSql = strSql & " AND DISCHARGEUSER.PT_NO=?"
                 cmd.Parameters.AddWithValue("?", PatientID.Trim())
             End If
             If ipno.Trim().Length > 0 Then
-                orderno = orderno & " AND DISCHARGEUSER.ip_no=?"
+                strSql = strSql & " AND DISCHARGEUSER.ip_no=?"
                 cmd.Parameters.AddWithValue("?", ipno.Trim())
             End If
-            cmd.CommandText = orderno
+            cmd.CommandText = strSql
             Using reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
                 dataTbl.Load(reader)
             End Using
