@@ -14,7 +14,7 @@ Partial Public Class TheaterDAL
         Dim OraDt As DataTable
         Dim Oracmd As OleDb.OleDbCommand
         Dim Orcon As OleDb.OleDbConnection
-        Dim SearchVal As String, HospName As String
+        Dim strSql As String, HospName As String
         Dim SMSTemplate As String
 
 
@@ -30,7 +30,7 @@ Partial Public Class TheaterDAL
 
         DtAutoSMSNotifications = New DataTable
         OraDt = New DataTable
-        SearchVal = ""
+        strSql = ""
 
         Try
 
@@ -41,8 +41,8 @@ Partial Public Class TheaterDAL
             ' The Hospital table is read only when app settings give no short name. The name
             ' found fills the <HOSPITAL> tag.
             If HospName.Trim.Length = 0 Then
-                SearchVal = "Select INITCAP(HOC_NAME) HOC_NAME from Hospital"
-                Oracmd.CommandText = SearchVal
+                strSql = "Select INITCAP(HOC_NAME) HOC_NAME from Hospital"
+                Oracmd.CommandText = strSql
                 HospName = Oracmd.ExecuteScalar()
                 HospName = HospName.Trim()
             End If
@@ -51,12 +51,12 @@ Partial Public Class TheaterDAL
             ' 0 when the 'EMERGENCY SURGERY ALERT SMS' option is missing or its sp_execute is
             ' not 'Y'. In that case the method returns before anything is queued. If several
             ' rows match, max picks a single template.
-            SearchVal = " select count(MO_CODE) NCount, max(sp_remarks) SMSTemplate "
-            SearchVal &= "from serviceparam,modules "
-            SearchVal &= "where serviceparam.Moc_code = modules.MO_CODE and nvl(sp_execute,'N') ='Y' "
-            SearchVal &= "and MOC_OPTION='MSS' and MOC_DESC='EMERGENCY SURGERY ALERT SMS'"
+            strSql = " select count(MO_CODE) NCount, max(sp_remarks) SMSTemplate "
+            strSql &= "from serviceparam,modules "
+            strSql &= "where serviceparam.Moc_code = modules.MO_CODE and nvl(sp_execute,'N') ='Y' "
+            strSql &= "and MOC_OPTION='MSS' and MOC_DESC='EMERGENCY SURGERY ALERT SMS'"
 
-            Oracmd.CommandText = SearchVal
+            Oracmd.CommandText = strSql
             Using ObjOraDr As System.Data.OleDb.OleDbDataReader = Oracmd.ExecuteReader()
                 OraDt.Load(ObjOraDr)
             End Using
@@ -110,10 +110,10 @@ Partial Public Class TheaterDAL
             ' OLE DB binds ? markers by position. The two AddWithValue calls must stay in
             ' MOBILENO, MESSAGE order. The earlier queries on this command added no
             ' parameters, so these are the only two.
-            SearchVal = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS ) "
-            SearchVal &= " Values (?, ?,'N',SYSDATE,'THESA','EMERGENCY SURGERY ALERT SMS') "
+            strSql = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS ) "
+            strSql &= " Values (?, ?,'N',SYSDATE,'THESA','EMERGENCY SURGERY ALERT SMS') "
 
-            Oracmd.CommandText = SearchVal
+            Oracmd.CommandText = strSql
             Oracmd.Parameters.AddWithValue("?", gMobile)
             Oracmd.Parameters.AddWithValue("?", SMSTemplate)
             Oracmd.ExecuteNonQuery()
@@ -143,7 +143,7 @@ Partial Public Class TheaterDAL
         Dim OraDt As DataTable
         Dim Oracmd As OleDb.OleDbCommand
         Dim Orcon As OleDb.OleDbConnection
-        Dim SearchVal As String, HospName As String
+        Dim strSql As String, HospName As String
         Dim SMSTemplate As String
 
 
@@ -157,7 +157,7 @@ Partial Public Class TheaterDAL
 
         DtAutoSMSNotifications = New DataTable
         OraDt = New DataTable
-        SearchVal = ""
+        strSql = ""
 
         Try
 
@@ -166,18 +166,18 @@ Partial Public Class TheaterDAL
             Oracmd.Connection = Orcon
 
             If HospName.Trim.Length = 0 Then
-                SearchVal = "Select INITCAP(HOC_NAME) HOC_NAME from Hospital"
-                Oracmd.CommandText = SearchVal
+                strSql = "Select INITCAP(HOC_NAME) HOC_NAME from Hospital"
+                Oracmd.CommandText = strSql
                 HospName = Oracmd.ExecuteScalar()
                 HospName = HospName.Trim()
             End If
 
-            SearchVal = " select count(MO_CODE) NCount, max(sp_remarks) SMSTemplate "
-            SearchVal &= "from serviceparam,modules "
-            SearchVal &= "where serviceparam.Moc_code = modules.MO_CODE and nvl(sp_execute,'N') ='Y' "
-            SearchVal &= "and MOC_OPTION='MSS' and MOC_DESC='EMERGENCY SURGERY RESOURCES CANCEL'"
+            strSql = " select count(MO_CODE) NCount, max(sp_remarks) SMSTemplate "
+            strSql &= "from serviceparam,modules "
+            strSql &= "where serviceparam.Moc_code = modules.MO_CODE and nvl(sp_execute,'N') ='Y' "
+            strSql &= "and MOC_OPTION='MSS' and MOC_DESC='EMERGENCY SURGERY RESOURCES CANCEL'"
 
-            Oracmd.CommandText = SearchVal
+            Oracmd.CommandText = strSql
             Using ObjOraDr As System.Data.OleDb.OleDbDataReader = Oracmd.ExecuteReader()
                 OraDt.Load(ObjOraDr)
             End Using
@@ -218,10 +218,10 @@ Partial Public Class TheaterDAL
 
             ' The positional markers take the mobile number first and the message second,
             ' matching the column list.
-            SearchVal = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS ) "
-            SearchVal &= " Values (?, ?,'N',SYSDATE,'THESC','EMERGENCY SURGERY RESOURCES CANCEL') "
+            strSql = " Insert into smscommon (MOBILENO, MESSAGE, SMSFLAG, CREDATE, MODULECODE, REMARKS ) "
+            strSql &= " Values (?, ?,'N',SYSDATE,'THESC','EMERGENCY SURGERY RESOURCES CANCEL') "
 
-            Oracmd.CommandText = SearchVal
+            Oracmd.CommandText = strSql
             Oracmd.Parameters.AddWithValue("?", gMobile)
             Oracmd.Parameters.AddWithValue("?", SMSTemplate)
             Oracmd.ExecuteNonQuery()
