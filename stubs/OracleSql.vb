@@ -181,7 +181,7 @@ Namespace Global.OracleStandIn
                     Dim k = j
                     While (c = "<"c OrElse c = ">"c) AndAlso k < n AndAlso Char.IsWhiteSpace(sql(k)) : k += 1 : End While
                     If k > j AndAlso k < n AndAlso sql(k) = "="c Then
-                        ' Oracle takes blanks inside <= and >= (FAInterfaceDAL.11: "ARD_DATE > =TO_DATE(...)"), PostgreSQL does not
+                        ' Oracle takes blanks inside <= and >= (FAInterfaceDAL.GetCautionDepositConsolidated: "ARD_DATE > =TO_DATE(...)"), PostgreSQL does not
                         j = k + 1
                         cur.Add(New Tok(TK.Op, c & "="))
                     Else
@@ -312,10 +312,10 @@ Namespace Global.OracleStandIn
                         ElseIf t.IsWord("CTID") Then
                             t.Text = """CTID"""   ' a column name in Oracle (CERTIFICATES.CTID), a system column in PostgreSQL: the table has "CTID"
                         ElseIf t.IsWord("ROWID") Then
-                            t.Text = "ctid"   ' Oracle's row address (FAInterfaceDAL.13: one detail row per refund by MIN(ROWID)), PostgreSQL's ctid
+                            t.Text = "ctid"   ' Oracle's row address (FAInterfaceDAL.GetIPCashConsolidated: one detail row per refund by MIN(ROWID)), PostgreSQL's ctid
                         ElseIf t.IsWord("NULL") AndAlso nx >= 0 AndAlso list(nx).IsWord("INSTRUMENTDATE", "ADMITDATE", "DISCHARGEDATE", "ITD_EXPDATE") Then
                             ' Oracle types a NULL column by the UNION's other branches; PostgreSQL types it text in a subquery or
-                            ' before a typed branch (FAInterfaceDAL's INSTRUMENTDATE, InsuranceDAL's ADMITDATE and DISCHARGEDATE, IpDischargeBillDAL.13's ITD_EXPDATE, dates in every branch)
+                            ' before a typed branch (FAInterfaceDAL's INSTRUMENTDATE, InsuranceDAL's ADMITDATE and DISCHARGEDATE, IpDischargeBillDAL.DischargeBillForDetailPrint's ITD_EXPDATE, dates in every branch)
                             t.Text = "NULL::timestamp"
                         ElseIf t.IsWord("PRIMARY") AndAlso Not (nx >= 0 AndAlso list(nx).IsWord("KEY")) Then
                             t.Text = """primary"""   ' a column name in Oracle, a reserved word in PostgreSQL
@@ -348,7 +348,7 @@ Namespace Global.OracleStandIn
                         ElseIf t.IsWord("SYSDATE", "SYSTIMESTAMP") AndAlso Not (p >= 0 AndAlso (list(p).IsOp(".") OrElse list(p).IsWord("AS"))) AndAlso
                             Not (nx >= 0 AndAlso (list(nx).Kind = TK.Group OrElse list(nx).IsOp("."))) Then
                             ' SYSDATE: the server's local time to the second; orafce's sysdate() is in GMT. SYSTIMESTAMP: Oracle's
-                            ' TIMESTAMP WITH TIME ZONE, less a DATE an interval that EXTRACT(DAY/HOUR/MINUTE FROM ..) reads (LabResultDAL.8.vb:71)
+                            ' TIMESTAMP WITH TIME ZONE, less a DATE an interval that EXTRACT(DAY/HOUR/MINUTE FROM ..) reads (LabResultDAL.NormalValueResultAndMethods.vb:71)
                             t.Text = If(t.IsWord("SYSDATE"), "LOCALTIMESTAMP(0)", "CURRENT_TIMESTAMP")
                         ElseIf p >= 0 AndAlso list(p).IsWord("SELECT") AndAlso Not NotColumns.Contains(t.Text) AndAlso
                             Not t.IsWord("SYSTIMESTAMP", "USER", "UID", "ROWNUM", "LEVEL", "DUMMY", "CURRENT_DATE", "CURRENT_TIMESTAMP", "LOCALTIMESTAMP") AndAlso
@@ -426,8 +426,8 @@ Namespace Global.OracleStandIn
         ''' <summary>
         ''' = 'X ': a quoted value with trailing blanks, compared. Oracle compares a CHAR column with a text
         ''' literal blank-padded, so that 'X ' equals the 'X' stored; the code compares its fixed-width codes
-        ''' and serials so (PharmacyDAL.6.vb:74 BMC_SLNO='serial ', and bill, customer, outlet, package, surgeon
-        ''' and rate codes and a salutation's sex in InsuranceDAL.67.vb, TheaterDAL.18.vb, ..). The stand-in's
+        ''' and serials so (PharmacyDAL.BillCancelAndBarcode.vb:74 BMC_SLNO='serial ', and bill, customer, outlet, package, surgeon
+        ''' and rate codes and a salutation's sex in InsuranceDAL.UpdateBillFinalDetails.vb, TheaterDAL.GetOPSurgenFeeDetailsEdit.vb, ..). The stand-in's
         ''' columns are text, where every blank counts: the literal goes without its trailing blanks. Not in
         ''' UPDATE's SET list, where = assigns, nor a literal of blanks only.
         ''' </summary>
@@ -761,8 +761,8 @@ Namespace Global.OracleStandIn
                 it.Name = ItemName(sig)
             Next
             ' ROWNUM after ORDER BY or GROUP BY: Oracle numbers the rows as FROM/WHERE give them, before both.
-            ' ORDER BY ROWNUM (PharmacyStoreDAL.15.vb:443) keeps that order: row_number() over (), as in the select
-            ' list. GROUP BY ROWNUM (OPBillDAL.11.vb:264) makes each row its own group; PostgreSQL takes no window
+            ' ORDER BY ROWNUM (PharmacyStoreDAL.PurchaseOrderDataAndCharges.vb:443) keeps that order: row_number() over (), as in the select
+            ' list. GROUP BY ROWNUM (OPBillDAL.EditBlocksAndConsoleBill.vb:264) makes each row its own group; PostgreSQL takes no window
             ' function there, and the row ids (ctid) of the FROM tables tell the rows apart.
             Dim ob = FindWord(list, tailIdx, e, "ORDER", "BY"), gb = FindWord(list, tailIdx, e, "GROUP", "BY")
             For k = tailIdx To e - 1
@@ -789,7 +789,7 @@ Namespace Global.OracleStandIn
                 If l Is Nothing Then Continue For
                 If limit IsNot Nothing Then Throw New NotSupportedException("two ROWNUM limits")
                 If hasOr Then Throw New NotSupportedException("ROWNUM limit in a WHERE with a top-level OR")
-                ' A limit before GROUP BY (IndentDAL.5.vb:260, AND ROWNUM <= 100 .. GROUP BY) or an aggregate: Oracle
+                ' A limit before GROUP BY (IndentDAL.OutletListAndStockReturn.vb:260, AND ROWNUM <= 100 .. GROUP BY) or an aggregate: Oracle
                 ' limits the rows FROM/WHERE give, before they are grouped. The block keeps its grouping over the
                 ' rows whose row ids (ctid of each FROM table) are among the first n of the same FROM/WHERE.
                 grouped = tailIdx < e AndAlso (FindWord(list, tailIdx, e, "GROUP", "BY") >= 0 OrElse FindWord(list, tailIdx, e, "HAVING") >= 0)
@@ -988,7 +988,7 @@ Namespace Global.OracleStandIn
                     Dim owner As FromItem = Nothing
                     If HasColumn IsNot Nothing Then
                         ' as Oracle, by the catalog: the one FROM table that has the column (NR_SLNO(+) is NURSE's, not
-                        ' DOCTOR's, the table already outer-joined in LinesAndTubesCareDAL.3.vb:112)
+                        ' DOCTOR's, the table already outer-joined in LinesAndTubesCareDAL.CentralVenousAndArterialLine.vb:112)
                         Dim owners = items.Where(Function(x) unqCols(c).All(Function(col) HasColumn(TableName(x), col))).ToList()
                         If owners.Count = 1 Then owner = owners(0)
                     End If
@@ -1176,7 +1176,7 @@ Namespace Global.OracleStandIn
             If Not list(d).IsWord("DISTINCT") OrElse ob < 0 OrElse FindWord(list, fromIdx + 1, e, "GROUP", "BY") >= 0 OrElse
                 Not list.GetRange(ob, e - ob).Any(Function(x) x.Kind = TK.Group) Then Return e
             If list(NextSig(list, d)).IsOp("*") AndAlso NextSig(list, NextSig(list, d)) = fromIdx Then
-                ' SELECT DISTINCT * has no list to group by (PharmacyStoreDAL.8.vb:206): SELECT * FROM (SELECT DISTINCT * FROM ..) ORDER BY ..
+                ' SELECT DISTINCT * has no list to group by (PharmacyStoreDAL.PurchaseOrderListAndRequestItems.vb:206): SELECT * FROM (SELECT DISTINCT * FROM ..) ORDER BY ..
                 Dim inner As New List(Of Tok) From {New Tok(TK.Word, "SELECT"), Sp(" ")}
                 inner.AddRange(list.GetRange(d, ob - d))
                 RewriteBlock(inner, 0, inner.Count, False, True, aliasNo)

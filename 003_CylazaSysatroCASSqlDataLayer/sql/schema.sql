@@ -1991,7 +1991,7 @@ CREATE TABLE IF NOT EXISTS bloodbagwastage (
 );
 CREATE TABLE IF NOT EXISTS bloodbankbleedingdetails (
     bbbc_cpda text,
-    bbbd_activestatus text DEFAULT 'Y', -- BloodBankDAL.4.vb:354 leaves it unset, BloodBankDAL.5.vb:30 lists 'Y'
+    bbbd_activestatus text DEFAULT 'Y', -- BloodBankDAL.ScreeningApprovalAndBleeding.vb:354 leaves it unset, BloodBankDAL.BleedingAndComponentEntry.vb:30 lists 'Y'
     bbbd_bagno text,
     bbbd_bleededby text,
     bbbd_bleededcode text,
@@ -2284,7 +2284,7 @@ CREATE TABLE IF NOT EXISTS bloodrequestdtl (
     brd_brcode text,
     brd_component text,
     brd_pints numeric,
-    brd_sortorder numeric, -- BloodBankDAL.9.vb:75/145/204 store a number
+    brd_sortorder numeric, -- BloodBankDAL.BloodRequisition.vb:75/145/204 store a number
     brd_type text,
     mh_code text
 );
@@ -4681,9 +4681,9 @@ CREATE TABLE IF NOT EXISTS disbillmast (
     dmn_cesscrcoll numeric,
     dmn_chrecvd numeric,
     dmn_copayded_credit numeric,
-    dmn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:2009 reads it as it is (collected_amounts.sql)
+    dmn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.GetDenialDetl.vb:2009 reads it as it is (collected_amounts.sql)
     dmn_credit numeric,
-    dmn_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:1944 reads it as it is (collected_amounts.sql)
+    dmn_crrecvd numeric DEFAULT 0, -- EClaimDAL.GetDenialDetl.vb:1944 reads it as it is (collected_amounts.sql)
     dmn_discount numeric,
     dmn_dtlprintcopy numeric,
     dmn_edcesstax numeric,
@@ -5956,7 +5956,7 @@ CREATE TABLE IF NOT EXISTS eclaimfullypaiddummy (
     tp_code text
 );
 CREATE TABLE IF NOT EXISTS eclaimremitance (
-    erc_resubdt timestamp, -- EclaimResubmissionDAL.13.vb:112 writes To_Date(...)
+    erc_resubdt timestamp, -- EclaimResubmissionDAL.DenialCountAndSave.vb:112 writes To_Date(...)
     erc_resubfilename text,
     erc_resubuscode text,
     erc_uscode text,
@@ -9202,7 +9202,7 @@ CREATE TABLE IF NOT EXISTS ipadvance (
     arn_cheque numeric,
     arn_exrate numeric,
     arn_neft numeric,
-    arn_refund numeric DEFAULT 0, -- IPAdmissionDAL.34 InsertIpAdvance leaves it unset; refunds raise it (functions/refunded_amounts.sql)
+    arn_refund numeric DEFAULT 0, -- IPAdmissionDAL.SaveAdmissionAndEntries InsertIpAdvance leaves it unset; refunds raise it (functions/refunded_amounts.sql)
     ar_no text,
     ar_slno text,
     bp_code text,
@@ -10485,8 +10485,8 @@ CREATE TABLE IF NOT EXISTS laserhremv_takenmed (
     edit_date timestamp,
     it_code text,
     ltc_mhcode text,
-    med_desc text, -- DoctorDAL.7.vb:239 writes the medicine's description
-    med_taken text, -- DoctorDAL.7.vb:240 writes the taken mark, DoctorDAL.8.vb:169 reads NVL(MED_TAKEN,'N')='Y'
+    med_desc text, -- DoctorDAL.LaserHairRemoval.vb:239 writes the medicine's description
+    med_taken text, -- DoctorDAL.LaserHairRemoval.vb:240 writes the taken mark, DoctorDAL.PreviousLaserTreatment.vb:169 reads NVL(MED_TAKEN,'N')='Y'
     opn_key numeric,
     us_code text
 );
@@ -12927,9 +12927,9 @@ CREATE TABLE IF NOT EXISTS opbillmast (
     opn_cheque numeric,
     opn_colledcash numeric,
     opn_copayded_credit numeric,
-    opn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.25.vb:584 reads it as it is (collected_amounts.sql)
+    opn_copayded_crrecvd numeric DEFAULT 0, -- EClaimDAL.GetDenialDetl.vb:584 reads it as it is (collected_amounts.sql)
     opn_credit numeric,
-    opn_crrecvd numeric DEFAULT 0, -- OPBillDAL.10.vb:157, EClaimDAL.25.vb:502 read it as it is (collected_amounts.sql)
+    opn_crrecvd numeric DEFAULT 0, -- OPBillDAL.VisitCompletionAndBillInfo.vb:157, EClaimDAL.GetDenialDetl.vb:502 read it as it is (collected_amounts.sql)
     opn_detprintcopy numeric,
     opn_discount numeric,
     opn_gross numeric,
@@ -15456,7 +15456,7 @@ CREATE TABLE IF NOT EXISTS patsurgery (
     an_code text,
     bd_code text,
     che_com numeric,
-    chief_opslno text, -- holds the OP bill number: BillingDAL.31, EClaimDAL.13 and FAInterfaceDAL.10 join it to OPBILLMAST.OPC_SLNO
+    chief_opslno text, -- holds the OP bill number: BillingDAL.SalesInvoice, EClaimDAL.GetOPDetails and FAInterfaceDAL.GetOPConsolidateCashBills join it to OPBILLMAST.OPC_SLNO
     commission_amt1stasst numeric,
     commission_amt2stasst numeric,
     commission_amt3stasst numeric,
@@ -16002,8 +16002,8 @@ CREATE TABLE IF NOT EXISTS pbilldetl (
     bdn_qoh numeric,
     bdn_qty numeric,
     bdn_refundop numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
-    bdn_retlos numeric DEFAULT 0, -- starts at 0 as MedicineReturnDAL.vb:382 reads it; moved by MedicineReturnDAL.2.vb:60
-    bdn_retqty numeric DEFAULT 0, -- MedicineReturnDAL.vb:382 reads BDN_QTY - BDN_RETQTY; moved by MedicineReturnDAL.2.vb:60
+    bdn_retlos numeric DEFAULT 0, -- starts at 0 as MedicineReturnDAL.vb:382 reads it; moved by MedicineReturnDAL.SaveMedReturnDetails.vb:60
+    bdn_retqty numeric DEFAULT 0, -- MedicineReturnDAL.vb:382 reads BDN_QTY - BDN_RETQTY; moved by MedicineReturnDAL.SaveMedReturnDetails.vb:60
     bdn_saleqty numeric,
     bdn_sgstamt numeric,
     bdn_sgstper numeric,
@@ -16197,11 +16197,11 @@ CREATE TABLE IF NOT EXISTS pbillmast (
     bmn_gramt numeric,
     bmn_igstamt numeric,
     bmn_monthage numeric,
-    bmn_mretamt numeric DEFAULT 0, -- starts at 0 (InsuranceDAL.56.vb:200 adds it unwrapped), raised by medicine returns (functions/refunded_amounts.sql)
+    bmn_mretamt numeric DEFAULT 0, -- starts at 0 (InsuranceDAL.InvoiceSearchAndRejection.vb:200 adds it unwrapped), raised by medicine returns (functions/refunded_amounts.sql)
     bmn_mretamtip numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
     bmn_mretamtop numeric DEFAULT 0, -- starts at 0, raised by medicine returns (functions/refunded_amounts.sql)
     bmn_netamt numeric,
-    bmn_outcoll numeric DEFAULT 0, -- InsuranceDAL.9.vb:414 subtracts it without NVL (collected_amounts.sql)
+    bmn_outcoll numeric DEFAULT 0, -- InsuranceDAL.GetPendingBills.vb:414 subtracts it without NVL (collected_amounts.sql)
     bmn_outstand numeric,
     bmn_pbalancecashreturn numeric,
     bmn_pcolledcash numeric,
@@ -18745,7 +18745,7 @@ CREATE TABLE IF NOT EXISTS puretdetl (
     prn_igstper numeric,
     prn_qoh numeric,
     prn_qty numeric,
-    prn_settqty numeric DEFAULT 0, -- PharmacyStoreDAL.19.vb:316 leaves it unset, PharmacyStoreDAL.25.vb:147 reads it into a Decimal
+    prn_settqty numeric DEFAULT 0, -- PharmacyStoreDAL.PurchaseReturnSave.vb:316 leaves it unset, PharmacyStoreDAL.PurchaseReturnCancel.vb:147 reads it into a Decimal
     prn_sgstamt numeric,
     prn_sgstper numeric,
     prn_stval numeric,
@@ -19386,7 +19386,7 @@ CREATE TABLE IF NOT EXISTS receiptmast (
     rpn_disamt numeric,
     rpn_groamt numeric,
     rpn_netamt numeric,
-    rpn_outcoll numeric DEFAULT 0, -- InsuranceDAL.9.vb:478 subtracts it without NVL (collected_amounts.sql)
+    rpn_outcoll numeric DEFAULT 0, -- InsuranceDAL.GetPendingBills.vb:478 subtracts it without NVL (collected_amounts.sql)
     rpn_outstand numeric,
     rpn_printcopy numeric,
     rpn_ptpayable numeric,

@@ -1,7 +1,7 @@
 -- Collected and received amounts the code reads on the bills and never moves (the Oracle side kept them as the
 -- collection lines, receipts and payments were written):
 --   what a collection line (RECPCOLLECTIONDETL) collects from its bill (MODULES, MODULESLNO): RCN_AMOUNT + RCN_DISPUT +
---     RDN_DISCOUNT + RSN_TDS, as InsuranceDAL.56.vb:115, InsuranceDAL.9.vb:442 and IpDischargeBillDAL.22.vb:38 add it up,
+--     RDN_DISCOUNT + RSN_TDS, as InsuranceDAL.InvoiceSearchAndRejection.vb:115, InsuranceDAL.GetPendingBills.vb:442 and IpDischargeBillDAL.ReceiptsAndCustomerChange.vb:38 add it up,
 --     for the collector of its receipt (RECPCOLLECTIONMAST.CU_CODE):
 --       'OPC' OPBILLMAST.OPN_CRRECVD (OPN_COPAYDED_CRRECVD when the collector is the bill's OPC_COPAYDED_CUCODE)
 --       'OPR' RECEIPTMAST.RPN_OUTCOLL, 'BIL' BILLMAST.BMN_OUTCOLL, 'PBL' PBILLMAST.BMN_OUTCOLL
@@ -10,19 +10,19 @@
 --     written by InsuranceBLL (InsertAllReciept, InsertAllRecieptDetails, InsertRecieptDetails, InsertRecieptBillDetails,
 --     UpdateBillFinalDetails) and EClaimBLL (SavePayment, SaveWriteoff); edited (the difference) by
 --     InsuranceBLL.UpdateRecieptDetails and UpdateBillFinalDetails 'E'; cancelled (RCC_CANCEL 'C', taken back) by
---     InsuranceBLL.UpdateBillCancelDetails, UpdateBillFinalDetails 'D' and the bill cancels BillingDAL.13.vb:159
---     (BillingBLL.Bl_BillCancel), PharmacyDAL.6.vb:167 (PharmacyBLL.PB_BillCancel), OPBillDAL.9.vb:603/616
+--     InsuranceBLL.UpdateBillCancelDetails, UpdateBillFinalDetails 'D' and the bill cancels BillingDAL.BillCancel.vb:159
+--     (BillingBLL.Bl_BillCancel), PharmacyDAL.BillCancelAndBarcode.vb:167 (PharmacyBLL.PB_BillCancel), OPBillDAL.DeleteOPConsoleBill.vb:603/616
 --     (OPBillBLL.DeleteOPConsoleBill)
 --   what the patient paid at the bill (cash + cheque + card) also counts in RECEIPTMAST.RPN_OUTCOLL and
---     BILLMAST/PBILLMAST.BMN_OUTCOLL: IPAdmissionDAL.28.vb:55/106 take it off again for what was collected since, and the
---     dues and pending lists read the whole (OPBillDAL.28 GetDueAmountDetails, F_CHK_DUE, BillRefundDAL.vb:223,
---     InsuranceDAL.9 GetPendingBills); written with the bill (BillingDAL.33, PharmacyDAL.31, OPBillDAL.34, ...) and by
+--     BILLMAST/PBILLMAST.BMN_OUTCOLL: IPAdmissionDAL.PendingBillsAndCurrency.vb:55/106 take it off again for what was collected since, and the
+--     dues and pending lists read the whole (OPBillDAL.DueAmountAndConsoleSplit GetDueAmountDetails, F_CHK_DUE, BillRefundDAL.vb:223,
+--     InsuranceDAL.GetPendingBills GetPendingBills); written with the bill (BillingDAL.SaveBillingAndRefund, PharmacyDAL.TokenCallAndBillingSave, OPBillDAL.OPBillAndConsoleBillSave, ...) and by
 --     the later cash collection (CollectionBLL.SaveCollectionEntry, the difference)
 --   what a patient's in-patient receipt (IPRECEIPT, DMC_TYPE other than 'A') received against its discharge bill:
 --     DISBILLMAST.DMN_CHRECVD (IRN_AMOUNT + cheque + card + NEFT - (balance + refunded cheque + card), as
 --     ReceiptEntryDAL.vb:688 counts it) and its tax parts DMN_SALESTAXCHCOLL/DMN_CESSCHCOLL (IRN_SALETAXCOLL/IRN_CESSCOLL):
 --     ReceiptEntryBLL.SaveIpReceipt, IPAdmissionBLL.savediscount (its edit, the difference); cancelled (IRC_CANCEL 'C',
---     taken back) by ReceiptEntryBLL.deleteIPreceipt, IPAdmissionBLL.deletedis; deleted (taken back) by OPBillDAL.9.vb:572
+--     taken back) by ReceiptEntryBLL.deleteIPreceipt, IPAdmissionBLL.deletedis; deleted (taken back) by OPBillDAL.DeleteOPConsoleBill.vb:572
 --     (OPBillBLL.DeleteOPConsoleBill)
 -- A line or receipt counts while its cancel flag is null or 'N', as the reads take it.
 

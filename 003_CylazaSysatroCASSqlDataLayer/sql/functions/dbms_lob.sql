@@ -1,5 +1,5 @@
 -- DBMS_LOB.SUBSTR(lob, amount, offset): ReferenceDAL.vb:731 (ReferenceBLL.GetReferencePatient),
--- InPatientDAL.12.vb:76, TheaterDAL.50.vb:254, PharmacyStoreDAL.8.vb:210 and the other callers cut
+-- InPatientDAL.GetEMRInPatientList.vb:76, TheaterDAL.MultipleSurgeonRequests.vb:254, PharmacyStoreDAL.PurchaseOrderListAndRequestItems.vb:210 and the other callers cut
 -- a WM_CONCAT/LISTAGG list to its first 3000 or 3900 characters. Oracle's package, with its
 -- defaults (32767 characters from the first); the amount comes before the offset.
 CREATE SCHEMA IF NOT EXISTS dbms_lob;

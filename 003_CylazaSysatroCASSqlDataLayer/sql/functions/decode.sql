@@ -45,7 +45,7 @@ CREATE OR REPLACE FUNCTION public.decode(numeric, integer, text, numeric) RETURN
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::text END $$;
 CREATE OR REPLACE FUNCTION public.decode(numeric, integer, numeric, text) RETURNS numeric LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4::numeric END $$;
--- Two text results and a numeric default give text, e.g. PharmacyStoreDAL.8.vb:232's
+-- Two text results and a numeric default give text, e.g. PharmacyStoreDAL.PurchaseOrderListAndRequestItems.vb:232's
 -- DECODE(SIGN(days), -1, 'Expired', 0, '', days) (PharmacyStoreBLL.GetPurchaseOrderList); the number
 -- as Oracle writes it, without trailing zeros (5, not the date difference's 5.0000000000000000).
 CREATE OR REPLACE FUNCTION public.decode(numeric, integer, text, integer, text, numeric) RETURNS text LANGUAGE sql IMMUTABLE AS
@@ -57,17 +57,17 @@ $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 WHEN $1 IS NOT DISTINCT F
 CREATE OR REPLACE FUNCTION public.decode(text, text, integer, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- DECODE(SIGN(0 - COUNT(*)), -1, 'Y', 'N'): PostgreSQL's SIGN of a whole number is double
--- precision, Oracle's a NUMBER (BloodBankDAL.27.vb:457, the segment-number check of BloodBankBLL).
+-- precision, Oracle's a NUMBER (BloodBankDAL.ReservationAndBulkSale.vb:457, the segment-number check of BloodBankBLL).
 CREATE OR REPLACE FUNCTION public.decode(double precision, integer, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- DECODE(NVL(date_col, TO_DATE(..)), TO_DATE(..), '', TO_CHAR(date_col, ..)): a timestamp column met
 -- with orafce's TO_DATE result (oracle.date, a domain over timestamp, which orafce's
 -- decode(anyelement, anyelement, ..) does not take as the column's type); text, as Oracle's first
--- result '' (NULL) gives (LabResultDAL.8.vb:143, LabResultBLL.GetNormalValueResult's panic date).
+-- result '' (NULL) gives (LabResultDAL.NormalValueResultAndMethods.vb:143, LabResultBLL.GetNormalValueResult's panic date).
 CREATE OR REPLACE FUNCTION public.decode(timestamp, oracle.date, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- DECODE(NVL(text_col, 0), 1, 1, 0): Oracle turns the subject into the first search value's type, a
--- number (OPMEDICINEPRESC.BMC_SLNO as the OP prescriptions' Billed in IPPrescriptionDAL.3/.6/.9,
+-- number (OPMEDICINEPRESC.BMC_SLNO as the OP prescriptions' Billed in IPPrescriptionDAL.LoadPreviousPrescription/.6/.9,
 -- IPPrescriptionBLL.LoadOPPrescriptions).
 CREATE OR REPLACE FUNCTION public.decode(text, integer, integer, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1::numeric IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;

@@ -1,5 +1,5 @@
 -- FB_GRNCLOSUPDT(temporary GRN serial): recomputes whether the temporary GRN is closed after a
--- purchase against it is saved or cancelled (PharmacyStoreDAL SaveGRN, PharmacyStoreDAL.33
+-- purchase against it is saved or cancelled (PharmacyStoreDAL SaveGRN, PharmacyStoreDAL.GRNCancel
 -- purchase cancel, each in a PL/SQL block that ignores the answer): GRNMAST.GRC_CLOSED 'Y' when
 -- every item of its live lines (GRNDETL) has come in on live purchase lines (PURDETL, PDC_TYPE
 -- 'G') that name the GRN, else 'N'. Returns 1 when closed, else 0.

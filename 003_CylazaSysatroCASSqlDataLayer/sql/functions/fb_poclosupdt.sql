@@ -1,6 +1,6 @@
 -- FB_POCLOSUPDT(purchase order serial): recomputes whether the purchase order is closed after a
 -- receipt against it is saved or cancelled (PharmacyStoreDAL SaveGRN and SaveTemporaryGRN,
--- PharmacyStoreDAL.33 purchase cancel, PharmacyStoreDAL.83, each in a PL/SQL block that ignores
+-- PharmacyStoreDAL.GRNCancel purchase cancel, PharmacyStoreDAL.PendingPOAndRerequestQty, each in a PL/SQL block that ignores
 -- the answer): PORDMAST.POC_CLOSE 'Y' when every ordered item (PORDDETL, quantity less the
 -- cancelled) has come in on live purchase lines (PURDETL, PDC_TYPE 'P') and temporary GRN lines
 -- (GRNDETL, GRC_TYPE 'P') that name the order, else 'N'. Returns 1 when closed, else 0.

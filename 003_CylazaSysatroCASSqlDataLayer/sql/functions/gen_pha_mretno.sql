@@ -1,7 +1,7 @@
 -- GEN_PHA_MRETNO: the next medicine return number MRETMAST.MR_NO (MedicineReturnDAL
 -- GeneratePharmacyReturnBillNo, for SaveMedReturnDetails), given the payment type, patient flag,
 -- outlet and bill: a 6-digit running number per outlet.
--- SaveMedReturnDetails (MedicineReturnDAL.2.vb:21) asks for the numbers of all its bills, each in a
+-- SaveMedReturnDetails (MedicineReturnDAL.SaveMedReturnDetails.vb:21) asks for the numbers of all its bills, each in a
 -- transaction that is never committed, before it stores any; so the numbers given since the last
 -- stored return are counted on a sequence (which no rollback undoes) and added to the outlet's last
 -- number: two bills get last + 1 and last + 2. Each stored return starts the count again.

@@ -1,39 +1,39 @@
 -- Refunded, settled, returned and credited amounts and quantities the code reads and never moves (the
 -- Oracle side kept them as the documents that refer to them were written): each moves when its document
 -- is written, back when the document is cancelled (its flag set) or deleted.
---   OPADVANCE.ARN_REFUND: REFUNDOPADVANCE.RFN_AMT by AR_SLNO, unless RFC_CANCEL is 'Y': OpRefundDAL.2
+--   OPADVANCE.ARN_REFUND: REFUNDOPADVANCE.RFN_AMT by AR_SLNO, unless RFC_CANCEL is 'Y': OpRefundDAL.SaveRefundEntry
 --     SaveRefundEntry (OPRefundBLL; mode "C" cancels)
---   OPADVANCE.ARD_SETTLED: OPBILLADV.OAC_AMOUNT by AR_SLNO while OAC_CANCEL is 'N', written by OPBillDAL.34
---     SaveOPBill ('OPR') / SaveOPConsoleBill ('OPC'), RegistrationDAL.44 SaveRegistrationVisit (RegistrationBLL
---     SaveRevisit), BillingDAL.33 SaveBilling ('BIL'), PharmacyDAL.31 SaveBilling ('PBL'), IpDischargeBillDAL.28
---     Save_Disbill / .18 UpdateDischargeBill and BedshiftListDAL.2 SaveDisbillPayeeAlloc ('IPC'); released by
---     OAC_CANCEL 'Y' (OPBillDAL.34 mode "C", OPBillDAL.9 DeleteOPConsoleBill, RegistrationDAL.8
---     DeletePatientDetails, BillingDAL.13 Bl_BillCancel, PharmacyDAL.6 PB_BillCancel, IpDischargeBillDAL.11
---     Bl_BillCancel) or by deleting the link (OPBillDAL.34 mode "E", IpDischargeBillDAL.18, BedshiftListDAL
---     DeleteDisbillPayeeAlloc). An edit of the advance (OPAdvanceDAL.2 SaveAdvanceEntry mode "E") keeps
+--   OPADVANCE.ARD_SETTLED: OPBILLADV.OAC_AMOUNT by AR_SLNO while OAC_CANCEL is 'N', written by OPBillDAL.OPBillAndConsoleBillSave
+--     SaveOPBill ('OPR') / SaveOPConsoleBill ('OPC'), RegistrationDAL.SaveVisitAndKioskRegistration SaveRegistrationVisit (RegistrationBLL
+--     SaveRevisit), BillingDAL.SaveBillingAndRefund SaveBilling ('BIL'), PharmacyDAL.TokenCallAndBillingSave SaveBilling ('PBL'), IpDischargeBillDAL.SaveDischargeBill
+--     Save_Disbill / .18 UpdateDischargeBill and BedshiftListDAL.DischargeBillPayeeAllocation SaveDisbillPayeeAlloc ('IPC'); released by
+--     OAC_CANCEL 'Y' (OPBillDAL.OPBillAndConsoleBillSave mode "C", OPBillDAL.DeleteOPConsoleBill DeleteOPConsoleBill, RegistrationDAL.DeletePatientDetails
+--     DeletePatientDetails, BillingDAL.BillCancel Bl_BillCancel, PharmacyDAL.BillCancelAndBarcode PB_BillCancel, IpDischargeBillDAL.BillCancelAndCashClose
+--     Bl_BillCancel) or by deleting the link (OPBillDAL.OPBillAndConsoleBillSave mode "E", IpDischargeBillDAL.UpdateDischargeBill, BedshiftListDAL
+--     DeleteDisbillPayeeAlloc). An edit of the advance (OPAdvanceDAL.SaveAdvanceEntry SaveAdvanceEntry mode "E") keeps
 --     ARN_REFUND and ARD_SETTLED as they are.
 --   IPADVANCE.DMC_SLNO: the discharge bill (OPC_SLNO) of a standing OPBILLADV 'IPC' link to the advance,
 --     cleared when the link is cancelled or deleted (the same callers)
 --   IPADVANCE.ARN_REFUND: the advance's refunds, IPRECEIPT rows with DMC_TYPE 'A' and DMC_SLNO = AR_SLNO
---     (IRN_BALANCE + IRN_REFCHEQ + IRN_REFCARD) while IRC_CANCEL is not set: ReceiptEntryDAL.2 SaveIpReceipt;
---     cancelled (IRC_CANCEL 'C') by ReceiptEntryDAL deleteIPreceipt, IPAdmissionDAL.18 deletedis
+--     (IRN_BALANCE + IRN_REFCHEQ + IRN_REFCARD) while IRC_CANCEL is not set: ReceiptEntryDAL.SaveIpReceipt SaveIpReceipt;
+--     cancelled (IRC_CANCEL 'C') by ReceiptEntryDAL deleteIPreceipt, IPAdmissionDAL.DiscountEntry deletedis
 --   RECEIPTDETL.RPN_REFUND (and RPN_OPREFUND): REFUNDRECEIPTDETL.RPN_NETAMT by RPC_SLNO + RPC_CNT;
 --   RECEIPTMAST.RPN_REFUND (and RPN_REFUNDOP): REFUNDRECEIPTMAST.RFN_NETAMT by RPC_SLNO; the OP-refund columns
 --     for a refund with RFC_CACR 'O'; unless RFC_CANCEL is 'C': BillRefundDAL SaveRecieptBillRefund (mode "D"
 --     cancels), CAProcedureRefundDAL SaveProcedureBillRefund (CA_RefundBillCancel cancels),
 --     OPConsolidateRefundDAL (cancels)
 --   BILLDETL.BDN_REFUNDOP / BILLMAST.BMN_REFUNDOP: REFUNDBILLDETL.RFN_NETAMT by BMC_SLNO + BMC_CNT + PD_CODE
---     (the bill by BMC_SLNO) for a refund with RFC_CACR 'O', unless RFC_CANCEL is 'C': BillingDAL.33
+--     (the bill by BMC_SLNO) for a refund with RFC_CACR 'O', unless RFC_CANCEL is 'C': BillingDAL.SaveBillingAndRefund
 --     SaveRefundEntry (BillingBLL/OPBillBLL; mode "D" cancels), which moves BDN_REFUND/BMN_REFUND itself
 --   PAYMENTREQUEST.PRN_PAIDAMOUNT: ONLINEPAYMENTS.OPN_AMOUNT of the payment the request links by OPC_KEY,
 --     once it is paid (OPC_PAYMENTSTATUS 'S'): OnlinePaymentDAL SavePayment, UpdatePaymentStatus
 --   PBILLMAST.BMN_MRETAMT (all returns of the bill), BMN_MRETAMTIP/BMN_MRETAMTOP (returns of MRC_CACR
---     'I'/'O'), PBILLDETL.BDN_REFUNDOP (the line's 'O' returns, by its batch keys; OPBillDAL.6.vb:51-92
---     reads it beside the line's 'O' returns): MRETDETL MRN_AMOUNT - MRN_DISAMT, MedicineReturnDAL.2
+--     'I'/'O'), PBILLDETL.BDN_REFUNDOP (the line's 'O' returns, by its batch keys; OPBillDAL.PharmacyDetailsAndOPNo.vb:51-92
+--     reads it beside the line's 'O' returns): MRETDETL MRN_AMOUNT - MRN_DISAMT, MedicineReturnDAL.SaveMedReturnDetails
 --     SaveMedReturnDetails; back on MRC_CANCEL 'Y', MedicineReturnDAL DeleteMedicineReturn
 --   MRETREQMAST.MRC_CLOSE 'Y' (read as completed by DischargeEntryDAL.vb:2074, open while null by
---     NSMedRefundReqDAL, PharmacyDAL.17): a ward's return request closed when a medicine return is linked
---     to it by MRC_SLNO, MedicineReturnDAL.2 SaveMedReturnDetails
+--     NSMedRefundReqDAL, PharmacyDAL.PendingMedicinesAndERXUpdate): a ward's return request closed when a medicine return is linked
+--     to it by MRC_SLNO, MedicineReturnDAL.SaveMedReturnDetails SaveMedReturnDetails
 --   the IP credit note's lines (IPREFUNDITEMDETL RIN_QTY and RIN_NETAMT, IPcreditnoteDAL savetomaster; back
 --     on RIC_CANCEL 'C', IPcreditnoteDAL Billcancel), by RIC_TYPE as IPcreditnoteDAL's reads join them:
 --     'SVR' PATSERVICE.SVN_REFQTY/SVN_REFNETAMT by SV_SLNO; 'IPV' PATVISIT.VSN_REFQTY/VSN_REFNETAMT by
@@ -43,12 +43,12 @@
 --     SRN_THEATERREF, 'DT' PATSURDETL.SRN_REFUND by PC_CODE, 'OT' PATSUROTHER.SON_REFUND by PD_CODE
 --     (the surgery's SR_SLNO in RIN_MODULESLNO; read by FetchSurgeryDetailstop/FetchSurgeryDetailsBottom)
 --   SISMEDDETL.SIN_RETQTY: STORERETDETL.SDN_QTY against the issue line (SIC_SLNO, item, batch keys),
---     IndentDAL.6 InsertReturnRequest, PharmacyStoreDAL.22 SaveStoreReturn, .92 SaveCanteenReturn; back
---     on SMC_CANCEL 'Y', IndentDAL.7 CancelReturnRequest
+--     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .92 SaveCanteenReturn; back
+--     on SMC_CANCEL 'Y', IndentDAL.StoreReturns CancelReturnRequest
 --   PURCLAIDETL.PDN_SETTQTY (CRC_TYPE 'C', PCC_SLNO in CRC_DOCSLNO), PURETDETL.PRN_SETTQTY ('R', PRC_SLNO):
 --     the supplier's return statement, CRNOTEDETL CRN_QTY + RPN_QTY + RJN_QTY by the line's item and batch
 --     (CRC_ITCDOCNO, CRC_DOCTYPE, CRC_ITCSLNO, as PharmacyStoreBLL.GetPendingPOForReturnStatement fills
---     them), PharmacyStoreDAL.50 SaveReturnStatement; back on CRC_CANCEL 'Y', PharmacyStoreDAL.51
+--     them), PharmacyStoreDAL.ReturnStatementSave SaveReturnStatement; back on CRC_CANCEL 'Y', PharmacyStoreDAL.ReturnStatementsAndSavedGRN
 --     DeleteReturnStatement
 
 -- A refund of an OP advance.

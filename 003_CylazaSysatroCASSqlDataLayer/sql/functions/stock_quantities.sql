@@ -1,16 +1,16 @@
 -- Purchase and stock quantities the code reads and never moves (the Oracle side kept them as the rows were written):
---   PORDDETL.PON_ACTQTY/PON_ACTFREE (what a line orders): PharmacyStoreDAL.17/.39/.53/.67 purchase orders
+--   PORDDETL.PON_ACTQTY/PON_ACTFREE (what a line orders): PharmacyStoreDAL.PurchaseOrderSave/.39/.53/.67 purchase orders
 --   PORDDETL.PDN_SUPQTY/PDN_SUPFRQTY (what receipts supplied) and the store's stock (PSTMEDSTOCK batch row
---     ITC_DOCTYPE 'P', ITC_DOCNO = PUC_SLNO, ITC_SLNO; PSTMEDDETL.ITN_QOH): PURDETL, PharmacyStoreDAL.94 SaveGRN,
+--     ITC_DOCTYPE 'P', ITC_DOCNO = PUC_SLNO, ITC_SLNO; PSTMEDDETL.ITN_QOH): PURDETL, PharmacyStoreDAL.StoreIssueGRNAndClaimSaves SaveGRN,
 --     .76 SavePendingTranferredStock
 --   out of the store and, once received (SIC_MARK 'Y'), into an outlet that keeps stock (OUC_STOCK 'Y';
---     PHAMEDSTOCK batch row under the same keys, PHAMEDDETL.ITN_QOH): SISMEDDETL, PharmacyStoreDAL.94
---     SaveStoreIssue, .58/.77; marked by SRMarkingDAL, IndentDAL.12, CAIssueMarkingDAL
---   out of the outlet: PBILLDETL, PharmacyDAL.31 SaveBilling, IPIssuetoPatientsDAL.2 SaveIssueToPatient
+--     PHAMEDSTOCK batch row under the same keys, PHAMEDDETL.ITN_QOH): SISMEDDETL, PharmacyStoreDAL.StoreIssueGRNAndClaimSaves
+--     SaveStoreIssue, .58/.77; marked by SRMarkingDAL, IndentDAL.IssueMarkingAndMedLookups, CAIssueMarkingDAL
+--   out of the outlet: PBILLDETL, PharmacyDAL.TokenCallAndBillingSave SaveBilling, IPIssuetoPatientsDAL.SaveIssueToPatient SaveIssueToPatient
 --   back into the outlet (and out of a department that keeps stock), DEPTISSUEDETL.IDN_RETQTY raised: DEPTRETDETL
---     (ITC_SLNO kept in DRC_NO), PharmacyDAL.31 SaveDepartmentReturn; cancelled by PharmacyDAL.18 DeleteDeptReturn
+--     (ITC_SLNO kept in DRC_NO), PharmacyDAL.TokenCallAndBillingSave SaveDepartmentReturn; cancelled by PharmacyDAL.IssuesAndDepartmentReturns DeleteDeptReturn
 -- Quantities are in units: a purchase line's quantity is boxes ('B', pack x strip units), packs ('P', strip
--- units) or units ('N'), as the code's reads convert it (PharmacyStoreDAL.26/.88); a null or 0 pack or strip is 1.
+-- units) or units ('N'), as the code's reads convert it (PharmacyStoreDAL.PendingPurchaseOrdersForGRN/.88); a null or 0 pack or strip is 1.
 CREATE OR REPLACE FUNCTION stock_units(p_qty numeric, p_type text, p_pack numeric, p_strip numeric) RETURNS numeric
 LANGUAGE sql IMMUTABLE AS $$
     SELECT coalesce(p_qty, 0) * CASE coalesce(p_type, 'N') WHEN 'B' THEN coalesce(nullif(p_pack, 0), 1) * coalesce(nullif(p_strip, 0), 1)
@@ -18,7 +18,7 @@ LANGUAGE sql IMMUTABLE AS $$
 $$;
 
 -- LOOSE_ADD: whole units and loose pieces (p_break pieces a unit) after adding some; with loose pieces moved,
--- the loose count borrows from or carries into the units, as the outlet shows them (PharmacyDAL.7 GetMedicineList).
+-- the loose count borrows from or carries into the units, as the outlet shows them (PharmacyDAL.MedicineByBatchAndBillNo GetMedicineList).
 CREATE OR REPLACE FUNCTION loose_add(p_qty numeric, p_loose numeric, p_addqty numeric, p_addloose numeric, p_break numeric,
                                      OUT qty numeric, OUT loose numeric) LANGUAGE plpgsql IMMUTABLE AS $$
 DECLARE
@@ -144,7 +144,7 @@ CREATE OR REPLACE TRIGGER pbilldetl_sold AFTER INSERT ON pbilldetl
 
 -- A department's return comes back into the outlet's batch and, from a department that keeps stock
 -- (OUC_STOCK 'Y'), out of the department's own batch (DRC_OUCODE, the issue's keys), and raises the
--- returned quantity of the issue line it came from (DEPTISSUEDETL.IDN_RETQTY; PharmacyDAL.18
+-- returned quantity of the issue line it came from (DEPTISSUEDETL.IDN_RETQTY; PharmacyDAL.IssuesAndDepartmentReturns
 -- GetIssueDetails shows IDN_QTY less it). Its cancellation (deptretdetl_cancelled, below) moves it all back.
 CREATE OR REPLACE FUNCTION deptretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
 DECLARE
@@ -170,12 +170,12 @@ CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
 -- (PSTMEDSTOCK under the store, item, ITC_DOCTYPE, ITC_DOCNO and ITC_SLNO the line names, as the code's
 -- reads key it) and PSTMEDDETL.ITN_QOH, in units; a cancellation (its flag going to 'Y') makes the
 -- reverse move once:
---   PURETDETL (PRN_QTY + PRN_FREE out, as the return statement reads them): PharmacyStoreDAL.19
---     SavePurchaseReturn; back on PRC_CANCEL, PharmacyStoreDAL.25 CancelPurchaseReturn
+--   PURETDETL (PRN_QTY + PRN_FREE out, as the return statement reads them): PharmacyStoreDAL.PurchaseReturnSave
+--     SavePurchaseReturn; back on PRC_CANCEL, PharmacyStoreDAL.PurchaseReturnCancel CancelPurchaseReturn
 --   STKADJPST (ITN_QTY, ITC_TYPE 'S' short out, 'E' excess in; an ITC_NEW 'N' line creates its batch
---     row): PharmacyStoreDAL.43 SaveStockAdjustment, .45 SaveMultipleStockAdjustment, .68
+--     row): PharmacyStoreDAL.QuotationLinkingAndStockAdjustment SaveStockAdjustment, .45 SaveMultipleStockAdjustment, .68
 --     SaveStockVerification (STOCKVERIFICATIONST moves nothing); back on STC_CANCEL, .44 CancelStockAdjustment
---   PSTDADETL (DAN_QTY out): PharmacyStoreDAL.7 SaveDamageEntry; back on DMC_CANCEL, .49 deleteDamageEntry
+--   PSTDADETL (DAN_QTY out): PharmacyStoreDAL.DamageEntrySave SaveDamageEntry; back on DMC_CANCEL, .49 deleteDamageEntry
 CREATE OR REPLACE FUNCTION puretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
 DECLARE
     v_qty numeric := coalesce(NEW.prn_qty, 0) + coalesce(NEW.prn_free, 0);
@@ -237,14 +237,14 @@ CREATE OR REPLACE TRIGGER pstdadetl_cancelled AFTER UPDATE OF dmc_cancel ON pstd
     FOR EACH ROW WHEN (NEW.dmc_cancel = 'Y' AND OLD.dmc_cancel IS DISTINCT FROM 'Y') EXECUTE FUNCTION pstdadetl_damaged();
 
 -- Outlet adjustments, damage, patients' returns and bill cancellations (the Oracle side kept these too):
---   STKADJPH (IndentDAL.20 SaveStockAdj, IndentDAL.31 SaveOutletStockAdj): ITC_TYPE 'S' short out of the outlet batch,
+--   STKADJPH (IndentDAL.SaveStockAdj SaveStockAdj, IndentDAL.OutletStockAdjSave SaveOutletStockAdj): ITC_TYPE 'S' short out of the outlet batch,
 --     'E' excess into it (an ITC_NEW 'N' line is a new batch, ITC_DOCNO = its ST_SLNO), ITN_QTY units and ITN_LOOSE
---     pieces (STN_ITN_BREAKQTY a unit); reversed by STC_CANCEL 'Y' (IndentDAL.21 CancelStkAdj, IndentDAL.23 CancelStockAdj)
---   PHADADETL (DamageDAL InsertDamageEntryForOutLet, IndentDAL.22 SaveDamageMedicine): DAN_QTY out of the outlet batch;
---     back on DMC_CANCEL 'Y' (DamageDAL / IndentDAL.22 CancelDamageEntry)
---   MRETDETL (MedicineReturnDAL.2 SaveMedReturnDetails): MRN_QTY/MRN_LOOSE back into the batch it was sold from (pieces
+--     pieces (STN_ITN_BREAKQTY a unit); reversed by STC_CANCEL 'Y' (IndentDAL.StockAdjAndDeptIssueHistory CancelStkAdj, IndentDAL.StockAdjCancelAndReagents CancelStockAdj)
+--   PHADADETL (DamageDAL InsertDamageEntryForOutLet, IndentDAL.DamageMedicine SaveDamageMedicine): DAN_QTY out of the outlet batch;
+--     back on DMC_CANCEL 'Y' (DamageDAL / IndentDAL.DamageMedicine CancelDamageEntry)
+--   MRETDETL (MedicineReturnDAL.SaveMedReturnDetails SaveMedReturnDetails): MRN_QTY/MRN_LOOSE back into the batch it was sold from (pieces
 --     a unit as the bill line sold them); out again on MRC_CANCEL 'Y' (MedicineReturnDAL DeleteMedicineReturn)
---   PBILLDETL cancelled (BDC_CANCEL 'Y': PharmacyDAL.6 PB_BillCancel, IPIssuetoPatientsDAL DeleteIssueToPatient) or
+--   PBILLDETL cancelled (BDC_CANCEL 'Y': PharmacyDAL.BillCancelAndBarcode PB_BillCancel, IPIssuetoPatientsDAL DeleteIssueToPatient) or
 --     deleted (IPIssuetoPatientsDAL UpdateIssueToPatient): what was not returned (BDN_QTY - BDN_RETQTY, BDN_LOOSE -
 --     BDN_RETLOS) back into the batch
 CREATE OR REPLACE FUNCTION stkadjph_adjusted() RETURNS trigger LANGUAGE plpgsql AS $$
@@ -313,22 +313,22 @@ CREATE OR REPLACE TRIGGER pbilldetl_deleted AFTER DELETE ON pbilldetl
 -- Department documents: the outlets' stock (PHAMEDSTOCK batch rows, PHAMEDDETL.ITN_QOH) and the
 -- store's (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH) as departments are issued to, consume, produce and return:
 --   department issue, DEPTISSUEDETL: out of the issuing outlet (OU_CODE) when written; into the department
---     (IMC_OUCODE, same keys; CssdDAL.10 reads it there) once marked (IDC_MARK 'Y') where the department keeps
+--     (IMC_OUCODE, same keys; CssdDAL.RecallEditAndStockConsumption reads it there) once marked (IDC_MARK 'Y') where the department keeps
 --     stock (OUTLET.OUC_STOCK 'Y'); back on cancel (IMC_CANCEL 'Y'). DepartmentIssueDAL SaveDepatmentIssue /
---     DeleteDepartmentIssue, IndentDAL.39 SaveDeptWiseIssue, CssdDAL.12 SaveReturnMarkedItems (marked as written
---     on a direct issue); marked by IndentDAL.12 SaveDeptIssueMarkingData; cancelled by IndentDAL.21 CancelDeptIssue
+--     DeleteDepartmentIssue, IndentDAL.RequisitionAndDeptIssueSave SaveDeptWiseIssue, CssdDAL.ConsumedKitReturns SaveReturnMarkedItems (marked as written
+--     on a direct issue); marked by IndentDAL.IssueMarkingAndMedLookups SaveDeptIssueMarkingData; cancelled by IndentDAL.StockAdjAndDeptIssueHistory CancelDeptIssue
 --   department consumption, DEPTCONSUMPTIONDETL: out of the consuming outlet; back on cancel (DCC_CANCEL 'Y').
---     IndentDAL.14 InsertStockConsum, .38 InsertReagentItemConsumption, MedProductionDAL SaveReturn; cancelled by
---     IndentDAL.31 DeleteConsumption
+--     IndentDAL.StockConsumptionSave InsertStockConsum, .38 InsertReagentItemConsumption, MedProductionDAL SaveReturn; cancelled by
+--     IndentDAL.OutletStockAdjSave DeleteConsumption
 --   return to the store, STORERETDETL: out of the outlet when written where it keeps stock (OUC_STOCK 'Y'); into
 --     the store's batch (ST_CODE, same keys) once marked (SMC_MARK 'Y'); back on cancel (SMC_CANCEL 'Y').
---     IndentDAL.6 InsertReturnRequest, PharmacyStoreDAL.22 SaveStoreReturn, .92 SaveCanteenReturn; marked by
---     PharmacyStoreDAL.14 UpdateStoreDetails; cancelled by IndentDAL.7 CancelReturnRequest
+--     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .92 SaveCanteenReturn; marked by
+--     PharmacyStoreDAL.DashboardTopItemsAndStoreReturns UpdateStoreDetails; cancelled by IndentDAL.StoreReturns CancelReturnRequest
 --   production, PRODUCTIONDETL / PRODUCTIONMAST: the ingredient batches out of the outlet; the product into
 --     PRODUCTIONMAST.OU_CODE as a batch with ITC_DOCNO = PM_SLNO (MedProductionDAL GetCSSDKitDetails and
 --     DepartmentIssueDAL GeCSSDBatchDetailsForMedicine read it so; its ITC_DOCTYPE 'M' and ITC_SLNO '1' are this
 --     project's choice). MedProductionDAL Save
---   department return cancelled, DEPTRETDETL (DRC_CANCEL 'Y'): deptretdetl_returned reversed. PharmacyDAL.18
+--   department return cancelled, DEPTRETDETL (DRC_CANCEL 'Y'): deptretdetl_returned reversed. PharmacyDAL.IssuesAndDepartmentReturns
 --     DeleteDeptReturn
 -- Quantities are units, with loose pieces where the line has them (pieces a unit from MEDDESC.ITN_BREAKQTY).
 
@@ -449,18 +449,18 @@ CREATE OR REPLACE TRIGGER deptretdetl_cancelled AFTER UPDATE OF drc_cancel ON de
 -- ---------------------------------------------------------------- opening stock, temporary GRNs, cancellations
 -- Opening stock comes into its own batch (ITC_DOCTYPE 'O', ITC_DOCNO, ITC_SLNO) as the line is written; an edit
 -- (the code allows it while the batch still holds the opening) moves the difference, a deleted line takes it out:
---   PSTMEDSTOP into the store (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH): PharmacyStoreDAL.10 SaveOpeningStock
+--   PSTMEDSTOP into the store (PSTMEDSTOCK, PSTMEDDETL.ITN_QOH): PharmacyStoreDAL.OpeningStock SaveOpeningStock
 --   PHAMEDSTOP into the outlet (PHAMEDSTOCK, PHAMEDDETL.ITN_QOH; units and loose pieces, MEDDESC.ITN_BREAKQTY
---     pieces a unit): IndentDAL.29 SaveOpeningStock
--- A temporary GRN line (GRNDETL, PharmacyStoreDAL.94 SaveTemporaryGRN) holds GRN_ACTQTY/GRN_ACTFREE in units and
---   comes into the store as the batch ITC_DOCTYPE 'G', ITC_DOCNO = GRC_SLNO, ITC_SLNO (PharmacyStoreDAL.31
---   GenerateBarcode reads it); out again when cancelled (GRC_CANCEL 'Y', PharmacyStoreDAL.32 CancelTemporaryGRN).
+--     pieces a unit): IndentDAL.SaveOpeningStock SaveOpeningStock
+-- A temporary GRN line (GRNDETL, PharmacyStoreDAL.StoreIssueGRNAndClaimSaves SaveTemporaryGRN) holds GRN_ACTQTY/GRN_ACTFREE in units and
+--   comes into the store as the batch ITC_DOCTYPE 'G', ITC_DOCNO = GRC_SLNO, ITC_SLNO (PharmacyStoreDAL.TemporaryGRNMasterAndBarcode
+--   GenerateBarcode reads it); out again when cancelled (GRC_CANCEL 'Y', PharmacyStoreDAL.TemporaryGRNCancel CancelTemporaryGRN).
 -- GRNDETL.GRN_MRKQTY/GRN_MRKFREE: what final GRN lines took of it (PURDETL PDC_TYPE 'G', PDC_DOCNO = GRC_SLNO,
---   PDC_DOCSLNO = ITC_SLNO, as PharmacyStoreDAL.82 reads them), in units: PharmacyStoreDAL.94 SaveGRN; given back
+--   PDC_DOCSLNO = ITC_SLNO, as PharmacyStoreDAL.ReturnDetailsAndSupplierOffers reads them), in units: PharmacyStoreDAL.StoreIssueGRNAndClaimSaves SaveGRN; given back
 --   when the GRN line is cancelled.
--- A cancelled GRN line (PDC_CANCEL 'Y', PharmacyStoreDAL.33 CancelGRN) reverses purdetl_received: the order's
+-- A cancelled GRN line (PDC_CANCEL 'Y', PharmacyStoreDAL.GRNCancel CancelGRN) reverses purdetl_received: the order's
 --   supplied quantity and the store batch.
--- A cancelled store issue line (SIC_CANCEL 'Y', PharmacyStoreDAL.24 CancelIssuetoStore, .34 CancelDirectIssuetoOutlet)
+-- A cancelled store issue line (SIC_CANCEL 'Y', PharmacyStoreDAL.StoreIssueCancelAndReturnList CancelIssuetoStore, .34 CancelDirectIssuetoOutlet)
 --   comes back into the store batch and, where it had been received (SIC_MARK 'Y', OUC_STOCK 'Y'), leaves the outlet.
 CREATE OR REPLACE FUNCTION pstmedstop_opened() RETURNS trigger LANGUAGE plpgsql AS $$
 BEGIN

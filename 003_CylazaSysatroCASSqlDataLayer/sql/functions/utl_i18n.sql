@@ -1,4 +1,4 @@
--- UTL_I18N.UNESCAPE_REFERENCE(text): LabResultDAL.6.vb:288 (GetLabProGroup, no BLL calls it) turns the
+-- UTL_I18N.UNESCAPE_REFERENCE(text): LabResultDAL.LabFilterLookups.vb:288 (GetLabProGroup, no BLL calls it) turns the
 -- XML-escaped text of XMLAGG(..).EXTRACT('//text()') back into the plain codes. Oracle's package
 -- function: the character references &lt; &gt; &quot; &apos; and &amp; become < > " ' and &.
 CREATE SCHEMA IF NOT EXISTS utl_i18n;

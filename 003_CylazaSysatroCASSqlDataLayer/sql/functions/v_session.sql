@@ -1,6 +1,6 @@
 -- V$SESSION and SYS_CONTEXT('USERENV', 'SID'): the session-lock areas' getVSesion
 -- (SysatroSessionLockDAL.vb:296, BillingSysatroSessionLockDAL.vb:331, OPMediwareSessionLockDAL.vb:370),
--- ReceiptEntryDAL.vb:1771, OPBillDAL.28.vb:178 and IpDischargeBillDAL.21.vb:251 read TERMINAL,
+-- ReceiptEntryDAL.vb:1771, OPBillDAL.DueAmountAndConsoleSplit.vb:178 and IpDischargeBillDAL.BillLockAndAllocation.vb:251 read TERMINAL,
 -- OSUSER, SID and SERIAL# of their own connection's session, which the pages keep on the locks they
 -- take (TRN_ORASID/TRN_ORASERIAL, IPC_ORASID, ...) and KillSession matches again.
 -- One row per PostgreSQL session: SID its server process id, SERIAL# its start in whole seconds

@@ -1,5 +1,5 @@
 -- Oracle's XMLType as the code uses it to join rows into one string (NSBloodReturnDAL.vb:66,
--- TheaterDAL.vb:45, BloodBankDAL.10.vb:47, BloodBankDAL.11.vb:160, DentalOrderingDAL.2.vb:87 and
+-- TheaterDAL.vb:45, BloodBankDAL.BloodRequests.vb:47, BloodBankDAL.CrossMatchEntry.vb:160, DentalOrderingDAL.DentalCoordinatesAndItems.vb:87 and
 -- the other XMLAGG callers): XMLAGG(XMLELEMENT(e, x, ',').EXTRACT('//text()')),
 -- RTRIM(XMLAGG(..).EXTRACT('//text()'), ','), XMLAGG(..).GetClobVal(). The stand-in writes the
 -- methods x.EXTRACT(path) and x.GETCLOBVAL() as these functions; XMLAGG and XMLELEMENT are
