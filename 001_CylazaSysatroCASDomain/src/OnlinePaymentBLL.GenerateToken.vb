@@ -29,7 +29,6 @@ Partial Public Class OnlinePaymentBLL
         Dim objregBLL As New RegistrationBLL
 
         Try
-            'ticket Smc-4091
             TokenNo = "0"
             dtToken = blockVisit.GenerateToken(docdate, docode, sessioncode, mhcode)
             If dtToken.Rows.Count > 0 Then
