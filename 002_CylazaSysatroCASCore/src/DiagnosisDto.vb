@@ -45,7 +45,6 @@ Public NotInheritable Class DiagnosisDto
     ''' </summary>
     Private _ToothNo As String
     Private _ToothSurface As String
-    'BBC-3892
     Private _ToothSlno As String
     Private _Coords As String
     Private _ToothPdcode As String
@@ -218,7 +217,6 @@ Public NotInheritable Class DiagnosisDto
             _ToothSurface = value
         End Set
     End Property
-    'BBC-3892
     Public Property ToothSlno() As String
         Get
             Return _ToothSlno
