@@ -248,7 +248,7 @@ Public NotInheritable Class DoctorSettingsDto
     ''' <summary>
     ''' Starts empty, while ShowAppointmentTimeinPatList starts as "N". The two text starts differ.
     ''' </summary>
-    Private _ShowAllPharmacyStockInPresc As String = "" 'CAS-12689
+    Private _ShowAllPharmacyStockInPresc As String = ""
     Private _OPPrecRemarkNonMandatory As Boolean = False
     Private _ShowAppointmentTimeinPatList As String = "N"
 
@@ -256,9 +256,8 @@ Public NotInheritable Class DoctorSettingsDto
     ''' Starts at 365 rather than 0, so a new instance carries a year of days. Any integer is stored
     ''' as given, including 0 or a negative value.
     ''' </summary>
-    Private _PrevPrescBackDays As Integer = 365 'CAS-19666
+    Private _PrevPrescBackDays As Integer = 365
     Private _HideInvgstRemarksFromOPSummary As String = "N"
-    'CAS-19292
     Private _ShowSummaryinTS As String = "Y"
     ''' <summary>
     ''' Like the flag above, these start as "Y", the reverse of the "N" start used by most other
@@ -267,7 +266,6 @@ Public NotInheritable Class DoctorSettingsDto
     Private _ShowHistoryinTS As String = "Y"
     Private _ShowIpNotesinTS As String = "Y"
     Private _ShowDischargeSummaryinTS As String = "Y"
-    'CAS-27354
     Private _ReviewonMandatory As Boolean = False
     ''' <summary>
     ''' Held separately from OperationNoteFormat, and neither value is checked against the other.
@@ -723,7 +721,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _ShowAllTPRValues = value
         End Set
-    End Property 'CAS-14175-J3J0M7
+    End Property
 
     Public Property ShowConsumableToDrugMarking As Boolean
         Get
@@ -732,7 +730,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _ShowConsumableToDrugMarking = value
         End Set
-    End Property 'CAS-15853-T3P2B1 
+    End Property
 
     Public Property DigitalSignNeeded As Boolean
         Get
@@ -759,7 +757,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _ComplainExamManageFavour = value
         End Set
-    End Property 'CAS-21868
+    End Property
 
     Public Property HideScheduleTime As Boolean
         Get
@@ -777,7 +775,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _EnableTextSelection = value
         End Set
-    End Property 'CAS-22894
+    End Property
 
     Public Property ShowStoreStock As Boolean
         Get
@@ -786,9 +784,9 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _ShowStoreStock = value
         End Set
-    End Property 'CAS-27353
+    End Property
 
-    Public Property ShowStockStatus As Boolean 'CAS-27534/Show Stock Status
+    Public Property ShowStockStatus As Boolean 'Show Stock Status
         Get
             Return _ShowStockStatus
         End Get
@@ -853,7 +851,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As String)
             _PrescRegLang = value
         End Set
-    End Property 'CAS-29566/Prescription Regional Language 
+    End Property 'Prescription Regional Language
 
     Public Property ShowProcViaICD As Boolean
         Get
@@ -966,7 +964,7 @@ Public NotInheritable Class DoctorSettingsDto
             _ShowRadfavlist = value
         End Set
     End Property
-    Public Property ShowSecondaryDesc As String 'CAS-21818
+    Public Property ShowSecondaryDesc As String
         Get
             Return _ShowSecondaryDesc
         End Get
@@ -978,7 +976,7 @@ Public NotInheritable Class DoctorSettingsDto
         Get
             Return _ClaimFormAttach
         End Get
-        Set(ByVal value As String) 'CAS-19205
+        Set(ByVal value As String)
             _ClaimFormAttach = value
         End Set
     End Property
@@ -1145,7 +1143,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property ChkShowBirthWeight As String 'CAS-8426
+    Public Property ChkShowBirthWeight As String
         Get
             Return _ChkShowBirthWeight
         End Get
@@ -1217,7 +1215,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property ChkShowPainSCore As String 'CAS-28721
+    Public Property ChkShowPainSCore As String
         Get
             Return _ChkShowPainSCore
         End Get
@@ -1226,7 +1224,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property ChkShowHC As String 'CAS-23489
+    Public Property ChkShowHC As String
         Get
             Return _ChkShowHC
         End Get
@@ -1291,7 +1289,7 @@ Public NotInheritable Class DoctorSettingsDto
             _EnableDuplicatePrescription = value
         End Set
     End Property
-    Public Property DisablePharmSendReqSelection As String 'CAS-20414
+    Public Property DisablePharmSendReqSelection As String
         Get
             Return _DisablePharmSendReqSelection
         End Get
@@ -1299,7 +1297,7 @@ Public NotInheritable Class DoctorSettingsDto
             _DisablePharmSendReqSelection = value
         End Set
     End Property
-    Public Property PrevGenericAlert As String 'CAS-45777
+    Public Property PrevGenericAlert As String
         Get
             Return _PrevGenericAlert
         End Get
@@ -1323,7 +1321,7 @@ Public NotInheritable Class DoctorSettingsDto
             _DisableAllergyAlert = value
         End Set
     End Property
-    ' CAS-44186/IP Token Display Order From Order
+    ' IP Token Display Order From Order
     Public Property OrderByToken As String
         Get
             Return _OrderByToken
@@ -1357,7 +1355,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _OPPrecUOMNonMandatory = value
         End Set
-    End Property 'CAS-25969
+    End Property
 
     Public Property OPPrecRouteNonMandatory As Boolean
         Get
@@ -1366,7 +1364,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _OPPrecRouteNonMandatory = value
         End Set
-    End Property 'CAS-25969
+    End Property
 
     Public Property OPPrecPeriodNonMandatory As Boolean
         Get
@@ -1375,7 +1373,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _OPPrecPeriodNonMandatory = value
         End Set
-    End Property 'CAS-25969
+    End Property
     '#-------------------------------------------------------------------------end.--------------------------------------------------------------------------------------
     Public Property AlleryAlertIfNonConsulted As Boolean
         Get
@@ -1384,7 +1382,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _AlleryAlertIfNonConsulted = value
         End Set
-    End Property 'CAS-30185-M7D4Q1
+    End Property
 
     Public Property ShowAllFrequency As Boolean
         Get
@@ -1455,7 +1453,7 @@ Public NotInheritable Class DoctorSettingsDto
             _DirectOPDNumber = value
         End Set
     End Property
-    Public Property DisplayPrevOthDiag As String 'CAS-25138
+    Public Property DisplayPrevOthDiag As String
         Get
             Return _DisplayPrevOthDiag
         End Get
@@ -1464,7 +1462,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property DisplayPrevOthAdv As String 'CAS-25138
+    Public Property DisplayPrevOthAdv As String
         Get
             Return _DisplayPrevOthAdv
         End Get
@@ -1524,7 +1522,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property HideLabresultsInSummary As String 'CAS-26547
+    Public Property HideLabresultsInSummary As String
         Get
             Return _HideLabresultsInSummary
         End Get
@@ -1560,7 +1558,6 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    'CAS-29424 
     Public Property HistoryAllDepartment As String
         Get
             Return _HistoryAllDepartment
@@ -1570,7 +1567,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property ShowAllPharmacyStockInPresc As String  'CAS-12689/Show all pharmacy stock in OP prescription 
+    Public Property ShowAllPharmacyStockInPresc As String  'Show all pharmacy stock in OP prescription
         Get
             Return _ShowAllPharmacyStockInPresc
         End Get
@@ -1579,7 +1576,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property OPPrecRemarkNonMandatory As Boolean 'CAS-25969/OP Prescription Remark non mandatory
+    Public Property OPPrecRemarkNonMandatory As Boolean 'OP Prescription Remark non mandatory
         Get
             Return _OPPrecRemarkNonMandatory
         End Get
@@ -1587,7 +1584,7 @@ Public NotInheritable Class DoctorSettingsDto
             _OPPrecRemarkNonMandatory = value
         End Set
     End Property
-    Public Property ShowAppointmentTimeinPatList As String 'CAS-25643
+    Public Property ShowAppointmentTimeinPatList As String
         Get
             Return _ShowAppointmentTimeinPatList
         End Get
@@ -1599,7 +1596,7 @@ Public NotInheritable Class DoctorSettingsDto
     ''' <summary>
     ''' Returns 365 until it is assigned.
     ''' </summary>
-    Public Property PrevPrescBackDays As Integer 'CAS-19666
+    Public Property PrevPrescBackDays As Integer
         Get
             Return _PrevPrescBackDays
         End Get
@@ -1607,7 +1604,7 @@ Public NotInheritable Class DoctorSettingsDto
             _PrevPrescBackDays = value
         End Set
     End Property
-    Public Property HideInvgstRemarksFromOPSummary As String 'CAS-28807
+    Public Property HideInvgstRemarksFromOPSummary As String
         Get
             Return _HideInvgstRemarksFromOPSummary
         End Get
@@ -1618,7 +1615,7 @@ Public NotInheritable Class DoctorSettingsDto
     ''' <summary>
     ''' Returns "Y" until it is assigned, as do the three properties that follow.
     ''' </summary>
-    Public Property ShowSummaryinTS As String 'CAS-19292
+    Public Property ShowSummaryinTS As String
         Get
             Return _ShowSummaryinTS
         End Get
@@ -1626,7 +1623,7 @@ Public NotInheritable Class DoctorSettingsDto
             _ShowSummaryinTS = value
         End Set
     End Property
-    Public Property ShowHistoryinTS As String 'CAS-19292
+    Public Property ShowHistoryinTS As String
         Get
             Return _ShowHistoryinTS
         End Get
@@ -1634,7 +1631,7 @@ Public NotInheritable Class DoctorSettingsDto
             _ShowHistoryinTS = value
         End Set
     End Property
-    Public Property ShowIpNotesinTS As String 'CAS-19292
+    Public Property ShowIpNotesinTS As String
         Get
             Return _ShowIpNotesinTS
         End Get
@@ -1642,7 +1639,7 @@ Public NotInheritable Class DoctorSettingsDto
             _ShowIpNotesinTS = value
         End Set
     End Property
-    Public Property ShowDischargeSummaryinTS As String 'CAS-19292
+    Public Property ShowDischargeSummaryinTS As String
         Get
             Return _ShowDischargeSummaryinTS
         End Get
@@ -1658,7 +1655,7 @@ Public NotInheritable Class DoctorSettingsDto
         Set(ByVal value As Boolean)
             _ReviewonMandatory = value
         End Set
-    End Property 'CAS-27354
+    End Property
 
     Public Property OperationNoteViewFormat As Integer
         Get
@@ -1678,7 +1675,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property EnableDefaultSelDigitalSign As Boolean 'CAS-30094/Auto Selection of Digitally Signed order sheet
+    Public Property EnableDefaultSelDigitalSign As Boolean 'Auto Selection of Digitally Signed order sheet
         Get
             Return _EnableDefaultSelDigitalSign
         End Get
@@ -1687,7 +1684,7 @@ Public NotInheritable Class DoctorSettingsDto
         End Set
     End Property
 
-    Public Property HideLabresultsInSummaryPrint As String 'CAS-43569
+    Public Property HideLabresultsInSummaryPrint As String
         Get
             Return _HideLabresultsInSummaryPrint
         End Get
