@@ -390,7 +390,7 @@ Public Class PhysiotherapyScheduleDto
     ''' Starts as "" rather than Nothing, so a new instance can be compared or have its Length read
     ''' without a Nothing check.
     ''' </summary>
-    Private _reschedulereqdoccode As String = "" '20-SEP-2021 Re-Scheduling Button enable/Disable CAS027
+    Private _reschedulereqdoccode As String = "" '20-SEP-2021 Re-Scheduling Button enable/Disable
     Public Property reschedulereqdoccode() As String
         Get
             Return _reschedulereqdoccode
@@ -403,7 +403,7 @@ Public Class PhysiotherapyScheduleDto
     ''' <summary>
     ''' Also starts as "", for the same reason as reschedulereqdoccode.
     ''' </summary>
-    Private _rescheduledoccode As String = "" '20-SEP-2021 Re-Scheduling Button enable/Disable CAS027
+    Private _rescheduledoccode As String = "" '20-SEP-2021 Re-Scheduling Button enable/Disable
     Public Property rescheduledoccode() As String
         Get
             Return _rescheduledoccode
