@@ -23,20 +23,20 @@ Public Class PortalGenSettingsDTO
     Private _DonorRegistration As String = "N" '28-JAN-2021 Hospital Customization
     Private _TreatmentView As String = "N" '28-JAN-2021 Hospital Customization
     Private _PackageRequired As String = "N" '28-JAN-2021 Hospital Customization
-    Private _EnableRadResult As String = "N" '20-SEP-2021 Radiology Result Enabled/Disabled CAS027
-    Private _EnableTabularView As String = "N" '20-SEP-2021 Tabular View Enabled/Disabled CAS027
-    Private _EnableFileAttachments As String = "N" '20-SEP-2021 File Attachments Enabled/Disabled CAS027
-    Private _EnableMobileNoValidation As String = "N" '14-OCT-2021 Mobile no validation Enable/Disabled CAS027
+    Private _EnableRadResult As String = "N" '20-SEP-2021 Radiology Result Enabled/Disabled
+    Private _EnableTabularView As String = "N" '20-SEP-2021 Tabular View Enabled/Disabled
+    Private _EnableFileAttachments As String = "N" '20-SEP-2021 File Attachments Enabled/Disabled
+    Private _EnableMobileNoValidation As String = "N" '14-OCT-2021 Mobile no validation Enable/Disabled
     ''' <summary>
     ''' Defaults to 10 digits, and DefCountryCode to "091". Both hold these values even while
     ''' EnableMobileNoValidation is "N".
     ''' </summary>
-    Private _NoofValidDigits As Integer = 10 '14-OCT-2021 Mobile no validation Enable/Disabled CAS027
+    Private _NoofValidDigits As Integer = 10 '14-OCT-2021 Mobile no validation Enable/Disabled
     ''' <summary>
     ''' Kept as a String so the leading zero of "091" survives. Stored as a number, it would become
     ''' 91.
     ''' </summary>
-    Private _DefCountryCode As String = "091" '14-OCT-2021 Mobile no validation Enable/Disabled CAS027
+    Private _DefCountryCode As String = "091" '14-OCT-2021 Mobile no validation Enable/Disabled
     Private _ResultViewAfterDrView As String = "N" '12-NOV-2021 Radiology Result view after doctor view in MyReports CAs027
     Private _EnableDrAvailability As String = "N" '12-NOV-2021 Doctor Availability Flag CAs027
     Private _Enablemultidbclinic As String = "N" '12-NOV-2021 multi db clinic showing Flag CAs027
@@ -169,7 +169,7 @@ Public Class PortalGenSettingsDTO
             _PackageRequired = value
         End Set
     End Property
-    '20-SEP-2021 Radiology Result Enabled/Disabled CAS027
+    '20-SEP-2021 Radiology Result Enabled/Disabled
     Public Property EnableRadResult() As String
         Get
             Return _EnableRadResult
@@ -178,7 +178,7 @@ Public Class PortalGenSettingsDTO
             _EnableRadResult = value
         End Set
     End Property
-    '20-SEP-2021 Tabular View Enabled/Disabled CAS027
+    '20-SEP-2021 Tabular View Enabled/Disabled
     Public Property EnableTabularView() As String
         Get
             Return _EnableTabularView
@@ -187,7 +187,7 @@ Public Class PortalGenSettingsDTO
             _EnableTabularView = value
         End Set
     End Property
-    '20-SEP-2021 File Attachments Enabled/Disabled CAS027
+    '20-SEP-2021 File Attachments Enabled/Disabled
     Public Property EnableFileAttachments() As String
         Get
             Return _EnableFileAttachments
@@ -196,7 +196,7 @@ Public Class PortalGenSettingsDTO
             _EnableFileAttachments = value
         End Set
     End Property
-    '14-OCT-2021 Mobile no validation Registration Screen CAS027
+    '14-OCT-2021 Mobile no validation Registration Screen
     Public Property EnableMobileNoValidation() As String
         Get
             Return _EnableMobileNoValidation
@@ -205,7 +205,7 @@ Public Class PortalGenSettingsDTO
             _EnableMobileNoValidation = value
         End Set
     End Property
-    '14-OCT-2021 Max no of digits for Mobile no Registration Screen CAS027
+    '14-OCT-2021 Max no of digits for Mobile no Registration Screen
     Public Property NoofValidDigits() As Integer
         Get
             Return _NoofValidDigits
@@ -214,7 +214,7 @@ Public Class PortalGenSettingsDTO
             _NoofValidDigits = value
         End Set
     End Property
-    '14-OCT-2021 Default country code for Mobile no Registration Screen CAS027
+    '14-OCT-2021 Default country code for Mobile no Registration Screen
     Public Property DefCountryCode() As String
         Get
             Return _DefCountryCode
