@@ -62,7 +62,7 @@ Partial Public Class EclaimResubmissionDAL
             _connection.Dispose()
         End Try
     End Function
-    '16961:Discharge summary drg to be required
+    'Discharge summary drg to be required
 
     Public Function GetDrgReq(ByVal ModuleNo As String) As DataTable
         Dim oAppsettings As New AppSettings
