@@ -86,7 +86,7 @@ Partial Public Class LabResultDAL
             If Len(Trim(serviceno)) > 0 Then
                 ' Both sides are uppercased, so this is a case-insensitive contains match on
                 ' the patient's service number.
-                strsql = strsql & "and (SELECT upper(PATIENT.PTC_SERVNO) FROM PATIENT WHERE PATIENT.PT_NO    =MAX(NVL(A. PT_NO,B.PT_NO)) ) like '%" & Replace(Trim(serviceno.ToUpper), "'", "''") & "%' " ' Issue 707
+                strsql = strsql & "and (SELECT upper(PATIENT.PTC_SERVNO) FROM PATIENT WHERE PATIENT.PT_NO    =MAX(NVL(A. PT_NO,B.PT_NO)) ) like '%" & Replace(Trim(serviceno.ToUpper), "'", "''") & "%' "
             End If
             ' Groups are ordered by their latest edit time, oldest first.
             strsql &= "ORDER BY MAX(A.TSD_EDDATE)"
