@@ -151,7 +151,6 @@ Partial Public Class MedicineDAL
 
 #End Region
 
-	' CAS 2315
 #Region "Function To Get Remarks"
 
 	''' <summary>
@@ -224,7 +223,6 @@ Partial Public Class MedicineDAL
 
 #End Region
 
-    ' CAS 2697
 #Region "Function To Get Medicine Templates"
 
     ''' <summary>
@@ -274,7 +272,6 @@ Partial Public Class MedicineDAL
 
 #End Region
 
-    ' CAS 2697
 #Region "Function To Get Medicine Templates Items"
 
     ''' <summary>
@@ -356,7 +353,7 @@ Partial Public Class MedicineDAL
 
 #End Region
 
-    ' CAS-26921 - FOR GETTING THE LIST OF MEDICINE CATEGORY
+    ' FOR GETTING THE LIST OF MEDICINE CATEGORY
 #Region "Function To Get medicine Categories"
 
     ''' <summary>
@@ -400,7 +397,6 @@ Partial Public Class MedicineDAL
 
 #End Region
 
-    ' CAS-26298
 #Region "Save the Favourite Groups - new logic changed on 11 dec 2018"
     Public Function SaveFavouriteMedicine(ByVal _MedicineDtoList As List(Of MedicineDto), _
                                           ByVal bExternalMedicine As Boolean, Optional ConsultType As String = "O") As Boolean
