@@ -107,7 +107,6 @@ Partial Public Class OPBillDAL
         End Try
     End Function
 
-    'For Job IVF099(MHM0111PL-2834)
     Public Function GetCopayPercBasedOnCategory(ByVal _PcCode As String, ByVal _InsSlno As String) As DataTable
         Dim dasettings As New AppSettings
 
