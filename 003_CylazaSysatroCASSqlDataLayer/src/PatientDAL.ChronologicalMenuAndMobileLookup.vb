@@ -18,10 +18,8 @@ Partial Public Class PatientDAL
             objConn.ConnectionString = objAppSettings.GetConnectionString()
             Me.sClinicalUser = objAppSettings.GetClinicalUser
             objConn.Open()
-            '01.Sep.2017-#57910
             objCmd.Connection = objConn
 
-            '20.11.2017-#62215-Sub-task #62411
             sQry = "SELECT HOC_CENTRALHOSPITAL FROM HOSPITAL"
             objCmd.CommandText = sQry
             sCentralHosp = objCmd.ExecuteScalar.ToString
@@ -73,7 +71,6 @@ Partial Public Class PatientDAL
 
 
             sQry += "       union ALL"
-            '01.Sep.2017-#57910
             sQry += " select 'Admission Record' MENUNAME,'' DOCODE, VT_SLNO OPNKEY,IPADMISS.IPD_DATE ADMITDATE,'' EDN_TYPE,'' DYNAMICPAGE,"
             sQry += " '' MHCODE,IPADMISS.IPD_DISC DISCHARGE,'' EMERGENCY,'N' RestrictedDoc, "
             sQry += " ipadmiss.ip_no SLNO,VTD_DATE ENTDATE,'Vital Signs' PAGE , 'IP' OPIP,'' DOCTOR,NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME from PATVITALSIGNS,IPADMISS,users where  "
@@ -98,7 +95,6 @@ Partial Public Class PatientDAL
             sQry += " '' MHCODE,null DISCHARGE,'' EMERGENCY,'N' RestrictedDoc, "
             sQry += " PT_NO SLNO,PTD_DATE ENTDATE,'Registration Form' PAGE,'OP' OPIP,'' Doctor,NVL(USERS.USC_REALNAME,USERS.USC_NAME)USERNAME from PATIENT,users where  "
             sQry += "  PATIENT.us_code=users.us_code and PATIENT.pt_no='" & PtNo & "'"
-            '20.11.2017-#62215-Sub-task #62411
 
 
             sQry += "         UNION ALL   "
@@ -153,7 +149,6 @@ Partial Public Class PatientDAL
             sQry += "      AND   prodescription.CLINICALPROCCODE = 'RADIOLOGY'  AND   scanresult.pt_no = '" & PtNo & "' AND   nvl(scanresult.SCAN_CHECKED,'N') = 'Y'"
 
             sQry += "              UNION ALL"
-            '01.Sep.2017-#57910
             sQry += "    SELECT 'Surgery Schedule' MENUNAME,"
             sQry += "      THEATBOOK.DO_CODE DOCODE,"
             sQry += "      TO_CHAR(TB_SLNO) OPNKEY,"
@@ -248,7 +243,6 @@ Partial Public Class PatientDAL
 
             objCmd.Connection = objConn
 
-            '21.03.2018 -#63192
             strQry += " select * from (SELECT  PTC_PTNAME,PTC_SEX,"
             strQry += "  PTC_MOBILE,PTC_LOPHONE,PT_NO,to_char(PTD_DOB,'dd-MM-yyyy') DOB,   "
             strQry += "  (PATIENT.PTC_LOADD1 ||  DECODE(PATIENT.PTC_LOADD2, NULL, '', ',' )   "
