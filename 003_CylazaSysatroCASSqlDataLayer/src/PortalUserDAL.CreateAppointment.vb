@@ -90,7 +90,7 @@ Partial Public Class PortalUserDAL
 
             apDto.ApBk_SLNO = insertCmd.ExecuteScalar
 
-            'CR_2017_10_11 added new columns
+            'added new columns
             insertQstr = " INSERT INTO ADVBOOKBLCK ( "
             insertQstr = insertQstr & "             PTD_DATE, DO_CODE, CS_CODE, PT_NO, PTC_ADD1,PTC_MOBILE,PTC_CONTACT, PTC_EMAIL, DON_TOKEN, US_CODE,  "
             insertQstr = insertQstr & "             PTD_DATETIME, PTC_STANDBY, SA_CODE, MH_CODE, PTC_NAME, PTD_TODATETIME, "
@@ -192,7 +192,7 @@ Partial Public Class PortalUserDAL
                 insertQstr = insertQstr.Replace("@OPDC_CODE", "''")
             End If
 
-            'CR_2017_10_11 added new columns
+            'added new columns
 
             insertQstr = insertQstr.Replace("@GENDER", "'" & Replace(apDto.Gender, "'", "''") & "'")
             insertQstr = insertQstr.Replace("@LOADD2", "'" & Replace(apDto.Loadd2, "'", "''") & "'")
@@ -217,7 +217,6 @@ Partial Public Class PortalUserDAL
 
             insertCmd.ExecuteNonQuery()
 
-            'CR_2017_10_11 end
 
             insertQstr = " INSERT INTO APPLOG ( "
             insertQstr = insertQstr & "   APC_MODULE, APD_DATE,  "
