@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds the solution (the three projects, the example and the tests) and runs the xunit tests under Mono.
-# Needs the database of 003_CylazaSysatroCASSqlDataLayer/sql/setup-db.sh.
+# Needs the database of Cylaza.Sysatro.CAS.SqlDataLayer/sql/setup-db.sh.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 dotnet build CylazaSysatroCAS.sln -nologo -v q -clp:ErrorsOnly
