@@ -3,7 +3,7 @@
 --   LASTSLNOOPYEARLY OPB/CRQ: OPChartIssueDAL.GetSlno (OPChartIssueBLL.SaveChartIssue), RECORDREQUISITION
 --     (rows stored in LASTSLNOOPYEARLY_STORED, see the view below)
 --   LASTSLNOBLOODYEARLY BLD/BDR: BloodBankDAL.ParametersAndWholeBlood.vb:277 (donor id), DONORLIST
---   PSTPARAM.PSN_LSINO: PharmacyStoreDAL.vb:322, .58/.63/.77/.94 (store issue SI_NO), SISMEDMAST
+--   PSTPARAM.PSN_LSINO: PharmacyStoreDAL.vb:322, .GRNToDirectStoreIssue/.QuotationSelectionLevel4/.GRNToStoreToStoreIssue/.StoreIssueGRNAndClaimSaves (store issue SI_NO), SISMEDMAST
 --   ACC_VHR_SLNO.NSLNO_LAST_JRN/NSLNO_LAST_CB, ACC_SETUP.NSET_LST_VHRNO: FAInterfaceDAL.CreateVoucher.vb:40,43,110,114,116
 --     (FAInterfaceBLL.CreateVoucher, voucher serial and number), ACC_JOURNAL, ACC_CB_BOOK
 -- LASTSLNO_COUNT(counter table, module, transaction, hospital column): the counter of the current

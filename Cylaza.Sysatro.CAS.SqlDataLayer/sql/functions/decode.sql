@@ -67,7 +67,7 @@ $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 CREATE OR REPLACE FUNCTION public.decode(timestamp, oracle.date, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1 IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;
 -- DECODE(NVL(text_col, 0), 1, 1, 0): Oracle turns the subject into the first search value's type, a
--- number (OPMEDICINEPRESC.BMC_SLNO as the OP prescriptions' Billed in IPPrescriptionDAL.LoadPreviousPrescription/.6/.9,
+-- number (OPMEDICINEPRESC.BMC_SLNO as the OP prescriptions' Billed in IPPrescriptionDAL.LoadPreviousPrescription/.MedicineStatusAndOPPrescription/.OpPrescriptionsAndMedNames,
 -- IPPrescriptionBLL.LoadOPPrescriptions).
 CREATE OR REPLACE FUNCTION public.decode(text, integer, integer, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS
 $$ SELECT CASE WHEN $1::numeric IS NOT DISTINCT FROM $2 THEN $3 ELSE $4 END $$;

@@ -6,7 +6,7 @@
 --   OPADVANCE.ARD_SETTLED: OPBILLADV.OAC_AMOUNT by AR_SLNO while OAC_CANCEL is 'N', written by OPBillDAL.OPBillAndConsoleBillSave
 --     SaveOPBill ('OPR') / SaveOPConsoleBill ('OPC'), RegistrationDAL.SaveVisitAndKioskRegistration SaveRegistrationVisit (RegistrationBLL
 --     SaveRevisit), BillingDAL.SaveBillingAndRefund SaveBilling ('BIL'), PharmacyDAL.TokenCallAndBillingSave SaveBilling ('PBL'), IpDischargeBillDAL.SaveDischargeBill
---     Save_Disbill / .18 UpdateDischargeBill and BedshiftListDAL.DischargeBillPayeeAllocation SaveDisbillPayeeAlloc ('IPC'); released by
+--     Save_Disbill / .UpdateDischargeBill and BedshiftListDAL.DischargeBillPayeeAllocation SaveDisbillPayeeAlloc ('IPC'); released by
 --     OAC_CANCEL 'Y' (OPBillDAL.OPBillAndConsoleBillSave mode "C", OPBillDAL.DeleteOPConsoleBill DeleteOPConsoleBill, RegistrationDAL.DeletePatientDetails
 --     DeletePatientDetails, BillingDAL.BillCancel Bl_BillCancel, PharmacyDAL.BillCancelAndBarcode PB_BillCancel, IpDischargeBillDAL.BillCancelAndCashClose
 --     Bl_BillCancel) or by deleting the link (OPBillDAL.OPBillAndConsoleBillSave mode "E", IpDischargeBillDAL.UpdateDischargeBill, BedshiftListDAL
@@ -43,7 +43,7 @@
 --     SRN_THEATERREF, 'DT' PATSURDETL.SRN_REFUND by PC_CODE, 'OT' PATSUROTHER.SON_REFUND by PD_CODE
 --     (the surgery's SR_SLNO in RIN_MODULESLNO; read by FetchSurgeryDetailstop/FetchSurgeryDetailsBottom)
 --   SISMEDDETL.SIN_RETQTY: STORERETDETL.SDN_QTY against the issue line (SIC_SLNO, item, batch keys),
---     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .92 SaveCanteenReturn; back
+--     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .CanteenReturnAndMailData SaveCanteenReturn; back
 --     on SMC_CANCEL 'Y', IndentDAL.StoreReturns CancelReturnRequest
 --   PURCLAIDETL.PDN_SETTQTY (CRC_TYPE 'C', PCC_SLNO in CRC_DOCSLNO), PURETDETL.PRN_SETTQTY ('R', PRC_SLNO):
 --     the supplier's return statement, CRNOTEDETL CRN_QTY + RPN_QTY + RJN_QTY by the line's item and batch

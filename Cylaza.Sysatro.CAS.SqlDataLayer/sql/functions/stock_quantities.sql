@@ -1,16 +1,16 @@
 -- Purchase and stock quantities the code reads and never moves (the Oracle side kept them as the rows were written):
---   PORDDETL.PON_ACTQTY/PON_ACTFREE (what a line orders): PharmacyStoreDAL.PurchaseOrderSave/.39/.53/.67 purchase orders
+--   PORDDETL.PON_ACTQTY/PON_ACTFREE (what a line orders): PharmacyStoreDAL.PurchaseOrderSave/.PurchaseOrderMarkingSave/.IndentConversionUpdate/.POConversionSave purchase orders
 --   PORDDETL.PDN_SUPQTY/PDN_SUPFRQTY (what receipts supplied) and the store's stock (PSTMEDSTOCK batch row
 --     ITC_DOCTYPE 'P', ITC_DOCNO = PUC_SLNO, ITC_SLNO; PSTMEDDETL.ITN_QOH): PURDETL, PharmacyStoreDAL.StoreIssueGRNAndClaimSaves SaveGRN,
---     .76 SavePendingTranferredStock
+--     .PendingTransferredStockSave SavePendingTranferredStock
 --   out of the store and, once received (SIC_MARK 'Y'), into an outlet that keeps stock (OUC_STOCK 'Y';
 --     PHAMEDSTOCK batch row under the same keys, PHAMEDDETL.ITN_QOH): SISMEDDETL, PharmacyStoreDAL.StoreIssueGRNAndClaimSaves
---     SaveStoreIssue, .58/.77; marked by SRMarkingDAL, IndentDAL.IssueMarkingAndMedLookups, CAIssueMarkingDAL
+--     SaveStoreIssue, .GRNToDirectStoreIssue/.GRNToStoreToStoreIssue; marked by SRMarkingDAL, IndentDAL.IssueMarkingAndMedLookups, CAIssueMarkingDAL
 --   out of the outlet: PBILLDETL, PharmacyDAL.TokenCallAndBillingSave SaveBilling, IPIssuetoPatientsDAL.SaveIssueToPatient SaveIssueToPatient
 --   back into the outlet (and out of a department that keeps stock), DEPTISSUEDETL.IDN_RETQTY raised: DEPTRETDETL
 --     (ITC_SLNO kept in DRC_NO), PharmacyDAL.TokenCallAndBillingSave SaveDepartmentReturn; cancelled by PharmacyDAL.IssuesAndDepartmentReturns DeleteDeptReturn
 -- Quantities are in units: a purchase line's quantity is boxes ('B', pack x strip units), packs ('P', strip
--- units) or units ('N'), as the code's reads convert it (PharmacyStoreDAL.PendingPurchaseOrdersForGRN/.88); a null or 0 pack or strip is 1.
+-- units) or units ('N'), as the code's reads convert it (PharmacyStoreDAL.PendingPurchaseOrdersForGRN/.ReorderForPOAndAlternateMedicines); a null or 0 pack or strip is 1.
 CREATE OR REPLACE FUNCTION stock_units(p_qty numeric, p_type text, p_pack numeric, p_strip numeric) RETURNS numeric
 LANGUAGE sql IMMUTABLE AS $$
     SELECT coalesce(p_qty, 0) * CASE coalesce(p_type, 'N') WHEN 'B' THEN coalesce(nullif(p_pack, 0), 1) * coalesce(nullif(p_strip, 0), 1)
@@ -173,9 +173,9 @@ CREATE OR REPLACE TRIGGER deptretdetl_returned AFTER INSERT ON deptretdetl
 --   PURETDETL (PRN_QTY + PRN_FREE out, as the return statement reads them): PharmacyStoreDAL.PurchaseReturnSave
 --     SavePurchaseReturn; back on PRC_CANCEL, PharmacyStoreDAL.PurchaseReturnCancel CancelPurchaseReturn
 --   STKADJPST (ITN_QTY, ITC_TYPE 'S' short out, 'E' excess in; an ITC_NEW 'N' line creates its batch
---     row): PharmacyStoreDAL.QuotationLinkingAndStockAdjustment SaveStockAdjustment, .45 SaveMultipleStockAdjustment, .68
---     SaveStockVerification (STOCKVERIFICATIONST moves nothing); back on STC_CANCEL, .44 CancelStockAdjustment
---   PSTDADETL (DAN_QTY out): PharmacyStoreDAL.DamageEntrySave SaveDamageEntry; back on DMC_CANCEL, .49 deleteDamageEntry
+--     row): PharmacyStoreDAL.QuotationLinkingAndStockAdjustment SaveStockAdjustment, .MultipleStockAdjustment SaveMultipleStockAdjustment, .StockVerification
+--     SaveStockVerification (STOCKVERIFICATIONST moves nothing); back on STC_CANCEL, .StockAdjustmentCancelAndBatches CancelStockAdjustment
+--   PSTDADETL (DAN_QTY out): PharmacyStoreDAL.DamageEntrySave SaveDamageEntry; back on DMC_CANCEL, .DamageEntriesAndPurchaseDetails deleteDamageEntry
 CREATE OR REPLACE FUNCTION puretdetl_returned() RETURNS trigger LANGUAGE plpgsql AS $$
 DECLARE
     v_qty numeric := coalesce(NEW.prn_qty, 0) + coalesce(NEW.prn_free, 0);
@@ -318,11 +318,11 @@ CREATE OR REPLACE TRIGGER pbilldetl_deleted AFTER DELETE ON pbilldetl
 --     DeleteDepartmentIssue, IndentDAL.RequisitionAndDeptIssueSave SaveDeptWiseIssue, CssdDAL.ConsumedKitReturns SaveReturnMarkedItems (marked as written
 --     on a direct issue); marked by IndentDAL.IssueMarkingAndMedLookups SaveDeptIssueMarkingData; cancelled by IndentDAL.StockAdjAndDeptIssueHistory CancelDeptIssue
 --   department consumption, DEPTCONSUMPTIONDETL: out of the consuming outlet; back on cancel (DCC_CANCEL 'Y').
---     IndentDAL.StockConsumptionSave InsertStockConsum, .38 InsertReagentItemConsumption, MedProductionDAL SaveReturn; cancelled by
+--     IndentDAL.StockConsumptionSave InsertStockConsum, .InsertReagentItemConsumption, MedProductionDAL SaveReturn; cancelled by
 --     IndentDAL.OutletStockAdjSave DeleteConsumption
 --   return to the store, STORERETDETL: out of the outlet when written where it keeps stock (OUC_STOCK 'Y'); into
 --     the store's batch (ST_CODE, same keys) once marked (SMC_MARK 'Y'); back on cancel (SMC_CANCEL 'Y').
---     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .92 SaveCanteenReturn; marked by
+--     IndentDAL.ReturnAndRequisitionSave InsertReturnRequest, PharmacyStoreDAL.StoreReturnSave SaveStoreReturn, .CanteenReturnAndMailData SaveCanteenReturn; marked by
 --     PharmacyStoreDAL.DashboardTopItemsAndStoreReturns UpdateStoreDetails; cancelled by IndentDAL.StoreReturns CancelReturnRequest
 --   production, PRODUCTIONDETL / PRODUCTIONMAST: the ingredient batches out of the outlet; the product into
 --     PRODUCTIONMAST.OU_CODE as a batch with ITC_DOCNO = PM_SLNO (MedProductionDAL GetCSSDKitDetails and
@@ -460,7 +460,7 @@ CREATE OR REPLACE TRIGGER deptretdetl_cancelled AFTER UPDATE OF drc_cancel ON de
 --   when the GRN line is cancelled.
 -- A cancelled GRN line (PDC_CANCEL 'Y', PharmacyStoreDAL.GRNCancel CancelGRN) reverses purdetl_received: the order's
 --   supplied quantity and the store batch.
--- A cancelled store issue line (SIC_CANCEL 'Y', PharmacyStoreDAL.StoreIssueCancelAndReturnList CancelIssuetoStore, .34 CancelDirectIssuetoOutlet)
+-- A cancelled store issue line (SIC_CANCEL 'Y', PharmacyStoreDAL.StoreIssueCancelAndReturnList CancelIssuetoStore, .DirectIssueCancelAndQuotations CancelDirectIssuetoOutlet)
 --   comes back into the store batch and, where it had been received (SIC_MARK 'Y', OUC_STOCK 'Y'), leaves the outlet.
 CREATE OR REPLACE FUNCTION pstmedstop_opened() RETURNS trigger LANGUAGE plpgsql AS $$
 BEGIN
