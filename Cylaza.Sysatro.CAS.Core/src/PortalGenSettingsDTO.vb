@@ -37,10 +37,10 @@ Public Class PortalGenSettingsDTO
     ''' 91.
     ''' </summary>
     Private _DefCountryCode As String = "091" '14-OCT-2021 Mobile no validation Enable/Disabled
-    Private _ResultViewAfterDrView As String = "N" '12-NOV-2021 Radiology Result view after doctor view in MyReports CAs027
-    Private _EnableDrAvailability As String = "N" '12-NOV-2021 Doctor Availability Flag CAs027
-    Private _Enablemultidbclinic As String = "N" '12-NOV-2021 multi db clinic showing Flag CAs027
-    Private _HideBillNo As String = "N" '16-NOV-2021 Hiding the Billno in MyReports CAs027
+    Private _ResultViewAfterDrView As String = "N" '12-NOV-2021 Radiology Result view after doctor view in MyReports
+    Private _EnableDrAvailability As String = "N" '12-NOV-2021 Doctor Availability Flag
+    Private _Enablemultidbclinic As String = "N" '12-NOV-2021 multi db clinic showing Flag
+    Private _HideBillNo As String = "N" '16-NOV-2021 Hiding the Billno in MyReports
     ''' <summary>
     ''' Char, not String like the other flags. Compare with Char literals such as "N"c. Mode starts
     ''' at "S"c, while GateWay and Payment start at "N"c.
@@ -224,7 +224,7 @@ Public Class PortalGenSettingsDTO
         End Set
     End Property
 
-    '12-NOV-2021 Radiology Result view after doctor view in MyReports CAs027
+    '12-NOV-2021 Radiology Result view after doctor view in MyReports
     Public Property ResultViewAfterDrView() As String
         Get
             Return _ResultViewAfterDrView
@@ -234,7 +234,7 @@ Public Class PortalGenSettingsDTO
         End Set
     End Property
 
-    '12-NOV-2021 Doctor Availability Flag CAs027
+    '12-NOV-2021 Doctor Availability Flag
     Public Property EnableDrAvailability() As String
         Get
             Return _EnableDrAvailability
@@ -244,7 +244,7 @@ Public Class PortalGenSettingsDTO
         End Set
     End Property
 
-    '12-NOV-2021 multi db clinic showing Flag CAs027
+    '12-NOV-2021 multi db clinic showing Flag
     Public Property Enablemultidbclinic() As String
         Get
             Return _Enablemultidbclinic
@@ -254,7 +254,7 @@ Public Class PortalGenSettingsDTO
         End Set
     End Property
 
-    '16-NOV-2021 Hiding the Billno in MyReports CAs027
+    '16-NOV-2021 Hiding the Billno in MyReports
     Public Property HideBillNo() As String
         Get
             Return _HideBillNo
