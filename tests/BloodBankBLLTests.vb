@@ -12,7 +12,8 @@ Imports Xunit
 ''' A segment number in stock is reported taken; GetCrossMatchedComponents counts a request's
 ''' crossmatched components into one line. Cross-matched bags go back to stock or out without a time
 ''' of action; edits of a cross match, of one supplier stock component and of a donation write what
-''' they name; a rescreening discards a bag whose stock has no bleed code.
+''' they name; a rescreening discards a bag whose stock has no bleed code. InsertScreeningTestInfo
+''' saves and edits a donor's screening with its remarks as written and gives the donor the blood group.
 ''' </summary>
 Public Class BloodBankBLLTests
 
@@ -215,6 +216,31 @@ Public Class BloodBankBLLTests
         Assert.True(New BloodBankBLL().InsertReScreeningInfo(New BloodBankReScreeningDto With {.BagNo = "C1", .ScreenDate = Date.Today, .User = "ADMN", .ScreenedStatus = "U"}, "", "01"))
 
         Assert.Equal("U", TestDb.Rows("SELECT bcsd_issuedstatus FROM bloodcomponentstockdetail").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub ScreeningIsSavedAndEditedWithAnApostropheInItsRemarksAndReason()
+        TestDb.StartPage()
+        PutMasters("N")
+        TestDb.Empty("bloodscreeningtests", "bbscreendiseasesmap")
+        TestDb.Exec("UPDATE bloodbankparameter SET bsc_diseasefrommaster = 'N'")
+        Dim screening As New BloodBankScreeningTestDto With {.DonorID = "7", .WeightONScreening = "68", .MaxBloodDrown = 450, .HemoglobinLevel = 14,
+            .RecommendedStatus = "Y", .LabTech = "LT1", .ScreeningDate = New Date(2024, 6, 5), .Remarks = "Donor's arm bruised", .User = "ADMN",
+            .BloodGroup = "B+", .NameBloodGroup = "B", .RHtypeBloodGroup = "P"}
+        Dim bll As New BloodBankBLL()
+
+        Assert.True(bll.InsertScreeningTestInfo(screening, 0, "01"))
+        screening.Remarks = "Donor's weight rechecked"
+        screening.Reason = "Doctor's advice"
+        Assert.True(bll.InsertScreeningTestInfo(screening, 1, "01"))
+        TestDb.Exec("UPDATE bloodbankparameter SET bsc_diseasefrommaster = 'Y'")
+        screening.InfNames = New List(Of BloodInfectionDTO) From {New BloodInfectionDTO With {.BIC_CODE = "HBV"}}
+        Assert.True(bll.InsertScreeningTestInfo(screening, 1, "01"))
+
+        Dim saved = TestDb.Rows("SELECT bst_remarks, bst_reason, bst_donorid, mh_code FROM bloodscreeningtests WHERE bst_code = '1'").Rows(0)
+        Assert.Equal({"Donor's weight rechecked", "Doctor's advice", "7", "01"}, saved.ItemArray)
+        Assert.Equal("B+", TestDb.Rows("SELECT dnc_group FROM donorlist WHERE dnc_code = '7'").Rows(0)(0))
+        Assert.Equal("HBV", TestDb.Rows("SELECT bic_code FROM bbscreendiseasesmap WHERE bst_code = '1'").Rows(0)(0))
     End Sub
 
 End Class

@@ -98,85 +98,148 @@ Partial Public Class BloodBankDAL
       If editCode > 0 Then
 
         If Len(_BloodBankScreeningTestDto.BloodGroup) > 0 Then
-          Query = "select NVL(DNC_GROUP,'  ') BloodGroup from DonorList where DNC_CODE= '" & _BloodBankScreeningTestDto.DonorID & "' and MH_CODE='" & MHCODE & "' "
+          Query = "select NVL(DNC_GROUP,'  ') BloodGroup from DonorList where DNC_CODE= ? and MH_CODE=? "
           cmdSql.CommandText = Query
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+          cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
           existingGroup = cmdSql.ExecuteScalar()
 
           If Len(existingGroup) <= 0 Then
-            Query = "update DonorList set DNC_GROUP='" & _BloodBankScreeningTestDto.BloodGroup.Trim() & "', BGC_NAME='" & _BloodBankScreeningTestDto.NameBloodGroup & "', BGC_RHTYPE='" & _BloodBankScreeningTestDto.RHtypeBloodGroup & "' where DNC_CODE= '" & _BloodBankScreeningTestDto.DonorID & "' and MH_CODE='" & MHCODE & "' "
+            Query = "update DonorList set DNC_GROUP=?, BGC_NAME=?, BGC_RHTYPE=? where DNC_CODE= ? and MH_CODE=? "
             cmdSql.CommandText = Query
+            cmdSql.Parameters.Clear()
+            cmdSql.Parameters.AddWithValue("?", _BloodBankScreeningTestDto.BloodGroup.Trim())
+            cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.NameBloodGroup, ""))
+            cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RHtypeBloodGroup, ""))
+            cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+            cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
             cmdSql.ExecuteNonQuery()
           End If
           Query = ""
         End If
 
+        cmdSql.Parameters.Clear()
         If existingDisease = "N" Then
 
           Query = "update BloodScreeningTests set "
-          Query = Query & "BST_DONORID='" & _BloodBankScreeningTestDto.DonorID & "', "
-          Query = Query & "BST_WEIGHTONTEST='" & _BloodBankScreeningTestDto.WeightONScreening & "', "
+          Query = Query & "BST_DONORID=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+          Query = Query & "BST_WEIGHTONTEST=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.WeightONScreening, ""))
           Query = Query & "BST_MAXBLOODDRAWN=" & _BloodBankScreeningTestDto.MaxBloodDrown & ", "
           Query = Query & "BST_HEMOGLOBIN=" & _BloodBankScreeningTestDto.HemoglobinLevel & ", "
-          Query = Query & "BST_MINUSA='" & _BloodBankScreeningTestDto.minusA & "', "
-          Query = Query & "BST_MINUSAB='" & _BloodBankScreeningTestDto.minusAB & "', "
-          Query = Query & "BST_AC='" & _BloodBankScreeningTestDto.AC & "', "
-          Query = Query & "BST_ANTIH='" & _BloodBankScreeningTestDto.AntiH & "', "
-          Query = Query & "BST_MINUSB='" & _BloodBankScreeningTestDto.minusB & "', "
-          Query = Query & "BST_BC='" & _BloodBankScreeningTestDto.BC & "', "
-          Query = Query & "BST_MINUSD='" & _BloodBankScreeningTestDto.minusD & "', "
-          Query = Query & "BST_LECTIN='" & _BloodBankScreeningTestDto.Lectin & "', "
-          Query = Query & "BST_OC='" & _BloodBankScreeningTestDto.OC & "', "
-          Query = Query & "BST_SC='" & _BloodBankScreeningTestDto.SC & "', "
-          Query = Query & "BST_ABNORMALHEMO='" & _BloodBankScreeningTestDto.AbnormalHemoglobin & "', "
-          Query = Query & "BST_ANTIHIV='" & _BloodBankScreeningTestDto.antiHIV & "', "
-          Query = Query & "BST_HBSAG='" & _BloodBankScreeningTestDto.HBSAG & "', "
-          Query = Query & "BST_HCV='" & _BloodBankScreeningTestDto.HCV & "', "
-          Query = Query & "BST_PRESSUREVARIANCE='" & _BloodBankScreeningTestDto.HighlowBP & "', "
-          Query = Query & "BST_IRREGUDANTB='" & _BloodBankScreeningTestDto.IrregundantB & "', "
-          Query = Query & "BST_MP='" & _BloodBankScreeningTestDto.MP & "', "
-          Query = Query & "BST_VDRL='" & _BloodBankScreeningTestDto.VDRL & "', "
-          Query = Query & "BST_RECSTATUS='" & _BloodBankScreeningTestDto.RecommendedStatus & "', "
-          Query = Query & "BST_REASON='" & _BloodBankScreeningTestDto.Reason & "', "
-          Query = Query & "BST_LABTECHCODE='" & _BloodBankScreeningTestDto.LabTech & "', "
-          Query = Query & "BBNM_PULSE='" & _BloodBankScreeningTestDto.pulse & "', "
-          Query = Query & "BBNM_TEMPRATURE='" & _BloodBankScreeningTestDto.temperature & "', "
-          Query = Query & "BBNM_SBP='" & _BloodBankScreeningTestDto.sbp & "', "
-          Query = Query & "BBNM_DBP='" & _BloodBankScreeningTestDto.dbp & "', "
-          Query = Query & "BBCM_ReactionStatus='" & _BloodBankScreeningTestDto.ReactionStatus & "', "
-          Query = Query & "BBCM_Reaction='" & _BloodBankScreeningTestDto.Reactions & "', "
+          Query = Query & "BST_MINUSA=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusA, ""))
+          Query = Query & "BST_MINUSAB=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusAB, ""))
+          Query = Query & "BST_AC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AC, ""))
+          Query = Query & "BST_ANTIH=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AntiH, ""))
+          Query = Query & "BST_MINUSB=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusB, ""))
+          Query = Query & "BST_BC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.BC, ""))
+          Query = Query & "BST_MINUSD=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusD, ""))
+          Query = Query & "BST_LECTIN=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Lectin, ""))
+          Query = Query & "BST_OC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.OC, ""))
+          Query = Query & "BST_SC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.SC, ""))
+          Query = Query & "BST_ABNORMALHEMO=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AbnormalHemoglobin, ""))
+          Query = Query & "BST_ANTIHIV=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.antiHIV, ""))
+          Query = Query & "BST_HBSAG=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HBSAG, ""))
+          Query = Query & "BST_HCV=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HCV, ""))
+          Query = Query & "BST_PRESSUREVARIANCE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HighlowBP, ""))
+          Query = Query & "BST_IRREGUDANTB=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.IrregundantB, ""))
+          Query = Query & "BST_MP=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.MP, ""))
+          Query = Query & "BST_VDRL=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.VDRL, ""))
+          Query = Query & "BST_RECSTATUS=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RecommendedStatus, ""))
+          Query = Query & "BST_REASON=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reason, ""))
+          Query = Query & "BST_LABTECHCODE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.LabTech, ""))
+          Query = Query & "BBNM_PULSE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.pulse, ""))
+          Query = Query & "BBNM_TEMPRATURE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.temperature, ""))
+          Query = Query & "BBNM_SBP=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.sbp, ""))
+          Query = Query & "BBNM_DBP=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.dbp, ""))
+          Query = Query & "BBCM_ReactionStatus=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.ReactionStatus, ""))
+          Query = Query & "BBCM_Reaction=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reactions, ""))
           Query = Query & "BST_SCREENINGDATE=to_date('" & _BloodBankScreeningTestDto.ScreeningDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & DateTime.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
-          Query = Query & "BST_REMARKS='" & _BloodBankScreeningTestDto.Remarks & "' "
-          Query = Query & " where (BST_CODE = '" & editCode & "') and MH_CODE='" & MHCODE & "'"
+          Query = Query & "BST_REMARKS=? "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Remarks, ""))
+          Query = Query & " where (BST_CODE = '" & editCode & "') and MH_CODE=?"
+          cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
 
         Else
 
           Query = "update BloodScreeningTests set "
-          Query = Query & "BST_DONORID='" & _BloodBankScreeningTestDto.DonorID & "', "
-          Query = Query & "BST_WEIGHTONTEST='" & _BloodBankScreeningTestDto.WeightONScreening & "', "
+          Query = Query & "BST_DONORID=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+          Query = Query & "BST_WEIGHTONTEST=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.WeightONScreening, ""))
           Query = Query & "BST_MAXBLOODDRAWN=" & _BloodBankScreeningTestDto.MaxBloodDrown & ", "
           Query = Query & "BST_HEMOGLOBIN=" & _BloodBankScreeningTestDto.HemoglobinLevel & ", "
-          Query = Query & "BST_MINUSA='" & _BloodBankScreeningTestDto.minusA & "', "
-          Query = Query & "BST_MINUSAB='" & _BloodBankScreeningTestDto.minusAB & "', "
-          Query = Query & "BST_AC='" & _BloodBankScreeningTestDto.AC & "', "
-          Query = Query & "BST_ANTIH='" & _BloodBankScreeningTestDto.AntiH & "', "
-          Query = Query & "BST_MINUSB='" & _BloodBankScreeningTestDto.minusB & "', "
-          Query = Query & "BST_BC='" & _BloodBankScreeningTestDto.BC & "', "
-          Query = Query & "BST_MINUSD='" & _BloodBankScreeningTestDto.minusD & "', "
-          Query = Query & "BST_LECTIN='" & _BloodBankScreeningTestDto.Lectin & "', "
-          Query = Query & "BST_OC='" & _BloodBankScreeningTestDto.OC & "', "
-          Query = Query & "BST_SC='" & _BloodBankScreeningTestDto.SC & "', "
-          Query = Query & "BST_RECSTATUS='" & _BloodBankScreeningTestDto.RecommendedStatus & "', "
-          Query = Query & "BST_REASON='" & _BloodBankScreeningTestDto.Reason & "', "
-          Query = Query & "BST_LABTECHCODE='" & _BloodBankScreeningTestDto.LabTech & "', "
-          Query = Query & "BBNM_PULSE='" & _BloodBankScreeningTestDto.pulse & "', "
-          Query = Query & "BBNM_TEMPRATURE='" & _BloodBankScreeningTestDto.temperature & "', "
-          Query = Query & "BBNM_SBP='" & _BloodBankScreeningTestDto.sbp & "', "
-          Query = Query & "BBNM_DBP='" & _BloodBankScreeningTestDto.dbp & "', "
-          Query = Query & "BBCM_ReactionStatus='" & _BloodBankScreeningTestDto.ReactionStatus & "', "
-          Query = Query & "BBCM_Reaction='" & _BloodBankScreeningTestDto.Reactions & "', "
+          Query = Query & "BST_MINUSA=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusA, ""))
+          Query = Query & "BST_MINUSAB=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusAB, ""))
+          Query = Query & "BST_AC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AC, ""))
+          Query = Query & "BST_ANTIH=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AntiH, ""))
+          Query = Query & "BST_MINUSB=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusB, ""))
+          Query = Query & "BST_BC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.BC, ""))
+          Query = Query & "BST_MINUSD=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusD, ""))
+          Query = Query & "BST_LECTIN=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Lectin, ""))
+          Query = Query & "BST_OC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.OC, ""))
+          Query = Query & "BST_SC=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.SC, ""))
+          Query = Query & "BST_RECSTATUS=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RecommendedStatus, ""))
+          Query = Query & "BST_REASON=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reason, ""))
+          Query = Query & "BST_LABTECHCODE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.LabTech, ""))
+          Query = Query & "BBNM_PULSE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.pulse, ""))
+          Query = Query & "BBNM_TEMPRATURE=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.temperature, ""))
+          Query = Query & "BBNM_SBP=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.sbp, ""))
+          Query = Query & "BBNM_DBP=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.dbp, ""))
+          Query = Query & "BBCM_ReactionStatus=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.ReactionStatus, ""))
+          Query = Query & "BBCM_Reaction=?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reactions, ""))
           Query = Query & "BST_SCREENINGDATE=to_date('" & _BloodBankScreeningTestDto.ScreeningDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & DateTime.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'), "
-          Query = Query & "BST_REMARKS='" & _BloodBankScreeningTestDto.Remarks & "' "
-          Query = Query & " where (BST_CODE = '" & editCode & "') and MH_CODE='" & MHCODE & "'"
+          Query = Query & "BST_REMARKS=? "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Remarks, ""))
+          Query = Query & " where (BST_CODE = '" & editCode & "') and MH_CODE=?"
+          cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
 
         End If
 
@@ -193,41 +256,73 @@ Partial Public Class BloodBankDAL
           Query = Query & "BST_MINUSB,BST_BC,BST_MINUSD,BST_LECTIN,BST_OC,BST_SC,BST_ABNORMALHEMO,BST_ANTIHIV,BST_PRESSUREVARIANCE,BST_HBSAG,BST_HCV,BST_IRREGUDANTB,BST_MP,BST_VDRL,"
           Query = Query & "BST_RECSTATUS,BST_REASON,BST_LABTECHCODE,BBNM_PULSE,BBNM_TEMPRATURE,BBNM_SBP,BBNM_DBP,BBCM_ReactionStatus,BBCM_Reaction,BST_SCREENINGDATE,BST_REMARKS,MH_CODE,BST_USERCODE) values("
           Query = Query & "'" & nextInfID & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.DonorID & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.WeightONScreening & "', "
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.WeightONScreening, ""))
           Query = Query & "" & _BloodBankScreeningTestDto.MaxBloodDrown & ", "
           Query = Query & "" & _BloodBankScreeningTestDto.HemoglobinLevel & ", "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusA & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusAB & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.AC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.AntiH & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusB & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.BC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusD & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Lectin & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.OC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.SC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.AbnormalHemoglobin & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.antiHIV & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.HighlowBP & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.HBSAG & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.HCV & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.IrregundantB & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.MP & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.VDRL & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.RecommendedStatus & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Reason & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.LabTech & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.pulse & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.temperature & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.sbp & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.dbp & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.ReactionStatus & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Reactions & "', "
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusA, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusAB, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AntiH, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusB, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.BC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusD, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Lectin, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.OC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.SC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AbnormalHemoglobin, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.antiHIV, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HighlowBP, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HBSAG, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.HCV, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.IrregundantB, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.MP, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.VDRL, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RecommendedStatus, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reason, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.LabTech, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.pulse, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.temperature, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.sbp, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.dbp, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.ReactionStatus, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reactions, ""))
           Query = Query & "to_date('" & _BloodBankScreeningTestDto.ScreeningDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & DateTime.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
-          Query = Query & "'" & _BloodBankScreeningTestDto.Remarks & "', "
-          Query = Query & "'" & MHCODE & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.User & "')"
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Remarks, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
+          Query = Query & "?)"
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.User, ""))
 
 
         Else
@@ -236,33 +331,57 @@ Partial Public Class BloodBankDAL
           Query = Query & "BST_MINUSB,BST_BC,BST_MINUSD,BST_LECTIN,BST_OC,BST_SC,"
           Query = Query & "BST_RECSTATUS,BST_REASON,BST_LABTECHCODE,BBNM_PULSE,BBNM_TEMPRATURE,BBNM_SBP,BBNM_DBP,BBCM_ReactionStatus,BBCM_Reaction,BST_SCREENINGDATE,BST_REMARKS,MH_CODE,BST_USERCODE) values("
           Query = Query & "'" & nextInfID & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.DonorID & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.WeightONScreening & "', "
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.WeightONScreening, ""))
           Query = Query & "" & _BloodBankScreeningTestDto.MaxBloodDrown & ", "
           Query = Query & "" & _BloodBankScreeningTestDto.HemoglobinLevel & ", "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusA & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusAB & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.AC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.AntiH & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusB & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.BC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.minusD & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Lectin & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.OC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.SC & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.RecommendedStatus & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Reason & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.LabTech & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.pulse & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.temperature & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.sbp & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.dbp & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.ReactionStatus & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.Reactions & "', "
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusA, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusAB, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.AntiH, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusB, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.BC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.minusD, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Lectin, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.OC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.SC, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RecommendedStatus, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reason, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.LabTech, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.pulse, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.temperature, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.sbp, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.dbp, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.ReactionStatus, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Reactions, ""))
           Query = Query & "to_date('" & _BloodBankScreeningTestDto.ScreeningDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " " & DateTime.Now.ToString("HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
-          Query = Query & "'" & _BloodBankScreeningTestDto.Remarks & "', "
-          Query = Query & "'" & MHCODE & "', "
-          Query = Query & "'" & _BloodBankScreeningTestDto.User & "')"
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.Remarks, ""))
+          Query = Query & "?, "
+          cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
+          Query = Query & "?)"
+          cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.User, ""))
         End If
       End If
 
@@ -270,12 +389,19 @@ Partial Public Class BloodBankDAL
       cmdSql.ExecuteNonQuery()
 
       If _BloodBankScreeningTestDto.BloodGroup <> "" Or Trim(Len(_BloodBankScreeningTestDto.BloodGroup)) > 0 Then
-        Query = "update DonorList set DNC_GROUP='" & _BloodBankScreeningTestDto.BloodGroup.Trim() & "', BGC_NAME='" & _BloodBankScreeningTestDto.NameBloodGroup & "', BGC_RHTYPE='" & _BloodBankScreeningTestDto.RHtypeBloodGroup & "' where DNC_CODE= '" & _BloodBankScreeningTestDto.DonorID & "' and MH_CODE='" & MHCODE & "' "
+        Query = "update DonorList set DNC_GROUP=?, BGC_NAME=?, BGC_RHTYPE=? where DNC_CODE= ? and MH_CODE=? "
         cmdSql.CommandText = Query
+        cmdSql.Parameters.Clear()
+        cmdSql.Parameters.AddWithValue("?", _BloodBankScreeningTestDto.BloodGroup.Trim())
+        cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.NameBloodGroup, ""))
+        cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.RHtypeBloodGroup, ""))
+        cmdSql.Parameters.AddWithValue("?", If(_BloodBankScreeningTestDto.DonorID, ""))
+        cmdSql.Parameters.AddWithValue("?", If(MHCODE, ""))
         cmdSql.ExecuteNonQuery()
       End If
 
       If Trim(existingDisease) = "Y" Then 'update infection
+        cmdSql.Parameters.Clear()
         If _BloodBankScreeningTestDto.InfNames.Count > 0 Then
           If editCode > 0 Then
             Query = "Delete BBSCREENDISEASESMAP where BST_CODE = '" & editCode & "'"
@@ -293,8 +419,10 @@ Partial Public Class BloodBankDAL
             Query = Query & "   ) "
             Query = Query & "  VALUES ( "
             Query = Query & " " & infId.Trim & ", "
-            Query = Query & " '" & _BloodInfectionDTO.BIC_CODE & "') "
+            Query = Query & " ?) "
             cmdSql.CommandText = Query
+            cmdSql.Parameters.Clear()
+            cmdSql.Parameters.AddWithValue("?", If(_BloodInfectionDTO.BIC_CODE, ""))
             cmdSql.ExecuteNonQuery()
 
           Next
