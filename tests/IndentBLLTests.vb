@@ -13,7 +13,8 @@ Imports Xunit
 ''' serial (GEN_PHAM_STKADJ; on a central-hospital database within the session's hospital).
 ''' UpdateRequisitionRequest rewrites a line and deletes a removed one, logging it (APPLOG). On a
 ''' central-hospital database consumptions are numbered per hospital within the financial year
-''' (GetStockConsumDec_No).
+''' (GetStockConsumDec_No). GetReorderLevelItem lists a pharmacy's or store's items below their
+''' reorder level in the chosen category.
 ''' </summary>
 Public Class IndentBLLTests
 
@@ -483,6 +484,30 @@ Public Class IndentBLLTests
 
         Assert.Equal("R", TestDb.Rows("SELECT srd_genauth FROM strmedmast").Rows(0)(0))
         Assert.Equal(0, TestDb.Rows("SELECT * FROM intentauth").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ReorderLevelItemsOfAPharmacyOrStoreAreListedForTheChosenCategory()
+        TestDb.StartPage()
+        System.Web.HttpContext.Current.Session("IndentOutletCode") = "O1"
+        TestDb.Empty("hospital", "outlet", "medcategory", "tax", "uom", "meddesc", "pharmacy", "phameddetl", "medstore", "pstmeddetl")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hon_fmonth, hoc_centralhospital) VALUES ('01', 4, 'N')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_desc, ouc_zerostockitem) VALUES ('O1', 'WARD 1', 'N')")
+        TestDb.Exec("INSERT INTO medcategory (mc_code, mcc_desc) VALUES ('C1', 'TABLETS'), ('C2', 'SYRUPS')")
+        TestDb.Exec("INSERT INTO tax (tx_code) VALUES ('T1')")
+        TestDb.Exec("INSERT INTO uom (un_code, unc_alias) VALUES ('U1', 'NOS')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, mc_code, tx_code, un_code, itc_status) VALUES ('M1', 'PARACETAMOL 500', 'C1', 'T1', 'U1', 'Y'), ('M2', 'COUGH SYRUP', 'C2', 'T1', 'U1', 'Y')")
+        TestDb.Exec("INSERT INTO pharmacy (ph_code, ou_code) VALUES ('P1', 'O1')")
+        TestDb.Exec("INSERT INTO phameddetl (ou_code, it_code, itn_qoh, itn_reminlvl) VALUES ('O1', 'M1', 5, 20), ('O1', 'M2', 5, 20)")
+        TestDb.Exec("INSERT INTO medstore (it_code, st_code) VALUES ('M1', 'S1'), ('M2', 'S1')")
+        TestDb.Exec("INSERT INTO pstmeddetl (it_code, st_code, itn_qoh) VALUES ('M1', 'S1', 100), ('M2', 'S1', 100)")
+        Dim indent As New IndentBLL
+
+        Dim fromPharmacy = CType(indent.GetReorderLevelItem("P", "MIN", "O1", "P1", "01", "C1"), DataTable)
+        Dim fromStore = CType(indent.GetReorderLevelItem("S", "MIN", "O1", "S1", "01", "C2"), DataTable)
+
+        Assert.Equal("M1", fromPharmacy.Rows.Cast(Of DataRow).Single()("MEDCODE"))
+        Assert.Equal("M2", fromStore.Rows.Cast(Of DataRow).Single()("MEDCODE"))
     End Sub
 
 End Class

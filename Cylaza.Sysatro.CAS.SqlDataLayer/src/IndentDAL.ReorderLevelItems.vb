@@ -71,7 +71,10 @@ Partial Public Class IndentDAL
                 sSql += " AND PHAMEDDETL.OU_CODE          =PHARMACY.OU_CODE "
                 sSql += " AND OUTSTOCK.IT_CODE            =PHAMEDDETL.IT_CODE "
                 sSql = sSql & " AND PHARMACY.PH_CODE = '" & StPhCode & "'"
-                If sCategoryCode <> "" Then sSql = sSql & " And Medcategory.Mc_Code In ('" & sCategoryCode & "')"
+                If sCategoryCode <> "" Then
+                    sSql = sSql & " And Medcategory.Mc_Code In (?)"
+                    objCmd.Parameters.AddWithValue("?", sCategoryCode)
+                End If
                 If ReorderLevel = "MIN" Then
                     sSql += "  AND  NVL(OUTSTOCK.ITN_QOH,0) < NVL(OUTSTOCK.ITN_REMINLVL,0) "
                 ElseIf ReorderLevel = "MED" Then
@@ -143,7 +146,10 @@ Partial Public Class IndentDAL
                 sSql += "    AND STORESTOCK.ST_CODE=MEDSTORE.ST_CODE  "
                 sSql += "    AND MEDSTORE.IT_CODE=OUTSTOCK.IT_CODE(+)"
                 sSql = sSql & "    AND MEDSTORE.ST_CODE = '" & StPhCode & "'"
-                If sCategoryCode <> "" Then sSql = sSql & " And Medcategory.Mc_Code In ('" & sCategoryCode & "')"
+                If sCategoryCode <> "" Then
+                    sSql = sSql & " And Medcategory.Mc_Code In (?)"
+                    objCmd.Parameters.AddWithValue("?", sCategoryCode)
+                End If
                 If ReorderLevel = "MIN" Then
                     sSql += "    AND NVL(OUTSTOCK.ITN_QOH,0) < NVL(OUTSTOCK.ITN_REMINLVL,0) "
                 ElseIf ReorderLevel = "MED" Then
