@@ -10,7 +10,8 @@ Imports Xunit
 ''' CPT code, remittance and serial) and marks it done; GetDenialDetails lists the saved denials of
 ''' the bill in the date range, leaving out those not saved. UpdateEclaimremitance stamps the
 ''' remittance with the resubmitting user, time and file. OPRNetAmountCalculation gives a receipt's
-''' claimed net amount and patient share per item, the tax included.
+''' claimed net amount and patient share per item, the tax included. GetHundredPerDiscount adds an
+''' inpatient bill's fully discounted pharmacy lines to the claim.
 ''' </summary>
 Public Class EclaimResubmissionBLLTests
 
@@ -250,6 +251,24 @@ Public Class EclaimResubmissionBLLTests
 
         Assert.Equal({0, 0}, counts("01"))
         Assert.Equal({1, 1}, counts("02"))
+    End Sub
+
+    <Fact>
+    Public Sub FullyDiscountedPharmacyLinesOfAnInpatientBillAreAddedToTheClaim()
+        TestDb.StartPage()
+        TestDb.Empty("disbillmast", "pbillmast", "pbilldetl", "ipadmiss", "doctor", "meddesc", "speciality", "users")
+        TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, us_code, dmc_cacr) VALUES ('0124000070', 'IP0007', 'ADMN', 'C'), ('0124000071', 'IP0007', 'ADMN', 'C')")
+        TestDb.Exec("INSERT INTO pbillmast (bmc_slno, dmc_slno, do_code, bmc_cacr) VALUES ('0124000080', '0124000070', 'D001', 'I'), ('0124000081', '0124000071', 'D001', 'I')")
+        TestDb.Exec("INSERT INTO pbilldetl (bmc_slno, it_code, bdn_qty, rpc_scheme) VALUES ('0124000080', 'PCM', 2, 'Y'), ('0124000081', 'PCM', 3, 'Y')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, do_code) VALUES ('IP0007', 'D001')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', 'SP1')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, spc_desc) VALUES ('SP1', 'GENERAL MEDICINE')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'SUPERVISOR')")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc) VALUES ('PCM', 'PARACETAMOL')")
+
+        Dim claim As DataSet = New EclaimResubmissionBLL().GetHundredPerDiscount(New DataSet(), "0124000070")
+
+        Assert.Equal("0124000080", claim.Tables(0).Rows.Cast(Of DataRow).Single()("Slno"))
     End Sub
 
 End Class
