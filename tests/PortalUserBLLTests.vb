@@ -11,6 +11,7 @@ Imports Xunit
 ''' (GEN_PACKAGEBOOK_SLNO).
 ''' UpdateInsurance keeps a portal patient's insurance (GetInsuranceDetails lists it);
 ''' getfreeslotavailability offers the first free run of a doctor's appointment slots.
+''' GetNotificationListForAPI lists the notifications of the listed patients linked to the user.
 ''' </summary>
 Public Class PortalUserBLLTests
 
@@ -385,6 +386,18 @@ Public Class PortalUserBLLTests
         Assert.Equal("09:30-10:00", bll.getfreeslotavailability("DS1", day, day.AddHours(8), "D001", 2, "01"))
         Assert.Equal("10:30-11:15", bll.getfreeslotavailability("DS1", day, day.AddHours(8), "D001", 3, "01"))
         Assert.Equal("NIL-NIL", bll.getfreeslotavailability("DS1", day, day.AddHours(11.5), "D001", 3, "01"))
+    End Sub
+
+    <Fact>
+    Public Sub NotificationsOfTheUsersListedPatientsAreListedNewestFirst()
+        TestDb.StartPage()
+        TestDb.Empty("notifications", "portalpatients")
+        TestDb.Exec("INSERT INTO portalpatients (pun_slno, pt_no) VALUES (4, 'P0001'), (4, 'P0002'), (5, 'P0003')")
+        TestDb.Exec("INSERT INTO notifications (non_slno, pt_no, noc_title, noc_status) VALUES (1, 'P0001', 'LAB RESULT READY', 'Y'), (2, 'P0002', 'APPOINTMENT TOMORROW', 'Y'), (3, 'P0003', 'BILL DUE', 'Y')")
+
+        Dim listed As DataTable = New PortalUserBLL().GetNotificationListForAPI("0", "", "'P0001','P0002','P0003'", "4")
+
+        Assert.Equal({2D, 1D}, listed.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("non_slno"))).ToArray())
     End Sub
 
 End Class

@@ -127,7 +127,16 @@ Partial Public Class PortalUserDAL
 
             strSql = " select * FROM (SELECT  n.pt_no, n.non_slno, n.noc_title, n.noc_description, n.noc_eddate, n.noc_important,"
             strSql += " n.noc_entitytype,n.noc_entityid,n.noc_read, PP.PUN_SLNO,PP.PPN_MEMBERSLNO from NOTIFICATIONS N ,  portalpatients pp where"
-            strSql += " n.pt_no=pp.pt_no and  N.PT_NO IN (" & (PATID) & ")"
+            ' PATID is a comma list of patient numbers, each bound as one value; a number given
+            ' quoted ('P0001') is bound without its quotes.
+            Dim patientPlaceholders As New List(Of String)
+            For Each patientId As String In If(PATID, "").Split(","c)
+                patientId = patientId.Trim()
+                If patientId.Length >= 2 AndAlso patientId.StartsWith("'") AndAlso patientId.EndsWith("'") Then patientId = patientId.Substring(1, patientId.Length - 2).Replace("''", "'")
+                patientPlaceholders.Add("?")
+                sqlcmdCAS.Parameters.AddWithValue("?", patientId)
+            Next
+            strSql += " n.pt_no=pp.pt_no and  N.PT_NO IN (" & String.Join(",", patientPlaceholders) & ")"
             strSql += "   and n.noc_status = 'Y' AND PP.PUN_SLNO =  '" & userid.Trim.Replace("'", "''") & "'"
 
             If context = "unread" Then
