@@ -42,4 +42,17 @@ Public Class ParameterSettingsBLLTests
         Assert.Equal("01", logged.Rows(0)("apc_mhcode"))
     End Sub
 
+    <Fact>
+    Public Sub TextSettingsHoldingAnApostropheAreSavedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("ipparam", "hospital", "applog")
+        TestDb.Exec("INSERT INTO ipparam (mh_code, ip_key, ipc_advdesc) VALUES ('01', '1', 'ADVANCE')")
+        TestDb.Exec("INSERT INTO hospital (hoc_name) VALUES ('GENERAL HOSPITAL')")
+        Dim settings As New ParameterSettingsDto With {.MH_CODE = "01", .IPC_ADVDESC = "PATIENT'S ADVANCE"}
+
+        Assert.True(New ParameterSettingsBLL().SaveData(settings))
+
+        Assert.Equal("PATIENT'S ADVANCE", New ParameterSettingsBLL().RetrieveparamData("01").Rows(0)("IPC_ADVDESC"))
+    End Sub
+
 End Class

@@ -290,51 +290,158 @@ Public Class ParameterSettingsDAL
             tran = conn.BeginTransaction()
             odbcCmd.Transaction = tran
 
-            sSql = "update ipparam set ipc_billsep='" & SaveDto.IPC_BILLSEP & "', ipn_cash='" & SaveDto.IPN_CASH & "', ipn_credit='" & SaveDto.IPN_CREDIT & "',  "
-            sSql = sSql & "       ipn_compli='" & SaveDto.IPN_COMPLI & "', ipn_recp='" & SaveDto.IPN_RECP & "', ipn_arno='" & SaveDto.IPN_ARNO & "',  "
-            sSql = sSql & "       ipn_pettyno='" & SaveDto.IPN_PETTYNO & "', ipn_part='" & SaveDto.IPN_PART & "', ipc_advrec='" & SaveDto.IPC_ADVREC & "',  "
-            sSql = sSql & "       ipc_vscode='" & SaveDto.IPC_VSCODE & "', ipc_nucode='" & SaveDto.IPC_NUCODE & "', ipc_medccode='" & SaveDto.IPC_MEDCCODE & "',  "
-            sSql = sSql & "       ipc_ther='" & SaveDto.IPC_THER & "', ipc_oper='" & SaveDto.IPC_OPER & "', ipc_anest='" & SaveDto.IPC_ANEST & "',  "
-            sSql = sSql & "       ipc_anshour='" & SaveDto.IPC_ANSHOUR & "', ipc_medicine='" & SaveDto.IPC_MEDICINE & "', ipc_pharmacy='" & SaveDto.IPC_PHARMACY & "',  "
-            sSql = sSql & "       ipc_phcode='" & SaveDto.IPC_PHCODE & "', ipc_bill='" & SaveDto.IPC_BILL & "', ipc_telephone='" & SaveDto.IPC_TELEPHONE & "',  "
-            sSql = sSql & "       ipc_tlcode='" & SaveDto.IPC_TLCODE & "', ipc_fixhead='" & SaveDto.IPC_FIXHEAD & "', "
-            sSql = sSql & "       ou_code='" & SaveDto.OU_CODE & "',  "
-            sSql = sSql & "       ipc_surgery='" & SaveDto.IPC_SURGERY & "', ipc_recordpr='" & SaveDto.IPC_RECORDPR & "',  "
-            sSql = sSql & "       ipc_codentry='" & SaveDto.IPC_CODENTRY & "', ipc_bed='" & SaveDto.IPC_BED & "', ipc_asst_reqd='" & SaveDto.IPC_ASST_REQD & "', ipn_days='" & SaveDto.IPN_DAYS & "',  "
-            sSql = sSql & "       ipc_allhead='" & SaveDto.IPC_ALLHEAD & "', ipc_modidate='" & SaveDto.IPC_MODIDATE & "', ipc_partreceipt='" & SaveDto.IPC_PARTRECEIPT & "',  "
-            sSql = sSql & "       ipc_partbilladv='" & SaveDto.IPC_PARTBILLADV & "', ipc_advdesc='" & SaveDto.IPC_ADVDESC & "', "
-            sSql = sSql & "       ipc_canteen='" & SaveDto.IPC_CANTEEN & "',  "
-            sSql = sSql & "       ipc_canteencode='" & SaveDto.IPC_CANTEENCODE & "', ipc_ipno='" & SaveDto.IPC_IPNO & "', ipd_lastipnumber='" & SaveDto.IPD_LASTIPNUMBER & "',  "
-            sSql = sSql & "       disfixhead='" & SaveDto.DISFIXHEAD & "', ipc_docvisit_fee_in_bill='" & SaveDto.IPC_DOCVISIT_FEE_IN_BILL & "', ipc_doc_vs_code='" & SaveDto.IPC_DOC_VS_CODE & "',  "
-            sSql = sSql & "       srv_dateedit='" & SaveDto.SRV_DATEEDIT & "', ipc_cathead='" & SaveDto.IPC_CATHEAD & "', sharesc_code='" & SaveDto.SHARESC_CODE & "',  "
-            sSql = sSql & "       ipc_housekeeping='" & SaveDto.IPC_HOUSEKEEPING & "', ipc_partph='" & SaveDto.IPC_PARTPH & "', ipc_partbl='" & SaveDto.IPC_PARTBL & "', ipc_modifyrate_visit='" & SaveDto.IPC_MODIFYRATE_VISIT & "',  "
-            sSql = sSql & "       ipc_docbill='" & SaveDto.IPC_DOCBILL & "', ip_passreq='" & SaveDto.IP_PASSREQ & "',  "
-            sSql = sSql & "       ipscheme_procedurename='" & SaveDto.IPSCHEME_PROCEDURENAME & "',  "
-            sSql = sSql & "        ipc_pastry='" & SaveDto.IPC_PASTRY & "', ipc_staffscheme='" & SaveDto.IPC_STAFFSCHEME & "',  "
-            sSql = sSql & "         ipc_ipmedret_aft_discharge='" & SaveDto.IPC_IPMEDRET_AFT_DISCHARGE & "',  "
-            sSql = sSql & "        ipc_svrtaxformedicine='" & SaveDto.IPC_SVRTAXFORMEDICINE & "',IPN_CRDECROUND='" & SaveDto.IPN_CRDECROUND & "',  "
-            sSql = sSql & "         IPC_CASHTYPE='" & SaveDto.IPC_CASHTYPE & "',IPC_CREDITTYPE='" & SaveDto.IPC_CREDITTYPE & "',IPC_COMPLITYPE='" & SaveDto.IPC_COMPLITYPE & "',ipn_netdecround='" & SaveDto.IPN_NETDECROUND & "',  "
-            sSql = sSql & "         IPC_NEXTDAYRENT_INAPPROX='" & SaveDto.IPC_NEXTDAYRENT_INAPPROX & "',  "
-            sSql = sSql & "         ipc_modifyrate_service ='" & SaveDto.IPC_MODIFYRATE_SERVICE & "',  "
-            sSql = sSql & "         ipc_rndtype='" & SaveDto.IPC_RNDTYPE & "', ipc_round='" & SaveDto.IPC_ROUND & "',ipc_iprecord='" & SaveDto.IPC_IPRECORD & "',  "
-            sSql = sSql & "       ipc_preprintrecpt='" & SaveDto.IPC_PREPRINTRECPT & "',IPN_IDLETIME='" & SaveDto.IPN_IDLETIME & "',IPC_CURRENCYCONVERSION='" & SaveDto.IPC_CURRENCYCONVERSION & "',IPC_ACCEPTDISCOUNTCATEGORY='" & SaveDto.IPC_ACCEPTDISCOUNTCATEGORY & "',  "
-            sSql = sSql & "         IPC_GENDERWISEROOMALLOCATION='" & SaveDto.IPC_GENDERWISEROOMALLOCATION & "',IPC_HALFDAYROOMRENT='" & SaveDto.IPC_HALFDAYROOMRENT & "',IPN_MINHRFORHALFDAYRENT='" & SaveDto.IPN_MINHRFORHALFDAYRENT & "',  "
-            sSql = sSql & "        IPN_MINHRFORFULLDAYRENT='" & SaveDto.IPN_MINHRFORFULLDAYRENT & "',  "
-            sSql = sSql & "         IPC_NEWBORN_SACODE='" & SaveDto.IPC_NEWBORN_SACODE & "',ipc_deathdetls_discentry='" & SaveDto.IPC_DEATHDETLS_DISCENTRY & "',  "
-            sSql = sSql & "          ipc_chief='" & SaveDto.IPC_CHIEF & "', ipc_1stasst='" & SaveDto.IPC_1STASST & "', ipc_2ndasst='" & SaveDto.IPC_2NDASST & "', ipc_3rdasst='" & SaveDto.IPC_3RDASST & "',  ipc_anest2='" & SaveDto.IPC_ANEST2 & "', ipc_guest='" & SaveDto.IPC_GUEST & "',  "
-            sSql = sSql & "          ipc_anaes_final='" & SaveDto.IPC_ANAES_FINAL & "',ipc_oper_final='" & SaveDto.IPC_OPER_FINAL & "',IPC_CHECKOUTPATH='" & SaveDto.IPC_CHECKOUTPATH & "',IPC_TELEENABLE='" & SaveDto.IPC_TELEENABLE & "',IPC_IDPROOFREQ='" & SaveDto.idproofreq & "', "
-            sSql = sSql & "    IPC_ALLOCSETTLEMENTPOPUP='" & SaveDto.IPC_ALLOCSETTLEMENTPOPUP & "',"
-            sSql = sSql & "    IPC_ALLOC_DEFADVSEL='" & SaveDto.IPC_ALLOC_DEFADVSEL & "',"
-            sSql = sSql & "    IPC_CHECKVISIT_ADMISSION='" & SaveDto.doc_visitduradmission & "',IPN_CASHALERTLIMIT='" & SaveDto.IPC_AlertLimt & "',IPN_CASHBLOCKLIMIT='" & SaveDto.IPC_BlockLimt & "',"
-            sSql = sSql & "    IPC_REIPAPPROVAL='" & SaveDto.IPC_REIPAPPROVAL & "',IPN_REIPHOURS=" & SaveDto.IPN_REIPHOURS & ",Ipn_Backdays = " & SaveDto.Ipn_Backdays & ", "
-            sSql = sSql & "Ipc_TaxwithSlab = '" & SaveDto.Ipc_Taxwithslab & "' "
-            sSql = sSql & "   where mh_code = '" & SaveDto.MH_CODE & "' "
+            sSql = "update ipparam set ipc_billsep=?, ipn_cash=?, ipn_credit=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_BILLSEP, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_CASH)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_CREDIT)
+            sSql = sSql & "       ipn_compli=?, ipn_recp=?, ipn_arno=?,  "
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_COMPLI)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_RECP)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_ARNO)
+            sSql = sSql & "       ipn_pettyno=?, ipn_part=?, ipc_advrec=?,  "
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_PETTYNO)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_PART)
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ADVREC, String.Empty))
+            sSql = sSql & "       ipc_vscode=?, ipc_nucode=?, ipc_medccode=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_VSCODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_NUCODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_MEDCCODE, String.Empty))
+            sSql = sSql & "       ipc_ther=?, ipc_oper=?, ipc_anest=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_THER, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_OPER, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ANEST, String.Empty))
+            sSql = sSql & "       ipc_anshour=?, ipc_medicine=?, ipc_pharmacy=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ANSHOUR, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_MEDICINE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PHARMACY, String.Empty))
+            sSql = sSql & "       ipc_phcode=?, ipc_bill=?, ipc_telephone=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PHCODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_BILL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_TELEPHONE, String.Empty))
+            sSql = sSql & "       ipc_tlcode=?, ipc_fixhead=?, "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_TLCODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_FIXHEAD, String.Empty))
+            sSql = sSql & "       ou_code=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.OU_CODE, String.Empty))
+            sSql = sSql & "       ipc_surgery=?, ipc_recordpr=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_SURGERY, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_RECORDPR, String.Empty))
+            sSql = sSql & "       ipc_codentry=?, ipc_bed=?, ipc_asst_reqd=?, ipn_days=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CODENTRY, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_BED, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ASST_REQD, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_DAYS)
+            sSql = sSql & "       ipc_allhead=?, ipc_modidate=?, ipc_partreceipt=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ALLHEAD, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_MODIDATE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PARTRECEIPT, String.Empty))
+            sSql = sSql & "       ipc_partbilladv=?, ipc_advdesc=?, "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PARTBILLADV, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ADVDESC, String.Empty))
+            sSql = sSql & "       ipc_canteen=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CANTEEN, String.Empty))
+            sSql = sSql & "       ipc_canteencode=?, ipc_ipno=?, ipd_lastipnumber=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CANTEENCODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_IPNO, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPD_LASTIPNUMBER)
+            sSql = sSql & "       disfixhead=?, ipc_docvisit_fee_in_bill=?, ipc_doc_vs_code=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.DISFIXHEAD, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_DOCVISIT_FEE_IN_BILL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_DOC_VS_CODE, String.Empty))
+            sSql = sSql & "       srv_dateedit=?, ipc_cathead=?, sharesc_code=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.SRV_DATEEDIT, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CATHEAD, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.SHARESC_CODE, String.Empty))
+            sSql = sSql & "       ipc_housekeeping=?, ipc_partph=?, ipc_partbl=?, ipc_modifyrate_visit=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_HOUSEKEEPING, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PARTPH, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PARTBL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_MODIFYRATE_VISIT, String.Empty))
+            sSql = sSql & "       ipc_docbill=?, ip_passreq=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_DOCBILL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IP_PASSREQ, String.Empty))
+            sSql = sSql & "       ipscheme_procedurename=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPSCHEME_PROCEDURENAME, String.Empty))
+            sSql = sSql & "        ipc_pastry=?, ipc_staffscheme=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PASTRY, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_STAFFSCHEME, String.Empty))
+            sSql = sSql & "         ipc_ipmedret_aft_discharge=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_IPMEDRET_AFT_DISCHARGE, String.Empty))
+            sSql = sSql & "        ipc_svrtaxformedicine=?,IPN_CRDECROUND=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_SVRTAXFORMEDICINE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_CRDECROUND)
+            sSql = sSql & "         IPC_CASHTYPE=?,IPC_CREDITTYPE=?,IPC_COMPLITYPE=?,ipn_netdecround=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CASHTYPE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CREDITTYPE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_COMPLITYPE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_NETDECROUND)
+            sSql = sSql & "         IPC_NEXTDAYRENT_INAPPROX=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_NEXTDAYRENT_INAPPROX, String.Empty))
+            sSql = sSql & "         ipc_modifyrate_service =?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_MODIFYRATE_SERVICE, String.Empty))
+            sSql = sSql & "         ipc_rndtype=?, ipc_round=?,ipc_iprecord=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_RNDTYPE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPC_ROUND)
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_IPRECORD, String.Empty))
+            sSql = sSql & "       ipc_preprintrecpt=?,IPN_IDLETIME=?,IPC_CURRENCYCONVERSION=?,IPC_ACCEPTDISCOUNTCATEGORY=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_PREPRINTRECPT, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_IDLETIME)
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CURRENCYCONVERSION, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ACCEPTDISCOUNTCATEGORY, String.Empty))
+            sSql = sSql & "         IPC_GENDERWISEROOMALLOCATION=?,IPC_HALFDAYROOMRENT=?,IPN_MINHRFORHALFDAYRENT=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_GENDERWISEROOMALLOCATION, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_HALFDAYROOMRENT, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_MINHRFORHALFDAYRENT)
+            sSql = sSql & "        IPN_MINHRFORFULLDAYRENT=?,  "
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_MINHRFORFULLDAYRENT)
+            sSql = sSql & "         IPC_NEWBORN_SACODE=?,ipc_deathdetls_discentry=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_NEWBORN_SACODE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_DEATHDETLS_DISCENTRY, String.Empty))
+            sSql = sSql & "          ipc_chief=?, ipc_1stasst=?, ipc_2ndasst=?, ipc_3rdasst=?,  ipc_anest2=?, ipc_guest=?,  "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CHIEF, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_1STASST, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_2NDASST, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_3RDASST, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ANEST2, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_GUEST, String.Empty))
+            sSql = sSql & "          ipc_anaes_final=?,ipc_oper_final=?,IPC_CHECKOUTPATH=?,IPC_TELEENABLE=?,IPC_IDPROOFREQ=?, "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ANAES_FINAL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_OPER_FINAL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_CHECKOUTPATH, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_TELEENABLE, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.idproofreq, String.Empty))
+            sSql = sSql & "    IPC_ALLOCSETTLEMENTPOPUP=?,"
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ALLOCSETTLEMENTPOPUP, String.Empty))
+            sSql = sSql & "    IPC_ALLOC_DEFADVSEL=?,"
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_ALLOC_DEFADVSEL, String.Empty))
+            sSql = sSql & "    IPC_CHECKVISIT_ADMISSION=?,IPN_CASHALERTLIMIT=?,IPN_CASHBLOCKLIMIT=?,"
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.doc_visitduradmission, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPC_AlertLimt)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPC_BlockLimt)
+            sSql = sSql & "    IPC_REIPAPPROVAL=?,IPN_REIPHOURS=?,Ipn_Backdays = ?, "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.IPC_REIPAPPROVAL, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.IPN_REIPHOURS)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.Ipn_Backdays)
+            sSql = sSql & "Ipc_TaxwithSlab = ? "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.Ipc_Taxwithslab, String.Empty))
+            sSql = sSql & "   where mh_code = ? "
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.MH_CODE, String.Empty))
             odbcCmd.CommandText = sSql
             odbcCmd.ExecuteNonQuery()
-            sSql = " update hospital set HOD_SERVICETAXPER='" & SaveDto.HOD_SERVICETAXPER & "', hoc_serviceregno='" & SaveDto.hoc_serviceregno & "', HOD_EDCESSAXPER='" & SaveDto.HOD_EDCESSAXPER & "', HOD_SHEDCESSAXPER='" & SaveDto.HOD_SHEDCESSAXPER & "', hoc_creditcardexpdt='" & SaveDto.hoc_creditcardexpdt & "', "
-            sSql = sSql & "hon_servicetaxdecrnd='" & SaveDto.hon_servicetaxdecrnd & "' , hon_edcesstaxdecrnd='" & SaveDto.hon_edcesstaxdecrnd & "', hon_shedcesstaxdecrnd='" & SaveDto.hon_shedcesstaxdecrnd & "' "
+            odbcCmd.Parameters.Clear()
+            sSql = " update hospital set HOD_SERVICETAXPER=?, hoc_serviceregno=?, HOD_EDCESSAXPER=?, HOD_SHEDCESSAXPER=?, hoc_creditcardexpdt=?, "
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.HOD_SERVICETAXPER)
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.hoc_serviceregno, String.Empty))
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.HOD_EDCESSAXPER)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.HOD_SHEDCESSAXPER)
+            odbcCmd.Parameters.AddWithValue("?", If(SaveDto.hoc_creditcardexpdt, String.Empty))
+            sSql = sSql & "hon_servicetaxdecrnd=? , hon_edcesstaxdecrnd=?, hon_shedcesstaxdecrnd=? "
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.hon_servicetaxdecrnd)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.hon_edcesstaxdecrnd)
+            odbcCmd.Parameters.AddWithValue("?", SaveDto.hon_shedcesstaxdecrnd)
             odbcCmd.CommandText = sSql
             odbcCmd.ExecuteNonQuery()
+            odbcCmd.Parameters.Clear()
 
             sSql = " Insert Into Applog (Apc_Module,Apd_Date,Apc_Docno,Apd_Docdate,Apc_Type, "
             sSql += "Apc_Before,Apc_Action,Apc_After,Pt_No,Us_Code,Apc_Reason,Created_Us_Code, "
