@@ -330,4 +330,22 @@ Public Class RegistrationBLLTests
         Assert.Equal({"HIN", "0484-2400001", "0484-2800002"}, TestDb.Rows("SELECT rl_code, ptc_lophone, ptc_prphone FROM patient WHERE pt_no = 'P0001'").Rows(0).ItemArray)
     End Sub
 
+    <Fact>
+    Public Sub OPSettingsWithAnApostropheInTheImagePathAreSavedAndLogged()
+        TestDb.StartPage()
+        TestDb.Empty("opparam", "opparam_multi", "multihospital", "hospital", "opcounter", "applog")
+        TestDb.Exec("INSERT INTO opparam (opc_char) VALUES ('N')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opn_laopno) VALUES ('01', 4), ('02', 9)")
+        Dim settings As New OpParamDto With {.OPC_CHAR = "Y", .OPD_MINDOB = New Date(1900, 1, 1), .OPN_LAOPNO = "5", .opvisitclosedays = "3", .OPC_PATIENTIMAGEPATH = "D:\PATIENT'S IMAGES"}
+        Dim log As New ApplogDto With {.APC_MODULE = "OP", .APD_DOCDATE = New Date(2024, 5, 2, 15, 30, 0), .APC_TYPE = "OP PARAMETER", .APC_ACTION = "M",
+                                       .APC_AFTER = "D:\PATIENT'S IMAGES", .US_CODE = "ADMN", .CREATED_US_CODE = "ADMN", .apc_mhcode = "01"}
+
+        Assert.True(New RegistrationBLL().SaveParamData(settings, log))
+
+        Assert.Equal({"Y", "D:\PATIENT'S IMAGES"}, TestDb.Rows("SELECT opc_char, opc_patientimagepath FROM opparam").Rows(0).ItemArray)
+        Assert.Equal(New Object() {5D, 3D}, TestDb.Rows("SELECT opn_laopno, opn_visitclosedays FROM opparam_multi WHERE mh_code = '01'").Rows(0).ItemArray)
+        Assert.Equal(9D, TestDb.Rows("SELECT opn_laopno FROM opparam_multi WHERE mh_code = '02'").Rows(0)(0))
+        Assert.Equal(New Object() {"D:\PATIENT'S IMAGES", New Date(2024, 5, 2, 15, 30, 0)}, TestDb.Rows("SELECT apc_after, apd_docdate FROM applog").Rows(0).ItemArray)
+    End Sub
+
 End Class
