@@ -382,4 +382,20 @@ Public Class FAInterfaceBLLTests
         Assert.Equal(3001D, categories.Rows(0)("IPCODE"))
     End Sub
 
+    <Fact>
+    Public Sub FirstAccountingSettingsAreSavedAndLaterOnesUpdateThem()
+        TestDb.StartPage()
+        TestDb.Empty("faparam")
+
+        Dim first = New FAInterfaceBLL().SaveParameterSettings(New FAInterfaceDto With {.roundac = 4150, .roundlimit = 0.5, .postcompli = True})
+        Dim changed = New FAInterfaceBLL().SaveParameterSettings(New FAInterfaceDto With {.roundac = 4151, .roundlimit = 0.5})
+        Dim read As FAInterfaceDto = New FAInterfaceBLL().GetParameterSettings()
+
+        Assert.True(first)
+        Assert.True(changed)
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM faparam").Rows(0)(0))
+        Assert.Equal({4151, 1}, {read.roundac, read.slno})
+        Assert.False(read.postcompli)
+    End Sub
+
 End Class

@@ -96,7 +96,7 @@ Partial Public Class FAInterfaceDAL
             ocmd.Parameters.Clear()
 
             If IsNothing(existingSlno) OrElse IsDBNull(existingSlno) Then
-                sqlstr = " SELECT MAX(SL_NO + 1)SLNO FROM FAPARAM "
+                sqlstr = " SELECT NVL(MAX(SL_NO + 1),1)SLNO FROM FAPARAM "
                 ocmd.CommandText = sqlstr
                 sno = ocmd.ExecuteScalar
                 With _param
