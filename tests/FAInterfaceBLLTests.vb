@@ -13,6 +13,8 @@ Imports Xunit
 ''' financial year of its date and refuses one dated outside them; each voucher takes the next
 ''' serial of its kind (ACC_VHR_SLNO) and the next number of its book and type (ACC_SETUP).
 ''' GetProcedureFAPosting and GetProcedureTallyIntegration move a module's posted date.
+''' SaveParameterSettings adds the hospital's accounting settings (FAPARAM) or updates them;
+''' GetParameterSettings reads them back.
 ''' </summary>
 Public Class FAInterfaceBLLTests
 

@@ -13,6 +13,8 @@ Imports Xunit
 ''' GetMLCNo gives the number a new MLC entry is saved under; RegistrationRenewalFee is due once the
 ''' registration (or the doctor's renewal) has lapsed; GetReceiptDetailsForDeletion finds the
 ''' patient's receipt of a day and kind.
+''' SaveParamData saves the OP settings (OPPARAM, the hospital's OPPARAM_MULTI row, ...) and logs the
+''' change (APPLOG).
 ''' </summary>
 Public Class RegistrationBLLTests
 
