@@ -394,4 +394,24 @@ Public Class PharmacyBLLTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ParameterSettingsWithApostrophesAreSavedAndReadBack()
+        TestDb.StartPage()
+        TestDb.Empty("phaparam", "multihospital", "hospital", "pharmacy", "phcounter", "outlet", "applog")
+        TestDb.Exec("INSERT INTO phaparam (ou_code) VALUES ('PH1')")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code) VALUES ('PH1')")
+        TestDb.Exec("INSERT INTO multihospital (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO hospital (ho_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO phcounter (pc_cntrcode, pcc_mhcode) VALUES ('C1', '01')")
+        TestDb.Exec("INSERT INTO outlet (ou_code, ouc_mhcode) VALUES ('PH1', '01')")
+
+        Assert.True(New PharmacyBLL().SavePharmacyParameter(New PharmacyParamDto With {.Ou_Code = "PH1", .Mh_Code = "01", .Phc_Footer = "Get well soon from St. Mary's"},
+            New MultiHospitalDto With {.MH_Code = "01", .tinNumber = "32AAB'C"}, New HospitalDto With {.Hoc_Erxurl = "https://erx.example/st-mary's"},
+            New PharmDto With {.phc_add4 = "O'Brien Road"}, New OutletDto With {.Oun_Strereqdays = 3}, New PhCounterDto With {.Pc_Cntrcode = "C1"}))
+
+        Assert.Equal("Get well soon from St. Mary's O'Brien Road 32AAB'C https://erx.example/st-mary's 3",
+                     TestDb.Rows("SELECT p.phc_footer || ' ' || h.phc_add4 || ' ' || m.mhc_gstin || ' ' || o.hoc_erxurl || ' ' || u.oun_strereqdays FROM phaparam p, pharmacy h, multihospital m, hospital o, outlet u").Rows(0)(0))
+        Assert.Equal("Outlet PH1 Counter C1", TestDb.Rows("SELECT apc_after FROM applog").Rows(0)(0))
+    End Sub
+
 End Class
