@@ -76,6 +76,36 @@ Public Class PharmacyStoreBLLTests
         Assert.Equal({"5", "Expired"}, list.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("EXPIRY"))))
     End Sub
 
+    <Fact>
+    Public Sub PurchaseOrderLinesWithApostrophesInTheirCodesAreWrittenEditedAndRemoved()
+        TestDb.StartPage()
+        TestDb.Empty("pordmast", "porddetl", "poitemcharges", "pordothr", "potermstemplate", "meddesc", "supplier", "users", "pstparam", "store", "applog", "multihospital")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itn_mrp, itn_pack, itn_strip) VALUES ('D''CAL', 'D''CAL TABLETS', 12, 10, 10), ('IT02', 'AMOXICILLIN 250', 5, 1, 1)")
+        TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
+        TestDb.Exec("INSERT INTO pstparam (st_code, psc_desc, psc_mhcode) VALUES ('ST1', 'MAIN STORE', '01')")
+        TestDb.Exec("INSERT INTO store (st_code, stc_status) VALUES ('ST1', 'Y')")
+        Dim line = Function(item As String) New PurchaseOrderDetailDTO With {.IT_CODE = item, .ITC_PURTYPE = "N"c, .ITC_FRETYPE = "N"c, .POC_TAXONMRP = "N"c, .PDN_QTY = 100,
+            .PDN_RATE = 10, .PDN_VALUE = 1000, .T_DLYDATE = New Date(2024, 3, 12), .TX_CODE = "T0", .IN_NO = "IN'7", .QU_NO = "QU'3", .PDC_QUOTDOCNO = "MEDI'S/Q/112"}
+        Dim lines As New List(Of PurchaseOrderDetailDTO) From {line("D'CAL"), line("IT02")}
+        lines(0).ListOtherCharge.Add(New OtherChargesData With {.CH_CODE = "FR", .CHN_PER = 2, .CALCAMOUNT = 20})
+        Dim order As New PurchaseOrderMasterDTO With {.PODDATE = New Date(2024, 3, 5), .SUCODE = "SU1", .TYPE = "S"c, .NETAMOUNT = 2000, .US_CODE = "ADMN", .STCODE = "ST1",
+            .POC_MHCODE = "01", .POD_VALIDUPTO = New Date(2024, 4, 5), .pod_edd = New Date(2024, 3, 12), .POC_PRIORITY = "SM", .InformedtoSupplier = "N", .POC_SPECIALAPPROVALREQ = "N",
+            .ListDetailDTO = lines}
+        Dim written = Function() TestDb.Rows("SELECT d.it_code || ' ' || d.pdn_qty || ' ' || d.in_no || ' ' || d.qu_no || ' ' || d.pdc_quotdocno || ' ' || CASE WHEN c.ch_code IS NULL THEN '-' ELSE c.ch_code || ' ' || c.pon_amount END " &
+            "FROM porddetl d LEFT JOIN poitemcharges c USING (poc_slno, it_code) ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
+
+        Assert.NotNull(New PharmacyStoreBLL().SavePurchaseOrder(order))
+        Assert.Equal({"D'CAL 100 IN'7 QU'3 MEDI'S/Q/112 FR 20", "IT02 100 IN'7 QU'3 MEDI'S/Q/112 -"}, written())
+
+        lines.ForEach(Sub(l) l.Saved = True)
+        lines(0).PDN_QTY = 120
+        lines(0).ListOtherCharge(0).Saved = 1
+        lines(0).ListOtherCharge(0).CALCAMOUNT = 24
+        lines(1).Removed = True
+        Assert.NotNull(New PharmacyStoreBLL().SavePurchaseOrder(order))
+        Assert.Equal({"D'CAL 120 IN'7 QU'3 MEDI'S/Q/112 FR 24"}, written())
+    End Sub
+
     Private Sub PutStore(ByVal ackRequired As String)
         TestDb.Empty("sismedmast", "sismeddetl", "strmedissuedetl", "strmedmast", "strmeddetl", "pstparam", "pstmeddetl", "meddesc", "medcategory", "outlet",
                      "users", "multihospital", "phameddetl", "psrackmast", "medmanuf")

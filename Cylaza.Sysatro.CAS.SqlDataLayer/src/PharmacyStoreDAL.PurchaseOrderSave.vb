@@ -406,8 +406,10 @@ Partial Public Class PharmacyStoreDAL
                     For Each al As PurchaseOrderDetailDTO In PODTO.ListDetailDTO
                         With al
                             Dim dtfillmrp As New DataTable
-                            strSql = "select  nvl(MEDDESC.ITN_MRP,0) ITN_MRP,nvl(MEDDESC.ITN_PACK,0) ITN_PACK,nvl(ITN_STRIP,0) ITN_STRIP from meddesc where it_code='" & al.IT_CODE.Trim & "'"
+                            strSql = "select  nvl(MEDDESC.ITN_MRP,0) ITN_MRP,nvl(MEDDESC.ITN_PACK,0) ITN_PACK,nvl(ITN_STRIP,0) ITN_STRIP from meddesc where it_code=?"
                             cmd.CommandText = strSql
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", al.IT_CODE.Trim)
                             Using drpur As OleDbDataReader = cmd.ExecuteReader
                                 dtfillmrp.Load(drpur)
                             End Using
@@ -462,38 +464,38 @@ Partial Public Class PharmacyStoreDAL
                                 strSql = strSql & "                        ""PDN_SGSTPER"", "
                                 strSql = strSql & "                        ""POC_TAXONMRP"",""POC_REMARK"",""PON_OTHRAMT"",""PON_ITOTHRAMT"") "
 
-                                strSql = strSql & "     VALUES ('" & al.IT_CODE.Trim & "', "
+                                strSql = strSql & "     VALUES (?, "
                                 strSql = strSql & "             '" & al.ITC_PURTYPE.ToString.Trim & "', "
                                 strSql = strSql & "             '" & al.PDN_QTY & "', "
                                 strSql = strSql & "             '" & al.ITC_FRETYPE & "', "
                                 strSql = strSql & "             '" & al.PDN_FREE & "', "
                                 strSql = strSql & "             '" & al.PDN_RATE & "', "
-                                strSql = strSql & "             '" & al.TX_CODE.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PDN_DISPER & "', "
                                 strSql = strSql & "             '" & al.PDN_DISAMT & "', "
                                 strSql = strSql & "             '" & al.PDN_ORIGINALMRP & "', "
                                 strSql = strSql & "              TO_DATE ('" & al.T_DLYDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
                                 strSql = strSql & "             '" & al.PDN_VALUE & "', "
-                                strSql = strSql & "             '" & PODTO.POCSLNO.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PDN_SUPQTY & "', "
                                 strSql = strSql & "             TO_DATE ('" & PODTO.PODDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
-                                strSql = strSql & "             '" & PODTO.PONO.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PDN_SUPFRQTY & "', "
                                 strSql = strSql & "            NULL, "
                                 If Val(al.ITN_STRIP.Trim) = 0 Then
                                     al.ITN_STRIP = 1
                                 End If
-                                strSql = strSql & "             '" & al.ITN_STRIP.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PDN_TAXAMT & "', "
-                                strSql = strSql & "             '" & al.IN_NO.Trim & "', "
-                                strSql = strSql & "             '" & al.QU_NO.Trim & "', "
-                                strSql = strSql & "             '" & PODTO.STCODE.Trim & "', "
-                                strSql = strSql & "             '" & al.PDC_QUOTDOCNO.Trim & "', "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PDN_MRP & "', "
                                 strSql = strSql & "             '" & al.PDN_ORDER & "', "
                                 strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PON_CESS & "', "
-                                strSql = strSql & "             '" & PODTO.POC_MHCODE.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & al.PON_PACK & "', "
                                 strSql = strSql & "             '" & al.PON_TAXPER & "', "
                                 strSql = strSql & "             '" & al.Iamt & "', "
@@ -507,10 +509,20 @@ Partial Public Class PharmacyStoreDAL
                                 strSql = strSql & al.PON_OTHRAMT & "," & al.PON_ITOTHRAMT & ") "
                                 cmd.CommandText = strSql
                                 cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", al.IT_CODE.Trim)
+                                cmd.Parameters.AddWithValue("?", al.TX_CODE.Trim)
+                                cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
+                                cmd.Parameters.AddWithValue("?", PODTO.PONO.Trim)
+                                cmd.Parameters.AddWithValue("?", al.ITN_STRIP.Trim)
+                                cmd.Parameters.AddWithValue("?", al.IN_NO.Trim)
+                                cmd.Parameters.AddWithValue("?", al.QU_NO.Trim)
+                                cmd.Parameters.AddWithValue("?", PODTO.STCODE.Trim)
+                                cmd.Parameters.AddWithValue("?", al.PDC_QUOTDOCNO.Trim)
 
                                 Dim parSpec As New OleDbParameter("?", OleDbType.VarChar)
                                 parSpec.Value = al.PDN_SPECIFICATION.Trim
                                 cmd.Parameters.Add(parSpec)
+                                cmd.Parameters.AddWithValue("?", PODTO.POC_MHCODE.Trim)
 
                                 Dim parrrr1 As New OleDbParameter("?", OleDbType.VarChar)
                                 parrrr1.Value = al.POC_REMARK
@@ -521,8 +533,11 @@ Partial Public Class PharmacyStoreDAL
                                 If PODTO.AmendMendStatus = "Y" Then
                                     strSql = " UPDATE PORDDETL "
                                     strSql = strSql & "   SET POC_AMEND='Y' "
-                                    strSql = strSql & " WHERE IT_CODE = '" & al.IT_CODE & "' AND POC_SLNO = '" & PODTO.AmendMendFromSlno.Trim & "' "
+                                    strSql = strSql & " WHERE IT_CODE = ? AND POC_SLNO = ? "
                                     cmd.CommandText = strSql
+                                    cmd.Parameters.Clear()
+                                    cmd.Parameters.AddWithValue("?", If(al.IT_CODE, ""))
+                                    cmd.Parameters.AddWithValue("?", PODTO.AmendMendFromSlno.Trim)
                                     cmd.ExecuteNonQuery()
                                 End If
 
@@ -530,20 +545,20 @@ Partial Public Class PharmacyStoreDAL
                                 If (.Removed = False) Then
                                     strSql = " UPDATE ""PORDDETL"" "
                                     strSql = strSql & "   SET ""PDN_QTY"" = '" & al.PDN_QTY & "', "
-                                    strSql = strSql & "       ""TX_CODE"" = '" & al.TX_CODE & "', "
+                                    strSql = strSql & "       ""TX_CODE"" = ?, "
                                     strSql = strSql & "       ""PDN_DISAMT"" = '" & al.PDN_DISAMT & "', "
                                     strSql = strSql & "       ""T_DLYDATE"" =  TO_DATE ('" & al.T_DLYDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
                                     strSql = strSql & "       ""PDN_VALUE"" = '" & al.PDN_VALUE & "', "
-                                    strSql = strSql & "       ""POC_SLNO"" = '" & PODTO.POCSLNO.Trim & "', "
+                                    strSql = strSql & "       ""POC_SLNO"" = ?, "
                                     strSql = strSql & "       ""POD_DATE"" =  TO_DATE ('" & PODTO.PODDATE.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy'), "
-                                    strSql = strSql & "       ""PO_NO"" = '" & PODTO.PONO & "', "
+                                    strSql = strSql & "       ""PO_NO"" = ?, "
                                     strSql = strSql & "       ""PDN_TAXAMT"" = '" & al.PDN_TAXAMT & "', "
-                                    strSql = strSql & "       ""ST_CODE"" = '" & PODTO.STCODE.Trim & "', "
+                                    strSql = strSql & "       ""ST_CODE"" = ?, "
                                     strSql = strSql & "       ""PDN_ORDER"" = '" & al.PDN_ORDER & "', "
                                     strSql = strSql & "       ""PDN_DISPER"" = '" & al.PDN_DISPER & "', "
                                     strSql = strSql & "       ""PON_CESS"" = '" & al.PON_CESS & "', "
                                     strSql = strSql & "       ""PDN_FREE"" = '" & al.PDN_FREE & "', "
-                                    strSql = strSql & "       ""POC_MHCODE"" = '" & PODTO.POC_MHCODE & "', "
+                                    strSql = strSql & "       ""POC_MHCODE"" = ?, "
                                     strSql = strSql & "       ""PON_TAXPER"" = '" & al.PON_TAXPER & "', "
                                     strSql = strSql & "       ""PDN_RATE"" = '" & al.PDN_RATE & "', "
                                     strSql = strSql & "       ""PDN_ORIGINALMRP"" = " & al.PDN_ORIGINALMRP & ", "
@@ -556,20 +571,30 @@ Partial Public Class PharmacyStoreDAL
                                     strSql = strSql & "       ""POC_TAXONMRP"" = '" & al.POC_TAXONMRP() & "' ,"
                                     strSql = strSql & "       ""PDN_SPECIFICATION"" = ? ,"
                                     strSql = strSql & "       ""POC_REMARK"" = ?,""PON_OTHRAMT""=" & al.PON_OTHRAMT & ",""PON_ITOTHRAMT""=" & al.PON_ITOTHRAMT & ""
-                                    strSql = strSql & " WHERE ""IT_CODE"" = '" & al.IT_CODE & "' AND ""POC_SLNO"" = '" & PODTO.POCSLNO.Trim & "' "
+                                    strSql = strSql & " WHERE ""IT_CODE"" = ? AND ""POC_SLNO"" = ? "
                                     cmd.CommandText = strSql
                                     cmd.Parameters.Clear()
+                                    cmd.Parameters.AddWithValue("?", If(al.TX_CODE, ""))
+                                    cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
+                                    cmd.Parameters.AddWithValue("?", If(PODTO.PONO, ""))
+                                    cmd.Parameters.AddWithValue("?", PODTO.STCODE.Trim)
+                                    cmd.Parameters.AddWithValue("?", If(PODTO.POC_MHCODE, ""))
                                     Dim parSpec As New OleDbParameter("?", OleDbType.VarChar)
                                     parSpec.Value = al.PDN_SPECIFICATION.Trim
                                     cmd.Parameters.Add(parSpec)
                                     Dim parr As New OleDbParameter("?", OleDbType.VarChar)
                                     parr.Value = al.POC_REMARK
                                     cmd.Parameters.Add(parr)
+                                    cmd.Parameters.AddWithValue("?", If(al.IT_CODE, ""))
+                                    cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
                                     cmd.ExecuteNonQuery()
 
                                 Else
-                                    strSql = " delete from   PORDDETL where IT_CODE = '" & al.IT_CODE & "' AND POC_SLNO = '" & PODTO.POCSLNO.Trim & "'  "
+                                    strSql = " delete from   PORDDETL where IT_CODE = ? AND POC_SLNO = ?  "
                                     cmd.CommandText = strSql
+                                    cmd.Parameters.Clear()
+                                    cmd.Parameters.AddWithValue("?", If(al.IT_CODE, ""))
+                                    cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
                                     Dim intdettail As Integer = cmd.ExecuteNonQuery()
 
 
@@ -596,30 +621,42 @@ Partial Public Class PharmacyStoreDAL
                                         strSql = strSql & "  ) "
                                         strSql = strSql & "  VALUES "
                                         strSql = strSql & "  ( "
-                                        strSql = strSql & "'" & PODTO.POCSLNO.Trim & "',"
-                                        strSql = strSql & "'" & al.IT_CODE.Trim & "',"
-                                        strSql = strSql & "'" & .CH_CODE.Trim & "',"
+                                        strSql = strSql & "?,"
+                                        strSql = strSql & "?,"
+                                        strSql = strSql & "?,"
                                         strSql = strSql & "" & .CHN_PER & ","
                                         strSql = strSql & "" & .CALCAMOUNT & ","
                                         strSql = strSql & "'N'"
                                         strSql = strSql & "  )"
                                         cmd.CommandText = strSql
+                                        cmd.Parameters.Clear()
+                                        cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
+                                        cmd.Parameters.AddWithValue("?", al.IT_CODE.Trim)
+                                        cmd.Parameters.AddWithValue("?", .CH_CODE.Trim)
                                         cmd.ExecuteNonQuery()
                                     ElseIf .Removed <> 1 Then
                                         strSql = " UPDATE POITEMCHARGES "
                                         strSql = strSql & " SET PON_PER  ='" & .CHN_PER & "', "
                                         strSql = strSql & "  PON_AMOUNT ='" & .CALCAMOUNT & "' "
-                                        strSql = strSql & " WHERE CH_CODE='" & .CH_CODE.Trim & "' "
-                                        strSql = strSql & " AND IT_CODE  ='" & al.IT_CODE.Trim & "' "
-                                        strSql = strSql & " AND POC_SLNO ='" & PODTO.POCSLNO.Trim & "' "
+                                        strSql = strSql & " WHERE CH_CODE=? "
+                                        strSql = strSql & " AND IT_CODE  =? "
+                                        strSql = strSql & " AND POC_SLNO =? "
                                         cmd.CommandText = strSql
+                                        cmd.Parameters.Clear()
+                                        cmd.Parameters.AddWithValue("?", .CH_CODE.Trim)
+                                        cmd.Parameters.AddWithValue("?", al.IT_CODE.Trim)
+                                        cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
                                         cmd.ExecuteNonQuery()
                                     Else
                                         strSql = " Delete from  POITEMCHARGES "
-                                        strSql = strSql & " WHERE CH_CODE='" & .CH_CODE.Trim & "' "
-                                        strSql = strSql & " AND IT_CODE  ='" & al.IT_CODE.Trim & "' "
-                                        strSql = strSql & " AND POC_SLNO ='" & PODTO.POCSLNO.Trim & "' "
+                                        strSql = strSql & " WHERE CH_CODE=? "
+                                        strSql = strSql & " AND IT_CODE  =? "
+                                        strSql = strSql & " AND POC_SLNO =? "
                                         cmd.CommandText = strSql
+                                        cmd.Parameters.Clear()
+                                        cmd.Parameters.AddWithValue("?", .CH_CODE.Trim)
+                                        cmd.Parameters.AddWithValue("?", al.IT_CODE.Trim)
+                                        cmd.Parameters.AddWithValue("?", PODTO.POCSLNO.Trim)
                                         Dim inti As Integer = cmd.ExecuteNonQuery()
                                     End If
                                 End With
