@@ -983,10 +983,10 @@ Partial Public Class PharmacyStoreDAL
                                 Else
                                     itstrip = orgi_podtail_new.Rows(i).Item("ITN_STRIP")
                                 End If
-                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("ITN_STRIP") & "', "
+                                strSql = strSql & "             '" & itstrip & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_TAXAMT") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("IN_NO") & "', "
-                                strSql = strSql & "             '" & itstrip & "', "
+                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("QU_NO") & "', "
                                 strSql = strSql & "             '" & PODTO.STCODE.Trim & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDC_QUOTDOCNO") & "', "
                                 strSql = strSql & "             '" & PDN_MRP & "', "
