@@ -110,23 +110,25 @@ Public Class PharmacyStoreBLLTests
     Public Sub ClosingAnAmendedOrderCarriesTheLinesLeftOutToANewOrderWithTheirOwnCodes()
         TestDb.StartPage()
         TestDb.Empty("pordmast", "porddetl", "poitemcharges", "pordothr", "potermstemplate", "meddesc", "supplier", "users", "medmanuf", "currancymast", "signature", "multihospital")
-        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itn_mrp, itn_pack, itn_strip) VALUES ('DCAL', 'DCAL TABLETS', 12, 10, 10), ('IT02', 'AMOXICILLIN 250', 5, 1, 0)")
+        TestDb.Exec("INSERT INTO meddesc (it_code, itc_desc, itn_mrp, itn_pack, itn_strip) VALUES ('D''CAL', 'D''CAL TABLETS', 12, 10, 10), ('D''MINE', 'D''MINE DROPS', 5, 1, 0)")
         TestDb.Exec("INSERT INTO supplier (su_code, suc_name) VALUES ('SU1', 'CITY DRUG HOUSE')")
         Dim line = Function(item As String) New PurchaseOrderDetailDTO With {.IT_CODE = item, .ITC_PURTYPE = "N"c, .ITC_FRETYPE = "N"c, .POC_TAXONMRP = "N"c, .PDN_QTY = 100,
-            .PDN_RATE = 10, .PDN_VALUE = 1000, .T_DLYDATE = New Date(2024, 3, 12), .TX_CODE = "T0", .IN_NO = "IN7", .QU_NO = "QU3", .PDC_QUOTDOCNO = "MEDIS/Q/112"}
+            .PDN_RATE = 10, .PDN_VALUE = 1000, .T_DLYDATE = New Date(2024, 3, 12), .TX_CODE = "T0", .IN_NO = "IN'7", .QU_NO = "QU'3", .PDC_QUOTDOCNO = "MEDI'S/Q/112"}
         Dim order = Function(lines As List(Of PurchaseOrderDetailDTO)) New PurchaseOrderMasterDTO With {.PODDATE = New Date(2024, 3, 5), .SUCODE = "SU1", .TYPE = "S"c,
             .NETAMOUNT = 1000, .US_CODE = "ADMN", .STCODE = "ST1", .POC_MHCODE = "01", .POD_VALIDUPTO = New Date(2024, 4, 5), .pod_edd = New Date(2024, 3, 12), .POC_PRIORITY = "SM",
             .InformedtoSupplier = "N", .POC_SPECIALAPPROVALREQ = "N", .ListDetailDTO = lines}
-        Dim first = New PharmacyStoreBLL().SavePurchaseOrder(order(New List(Of PurchaseOrderDetailDTO) From {line("DCAL"), line("IT02")}))
-        Dim amended = order(New List(Of PurchaseOrderDetailDTO) From {line("DCAL")})
+        Dim carried = line("D'MINE")
+        carried.ListOtherCharge.Add(New OtherChargesData With {.CH_CODE = "FR", .CHN_PER = 2, .CALCAMOUNT = 20})
+        Dim first = New PharmacyStoreBLL().SavePurchaseOrder(order(New List(Of PurchaseOrderDetailDTO) From {line("D'CAL"), carried}))
+        Dim amended = order(New List(Of PurchaseOrderDetailDTO) From {line("D'CAL")})
         amended.AmendMendStatus = "Y"c
         amended.AmendMendFromSlno = first.POCSLNO
         amended.POCCLOSE = "Y"
         amended.orgPOCSLNO = first.POCSLNO
 
         Assert.NotNull(New PharmacyStoreBLL().SavePurchaseOrder(amended))
-        Assert.Equal({"IT02 1 IN7 QU3 MEDIS/Q/112"}, TestDb.Rows("SELECT it_code || ' ' || itn_strip || ' ' || in_no || ' ' || qu_no || ' ' || pdc_quotdocno FROM porddetl " &
-            "WHERE poc_slno NOT IN ($1, $2)", first.POCSLNO, amended.POCSLNO).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal({"D'MINE 1 IN'7 QU'3 MEDI'S/Q/112 FR 20"}, TestDb.Rows("SELECT d.it_code || ' ' || d.itn_strip || ' ' || d.in_no || ' ' || d.qu_no || ' ' || d.pdc_quotdocno || ' ' || " &
+            "c.ch_code || ' ' || c.pon_amount FROM porddetl d JOIN poitemcharges c USING (poc_slno, it_code) WHERE poc_slno NOT IN ($1, $2)", first.POCSLNO, amended.POCSLNO).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
     Private Sub PutStore(ByVal ackRequired As String)

@@ -421,7 +421,7 @@ Partial Public Class PharmacyStoreDAL
                             strSql = ""
                             commomothchrg = .POC_REMARK 'Approve remarks
 
-                            itemcode = itemcode + "'" + al.IT_CODE.Trim + "',"
+                            itemcode = itemcode + "'" + al.IT_CODE.Trim.Replace("'", "''") + "',"
                             If (.Saved = False) And (.Removed = False) Then
                                 itemCount = itemCount + 1
                                 .PDN_ORDER = itemCount
@@ -904,8 +904,10 @@ Partial Public Class PharmacyStoreDAL
 
                             For i As Integer = 0 To orgi_podtail_new.Rows.Count - 1
                                 Dim dtfillmrp1 As New DataTable
-                                strSql = "select  nvl(MEDDESC.ITN_MRP,0) ITN_MRP,nvl(MEDDESC.ITN_PACK,0) ITN_PACK from meddesc where it_code='" & orgi_podtail_new.Rows(i).Item("IT_CODE") & "'"
+                                strSql = "select  nvl(MEDDESC.ITN_MRP,0) ITN_MRP,nvl(MEDDESC.ITN_PACK,0) ITN_PACK from meddesc where it_code=?"
                                 cmd.CommandText = strSql
+                                cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("IT_CODE")))
                                 Using drpurr As OleDbDataReader = cmd.ExecuteReader
                                     dtfillmrp1.Load(drpurr)
                                 End Using
@@ -959,13 +961,13 @@ Partial Public Class PharmacyStoreDAL
                                 strSql = strSql & "                        ""PDN_SGSTPER"", "
                                 strSql = strSql & "                        ""POC_TAXONMRP"",""POC_REMARK"",""PON_OTHRAMT"",""PON_ITOTHRAMT"") "
 
-                                strSql = strSql & "     VALUES ('" & orgi_podtail_new.Rows(i).Item("IT_CODE") & "', "
+                                strSql = strSql & "     VALUES (?, "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("ITC_PURTYPE") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_QTY") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("ITC_FRETYPE") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_FREE") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_RATE") & "', "
-                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("TX_CODE") & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_DISPER") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_DISAMT") & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_ORIGINALMRP") & "', "
@@ -985,15 +987,15 @@ Partial Public Class PharmacyStoreDAL
                                 End If
                                 strSql = strSql & "             '" & itstrip & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDN_TAXAMT") & "', "
-                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("IN_NO") & "', "
-                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("QU_NO") & "', "
-                                strSql = strSql & "             '" & PODTO.STCODE.Trim & "', "
-                                strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PDC_QUOTDOCNO") & "', "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & PDN_MRP & "', "
                                 strSql = strSql & "             '" & intItemcount & "', "
                                 strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PON_CESS") & "', "
-                                strSql = strSql & "             '" & PODTO.POC_MHCODE.Trim & "', "
+                                strSql = strSql & "             ?, "
                                 strSql = strSql & "             '" & PON_PACK & "', "
                                 strSql = strSql & "             '" & orgi_podtail_new.Rows(i).Item("PON_TAXPER") & "', "
                                 strSql = strSql & "             '" & If(Not IsDBNull(orgi_podtail_new.Rows(i).Item("PDN_IGSTAMT")), orgi_podtail_new.Rows(i).Item("PDN_IGSTAMT"), "") & "', "
@@ -1006,9 +1008,16 @@ Partial Public Class PharmacyStoreDAL
 
                                 cmd.CommandText = strSql
                                 cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("IT_CODE")))
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("TX_CODE")))
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("IN_NO")))
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("QU_NO")))
+                                cmd.Parameters.AddWithValue("?", PODTO.STCODE.Trim)
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("PDC_QUOTDOCNO")))
                                 Dim parSpec As New OleDbParameter("?", OleDbType.VarChar)
                                 parSpec.Value = orgi_podtail_new.Rows(i).Item("PDN_SPECIFICATION")
                                 cmd.Parameters.Add(parSpec)
+                                cmd.Parameters.AddWithValue("?", PODTO.POC_MHCODE.Trim)
                                 Dim parRemark As New OleDbParameter("?", OleDbType.VarChar)
                                 parRemark.Value = commomothchrg
                                 cmd.Parameters.Add(parRemark)
@@ -1017,8 +1026,11 @@ Partial Public Class PharmacyStoreDAL
 
                                 Dim itmchrg As New DataTable
                                 strSql = ""
-                                strSql = "select IT_CODE,CH_CODE,PON_PER,PON_AMOUNT,POC_CANCEL from POITEMCHARGES where IT_CODE='" & orgi_podtail_new.Rows(i).Item("IT_CODE") & "' and POC_SLNO='" & .orgPOCSLNO.Trim & "'"
+                                strSql = "select IT_CODE,CH_CODE,PON_PER,PON_AMOUNT,POC_CANCEL from POITEMCHARGES where IT_CODE=? and POC_SLNO=?"
                                 cmd.CommandText = strSql
+                                cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", Convert.ToString(orgi_podtail_new.Rows(i).Item("IT_CODE")))
+                                cmd.Parameters.AddWithValue("?", .orgPOCSLNO.Trim)
                                 Using drpurr As OleDbDataReader = cmd.ExecuteReader
                                     itmchrg.Load(drpurr)
                                 End Using
@@ -1035,13 +1047,16 @@ Partial Public Class PharmacyStoreDAL
                                     strSql = strSql & "  VALUES "
                                     strSql = strSql & "  ( "
                                     strSql = strSql & "'" & maxid.Trim & "',"
-                                    strSql = strSql & "'" & itmchrg.Rows(j).Item("IT_CODE") & "',"
-                                    strSql = strSql & "'" & itmchrg.Rows(j).Item("CH_CODE") & "',"
+                                    strSql = strSql & "?,"
+                                    strSql = strSql & "?,"
                                     strSql = strSql & "" & itmchrg.Rows(j).Item("PON_PER") & ","
                                     strSql = strSql & "" & itmchrg.Rows(j).Item("PON_AMOUNT") & ","
                                     strSql = strSql & "'N'"
                                     strSql = strSql & "  )"
                                     cmd.CommandText = strSql
+                                    cmd.Parameters.Clear()
+                                    cmd.Parameters.AddWithValue("?", Convert.ToString(itmchrg.Rows(j).Item("IT_CODE")))
+                                    cmd.Parameters.AddWithValue("?", Convert.ToString(itmchrg.Rows(j).Item("CH_CODE")))
                                     cmd.ExecuteNonQuery()
                                 Next
                             Next
