@@ -867,4 +867,31 @@ Public Class LabResultBLLTests
         Assert.Contains("<strong>MG ROAD</strong>", info)
     End Sub
 
+    <Fact>
+    Public Sub CultureResultWithApostrophesIsSavedEditedAndThenKeptOnceChecked()
+        TestDb.StartPage()
+        TestDb.Empty("micromast", "microdetl", "microagentdetl", "testresult")
+        TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'CS', 'GRAM''S')")
+        Dim culture As New MicrobiologyResultMaster With {.BillBookNo = "B1", .BillNo = "1", .TestGroup = "CS", .TestName = "GRAM'S", .Specimen = "SM1", .Investigation = "MI1",
+            .LabNo = "MB/24'07", .Organism1 = "O1", .GCML1Code = "G1", .GCML1Remarks = "Scanty (patient's 2nd sample)", .Remarks = "Dr. O'Brien informed", .LabTechnician = "LT1",
+            .OutLet = "LAB1", .UserCode = "ADMN", .MultiHospitalCode = "01", .WhetherCancelled = "N", .WhetherPrinted = "N", .ProvisionalResult = "N", .HideResult = "N",
+            .MicrobiologyParamterType = "7", .ReceiptDateTime = "15/03/2025 10:30:00", .SampleVolume = 2.5, .Culture = "C1", .Comments = "Repeat if 'no growth'",
+            .AntibioticList = New List(Of MicrobiologyResultDetail) From {New MicrobiologyResultDetail With {.Antibiotic = "AMP", .Result1 = "R", .Zone1 = "12", .Antitaken = "N", .hideinprint = "N"}},
+            .MicroAgentList = New List(Of MicroAgentDetails) From {New MicroAgentDetails With {.Organism = "O1", .ESBL = "P"}}}
+        Dim lab As New LabResultBLL
+
+        Dim saved = lab.SaveMicrobiologyResultType7(culture, "I", "N")
+        culture.SerialNo = saved.Substring(1)
+        culture.GCML1Remarks = "Heavy (patient's 3rd sample)"
+        Assert.Equal("T" & culture.SerialNo, lab.SaveMicrobiologyResultType7(culture, "U", "N"))
+
+        Dim mast = TestDb.Rows("SELECT mrc_labno, gr_code1_remarks, mrc_remarks, mrc_comments, pd_code, mrn_samplevol::text, to_char(mrd_receipt, 'DD/MM/YYYY HH24:MI') FROM micromast").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"MB/24'07", "Heavy (patient's 3rd sample)", "Dr. O'Brien informed", "Repeat if 'no growth'", "GRAM'S", "2.5", "15/03/2025 10:30"}, mast.ItemArray.Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal(culture.SerialNo & ":AMP:R:12", TestDb.Rows("SELECT mrc_slno || ':' || an_code || ':' || mrc_sen1 || ':' || mrn_zone1 FROM microdetl").Rows.Cast(Of DataRow).Single()(0))
+        Assert.Equal(culture.SerialNo & ":O1:P", TestDb.Rows("SELECT mrc_slno || ':' || or_code || ':' || mrc_esblcode FROM microagentdetl").Rows.Cast(Of DataRow).Single()(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT tsc_entered FROM testresult").Rows(0)(0))
+        TestDb.Exec("UPDATE testresult SET tsc_checked = 'Y'")
+        Assert.Equal("V", lab.SaveMicrobiologyResultType7(culture, "U", "N"))
+    End Sub
+
 End Class

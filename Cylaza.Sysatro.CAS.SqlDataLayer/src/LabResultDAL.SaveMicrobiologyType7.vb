@@ -26,10 +26,14 @@ Partial Public Class LabResultDAL
             If Len(RequiredAction) > 0 Then
                 With _MicrobiologyParameters
                     _query = "select nvl(TSC_CHECKED,'N') TSC_CHECKED from TESTRESULT  "
-                    _query += " WHERE BMC_SLNO = '" & .BillBookNo & "' "
-                    _query += "AND BMC_CNT = '" & .BillNo & "' "
-                    _query += "AND TSC_PDCODESUB = '" & .TestName & "' "
-                    _query += "AND PD_CODE = '" & .TestGroup & "' "
+                    _query += " WHERE BMC_SLNO = ? "
+                    _command.Parameters.AddWithValue("?", If(.BillBookNo, ""))
+                    _query += "AND BMC_CNT = ? "
+                    _command.Parameters.AddWithValue("?", If(.BillNo, ""))
+                    _query += "AND TSC_PDCODESUB = ? "
+                    _command.Parameters.AddWithValue("?", If(.TestName, ""))
+                    _query += "AND PD_CODE = ? "
+                    _command.Parameters.AddWithValue("?", If(.TestGroup, ""))
 
                     _command.CommandText = _query
                     Dim resultvalidation As Object = _command.ExecuteScalar
@@ -55,6 +59,7 @@ Partial Public Class LabResultDAL
                     If RequiredAction.Trim = "I" Then
                         .EntryDate = Date.Now
                         'Generate New Micro No
+                        _command.Parameters.Clear()
                         _query = "select gen_microno() from dual"
                         _command.CommandText = _query
                         GeneratedSerialNo = _command.ExecuteScalar
@@ -65,7 +70,10 @@ Partial Public Class LabResultDAL
                         Else
                             Throw New Exception("Unable to continue save action")
                         End If
-                        _query = "select substr(gen_microslno('" & Year(.EntryDate) & "', '" & .MultiHospitalCode.ToUpper() & "'),-8) from dual"
+                        _command.Parameters.Clear()
+                        _query = "select substr(gen_microslno(?, ?),-8) from dual"
+                        _command.Parameters.AddWithValue("?", Year(.EntryDate))
+                        _command.Parameters.AddWithValue("?", .MultiHospitalCode.ToUpper())
                         _command.CommandText = _query
                         GeneratedSerialNo = _command.ExecuteScalar
                         GeneratedSerialNo = .MultiHospitalCode.ToUpper() + GeneratedSerialNo
@@ -76,6 +84,7 @@ Partial Public Class LabResultDAL
                         End If
 
 
+                        _command.Parameters.Clear()
                         _query = "INSERT INTO MICROMAST (SM_CODE, "
                         _query = _query & "MI_CODE, "
                         _query = _query & "MRC_SMEAR, "
@@ -121,67 +130,116 @@ Partial Public Class LabResultDAL
 
                         _query = _query & "   ) "
 
-                        _query = _query & "VALUES ('" & .Specimen & "', "
-                        _query = _query & "'" & .Investigation & "', "
-                        _query = _query & "'" & .Smear & "', "
-                        _query = _query & "'" & .FluidType & "', "
-                        _query = _query & "'" & .LabNo & "', "
+                        _query = _query & "VALUES (?, "
+                        _command.Parameters.AddWithValue("?", If(.Specimen, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Investigation, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Smear, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.FluidType, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.LabNo, ""))
                         If .MicrobiologyParamterType = "7" Then
-                            _query = _query & "TO_DATE('" & dt_thisReceiptTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss PM'), "
+                            _query = _query & "TO_DATE(?,'dd/MM/yyyy hh:mi:ss PM'), "
+                            _command.Parameters.AddWithValue("?", dt_thisReceiptTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                         Else
-                            _query = _query & "TO_DATE ('" & .ReceiptDate.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy HH24:mi:ss'), "
+                            _query = _query & "TO_DATE (?,  'dd/MM/yyyy HH24:mi:ss'), "
+                            _command.Parameters.AddWithValue("?", .ReceiptDate.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture))
 
                         End If
 
-                        _query = _query & "'" & .Organism1 & "', "
-                        _query = _query & "'" & .Organism2 & "', "
-                        _query = _query & "'" & .Organism3 & "', "
-                        _query = _query & "'" & .Organism4 & "', "
-                        _query = _query & "'" & .GCML1Code & "', "
-                        _query = _query & "'" & .GCML1Remarks & "', "
-                        _query = _query & "'" & .GCML2Code & "', "
-                        _query = _query & "'" & .GCML2Remarks & "', "
-                        _query = _query & "'" & .GCML3Code & "', "
-                        _query = _query & "'" & .GCML3Remarks & "', "
-                        _query = _query & "'" & .GCML4Code & "', "
-                        _query = _query & "'" & .GCML4Remarks & "', "
-                        _query = _query & "'" & .Remarks.Replace("'", "''") & "', "
-                        _query = _query & "'" & .LabTechnician & "', "
-                        _query = _query & "'" & .OutLet & "', "
-                        _query = _query & "'" & .BillBookNo & "', "
-                        _query = _query & "'" & .TestName & "', "
-                        _query = _query & "'" & .UserCode & "', "
-                        _query = _query & "'" & .WhetherCancelled & "', "
-                        _query = _query & "'" & .WhetherPrinted & "', "
-                        _query = _query & "'" & .SerialNo & "', "
-                        _query = _query & "'" & .MicroNo & "', "
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism1, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism2, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism3, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism4, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML1Code, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML1Remarks, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML2Code, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML2Remarks, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML3Code, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML3Remarks, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML4Code, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML4Remarks, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.Remarks, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.LabTechnician, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.OutLet, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.BillBookNo, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.TestName, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.UserCode, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.WhetherCancelled, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.WhetherPrinted, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.SerialNo, ""))
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.MicroNo, ""))
                         _query = _query & " sysdate, "
-                        _query = _query & "'" & .BillNo & "', "
+                        _query = _query & "?, "
+                        _command.Parameters.AddWithValue("?", If(.BillNo, ""))
                         _query = _query & "NULL"
                         If CompleteResult = "Y" Then
-                            _query = _query & ",'" & CompleteResult.Trim & "', "
+                            _query = _query & ",?, "
+                            _command.Parameters.AddWithValue("?", CompleteResult.Trim)
 
                             _query = _query & " sysdate, "
 
-                            _query = _query & "'" & HttpContext.Current.Session("UserCode").ToString.Trim & "'"
+                            _query = _query & "?"
+                            _command.Parameters.AddWithValue("?", HttpContext.Current.Session("UserCode").ToString.Trim)
 
                         Else
-                            _query = _query & ",'" & CompleteResult.Trim & "', "
+                            _query = _query & ",?, "
+                            _command.Parameters.AddWithValue("?", CompleteResult.Trim)
                             _query = _query & " NULL, "
                             _query = _query & "NULL"
                         End If
 
                         If .MicrobiologyParamterType = "7" Then
-                            _query = _query & ",'" & .SpecimenType & "', '" & .SampleVolume & "', '" & .AnatomicalSite & "', '" & .ReportStatus & "',"
+                            _query = _query & ",?, ?, ?, ?,"
+                            _command.Parameters.AddWithValue("?", If(.SpecimenType, ""))
+                            _command.Parameters.AddWithValue("?", .SampleVolume)
+                            _command.Parameters.AddWithValue("?", If(.AnatomicalSite, ""))
+                            _command.Parameters.AddWithValue("?", If(.ReportStatus, ""))
 
 
                             If (Not .ReportGeneratedTimeAsString Is Nothing) AndAlso (.ReportGeneratedTimeAsString) <> "" Then
-                                _query = _query & " TO_DATE('" & dt_ReportGeneratedTimedd.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy hh:mi:ss PM'), "
+                                _query = _query & " TO_DATE(?, 'dd/MM/yyyy hh:mi:ss PM'), "
+                                _command.Parameters.AddWithValue("?", dt_ReportGeneratedTimedd.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                             Else
                                 _query = _query & " NULL , "
                             End If
-                            _query = _query & "'" & .Microscopy & "', '" & .PusCells & "', '" & .EpithelialCells & "', '" & .GramStain & "', "
-                            _query = _query & "'" & .ZiehlNeelsen & "', '" & .Grading & "', '" & .Culture & "','" & .Isolation & "','" & .Comments.Replace("'", "''") & "','" & .FlouresantStain & "','" & .SpecialStain & "'"
+                            _query = _query & "?, ?, ?, ?, "
+                            _command.Parameters.AddWithValue("?", If(.Microscopy, ""))
+                            _command.Parameters.AddWithValue("?", If(.PusCells, ""))
+                            _command.Parameters.AddWithValue("?", If(.EpithelialCells, ""))
+                            _command.Parameters.AddWithValue("?", If(.GramStain, ""))
+                            _query = _query & "?, ?, ?,?,?,?,?"
+                            _command.Parameters.AddWithValue("?", If(.ZiehlNeelsen, ""))
+                            _command.Parameters.AddWithValue("?", If(.Grading, ""))
+                            _command.Parameters.AddWithValue("?", If(.Culture, ""))
+                            _command.Parameters.AddWithValue("?", If(.Isolation, ""))
+                            _command.Parameters.AddWithValue("?", If(.Comments, ""))
+                            _command.Parameters.AddWithValue("?", If(.FlouresantStain, ""))
+                            _command.Parameters.AddWithValue("?", If(.SpecialStain, ""))
 
                         End If
 
@@ -194,6 +252,7 @@ Partial Public Class LabResultDAL
                             For Each item As MicrobiologyResultDetail In .AntibioticList
                                 With item
                                     .SerialNo = GeneratedSerialNo.Trim
+                                    _command.Parameters.Clear()
                                     _query = "INSERT INTO MICRODETL (MRC_MIC1, "
                                     _query = _query & "MRC_MIC2, "
                                     _query = _query & "MRC_MIC3, "
@@ -220,29 +279,48 @@ Partial Public Class LabResultDAL
                                     End If
                                     _query = _query & " )"
 
-                                    _query = _query & " VALUES ('" & .MIC1 & "', "
-                                    _query = _query & "'" & .MIC2 & "', "
-                                    _query = _query & "'" & .MIC3 & "', "
-                                    _query = _query & "'" & .MIC4 & "', "
-                                    _query = _query & "'" & .Result1 & "', "
-                                    _query = _query & "'" & .Result2 & "', "
-                                    _query = _query & "'" & .Result3 & "', "
-                                    _query = _query & "'" & .Result4 & "', "
-                                    _query = _query & "'" & .Zone1 & "', "
-                                    _query = _query & "'" & .Zone2 & "', "
-                                    _query = _query & "'" & .Zone3 & "', "
-                                    _query = _query & "'" & .Zone4 & "', "
+                                    _query = _query & " VALUES (?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC4, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result4, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone4, ""))
                                     _query = _query & "NULL, "
-                                    _query = _query & "'" & .SerialNo & "', "
-                                    _query = _query & "'" & .Antibiotic & "', "
-                                    _query = _query & "'" & .Antitaken & "', "
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.SerialNo, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Antibiotic, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Antitaken, ""))
                                     _query = _query & "NULL "
 
                                     If _MicrobiologyParameters.MicrobiologyParamterType = "7" Then
-                                        _query = _query & ",'" & .hideinprint & "' ,"
-                                        _query = _query & "'" & .hideinprint2 & "' ,"
-                                        _query = _query & "'" & .hideinprint3 & "', "
-                                        _query = _query & "'" & .hideinprint4 & "' "
+                                        _query = _query & ",? ,"
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint, ""))
+                                        _query = _query & "? ,"
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint2, ""))
+                                        _query = _query & "?, "
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint3, ""))
+                                        _query = _query & "? "
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint4, ""))
 
                                     End If
                                     _query = _query & " )"
@@ -259,6 +337,7 @@ Partial Public Class LabResultDAL
                                     If Not item Is Nothing Then
                                         With item
                                             .SerialNo = GeneratedSerialNo.Trim
+                                            _command.Parameters.Clear()
                                             _query = "INSERT INTO MICROAGENTDETL (MRC_SLNO, "
                                             _query = _query & "OR_CODE, "
                                             _query = _query & "MRC_BETLCTCODE, "
@@ -272,17 +351,28 @@ Partial Public Class LabResultDAL
                                             _query = _query & "MRC_ICRESISTCODE, "
                                             _query = _query & "MRD_EDDATE) "
 
-                                            _query = _query & "VALUES ('" & .SerialNo & "', "
-                                            _query = _query & "'" & .Organism & "', "
-                                            _query = _query & "'" & .BetaLactamase & "', "
-                                            _query = _query & "'" & .ESBL & "', "
-                                            _query = _query & "'" & .ProbableContaminant & "', "
-                                            _query = _query & "'" & .VRE & "', "
-                                            _query = _query & "'" & .Carbapenemase & "', "
-                                            _query = _query & "'" & .AMPC & "', "
-                                            _query = _query & "'" & .MethicillinResistance & "', "
-                                            _query = _query & "'" & .Metallobetalactamase & "', "
-                                            _query = _query & "'" & .InducibleClindamycinResistance & "', "
+                                            _query = _query & "VALUES (?, "
+                                            _command.Parameters.AddWithValue("?", If(.SerialNo, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Organism, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.BetaLactamase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.ESBL, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.ProbableContaminant, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.VRE, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Carbapenemase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.AMPC, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.MethicillinResistance, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Metallobetalactamase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.InducibleClindamycinResistance, ""))
                                             _query = _query & "sysdate)"
 
                                             _command.CommandText = _query
@@ -302,80 +392,125 @@ Partial Public Class LabResultDAL
                             Throw New Exception("Unable to continue update action")
                         End If
                         tempUpdateSerialNo = .SerialNo
+                        _command.Parameters.Clear()
                         _query = "UPDATE MICROMAST "
-                        _query = _query & "SET SM_CODE = '" & .Specimen & "', "
-                        _query = _query & "MI_CODE = '" & .Investigation & "', "
-                        _query = _query & "MRC_SMEAR = '" & .Smear & "', "
-                        _query = _query & "MRC_FLUIDTYPE = '" & .FluidType & "', "
-                        _query = _query & "MRC_LABNO = '" & .LabNo & "', "
+                        _query = _query & "SET SM_CODE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Specimen, ""))
+                        _query = _query & "MI_CODE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Investigation, ""))
+                        _query = _query & "MRC_SMEAR = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Smear, ""))
+                        _query = _query & "MRC_FLUIDTYPE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.FluidType, ""))
+                        _query = _query & "MRC_LABNO = ?, "
+                        _command.Parameters.AddWithValue("?", If(.LabNo, ""))
                         If .MicrobiologyParamterType = "7" Then
-                            _query = _query & "MRD_RECEIPT =  TO_DATE('" & dt_thisReceiptTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss PM'), "
+                            _query = _query & "MRD_RECEIPT =  TO_DATE(?,'dd/MM/yyyy hh:mi:ss PM'), "
+                            _command.Parameters.AddWithValue("?", dt_thisReceiptTime.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                         Else
-                            _query = _query & "MRD_RECEIPT =  TO_DATE ('" & .ReceiptDate.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "',  'dd/MM/yyyy HH24:mi:ss'), "
+                            _query = _query & "MRD_RECEIPT =  TO_DATE (?,  'dd/MM/yyyy HH24:mi:ss'), "
+                            _command.Parameters.AddWithValue("?", .ReceiptDate.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture))
 
                         End If
 
-                        _query = _query & "OR_CODE1 = '" & .Organism1 & "', "
-                        _query = _query & "OR_CODE2 = '" & .Organism2 & "', "
-                        _query = _query & "OR_CODE3 = '" & .Organism3 & "', "
-                        _query = _query & "OR_CODE4 = '" & .Organism4 & "', "
-                        _query = _query & "GR_CODE1 = '" & .GCML1Code & "', "
-                        _query = _query & "GR_CODE1_REMARKS = '" & .GCML1Remarks & "', "
-                        _query = _query & "GR_CODE2 = '" & .GCML2Code & "', "
-                        _query = _query & "GR_CODE2_REMARKS = '" & .GCML2Remarks & "', "
-                        _query = _query & "GR_CODE3 = '" & .GCML3Code & "', "
-                        _query = _query & "GR_CODE3_REMARKS = '" & .GCML3Remarks & "', "
-                        _query = _query & "GR_CODE4 = '" & .GCML4Code & "', "
-                        _query = _query & "GR_CODE4_REMARKS = '" & .GCML4Remarks & "', "
-                        _query = _query & "MRC_REMARKS = '" & .Remarks.Replace("'", "''") & "', "
-                        _query = _query & "MRC_DONE = '" & .LabTechnician & "', "
+                        _query = _query & "OR_CODE1 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism1, ""))
+                        _query = _query & "OR_CODE2 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism2, ""))
+                        _query = _query & "OR_CODE3 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism3, ""))
+                        _query = _query & "OR_CODE4 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Organism4, ""))
+                        _query = _query & "GR_CODE1 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML1Code, ""))
+                        _query = _query & "GR_CODE1_REMARKS = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML1Remarks, ""))
+                        _query = _query & "GR_CODE2 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML2Code, ""))
+                        _query = _query & "GR_CODE2_REMARKS = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML2Remarks, ""))
+                        _query = _query & "GR_CODE3 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML3Code, ""))
+                        _query = _query & "GR_CODE3_REMARKS = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML3Remarks, ""))
+                        _query = _query & "GR_CODE4 = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML4Code, ""))
+                        _query = _query & "GR_CODE4_REMARKS = ?, "
+                        _command.Parameters.AddWithValue("?", If(.GCML4Remarks, ""))
+                        _query = _query & "MRC_REMARKS = ?, "
+                        _command.Parameters.AddWithValue("?", If(.Remarks, ""))
+                        _query = _query & "MRC_DONE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.LabTechnician, ""))
                         _query = _query & " MRD_EDDATE= sysdate  "
                         If CompleteResult.Trim = "Y" Then
-                            _query = _query & "    ,MRC_RESULTCOMPLETED = '" & CompleteResult.Trim & "',"
+                            _query = _query & "    ,MRC_RESULTCOMPLETED = ?,"
+                            _command.Parameters.AddWithValue("?", CompleteResult.Trim)
                             _query = _query & "    MRD_RCOMPDATE = sysdate,"
-                            _query = _query & "    MRC_RCOMPUSCODE = '" & HttpContext.Current.Session("UserCode").ToString.Trim & "'"
+                            _query = _query & "    MRC_RCOMPUSCODE = ?"
+                            _command.Parameters.AddWithValue("?", HttpContext.Current.Session("UserCode").ToString.Trim)
 
 
                         Else
-                            _query = _query & "    ,MRC_RESULTCOMPLETED = '" & CompleteResult.Trim & "',"
+                            _query = _query & "    ,MRC_RESULTCOMPLETED = ?,"
+                            _command.Parameters.AddWithValue("?", CompleteResult.Trim)
                             _query = _query & "    MRD_RCOMPDATE = NULL,"
                             _query = _query & "    MRC_RCOMPUSCODE = NULL   "
                         End If
                         If .MicrobiologyParamterType = "7" Then
 
-                            _query = _query & "    , ST_CODE = '" & .SpecimenType & "',"
-                            _query = _query & "    MRN_SAMPLEVOL = '" & .SampleVolume & "',"
-                            _query = _query & "    MRC_ANATOMICODE = '" & .AnatomicalSite & "',"
-                            _query = _query & "    MRC_RESULTSTATUS = '" & .ReportStatus & "',"
+                            _query = _query & "    , ST_CODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.SpecimenType, ""))
+                            _query = _query & "    MRN_SAMPLEVOL = ?,"
+                            _command.Parameters.AddWithValue("?", .SampleVolume)
+                            _query = _query & "    MRC_ANATOMICODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.AnatomicalSite, ""))
+                            _query = _query & "    MRC_RESULTSTATUS = ?,"
+                            _command.Parameters.AddWithValue("?", If(.ReportStatus, ""))
 
                             If (Not .ReportGeneratedTimeAsString Is Nothing) AndAlso (.ReportGeneratedTimeAsString) <> "" Then
-                                _query = _query & "    MRD_RESULTTIME = TO_DATE('" & dt_ReportGeneratedTimedd.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss PM'), "
+                                _query = _query & "    MRD_RESULTTIME = TO_DATE(?,'dd/MM/yyyy hh:mi:ss PM'), "
+                                _command.Parameters.AddWithValue("?", dt_ReportGeneratedTimedd.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
                             End If
-                            _query = _query & "    MRC_MSCOPYCODE = '" & .Microscopy & "',"
-                            _query = _query & "    MRC_PUSCELLCODE = '" & .PusCells & "',"
-                            _query = _query & "    MRC_EPITHCODE = '" & .EpithelialCells & "',"
-                            _query = _query & "    MRC_GSTAINCODE = '" & .GramStain & "',"
-                            _query = _query & "    MRC_ZIEHLCODE = '" & .ZiehlNeelsen & "',"
-                            _query = _query & "    MRC_GRADECODE = '" & .Grading & "',"
-                            _query = _query & "    MRC_CULTURE = '" & .Culture & "',"
-                            _query = _query & "    MRC_ISOLATION = '" & .Isolation & "',"
-                            _query = _query & "    MRC_COMMENTS = '" & .Comments.Replace("'", "''") & "', "
-                            _query = _query & "    MRC_FSTIANCODE = '" & .FlouresantStain & "',"
-                            _query = _query & "    MRC_SSTIANCODE = '" & .SpecialStain & "'"
+                            _query = _query & "    MRC_MSCOPYCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.Microscopy, ""))
+                            _query = _query & "    MRC_PUSCELLCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.PusCells, ""))
+                            _query = _query & "    MRC_EPITHCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.EpithelialCells, ""))
+                            _query = _query & "    MRC_GSTAINCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.GramStain, ""))
+                            _query = _query & "    MRC_ZIEHLCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.ZiehlNeelsen, ""))
+                            _query = _query & "    MRC_GRADECODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.Grading, ""))
+                            _query = _query & "    MRC_CULTURE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.Culture, ""))
+                            _query = _query & "    MRC_ISOLATION = ?,"
+                            _command.Parameters.AddWithValue("?", If(.Isolation, ""))
+                            _query = _query & "    MRC_COMMENTS = ?, "
+                            _command.Parameters.AddWithValue("?", If(.Comments, ""))
+                            _query = _query & "    MRC_FSTIANCODE = ?,"
+                            _command.Parameters.AddWithValue("?", If(.FlouresantStain, ""))
+                            _query = _query & "    MRC_SSTIANCODE = ?"
+                            _command.Parameters.AddWithValue("?", If(.SpecialStain, ""))
                         End If
 
-                        _query = _query & "  WHERE MRC_SLNO = '" & tempUpdateSerialNo & "'"
+                        _query = _query & "  WHERE MRC_SLNO = ?"
+                        _command.Parameters.AddWithValue("?", tempUpdateSerialNo)
 
                         _command.CommandText = _query
                         _command.ExecuteNonQuery()
 
-                        _query = "Delete MICRODETL where MRC_SLNO='" & tempUpdateSerialNo & "'"
+                        _command.Parameters.Clear()
+                        _query = "Delete MICRODETL where MRC_SLNO=?"
+                        _command.Parameters.AddWithValue("?", tempUpdateSerialNo)
                         _command.CommandText = _query
                         _command.ExecuteNonQuery()
                         If .AntibioticList.Count > 0 Then
                             For Each item As MicrobiologyResultDetail In .AntibioticList
                                 With item
                                     .EditDate = Date.Now
+                                    _command.Parameters.Clear()
                                     _query = "INSERT INTO MICRODETL (MRC_MIC1, "
                                     _query = _query & "MRC_MIC2, "
                                     _query = _query & "MRC_MIC3, "
@@ -398,26 +533,45 @@ Partial Public Class LabResultDAL
                                     End If
                                     _query = _query & ") "
 
-                                    _query = _query & "VALUES ('" & .MIC1 & "', "
-                                    _query = _query & "'" & .MIC2 & "', "
-                                    _query = _query & "'" & .MIC3 & "', "
-                                    _query = _query & "'" & .MIC4 & "', "
-                                    _query = _query & "'" & .Result1 & "', "
-                                    _query = _query & "'" & .Result2 & "', "
-                                    _query = _query & "'" & .Result3 & "', "
-                                    _query = _query & "'" & .Result4 & "', "
-                                    _query = _query & "'" & .Zone1 & "', "
-                                    _query = _query & "'" & .Zone2 & "', "
-                                    _query = _query & "'" & .Zone3 & "', "
-                                    _query = _query & "'" & .Zone4 & "', "
+                                    _query = _query & "VALUES (?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.MIC4, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Result4, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone1, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone2, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone3, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Zone4, ""))
                                     _query = _query & "NULL, "
-                                    _query = _query & "'" & tempUpdateSerialNo & "', "
-                                    _query = _query & "'" & .Antibiotic & "', "
-                                    _query = _query & "'" & .Antitaken & "', "
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", tempUpdateSerialNo)
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Antibiotic, ""))
+                                    _query = _query & "?, "
+                                    _command.Parameters.AddWithValue("?", If(.Antitaken, ""))
                                     _query = _query & " sysdate "
 
                                     If _MicrobiologyParameters.MicrobiologyParamterType = "7" Then
-                                        _query = _query & ",'" & .hideinprint & "','" & .hideinprint2 & "','" & .hideinprint3 & "','" & .hideinprint4 & "'"
+                                        _query = _query & ",?,?,?,?"
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint, ""))
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint2, ""))
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint3, ""))
+                                        _command.Parameters.AddWithValue("?", If(.hideinprint4, ""))
                                     End If
                                     _query = _query & ") "
 
@@ -427,7 +581,9 @@ Partial Public Class LabResultDAL
                             Next item
 
                         End If
-                        _query = "Delete MICROAGENTDETL where MRC_SLNO='" & tempUpdateSerialNo & "'"
+                        _command.Parameters.Clear()
+                        _query = "Delete MICROAGENTDETL where MRC_SLNO=?"
+                        _command.Parameters.AddWithValue("?", tempUpdateSerialNo)
                         _command.CommandText = _query
                         _command.ExecuteNonQuery()
                         If _MicrobiologyParameters.MicrobiologyParamterType = "7" Then
@@ -437,6 +593,7 @@ Partial Public Class LabResultDAL
                                 For Each item As MicroAgentDetails In .MicroAgentList
                                     If Not item Is Nothing Then
                                         With item
+                                            _command.Parameters.Clear()
                                             _query = "INSERT INTO MICROAGENTDETL (MRC_SLNO, "
                                             _query = _query & "OR_CODE, "
                                             _query = _query & "MRC_BETLCTCODE, "
@@ -449,17 +606,28 @@ Partial Public Class LabResultDAL
                                             _query = _query & "MRC_METLOBETCODE, "
                                             _query = _query & "MRC_ICRESISTCODE, "
                                             _query = _query & "MRD_EDDATE) "
-                                            _query = _query & "VALUES ('" & tempUpdateSerialNo & "', "
-                                            _query = _query & "'" & .Organism & "', "
-                                            _query = _query & "'" & .BetaLactamase & "', "
-                                            _query = _query & "'" & .ESBL & "', "
-                                            _query = _query & "'" & .ProbableContaminant & "', "
-                                            _query = _query & "'" & .VRE & "', "
-                                            _query = _query & "'" & .Carbapenemase & "', "
-                                            _query = _query & "'" & .AMPC & "', "
-                                            _query = _query & "'" & .MethicillinResistance & "', "
-                                            _query = _query & "'" & .Metallobetalactamase & "', "
-                                            _query = _query & "'" & .InducibleClindamycinResistance & "', "
+                                            _query = _query & "VALUES (?, "
+                                            _command.Parameters.AddWithValue("?", tempUpdateSerialNo)
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Organism, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.BetaLactamase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.ESBL, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.ProbableContaminant, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.VRE, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Carbapenemase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.AMPC, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.MethicillinResistance, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.Metallobetalactamase, ""))
+                                            _query = _query & "?, "
+                                            _command.Parameters.AddWithValue("?", If(.InducibleClindamycinResistance, ""))
                                             _query = _query & " sysdate ) "
 
                                             _command.CommandText = _query
@@ -473,15 +641,19 @@ Partial Public Class LabResultDAL
                         End If
                     End If
 
+                    _command.Parameters.Clear()
                     _query = "UPDATE TESTRESULT "
-                    _query = _query & "SET TSC_PREPUSCODE = '" & .UserCode & "', "
-                    _query = _query & "LT_CODE = '" & .LabTechnician & "', "
+                    _query = _query & "SET TSC_PREPUSCODE = ?, "
+                    _command.Parameters.AddWithValue("?", If(.UserCode, ""))
+                    _query = _query & "LT_CODE = ?, "
+                    _command.Parameters.AddWithValue("?", If(.LabTechnician, ""))
 
                     If .ProvisionalResult = "P" Then
                         _query = _query & "TSC_ENTERED = 'Y', "
                         _query = _query & "TSC_CHECKED = 'P', "
                         _query = _query & "TSD_ENTDATE = sysdate, "
-                        _query = _query & "TSC_PROVRESULT_USCODE = '" & .UserCode & "', "
+                        _query = _query & "TSC_PROVRESULT_USCODE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.UserCode, ""))
                         _query = _query & "TSD_PROVRESULT_DATE = sysdate, "
                         _query = _query & "TSC_CHEKUSCODE = '', "
                         _query = _query & "TSD_CHECKDATE = NULL, "
@@ -491,7 +663,8 @@ Partial Public Class LabResultDAL
                         _query = _query & "TSD_ENTDATE = sysdate, "
                         _query = _query & "TSC_PROVRESULT_USCODE = '', "
                         _query = _query & "TSD_PROVRESULT_DATE = NULL, "
-                        _query = _query & "TSC_CHEKUSCODE = '" & .UserCode & "', "
+                        _query = _query & "TSC_CHEKUSCODE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.UserCode, ""))
                         _query = _query & "TSD_CHECKDATE = sysdate, "
                     ElseIf CompleteResult = "Y" And chkWBKey = "Y" Then
                         _query = _query & "TSC_ENTERED = 'Y', "
@@ -499,7 +672,8 @@ Partial Public Class LabResultDAL
                         _query = _query & "TSD_ENTDATE = sysdate, "
                         _query = _query & "TSC_PROVRESULT_USCODE = '', "
                         _query = _query & "TSD_PROVRESULT_DATE = NULL, "
-                        _query = _query & "TSC_CHEKUSCODE = '" & .UserCode & "', "
+                        _query = _query & "TSC_CHEKUSCODE = ?, "
+                        _command.Parameters.AddWithValue("?", If(.UserCode, ""))
                         _query = _query & "TSD_CHECKDATE = sysdate, "
                     ElseIf .ProvisionalResult = "N" And chkWBKey = "Y" Then
                         _query = _query & "TSC_ENTERED = 'N', "
@@ -532,19 +706,26 @@ Partial Public Class LabResultDAL
                         _query = _query & "TSC_RESULTHIDE = 'N' "
                     End If
 
-                    _query = _query & " WHERE BMC_SLNO = '" & .BillBookNo & "' "
-                    _query = _query & " AND BMC_CNT = '" & .BillNo & "' "
-                    _query = _query & " AND TSC_PDCODESUB = '" & .TestName & "' "
-                    _query = _query & " AND PD_CODE = '" & .TestGroup & "' "
+                    _query = _query & " WHERE BMC_SLNO = ? "
+                    _command.Parameters.AddWithValue("?", If(.BillBookNo, ""))
+                    _query = _query & " AND BMC_CNT = ? "
+                    _command.Parameters.AddWithValue("?", If(.BillNo, ""))
+                    _query = _query & " AND TSC_PDCODESUB = ? "
+                    _command.Parameters.AddWithValue("?", If(.TestName, ""))
+                    _query = _query & " AND PD_CODE = ? "
+                    _command.Parameters.AddWithValue("?", If(.TestGroup, ""))
 
                     _command.CommandText = _query
                     _command.ExecuteNonQuery()
 
                     If CancelFurther = "Y" Then
+                        _command.Parameters.Clear()
                         _query = "DELETE TESTRESULT " & _
-                                    " WHERE BMC_SLNO = '" & .BillBookNo & "'" & _
-                                    " AND PD_CODE = '" & .TestGroup & "'" & _
+                                    " WHERE BMC_SLNO = ?" & _
+                                    " AND PD_CODE = ?" & _
                                     " AND NVL(TSC_ENTERED,'N')='N'"
+                        _command.Parameters.AddWithValue("?", If(.BillBookNo, ""))
+                        _command.Parameters.AddWithValue("?", If(.TestGroup, ""))
                         _command.CommandText = _query
                         _command.ExecuteNonQuery()
                     End If
