@@ -193,6 +193,26 @@ Public Class InPatientBLLTests
     End Sub
 
     <Fact>
+    Public Sub APatientMovedByAUserWithAnApostropheLeavesTheOldBedToTheBystander()
+        TestDb.StartPage()
+        TestDb.Empty("rmall", "ipadmiss", "roomtype", "roomcategory", "lastslnobilyearly", "bed", "packagedetail_room")
+        Dim slno = "01" & Date.Today.ToString("yy") & "00000"
+        TestDb.Exec("INSERT INTO bed (bd_code, rt_code) VALUES ('B1', 'RT1')")
+        TestDb.Exec("INSERT INTO packagedetail_room (pk_code, rt_code, pk_noofday) VALUES ('PK1', 'RT1', 3)")
+        TestDb.Exec("INSERT INTO roomtype (rt_code, rc_code) VALUES ('RT1', 'RC1')")
+        TestDb.Exec("INSERT INTO roomcategory (rc_code) VALUES ('RC1')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, ipc_mhcode) VALUES ('IP1', 'P1', '01')")
+        TestDb.Exec("INSERT INTO rmall (rm_slno, ip_no, bd_code, rmc_occupby, rmc_rtcode, rmc_rccode, rmn_no, rmc_mhcode, rmd_occupdate) VALUES ($1 || '1', 'IP1', 'B0', 'P', 'RT1', 'RC1', 1, '01', $2)",
+                    slno, Date.Today.AddDays(-2))
+
+        Assert.Equal("True", New InPatientBLL().SaveBedAllocation(New BedAllocationDto With {.IpNo = "IP1", .PtNo = "P1", .BedNo = "B1", .AllocationType = "P", .OccupyDate = Date.Today.AddHours(8),
+            .RoomCategory = "RC1", .RoomType = "RT1", .MultiHospitalCode = "01", .UserCode = "O'BRIEN", .pkCode = "PK1", .INSMODULE = "Nurse's Station", .UPDMODULE = "Nurse's Station"}))
+
+        Dim moves = TestDb.Rows("SELECT bd_code || ' ' || rmc_occupby || ' ' || coalesce(rmc_relesetype, '-') || ' ' || coalesce(us_code, '-') || ' ' || coalesce(rmc_insmodule, rmc_updmodule) || ' ' || coalesce(pk_code, '-') FROM rmall ORDER BY rmn_no, rmc_occupby DESC")
+        Assert.Equal({"B0 P A - Nurse's Station -", "B1 P - O'BRIEN Nurse's Station PK1", "B0 B - O'BRIEN Nurse's Station -"}, moves.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PatientsMovedInASharedBedTakeTheNextNumberOfTheirOwnAdmission()
         TestDb.StartPage()
         TestDb.Empty("rmall", "ipadmiss", "roomtype", "roomcategory", "lastslnobilyearly")

@@ -25,20 +25,33 @@ Partial Public Class InPatientDAL
             cmd.Transaction = tran
             Dim currdt As Date = _BedAlloctaionDto.OccupyDate
             release_dt = currdt.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture)
-            sql = "select max(rmn_no)+1 from rmall where IP_NO='" + _BedAlloctaionDto.IpNo + "'"
+            sql = "select max(rmn_no)+1 from rmall where IP_NO=?"
             cmd.CommandText = sql
+            cmd.Parameters.AddWithValue("?", If(_BedAlloctaionDto.IpNo, ""))
             Dim RmNo As String = cmd.ExecuteScalar().ToString
             Dim ADate As DateTime = DateTime.Now
-            sql = "UPDATE RMALL SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_UPDATEDFROM='A',RMC_RELESETYPE='A',RMC_RLNO='" + _BedAlloctaionDto.Slno + "', "
-            sql += " RMC_MACHINE='" + myAppSetings.GetClientIPAddress + "',RMC_OSUSER='" + Environment.UserName + "',RMC_UPDMODULE='" + _BedAlloctaionDto.UPDMODULE + "'"
+            sql = "UPDATE RMALL SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_UPDATEDFROM='A',RMC_RELESETYPE='A',RMC_RLNO=?, "
+            sql += " RMC_MACHINE=?,RMC_OSUSER=?,RMC_UPDMODULE=?"
 
-            sql += " WHERE RM_SLNO='" + _ExistBeddata.Slno + "' AND IP_NO='" + _BedAlloctaionDto.IpNo + "'AND RMC_OCCUPBY='" + _BedAlloctaionDto.AllocationType + "'"
+            sql += " WHERE RM_SLNO=? AND IP_NO=? AND RMC_OCCUPBY=?"
             cmd.CommandText = sql
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("?", If(_BedAlloctaionDto.Slno, ""))
+            cmd.Parameters.AddWithValue("?", If(myAppSetings.GetClientIPAddress, ""))
+            cmd.Parameters.AddWithValue("?", If(Environment.UserName, ""))
+            cmd.Parameters.AddWithValue("?", If(_BedAlloctaionDto.UPDMODULE, ""))
+            cmd.Parameters.AddWithValue("?", If(_ExistBeddata.Slno, ""))
+            cmd.Parameters.AddWithValue("?", If(_BedAlloctaionDto.IpNo, ""))
+            cmd.Parameters.AddWithValue("?", If(_BedAlloctaionDto.AllocationType, ""))
             cmd.ExecuteNonQuery()
             With _BedAlloctaionDto
                 If .pkCode <> "" Then
-                    sql = "select PackageBedAvail('" & .pkCode & "','" & .BedNo & "','" & .IpNo & "')  from dual"
+                    sql = "select PackageBedAvail(?,?,?)  from dual"
                     cmd.CommandText = sql
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", If(.pkCode, ""))
+                    cmd.Parameters.AddWithValue("?", If(.BedNo, ""))
+                    cmd.Parameters.AddWithValue("?", If(.IpNo, ""))
                     Dim Pkinc As Integer = IIf(Not IsDBNull(cmd.ExecuteScalar), cmd.ExecuteScalar, 0)
                     If Pkinc <= 0 Then
                         .pkCode = ""
@@ -50,9 +63,9 @@ Partial Public Class InPatientDAL
                 sql += " RMC_OCCUPTYPE, "
                 sql += "   RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE,"
                 sql += "  RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR,PK_CODE) VALUES ( "
-                sql += "'" + .Slno + "' ,"
-                sql += "'" + .IpNo + "',"
-                sql += "'" + .BedNo + "',"
+                sql += "? ,"
+                sql += "?,"
+                sql += "?,"
 
                 sql += " to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'), "
                 sql += "'A', "
@@ -60,11 +73,24 @@ Partial Public Class InPatientDAL
                 sql += "'', "
                 sql += "'P', "
                 sql += "'', "
-                sql += "'" + .UserCode + "', "
-                sql += "'" & RmNo & "','" & .MultiHospitalCode & "','A','" + .RoomCategory + "','" & .RoomType & "', "
-                sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0',"
+                sql += "?, "
+                sql += "?,?,'A',?,?, "
+                sql += " ?,?,?,'N','0',"
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("?", If(.Slno, ""))
+                cmd.Parameters.AddWithValue("?", If(.IpNo, ""))
+                cmd.Parameters.AddWithValue("?", If(.BedNo, ""))
+                cmd.Parameters.AddWithValue("?", If(.UserCode, ""))
+                cmd.Parameters.AddWithValue("?", RmNo)
+                cmd.Parameters.AddWithValue("?", If(.MultiHospitalCode, ""))
+                cmd.Parameters.AddWithValue("?", If(.RoomCategory, ""))
+                cmd.Parameters.AddWithValue("?", If(.RoomType, ""))
+                cmd.Parameters.AddWithValue("?", If(myAppSetings.GetClientIPAddress, ""))
+                cmd.Parameters.AddWithValue("?", If(Environment.UserName, ""))
+                cmd.Parameters.AddWithValue("?", If(.INSMODULE, ""))
                 If .pkCode <> "" Then
-                    sql += " '" & .pkCode & "')"
+                    sql += " ?)"
+                    cmd.Parameters.AddWithValue("?", .pkCode)
                 Else
                     sql += "'') "
                 End If
@@ -77,9 +103,9 @@ Partial Public Class InPatientDAL
                     sql += " RMC_OCCUPTYPE, "
                     sql += "   RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE, "
                     sql += " RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR) VALUES ( "
-                    sql += "'" + .Slno + "' ,"
-                    sql += "'" + .IpNo + "',"
-                    sql += "'" & _ExistBeddata.BedNo & "',"
+                    sql += "? ,"
+                    sql += "?,"
+                    sql += "?,"
 
                     sql += " to_date('" & release_dt & "','dd/MM/yyyy hh:mi:ss am'), "
                     sql += "'C', "
@@ -87,10 +113,22 @@ Partial Public Class InPatientDAL
                     sql += "'', "
                     sql += "'B', "
                     sql += "'', "
-                    sql += "'" & .UserCode & "', "
-                    sql += "'" & RmNo & "','" & .MultiHospitalCode & "','A','" & _ExistBeddata.RoomCategory & "','" & _ExistBeddata.RoomType & "',"
-                    sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0')"
+                    sql += "?, "
+                    sql += "?,?,'A',?,?,"
+                    sql += " ?,?,?,'N','0')"
                     cmd.CommandText = sql
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", If(.Slno, ""))
+                    cmd.Parameters.AddWithValue("?", If(.IpNo, ""))
+                    cmd.Parameters.AddWithValue("?", If(_ExistBeddata.BedNo, ""))
+                    cmd.Parameters.AddWithValue("?", If(.UserCode, ""))
+                    cmd.Parameters.AddWithValue("?", RmNo)
+                    cmd.Parameters.AddWithValue("?", If(.MultiHospitalCode, ""))
+                    cmd.Parameters.AddWithValue("?", If(_ExistBeddata.RoomCategory, ""))
+                    cmd.Parameters.AddWithValue("?", If(_ExistBeddata.RoomType, ""))
+                    cmd.Parameters.AddWithValue("?", If(myAppSetings.GetClientIPAddress, ""))
+                    cmd.Parameters.AddWithValue("?", If(Environment.UserName, ""))
+                    cmd.Parameters.AddWithValue("?", If(.INSMODULE, ""))
                     record = cmd.ExecuteNonQuery()
                 End If
                 If _MultiOccup = "Y" Then
@@ -98,6 +136,7 @@ Partial Public Class InPatientDAL
                         For Each blis In _ExistPntsLst.Rows
                             If blis("IP_NO").ToString <> _BedAlloctaionDto.IpNo Then
                                 cmd.CommandText = "select max(rmn_no)+1 from rmall where IP_NO=?"
+                                cmd.Parameters.Clear()
                                 cmd.Parameters.AddWithValue("?", blis("IP_NO"))
                                 Dim RLNO As String = cmd.ExecuteScalar().ToString
                                 cmd.Parameters.Clear()
@@ -107,31 +146,53 @@ Partial Public Class InPatientDAL
                                 sql += " RMC_OCCUPTYPE, "
                                 sql += " RMD_RELESEDATE, RMC_RELESETYPE, RMC_OCCUPBY, RMC_RLNO,US_CODE,RMN_NO,RMC_MHCODE,RMC_UPDATEDFROM,RMC_RCCODE,RMC_RTCODE, "
                                 sql += " RMC_MACHINE,RMC_OSUSER,RMC_INSMODULE,BDC_HOUR,BDC_MINHOUR,PK_CODE) VALUES ( "
-                                sql += "'" + .Slno + "' ,"
-                                sql = sql & "'" & blis("IP_NO") & "',"
-                                sql = sql & "'" & blis("BD_CODE") & "',"
+                                sql += "? ,"
+                                sql = sql & "?,"
+                                sql = sql & "?,"
                                 sql += " to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'), "
                                 sql += "'T', "
                                 sql += "'', "
                                 sql += "'', "
-                                sql = sql & "'" & blis("RMC_OCCUPBY") & "', "
+                                sql = sql & "?, "
                                 sql += "'', "
-                                sql += "'" + .UserCode + "', "
-                                sql = sql & "'" & RLNO & "','" & .MultiHospitalCode & "','A','" & blis("RMC_RCCODE") & "','" & blis("RMC_RTCODE") & "', "
-                                sql += " '" + myAppSetings.GetClientIPAddress + "','" & Environment.UserName & "','" & .INSMODULE & "','N','0',"
+                                sql += "?, "
+                                sql = sql & "?,?,'A',?,?, "
+                                sql += " ?,?,?,'N','0',"
+                                cmd.Parameters.AddWithValue("?", If(.Slno, ""))
+                                cmd.Parameters.AddWithValue("?", blis("IP_NO"))
+                                cmd.Parameters.AddWithValue("?", blis("BD_CODE"))
+                                cmd.Parameters.AddWithValue("?", blis("RMC_OCCUPBY"))
+                                cmd.Parameters.AddWithValue("?", If(.UserCode, ""))
+                                cmd.Parameters.AddWithValue("?", RLNO)
+                                cmd.Parameters.AddWithValue("?", If(.MultiHospitalCode, ""))
+                                cmd.Parameters.AddWithValue("?", blis("RMC_RCCODE"))
+                                cmd.Parameters.AddWithValue("?", blis("RMC_RTCODE"))
+                                cmd.Parameters.AddWithValue("?", If(myAppSetings.GetClientIPAddress, ""))
+                                cmd.Parameters.AddWithValue("?", If(Environment.UserName, ""))
+                                cmd.Parameters.AddWithValue("?", If(.INSMODULE, ""))
                                 If Not IsDBNull(blis("PK_CODE")) Then
-                                    sql = sql & " '" & blis("PK_CODE") & "')"
+                                    sql = sql & " ?)"
+                                    cmd.Parameters.AddWithValue("?", blis("PK_CODE"))
                                 Else
                                     sql += " '') "
                                 End If
                                 cmd.CommandText = sql
                                 record = cmd.ExecuteNonQuery()
                                 sql = "UPDATE RMALL "
-                                sql += " SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_RELESETYPE='T',RMC_RLNO='" & .Slno & "',"
+                                sql += " SET RMD_RELESEDATE=to_date('" + release_dt + "','dd/MM/yyyy hh:mi:ss am'),RMC_RELESETYPE='T',RMC_RLNO=?,"
                                 sql += " RMC_UPDATEDFROM='A',"
-                                sql += " RMC_MACHINE='" + myAppSetings.GetClientIPAddress + "',RMC_OSUSER='" + Environment.UserName + "',RMC_UPDMODULE='" + .UPDMODULE + "'"
-                                sql = sql & " WHERE RM_SLNO='" & blis("RM_SLNO") & "' AND IP_NO='" & blis("IP_NO") & "'" & " AND RMC_OCCUPBY='" & blis("RMC_OCCUPBY") & "' AND RMC_MHCODE='" & .MultiHospitalCode & "'"
+                                sql += " RMC_MACHINE=?,RMC_OSUSER=?,RMC_UPDMODULE=?"
+                                sql = sql & " WHERE RM_SLNO=? AND IP_NO=?" & " AND RMC_OCCUPBY=? AND RMC_MHCODE=?"
                                 cmd.CommandText = sql
+                                cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", If(.Slno, ""))
+                                cmd.Parameters.AddWithValue("?", If(myAppSetings.GetClientIPAddress, ""))
+                                cmd.Parameters.AddWithValue("?", If(Environment.UserName, ""))
+                                cmd.Parameters.AddWithValue("?", If(.UPDMODULE, ""))
+                                cmd.Parameters.AddWithValue("?", blis("RM_SLNO"))
+                                cmd.Parameters.AddWithValue("?", blis("IP_NO"))
+                                cmd.Parameters.AddWithValue("?", blis("RMC_OCCUPBY"))
+                                cmd.Parameters.AddWithValue("?", If(.MultiHospitalCode, ""))
                                 cmd.ExecuteNonQuery()
                             End If
                         Next
