@@ -71,6 +71,34 @@ Public Class RadiologyBLLTests
     End Sub
 
     <Fact>
+    Public Sub ScanResultOfAUserWithAnApostropheIsSavedRewrittenAndItsDoctorsRead()
+        PutBill()
+        TestDb.StartPage(userCode:="O'BRIEN")
+        Dim radiology As New RadiologyBLL
+        Dim entry As RadiologyResultMainDTO = Report("NORMAL STUDY")
+        entry.UsCode = "O'BRIEN"
+        Assert.Equal("Y", radiology.SaveScanResultEntry(entry, "D007"))
+
+        Dim preliminary As RadiologyResultMainDTO = Report("FATTY LIVER GRADE I")
+        preliminary.UsCode = "O'BRIEN"
+        preliminary.RadResultChecked = "N"c
+        preliminary.SRC_PRILIMINARY = "Y"
+        preliminary.SRC_PRILIMINARYUSER = "O'BRIEN"
+        Assert.Equal("Y", radiology.SaveScanResultEntry(preliminary, "D001,D007"))
+
+        Dim scan = TestDb.Rows("SELECT scan_no, impression, us_code, scan_checkuscode, scan_entuscode, src_priliminaryuser FROM scanresult WHERE bmc_slno = 'B100'").Rows
+        Assert.Equal(1, scan.Count)
+        Assert.Equal(42D, scan(0)("scan_no"))
+        Assert.Equal("FATTY LIVER GRADE I", scan(0)("impression"))
+        Assert.Equal({"O'BRIEN", "O'BRIEN", "O'BRIEN", "O'BRIEN"}, {scan(0)("us_code"), scan(0)("scan_checkuscode"), scan(0)("scan_entuscode"), scan(0)("src_priliminaryuser")})
+        Dim doctors As DataTable = radiology.GetScanResultDoctors("B100", "1", "R01", "")
+        Assert.Equal(2, doctors.Rows.Count)
+        Assert.Equal(1, radiology.GetScanResultDoctors("B100", "1", "R01", "D007").Rows.Count)
+        Assert.Equal(2, TestDb.Rows("SELECT us_code FROM scanresultdoctors WHERE us_code = 'O''BRIEN'").Rows.Count)
+        Assert.Equal("USG ABDOMEN", radiology.GetResultEntryDetailsForLinking("P0001", "RAD", Date.Today, "B100", "1", "R01").Rows(0)("pdc_desc"))
+    End Sub
+
+    <Fact>
     Public Sub NextOrderNumberFollowsTheHospitalsYearlyCounter()
         TestDb.StartPage()
         TestDb.Empty("lastslnobilyearly")

@@ -26,11 +26,15 @@ Partial Public Class RadiologyDAL
             With _RadDTO
                 'tblScanresult
                 sSql = "Select nvl(scan_no,0) From scanresult " &
-                       "Where   bmc_slno='" & .BmcSlno & "' and pd_code='" & .PdCode & "' and bmc_cnt='" & .BmcCnt & "'"
+                       "Where   bmc_slno=? and pd_code=? and bmc_cnt=?"
                 cmd.CommandText = sSql
+                cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
+                cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
                 varver = Val(cmd.ExecuteScalar)
                 If varver <> 0 Then .ScanNo = varver
 
+                cmd.Parameters.Clear()
                 If .ScanNo = 0 Then
                     sSql = "LOCK TABLE scanresult IN EXCLUSIVE MODE"
                     cmd.CommandText = sSql
@@ -62,12 +66,12 @@ Partial Public Class RadiologyDAL
                     sSql &= "                           ou_code,"
                     sSql &= "                           src_mhcode,SRC_RADORDERNO)"
                     sSql &= "        VALUES (" & .ScanNo & ","
-                    sSql &= "                '" & .PtNo & "',"
+                    sSql &= "                ?,"
                     sSql &= "                sysdate,"
-                    sSql &= "                       '" & .RefDocCode.Trim & "',"
                     sSql &= "                       ?,"
-                    sSql &= "                       '" & .SaCode.Trim & "',"
-                    sSql &= "                       '" & .Sex & "',"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
                     sSql &= "                " & .YearAge & ","
                     sSql &= "                " & .monthAge & ","
                     sSql &= "                " & .DayAge & ","
@@ -76,20 +80,33 @@ Partial Public Class RadiologyDAL
                     Else
                         sSql &= "                '',"
                     End If
-                    sSql &= "                       '" & .BmcSlno.Trim & "',"
-                    sSql &= "                       '" & .PdCode.Trim & "',"
-                    sSql &= "                       '" & .BmcCnt.Trim & "',"
-                    sSql &= "                       '" & .IPNo & "',"
-                    sSql &= "                       '" & .UsCode.Trim & "',"
-                    sSql &= "                       '" & .RadResultEntered & "',"
-                    sSql &= "                       '" & .RadOuCode & "',"
-                    sSql &= "                       '" & .Mh_Code & "','" & .RadOrderNo.Trim & "')"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,"
+                    sSql &= "                       ?,?)"
 
                     cmd.CommandText = sSql
+                    cmd.Parameters.AddWithValue("?", If(.PtNo, ""))
+                    cmd.Parameters.AddWithValue("?", .RefDocCode.Trim)
                     Dim oP_ptc_ptname As OleDbParameter = New OleDbParameter("?", OleDbType.VarChar)
 
                     oP_ptc_ptname.Value = .Ptcname.Trim
                     cmd.Parameters.Add(oP_ptc_ptname)
+                    cmd.Parameters.AddWithValue("?", .SaCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .Sex.ToString)
+                    cmd.Parameters.AddWithValue("?", .BmcSlno.Trim)
+                    cmd.Parameters.AddWithValue("?", .PdCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .BmcCnt.Trim)
+                    cmd.Parameters.AddWithValue("?", If(.IPNo, ""))
+                    cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .RadResultEntered.ToString)
+                    cmd.Parameters.AddWithValue("?", If(.RadOuCode, ""))
+                    cmd.Parameters.AddWithValue("?", If(.Mh_Code, ""))
+                    cmd.Parameters.AddWithValue("?", .RadOrderNo.Trim)
 
                     i = cmd.ExecuteNonQuery()
 
@@ -102,12 +119,15 @@ Partial Public Class RadiologyDAL
                     Dim oPScanData As OleDbParameter
                     sSql = "                       UPDATE SCANRESULT"
                     sSql &= "      SET SCANDATA = ? "
-                    sSql &= "     WHERE  bmc_slno='" & .BmcSlno & "' and bmc_cnt='" & .BmcCnt & "' and pd_code='" & .PdCode & "' "
+                    sSql &= "     WHERE  bmc_slno=? and bmc_cnt=? and pd_code=? "
                     cmd.CommandText = sSql
 
                     oPScanData = New OleDbParameter("?", OleDbType.LongVarChar)
                     oPScanData.Value = .ScanReportData.Trim
                     cmd.Parameters.Add(oPScanData)
+                    cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                    cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                    cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
 
                     i = cmd.ExecuteNonQuery()
                     If i <= 0 Then
@@ -119,43 +139,8 @@ Partial Public Class RadiologyDAL
                     sSql = "                       UPDATE SCANRESULT"
                     sSql &= "      SET SRC_HTMLDATA='Y', "
                     sSql &= "       IMPRESSION = ? ,"
-                    sSql &= "       SCAN_ENTERED = '" & .RadResultEntered & "' ,"
+                    sSql &= "       SCAN_ENTERED = ? ,"
                     sSql &= "       SCAN_ENTDATE =sysdate ,"
-                    If .RadResultChecked = "P" Then 'if provisional result is checked
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        sSql &= "       SRC_PROVRESULT_USCODE ='" & .UsCode.Trim & "' ,"
-                        sSql &= "       SRD_PROVRESULT_DATE =SYSDATE ,"
-                        sSql &= "       SRC_PRILIMINARY ='N' ,"
-                    ElseIf .RadResultChecked = "Y" Then
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        sSql &= "       SCAN_CHECKUSCODE = '" & .UsCode.Trim & "',"
-                        sSql &= "       SCAN_CHECKEDDATE =SYSDATE,"
-                        sSql &= "       SRC_PRILIMINARY ='N' ,"
-                    Else
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        If (.SRC_PRILIMINARY = "Y") Then
-                            sSql &= "       SRC_PRILIMINARY  ='" & .SRC_PRILIMINARY.Trim & "',"
-                            sSql &= "       SRC_PRILIMINARYUSER  ='" & .SRC_PRILIMINARYUSER.Trim & "',"
-                        End If
-                    End If
-
-                    sSql &= "       SRC_RADDOCODE ='" & .RadDoCode.Trim & "' ,"
-                    sSql &= "       SRC_EQCODE ='" & .EqCode.Trim & "' ,"
-                    sSql &= "       SRC_RADORDERNO ='" & .RadOrderNo.Trim & "' ,"
-                    sSql &= "       SCN_REPEATCOUNT =" & .TestRepeatCount & " ,"
-                    sSql &= "       SRC_REPEATREMARKS =? ,"
-                    sSql &= "       SCAN_ENTUSCODE ='" & .UsCode.Trim & "', "
-
-
-                    If .FormId > 0 Then
-                        sSql &= "       FORMID =" & .FormId & " ,"
-                    Else
-                        sSql &= "       FORMID ='',"
-                    End If
-                    sSql &= "       SRC_ANDOCODE  ='" & .AnaesDoctor.Trim & "'"
-                    sSql &= "     WHERE  SCAN_NO=" & .ScanNo & " "
-
-                    cmd.CommandText = sSql
 
                     Dim oPScanImpression As OleDbParameter
                     Dim oPRepeatRemark As OleDbParameter
@@ -163,10 +148,55 @@ Partial Public Class RadiologyDAL
                     oPScanImpression = New OleDbParameter("?", OleDbType.VarChar)
                     oPScanImpression.Value = .ScanImpression.Trim
                     cmd.Parameters.Add(oPScanImpression)
+                    cmd.Parameters.AddWithValue("?", .RadResultEntered.ToString)
+                    If .RadResultChecked = "P" Then 'if provisional result is checked
+                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
+                        sSql &= "       SRC_PROVRESULT_USCODE =? ,"
+                        cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+                        sSql &= "       SRD_PROVRESULT_DATE =SYSDATE ,"
+                        sSql &= "       SRC_PRILIMINARY ='N' ,"
+                    ElseIf .RadResultChecked = "Y" Then
+                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
+                        sSql &= "       SCAN_CHECKUSCODE = ?,"
+                        cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+                        sSql &= "       SCAN_CHECKEDDATE =SYSDATE,"
+                        sSql &= "       SRC_PRILIMINARY ='N' ,"
+                    Else
+                        sSql &= "       SCAN_CHECKED =? ,"
+                        cmd.Parameters.AddWithValue("?", .RadResultChecked.ToString)
+                        If (.SRC_PRILIMINARY = "Y") Then
+                            sSql &= "       SRC_PRILIMINARY  ='" & .SRC_PRILIMINARY.Trim & "',"
+                            sSql &= "       SRC_PRILIMINARYUSER  =?,"
+                            cmd.Parameters.AddWithValue("?", .SRC_PRILIMINARYUSER.Trim)
+                        End If
+                    End If
+
+                    sSql &= "       SRC_RADDOCODE =? ,"
+                    sSql &= "       SRC_EQCODE =? ,"
+                    sSql &= "       SRC_RADORDERNO =? ,"
+                    sSql &= "       SCN_REPEATCOUNT =" & .TestRepeatCount & " ,"
+                    sSql &= "       SRC_REPEATREMARKS =? ,"
+                    sSql &= "       SCAN_ENTUSCODE =?, "
+                    cmd.Parameters.AddWithValue("?", .RadDoCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .EqCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .RadOrderNo.Trim)
 
                     oPRepeatRemark = New OleDbParameter("?", OleDbType.VarChar)
                     oPRepeatRemark.Value = .TestRepeatRemark.Trim
                     cmd.Parameters.Add(oPRepeatRemark)
+                    cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+
+
+                    If .FormId > 0 Then
+                        sSql &= "       FORMID =" & .FormId & " ,"
+                    Else
+                        sSql &= "       FORMID ='',"
+                    End If
+                    sSql &= "       SRC_ANDOCODE  =?"
+                    cmd.Parameters.AddWithValue("?", .AnaesDoctor.Trim)
+                    sSql &= "     WHERE  SCAN_NO=" & .ScanNo & " "
+
+                    cmd.CommandText = sSql
 
                     i = cmd.ExecuteNonQuery()
                     If (i <= 0) Then
@@ -175,20 +205,32 @@ Partial Public Class RadiologyDAL
                     cmd.Parameters.Clear()
 
                     If sAssignedDoctors <> "" Then
-                        sSql = "delete from scanresultdoctors where  bmc_slno='" & .BmcSlno & "'  and bmc_cnt='" & .BmcCnt & "'  and pd_code='" & .PdCode & "' "
+                        sSql = "delete from scanresultdoctors where  bmc_slno=?  and bmc_cnt=?  and pd_code=? "
                         cmd.CommandText = sSql
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                        cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                        cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
                         cmd.ExecuteNonQuery()
                         Dim docArray() As String
                         Dim c As Integer
                         docArray = sAssignedDoctors.Split(",")
                         For c = 0 To docArray.Length - 1
-                            sSql = "SELECT NVL(MAX(SDN_SLNO), 0)+1  MaxASN_SLNO  FROM scanresultdoctors where bmc_slno='" & .BmcSlno & "'"
+                            sSql = "SELECT NVL(MAX(SDN_SLNO), 0)+1  MaxASN_SLNO  FROM scanresultdoctors where bmc_slno=?"
                             cmd.CommandText = sSql
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
                             Dim objAnaesDocSno = cmd.ExecuteScalar()
 
                             sSql = " insert into scanresultdoctors (SDN_SLNO, BMC_SLNO, BMC_CNT, PD_CODE, DO_CODE, US_CODE, SDD_ENTDATE) values("
-                            sSql = sSql & "'" & objAnaesDocSno & "','" & .BmcSlno & "','" & .BmcCnt & "','" & .PdCode & "','" & docArray(c) & "','" & HttpContext.Current.Session("UserCode") & "',sysdate)   "
+                            sSql = sSql & "'" & objAnaesDocSno & "',?,?,?,?,?,sysdate)   "
                             cmd.CommandText = sSql
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                            cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                            cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
+                            cmd.Parameters.AddWithValue("?", docArray(c))
+                            cmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("UserCode"))
                             cmd.ExecuteNonQuery()
 
                         Next
@@ -199,13 +241,16 @@ Partial Public Class RadiologyDAL
                     Dim oPScanData As OleDbParameter
                     sSql = "                       UPDATE SCANRESULT"
                     sSql &= "      SET SCANDATA = ? "
-                    sSql &= "     WHERE  bmc_slno='" & .BmcSlno & "' and bmc_cnt='" & .BmcCnt & "' and pd_code='" & .PdCode & "' "
+                    sSql &= "     WHERE  bmc_slno=? and bmc_cnt=? and pd_code=? "
                     cmd.CommandText = sSql
 
                     oPScanData = New OleDbParameter("?", OleDbType.LongVarChar)
                     oPScanData.Value = .ScanReportData.Trim
 
                     cmd.Parameters.Add(oPScanData)
+                    cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                    cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                    cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
 
                     i = cmd.ExecuteNonQuery()
                     If i <= 0 Then
@@ -218,43 +263,8 @@ Partial Public Class RadiologyDAL
                     sSql = "                       UPDATE SCANRESULT"
                     sSql &= "      SET SRC_HTMLDATA='Y', "
                     sSql &= "       IMPRESSION = ? ,"
-                    sSql &= "       SCAN_ENTERED = '" & .RadResultEntered & "' ,"
+                    sSql &= "       SCAN_ENTERED = ? ,"
                     sSql &= "       SCAN_ENTDATE =sysdate ,"
-                    If .RadResultChecked = "P" Then 'if provisional result is checked
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        sSql &= "       SRC_PROVRESULT_USCODE ='" & .UsCode.Trim & "' ,"
-                        sSql &= "       SRD_PROVRESULT_DATE =SYSDATE ,"
-                        sSql &= "       SRC_PRILIMINARY ='N' ,"
-                    ElseIf .RadResultChecked = "Y" Then
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        sSql &= "       SCAN_CHECKUSCODE = '" & .UsCode.Trim & "',"
-                        sSql &= "       SCAN_CHECKEDDATE =SYSDATE,"
-                        sSql &= "       SRC_PRILIMINARY ='N' ,"
-                    Else
-                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
-                        If (.SRC_PRILIMINARY = "Y") Then
-                            sSql &= "       SRC_PRILIMINARY  ='" & .SRC_PRILIMINARY.Trim & "',"
-                            sSql &= "       SRC_PRILIMINARYUSER  ='" & .SRC_PRILIMINARYUSER.Trim & "',"
-                        End If
-                    End If
-
-                    sSql &= "       SRC_RADDOCODE ='" & .RadDoCode.Trim & "' ,"
-                    sSql &= "       SRC_EQCODE ='" & .EqCode.Trim & "' ,"
-                    sSql &= "       SRC_RADORDERNO ='" & .RadOrderNo.Trim & "' ,"
-                    sSql &= "       SCN_REPEATCOUNT =" & .TestRepeatCount & " ,"
-                    sSql &= "       SRC_REPEATREMARKS =? ,"
-                    sSql &= "       SCAN_ENTUSCODE ='" & .UsCode.Trim & "', "
-
-
-                    If .FormId > 0 Then
-                        sSql &= "       FORMID =" & .FormId & " ,"
-                    Else
-                        sSql &= "       FORMID ='',"
-                    End If
-                    sSql &= "       SRC_ANDOCODE  ='" & .AnaesDoctor.Trim & "'"
-                    sSql &= "     WHERE  SCAN_NO=" & .ScanNo & " "
-
-                    cmd.CommandText = sSql
 
                     Dim oPScanImpression As OleDbParameter
                     Dim oPRepeatRemark As OleDbParameter
@@ -262,10 +272,55 @@ Partial Public Class RadiologyDAL
                     oPScanImpression = New OleDbParameter("?", OleDbType.VarChar)
                     oPScanImpression.Value = .ScanImpression.Trim
                     cmd.Parameters.Add(oPScanImpression)
+                    cmd.Parameters.AddWithValue("?", .RadResultEntered.ToString)
+                    If .RadResultChecked = "P" Then 'if provisional result is checked
+                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
+                        sSql &= "       SRC_PROVRESULT_USCODE =? ,"
+                        cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+                        sSql &= "       SRD_PROVRESULT_DATE =SYSDATE ,"
+                        sSql &= "       SRC_PRILIMINARY ='N' ,"
+                    ElseIf .RadResultChecked = "Y" Then
+                        sSql &= "       SCAN_CHECKED ='" & .RadResultChecked & "' ,"
+                        sSql &= "       SCAN_CHECKUSCODE = ?,"
+                        cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+                        sSql &= "       SCAN_CHECKEDDATE =SYSDATE,"
+                        sSql &= "       SRC_PRILIMINARY ='N' ,"
+                    Else
+                        sSql &= "       SCAN_CHECKED =? ,"
+                        cmd.Parameters.AddWithValue("?", .RadResultChecked.ToString)
+                        If (.SRC_PRILIMINARY = "Y") Then
+                            sSql &= "       SRC_PRILIMINARY  ='" & .SRC_PRILIMINARY.Trim & "',"
+                            sSql &= "       SRC_PRILIMINARYUSER  =?,"
+                            cmd.Parameters.AddWithValue("?", .SRC_PRILIMINARYUSER.Trim)
+                        End If
+                    End If
+
+                    sSql &= "       SRC_RADDOCODE =? ,"
+                    sSql &= "       SRC_EQCODE =? ,"
+                    sSql &= "       SRC_RADORDERNO =? ,"
+                    sSql &= "       SCN_REPEATCOUNT =" & .TestRepeatCount & " ,"
+                    sSql &= "       SRC_REPEATREMARKS =? ,"
+                    sSql &= "       SCAN_ENTUSCODE =?, "
+                    cmd.Parameters.AddWithValue("?", .RadDoCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .EqCode.Trim)
+                    cmd.Parameters.AddWithValue("?", .RadOrderNo.Trim)
 
                     oPRepeatRemark = New OleDbParameter("?", OleDbType.VarChar)
                     oPRepeatRemark.Value = .TestRepeatRemark.Trim
                     cmd.Parameters.Add(oPRepeatRemark)
+                    cmd.Parameters.AddWithValue("?", .UsCode.Trim)
+
+
+                    If .FormId > 0 Then
+                        sSql &= "       FORMID =" & .FormId & " ,"
+                    Else
+                        sSql &= "       FORMID ='',"
+                    End If
+                    sSql &= "       SRC_ANDOCODE  =?"
+                    cmd.Parameters.AddWithValue("?", .AnaesDoctor.Trim)
+                    sSql &= "     WHERE  SCAN_NO=" & .ScanNo & " "
+
+                    cmd.CommandText = sSql
 
                     i = cmd.ExecuteNonQuery()
                     If i <= 0 Then
@@ -274,8 +329,12 @@ Partial Public Class RadiologyDAL
 
 
                     If sAssignedDoctors <> "" Then
-                        sSql = "delete from scanresultdoctors where  bmc_slno='" & .BmcSlno & "'  and bmc_cnt='" & .BmcCnt & "'  and pd_code='" & .PdCode & "' "
+                        sSql = "delete from scanresultdoctors where  bmc_slno=?  and bmc_cnt=?  and pd_code=? "
                         cmd.CommandText = sSql
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                        cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                        cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
                         cmd.ExecuteNonQuery()
                         Dim docArray() As String
                         Dim c As Integer
@@ -283,11 +342,18 @@ Partial Public Class RadiologyDAL
                         For c = 0 To docArray.Length - 1
                             sSql = "SELECT NVL(MAX(SDN_SLNO), 0)+1  MaxASN_SLNO  FROM scanresultdoctors"
                             cmd.CommandText = sSql
+                            cmd.Parameters.Clear()
                             Dim objAnaesDocSno = cmd.ExecuteScalar()
 
                             sSql = " insert into scanresultdoctors (SDN_SLNO, BMC_SLNO, BMC_CNT, PD_CODE, DO_CODE, US_CODE, SDD_ENTDATE) values("
-                            sSql = sSql & "'" & objAnaesDocSno & "','" & .BmcSlno & "','" & .BmcCnt & "','" & .PdCode & "','" & docArray(c) & "','" & HttpContext.Current.Session("UserCode") & "',sysdate)   "
+                            sSql = sSql & "'" & objAnaesDocSno & "',?,?,?,?,?,sysdate)   "
                             cmd.CommandText = sSql
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", If(.BmcSlno, ""))
+                            cmd.Parameters.AddWithValue("?", If(.BmcCnt, ""))
+                            cmd.Parameters.AddWithValue("?", If(.PdCode, ""))
+                            cmd.Parameters.AddWithValue("?", docArray(c))
+                            cmd.Parameters.AddWithValue("?", "" & HttpContext.Current.Session("UserCode"))
                             cmd.ExecuteNonQuery()
 
                         Next
@@ -325,9 +391,13 @@ Partial Public Class RadiologyDAL
             cmd.Connection = connection
             strSql = strSql & " select scanresultdoctors.do_code,sac_alias || ' ' || DOC_NAME DOC_NAME,DOC_QUAL from scanresultdoctors,doctor,salutation "
             strSql = strSql & " where scanresultdoctors.do_code=doctor.do_code and doctor.sa_code=salutation.sa_code(+) and "
-            strSql = strSql & " bmc_slno in ('" & bmcslno & "') and bmc_cnt in ('" & bmcCnt & "') and pd_code in ('" & pdcode & "') "
+            strSql = strSql & " bmc_slno in (?) and bmc_cnt in (?) and pd_code in (?) "
+            cmd.Parameters.AddWithValue("?", If(bmcslno, ""))
+            cmd.Parameters.AddWithValue("?", If(bmcCnt, ""))
+            cmd.Parameters.AddWithValue("?", If(pdcode, ""))
             If docode <> "" Then
-                strSql = strSql & " and scanresultdoctors.do_code='" & docode & "' "
+                strSql = strSql & " and scanresultdoctors.do_code=? "
+                cmd.Parameters.AddWithValue("?", docode)
             End If
             strSql = strSql & " order by doctor.do_rank desc "
             cmd.CommandText = strSql
@@ -356,9 +426,10 @@ Partial Public Class RadiologyDAL
             connection.Open()
             cmd.Connection = connection
 
-            strSql = "select pdc_desc from prodescription where pd_code in ('" & pdCode & "')" & " order by pdc_desc"
+            strSql = "select pdc_desc from prodescription where pd_code in (?)" & " order by pdc_desc"
 
             cmd.CommandText = strSql
+            cmd.Parameters.AddWithValue("?", If(pdCode, ""))
             Using reader As OleDbDataReader = cmd.ExecuteReader()
                 dt.Load(reader)
             End Using
