@@ -36,9 +36,14 @@ Public Class EMRIPDynamicPageGenerationDAL
             strSql = strSql & " NVL(EMR_DATAMAST.EDC_MANDATORY,'N') EDC_MANDATORY, "
             strSql = strSql & " EDN_TEMPLATESLNO"
             strSql = strSql & " FROM " & ClinicalUser & "EMR_DATAMAST "
-            strSql = strSql & " WHERE EDN_TYPE = " & _Type
+            strSql = strSql & " WHERE EDN_TYPE = ?"
+            cmd.Parameters.AddWithValue("?", If(_Type, String.Empty))
             If ednSlno <> "" Then
-                strSql = strSql & " AND EDN_SLNO in (" & ednSlno & ") "
+                Dim ednSlnoList As String() = ednSlno.Split(","c)
+                strSql = strSql & " AND EDN_SLNO in (" & String.Join(",", Enumerable.Repeat("?", ednSlnoList.Length)) & ") "
+                For Each ednSlnoItem As String In ednSlnoList
+                    cmd.Parameters.AddWithValue("?", ednSlnoItem)
+                Next
             End If
             strSql = strSql & " AND EDN_ACTIVE=1 "
             strSql = strSql & " START WITH EMR_DATAMAST.EDN_PARENTSLNO IS NULL "
