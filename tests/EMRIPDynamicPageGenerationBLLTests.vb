@@ -43,6 +43,21 @@ Public Class EMRIPDynamicPageGenerationBLLTests
     End Sub
 
     <Fact>
+    Public Sub OutpatientPageIsReadBackForTheListedItemsOnly()
+        TestDb.StartPage()
+        TestDb.Empty("opcomplaintexam", "oppatientconsult", "doctor", "users")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO oppatientconsult (opn_key, vsc_slno, pt_no, do_code) VALUES (8, 'V1', 'P1', 'D001')")
+        TestDb.Exec("INSERT INTO opcomplaintexam (opn_key, edn_type, icn_slno, vsc_slno, do_code, edn_slno, icc_data, us_code, occ_mhcode) VALUES " &
+                    "(8, 7, 1, 'V1', 'D001', 101, 'FEVER', 'ADMN', '01'), (8, 7, 1, 'V1', 'D001', 102, 'COUGH', 'ADMN', '01'), (8, 7, 1, 'V1', 'D001', 103, 'RASH', 'ADMN', '01')")
+
+        Dim read As DataTable = New EMRIPDynamicPageGenerationBLL().GetSavedPageData(
+            New EMRIPDynamicPageGenerationDto With {.OPIP = "OP", .PtNo = "P1", .VisitSlNo = "V1", .DoctorCode = "D001", .EdnType = "7", .EdnSlno = "101,103", .FormAction = "Consultation"}, True)
+
+        Assert.Equal({"FEVER", "RASH"}, read.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ICC_DATA"))).OrderBy(Function(d) d).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub PageControlsAreGivenAsTheirTree()
         TestDb.StartPage()
         TestDb.Empty("emr_datamast")

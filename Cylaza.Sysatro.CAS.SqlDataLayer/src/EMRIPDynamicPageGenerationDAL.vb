@@ -953,22 +953,29 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = strSql & "       nvl(USERS.USC_REALNAME,USERS.USC_NAME) UserName "
                 strSql = strSql & "  FROM " & ClinicalUser & "IPCOMPLAINTEXAM,DOCTOR,USERS "
                 strSql = strSql & " WHERE DOCTOR.DO_CODE=IPCOMPLAINTEXAM.DO_CODE and USERS.US_CODE(+)=IPCOMPLAINTEXAM.US_CODE "
-                strSql = strSql & " AND IP_NO='" & _EMRIPdynDto.IpNo & "'"
-                strSql = strSql & " AND EDN_TYPE=" & _EMRIPdynDto.EdnType
+                strSql = strSql & " AND IP_NO=?"
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.IpNo, ""))
+                strSql = strSql & " AND EDN_TYPE=?"
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.EdnType, ""))
 
                 If GetLastEntry Then
                     strSql = strSql & "     AND OPN_KEY = "
                     strSql = strSql & "                (SELECT MAX (OPN_KEY) as OpnKey "
                     strSql = strSql & "                   FROM " & ClinicalUser & "IPCOMPLAINTEXAM "
-                    strSql = strSql & "                  WHERE IP_NO = '" & _EMRIPdynDto.IpNo & "' "
-                    strSql = strSql & "                        AND EDN_TYPE = " & _EMRIPdynDto.EdnType & " AND ICC_MHCODE='" & HttpContext.Current.Session("HoCode") & "') "
+                    strSql = strSql & "                  WHERE IP_NO = ? "
+                    strSql = strSql & "                        AND EDN_TYPE = ? AND ICC_MHCODE=?) "
+                    cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.IpNo, ""))
+                    cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.EdnType, ""))
+                    cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("HoCode")))
                 ElseIf Not String.IsNullOrEmpty(_EMRIPdynDto.OpnKey) Then
-                    strSql = strSql & " AND OPN_KEY=" & _EMRIPdynDto.OpnKey
+                    strSql = strSql & " AND OPN_KEY=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.OpnKey)
                 End If
 
 
                 If Not String.IsNullOrEmpty(_EMRIPdynDto.IcnSlno) Then
-                    strSql = strSql & " AND ICN_SLNO=" & _EMRIPdynDto.IcnSlno
+                    strSql = strSql & " AND ICN_SLNO=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.IcnSlno)
                 End If
 
                 strSql = strSql & "  ORDER BY ICN_SLNO ASC"
@@ -993,35 +1000,50 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = strSql & " WHERE OPPATIENTCONSULT.opn_key=OPCOMPLAINTEXAM.opn_key and DOCTOR.DO_CODE=OPCOMPLAINTEXAM.DO_CODE and USERS.US_CODE(+)=OPCOMPLAINTEXAM.US_CODE"
                 If Drwise = "" Then
                     If _EMRIPdynDto.VisitSlNo <> "" Then
-                        strSql = strSql & " AND OPCOMPLAINTEXAM.VSC_SLNO='" & _EMRIPdynDto.VisitSlNo & "'"
+                        strSql = strSql & " AND OPCOMPLAINTEXAM.VSC_SLNO=?"
+                        cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
                     End If
-                    strSql = strSql & " AND OPCOMPLAINTEXAM.DO_CODE='" & _EMRIPdynDto.DoctorCode & "'"
+                    strSql = strSql & " AND OPCOMPLAINTEXAM.DO_CODE=?"
+                    cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.DoctorCode, ""))
                 End If
-                strSql = strSql & " AND EDN_TYPE=" & _EMRIPdynDto.EdnType
-                strSql = strSql & " AND pt_no='" & _EMRIPdynDto.PtNo & "' "
+                strSql = strSql & " AND EDN_TYPE=?"
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.EdnType, ""))
+                strSql = strSql & " AND pt_no=? "
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.PtNo, ""))
 
                 If GetLastEntry Then
 
                     strSql = strSql & " AND OPCOMPLAINTEXAM.OPN_KEY=(SELECT MAX(OPCOMPLAINTEXAM.OPN_KEY) FROM " & ClinicalUser & "OPCOMPLAINTEXAM," & ClinicalUser & "OPPATIENTCONSULT "
-                    strSql = strSql & " WHERE  OPPATIENTCONSULT.opn_key=OPCOMPLAINTEXAM.opn_key and EDN_TYPE=" & _EMRIPdynDto.EdnType & ""
-                    strSql = strSql & " AND pt_no='" & _EMRIPdynDto.PtNo & "' "
+                    strSql = strSql & " WHERE  OPPATIENTCONSULT.opn_key=OPCOMPLAINTEXAM.opn_key and EDN_TYPE=?"
+                    cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.EdnType, ""))
+                    strSql = strSql & " AND pt_no=? "
+                    cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.PtNo, ""))
                     If Drwise = "" Then
                         If _EMRIPdynDto.VisitSlNo <> "" Then
-                            strSql = strSql & " AND OPCOMPLAINTEXAM.VSC_SLNO='" & _EMRIPdynDto.VisitSlNo & "'"
+                            strSql = strSql & " AND OPCOMPLAINTEXAM.VSC_SLNO=?"
+                            cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
                         End If
-                        strSql = strSql & " AND OPCOMPLAINTEXAM.DO_CODE='" & _EMRIPdynDto.DoctorCode & "'"
+                        strSql = strSql & " AND OPCOMPLAINTEXAM.DO_CODE=?"
+                        cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.DoctorCode, ""))
                     End If
-                    strSql = strSql & " AND OCC_MHCODE='" & HttpContext.Current.Session("HoCode") & "')"
+                    strSql = strSql & " AND OCC_MHCODE=?)"
+                    cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("HoCode")))
                 ElseIf Not String.IsNullOrEmpty(_EMRIPdynDto.OpnKey) Then
-                    strSql = strSql & " AND OPCOMPLAINTEXAM.OPN_KEY=" & _EMRIPdynDto.OpnKey
+                    strSql = strSql & " AND OPCOMPLAINTEXAM.OPN_KEY=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.OpnKey)
                 End If
 
                 If Not String.IsNullOrEmpty(_EMRIPdynDto.IcnSlno) Then
-                    strSql = strSql & " AND ICN_SLNO=" & _EMRIPdynDto.IcnSlno
+                    strSql = strSql & " AND ICN_SLNO=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.IcnSlno)
                 End If
 
                 If Not String.IsNullOrEmpty(_EMRIPdynDto.EdnSlno) Then
-                    strSql = strSql & " AND EDN_SLNO in (" & _EMRIPdynDto.EdnSlno & ")"
+                    Dim ednSlnoList As String() = _EMRIPdynDto.EdnSlno.Split(","c)
+                    strSql = strSql & " AND EDN_SLNO in (" & String.Join(",", Enumerable.Repeat("?", ednSlnoList.Length)) & ")"
+                    For Each ednSlnoItem As String In ednSlnoList
+                        cmd.Parameters.AddWithValue("?", ednSlnoItem)
+                    Next
                 End If
 
                 strSql = strSql & "  ORDER BY ICN_SLNO ASC"
