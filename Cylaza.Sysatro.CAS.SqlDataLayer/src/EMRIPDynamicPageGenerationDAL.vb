@@ -1087,31 +1087,40 @@ Public Class EMRIPDynamicPageGenerationDAL
             strSql = " Select  A.DFC_SLNO ICN_SLNO, To_char(A.DFD_DATE,'dd/MM/yyyy hh12:mi:ss AM') as ICD_ENTDATE , A.DFC_FORMTYPE, A.DO_CODE,C.DOC_NAME, A.VSC_SLNO,A.PT_NO, A.IP_NO, A.DFN_OPNKEY OPN_KEY, A.DFN_IPOPNKEY,  "
             strSql = strSql & " A.EDN_TYPE, A.DFD_EDDATE, A.US_CODE, A.DFC_MHCODE,B.EDN_SLNO, B.DFC_DATA ICC_DATA, B.DFD_EDDATE DFD_EDDATE_DETL,nvl(USERS.USC_REALNAME,USERS.USC_NAME) UserName "
             strSql = strSql & "   from " & ClinicalUser & "DynFormDataMast A," & ClinicalUser & "DynFormDataDetl B,Doctor C,USERS where A.DFC_SLNO=B.DFC_SLNO "
-            strSql = strSql & " and A.DO_CODE=C.do_code(+)  and A.US_CODE=USERS.US_code(+)  and A.DFC_MHCODE='" & HttpContext.Current.Session("HoCode") & "'"
+            strSql = strSql & " and A.DO_CODE=C.do_code(+)  and A.US_CODE=USERS.US_code(+)  and A.DFC_MHCODE=?"
+            cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("HoCode")))
 
             If _EMRIPdynDto.DFC_SLNO.Length() > 0 Then
-                strSql = strSql & " AND A.DFC_SLNO='" & _EMRIPdynDto.DFC_SLNO & "'"
+                strSql = strSql & " AND A.DFC_SLNO=?"
+                cmd.Parameters.AddWithValue("?", _EMRIPdynDto.DFC_SLNO)
             End If
             If _EMRIPdynDto.EdnType.Length() > 0 Then
-                strSql = strSql & " AND A.EDN_TYPE=" & _EMRIPdynDto.EdnType & ""
+                strSql = strSql & " AND A.EDN_TYPE=?"
+                cmd.Parameters.AddWithValue("?", _EMRIPdynDto.EdnType)
             End If
             If Len(_EMRIPdynDto.PtNo) > 0 Then
-                strSql = strSql & " AND A.PT_NO='" & _EMRIPdynDto.PtNo & "'"
+                strSql = strSql & " AND A.PT_NO=?"
+                cmd.Parameters.AddWithValue("?", _EMRIPdynDto.PtNo)
             End If
             If Len(_EMRIPdynDto.sPdCode) > 0 Then
-                strSql = strSql & " AND A.PD_CODE='" & _EMRIPdynDto.sPdCode & "'"
+                strSql = strSql & " AND A.PD_CODE=?"
+                cmd.Parameters.AddWithValue("?", _EMRIPdynDto.sPdCode)
             End If
             If _EMRIPdynDto.OPIP = "OP" Then
                 If Val(_EMRIPdynDto.OpnKey) > 0 Then
-                    strSql = strSql & " AND A.DFN_OPNKEY=" & _EMRIPdynDto.OpnKey & ""
+                    strSql = strSql & " AND A.DFN_OPNKEY=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.OpnKey)
                 End If
-                strSql = strSql & " AND A.VSC_SLNO='" & _EMRIPdynDto.VisitSlNo & "'"
+                strSql = strSql & " AND A.VSC_SLNO=?"
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.VisitSlNo, ""))
             End If
             If _EMRIPdynDto.OPIP = "IP" Then
                 If Val(_EMRIPdynDto.OpnKey) > 0 Then
-                    strSql = strSql & " AND A.DFN_IPOPNKEY=" & _EMRIPdynDto.OpnKey & ""
+                    strSql = strSql & " AND A.DFN_IPOPNKEY=?"
+                    cmd.Parameters.AddWithValue("?", _EMRIPdynDto.OpnKey)
                 End If
-                strSql = strSql & " AND A.IP_NO='" & _EMRIPdynDto.IpNo & "'"
+                strSql = strSql & " AND A.IP_NO=?"
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.IpNo, ""))
             End If
             If Not IsNothing(_EMRIPdynDto.EntDate) Then
                 If _EMRIPdynDto.EntDate.Ticks > 0 Then
