@@ -69,6 +69,22 @@ Public Class EClaimRemittanceBLLTests
     End Sub
 
     <Fact>
+    Public Sub DummyRemittancesAreListedFromTheDummyTables()
+        TestDb.StartPage()
+        TestDb.Empty("eclaimremitance", "eclaimdenial", "eclaimfullypaid", "eclaimremitancedummy", "eclaimdenialdummy", "eclaimfullypaiddummy")
+        TestDb.Exec("INSERT INTO eclaimremitance (rem_no, filename, submissiondate) VALUES (4, 'ra_0315.xml', '2024-03-15')")
+        TestDb.Exec("INSERT INTO eclaimfullypaid (rem_no, netamount) VALUES (4, 300)")
+        TestDb.Exec("INSERT INTO eclaimremitancedummy (rem_no, filename, submissiondate) VALUES (9, 'dummy_0316.xml', '2024-03-16')")
+        TestDb.Exec("INSERT INTO eclaimfullypaiddummy (rem_no, netamount) VALUES (9, 120)")
+
+        Dim listed As DataTable = New EClaimRemittanceBLL().GetRemitanceDummyDetails("", "", Nothing, Nothing, "", "", "")
+
+        Assert.Equal(1, listed.Rows.Count)
+        Assert.Equal("dummy_0316.xml", listed.Rows(0)("FILENAME"))
+        Assert.Equal(120D, CDec(listed.Rows(0)("PAIDAMT")))
+    End Sub
+
+    <Fact>
     Public Sub FileNamedWithAnApostropheIsLoadedAndLoggedAsSuccess()
         PutBill()
 

@@ -41,7 +41,7 @@ Public Class EClaimRemittanceBLL
     Public Function GetRemitanceDummyDetails(ByVal Remno As String, ByVal Filename As String, ByVal Fdate As Date, ByVal Tdate As Date, ByVal insval As String, ByVal ddlvalue As String, ByVal ddltext As String, Optional ByVal type As String = "", Optional ByVal gen As String = "") As DataTable
         Try
             Dim ObjDAL As New EClaimRemittanceDAL
-            Return ObjDAL.GetRemitanceDetails(Remno, Filename, Fdate, Tdate, insval, ddlvalue, ddltext, type, gen)
+            Return ObjDAL.GetRemitanceDummyDetails(Remno, Filename, Fdate, Tdate, insval, ddlvalue, ddltext, type, gen)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
