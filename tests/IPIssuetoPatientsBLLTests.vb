@@ -106,4 +106,13 @@ Public Class IPIssuetoPatientsBLLTests
         Assert.Equal({"Y", "ADMN", "NURSE1"}, TestDb.Rows("SELECT bmc_cancel, us_code, bmc_canuscode FROM pbillmast").Rows(0).ItemArray)
     End Sub
 
+    <Fact>
+    Public Sub MedicineCessIsTheOutletsPharmacySetting()
+        TestDb.StartPage()
+        TestDb.Empty("phaparam")
+        TestDb.Exec("INSERT INTO phaparam (ou_code, psn_cess) VALUES ('OU1', 2), ('OU2', 5)")
+
+        Assert.Equal(5, New IPIssuetoPatientsBLL().GetMedcineCess("OU2"))
+    End Sub
+
 End Class

@@ -5,7 +5,6 @@ Imports Cylaza.Sysatro.CAS.SqlDataLayer
 
 ''' <summary>
 ''' One data-layer instance is created with each BLL object and shared by all its calls.
-''' GetMedcineCess is the one exception.
 ''' </summary>
 Public Class IPIssuetoPatientsBLL
     Dim _IpIssuetoPatDAL As New IPIssuetoPatientsDAL
@@ -23,13 +22,8 @@ Public Class IPIssuetoPatientsBLL
         Return _IpIssuetoPatDAL.GetCessAmount(OuCode)
     End Function
 
-    ''' <summary>
-    ''' Creates its own DepartmentIssueDAL for each call instead of using the shared field. It
-    ''' returns that object's GenerateIssueNo result for the outlet.
-    ''' </summary>
     Public Function GetMedcineCess(ByVal OuCode As String) As Integer
-        Dim _outletBll As New DepartmentIssueDAL()
-        Return _outletBll.GenerateIssueNo(OuCode)
+        Return _IpIssuetoPatDAL.GetMedcineCess(OuCode)
     End Function
 
     ''' <summary>
