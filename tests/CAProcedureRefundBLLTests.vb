@@ -24,7 +24,7 @@ Public Class CAProcedureRefundBLLTests
         TestDb.Exec("INSERT INTO receiptmast (rpc_slno, rp_no, bl_code, rpc_cacr, pt_no, do_code, rpd_date, mh_code) VALUES ('R1', '18', 'PB', 'C', 'P1', 'D001', '2024-06-05 15:40', '01')")
         Dim billing As New CAProcedureBillingBLL()
         Dim refund As New CAProcedureRefundDto With {.BL_CODE = "PB", .RFC_CACR = "C", .RFC_SLNO = billing.GetProcedurRefundSlno(), .RF_NO = billing.GetProcedurRefundno("PB", "C"),
-            .RPC_SLNO = "R1", .CN_CODE = "CN1", .RFN_GROAMT = 500, .RFN_NETAMT = 450, .RFN_DISAMT = 50, .RFN_CASH = 450, .RFC_PATIENT = "Y", .RFC_CANCEL = "N",
+            .RPC_SLNO = "R1", .CN_CODE = "CN1", .RFN_GROAMT = 500, .RFN_NETAMT = 450, .RFN_DISAMT = 50, .RFN_CASH = 450, .RFC_CHQNO = "004512", .RFC_PATIENT = "Y", .RFC_CANCEL = "N",
             .US_CODE = "ADMN", .RFD_DATE = Refunded, .RFC_PATPAYONLY = "N", .MH_CODE = "01"}
         Dim lines As New List(Of CAProcedureRefundDetailsDto) From {
             New CAProcedureRefundDetailsDto With {.RPN_GROAMT = 500, .RPN_DISAMT = 50, .RPN_NETAMT = 450, .RFD_DATE = Refunded, .RFC_SLNO = refund.RFC_SLNO, .RPC_CNT = "1",
@@ -49,6 +49,7 @@ Public Class CAProcedureRefundBLLTests
         Assert.Equal(Refunded, master.Rows(0)("RFD_DATE"))
         Assert.Equal("JOHN MATHEW", master.Rows(0)("ptc_name"))
         Assert.Equal(450D, CDec(master.Rows(0)("rpn_noninsred")))
+        Assert.Equal("004512", TestDb.Rows("SELECT rfc_chqno FROM refundreceiptmast WHERE rfc_slno = $1", slno).Rows(0)(0))
         Assert.Equal(1, lines.Rows.Count)
         Assert.Equal("ECG", lines.Rows(0)("PDC_DESC"))
         Assert.Equal(50D, CDec(lines.Rows(0)("RPN_DISAMT")))

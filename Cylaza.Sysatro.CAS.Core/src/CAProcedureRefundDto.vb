@@ -46,7 +46,7 @@ Public Class CAProcedureRefundDto
     ''' </summary>
     Private _RFN_CASH As Decimal
     Private _RFN_CHEQUE As Decimal
-    Private _RFC_CHQNO As Decimal
+    Private _RFC_CHQNO As String = ""
     ''' <summary>
     ''' RFD_CHQDATE and RFD_EXPDATE are plain Date, not Nullable. "No date" can therefore only
     ''' appear as Date.MinValue, midnight on 1 January of year 1.
@@ -232,11 +232,11 @@ Public Class CAProcedureRefundDto
             _RFN_CHEQUE = value
         End Set
     End Property
-    Public Property RFC_CHQNO() As Decimal
+    Public Property RFC_CHQNO() As String
         Get
             Return _RFC_CHQNO
         End Get
-        Set(ByVal value As Decimal)
+        Set(ByVal value As String)
             _RFC_CHQNO = value
         End Set
     End Property
