@@ -10,7 +10,9 @@ Imports Xunit
 ''' key used; each item goes to IPCOMPLAINTEXAM (and its log) under the next entry number of the
 ''' page; GetSavedPageData ("Consultation") reads the last entry back. GenerateTreeForType and
 ''' DetLabelheadings give the page's active controls (and sections) as a tree (CONNECT BY).
-''' SaveDynForm keeps a filled dynamic form under a new serial; GetSavedFormData reads it back.
+''' SaveDynForm keeps a filled dynamic form under a new serial; GetSavedFormData reads it back. A
+''' nurse assessment form of a visit also records the assessment and marks the visit; GetEdnTypeofSavedData
+''' lists the visit's saved forms.
 ''' </summary>
 Public Class EMRIPDynamicPageGenerationBLLTests
 
@@ -91,6 +93,27 @@ Public Class EMRIPDynamicPageGenerationBLLTests
         Assert.Equal(Date.Now.Year & "01000005", saved.DFC_SLNO)
         Assert.Equal({"CARDIOLOGY OPINION", "ANIL KUMAR"}, {read.Rows(0)("ICC_DATA"), read.Rows(0)("DOC_NAME")})
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM dynformdatamast_log WHERE dfc_slno = $1 AND dfn_logno = 1", saved.DFC_SLNO).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub NurseAssessmentFormMarksTheVisitAndTheVisitsFormsAreListed()
+        TestDb.StartPage()
+        TestDb.Empty("dynformdatamast", "dynformdatamast_log", "nurse_assessment", "visitdetl", "emr_datamast", "users")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code, vsc_status) VALUES ('V1', 'P1', 'D001', 'P')")
+        TestDb.Exec("INSERT INTO emr_datamast (edn_slno, edn_type, edc_repkey) VALUES (1, 7, 'NA'), (2, 9, 'REF')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        Dim pages As New EMRIPDynamicPageGenerationBLL
+        Dim formOf = Function(action As String, type As String) New EMRIPDynamicPageGenerationDto With {.OPIP = "OP", .PtNo = "P1", .VisitSlNo = "V1", .DoctorCode = "D001",
+            .UserCode = "ADMN", .EdnType = type, .CdEntDate = Date.Today.AddHours(9), .DynVisitDate = Date.Today.AddHours(8), .MultiHospitalCode = "01", .FormAction = action}
+        Dim slnos = Function(t As DataTable) t.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DFC_SLNO"))).ToArray()
+
+        Dim assessment = pages.SaveDynForm(formOf("NurseAssessment", "7"))
+        Dim referral = pages.SaveDynForm(formOf("Referral", "9"))
+
+        Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM nurse_assessment WHERE pt_no = 'P1' AND vsc_slno = 'V1' AND do_code = 'D001'").Rows(0)(0))
+        Assert.Equal("B", TestDb.Rows("SELECT vsc_status FROM visitdetl WHERE vsc_slno = 'V1'").Rows(0)(0))
+        Assert.Equal({assessment.DFC_SLNO}, slnos(pages.GetEdnTypeofSavedData("P1", "V1", _PageFor:="OP")))
+        Assert.Equal({referral.DFC_SLNO}, slnos(pages.GetEdnTypeofSavedData("P1", "V1", _FormAction:="AllOther", _PageType:="9", _PageFor:="OP")))
     End Sub
 
 End Class

@@ -530,9 +530,12 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = strSql & " to_date('" & _EMRIPdynDto.CdEntDate.ToString("dd/MM/yyyy hh:m:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh12:mi:ss am'), "
                 strSql = strSql & " '" & _EMRIPdynDto.FormAction & "', "
                 strSql = strSql & " '" & _EMRIPdynDto.DoctorCode & "', "
-                strSql = strSql & " '" & _EMRIPdynDto.VisitSlNo & "', "
-                strSql = strSql & " '" & _EMRIPdynDto.PtNo & "', "
-                strSql = strSql & " '" & _EMRIPdynDto.IpNo & "', "
+                strSql = strSql & " ?, "
+                strSql = strSql & " ?, "
+                strSql = strSql & " ?, "
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.VisitSlNo, ""))
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.PtNo, ""))
+                cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.IpNo, ""))
 
                 If _EMRIPdynDto.OPIP = "OP" And Val(_EMRIPdynDto.OpnKey) > 0 Then
                     strSql = strSql & " " & _EMRIPdynDto.OpnKey & ", "
@@ -551,6 +554,7 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = strSql & " '" & _EMRIPdynDto.UserCode & "','" & HttpContext.Current.Session("HoCode") & "','" & _EMRIPdynDto.sPdCode & "') "
                 cmd.CommandText = strSql
                 cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
                 _EMRIPdynDto.LogSlno = 1 'First entry
 
                 'Insert a line of master log data for the form
@@ -590,9 +594,13 @@ Public Class EMRIPDynamicPageGenerationDAL
 
                 If _EMRIPdynDto.FormAction = "NurseAssessment" AndAlso Trim(_EMRIPdynDto.VisitSlNo) <> "" Then
                     If _EMRIPdynDto.DynVisitDate.Ticks > 0 Then
-                        strSql = "select count(*) from " & ClinicalUser & "Nurse_assessment where pt_no='" & _EMRIPdynDto.PtNo & "' and vsc_slno='" & _EMRIPdynDto.VisitSlNo & "' and do_code='" & _EMRIPdynDto.DoctorCode & "'"
+                        strSql = "select count(*) from " & ClinicalUser & "Nurse_assessment where pt_no=? and vsc_slno=? and do_code='" & _EMRIPdynDto.DoctorCode & "'"
                         cmd.CommandText = strSql
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.PtNo, ""))
+                        cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
                         If cmd.ExecuteScalar = 0 Then
+                            cmd.Parameters.Clear()
 
                             strSql = "select nvl(max(NA_SLNO),0)+1 MaxSlNo from " & ClinicalUser & "nurse_assessment"
                             cmd.CommandText = strSql
@@ -602,22 +610,28 @@ Public Class EMRIPDynamicPageGenerationDAL
                             strSql = " INSERT INTO " & ClinicalUser & " Nurse_assessment(NA_SLNO,NA_CODE,  VSC_SLNO, DO_CODE,"
                             strSql = strSql & " PT_NO,  VSD_DATE,"
                             strSql = strSql & "US_CODE,ENT_DATE,NAC_MHCODE, EDT_DATE) "
-                            strSql = strSql & " VALUES ('" & NaSlno & "'," & NaCode & ",'" & _EMRIPdynDto.VisitSlNo & "','" & _EMRIPdynDto.DoctorCode & "',"
-                            strSql = strSql & "'" & _EMRIPdynDto.PtNo & "',to_date('" & _EMRIPdynDto.DynVisitDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
+                            strSql = strSql & " VALUES ('" & NaSlno & "'," & NaCode & ",?,'" & _EMRIPdynDto.DoctorCode & "',"
+                            strSql = strSql & "?,to_date('" & _EMRIPdynDto.DynVisitDate.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                             strSql = strSql & "'" & _EMRIPdynDto.UserCode & "',sysdate,'" & _EMRIPdynDto.MultiHospitalCode & "',to_date('" & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'))"
 
                             cmd.CommandText = strSql
+                            cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
+                            cmd.Parameters.AddWithValue("?", If(_EMRIPdynDto.PtNo, ""))
                             cmd.ExecuteNonQuery()
 
                             Dim OpStatus As String = ""
-                            strSql = "Select nvl(vsc_status,'P') vsc_status from visitdetl  where vsc_slno='" & _EMRIPdynDto.VisitSlNo & "' and Do_Code='" & _EMRIPdynDto.DoctorCode & "'"
+                            strSql = "Select nvl(vsc_status,'P') vsc_status from visitdetl  where vsc_slno=? and Do_Code='" & _EMRIPdynDto.DoctorCode & "'"
                             cmd.CommandText = strSql
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
                             OpStatus = cmd.ExecuteScalar
 
                             If OpStatus = "P" Then
                                 'Update the OPD status
-                                Dim str As String = "update visitdetl set vsc_status='B' where vsc_slno='" & _EMRIPdynDto.VisitSlNo & "' and Do_Code='" & _EMRIPdynDto.DoctorCode & "'  and nvl(vsc_status,'P')<>'O' "
+                                Dim str As String = "update visitdetl set vsc_status='B' where vsc_slno=? and Do_Code='" & _EMRIPdynDto.DoctorCode & "'  and nvl(vsc_status,'P')<>'O' "
                                 cmd.CommandText = str
+                                cmd.Parameters.Clear()
+                                cmd.Parameters.AddWithValue("?", _EMRIPdynDto.VisitSlNo)
                                 Dim Sts As Integer = cmd.ExecuteNonQuery
                             End If
                         End If
