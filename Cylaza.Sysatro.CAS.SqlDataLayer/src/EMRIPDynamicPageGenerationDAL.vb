@@ -1825,25 +1825,29 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = " SELECT DISTINCT D.DFC_SLNO,D.VSC_SLNO,D.EDN_TYPE,D.DFD_DATE,U.USC_NAME,E.EDC_REPKEY,E.EDN_PARENTFORM FROM " & ClinicalUser & "DYNFORMDATAMAST D," & ClinicalUser & "EMR_DATAMAST E,USERS U WHERE  "
                 strSql = strSql & " D.DFC_FORMTYPE NOT IN ('Consultation','NurseAssessment') AND nvl(E.EDC_DISPLAYTYPE,'N')='N' "
                 If _PageFor = "IP" And _IpNo.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.IP_NO='" & _IpNo & "' "
+                    strSql = strSql & " AND D.IP_NO=? "
+                    cmd.Parameters.AddWithValue("?", _IpNo)
                 End If
                 If _PageFor = "OP" Then
                     strSql = strSql & " AND D.IP_NO IS NULL "
                 End If
                 If _PtNo.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.PT_NO='" & _PtNo & "' "
+                    strSql = strSql & " AND D.PT_NO=? "
+                    cmd.Parameters.AddWithValue("?", _PtNo)
                 End If
                 If _DoCode.Trim().Length > 0 Then
                     strSql = strSql & " AND D.DO_CODE='" & _DoCode & "' "
                 End If
                 If _VscSlno.Trim().Length > 0 Then
-                    strSql = strSql & "  AND D.VSC_SLNO='" & _VscSlno & "' "
+                    strSql = strSql & "  AND D.VSC_SLNO=? "
+                    cmd.Parameters.AddWithValue("?", _VscSlno)
                 End If
                 If _MhCode.Trim().Length > 0 Then
                     strSql = strSql & " AND D.DFC_MHCODE='" & _MhCode & "' "
                 End If
                 If _PageType.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.EDN_TYPE='" & _PageType & "' "
+                    strSql = strSql & " AND D.EDN_TYPE=? "
+                    cmd.Parameters.AddWithValue("?", _PageType)
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
@@ -1856,25 +1860,29 @@ Public Class EMRIPDynamicPageGenerationDAL
                 strSql = " SELECT DISTINCT D.DFC_SLNO,D.VSC_SLNO,D.EDN_TYPE,D.DFD_DATE,U.USC_NAME,E.EDC_REPKEY,E.EDN_PARENTFORM,D.DFN_OPNKEY,D.DO_CODE FROM " & ClinicalUser & "DYNFORMDATAMAST D," & ClinicalUser & "EMR_DATAMAST E,USERS U WHERE  "
                 strSql = strSql & "  D.DFC_FORMTYPE='" & _FormAction & "'  AND nvl(E.EDC_DISPLAYTYPE,'N')='N'"
                 If _PageFor = "IP" And _IpNo.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.IP_NO='" & _IpNo & "' "
+                    strSql = strSql & " AND D.IP_NO=? "
+                    cmd.Parameters.AddWithValue("?", _IpNo)
                 End If
                 If _PageFor = "OP" Then
                     strSql = strSql & " AND D.IP_NO IS NULL "
                 End If
                 If _PtNo.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.PT_NO='" & _PtNo & "' "
+                    strSql = strSql & " AND D.PT_NO=? "
+                    cmd.Parameters.AddWithValue("?", _PtNo)
                 End If
                 If _DoCode.Trim().Length > 0 Then
                     strSql = strSql & " AND D.DO_CODE='" & _DoCode & "' "
                 End If
                 If _VscSlno.Trim().Length > 0 Then
-                    strSql = strSql & "  AND D.VSC_SLNO='" & _VscSlno & "' "
+                    strSql = strSql & "  AND D.VSC_SLNO=? "
+                    cmd.Parameters.AddWithValue("?", _VscSlno)
                 End If
                 If _MhCode.Trim().Length > 0 Then
                     strSql = strSql & " AND D.DFC_MHCODE='" & _MhCode & "' "
                 End If
                 If _PageType.Trim().Length > 0 Then
-                    strSql = strSql & " AND D.EDN_TYPE='" & _PageType & "' "
+                    strSql = strSql & " AND D.EDN_TYPE=? "
+                    cmd.Parameters.AddWithValue("?", _PageType)
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
@@ -1887,7 +1895,8 @@ Public Class EMRIPDynamicPageGenerationDAL
             ElseIf _FormAction = "Consultation" And _PageFor = "IP" Then
                 strSql = " SELECT DISTINCT I.OPN_KEY,I.ICN_SLNO,I.EDN_TYPE,I.ICD_ENTDATE,I.DO_CODE,U.USC_NAME,E.EDC_REPKEY,E.EDN_PARENTFORM "
                 strSql = strSql & " FROM " & ClinicalUser & "IPCOMPLAINTEXAM I, USERS U, " & ClinicalUser & "EMR_DATAMAST E WHERE "
-                strSql = strSql & " I.IP_NO='" & _IpNo & "' AND U.US_CODE=I.US_CODE AND E.EDN_TYPE=I.EDN_TYPE  "
+                strSql = strSql & " I.IP_NO=? AND U.US_CODE=I.US_CODE AND E.EDN_TYPE=I.EDN_TYPE  "
+                cmd.Parameters.AddWithValue("?", If(_IpNo, ""))
                 If sCallfrom <> "HISTORY" Then
                     strSql = strSql & "  AND nvl(E.EDC_DISPLAYTYPE,'N')='N' "
                 End If
@@ -1898,7 +1907,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & " AND I.ICC_MHCODE='" & _MhCode & "' "
                 End If
                 If _PageType.Trim().Length > 0 Then
-                    strSql = strSql & " AND I.EDN_TYPE='" & _PageType & "' "
+                    strSql = strSql & " AND I.EDN_TYPE=? "
+                    cmd.Parameters.AddWithValue("?", _PageType)
                 End If
                 If sOpnKey.Trim().Length > 0 Then
                     strSql = strSql & " AND I.OPN_KEY ='" & sOpnKey & "' "
@@ -1923,7 +1933,8 @@ Public Class EMRIPDynamicPageGenerationDAL
                 If sCallfrom = "HISTORY" Then
                     strSql = strSql & " AND I.opn_key= OPPATIENTCONSULT.opn_key "
                     strSql = strSql & " AND Doctor.sp_code= SPECIALITY.SP_CODE "
-                    strSql = strSql & " AND OPPATIENTCONSULT.pt_no='" & _PtNo & "' "
+                    strSql = strSql & " AND OPPATIENTCONSULT.pt_no=? "
+                    cmd.Parameters.AddWithValue("?", If(_PtNo, ""))
                     If dpcode.Trim().Length > 0 Then
                         strSql = strSql & " AND SPECIALITY.DP_CODE='" & dpcode & "' "
                     End If
@@ -1941,10 +1952,12 @@ Public Class EMRIPDynamicPageGenerationDAL
                     strSql = strSql & " AND I.OCC_MHCODE='" & _MhCode & "' "
                 End If
                 If _PageType.Trim().Length > 0 Then
-                    strSql = strSql & " AND I.EDN_TYPE='" & _PageType & "' "
+                    strSql = strSql & " AND I.EDN_TYPE=? "
+                    cmd.Parameters.AddWithValue("?", _PageType)
                 End If
                 If _VscSlno.Trim().Length > 0 Then
-                    strSql = strSql & " AND I.VSC_SLNO='" & _VscSlno & "' "
+                    strSql = strSql & " AND I.VSC_SLNO=? "
+                    cmd.Parameters.AddWithValue("?", _VscSlno)
                 End If
                 If Not IsNothing(_EntDate) Then
                     If _EntDate.Ticks > 0 Then
