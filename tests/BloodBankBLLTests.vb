@@ -14,6 +14,7 @@ Imports Xunit
 ''' of action; edits of a cross match, of one supplier stock component and of a donation write what
 ''' they name; a rescreening discards a bag whose stock has no bleed code. InsertScreeningTestInfo
 ''' saves and edits a donor's screening with its remarks as written and gives the donor the blood group.
+''' UpdateBleedingAsInactive maps the infections to the bleeding's screening only when diseases come from the master.
 ''' </summary>
 Public Class BloodBankBLLTests
 
@@ -241,6 +242,26 @@ Public Class BloodBankBLLTests
         Assert.Equal({"Donor's weight rechecked", "Doctor's advice", "7", "01"}, saved.ItemArray)
         Assert.Equal("B+", TestDb.Rows("SELECT dnc_group FROM donorlist WHERE dnc_code = '7'").Rows(0)(0))
         Assert.Equal("HBV", TestDb.Rows("SELECT bic_code FROM bbscreendiseasesmap WHERE bst_code = '1'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub BleedingMarkedInactiveMapsItsInfectionsToItsScreeningOnlyWhenDiseasesComeFromTheMaster()
+        TestDb.StartPage()
+        TestDb.Empty("bloodbankbleedingdetails", "bloodscreeningtests", "bbscreendiseasesmap", "bloodbankparameter")
+        TestDb.Exec("INSERT INTO bloodbankbleedingdetails (bbbd_bleededcode, bbbd_bagno, mh_code) VALUES ('5', '00041', '01')")
+        TestDb.Exec("INSERT INTO bloodscreeningtests (bst_code, bst_bleedingcode, mh_code) VALUES ('S5', '5', '01')")
+        TestDb.Exec("INSERT INTO bloodbankparameter (bsc_diseasefrommaster) VALUES ('N')")
+        Dim infections As New BloodBankBloodInfectionsDto With {.HBSAG = "Y", .InfectNames = New List(Of BloodInfectionamesDTO) From {New BloodInfectionamesDTO With {.BIC_CODE = "HBV"}}}
+        Dim bll As New BloodBankBLL()
+
+        Assert.True(bll.UpdateBleedingAsInactive("5", infections, "01"))
+        TestDb.Exec("UPDATE bloodbankparameter SET bsc_diseasefrommaster = 'Y'")
+        Assert.True(bll.UpdateBleedingAsInactive("5", infections, "01"))
+
+        Dim map = TestDb.Rows("SELECT bst_code, bic_code FROM bbscreendiseasesmap")
+        Assert.Equal(1, map.Rows.Count)
+        Assert.Equal({"S5", "HBV"}, map.Rows(0).ItemArray)
+        Assert.Equal("Y", TestDb.Rows("SELECT bst_hbsag FROM bloodscreeningtests").Rows(0)(0))
     End Sub
 
 End Class

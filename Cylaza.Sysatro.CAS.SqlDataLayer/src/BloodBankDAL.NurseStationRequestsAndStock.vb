@@ -69,9 +69,9 @@ Partial Public Class BloodBankDAL
                 Dim Msatervalue As String = command.ExecuteScalar()
                 ' An empty InfectNames leaves the existing map untouched even when the flag is
                 ' "Y". A Nothing list throws and rolls back.
-                If infArray.InfectNames.Count > 0 Then
-                    ' Old map rows are cleared first only when the flag is "Y"; otherwise the
-                    ' inserts add to whatever rows already exist.
+                If infArray.InfectNames.Count > 0 AndAlso Trim(Msatervalue) = "Y" Then
+                    ' The map is kept only when the flag is "Y": its old rows are cleared and
+                    ' the entries are written under the screening row's BST_CODE.
                     If Trim(Msatervalue) = "Y" Then
                         strSQLString = " SELECT BST_CODE "
                         strSQLString = strSQLString & " from BLOODSCREENINGTESTS where BST_BLEEDINGCODE=?"
