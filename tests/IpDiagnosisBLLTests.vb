@@ -58,4 +58,18 @@ Public Class IpDiagnosisBLLTests
         Assert.Equal(0, diagnosis.LoadDiagnosisByVisitDate("P2", Date.Today).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub DiagnosisInTheDeleteListIsTakenOffEvenWhenNoneIsLeft()
+        TestDb.StartPage()
+        TestDb.Empty("ipdiagnosis", "ippatientconsult", "ipadmiss", "icdscodes", "doctor", "users", "salutation", "dricd", "schemeicdexclusion", "hospital")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code) VALUES ('IP1', 'P1', 'DR1')")
+        TestDb.Exec("INSERT INTO ippatientconsult (opn_key, vsc_slno, pt_no, do_code, vsd_date, ipc_mhcode) VALUES (55, 'IP1', 'P1', 'DR1', $1, '01')", Date.Now)
+        TestDb.Exec("INSERT INTO ipdiagnosis (opn_key, vsc_slno, pt_no, do_code, icd_code) VALUES (55, 'IP1', 'P1', 'DR1', 'R50.9')")
+        Dim consult As New IPConsultDto With {.VisitSlNo = "IP1", .PatientNo = "P1", .DoctorCode = "DR1", .IPOthrDiagnosis = ""}
+        Dim gone As New List(Of DiagnosisDto) From {New DiagnosisDto With {.ICD_Code = "R50.9", .ICD_Version = "10", .Type = 1, .Level = 1}}
+
+        Assert.True(New IpDiagnosisBLL().Save(New List(Of DiagnosisDto), consult, gone))
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM ipdiagnosis").Rows(0)(0))
+    End Sub
+
 End Class

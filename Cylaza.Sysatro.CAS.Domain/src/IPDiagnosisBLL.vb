@@ -35,7 +35,8 @@ Public Class IpDiagnosisBLL
 
     Public Function Save(ByVal _DiagnosisDtoList As System.Collections.Generic.List(Of Core.DiagnosisDto), ByVal _ipConsultDto As Core.IPConsultDto, ByVal diagDeleteList As Generic.List(Of DiagnosisDto)) As Boolean
         Dim _ipdiagDal As New IPDiagnosisDAL
-        Return _ipdiagDal.Save(_DiagnosisDtoList, _ipConsultDto)
+        diagDeleteList.ForEach(Sub(d) d.Removed = True)
+        Return _ipdiagDal.Save(_DiagnosisDtoList.Concat(diagDeleteList).ToList(), _ipConsultDto)
 
     End Function
 
