@@ -400,4 +400,22 @@ Public Class PortalUserBLLTests
         Assert.Equal({2D, 1D}, listed.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("non_slno"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub PatientIsValidatedOnlyByTheMobileNumbersConfiguredDigits()
+        TestDb.StartPage()
+        PutTables()
+        TestDb.Empty("hospital", "portalsettings", "users")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name, hod_eddate) VALUES ('01', 'CITY HOSPITAL', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO portalsettings (mh_code, psc_enablemobilevalidation, psn_validmobiledigits) VALUES ('01', 'Y', 10)")
+        Dim bll As New PortalUserBLL
+
+        Assert.Equal("P0001", bll.ValidatePatient("P0001", "+91 9847000002").Rows(0)("PT_NO"))
+        Assert.Throws(Of Exception)(Function() bll.ValidatePatient("P0001", "0002"))
+        Assert.Throws(Of Exception)(Function() bll.ValidatePatientForApi("P0001", "0002"))
+        Assert.IsType(Of String)(bll.ValidatePatientFromAPI("P0001", "0002"))
+
+        TestDb.Empty("portalsettings")
+        Assert.Throws(Of Exception)(Function() bll.ValidatePatient("P0001", "1111111111"))
+    End Sub
+
 End Class

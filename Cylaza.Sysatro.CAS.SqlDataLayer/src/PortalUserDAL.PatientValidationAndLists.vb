@@ -49,7 +49,7 @@ Partial Public Class PortalUserDAL
                             Dim _DbMobileNo As String = dt.Rows(0).Item("PTC_MOBILE").ToString.Trim()
                             Dim _MobileNo As String
                             _MobileNo = Microsoft.VisualBasic.Right(MobileNo.ToString.Trim(), ValidDigitCount)
-                            If Not _DbMobileNo.Contains(_MobileNo) Then
+                            If _MobileNo = "" OrElse _MobileNo.Length < ValidDigitCount OrElse Not _DbMobileNo.Contains(_MobileNo) Then
                                 sqlQuery = sqlQuery.Replace("or Date of Birth", " ")
                                 Throw New Exception(sqlQuery)
                             End If

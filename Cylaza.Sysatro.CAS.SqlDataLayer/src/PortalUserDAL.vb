@@ -260,7 +260,7 @@ Partial Public Class PortalUserDAL
                         Dim InputMobile As String
                         DBMobile = dtPatientInfo.Rows(0)("PTC_MOBILE").ToString().Trim
                         InputMobile = Right(MobileNo.ToString().Trim, MobileDigits)
-                        If Not DBMobile.Contains(InputMobile) Then
+                        If InputMobile = "" OrElse InputMobile.Length < MobileDigits OrElse Not DBMobile.Contains(InputMobile) Then
                             logmessage = logmessage.Replace("or Date of Birth", " ")
                             Throw New Exception(logmessage)
                         End If
@@ -327,7 +327,7 @@ Partial Public Class PortalUserDAL
                         Dim InputMobile As String
                         DBMobile = dtPatientInfo.Rows(0)("PTC_MOBILE").ToString().Trim
                         InputMobile = Right(MobileNo.ToString().Trim, MobileDigits)
-                        If Not DBMobile.Contains(InputMobile) Then
+                        If InputMobile = "" OrElse InputMobile.Length < MobileDigits OrElse Not DBMobile.Contains(InputMobile) Then
                             logmessage = logmessage.Replace("or Date of Birth", " ")
                             Throw New Exception(logmessage)
                         End If
