@@ -418,4 +418,15 @@ Public Class PortalUserBLLTests
         Assert.Throws(Of Exception)(Function() bll.ValidatePatient("P0001", "1111111111"))
     End Sub
 
+    <Fact>
+    Public Sub PatientNumberIsValidatedOnlyWithTheFirstFiveLettersOfTheName()
+        TestDb.StartPage()
+        PutTables()
+        Dim bll As New PortalUserBLL
+
+        Assert.IsType(Of DataTable)(bll.ValidatePatientMRDWithNameFromAPI("P0001", "Anna Joseph"))
+        Assert.Equal("MRD Number is not Matching. Please check in Hospital Records.", bll.ValidatePatientMRDWithNameFromAPI("P0001"))
+        Assert.IsType(Of String)(bll.ValidatePatientMRDWithNameFromAPI("P0001", "A"))
+    End Sub
+
 End Class

@@ -96,7 +96,7 @@ Partial Public Class PortalUserDAL
                 Else
                     Throw New Exception(sqlQuery)
                 End If
-                If Not dt.Rows(0).Item("PTC_PTNAME").ToString.Replace(" ", "").IndexOf(strFirstFiveChar.Replace(" ", "")) >= 0 Then
+                If PatientName.Trim().Length < Math.Min(5, dt.Rows(0).Item("PatientName").ToString.Trim().Length) OrElse Not dt.Rows(0).Item("PTC_PTNAME").ToString.ToUpper().Replace(" ", "").IndexOf(strFirstFiveChar.Replace(" ", "")) >= 0 Then
                     Throw New Exception(sqlQuery)
                 End If
                 Return dt
