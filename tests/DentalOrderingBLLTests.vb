@@ -11,6 +11,7 @@ Imports Xunit
 ''' (PERIODONTICSCONSULT) under it; GetDentalExam reads the chart of that consultation back.
 ''' SaveDentalOrder requests a visit's ordered procedures (PATPROCDREQMST/DET) and keeps each order
 ''' line (PATDENTALORDERDETL) under its own serial.
+''' For an insured visit, the procedures that need approval go under one insurance request (INSPROCREQMST/DETL).
 ''' GetExmTrtDentalCoordsMstHtml joins the active coordinates into one area map.
 ''' </summary>
 Public Class DentalOrderingBLLTests
@@ -63,6 +64,28 @@ Public Class DentalOrderingBLLTests
         Assert.Equal({"2024000001:RCT", "2024000002:XRAY"}, lines.Rows.Cast(Of DataRow).Select(Function(r) r("po_slno") & ":" & r("pd_code")).ToArray())
         Assert.Equal("2024000001", lines.Rows(0)("pr_slno"))
         Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM patprocdreqdet WHERE pr_slno = '2024000001'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub InsuredVisitsProceduresNeedingApprovalShareOneInsuranceRequest()
+        TestDb.StartPage()
+        TestDb.Empty("visitmast", "visitdetl", "visitreqmast", "oppatientconsult", "periodonticsconsult", "patprocdreqmst", "patprocdreqdet", "patdentalorderdetl", "insprocreqmst", "insprocreqdetl", "doctor")
+        Dim visited As New Date(2024, 3, 5, 10, 0, 0)
+        TestDb.Exec("INSERT INTO visitmast (vs_no, vsc_slno, pt_no, vsd_date, ins_slno) VALUES ('12', 'V001', 'P001', $1, 'I001')", visited)
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, do_code, vsd_date, mh_code) VALUES ('V001', 'D001', $1, '01')", visited)
+        Dim orders As New List(Of DentalGraphicalDto)
+        For Each code In {"RCT", "XRAY"}
+            orders.Add(New DentalGraphicalDto With {.pd_code = code, .lb_CODE = "DEN", .pod_date = visited, .pt_no = "P001", .vsc_slno = "V001", .do_code = "D001",
+                                                   .pon_qty = 1, .poc_Remarks = "", .Approvalrequired = "Y", .ToothNo = "36", .po_slno = "", .pr_slno = ""})
+        Next
+        Dim consult = New OpConsultDto With {.VisitSlNo = "V001", .PatientNo = "P001", .DoctorCode = "D001", .VisitDate = visited, .UserCode = "ADMN"}
+
+        Assert.True(New DentalOrderingBLL().SaveDentalOrder(orders, consult, True))
+
+        Dim request = TestDb.Rows("SELECT inc_slno, ins_slno, pt_no, do_code, inc_vscslno FROM insprocreqmst")
+        Assert.Equal(1, request.Rows.Count)
+        Assert.Equal("I001:P001:D001:V001", request.Rows(0)("ins_slno") & ":" & request.Rows(0)("pt_no") & ":" & request.Rows(0)("do_code") & ":" & request.Rows(0)("inc_vscslno"))
+        Assert.Equal(2L, TestDb.Rows("SELECT count(*) FROM insprocreqdetl WHERE inc_slno = '" & request.Rows(0)("inc_slno") & "'").Rows(0)(0))
     End Sub
 
     <Fact>

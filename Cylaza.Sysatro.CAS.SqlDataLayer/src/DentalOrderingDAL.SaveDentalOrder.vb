@@ -163,14 +163,15 @@ Partial Public Class DentalOrderingDAL
 
                         strSQLQueryString = "select max(inc_slno) from insprocreqmst "
                         strSQLQueryString = strSQLQueryString & "  where "
-                        strSQLQueryString = strSQLQueryString & " do_code='" & _OpConsultDto.DoctorCode & "' "
-                        strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO='" & _OpConsultDto.VisitSlNo & "' "
-                        strSQLQueryString = strSQLQueryString & " and pt_no='" & _VisitDto.PatientNo & "'  "
+                        strSQLQueryString = strSQLQueryString & " do_code=:p0 "
+                        strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO=:p1 "
+                        strSQLQueryString = strSQLQueryString & " and pt_no=:p2  "
                         strSQLQueryString = strSQLQueryString & " and ind_ordered_date is null "
                         strSQLQueryString = strSQLQueryString & " and INS_CANCEL is null"
                         strSQLQueryString = strSQLQueryString & " and INC_CLOSE not in('Y','S','R')"
-                        _oleDbCmd.CommandText = strSQLQueryString
+                        BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.PatientNo})
                         NewInv = IIf(IsDBNull(_oleDbCmd.ExecuteScalar) = False, _oleDbCmd.ExecuteScalar, "")
+                        _oleDbCmd.Parameters.Clear()
                         If NewInv <> "" Then
                             newOrdFlg = "1"
                             InvOrd = NewInv
@@ -199,17 +200,18 @@ Partial Public Class DentalOrderingDAL
 
                                     strSQLQueryString = "select max(inc_slno) from insprocreqmst "
                                     strSQLQueryString = strSQLQueryString & "  where "
-                                    strSQLQueryString = strSQLQueryString & " do_code='" & _OpConsultDto.DoctorCode & "' "
-                                    strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO='" & _OpConsultDto.VisitSlNo & "' "
-                                    strSQLQueryString = strSQLQueryString & " and pt_no='" & _VisitDto.PatientNo & "' "
+                                    strSQLQueryString = strSQLQueryString & " do_code=:p0 "
+                                    strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO=:p1 "
+                                    strSQLQueryString = strSQLQueryString & " and pt_no=:p2 "
                                     strSQLQueryString = strSQLQueryString & " and ind_ordered_date is not null "
                                     strSQLQueryString = strSQLQueryString & " and INS_CANCEL is null"
                                     strSQLQueryString = strSQLQueryString & " and INC_CLOSE not in('Y','S','R')"
                                     strSQLQueryString = strSQLQueryString & " and INS_DATE between to_date('" & dtoCst.pod_date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
                                     strSQLQueryString = strSQLQueryString & " and to_date('" & dtoCst.pod_date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
 
-                                    _oleDbCmd.CommandText = strSQLQueryString
+                                    BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.PatientNo})
                                     NewInv1 = IIf(IsDBNull(_oleDbCmd.ExecuteScalar) = False, _oleDbCmd.ExecuteScalar, "")
+                                    _oleDbCmd.Parameters.Clear()
                                     If NewInv1 <> "" Then
                                         InvOrd = NewInv1
                                         GoTo b
@@ -227,22 +229,21 @@ Partial Public Class DentalOrderingDAL
                             End If
                             strSQLQueryString = strSQLQueryString & "values( "
                             strSQLQueryString = strSQLQueryString & "'" + InvOrd + "',"
-                            strSQLQueryString = strSQLQueryString & "'" & _VisitDto.InsuranceNo & "',"
-                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultDto.PatientNo & "',"
+                            strSQLQueryString = strSQLQueryString & ":p0,"
+                            strSQLQueryString = strSQLQueryString & ":p1,"
                             strSQLQueryString = strSQLQueryString & "TO_DATE('" & dtoCst.pod_date.ToString("dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh24:mi:ss'),"
                             strSQLQueryString = strSQLQueryString & "'" & OutletCode & "',"
-                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultDto.DoctorCode & "',"
-                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultdto1.Priority & "',"
-                            strSQLQueryString = strSQLQueryString & "'" & _VisitDto.VisitSlNoUnique & "',"
-                            strSQLQueryString = strSQLQueryString & "'" & HttpContext.Current.Session("UserCode") & "','N','" & HttpContext.Current.Session("hoCode") & "','" & _OpConsultDto.VisitSlNo
+                            strSQLQueryString = strSQLQueryString & ":p2,"
+                            strSQLQueryString = strSQLQueryString & ":p3,"
+                            strSQLQueryString = strSQLQueryString & ":p4,"
+                            strSQLQueryString = strSQLQueryString & "'" & HttpContext.Current.Session("UserCode") & "','N','" & HttpContext.Current.Session("hoCode") & "',:p5"
 
                             If dtoCst.pod_date > _OpConsultDto.VisitDate Then
-                                strSQLQueryString = strSQLQueryString & "',sysdate)"
+                                strSQLQueryString = strSQLQueryString & ",sysdate)"
                             Else
-                                strSQLQueryString = strSQLQueryString & "')"
+                                strSQLQueryString = strSQLQueryString & ")"
                             End If
-                            _oleDbCmd.CommandText = strSQLQueryString
-                            _oleDbCmd.ExecuteNonQuery()
+                            ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _VisitDto.InsuranceNo, _OpConsultDto.PatientNo, _OpConsultDto.DoctorCode, _OpConsultdto1.Priority, _VisitDto.VisitSlNoUnique, _OpConsultDto.VisitSlNo)
                             pdCode = ""
                             newOrdFlg = "1"
                         End If
@@ -312,12 +313,11 @@ b:
                                 strSQLQueryString = strSQLQueryString + "  ) "
                                 strSQLQueryString = strSQLQueryString + "  VALUES "
                                 strSQLQueryString = strSQLQueryString + "  ( "
-                                strSQLQueryString = strSQLQueryString + " " & GISlno & ",'" & _OpConsultDto.OpnKey & "','" & _OpConsultDto.PatientNo & "','" & _OpConsultDto.VisitSlNo & "','" & _OpConsultDto.DoctorCode & "', TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & _OpConsultDto.UserCode & "',SYSDATE,SYSDATE,"
+                                strSQLQueryString = strSQLQueryString + " " & GISlno & ",'" & _OpConsultDto.OpnKey & "',:p0,:p1,:p2, TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),:p3,SYSDATE,SYSDATE,"
                                 strSQLQueryString = strSQLQueryString + "   '" & HttpContext.Current.Session("HoCode") & "'"
                                 strSQLQueryString = strSQLQueryString + "  )"
 
-                                _oleDbCmd.CommandText = strSQLQueryString
-                                _oleDbCmd.ExecuteNonQuery()
+                                ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _OpConsultDto.PatientNo, _OpConsultDto.VisitSlNo, _OpConsultDto.DoctorCode, _OpConsultDto.UserCode)
                             End If
                         Else
 
@@ -494,12 +494,11 @@ b:
                             strSQLQueryString = strSQLQueryString + "  ) "
                             strSQLQueryString = strSQLQueryString + "  VALUES "
                             strSQLQueryString = strSQLQueryString + "  ( "
-                            strSQLQueryString = strSQLQueryString + " " & GISlno & ",'" & _OpConsultDto.OpnKey & "','" & _OpConsultDto.PatientNo & "','" & _OpConsultDto.VisitSlNo & "','" & _OpConsultDto.DoctorCode & "', TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),'" & _OpConsultDto.UserCode & "',SYSDATE,SYSDATE,"
+                            strSQLQueryString = strSQLQueryString + " " & GISlno & ",'" & _OpConsultDto.OpnKey & "',:p0,:p1,:p2, TO_DATE('" & _OpConsultDto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),:p3,SYSDATE,SYSDATE,"
                             strSQLQueryString = strSQLQueryString + "   '" & HttpContext.Current.Session("HoCode") & "'"
                             strSQLQueryString = strSQLQueryString + "  )"
 
-                            _oleDbCmd.CommandText = strSQLQueryString
-                            _oleDbCmd.ExecuteNonQuery()
+                            ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _OpConsultDto.PatientNo, _OpConsultDto.VisitSlNo, _OpConsultDto.DoctorCode, _OpConsultDto.UserCode)
                         End If
                     Else
 
@@ -590,11 +589,11 @@ b:
 
                         strSQLQueryString = " SELECT PR_SLNO,to_char(PRD_DATE,'dd/MM/yyyy') PRD_DATE,to_char(PRD_ORDERED_DATE,'dd/MM/yyyy hh24:mi:ss') PRD_ORDERED_DATE "
                         strSQLQueryString = strSQLQueryString & "             FROM patprocdreqmst"
-                        strSQLQueryString = strSQLQueryString & "             WHERE PT_NO   = '" & _OpConsultDto.PatientNo & "'"
-                        strSQLQueryString = strSQLQueryString & "             AND VISIT_SLNO     = '" & _OpConsultDto.VisitSlNo & "'"
+                        strSQLQueryString = strSQLQueryString & "             WHERE PT_NO   = :p0"
+                        strSQLQueryString = strSQLQueryString & "             AND VISIT_SLNO     = :p1"
                         strSQLQueryString = strSQLQueryString & "             AND BMC_SLNO      IS NULL"
                         strSQLQueryString = strSQLQueryString & "             AND prc_cancel    IS NULL"
-                        _oleDbCmd.CommandText = strSQLQueryString
+                        BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.PatientNo, _OpConsultDto.VisitSlNo})
                         Dim drLabRequests As OracleClient.OracleDataReader = _oleDbCmd.ExecuteReader
                         Try
                             dtGetmatchInv.Load(drLabRequests)
@@ -603,19 +602,21 @@ b:
                                 DirectCast(drLabRequests, IDisposable).Dispose()
                             End If
                         End Try
+                        _oleDbCmd.Parameters.Clear()
                         If dtGetmatchInv.Rows.Count > 0 Then
                             For Each dr As DataRow In dtGetmatchInv.Rows
                                 strSQLQueryString = "select MAX(inc_slno) from insprocreqmst "
                                 strSQLQueryString = strSQLQueryString & "  where "
-                                strSQLQueryString = strSQLQueryString & " do_code='" & _OpConsultDto.DoctorCode & "' "
-                                strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO='" & _OpConsultDto.VisitSlNo & "' "
-                                strSQLQueryString = strSQLQueryString & " and pt_no='" & _VisitDto.PatientNo & "' "
+                                strSQLQueryString = strSQLQueryString & " do_code=:p0 "
+                                strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO=:p1 "
+                                strSQLQueryString = strSQLQueryString & " and pt_no=:p2 "
                                 strSQLQueryString = strSQLQueryString & " and INS_CANCEL is null"
                                 strSQLQueryString = strSQLQueryString & " and INC_CLOSE not in('Y','S','R')"
                                 strSQLQueryString = strSQLQueryString & " and INS_DATE between to_date('" & dr.Item("PRD_DATE") & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
                                 strSQLQueryString = strSQLQueryString & " and to_date('" & dr.Item("PRD_DATE") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
-                                _oleDbCmd.CommandText = strSQLQueryString
+                                BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.PatientNo})
                                 strProProrderdated = IIf(IsDBNull(_oleDbCmd.ExecuteScalar) = False, _oleDbCmd.ExecuteScalar, "")
+                                _oleDbCmd.Parameters.Clear()
 
                                 If IsDBNull(strProProrderdated) = True Or strProProrderdated = "" Then
 
@@ -631,13 +632,13 @@ b:
                                     strSQLQueryString = " insert into insprocreqmst(INC_SLNO, INS_SLNO, PT_NO, INS_DATE, OU_CODE, DO_CODE, INS_PRIORITY, VSC_SLNO,US_CODE,INC_CLOSE,INC_MHCODE,IND_ORDERED_DATE,INC_VSCSLNO,INC_eAuthFileName) "
                                     strSQLQueryString = strSQLQueryString & "values( "
                                     strSQLQueryString = strSQLQueryString & " '" & strInsSlno & "',"
-                                    strSQLQueryString = strSQLQueryString & " '" & _VisitDto.InsuranceNo & "',"
-                                    strSQLQueryString = strSQLQueryString & " '" & _OpConsultDto.PatientNo & "',"
+                                    strSQLQueryString = strSQLQueryString & " :p0,"
+                                    strSQLQueryString = strSQLQueryString & " :p1,"
                                     strSQLQueryString = strSQLQueryString & "  to_date('" & dr.Item("PRD_DATE") & "','dd/MM/yyyy'),"
                                     strSQLQueryString = strSQLQueryString & " '" & OutletCode & "',"
-                                    strSQLQueryString = strSQLQueryString & " '" & _OpConsultDto.DoctorCode & "',"
+                                    strSQLQueryString = strSQLQueryString & " :p2,"
                                     strSQLQueryString = strSQLQueryString & " 'N',"
-                                    strSQLQueryString = strSQLQueryString & " '" & _VisitDto.VisitSlNoUnique & "',"
+                                    strSQLQueryString = strSQLQueryString & " :p3,"
                                     strSQLQueryString = strSQLQueryString & " '" & HttpContext.Current.Session("usercode") & "','N','" & HttpContext.Current.Session("hoCode") & "',"
                                     If Not IsDBNull(dr.Item("PRD_ORDERED_DATE")) Then
                                         strSQLQueryString = strSQLQueryString & "  to_date('" & dr.Item("PRD_ORDERED_DATE") & "','dd/MM/yyyy hh24:mi:ss'),"
@@ -649,8 +650,7 @@ b:
                                     strSQLQueryString = strSQLQueryString & " '" + (_OpConsultDto.VisitSlNo & "").Replace("'", "''") + "','" + (_OpConsultDto.eAuthFileName & "").Replace("'", "''") + "'"
 
                                     strSQLQueryString = strSQLQueryString & " )"
-                                    _oleDbCmd.CommandText = strSQLQueryString
-                                    _oleDbCmd.ExecuteNonQuery()
+                                    ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _VisitDto.InsuranceNo, _OpConsultDto.PatientNo, _OpConsultDto.DoctorCode, _VisitDto.VisitSlNoUnique)
                                 End If
 
                                 If (dtLoadInvestigations.Select("Scheme='I' and Billed='N' and (ApprovalStatus ='NotApproved' OR ApprovalStatus ='NotRequired') and OPC_APPReqRequest='N'").Length > 0) Then
@@ -768,11 +768,10 @@ b:
                                         strSQLQueryString = strSQLQueryString & "   WHERE "
                                         strSQLQueryString = strSQLQueryString & "   PR_SLNO ='" & StrProOrder & "' "
                                         strSQLQueryString = strSQLQueryString & "   AND PD_CODE='" & drInv.Item("Pd_Code") & "' "
-                                        strSQLQueryString = strSQLQueryString & "   AND PT_NO = '" & _OpConsultDto.PatientNo & "' "
-                                        strSQLQueryString = strSQLQueryString & "   AND DO_CODE='" & _OpConsultDto.DoctorCode & "' "
-                                        strSQLQueryString = strSQLQueryString & "   AND  VSC_SLNO='" & _OpConsultDto.VisitSlNo & "' "
-                                        _oleDbCmd.CommandText = strSQLQueryString
-                                        _oleDbCmd.ExecuteNonQuery()
+                                        strSQLQueryString = strSQLQueryString & "   AND PT_NO = :p0 "
+                                        strSQLQueryString = strSQLQueryString & "   AND DO_CODE=:p1 "
+                                        strSQLQueryString = strSQLQueryString & "   AND  VSC_SLNO=:p2 "
+                                        ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _OpConsultDto.PatientNo, _OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo)
 
                                         strSQLQueryString = " update " + strFuncCode + "oppatientinvgst set SC_APPROVALREQ='Y' where OPN_KEY=" & _OpConsultDto.OpnKey & " and "
                                         strSQLQueryString = strSQLQueryString + " PD_CODE='" & drInv.Item("Pd_Code") & "'"
@@ -793,12 +792,12 @@ b:
                         prdSlno = ""
                         strSQLQueryString = "select inc_slno,to_char(INS_DATE,'dd/MM/yyyy')INS_DATE,to_char(IND_ORDERED_DATE,'dd/MM/yyyy hh24:mi:ss')IND_ORDERED_DATE  from insprocreqmst "
                         strSQLQueryString = strSQLQueryString & "  where "
-                        strSQLQueryString = strSQLQueryString & " do_code='" & _OpConsultDto.DoctorCode & "' "
-                        strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO='" & _OpConsultDto.VisitSlNo & "' "
-                        strSQLQueryString = strSQLQueryString & " and pt_no='" & _VisitDto.PatientNo & "' "
+                        strSQLQueryString = strSQLQueryString & " do_code=:p0 "
+                        strSQLQueryString = strSQLQueryString & " and INC_VSCSLNO=:p1 "
+                        strSQLQueryString = strSQLQueryString & " and pt_no=:p2 "
                         strSQLQueryString = strSQLQueryString & " and INS_CANCEL is null"
                         strSQLQueryString = strSQLQueryString & " and INC_CLOSE not in('Y','S','R')"
-                        _oleDbCmd.CommandText = strSQLQueryString
+                        BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.PatientNo})
                         Dim drrex As OracleClient.OracleDataReader = _oleDbCmd.ExecuteReader()
                         Try
                             dtGetInsProcReqMst.Load(drrex)
@@ -807,6 +806,7 @@ b:
                                 drrex.Dispose()
                             End If
                         End Try
+                        _oleDbCmd.Parameters.Clear()
                         If dtGetInsProcReqMst.Rows.Count > 0 Then
                             For Each drMst As DataRow In dtGetInsProcReqMst.Rows
 
@@ -829,15 +829,16 @@ b:
                                     StrProOrder = objInvDAL.GetProcedureApprReqd(drIns.Item("Pd_Code"), drIns.Item("SC_CODE"))
                                     If StrProOrder = "N" Then
                                         strSQLQueryString = "Select MAX(PR_SLNO) from patprocdreqmst where "
-                                        strSQLQueryString = strSQLQueryString & " DO_CODE='" & _VisitDto.DoctorCode & "' "
-                                        strSQLQueryString = strSQLQueryString & " and VISIT_SLNO='" & _OpConsultDto.VisitSlNo & "' "
+                                        strSQLQueryString = strSQLQueryString & " DO_CODE=:p0 "
+                                        strSQLQueryString = strSQLQueryString & " and VISIT_SLNO=:p1 "
                                         strSQLQueryString = strSQLQueryString & " and LB_CODE='" & drIns.Item("OutletCode") & "' "
-                                        strSQLQueryString = strSQLQueryString & " and PT_NO='" & _VisitDto.PatientNo & "' "
+                                        strSQLQueryString = strSQLQueryString & " and PT_NO=:p2 "
                                         strSQLQueryString = strSQLQueryString & " AND PRC_CANCEL is null "
                                         strSQLQueryString = strSQLQueryString & " and PRD_DATE between to_date('" & drMst.Item("INS_DATE") & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
                                         strSQLQueryString = strSQLQueryString & " and to_date('" & drMst.Item("INS_DATE") & " 23:59:59','dd/MM/yyyy hh24:mi:ss')"
-                                        _oleDbCmd.CommandText = strSQLQueryString
+                                        BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_VisitDto.DoctorCode, _OpConsultDto.VisitSlNo, _VisitDto.PatientNo})
                                         strProProrderdated = IIf(IsDBNull(_oleDbCmd.ExecuteScalar) = False, _oleDbCmd.ExecuteScalar, "")
+                                        _oleDbCmd.Parameters.Clear()
                                         If IsDBNull(strProProrderdated) = True Or strProProrderdated = "" Then
                                             strSQLQueryString = "   Select  NVL(gen_procd_req_slno((SELECT to_char(SYSDATE,'yyyy') as year FROM DUAL),'" & HttpContext.Current.Session.Item("HoCode") & "'),0) from dual"
                                             _oleDbCmd.CommandText = strSQLQueryString
@@ -851,11 +852,11 @@ b:
                                             strSQLQueryString = strSQLQueryString & " PRC_MHCODE,PRC_MODULE,PRC_eAuthFileName) "
                                             strSQLQueryString = strSQLQueryString & " values("
                                             strSQLQueryString = strSQLQueryString & "'" & prdSlno & "',"
-                                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultDto.VisitSlNo & "',"
+                                            strSQLQueryString = strSQLQueryString & ":p0,"
                                             strSQLQueryString = strSQLQueryString & " to_date('" & drMst.Item("INS_DATE") & "','dd/MM/yyyy'),"
                                             strSQLQueryString = strSQLQueryString & "'" & OutletCode & "',"
-                                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultDto.DoctorCode & "',"
-                                            strSQLQueryString = strSQLQueryString & "'" & _OpConsultDto.PatientNo & "',"
+                                            strSQLQueryString = strSQLQueryString & ":p1,"
+                                            strSQLQueryString = strSQLQueryString & ":p2,"
                                             strSQLQueryString = strSQLQueryString & "'" & drIns.Item("OutletCode") & "',"
                                             strSQLQueryString = strSQLQueryString & "'" & HttpContext.Current.Session("UserCode") & "',"
 
@@ -869,8 +870,7 @@ b:
 
                                             strSQLQueryString = strSQLQueryString & "'" & HttpContext.Current.Session("hoCode") & "','',"
                                             strSQLQueryString = strSQLQueryString & " '" & (_OpConsultDto.eAuthFileName & "").Replace("'", "''") & "')"
-                                            _oleDbCmd.CommandText = strSQLQueryString
-                                            _oleDbCmd.ExecuteNonQuery()
+                                            ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _OpConsultDto.VisitSlNo, _OpConsultDto.DoctorCode, _OpConsultDto.PatientNo)
                                         End If
 
 
@@ -959,11 +959,10 @@ b:
                                             strSQLQueryString = strSQLQueryString & "   WHERE "
                                             strSQLQueryString = strSQLQueryString & "   INC_SLNO ='" & StrInsOrder & "' "
                                             strSQLQueryString = strSQLQueryString & "   AND PD_CODE='" & drIns.Item("Pd_Code") & "' "
-                                            strSQLQueryString = strSQLQueryString & "   AND PT_NO = '" & _OpConsultDto.PatientNo & "' "
-                                            strSQLQueryString = strSQLQueryString & "   AND DO_CODE='" & _OpConsultDto.DoctorCode & "' "
-                                            strSQLQueryString = strSQLQueryString & "   AND  VSC_SLNO='" & _OpConsultDto.VisitSlNo & "' "
-                                            _oleDbCmd.CommandText = strSQLQueryString
-                                            _oleDbCmd.ExecuteNonQuery()
+                                            strSQLQueryString = strSQLQueryString & "   AND PT_NO = :p0 "
+                                            strSQLQueryString = strSQLQueryString & "   AND DO_CODE=:p1 "
+                                            strSQLQueryString = strSQLQueryString & "   AND  VSC_SLNO=:p2 "
+                                            ExecuteBoundNonQuery(_oleDbCmd, strSQLQueryString, _OpConsultDto.PatientNo, _OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo)
 
                                             strSQLQueryString = " update " + strFuncCode + "oppatientinvgst set SC_APPROVALREQ='N' where OPN_KEY=" & _OpConsultDto.OpnKey & " and "
                                             strSQLQueryString = strSQLQueryString + " PD_CODE='" & drIns.Item("Pd_Code") & "'"
@@ -986,12 +985,12 @@ b:
                     Dim StrProOrder1 As String = ""
                     strSQLQueryString = "select PR_SLNO from patprocdreqmst"
                     strSQLQueryString = strSQLQueryString & "  where "
-                    strSQLQueryString = strSQLQueryString & " do_code='" & _OpConsultDto.DoctorCode & "' "
-                    strSQLQueryString = strSQLQueryString & " and VISIT_SLNO='" & _OpConsultDto.VisitSlNo & "' "
-                    strSQLQueryString = strSQLQueryString & " and pt_no='" & _OpConsultDto.PatientNo & "' "
+                    strSQLQueryString = strSQLQueryString & " do_code=:p0 "
+                    strSQLQueryString = strSQLQueryString & " and VISIT_SLNO=:p1 "
+                    strSQLQueryString = strSQLQueryString & " and pt_no=:p2 "
                     strSQLQueryString = strSQLQueryString & " and BMC_SLNO is null"
                     strSQLQueryString = strSQLQueryString & " AND PRC_CANCEL is null"
-                    _oleDbCmd.CommandText = strSQLQueryString
+                    BindCommandParameters(_oleDbCmd, strSQLQueryString, New Object() {_OpConsultDto.DoctorCode, _OpConsultDto.VisitSlNo, _OpConsultDto.PatientNo})
                     Dim drGetMast As OracleClient.OracleDataReader = _oleDbCmd.ExecuteReader()
                     Try
                         dtGetMastCount.Load(drGetMast)
@@ -1000,6 +999,7 @@ b:
                             drGetMast.Dispose()
                         End If
                     End Try
+                    _oleDbCmd.Parameters.Clear()
                     If dtGetMastCount.Rows.Count > 0 Then
                         For Each drMstCount As Object In dtGetMastCount.Rows
                             strSQLQueryString = " select  count(*) from PATPROCDREQDET   "
