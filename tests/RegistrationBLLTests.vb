@@ -15,6 +15,8 @@ Imports Xunit
 ''' patient's receipt of a day and kind.
 ''' SaveParamData saves the OP settings (OPPARAM, the hospital's OPPARAM_MULTI row, ...) and logs the
 ''' change (APPLOG).
+''' SaveRevisitList turns booked appointments into visits (VISITKEY, VISIT_DOCTORS, VISITMAST and
+''' VISITDETL with the booking's session and token), logs it and marks the booking arrived.
 ''' </summary>
 Public Class RegistrationBLLTests
 
@@ -330,6 +332,21 @@ Public Class RegistrationBLLTests
         Assert.Equal("P0001", New RegistrationBLL().CreatePatientAPI(updated))
 
         Assert.Equal({"HIN", "0484-2400001", "0484-2800002"}, TestDb.Rows("SELECT rl_code, ptc_lophone, ptc_prphone FROM patient WHERE pt_no = 'P0001'").Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub AppointmentTurnedIntoAVisitKeepsTheReferringDoctorsNameWithAnApostrophe()
+        PutTables()
+        TestDb.Empty("appblock", "applog")
+        TestDb.Exec("INSERT INTO advbookblck (bk_slno, lh_code, mh_code, do_code, cs_code, don_token, pt_no, ptd_date) VALUES (21, '01', '01', 'D001', 'MOR', 6, 'P0001', $1)", Date.Today)
+        Dim visit As New VisitDto With {.PatientNo = "P0001", .pt_No = "P0001", .DoctorCode = "D001", .HospitalCode = "01", .VisitDate = Today, .cn_Code = "OPC1", .UserCode = "ADMN",
+                                        .App_BkSlno = 21, .VisitKeyGeneration = "Y", .DO_NAME = "D'SOUZA", .userRemarks = "PATIENT'S REQUEST"}
+
+        Assert.True(New RegistrationBLL().SaveRevisitList(visit, New List(Of VisitDto) From {visit}))
+
+        Assert.Equal(New Object() {"D'SOUZA", "MOR", 6D}, TestDb.Rows("SELECT vsc_refdoctor, cs_code, vsn_token FROM visitdetl WHERE pt_no = 'P0001'").Rows(0).ItemArray)
+        Assert.Equal("PATIENT'S REQUEST", TestDb.Rows("SELECT vsc_userremarks FROM visitmast WHERE pt_no = 'P0001'").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT ptc_mark FROM advbookblck WHERE bk_slno = 21").Rows(0)(0))
     End Sub
 
     <Fact>

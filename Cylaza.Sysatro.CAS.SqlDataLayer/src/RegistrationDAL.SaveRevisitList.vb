@@ -77,7 +77,9 @@ Partial Public Class RegistrationDAL
                         End If
                     Else
 
-                        visitKeySQL = " Select  GEN_VSCSLNO(" & Date.Today.Year & ",'" & visitdto.HospitalCode & "') from dual "
+                        visitKeySQL = " Select  GEN_VSCSLNO(" & Date.Today.Year & ",?) from dual "
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
                         cmd.CommandText = visitKeySQL
                         Dim vNo As String = cmd.ExecuteScalar & ""
 
@@ -86,7 +88,9 @@ Partial Public Class RegistrationDAL
                         If VisitSlNo = "" Then
                             VisitSlNo = Date.Today.Year & "000001"
                         End If
-                        visitKeySQL = " Select  gen_visitkey(to_date('" & objdboperation.GetDateString(Date.Today, "dd/MM/yyyy") & "','dd/MM/yyyy'),'" & visitdto.HospitalCode & "') from dual "
+                        visitKeySQL = " Select  gen_visitkey(to_date('" & objdboperation.GetDateString(Date.Today, "dd/MM/yyyy") & "','dd/MM/yyyy'),?) from dual "
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
                         cmd.CommandText = visitKeySQL
                         VisitVSC_SLNOUNIQ = cmd.ExecuteScalar & ""
                         VisitVSC_SLNOUNIQ = (visitdto.HospitalCode & VisitVSC_SLNOUNIQ.Substring(2))
@@ -94,7 +98,9 @@ Partial Public Class RegistrationDAL
                             VisitVSC_SLNOUNIQ = Date.Today.Year.ToString.Substring(2) & "000001"
                         End If
 
-                        visitKeySQL = " Select  GEN_VSNO('N','" & visitdto.HospitalCode & "') from dual "
+                        visitKeySQL = " Select  GEN_VSNO('N',?) from dual "
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
                         cmd.CommandText = visitKeySQL
                         visitNo = cmd.ExecuteScalar
 
@@ -112,7 +118,12 @@ Partial Public Class RegistrationDAL
                         visitdto.rpc_Cacr = dtReceipt.Rows(0)("RPC_CACR")
                     End If
 
-                    visitKeySQL = " select chk_patvisitstatus('" & visitdto.DoctorCode & "','" & visitdto.PatientNo & "','" & VisitSlNo & "',0,'" & visitdto.HospitalCode & "') VisitStatus from dual "
+                    visitKeySQL = " select chk_patvisitstatus(?,?,?,0,?) VisitStatus from dual "
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.PatientNo)
+                    cmd.Parameters.AddWithValue("?", "" & VisitSlNo)
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
                     cmd.CommandText = visitKeySQL
                     VisitStatus = cmd.ExecuteScalar
                     If VisitStatus <> "Y" Then
@@ -124,36 +135,51 @@ Partial Public Class RegistrationDAL
                     visitdto.PTC_OLDMRDSERNO = visitdto.PTC_MRDSERNO
                     If visitdto.VisitKeyGeneration = "Y" Then
 9:
+                        cmd.Parameters.Clear()
                         visitKeySQL = " INSERT INTO VISITKEY ( VSC_SLNO, VSD_DATE, PT_NO, VSD_BILLGENERATED,VSC_FROM,VSC_MHCODE,VSC_PKCODE,VSC_TAXREQ)  "
-                        visitKeySQL += " VALUES ( '" & VisitVSC_SLNOUNIQ & "',"
-                        visitKeySQL += " to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), "
-                        visitKeySQL += " '" & visitdto.pt_No & "', 'N', "
+                        visitKeySQL += " VALUES ( ?,"
+                        cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                        visitKeySQL += " to_date(?,'dd/MM/yyyy hh:mi:ss AM'), "
+                        cmd.Parameters.AddWithValue("?", visitdto.VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
+                        visitKeySQL += " ?, 'N', "
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.pt_No)
 
                         visitKeySQL += " 'V' "
-                        visitKeySQL += ",'" & visitdto.HospitalCode & "',NULL,'" & visitdto.VSC_TAXREQ & "') "
+                        visitKeySQL += ",?,NULL,?) "
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.VSC_TAXREQ)
                         cmd.CommandText = visitKeySQL
                         cmd.ExecuteNonQuery()
                     End If
 
                     Dim ConvertToOpExist As String = ""
                     Dim ConvertToOpVisitDoc As Integer = 0
-                    cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.Old_Docode & "'"
+                    cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq =? And Do_Code = ?"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.Old_Docode)
                     ConvertToOpVisitDoc = cmd.ExecuteScalar
 
                     If IsDBNull(ConvertToOpVisitDoc) Or ConvertToOpVisitDoc = 0 Then
-                        cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.DoctorCode & "'"
+                        cmd.CommandText = "Select Count(Do_Code) From Visit_Doctors Where Vsc_Slnouniq =? And Do_Code = ?"
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
                         ConvertToOpVisitDoc = cmd.ExecuteScalar
 
                         If IsDBNull(ConvertToOpVisitDoc) Or ConvertToOpVisitDoc = 0 Then
 10:
                             If visitdto.isseparatebill <> "0" Then
                                 With visitdto
+                                    cmd.Parameters.Clear()
                                     visitKeySQL = "INSERT INTO VISIT_DOCTORS( "
                                     visitKeySQL += " VSC_SLNOUNIQ, DO_CODE, VSC_BILLSTATUS, OPC_SLNOCASH, OPC_SLNOCEDIT, CLOSED_US_CODE,"
                                     visitKeySQL += " CLOSED_DATE, VSC_INSPENDAPPROVAL, VSC_REOPENED, DOC_MHCODE) "
                                     visitKeySQL += "VALUES (  "
-                                    visitKeySQL += "'" & VisitVSC_SLNOUNIQ & "',  "
-                                    visitKeySQL += "'" & .DoctorCode & "',  "
+                                    visitKeySQL += "?,  "
+                                    cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                                    visitKeySQL += "?,  "
+                                    cmd.Parameters.AddWithValue("?", "" & .DoctorCode)
                                     visitKeySQL += " 'N',  "
                                     visitKeySQL += " NULL,  "
                                     visitKeySQL += " NULL,  "
@@ -161,23 +187,33 @@ Partial Public Class RegistrationDAL
                                     visitKeySQL += " NULL,  "
                                     visitKeySQL += " NULL,  "
                                     visitKeySQL += " NULL,  "
-                                    visitKeySQL += "'" & .HospitalCode & "' ) "
+                                    visitKeySQL += "? ) "
+                                    cmd.Parameters.AddWithValue("?", "" & .HospitalCode)
                                     cmd.CommandText = visitKeySQL
                                     cmd.ExecuteNonQuery()
                                 End With
                             End If
                         End If
                     Else
-                        cmd.CommandText = "Update Visit_Doctors Set Do_Code = '" & visitdto.DoctorCode & "' Where  Vsc_Slnouniq ='" & VisitVSC_SLNOUNIQ & "' And Do_Code = '" & visitdto.Old_Docode & "'"
+                        cmd.CommandText = "Update Visit_Doctors Set Do_Code = ? Where  Vsc_Slnouniq =? And Do_Code = ?"
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                        cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.Old_Docode)
                         cmd.ExecuteNonQuery()
                     End If
 
                     Dim visitDocExist As Integer = 0
-                    visitKeySQL = " select count(VSC_SLNOUNIQ)counts from VISIT_DOCTORS where do_code ='" & visitdto.DoctorCode & "' and VSC_SLNOUNIQ ='" & VisitVSC_SLNOUNIQ & "' "
+                    visitKeySQL = " select count(VSC_SLNOUNIQ)counts from VISIT_DOCTORS where do_code =? and VSC_SLNOUNIQ =? "
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                    cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
                     cmd.CommandText = visitKeySQL
                     visitDocExist = cmd.ExecuteScalar
                     Dim CACRcount As String = ""
-                    visitKeySQL = "SELECT NVL(MAX(RPC_CNT),0)+1   FROM RECEIPTDETL WHERE RPC_SLNO='" & visitdto.rpc_sLno & "'"
+                    visitKeySQL = "SELECT NVL(MAX(RPC_CNT),0)+1   FROM RECEIPTDETL WHERE RPC_SLNO=?"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.rpc_sLno)
                     cmd.CommandText = visitKeySQL
                     CACRcount = CStr(cmd.ExecuteScalar)
                     visitdto.Rpc_Cnt = CACRcount.PadLeft(3, "0"c)
@@ -185,40 +221,62 @@ Partial Public Class RegistrationDAL
                     visitdto.VisitSlNo = VisitSlNo
                     With visitdto
 11:
+                        cmd.Parameters.Clear()
                         visitKeySQL = " INSERT INTO VISITMAST ( PT_NO, VSC_TYPE, VS_NO, VSD_DATE, VSC_SLNO, "
                         visitKeySQL += " VSC_CANCEL, VSC_ENT, US_CODE, "
                         visitKeySQL += " VSC_PATIENT, CN_CODE, VSC_FINYEAR, VSC_OLDPT, INS_SLNO, SC_CODE, VSC_SLNOUNIQ, VSC_MLC,"
                         visitKeySQL += " EMERGENCY_VISIT,VISIT_FROM_CLINICAL,VSD_EDDATE,MH_CODE,RPC_SLNO,VSC_MODULE,VSC_MACHINE,"
                         visitKeySQL += "VSC_OSUSER,VSC_INHOUSE,PTC_MRDSERNO,PTC_OLDMRDSERNO,VSC_MLCODE,VSC_USERREMARKS ) "
                         visitKeySQL += "  VALUES ( "
-                        visitKeySQL += "        '" & .PatientNo & "',  "
-                        visitKeySQL += "        '" & .vsc_Type & "', "
-                        visitKeySQL += "        '" & visitNo & "', "
-                        visitKeySQL += "       to_date('" & .VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy hh:mi:ss AM'), "
-                        visitKeySQL += "        '" & VisitSlNo & "', "
-                        visitKeySQL += "       '" & .vsc_Cancel & "', "
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & .PatientNo)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_Type)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & visitNo)
+                        visitKeySQL += "       to_date(?,'dd/MM/yyyy hh:mi:ss AM'), "
+                        cmd.Parameters.AddWithValue("?", .VisitDate.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture))
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & VisitSlNo)
+                        visitKeySQL += "       ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_Cancel)
                         visitKeySQL += "        'V',  "
-                        visitKeySQL += "        '" & .UserCode & "' ,"
+                        visitKeySQL += "        ? ,"
+                        cmd.Parameters.AddWithValue("?", "" & .UserCode)
                         visitKeySQL += "        'N' , "
-                        visitKeySQL += "        '" & .cn_Code & "',  "
-                        visitKeySQL += "        '" & objSettingDAL.GetFinancialYear(.VisitDate) & "',  "
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & .cn_Code)
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & objSettingDAL.GetFinancialYear(.VisitDate))
                         visitKeySQL += "        NULL,  "
-                        visitKeySQL += "        '" & InsuranceNo & "', "
-                        visitKeySQL += "        '" & .SchemeCode & "',  "
-                        visitKeySQL += "        '" & VisitVSC_SLNOUNIQ & "',  "
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & InsuranceNo)
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & .SchemeCode)
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
                         visitKeySQL += "        '" & IIf(.MLC, "Y", "N") & "',  "
                         visitKeySQL += "        '" & IIf(.EmergencyVisit, "Y", "N") & "',  "
                         visitKeySQL += "        'WO',  "
                         visitKeySQL += "        sysdate,  "
-                        visitKeySQL += "        '" & .HospitalCode & "',  "
-                        visitKeySQL += "        '" & .rpc_sLno & "', "
+                        visitKeySQL += "        ?,  "
+                        cmd.Parameters.AddWithValue("?", "" & .HospitalCode)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .rpc_sLno)
                         visitKeySQL += "        'OP',  "
-                        visitKeySQL += "        '" & .vsc_Machine & "', "
-                        visitKeySQL += "        '" & .vsc_OsUser & "', "
-                        visitKeySQL += "        '" & .vsc_InHouse & "' ,"
-                        visitKeySQL += "        '" & .PTC_MRDSERNO & "', "
-                        visitKeySQL += "        '" & .PTC_OLDMRDSERNO & "', "
-                        visitKeySQL += "        '" & .Vsc_Mlcode & "','" & .userRemarks.Replace("'", "''") & "' "
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_Machine)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_OsUser)
+                        visitKeySQL += "        ? ,"
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_InHouse)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .PTC_MRDSERNO)
+                        visitKeySQL += "        ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .PTC_OLDMRDSERNO)
+                        visitKeySQL += "        ?,? "
+                        cmd.Parameters.AddWithValue("?", "" & .Vsc_Mlcode)
+                        cmd.Parameters.AddWithValue("?", "" & .userRemarks)
                         visitKeySQL += "    ) "
 
                         cmd.CommandText = visitKeySQL
@@ -255,20 +313,31 @@ Partial Public Class RegistrationDAL
                     End If
 
 14:
-                    visitKeySQL = " select count(DON_TOKEN) tokenCnt from advbookblck where DO_CODE='" & visitdto.DoctorCode & "' and CS_CODE='" & receipt.sessioncode & "' "
-                    visitKeySQL += " and PTD_DATE=to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy')"
+                    cmd.Parameters.Clear()
+                    visitKeySQL = " select count(DON_TOKEN) tokenCnt from advbookblck where DO_CODE=? and CS_CODE=? "
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                    cmd.Parameters.AddWithValue("?", "" & receipt.sessioncode)
+                    visitKeySQL += " and PTD_DATE=to_date(?,'dd/MM/yyyy')"
+                    cmd.Parameters.AddWithValue("?", visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
                     visitKeySQL += " AND DON_TOKEN=" & receipt.tokenno & " and BK_SLNO<> "
-                    visitKeySQL += "" & visitdto.App_BkSlno & " and nvl(ADC_CANCEL,'N')='N' and LH_CODE='" & visitdto.HospitalCode & "'"
+                    visitKeySQL += "" & visitdto.App_BkSlno & " and nvl(ADC_CANCEL,'N')='N' and LH_CODE=?"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
                     cmd.CommandText = visitKeySQL
                     Dim tokenCnt As Integer = cmd.ExecuteScalar
                     If tokenCnt > 0 Then
                         Throw New Exception("DuplicateToken", New Exception("DuplicateToken"))
                     End If
+                    cmd.Parameters.Clear()
                     visitKeySQL = " SELECT  count(APN_FROMTOKEN) cnt "
                     visitKeySQL += "  FROM AppBlock "
-                    visitKeySQL += "  where DO_CODE ='" & visitdto.DoctorCode & "' and APD_DATE between to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00','dd/MM/yyyy hh24:mi:ss')"
-                    visitKeySQL += "  and to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss')  And APC_CANCELED = 'N'"
-                    visitKeySQL += "  and MH_CODE='" & visitdto.HospitalCode & "'  AND CS_CODE = '" & receipt.sessioncode & "' and "
+                    visitKeySQL += "  where DO_CODE =? and APD_DATE between to_date(?,'dd/MM/yyyy hh24:mi:ss')"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                    cmd.Parameters.AddWithValue("?", visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00")
+                    visitKeySQL += "  and to_date(?,'dd/MM/yyyy hh24:mi:ss')  And APC_CANCELED = 'N'"
+                    cmd.Parameters.AddWithValue("?", visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59")
+                    visitKeySQL += "  and MH_CODE=?  AND CS_CODE = ? and "
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
+                    cmd.Parameters.AddWithValue("?", "" & receipt.sessioncode)
                     visitKeySQL += " " & receipt.tokenno & " >=  APN_FROMTOKEN and "
                     visitKeySQL += " " & receipt.tokenno & " <= APN_TOTOKEN "
                     cmd.CommandText = visitKeySQL
@@ -277,6 +346,7 @@ Partial Public Class RegistrationDAL
                         Throw New Exception("BlockedToken", New Exception("BlockedToken"))
                     End If
                     With visitdto
+                        cmd.Parameters.Clear()
                         visitKeySQL = " INSERT INTO VISITDETL (MH_CODE, DO_CODE, CS_CODE, VSN_TOKEN, VS_NO, VSD_DATE, VSC_SLNO, PT_NO, VSC_FEES,  "
                         visitKeySQL += "   VSC_ENT, RPC_CNT, VSC_PATIENT, DOC_CONTYPE, CN_CODE, US_CODE,  VSC_IND, VSN_ORDER,  "
                         visitKeySQL += "   VSC_ADVBKFEE, VSC_ENTRY, VSC_FIRST, PRIORITY, RPC_CACR, VSC_INSCLAME, VSC_REFDOCTOR, VSC_REFDOCODE,  "
@@ -284,33 +354,47 @@ Partial Public Class RegistrationDAL
                         visitKeySQL += "    VSD_CHARTOUTDATE,VSD_LASTFEEDT,VSC_OPDCODE,VSD_APPTIME,VSD_TOAPPTIME,VSC_REGRENFEES,VSC_REFREQDOCODE,VSC_REFREQHOCODE, VSC_CANCEL,VSC_ECCODE,"
                         visitKeySQL += "VSC_ECCODE_START,CCC_SLNO,VSC_TAXREQ,vsc_teleconsult,VSN_SERIALNO,PTC_STANDBY,vsc_actslno,VSC_REFDOCNAME) "
                         visitKeySQL += "    VALUES (  "
-                        visitKeySQL += "    '" & visitdto.HospitalCode & "',  " 'MH_CODE
-                        visitKeySQL += "    '" & visitdto.DoctorCode & "',  " 'DO_CODE
-                        visitKeySQL += "    '" & receipt.sessioncode & "',  " 'CS_CODE
+                        visitKeySQL += "    ?,  " 'MH_CODE
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
+                        visitKeySQL += "    ?,  " 'DO_CODE
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.DoctorCode)
+                        visitKeySQL += "    ?,  " 'CS_CODE
+                        cmd.Parameters.AddWithValue("?", "" & receipt.sessioncode)
                         visitKeySQL += "    " & receipt.tokenno & ",  " 'VSN_TOKEN
-                        visitKeySQL += "    '" & visitdto.VisitNo & "',  " 'VS_NO
-                        visitKeySQL += "  to_date('" & visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "','dd/MM/yyyy'),"
-                        visitKeySQL += "    '" & visitdto.VisitSlNo & "',  " 'VSC_SLNO
-                        visitKeySQL += "    '" & visitdto.PatientNo & "',  " 'PT_NO
+                        visitKeySQL += "    ?,  " 'VS_NO
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.VisitNo)
+                        visitKeySQL += "  to_date(?,'dd/MM/yyyy'),"
+                        cmd.Parameters.AddWithValue("?", visitdto.VisitDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
+                        visitKeySQL += "    ?,  " 'VSC_SLNO
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.VisitSlNo)
+                        visitKeySQL += "    ?,  " 'PT_NO
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.PatientNo)
                         visitKeySQL += "    'Y',  " 'VSC_FEES
                         visitKeySQL += "    'V',  " 'VSC_ENT
-                        visitKeySQL += "    '" & visitdto.Rpc_Cnt & "',  " ' RPC_CNT
+                        visitKeySQL += "    ?,  " ' RPC_CNT
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.Rpc_Cnt)
                         visitKeySQL += "    'N',  " ' VSC_PATIENT
                         visitKeySQL += "    'N',  " ' DOC_CONTYPE
-                        visitKeySQL += "        '" & visitdto.cn_Code & "',  " 'CN_CODE
-                        visitKeySQL += "    '" & receipt.UserCode & "',  " ' US_CODE
+                        visitKeySQL += "        ?,  " 'CN_CODE
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.cn_Code)
+                        visitKeySQL += "    ?,  " ' US_CODE
+                        cmd.Parameters.AddWithValue("?", "" & receipt.UserCode)
                         visitKeySQL += "    'N',  " ' VSC_IND
                         visitKeySQL += "    '0',  " ' VSN_ORDER
                         visitKeySQL += "    'N',  " ' VSC_ADVBKFEE
                         visitKeySQL += "    'V',  " ' VSC_ENRY
                         visitKeySQL += "    '" & VisitVSC_ERD & "',  " & "" 'VSC_FIRST
                         visitKeySQL += "    'N',  " ' PRIORITY
-                        visitKeySQL += "     '" & visitdto.rpc_Cacr & "',  " ' RPC_CACR
+                        visitKeySQL += "     ?,  " ' RPC_CACR
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.rpc_Cacr)
                         visitKeySQL += "    '', " ' VSC_INSCLAME
-                        visitKeySQL += "    '" & visitdto.DO_NAME & "'," 'VSC_REFDOCOTOR
-                        visitKeySQL += "    '" & visitdto.DO_CODE & "',"
+                        visitKeySQL += "    ?," 'VSC_REFDOCOTOR
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.DO_NAME)
+                        visitKeySQL += "    ?,"
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.DO_CODE)
                         visitKeySQL += "    NULL, " ' VSC_REFHOSNAME
-                        visitKeySQL += "     '" & visitdto.vsc_confeeRenewd & "',  " ' VSC_CONFEE_RENEWED
+                        visitKeySQL += "     ?,  " ' VSC_CONFEE_RENEWED
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.vsc_confeeRenewd)
                         visitKeySQL += "    '',  " ' VSD_CONFEE_RENEWDT
                         If dt.Rows.Count > 0 Then
                             visitKeySQL += "'" & intRoominTime & "', " ' VSC_STATUS
@@ -338,10 +422,12 @@ Partial Public Class RegistrationDAL
                         End If
                         visitKeySQL += "    sysdate , "
                         visitKeySQL += IIf(.App_BkSlno = 0, "NULL", "'" & CStr(.App_BkSlno) & "'") & ","
-                        visitKeySQL += "     '" & If(.vsc_RoomCode.Trim.Length > 0, .vsc_RoomCode, receipt.roomcode) & "', "
+                        visitKeySQL += "     ?, "
+                        cmd.Parameters.AddWithValue("?", "" & If(.vsc_RoomCode.Trim.Length > 0, .vsc_RoomCode, receipt.roomcode))
                         visitKeySQL += "       NULL, "
                         visitKeySQL += "        to_date('" & objdboperation.GetDateString(Date.Now, "dd/MM/yyyy") & "','dd/MM/yyyy'), "
-                        visitKeySQL += "     '" & .vsc_OpdCode & "', "
+                        visitKeySQL += "     ?, "
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_OpdCode)
                         If receipt.VSD_APPTIME <> Nothing Then
                             visitKeySQL += "     to_date('" & receipt.VSD_APPTIME.ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "','dd/mm/YYYY hh12:mi:ss AM') ,"
                         Else
@@ -352,9 +438,19 @@ Partial Public Class RegistrationDAL
                         Else
                             visitKeySQL += "NULL, "
                         End If
-                        visitKeySQL += " 'Y','" & .VSC_REFREQDOCODE & "','" & .VSC_REFREQHOCODE & "','" & .vsc_Cancel & "','" & .VSC_ECCODE & "','" & .VSC_ECCODE_START & "',"
+                        visitKeySQL += " 'Y',?,?,?,?,?,"
+                        cmd.Parameters.AddWithValue("?", "" & .VSC_REFREQDOCODE)
+                        cmd.Parameters.AddWithValue("?", "" & .VSC_REFREQHOCODE)
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_Cancel)
+                        cmd.Parameters.AddWithValue("?", "" & .VSC_ECCODE)
+                        cmd.Parameters.AddWithValue("?", "" & .VSC_ECCODE_START)
                         visitKeySQL += "NULL, "
-                        visitKeySQL += "'" & .VSC_TAXREQ & "','" & .telecons.Trim & "','" & .vsn_SerialNo & "','" & .ptc_StandBy & "','" & .vsc_ActSlNo & "','') "
+                        visitKeySQL += "?,?,?,?,?,'') "
+                        cmd.Parameters.AddWithValue("?", "" & .VSC_TAXREQ)
+                        cmd.Parameters.AddWithValue("?", "" & .telecons.Trim)
+                        cmd.Parameters.AddWithValue("?", "" & .vsn_SerialNo)
+                        cmd.Parameters.AddWithValue("?", "" & .ptc_StandBy)
+                        cmd.Parameters.AddWithValue("?", "" & .vsc_ActSlNo)
                         cmd.CommandText = visitKeySQL
                         cmd.ExecuteNonQuery()
                     End With
@@ -362,38 +458,53 @@ Partial Public Class RegistrationDAL
 15:
                     With visitdto
                         If .rpc_sLno <> "" Then
-                            visitKeySQL = "UPDATE RECEIPTMAST SET VSC_SLNO='" & VisitVSC_SLNOUNIQ & "' WHERE RPC_SLNO='" & .rpc_sLno & "'"
+                            visitKeySQL = "UPDATE RECEIPTMAST SET VSC_SLNO=? WHERE RPC_SLNO=?"
+                            cmd.Parameters.Clear()
+                            cmd.Parameters.AddWithValue("?", "" & VisitVSC_SLNOUNIQ)
+                            cmd.Parameters.AddWithValue("?", "" & .rpc_sLno)
                             cmd.CommandText = visitKeySQL
                             cmd.ExecuteNonQuery()
                         End If
                     End With
 
                     Dim auditTrail As String = ""
+                    cmd.Parameters.Clear()
                     auditTrail += " INSERT INTO APPLOG ( APC_MODULE, APD_DATE, APC_DOCNO, APD_DOCDATE, APC_TYPE, APC_BEFORE, APC_ACTION,APC_AFTER,PT_NO,US_CODE, APC_REASON,    "
                     auditTrail += "  CREATED_US_CODE, APC_MHCODE, apc_machine, apc_osuser, apc_modulefrom) "
                     auditTrail += "VALUES (  "
                     auditTrail += " 'OP',  "
-                    auditTrail += " to_date('" & objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
+                    auditTrail += " to_date(?,'dd/MM/yyyy hh24:mi:ss'),"
+                    cmd.Parameters.AddWithValue("?", objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss"))
                     auditTrail += " '',  "
-                    auditTrail += " to_date('" & objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss") & "','dd/MM/yyyy hh24:mi:ss'),"
+                    auditTrail += " to_date(?,'dd/MM/yyyy hh24:mi:ss'),"
+                    cmd.Parameters.AddWithValue("?", objdboperation.GetDateString(visitdto.VisitDate, "dd/MM/yyyy HH:mm:ss"))
                     auditTrail += " '',  "
                     auditTrail += " '',  "
                     auditTrail += " '',  "
                     auditTrail += " 'Visit conversion from appointment list',  "
-                    auditTrail += " '" & visitdto.pt_No & "',"
-                    auditTrail += " '" & visitdto.UserCode & "',"
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.pt_No)
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.UserCode)
                     auditTrail += " '',"
-                    auditTrail += " '" & visitdto.UserCode & "',"
-                    auditTrail += " '" & visitdto.HospitalCode & "',"
-                    auditTrail += " '" & visitdto.vsc_Machine & "',"
-                    auditTrail += " '" & visitdto.vsc_OsUser & "',"
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.UserCode)
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.HospitalCode)
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.vsc_Machine)
+                    auditTrail += " ?,"
+                    cmd.Parameters.AddWithValue("?", "" & visitdto.vsc_OsUser)
                     auditTrail += " 'OP' ) "
                     cmd.CommandText = auditTrail
                     cmd.ExecuteNonQuery()
 
                     If Not visitdto.App_BkSlno = 0 Or Not visitdto.App_BkSlno.ToString = "" Then
                         visitKeySQL = " update advbookblck set ADVBOOKBLCK.PTC_MARK ='Y'  "
-                        visitKeySQL += "where ADVBOOKBLCK.BK_SLNO ='" & visitdto.App_BkSlno & "' and ADVBOOKBLCK.LH_CODE='" & System.Web.HttpContext.Current.Session("HoCode") & "'"
+                        visitKeySQL += "where ADVBOOKBLCK.BK_SLNO =? and ADVBOOKBLCK.LH_CODE=?"
+                        cmd.Parameters.Clear()
+                        cmd.Parameters.AddWithValue("?", "" & visitdto.App_BkSlno)
+                        cmd.Parameters.AddWithValue("?", "" & System.Web.HttpContext.Current.Session("HoCode"))
                         cmd.CommandText = visitKeySQL
                         cmd.ExecuteNonQuery()
                     End If
