@@ -69,7 +69,7 @@ Partial Public Class BloodBankDAL
                 Dim Msatervalue As String = command.ExecuteScalar()
                 ' An empty InfectNames leaves the existing map untouched even when the flag is
                 ' "Y". A Nothing list throws and rolls back.
-                If infArray.InfectNames.Count > 0 AndAlso Trim(Msatervalue) = "Y" Then
+                If infArray.InfectNames.Count > 0 Then
                     ' The map is kept only when the flag is "Y": its old rows are cleared and
                     ' the entries are written under the screening row's BST_CODE.
                     If Trim(Msatervalue) = "Y" Then
@@ -88,22 +88,22 @@ Partial Public Class BloodBankDAL
                         command.Parameters.Clear()
                         command.Parameters.AddWithValue("?", If(BleedCode, ""))
                         command.ExecuteNonQuery()
+                        ' One row is inserted per entry, in list order; repeated BIC_CODE values are
+                        ' not filtered out.
+                        For Each izn As Cylaza.Sysatro.CAS.Core.BloodInfectionamesDTO In infArray.InfectNames
+                            strSQLString = "INSERT INTO BBSCREENDISEASESMAP(BST_CODE" & " , "
+                            strSQLString = strSQLString & "    BIC_CODE  "
+                            strSQLString = strSQLString & "   ) "
+                            strSQLString = strSQLString & "  VALUES ( "
+                            strSQLString = strSQLString & " ?, "
+                            strSQLString = strSQLString & " ?) "
+                            command.CommandText = strSQLString
+                            command.Parameters.Clear()
+                            command.Parameters.AddWithValue("?", BleedCode.Trim)
+                            command.Parameters.AddWithValue("?", If(izn.BIC_CODE, ""))
+                            command.ExecuteNonQuery()
+                        Next
                     End If
-                    ' One row is inserted per entry, in list order; repeated BIC_CODE values are
-                    ' not filtered out.
-                    For Each izn As Cylaza.Sysatro.CAS.Core.BloodInfectionamesDTO In infArray.InfectNames
-                        strSQLString = "INSERT INTO BBSCREENDISEASESMAP(BST_CODE" & " , "
-                        strSQLString = strSQLString & "    BIC_CODE  "
-                        strSQLString = strSQLString & "   ) "
-                        strSQLString = strSQLString & "  VALUES ( "
-                        strSQLString = strSQLString & " ?, "
-                        strSQLString = strSQLString & " ?) "
-                        command.CommandText = strSQLString
-                        command.Parameters.Clear()
-                        command.Parameters.AddWithValue("?", BleedCode.Trim)
-                        command.Parameters.AddWithValue("?", If(izn.BIC_CODE, ""))
-                        command.ExecuteNonQuery()
-                    Next
                 End If
 
             End If
