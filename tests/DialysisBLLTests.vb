@@ -162,6 +162,21 @@ Public Class DialysisBLLTests
     End Sub
 
     <Fact>
+    Public Sub NewPlanSavesTheComorbiditiesOfAPatientWhoHasSomeAlready()
+        TestDb.StartPage()
+        TestDb.Empty("dialysisplan", "dialysisvisit", "dialysis_prescription", "patientcommorbidities")
+        TestDb.Exec("INSERT INTO dialysisvisit (dv_slno, dp_slno, pt_no) VALUES (11, 7, 'P001')")
+        TestDb.Exec("INSERT INTO dialysis_prescription (dp_slno, pt_no) VALUES (7, 'P001')")
+        TestDb.Exec("INSERT INTO patientcommorbidities (cbc_code, pt_no, pcc_status) VALUES ('DM', 'P001', 'N')")
+        Dim plan As New HDialysisPlanDTO With {.DvSlno = "11", .LstCommorbidities = New List(Of PatientCommorbidities) From {
+            New PatientCommorbidities With {.CommorbidityCode = "DM", .PatientNo = "P001", .UserCode = "ADMN", .CommStat = "Y"}}}
+
+        Assert.True(New DialysisBLL().SaveUpdateHDPlan(plan, New Dialysis(), "N"c))
+
+        Assert.Equal("Y", TestDb.Rows("SELECT pcc_status FROM patientcommorbidities WHERE pt_no = 'P001' AND cbc_code = 'DM'").Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub FlowSheetReadingWithoutTakeTimeIsListed()
         TestDb.StartPage()
         TestDb.Empty("hdflowsheet")

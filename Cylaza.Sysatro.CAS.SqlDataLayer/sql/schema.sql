@@ -4285,7 +4285,7 @@ CREATE TABLE IF NOT EXISTS dialysisplan (
     dpn_conductivity numeric,
     dpn_dialysateflowrate numeric,
     dpn_duration numeric,
-    dpn_heparinfree numeric,
+    dpn_heparinfree text,
     dpn_infusion numeric,
     dpn_lmwh numeric,
     dpn_needlesice_a numeric,

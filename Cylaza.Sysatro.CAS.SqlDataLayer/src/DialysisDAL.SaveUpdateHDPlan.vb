@@ -148,6 +148,20 @@ Partial Public Class DialysisDAL
                             rowAffected = _OleDbCommand.ExecuteNonQuery()
                             colm = Nothing
                         Next
+                    Else
+                        Dim commobidity As PatientCommorbidities
+                        For Each commobidity In _plan.LstCommorbidities
+                            Dim colm As PatientCommorbidities = commobidity
+
+                            sqlQuery = "UPDATE PATIENTCOMMORBIDITIES SET  "
+                            sqlQuery = sqlQuery & " CBC_CODE = '" & Replace(colm.CommorbidityCode, "'", "''") & "',PT_NO='" & Replace(colm.PatientNo, "'", "''") & "',US_CODE='" & Replace(colm.UserCode, "'", "''") & "',  "
+                            sqlQuery = sqlQuery & " PCD_EDDATE=SYSDATE,PCC_STATUS='" & Replace(colm.CommStat, "'", "''") & "'  "
+                            sqlQuery = sqlQuery & " WHERE "
+                            sqlQuery = sqlQuery & " CBC_CODE = '" & Replace(colm.CommorbidityCode, "'", "''") & "' AND PT_NO= '" & Replace(colm.PatientNo, "'", "''") & "' "
+                            _OleDbCommand.CommandText = sqlQuery
+                            rowAffected = _OleDbCommand.ExecuteNonQuery()
+                            colm = Nothing
+                        Next
                     End If
                 End If
                 _plan = Nothing
