@@ -80,6 +80,19 @@ Public Class DischargeSummaryBLLTests
         Assert.Equal(DBNull.Value, TestDb.Rows("SELECT dsc_signauth FROM dischargesummary").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub DoctorListIsSavedBeforeTheAdmissionHasASummary()
+        TestDb.StartPage()
+        TestDb.Empty("dischargesummary", "doctorsettings")
+
+        Assert.True(New DischargeSummaryBLL().SaveDoctorDetails(New List(Of DischargeSummaryDto) From {
+            New DischargeSummaryDto With {.DoctorCode = "D001", .DoctorName = "ANIL KUMAR", .Rank = "1", .DoctorQual = "MD"}}, "P001", "IP001"))
+
+        Dim doctors As DataTable = New DischargeSummaryBLL().GetDoctorSettings("IP001")
+        Assert.Equal(1, doctors.Rows.Count)
+        Assert.Equal("D001", doctors.Rows(0)("DO_CODE"))
+    End Sub
+
     ''' <summary>IP001 is admitted (no salutation) with a cross visit; IP002 is discharged, with a transfer.</summary>
     Private Sub Ward()
         TestDb.StartPage()

@@ -46,7 +46,7 @@ Partial Public Class DischargeSummaryDAL
             _OleDbCommand.Transaction = _tran
 
             _OleDbCommand.Parameters.Clear()
-            sSql = "Select max(ds_slno) From " & sClinicalUser & "dischargesummary Where  "
+            sSql = "Select nvl(max(ds_slno),0) From " & sClinicalUser & "dischargesummary Where  "
             If ip_no.Length > 0 Then
                 sSql += " IP_NO= ?"
                 AddSqlParameter(_OleDbCommand, ip_no)
@@ -124,7 +124,7 @@ Partial Public Class DischargeSummaryDAL
                     AddSqlParameter(_OleDbCommand, Trim(_Doctor.DoctorQual))
                     AddSqlParameter(_OleDbCommand, CVSLno)
                     ' Each doctor row records the summary number found by the first query, tying
-                    ' the list to that summary.
+                    ' the list to that summary, or 0 while the admission has no summary yet.
                     AddSqlParameter(_OleDbCommand, CStr(iIpSLno))
                     AddSqlParameter(_OleDbCommand, TrSlno)
                     _OleDbCommand.CommandText = sSql
