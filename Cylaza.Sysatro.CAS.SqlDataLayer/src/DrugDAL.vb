@@ -1061,7 +1061,8 @@ Public Class DrugDAL
             sqlConn.ConnectionString = oAppSettings.GetConnectionString()
             sqlConn.Open()
             sqlCMD.Connection = sqlConn
-            sSQL = ""
+            sSQL = "SELECT * FROM PATDRUGSCHMAST WHERE PATDRUGSCHMAST.IP_NO=?"
+            sqlCMD.Parameters.AddWithValue("?", _inPatCode)
             If Not String.IsNullOrEmpty(strMedCode) Then
                 If ExtMedicine = "Y" Then
                     sSQL += " AND PATDRUGSCHMAST.EMN_CODE='" + strMedCode + "'"
@@ -1070,7 +1071,7 @@ Public Class DrugDAL
                 End If
             End If
             If Not String.IsNullOrEmpty(strPatDrugSchMastSlno) Then sSQL += " AND PATDRUGSCHMAST.PDC_SLNO='" + strPatDrugSchMastSlno + "'"
-            If Not String.IsNullOrEmpty(strSchedureDate) Then sSQL += " AND to_char(PATDRUGSCHMAST.PDD_DATE,'dd/MM/yyyy)'='" + strSchedureDate + "'"
+            If Not String.IsNullOrEmpty(strSchedureDate) Then sSQL += " AND to_char(PATDRUGSCHMAST.PDD_DATE,'dd/MM/yyyy')='" + strSchedureDate + "'"
 
             sqlCMD.CommandText = sSQL
 
