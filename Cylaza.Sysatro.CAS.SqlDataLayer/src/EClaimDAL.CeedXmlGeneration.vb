@@ -202,6 +202,7 @@ Partial Public Class EClaimDAL
             End If
 
 
+            _FileName = Server.MapPath("..") + "\XML\CEEDReq_" + Format(Now, "dd-MM-yyyy HH-mm-ss") & "_" & Guid.NewGuid().ToString("N") & ".xml"
             xmlWriter = New XmlTextWriter(_FileName, Nothing)
             xmlWriter.WriteStartElement("Claim")
 
