@@ -937,10 +937,12 @@ Namespace Global.OracleStandIn
             Else
                 Return Nothing
             End If
-            If x.Kind <> TK.Num AndAlso x.Kind <> TK.Str AndAlso x.Kind <> TK.Bind Then Throw New NotSupportedException("ROWNUM compared with an expression")
+            ' A parenthesised expression (PatientDAL.PatientDatatableSearch.vb GetDatatablePagination, ROWNUM < ((page * size) + 1))
+            ' goes to LIMIT as it is, as a bind does.
+            If x.Kind <> TK.Num AndAlso x.Kind <> TK.Str AndAlso x.Kind <> TK.Bind AndAlso x.Kind <> TK.Group Then Throw New NotSupportedException("ROWNUM compared with an expression")
             Dim n As Long = 0
-            Dim isNum = x.Kind <> TK.Bind AndAlso Long.TryParse(x.Text.Trim("'"c).Trim(), n)
-            If x.Kind <> TK.Bind AndAlso Not isNum Then Throw New NotSupportedException("ROWNUM compared with " & x.Text)
+            Dim isNum = x.Kind <> TK.Bind AndAlso x.Kind <> TK.Group AndAlso Long.TryParse(x.Text.Trim("'"c).Trim(), n)
+            If x.Kind <> TK.Bind AndAlso x.Kind <> TK.Group AndAlso Not isNum Then Throw New NotSupportedException("ROWNUM compared with " & x.Text)
             Select Case op
                 Case "<="
                     Return New List(Of Tok) From {If(isNum, New Tok(TK.Num, CStr(Math.Max(n, 0))), x)}
