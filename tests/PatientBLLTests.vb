@@ -42,6 +42,19 @@ Public Class PatientBLLTests
     End Sub
 
     <Fact>
+    Public Sub PatientPageWithNoFilterListsEachPatientOnceWithItsSalutation()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "salutation", "hospital")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.'), ('MS', 'MS.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code) VALUES ('P0001', 'JOHN MATHEW', 'MR'), ('P0002', 'ANNA MATHEW', 'MS')")
+
+        Dim page As DataTable = New PatientBLL().RetrieveAsPaginationDt(New Criteria(), "", 1, 25)
+
+        Assert.Equal({"P0001 Mr.", "P0002 Ms."}, page.Rows.Cast(Of DataRow).Select(Function(r) r("PTNO") & " " & r("SALUTATION")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub EditedPatientDetailsAreReadBack()
         TestDb.StartPage()
         TestDb.Empty("patient", "salutation", "region", "religion", "hospital", "users", "mstatus", "introductionsource", "occupation", "doctor",

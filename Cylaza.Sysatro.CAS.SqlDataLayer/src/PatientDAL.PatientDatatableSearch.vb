@@ -45,7 +45,7 @@ Partial Public Class PatientDAL
             End If
             If sFilterConditions.Length > 0 Then
                 sql = sql & " where  (" & sFilterConditions & " )AND A.SA_CODE=B.SA_CODE(+)  "
-            ElseIf sFilterConditions.Length = 0 And DoctorCode.Length > 0 Then
+            ElseIf sFilterConditions.Length = 0 Then
                 sql = sql & " where  A.SA_CODE=B.SA_CODE(+)  "
             Else
             End If
