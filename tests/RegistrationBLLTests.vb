@@ -140,6 +140,18 @@ Public Class RegistrationBLLTests
     End Sub
 
     <Fact>
+    Public Sub VisitKeyOfAnotherDayPassedInGivesWayToANewKey()
+        PutTables()
+        Dim key = "01" & Yy & "000002"
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code, opd_wdate) VALUES ('01', $1)", Date.Today)
+        TestDb.Exec("INSERT INTO visitkey (vsc_slno, pt_no, vsd_date, vsc_mhcode) VALUES ($1, 'P0001', $2, '01')", key, Date.Today.AddDays(-1))
+        TestDb.Exec("INSERT INTO visit_doctors (vsc_slnouniq, do_code, vsc_billstatus, doc_mhcode) VALUES ($1, 'D001', 'N', '01')", key)
+
+        Assert.Equal("G", New RegistrationBLL().VisitkeyGeneration("D001", "P0001", "MOR", key, "PC1"))
+        Assert.Equal("", key)
+    End Sub
+
+    <Fact>
     Public Sub KioskRegistrationIsListedUnderTheNextNumber()
         PutTables()
         TestDb.Empty("salutation", "mstatus", "relation", "religion", "region", "occupation", "nationality", "refhosp", "refdoctor")

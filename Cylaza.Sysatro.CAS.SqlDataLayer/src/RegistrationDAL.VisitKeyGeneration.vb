@@ -87,6 +87,7 @@ Partial Public Class RegistrationDAL
                     dtOpAccount.Load(myReaderOpacct)
                 End Using
 
+                vscSlno = ""
                 If dtOpAccount.Rows.Count > 0 Then
                     Dim dt As New DataTable
                     dt = dtOpAccount.Clone
@@ -113,7 +114,7 @@ Partial Public Class RegistrationDAL
                 'SQL1-2283
                 dtBilldetl.Clear()
                 ' doCode is passed already wrapped in quotes. If no unbilled visit was found
-                ' above, vscSlno still holds the value the caller passed in.
+                ' above, vscSlno is empty.
                 dtBilldetl = billdetls.GetVisitCompletion("'" & QuoteLiteral(doCode) & "'", vscSlno)
 
                 If dtBilldetl.Rows.Count > 0 Then
