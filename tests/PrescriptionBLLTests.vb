@@ -173,4 +173,16 @@ Public Class PrescriptionBLLTests
         Assert.Equal(1L, TestDb.Rows("SELECT count(*) FROM dosagemast").Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub TemplateKeepsEachMedicinesQuantityApartFromItsPeriod()
+        TestDb.StartPage()
+        TestDb.Empty("commonmedicinemast", "commonmedicinedetl", "commonmedicinemast_multi", "presctemplatedocwise")
+        Dim medicines As New List(Of MedicineDto) From {New MedicineDto With {.MedicineCode = "IT10", .GenericCode = "G10", .FrequencyCode = "3", .Qty = 2, .Period = "5"}}
+
+        Assert.Equal("S", New PrescriptionBLL().SavePrescriptionTemplate(medicines, "Fever", "D001"))
+
+        Dim line = TestDb.Rows("SELECT con_qty, con_days FROM commonmedicinedetl").Rows(0)
+        Assert.Equal({2D, 5D}, {CDec(line("con_qty")), CDec(line("con_days"))})
+    End Sub
+
 End Class

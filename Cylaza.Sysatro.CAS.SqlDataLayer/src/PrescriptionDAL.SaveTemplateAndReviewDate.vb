@@ -125,7 +125,7 @@ Partial Public Class PrescriptionDAL
                             cmd.CommandText = strSql
                             cmd.Parameters.Clear()
                             cmd.Parameters.AddWithValue("ItCode", NullToEmpty(MedicineDto.MedicineCode))
-                            cmd.Parameters.AddWithValue("ConQty", NullToEmpty(MedicineDto.Period))
+                            cmd.Parameters.AddWithValue("ConQty", MedicineDto.Qty)
                             cmd.Parameters.AddWithValue("DsCode", NullToEmpty(MedicineDto.FrequencyCode))
                             cmd.Parameters.AddWithValue("MrCode", NullToEmpty(MedicineDto.DefaultRouteCode))
                             cmd.Parameters.AddWithValue("RmCode", NullToEmpty(MedicineDto.RemarksCode))
