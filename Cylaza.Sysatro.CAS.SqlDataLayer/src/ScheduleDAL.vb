@@ -40,7 +40,11 @@ Public Class ScheduleDAL
                     sSql &= " AND B.DO_CODE='" & item & "' "
                     sSql &= ") C, doctor D  where C.DO_CODE=D.DO_CODE "
 
-                    Dim ConsulStart As String = _schdto.ConsultStartTime.ToString("HH:mm")
+                    Dim ConsulStart As String = _schdto.ConsultStartTime.ToString("HH:mm", CultureInfo.InvariantCulture)
+                    sSql &= " AND TO_CHAR(C.FromTime,'HH24:MI') < ? AND TO_CHAR(C.ToTime,'HH24:MI') > ? "
+                    oCommand.Parameters.Clear()
+                    oCommand.Parameters.AddWithValue("?", _schdto.ConsultEndTime.ToString("HH:mm", CultureInfo.InvariantCulture))
+                    oCommand.Parameters.AddWithValue("?", ConsulStart)
 
                     oCommand.CommandText = sSql
                     Using odr As OleDbDataReader = oCommand.ExecuteReader
