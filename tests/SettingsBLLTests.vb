@@ -39,6 +39,20 @@ Public Class SettingsBLLTests
     End Sub
 
     <Fact>
+    Public Sub DoctorsGivenOnlyAsCodesAreMarked()
+        TestDb.StartPage()
+        TestDb.Empty("userdrlink", "users", "defaultuser_clinic", "doctor", "salutation", "hospital", "doctor_multi")
+        TestDb.Exec("INSERT INTO hospital (hoc_name, hoc_centralhospital) VALUES ('GENERAL HOSPITAL', 'N')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('NUR1', 'MARY THOMAS')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, doc_status) VALUES ('D001', 'ANIL KUMAR', 'Y'), ('D002', 'MEERA NAIR', 'Y')")
+
+        Assert.True(New SettingsBLL().SaveUsersDoctorMarking("NUR1", "D001,D002", "", "01", "O"))
+
+        Dim marked As DataTable = New SettingsBLL().GetMarkedDoctors("NUR1", "01", "O")
+        Assert.Equal({"D001", "D002"}, marked.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DO_CODE"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub FirstSaveOfHospitalSettingsKeepsTheChosenSettings()
         TestDb.StartPage()
         TestDb.Empty("clinicalparam", "hospital")

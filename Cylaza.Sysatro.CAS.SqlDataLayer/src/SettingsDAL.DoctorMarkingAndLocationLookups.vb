@@ -45,10 +45,11 @@ Partial Public Class SettingsDAL
                 Return False
             End If
 
-            ' DoctorMarkDto drives both the delete and insert loops, so it must not be Nothing
-            ' here. The first delete only covers the given OPIP. This one removes each listed
-            ' doctor under any OPIP, so the insert below cannot leave a second row for that
-            ' doctor.
+            ' DoctorMarkDto drives both the delete and insert loops. When it is omitted, it is
+            ' made from the codes in sDoctorCodes, each under the given OPIP. The first delete
+            ' only covers the given OPIP. This one removes each listed doctor under any OPIP, so
+            ' the insert below cannot leave a second row for that doctor.
+            If DoctorMarkDto Is Nothing Then DoctorMarkDto = sDoctorCodes.Split(","c).Where(Function(s) s.Trim.Length > 0).Select(Function(s) New DoctorMarkingDto With {.DoCode = s.Trim, .usType = OPIP}).ToList()
             For Each dtoDoctor As DoctorMarkingDto In DoctorMarkDto
                 Dim dtod As DoctorMarkingDto = dtoDoctor
                 sSql = "DELETE FROM USERDRLINK where DEPT_NAME='GE' AND  US_TYPE='D' AND US_CODE=? and UD_MHCODE=? "
