@@ -560,7 +560,7 @@ Partial Public Class TheaterDAL
             con.ConnectionString = AppGeneral.GetConnectionString()
             con.Open()
             cmd.Connection = con
-            strSQL = "        select  VISITKEY_UPD(sysdate,'dd/MM/yyyy'),?,?) from dual"
+            strSQL = "        select  VISITKEY_UPD(to_date(to_char(sysdate,'dd/MM/yyyy'),'dd/MM/yyyy'),?,?) from dual"
             cmd.CommandText = strSQL
             cmd.Parameters.Clear()
             AddSqlTextParameter(cmd, ptno.Trim)
