@@ -131,12 +131,12 @@ Partial Public Class InsuranceDAL
                 End If
                 sqlQuery = sqlQuery + " EDIT_DATE= SYSDATE ,"
                 sqlQuery = sqlQuery + " EDIT_USER= "
-                sqlQuery = sqlQuery + " ? "
+                sqlQuery = sqlQuery + " ? ,"
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
 
             End If
 
-            sqlQuery = sqlQuery + ",MH_CODE=? "
+            sqlQuery = sqlQuery + " MH_CODE=? "
             ' The hospital code comes from the ASP.NET session, so this only works inside a
             ' web request. If the session has no "HoCode", ToString throws and the transaction
             ' rolls back.
@@ -200,8 +200,8 @@ Partial Public Class InsuranceDAL
     ''' <summary>
     ''' Same sequence as SaveIPCreditLimit, minus the IPCREDITLIMIT insert. It sets the
     ''' inpatient maximum limit on PATINSURANCE, then updates the pre-authorization request in
-    ''' the same transaction. Here EDIT_USER and MH_CODE are written only when Flag is
-    ''' "Approve". Returns True on commit and False after a rollback.
+    ''' the same transaction. Here EDIT_USER is written only when Flag is "Approve".
+    ''' Returns True on commit and False after a rollback.
     ''' </summary>
     Public Function UpdateIPPatInsurance(ByVal amnt As String, ByVal _insuranceDto As InsurancePreRequestMasterDto, ByVal Flag As String, Optional ByVal ins_slno As String = "") As Boolean
 
@@ -292,11 +292,11 @@ Partial Public Class InsuranceDAL
                 sqlQuery = sqlQuery + " EDIT_USER= "
                 sqlQuery = sqlQuery + " ?, "
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
-                sqlQuery = sqlQuery + " MH_CODE=? "
-                ' Reading the session value throws outside a web request or when "HoCode" is
-                ' absent, which rolls back the PATINSURANCE update too.
-                cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             End If
+            sqlQuery = sqlQuery + " MH_CODE=? "
+            ' Reading the session value throws outside a web request or when "HoCode" is
+            ' absent, which rolls back the PATINSURANCE update too.
+            cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             sqlQuery = sqlQuery + " WHERE INSPRE_SLNO=?"
             cmd.Parameters.AddWithValue("?", CStr(_insuranceDto.InsurancePreReqSlNo))
 
@@ -438,11 +438,11 @@ Partial Public Class InsuranceDAL
                 sqlQuery = sqlQuery + " EDIT_USER= "
                 sqlQuery = sqlQuery + " ? ,"
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
-                sqlQuery = sqlQuery + " MH_CODE=? "
-                ' The hospital code is read from the session. A missing "HoCode" throws and
-                ' rolls back the outpatient limit update.
-                cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             End If
+            sqlQuery = sqlQuery + " MH_CODE=? "
+            ' The hospital code is read from the session. A missing "HoCode" throws and
+            ' rolls back the outpatient limit update.
+            cmd.Parameters.AddWithValue("?", HttpContext.Current.Session("HoCode").ToString.Trim)
             sqlQuery = sqlQuery + " WHERE INSPRE_SLNO=?"
             cmd.Parameters.AddWithValue("?", CStr(_insuranceDto.InsurancePreReqSlNo))
 
