@@ -289,14 +289,15 @@ Public Class InsuranceBLLTests
         TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code) VALUES ('1', 'P1', 'IN1'), ('2', 'P2', 'IN2')")
         TestDb.Exec("INSERT INTO ipadmiss (ip_no, ins_slno) VALUES ('IP1', '1'), ('IP2', '2')")
         TestDb.Exec("INSERT INTO disbillmast (dmc_slno, ip_no, dmc_cacr, dmn_credit, dmd_date) VALUES ('DB1', 'IP1', 'R', 5000, $1), ('DB2', 'IP2', 'R', 3000, $1)", Date.Today)
-        TestDb.Exec("INSERT INTO billmast (bmc_slno, dmc_slno, bic_claim) VALUES ('B1', 'DB1', 'S')")
-        TestDb.Exec("INSERT INTO eclaimdenial (rem_no, billno, module, netamount, copay) VALUES (1, 'B1', 'IPC', 900, 100)")
-        TestDb.Exec("INSERT INTO eclaimfullypaid (rem_no, billno, module) VALUES (1, 'B1', 'IPC')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, dmc_slno, ins_slno, bic_claim) VALUES ('2401B1', 'L1', 'DB1', '1', 'S'), ('2401B2', 'L2', 'DB2', '2', 'S')")
+        TestDb.Exec("INSERT INTO eclaimdenial (rem_no, billno, module, netamount, copay) VALUES (1, '2401L1', 'BIL', 900, 100), (1, '2401L2', 'BIL', 400, 0)")
+        TestDb.Exec("INSERT INTO eclaimfullypaid (rem_no, billno, module) VALUES (1, '2401L1', 'BIL'), (1, '2401L2', 'BIL')")
         Dim insurance As New InsuranceBLL
 
         Dim status As DataTable = insurance.GetEClaimSummaryStatus(Date.Today, Date.Today)
         Assert.NotNull(status)
         Assert.Equal({"Star Health"}, status.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("INSURANCE"))).Distinct().ToArray())
+        Assert.Equal({"2401L1"}, status.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TOTALBILLS"))).ToArray())
         Dim rejection As DataTable = insurance.GetRejectionSummaryEClaim(Date.Today, Date.Today)
         Assert.NotNull(rejection)
         Dim claimed = rejection.Rows.Cast(Of DataRow).Single()

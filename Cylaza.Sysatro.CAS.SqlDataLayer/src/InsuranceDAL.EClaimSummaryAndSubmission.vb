@@ -60,6 +60,8 @@ Partial Public Class InsuranceDAL
             strSql += "       PATINSURANCE.IN_CODE = INSURANCEMASTER.IN_CODE(+)"
             strSql += "      AND PATINSURANCE.TP_CODE = tpamaster.TP_CODE(+)"
             strSql += "      AND DISBILLMAST.DMC_SLNO=BILLMAST.DMC_SLNO"
+            strSql += "      AND BILLMAST.INS_SLNO=PATINSURANCE.INS_SLNO"
+            strSql += "      AND Eclaimdenial.BILLNO=SUBSTR(BILLMAST.BMC_SLNO,1,4)||BILLMAST.BM_NO AND Eclaimdenial.MODULE='BIL'"
             strSql += "      AND Eclaimdenial.REM_NO=ECLAIMFULLYPAID.REM_NO"
             strSql += "      AND Eclaimdenial.BILLNO=ECLAIMFULLYPAID.BILLNO"
             strSql += "      AND Eclaimdenial.MODULE=ECLAIMFULLYPAID.MODULE"
