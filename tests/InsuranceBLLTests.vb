@@ -204,6 +204,26 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
+    Public Sub ReimbursementBillListTakesTheRefundOffTheBillsCredit()
+        TestDb.StartPage()
+        TestDb.Empty("ins_reimbursmentmast", "ins_reimbursmentdetl", "ins_checklistmast", "billmast", "refundbillmast", "opbillmast", "opbillrefundmast", "customer", "doctor", "patient")
+        TestDb.Exec("INSERT INTO customer (cu_code, cuc_name) VALUES ('CU1', 'STAR HEALTH')")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name) VALUES ('D001', 'ANIL KUMAR')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P1', 'JOHN MATHEW')")
+        TestDb.Exec("INSERT INTO billmast (bmc_slno, bm_no, bmd_date, pt_no, cu_code, do_code, bmc_cacr, bmn_netamt) VALUES ('B1', 'L1', now(), 'P1', 'CU1', 'D001', 'C', 500)")
+        TestDb.Exec("INSERT INTO refundbillmast (bmc_slno, rfd_date, rfc_cacr, rfn_netamt) VALUES ('B1', now(), 'C', 100)")
+        TestDb.Exec("INSERT INTO opbillmast (opc_slno, op_no, opd_date, pt_no, cu_code, do_code, opc_cacr, opn_netamt) VALUES ('OP1', 'OP/1', now(), 'P1', 'CU1', 'D001', 'C', 1000)")
+        TestDb.Exec("INSERT INTO opbillrefundmast (opc_slno, rod_date, roc_cacr, ron_credit) VALUES ('OP1', now(), 'C', 200)")
+        TestDb.Exec("INSERT INTO ins_reimbursmentmast (ric_slno, ri_no, ric_moduleslno, ric_billtype, ric_status) VALUES ('R1', '1', 'B1', 'BIL', 'Y'), ('R2', '2', 'OP1', 'OPC', 'Y')")
+        TestDb.Exec("INSERT INTO ins_reimbursmentdetl (ric_slno, inscl_itemcode) VALUES ('R1', 'C1'), ('R1', 'C2'), ('R2', 'C1')")
+        TestDb.Exec("INSERT INTO ins_checklistmast (inscl_itemcode, inscl_itemname) VALUES ('C1', 'CLAIM FORM'), ('C2', 'DISCHARGE SUMMARY')")
+
+        Dim bills As DataTable = New InsuranceBLL().GetBillDetailsIndmode(Date.Today, Date.Today, bill_type:="SEL", dis_mode:="SEL")
+
+        Assert.Equal({"400", "800"}, bills.Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("ric_slno"))).Select(Function(r) CDec(r("credit")).ToString("0")).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ProcedureRequestIsSentThenAnsweredAndClosed()
         TestDb.StartPage()
         TestDb.Empty("insprocreqmst", "insprocreqdetl", "patprocdreqdet")

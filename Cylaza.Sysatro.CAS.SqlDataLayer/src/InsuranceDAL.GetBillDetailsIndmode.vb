@@ -51,10 +51,11 @@ Partial Public Class InsuranceDAL
             strSqlQuery += "  TO_CHAR(billdate,'dd/MM/yyyy')billdate, "
             strSqlQuery += "  trunc(billdate) bldate, "
             strSqlQuery += "  bltype, "
-            ' Amounts are combined with MAX, not SUM. Rows that agree on every grouped column
-            ' collapse into one, and a bill row and its refund row can do so because both carry
-            ' the bill's number and date. A bill of 500 with a refund row of -100 then shows 500.
-            strSqlQuery += "  max(nvl(Amt,0))credit, "
+            ' A bill row and its refund rows carry the bill's number and date, so they collapse
+            ' into one group and their amounts add up: a bill of 500 with a refund row of -100
+            ' shows 400. Each inner row repeats once per checklist item, so the sum is divided
+            ' by the number of items in the group.
+            strSqlQuery += "  sum(nvl(Amt,0))/count(distinct INSCL_ITEMCODE)credit, "
             strSqlQuery += "  initcap(doc_name)doc_name, "
             strSqlQuery += "     TO_CHAR(admitdate,'dd/MM/yyyy') admitdate,"
             strSqlQuery += " TO_CHAR(dischargedate,'dd/MM/yyyy') dischargedate,"
@@ -500,7 +501,7 @@ Partial Public Class InsuranceDAL
             strSqlQuery += "    o.op_no billno, "
             strSqlQuery += "    o.opd_date bildlate, "
             strSqlQuery += "    'OPC' bltype, "
-            strSqlQuery += "    (NVL(ron_credit,0)) amt, "
+            strSqlQuery += "    (NVL(ron_credit,0))*-1 amt, "
             strSqlQuery += "    d.doc_name, "
             strSqlQuery += " null admitdate,"
             strSqlQuery += " null dischargedate,"
@@ -662,7 +663,7 @@ Partial Public Class InsuranceDAL
             strSqlQuery += "    d.dm_no billno, "
             strSqlQuery += "    d.dmd_date bildlate, "
             strSqlQuery += "    'IPC' bltype, "
-            strSqlQuery += "    (NVL(rin_credit,0)) amt, "
+            strSqlQuery += "    (NVL(rin_credit,0))*-1 amt, "
             strSqlQuery += "    dd.doc_name, "
             strSqlQuery += "    i.ipd_date admitdate, "
             strSqlQuery += "   i.IPD_DISC dischargedate, "
@@ -827,7 +828,7 @@ Partial Public Class InsuranceDAL
             strSqlQuery += "    p.bm_no billno, "
             strSqlQuery += "    p.bmd_date bildlate, "
             strSqlQuery += "    'PBL' bltype, "
-            strSqlQuery += "    (NVL(mrn_netamt,0)) amt, "
+            strSqlQuery += "    (NVL(mrn_netamt,0))*-1 amt, "
             strSqlQuery += "    d.doc_name, "
             strSqlQuery += " null admitdate,"
             strSqlQuery += " null dischargedate,"

@@ -47,11 +47,11 @@ Partial Public Class InsuranceDAL
             strSQL += "  TO_CHAR(billdate,'dd/MM/yyyy')billdate, "
             strSQL += "  bltype, "
             ' When DtlChkdisplay is not "D", all checklist rows of a claim fall into one group,
-            ' and max picks a single amount for that group. Bill rows and refund rows share
-            ' billslno, billno, billdate and bltype. When both belong to the same claim they can
-            ' land in one group, and the larger value wins. For example, a bill of 500 and its
-            ' refund shown as -200 give a credit of 500.
-            strSQL += "  max(Amt)credit, "
+            ' so the sum is divided by the number of checklist items in the group. Bill rows and
+            ' refund rows share billslno, billno, billdate and bltype. When both belong to the
+            ' same claim they land in one group and add up. For example, a bill of 500 and its
+            ' refund shown as -200 give a credit of 300.
+            strSQL += "  sum(Amt)/count(distinct INSCL_ITEMCODE)credit, "
             strSQL += "  initcap(doc_name)doc_name, "
             strSQL += "     TO_CHAR(admitdate,'dd/MM/yyyy') admitdate,"
             strSQL += " TO_CHAR(dischargedate,'dd/MM/yyyy') dischargedate,"
@@ -187,9 +187,8 @@ Partial Public Class InsuranceDAL
             strSQL += "    r.rp_no billno, "
             strSQL += "    rpd_date billdate, "
             strSQL += "    'RPC' bltype, "
-            ' Amounts in this branch and in branch 4 are multiplied by -1, so a refund of 200
-            ' appears as -200. Branches 6 and 9 take ron_credit and rin_credit with their stored
-            ' sign.
+            ' Amounts in this branch are multiplied by -1, so a refund of 200 appears as -200, as
+            ' are the refunds and returns of branches 4, 6, 9 and 11.
             strSQL += "    (NVL(RFN_NETAMT,0))*-1 Amt, "
             strSQL += "    d.doc_name, "
             strSQL += " null admitdate,"
@@ -457,7 +456,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    o.op_no billno, "
             strSQL += "    o.opd_date bildlate, "
             strSQL += "    'OPC' bltype, "
-            strSQL += "    (NVL(ron_credit,0)) amt, "
+            strSQL += "    (NVL(ron_credit,0))*-1 amt, "
             strSQL += "    d.doc_name, "
             strSQL += " null admitdate,"
             strSQL += " null dischargedate,"
@@ -596,7 +595,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    d.dm_no billno, "
             strSQL += "    d.dmd_date bildlate, "
             strSQL += "    'IPC' bltype, "
-            strSQL += "    (NVL(rin_credit,0)) amt, "
+            strSQL += "    (NVL(rin_credit,0))*-1 amt, "
             strSQL += "    dd.doc_name, "
             strSQL += "    i.ipd_date admitdate, "
             strSQL += "   i.IPD_DISC dischargedate, "
@@ -738,7 +737,7 @@ Partial Public Class InsuranceDAL
             strSQL += "    p.bm_no billno, "
             strSQL += "    p.bmd_date bildlate, "
             strSQL += "    'PBL' bltype, "
-            strSQL += "    (NVL(mrn_netamt,0)) amt, "
+            strSQL += "    (NVL(mrn_netamt,0))*-1 amt, "
             strSQL += "    d.doc_name, "
             strSQL += " null admitdate,"
             strSQL += " null dischargedate,"
