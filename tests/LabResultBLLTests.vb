@@ -432,8 +432,10 @@ Public Class LabResultBLLTests
             TestDb.Exec("INSERT INTO testresult (bmc_slno, bmc_cnt, pd_code, tsc_pdcodesub) VALUES ('B1', '1', 'CBC', 'HB')")
 
             Dim header As DataTable = New LabResultBLL().GetPatientInfoInPrint("B1", "1")
+            Dim headerNew As DataTable = New LabResultBLL().GetPatientInfoInPrintNew("B1", "1")
 
             Assert.Equal({"JOHN MATHEW"}, header.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PTC_NAME"))).ToArray())
+            Assert.Equal({"JOHN MATHEW"}, headerNew.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PTC_NAME"))).ToArray())
         Finally
             TestDb.Exec("DELETE FROM salutation WHERE sa_code = 'MR'")
         End Try

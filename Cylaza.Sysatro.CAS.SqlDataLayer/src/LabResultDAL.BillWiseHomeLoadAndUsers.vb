@@ -262,7 +262,7 @@ Partial Public Class LabResultDAL
            sQry = sQry & "       TESTRESULT.SMC_SLNO,DECODE(NVL(BILLMAST.INS_SLNO,'N'),'N','N','Y') INSURED,  "
            sQry = sQry & "       BILLMAST.BMN_TOKEN  OPN_TOKEN, "
            sQry = sQry & "       NURSTATION.NSC_DESC,  "
-           sQry = sQry & "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = TESTRESULT.BMC_SLNO AND TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ") AND SMC_CANCEL IS NULL) SECSAMDATE,TESTRESULT.TSC_WORKLISTNO   "
+           sQry = sQry & "       (SELECT MAX(SMC_DATE) FROM SAMPLECOLLECTION WHERE BMC_SLNO = TESTRESULT.BMC_SLNO" & If(Len(pdcode) > 0, " AND TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ")", "") & " AND SMC_CANCEL IS NULL) SECSAMDATE,TESTRESULT.TSC_WORKLISTNO   "
            sQry = sQry & "  FROM TESTRESULT, "
            sQry = sQry & "       BILLMAST, "
            sQry = sQry & "       SALUTATION, "
@@ -285,7 +285,9 @@ Partial Public Class LabResultDAL
            sQry = sQry & "       AND BED.NS_CODE = NURSTATION.NS_CODE(+) "
            sQry = sQry & "       AND TESTRESULT.BMC_SLNO IN (" & AddInListParametersSkipBlank(oCmd, bmcslno) & ") "
 
-           sQry = sQry & "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ") "
+           If Len(pdcode) > 0 Then
+               sQry = sQry & "       AND TESTRESULT.TSC_PDCODESUB IN (" & AddInListParametersSkipBlank(oCmd, pdcode) & ") "
+           End If
 
            oCmd.CommandText = sQry
            Using drDataReader As OleDbDataReader = oCmd.ExecuteReader()
