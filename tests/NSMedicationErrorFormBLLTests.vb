@@ -53,6 +53,7 @@ Public Class NSMedicationErrorFormBLLTests
         Dim cef As DataTable = New NSMedicationErrorFormBLL().GetMedication("P0001", "cef")
 
         Assert.Equal(4, all.Rows.Count)
+        Assert.Equal({"CEFIXIME 200", "CEFTRIAXONE 1G", "PARACETAMOL 500", "PARACETAMOL 500"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MEDICINE"))).ToArray())
         Assert.Equal({"CEFIXIME 200", "CEFTRIAXONE 1G"}, cef.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MEDICINE"))).OrderBy(Function(m) m).ToArray())
     End Sub
 

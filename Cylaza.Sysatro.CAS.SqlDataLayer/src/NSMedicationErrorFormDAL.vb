@@ -67,8 +67,8 @@ Public Class NSMedicationErrorFormDAL
             If MedWord.Trim().Length > 0 Then
                 strQuery = strQuery + " AND meddesc.itc_desc Like '%" + MedWord.ToUpper() + "%' "
             End If
-            ssql = ssql + " ORDER BY MEDDESC.ITC_DESC ASC"
             strQuery = strQuery & "  )"
+            strQuery = strQuery + " ORDER BY MEDICINE ASC"
 
             _oleDbCommand.CommandText = strQuery
             Using odr As OleDbDataReader = _oleDbCommand.ExecuteReader
