@@ -55,6 +55,7 @@ Public Class NSMedicationErrorFormBLLTests
         Assert.Equal(4, all.Rows.Count)
         Assert.Equal({"CEFIXIME 200", "CEFTRIAXONE 1G", "PARACETAMOL 500", "PARACETAMOL 500"}, all.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MEDICINE"))).ToArray())
         Assert.Equal({"CEFIXIME 200", "CEFTRIAXONE 1G"}, cef.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("MEDICINE"))).OrderBy(Function(m) m).ToArray())
+        Assert.Empty(New NSMedicationErrorFormBLL().GetMedication("P0001", "children's").Rows)
     End Sub
 
 End Class

@@ -46,7 +46,8 @@ Public Class NSMedicationErrorFormDAL
             strQuery = strQuery & "  WHERE pbillmast.bmc_slno = pbilldetl.bmc_slno "
             strQuery = strQuery & "  AND meddesc.it_code      = pbilldetl.it_code "
             If MedWord.Trim().Length > 0 Then
-                strQuery = strQuery + " AND meddesc.itc_desc Like '%" + MedWord.ToUpper() + "%' "
+                strQuery = strQuery + " AND meddesc.itc_desc Like ? "
+                AddParameter(_oleDbCommand, "%" + MedWord.ToUpper() + "%")
             End If
             strQuery = strQuery & "  AND pbillmast.pt_no      = ? "
             AddParameter(_oleDbCommand, patno)
@@ -65,7 +66,8 @@ Public Class NSMedicationErrorFormDAL
             ' The patient number is bound a second time because each branch has its own "?".
             AddParameter(_oleDbCommand, patno)
             If MedWord.Trim().Length > 0 Then
-                strQuery = strQuery + " AND meddesc.itc_desc Like '%" + MedWord.ToUpper() + "%' "
+                strQuery = strQuery + " AND meddesc.itc_desc Like ? "
+                AddParameter(_oleDbCommand, "%" + MedWord.ToUpper() + "%")
             End If
             strQuery = strQuery & "  )"
             strQuery = strQuery + " ORDER BY MEDICINE ASC"
