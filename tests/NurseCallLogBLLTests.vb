@@ -58,6 +58,7 @@ Public Class NurseCallLogBLLTests
         Assert.Equal("SINI", listed.Rows(0)("TONURSE"))
         Assert.Equal("NIGHT SHIFT", listed.Rows(0)("NDC_REMARKS"))
         Assert.Equal("03/06/2024", listed.Rows(0)("NDD_DUTYDATE"))
+        Assert.Equal(2, New NurseCallLogBLL().GetHandOverDetails("ADMN", New Date(2024, 6, 3)).Rows.Count)
     End Sub
 
 End Class

@@ -394,7 +394,7 @@ Public Class NurseCallLogDAL
                 sSQL = sSQL & "  And trunc(ndd_dutydate)=TO_DATE ('" & dutyDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "', 'dd/MM/yyyy') "
             End If
 
-            If ndcSlno <> "N" Then
+            If ndcSlno <> "" AndAlso ndcSlno <> "N" Then
                 sSQL = sSQL & " And mst.ndc_slno='" & Replace(ndcSlno, "'", "''") & "'"
             End If
 
