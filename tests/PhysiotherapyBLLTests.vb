@@ -9,6 +9,7 @@ Imports Xunit
 ''' Physiotherapy(patient, doctor, visit) lists the open requests. PhysiotherapyUpdate rewrites it.
 ''' SavePhysioTherapyResult saves a session's procedures (PHYSIOTHERAPYRESULTDETL) and, for an
 ''' in-patient, charges each as a PATSERVICE line numbered hospital || yy || 6 digits.
+''' GetPhysioTherapyProcedures offers an out-patient the visit's treatments when the day has no procedures.
 ''' </summary>
 Public Class PhysiotherapyBLLTests
 
@@ -90,6 +91,19 @@ Public Class PhysiotherapyBLLTests
                      TestDb.Rows("SELECT string_agg(sv_slno || ':' || pd_code || ':' || svn_rate || ':' || ip_copayment, ' ' ORDER BY sv_slno) FROM patservice").Rows(0)(0))
         Assert.Equal("0124000001:PH01 0124000002:PH02",
                      TestDb.Rows("SELECT string_agg(prc_svslno || ':' || prc_pdcode, ' ' ORDER BY prc_svslno) FROM physiotherapyresultdetl").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub OutpatientSessionWithoutProceduresOffersTheVisitsTreatments()
+        TestDb.StartPage()
+        TestDb.Empty("physiobooking", "physiotherapy_procedure", "oppatientinvgst", "physiotherapyresult", "prodescription")
+        TestDb.Exec("INSERT INTO prodescription (pd_code, pdc_desc, clinicalproccode) VALUES ('PH01', 'IFT', 'TREATMENT')")
+        TestDb.Exec("INSERT INTO oppatientinvgst (pt_no, vsc_slno, vsd_date, pd_code, opc_mhcode) VALUES ('P0001', 'V100', '2024-06-05', 'PH01', '01')")
+        TestDb.Exec("INSERT INTO physiotherapyresult (physiocode, pt_no, vsc_slno, phy_resultstatus) VALUES (5, 'P0001', 'V100', 'N')")
+
+        Dim offered As DataTable = New PhysiotherapyBLL().GetPhysioTherapyProcedures("5", New Date(2024, 6, 5), 1, "", "P0001", "OP")
+
+        Assert.Equal("PH01", offered.Rows(0)("PD_CODE"))
     End Sub
 
 End Class

@@ -981,7 +981,7 @@ Public Class PhysiotherapyDAL
                         sQuery = sQuery & " and PT_NO = '" & Replace(Pt_No, "'", "''") & "' "
                     End If
                     _oleDbCommand.CommandText = sQuery
-                    prono = _oleDbCommand.ExecuteScalar
+                    prono = If(_oleDbCommand.ExecuteScalar, ".") & ""
                     prono = prono.Trim
                     If prono = "." Then
                         sQuery = " Select distinct VSC_SLNO from " & sClinicalUser & "OPPATIENTINVGST "
