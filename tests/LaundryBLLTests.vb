@@ -10,6 +10,7 @@ Imports Xunit
 ''' (LL_ISSUERECEIPTHDR/DTL, the next serial) and moved from the laundry's live stock to the
 ''' department's stock; GetHeaderSearchResult, GetDtlsSearchResult and GetLaundryDepartmentStock
 ''' read it back. SaveWashingRequest keeps a washing request under the next serial.
+''' InsertAmendingItems writes each damaged item of an amendment under its own damage number.
 ''' </summary>
 Public Class LaundryBLLTests
 
@@ -262,6 +263,20 @@ Public Class LaundryBLLTests
         Assert.Equal(Date.Now.Year & "01000003", request.WashingSerial)
         Dim lines As DataTable = New LaundryBLL().GetWashingRequestDetailInfo(request.WashingSerial)
         Assert.Equal({"BEDSHEET", "12", "Y"}, {CStr(lines.Rows(0)("ITEMCODE")), CStr(CDec(lines.Rows(0)("QUANTITY"))), CStr(lines.Rows(0)("WASH"))})
+    End Sub
+
+    <Fact>
+    Public Sub AmendmentGivesEachDamagedItemItsOwnDamageNumber()
+        TestDb.StartPage()
+        TestDb.Empty("ll_itemamendment", "ll_issuereceipthdr", "ll_issuereceiptdtl", "ll_damage")
+        TestDb.Exec("INSERT INTO ll_damage (ldn_slno, itemcode, ldc_cancel) VALUES (4, 'L1', 'N')")
+        Dim damaged As New LLDamageEntryDto With {.ItemList = New List(Of LLDamageEntrylist) From {
+            New LLDamageEntrylist With {.Itemcode = "L1", .Qty = 2, .LDCCancel = "N"}, New LLDamageEntrylist With {.Itemcode = "L2", .Qty = 1, .LDCCancel = "N"}}}
+        Dim receipt As New LLissueReceiptDto With {.ItemList = New List(Of LLissueReceiptITEMdto)}
+
+        Assert.True(New LaundryBLL().InsertAmendingItems(damaged, receipt, New LLAmendment With {.US_CODE = "ADMN", .MH_CODE = "01"}))
+
+        Assert.Equal("L1:5 L2:6", TestDb.Rows("SELECT string_agg(itemcode || ':' || ldn_slno, ' ' ORDER BY ldn_slno) FROM ll_damage WHERE ian_slno IS NOT NULL").Rows(0)(0))
     End Sub
 
 End Class

@@ -29,6 +29,7 @@ Partial Public Class LaundryDAL
         Dim Aslno As Integer
         Dim Dslno As Integer
         Dim Ispresent As Integer
+        Dim Dmgcount As Integer
         sqlConnection.ConnectionString = appSettings.GetConnectionString()
         sqlConnection.Open()
 
@@ -125,9 +126,11 @@ Partial Public Class LaundryDAL
                 strInsertQuery += "?, "
                 strInsertQuery += "?, "
                 strInsertQuery += "?,"
-                ' NextDamageDocNo is called once per damaged item, so each damage row gets its own
-                ' LDN_SLNO.
-                strInsertQuery += "" & NextDamageDocNo(5) & ","
+                ' NextDamageDocNo reads on its own connection and does not see the rows this
+                ' transaction has written, so the count of damage rows already written is added
+                ' to it and each damage row gets its own LDN_SLNO.
+                strInsertQuery += "" & (Val(NextDamageDocNo(5)) + Dmgcount) & ","
+                Dmgcount += 1
                 strInsertQuery += "" & Aslno & ")"
 
                 sqlCommand.CommandText = strInsertQuery
