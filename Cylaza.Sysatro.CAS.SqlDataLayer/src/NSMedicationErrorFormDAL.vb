@@ -18,7 +18,6 @@ Public Class NSMedicationErrorFormDAL
     ''' </summary>
     Private _oleDbTrans As OleDbTransaction
     Private _dt As New DataTable
-    Dim ssql As String = ""
 #End Region
 
 #Region "Medication details based on Patient Number"
