@@ -169,11 +169,28 @@ Public Class DialysisBLLTests
         TestDb.Exec("INSERT INTO dialysis_prescription (dp_slno, pt_no) VALUES (7, 'P001')")
         TestDb.Exec("INSERT INTO patientcommorbidities (cbc_code, pt_no, pcc_status) VALUES ('DM', 'P001', 'N')")
         Dim plan As New HDialysisPlanDTO With {.DvSlno = "11", .LstCommorbidities = New List(Of PatientCommorbidities) From {
-            New PatientCommorbidities With {.CommorbidityCode = "DM", .PatientNo = "P001", .UserCode = "ADMN", .CommStat = "Y"}}}
+            New PatientCommorbidities With {.CommorbidityCode = "DM", .PatientNo = "P001", .UserCode = "ADMN", .CommStat = "Y"},
+            New PatientCommorbidities With {.CommorbidityCode = "HTN", .PatientNo = "P001", .UserCode = "ADMN", .CommStat = "Y"}}}
 
         Assert.True(New DialysisBLL().SaveUpdateHDPlan(plan, New Dialysis(), "N"c))
 
         Assert.Equal("Y", TestDb.Rows("SELECT pcc_status FROM patientcommorbidities WHERE pt_no = 'P001' AND cbc_code = 'DM'").Rows(0)(0))
+        Assert.Equal("Y", TestDb.Rows("SELECT pcc_status FROM patientcommorbidities WHERE pt_no = 'P001' AND cbc_code = 'HTN'").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub EditedPlanAddsAComorbidityNotYetStoredForThePatient()
+        TestDb.StartPage()
+        TestDb.Empty("dialysisplan", "dialysisvisit", "dialysis_prescription", "patientcommorbidities")
+        TestDb.Exec("INSERT INTO dialysisvisit (dv_slno, dp_slno, pt_no) VALUES (11, 7, 'P001')")
+        TestDb.Exec("INSERT INTO dialysis_prescription (dp_slno, pt_no) VALUES (7, 'P001')")
+        TestDb.Exec("INSERT INTO patientcommorbidities (cbc_code, pt_no, pcc_status) VALUES ('DM', 'P001', 'Y')")
+        Dim plan As New HDialysisPlanDTO With {.DvSlno = "11", .LstCommorbidities = New List(Of PatientCommorbidities) From {
+            New PatientCommorbidities With {.CommorbidityCode = "HTN", .PatientNo = "P001", .UserCode = "ADMN", .CommStat = "Y"}}}
+
+        Assert.True(New DialysisBLL().SaveUpdateHDPlan(plan, New Dialysis(), "E"c))
+
+        Assert.Equal(2, CType(New DialysisBLL().GetPatientCommorbidities("P001"), DataTable).Rows.Count)
     End Sub
 
     <Fact>

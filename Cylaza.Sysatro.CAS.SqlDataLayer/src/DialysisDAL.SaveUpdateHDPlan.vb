@@ -160,6 +160,16 @@ Partial Public Class DialysisDAL
                             sqlQuery = sqlQuery & " CBC_CODE = '" & Replace(colm.CommorbidityCode, "'", "''") & "' AND PT_NO= '" & Replace(colm.PatientNo, "'", "''") & "' "
                             _OleDbCommand.CommandText = sqlQuery
                             rowAffected = _OleDbCommand.ExecuteNonQuery()
+                            ' A code not yet stored for the patient is added.
+                            If rowAffected = 0 Then
+                                _OleDbCommand.Parameters.Clear()
+                                _OleDbCommand.CommandText = "INSERT INTO PATIENTCOMMORBIDITIES (CBC_CODE,PT_NO,US_CODE,PCD_EDDATE,PCC_STATUS) VALUES (?,?,?,SYSDATE,?)"
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.CommorbidityCode, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.PatientNo, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.UserCode, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.CommStat, ""))
+                                rowAffected = _OleDbCommand.ExecuteNonQuery()
+                            End If
                             colm = Nothing
                         Next
                     End If
@@ -362,6 +372,16 @@ Partial Public Class DialysisDAL
                             sqlQuery = sqlQuery & " CBC_CODE = '" & Replace(colm.CommorbidityCode, "'", "''") & "' AND PT_NO= '" & Replace(colm.PatientNo, "'", "''") & "' "
                             _OleDbCommand.CommandText = sqlQuery
                             rowAffected = _OleDbCommand.ExecuteNonQuery()
+                            ' A code not yet stored for the patient is added.
+                            If rowAffected = 0 Then
+                                _OleDbCommand.Parameters.Clear()
+                                _OleDbCommand.CommandText = "INSERT INTO PATIENTCOMMORBIDITIES (CBC_CODE,PT_NO,US_CODE,PCD_EDDATE,PCC_STATUS) VALUES (?,?,?,SYSDATE,?)"
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.CommorbidityCode, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.PatientNo, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.UserCode, ""))
+                                _OleDbCommand.Parameters.AddWithValue("?", If(colm.CommStat, ""))
+                                rowAffected = _OleDbCommand.ExecuteNonQuery()
+                            End If
                             colm = Nothing
                         Next
                     End If
