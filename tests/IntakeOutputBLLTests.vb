@@ -8,8 +8,8 @@ Imports Xunit
 ''' IntakeOutputBLL: InsertInOutputEntry charts an inpatient's intake and output, each entry on the
 ''' chart day its time falls in (the day runs to 06:00 the next morning), adding the entry's totals
 ''' to the day's INOUTSUM row (serial from INOTTAKE_REQ_SLNO) and its lines to INTAKEOUTTAKE;
-''' GetInOutSummary and GetInoutEntryDetails read the day back. InsertIntakeOutputEntry refuses
-''' an entry timed after 06:00 of the day after the chart day.
+''' GetInOutSummary and GetInoutEntryDetails read the day back. InsertIntakeOutputEntry and
+''' InsertInOutputEntry refuse an entry timed after 06:00 of the day after the chart day.
 ''' </summary>
 Public Class IntakeOutputBLLTests
 
@@ -66,6 +66,18 @@ Public Class IntakeOutputBLLTests
         Dim refused = Assert.Throws(Of Exception)(Function() New IntakeOutputBLL().InsertIntakeOutputEntry(late))
 
         Assert.Equal("Invalid date time selection.Maxium allowed time is 05/03/2026 06:00 AM", refused.Message)
+        Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM intakeouttake").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub NgtEntryTimedDaysAfterTheChartDayIsRefused()
+        TestDb.StartPage()
+        TestDb.Empty("inoutsum", "intakeouttake")
+        Dim late = Entry(Day.AddDays(2).AddHours(7), 200, 0, 0)
+        late.INDATE = Day
+
+        Assert.False(New IntakeOutputBLL().InsertInOutputEntry(late))
+
         Assert.Equal(0L, TestDb.Rows("SELECT count(*) FROM intakeouttake").Rows(0)(0))
     End Sub
 

@@ -105,6 +105,8 @@ Public Class IntakeOutputBLL
             'Checking Date and Time while Adding New Entry
 
             Dim _slNo As Integer = 1
+            ' The caller's INDATE, kept before the loop sets INDATE from each item's time.
+            Dim _ChartDate As Date = _IntakeOutputDto.INDATE
             For Each _item As IntakeOuttakeItemsClass In _IntakeOutputDto.InOutItem
                 _item.INSLNO = _slNo
                 _slNo = _slNo + 1
@@ -137,9 +139,9 @@ Public Class IntakeOutputBLL
 
                 'Intake entry not allowed to post an entry if the indate is greater maxdate
                 Dim _MaxDateString As String, _MaxDate As Date
-                ' The limit is 06:00 AM after the derived INDATE. Because the test is >, exactly
+                ' The limit is 06:00 AM after the caller's INDATE. Because the test is >, exactly
                 ' 06:00 is let through.
-                _MaxDateString = _IntakeOutputDto.INDATE.AddDays(+1).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00 AM"
+                _MaxDateString = _ChartDate.AddDays(+1).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & " 06:00 AM"
                 objclgdb.ConvertToDate(_MaxDateString, _MaxDate, "dd/MM/yyyy hh:mm tt")
 
                 If _item.INTIME > _MaxDate Then
