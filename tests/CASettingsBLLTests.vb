@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Linq
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports Xunit
@@ -6,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' CASettingsBLL: the casualty settings of an OP counter (CASUALTYPARAM, one row per counter and
 ''' hospital) are saved by SaveParameters and shown by LoadParameters with the pharmacy, ward and
-''' outlet names; saving again updates that row.
+''' outlet names; saving again updates that row. SaveDefaultPharmacy marks the casualty
+''' pharmacies of the session's hospital.
 ''' </summary>
 Public Class CASettingsBLLTests
 
@@ -41,6 +43,17 @@ Public Class CASettingsBLLTests
         Assert.True(updated)
         Assert.Equal(1, after.Rows.Count)
         Assert.Equal(45D, CDec(after.Rows(0)("CSN_PENDPROCDGRACEMINTS")))
+    End Sub
+
+    <Fact>
+    Public Sub CasualtyPharmaciesSavedForOneHospitalLeaveTheOthersMarked()
+        TestDb.StartPage("01")
+        TestDb.Empty("pharmacy")
+        TestDb.Exec("INSERT INTO pharmacy (ou_code, ph_code, phc_name, prc_mhcode, phc_status, phc_casualtypharmacy) VALUES ('PH1', 'P1', 'CASUALTY PHARMACY', '01', 'Y', 'Y'), ('PH2', 'P2', 'MAIN PHARMACY', '01', 'Y', 'N'), ('PH3', 'P3', 'SECOND CASUALTY', '02', 'Y', 'Y')")
+
+        Assert.True(New CASettingsBLL().SaveDefaultPharmacy(New List(Of CASettingsDto) From {New CASettingsDto With {.PharmacyCode = "P2"}}))
+
+        Assert.Equal({"P2", "P3"}, TestDb.Rows("SELECT ph_code FROM pharmacy WHERE phc_casualtypharmacy = 'Y' ORDER BY ph_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 
 End Class

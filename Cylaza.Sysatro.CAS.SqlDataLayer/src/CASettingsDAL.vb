@@ -659,8 +659,8 @@ Public Class CASettingsDAL
     End Function
 
     ''' <summary>
-    ''' Marks exactly the listed pharmacies as casualty pharmacies and clears the flag on all
-    ''' others. Returns False after a rollback on error.
+    ''' Marks exactly the listed pharmacies as casualty pharmacies and clears the flag on the
+    ''' session hospital's others. Returns False after a rollback on error.
     ''' </summary>
     Public Function SaveDefaultPharmacy(ByVal _CASettingDto As List(Of CASettingsDto)) As Boolean
         Dim Con As New OleDb.OleDbConnection
@@ -678,9 +678,11 @@ Public Class CASettingsDAL
             ' rolls back and leaves the earlier casualty flags in place.
             tran = Con.BeginTransaction
             Comm.Transaction = tran
-            ' This resets every pharmacy, not only the current hospital's. Afterwards only the
-            ' codes in the list are 'Y', and an empty list leaves none marked.
-            Query = "Update PHARMACY SET phc_casualtypharmacy='N'"
+            ' This resets only the session hospital's pharmacies, as LoadPharmacy lists them.
+            ' Afterwards only the codes in the list are 'Y' there, and an empty list leaves none
+            ' of them marked.
+            Query = "Update PHARMACY SET phc_casualtypharmacy='N' WHERE PRC_MHCODE=?"
+            AddParam(Comm, HttpContext.Current.Session("hoCode"))
             Comm.CommandText = Query
             Comm.ExecuteNonQuery()
             For Each CASettingsD As CASettingsDto In _CASettingDto
