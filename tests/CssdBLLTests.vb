@@ -108,6 +108,19 @@ Public Class CssdBLLTests
     End Sub
 
     <Fact>
+    Public Sub RecallMarkedByMaterialsMovesToTheEditList()
+        TestDb.StartPage()
+        TestDb.Empty("recalledkits", "meddesc")
+        TestDb.Exec("INSERT INTO recalledkits (stn_slno, it_code, itc_batchno, ou_code, rkc_recallreason, rkd_recalldate) VALUES (1, 'K01', 'B1', 'WD1', 'TEST FAILED', $1)", Date.Now)
+        Dim recall As New CSSDRecallKitsDto With {.ItemList = New List(Of CSSDRecallItems) From {
+            New CSSDRecallItems With {.Itemcode = "K01", .Batchno = "B1", .Stnslno = "1", .ActionTaken = "DESTROYED", .Remarks = "", .ActUSCode = "ADMN"}}}
+
+        Assert.True(New CssdBLL().UpdateMarkRecallItems(recall))
+
+        Assert.Equal("DESTROYED", New CssdBLL().GetRecallItemForEdit().Rows.Cast(Of DataRow).Single()("RKC_ACTIONTAKEN"))
+    End Sub
+
+    <Fact>
     Public Sub DamageRequestsAreFoundByNumberWithinAPeriod()
         TestDb.StartPage()
         TestDb.Empty("phadareqmast", "outlet", "users")

@@ -102,6 +102,7 @@ Partial Public Class CssdDAL
 
         Try
             For Each Items As CSSDRecallItems In _CSSDRecallKitsDto.ItemList
+                oOleDbCommand.Parameters.Clear()
 
                 If Items.editmode = "1" Then
                     sSql = "Update RECALLEDKITS SET   "
@@ -124,7 +125,10 @@ Partial Public Class CssdDAL
 
                     sSql = "Update RECALLEDKITS SET   "
                     sSql = sSql & " RKC_ACTIONTAKEN = '" & Replace(Items.ActionTaken, "'", "''") & "', "
-                    sSql = sSql & " RKC_REMARKS = '" & Replace(Items.Remarks, "'", "''") & "' "
+                    sSql = sSql & " RKC_REMARKS = '" & Replace(Items.Remarks, "'", "''") & "', "
+                    ' The action user moves the recall from the pending list to the edit list.
+                    sSql = sSql & " RKC_ACTUSCODE = ? "
+                    oOleDbCommand.Parameters.AddWithValue("?", If(CObj(Items.ActUSCode), DBNull.Value))
                     sSql = sSql & "    Where IT_CODE='" & Replace(Items.Itemcode, "'", "''") & "' "
                     sSql = sSql & "   AND ITC_BATCHNO='" & Replace(Items.Batchno, "'", "''") & "' "
                     sSql = sSql & "   AND STN_SLNO='" & Replace(Items.Stnslno, "'", "''") & "' "
