@@ -239,17 +239,19 @@ Public Class FAInterfaceBLLTests
     End Sub
 
     <Fact>
-    Public Sub NewAccountHeadIsListedActiveForTheHospital()
+    Public Sub NewAccountHeadIsListedActiveForTheHospitalAndFoundInAnyCase()
         TestDb.StartPage()
         TestDb.Empty("acc_accounts")
         TestDb.Exec("INSERT INTO acc_accounts (nacc_code, cacc_desc, nacc_active, mh_code) VALUES (57, 'CASH IN HAND', 1, '01')")
 
-        Dim saved = New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "PHARMACY REVENUE"})
+        Dim saved = New FAInterfaceBLL().SaveAccountInfo(New FAAccountMapDto With {.AccountCode1 = "", .AccountName = "Pharmacy Revenue"})
         Dim listed As DataTable = New FAInterfaceBLL().GetAccountsDetials()
+        Dim found As DataTable = New FAInterfaceBLL().GetAccountsDetials("revenue")
 
         Assert.True(saved)
-        Assert.Equal({"CASH IN HAND", "PHARMACY REVENUE"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("cacc_desc"))).ToArray())
+        Assert.Equal({"CASH IN HAND", "Pharmacy Revenue"}, listed.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("cacc_desc"))).ToArray())
         Assert.Equal({58D, "ACTIVE"}, {listed.Rows(1)("nacc_code"), listed.Rows(1)("status")})
+        Assert.Equal({58D}, found.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("nacc_code"))).ToArray())
     End Sub
 
     <Fact>

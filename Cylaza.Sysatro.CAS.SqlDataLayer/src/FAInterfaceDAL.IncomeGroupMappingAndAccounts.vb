@@ -215,9 +215,9 @@ Partial Public Class FAInterfaceDAL
             strQuery = strQuery + " FROM acc_accounts WHERE 1 = 1 "
 
             If Not IsNothing(strSearchKeywd) And strSearchKeywd <> "" Then
-                ' Only the keyword is upper-cased, so the match is case-sensitive against the
-                ' stored description.
-                strQuery = strQuery + "  AND (cacc_desc) LIKE '%' || ? || '%'   "
+                ' Both the keyword and the stored description are upper-cased, so the match
+                ' ignores case.
+                strQuery = strQuery + "  AND UPPER(cacc_desc) LIKE '%' || ? || '%'   "
                 objDBCommand.Parameters.AddWithValue("?", strSearchKeywd.ToUpper)
             End If
 
