@@ -528,7 +528,7 @@ Public Class GeneralStoreDAL
                 cmd.Parameters.AddWithValue("?", MedCode.Trim)
             End If
             ''-- Modify for not to add the expired medicine batches
-            sql &= " AND phamedstock.itd_expdate >=TO_DATE( sysdate,'YYYY-MM-DD HH24:MI:SS') "
+            sql &= " AND phamedstock.itd_expdate >=sysdate "
 
             If OuCode.Trim.Length > 0 Then
                 sql &= " AND phamedstock.ou_code = ?"
