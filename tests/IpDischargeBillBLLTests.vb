@@ -178,6 +178,22 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub RefundCheckThatCannotReadTheRefundsFailsInsteadOfReportingNone()
+        TestDb.StartPage()
+        TestDb.Empty("iprefundmast")
+        TestDb.Exec("INSERT INTO iprefundmast (dmc_slno, ric_cancel) VALUES ('D1', NULL)")
+        Assert.Equal(1, New IpDischargeBillBLL().CheckIPRefundStatus("D1"))
+
+        ' The database fails the refund query.
+        TestDb.Exec("ALTER TABLE iprefundmast RENAME TO iprefundmast_away")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() New IpDischargeBillBLL().CheckIPRefundStatus("D1"))
+        Finally
+            TestDb.Exec("ALTER TABLE iprefundmast_away RENAME TO iprefundmast")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BillTurnedToCreditOfACustomerWithAnApostropheIsSavedAndLogged()
         PutAdmission()
         TestDb.Empty("applog")

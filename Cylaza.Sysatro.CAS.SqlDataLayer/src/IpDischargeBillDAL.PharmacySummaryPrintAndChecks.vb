@@ -5,8 +5,8 @@ Imports System.Reflection
 
 Partial Public Class IpDischargeBillDAL
     ''' <summary>
-    ''' Counts refund rows for the discharge bill that are not cancelled. Any failure also returns
-    ''' 0, so callers see it the same as "no refunds".
+    ''' Counts refund rows for the discharge bill that are not cancelled. A failure is logged and
+    ''' passed on, so callers do not see it as "no refunds".
     ''' </summary>
     Public Function CheckIPRefundStatus(ByVal dmcslno As String) As Integer
         Dim Conn As OleDb.OleDbConnection
@@ -26,7 +26,7 @@ Partial Public Class IpDischargeBillDAL
             Return rowcount
         Catch Ex As Exception
             D.SaveTextToFile("Method : " & MethodInfo.GetCurrentMethod.DeclaringType.Name & " : " & MethodInfo.GetCurrentMethod.Name & " , Exception: " & Ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & " - " & MethodInfo.GetCurrentMethod.DeclaringType.Name, Ex, "", "")
-            Return 0
+            Throw
         Finally
             Cmd.Dispose()
             Conn.Dispose()
