@@ -194,6 +194,23 @@ Public Class IpDischargeBillBLLTests
     End Sub
 
     <Fact>
+    Public Sub CloseAndLaterAdmissionChecksThatCannotReadTheirTablesFailInsteadOfReportingNone()
+        TestDb.StartPage()
+        Dim tables = {"cashclosemast", "ipdayclose", "ipadmiss"}
+        Dim bll As New IpDischargeBillBLL()
+
+        ' The database fails each check's query.
+        For Each table In tables : TestDb.Exec("ALTER TABLE " & table & " RENAME TO " & table & "_away") : Next
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() bll.GetCashCloseDetils("ADMN", "D1", Date.Today))
+            Assert.ThrowsAny(Of Exception)(Function() bll.GetIPDayclose("D1", "CN1"))
+            Assert.ThrowsAny(Of Exception)(Function() bll.CheckDuplicateBill("P1", "IP1"))
+        Finally
+            For Each table In tables : TestDb.Exec("ALTER TABLE " & table & "_away RENAME TO " & table) : Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BillTurnedToCreditOfACustomerWithAnApostropheIsSavedAndLogged()
         PutAdmission()
         TestDb.Empty("applog")

@@ -416,7 +416,7 @@ Partial Public Class IpDischargeBillDAL
     End Function
     ''' <summary>
     ''' Counts cash closes by this user dated on or after the bill's day whose 'IP Bill' serial
-    ''' range contains dmcslno. BETWEEN includes both ends. A result of 0 is also returned on error.
+    ''' range contains dmcslno. BETWEEN includes both ends. An error is logged and passed on.
     ''' </summary>
     Public Function GetCashCloseDetils(ByVal uscode As String, ByVal dmcslno As String, ByVal billdate As DateTime) As Integer
         Dim appS As New AppSettings
@@ -450,7 +450,7 @@ Partial Public Class IpDischargeBillDAL
         Catch ex As Exception
             appS.SaveTextToFile("Method : " & GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , " & "Exception: " & ex.Message _
                             & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmdTemp.Dispose()
             cnTemp.Dispose()
@@ -458,8 +458,7 @@ Partial Public Class IpDischargeBillDAL
     End Function
     ''' <summary>
     ''' Counts day-close ranges for counter cncode whose bill bounds include dmcslno, ends
-    ''' inclusive. Because errors also return 0, a failed query cannot be told apart from an open
-    ''' day.
+    ''' inclusive. An error is logged and passed on, so a failed query is not read as an open day.
     ''' </summary>
     Public Function GetIPDayclose(ByVal dmcslno As String, ByVal cncode As String) As Integer
         Dim appS As New AppSettings
@@ -485,7 +484,7 @@ Partial Public Class IpDischargeBillDAL
         Catch ex As Exception
             appS.SaveTextToFile("Method : " & GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , " & "Exception: " & ex.Message _
                             & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmdTemp.Dispose()
             cnTemp.Dispose()
@@ -493,7 +492,7 @@ Partial Public Class IpDischargeBillDAL
     End Function
     ''' <summary>
     ''' Counts admissions of the same patient whose ip_no sorts after the given one. A nonzero
-    ''' result means a later admission exists, and errors return 0.
+    ''' result means a later admission exists; errors are logged and passed on.
     ''' </summary>
     Public Function CheckDuplicateBill(ByVal ptno As String, ByVal ipno As String) As Integer
         Dim appS As New AppSettings
@@ -519,7 +518,7 @@ Partial Public Class IpDischargeBillDAL
         Catch ex As Exception
             appS.SaveTextToFile("Method : " & GetCurrentMethod.DeclaringType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , " & "Exception: " & ex.Message _
                             & " Exception Path : " & HttpContext.Current.Request.RawUrl & " - " & GetCurrentMethod.DeclaringType.Name, ex, "", "")
-            Return 0
+            Throw
         Finally
             cmdTemp.Dispose()
             cnTemp.Dispose()
