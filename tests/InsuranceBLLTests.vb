@@ -134,20 +134,22 @@ Public Class InsuranceBLLTests
     End Sub
 
     <Fact>
-    Public Sub CreditLimitIsSavedWithARejectedOrCancelledPreApproval()
+    Public Sub CreditLimitAndTheRemarkAreSavedWithARejectedCancelledOrQueriedPreApproval()
         TestDb.StartPage()
         TestDb.Empty("insprereqmst", "ipcreditlimit", "patinsurance")
         TestDb.Exec("INSERT INTO patinsurance (ins_slno, pt_no, in_code) VALUES ('5', 'P1', 'IN1')")
         TestDb.Exec("INSERT INTO insprereqmst (inspre_slno, ins_slno, inspre_status) VALUES (1, '5', 'S')")
-        Dim request As New InsurancePreRequestMasterDto With {.InsurancePreReqSlNo = 1, .ApproveRemarks = "NOT COVERED", .CancelRemarks = "WITHDRAWN"}
+        Dim request As New InsurancePreRequestMasterDto With {.InsurancePreReqSlNo = 1, .ApproveRemarks = "NOT COVERED", .CancelRemarks = "WITHDRAWN", .Ins_queryAsked = "ROOM TYPE?"}
         Dim insurance As New InsuranceBLL
 
         Assert.True(insurance.SaveIPCreditLimit("IP1", "CU1", "20000", "IN1", "01", request, "Reject", "5"))
         Assert.True(insurance.UpdateOPPatInsurance("3000", request, "Cancel", "5"))
+        Assert.True(insurance.UpdateIPPatInsurance("20000", request, "Asked", "5"))
 
         Assert.Equal(20000D, CDec(TestDb.Rows("SELECT credit_limit FROM ipcreditlimit WHERE ip_no = 'IP1'").Rows(0)(0)))
         Dim limits = TestDb.Rows("SELECT ind_ipmaxlimit, ind_maxlimit FROM patinsurance WHERE ins_slno = '5'").Rows(0)
         Assert.Equal({20000D, 3000D}, {CDec(limits(0)), CDec(limits(1))})
+        Assert.Equal({"NOT COVERED", "WITHDRAWN", "ROOM TYPE?"}, TestDb.Rows("SELECT ins_approv_remark, cancel_remark, inc_queryadd FROM insprereqmst").Rows(0).ItemArray.Select(Function(v) v.ToString()).ToArray())
     End Sub
 
     <Fact>

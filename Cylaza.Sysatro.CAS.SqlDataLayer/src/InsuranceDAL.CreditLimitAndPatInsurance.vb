@@ -134,6 +134,11 @@ Partial Public Class InsuranceDAL
                 sqlQuery = sqlQuery + " ? ,"
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
 
+            Else
+                ' The other flags write the remark chosen for them below to the request's column for it.
+                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
+                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                cmd.Parameters.Add(param)
             End If
 
             sqlQuery = sqlQuery + " MH_CODE=? "
@@ -169,12 +174,6 @@ Partial Public Class InsuranceDAL
             End If
 
             cmd.CommandText = sqlQuery
-            ' For Approve, the remark parameter was already added at its marker inside the SET
-            ' list. This guard keeps the same object from being added to the collection a
-            ' second time.
-            If Flag <> "Approve" Then
-                cmd.Parameters.Add(param)
-            End If
 
             iReturnValue = cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
@@ -241,9 +240,8 @@ Partial Public Class InsuranceDAL
 
             Dim param As OleDbParameter
 
-            ' The remark parameter is created once and either placed inside the SET list
-            ' (Approve) or appended after the WHERE marker (other flags). Its value is filled
-            ' in further down.
+            ' The remark parameter is created once and placed inside the SET list, at the
+            ' column of the flag's remark. Its value is filled in further down.
             param = New OleDbParameter("?", OleDbType.VarChar)
 
             sqlQuery = " UPDATE INSPREREQMST SET  "
@@ -292,6 +290,11 @@ Partial Public Class InsuranceDAL
                 sqlQuery = sqlQuery + " EDIT_USER= "
                 sqlQuery = sqlQuery + " ?, "
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
+            Else
+                ' The other flags write the remark chosen for them below to the request's column for it.
+                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
+                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                cmd.Parameters.Add(param)
             End If
             sqlQuery = sqlQuery + " MH_CODE=? "
             ' Reading the session value throws outside a web request or when "HoCode" is
@@ -323,11 +326,6 @@ Partial Public Class InsuranceDAL
             End If
 
             cmd.CommandText = sqlQuery
-            ' Under Approve the parameter is already in the collection, so it is appended only
-            ' for the other flags.
-            If Flag <> "Approve" Then
-                cmd.Parameters.Add(param)
-            End If
 
             iReturnValue = cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
@@ -438,6 +436,11 @@ Partial Public Class InsuranceDAL
                 sqlQuery = sqlQuery + " EDIT_USER= "
                 sqlQuery = sqlQuery + " ? ,"
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
+            Else
+                ' The other flags write the remark chosen for them below to the request's column for it.
+                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
+                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                cmd.Parameters.Add(param)
             End If
             sqlQuery = sqlQuery + " MH_CODE=? "
             ' The hospital code is read from the session. A missing "HoCode" throws and
@@ -469,11 +472,6 @@ Partial Public Class InsuranceDAL
             End If
 
             cmd.CommandText = sqlQuery
-            ' Approve already placed this parameter at its SET-list marker, so only the other
-            ' flags append it here.
-            If Flag <> "Approve" Then
-                cmd.Parameters.Add(param)
-            End If
 
             iReturnValue = cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
