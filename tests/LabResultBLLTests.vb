@@ -366,6 +366,7 @@ Public Class LabResultBLLTests
 
         Assert.Equal(120D, CDec(sample("Pdn_Duration")))
         Assert.True(CDec(sample("Actelapsetime")) >= 25 * 60, CStr(sample("Actelapsetime")))
+        Assert.Equal("S1", New LabResultBLL().GetSmcSlnoFromSampleCollection("B1", "HB", "1").Rows.Cast(Of DataRow).Single()("SMC_SLNO"))
     End Sub
 
     <Fact>

@@ -190,8 +190,7 @@ Partial Public Class LabResultDAL
 
     ''' <summary>
     ''' Returns the sample serial with its elapsed time since collection and the test's expected
-    ''' duration. MhCode defaults to an empty string and is still bound, so the hospital condition
-    ''' always applies.
+    ''' duration. The hospital condition applies only when MhCode is given.
     ''' </summary>
     Public Function GetSmcSlnoFromSampleCollection(ByVal BmcSlno As String, ByVal PdCode As String, ByVal BmcCnt As String, Optional ByVal MhCode As String = "") As DataTable
         Dim objAppSettings As New AppSettings()
@@ -226,8 +225,10 @@ Partial Public Class LabResultDAL
             AddOleDbParameter(objCommand, PdCode)
             strSql = strSql & "       AND BMC_CNT = ? "
             AddOleDbParameter(objCommand, BmcCnt)
-            strSql = strSql & "       AND SMC_MHCODE = ?"
-            AddOleDbParameter(objCommand, MhCode)
+            If Len(MhCode) > 0 Then
+                strSql = strSql & "       AND SMC_MHCODE = ?"
+                AddOleDbParameter(objCommand, MhCode)
+            End If
             objCommand.CommandText = strSql
             Using objDataReader = objCommand.ExecuteReader
                 dtTable.Load(objDataReader)
