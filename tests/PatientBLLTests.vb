@@ -55,6 +55,23 @@ Public Class PatientBLLTests
     End Sub
 
     <Fact>
+    Public Sub DoctorsPatientIsListedOnceWithItsMedicoLegalFlag()
+        TestDb.StartPage()
+        TestDb.Empty("patient", "salutation", "hospital", "visitdetl", "doctorhidesettings", "ipadmiss")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO salutation (sa_code, sac_alias) VALUES ('MR', 'MR.')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname, sa_code, ptc_mlc) VALUES ('P0001', 'JOHN MATHEW', 'MR', 'Y')")
+        TestDb.Exec("INSERT INTO visitdetl (vsc_slno, pt_no, do_code) VALUES ('V1', 'P0001', 'D001'), ('V2', 'P0001', 'D001')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no) VALUES ('IP1', 'P0001')")
+
+        Dim found = New PatientBLL().GetDatatable("", "D001").Rows.Cast(Of DataRow).Single()
+        Dim admitted = New PatientBLL().RetrieveAsDt(New Criteria(), "D001", "A").Rows.Cast(Of DataRow).Single()
+
+        Assert.Equal("Y", found("MLCPATIENT"))
+        Assert.Equal("IP1", admitted("IP_NO"))
+    End Sub
+
+    <Fact>
     Public Sub EditedPatientDetailsAreReadBack()
         TestDb.StartPage()
         TestDb.Empty("patient", "salutation", "region", "religion", "hospital", "users", "mstatus", "introductionsource", "occupation", "doctor",
