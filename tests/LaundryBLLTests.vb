@@ -206,13 +206,15 @@ Public Class LaundryBLLTests
         TestDb.Empty("ll_dressmakingrequesthdr", "ll_dressmakingrequestdtl", "ll_tailormaster", "ll_tailorrates", "ll_itemmaster")
         TestDb.Exec("INSERT INTO ll_tailormaster (tailorcode, tailorname, status, mh_code) VALUES ('T1', 'RAMAN TAILORS', 'Y', '01')")
         TestDb.Exec("INSERT INTO ll_tailorrates (tailorcode, itemcode, nrate) VALUES ('T1', 'CT', 40)")
-        Dim request As New LLdressMakingTailorRequestDtoHDR With {.Tailor = "T1", .ReferenceDate = Date.Today, .User = "ADMN", .ItemList = New List(Of LLdressMakingTailorRequestDtoDTL) From {
+        Dim request As New LLdressMakingTailorRequestDtoHDR With {.Tailor = "T1", .ReferenceDate = Date.Today, .User = "ADMN", .Remarks = "STAFF COATS", .ItemList = New List(Of LLdressMakingTailorRequestDtoDTL) From {
             New LLdressMakingTailorRequestDtoDTL With {.Item = "CT", .RequestedQty = "5", .DRN_REQPERITEM = 2, .DRN_TOTREQUIREMENT = 10}}}
 
         Assert.True(New LaundryBLL().SaveLLdressMakingRequestTailor(request))
 
         Dim doc = New LaundryBLL().GetSearchGridDressMakingRequestTailor("raman", 0).Rows.Cast(Of DataRow).Single()
         Assert.Equal({"1", "RAMAN TAILORS", "1", "5", "200"}, {"DocNo", "TAILORNAME", "NoOFitems", "RequestedQty", "Rate"}.Select(Function(c) CStr(CObj(doc(c)))).ToArray())
+        Dim listed = New LaundryBLL().GetSearchGridTailorRequest(Nothing, Nothing, "coats", 0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"1", "1", "5", "STAFF COATS"}, {"DocNo", "NoOFitems", "RequestedQty", "Remarks"}.Select(Function(c) CStr(CObj(listed(c)))).ToArray())
     End Sub
 
     <Fact>

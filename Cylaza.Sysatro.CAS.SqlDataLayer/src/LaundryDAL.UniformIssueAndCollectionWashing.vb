@@ -273,30 +273,30 @@ Partial Public Class LaundryDAL
             dbCon.ConnectionString = dbConnection.GetConnectionString
             dbCon.Open()
             cmd.Connection = dbCon
-            sqlStr = "select HDR.UCWN_SERIAL DocNo, count(distinct DTL.UCWC_DP_CODE) NoDepartments,  count(distinct DTL.UCWC_US_CODE) NoEmployees, count(distinct UCWC_ITEM_CODE)  NoUniformTypes, sum(DTL.UCWN_ITEM_RECEIVED_QTY) ReceivedUniforms, sum(DTL.UCWN_ITEM_RETURNED_QTY) ReturnedUniforms,  to_char(UCWD_REFDATE,'dd/mm/yyyy')  ReferenceDate, to_char(UCWD_ENTDATE,'dd/mm/yyyy')   EntryDate, nvl(UCWC_REMARKS,'--')  Remarks from LL_UNIFORM_CW_HDR HDR, LL_UNIFORM_CW_DTL DTL where HDR.UCWN_SERIAL=DTL.UCWN_SERIAL"
+            sqlStr = "select HDR.DMRN_SERIAL DocNo, count(distinct DTL.DMRC_ITEM_CODE) NoOFitems, sum(DTL.DMRN_ITEM_RQSTD_QTY) RequestedQty,  to_char(DMRD_REFDATE,'dd/mm/yyyy')  ReferenceDate, to_char(DMRD_ENTDATE,'dd/mm/yyyy')   EntryDate, nvl(DMRC_REMARKS,'--')  Remarks from LL_DressMakingRequestHDR HDR, LL_DressMakingRequestDTL DTL where HDR.DMRN_SERIAL=DTL.DMRN_SERIAL"
 
             If RefDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_REFDATE, 'MM/DD/YYYY') = '" & RefDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
+                sqlStr &= "TO_CHAR(DMRD_REFDATE, 'MM/DD/YYYY') = '" & RefDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If EntryDT <> Nothing Then
                 sqlStr &= " AND "
-                sqlStr &= "TO_CHAR(UCWD_ENTDATE, 'MM/DD/YYYY') = '" & EntryDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
+                sqlStr &= "TO_CHAR(DMRD_ENTDATE, 'MM/DD/YYYY') = '" & EntryDT.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             If Remarks <> "" Then
                 sqlStr &= " AND "
-                sqlStr &= "Upper(HDR.UCWC_REMARKS) like ?"
+                sqlStr &= "Upper(HDR.DMRC_REMARKS) like ?"
                 cmd.Parameters.AddWithValue("?", "%" & Remarks.ToUpper() & "%")
             End If
 
             If docno > 0 Then
                 sqlStr &= " AND "
-                sqlStr &= "HDR.UCWN_SERIAL = " & docno
+                sqlStr &= "HDR.DMRN_SERIAL = " & docno
             End If
 
-            sqlStr &= "  group by  HDR.UCWN_SERIAL, UCWD_REFDATE,UCWD_ENTDATE, HDR.UCWC_REMARKS   Order by HDR.UCWN_SERIAL desc"
+            sqlStr &= "  group by  HDR.DMRN_SERIAL, DMRD_REFDATE,DMRD_ENTDATE, HDR.DMRC_REMARKS   Order by HDR.DMRN_SERIAL desc"
 
 
             cmd.CommandText = sqlStr
