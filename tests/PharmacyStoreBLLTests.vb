@@ -1114,6 +1114,21 @@ Public Class PharmacyStoreBLLTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseReturnWhoseLaterLineIsSettledIsNotCancelled()
+        TestDb.StartPage()
+        PutStoreBatches("1 B1 100", "2 B2 50")
+        Dim bll As New PharmacyStoreBLL()
+        Dim line = Function(n As String) New PurchaseReturnDetlDTO With {.ItCode = "AMX", .Batchno = "B" & n, .Qty = 4, .Amount = 40, .DocType = "P", .DocNo = "PU1",
+            .ItcSlno = n, .DocDate = Today, .ExpDate = Today.AddYears(2)}
+        Dim slno = CStr(bll.SavePurchaseReturn(New PurchaseReturnDTO With {.MastSuCode = "SU1", .Prc_Type = "C", .BillNo = "INV-9", .PrnAmount = "80", .prnTax = "0",
+            .StCode = "S75", .UserCode = "ADMN", .MultiHospitalCode = "01", .PurchaseRetDetl = New List(Of PurchaseReturnDetlDTO) From {line("1"), line("2")}}, "S"))
+        TestDb.Exec("UPDATE puretdetl SET prn_settqty = CASE itc_slno WHEN '2' THEN 4 ELSE 0 END")
+
+        Assert.Equal("Return Statement Entered..cannot delete", bll.CancelPurchaseReturn(slno, "S75", "000001"))
+        Assert.Equal("N", bll.GetPurchaseReturnMaster(slno).Rows(0)("PRC_CANCEL"))
+    End Sub
+
+    <Fact>
     Public Sub ReturnStatementSettlesTheClaimAndReturnLinesItCoversUntilDeleted()
         TestDb.StartPage()
         TestDb.Empty("crnotemast", "crnotedetl", "hospital", "purclaimast", "purclaidetl", "puretmast", "puretdetl")

@@ -144,9 +144,14 @@ Partial Public Class PharmacyStoreDAL
             aDetTable = GetPurchaseReturnDetails(PurSlno)
             If (aDetTable.Rows.Count > 0) Then
                 For i = 1 To aDetTable.Rows.Count
-                    aSQL = " SELECT PRN_SETTQTY FROM PURETDETL WHERE PURETDETL.PRC_SLNO=? "
+                    aSQL = " SELECT PRN_SETTQTY FROM PURETDETL WHERE PURETDETL.PRC_SLNO=? AND IT_CODE=? AND ITC_DOCNO=? AND ITC_DOCTYPE=? AND ITC_SLNO=? "
                     _Ora_Command.Parameters.Clear()
                     AddQueryParameter(_Ora_Command, PurSlno)
+                    ' The line of this pass, by the item and stock-line keys a return statement settles it by.
+                    AddQueryParameter(_Ora_Command, aDetTable.Rows(i - 1)("IT_CODE"))
+                    AddQueryParameter(_Ora_Command, aDetTable.Rows(i - 1)("ITC_DOCNO"))
+                    AddQueryParameter(_Ora_Command, aDetTable.Rows(i - 1)("ITC_DOCTYPE"))
+                    AddQueryParameter(_Ora_Command, aDetTable.Rows(i - 1)("ITC_SLNO"))
                     _Ora_Command.CommandText = aSQL
                     PRTType = _Ora_Command.ExecuteScalar()
                     ' A settled quantity above zero means a return statement was entered
