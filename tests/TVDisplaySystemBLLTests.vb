@@ -113,6 +113,7 @@ Public Class TVDisplaySystemBLLTests
         Dim rooms As DataTable = New TVDisplaySystemBLL().GetDisplayRoom("01")
 
         Assert.Equal({"ROOM 1"}, rooms.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TRC_DISPLAYNAME"))).ToArray())
+        Assert.Equal({1D}, New TVDisplaySystemBLL().GetTVDispRoomsDetailsForOPCall("01").Rows.Cast(Of DataRow).Select(Function(r) CDec(r("TMN_SLNO"))).ToArray())
     End Sub
 
     <Fact>

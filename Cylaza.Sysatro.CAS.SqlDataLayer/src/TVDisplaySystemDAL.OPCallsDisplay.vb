@@ -68,10 +68,11 @@ Partial Public Class TVDisplaySystemDAL
             ' OLE DB markers are positional, so parameters must be added in the same order the "?"
             ' marks appear in the text.
             cmd.Parameters.AddWithValue("?", If(HoCode, ""))
-            strSQL += " AND TRN_SLNO=?"
-            ' Unlike the screen filter in the call lists, the room filter is always added, even
-            ' when _Room is left at its default.
-            cmd.Parameters.AddWithValue("?", If(_Room, ""))
+            ' As with the screen filter in the call lists, no room gives every room of the hospital.
+            If _Room <> "" Then
+                strSQL += " AND TRN_SLNO=?"
+                cmd.Parameters.AddWithValue("?", _Room)
+            End If
             cmd.CommandText = strSQL
 
             Using rdr As OleDbDataReader = cmd.ExecuteReader()
