@@ -12,7 +12,8 @@ Imports Xunit
 ''' DetLabelheadings give the page's active controls (and sections) as a tree (CONNECT BY).
 ''' SaveDynForm keeps a filled dynamic form under a new serial; GetSavedFormData reads it back. A
 ''' nurse assessment form of a visit also records the assessment and marks the visit; GetEdnTypeofSavedData
-''' lists the visit's saved forms.
+''' lists the visit's saved forms. getCovertedData shows an outpatient page's vital signs in the
+''' hospital's temperature unit.
 ''' </summary>
 Public Class EMRIPDynamicPageGenerationBLLTests
 
@@ -57,6 +58,22 @@ Public Class EMRIPDynamicPageGenerationBLLTests
             New EMRIPDynamicPageGenerationDto With {.OPIP = "OP", .PtNo = "P1", .VisitSlNo = "V1", .DoctorCode = "D001", .EdnType = "7", .EdnSlno = "101,103", .FormAction = "Consultation"}, True)
 
         Assert.Equal({"FEVER", "RASH"}, read.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ICC_DATA"))).OrderBy(Function(d) d).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub VitalSignsOfAnOutpatientPageShowTheHospitalsTemperatureUnit()
+        TestDb.StartPage()
+        TestDb.Empty("oppatientconsult", "nurse_assessment", "users", "clinicalparam", "hospital", "opparam_multi", "opparam", "vital_normvalue")
+        TestDb.Exec("INSERT INTO hospital (ho_code, hoc_name) VALUES ('01', 'GENERAL HOSPITAL')")
+        TestDb.Exec("INSERT INTO opparam_multi (mh_code) VALUES ('01')")
+        TestDb.Exec("INSERT INTO clinicalparam (mh_code, unit_temp) VALUES ('01', 'F')")
+        TestDb.Exec("INSERT INTO users (us_code, usc_name) VALUES ('ADMN', 'ADMIN')")
+        TestDb.Exec("INSERT INTO vital_normvalue (vnc_gender, temp_panic_min, temp_panic_max) VALUES ('B', 95, 104)")
+        TestDb.Exec("INSERT INTO nurse_assessment (na_slno, pt_no, vsc_slno, us_code, nac_mhcode, opn_temprature, ent_date, vsd_date) VALUES (1, 'P1', 'V1', 'ADMN', '01', 99.4, $1, $1)", Date.Today.AddHours(9))
+
+        Dim page = New EMRIPDynamicPageGenerationBLL().getCovertedData("[Vital Signs]", New DataTable, "P1", "V1", "")
+
+        Assert.Contains("99.4<sup> O</sup>F </b>", page)
     End Sub
 
     <Fact>

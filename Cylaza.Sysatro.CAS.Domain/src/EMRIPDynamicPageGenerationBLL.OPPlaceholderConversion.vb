@@ -216,6 +216,7 @@ Partial Public Class EMRIPDynamicPageGenerationBLL
             tempString = ""
             If _sdata.IndexOf("[Vital Signs]") >= 0 Then
                 Dim objVbll As New VitalsBLL
+                hospsettings = settings.GetHospitalSettings()
                 dt = objVbll.RetrieveByVisitDate(_PtNo, 10, objOpConsultDto.VisitDate, "", "")
                 Dim drVital As DataRow
                 drVital = dt.Select("", "ENT_DATE desc").FirstOrDefault
