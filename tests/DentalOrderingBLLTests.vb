@@ -119,6 +119,7 @@ Public Class DentalOrderingBLLTests
         Dim favourites As DataTable = New DentalOrderingBLL().GetItems(DoCode:="D001", DeptWisePrcd:=True)
 
         Assert.Equal({"RCT:ROOT CANAL:N"}, all.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & r("Description") & ":" & r("favourite")).ToArray())
+        Assert.Equal({"RCT"}, New DentalOrderingBLL().GetItems("'C02', 'C01'").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("PDCode"))).ToArray())
         Assert.Equal({"RCT:ROOT CANAL:Y"}, favourites.Rows.Cast(Of DataRow).Select(Function(r) r("PDCode") & ":" & r("Description") & ":" & r("favourite")).ToArray())
     End Sub
 

@@ -498,10 +498,13 @@ Partial Public Class DentalOrderingDAL
                 sqlstring = sqlstring & "         AND PDESC.mh_code = ? "
                 cmd.Parameters.AddWithValue("?", Convert.ToString(HttpContext.Current.Session("HoCode")))
                 sqlstring = sqlstring & "         AND PDESC.PD_CODE = DPCM.PD_CODE"
-                ' In this branch dcCode is bound as one value and is not split on commas.
+                ' As in the doctor branch, each comma-separated code is bound on its own.
                 If dcCode <> "" Then
-                    sqlstring = sqlstring & "         AND DPCM.DC_CODE = ?"
-                    cmd.Parameters.AddWithValue("?", dcCode)
+                    Dim dcCodes As String() = dcCode.Split(","c)
+                    sqlstring = sqlstring & "         AND DPCM.DC_CODE IN (" & String.Join(",", Enumerable.Repeat("?", dcCodes.Length).ToArray()) & ") "
+                    For Each sDcCode As String In dcCodes
+                        cmd.Parameters.AddWithValue("?", sDcCode.Trim().Trim("'"c))
+                    Next
                 End If
 
                 If SchemeCode.Length > 0 Then
