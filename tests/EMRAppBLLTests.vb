@@ -140,6 +140,25 @@ Public Class EMRAppBLLTests
     End Sub
 
     <Fact>
+    Public Sub DischargeRequestsAreListedOnceEach()
+        TestDb.StartPage()
+        TestDb.Empty("disrequestdetl", "ipadmiss", "doctor", "speciality", "bed", "nurstation", "salutation", "patient", "dischargesummary")
+        TestDb.Exec("INSERT INTO doctor (do_code, doc_name, sp_code) VALUES ('D001', 'ANIL KUMAR', '01')")
+        TestDb.Exec("INSERT INTO speciality (sp_code, dp_code) VALUES ('01', '01')")
+        TestDb.Exec("INSERT INTO nurstation (ns_code, nsc_alias) VALUES ('N1', 'WA')")
+        TestDb.Exec("INSERT INTO bed (bd_code, bdc_no, ns_code) VALUES ('B1', '101', 'N1'), ('B2', '102', 'N1')")
+        TestDb.Exec("INSERT INTO patient (pt_no, ptc_ptname) VALUES ('P001', 'JOHN MATHEW'), ('P002', 'RAVI MENON')")
+        TestDb.Exec("INSERT INTO ipadmiss (ip_no, pt_no, do_code, bd_code, ptc_sex, ipc_mhcode, ipc_dicreqstatus) VALUES " &
+                    "('IP1', 'P001', 'D001', 'B1', 'M', '01', 'Y'), ('IP2', 'P002', 'D001', 'B2', 'M', '01', 'Y')")
+        TestDb.Exec("INSERT INTO disrequestdetl (ip_no, req_date) VALUES ('IP1', now()), ('IP2', now())")
+        TestDb.Exec("INSERT INTO dischargesummary (ip_no, do_code) VALUES ('IP1', 'D001'), ('IP9', 'D002')")
+
+        Dim list As DataTable = New EMRAppBLL().GetDischargeRequestList("01", "D001", "ADMN", Date.Today.ToString("yyyy-MM-dd"), Date.Today.ToString("yyyy-MM-dd"))
+
+        Assert.Equal({"IP1", "IP2"}, list.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("IP_NO"))).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub EquipmentOfASchemeIsListedOnceWithItsCover()
         TestDb.StartPage()
         TestDb.Empty("prodescription", "prodescription_multi", "procategory", "progroup", "schemedetl", "schemeip")

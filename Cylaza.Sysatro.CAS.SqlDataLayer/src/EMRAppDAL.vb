@@ -1890,8 +1890,9 @@ Public Class EMRAppDAL
             sClinicalUser = UConfig.GetClinicalUser
             sSql = " SELECT DISREQUESTDETL.Req_date as RequestDate,IPADMISS.ip_no,INITCAP(Patient.Ptc_ptname) Ptc_ptname,INITCAP(DOCTOR.Doc_Name)     "
             sSql = sSql & "  Doc_Name,IPADMISS.DO_CODE,SPECIALITY.DP_CODE,decode(IPADMISS.ptc_sex,'M','Male','F','Female','T','Transgender','O','Other','Other') ptc_sex ,  "
-            sSql = sSql & " BED.bdc_no,NURSTATION.nsc_alias FROM DISREQUESTDETL,IPADMISS,DOCTOR,SPECIALITY,BED,NURSTATION,salutation,Patient," & sClinicalUser & ".dischargesummary"
+            sSql = sSql & " BED.bdc_no,NURSTATION.nsc_alias FROM DISREQUESTDETL,IPADMISS,DOCTOR,SPECIALITY,BED,NURSTATION,salutation,Patient," & sClinicalUser & "dischargesummary"
             sSql = sSql & "  Dissum WHERE  IPADMISS.DO_CODE=DOCTOR.DO_CODE  AND  DOCTOR.SP_CODE=SPECIALITY.SP_CODE  and  IPADMISS.Pt_no=Patient.Pt_no and        "
+            sSql = sSql & "  IPADMISS.ip_no=Dissum.ip_no(+) AND IPADMISS.DO_CODE = Dissum.do_code(+) and "
             sSql = sSql & "  IPADMISS.bd_code=BED.bd_code and  BED.ns_code=NURSTATION.ns_code AND ipadmiss.sa_code = salutation.sa_code(+)  and      "
             sSql = sSql & "  IPC_DICREQSTATUS ='Y' and DISREQUESTDETL.IP_NO=IPADMISS.IP_NO    "
             sSql = sSql & "  AND IPADMISS.DO_CODE = '" & doctorCode.Replace("'", "''") & "'    "
