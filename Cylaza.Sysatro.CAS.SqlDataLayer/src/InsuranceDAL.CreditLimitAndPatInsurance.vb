@@ -136,8 +136,7 @@ Partial Public Class InsuranceDAL
 
             Else
                 ' The other flags write the remark chosen for them below to the request's column for it.
-                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
-                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                sqlQuery = sqlQuery + " " + RemarkColumn(Flag) + "=?, "
                 cmd.Parameters.Add(param)
             End If
 
@@ -292,8 +291,7 @@ Partial Public Class InsuranceDAL
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
             Else
                 ' The other flags write the remark chosen for them below to the request's column for it.
-                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
-                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                sqlQuery = sqlQuery + " " + RemarkColumn(Flag) + "=?, "
                 cmd.Parameters.Add(param)
             End If
             sqlQuery = sqlQuery + " MH_CODE=? "
@@ -438,8 +436,7 @@ Partial Public Class InsuranceDAL
                 cmd.Parameters.AddWithValue("?", If(_insuranceDto.EditUser, ""))
             Else
                 ' The other flags write the remark chosen for them below to the request's column for it.
-                sqlQuery = sqlQuery + If(Flag = "Asked" Or Flag = "iAsked", " INC_QUERYADD", If(Flag = "Reply" Or Flag = "iReply", " INC_QUERYREPLID", If(Flag = "Send", " INC_SENDREMARK",
-                                      If(Flag = "Cancel", " CANCEL_REMARK", If(Flag = "Extend", " INS_EXTREASON", " INS_APPROV_REMARK"))))) + "=?, "
+                sqlQuery = sqlQuery + " " + RemarkColumn(Flag) + "=?, "
                 cmd.Parameters.Add(param)
             End If
             sqlQuery = sqlQuery + " MH_CODE=? "
@@ -494,5 +491,20 @@ Partial Public Class InsuranceDAL
     End Function
 
 
+
+    ''' <summary>
+    ''' The INSPREREQMST column that keeps the remark of a flag other than Approve, as
+    ''' UpdateInsurencePreRequest writes them; Reject and any other flag keep it in INS_APPROV_REMARK.
+    ''' </summary>
+    Private Shared Function RemarkColumn(ByVal Flag As String) As String
+        Select Case Flag
+            Case "Asked", "iAsked" : Return "INC_QUERYADD"
+            Case "Reply", "iReply" : Return "INC_QUERYREPLID"
+            Case "Send" : Return "INC_SENDREMARK"
+            Case "Cancel" : Return "CANCEL_REMARK"
+            Case "Extend" : Return "INS_EXTREASON"
+            Case Else : Return "INS_APPROV_REMARK"
+        End Select
+    End Function
 
 End Class
